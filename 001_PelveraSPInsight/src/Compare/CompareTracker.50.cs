@@ -1,0 +1,522 @@
+using System;
+using System.Collections.Generic;
+using System.Data.Entity;
+using System.Linq;
+using Pelvera.SPInsight.Core.Models.DataModels;
+using Pelvera.SPInsight.Core.Compare.DataModels;
+using Pelvera.SPInsight.Core;
+using Pelvera.SPInsight.Core.Compare;
+using System.Windows.Forms;
+using Pelvera.SPInsight.UserControls.Advanced;
+using Pelvera.SPInsight.Core.Compare.ViewModels;
+using Pelvera.SPInsight.Core.Models;
+using System.IO;
+using Pelvera.Windows.Application.Logging;
+
+
+namespace Pelvera.SPInsight.Compare
+{
+   public partial class CompareTracker : IDisposable
+    {
+        internal partial class al : ITracker, IDisposable
+        {
+            /// <summary>
+            /// Fills the tree grid with one top-level row per list and one child row per list whose
+            /// actions changed; each job in gax.fjo gets its own column. It is async void, so
+            /// callers cannot await it, and any exception is caught and logged here instead of
+            /// reaching the caller.
+            /// </summary>
+            public async void ShowUserCustomActions()
+            {
+                try
+                {
+                    // The grid is cleared first so that rows from an earlier call never mix with
+                    // the rows rebuilt below.
+                    gax.fjs.Nodes.Clear();
+                    var comparer = new Pelvera.SPInsight.Core.Compare.ViewModels.CompareUserCustomActionComparer();
+                    // The context is disposed in the finally block, so every query against it,
+                    // including the deferred ones enumerated later in this method, has to finish
+                    // before that block runs.
+                    var context = new Pelvera.SPInsight.Core.Models.DataModels.SharePointContext(gax.fjk.GetConnectionString());
+
+                    try
+                    {
+                        var source_actions = new List<CompareTargetUserCustomAction>();
+                        var target_actions = new List<CompareTargetUserCustomAction>();
+                        // A source action with no TargetedUserCustomActions has no match in any
+                        // target snapshot, so it is shown as New.
+                        var source_actions_difference = (from source in context.SourceListUserCustomActions
+                                                         where source.TargetedUserCustomActions.Count == 0
+                                                         select source).Distinct();
+                        // A target action whose source uniqueId is not among the source actions is
+                        // shown as Deleted. This query is deferred and runs only when it is
+                        // enumerated in the Deleted branch.
+                        var target_actions_difference = (from targetListUserCustomAction in context.TargetListUserCustomActions
+                                                         where !context.SourceListUserCustomActions.Select(sourceListUserCustomAction => sourceListUserCustomAction.uniqueId).Contains(targetListUserCustomAction.SourceUserCustomAction.uniqueId)
+                                                         select targetListUserCustomAction).Distinct();
+
+                        // Target rows flagged "Different" that still point to a source action feed
+                        // the Modified branch. Rows flagged "Same" feed the Renamed branch.
+                        var source_actions_collection = from m in context.TargetListUserCustomActions
+                                                        where m.Flag == "Different" && m.SourceUserCustomAction != null
+                                                        select m;
+
+                        var target_actions_collection = from m in context.TargetListUserCustomActions
+                                                        where m.Flag == "Same" && m.SourceUserCustomAction != null
+                                                        select m;
+
+                        // ToList runs both queries now, while the context is open, so the loops
+                        // below work on materialized rows.
+                        source_actions = source_actions_collection.AsEnumerable().Select(m => m).ToList();
+                        target_actions = target_actions_collection.AsEnumerable().Select(m => m).ToList();
+
+
+                        var changes = new List<Pelvera.SPInsight.Core.Compare.ViewModels.CompareUserCustomActionViewModel>();
+
+                        // Each branch runs only if its change type is selected in
+                        // _trackChangesType. If none is selected, changes stays empty and only
+                        // nothing is shown for the lists.
+                        if (gax.fjr._trackChangesType.Contains(ShowTrackChangesType.New))
+                        {
+                            // New entries copy no Flag or Difference, so their rows are never
+                            // coloured red and their details carry no differences.
+                            foreach (var not in source_actions_difference)
+                            {
+                                var df = new Pelvera.SPInsight.Core.Compare.ViewModels.CompareUserCustomActionViewModel();
+                                df.ListId = not.ListId;
+                                df.ListName = not.ListName;
+                                df.ListUniqueId = not.ListUniqueId;
+                                df.UserCustomActionId = not.UserCustomActionId;
+                                df.UserCustomActionName = not.UserCustomActionName;
+                                df.UserCustomActionUniqueId = not.UserCustomActionUniqueId;
+                                df.ParentWebUrl = not.ParentWebUrl;
+                                df.ImageUrl = not.ImageUrl;
+                                df.JobId = not.jobId;
+                                changes.Add(df);
+
+                            }
+                        }
+
+                        // Each target row adds up to two entries: the source action it points to,
+                        // added once under the comparer so several targets sharing a source do not
+                        // repeat it, and then the target row itself, which is always added.
+                        if (gax.fjr._trackChangesType.Contains(ShowTrackChangesType.Modified))
+                        {
+                            foreach (var tActions in source_actions)
+                            {
+                                if (tActions != null)
+                                {
+                                    if (tActions.SourceUserCustomAction != null)
+                                    {
+                                        var lt = new Pelvera.SPInsight.Core.Compare.ViewModels.CompareUserCustomActionViewModel();
+                                        lt.ListId = tActions.SourceUserCustomAction.ListId;
+                                        lt.ListName = tActions.SourceUserCustomAction.ListName;
+                                        lt.ListUniqueId = tActions.SourceUserCustomAction.ListUniqueId;
+                                        lt.UserCustomActionId = tActions.SourceUserCustomAction.UserCustomActionId;
+                                        lt.UserCustomActionName = tActions.SourceUserCustomAction.UserCustomActionName;
+                                        lt.UserCustomActionUniqueId = tActions.SourceUserCustomAction.UserCustomActionUniqueId;
+                                        lt.ParentWebUrl = tActions.SourceUserCustomAction.ParentWebUrl;
+                                        lt.ImageUrl = tActions.SourceUserCustomAction.ImageUrl;
+                                        lt.JobId = tActions.SourceUserCustomAction.jobId;
+                                        if ((changes.Contains(lt, comparer) == false))
+                                            changes.Add(lt);
+                                    }
+                                    var vh = new Pelvera.SPInsight.Core.Compare.ViewModels.CompareUserCustomActionViewModel();
+                                    vh.ListId = tActions.ListId;
+                                    vh.ListName = tActions.ListName;
+                                    vh.ListUniqueId = tActions.ListUniqueId;
+                                    vh.UserCustomActionId = tActions.UserCustomActionId;
+                                    vh.UserCustomActionName = tActions.UserCustomActionName;
+                                    vh.UserCustomActionUniqueId = tActions.UserCustomActionUniqueId;
+                                    vh.JobId = tActions.jobId;
+                                    vh.Flag = tActions.Flag;
+                                    vh.Difference = tActions.Difference;
+                                    vh.ParentWebUrl = tActions.ParentWebUrl;
+                                    vh.ImageUrl = tActions.ImageUrl;
+                                    changes.Add(vh);
+                                }
+                            }
+                        }
+
+                        // This has the same shape as the Modified branch, but it runs over rows
+                        // flagged "Same". The comparer check also stops a source entry already
+                        // added by the Modified branch from being added a second time.
+                        if (gax.fjr._trackChangesType.Contains(ShowTrackChangesType.Renamed))
+                        {
+                            foreach (var tActions in target_actions)
+                            {
+                                if (tActions != null)
+                                {
+                                    if (tActions.SourceUserCustomAction != null)
+                                    {
+                                        var lt = new Pelvera.SPInsight.Core.Compare.ViewModels.CompareUserCustomActionViewModel();
+                                        lt.ListId = tActions.SourceUserCustomAction.ListId;
+                                        lt.ListName = tActions.SourceUserCustomAction.ListName;
+                                        lt.ListUniqueId = tActions.SourceUserCustomAction.ListUniqueId;
+                                        lt.UserCustomActionId = tActions.SourceUserCustomAction.UserCustomActionId;
+                                        lt.UserCustomActionName = tActions.SourceUserCustomAction.UserCustomActionName;
+                                        lt.UserCustomActionUniqueId = tActions.SourceUserCustomAction.UserCustomActionUniqueId;
+                                        lt.ParentWebUrl = tActions.SourceUserCustomAction.ParentWebUrl;
+                                        lt.ImageUrl = tActions.SourceUserCustomAction.ImageUrl;
+                                        lt.JobId = tActions.SourceUserCustomAction.jobId;
+                                        if ((changes.Contains(lt, comparer) == false))
+                                            changes.Add(lt);
+                                    }
+                                    var vh = new Pelvera.SPInsight.Core.Compare.ViewModels.CompareUserCustomActionViewModel();
+                                    vh.ListId = tActions.ListId;
+                                    vh.ListName = tActions.ListName;
+                                    vh.ListUniqueId = tActions.ListUniqueId;
+                                    vh.UserCustomActionId = tActions.UserCustomActionId;
+                                    vh.UserCustomActionName = tActions.UserCustomActionName;
+                                    vh.UserCustomActionUniqueId = tActions.UserCustomActionUniqueId;
+                                    vh.JobId = tActions.jobId;
+                                    vh.Flag = tActions.Flag;
+                                    vh.Difference = tActions.Difference;
+                                    vh.ParentWebUrl = tActions.ParentWebUrl;
+                                    vh.ImageUrl = tActions.ImageUrl;
+                                    changes.Add(vh);
+                                }
+
+
+                            }
+                        }
+
+                        // Deleted entries come straight from the target row, so they carry the
+                        // target's Flag and Difference.
+                        if (gax.fjr._trackChangesType.Contains(ShowTrackChangesType.Deleted))
+                        {
+                            foreach (var tActions in target_actions_difference)
+                            {
+
+                                var vh = new Pelvera.SPInsight.Core.Compare.ViewModels.CompareUserCustomActionViewModel();
+                                vh.ListId = tActions.ListId;
+                                vh.ListName = tActions.ListName;
+                                vh.ListUniqueId = tActions.ListUniqueId;
+                                vh.UserCustomActionId = tActions.UserCustomActionId;
+                                vh.UserCustomActionName = tActions.UserCustomActionName;
+                                vh.UserCustomActionUniqueId = tActions.UserCustomActionUniqueId;
+                                vh.JobId = tActions.jobId;
+                                vh.Flag = tActions.Flag;
+                                vh.Difference = tActions.Difference;
+                                vh.ParentWebUrl = tActions.ParentWebUrl;
+                                vh.ImageUrl = tActions.ImageUrl;
+                                changes.Add(vh);
+
+                            }
+                        }
+
+                        // This builds a list of distinct list keys from the changes. With
+                        // DifferentAgent the key is Title plus Url, and otherwise it is Id only,
+                        // so list1 entries in that case have a null Title.
+                        var listProperties = new List<d.t>();
+
+                        foreach (var listFormmodel in changes)
+                        {
+
+                            List<d.t> list1;
+                            if (gax.gMqFL == AgentType.DifferentAgent)
+                            {
+                                list1 = gax.fo4tZ.Where(lst => lst.Title == listFormmodel.ListName).Select(lst => new d.t { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
+                            }
+                            else
+                            {
+                                list1 = gax.fo4tZ.Where(lst => lst.Title == listFormmodel.ListName).Select(lst => new d.t { Id = lst.ID }).ToList();
+                            }
+
+
+                            foreach (var lstproperty in list1)
+                            {
+                                bool found = false;
+                                // The duplicate test must match the key that list1 actually
+                                // filled. In the non-DifferentAgent branch only Id is set, so
+                                // comparing Title there compares null with null.
+                                if (gax.gMqFL == AgentType.DifferentAgent)
+                                {
+                                    if (gax._settings[0].Scope == 3)
+                                    {
+                                        found = listProperties.Where(lst => lst.Title == lstproperty.Title && lst.Url == lstproperty.Url).Count() > 0;
+                                    }
+                                    else
+                                    {
+                                        found = listProperties.Where(lst => lst.Id == lstproperty.Id).Count() > 0;
+                                    }
+                                }
+                                else
+                                {
+                                    found = listProperties.Where(lst => lst.Title == lstproperty.Title).Count() > 0;
+                                }
+
+                                if ((found == false)) { listProperties.Add(lstproperty); }
+                            }
+                        }
+
+                        // HashSet dedupes by the Equals of d.t, which this file does not show; the
+                        // found checks above already filter duplicates on the chosen key.
+                        var distinctListProperties = new HashSet<d.t>(listProperties);
+
+                        foreach (var listproperty in distinctListProperties)
+                        {
+
+                            var lists = new List<Pelvera.SPInsight.Core.Models.DataModels.List>();
+                            // Every list with the same key is collected, usually one per job, so a
+                            // single top-level row spans all job columns.
+                            if (gax.gMqFL == AgentType.DifferentAgent)
+                            {
+                                if (gax._settings[0].Scope == 3)
+                                {
+                                    lists = gax.fo4tZ.Where(m => m.Title == listproperty.Title && m.ParentWebUrl == listproperty.Url).AsEnumerable().ToList();
+                                }
+                                else
+                                {
+                                    lists = gax.fo4tZ.Where(m => m.Title == listproperty.Title).AsEnumerable().ToList();
+                                }
+                            }
+                            else
+                            {
+                                lists = gax.fo4tZ.Where(m => m.ID == listproperty.Id).AsEnumerable().ToList();
+                            }
+                            TreeGridNode listRow = null;
+                            // Row creation is marshalled to the WPF dispatcher when the grid is
+                            // accessed off its UI thread. Awaiting BeginInvoke's operation makes
+                            // sure listRow is set before it is used.
+                            if (gax.fjs.InvokeRequired)
+                            {
+                                await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() =>
+                                {
+                                    listRow = gax.fjs.Nodes.Add("");
+                                }));
+                            }
+                            else
+                            {
+                                listRow = gax.fjs.Nodes.Add("");
+                            }
+                            foreach (Pelvera.SPInsight.Core.Models.DataModels.List list in lists)
+                            {
+                                int listColumn = 0;
+                                // Columns follow the order of gax.fjo: listColumn advances once
+                                // per job, whether or not this list belongs to that job, so cell N
+                                // always belongs to the Nth job.
+                                foreach (var jobNode in gax.fjo)
+                                {
+                                    if (list.JobId == jobNode.JobId)
+                                    {
+                                        string listtitle = "";
+                                        if (gax._settings[0].Scope == 3)
+                                        {
+                                            // A list whose ParentWebUrl is "/" shows as
+                                            // "RootFolder[Title]" with no space. For example,
+                                            // RootFolder "Docs" and Title "Documents" give
+                                            // "Docs[Documents]". Outside scope 3, lists on other
+                                            // webs are prefixed with their ParentWebUrl.
+                                            if (list.ParentWebUrl == "/")
+                                            {
+                                                listtitle = string.Format("{0}[{1}]", list.RootFolder, list.Title);
+                                            }
+                                            else
+                                            {
+                                                listtitle = string.Format("{0} [{1}]", list.RootFolder, list.Title);
+                                            }
+                                        }
+                                        else
+                                        {
+                                            if (list.ParentWebUrl == "/")
+                                            {
+                                                listtitle = string.Format("{0}[{1}]", list.RootFolder, list.Title);
+                                            }
+                                            else
+                                            {
+                                                listtitle = string.Format("{0}/{1} [{2}]", list.ParentWebUrl, list.RootFolder, list.Title);
+                                            }
+                                        }
+
+                                        // The image key is the file name of ImageUrl with any
+                                        // query string removed. For example,
+                                        // "/_layouts/images/itdl.png?rev=1" gives the key
+                                        // "itdl.png".
+                                        listRow.Image = gax.fjt.Images[Path.GetFileName(list.ImageUrl).Split('?').First()];
+
+                                        // listurll is null when no list's SiteUrl + "/" +
+                                        // RootFolder equals this list's RootFolder. The tooltip
+                                        // assignment below then throws, and the exception ends up
+                                        // in the outer catch.
+                                        var listurll = gax.fo4tZ.Where(m => m.SiteUrl + "/" + m.RootFolder == list.RootFolder).Select(m => new
+                                        {
+                                            Url = m.SiteUrl + "/" + m.RootFolder
+                                        }).FirstOrDefault();
+
+                                        var urltest = listRow.Cells[listColumn];
+                                        urltest.Value = listtitle;
+                                        urltest.ToolTipText = listurll.Url;
+
+                                        if (list.ListUserCustomActions != null)
+                                        {
+                                            var listUserCustomActionviewModel = new List<string>();
+
+                                            foreach (var scchange in changes)
+                                            {
+
+                                                // The names collected here decide how many times the
+                                                // loop below runs. In the non-DifferentAgent case
+                                                // the key is UserCustomActionId instead of the name.
+                                                if (gax.gMqFL == AgentType.DifferentAgent)
+                                                {
+                                                    if (gax._settings[0].Scope == 3)
+                                                    {
+                                                        if (scchange.ListName == list.Title)
+                                                            listUserCustomActionviewModel.Add(scchange.UserCustomActionName);
+                                                    }
+                                                    else
+                                                    {
+                                                        if (scchange.ParentWebUrl == list.ParentWebUrl && scchange.ListName == list.Title)
+                                                            listUserCustomActionviewModel.Add(scchange.UserCustomActionName);
+                                                    }
+                                                }
+                                                else
+                                                {
+                                                    if (scchange.ListId == list.ID)
+                                                        listUserCustomActionviewModel.Add(scchange.UserCustomActionId);
+                                                }
+                                            }
+
+                                            var chart1 = new HashSet<string>(listUserCustomActionviewModel);
+
+                                            foreach (var listUserCustomAction in chart1)
+                                            {
+                                                // Child rows are built only when the first list of
+                                                // the group is processed. The later lists of the
+                                                // group, which belong to the other jobs, fill only
+                                                // their own header cell.
+                                                if (list == lists[0])
+                                                {
+                                                    var std = 0;
+                                                    var jobdetails = new List<Pelvera.SPInsight.Core.Models.ComparisonDetails>();
+                                                    var actions = new List<Pelvera.SPInsight.Core.Compare.ViewModels.CompareUserCustomActionViewModel>();
+                                                    if (gax.gMqFL == AgentType.DifferentAgent)
+                                                    {
+                                                        if (gax._settings[0].Scope == 3)
+                                                        {
+                                                            actions = changes.Where(m => m.ListName == list.Title && m.ParentWebUrl == list.ParentWebUrl).ToList();
+                                                        }
+                                                        else
+                                                        {
+                                                            actions = changes.Where(m => m.ListName == list.Title).ToList();
+                                                        }
+                                                    }
+                                                    else
+                                                    {
+                                                        // The actions chosen here are every change matched
+                                                        // to this list, not only the one named by
+                                                        // listUserCustomAction. So each name in chart1 adds
+                                                        // another child row holding the same set of actions.
+                                                        actions = changes.Where(m => m.ListId == list.ID).ToList();
+                                                    }
+
+
+                                                    if (actions.Count > 0)
+                                                    {
+
+                                                        TreeGridNode listRow1 = null;
+                                                        if (gax.fjs.InvokeRequired)
+                                                        {
+                                                            await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() =>
+                                                            {
+                                                                listRow1 = listRow.Nodes.Add("");
+                                                            }));
+                                                        }
+                                                        else
+                                                        {
+                                                            listRow1 = listRow.Nodes.Add("");
+                                                        }
+
+                                                        // Within one child row, column std is the job's
+                                                        // position in gax.fjo. If several actions share a
+                                                        // job, the last one overwrites the cell, while each
+                                                        // of them still adds its own details entry.
+                                                        foreach (var fo0 in gax.fjo)
+                                                        {
+                                                            foreach (var actionChanges in actions)
+                                                            {
+                                                                if (actionChanges.JobId == fo0.JobId)
+                                                                {
+                                                                    var dg = new ComparisonDetails();
+                                                                    dg.Type = SPTreeNodeType.CustomAction;
+                                                                    dg.UniqueId = actionChanges.UserCustomActionUniqueId;
+                                                                    dg.JobId = actionChanges.JobId;
+
+
+                                                                    if (actionChanges.Difference != null)
+                                                                    {
+                                                                        // Difference is a comma-separated list of changed
+                                                                        // property names; a null Difference leaves
+                                                                        // differences unset.
+                                                                        dg.differences = actionChanges.Difference.Split(',').ToList();
+                                                                    }
+
+                                                                    jobdetails.Add(dg);
+
+                                                                    var value = actionChanges.UserCustomActionName;
+                                                                    DataGridViewCell cell1 = listRow1.Cells[std];
+
+                                                                    listRow1.Image = gax.fjt.Images["CustomAction"];
+                                                                    cell1.Value = value;
+
+                                                                    // A single "Different" action turns the whole child
+                                                                    // row red across all job columns.
+                                                                    if (actionChanges.Flag == "Different")
+                                                                        listRow1.DefaultCellStyle.ForeColor = System.Drawing.Color.Red;
+                                                                }
+                                                            }
+
+                                                            var actionTreeGridCell = listRow1.Cells[std] as TreeGridCell;
+                                                            // The node image is shown only in cells that
+                                                            // received a value, so a job without this action
+                                                            // shows an empty cell with no icon.
+                                                            if (actionTreeGridCell.Value != null && actionTreeGridCell.Value != "")
+                                                            {
+                                                                actionTreeGridCell.ImageVisible = true;
+                                                            }
+                                                            else
+                                                                actionTreeGridCell.ImageVisible = false;
+                                                            std++;
+                                                        }
+
+                                                        // The details are stored sorted by JobId, whatever
+                                                        // the column order is, for anything that reads Tag
+                                                        // later.
+                                                        jobdetails = jobdetails.OrderBy(m => m.JobId).ToList();
+                                                        listRow1.Tag = jobdetails;
+                                                    }
+                                                }
+                                            }
+                                        }
+                                    }
+                                    var dataGridViewItemTreeGridCell = listRow.Cells[listColumn] as TreeGridCell;
+                                    if (dataGridViewItemTreeGridCell.Value != null && dataGridViewItemTreeGridCell.Value != "")
+                                    {
+                                        dataGridViewItemTreeGridCell.ImageVisible = true;
+                                    }
+                                    else
+                                        dataGridViewItemTreeGridCell.ImageVisible = false;
+                                    listColumn++;
+                                }
+                            }
+                        }
+                    }
+                    finally
+                    {
+                        if (context != null)
+                            context.Dispose();
+                    }
+                }
+                catch (Exception ex)
+                {
+                    // This also catches failures from context creation and from the deferred
+                    // queries. They are logged, and the grid is left partly filled.
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("LiveCompareForm", "ShowData(ListForms)", ex);
+                }
+            }
+        }
+
+    }
+
+   }

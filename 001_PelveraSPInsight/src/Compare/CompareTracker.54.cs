@@ -1,0 +1,413 @@
+namespace Pelvera.SPInsight.Compare
+{
+    #region Namespaces
+
+    using Microsoft.SharePoint.Client;
+    using System;
+    using System.Data.SqlClient;
+    using System.Runtime.CompilerServices;
+    using System.Collections.Generic;
+    using System.Linq;
+    using System.Threading.Tasks;
+    using Pelvera.SPInsight.Core.Models;
+    using Pelvera.SPInsight.Core;
+    using Pelvera.SPInsight.Core.Models.DataModels;
+    using Pelvera.SPInsight.Core.Models.ViewModels;
+    using Pelvera.Windows.Application.Logging;
+    using Pelvera.SPInsight.Core.Compare.ViewModels;
+    using System.Data.Entity;
+
+    #endregion
+
+    #region CompareTracker
+
+    public partial class CompareTracker : IDisposable
+    {
+        #region TrackerClass
+
+        internal partial class an : ITracker, IDisposable
+        {
+            #region Methods
+
+            #region Load
+
+            /// <summary>
+            /// Load all list workflow associations
+            /// </summary>
+            /// <param name="context"></param>
+            public async Task Load(TrackerProcessingContext context)
+            {
+                // Builds the entity context on the connection string taken from fjk. It is
+                // disposed in the outermost finally block, whether the load succeeds or fails.
+                SharePointContext sharePointContext = new SharePointContext(context.Connection.fjk.GetConnectionString());
+
+                try
+                {
+                    try
+                    {
+
+                        // The old source and target rows are queued for deletion and are never
+                        // re-read. They are removed by the first SaveChangesAsync below, or by the
+                        // SaveChanges in the finally block if no row is ever added.
+                        sharePointContext.SourceListWorkflowAssociations.RemoveRange(sharePointContext.SourceListWorkflowAssociations);
+                        sharePointContext.TargetListWorkflowAssociations.RemoveRange(sharePointContext.TargetListWorkflowAssociations);
+
+
+                        // If no snapshot is marked primary, FirstOrDefault yields 0. Then
+                        // listItems stays empty, every index lookup returns -1, and no source rows
+                        // are written.
+                        var primaryJobs = context.Connection.fjo.Where(m => m.IsPrimary);
+                        int primaryJobID = primaryJobs.Select(m => m.JobId).FirstOrDefault();
+
+                        #region NewLogic
+
+                        // listItems holds only the primary snapshot's lists. retListItems is
+                        // rebuilt on each pass and holds every list, from any snapshot, that
+                        // matches the current key.
+                        List<Pelvera.SPInsight.Core.Models.DataModels.List> listItems = new List<Pelvera.SPInsight.Core.Models.DataModels.List>();
+                        List<Pelvera.SPInsight.Core.Models.DataModels.List> retListItems = new List<Pelvera.SPInsight.Core.Models.DataModels.List>();
+                        List<d.t> listprop = new List<d.t>();
+                        List<d.t> properties;
+
+
+                        // If fo4tZ is null, nothing is collected. testProp is then empty and the
+                        // method only clears the old rows and registers the node type.
+                        if (context.Connection.fo4tZ != null)
+                        {
+                            // With DifferentAgent, lists are keyed by title and parent web URL,
+                            // because IDs are not comparable across agents. Otherwise only the
+                            // list ID is copied into the key.
+                            if (context.Connection.gMqFL == AgentType.DifferentAgent)
+                                properties = context.Connection.fo4tZ.Select(lst => new d.t { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
+                            else
+                                properties = context.Connection.fo4tZ.Select(lst => new d.t { Id = lst.ID }).ToList();
+
+                            // This removes duplicate keys before matching. With scope 3 under
+                            // DifferentAgent, both URL and title must match. In every other case
+                            // only the title is compared.
+                            foreach (d.t lstproperty in properties)
+                            {
+
+                                bool Count = false;
+
+                                if (context.Connection.gMqFL == AgentType.DifferentAgent)
+                                {
+                                    if (context.Connection._settings[0].Scope == 3)
+                                        Count = (listprop.Where(m => m.Url == lstproperty.Url && m.Title == lstproperty.Title).Count() > 0) ? true : false;
+                                    else
+                                        Count = (listprop.Where(m => m.Title == lstproperty.Title).Count() > 0) ? true : false;
+                                }
+                                else
+                                    Count = (listprop.Where(m => m.Title == lstproperty.Title).Count() > 0) ? true : false;
+
+                                if (Count == false)
+                                    listprop.Add(lstproperty);
+                            }
+
+                            // The index into this list is what later finds the primary copy of
+                            // each list.
+                            listItems.AddRange(context.Connection.fo4tZ.Where(m => m.JobId == primaryJobID));
+                        }
+
+                        // This drops keys that are equal under d.t's own equality, on top of the
+                        // title or URL checks above.
+                        HashSet<d.t> testProp = new HashSet<d.t>(listprop);
+                        listprop = null;
+                        foreach (var value in testProp)
+                        {
+
+                            int index = 0;
+
+                            retListItems = new List<Pelvera.SPInsight.Core.Models.DataModels.List>();
+
+                            // The lookup rule for the primary copy has to match the grouping rule
+                            // below. Otherwise the source association could come from a different
+                            // list than the targets it is compared with. An index of -1 means the
+                            // primary snapshot lacks this list, so no source row is written and no
+                            // difference is computed.
+                            if (context.Connection.gMqFL == AgentType.DifferentAgent)
+                            {
+                                if (context.Connection._settings[0].Scope == 3)
+                                    index = listItems.FindIndex(m => m.Url == value.Url && m.Title == value.Title);
+                                else
+                                    index = listItems.FindIndex(m => m.Title == value.Title);
+                            }
+                            else
+                                index = listItems.FindIndex(m => m.Title == value.Title);
+
+                            if (context.Connection.gMqFL == AgentType.DifferentAgent)
+                            {
+                                if (context.Connection._settings[0].Scope == 3)
+                                    retListItems.AddRange(context.Connection.fo4tZ.Where(m => m.Url == value.Url && m.Title == value.Title).ToList());
+                                else
+                                    retListItems.AddRange(context.Connection.fo4tZ.Where(m => m.Title == value.Title).ToList());
+                            }
+                            else
+                                retListItems.AddRange(context.Connection.fo4tZ.Where(m => m.Title == value.Title).ToList());
+
+
+
+                            foreach (Pelvera.SPInsight.Core.Models.DataModels.List item in retListItems)
+                            {
+
+                                // Only snapshot nodes whose JobId equals the list's JobId are
+                                // processed. That is at most once per list when job IDs are unique
+                                // among the nodes.
+                                foreach (SPTreeNodeInformation node in context.Connection.fjo)
+                                {
+
+                                    if (item.JobId != node.JobId)
+                                        continue;
+
+                                    List<string> workflowAssociationName = new List<string>();
+
+                                    // The association keys are gathered from every list in the
+                                    // group, not just the current item. This way an association
+                                    // that exists in only one snapshot is still compared. Under
+                                    // DifferentAgent the name is the key, otherwise the Id is. The
+                                    // null check covers only the current item. Another list in the
+                                    // group with a null ListWorkflowAssociations would throw, and
+                                    // the catch below would end the whole load.
+                                    if (item.ListWorkflowAssociations != null)
+                                    {
+                                        foreach (var workflowassociation in retListItems)
+                                        {
+                                            if (!(context.Connection.gMqFL == AgentType.DifferentAgent))
+                                                workflowAssociationName.AddRange(workflowassociation.ListWorkflowAssociations.Select(item1 => item1.Id).ToList());
+                                            else
+                                                workflowAssociationName.AddRange(workflowassociation.ListWorkflowAssociations.Select(item1 => item1.Name).ToList());
+                                        }
+
+                                    }
+
+                                    // The HashSet collapses a key that appears in several
+                                    // snapshots into one comparison.
+                                    HashSet<string> testname = new HashSet<string>(workflowAssociationName);
+                                    workflowAssociationName = null;
+
+                                    foreach (var name in testname)
+                                    {
+                                        SPInsight.Core.Compare.DataModels.CompareSourceWorkflowAssociation cwa = new SPInsight.Core.Compare.DataModels.CompareSourceWorkflowAssociation();
+                                        Core.Models.DataModels.WorkflowAssociation wa = new Core.Models.DataModels.WorkflowAssociation();
+                                        // Only the first list of the group drives the comparison.
+                                        // Skipping the others prevents the same source and target
+                                        // rows being written once per snapshot.
+                                        if (item != retListItems[0])
+                                            continue;
+
+                                        foreach (var list in retListItems)
+                                        {
+                                            foreach (SPTreeNodeInformation node1 in context.Connection.fjo)
+                                            {
+                                                if (node1.JobId != list.JobId)
+                                                    continue;
+
+                                                // The source row is written only for the primary
+                                                // snapshot, and only when the primary list actually
+                                                // holds this association (index1 is not -1).
+                                                if (node1.IsPrimary && index != -1)
+                                                {
+                                                    int index1 = 0;
+
+                                                    if (!(context.Connection.gMqFL == AgentType.DifferentAgent))
+                                                        wa = listItems[index].ListWorkflowAssociations.Where(item1 => item1.Id == name).FirstOrDefault();
+                                                    else
+                                                        wa = listItems[index].ListWorkflowAssociations.Where(item1 => item1.Name == name).FirstOrDefault();
+
+                                                    if (!(context.Connection.gMqFL == AgentType.DifferentAgent))
+                                                        index1 = listItems[index].ListWorkflowAssociations.FindIndex(item1 => item1.Id == name);
+                                                    else
+                                                        index1 = listItems[index].ListWorkflowAssociations.FindIndex(item1 => item1.Name == name);
+
+                                                    if (!index1.Equals(-1))
+                                                    {
+                                                        string webTitle = "";
+
+                                                        // A root web's ParentWebUrl of "/" would otherwise
+                                                        // give a doubled slash. For example, RootFolder
+                                                        // "Docs" and Title "Docs" give "Docs[Docs]". With
+                                                        // ParentWebUrl "/sites/a", the result is
+                                                        // "/sites/a/Docs [Docs]".
+                                                        if (list.ParentWebUrl == "/")
+                                                        {
+                                                            webTitle = string.Format("{0}[{1}]", list.RootFolder, list.Title);
+                                                        }
+                                                        else
+                                                        {
+                                                            webTitle = string.Format("{0}/{1} [{2}]", list.ParentWebUrl, list.RootFolder, list.Title);
+                                                        }
+
+                                                        cwa.jobId = list.JobId;
+                                                        cwa.ListId = list.ID;
+                                                        cwa.ListName = list.Title;
+                                                        cwa.ListUrl = webTitle;
+                                                        cwa.ListUniqueId = list.uniqueId;
+                                                        cwa.WorkflowAssociationId = wa.Id;
+                                                        cwa.WorkflowAssociationUniqueId = wa.uniqueId;
+                                                        cwa.WorkflowAssociationName = wa.Name;
+                                                        cwa.ParentWebUrl = list.ParentWebUrl;
+                                                        cwa.ImageUrl = list.ImageUrl;
+                                                        sharePointContext.SourceListWorkflowAssociations.Add(cwa);
+                                                        // This save gives cwa its generated key before any
+                                                        // target row refers to it. It also commits the
+                                                        // removals queued above.
+                                                        await sharePointContext.SaveChangesAsync();
+                                                    }
+                                                }
+
+                                                // These are recreated for every node, so a target
+                                                // never inherits the difference list from an earlier
+                                                // snapshot.
+                                                List<string> difference = new List<string>();
+
+                                                Core.Compare.DataModels.CompareTargetWorkflowAssociation ctw = new Core.Compare.DataModels.CompareTargetWorkflowAssociation();
+                                                Core.Models.DataModels.WorkflowAssociation wa1 = new Core.Models.DataModels.WorkflowAssociation();
+
+                                                if (!node1.IsPrimary)
+                                                {
+                                                    if (!(context.Connection.gMqFL == AgentType.DifferentAgent))
+                                                        wa1 = list.ListWorkflowAssociations.Where(item1 => item1.Id == name).FirstOrDefault();
+                                                    else
+                                                        wa1 = list.ListWorkflowAssociations.Where(item1 => item1.Name == name).FirstOrDefault();
+
+                                                    // wa is carried over from the primary branch of an
+                                                    // earlier pass. Its value is correct only when the
+                                                    // primary list comes before the non-primary ones in
+                                                    // retListItems. When wa is null, difference stays
+                                                    // empty and the target is flagged "Same".
+                                                    if (index != -1 && wa != null)
+                                                    {
+                                                        var source = new Pelvera.SPInsight.Core.Models.ViewModels.WorkflowAssociationViewModel(wa);
+                                                        var target = new Pelvera.SPInsight.Core.Models.ViewModels.WorkflowAssociationViewModel(wa1);
+                                                        difference = Pelvera.SPInsight.Core.Models.ViewModels.WorkflowAssociationViewModelExtension.GetDifference(source, target);
+                                                    }
+
+
+                                                    // A snapshot that lacks this association gets no
+                                                    // target row at all. Absence is shown by the missing
+                                                    // row, not by a flag.
+                                                    if (wa1 != null)
+                                                    {
+                                                        string webTitle = "";
+
+                                                        if (list.ParentWebUrl == "/")
+                                                        {
+                                                            webTitle = string.Format("{0}[{1}]", list.RootFolder, list.Title);
+                                                        }
+                                                        else
+                                                        {
+                                                            webTitle = string.Format("{0}/{1} [{2}]", list.ParentWebUrl, list.RootFolder, list.Title);
+                                                        }
+
+                                                        ctw.jobId = list.JobId;
+                                                        ctw.ListId = list.ID;
+                                                        ctw.ListName = list.Title;
+                                                        ctw.ListUrl = webTitle;
+                                                        ctw.ListUniqueId = wa1.uniqueId;
+                                                        ctw.WorkflowAssociationId = wa1.Id;
+                                                        ctw.WorkflowAssociationUniqueId = wa1.uniqueId;
+                                                        ctw.WorkflowAssociationName = wa1.Name;
+                                                        ctw.ParentWebUrl = list.ParentWebUrl;
+                                                        ctw.ImageUrl = list.ImageUrl;
+
+                                                        if (wa != null)
+                                                        {
+                                                            // A source link is set only when wa has a non-zero
+                                                            // uniqueId.
+                                                            if (wa.uniqueId != 0)
+                                                            {
+                                                                ctw.SourceWorkflowAssociation = cwa;
+                                                            }
+                                                        }
+                                                        // This joins the differing property names with
+                                                        // commas and then trims the trailing comma. For
+                                                        // example, ["Name","Enabled"] becomes
+                                                        // "Name,Enabled". When nothing differs, Difference
+                                                        // is left unset.
+                                                        string pretext = "";
+                                                        if (difference != null)
+                                                        {
+                                                            foreach (var item1 in difference)
+                                                            {
+                                                                pretext += item1 + ",";
+                                                            }
+                                                        }
+                                                        if (pretext != "")
+                                                        {
+                                                            string result = pretext.Substring(0, pretext.Length - 1);
+                                                            ctw.Difference = result;
+                                                        }
+
+                                                        if (difference != null)
+                                                        {
+                                                            if (difference.Count > 0)
+                                                            {
+                                                                ctw.Flag = "Different";
+                                                            }
+                                                            else
+                                                            {
+                                                                ctw.Flag = "Same";
+                                                            }
+
+                                                        }
+
+
+                                                        // Each target is saved on its own, so rows already
+                                                        // written are kept if a later pass throws.
+                                                        sharePointContext.TargetListWorkflowAssociations.Add(ctw);
+                                                        await sharePointContext.SaveChangesAsync();
+                                                    }
+                                                    else
+                                                        continue;
+                                                }
+                                                else
+                                                    continue;
+
+                                            }
+                                        }
+
+                                    }
+                                }
+                            }
+                        }
+
+                        #endregion
+                    }
+                    catch (Exception ex)
+                    {
+                        // Any failure is logged and swallowed. The finally block still saves and
+                        // registers the node, so a partial result is kept.
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("TrackBase", "Load(Web)", ex);
+                    }
+                }
+                finally
+                {
+                    try
+                    {
+                        // This commits any pending changes, including the queued deletions when no
+                        // rows were added, before the node type is registered.
+                        sharePointContext.SaveChanges();
+                        // The WorkflowAssociation node is registered even after a failure, as long
+                        // as this SaveChanges succeeds.
+                        context.Connection.fjp.Add(SPTreeNodeType.WorkflowAssociation, "Workflow Association");
+                    }
+                    finally
+                    {
+                        if (sharePointContext != null)
+                        {
+                            sharePointContext.Dispose();
+                        }
+                    }
+                }
+            }
+            #endregion
+
+            #endregion
+
+        }
+
+        #endregion
+    }
+    #endregion
+
+}

@@ -1,0 +1,14 @@
+using System.Threading.Tasks;
+
+namespace Pelvera.SPInsight.Compare
+{
+    /// <summary>
+    /// This is the contract each data tracker implements for loading and displaying changes.
+    /// </summary>
+    interface ITracker
+    {
+        Task Load();
+        void Dispose();
+        Task TrackChanges();
+    }
+}

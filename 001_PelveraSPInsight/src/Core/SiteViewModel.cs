@@ -1,0 +1,10 @@
+namespace Pelvera.SPInsight.Core
+{
+   public class SiteViewModel
+    {
+       public SiteViewModel()
+       {
+
+       }
+    }
+}

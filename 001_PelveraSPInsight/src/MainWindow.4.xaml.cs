@@ -1,0 +1,817 @@
+#region Using
+#pragma warning disable CS0436
+using System;
+using System.Threading.Tasks;
+using System.Windows;
+using System.Windows.Controls;
+using Pelvera.SPInsight.Common;
+using Pelvera.SPInsight.Properties;
+using Pelvera.SPInsight.Core.Models.DataModels;
+using Pelvera.Windows.Application;
+using Pelvera.Windows.Application.Usage;
+using Pelvera.SPInsight.UserControls;
+
+#endregion
+
+namespace Pelvera.SPInsight
+{
+    /// <summary>
+    /// Interaction logic for MainWindow.xaml
+    /// </summary>
+    public partial class MainWindow : Window, IActions, IDisposable, System.Windows.Markup.IComponentConnector, System.Windows.Markup.IStyleConnector
+    {
+        [System.CodeDom.Compiler.GeneratedCodeAttribute("PresentationBuildTasks", "4.0.0.0")]
+        [System.Diagnostics.DebuggerNonUserCodeAttribute()]
+        [System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Never)]
+        void System.Windows.Markup.IComponentConnector.Connect(int connectionId, object target)
+        {
+            switch (connectionId)
+            {
+                case 1:
+                    this.gWpl2Z = ((MainWindow)(target));
+                    this.gWpl2Z.Loaded += new System.Windows.RoutedEventHandler(this.OnapO);
+                    this.gWpl2Z.Closed += new System.EventHandler(this.gqm);
+                    return;
+                case 2:
+                    this.wqATiZ = ((System.Windows.Controls.Grid)(target));
+                    return;
+                case 3:
+                    this.gll = ((System.Windows.Controls.Grid)(target));
+                    return;
+                case 4:
+                    this.J0dxS = ((System.Windows.Controls.Button)(target));
+
+#line 203 "..\..\MainWindow.xaml"
+                    this.J0dxS.Click += new System.Windows.RoutedEventHandler(this.gqn);
+
+#line default
+#line hidden
+                    return;
+                case 5:
+                    this.rHJVz = ((System.Windows.Controls.ListBox)(target));
+
+#line 211 "..\..\MainWindow.xaml"
+                    this.rHJVz.SelectionChanged += new System.Windows.Controls.SelectionChangedEventHandler(this.gqo);
+
+#line default
+#line hidden
+                    return;
+                case 6:
+                    this.glm = ((System.Windows.Controls.ListBoxItem)(target));
+                    return;
+                case 7:
+                    this.w63GrZ = ((System.Windows.Controls.ListBoxItem)(target));
+                    return;
+                case 8:
+                    this.gln = ((System.Windows.Controls.ListBoxItem)(target));
+                    return;
+                case 9:
+                    this.glo = ((System.Windows.Controls.Grid)(target));
+                    return;
+                case 10:
+                    this.glp = ((System.Windows.Controls.DockPanel)(target));
+                    return;
+                case 11:
+                    this.Ua1if = ((System.Windows.Controls.StackPanel)(target));
+                    return;
+                case 12:
+                    this.ZBanwZ = ((System.Windows.Controls.TextBlock)(target));
+                    return;
+                case 13:
+                    this.wSjHWZ = ((System.Windows.Controls.StackPanel)(target));
+                    return;
+                case 14:
+                    this.k50wjZ = ((System.Windows.Controls.StackPanel)(target));
+                    return;
+                case 15:
+                    this.glq = ((System.Windows.Controls.StackPanel)(target));
+                    return;
+                case 16:
+                    this.glr = ((System.Windows.Controls.TextBlock)(target));
+                    return;
+                case 17:
+                    this.hkrRBZ = ((System.Windows.Controls.TextBlock)(target));
+                    return;
+                case 18:
+                    this.gls = ((System.Windows.Controls.StackPanel)(target));
+                    return;
+                case 19:
+                    this.glt = ((System.Windows.Controls.Button)(target));
+
+#line 264 "..\..\MainWindow.xaml"
+                    this.glt.Click += new System.Windows.RoutedEventHandler(this.gqz);
+
+#line default
+#line hidden
+                    return;
+                case 20:
+                    this.glu = ((System.Windows.Controls.StackPanel)(target));
+                    return;
+                case 21:
+                    this.glv = ((System.Windows.Controls.Grid)(target));
+                    return;
+                case 22:
+                    this.j1n1TZ = ((System.Windows.Controls.Button)(target));
+
+#line 270 "..\..\MainWindow.xaml"
+                    this.j1n1TZ.Click += new System.Windows.RoutedEventHandler(this.gqr);
+
+#line default
+#line hidden
+                    return;
+                case 23:
+                    this.ecL0NZ = ((System.Windows.Controls.Button)(target));
+
+#line 274 "..\..\MainWindow.xaml"
+                    this.ecL0NZ.Click += new System.Windows.RoutedEventHandler(this.gqs);
+
+#line default
+#line hidden
+                    return;
+                case 24:
+                    this.glw = ((System.Windows.Controls.Button)(target));
+
+#line 278 "..\..\MainWindow.xaml"
+                    this.glw.Click += new System.Windows.RoutedEventHandler(this.gqt);
+
+#line default
+#line hidden
+                    return;
+                case 25:
+                    this.v8cedZ = ((System.Windows.Controls.Button)(target));
+
+#line 282 "..\..\MainWindow.xaml"
+                    this.v8cedZ.Click += new System.Windows.RoutedEventHandler(this.gqu);
+
+#line default
+#line hidden
+                    return;
+                case 26:
+                    this.glx = ((System.Windows.Controls.Grid)(target));
+                    return;
+                case 27:
+                    this.Pqbo2Z = ((System.Windows.Controls.TextBlock)(target));
+                    return;
+                case 28:
+                    this.gly = ((System.Windows.Controls.TextBlock)(target));
+                    return;
+                case 29:
+                    this.glz = ((System.Windows.Controls.TextBlock)(target));
+                    return;
+                case 30:
+                    this.gma = ((System.Windows.Controls.TextBlock)(target));
+                    return;
+                case 31:
+                    this.gmb = ((System.Windows.Controls.Button)(target));
+
+#line 298 "..\..\MainWindow.xaml"
+                    this.gmb.Click += new System.Windows.RoutedEventHandler(this.Eb2uAZ);
+
+#line default
+#line hidden
+                    return;
+                case 32:
+                    this.gmc = ((System.Windows.Controls.TextBlock)(target));
+                    return;
+                case 33:
+                    this.gmd = ((System.Windows.Controls.Button)(target));
+
+#line 302 "..\..\MainWindow.xaml"
+                    this.gmd.Click += new System.Windows.RoutedEventHandler(this.i4Aj6);
+
+#line default
+#line hidden
+                    return;
+                case 34:
+                    this.gme = ((System.Windows.Controls.TextBlock)(target));
+                    return;
+                case 35:
+                    this.gmf = ((System.Windows.Controls.StackPanel)(target));
+                    return;
+                case 36:
+                    this.gmg = ((System.Windows.Controls.TextBox)(target));
+                    return;
+                case 37:
+                    this.gmh = ((System.Windows.Controls.TextBlock)(target));
+                    return;
+                case 38:
+                    this.gmi = ((System.Windows.Controls.Button)(target));
+
+#line 315 "..\..\MainWindow.xaml"
+                    this.gmi.Click += new System.Windows.RoutedEventHandler(this.gqv);
+
+#line default
+#line hidden
+                    return;
+                case 39:
+                    this.gmj = ((System.Windows.Controls.Grid)(target));
+                    return;
+                case 40:
+                    this.gmk = ((Microsoft.Windows.Controls.Ribbon.Ribbon)(target));
+                    return;
+                case 42:
+                    this.ipyIvZ = ((Microsoft.Windows.Controls.Ribbon.RibbonTab)(target));
+                    return;
+                case 43:
+                    this.gml = ((Microsoft.Windows.Controls.Ribbon.RibbonGroup)(target));
+                    return;
+                case 44:
+                    this.gmm = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+
+#line 335 "..\..\MainWindow.xaml"
+                    this.gmm.Click += new System.Windows.RoutedEventHandler(this.gpj);
+
+#line default
+#line hidden
+                    return;
+                case 45:
+                    this.Srx4o = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+
+#line 339 "..\..\MainWindow.xaml"
+                    this.Srx4o.Click += new System.Windows.RoutedEventHandler(this.gpn);
+
+#line default
+#line hidden
+                    return;
+                case 46:
+                    this.gmn = ((Microsoft.Windows.Controls.Ribbon.RibbonGroup)(target));
+                    return;
+                case 47:
+                    this.gmo = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+
+#line 344 "..\..\MainWindow.xaml"
+                    this.gmo.Click += new System.Windows.RoutedEventHandler(this.GvXZjZ);
+
+#line default
+#line hidden
+                    return;
+                case 48:
+                    this.gmp = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+
+#line 348 "..\..\MainWindow.xaml"
+                    this.gmp.Click += new System.Windows.RoutedEventHandler(this.gqk);
+
+#line default
+#line hidden
+                    return;
+                case 49:
+                    this.gmq = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+
+#line 352 "..\..\MainWindow.xaml"
+                    this.gmq.Click += new System.Windows.RoutedEventHandler(this.gql);
+
+#line default
+#line hidden
+                    return;
+                case 50:
+                    this.vCv01Z = ((Microsoft.Windows.Controls.Ribbon.RibbonGroup)(target));
+                    return;
+                case 51:
+                    this.gmr = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+
+#line 357 "..\..\MainWindow.xaml"
+                    this.gmr.Click += new System.Windows.RoutedEventHandler(this.gqj);
+
+#line default
+#line hidden
+                    return;
+                case 52:
+                    this.bSwE5 = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+
+#line 361 "..\..\MainWindow.xaml"
+                    this.bSwE5.Click += new System.Windows.RoutedEventHandler(this.nm5aFZ);
+
+#line default
+#line hidden
+                    return;
+                case 53:
+                    this.ayan2 = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+
+#line 365 "..\..\MainWindow.xaml"
+                    this.ayan2.Click += new System.Windows.RoutedEventHandler(this.CPKKX);
+
+#line default
+#line hidden
+                    return;
+                case 54:
+                    this.mvl3I = ((Microsoft.Windows.Controls.Ribbon.RibbonGroup)(target));
+                    return;
+                case 55:
+                    this.gms = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+
+#line 370 "..\..\MainWindow.xaml"
+                    this.gms.Click += new System.Windows.RoutedEventHandler(this.gpf);
+
+#line default
+#line hidden
+                    return;
+                case 56:
+                    this.gmt = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+
+#line 374 "..\..\MainWindow.xaml"
+                    this.gmt.Click += new System.Windows.RoutedEventHandler(this.gpd);
+
+#line default
+#line hidden
+                    return;
+                case 57:
+                    this.R9Hrh = ((Microsoft.Windows.Controls.Ribbon.RibbonGroup)(target));
+                    return;
+                case 58:
+                    this.gmu = ((System.Windows.Controls.CheckBox)(target));
+
+#line 379 "..\..\MainWindow.xaml"
+                    this.gmu.Click += new System.Windows.RoutedEventHandler(this.gpg);
+
+#line default
+#line hidden
+                    return;
+                case 59:
+                    this.KbRou = ((System.Windows.Controls.CheckBox)(target));
+
+#line 380 "..\..\MainWindow.xaml"
+                    this.KbRou.Click += new System.Windows.RoutedEventHandler(this.gpg);
+
+#line default
+#line hidden
+                    return;
+                case 60:
+                    this.mOgDO = ((System.Windows.Controls.CheckBox)(target));
+
+#line 381 "..\..\MainWindow.xaml"
+                    this.mOgDO.Click += new System.Windows.RoutedEventHandler(this.gpg);
+
+#line default
+#line hidden
+                    return;
+                case 61:
+                    this.gmv = ((System.Windows.Controls.CheckBox)(target));
+
+#line 382 "..\..\MainWindow.xaml"
+                    this.gmv.Click += new System.Windows.RoutedEventHandler(this.gpg);
+
+#line default
+#line hidden
+                    return;
+                case 62:
+                    this.kWYXaZ = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+
+#line 385 "..\..\MainWindow.xaml"
+                    this.kWYXaZ.Click += new System.Windows.RoutedEventHandler(this.gpp);
+
+#line default
+#line hidden
+                    return;
+                case 63:
+                    this.xveFQ = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+
+#line 389 "..\..\MainWindow.xaml"
+                    this.xveFQ.Click += new System.Windows.RoutedEventHandler(this.gpq);
+
+#line default
+#line hidden
+                    return;
+                case 64:
+                    this.gmw = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+
+#line 393 "..\..\MainWindow.xaml"
+                    this.gmw.Click += new System.Windows.RoutedEventHandler(this.gpr);
+
+#line default
+#line hidden
+                    return;
+                case 65:
+                    this.XiTT = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+
+#line 397 "..\..\MainWindow.xaml"
+                    this.XiTT.Click += new System.Windows.RoutedEventHandler(this.gps);
+
+#line default
+#line hidden
+                    return;
+                case 66:
+                    this.gmx = ((Microsoft.Windows.Controls.Ribbon.RibbonGroup)(target));
+                    return;
+                case 67:
+                    this.CZlzp = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+
+#line 402 "..\..\MainWindow.xaml"
+                    this.CZlzp.Click += new System.Windows.RoutedEventHandler(this.gpv);
+
+#line default
+#line hidden
+                    return;
+                case 68:
+                    this.gmy = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+
+#line 406 "..\..\MainWindow.xaml"
+                    this.gmy.Click += new System.Windows.RoutedEventHandler(this.EL0agZ);
+
+#line default
+#line hidden
+                    return;
+                case 69:
+                    this.gmz = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+
+#line 410 "..\..\MainWindow.xaml"
+                    this.gmz.Click += new System.Windows.RoutedEventHandler(this.gpu);
+
+#line default
+#line hidden
+                    return;
+                case 70:
+                    this.gna = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+
+#line 414 "..\..\MainWindow.xaml"
+                    this.gna.Click += new System.Windows.RoutedEventHandler(this.gpw);
+
+#line default
+#line hidden
+                    return;
+                case 71:
+                    this.gnb = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+
+#line 418 "..\..\MainWindow.xaml"
+                    this.gnb.Click += new System.Windows.RoutedEventHandler(this.gqx);
+
+#line default
+#line hidden
+                    return;
+                case 72:
+                    this.hEpCSZ = ((Microsoft.Windows.Controls.Ribbon.RibbonGroup)(target));
+                    return;
+                case 73:
+                    this.pTFyE = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+
+#line 423 "..\..\MainWindow.xaml"
+                    this.pTFyE.Click += new System.Windows.RoutedEventHandler(this.Ww5j7Z);
+
+#line default
+#line hidden
+                    return;
+                case 74:
+                    this.gnc = ((System.Windows.Controls.Grid)(target));
+                    return;
+                case 75:
+                    this.gnd = ((System.Windows.Controls.Border)(target));
+                    return;
+                case 76:
+                    this.gne = ((System.Windows.Controls.TabControl)(target));
+
+#line 437 "..\..\MainWindow.xaml"
+                    this.gne.SelectionChanged += new System.Windows.Controls.SelectionChangedEventHandler(this.gpt);
+
+#line default
+#line hidden
+                    return;
+                case 77:
+                    this.gnf = ((System.Windows.Controls.TabItem)(target));
+                    return;
+                case 78:
+
+#line 447 "..\..\MainWindow.xaml"
+                    ((System.Windows.Controls.ScrollViewer)(target)).PreviewMouseWheel += new System.Windows.Input.MouseWheelEventHandler(this.gpo);
+
+#line default
+#line hidden
+                    return;
+                case 79:
+                    this.gng = ((System.Windows.Controls.ListView)(target));
+
+#line 449 "..\..\MainWindow.xaml"
+                    this.gng.SelectionChanged += new System.Windows.Controls.SelectionChangedEventHandler(this.gqh);
+
+#line default
+#line hidden
+
+#line 450 "..\..\MainWindow.xaml"
+                    this.gng.MouseDoubleClick += new System.Windows.Input.MouseButtonEventHandler(this.gqi);
+
+#line default
+#line hidden
+                    return;
+                case 80:
+                    this.gnh = ((System.Windows.Controls.GridView)(target));
+                    return;
+                case 81:
+                    this.py3S7 = ((Pelvera.SPInsight.UserControls.Loading)(target));
+                    return;
+                case 82:
+                    this.gni = ((System.Windows.Controls.TabItem)(target));
+                    return;
+                case 83:
+
+#line 468 "..\..\MainWindow.xaml"
+                    ((System.Windows.Controls.ScrollViewer)(target)).PreviewMouseWheel += new System.Windows.Input.MouseWheelEventHandler(this.gpo);
+
+#line default
+#line hidden
+                    return;
+                case 84:
+                    this.gnj = ((System.Windows.Controls.ListView)(target));
+
+#line 470 "..\..\MainWindow.xaml"
+                    this.gnj.SelectionChanged += new System.Windows.Controls.SelectionChangedEventHandler(this.gpl);
+
+#line default
+#line hidden
+
+#line 471 "..\..\MainWindow.xaml"
+                    this.gnj.MouseDoubleClick += new System.Windows.Input.MouseButtonEventHandler(this.DSYGj);
+
+#line default
+#line hidden
+                    return;
+                case 85:
+                    this.gnk = ((System.Windows.Controls.GridView)(target));
+                    return;
+                case 86:
+                    this.gnl = ((System.Windows.Controls.ListView)(target));
+                    return;
+                case 87:
+                    this.gnm = ((Pelvera.SPInsight.UserControls.Loading)(target));
+                    return;
+                case 88:
+                    this.gnn = ((System.Windows.Controls.GridSplitter)(target));
+                    return;
+                case 89:
+                    this.gno = ((System.Windows.Controls.Border)(target));
+                    return;
+                case 90:
+                    this.YD3st = ((System.Windows.Controls.Grid)(target));
+                    return;
+                case 91:
+                    this.Xsh7q = ((System.Windows.Controls.Border)(target));
+                    return;
+                case 92:
+                    this.gnp = ((System.Windows.Controls.Grid)(target));
+                    return;
+                case 93:
+                    this.gnq = ((System.Windows.Controls.TextBlock)(target));
+                    return;
+                case 94:
+                    this.gnr = ((System.Windows.Controls.Button)(target));
+
+#line 515 "..\..\MainWindow.xaml"
+                    this.gnr.Click += new System.Windows.RoutedEventHandler(this.gqa);
+
+#line default
+#line hidden
+                    return;
+                case 95:
+                    this.gns = ((System.Windows.Controls.Button)(target));
+
+#line 518 "..\..\MainWindow.xaml"
+                    this.gns.Click += new System.Windows.RoutedEventHandler(this.tNY1vZ);
+
+#line default
+#line hidden
+                    return;
+                case 96:
+                    this.TzQ18Z = ((System.Windows.Controls.ListView)(target));
+
+#line 523 "..\..\MainWindow.xaml"
+                    this.TzQ18Z.DataContextChanged += new System.Windows.DependencyPropertyChangedEventHandler(this.gpy);
+
+#line default
+#line hidden
+
+#line 524 "..\..\MainWindow.xaml"
+                    this.TzQ18Z.SelectionChanged += new System.Windows.Controls.SelectionChangedEventHandler(this.gpx);
+
+#line default
+#line hidden
+                    return;
+                case 97:
+                    this.gnt = ((System.Windows.Controls.GridView)(target));
+                    return;
+                case 99:
+                    this.qevxY = ((System.Windows.Controls.DockPanel)(target));
+                    return;
+                case 100:
+                    this.gnu = ((System.Windows.Controls.Primitives.ToggleButton)(target));
+
+#line 541 "..\..\MainWindow.xaml"
+                    this.gnu.Click += new System.Windows.RoutedEventHandler(this.gpz);
+
+#line default
+#line hidden
+
+#line 542 "..\..\MainWindow.xaml"
+                    this.gnu.MouseEnter += new System.Windows.Input.MouseEventHandler(this.gqb);
+
+#line default
+#line hidden
+
+#line 543 "..\..\MainWindow.xaml"
+                    this.gnu.MouseLeave += new System.Windows.Input.MouseEventHandler(this.gqc);
+
+#line default
+#line hidden
+
+#line 544 "..\..\MainWindow.xaml"
+                    this.gnu.Checked += new System.Windows.RoutedEventHandler(this.HHppZ);
+
+#line default
+#line hidden
+
+#line 546 "..\..\MainWindow.xaml"
+                    this.gnu.Unchecked += new System.Windows.RoutedEventHandler(this.jo09n);
+
+#line default
+#line hidden
+                    return;
+                case 101:
+                    this.gnv = ((System.Windows.Controls.Primitives.ToggleButton)(target));
+
+#line 568 "..\..\MainWindow.xaml"
+                    this.gnv.MouseEnter += new System.Windows.Input.MouseEventHandler(this.gqd);
+
+#line default
+#line hidden
+
+#line 569 "..\..\MainWindow.xaml"
+                    this.gnv.MouseLeave += new System.Windows.Input.MouseEventHandler(this.gqe);
+
+#line default
+#line hidden
+
+#line 570 "..\..\MainWindow.xaml"
+                    this.gnv.Click += new System.Windows.RoutedEventHandler(this.gpz);
+
+#line default
+#line hidden
+                    return;
+                case 102:
+                    this.gnw = ((System.Windows.Controls.Primitives.ToggleButton)(target));
+                    return;
+                case 103:
+                    this.R62x9 = ((System.Windows.Controls.Primitives.ToggleButton)(target));
+                    return;
+                case 104:
+                    this.gnx = ((System.Windows.Controls.DockPanel)(target));
+                    return;
+                case 105:
+                    this.gny = ((System.Windows.Controls.DockPanel)(target));
+                    return;
+                case 106:
+                    this.gnz = ((System.Windows.Controls.TextBlock)(target));
+                    return;
+                case 107:
+                    this.goa = ((System.Windows.Controls.ProgressBar)(target));
+                    return;
+                case 108:
+                    this.irqRrZ = ((System.Windows.Controls.Primitives.ResizeGrip)(target));
+                    return;
+                case 109:
+                    this.gob = ((System.Windows.Controls.DockPanel)(target));
+                    return;
+                case 110:
+                    this.goc = ((System.Windows.Controls.DockPanel)(target));
+                    return;
+                case 111:
+                    this.god = ((System.Windows.Controls.DockPanel)(target));
+                    return;
+                case 112:
+                    this.goe = ((System.Windows.Controls.DockPanel)(target));
+                    return;
+                case 113:
+                    this.gof = ((System.Windows.Controls.DockPanel)(target));
+                    return;
+                case 114:
+                    this.gog = ((System.Windows.Controls.DockPanel)(target));
+                    return;
+                case 115:
+                    this.goh = ((System.Windows.Controls.DockPanel)(target));
+                    return;
+                case 116:
+                    this.KoKYUZ = ((System.Windows.Controls.DockPanel)(target));
+                    return;
+                case 117:
+                    this.goi = ((System.Windows.Controls.DockPanel)(target));
+                    return;
+                case 118:
+                    this.WSM71 = ((System.Windows.Controls.DockPanel)(target));
+                    return;
+                case 119:
+                    this.goj = ((System.Windows.Controls.DockPanel)(target));
+                    return;
+                case 120:
+                    this.gok = ((System.Windows.Controls.DockPanel)(target));
+                    return;
+            }
+            this.ihO4r = true;
+        }
+
+        [System.CodeDom.Compiler.GeneratedCodeAttribute("PresentationBuildTasks", "4.0.0.0")]
+        [System.Diagnostics.DebuggerNonUserCodeAttribute()]
+        [System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Never)]
+        void System.Windows.Markup.IStyleConnector.Connect(int connectionId, object target)
+        {
+            switch (connectionId)
+            {
+                case 41:
+
+#line 331 "..\..\MainWindow.xaml"
+                    ((System.Windows.Controls.Primitives.ToggleButton)(target)).Click += new System.Windows.RoutedEventHandler(this.gox);
+
+#line default
+#line hidden
+                    break;
+                case 98:
+
+#line 528 "..\..\MainWindow.xaml"
+                    ((System.Windows.Controls.Image)(target)).MouseLeftButtonUp += new System.Windows.Input.MouseButtonEventHandler(this.gqg);
+
+#line default
+#line hidden
+                    break;
+            }
+        }
+        #region Start Search
+
+        /// <summary>
+        /// Method Helps to view the progress bar 
+        /// </summary>
+        private void StartSearchDisplay()
+        {
+            this.gng.Visibility = System.Windows.Visibility.Hidden;
+            this.py3S7.Visibility = System.Windows.Visibility.Visible;
+        }
+
+        /// <summary>
+        /// Method Helps to view the result section 
+        /// </summary>
+        private void StopSearchDisplay()
+        {
+            this.gng.Visibility = System.Windows.Visibility.Visible;
+            this.py3S7.Visibility = System.Windows.Visibility.Hidden;
+        }
+        #endregion
+
+        #region Search Execution
+        private void StartExecutionDisplay()
+        {
+            this.gnj.Visibility = System.Windows.Visibility.Hidden;
+            this.gnm.Visibility = System.Windows.Visibility.Visible;
+        }
+
+        /// <summary>
+        /// Method Helps to view the result section
+        /// </summary>
+        private void StopExecutionDisplay()
+        {
+            this.gnj.Visibility = System.Windows.Visibility.Visible;
+            this.gnm.Visibility = System.Windows.Visibility.Hidden;
+            if (this.gnj.Items.Count > 0)
+            {
+                this.gnj.SelectedItem = this.gnj.Items[0];
+            }
+        }
+        #endregion
+
+        #region Import
+
+        private void openProgressDisplay()
+        {
+            gng.Visibility = System.Windows.Visibility.Hidden;
+            gnx.Visibility = System.Windows.Visibility.Visible;
+            Loading loading = new Loading();
+            gnx.Children.Clear();
+            gnx.Children.Insert(0, loading);
+        }
+
+        private void closeProgressDisplay()
+        {
+            gng.Visibility = System.Windows.Visibility.Visible;
+            gnx.Visibility = System.Windows.Visibility.Hidden;
+        }
+
+        #endregion
+
+        /// <summary>
+        /// CheckLicenseAsync
+        /// </summary>
+        private async Task CheckLicenseAsync()
+        {
+            if (Product.LicenseType == "0" ||
+                Product.LicenseType == "1" ||
+                Product.LicenseType == "3" ||
+                Product.IsEvalPeriodExpired)
+            {
+                await System.Windows.Application.Current.Dispatcher.BeginInvoke((Action)delegate
+                {
+                });
+                System.Windows.Application.Current.Shutdown();
+            }
+            else
+            {
+                await System.Windows.Application.Current.Dispatcher.BeginInvoke((Action)delegate
+                {
+                });
+                EvalChecker.CheckEval(false, true, Properties.Resources.spinsight, true);
+            }
+        }
+    }
+}
+#pragma warning restore CS0436

@@ -1,0 +1,838 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Windows.Controls;
+using System.Windows;
+using Pelvera.SPInsight.Modules.Database;
+using Pelvera.SPInsight.Dialogs;
+using Pelvera.SPInsight.Reports.Core;
+using System.Net;
+using Microsoft.SharePoint.Client;
+using Pelvera.SPInsight.Core.Models;
+using Pelvera.SPInsight.Pages;
+using Pelvera.SPInsight.Utilities;
+using System.Web;
+using Pelvera.SPInsight.Modules.SPReporting;
+using Pelvera.Windows.Application.Logging;
+using System.Net.NetworkInformation;
+using Pelvera.SPInsight.Core;
+using Pelvera.SPInsight.Reports.Core.Dialogs;
+using Pelvera.SPInsight.Core.Common;
+using Pelvera.SPInsight.Core.Services;
+using System.Threading;
+using System.Data.OleDb;
+using System.ServiceModel.Description;
+using Pelvera.SPInsight.Modules.Agent.Forms;
+using Pelvera.SharePoint.Remoting;
+using Pelvera.SharePoint.Remoting.RequestManagement;
+namespace Pelvera.SPInsight.Pages
+{
+    /// <summary>
+    /// Interaction logic for ReportOptions.xaml
+    /// </summary>
+    public partial class ReportOptions : Page
+    {
+        #region Scope and Date Range Options
+
+        /// <summary>
+        /// To load the scope options based on the report category
+        /// </summary>
+        /// <param name="category">
+        /// Scope category of the report
+        /// </param>
+        private void LoadScopeOption(string category)
+        {
+            try
+            {
+                // An unknown category leaves the labels as they already are. "WebApp" collapses
+                // the middle option, and nothing here makes it visible again.
+                if (category == "Site")
+                {
+                    cwr.Content = "Connected site only";
+                    cws.Content = "Connected site and sub sites";
+                    cwt.Content = "All sites in web application";
+                }
+                else if (category == "List")
+                {
+                    cwr.Content = "Connected list only";
+                    cws.Content = "All lists in the connected site";
+                    cwt.Content = "All lists in the connected site and its sub sites";
+                }
+                else if (category == "WebApp")
+                {
+                    cwr.Content = "Connected web application";
+                    cws.Visibility = Visibility.Collapsed;
+                    cwt.Content = "All web applications";
+                }
+
+            }
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportOptions", "LoadScopeOption", ex.Message);
+            }
+        }
+
+        /// <summary>
+        /// To show or hide the date range options
+        /// </summary>
+        private void LoadDateRangeOption(bool hasDateRange)
+        {
+            try
+            {
+                // With no date range both controls are collapsed. Otherwise the combo box goes
+                // back to its first item, which raises its selection-changed handler.
+                if (!hasDateRange)
+                {
+                    cwx.Visibility = Visibility.Collapsed;
+                    cwz.Visibility = Visibility.Collapsed;
+                }
+                else
+                {
+                    cwz.SelectedIndex = 0;
+                }
+
+            }
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportOptions", "LoadDateRangeOption", ex.Message);
+            }
+        }
+
+
+        #endregion Scope and Date Range Options
+
+        #region Private methods
+
+        /// <summary>
+        /// To get report scope category based on the provided report name
+        /// </summary>
+        /// <param name="reportName">
+        /// Name of the report
+        /// </param> 
+        private string GetReportCategory(string reportName)
+        {
+            // Returns an empty string when the report name is in none of the three lists, or when
+            // the lookup throws.
+            string category = "";
+            try
+            {
+                if (cvy.Contains(reportName))
+                    category = "Site";
+                else if (cvz.Contains(reportName))
+                    category = "List";
+                else if (ll8TiZ.Contains(reportName))
+                    category = "WebApp";
+                else
+                    return category;
+            }
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportOptions", "GetReportCategory", ex.Message);
+            }
+            return category;
+        }
+        #region List Items - ComboData Events
+        /// <summary>
+        /// To show/hide date range options
+        /// </summary>
+        /// <param name="sender">
+        /// it is the instance of the date range combo box which raise this event
+        /// </param>
+        /// <param name="e">
+        /// it is the event parameter passed to processing module
+        /// </param>
+        private void DateRangeComboBox_SelectionChanged(object sender, SelectionChangedEventArgs e)
+        {
+            try
+            {
+                // Both panels are hidden first, so any selection that matches neither branch
+                // leaves them both hidden.
+                cxc.Visibility = Visibility.Collapsed;
+                PQsYz.Visibility = Visibility.Collapsed;
+                if (cwz.SelectedItem != null)
+                {
+                    // The N-duration box is shown either for the cxa item or for any of the three
+                    // "Last N" texts. The custom date panel is handled the same way through cxb or
+                    // "Custom Date".
+                    if (cwz.SelectedItem.Equals(cxa) || cwz.SelectedItem.ToString() == "Last N Days" || cwz.SelectedItem.ToString() == "Last N Weeks" || cwz.SelectedItem.ToString() == "Last N Months")
+                    {
+                        cxc.Visibility = Visibility.Visible;
+                    }
+                    else if (cwz.SelectedItem.Equals(cxb) || cwz.SelectedItem.ToString() == "Custom Date")
+                    {
+
+                        // The custom range defaults to the last 30 days, ending today. Choosing
+                        // this option again resets any dates entered before.
+                        cxf.SelectedDate = DateTime.Now.Date.AddDays(-(30));
+                        VhaDJZ.SelectedDate = DateTime.Now.Date;
+                        PQsYz.Visibility = Visibility.Visible;
+                    }
+                    if (cwz.SelectedItem.ToString() == "Last N Months")
+                    {
+                        cxe.Content = "Months";
+                    }
+                    else if (cwz.SelectedItem.ToString() == "Last N Weeks")
+                    {
+                        cxe.Content = "Weeks";
+                    }
+                    else if (cwz.SelectedItem.ToString() == "Last N Days")
+                    {
+                        cxe.Content = "Days";
+                    }
+                }
+            }
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportOptions", "DateRangeComboBox_SelectionChanged", ex.Message);
+            }
+
+        }
+        #endregion
+        #endregion
+
+        #region Button Events
+        /// <summary>
+        /// Raises SetPassword Dialog.
+        /// </summary>
+        /// <param name="sender">It is the instance of object which raise this event.</param>
+        /// <param name="e">It is the event parameter passed to processing module.</param>
+        private void SetPasswordButton_Click(object sender, RoutedEventArgs e)
+        {
+            try
+            {
+                // Without schedule settings the button does nothing, because the dialog works on
+                // cvj.
+                if (cvj != null && cvj.ScheduleSettings != null)
+                {
+                    var mainWindow = System.Windows.Application.Current.MainWindow as Home;
+                    var setPasswordDialog = new SetPasswordDialog(cvj);
+                    setPasswordDialog.Owner = mainWindow;
+                    setPasswordDialog.Cp6k2Z.Focus();
+                    setPasswordDialog.Activate();
+                    setPasswordDialog.ShowDialog();
+                }
+            }
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportOptions", "SetPasswordButton_Click", ex.Message);
+            }
+        }
+        /// <summary>
+        /// Enables or disables the schedule options based on the schedule check box
+        /// </summary>
+        /// <param name="sender">It is the instance of object which raise this event.</param>
+        /// <param name="e">It is the event parameter passed to processing module.</param>
+        private void ScheduleCheckBox_Click(object sender, RoutedEventArgs e)
+        {
+            try
+            {
+                CheckBox checkBox = sender as CheckBox;
+                // IsChecked.Value throws for an indeterminate state; any exception is caught and
+                // logged.
+                if (checkBox.IsChecked.Value)
+                {
+                    // Checking the box fills the run-as account with the current Windows domain
+                    // and user name, which replaces anything typed before.
+                    cxz.Text = Environment.UserDomainName + "\\" + Environment.UserName;
+                    cxw.IsExpanded = true;
+                    cxy.IsEnabled = true;
+                    // Each dependent control follows its own check box, so turning scheduling back
+                    // on restores the earlier sub-choices.
+                    if (czc.IsChecked == true)
+                    {
+                        czd.IsEnabled = true;
+                    }
+                    else
+                        czd.IsEnabled = false;
+                    if (vTWeK.IsChecked == true)
+                    {
+                        czr.IsEnabled = true;
+                    }
+                    else
+                        czr.IsEnabled = false;
+                    if (czl.IsChecked == true)
+                    {
+                        czm.IsEnabled = true;
+                    }
+                    else
+                        czm.IsEnabled = false;
+
+
+                }
+                else
+                {
+                    cxw.IsExpanded = false;
+                    cxy.IsEnabled = false;
+                }
+            }
+            catch (Exception ex)
+            {
+
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportOptions", "ScheduleCheckBox_Click", ex.Message);
+            }
+        }
+        private void DisableScheduleOptions(object sender, RoutedEventArgs e)
+        {
+            cyt.IsEnabled = cyw.IsEnabled = cyh.IsEnabled = cyy.IsEnabled = cyx.IsEnabled = false;
+        }
+
+        private void EnableScheduleOptions(object sender, RoutedEventArgs e)
+        {
+            cyt.IsEnabled = cyw.IsEnabled = cyh.IsEnabled = cyy.IsEnabled = cyx.IsEnabled = true;
+        }
+        private void DisableNotificationDate(object sender, RoutedEventArgs e)
+        {
+            cyu.IsEnabled = false;
+        }
+        private void EnableNotificationDate(object sender, RoutedEventArgs e)
+        {
+            cyu.IsEnabled = true;
+        }
+        #endregion Button Events
+
+        #region Schedule Events
+        /// <summary>
+        /// To show/hide corresponding schedule modes
+        /// </summary>
+        /// 
+        /// <param name="sender">
+        /// it is the instance of the scheduleComboBox which raise this event
+        /// </param>
+        /// 
+        /// <param name="e">
+        /// it is the event parameter passed to processing module
+        /// </param>
+
+        private void cmbSchedule_SelectionChanged(object sender, SelectionChangedEventArgs e)
+        {
+            try
+            {
+                // Each branch sets every panel explicitly, so the result depends only on the
+                // selected item. An item that matches none leaves the panels unchanged.
+                if (cya.SelectedItem == h5K5x)
+                {
+                    Fjn23Z.Visibility = Visibility.Visible;
+                    cyn.Visibility = Visibility.Hidden;
+                    cyi.Visibility = Visibility.Hidden;
+                    cyf.Visibility = cye.Visibility = Visibility.Visible;
+                }
+                if (cya.SelectedItem == X828x)
+                {
+                    Fjn23Z.Visibility = Visibility.Hidden;
+                    cyn.Visibility = Visibility.Visible;
+                    cyi.Visibility = Visibility.Hidden;
+                    cyf.Visibility = cye.Visibility = Visibility.Visible;
+                }
+                if (cya.SelectedItem == gz8MH)
+                {
+                    cyi.Visibility = Visibility.Visible;
+                    cyn.Visibility = Visibility.Hidden;
+                    Fjn23Z.Visibility = Visibility.Hidden;
+                    cyf.Visibility = cye.Visibility = Visibility.Visible;
+                }
+                // Only this item hides cyf and cye as well; every other mode keeps them visible.
+                if (cya.SelectedItem == cyc)
+                {
+                    cyi.Visibility = Visibility.Hidden;
+                    cyn.Visibility = Visibility.Hidden;
+                    Fjn23Z.Visibility = Visibility.Hidden;
+                    cyf.Visibility = cye.Visibility = Visibility.Hidden;
+                }
+                if (cya.SelectedItem == cyb)
+                {
+                    cyi.Visibility = Visibility.Hidden;
+                    cyn.Visibility = Visibility.Hidden;
+                    Fjn23Z.Visibility = Visibility.Hidden;
+                    cyf.Visibility = cye.Visibility = Visibility.Visible;
+                }
+            }
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportOptions", "cmbSchedule_SelectionChanged", ex.Message);
+            }
+        }
+        #endregion
+
+        private void Discard_Click(object sender, RoutedEventArgs e)
+        {
+            try
+            {
+                // UtS1zZ is checked before cvf, so when both are set the page returns to UtS1zZ.
+                // When both are null nothing happens.
+                if (UtS1zZ != null)
+                    UtS1zZ.dkj.cqu.Navigate(UtS1zZ);
+                else if (cvf != null)
+                    cvf.dew.cqu.Navigate(cvf);
+            }
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportOptions", "Discard_Click", ex.Message);
+            }
+        }
+
+        /// <summary>
+        /// Initiates the process of generating the custom report.
+        /// </summary>
+        private void GenerateReport()
+        {
+            try
+            {
+                // Earlier validation messages are hidden first, so only the message from this
+                // attempt is shown.
+                cxg.Visibility = Visibility.Collapsed;
+                XlQiX.Visibility = Visibility.Collapsed;
+                rVaDv.Visibility = Visibility.Collapsed;
+                czf.Visibility = Visibility.Collapsed;
+                czj.Visibility = Visibility.Collapsed;
+                czn.Visibility = Visibility.Collapsed;
+                sBnnV.Visibility = Visibility.Collapsed;
+                QmWGl.Visibility = Visibility.Collapsed;
+                cwk.Visibility = Visibility.Collapsed;
+                FIP0yZ.IsEnabled = true;
+                czy.Visibility = System.Windows.Visibility.Visible;
+                MyHub.isTaskRefreshNeeded = true;
+                cvp = System.Windows.Application.Current.MainWindow as Home;
+
+                #region Check Eval period expired or not
+                // An expired evaluation and a demo licence both block generation. The page
+                // navigates to the locked notice instead of continuing.
+                if (Pelvera.SPInsight.Core.Common.Product.IsEvalPeriodExpired || Pelvera.SPInsight.Core.Common.Product.EvalType == EvalTypeEnum.Demo)
+                {
+                    AgentNotExits locked = new AgentNotExits(cvp);
+                    locked.bst.Text = "Your trial period or license has expired. You will no longer be able to generate new reports. \n Register the product with a license key or purchase a product license to unlock all features of the product. \n Please contact Pelvera Sales Team at sales@vendor.example to purchase a product license or issue a new license key.";
+                    locked.IPksf.Visibility = Visibility.Visible;
+                    cvp.bls.Navigate(locked);
+                    return;
+                }
+                #endregion Check Eval period expired or not
+
+                #region Validate site URL
+                // An empty or whitespace-only URL stops generation before any password prompt. The
+                // button is enabled again so the user can retry.
+                if (cwi.Text.Trim() == "")
+                {
+                    cwl.Text = "Enter a valid URL";
+                    cwk.Visibility = Visibility.Visible;
+                    czy.Visibility = System.Windows.Visibility.Hidden;
+                    FIP0yZ.IsEnabled = true;
+                    return;
+                }
+                #endregion Validate site URL
+
+                #region Check for schedule password
+                // A scheduled run needs a password that has been changed first. The dialog is
+                // shown once, and if the password is still unchanged when it closes, generation
+                // stops.
+                if (l8t9d.IsChecked.Value && !cvj.ScheduleSettings.HasPasswordChanged)
+                {
+                    var setPasswordDialog = new SetPasswordDialog(cvj);
+                    setPasswordDialog.Owner = cvp;
+                    setPasswordDialog.Cp6k2Z.Focus();
+                    setPasswordDialog.Activate();
+                    setPasswordDialog.ShowDialog();
+                    if (!cvj.ScheduleSettings.HasPasswordChanged)
+                    {
+                        cyd.Text = "Password is blank or incorrect";
+                        XlQiX.Visibility = Visibility.Visible;
+                        czy.Visibility = System.Windows.Visibility.Hidden;
+                        FIP0yZ.IsEnabled = true;
+                        return;
+                    }
+                }
+                #endregion Check for schedule password
+
+                // A fresh token source is created for every run that passes validation, so a
+                // cancel left over from an earlier run does not apply to the new one.
+                cvk = new CancellationTokenSource();
+            }
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportOptions", "proceed_Click", ex.Message);
+            }
+        }
+
+
+        /// <summary>
+        /// Starts the report generation process.
+        /// </summary>
+        /// <param name="sender">It is the instance of object which raise this event.</param>
+        /// <param name="e">It is the event parameter passed to processing module.</param>
+        private void ProceedButton_Click(object sender, RoutedEventArgs e)
+        {
+            GenerateReport();
+        }
+
+        /// <summary>
+        /// To check whether the publish URL is a valid document library
+        /// in the connected site collection
+        /// </summary>
+        private bool IsValidPublishUrl(string url, string webUrl)
+        {
+            bool isValid = true;
+            try
+            {
+                NetworkCredential credential = null;
+                string strMessage = "";
+                string reqURL = "";
+                string webURL = "";
+                reqURL = url;
+                if (webUrl != null)
+                {
+                    webURL = Convert.ToString(webUrl);
+                }
+                // The URL is unescaped only when it ends with '%'. After the trailing slashes are
+                // trimmed, it is always URL-decoded, so input that is already escaped is decoded
+                // twice.
+                if (reqURL.EndsWith("%"))
+                {
+                    reqURL = Uri.UnescapeDataString(reqURL);
+                }
+                if (reqURL.EndsWith("/"))
+                {
+                    reqURL = reqURL.TrimEnd(new char[] { '/' });
+                }
+                reqURL = HttpUtility.UrlDecode(reqURL);
+                try
+                {
+                    string separator = "\\";
+                    // Leading backslashes are trimmed from the stored user name before the
+                    // credential lookup. This permanently changes the value held in cvj.
+                    cvj.SourceSite.DomainUserName = cvj.SourceSite.DomainUserName.TrimStart(separator.ToCharArray());
+                    credential = ProfileManagerBase.GetNetworkCredential(cvj.SourceSite.DomainUserName);
+                    cvm = new HttpRequestManager(credential, RequestParityProvider.GetRequestParity(), cvj.SourceSite.Provider);
+                    string connectMessage = "";
+                    // The publish URL is connected twice: once here to read its top site URL, and
+                    // again below through cvh. The two top site URLs must match for the URL to
+                    // pass.
+                    SPWeb publishWeb = cvm.Connect(reqURL, ref connectMessage, null);
+                    string topSiteUrl = publishWeb.TopSiteUrl;
+                    // cvh is reconnected only when it is null or points at a different URL, so a
+                    // repeat check of the same URL reuses the earlier connection.
+                    if (cvh == null)
+                    {
+                        cvh = cvm.Connect(reqURL, ref strMessage, null);
+                    }
+                    else if (reqURL != cvh.Url)
+                    {
+                        cvh = cvm.Connect(reqURL, ref strMessage, null);
+                    }
+                    if (cvh.TopSiteUrl != topSiteUrl)
+                    {
+                        isValid = false;
+                    }
+                }
+                catch (Exception ex)
+                {
+                    isValid = false;
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportOptions", "IsValidPublishUrl", ex.Message);
+                }
+                // A connection failure or a mismatched site collection returns false before cvh is
+                // used below, so cvh is never read in a failed state here.
+                if (!isValid)
+                {
+                    return false;
+                }
+                // A URL equal to the web URL itself cannot be a library, so it starts as invalid.
+                // The list check below can still accept it when webURL differs.
+                if (reqURL == cvh.Url)
+                {
+                    isValid = false;
+                }
+                // When the caller's webUrl matches the decoded URL, the list lookup is skipped and
+                // the result from the checks above stands.
+                if (webURL == "" || webURL != reqURL)
+                {
+                    RemoteObjectType objType = 0;
+                    object remoteObject = cvh.GetRemoteObject(reqURL, ref objType);
+                    if (objType == RemoteObjectType.List)
+                    {
+                        SPList list = (SPList)remoteObject;
+                        // Only a list whose BaseType equals 1 is accepted as a publish target. Any
+                        // other list type, or a non-list object, is rejected.
+                        if (list.BaseType == 1)
+                        {
+                            isValid = true;
+                        }
+                        else
+                        {
+                            isValid = false;
+                        }
+                    }
+                    else
+                    {
+                        isValid = false;
+                    }
+                }
+            }
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportOptions", "IsValidPublishUrl", ex.Message);
+            }
+            return isValid;
+        }
+
+        private bool IsValidDateRange()
+        {
+            DateTime sharepointCreatedDate;
+            try
+            {
+                sharepointCreatedDate = DateTime.MinValue;
+                // For major version 12 the date checks are skipped and any range is accepted; the
+                // site creation date is never read for that version.
+                if (cvh.Version.Major.ToString() == "12")
+                {
+                    return true;
+                }
+                sharepointCreatedDate = cvh.ClientContext.Web.Created;
+
+                // Age of the site in whole calendar days, used as the upper limit for the "Last N"
+                // ranges. A site created 45 days ago gives 45 days, 6 weeks (45 / 7) and 1 month
+                // (45 / 30).
+                int noofdays = (DateTime.Now.Date - sharepointCreatedDate.Date).Days;
+                // A site created today would give 0 days and reject every duration, so it is
+                // treated as one day old.
+                if (sharepointCreatedDate.Date == DateTime.Now.Date)
+                    noofdays = 1;
+                // to check date range
+                if (cwz.Text == "Custom Date")
+                {
+                    if (cxf.Text == "" || VhaDJZ.Text == "")
+                    {
+                        U9TV5.Text = "Please enter a valid date range.";
+                        cxg.Visibility = Visibility.Visible;
+                        czy.Visibility = System.Windows.Visibility.Hidden;
+                        FIP0yZ.IsEnabled = true;
+                        return false;
+                    }
+                    // Only the first matching branch runs. A start date that gets clamped leaves
+                    // the end date unchecked in this call, and a start after the end is not
+                    // detected here.
+                    if (cxf.SelectedDate.Value < sharepointCreatedDate.Date)
+                        cxf.SelectedDate = sharepointCreatedDate.Date;
+                    else if (cxf.SelectedDate.Value > DateTime.Now.Date)
+                        cxf.SelectedDate = DateTime.Now.Date;
+                    else if (VhaDJZ.SelectedDate.Value > DateTime.Now.Date)
+                        VhaDJZ.SelectedDate = DateTime.Now.Date;
+                    else if (VhaDJZ.SelectedDate.Value < sharepointCreatedDate.Date)
+                        VhaDJZ.SelectedDate = sharepointCreatedDate.Date;
+                }
+                else
+                {
+                    if (cwz.Text == "Last N Days")
+                    {
+                        int days = 0;
+                        try
+                        {
+                            // Convert.ToInt16 throws on empty or non-numeric text and on values
+                            // outside the Int16 range, which is -32768 to 32767. Every such input
+                            // ends up in the message below. Zero and negative values are not
+                            // rejected here.
+                            days = Convert.ToInt16(cxd.Text);
+                        }
+                        catch (Exception)
+                        {
+                            U9TV5.Text = "Enter a valid duration in days.";
+                            cxg.Visibility = Visibility.Visible;
+                            czy.Visibility = System.Windows.Visibility.Hidden;
+                            FIP0yZ.IsEnabled = true;
+                            return false;
+                        }
+                        if (days > noofdays)
+                        {
+                            U9TV5.Text = "the data is available for " + noofdays.ToString() + " day(s) only.";
+                            cxg.Visibility = Visibility.Visible;
+                            czy.Visibility = System.Windows.Visibility.Hidden;
+                            FIP0yZ.IsEnabled = true;
+                            return false;
+                        }
+                    }
+                    else if (cwz.Text == "Last N Weeks")
+                    {
+                        int weeks = 0;
+                        try
+                        {
+                            weeks = Convert.ToInt16(cxd.Text);
+                        }
+                        catch (Exception)
+                        {
+                            U9TV5.Text = "Enter a valid duration in weeks.";
+                            cxg.Visibility = Visibility.Visible;
+                            czy.Visibility = System.Windows.Visibility.Hidden;
+                            FIP0yZ.IsEnabled = true;
+                            return false;
+                        }
+                        // Integer division rounds down, so only complete weeks count. A site 20
+                        // days old allows at most 2 weeks, and a site under 7 days old rejects any
+                        // positive week count.
+                        if (weeks > (noofdays / 7))
+                        {
+                            U9TV5.Text = " the data is available for " + (noofdays / 7).ToString() + " week(s) only.";
+                            cxg.Visibility = Visibility.Visible;
+                            czy.Visibility = System.Windows.Visibility.Hidden;
+                            FIP0yZ.IsEnabled = true;
+                            return false;
+                        }
+                    }
+                    else if (cwz.Text == "Last N Months")
+                    {
+                        int months = 0;
+                        try
+                        {
+                            months = Convert.ToInt16(cxd.Text);
+                        }
+                        catch (Exception)
+                        {
+                            U9TV5.Text = "Enter a valid duration in Months";
+                            cxg.Visibility = Visibility.Visible;
+                            czy.Visibility = System.Windows.Visibility.Hidden;
+                            FIP0yZ.IsEnabled = true;
+                            return false;
+                        }
+                        // A month is counted as 30 days and rounded down, so a site 59 days old
+                        // allows only 1 month. A site under 30 days old rejects any positive month
+                        // count.
+                        if (months > (noofdays / 30))
+                        {
+                            U9TV5.Text = " the data is available for " + (noofdays / 30).ToString() + " month(s) only.";
+                            cxg.Visibility = Visibility.Visible;
+                            czy.Visibility = System.Windows.Visibility.Hidden;
+                            FIP0yZ.IsEnabled = true;
+                            return false;
+                        }
+                    }
+                }
+                return true;
+            }
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportOptions", "IsValidDateRange", ex.Message);
+                // Any failure, including a null cvh or a connection error while reading
+                // Web.Created, rejects the range. This happens without setting the message shown
+                // to the user.
+                return false;
+            }
+        }
+        /// <summary>
+        /// To save the report generation options
+        /// </summary>
+        public void Save(UserControls.SnapShotSettings snapshotSettings)
+        {
+            try
+            {
+                List<String> checkedItems = new List<String>();
+                // The "full" check box and the customization flag are opposites. Checking full
+                // turns customization off and stores "Full" as the only setting.
+                if (snapshotSettings.ezl.IsChecked.Value)
+                {
+                    cvj.InventoryCustomization.ApplyCustomization = false;
+                }
+                else
+                {
+                    cvj.InventoryCustomization.ApplyCustomization = true;
+                }
+
+                if (snapshotSettings.ezl.IsChecked.Value)
+                {
+                    checkedItems.Add("Full");
+                }
+                else
+                {
+                    // Only the first root of the tree is read. Its header comes first in the
+                    // comma-separated list, followed by the checked nodes collected under it.
+                    Models.TreeViewModel parent = snapshotSettings.ezm.Items[0] as Models.TreeViewModel;
+                    checkedItems.Add(parent.Header);
+                    snapshotSettings.GetAllCheckedNodes(ref checkedItems, parent);
+                }
+                // The settings are stored as one comma-joined string. A header that itself
+                // contains a comma would be split into two items when the string is read back.
+                cvj.InventoryCustomization.Settings = string.Join(",", checkedItems);
+            }
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportOptions", "Save", ex.Message);
+            }
+        }
+        /// <summary>
+        /// To fill the inventory settings based on the selected inventory customization
+        /// </summary>
+        private void GetInventoryCustomization()
+        {
+            try
+            {
+                // Only exact text matches set the settings. Any other value leaves the existing
+                // settings unchanged.
+                if (cwb == "Document all site settings")
+                {
+                    cvj.InventoryCustomization.Settings = "Sites,Site Collection Settings,Sub Sites";
+                }
+                else if (cwb == "Document all list settings")
+                {
+                    cvj.InventoryCustomization.Settings = "Sites,Sub Sites,Lists and Libraries";
+                }
+                else if (cwb == "Document all security settings")
+                {
+                    cvj.InventoryCustomization.Settings = "Sites,Groups,Users,Site Permissions,Permission Levels,Sub Sites,Lists and Libraries,List Permissions";
+                }
+                else if (cwb == "Document all content types")
+                {
+                    cvj.InventoryCustomization.Settings = "Sites,Sub Sites,Lists and Libraries";
+                }
+                else if (cwb == "Document all workflows")
+                {
+                    cvj.InventoryCustomization.Settings = "Sites,Workflows,Lists and Libraries,Workflow Association";
+                }
+                else if (cwb == "Document all web parts")
+                {
+                    cvj.InventoryCustomization.Settings = "Sites,Sub Sites,Lists and Libraries";
+                }
+                else if (cwb == "Document all site pages")
+                {
+                    cvj.InventoryCustomization.Settings = "Sites,Workflows,Lists and Libraries,Workflow Association";
+                }
+                else if (cwb == "Document all list content with metadata")
+                {
+                    cvj.InventoryCustomization.Settings = "Sites,Sub Sites,Lists and Libraries,List Content With Metadata";
+                }
+                else if (cwb == "Document everything")
+                {
+                    cvj.InventoryCustomization.Settings = "Full";
+                }
+            }
+
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportOptions", "GetInventoryCustomization", ex.Message);
+            }
+        }
+        #region Private methods
+        /// <summary>
+        /// Returns the report date range filter category based on the 
+        /// provided report name.
+        /// </summary>
+        /// <param name="reportName">
+        /// Selected report name
+        /// </param>
+        /// <returns>
+        /// True/False
+        /// </returns>
+        private bool DoesReportHasDateRangeOption(string reportName)
+        { 
+            bool result = false;
+            try
+            {
+                // Returns false when the name is absent or the lookup throws.
+                if (gxeGQ.Contains(reportName))
+                {
+                    result = true;
+                }
+            }
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportOptions", "DoesReportHasDateRangeOption", ex.Message);
+            }
+            return result;
+        }
+        #endregion Private methods
+
+    }
+}

@@ -1,0 +1,639 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Windows;
+using System.Windows.Controls;
+using System.Windows.Documents;
+using System.Windows.Input;
+using System.Windows.Media;
+using System.Windows.Media.Imaging;
+using System.Windows.Shapes;
+using Microsoft.SharePoint.Client;
+using System.Net;
+using System.ServiceModel;
+using Microsoft.Owin.Hosting;
+using Owin;
+using Microsoft.AspNet.SignalR;
+using System.Windows.Media.TextFormatting;
+using Pelvera.SPInsight.Core.Models;
+using Pelvera.Windows.Application.Schedule;
+
+namespace Pelvera.SPInsight.Pages
+{
+    /// <summary>
+    /// Interaction logic for ReportOptions.xaml
+    /// </summary>
+    public partial class ReportOptions : Page
+    {
+        /// <summary>
+        /// Fills the month, weekday and week-part pickers, then applies the saved schedule of the
+        /// task to the controls. Any exception is only logged, so the page can be left partly
+        /// filled without the user being told.
+        /// </summary>
+        internal void LoadScheduleSettings(TaskSettings task)
+        {
+            try
+            {
+                cyu.SelectedDateFormat = DatePickerFormat.Short;
+                DwktD.SelectedDateFormat = DatePickerFormat.Short;
+                task.Read();
+                // Each key is the same as its value. The save path builds the month string from
+                // item.Key. "Select All" is an ordinary entry here, so its key is also written out
+                // if it is selected.
+                Dictionary<string, object> lstMonths = new Dictionary<string, object>();
+                lstMonths.Add("Select All", "Select All");
+                lstMonths.Add("January", "January");
+                lstMonths.Add("February", "February");
+                lstMonths.Add("March", "March");
+                lstMonths.Add("April", "April");
+                lstMonths.Add("May", "May");
+                lstMonths.Add("June", "June");
+                lstMonths.Add("July", "July");
+                lstMonths.Add("August", "August");
+                lstMonths.Add("September", "September");
+                lstMonths.Add("October", "October");
+                lstMonths.Add("November", "November");
+                lstMonths.Add("December", "December");
+                DhbTyZ.ItemsSource = lstMonths;
+                // The order of this list is significant, because the selected index is cast to
+                // ScheduleTaskWeekDays when saving and the enum value is cast back to an index
+                // when loading. Reordering it would shift every saved weekday by one or more
+                // places.
+                List<string> lstWeekDays = new List<string>();
+                lstWeekDays.Add("Monday");
+                lstWeekDays.Add("Tuesday");
+                lstWeekDays.Add("Wednesday");
+                lstWeekDays.Add("Thursday");
+                lstWeekDays.Add("Friday");
+                lstWeekDays.Add("Saturday");
+                lstWeekDays.Add("Sunday");
+                cG4BVZ.ItemsSource = lstWeekDays;
+                // The selected index is cast to and from ScheduleTaskWeekPart, so this order must
+                // match the enum order.
+                List<string> lstRunType = new List<string>();
+                lstRunType.Add("First");
+                lstRunType.Add("Second");
+                lstRunType.Add("Third");
+                lstRunType.Add("Fourth");
+                lstRunType.Add("Last");
+                cym.ItemsSource = lstRunType;
+                if (task != null)
+                {
+                    cxz.Text = task.ScheduleSettings.UserName;
+                    string password = task.ScheduleSettings.UserName;
+                    this.DwktD.SelectedDate = Convert.ToDateTime(task.ScheduleSettings.StartDate);
+                    // The cya index follows a fixed order: 0 Daily, 1 Weekly, 2 Monthly (both
+                    // variants), 3 Once, 4 At System startup. SaveScheduleSettings switches on
+                    // both the text and the index of cya, so the combo items must keep this order
+                    // and wording.
+                    switch (task.ScheduleSettings.ScheduleRunType)
+                    {
+                        case ScheduleTaskRunType.Daily:
+                            cyg.NumValue = task.ScheduleSettings.DaysInterval;
+                            cya.SelectedIndex = 0;
+                            break;
+                        case ScheduleTaskRunType.Weekly:
+                            cya.SelectedIndex = 1;
+                            cyo.NumValue = task.ScheduleSettings.WeeksInterval;
+                            string weekin = task.ScheduleSettings.SelectedWeekDays;
+                            // Weekdays are stored in upper case and joined with " | ".
+                            // Upper-casing before Contains makes the match ignore case.
+                            if (weekin.ToUpper().Contains("SUNDAY"))
+                            {
+                                XhPAfZ.IsChecked = true;
+                            }
+                            if (weekin.ToUpper().Contains("MONDAY"))
+                            {
+                                cyp.IsChecked = true;
+                            }
+                            if (weekin.ToUpper().Contains("TUESDAY"))
+                            {
+                                cyq.IsChecked = true;
+                            }
+                            if (weekin.ToUpper().Contains("WEDNESDAY"))
+                            {
+                                ocq7RZ.IsChecked = true;
+                            }
+                            if (weekin.ToUpper().Contains("THURSDAY"))
+                            {
+                                cyr.IsChecked = true;
+                            }
+                            if (weekin.ToUpper().Contains("FRIDAY"))
+                            {
+                                cys.IsChecked = true;
+                            }
+                            if (weekin.ToUpper().Contains("SATURDAY"))
+                            {
+                                w3PgR.IsChecked = true;
+                            }
+                            break;
+                        case ScheduleTaskRunType.Monthly:
+                            cya.SelectedIndex = 2;
+                            string result = task.ScheduleSettings.SelectedMonths;
+                            // A stored value such as "JANUARY | MARCH" is turned into
+                            // "january,march" for the picker text.
+                            result = result.Replace(" | ", ",").ToLower();
+                            DhbTyZ.Text = result.ToLower();
+                            // cyj and cyl choose between the day-of-month form and the
+                            // week-part/weekday form of a monthly schedule. Exactly one is set for
+                            // each monthly run type.
+                            cyj.IsChecked = true;
+                            cyl.IsChecked = false;
+                            cyk.NumValue = task.ScheduleSettings.DayOfMonth;
+                            break;
+                        case ScheduleTaskRunType.MonthlyDOW:
+                            cya.SelectedIndex = 2;
+                            string mdow = task.ScheduleSettings.SelectedMonths;
+                            mdow = mdow.Replace(" | ", ",").ToLower();
+                            DhbTyZ.Text = mdow.ToLower();
+                            cyj.IsChecked = false;
+                            cyl.IsChecked = true;
+                            cym.SelectedIndex =(int) task.ScheduleSettings.WeekPart;
+                            cG4BVZ.SelectedIndex = (int)task.ScheduleSettings.WeekDays;
+                            break;
+                        case ScheduleTaskRunType.Once:
+                            cya.SelectedIndex = 3;
+                            break;
+                        case ScheduleTaskRunType.OnSystemStart:
+                            cya.SelectedIndex = 4;
+                           break;
+                    }
+                    // This is set after the switch so the calendar opens on the start date
+                    // whatever the run type. Convert.ToDateTime returns DateTime.MinValue for a
+                    // null string.
+                    this.DwktD.DisplayDate = Convert.ToDateTime(task.ScheduleSettings.StartDate);
+                    string starttime = task.ScheduleSettings.StartTime;
+                    // StartTime is saved as "HH:mm", so the converted value carries today's date
+                    // with the stored time.
+                    this.z0zW2Z.Value = Convert.ToDateTime(starttime);
+                }
+            }
+            catch (Exception ex)
+            {
+                Windows.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportOptions", "LoadScheduleSettings()", ex.Message);
+            }
+        }
+
+        /// <summary>
+        /// Copies the page controls into the schedule settings of cvj. It returns false only when
+        /// the password is empty, and in that case errorMessage is set. If an exception occurs,
+        /// errorMessage gets its message and the flag is returned as it stood, so callers should
+        /// check errorMessage as well as the result.
+        /// </summary>
+        public bool SaveScheduleSettings(ref string errorMessage)
+        {
+            bool blal = true;
+            try
+            {
+                // Nothing is written unless l8t9d is checked and cvj exists; in that case the
+                // method returns true unchanged.
+                if (l8t9d.IsChecked.Value && cvj != null)
+                {
+                    // Saving goes on even when the password is missing; only the result and the
+                    // message show the problem.
+                    if (cvj.ScheduleSettings.Password == ""  || cvj.ScheduleSettings.Password == null)
+                    {
+                        blal = false;
+                        errorMessage = "Password cannot be empty";
+                    }
+                    else
+                    {
+                        blal = true;
+                    }
+                    cvj.ScheduleSettings.ScheduleTaskName = cvj.TaskName;
+                    // The runner path is a static value rebuilt from the startup folder on every
+                    // save.
+                    Windows.Application.Schedule.ScheduleTaskSettings.ScheduleTaskRunnerAbsolutePath = System.Windows.Forms.Application.StartupPath + "\\DockitSPMgrJob.exe";
+                    cvj.ScheduleSettings.EnableSchedule = true;
+                    // An empty user name box keeps the user name that was stored before.
+                    if (cxz.Text != null && cxz.Text != "")
+                    {
+                        cvj.ScheduleSettings.UserName = cxz.Text;
+                    }
+                    // The cases compare against the display text of cya. Renaming an item in the
+                    // combo without changing it here would skip setting the run type.
+                    switch (cya.Text)
+                    {
+                        case "Daily":
+                            {
+                                cvj.ScheduleSettings.ScheduleRunType =
+                                ScheduleTaskRunType.Daily;
+
+                                Grid grd = cyg.Content as Grid;
+                                TextBox txtBox = grd.Children[0] as TextBox;
+
+                                // Reads the inner TextBox of cyg. Convert.ToInt32 throws on
+                                // non-numeric text, and that exception ends in the catch below.
+                                cvj.ScheduleSettings.DaysInterval
+                                    = Convert.ToInt32(txtBox.Text);
+                            }
+                            break;
+                        case "Weekly":
+                            {
+                                cvj.ScheduleSettings.ScheduleRunType =
+                                ScheduleTaskRunType.Weekly;
+                                Grid grd = cyg.Content as Grid;
+                                TextBox txtBox = grd.Children[0] as TextBox;
+
+                                cvj.ScheduleSettings.WeeksInterval =
+                                    Convert.ToInt32(cyo.NumValue);
+
+                                // Builds an upper-case " | "-joined list such as "MONDAY |
+                                // FRIDAY", which is the format LoadScheduleSettings searches with
+                                // Contains.
+                                string selectedWeekDays = string.Empty;
+                                if ((bool)XhPAfZ.IsChecked)
+                                {
+                                    selectedWeekDays += string.Empty == selectedWeekDays ? "Sunday" : "";
+                                }
+                                if ((bool)cyp.IsChecked)
+                                {
+                                    selectedWeekDays += (string.Empty == selectedWeekDays ? "" : " | ") + "Monday";
+                                }
+                                if ((bool)cyq.IsChecked)
+                                {
+                                    selectedWeekDays += (string.Empty == selectedWeekDays ? "" : " | ") + "Tuesday";
+                                }
+                                if ((bool)ocq7RZ.IsChecked)
+                                {
+                                    selectedWeekDays += (string.Empty == selectedWeekDays ? "" : " | ") + "Wednesday";
+                                }
+                                if ((bool)cyr.IsChecked)
+                                {
+                                    selectedWeekDays += (string.Empty == selectedWeekDays ? "" : " | ") + "Thursday";
+                                }
+                                if ((bool)cys.IsChecked)
+                                {
+                                    selectedWeekDays += (string.Empty == selectedWeekDays ? "" : " | ") + "Friday";
+                                }
+                                if ((bool)w3PgR.IsChecked)
+                                {
+                                    selectedWeekDays += (string.Empty == selectedWeekDays ? "" : " | ") + "Saturday";
+                                }
+                                cvj.ScheduleSettings.SelectedWeekDays = selectedWeekDays.ToUpper();
+                            }
+                            break;
+                        case "Monthly":
+                            {
+                                if ((bool)cyj.IsChecked)
+                                {
+                                    cvj.ScheduleSettings.ScheduleRunType =
+                                    ScheduleTaskRunType.Monthly;
+
+                                    Grid grd = cyg.Content as Grid;
+                                    TextBox txtBox = grd.Children[0] as TextBox;
+
+                                    cvj.ScheduleSettings.DayOfMonth =
+                                        Convert.ToInt32(cyk.NumValue);
+
+                                    string selectedMonths = "";
+                                    int count = 0;
+                                    int outOf = DhbTyZ.SelectedItems.Count;
+                                    // Joins the selected keys with " | ", adding no separator
+                                    // after the last. For example, January and March give "JANUARY
+                                    // | MARCH". With no selection the result is an empty string.
+                                    foreach (KeyValuePair<string, object> item in DhbTyZ.SelectedItems)
+                                    {
+                                        count++;
+                                        if (outOf == count)
+                                        {
+                                            selectedMonths += item.Key;
+                                        }
+                                        else
+                                        {
+                                            selectedMonths += item.Key + " | ";
+                                        }
+
+                                    }
+                                    selectedMonths = selectedMonths.ToUpper();
+                                    cvj.ScheduleSettings.SelectedMonths = selectedMonths;
+                                }
+                                else
+                                {
+                                    string selectedMonths = "";
+                                    if (DhbTyZ.SelectedItems != null)
+                                    {
+                                        int count = 0;
+                                        int outOf = DhbTyZ.SelectedItems.Count;
+                                        foreach (KeyValuePair<string, object> item in DhbTyZ.SelectedItems)
+                                        {
+                                            count++;
+                                            if (outOf == count)
+                                            {
+                                                selectedMonths += item.Key;
+                                            }
+                                            else
+                                            {
+                                                selectedMonths += item.Key + " | ";
+                                            }
+                                        }
+                                        selectedMonths = selectedMonths.ToUpper();
+                                    }
+                                    cvj.ScheduleSettings.SelectedMonths = selectedMonths;
+                                    cvj.ScheduleSettings.ScheduleRunType = ScheduleTaskRunType.MonthlyDOW;
+                                    // The combo indexes are cast directly to the enums. An index
+                                    // of -1, meaning nothing is selected, becomes an enum value of
+                                    // -1.
+                                    cvj.ScheduleSettings.WeekPart = (ScheduleTaskWeekPart)cym.SelectedIndex;
+
+
+                                    cvj.ScheduleSettings.WeekDays = (ScheduleTaskWeekDays)(cG4BVZ.SelectedIndex);
+                                }
+                            }
+                            break;
+                        case "Once":
+                            cvj.ScheduleSettings.ScheduleRunType =
+                                ScheduleTaskRunType.Once;
+                            cvj.ScheduleSettings.StartDate =
+                                this.DwktD.SelectedDate.Value.ToString();
+                            break;
+                        case "At System startup":
+                            cvj.ScheduleSettings.ScheduleRunType =
+                                ScheduleTaskRunType.OnSystemStart;
+                            break;
+                    }
+                    // Indexes 0 to 2 store the start date, the start time and the schedule-info
+                    // time. Once (3) stores only the time, because its date was set in the case
+                    // above. Startup (4) stores neither. SelectedDate.Value and Value.Value throw
+                    // when the picker is empty, and the catch below reports this.
+                    switch (cya.SelectedIndex)
+                    {
+                        case 0:
+                        case 1:
+                        case 2:
+                            cvj.ScheduleSettings.StartDate =
+                                this.DwktD.SelectedDate.Value.ToString();
+
+
+                            cvj.ScheduleSettings.StartTime =
+                                this.z0zW2Z.Value.Value.ToString("HH:mm");
+
+
+                            cvj.ScheduleInfo.ScheduleStartTime = this.z0zW2Z.Value.Value.ToString("HH:mm");
+                            break;
+                        case 3:
+                            cvj.ScheduleSettings.StartTime =
+                            this.z0zW2Z.Value.Value.ToString("HH:mm");
+                            break;
+
+
+                    }
+                }
+            }
+            catch (Exception ex)
+            {
+                errorMessage = ex.Message;
+                return blal;
+            }
+            return blal;
+        }
+
+        /// <summary>
+        /// Reads the site URL and builds the request manager for the authentication mode of the
+        /// source site. PopulateSites runs in finally, so it runs even after an empty URL or a
+        /// failed connection.
+        /// </summary>
+        private void Connect()
+        {
+            try
+            {
+                NetworkCredential credentials = null;
+                ihYhR.Clear();
+                string rootsite = cwi.Text.Trim();
+                FHnhGZ = rootsite;
+
+                if (!string.IsNullOrEmpty(rootsite))
+                {
+                    cvj.SourceSite.URL = FHnhGZ;
+                    // In Credentials mode the manager is created with null credentials and ADFS,
+                    // and sign-in happens through cwn navigating to the site so that its cookies
+                    // can be obtained.
+                    if (cvj.SourceSite.AuthenticationMode == SharePoint.Remoting.RequestManagement.SPAuthenticationMode.Credentials)
+                    {                      
+                        cvm = new SharePoint.Remoting.RequestManagement.HttpRequestManager(credentials, RequestParityProvider.GetRequestParity(), cvj.SourceSite.AuthenticationMode, SharePoint.Remoting.RequestManagement.StsProvider.ADFS, null);                      
+                        GetOAuthCookies(FHnhGZ);  
+                    }
+                    else
+                    {                      
+                        // In other modes the stored credential for DomainUserName is used. The
+                        // credential the manager actually holds is then passed on to the overload
+                        // that takes credentials.
+                        credentials = (NetworkCredential)(Core.ProfileManagerBase.GetNetworkCredential(cvj.SourceSite.DomainUserName));                       
+                        cvm = new SharePoint.Remoting.RequestManagement.HttpRequestManager(credentials, RequestParityProvider.GetRequestParity(), cvj.SourceSite.AuthenticationMode);                       
+                        credentials = (NetworkCredential)cvm.Credentials;                       
+                        Connect(credentials);
+                    }
+                }
+                else
+                {
+                    MessageBox.Show("Specify a valid site url");
+                }
+            }
+
+            catch (Exception ex)
+            {
+                // Shows the inner exception message when there is one, since it usually describes
+                // the actual failure.
+                MessageBox.Show((ex.InnerException ?? ex).Message);
+            }
+            finally
+            {
+                PopulateSites(cwi.Text.Trim());
+            }
+        }
+
+        private void GetOAuthCookies(string siteUrl)
+        {
+            // new Uri throws for a relative or malformed address. Connect catches that exception
+            // and shows it.
+            Uri webUrl = new Uri(siteUrl);
+            cwn.Navigate(webUrl);
+        }
+
+        /// <summary>
+        /// Builds a tree header with the icon, title, description, a refresh button and a cancel
+        /// button. Both buttons start collapsed. The Uid holds the raw type string, and a type that
+        /// does not parse falls back to icon 0. On error the item is still returned, but without a
+        /// header.
+        /// </summary>
+        public TreeViewItem GetNode(NodeDetails listInfo, bool nodeToCreate = false)
+        {
+
+            TreeViewItem item = new TreeViewItem();
+            try
+            {
+                StackPanel sp = new StackPanel();
+                sp.Orientation = Orientation.Horizontal;
+                Image img = new Image();
+                img.Margin = new Thickness(2);
+
+                int type = 0;
+                int.TryParse(listInfo.Type, out type);
+                img.Source = GetImageNode(type);
+
+                TextBlock lbl = new TextBlock();
+                lbl.Margin = new Thickness(2);
+                lbl.Padding = new Thickness(2);
+                lbl.TextAlignment = TextAlignment.Center;
+                lbl.Text = listInfo.Title;
+                // Nodes being created are drawn heavier so they stand out from existing ones.
+                if (nodeToCreate)
+                {
+                    lbl.FontWeight = FontWeights.Black;
+                    lbl.FontSize = 12;
+                }
+
+                TextBlock lblDesc = new TextBlock();
+                lblDesc.Margin = new Thickness(2);
+                lblDesc.Padding = new Thickness(2);
+                lblDesc.TextAlignment = TextAlignment.Center;
+                lblDesc.FontSize = 9;
+                lblDesc.VerticalAlignment = VerticalAlignment.Center;
+                lblDesc.HorizontalAlignment = HorizontalAlignment.Center;
+
+                Button btn = new Button();
+                btn.Style = this.Resources["BackGroundLessMetroWindowButtonStyle"] as Style;
+                btn.ToolTip = "Refresh";
+                btn.Height = 16;
+                btn.Width = 16;
+                btn.Cursor = System.Windows.Input.Cursors.Hand;
+                btn.Visibility = Visibility.Collapsed;
+                btn.VerticalAlignment = VerticalAlignment.Center;
+                btn.HorizontalAlignment = HorizontalAlignment.Center;
+                Image imgref = new Image();
+                imgref.Source = new BitmapImage(new Uri("pack://application:,,,/Dockit SharePoint Manager;component/Images/refresh.png"));
+                btn.Content = imgref;
+                btn.Click += Refresh_Click;
+
+                Button btnRemove = new Button();
+                btnRemove.Style = this.Resources["BackGroundLessMetroWindowButtonStyle"] as Style;
+                btnRemove.ToolTip = "Cancel";
+                btnRemove.Height = 16;
+                btnRemove.Width = 16;
+                btnRemove.Cursor = System.Windows.Input.Cursors.Hand;
+                btnRemove.Visibility = Visibility.Collapsed;
+                btnRemove.Click += btnRemove_Click;
+                btnRemove.VerticalAlignment = VerticalAlignment.Center;
+                btnRemove.HorizontalAlignment = HorizontalAlignment.Center;
+                btnRemove.Padding = new Thickness(0, 2, 0, 0);
+
+                // The vector geometry is scaled uniformly into an 8 by 8 box to form the content
+                // of the cancel button.
+                System.Windows.Shapes.Path pathtemp = new Path();
+                pathtemp.Data = Geometry.Parse("F1M54.0573,47.8776L38.1771,31.9974 54.0547,16.1198C55.7604,14.4141 55.7604,11.6511 54.0573,9.94531 52.3516,8.23962 49.5859,8.23962 47.8802,9.94531L32.0026,25.8229 16.1224,9.94531C14.4167,8.23962 11.6511,8.23962 9.94794,9.94531 8.24219,11.6511 8.24219,14.4141 9.94794,16.1198L25.8255,32 9.94794,47.8776C8.24219,49.5834 8.24219,52.3477 9.94794,54.0534 11.6511,55.7572 14.4167,55.7585 16.1224,54.0534L32.0026,38.1745 47.8802,54.0534C49.5859,55.7585 52.3516,55.7572 54.0573,54.0534 55.7604,52.3477 55.763,49.5834 54.0573,47.8776z");
+                pathtemp.Stretch = Stretch.Uniform;
+                pathtemp.Fill = Brushes.DarkRed;
+                pathtemp.Width = 8;
+                pathtemp.Height = 8;
+                pathtemp.VerticalAlignment = VerticalAlignment.Center;
+                pathtemp.HorizontalAlignment = HorizontalAlignment.Center;
+                pathtemp.Margin = new Thickness(2);
+                btnRemove.Content = pathtemp;
+
+                // The order of the children here fixes their positions in the panel: 0 icon, 1
+                // title, 2 description, 3 refresh, 4 cancel.
+                sp.Children.Add(img);
+                sp.Children.Add(lbl);
+                sp.Children.Add(lblDesc);
+                sp.Children.Add(btn);
+                sp.Children.Add(btnRemove);
+
+                sp.ToolTip = listInfo.URL;
+                sp.Uid = listInfo.Type;
+
+                item.Header = sp;
+            }
+            catch (Exception ex)
+            {
+                MessageBox.Show(ex.Message, "GetNode");
+            }
+            return item;
+        }
+
+        /// <summary>
+        /// This overload has no description label, so its panel has four children: icon, title,
+        /// refresh and cancel. Code that reaches a button by child index must allow for the
+        /// difference from the other overload. Here the description becomes the tooltip instead.
+        /// </summary>
+        private TreeViewItem GetNode(string text, string description, string type, SharePoint.Remoting.SPWeb spWeb)
+        {
+            TreeViewItem item = new TreeViewItem();
+
+            try
+            {
+                StackPanel sp = new StackPanel();
+                sp.Orientation = Orientation.Horizontal;
+                Image img = new Image();
+                img.Margin = new Thickness(2);
+
+                int itype = 0;
+                int.TryParse(type, out itype);
+
+                // A type that does not parse gives 0 and so selects the default icon.
+                img.Source = GetImageNode(itype);
+
+                TextBlock lbl = new TextBlock();
+                lbl.Margin = new Thickness(2);
+                lbl.Padding = new Thickness(2);
+                lbl.TextAlignment = TextAlignment.Center;
+                lbl.Text = text;
+
+                Button btn = new Button();
+                btn.ToolTip = "Refresh";
+
+                btn.Style = this.Resources["BackGroundLessMetroWindowButtonStyle"] as Style;
+                btn.Height = 16;
+                btn.Width = 16;
+                btn.Cursor = System.Windows.Input.Cursors.Hand;
+                btn.Background = Brushes.Transparent;
+                btn.Visibility = Visibility.Collapsed;
+                btn.VerticalAlignment = VerticalAlignment.Center;
+                btn.HorizontalAlignment = HorizontalAlignment.Center;
+                Image imgref = new Image();
+                imgref.Source = new BitmapImage(new Uri("pack://application:,,,/DockitSPMgr;component/Images/refresh.png"));
+                btn.Content = imgref;
+                btn.Click += Refresh_Click;
+
+                Button btnR = new Button();
+                btnR.ToolTip = "Cancel";
+                btnR.Style = this.Resources["BackGroundLessMetroWindowButtonStyle"] as Style;
+                btnR.Height = 16;
+                btnR.Width = 16;
+                btnR.Cursor = System.Windows.Input.Cursors.Hand;
+                btnR.Background = Brushes.Transparent;
+                btnR.Visibility = Visibility.Collapsed;
+                btnR.Click += btnRemove_Click;
+                btnR.VerticalAlignment = VerticalAlignment.Center;
+                btnR.HorizontalAlignment = HorizontalAlignment.Center;
+                btnR.Padding = new Thickness(0, 2, 0, 0);
+
+                System.Windows.Shapes.Path pathtemp = new Path();
+                pathtemp.Data = Geometry.Parse("F1M54.0573,47.8776L38.1771,31.9974 54.0547,16.1198C55.7604,14.4141 55.7604,11.6511 54.0573,9.94531 52.3516,8.23962 49.5859,8.23962 47.8802,9.94531L32.0026,25.8229 16.1224,9.94531C14.4167,8.23962 11.6511,8.23962 9.94794,9.94531 8.24219,11.6511 8.24219,14.4141 9.94794,16.1198L25.8255,32 9.94794,47.8776C8.24219,49.5834 8.24219,52.3477 9.94794,54.0534 11.6511,55.7572 14.4167,55.7585 16.1224,54.0534L32.0026,38.1745 47.8802,54.0534C49.5859,55.7585 52.3516,55.7572 54.0573,54.0534 55.7604,52.3477 55.763,49.5834 54.0573,47.8776z");
+                pathtemp.Stretch = Stretch.Uniform;
+                pathtemp.Fill = Brushes.DarkRed;
+                pathtemp.Width = 8;
+                pathtemp.Height = 8;
+                pathtemp.VerticalAlignment = VerticalAlignment.Center;
+                pathtemp.HorizontalAlignment = HorizontalAlignment.Center;
+                pathtemp.Margin = new Thickness(2);
+                btnR.Content = pathtemp;
+
+                sp.Children.Add(img);
+                sp.Children.Add(lbl);
+                sp.Children.Add(btn);
+                sp.Children.Add(btnR);
+
+                sp.ToolTip = description;
+                sp.Uid = type;
+
+                item.Header = sp;
+
+            }
+            catch (Exception ex)
+            {
+                MessageBox.Show(ex.Message, "GetNode");
+            }
+            return item;
+        }
+    }
+}

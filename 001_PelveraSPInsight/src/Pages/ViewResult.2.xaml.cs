@@ -1,0 +1,254 @@
+namespace Pelvera.SPInsight.Pages
+{
+    using System;
+    using System.Data.Common;
+    using System.Threading;
+    using System.Windows;
+    using System.Windows.Controls;
+    using System.Windows.Input;
+    using System.Threading.Tasks;
+    using Pelvera.SPInsight.Core;
+    using Pelvera.SPInsight.Core.Models;
+    using Pelvera.SPInsight.Dialogs;
+    using Pelvera.SPInsight.Core.Exporting;
+    using Pelvera.Windows.Management;
+    using Pelvera.SPInsight.UserControls;
+    using Pelvera.Windows.Application.Logging;
+    
+    #region ADMReportViewer
+    public partial class ViewResult : Page
+    {
+        private void exportButton_Click(object sender, RoutedEventArgs e)
+        {
+            try
+            {
+                // Inventory reports export only the node selected in the tree. Every other report
+                // type exports the whole report.
+                if (dnd == ReportType.Inventory)
+                {
+                    // The tree is reached by walking the visual layout: the first child of k6CukZ
+                    // must be an InventoryViewForm, and the first child of its ModeContainer must
+                    // be an InventoryViewerTreeView. If any step is missing or has another type,
+                    // nothing is exported and no dialog opens.
+                    if (k6CukZ.Children.Count > 0)
+                    {
+                        InventoryViewForm treeViewForm = k6CukZ.Children[0] as InventoryViewForm;
+
+                        if (treeViewForm != null)
+                        {
+                            if (treeViewForm.ModeContainer.Children.Count > 0)
+                            {
+                                InventoryViewerTreeView treeView = treeViewForm.ModeContainer.Children[0] as InventoryViewerTreeView;
+
+                                if (treeView != null)
+                                {
+                                    TreeViewItemData rootItem = treeView.InventoryTree.SelectedItem as TreeViewItemData;
+                                    // Zero is the parent id passed to Export when the selected
+                                    // node has no parent, so a top-level node exports with parent
+                                    // id 0.
+                                    int parentNodeId = 0;
+
+                                    if (rootItem.CurrentParent != null)
+                                    {
+                                        parentNodeId = rootItem.CurrentParent.UniqueId.Value;
+                                    }
+
+                                    Export interactv_ExportWindow = new Export(rootItem.NodeType, rootItem.JobId, ExportType.TreeNode, rootItem.IsContainer, rootItem.UniqueId, parentNodeId);                                
+                                    interactv_ExportWindow.Owner = dmz;
+                                    interactv_ExportWindow.Activate();
+                                    interactv_ExportWindow.ShowDialog();
+                                }
+                            }
+                        }
+                    }
+                }
+                else
+                {
+                    Export export = new Export(ExportType.Report, dmx, dna, this);
+
+                    // Report name precedence: a non-empty QNLMI.TaskName, then dmx when QNLMI
+                    // exists but has an empty task name, then the task selected in FbdbS's grid,
+                    // then dmy, and finally dmx.
+                    if (QNLMI != null)
+                    {
+                        if (QNLMI.TaskName != "")
+                        {
+                            export.ReportName = QNLMI.TaskName;
+                        }
+                        else
+                        {
+                            export.ReportName = dmx;
+                        }
+                    }
+                    else if (FbdbS != null && FbdbS.dataGridContainer.selectedItem != null)
+                    {
+                        export.ReportName = FbdbS.dataGridContainer.selectedItem.TaskName;
+                    }
+                    else if (dmy != "")
+                    {
+                        export.ReportName = dmy;
+                    }
+                    else
+                    {
+                        export.ReportName = dmx;
+                    }
+
+                    export.Owner = dmz;
+                    export.Activate();
+                    export.ShowDialog();
+                }
+            }
+            catch (Exception ex)
+            {
+                // Any failure while building or showing an export dialog is only logged here, so
+                // the click then does nothing visible.
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "exportButton_Click", ex.Message);
+            }
+        }
+
+        private void ScrollViewer_ScrollChanged(object sender, ScrollChangedEventArgs e)
+        {            
+        }
+        
+        #region Filter
+        private void customFilter_Click(object sender, RoutedEventArgs e)
+        {
+            try
+            {
+                // dnm is cleared before the dialog opens, so this dialog opens only while the flag
+                // is still true. Further clicks do nothing until other code sets it to true again.
+                if (dnm == true)
+                {
+                    // When ZI3nwZ is true, the existing dno is reused, which keeps the filter
+                    // window from the earlier open.
+                    if (!ZI3nwZ)
+                    {
+                        this.dno = new FilterWindow(this);
+                    }
+
+                    this.dnm = false;
+
+                    // The filter dialog is owned by the main window, cast to Home. If the main
+                    // window is not a Home, Owner is set to null.
+                    Home Current = Application.Current.MainWindow as Home;
+
+                    this.dno.Owner = Current;
+                    this.dno.Activate();
+                    this.dno.ShowDialog();
+                }
+            }
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "customFilter_Click", ex.Message);
+            }
+        }
+        #endregion
+
+        #region TextBox events
+        private void TheField_KeyDown(object o, KeyEventArgs e)
+        {
+            try
+            {
+                if (e.Key == Key.Return)
+                {
+                    ThreadStart job = delegate
+                    {
+                        try
+                        {                            
+                        }
+                        catch (Exception)
+                        {
+
+                        }
+                    };
+                    // Enter starts the job on a thread-pool thread, so the key handler returns at
+                    // once. Any exception inside the job is caught there and never reaches this
+                    // handler's log.
+                    Task.Run(() => job());
+                }
+                else if (e.Key == Key.Escape)
+                {
+                    // Escape closes the view in the same way as the close button.
+                    DisposeView();
+                }
+            }
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "TheField_KeyDown", ex.Message);
+            }
+        }
+
+        private void TheField_GotFocus(object sender, RoutedEventArgs e)
+        {
+            try
+            {
+                // On focus, the clear button is shown only when the text has two or more
+                // characters. The selection handler shows it from one character, so a single
+                // character shows it only after the selection changes.
+                if (doj.Text.Length > 1)
+                {
+                    dol.Visibility = Visibility.Visible;
+                }
+            }
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "TheField_GotFocus", ex.Message);
+            }
+        }
+
+        private void TheField_LostFocus(object sender, RoutedEventArgs e)
+        {
+        }
+
+        private void TheField_SelectionChanged(object sender, RoutedEventArgs e)
+        {
+            try
+            {
+                // Keeps the clear button in step with the text: shown for any text, collapsed when
+                // the box is empty.
+                if (doj.Text.Length >= 1)
+                {
+                    dol.Visibility = Visibility.Visible;
+                }
+                else
+                {
+                    dol.Visibility = Visibility.Collapsed;
+                }
+            }
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "TheField_SelectionChanged", ex.Message);
+            }
+        }
+
+        private void closeButton_Click(object sender, RoutedEventArgs e)
+        {
+            try
+            {
+                DisposeView();
+            }
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "closeButton_Click", ex.Message);
+            }
+        }
+
+        private void TheField_FocusableChanged(object sender, DependencyPropertyChangedEventArgs e)
+        {
+            try
+            {
+                // A search box that can no longer take focus hides its clear button.
+                if (!doj.Focusable)
+                {
+                    dol.Visibility = Visibility.Collapsed;
+                }
+            }
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "TheField_FocusableChanged", ex.Message);
+            }
+        }
+        #endregion
+    }
+#endregion
+}

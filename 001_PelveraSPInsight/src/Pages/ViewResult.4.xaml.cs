@@ -1,0 +1,654 @@
+using System;
+using System.Data;
+using System.Data.SqlClient;
+using System.IO;
+using System.Linq;
+using System.Windows;
+using System.Windows.Controls;
+using System.Windows.Input;
+using System.Xml.Linq;
+
+using Pelvera.SPInsight.Core.Models.DataModels;
+using Pelvera.Windows.Application.Logging;
+using Pelvera.SPInsight.Core;
+using Pelvera.SPInsight.Core.Communication;
+using Pelvera.SPInsight.Core.Models;
+using Pelvera.SPInsight.UserControls;
+using Pelvera.SPInsight.Pages;
+
+namespace Pelvera.SPInsight.Pages
+{
+    /// <summary>
+    /// Interaction logic for ViewResult.xaml
+    /// </summary>
+    public partial class ViewResult : Page
+    {
+        internal void CancelRequest(int _jobId)
+        {
+            try
+            {
+                DBConnectionString objDbConnectionString = new DBConnectionString();
+                string str = objDbConnectionString.GetConnectionString();
+
+                int CancelJobId = _jobId;
+                if (CancelJobId == 0)
+                {
+                    using (SharePointContext context = new SharePointContext(str))
+                    {
+                        CancelJobId = (from m in context.Jobs where (m.JobName == dmx) 
+                                                                    && (m.URL == QNLMI.Url)
+                                                              orderby m.uniqueId descending
+                                                                       select m.uniqueId).FirstOrDefault();
+                    }
+                    using (SharePointContext context = new SharePointContext(str))
+                    {
+                        Job job = new Job();
+                        job = context.Jobs.ToList().Find(m => m.uniqueId == CancelJobId);
+                        job.Status = TaskStatus.Cancelled;
+                        context.SaveChanges();
+                    }
+                }
+                SendMessage(CancelJobId);
+            }
+            catch (Exception ecx)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "CancelRequest", ecx.Message);
+            }
+        }
+
+        public void SendMessage(int jobId)
+        {
+            try
+            {
+                DBConnectionString objDbConnectionString = new DBConnectionString();
+                string str = objDbConnectionString.GetConnectionString();
+                XElement AgentMessage = new XElement("AgentMessage",
+                                       new XElement("Job", new XAttribute("Name", "")),
+                                                            new XElement("CancelJobId", jobId),
+                                                    new XElement("ReportCancel", "True"));
+                var Job = AgentMessage.Elements("Job").First();
+                Job.Attribute("Name").Value = "Get-Cancel";
+
+                XDocument xdoc = new XDocument();
+                xdoc.Add(AgentMessage);
+                Stream xmlstream = new MemoryStream();
+                xdoc.Save(xmlstream);
+                string sTest = new StreamReader(xmlstream).ReadToEnd();
+                xmlstream.Position = 0;
+                Binding binding = new Binding();
+
+                string agentserverName = "";
+                string port = "";
+                using (SharePointContext cnt_Farm = new SharePointContext(str))
+                {
+                    ProvisionAgent farmAgents;
+
+                    string url = QNLMI.Url;
+                    var psc = cnt_Farm.ProvisionSiteCollections.AsNoTracking().Where(m =>
+                                                    m.Url.ToUpper() == url.ToUpper() || url.ToUpper().StartsWith(m.Url.ToUpper())).AsEnumerable();
+                    if (psc.Count() > 0)
+                    {
+                        farmAgents = psc.FirstOrDefault().WebApplication.Farm.ProvisionAgents.FirstOrDefault();
+
+                        agentserverName = farmAgents.ServerName;
+                        port = farmAgents.Port;
+                    }                    
+                }
+                if (agentserverName !=  "" && port != "")
+                {
+                binding.CreateProxy(agentserverName, port).ProcessMessage(xmlstream);
+                }
+            }
+            catch (Exception gpx)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "SendMessage", gpx.Message);
+            }
+        }
+
+        private void btCancel_KeyDown(object sender, KeyEventArgs e)
+        {
+            try
+            {
+                if (e.Key == Key.Escape)
+                {
+                    CancelRequest(0);
+                }
+            }
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "btCancel_KeyDown", ex.Message);
+            }
+        }
+
+        /// <summary>
+        /// Scroll on mouse wheel
+        /// </summary>
+        /// <param name="sender"></param>
+        /// <param name="e"></param>
+        private void proerapshow_MouseWheel(object sender, MouseWheelEventArgs e)
+        {
+            ScrollViewer scrollViewer = (ScrollViewer)sender;
+
+            scrollViewer.ScrollToVerticalOffset(scrollViewer.VerticalOffset - e.Delta);
+            e.Handled = true;
+        }
+
+        private void ReCreteReport(object sender, RoutedEventArgs e)
+        {
+            ReCreateReport();
+        }
+
+        public void ReCreateReport()
+        {
+            if (URpEvZ != null)
+            {
+                Home homeWindow = Application.Current.MainWindow as Home;
+
+                ColumnDefinition coltreemenu = new ColumnDefinition();
+                coltreemenu.Width = new GridLength(100, GridUnitType.Auto);
+                homeWindow.sidePanel.mainGrid.ColumnDefinitions[0].Width = new GridLength(30, GridUnitType.Auto);
+                homeWindow.sidePanel.border.Visibility = System.Windows.Visibility.Visible;
+                aJ4B8.Visibility = System.Windows.Visibility.Visible;
+                dog.Visibility = System.Windows.Visibility.Hidden;
+                if (URpEvZ.reportOptionsPage != null)
+                {
+                    URpEvZ._scheduleSettings.ScheduleSettings.HasPasswordChanged = false;
+                    URpEvZ.isPublish = false;
+                    URpEvZ.reportOptionsPage.IsPublishedReport = false;
+                    URpEvZ.ViewReportPage.Navigate(URpEvZ.reportOptionsPage);
+                    URpEvZ.reportOptionsPage.cboActivate.IsChecked = false;
+
+                    if (!URpEvZ.reportOptionsPage.cboActivate.IsChecked == true)
+                    {
+                        URpEvZ.reportOptionsPage.chkScheduleOnProvision.IsChecked = false;
+                        URpEvZ.reportOptionsPage.chkGenerateAndNotifyNoChange.IsChecked = false;
+                        URpEvZ.reportOptionsPage.chkEmailGenerated.IsChecked = false;
+                        URpEvZ.reportOptionsPage.btnSchedule.IsEnabled = false;
+                        URpEvZ.reportOptionsPage.btnAlerts.IsEnabled = false;
+                        URpEvZ.reportOptionsPage.btnReportOptions.IsEnabled = false;
+                    }
+
+                }
+                else
+                {
+                    URpEvZ.isPublish = false;
+                    URpEvZ.reportOptionsPage = new ReportOptions(URpEvZ._reportProperties, URpEvZ._scheduleSettings, dnd, false, false);
+                    URpEvZ.ViewReportPage.Navigate(URpEvZ.reportOptionsPage);
+                }
+            }
+        }
+
+        /// <summary>
+        /// Publish the report locally.
+        /// </summary>
+        /// <param name="sender"></param>
+        /// <param name="e"></param>
+        private void publishButton_Click(object sender, RoutedEventArgs e)
+        {
+            try
+            {
+                Publish publishLocal = new Publish(dmx, dna, this);
+                publishLocal.Owner = dmz;
+                publishLocal.Activate();
+                publishLocal.ShowDialog();
+            }
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "publishButton_Click", ex.Message);
+            }
+        }
+
+        /// <summary>
+        /// Btn first page click
+        /// </summary>
+        /// <param name="sender"></param>
+        /// <param name="e"></param>
+        private void btnFirstPageClick(object sender, RoutedEventArgs e)
+        {
+            try
+            {
+                CustomPage(1);
+                doo.Items.Refresh();
+                System.Threading.Tasks.Task.Run(async () =>
+                {
+                });
+            }
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "btnFirstPageClick", ex.Message);
+            }
+        }
+
+        private void ShowNoReportFound()
+        {
+            var routedEvent = Keyboard.KeyDownEvent; // Event to send
+            doj.RaiseEvent(new KeyEventArgs(Keyboard.PrimaryDevice, PresentationSource.FromVisual(doj), 0, Key.Enter) { RoutedEvent = routedEvent });
+        }
+
+        /// <summary>
+        /// Btn last page click
+        /// </summary>
+        /// <param name="sender"></param>
+        /// <param name="e"></param>
+        private void btnLastPageClick(object sender, RoutedEventArgs e)
+        {
+            try
+            {
+                CustomPage(4);
+                doo.Items.Refresh();
+                System.Threading.Tasks.Task.Run(async () =>
+                {
+                });
+            }
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "btnLastPageClick", ex.Message);
+            }
+        }
+
+        /// <summary>
+        /// Btn previous page click
+        /// </summary>
+        /// <param name="sender"></param>
+        /// <param name="e"></param>
+        private void btnPreviousPageClick(object sender, RoutedEventArgs e)
+        {
+            try
+            {
+                CustomPage(3);
+                doo.Items.Refresh();
+                System.Threading.Tasks.Task.Run(async () =>
+                {
+                });
+            }
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "btnPreviousPageClick", ex.Message);
+            }
+        }
+
+        /// <summary>
+        /// BTN Next page click
+        /// </summary>
+        /// <param name="sender"></param>
+        /// <param name="e"></param>
+        private void btNextPageClick(object sender, RoutedEventArgs e)
+        {
+            try
+            {
+                CustomPage(2);
+                doo.Items.Refresh();
+                System.Threading.Tasks.Task.Run(async () =>
+                {
+                });
+            }
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "btNextPageClick", ex.Message);
+            }
+        }
+
+        /// <summary>
+        /// Custom page 
+        /// </summary>
+        /// <param name="pageLoad"></param>
+        private void CustomPage(int pageLoad)
+        {
+            Int32 limit = (int)B9E6l;
+            int startRow = 0;
+            int endrow = 0;
+            switch (pageLoad)
+            {
+                // next page
+                case 2:
+                    try
+                    {
+                        startRow = 0;
+                        endrow = 0;
+
+                        //// set start and end row
+                        startRow = QCSSJZ * limit;
+                        startRow = dnu + startRow;
+                        endrow = (startRow + limit) - 1;
+
+                        string sqlConnectionString = dns.GetConnectionString();
+                        //if current start row is lesser than the totals count
+                        if (startRow <= dnu + dnt - 1)
+                        {
+                            //// copy the ressult to the data table
+                            DataTable dtbl = new DataTable();
+                            SqlConnection conn = new SqlConnection(sqlConnectionString);
+                            SqlCommand cmd = new SqlCommand("select * from " + fEC2PZ + " where id between @startRow and @endRow and jobId = @jobId ", conn);
+                            cmd.Parameters.AddWithValue("@startRow", startRow);
+                            cmd.Parameters.AddWithValue("@endRow", endrow);
+                            cmd.Parameters.AddWithValue("@jobId", dna);
+                            SqlDataAdapter adapter = new SqlDataAdapter(cmd);
+                            adapter.Fill(dtbl);
+                            QCSSJZ = QCSSJZ + 1;
+
+                            //// bind the data to the grid
+                            doo.ItemsSource = dtbl.DefaultView;
+                            //// Dispose the data table
+                            dtbl.Dispose();
+                            //// increment the counter
+                            dnn += Convert.ToInt32(B9E6l);
+
+                            //// if total count <= limit set the current & total. dont calculate the limit.
+                            if (dnt <= B9E6l)
+                            {
+                                doy.Content = dnn + " - " + dnt;
+                            }
+                            //// if current page is equal to the total page , take limit from the total count
+                            else if (QCSSJZ == Convert.ToInt32(dnw))
+                            {
+                                doy.Content = dnn + " - " + dnt;
+                            }
+                            else
+                            {
+                                doy.Content = dnn + " - " + Convert.ToInt32(dnn + (Convert.ToInt32(B9E6l) - 1));
+                            }
+                        }
+                    }
+                    catch (Exception ex)
+                    {
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "CustomPage", ex.Message);
+                    }
+                    break;
+
+                // Previous page
+                case 3:
+                    try
+                    {
+                        if (QCSSJZ > 1)
+                        {
+                            //// set start & end row
+                            int startRowNumber = 0;
+                            int endRowNumber = 0;
+                            endRowNumber = QCSSJZ * limit;
+                            endRowNumber = endRowNumber - limit;
+                            startRowNumber = endRowNumber - limit + dnu;
+                            endRowNumber = startRowNumber + limit - 1;
+
+                            DataTable dtbl = new DataTable();
+                            string sqlConnectionString = dns.GetConnectionString();
+
+                            SqlConnection conn = new SqlConnection(sqlConnectionString);
+                            SqlCommand cmd = new SqlCommand("select * from " + fEC2PZ + " where id between @startRow and @endRow and jobId = @jobId ", conn);
+                            cmd.Parameters.AddWithValue("@startRow", startRowNumber);
+                            cmd.Parameters.AddWithValue("@endRow", endRowNumber);
+                            cmd.Parameters.AddWithValue("@jobId", dna);
+                            SqlDataAdapter adapter = new SqlDataAdapter(cmd);
+                            adapter.Fill(dtbl);
+                            QCSSJZ = QCSSJZ - 1;
+
+                            //// bind the data to the grid
+                            doo.ItemsSource = dtbl.DefaultView;
+                            //// Dispose the data table
+                            dtbl.Dispose();
+                            //// decrement the counter
+                            dnn -= Convert.ToInt32(B9E6l);
+
+                            //// if total count <= limit set the current & total. dont calculate the limit.
+                            if (dnt <= B9E6l)
+                            {
+                                doy.Content = dnn + " - " + dnt;
+                            }
+                            else
+                            {
+                                doy.Content = dnn + " - " + Convert.ToInt32(dnn + (Convert.ToInt32(B9E6l) - 1));
+                            }
+                        }
+                    }
+                    catch (Exception ex)
+                    {
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "CustomPage", ex.Message);
+                    }
+                    break;
+
+                // First page
+                case 1:
+                    try
+                    {
+                        int fstStartRow = 0;
+                        int fstEndrow = 0;
+                        fstStartRow = dnu;
+                        fstEndrow = fstStartRow + limit - 1;
+
+                        DataTable resultFirstTable = new DataTable();
+                        string sqlConnectionString = dns.GetConnectionString();
+
+                        SqlConnection conn = new SqlConnection(sqlConnectionString);
+                        SqlCommand cmd = new SqlCommand("select * from " + fEC2PZ + " where id between @startRow and @endRow and jobId = @jobId ", conn);
+                        cmd.Parameters.AddWithValue("@startRow", fstStartRow);
+                        cmd.Parameters.AddWithValue("@endRow", fstEndrow);
+                        cmd.Parameters.AddWithValue("@jobId", dna);
+                        SqlDataAdapter adapter = new SqlDataAdapter(cmd);
+                        adapter.Fill(resultFirstTable);
+                        QCSSJZ = 1;
+
+                        //// bind the data to the grid
+                        doo.ItemsSource = resultFirstTable.DefaultView;
+                        //// Dispose the data table
+                        resultFirstTable.Dispose();
+                        //// reset the counter
+                        dnn = 1;
+
+                        //// if total count <= limit set the current & total. dont calculate the limit.
+                        if (dnt <= B9E6l)
+                        {
+                            doy.Content = dnn + " - " + dnt;
+                        }
+                        //// if current page is equal to the total page , take limit from the total count
+                        else if (QCSSJZ == Convert.ToInt32(dnw))
+                        {
+                            doy.Content = dnn + " - " + dnt;
+                        }
+                        else
+                        {
+                            doy.Content = dnn + " - " + Convert.ToInt32(dnn + (Convert.ToInt32(B9E6l) - 1));
+                        }
+                    }
+                    catch (Exception ex)
+                    {
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "CustomPage", ex.Message);
+                    }
+                    break;
+
+                // Last page
+                case 4:
+                    try
+                    {
+                        int remainderRows = (int)((dnw - 1) * B9E6l);
+                        int lstStartRow = 0;
+                        int lstEndrow = 0;
+
+                        //// set start and end row
+                        lstStartRow = dnu + remainderRows;
+                        lstEndrow = lstStartRow + limit - 1;
+
+                        //// copy the ressult to the data table
+                        DataTable resultLastTable = new DataTable();
+                        string sqlConnectionString = dns.GetConnectionString();
+                        SqlConnection conn = new SqlConnection(sqlConnectionString);
+                        SqlCommand cmd = new SqlCommand("select * from " + fEC2PZ + " where id between @startRow and @endRow and jobId = @jobId ", conn);
+                        cmd.Parameters.AddWithValue("@startRow", lstStartRow);
+                        cmd.Parameters.AddWithValue("@endRow", lstEndrow);
+                        cmd.Parameters.AddWithValue("@jobId", dna);
+                        SqlDataAdapter adapter = new SqlDataAdapter(cmd);
+                        adapter.Fill(resultLastTable);
+                        QCSSJZ = (int)dnw;
+
+                        //// bind the data to the grid
+                        doo.ItemsSource = resultLastTable.DefaultView;
+                        //// Dispose the data table
+                        resultLastTable.Dispose();
+                        //// set the counter
+                        if (dnt > B9E6l)
+                        {
+                            dnn = dnt - Convert.ToInt32(B9E6l);
+                        }
+
+                        //// if total count <= limit set the current & total. dont calculate the limit.
+                        if (dnt <= B9E6l)
+                        {
+                            doy.Content = dnn + " - " + dnt;
+                        }
+                        //// if current page is equal to the total page , take limit from the total count
+                        else if (QCSSJZ == Convert.ToInt32(dnw))
+                        {
+                            dnn = ((QCSSJZ - 1) * Convert.ToInt32(B9E6l)) + 1;
+                            doy.Content = dnn + " - " + dnt;
+                        }
+                        else
+                        {
+                            doy.Content = dnn + " - " + Convert.ToInt32(dnn + (Convert.ToInt32(B9E6l) - 1));
+                        }
+                    }
+                    catch (Exception ex)
+                    {
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "CustomPage", ex.Message);
+                    }
+                    break;
+            }
+
+            BPDujZ.Text = QCSSJZ.ToString();
+            dox.Content = dnw;
+        }
+
+        /// <summary>
+        /// Txt current page key down
+        /// </summary>
+        /// <param name="sender"></param>
+        /// <param name="e"></param>
+        private void txtCurrentPage_KeyDown(object sender, KeyEventArgs e)
+        {
+            try
+            {
+                dnn = 1;
+
+                if (e.Key == Key.Enter)
+                {
+                    int customPage = 0;
+                    try
+                    {
+                        customPage = Convert.ToInt32(BPDujZ.Text);
+                    }
+                    catch (Exception ex)
+                    {
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "txtCurrentPage_KeyDown", ex.Message);
+                    }
+
+                    if (customPage > 0 && customPage <= dnw)
+                    {
+                        int customStartRow = 0;
+                        int customendrow = 0;
+
+                        customStartRow = customPage - 1;
+                        customStartRow = (Int32)(customStartRow * B9E6l);
+
+                        //// set start and end row
+                        customStartRow = dnu + customStartRow;
+                        customendrow = (Int32)(customStartRow + B9E6l - 1);
+
+                        // get the result 
+                        DataTable currentPageTable = new DataTable();
+                        string sqlConnectionString = dns.GetConnectionString();
+
+                        SqlConnection conn = new SqlConnection(sqlConnectionString);
+                        SqlCommand cmd = new SqlCommand("select * from " + fEC2PZ + " where id between @startRow and @endRow and jobId = @jobId ", conn);
+                        cmd.Parameters.AddWithValue("@startRow", customStartRow);
+                        cmd.Parameters.AddWithValue("@endRow", customendrow);
+                        cmd.Parameters.AddWithValue("@jobId", dna);
+                        SqlDataAdapter adapter = new SqlDataAdapter(cmd);
+                        adapter.Fill(currentPageTable);
+
+                        //// set counter
+                        QCSSJZ = customPage;
+
+                        //// bind the data to the grid
+                        doo.ItemsSource = currentPageTable.DefaultView;
+
+                        //// Dispose the data table
+                        currentPageTable.Dispose();
+
+                        //// if total count <= limit set the current & total. dont calculate the limit.
+                        if (dnt <= B9E6l)
+                        {
+                            doy.Content = dnn + " - " + dnt;
+                            return;
+                        }
+
+                        //// if current page is equal to the total page , take limit from the total count
+                        if (QCSSJZ == Convert.ToInt32(dnw))
+                        {
+                            dnn = ((QCSSJZ - 1) * Convert.ToInt32(B9E6l)) + 1;
+                            doy.Content = dnn + " - " + dnt;
+                            return;
+                        }
+
+                        dnn = ((QCSSJZ - 1) * Convert.ToInt32(B9E6l)) + 1;
+                        doy.Content = dnn + " - " + System.Convert.ToInt32(dnn + (System.Convert.ToInt32(B9E6l) - 1));
+                    }
+                    else if (customPage > dnw)
+                    {
+                        MessageBox.Show("Maximum allowed value is " + dnw);
+                    }
+                }
+            }
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "txtCurrentPage_KeyDown", ex.Message);
+            }
+        }
+
+        /// <summary>
+        /// Txt page limit key down
+        /// </summary>
+        /// <param name="sender"></param>
+        /// <param name="e"></param>
+        private void txtPageLimit_KeyDown(object sender, KeyEventArgs e)
+        {
+            try
+            {
+                if (e.Key == Key.Enter)
+                {
+                    int pg = 0;
+                    try
+                    {
+                        pg = Convert.ToInt32(x7IeeZ.Text);
+                    }
+                    catch (Exception ex)
+                    {
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "txtPageLimit_KeyDown", ex.Message);
+                    }
+
+                    if (pg > 5000)
+                    {
+                        MessageBox.Show("Page limits should not exceed 5000");
+                        return;
+                    }
+
+                    if (pg > 0)
+                    {
+                        B9E6l = pg;
+                        ListProducts(fEC2PZ);
+                    }
+                }
+            }
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "txtPageLimit_KeyDown", ex.Message);
+            }
+        }
+
+        private void btnResetColWidthInRepoRuntime_Click(object sender, RoutedEventArgs e)
+        {
+
+        }
+
+        private void RV_KeyDown(object sender, KeyEventArgs e)
+        {
+
+        }
+    }
+}

@@ -1,0 +1,414 @@
+using System;
+using System.Linq;
+using System.Runtime.CompilerServices;
+using System.Windows;
+using System.Windows.Controls;
+using System.Windows.Data;
+using System.Windows.Threading;
+using System.Windows.Media.Animation;
+using System.Threading.Tasks;
+using System.Runtime.Serialization.Json;
+using System.ServiceModel;
+using System.ServiceModel.Channels;
+using System.ServiceModel.Description;
+using Microsoft.AspNet.SignalR.Hubs;
+using Pelvera.SPInsight.Common;
+using Pelvera.SPInsight.Core;
+using Pelvera.SPInsight.Core.Models;
+using Pelvera.SPInsight.Core.Models.DataModels;
+using Pelvera.SPInsight.Core.Models.DirectorySettings;
+using Pelvera.SPInsight.Core.Models.IISSettings;
+using Pelvera.SPInsight.Core.ProcessManagement;
+using System.ComponentModel;
+using System.Windows.Media.Effects;
+using Pelvera.SharePoint.Remoting;
+using Pelvera.SPInsight.Pages;
+using System.DirectoryServices;
+using System.DirectoryServices.ActiveDirectory;
+using System.Security.Principal;
+using Pelvera.SPInsight.Core.Communication;
+
+namespace Pelvera.SPInsight.UserControls
+{
+    /// <summary>
+    /// Interaction logic for SelectAgent.xaml
+    /// </summary>
+    public partial class SelectAgent : Page
+    {
+        #region Declarations
+
+        public static readonly DependencyProperty RecordPerPageProperty =
+          DependencyProperty.Register("FavouriteRecordPerPage", typeof(int),
+          typeof(SelectAgent), new PropertyMetadata(6, new PropertyChangedCallback(etp)));
+
+        public static readonly DependencyProperty WebRecordPerPageProperty =
+         DependencyProperty.Register("FavouriteWebRecordPerPage", typeof(int),
+         typeof(SelectAgent), new PropertyMetadata(5, new PropertyChangedCallback(etq)));
+
+        #endregion
+
+        #region Methods and Functions
+
+        async void SelectAgent_Loaded(object sender, RoutedEventArgs e)
+        {
+            try
+            {
+                // A new TaskRunnerCore is created per load, and the AgentLoad and IISSettingsLoad
+                // handlers are attached to its event source, so agent and IIS notifications reach
+                // this page only through this instance.
+                _taskRunner = new TaskRunnerCore();
+                _taskRunnerNotify = _taskRunner.TaskRunnerEventSource;
+                _taskRunnerNotify.AgentLoad += new AgentLoadEventHandler(_eventSource_AgentLoad);
+                _taskRunnerNotify.IISSettingsLoad += new IISSettingsEventHandler(_eventSource_IISSettingsLoad);
+
+                // The page relies on the main window being a Home; if it is not, home is null and
+                // the next line throws, which the catch below only logs.
+                home = Application.Current.MainWindow as Home;
+                this.DataContext = home.HomeViewModel;
+                Load();
+
+                // Favourite sites and web applications are loaded only after configuration is
+                // completed; otherwise both panels are collapsed so no empty lists are shown.
+                if (home._isConfigurationCompleted)
+                {
+                    await SiteCollectionLoad();
+
+                    // A null fOT leaves the expanders as the XAML set them; an empty list opens
+                    // esm and hides the favourites panel instead.
+                    if (fOT != null)
+                    {
+                        if (fOT.Count > 0)
+                        {
+                            esm.IsExpanded = false;
+                            expftmm0.IsExpanded = false;
+                            HsS4w.IsExpanded = true;
+                            wSNjXZ.Visibility = Visibility.Visible;
+                        }
+                        else
+                        {
+                            esm.IsExpanded = true;
+                            wSNjXZ.Visibility = Visibility.Collapsed;
+                        }
+                    }
+
+                    await FavoriteWebApplicationLoad();
+
+                    if (ert != null)
+                    {
+                        if (ert.Count > 0)
+                        {
+                            pgbZm.Visibility = Visibility.Visible;
+                        }
+                        else
+                        {
+                            pgbZm.Visibility = Visibility.Collapsed;
+                        }
+                    }
+
+                }
+                else
+                {
+                    this.wSNjXZ.Visibility = System.Windows.Visibility.Collapsed;
+                    this.pgbZm.Visibility = System.Windows.Visibility.Collapsed;
+                }
+                
+                // SQL Server details load whether or not configuration is completed, while agent
+                // details below need a completed configuration.
+                LoadSqlServerDetails(true);
+        
+                if (home._isConfigurationCompleted)
+                {
+                    await LoadAgentDetails();
+                    LoadConnectedAgents(_loadAgentRefresh, false);
+                }
+                // Unsubscribing after the first run keeps later Loaded events, raised each time
+                // the page is navigated back to, from resubscribing the agent and IIS handlers and
+                // reloading everything again. It is skipped when an exception is thrown earlier,
+                // so a failed load is retried on the next Loaded.
+                this.Loaded -= SelectAgent_Loaded; 
+            }
+            catch (Exception ex)
+            {
+                Pelvera.Windows.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("SelectAgent", "SelectAgent_Loaded", ex.Message);
+            }
+        }
+
+        /// <summary>
+        /// Runs when an agent loads or changes. The connected agent is updated and the dashboard
+        /// refreshed before the Home view reloads its agent list, so that list reads the updated
+        /// agent.
+        /// </summary>
+        async void _eventSource_AgentLoad(object sender, AgentLoadEventArgs e)
+        {
+            try
+            {
+                if (e.IsAgentLoad)
+                {
+                    await UpdateConnectedAgent(e.Agent);
+                    await RefreshDashboardAsync();
+
+                    // home can still be null when this event arrives before SelectAgent_Loaded has
+                    // set it.
+                    if (home == null)
+                        home = Application.Current.MainWindow as Home;
+
+                    if (home.bku.civ != null && home.bku.civ.ejj != null)
+                        home.bku.civ.ejj.LoadConnectedAgents();
+                }
+
+                // The reprovision check runs whether or not IsAgentLoad is set, so a pending
+                // ReprovisionAgent is shown even for events that do not reload an agent.
+                if (this.enhKL.dsj != null)
+                {
+                    if (home == null)
+                        home = Application.Current.MainWindow as Home;
+
+                    if (home.ReprovisionAgent != null)
+                    {
+                        this.enhKL.dsj.showAgentRefresh(home.ReprovisionAgent);
+                        // Switching panels is marshalled to the UI thread because this handler may
+                        // be raised from the task runner's thread.
+                        await Dispatcher.BeginInvoke(new Action(showReprovisionPanel));
+                    }
+                }
+            }
+            catch (Exception ex)
+            {
+                Pelvera.Windows.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("AgentConnect", "_eventSource_AgentLoad", ex.Message);
+            }
+        }
+
+        /// <summary>
+        /// After an IIS settings change the favourite sites panel is reset and agents are reloaded
+        /// with both flags false. Nothing happens until StgBPZ and its bgv exist.
+        /// </summary>
+        async void _eventSource_IISSettingsLoad(object sender, AgentLoadEventArgs e)
+        {
+            try
+            {
+                if (StgBPZ != null)
+                    if (StgBPZ.bgv != null)
+                    {
+                        StgBPZ.bgv.showNoFavouriteSitesPanel();
+
+                        await LoadAgentDetails();
+
+                        LoadConnectedAgents(false, false);
+                    }
+            }
+            catch (Exception ex)
+            {
+                Pelvera.Windows.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("SelectAgent", "_eventSource_IISSettingsLoad", ex.Message);
+            }
+        }
+
+        /// <summary>
+        /// Charts are built on the UI thread because RefreshDashboardCharts touches WPF controls
+        /// directly.
+        /// </summary>
+        async Task RefreshDashboardAsync()
+        {
+            await Dispatcher.BeginInvoke(new Action(RefreshDashboardCharts));
+        }
+
+        /// <summary>
+        /// Every counter and chart is switched to its loading state first, then a request for the
+        /// newest Dashboard job of the current URL is sent.
+        /// </summary>
+        static void RefreshDashboardCharts()
+        {
+            Home home = Application.Current.MainWindow as Home;
+
+            if (home.bkv != null)
+            {
+                home.bkv.cbu.webCountTick.Visibility = Visibility.Collapsed;
+                home.bkv.cbu.webCountloading.Visibility = Visibility.Visible;
+                home.bkv.cbu.webMainGrid.Visibility = Visibility.Collapsed;
+                home.bkv.cbu.webCountTextBlock.Text = "";
+
+                home.bkv.cbu.listCounttick.Visibility = Visibility.Collapsed;
+                home.bkv.cbu.listCountloading.Visibility = Visibility.Visible;
+                home.bkv.cbu.listMainGrid.Visibility = Visibility.Collapsed;
+                home.bkv.cbu.listCountTextBlock.Text = "";
+
+                home.bkv.cbu.userCountTick.Visibility = Visibility.Collapsed;
+                home.bkv.cbu.userCountloading.Visibility = Visibility.Visible;
+                home.bkv.cbu.userMaingrid.Visibility = Visibility.Collapsed;
+                home.bkv.cbu.userCountTextBlock.Text = "";
+
+                home.bkv.cbu.groupCountTick.Visibility = Visibility.Collapsed;
+                home.bkv.cbu.groupCountloading.Visibility = Visibility.Visible;
+                home.bkv.cbu.groupMainGrid.Visibility = Visibility.Collapsed;
+                home.bkv.cbu.groupCountTextBlock.Text = "";
+
+                home.bkv.cbu.ColumnChartPanelForPageHits.Visibility = Visibility.Visible;
+                home.bkv.cbu.ColumnChartForPageHits.Visibility = Visibility.Collapsed;
+                home.bkv.cbu.PieChartPanelForWebApplication.Visibility = Visibility.Visible;
+                home.bkv.cbu.pieChartForWebApplication.Visibility = Visibility.Collapsed;
+                home.bkv.cbu.PieChartPanelForQuota.Visibility = Visibility.Visible;
+                home.bkv.cbu.pieChartForQuota.Visibility = Visibility.Collapsed;
+                home.bkv.cbu.txtErrorMessageForQuota.Visibility = Visibility.Collapsed;
+                home.bkv.cbu.BarChartPanelForTopVisits.Visibility = Visibility.Visible;
+                home.bkv.cbu.barChartForTopVisits.Visibility = Visibility.Collapsed;
+
+                // jobId stays 0 when no Dashboard job exists for the URL, because FirstOrDefault
+                // returns the default for long or int; the message is still sent with 0.
+                int jobId = 0;
+
+                DBConnectionString dbConnection = new DBConnectionString();
+                string connectionString = dbConnection.GetConnectionString();
+
+                using (SharePointContext context = new SharePointContext(connectionString))
+                {
+                    // Taking the highest uniqueId picks the most recent Dashboard job for this
+                    // URL.
+                    jobId = context.Jobs
+                        .Where(m => m.JobName == "Dashboard" && m.URL == home.bkv.ing9y.cae.Url)
+                        .OrderByDescending(m => m.uniqueId)
+                        .Select(m => m.uniqueId)
+                        .FirstOrDefault();
+                }
+
+                ReportProperties reportProperties = new ReportProperties("Charts", home.bkv.ing9y.cae.Url, Convert.ToInt64(home.bkv.ing9y.TPy0I), "");
+                CommonFunctions commonFunctions = new CommonFunctions();
+
+                reportProperties.Name = "Chart";
+                reportProperties.Url = home.bkv.ing9y.cae.Url;
+                reportProperties.Scope = 0;
+                reportProperties.DateRange = "Last N Days";
+                // The report covers the last day; for example, a run at 10:00 asks for 10:00
+                // yesterday to now.
+                reportProperties.Days = 1;
+                reportProperties.StartDate = DateTime.Now.AddDays(-1);
+                reportProperties.EndDate = DateTime.Now;
+                reportProperties.UserId = Convert.ToInt64(home.bkv.ing9y.TPy0I);
+                reportProperties.Category = "WebInstance";
+
+                commonFunctions.SendMessage(reportProperties, jobId);
+            }
+        }
+
+        void showReprovisionPanel()
+        {
+            enhKL.dsj.eyk.Visibility = Visibility.Collapsed;
+            enhKL.dsj.eyi.Visibility = Visibility.Visible;
+        }
+
+        void ShowViewMoreButton()
+        {
+            FDwxxZ.Visibility = Visibility.Visible;
+        }
+
+        void ViewFavouriteWebApplications()
+        {
+            // The count label and the hiding of eta follow ert.Count, so an empty list shows 0 and
+            // hides eta.
+            esb = ert.Count;
+
+            if (esb == 0)
+            {
+                eta.Visibility = Visibility.Collapsed;
+            }
+
+            etb.Content = esb;
+            // Clearing Source before reassigning forces the view to rebuild even when the same
+            // collection instance is passed again.
+            ERogW.Source = null;
+            ERogW.Source = ert;
+
+            eub();
+
+            // Each call adds another handler to the Filter event, so calling this method
+            // repeatedly adds rg9Jh again each time.
+            ERogW.Filter += new FilterEventHandler(rg9Jh);
+
+            etd.DataContext = ERogW;
+
+            if (ery > 0)
+            {
+                etc.Visibility = Visibility.Visible;
+            }
+            else
+            {
+                etc.Visibility = Visibility.Collapsed;
+            }
+        }
+
+        void ViewFavouriteSites()
+        {
+            cEkuf = fOT.Count;
+
+            if (cEkuf == 0)
+            {
+                eti.Visibility = Visibility.Collapsed;
+            }
+
+            etj.Content = cEkuf;
+            eru.Source = null;
+            eru.Source = fOT;
+
+            TIyAL();
+
+            // As with the web applications view, each call adds another euc handler to the Filter
+            // event.
+            eru.Filter += new FilterEventHandler(euc);
+
+            mg6h5Z.DataContext = eru;
+
+            if (erw > 0)
+            {
+                etk.Visibility = Visibility.Visible;
+            }
+            else
+            {
+                etk.Visibility = Visibility.Collapsed;
+            }
+
+            // The panel visibility follows fOT.Count directly, so emptying the favourite sites
+            // hides the whole panel.
+            if (fOT.Count > 0)
+            {
+                wSNjXZ.Visibility = Visibility.Visible;
+            }
+            else
+            {
+                wSNjXZ.Visibility = Visibility.Collapsed;
+            }
+        }
+
+        void ShowFavouriteSitesPanel()
+        {
+            esm.IsExpanded = false;
+            HsS4w.IsExpanded = true;
+            wSNjXZ.Visibility = Visibility.Visible;
+        }
+
+        void HideFavouriteSitesPanel()
+        {
+            esm.IsExpanded = true;
+            wSNjXZ.Visibility = Visibility.Collapsed;
+        }
+
+        void ShowFavouriteWebApplications()
+        {
+            pgbZm.Visibility = Visibility.Visible;
+        }
+
+        void HideFavouriteWebApplications()
+        {
+            pgbZm.Visibility = Visibility.Collapsed;
+        }
+
+        void ShowWebApplicationPanel()
+        {
+            pgbZm.Visibility = Visibility.Visible;
+        }
+
+        void HideWebApplicationPanel()
+        {
+            pgbZm.Visibility = Visibility.Collapsed;
+        }
+
+        #endregion
+    }
+}

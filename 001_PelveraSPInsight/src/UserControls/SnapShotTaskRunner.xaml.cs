@@ -1,0 +1,20 @@
+using System.Windows;
+using System.Windows.Controls;
+using Pelvera.DockitSPMgr.Core;
+
+namespace Pelvera.SPInsight.UserControls
+{
+    /// <summary>
+    /// Interaction logic for SnapShotTaskRunner.xaml
+    /// </summary>
+    public partial class SnapShotTaskRunner : UserControl
+    {
+        /// <summary>
+        /// Code-behind only builds the layout; nothing here fills progress, task lines or results.
+        /// </summary>
+        public SnapShotTaskRunner()
+        {
+            InitializeComponent();
+        }
+    }
+}

@@ -1,0 +1,61 @@
+using System;
+using System.ServiceModel;
+using System.Windows.Forms;
+using System.Configuration.Install;
+using Microsoft.SharePoint.Administration;
+using System.IO;
+using BririVan.Models;
+
+namespace BririVan.Core
+{
+	/// <summary>
+	/// Names and folders come from the entry assembly's product name and version.
+	/// </summary>
+	public sealed class ProductDetails
+	{
+		public string ShortName
+		{
+			get
+			{
+				return System.Windows.Forms.Application.ProductName;
+			}
+		}
+
+		public string Path
+		{
+			get
+			{
+				return this.fe;
+			}
+		}
+
+		public string LogFilePath
+		{
+			get
+			{
+				return this.fd;
+			}
+		}
+
+		public string Version
+		{
+			get
+			{
+				return this.ff;
+			}
+		}
+
+		/// <summary>
+		/// The log folder is a subfolder of the product folder under the public documents folder.
+		/// </summary>
+		private string fd = string.Format("{0}\\{1}\\Log", "C:\\Users\\Public\\Documents", System.Windows.Forms.Application.ProductName);
+
+		private string fe = string.Format("{0}\\{1}", "C:\\Users\\Public\\Documents", System.Windows.Forms.Application.ProductName);
+
+		private string ff = System.Windows.Forms.Application.ProductVersion;
+
+		public ProductDetails()
+		{
+		}
+	}
+}

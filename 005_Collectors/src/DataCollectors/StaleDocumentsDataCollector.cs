@@ -1,0 +1,89 @@
+using System;
+using Microsoft.SharePoint;
+using AgentCore;
+using DataCollection;
+
+namespace DataCollectors
+{
+    #region Class definition
+    /// <summary>
+    /// Writes one ListItemDetail for every item of the list whose URL equals the requested URL,
+    /// giving size, author, editor and last modified time.
+    /// </summary>
+    internal class StaleDocumentsDataCollector : DataCollectorBase
+    {
+        private ReportRequestManager _mgrsettings;
+
+        internal StaleDocumentsDataCollector(ReportRequestManager oz) : base("StaleDocuments", oz)
+        {
+            _mgrsettings = oz;
+        }
+
+        protected override bool OnCollect()
+        {
+            SPWeb web;
+            int scope = 0;
+            try
+            {
+                web = new SPSite(_mgrsettings.FHnhGZ).OpenWeb();
+                scope = _mgrsettings.eL8Ub;
+                SPList curList = null;
+                foreach (SPList list1 in web.Lists)
+                {
+                    // Matches the web URL plus the list's server-relative root folder URL against
+                    // the requested URL with any trailing slash removed; if no list matches,
+                    // curList stays null and the exception is only logged.
+                    if (_mgrsettings.FHnhGZ.TrimEnd('/') == list1.RootFolder.ParentWeb.Url + list1.RootFolder.ServerRelativeUrl)
+                    {
+                        string ListTitle = list1.Title;
+                        string ListRelativeURL = list1.RootFolder.ServerRelativeUrl;
+                        curList = list1;
+                        break;
+                    }
+                }
+                MessageWriter.WriteStartElement("Data");
+                XmlWriterExtensions.WriteElement(MessageWriter, "Scope", "Stale Documents");
+                XmlWriterExtensions.WriteElement(MessageWriter, "ReportName", _mgrsettings.ig);
+                XmlWriterExtensions.WriteElement(MessageWriter, "WebUrl", web.Url);
+                XmlWriterExtensions.WriteElement(MessageWriter, "WebTitle", web.Title);
+                XmlWriterExtensions.WriteElement(MessageWriter, "ListUrl", curList.RootFolder.ServerRelativeUrl);
+                XmlWriterExtensions.WriteElement(MessageWriter, "ListTitle", curList.Title);
+                MessageWriter.WriteStartElement("ListItemDetails");
+                foreach (SPListItem listItem in curList.Items)
+                {
+                    MessageWriter.WriteStartElement("ListItemDetail");
+                    XmlWriterExtensions.WriteElement(MessageWriter, "ListItemUrl", listItem.Url);
+                    XmlWriterExtensions.WriteElement(MessageWriter, "ListItemName", listItem.Name);
+                    XmlWriterExtensions.WriteElement(MessageWriter, "ListItemContentType", listItem.ContentType.Name);
+                    // Converts the size in bytes to megabytes with three decimals; for example,
+                    // 1572864 bytes gives 1.5. Accessing listItem.File on an item without a file
+                    // throws, and that ends the whole loop.
+                    string sQueryRetlst = string.Concat(double.Parse(string.Format(Math.Round((Double.Parse(Convert.ToString(listItem.File.TotalLength)) / (1024.0 * 1024.0)), 3).ToString(), "#.000")));
+                    XmlWriterExtensions.WriteElement(MessageWriter, "ListItemSize", sQueryRetlst);
+                    // The Author and Editor values are the raw field strings, which keep the
+                    // lookup id prefix and are not just display names.
+                    XmlWriterExtensions.WriteElement(MessageWriter, "ListItemAuthor", listItem["Author"].ToString());
+                    XmlWriterExtensions.WriteElement(MessageWriter, "ListItemEditor", listItem["Editor"].ToString());
+                    XmlWriterExtensions.WriteElement(MessageWriter, "ListItemLastModified", listItem["Modified"]);
+                    MessageWriter.WriteEndElement();
+                }
+                MessageWriter.WriteEndElement();
+                MessageWriter.WriteEndElement();
+            }
+            catch (Exception ex)
+            {
+                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().O5FiR("StaleDocumentsDataCollector", "OnCollect", new string[] { ex.Message });
+            }
+            finally
+            {
+                // Always returns true; the writer is closed and the stream rewound even if
+                // collection failed partway through.
+                MessageWriter.Flush();
+                MessageWriter.Close();
+                Streams.MessageStream.Position = 0;
+            }
+            return true;
+        }
+    }
+    #endregion
+}

@@ -1,0 +1,11 @@
+namespace Pelvera.Enterprise.Services.Logging
+{
+    /// <summary>
+    /// Text file is the only target FileLogWriter implements.
+    /// </summary>
+    enum LogType
+    {
+        TextFile,
+        EventLog
+    }
+}

@@ -1,0 +1,26 @@
+using System;
+using System.Windows.Forms;
+using System.ServiceProcess;
+using mM0xM;
+
+namespace ServiceHost
+{
+    static class Program
+    {
+        [STAThread]
+        static void Main(string[] args)
+        {
+            try
+            {
+                // Blocks until the service stops; any startup failure falls to the catch below.
+                ServiceBase.Run(new CollectorService(args));
+            }
+            catch (Exception ex)
+            {
+                // A service has no interactive desktop, so this message box is not shown to a
+                // user.
+                MessageBox.Show(ex.Message);
+            }
+        }
+    }
+}

@@ -1,0 +1,13 @@
+namespace Pelvera.SPInsight.Core.Communication
+{
+    using System;
+    using System.ServiceModel;
+
+    /// <summary>
+    /// Receives the callbacks sent out by the broadcast service
+    /// </summary>
+    [CallbackBehavior(ConcurrencyMode = ConcurrencyMode.Reentrant, UseSynchronizationContext = false)]
+    public partial class BroadcastServiceCallback : IBroadcastServiceCallback, IDisposable
+    {
+    }
+}

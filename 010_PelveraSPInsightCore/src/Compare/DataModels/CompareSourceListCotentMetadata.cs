@@ -1,0 +1,29 @@
+using System.Collections.Generic;
+using System.Data.Entity.ModelConfiguration;
+using System.ComponentModel.DataAnnotations;
+using System.ComponentModel.DataAnnotations.Schema;
+
+namespace Pelvera.SPInsight.Core.Compare.DataModels
+{
+    /// <summary>
+    /// Source-side list content metadata record, with a ContentType string;
+    /// TargetedListContentMetadatas links it to the CompareTargetListContentMetadata records.
+    /// </summary>
+    public class CompareSourceListCotentMetadata
+    {
+        [Key]
+        public int uniqueId { get; set; }
+        public int jobId { get; set; }
+        public int ListUniqueId { get; set; }
+        public string ListId { get; set; }
+        public string ListName { get; set; }
+        public string ListUrl { get; set; }
+        public string ListContentMetadataId { get; set; }
+        public int ListContentMetadataUniqueId { get; set; }
+        public string ListContentMetadataName { get; set; }
+        public string ParentWebUrl { get; set; }
+        public string ImageUrl { get; set; }
+        public string ContentType { get; set; }
+        public virtual List<CompareTargetListContentMetadata> TargetedListContentMetadatas { get; set; }
+    }
+}

@@ -1,0 +1,28 @@
+using System.Collections.Generic;
+using System.Data.Entity.ModelConfiguration;
+using System.ComponentModel.DataAnnotations;
+using System.ComponentModel.DataAnnotations.Schema;
+
+namespace Pelvera.SPInsight.Core.Compare.DataModels
+{
+    /// <summary>
+    /// Source-side list event receiver record, holding its list and parent web;
+    /// TargetedListEventRecievers holds the target records linked to it.
+    /// </summary>
+    public class CompareSourceListEventReciever
+    {
+        [Key]
+        public int uniqueId { get; set; }
+        public int jobId { get; set; }
+        public int ListUniqueId { get; set; }
+        public string ListId { get; set; }
+        public string ListName { get; set; }
+        public string ListUrl { get; set; }
+        public string ListEventRecieverId { get; set; }
+        public int ListEventRecieverUniqueId { get; set; }
+        public string ListEventRecieverName { get; set; }
+        public string ParentWebUrl { get; set; }
+        public string ImageUrl { get; set; }
+        public virtual List<CompareTargetListEventReciever> TargetedListEventRecievers { get; set; }
+    }
+}

@@ -1,0 +1,40 @@
+namespace Pelvera.SPInsight.Core.Exporting
+{
+    using System.Windows.Forms;
+    using System.Xml.XPath;
+    using System.Xml.Xsl;
+
+    using DocumentFormat.OpenXml;
+    using DocumentFormat.OpenXml.Packaging;
+    using DocumentFormat.OpenXml.Presentation;
+    using DocumentFormat.OpenXml.Spreadsheet;
+    using Utilities;
+    using Pelvera.SPInsight.Core.Common;
+
+    /// <summary>
+    /// Specifies the type of the export.
+    /// </summary>
+    public enum ExportType
+    {
+        /// <summary>
+        /// snapshotViewer
+        /// </summary>
+        snapshotViewer,
+        /// <summary>
+        /// LiveCompareViewer
+        /// </summary>
+        LiveCompareViewer,
+        /// <summary>
+        /// reportviewerform
+        /// </summary>
+        reportviewerform,
+        /// <summary>
+        /// schedulereportform
+        /// </summary>
+        schedulereportform,
+        /// <summary>
+        /// Reports
+        /// </summary>
+        Reports
+    }
+}

@@ -1,0 +1,11 @@
+using Pelvera.SPInsight.Core.Utilities;
+
+namespace Pelvera.SPInsight.Core.JobHandlers
+{
+	/// <summary>
+	/// Has no members in this file.
+	/// </summary>
+	internal class HandlerFactory
+	{
+	}
+}

@@ -1,0 +1,21 @@
+using System;
+using System.ComponentModel.DataAnnotations;
+
+namespace Pelvera.SPInsight.Core.Models.DataModels.AuditReports
+{
+    /// <summary>
+    /// Entity mapping class for Audits--> Item Actions
+    /// </summary>
+    public class ReportAuditItemActions
+    {
+        [Key]
+        public int Id { get; set; }
+        public String item_URL { get; set; }
+        public String item_Type { get; set; }
+        public String item_Name { get; set; }
+        public String action { get; set; }
+        public DateTime occurred { get; set; }
+        public String performed_By { get; set; }
+        public int jobId { get; set; }
+    }
+}

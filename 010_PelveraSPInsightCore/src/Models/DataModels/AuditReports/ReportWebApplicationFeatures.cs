@@ -1,0 +1,22 @@
+using System.ComponentModel.DataAnnotations;
+
+namespace Pelvera.SPInsight.Core.Models.DataModels.AuditReports
+{
+    /// <summary>
+    /// Row of the web application features report.
+    /// </summary>
+    public class ReportWebApplicationFeatures
+    {
+        [Key]
+        public int Id { get; set; }
+        public string web_Application { get; set; }
+        public string feature_Name { get; set; }
+        public string feature_Folder_Name { get; set; }
+        public string description { get; set; }
+        public string action_Dependency_Feature { get; set; }
+        public string hidden { get; set; }
+        public string scope { get; set; }
+        public string version { get; set; }
+        public int jobId { get; set; }
+    }
+}
