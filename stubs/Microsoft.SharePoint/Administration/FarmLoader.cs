@@ -1,0 +1,281 @@
+// Stand-in for SharePoint's server object model: builds the in-memory farm from a small XML file.
+// The file's path comes from the environment variable SPSTUB_FARM_FILE or, when that is unset,
+// from the appSettings key "SharePointFarmFile" of the running program's .config. Without either
+// the farm is empty. See farm.example.xml beside this project for the format.
+using System;
+using System.Configuration;
+using System.IO;
+using System.Linq;
+using System.Xml.Linq;
+
+namespace Microsoft.SharePoint.Administration
+{
+    public static partial class FarmLoader
+    {
+        public const string EnvironmentVariable = "SPSTUB_FARM_FILE";
+        public const string AppSettingKey = "SharePointFarmFile";
+
+        /// <summary>The farm file named by the settings, or null when none is set.</summary>
+        public static string FarmFilePath
+        {
+            get
+            {
+                string path = Environment.GetEnvironmentVariable(EnvironmentVariable);
+                if (string.IsNullOrEmpty(path))
+                {
+                    try { path = ConfigurationManager.AppSettings[AppSettingKey]; } catch (ConfigurationErrorsException) { path = null; }
+                }
+                return string.IsNullOrEmpty(path) ? null : path;
+            }
+        }
+
+        internal static SPFarm LoadFromSettings()
+        {
+            string path = FarmFilePath;
+            if (path == null) return null;
+            if (!File.Exists(path)) throw new FileNotFoundException("SharePoint farm file not found: " + path, path);
+            return Load(path);
+        }
+
+        public static SPFarm Load(string path) { return Load(XDocument.Load(path)); }
+
+        static string A(XElement e, string name, string fallback = null) { XAttribute a = e.Attribute(name); return a == null ? fallback : a.Value; }
+        static bool B(XElement e, string name) { return string.Equals(A(e, name), "true", StringComparison.OrdinalIgnoreCase); }
+        static T En<T>(XElement e, string name, T fallback) where T : struct { T v; return Enum.TryParse(A(e, name) ?? "", true, out v) ? v : fallback; }
+
+        public static SPFarm Load(XDocument document)
+        {
+            XElement root = document.Root;
+            var farm = new SPFarm();
+            SPFarm previous = null;
+            farm.Name = A(root, "Name", farm.Name);
+            if (A(root, "Id") != null) farm.Id = new Guid(A(root, "Id"));
+            if (A(root, "BuildVersion") != null) farm.BuildVersion = new Version(A(root, "BuildVersion"));
+            // Objects below look the farm up through SPFarm.Local while being built.
+            previous = SwapLocal(farm);
+            try
+            {
+                foreach (XElement s in root.Elements("Server"))
+                    farm.Servers.Add(new SPServer(A(s, "Name")) { Address = A(s, "Address", A(s, "Name")), Role = En(s, "Role", SPServerRole.SingleServerFarm) });
+                foreach (XElement s in root.Elements("Service"))
+                    farm.Services.Add(new SPService(A(s, "Name"), farm) { DisplayName = A(s, "DisplayName") });
+                foreach (XElement s in root.Elements("Solution"))
+                    farm.Solutions.Add(new SPSolution(A(s, "Name")) { Deployed = B(s, "Deployed"), LastOperationEndTime = DateTime.Now });
+                foreach (XElement f in root.Elements("FeatureDefinition"))
+                    farm.FeatureDefinitions.Add(new SPFeatureDefinition(new Guid(A(f, "Id")), A(f, "Name"), En(f, "Scope", SPFeatureScope.Web)) { Hidden = B(f, "Hidden") });
+                foreach (XElement q in root.Elements("QuotaTemplate"))
+                    farm.ContentService.QuotaTemplates.Add(new SPQuotaTemplate { Name = A(q, "Name"), StorageMaximumLevel = long.Parse(A(q, "StorageMaximumLevel", "0")), StorageWarningLevel = long.Parse(A(q, "StorageWarningLevel", "0")) });
+
+                foreach (XElement t in root.Elements("TermStore")) LoadTermStore(t);
+                foreach (XElement a in root.Elements("SearchServiceApplication")) LoadSearchApplication(a);
+
+                XElement ca = root.Element("CentralAdministration");
+                if (ca != null)
+                {
+                    var admin = new SPAdministrationWebApplication(A(ca, "Name", "SharePoint Central Administration v4"), A(ca, "Url"));
+                    admin.WebService = farm.AdministrationService;
+                    admin.Parent = admin.WebService;
+                    farm.AdministrationWebApplication = admin;
+                    LoadWebApplication(admin, ca);
+                }
+                foreach (XElement w in root.Elements("WebApplication"))
+                {
+                    var app = new SPWebApplication(A(w, "Name"), A(w, "Url"));
+                    farm.ContentService.WebApplications.Add(app);
+                    LoadWebApplication(app, w);
+                }
+            }
+            finally { SwapLocal(previous); }
+            return farm;
+        }
+
+        static SPFarm SwapLocal(SPFarm farm)
+        {
+            SPFarm before = SPFarm.PeekLocal();
+            SPFarm.Local = farm;
+            return before;
+        }
+
+        static void LoadWebApplication(SPWebApplication app, XElement w)
+        {
+            if (A(w, "Id") != null) app.Id = new Guid(A(w, "Id"));
+            if (A(w, "ApplicationPool") != null) app.ApplicationPool = new SPApplicationPool(A(w, "ApplicationPool")) { Username = A(w, "ApplicationPoolAccount") };
+            foreach (XElement u in w.Elements("AlternateUrl"))
+            {
+                SPUrlZone zone = En(u, "Zone", SPUrlZone.Default);
+                app.AlternateUrls.Add(new SPAlternateUrl(A(u, "Url"), zone));
+                if (!app.IisSettings.ContainsKey(zone)) app.IisSettings[zone] = new SPIisSettings(app.Name + " (" + zone + ")", new Uri(A(u, "Url")));
+                app.IisSettings[zone].AllowAnonymous = B(u, "AllowAnonymous");
+            }
+            foreach (XElement p in w.Elements("ManagedPath"))
+                if (!app.Prefixes.Contains(A(p, "Name"))) app.Prefixes.Add(A(p, "Name"), En(p, "Type", SPPrefixType.WildcardInclusion));
+            foreach (XElement d in w.Elements("ContentDatabase"))
+                app.ContentDatabases.Add(A(d, "Server"), A(d, "Name"));
+            foreach (XElement b in w.Elements("BlockedFileExtension")) app.BlockedFileExtensions.Add(A(b, "Name"));
+            foreach (XElement s in w.Elements("Site")) LoadSite(app, s);
+        }
+
+        static void LoadSite(SPWebApplication app, XElement s)
+        {
+            SPSite site = app.Sites.Add(A(s, "Url", "/"), A(s, "Title", ""), A(s, "Description", ""), uint.Parse(A(s, "Language", "1033")),
+                A(s, "Template", "STS#0"), A(s, "Owner"), A(s, "OwnerName"), A(s, "OwnerEmail"));
+            string db = A(s, "ContentDatabase");
+            if (db != null)
+            {
+                foreach (SPContentDatabase d in app.ContentDatabases) d.Sites.RemoveItem(site);
+                app.ContentDatabases[db].Sites.AddItem(site);
+            }
+            if (A(s, "StorageUsed") != null) site.Usage = new SPSite.UsageInfo { Storage = long.Parse(A(s, "StorageUsed")) };
+            if (A(s, "QuotaMaximum") != null) site.Quota.StorageMaximumLevel = long.Parse(A(s, "QuotaMaximum"));
+            SPWeb web = site.RootWeb;
+            foreach (XElement u in s.Elements("User"))
+            {
+                SPUser user = web.EnsureUser(A(u, "Login"));
+                if (A(u, "Name") != null) user.Name = A(u, "Name");
+                if (A(u, "Email") != null) user.Email = A(u, "Email");
+                user.IsSiteAdmin = B(u, "SiteAdmin");
+            }
+            foreach (XElement g in s.Elements("Group"))
+            {
+                SPMember owner = A(g, "Owner") == null ? (SPMember)site.Owner : web.EnsureUser(A(g, "Owner"));
+                web.SiteGroups.Add(A(g, "Name"), owner, null, A(g, "Description", ""));
+                SPGroup group = web.SiteGroups[A(g, "Name")];
+                foreach (XElement m in g.Elements("Member")) group.AddUser(web.EnsureUser(A(m, "Login")));
+                if (A(g, "Role") != null)
+                {
+                    var assignment = new SPRoleAssignment(group);
+                    assignment.RoleDefinitionBindings.Add(web.RoleDefinitions[A(g, "Role")]);
+                    web.RoleAssignments.Add(assignment);
+                }
+            }
+            foreach (XElement f in s.Elements("Feature")) site.Features.Add(new Guid(A(f, "Id")), true);
+            LoadWebContent(web, s);
+            foreach (XElement a in s.Elements("AuditEntry"))
+            {
+                SPUser user = A(a, "User") == null ? null : web.EnsureUser(A(a, "User"));
+                DateTime occurred;
+                site.Audit.AddEntry(new SPAuditEntry
+                {
+                    Event = En(a, "Event", SPAuditEventType.View),
+                    EventName = A(a, "EventName"),
+                    ItemType = En(a, "ItemType", SPAuditItemType.Document),
+                    ItemId = A(a, "ItemId") == null ? Guid.NewGuid() : new Guid(A(a, "ItemId")),
+                    DocLocation = A(a, "DocLocation", ""),
+                    UserId = user == null ? -1 : user.ID,
+                    Occurred = DateTime.TryParse(A(a, "Occurred", ""), System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.AdjustToUniversal, out occurred) ? occurred : DateTime.UtcNow,
+                    SourceName = A(a, "SourceName", ""),
+                    EventData = A(a, "EventData", ""),
+                    MachineName = A(a, "MachineName", Environment.MachineName),
+                    MachineIP = A(a, "MachineIP", "127.0.0.1"),
+                });
+            }
+        }
+
+        static void LoadWebContent(SPWeb web, XElement e)
+        {
+            foreach (XElement f in e.Elements("WebFeature")) web.Features.Add(new Guid(A(f, "Id")), true);
+            foreach (XElement p in e.Elements("Permission"))
+            {
+                SPPrincipal principal = A(p, "Group") != null ? (SPPrincipal)web.SiteGroups[A(p, "Group")] : web.EnsureUser(A(p, "Login"));
+                var assignment = new SPRoleAssignment(principal);
+                assignment.RoleDefinitionBindings.Add(web.RoleDefinitions[A(p, "Role", "Read")]);
+                web.RoleAssignments.Add(assignment);
+            }
+            foreach (XElement l in e.Elements("List")) LoadList(web, l);
+            foreach (XElement w in e.Elements("Web"))
+            {
+                SPWeb child = web.Webs.Add(A(w, "Url"), A(w, "Title", A(w, "Url")), A(w, "Description", ""), uint.Parse(A(w, "Language", "1033")), A(w, "Template", "STS#0"), B(w, "UniquePermissions"), false);
+                if (B(w, "UniquePermissions")) child.BreakRoleInheritance(true);
+                LoadWebContent(child, w);
+            }
+        }
+
+        static void LoadList(SPWeb web, XElement l)
+        {
+            SPListTemplateType type = En(l, "Template", SPListTemplateType.GenericList);
+            string title = A(l, "Title");
+            string url = A(l, "Url") ?? ((type == SPListTemplateType.DocumentLibrary || type == SPListTemplateType.PictureLibrary) ? title.Replace(" ", "") : "Lists/" + title.Replace(" ", ""));
+            SPList list = web.Lists.Add(title, A(l, "Description", ""), url, type);
+            list.EnableVersioning = B(l, "Versioning");
+            list.Hidden = B(l, "Hidden");
+            foreach (XElement f in l.Elements("Field"))
+                list.Fields.Add(A(f, "Name"), En(f, "Type", SPFieldType.Text), B(f, "Required"));
+            foreach (XElement x in l.Elements())
+            {
+                if (x.Name == "Folder") list.RootFolder.SubFolders.Add(A(x, "Name"));
+                else if (x.Name == "Item")
+                {
+                    SPListItem item = list.Items.Add();
+                    SetValues(item, x);
+                    item.Update();
+                }
+                else if (x.Name == "File")
+                {
+                    SPFolder folder = A(x, "Folder") == null ? list.RootFolder : list.RootFolder.SubFolders[A(x, "Folder")];
+                    SPFile file = folder.Files.Add(A(x, "Name"), new byte[int.Parse(A(x, "Size", "0"))]);
+                    SetValues(file.Item, x);
+                    file.Item.SystemUpdate(false);
+                }
+            }
+            if (B(l, "UniquePermissions")) list.BreakRoleInheritance(true);
+        }
+
+        static void LoadTermStore(XElement t)
+        {
+            var store = Microsoft.SharePoint.Taxonomy.TermStoreCollection.AddToFarm(A(t, "Name"));
+            foreach (XElement g in t.Elements("Group"))
+            {
+                var group = store.CreateGroup(A(g, "Name"));
+                foreach (XElement ts in g.Elements("TermSet"))
+                {
+                    var set = group.CreateTermSet(A(ts, "Name"));
+                    foreach (XElement term in ts.Elements("Term")) LoadTerm(set, term);
+                }
+            }
+        }
+
+        static void LoadTerm(Microsoft.SharePoint.Taxonomy.TermSetItem parent, XElement e)
+        {
+            var term = parent.CreateTerm(A(e, "Name"), 1033);
+            if (A(e, "Id") != null) term.Id = new Guid(A(e, "Id"));
+            foreach (XElement child in e.Elements("Term")) LoadTerm(term, child);
+        }
+
+        static void LoadSearchApplication(XElement a)
+        {
+            var app = new Microsoft.Office.Server.Search.Administration.SearchServiceApplication(A(a, "Name"));
+            Microsoft.Office.Server.Search.Administration.SearchService.Service.SearchApplications.Add(app);
+            var schema = new Microsoft.Office.Server.Search.Administration.Schema(app);
+            foreach (XElement m in a.Elements("ManagedProperty"))
+                schema.AllManagedProperties.Create(A(m, "Name"), En(m, "Type", Microsoft.Office.Server.Search.Administration.ManagedDataType.Text));
+            foreach (XElement c in a.Elements("Category"))
+            {
+                var category = schema.AllCategories.Create(A(c, "Name"), A(c, "Propset") == null ? Guid.NewGuid() : new Guid(A(c, "Propset")));
+                foreach (XElement p in c.Elements("CrawledProperty"))
+                {
+                    var crawled = category.CreateCrawledProperty(A(p, "Name"), false, category.Propset, int.Parse(A(p, "VariantType", "31")));
+                    if (A(p, "MapsTo") != null) schema.AllManagedProperties[A(p, "MapsTo")].MapCrawledProperty(crawled);
+                }
+            }
+        }
+
+        static readonly string[] Reserved = { "Name", "Size", "Folder" };
+
+        static void SetValues(SPListItem item, XElement x)
+        {
+            foreach (XAttribute a in x.Attributes())
+            {
+                if (Reserved.Contains(a.Name.LocalName) && item.File != null) continue;
+                DateTime d;
+                if ((a.Name.LocalName == "Created" || a.Name.LocalName == "Modified") && DateTime.TryParse(a.Value, out d)) item[a.Name.LocalName] = d;
+                else item[a.Name.LocalName] = a.Value;
+            }
+            foreach (XElement v in x.Elements("Value")) item[A(v, "Field")] = v.Value;
+        }
+    }
+
+    public partial class SPFarm
+    {
+        internal static SPFarm PeekLocal() { return local; }
+    }
+}
