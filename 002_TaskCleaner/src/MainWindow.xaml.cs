@@ -6,10 +6,9 @@ using System.Windows.Controls;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Pelvera.Windows.Application.Common;
 using Pelvera.Windows.Application.Logging;
 using Pelvera.Windows.Application.Schedule;
-using Pelvera.Windows.Application.Usage;
+using Pelvera.SPInsight.Core.Common;
 using System.Data.SqlClient;
 
 using TaskCleaner.Pages;
@@ -374,12 +373,12 @@ namespace TaskCleaner
             }
             if (fileVersionInfo != null)
             {
-                Pelvera.Windows.Application.Usage.Product.InitializeProductInfo(fileVersionInfo);
+                Product.InitializeProductInfo(fileVersionInfo);
             }
             else
             {
                 // Empty values are used when the executable's version information cannot be read.
-                Pelvera.Windows.Application.Usage.Product.InitializeProductInfo("",
+                Product.InitializeProductInfo("",
                     "", "", "");
 
             }

@@ -157,7 +157,7 @@ namespace SPInsightConsole
                         {
                             // A missing stored credential only leaves the password boxes
                             // unchanged. The failure is logged, not shown to the user.
-                            NetworkCredential cred = ProfileManagerBase.GetNetworkCredential(userObj.ToString());
+                            NetworkCredential cred = (NetworkCredential)ProfileManagerBase.GetNetworkCredential(userObj.ToString());
                             passwordTextBox.Text = cred.Password;
                             confirmPasswordTextBox.Text = cred.Password;
                         }
@@ -244,7 +244,7 @@ namespace SPInsightConsole
                         serverNameTextBox.Text = serverdetailsFromSettingsFile;
                         try
                         {
-                            NetworkCredential cred = ProfileManagerBase.GetNetworkCredential(agentSettingsDetails.UserName);
+                            NetworkCredential cred = (NetworkCredential)ProfileManagerBase.GetNetworkCredential(agentSettingsDetails.UserName);
                             passwordTextBox.Text = cred.Password;
                             confirmPasswordTextBox.Text = cred.Password;
                         }

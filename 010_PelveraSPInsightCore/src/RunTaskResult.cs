@@ -8,7 +8,6 @@ namespace Pelvera.SPInsight.Core
     using DocumentFormat.OpenXml.Packaging;
     using Models;
     using Models.DataModels;
-    using Utilities;
     using Pelvera.SPInsight.Core.Common;
     using Pelvera.SPInsight.Core.Exporting;
     using Pelvera.Windows.Application.Logging;

@@ -6,7 +6,6 @@ using Pelvera.Windows.Application.Schedule;
 using System.Data;
 using System.IO;
 using Pelvera.Windows.Application.Logging;
-using Pelvera.SPInsight.Core.Models.IO;
 using Pelvera.SPInsight.Core.Models;
 
 namespace Pelvera.SPInsight.Core

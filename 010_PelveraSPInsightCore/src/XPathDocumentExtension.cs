@@ -1,6 +1,6 @@
 using System;
 using System.Xml.XPath;
-using Pelvera.Windows.Application.Logging.ErrorLog;
+using static Pelvera.Windows.Application.Logging.ErrorLog;
 
 namespace Pelvera.SPInsight.Core
 {

@@ -74,16 +74,16 @@ Public Class WebApplicationFeaturesDataCollector
                         GetWebApplicationFeatures(objWebApp)
                     Next
                 Catch ex As Exception
-                    _reportManager._reportLogWriter.WriteExceptionStack(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
-                    ULSLogging.LogError("WebApplicationFeaturesDataCollector", "GetWebApplicationFeaturesInformation()- Collect details for each web application", ex.Message)
+                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationFeaturesDataCollector", "GetWebApplicationFeaturesInformation()- Collect details for each web application", ex.Message)
                 End Try
                 WebApps = Nothing
             Else
-                ULSLogging.LogError("WebApplicationFeaturesDataCollector", "GetWebApplicationFeaturesInformation()", "Web application collection is nothing")
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationFeaturesDataCollector", "GetWebApplicationFeaturesInformation()", "Web application collection is nothing")
             End If
         Catch ex As Exception
-            _reportManager._reportLogWriter.WriteExceptionStack(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
-            ULSLogging.LogError("WebApplicationFeaturesDataCollector", "GetWebApplicationFeaturesInformation()", ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationFeaturesDataCollector", "GetWebApplicationFeaturesInformation()", ex.Message)
         End Try
 
     End Sub
@@ -118,8 +118,8 @@ Public Class WebApplicationFeaturesDataCollector
                 strLocalUrl = webApp.Name
             End If
         Catch ex As Exception
-            _reportManager._reportLogWriter.WriteExceptionStack(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
-            ULSLogging.LogError("WebApplicationFeaturesDataCollector", "GetWebApplicationFeatures()- get web application name", ex.Message & vbTab & webApp.GetResponseUri(urlzone).ToString())
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationFeaturesDataCollector", "GetWebApplicationFeatures()- get web application name", ex.Message & vbTab & webApp.GetResponseUri(urlzone).ToString())
         End Try
 
         If _reportManager.IsCancelRequested(_reportManager.JobID) = True Then
@@ -132,8 +132,8 @@ Public Class WebApplicationFeaturesDataCollector
             ' to the web application.
             WriteFeaturesInfoIntoDB(siteFeatures, strLocalUrl, String.Empty)
         Catch ex As Exception
-            _reportManager._reportLogWriter.WriteExceptionStack(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
-            ULSLogging.LogError("WebApplicationFeaturesDataCollector", "GetWebApplicationFeatures()", ex.Message & vbTab & webApp.Name)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationFeaturesDataCollector", "GetWebApplicationFeatures()", ex.Message & vbTab & webApp.Name)
         End Try
 
     End Sub
@@ -199,8 +199,8 @@ Public Class WebApplicationFeaturesDataCollector
                                                 ' still written without a dependency name.
                                                 newRow("Action_Dependency_Feature") = SiteFeature.Definition.Farm.FeatureDefinitions(actionDependency.FeatureId).DisplayName
                                             Catch ex As Exception
-                                                _reportManager._reportLogWriter.WriteExceptionStack(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
-                                                ULSLogging.LogError("WebApplicationFeaturesDataCollector", "WriteFeaturesInfoIntoDB()- get actionDependency name from farm", ex.Message)
+                                                _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+                                                ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationFeaturesDataCollector", "WriteFeaturesInfoIntoDB()- get actionDependency name from farm", ex.Message)
                                             End Try
                                             newRow("Hidden") = SiteFeature.Definition.Hidden.ToString
                                             newRow("Scope") = SiteFeature.FeatureDefinitionScope.ToString
@@ -216,8 +216,8 @@ Public Class WebApplicationFeaturesDataCollector
                                             _SiteFeatures1DataAdptr.Update(_SiteFeatures1Tble)
                                             _SiteFeatures1Tble.Rows.Clear()
                                         Catch ex As Exception
-                                            _reportManager._reportLogWriter.WriteExceptionStack(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
-                                            ULSLogging.LogError("WebApplicationFeaturesDataCollector", "WriteFeaturesInfoIntoDB()- add feature details into DB (dependency)", ex.Message)
+                                            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationFeaturesDataCollector", "WriteFeaturesInfoIntoDB()- add feature details into DB (dependency)", ex.Message)
                                         End Try
 
                                     Next
@@ -241,28 +241,28 @@ Public Class WebApplicationFeaturesDataCollector
                                     _SiteFeatures1DataAdptr.Update(_SiteFeatures1Tble)
                                     _SiteFeatures1Tble.Rows.Clear()
                                 Catch ex As Exception
-                                    _reportManager._reportLogWriter.WriteExceptionStack(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
-                                    ULSLogging.LogError("WebApplicationFeaturesDataCollector", "WriteFeaturesInfoIntoDB()- add feature details into DB ", ex.Message)
+                                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationFeaturesDataCollector", "WriteFeaturesInfoIntoDB()- add feature details into DB ", ex.Message)
                                 End Try
                             End If
                         Catch ex As Exception
-                            _reportManager._reportLogWriter.WriteExceptionStack(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
-                            ULSLogging.LogError("WebApplicationFeaturesDataCollector", "WriteFeaturesInfoIntoDB()- get actionDependencies", ex.Message)
+                            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationFeaturesDataCollector", "WriteFeaturesInfoIntoDB()- get actionDependencies", ex.Message)
                         End Try
 
                     Catch ex As Exception
-                        _reportManager._reportLogWriter.WriteExceptionStack(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
-                        ULSLogging.LogError("WebApplicationFeaturesDataCollector", "WriteFeaturesInfoIntoDB()- get featureDefinition", ex.Message)
+                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationFeaturesDataCollector", "WriteFeaturesInfoIntoDB()- get featureDefinition", ex.Message)
                     End Try
 
                 Next
             Catch ex As Exception
-                _reportManager._reportLogWriter.WriteExceptionStack(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
-                ULSLogging.LogError("WebApplicationFeaturesDataCollector", "WriteFeaturesInfoIntoDB()", ex.Message)
+                _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationFeaturesDataCollector", "WriteFeaturesInfoIntoDB()", ex.Message)
             End Try
         Else
-            _reportManager._reportLogWriter.WriteExceptionStack(_reportManager.JobID.ToString, _reportManager.Url, "", "Unable to get SharePoint locale id")
-            ULSLogging.LogError("WebApplicationFeaturesDataCollector", "WriteFeaturesInfoIntoDB()", "Unable to get SharePoint locale id")
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", "Unable to get SharePoint locale id")
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationFeaturesDataCollector", "WriteFeaturesInfoIntoDB()", "Unable to get SharePoint locale id")
         End If
 
     End Sub
@@ -346,8 +346,8 @@ Public Class WebApplicationUserPermissionsDataCollector
                 WebApps = Nothing
             End If
         Catch ex As Exception
-            _reportManager._reportLogWriter.WriteExceptionStack(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
-            ULSLogging.LogError("WebApplicationUserPermissionsDataCollector", "CollectReportData()", web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationUserPermissionsDataCollector", "CollectReportData()", web.Url, ex.Message)
         End Try
 
     End Sub
@@ -387,8 +387,8 @@ Public Class WebApplicationUserPermissionsDataCollector
                 _WebAppUserPrmsnTble.Rows.Clear()
             End If
         Catch ex As Exception
-            _reportManager._reportLogWriter.WriteExceptionStack(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
-            ULSLogging.LogError("WebApplicationUserPermissionsDataCollector", "WriteWebApplicationUserPermissionInfoIntoDB()", ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationUserPermissionsDataCollector", "WriteWebApplicationUserPermissionInfoIntoDB()", ex.Message)
         End Try
 
     End Sub
@@ -458,8 +458,8 @@ Public Class WebPartPagesSecurityDataCollector
                 WebApps = Nothing
             End If
         Catch ex As Exception
-            _reportManager._reportLogWriter.WriteExceptionStack(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
-            ULSLogging.LogError("WebPartPagesSecurityDataCollector", "CollectReportData()", web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebPartPagesSecurityDataCollector", "CollectReportData()", web.Url, ex.Message)
         End Try
     End Sub
 
@@ -504,8 +504,8 @@ Public Class WebPartPagesSecurityDataCollector
                 _WebPartPgSecurityTble.Rows.Clear()
             End If
         Catch ex As Exception
-            _reportManager._reportLogWriter.WriteExceptionStack(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
-            ULSLogging.LogError("WebPartPagesSecurityDataCollector", "WriteWebApplicationWebPartPagesSecurityInfoIntoDB()", webAppln.Name, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebPartPagesSecurityDataCollector", "WriteWebApplicationWebPartPagesSecurityInfoIntoDB()", webAppln.Name, ex.Message)
         End Try
 
     End Sub

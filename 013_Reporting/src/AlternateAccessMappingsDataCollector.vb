@@ -39,8 +39,8 @@ Public Class AlternateAccessMappingsDataCollector
             ' With no web application passed in, nothing is written and nothing is logged.
             GetAlternateAccessMappingsInformation(webApplication)
         Catch exception As Exception
-            ReportLogger.WriteErrorLog("AlternateAccessMappingsDataCollector", "CollectReportData()", exception.Message)
-            _reportManager._reportLogWriter.WriteErrorLogInfoForReport(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, exception.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AlternateAccessMappingsDataCollector", "CollectReportData()", exception.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, exception.Message})
         End Try
     End Sub
 
@@ -102,8 +102,8 @@ Public Class AlternateAccessMappingsDataCollector
                                 dataAdapter.Update(dtReportAlternateAccessMappingsInfo)
                                 dtReportAlternateAccessMappingsInfo.Rows.Clear()
                             Catch ex As Exception
-                                ReportLogger.WriteErrorLog("AlternateAccessMappingsDataCollector", "WriteAlternateAccessMappingsIntoDB()", "Insert", ex.Message)
-                                _reportManager._reportLogWriter.WriteErrorLogInfoForReport(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, ex.Message})
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("AlternateAccessMappingsDataCollector", "WriteAlternateAccessMappingsIntoDB()", "Insert", ex.Message)
+                                _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, ex.Message})
                             End Try
                         End If
                     Next
@@ -111,8 +111,8 @@ Public Class AlternateAccessMappingsDataCollector
                 End If
             End If
         Catch ex As Exception
-            ReportLogger.WriteErrorLog("AlternateAccessMappingsDataCollector", "WriteAlternateAccessMappingsIntoDB()", ex.Message)
-            _reportManager._reportLogWriter.WriteErrorLogInfoForReport(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AlternateAccessMappingsDataCollector", "WriteAlternateAccessMappingsIntoDB()", ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, ex.Message})
         End Try
     End Sub
 End Class

@@ -39,8 +39,8 @@ Public Class AlternateAccessMappingsExternalResourceDataCollector
             ' SPFarm.Local.
             GetAlternateAccessMappingsExternalResourceInformation()
         Catch exception As Exception
-            ReportLogger.WriteErrorLog("AlternateAccessMappingsExternalResourceDataCollector", "CollectReportData()", exception.Message)
-            _reportManager._reportLogWriter.WriteErrorLogInfoForReport(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, exception.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AlternateAccessMappingsExternalResourceDataCollector", "CollectReportData()", exception.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, exception.Message})
         End Try
     End Sub
 
@@ -116,8 +116,8 @@ Public Class AlternateAccessMappingsExternalResourceDataCollector
                                             dataAdapter.Update(dtReportAlternateAccessMappingsExternalResourceInfo)
                                             dtReportAlternateAccessMappingsExternalResourceInfo.Rows.Clear()
                                         Catch ex As Exception
-                                            ReportLogger.WriteErrorLog("AlternateAccessMappingsExternalResourceDataCollector", "WriteAlternateAccessMappingsExternalResourceInformationIntoDB()", "Insert", ex.Message)
-                                            _reportManager._reportLogWriter.WriteErrorLogInfoForReport(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, ex.Message})
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("AlternateAccessMappingsExternalResourceDataCollector", "WriteAlternateAccessMappingsExternalResourceInformationIntoDB()", "Insert", ex.Message)
+                                            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, ex.Message})
                                         End Try
                                     End If
                                 End If
@@ -132,8 +132,8 @@ Public Class AlternateAccessMappingsExternalResourceDataCollector
                 sf = Nothing
             End If
         Catch ex As Exception
-            ReportLogger.WriteErrorLog("AlternateAccessMappingsExternalResourceDataCollector", "WriteAlternateAccessMappingsExternalResourceInformationIntoDB()", ex.Message)
-            _reportManager._reportLogWriter.WriteErrorLogInfoForReport(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AlternateAccessMappingsExternalResourceDataCollector", "WriteAlternateAccessMappingsExternalResourceInformationIntoDB()", ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, ex.Message})
         End Try
     End Sub
 End Class

@@ -42,8 +42,8 @@ Public Class AuditCheckedInItemsDataCollector
             EnumerateAuditData(web, list, DocumentsAuditEventId)
 
         Catch ex As Exception
-            _Manager._reportLogWriter.WriteToSystemLogFile(_Manager.JobID.ToString, _Manager.Url, {"Web", ex.Message})
-            getLoggerFunctions().LogError("AuditCheckedInItemsDataCollector", "CollectReportData()", web.Url, ex.Message)
+            _Manager._reportLogWriter.WriteToLog(_Manager.JobID.ToString, _Manager.Url, {"Web", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditCheckedInItemsDataCollector", "CollectReportData()", web.Url, ex.Message)
         End Try
     End Sub
 
@@ -78,8 +78,8 @@ Public Class AuditCheckedInItemsDataCollector
 
             End If
         Catch ex As Exception
-            _Manager._reportLogWriter.WriteToSystemLogFile(_Manager.JobID.ToString, _Manager.Url, {"", ex.Message})
-            getLoggerFunctions().LogError("AuditCheckedInItemsDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
+            _Manager._reportLogWriter.WriteToLog(_Manager.JobID.ToString, _Manager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditCheckedInItemsDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
         End Try
         Return auditQuery
     End Function
@@ -210,8 +210,8 @@ Public Class AuditCheckedInItemsDataCollector
         Catch ex As Exception
             ' Failures go to both the job log and the logger. Returning False makes the caller
             ' also log the entry's location.
-            _Manager._reportLogWriter.WriteToSystemLogFile(_Manager.JobID.ToString, _Manager.Url, {"", ex.Message})
-            getLoggerFunctions().LogError("AuditCheckedInItemsDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
+            _Manager._reportLogWriter.WriteToLog(_Manager.JobID.ToString, _Manager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditCheckedInItemsDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
         End Try
         Return False
     End Function

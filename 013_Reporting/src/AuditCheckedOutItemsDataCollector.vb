@@ -55,10 +55,10 @@ Public Class AuditCheckedOutItemsDataCollector
                 Exit Sub
             End If
             Dim auditEvent As SPAuditEventType = SPAuditEventType.CheckOut
-            GetAuditReportData(web, list, auditEvent)
+            EnumerateAuditData(web, list, auditEvent)
         Catch ex As Exception
-            bl._reportLogWriter.WriteErrorLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
-            Logger.GetLogger().WriteError("AuditCheckedOutItemsDataCollector", "CollectReportData()", web.Url, ex.Message)
+            bl._reportLogWriter.WriteToLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditCheckedOutItemsDataCollector", "CollectReportData()", web.Url, ex.Message)
         End Try
 
     End Sub
@@ -87,8 +87,8 @@ Public Class AuditCheckedOutItemsDataCollector
                 query.SetRangeEnd(endDate)
             End If
         Catch ex As Exception
-            bl._reportLogWriter.WriteErrorLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
-            Logger.GetLogger().WriteError("AuditCheckedOutItemsDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
+            bl._reportLogWriter.WriteToLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditCheckedOutItemsDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
         End Try
         Return query
     End Function
@@ -233,8 +233,8 @@ Public Class AuditCheckedOutItemsDataCollector
             End If
             Return True
         Catch ex As Exception
-            bl._reportLogWriter.WriteErrorLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
-            Logger.GetLogger().WriteError("AuditCheckedOutItemsDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
+            bl._reportLogWriter.WriteToLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditCheckedOutItemsDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
         End Try
         Return False
     End Function

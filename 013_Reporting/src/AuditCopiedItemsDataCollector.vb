@@ -52,10 +52,10 @@ Public Class AuditCopiedItemsDataCollector
                 Exit Sub
             End If
             Dim auditEvent As SPAuditEventType = SPAuditEventType.Copy
-            GetAuditReportData(web, list, auditEvent)
+            EnumerateAuditData(web, list, auditEvent)
         Catch ex As Exception
-            bl._reportLogWriter.WriteErrorLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
-            Logger.GetLogger().WriteError("AuditCopiedItemsDataCollector", "CollectReportData()", web.Url, ex.Message)
+            bl._reportLogWriter.WriteToLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditCopiedItemsDataCollector", "CollectReportData()", web.Url, ex.Message)
         End Try
 
     End Sub
@@ -80,8 +80,8 @@ Public Class AuditCopiedItemsDataCollector
                 query.SetRangeEnd(endDate)
             End If
         Catch ex As Exception
-            bl._reportLogWriter.WriteErrorLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
-            Logger.GetLogger().WriteError("AuditCopiedItemsDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
+            bl._reportLogWriter.WriteToLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditCopiedItemsDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
         End Try
         Return query
     End Function
@@ -153,8 +153,8 @@ Public Class AuditCopiedItemsDataCollector
             End If
             Return True
         Catch ex As Exception
-            bl._reportLogWriter.WriteErrorLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
-            Logger.GetLogger().WriteError("AuditCopiedItemsDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
+            bl._reportLogWriter.WriteToLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditCopiedItemsDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
         End Try
         Return False
     End Function

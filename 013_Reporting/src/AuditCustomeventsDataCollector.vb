@@ -52,10 +52,10 @@ Public Class AuditCustomEventsDataCollector
                 Exit Sub
             End If
             Dim auditEvent As SPAuditEventType = SPAuditEventType.Custom
-            GetAuditReportData(web, list, auditEvent)
+            EnumerateAuditData(web, list, auditEvent)
         Catch ex As Exception
-            bl._reportLogWriter.WriteErrorLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
-            Logger.GetLogger().WriteError("AuditCustomEventsDataCollector", "CollectReportData()", web.Url, ex.Message)
+            bl._reportLogWriter.WriteToLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditCustomEventsDataCollector", "CollectReportData()", web.Url, ex.Message)
         End Try
 
     End Sub
@@ -84,8 +84,8 @@ Public Class AuditCustomEventsDataCollector
                 query.SetRangeEnd(endDate)
             End If
         Catch ex As Exception
-            bl._reportLogWriter.WriteErrorLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
-            Logger.GetLogger().WriteError("AuditCustomEventsDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
+            bl._reportLogWriter.WriteToLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditCustomEventsDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
         End Try
         Return query
     End Function
@@ -162,8 +162,8 @@ Public Class AuditCustomEventsDataCollector
 
             Return True
         Catch ex As Exception
-            bl._reportLogWriter.WriteErrorLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
-            Logger.GetLogger().WriteError("AuditCustomEventsDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
+            bl._reportLogWriter.WriteToLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditCustomEventsDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
         End Try
         Return False
     End Function

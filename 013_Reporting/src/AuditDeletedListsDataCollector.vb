@@ -50,10 +50,10 @@ Public Class AuditDeletedListsDataCollector
                 Exit Sub
             End If
             Dim auditEvent As SPAuditEventType = SPAuditEventType.Delete
-            GetAuditReportData(web, list, auditEvent)
+            EnumerateAuditData(web, list, auditEvent)
         Catch ex As Exception
-            bl._reportLogWriter.WriteErrorLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
-            Logger.GetLogger().WriteError("AuditDeletedListsDataCollector", "CollectReportData()", web.Url, ex.Message)
+            bl._reportLogWriter.WriteToLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditDeletedListsDataCollector", "CollectReportData()", web.Url, ex.Message)
         End Try
 
     End Sub
@@ -81,8 +81,8 @@ Public Class AuditDeletedListsDataCollector
                 query.SetRangeEnd(endDate)
             End If
         Catch ex As Exception
-            bl._reportLogWriter.WriteErrorLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
-            Logger.GetLogger().WriteError("AuditDeletedListsDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
+            bl._reportLogWriter.WriteToLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditDeletedListsDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
         End Try
         Return query
     End Function
@@ -127,8 +127,8 @@ Public Class AuditDeletedListsDataCollector
 
             Return True
         Catch ex As Exception
-            bl._reportLogWriter.WriteErrorLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
-            Logger.GetLogger().WriteError("AuditDeletedListsDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
+            bl._reportLogWriter.WriteToLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditDeletedListsDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
         End Try
         Return False
     End Function

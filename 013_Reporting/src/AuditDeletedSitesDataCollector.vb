@@ -36,10 +36,10 @@ Public Class AuditDeletedSitesDataCollector
             ' Only Delete events are requested. ProcessAuditItem then keeps only entries whose
             ' item type is Site or Web.
             auditEvent = Microsoft.SharePoint.SPAuditEventType.Delete
-            GetAndProcessAuditItem(web, list, auditEvent)
+            EnumerateAuditData(web, list, auditEvent)
         Catch ex As Exception
-            manager._reportLogWriter.AppendErrorLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
-            CommonFunctions.BuildEventLogEntry("AuditDeletedSitesDataCollector", "CollectReportData()", New String() {web.Url, ex.Message}, System.Diagnostics.EventLogEntryType.Error)
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditDeletedSitesDataCollector", "CollectReportData()", New String() {web.Url, ex.Message}, System.Diagnostics.EventLogEntryType.Error)
         End Try
     End Sub
 
@@ -56,8 +56,8 @@ Public Class AuditDeletedSitesDataCollector
                 spQuery.SetRangeEnd(endDate)
             End If
         Catch ex As Exception
-            manager._reportLogWriter.AppendErrorLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
-            CommonFunctions.BuildEventLogEntry("AuditDeletedSitesDataCollector", "GetReportAuditQuery()", New String() {web.Url, ex.Message}, System.Diagnostics.EventLogEntryType.Error)
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditDeletedSitesDataCollector", "GetReportAuditQuery()", New String() {web.Url, ex.Message}, System.Diagnostics.EventLogEntryType.Error)
         End Try
         Return spQuery
     End Function
@@ -86,8 +86,8 @@ Public Class AuditDeletedSitesDataCollector
             End If
             Return True
         Catch ex As Exception
-            manager._reportLogWriter.AppendErrorLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
-            CommonFunctions.BuildEventLogEntry("AuditDeletedSitesDataCollector", "ProcessAuditItem()", New String() {web.Url, ex.Message}, System.Diagnostics.EventLogEntryType.Error)
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditDeletedSitesDataCollector", "ProcessAuditItem()", New String() {web.Url, ex.Message}, System.Diagnostics.EventLogEntryType.Error)
         End Try
         ' Reached only after an exception has been logged.
         Return False

@@ -33,10 +33,10 @@ Public Class AuditGroupMemberChangesDataCollector
             ' Only SecGroupMemberAdd is passed in here. GetReportAuditQuery adds
             ' SecGroupMemberDel, so both kinds come back in a single pass.
             auditEvent = Microsoft.SharePoint.SPAuditEventType.SecGroupMemberAdd
-            GetAndProcessAuditItem(web, list, auditEvent)
+            EnumerateAuditData(web, list, auditEvent)
         Catch ex As Exception
-            manager._reportLogWriter.AppendErrorLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
-            CommonFunctions.BuildEventLogEntry("AuditGroupMemberChangesDataCollector", "CollectReportData()", New String() {web.Url, ex.Message}, System.Diagnostics.EventLogEntryType.Error)
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditGroupMemberChangesDataCollector", "CollectReportData()", New String() {web.Url, ex.Message}, System.Diagnostics.EventLogEntryType.Error)
         End Try
     End Sub
 
@@ -55,8 +55,8 @@ Public Class AuditGroupMemberChangesDataCollector
                 spQuery.SetRangeEnd(endDate)
             End If
         Catch ex As Exception
-            manager._reportLogWriter.AppendErrorLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
-            CommonFunctions.BuildEventLogEntry("AuditGroupMemberChangesDataCollector", "GetReportAuditQuery()", New String() {web.Url, ex.Message}, System.Diagnostics.EventLogEntryType.Error)
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditGroupMemberChangesDataCollector", "GetReportAuditQuery()", New String() {web.Url, ex.Message}, System.Diagnostics.EventLogEntryType.Error)
         End Try
         Return spQuery
     End Function
@@ -125,8 +125,8 @@ Public Class AuditGroupMemberChangesDataCollector
             End If
             Return True
         Catch ex As Exception
-            manager._reportLogWriter.AppendErrorLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
-            CommonFunctions.BuildEventLogEntry("AuditGroupMemberChangesDataCollector", "ProcessAuditItem()", New String() {web.Url, ex.Message}, System.Diagnostics.EventLogEntryType.Error)
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditGroupMemberChangesDataCollector", "ProcessAuditItem()", New String() {web.Url, ex.Message}, System.Diagnostics.EventLogEntryType.Error)
         End Try
         Return False
     End Function

@@ -42,20 +42,20 @@ Public Class AuditItemActionsDataCollector
             If manager.IsCancelRequested(manager.JobID) Then Exit Sub
             If manager.IsCancelRequested(manager.JobID) Then Exit Sub
             auditEvent = Microsoft.SharePoint.SPAuditEventType.Update
-            ' This must be set before GetAndProcessAuditItem, because the query builder and the
+            ' This must be set before EnumerateAuditData, because the query builder and the
             ' row writer both read it during that call.
             auditReportName = "Audit Updated Items"
             If manager.IsCancelRequested(manager.JobID) Then Exit Sub
-            GetAndProcessAuditItem(web, list, auditEvent)
+            EnumerateAuditData(web, list, auditEvent)
             ' The Update pass finishes before the Delete pass starts. Each pass builds its own
             ' query and its own lookup table.
             auditEvent = Microsoft.SharePoint.SPAuditEventType.Delete
             auditReportName = "Audit Deleted Items"
             If manager.IsCancelRequested(manager.JobID) Then Exit Sub
-            GetAndProcessAuditItem(web, list, auditEvent)
+            EnumerateAuditData(web, list, auditEvent)
         Catch ex As Exception
-            manager._reportLogWriter.AppendErrorLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
-            CommonFunctions.BuildEventLogEntry("AuditItemActionsDataCollector", "CollectReportData()", New String() {web.Url, ex.Message}, System.Diagnostics.EventLogEntryType.Error)
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditItemActionsDataCollector", "CollectReportData()", New String() {web.Url, ex.Message}, System.Diagnostics.EventLogEntryType.Error)
         End Try
     End Sub
 
@@ -80,8 +80,8 @@ Public Class AuditItemActionsDataCollector
                 itemNameDT = I2CDB.getItemName(web, list)
             End If
         Catch ex As Exception
-            manager._reportLogWriter.AppendErrorLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
-            CommonFunctions.BuildEventLogEntry("AuditItemActionsDataCollector", "GetReportAuditQuery()", New String() {web.Url, ex.Message}, System.Diagnostics.EventLogEntryType.Error)
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditItemActionsDataCollector", "GetReportAuditQuery()", New String() {web.Url, ex.Message}, System.Diagnostics.EventLogEntryType.Error)
         End Try
         Return spQuery
     End Function
@@ -260,8 +260,8 @@ Public Class AuditItemActionsDataCollector
             End If
 
         Catch ex As Exception
-            manager._reportLogWriter.AppendErrorLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
-            CommonFunctions.BuildEventLogEntry("AuditItemActionsDataCollector", "getItemName1()", New String() {web.Url, ex.Message}, System.Diagnostics.EventLogEntryType.Error)
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditItemActionsDataCollector", "getItemName1()", New String() {web.Url, ex.Message}, System.Diagnostics.EventLogEntryType.Error)
         End Try
         Return itemNameTable
     End Function
@@ -338,8 +338,8 @@ Public Class AuditItemActionsDataCollector
                 End If
             Next
         Catch ex As Exception
-            manager._reportLogWriter.AppendErrorLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
-            CommonFunctions.BuildEventLogEntry("AuditItemActionsDataCollector", "getAuditItemName1()", New String() {web.Url, ex.Message}, System.Diagnostics.EventLogEntryType.Error)
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditItemActionsDataCollector", "getAuditItemName1()", New String() {web.Url, ex.Message}, System.Diagnostics.EventLogEntryType.Error)
         End Try
         Return dta
     End Function

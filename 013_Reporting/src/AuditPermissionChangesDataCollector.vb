@@ -45,11 +45,11 @@ Public Class AuditPermissionChangesDataCollector : Inherits AuditReportsExecutor
             End If
             Dim AuditEvent As Microsoft.SharePoint.SPAuditEventType
             AuditEvent = SPAuditEventType.SecRoleBindUpdate
-            ProcessWebAudit(web, list, AuditEvent)
+            EnumerateAuditData(web, list, AuditEvent)
         Catch ex As Exception
             ' Errors are logged and swallowed, so one failing web does not stop the job.
-            ReportManager._reportLogWriter.Write(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, ex.Message})
-            Logger.Write("AuditPermissionChangesDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
+            ReportManager._reportLogWriter.WriteToLog(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditPermissionChangesDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
         End Try
     End Sub
 #End Region
@@ -77,8 +77,8 @@ Public Class AuditPermissionChangesDataCollector : Inherits AuditReportsExecutor
                 AuditQuery.SetRangeEnd(EndDate)
             End If
         Catch ex As Exception
-            ReportManager._reportLogWriter.Write(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, ex.Message})
-            Logger.Write("AuditPermissionChangesDataCollector", "GetReportAuditQuery()", New String() {web.Url, ex.Message})
+            ReportManager._reportLogWriter.WriteToLog(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditPermissionChangesDataCollector", "GetReportAuditQuery()", New String() {web.Url, ex.Message})
         End Try
         Return AuditQuery
     End Function
@@ -258,8 +258,8 @@ Public Class AuditPermissionChangesDataCollector : Inherits AuditReportsExecutor
             End If
             Return True
         Catch ex As Exception
-            ReportManager._reportLogWriter.Write(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, ex.Message})
-            Logger.Write("AuditPermissionChangesDataCollector", "ProcessAuditItem()", New String() {web.Url, ex.Message})
+            ReportManager._reportLogWriter.WriteToLog(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditPermissionChangesDataCollector", "ProcessAuditItem()", New String() {web.Url, ex.Message})
         End Try
         Return False
     End Function
@@ -272,8 +272,8 @@ Public Class AuditPermissionChangesDataCollector : Inherits AuditReportsExecutor
             ' as an empty string.
             UserName = web.AllUsers.GetByID(id).Name
         Catch ex As Exception
-            ReportManager._reportLogWriter.Write(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, ex.Message})
-            Logger.Write("AuditPermissionChangesDataCollector", "GetUserName()", New String() {web.Url, ex.Message})
+            ReportManager._reportLogWriter.WriteToLog(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditPermissionChangesDataCollector", "GetUserName()", New String() {web.Url, ex.Message})
         End Try
         Return UserName
     End Function
@@ -297,8 +297,8 @@ Public Class AuditPermissionChangesDataCollector : Inherits AuditReportsExecutor
             Try
                 groupName = web.AllUsers.GetByID(id).LoginName
             Catch ex As Exception
-                ReportManager._reportLogWriter.Write(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, ex.Message})
-                Logger.Write("AuditPermissionChangesDataCollector", "GetPrincipalLogInName()", New String() {web.Url, ex.Message})
+                ReportManager._reportLogWriter.WriteToLog(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, ex.Message})
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditPermissionChangesDataCollector", "GetPrincipalLogInName()", New String() {web.Url, ex.Message})
             End Try
         End Try
         Return groupName
@@ -315,8 +315,8 @@ Public Class AuditPermissionChangesDataCollector : Inherits AuditReportsExecutor
             Try
                 groupName = web.AllUsers.GetByID(id).Name
             Catch ex As Exception
-                ReportManager._reportLogWriter.Write(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, ex.Message})
-                Logger.Write("AuditPermissionChangesDataCollector", "GetPrincipalName()", New String() {id, ex.Message})
+                ReportManager._reportLogWriter.WriteToLog(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, ex.Message})
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditPermissionChangesDataCollector", "GetPrincipalName()", New String() {id, ex.Message})
             End Try
         End Try
         Return groupName
@@ -336,8 +336,8 @@ Public Class AuditPermissionChangesDataCollector : Inherits AuditReportsExecutor
                 End If
             End If
         Catch ex As Exception
-            ReportManager._reportLogWriter.Write(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, ex.Message})
-            Logger.Write("AuditPermissionChangesDataCollector", "GetRoleNames", New String() {"Unable to find out the role definition", nRoleId, ex.Message})
+            ReportManager._reportLogWriter.WriteToLog(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditPermissionChangesDataCollector", "GetRoleNames", New String() {"Unable to find out the role definition", nRoleId, ex.Message})
         End Try
         Return String.Empty
     End Function
@@ -372,8 +372,8 @@ Public Class AuditPermissionChangesDataCollector : Inherits AuditReportsExecutor
                     result = Not (objUser Is Nothing) AndAlso Not objUser.IsDomainGroup
                 Catch ex As Exception
                     result = False
-                    ReportManager._reportLogWriter.Write(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, ex.Message})
-                    Logger.Write("AuditPermissionChangesDataCollector", "IsUserPrincipal", New String() {webItem.Url, categoryId, ex.Message})
+                    ReportManager._reportLogWriter.WriteToLog(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, ex.Message})
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditPermissionChangesDataCollector", "IsUserPrincipal", New String() {webItem.Url, categoryId, ex.Message})
                 End Try
                 Return result
             End Get
@@ -395,8 +395,8 @@ Public Class AuditPermissionChangesDataCollector : Inherits AuditReportsExecutor
                     End If
                 End If
             Catch ex As Exception
-                ReportManager._reportLogWriter.Write(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, ex.Message})
-                Logger.Write("AuditPermissionChangesDataCollector", "CreateAuditQuery", New String() {webItem.Url, occurred, categoryId, ex.Message})
+                ReportManager._reportLogWriter.WriteToLog(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, ex.Message})
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditPermissionChangesDataCollector", "CreateAuditQuery", New String() {webItem.Url, occurred, categoryId, ex.Message})
             End Try
             Return AuditQuery
         End Function
@@ -440,15 +440,15 @@ Public Class AuditPermissionChangesDataCollector : Inherits AuditReportsExecutor
                                             If Not lstOfPermission.Contains(nRole) Then
                                                 lstOfPermission.Add(nRole)
                                             Else
-                                                ReportManager._reportLogWriter.Write(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, "Role already exist"})
-                                                Logger.Write("AuditPermissionChangesDataCollector", "GetLastPermissionOn", New String() {"Role already exist", nRole.ToString()})
+                                                ReportManager._reportLogWriter.WriteToLog(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, "Role already exist"})
+                                                ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditPermissionChangesDataCollector", "GetLastPermissionOn", New String() {"Role already exist", nRole.ToString()})
                                             End If
                                         ElseIf operation = "ensure removed" Then
                                             If lstOfPermission.Contains(nRole) Then
                                                 lstOfPermission.Remove(nRole)
                                             Else
-                                                ReportManager._reportLogWriter.Write(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, "Role not exist"})
-                                                Logger.Write("AuditPermissionChangesDataCollector", "GetLastPermissionOn", New String() {"Role not exist", nRole.ToString()})
+                                                ReportManager._reportLogWriter.WriteToLog(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, "Role not exist"})
+                                                ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditPermissionChangesDataCollector", "GetLastPermissionOn", New String() {"Role not exist", nRole.ToString()})
                                             End If
 
                                         End If
@@ -457,14 +457,14 @@ Public Class AuditPermissionChangesDataCollector : Inherits AuditReportsExecutor
                                 End If
                             End If
                         Catch ex As Exception
-                            ReportManager._reportLogWriter.Write(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, ex.Message})
-                            Logger.Write("AuditPermissionChangesDataCollector", "GetLastPermissionOn", New String() {"Inner loop", webItem.Url, occurred, categoryId, ex.Message})
+                            ReportManager._reportLogWriter.WriteToLog(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, ex.Message})
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditPermissionChangesDataCollector", "GetLastPermissionOn", New String() {"Inner loop", webItem.Url, occurred, categoryId, ex.Message})
                         End Try
                     Next
                 End If
             Catch ex As Exception
-                ReportManager._reportLogWriter.Write(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, ex.Message})
-                Logger.Write("AuditPermissionChangesDataCollector", "GetLastPermissionOn", New String() {webItem.Url, occurred, categoryId, ex.Message})
+                ReportManager._reportLogWriter.WriteToLog(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, ex.Message})
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditPermissionChangesDataCollector", "GetLastPermissionOn", New String() {webItem.Url, occurred, categoryId, ex.Message})
             End Try
 
             Return lstOfPermission

@@ -51,10 +51,10 @@ Public Class AuditPermissionLevelChangesDataCollector
 
             Dim result As Boolean = False
             Dim _auditEventType As SPAuditEventType = Microsoft.SharePoint.SPAuditEventType.SecRoleDefModify
-            result = ProcessAuditEvents(web, list, _auditEventType)
+            EnumerateAuditData(web, list, _auditEventType)
         Catch ex As Exception
-            _reportManager._reportLogWriter.WriteLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
-            ULSLogger.GetLog().LogToULS("AuditPermissionLevelChangesDataCollector", "CollectReportData()", web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditPermissionLevelChangesDataCollector", "CollectReportData()", web.Url, ex.Message)
         End Try
     End Sub
 
@@ -82,8 +82,8 @@ Public Class AuditPermissionLevelChangesDataCollector
                 query.SetRangeEnd(AuditEndTime)
             End If
         Catch ex As Exception
-            _reportManager._reportLogWriter.WriteLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
-            ULSLogger.GetLog().LogToULS("AuditPermissionLevelChangesDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditPermissionLevelChangesDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
         End Try
         Return query
     End Function
@@ -223,8 +223,8 @@ Public Class AuditPermissionLevelChangesDataCollector
             End If
             Return True
         Catch ex As Exception
-            _reportManager._reportLogWriter.WriteLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
-            ULSLogger.GetLog().LogToULS("AuditPermissionLevelChangesDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditPermissionLevelChangesDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
         End Try
         Return False
     End Function

@@ -46,10 +46,10 @@ Public Class AuditProfileChangedDataCollector
 
             Dim result As Boolean = False
             Dim _auditEventType As SPAuditEventType = Microsoft.SharePoint.SPAuditEventType.ProfileChange
-            result = ProcessAuditEvents(web, list, _auditEventType)
+            EnumerateAuditData(web, list, _auditEventType)
         Catch ex As Exception
-            _reportManager._reportLogWriter.WriteLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
-            ULSLogger.GetLog().LogToULS("AuditProfileChangedDataCollector", "CollectReportData()", web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditProfileChangedDataCollector", "CollectReportData()", web.Url, ex.Message)
         End Try
     End Sub
     Public Overrides Function GetReportAuditQuery(ByVal web As SPWeb, ByVal list As SPList, ByVal auditEvent As SPAuditEventType) As SPAuditQuery
@@ -70,8 +70,8 @@ Public Class AuditProfileChangedDataCollector
                 query.SetRangeEnd(AuditEndTime)
             End If
         Catch ex As Exception
-            _reportManager._reportLogWriter.WriteLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
-            ULSLogger.GetLog().LogToULS("AuditProfileChangedDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditProfileChangedDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
         End Try
         Return query
     End Function
@@ -115,8 +115,8 @@ Public Class AuditProfileChangedDataCollector
             End If
             Return True
         Catch ex As Exception
-            _reportManager._reportLogWriter.WriteLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
-            ULSLogger.GetLog().LogToULS("AuditProfileChangedDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditProfileChangedDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
         End Try
         Return False
     End Function

@@ -42,10 +42,10 @@ Public Class AuditRenamedItemsDataCollector
 
             Dim result As Boolean = False
             Dim _auditEventType As SPAuditEventType = Microsoft.SharePoint.SPAuditEventType.ChildMove
-            result = ProcessAuditEvents(web, list, _auditEventType)
+            EnumerateAuditData(web, list, _auditEventType)
         Catch ex As Exception
-            _reportManager._reportLogWriter.WriteLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
-            ULSLogger.GetLog().LogToULS("AuditRenamedItemsDataCollector", "CollectReportData()", web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditRenamedItemsDataCollector", "CollectReportData()", web.Url, ex.Message)
         End Try
     End Sub
     Public Overrides Function GetReportAuditQuery(ByVal web As SPWeb, ByVal list As SPList, ByVal auditEvent As SPAuditEventType) As SPAuditQuery
@@ -64,8 +64,8 @@ Public Class AuditRenamedItemsDataCollector
                 query.SetRangeEnd(AuditEndTime)
             End If
         Catch ex As Exception
-            _reportManager._reportLogWriter.WriteLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
-            ULSLogger.GetLog().LogToULS("AuditRenamedItemsDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditRenamedItemsDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
         End Try
         Return query
     End Function
@@ -109,8 +109,8 @@ Public Class AuditRenamedItemsDataCollector
             End If
             Return True
         Catch ex As Exception
-            _reportManager._reportLogWriter.WriteLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
-            ULSLogger.GetLog().LogToULS("AuditRenamedItemsDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditRenamedItemsDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
         End Try
         Return False
     End Function

@@ -37,11 +37,11 @@ Public Class AuditLogTrimmingDataCollector
             ' A site collection without audit-log trimming enabled adds no rows to this report.
             If web.Site.TrimAuditLog = True Then
                 Dim auditFlag As SPAuditEventType = SPAuditEventType.EventsDeleted
-                MyBase.CollectAuditRecords(web, list, auditFlag)
+                MyBase.EnumerateAuditData(web, list, auditFlag)
             End If
         Catch ex As Exception
-            manager._reportLogWriter.Log(manager.JobID.ToString(), manager.URL, "", ex.Message)
-            ClsReportLogWriter.GetInstance.Log("AuditLogTrimmingDataCollector", "CollectReportData()", web.Url, ex.Message)
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.URL, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditLogTrimmingDataCollector", "CollectReportData()", web.Url, ex.Message)
         End Try
     End Sub
 
@@ -61,8 +61,8 @@ Public Class AuditLogTrimmingDataCollector
                 query.SetRangeEnd(endDate)
             End If
         Catch ex As Exception
-            manager._reportLogWriter.Log(manager.JobID.ToString(), manager.URL, "", ex.Message)
-            ClsReportLogWriter.GetInstance.Log("AuditLogTrimmingDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.URL, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditLogTrimmingDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
         End Try
         Return query
     End Function
@@ -124,8 +124,8 @@ Public Class AuditLogTrimmingDataCollector
             _table.Rows.Clear()
             Return True
         Catch ex As Exception
-            manager._reportLogWriter.Log(manager.JobID.ToString(), manager.URL, "", ex.Message)
-            ClsReportLogWriter.GetInstance.Log("AuditLogTrimmingDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.URL, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditLogTrimmingDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
         End Try
         Return False
     End Function
@@ -168,10 +168,10 @@ Public Class AuditPageVisitsDataCollector
             ' Unlike the trimming report, page visits are collected whether or not trimming is
             ' enabled.
             Dim auditFlag As SPAuditEventType = SPAuditEventType.View
-            MyBase.CollectAuditRecords(web, list, auditFlag)
+            MyBase.EnumerateAuditData(web, list, auditFlag)
         Catch ex As Exception
-            manager._reportLogWriter.Log(manager.JobID.ToString(), manager.URL, "", ex.Message)
-            ClsReportLogWriter.GetInstance.Log("AuditPageVisitsDataCollector", "CollectReportData()", web.Url, ex.Message)
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.URL, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditPageVisitsDataCollector", "CollectReportData()", web.Url, ex.Message)
 
         End Try
     End Sub
@@ -191,8 +191,8 @@ Public Class AuditPageVisitsDataCollector
                 query.SetRangeEnd(endDate)
             End If
         Catch ex As Exception
-            manager._reportLogWriter.Log(manager.JobID.ToString(), manager.URL, "", ex.Message)
-            ClsReportLogWriter.GetInstance.Log("AuditPageVisitsDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.URL, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditPageVisitsDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
 
         End Try
         Return query
@@ -224,8 +224,8 @@ Public Class AuditPageVisitsDataCollector
             _table.Rows.Clear()
             Return True
         Catch ex As Exception
-            manager._reportLogWriter.Log(manager.JobID.ToString(), manager.URL, "", ex.Message)
-            ClsReportLogWriter.GetInstance.Log("AuditPageVisitsDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.URL, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditPageVisitsDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
 
         End Try
         Return False

@@ -31,16 +31,16 @@ Public MustInherit Class AuditReportsExecutor
                         ' The trailing "/" stops a list at /Docs from matching entries under
                         ' /Docs2. Entries outside the list are skipped without logging.
                         If location.StartsWith(list.RootFolder.ServerRelativeUrl + "/", StringComparison.InvariantCultureIgnoreCase) AndAlso Not ProcessAuditItem(web, list, entry) Then
-                            getLoggerFunctions().LogError("AuditReportsExecutor", "Execute()", "This audit entry not processed", entry.DocLocation)
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditReportsExecutor", "Execute()", "This audit entry not processed", entry.DocLocation)
                         End If
                     ElseIf Not ProcessAuditItem(web, list, entry) Then
-                        getLoggerFunctions().LogError("AuditReportsExecutor", "Execute()", "This audit entry not processed", entry.DocLocation)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditReportsExecutor", "Execute()", "This audit entry not processed", entry.DocLocation)
                     End If
                 Next
             End If
         Catch ex As Exception
             ' Any failure ends the remaining entries and is only logged.
-            getLoggerFunctions().LogError("AuditReportsExecutor", "EnumerateAuditData()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditReportsExecutor", "EnumerateAuditData()", ex.Message)
         End Try
     End Sub
 End Class

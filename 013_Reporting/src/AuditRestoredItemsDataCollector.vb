@@ -46,11 +46,11 @@ Public Class AuditRestoredItemsDataCollector
                 Exit Sub
             End If
             Dim auditEvent As SPAuditEventType = SPAuditEventType.Undelete
-            MyBase.ExecuteReportToProcessList(web, list, auditEvent)
+            MyBase.EnumerateAuditData(web, list, auditEvent)
         Catch ex As Exception
             ' The exception is logged to the job log and the service log and is not rethrown.
-            _reportManager._reportLogWriter.WriteAuditEntry(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
-            LogWriter.GetLogWriter().WriteAuditEntry("AuditRestoredItemsDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditRestoredItemsDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
         End Try
 
     End Sub
@@ -83,8 +83,8 @@ Public Class AuditRestoredItemsDataCollector
             ' name fallbacks in ProcessAuditItem.
             dt = I2CDB.getItemName(web, list)
         Catch ex As Exception
-            _reportManager._reportLogWriter.WriteAuditEntry(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
-            LogWriter.GetLogWriter().WriteAuditEntry("AuditRestoredItemsDataCollector", "GetReportAuditQuery()", New String() {web.Url, ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditRestoredItemsDataCollector", "GetReportAuditQuery()", New String() {web.Url, ex.Message})
         End Try
         Return query
     End Function
@@ -235,8 +235,8 @@ Public Class AuditRestoredItemsDataCollector
             End If
             Return True
         Catch ex As Exception
-            _reportManager._reportLogWriter.WriteAuditEntry(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
-            LogWriter.GetLogWriter().WriteAuditEntry("AuditRestoredItemsDataCollector", "ProcessAuditItem()", New String() {web.Url, ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditRestoredItemsDataCollector", "ProcessAuditItem()", New String() {web.Url, ex.Message})
         End Try
         Return False
     End Function

@@ -42,11 +42,11 @@ Public Class AuditSearchDataCollector
                 Exit Sub
             End If
             Dim auditEvent As SPAuditEventType = SPAuditEventType.Search
-            MyBase.ExecuteReportToProcessList(web, list, auditEvent)
+            MyBase.EnumerateAuditData(web, list, auditEvent)
         Catch ex As Exception
             ' The exception is logged to both logs and is not rethrown.
-            _reportManager._reportLogWriter.WriteAuditEntry(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
-            LogWriter.GetLogWriter().WriteAuditEntry("AuditSearchDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditSearchDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
         End Try
 
     End Sub
@@ -80,8 +80,8 @@ Public Class AuditSearchDataCollector
             End If
 
         Catch ex As Exception
-            _reportManager._reportLogWriter.WriteAuditEntry(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
-            LogWriter.GetLogWriter().WriteAuditEntry("AuditSearchDataCollector", "GetReportAuditQuery()", New String() {web.Url, ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditSearchDataCollector", "GetReportAuditQuery()", New String() {web.Url, ex.Message})
         End Try
         Return query
     End Function
@@ -141,8 +141,8 @@ Public Class AuditSearchDataCollector
             End If
             Return True
         Catch ex As Exception
-            _reportManager._reportLogWriter.WriteAuditEntry(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
-            LogWriter.GetLogWriter().WriteAuditEntry("AuditSearchDataCollector", "ProcessAuditItem()", New String() {web.Url, ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditSearchDataCollector", "ProcessAuditItem()", New String() {web.Url, ex.Message})
         End Try
         Return False
     End Function

@@ -57,10 +57,10 @@ Public Class AuditSettingsChangesDataCollector
         Try
             If _manager.IsCancelRequested(_manager.JobID) Then Exit Sub
             Dim auditEvent As SPAuditEventType = SPAuditEventType.AuditMaskChange
-            MyBase.CollectReportData(web, list, auditEvent)
+            MyBase.EnumerateAuditData(web, list, auditEvent)
         Catch ex As Exception
-            _manager._reportLogWriter.AddLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
-            LogStatusService.GetLogger.AddLog("AuditSettingsChangesDataCollector", "CollectReportData()", web.Url, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditSettingsChangesDataCollector", "CollectReportData()", web.Url, ex.Message)
         End Try
     End Sub
     ''' <summary>
@@ -95,8 +95,8 @@ Public Class AuditSettingsChangesDataCollector
                 settingsTable = _settingsTable
             End If
         Catch ex As Exception
-            _manager._reportLogWriter.AddLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
-            LogStatusService.GetLogger.AddLog("AuditSettingsChangesDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditSettingsChangesDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
         End Try
         Return auditq
     End Function
@@ -144,8 +144,8 @@ Public Class AuditSettingsChangesDataCollector
             _dtAudit.Rows.Clear()
             Return True
         Catch ex As Exception
-            _manager._reportLogWriter.AddLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
-            LogStatusService.GetLogger.AddLog("AuditSettingsChangesDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditSettingsChangesDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
         End Try
         Return False
     End Function
@@ -199,8 +199,8 @@ Public Class AuditSettingsChangesDataCollector
                 _settings.Clear()
             End If
         Catch ex As Exception
-            _manager._reportLogWriter.AddLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
-            LogStatusService.GetLogger.AddLog("AuditSettingsChangesDataCollector", "GetSettingsInfo()", s.Url, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditSettingsChangesDataCollector", "GetSettingsInfo()", s.Url, ex.Message)
         End Try
         Return table
     End Function
@@ -273,8 +273,8 @@ Public Class AuditSettingsChangesDataCollector
             result = result.TrimEnd(" ")
             result = result.TrimEnd(",")
         Catch ex As Exception
-            _manager._reportLogWriter.AddLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
-            LogStatusService.GetLogger.AddLog("AuditSettingsChangesDataCollector", "AuditMaskNumberEquivalentSettings()", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditSettingsChangesDataCollector", "AuditMaskNumberEquivalentSettings()", ex.Message)
         End Try
         Return result
     End Function
@@ -306,8 +306,8 @@ Public Class AuditSettingsChangesDataCollector
                 ValidateNumber(res, _mapAuditMaskNumberAndEquivalentSettings, _AuditMaskNumberList)
             End If
         Catch ex As Exception
-            _manager._reportLogWriter.AddLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
-            LogStatusService.GetLogger.AddLog("AuditSettingsChangesDataCollector", "ValidateNumber()", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditSettingsChangesDataCollector", "ValidateNumber()", ex.Message)
         End Try
         Return _AuditMaskNumberList
     End Function

@@ -37,10 +37,10 @@ Public Class AuditVisitedItemsDataCollector
         Try
             If _manager.IsCancelRequested(_manager.JobID) Then Exit Sub
             Dim auditEvent As SPAuditEventType = SPAuditEventType.View
-            MyBase.CollectReportData(web, list, auditEvent)
+            MyBase.EnumerateAuditData(web, list, auditEvent)
         Catch ex As Exception
-            _manager._reportLogWriter.AddLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
-            LogStatusService.GetLogger.AddLog("AuditVisitedItemsDataCollector", "CollectReportData()", web.Url, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditVisitedItemsDataCollector", "CollectReportData()", web.Url, ex.Message)
         End Try
     End Sub
     ''' <summary>
@@ -63,8 +63,8 @@ Public Class AuditVisitedItemsDataCollector
             End If
             ListItemNameTable = I2CDB.getItemName(web, list)
         Catch ex As Exception
-            _manager._reportLogWriter.AddLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
-            LogStatusService.GetLogger.AddLog("AuditVisitedItemsDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditVisitedItemsDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
         End Try
         Return auditq
     End Function
@@ -206,8 +206,8 @@ Public Class AuditVisitedItemsDataCollector
             End If
             Return True
         Catch ex As Exception
-            _manager._reportLogWriter.AddLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
-            LogStatusService.GetLogger.AddLog("AuditVisitedItemsDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditVisitedItemsDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
         End Try
         Return False
     End Function
@@ -229,14 +229,14 @@ Public Class AuditVisitedItemsDataCollector
                 If Not strxmlUser Is Nothing Then
                     sid = strxmlUser.FirstChild.Attributes.GetNamedItem("Sid").Value.ToString()
                     If Not sid = "" Then
-                        I2CDB.GetADUserProperties(sADServerName, sFullName, sDisplayName, siteUserObj.Name, sid, fullName, displayName, designation, companyName)
+                        I2CDB.GetADUserProperties(sADServerName, sFullName, sDisplayName, siteUserObj.Name, sid, fullName, displayName, designation, companyName, False)
                     End If
                 End If
                 strxmlUser = Nothing
             End If
         Catch ex As Exception
-            _manager._reportLogWriter.AddLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
-            LogStatusService.GetLogger.AddLog("AuditVisitedItemsDataCollector", "GetADUserDetails()", siteUserObj.Name, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditVisitedItemsDataCollector", "GetADUserDetails()", siteUserObj.Name, ex.Message)
         End Try
     End Sub
 End Class

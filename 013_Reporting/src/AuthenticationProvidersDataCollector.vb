@@ -59,8 +59,8 @@ Public Class AuthenticationProvidersDataCollector
             End If
             WriteAuthenticationProviderSettingsInformationIntoDB(webApplication)
         Catch ex As Exception
-            LogService.WriteToLog("AuthenticationProvidersDataCollector", "CollectReportData()", webApplication.Name, ex.Message)
-            reportManager._reportLogWriter.WriteErrorLog(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuthenticationProvidersDataCollector", "CollectReportData()", webApplication.Name, ex.Message)
+            reportManager._reportLogWriter.WriteToLog(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -211,15 +211,15 @@ Public Class AuthenticationProvidersDataCollector
                         Catch ex As Exception
                             ' An insert failure is logged and the loop moves on to the next
                             ' zone.
-                            LogService.WriteToLog("AuthenticationProvidersDataCollector", "WriteAuthenticationProviderSettingsInformationIntoDB()", "Table Upadtion", ex.Message)
-                            reportManager._reportLogWriter.WriteErrorLog(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuthenticationProvidersDataCollector", "WriteAuthenticationProviderSettingsInformationIntoDB()", "Table Upadtion", ex.Message)
+                            reportManager._reportLogWriter.WriteToLog(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
                         End Try
                     End If
                 Next
             End If
         Catch ex As Exception
-            LogService.WriteToLog("AuthenticationProvidersDataCollector", "WriteAuthenticationProviderSettingsInformationIntoDB()", ex.Message)
-            reportManager._reportLogWriter.WriteErrorLog(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("AuthenticationProvidersDataCollector", "WriteAuthenticationProviderSettingsInformationIntoDB()", ex.Message)
+            reportManager._reportLogWriter.WriteToLog(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
         End Try
     End Sub
 

@@ -93,8 +93,8 @@ Public Class BlockedFileTypesDataCollector
                If _reportMgr.IsCancelRequested(_reportMgr.JobID) Then Exit Sub
                WriteBlockedFileTypesInformationIntoDB(webApplication)
            Catch ex As Exception
-               LogManager.GetInstance().LogError("BlockedFileTypesDataCollector", "CollectReportData()", web.Url, list.Title, ex.Message)
-               _reportMgr._reportLogWriter.WriteLogEntry(_reportMgr.JobID.ToString(), _reportMgr.Url, "", ex.Message)
+               ErrorLog.ActiveErrorLogWriter.WriteToLog("BlockedFileTypesDataCollector", "CollectReportData()", web.Url, list.Title, ex.Message)
+               _reportMgr._reportLogWriter.WriteToLog(_reportMgr.JobID.ToString(), _reportMgr.Url, "", ex.Message)
            End Try
        End Sub
 
@@ -146,8 +146,8 @@ Public Class BlockedFileTypesDataCollector
                    fileTypeList = Nothing
                End If
            Catch ex As Exception
-               LogManager.GetInstance().LogError("BlockedFileTypesDataCollector", "WriteBlockedFileTypesInformationIntoDB()", ex.Message)
-               _reportMgr._reportLogWriter.WriteLogEntry(_reportMgr.JobID.ToString(), _reportMgr.Url, "", ex.Message)
+               ErrorLog.ActiveErrorLogWriter.WriteToLog("BlockedFileTypesDataCollector", "WriteBlockedFileTypesInformationIntoDB()", ex.Message)
+               _reportMgr._reportLogWriter.WriteToLog(_reportMgr.JobID.ToString(), _reportMgr.Url, "", ex.Message)
            Finally
                fileTypeList = Nothing
            End Try

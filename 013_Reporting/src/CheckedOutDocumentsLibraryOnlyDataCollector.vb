@@ -28,8 +28,8 @@ Public Class CheckedOutDocumentsLibraryOnlyDataCollector
             ' When list is Nothing, this access throws, and the error is logged below.
             WriteListCheckedOutDocumentsInfoIntoDB(web, list.RootFolder)
         Catch ex As Exception
-            _report._reportLogWriter.ErrorReportWriter(_report.JobID.ToString(), _report.Url, {"", ex.Message})
-            Logger.GetLogger().ErrorFormat("CheckedOutDocumentsLibraryOnlyDataCollector", "CollectReportData()", {web.Url, ex.Message})
+            _report._reportLogWriter.WriteToLog(_report.JobID.ToString(), _report.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CheckedOutDocumentsLibraryOnlyDataCollector", "CollectReportData()", {web.Url, ex.Message})
         End Try
     End Sub
     ''' <summary>
@@ -78,8 +78,8 @@ Public Class CheckedOutDocumentsLibraryOnlyDataCollector
             Next
 
         Catch ex As Exception
-            _report._reportLogWriter.ErrorReportWriter(_report.JobID.ToString(), _report.Url, {"", ex.Message})
-            Logger.GetLogger().ErrorFormat("CheckedOutDocumentsLibraryOnlyDataCollector", "WriteListCheckedOutDocumentsInfoIntoDB()", {web.Url, ex.Message})
+            _report._reportLogWriter.WriteToLog(_report.JobID.ToString(), _report.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CheckedOutDocumentsLibraryOnlyDataCollector", "WriteListCheckedOutDocumentsInfoIntoDB()", {web.Url, ex.Message})
         End Try
     End Sub
 

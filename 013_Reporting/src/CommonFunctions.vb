@@ -72,13 +72,13 @@ Public Class CommonFunctions
         Try
             ' Blank input fails before any SharePoint object is opened.
             If Trim(url) = "" Then
-                Logger.GetInstance().LogError("CommonFunctions", "IsValidURL()", "Please select or enter a valid URL." & url)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "IsValidURL()", "Please select or enter a valid URL." & url)
                 Return False
             End If
             ' Only http and https addresses pass. The scheme test ignores case and surrounding
             ' spaces.
             If Not (LCase(Trim(url)).StartsWith("http://") Or LCase(Trim(url)).StartsWith("https://")) Then
-                Logger.GetInstance().LogError("CommonFunctions", "IsValidURL()", "Invalid URI. The format of the URL could not be determined. - " & url)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "IsValidURL()", "Invalid URI. The format of the URL could not be determined. - " & url)
                 Return False
             End If
             ' One trailing slash is dropped so the address can compare equal to web.Url below:
@@ -104,7 +104,7 @@ Public Class CommonFunctions
                 ' Only an address equal to web.Url, ignoring case, stays valid here. Any other
                 ' form is rejected unless it appears as an incoming URL below.
                 If Not url.Equals(web.Url, StringComparison.InvariantCultureIgnoreCase) Then
-                    Logger.GetInstance().LogError("CommonFunctions", "IsValidUrl", "It seems to be an internal URL. Prefer using Public URL configured in AAM", url, web.Url)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "IsValidUrl", "It seems to be an internal URL. Prefer using Public URL configured in AAM", url, web.Url)
                     returnVal = False
                 End If
             End If
@@ -124,11 +124,11 @@ Public Class CommonFunctions
                 web = Nothing
             End If
             If Not returnVal Then
-                Logger.GetInstance().LogError("CommonFunctions", "IsValidURL()", "Unable to connect to '" & Trim(url) & "'. Invalid URL.")
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "IsValidURL()", "Unable to connect to '" & Trim(url) & "'. Invalid URL.")
             End If
         Catch ex As Exception
             ' Every exception ends with False, since returnVal starts out False.
-            Logger.GetInstance().LogError("CommonFunctions", "IsValidURL()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "IsValidURL()", ex.Message)
         End Try
 
         Return returnVal
@@ -165,7 +165,7 @@ Public Class CommonFunctions
             ' A malformed address or one with no web application yields Default rather than an
             ' error.
             currentUrlZone = SPUrlZone.Default
-            Logger.GetInstance().LogError("CommonFunctions", "FindUrlZone", url, ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "FindUrlZone", url, ex.Message)
         End Try
 
         Return currentUrlZone
@@ -189,7 +189,7 @@ Public Class CommonFunctions
                 strongCredential.Load()
                 isExists = String.Equals(strongCredential.Description, STORED_CRED_DESCRIPTION, StringComparison.InvariantCultureIgnoreCase)
             Catch ex As Exception
-                Logger.GetInstance().LogError("CommonFunctions", "IsProfileExists", profileName, ex.Message)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "IsProfileExists", profileName, ex.Message)
             Finally
                 If Not (strongCredential Is Nothing) Then
                     strongCredential.Dispose()
@@ -242,7 +242,7 @@ Public Class CommonFunctions
 
                 appCredentials = New System.Net.NetworkCredential(userName, password, splitWord)
             Catch ex As Exception
-                Logger.GetInstance().LogError("CommonFunctions", "GetNetworkCredential", profileName, ex.Message)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetNetworkCredential", profileName, ex.Message)
             Finally
                 If Not (strongCredential Is Nothing) Then
                     strongCredential.Dispose()
@@ -288,7 +288,7 @@ Public Class CommonFunctions
             Try
                 strBasePath = rootDSE.Properties("DefaultNamingContext").Value.ToString
             Catch ex As Exception
-                Logger.GetInstance().LogError("CommonFunctions", "GetADGroupMembers()", "Error in retrieving naming context", ex.Message, strLdapPath)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADGroupMembers()", "Error in retrieving naming context", ex.Message, strLdapPath)
             End Try
 
             strLdapPath = "GC://" & GCName
@@ -355,7 +355,7 @@ Public Class CommonFunctions
                                                         memberString = objMember.Translate(MemberTranslationType).ToString
                                                     End If
                                                 Catch ex As Exception
-                                                    Logger.GetInstance().LogError("CommonFunctions", "GetADGroupMembers()", "Error in finding name of SID", ex.Message, memberString)
+                                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADGroupMembers()", "Error in finding name of SID", ex.Message, memberString)
                                                 End Try
 
                                                 MemberTranslationType = Nothing
@@ -363,10 +363,10 @@ Public Class CommonFunctions
 
                                                 rootDSE = Nothing
                                             Catch ex As Exception
-                                                Logger.GetInstance().LogError("CommonFunctions", "GetADGroupMembers()", "Error in find of Native Path  to retrieve member properties", ex.Message, strLdapPath)
+                                                ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADGroupMembers()", "Error in find of Native Path  to retrieve member properties", ex.Message, strLdapPath)
                                             End Try
                                         Catch ex As Exception
-                                            Logger.GetInstance().LogError("CommonFunctions", "GetADGroupMembers()", "Error in find of ads path to retrieve member properties", ex.Message, strLdapPath)
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADGroupMembers()", "Error in find of ads path to retrieve member properties", ex.Message, strLdapPath)
                                         End Try
                                         ' The member is added even when binding or translation
                                         ' failed, carrying whatever text memberString held at that
@@ -375,28 +375,28 @@ Public Class CommonFunctions
                                         memberCollection.Add(memberString)
                                     Next
                                 Else
-                                    Logger.GetInstance().LogError("CommonFunctions", "GetADGroupMembers()", "No members found for the given group", groupName)
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADGroupMembers()", "No members found for the given group", groupName)
                                 End If
                             Next
                         Else
-                            Logger.GetInstance().LogError("CommonFunctions", "GetADGroupMembers()", "No matching group found, since search result is zero", groupName)
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADGroupMembers()", "No matching group found, since search result is zero", groupName)
                         End If
                         results.Dispose()
                         results = Nothing
 
                     Catch ex As Exception
-                        Logger.GetInstance().LogError("CommonFunctions", "GetADGroupMembers()", "Error in find of ads path to retrieve properties", ex.Message, strLdapPath)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADGroupMembers()", "Error in find of ads path to retrieve properties", ex.Message, strLdapPath)
                     End Try
                 Catch ex As Exception
-                    Logger.GetInstance().LogError("CommonFunctions", "GetADGroupMembers()", "Error in search of ads path to retrieve properties", ex.Message, strLdapPath)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADGroupMembers()", "Error in search of ads path to retrieve properties", ex.Message, strLdapPath)
                 End Try
                 groupSearch = Nothing
             Catch ex As Exception
-                Logger.GetInstance().LogError("CommonFunctions", "GetADGroupMembers()", "Error in binding to ads path to retrieve properties", ex.Message, strLdapPath)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADGroupMembers()", "Error in binding to ads path to retrieve properties", ex.Message, strLdapPath)
             End Try
             rootDSE = Nothing
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "GetADGroupMembers()", "Error in binding to ads path to retrieve naming context", ex.Message, strLdapPath)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADGroupMembers()", "Error in binding to ads path to retrieve naming context", ex.Message, strLdapPath)
         End Try
 
         rootDSE = Nothing
@@ -457,7 +457,7 @@ Public Class CommonFunctions
         Catch ex As Exception
             ' After this logged exception the function returns Nothing. A userNameFormat other
             ' than 0 or 1 returns "".
-            Logger.GetInstance().LogError("CommonFunctions", "GetUserNameinADORNTFormat()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetUserNameinADORNTFormat()", ex.Message)
         End Try
     End Function
 
@@ -615,27 +615,27 @@ Public Class CommonFunctions
                                         End If
                                     Next
                                 Catch ex As Exception
-                                    Logger.GetInstance().LogError("CommonFunctions", "GetADUserPropertiesUsingLDAP()", "Error while retrieving properties", ex.Message, spuserName)
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADUserPropertiesUsingLDAP()", "Error while retrieving properties", ex.Message, spuserName)
                                 End Try
                             End If
                             results.Dispose()
                             results = Nothing
                         Catch ex As Exception
-                            Logger.GetInstance().LogError("CommonFunctions", "GetADUserPropertiesUsingLDAP()", "Error in find of ads path to retrieve properties", ex.Message, strLdapPath)
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADUserPropertiesUsingLDAP()", "Error in find of ads path to retrieve properties", ex.Message, strLdapPath)
                         End Try
                     Catch ex As Exception
-                        Logger.GetInstance().LogError("CommonFunctions", "GetADUserPropertiesUsingLDAP()", "Error in search of ads path to retrieve properties", ex.Message, strLdapPath)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADUserPropertiesUsingLDAP()", "Error in search of ads path to retrieve properties", ex.Message, strLdapPath)
                     End Try
                     searchSubtree = Nothing
                 Catch ex As Exception
-                    Logger.GetInstance().LogError("CommonFunctions", "GetADUserPropertiesUsingLDAP()", "Error in binding to ads path to retrieve properties", ex.Message, strLdapPath)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADUserPropertiesUsingLDAP()", "Error in binding to ads path to retrieve properties", ex.Message, strLdapPath)
                 End Try
                 rootDSE = Nothing
             Catch ex As Exception
-                Logger.GetInstance().LogError("CommonFunctions", "GetADUserPropertiesUsingLDAP()", "Error in retrieving naming context", ex.Message, strLdapPath)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADUserPropertiesUsingLDAP()", "Error in retrieving naming context", ex.Message, strLdapPath)
             End Try
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "GetADUserPropertiesUsingLDAP()", "Error in binding to ads path to retrieve naming context", ex.Message, strLdapPath)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADUserPropertiesUsingLDAP()", "Error in binding to ads path to retrieve naming context", ex.Message, strLdapPath)
         End Try
         rootDSE = Nothing
 
@@ -685,7 +685,7 @@ Public Class CommonFunctions
                 bRtnBool = False
             End If
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "ConvertSIDToAccountName()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "ConvertSIDToAccountName()", ex.Message)
             bRtnBool = False
         Finally
             ' Assigning the function name in Finally makes the exception path return False. If the
@@ -746,7 +746,7 @@ Public Class CommonFunctions
             Try
                 strBasePath = rootDSE.Properties("DefaultNamingContext").Value.ToString
             Catch ex As Exception
-                Logger.GetInstance().LogError("CommonFunctions", "GetADGroupMembersTraversal()", "Error in retrieving naming context", ex.Message, strLDAPPath)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADGroupMembersTraversal()", "Error in retrieving naming context", ex.Message, strLDAPPath)
             End Try
 
             strLDAPPath = "GC://" & GCName
@@ -854,7 +854,7 @@ Public Class CommonFunctions
                                             objMember = Nothing
                                             rootDSE = Nothing
                                         Catch ex As Exception
-                                            Logger.GetInstance().LogError("CommonFunctions", "GetADGroupMembersTraversal()", "Error in find of ads path to retrieve member properties", ex.Message, strLDAPPath)
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADGroupMembersTraversal()", "Error in find of ads path to retrieve member properties", ex.Message, strLDAPPath)
                                         End Try
 
                                         If member <> "" Then
@@ -966,18 +966,18 @@ Public Class CommonFunctions
                         results.Dispose()
                         results = Nothing
                     Catch ex As Exception
-                        Logger.GetInstance().LogError("CommonFunctions", "GetADGroupMembersTraversal()", "Error in find of ads path to retrieve properties", ex.Message, strLDAPPath)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADGroupMembersTraversal()", "Error in find of ads path to retrieve properties", ex.Message, strLDAPPath)
                     End Try
                 Catch ex As Exception
-                    Logger.GetInstance().LogError("CommonFunctions", "GetADGroupMembersTraversal()", "Error in search of ads path to retrieve properties", ex.Message, strLDAPPath)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADGroupMembersTraversal()", "Error in search of ads path to retrieve properties", ex.Message, strLDAPPath)
                 End Try
                 groupSearch = Nothing
             Catch ex As Exception
-                Logger.GetInstance().LogError("CommonFunctions", "GetADGroupMembersTraversal()", "Error in binding to ads path to retrieve properties", ex.Message, strLDAPPath)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADGroupMembersTraversal()", "Error in binding to ads path to retrieve properties", ex.Message, strLDAPPath)
             End Try
             rootDSE = Nothing
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "GetADGroupMembersTraversal()", "Error in binding to ads path to retrieve naming context", ex.Message, strLDAPPath)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADGroupMembersTraversal()", "Error in binding to ads path to retrieve naming context", ex.Message, strLDAPPath)
         End Try
         rootDSE = Nothing
 
@@ -1011,11 +1011,11 @@ Public Class CommonFunctions
                 rootDSE.Properties("DefaultNamingContext").Value.ToString()
                 Return True
             Catch ex As Exception
-                Logger.GetInstance().LogError("CommonFunctions", "IsDirectoryServiceNamingContextValid()", "Error in retrieving naming context", ex.Message, strLdapPath & " - Calling Function - " & callingFunction)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "IsDirectoryServiceNamingContextValid()", "Error in retrieving naming context", ex.Message, strLdapPath & " - Calling Function - " & callingFunction)
                 Return False
             End Try
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "IsDirectoryServiceNamingContextValid()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "IsDirectoryServiceNamingContextValid()", ex.Message)
         End Try
     End Function
 
@@ -1088,7 +1088,7 @@ Public Class CommonFunctions
             End If
         Catch ex As Exception
             Success = False
-            Logger.GetInstance().LogError("CommonFunctions", "OpenQuery()", ex.Message & " - " & query, "Calling Function-" & callingFunction)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "OpenQuery()", ex.Message & " - " & query, "Calling Function-" & callingFunction)
         Finally
             If Not (dataAdapter Is Nothing) Then
                 dataAdapter.Dispose()
@@ -1115,7 +1115,7 @@ Public Class CommonFunctions
             Dim changeCollection As SPChangeCollection = list.GetChanges(query)
             Return GetFirstChangeTime(changeCollection)
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "GetFirstDateOfChangeLog()", "Unable to get token for " + list.Title.ToString(), ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetFirstDateOfChangeLog()", "Unable to get token for " + list.Title.ToString(), ex.Message)
         End Try
 
         ' DateTime.MinValue means no change was found or the query failed.
@@ -1138,7 +1138,7 @@ Public Class CommonFunctions
             Dim changeCollection As SPChangeCollection = web.GetChanges(query)
             Return GetFirstChangeTime(changeCollection)
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "GetFirstDateOfChangeLog()", "Unable to get token for " + web.Name.ToString(), ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetFirstDateOfChangeLog()", "Unable to get token for " + web.Name.ToString(), ex.Message)
         End Try
 
         Return DateTime.MinValue
@@ -1162,7 +1162,7 @@ Public Class CommonFunctions
                 Return New DateTime(Convert.ToInt64(strTokens(3)))
             End If
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "GetFirstChangeTime", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetFirstChangeTime", ex.Message)
         End Try
 
         ' An empty or Nothing collection, or a token that does not parse, returns
@@ -1187,7 +1187,7 @@ Public Class CommonFunctions
                 Return (False)
             End If
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "IsLibrary()", list.Title)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "IsLibrary()", list.Title)
         End Try
 
     End Function
@@ -1222,7 +1222,7 @@ Public Class CommonFunctions
                 libraryName = Mid(libraryName, InStrRev(libraryName, "/") + 1)
             End If
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "GetListInternalName()", list.RootFolder.Url, ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetListInternalName()", list.RootFolder.Url, ex.Message)
         End Try
         Return libraryName
     End Function
@@ -1246,7 +1246,7 @@ Public Class CommonFunctions
                 End If
             End If
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "GetFolderCount()", folder.Name)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetFolderCount()", folder.Name)
         End Try
     End Sub
 
@@ -1280,7 +1280,7 @@ Public Class CommonFunctions
                 GetListSize(subFolder, folderCount, listSize)
             Next
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "GetListSize()", folder.Name)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetListSize()", folder.Name)
         End Try
 
     End Sub
@@ -1303,7 +1303,7 @@ Public Class CommonFunctions
                     End If
             End Select
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "IsProperField()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "IsProperField()", ex.Message)
             Return (False)
         End Try
     End Function
@@ -1356,7 +1356,7 @@ Public Class CommonFunctions
 
                     xmlAcoountDoc.LoadXml(user.Xml)
                     If (xmlAcoountDoc Is Nothing) Then
-                        Logger.GetInstance().LogError("CommonFunctions", "GetAccountType()", "Error in loading xml data")
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetAccountType()", "Error in loading xml data")
                     Else
 
                         ' The SID is read from the Sid attribute of the first element in user.Xml.
@@ -1384,7 +1384,7 @@ Public Class CommonFunctions
             End If
 
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "GetAccountType()", ex.Message & " - " & user.Name)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetAccountType()", ex.Message & " - " & user.Name)
         End Try
         Return accountType
     End Function
@@ -1395,7 +1395,7 @@ Public Class CommonFunctions
             localeId = SPRegionalSettings.GlobalServerLanguage.LCID
             Return True
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "GetSharePointLocaleID()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetSharePointLocaleID()", ex.Message)
             localeId = 0
             Return False
         End Try
@@ -1442,7 +1442,7 @@ Public Class CommonFunctions
                             ModifiedBy = web.Author.LoginName
                         End If
                     Catch ex As Exception
-                        Logger.GetInstance().LogError("CommonFunctions", "GetSPChangesDescription()", "Microsoft.SharePoint.SPChangeWeb ", web.Url, ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetSPChangesDescription()", "Microsoft.SharePoint.SPChangeWeb ", web.Url, ex.Message)
                     End Try
 
                 Case "Microsoft.SharePoint.SPChangeList"
@@ -1456,7 +1456,7 @@ Public Class CommonFunctions
                             ModifiedBy = list.RootFolder.Properties("vti_modifiedby")
                         End If
                     Catch ex As Exception
-                        Logger.GetInstance().LogError("CommonFunctions", "GetSPChangesDescription()", "Microsoft.SharePoint.SPChangeList ", list.ParentWebUrl, ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetSPChangesDescription()", "Microsoft.SharePoint.SPChangeList ", list.ParentWebUrl, ex.Message)
                     End Try
 
                 Case "Microsoft.SharePoint.SPChangeItem"
@@ -1480,7 +1480,7 @@ Public Class CommonFunctions
                             tempitem = Nothing
                         End If
                     Catch ex As Exception
-                        Logger.GetInstance().LogError("CommonFunctions", "GetSPChangesDescription()", "Microsoft.SharePoint.SPChangeItem ", spchangeItem.Id.ToString(), ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetSPChangesDescription()", "Microsoft.SharePoint.SPChangeItem ", spchangeItem.Id.ToString(), ex.Message)
                     End Try
 
                 Case "Microsoft.SharePoint.SPChangeFile"
@@ -1502,7 +1502,7 @@ Public Class CommonFunctions
                         End If
 
                     Catch ex As Exception
-                        Logger.GetInstance().LogError("CommonFunctions", "GetSPChangesDescription()", "Microsoft.SharePoint.SPChangeFile ", web.Url, ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetSPChangesDescription()", "Microsoft.SharePoint.SPChangeFile ", web.Url, ex.Message)
                     End Try
 
                 Case "Microsoft.SharePoint.SPChangeFolder"
@@ -1523,7 +1523,7 @@ Public Class CommonFunctions
 
                         End If
                     Catch ex As Exception
-                        Logger.GetInstance().LogError("CommonFunctions", "GetSPChangesDescription()", "Microsoft.SharePoint.SPChangeFolder ", web.Url, ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetSPChangesDescription()", "Microsoft.SharePoint.SPChangeFolder ", web.Url, ex.Message)
                     End Try
 
                 Case "Microsoft.SharePoint.SPChangeField"
@@ -1534,7 +1534,7 @@ Public Class CommonFunctions
                         objectName = Field.Title
 
                     Catch ex As Exception
-                        Logger.GetInstance().LogError("CommonFunctions", "GetSPChangesDescription()", "Microsoft.SharePoint.SPChangeField ", web.Url, ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetSPChangesDescription()", "Microsoft.SharePoint.SPChangeField ", web.Url, ex.Message)
                     End Try
 
                 Case "Microsoft.SharePoint.SPChangeAlert"
@@ -1551,7 +1551,7 @@ Public Class CommonFunctions
                         End If
 
                     Catch ex As Exception
-                        Logger.GetInstance().LogError("CommonFunctions", "GetSPChangesDescription()", "Microsoft.SharePoint.SPChangeAlert ", list.ParentWebUrl, ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetSPChangesDescription()", "Microsoft.SharePoint.SPChangeAlert ", list.ParentWebUrl, ex.Message)
                     End Try
 
                 Case "Microsoft.SharePoint.SPChangeView"
@@ -1562,7 +1562,7 @@ Public Class CommonFunctions
                         objectURL = view.Url
                         ModifiedBy = list.RootFolder.Properties("vti_modifiedby")
                     Catch ex As Exception
-                        Logger.GetInstance().LogError("CommonFunctions", "GetSPChangesDescription()", "Microsoft.SharePoint.SPChangeView ", list.ParentWebUrl, ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetSPChangesDescription()", "Microsoft.SharePoint.SPChangeView ", list.ParentWebUrl, ex.Message)
                     End Try
 
                 Case "Microsoft.SharePoint.SPChangeUser"
@@ -1570,7 +1570,7 @@ Public Class CommonFunctions
                         spchangeUser = DirectCast(change, SPChangeUser)
                         objectName = web.SiteUsers(spchangeUser.Id).LoginName
                     Catch ex As Exception
-                        Logger.GetInstance().LogError("CommonFunctions", "GetSPChangesDescription()", "Microsoft.SharePoint.SPChangeUser ", web.Url, ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetSPChangesDescription()", "Microsoft.SharePoint.SPChangeUser ", web.Url, ex.Message)
                     End Try
 
                 Case "Microsoft.SharePoint.SPChangeContentType"
@@ -1579,7 +1579,7 @@ Public Class CommonFunctions
                         Dim contentType As SPContentType = web.ContentTypes(spcontentType.Id)
                         objectName = contentType.Name
                     Catch ex As Exception
-                        Logger.GetInstance().LogError("CommonFunctions", "GetSPChangesDescription()", "Microsoft.SharePoint.SPChangeContentType ", web.Url, ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetSPChangesDescription()", "Microsoft.SharePoint.SPChangeContentType ", web.Url, ex.Message)
                     End Try
 
                 Case "Microsoft.SharePoint.SPChangeGroup"
@@ -1590,14 +1590,14 @@ Public Class CommonFunctions
                         ' The group owner's login serves as the modifier.
                         ModifiedBy = web.SiteUsers(group.Owner.ID).LoginName
                     Catch ex As Exception
-                        Logger.GetInstance().LogError("CommonFunctions", "GetSPChangesDescription()", "Microsoft.SharePoint.SPChangeGroup ", web.Url, ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetSPChangesDescription()", "Microsoft.SharePoint.SPChangeGroup ", web.Url, ex.Message)
                     End Try
 
 
             End Select
 
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "GetSPChangesDescription()", web.Url, ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetSPChangesDescription()", web.Url, ex.Message)
         End Try
     End Sub
 
@@ -1668,7 +1668,7 @@ Public Class CommonFunctions
             End Using
 
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "GetLastRunTimeOfChangeLogJob()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetLastRunTimeOfChangeLogJob()", ex.Message)
         End Try
 
 
@@ -2043,7 +2043,7 @@ Public Class CommonFunctions
             Next
         Catch ex As Exception
             flag = False
-            Logger.GetInstance().LogError("CommonFunctions", "DoesSPHasLimitedAccessRoles()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "DoesSPHasLimitedAccessRoles()", ex.Message)
         End Try
         Return (flag)
     End Function
@@ -2072,7 +2072,7 @@ Public Class CommonFunctions
                 Dim xmlDoc As System.Xml.XmlDocument = New System.Xml.XmlDocument()
                 xmlDoc.LoadXml(user.Xml)
                 If (xmlDoc Is Nothing) Then
-                    Logger.GetInstance().LogError("CommonFunctions", "GetADUserDetails()", Err.Number & vbTab & Err.Description & vbTab & "Error in loading xml data")
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADUserDetails()", Err.Number & vbTab & Err.Description & vbTab & "Error in loading xml data")
                 Else
                     sidValue = xmlDoc.FirstChild.Attributes("Sid").Value.ToString()
                     If Not (sidValue = "") Then
@@ -2082,7 +2082,7 @@ Public Class CommonFunctions
                 xmlDoc = Nothing
             End If
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "GetADUserDetails()", ex.Message & " - " & user.Name)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADUserDetails()", ex.Message & " - " & user.Name)
         End Try
 
     End Sub
@@ -2225,7 +2225,7 @@ Public Class CommonFunctions
                                         currentUser = Nothing
                                     Next
                                 Catch ex As Exception
-                                    Logger.GetInstance().LogError("CommonFunctions", "GetADUserProperties()", "Error while retrieving properties", ex.Message, spuserName)
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADUserProperties()", "Error while retrieving properties", ex.Message, spuserName)
                                 End Try
                             Else
                                 ' Nothing matched in the global catalog, so the whole lookup is
@@ -2251,24 +2251,24 @@ Public Class CommonFunctions
                             results.Dispose()
                             results = Nothing
                         Catch ex As Exception
-                            Logger.GetInstance().LogError("CommonFunctions", "GetADUserProperties()", "Error in find of ads path to retrieve properties", ex.Message, strLdapPath)
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADUserProperties()", "Error in find of ads path to retrieve properties", ex.Message, strLdapPath)
                         End Try
                     Catch ex As Exception
-                        Logger.GetInstance().LogError("CommonFunctions", "GetADUserProperties()", "Error in search of ads path to retrieve properties", ex.Message, strLdapPath)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADUserProperties()", "Error in search of ads path to retrieve properties", ex.Message, strLdapPath)
                     End Try
                     searchSubtree = Nothing
                 Catch ex As Exception
-                    Logger.GetInstance().LogError("CommonFunctions", "GetADUserProperties()", "Error in binding to ads path to retrieve properties", ex.Message, strLdapPath)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADUserProperties()", "Error in binding to ads path to retrieve properties", ex.Message, strLdapPath)
                 End Try
                 rootDSE = Nothing
             Catch ex As Exception
-                Logger.GetInstance().LogError("CommonFunctions", "GetADUserProperties()", "Error in retrieving naming context", ex.Message, strLdapPath)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADUserProperties()", "Error in retrieving naming context", ex.Message, strLdapPath)
                 ' errorFlag is set only when the naming context cannot be read. Failures while
                 ' searching or reading properties only log.
                 errorFlag = True
             End Try
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "GetADUserProperties()", "Error in binding to ads path to retrieve naming context", ex.Message, strLdapPath)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetADUserProperties()", "Error in binding to ads path to retrieve naming context", ex.Message, strLdapPath)
         End Try
         rootDSE = Nothing
     End Sub
@@ -2493,7 +2493,7 @@ Public Class CommonFunctions
             siteGUIDs = ""
             Return corequeryexecuted
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "GetWebSizeFromContentDatabase()", web.Url)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetWebSizeFromContentDatabase()", web.Url)
         End Try
 
     End Function
@@ -2517,7 +2517,7 @@ Public Class CommonFunctions
             End If
             query = ""
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "GetWebSizeForVersionsHistory()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetWebSizeForVersionsHistory()", ex.Message)
         Finally
             If Not cmd Is Nothing Then
                 cmd = Nothing
@@ -2562,9 +2562,9 @@ Public Class CommonFunctions
             End If
         Catch ex As Exception
             If (Not reportManager Is Nothing) Then
-                reportManager._reportLogWriter.LogError("CommonFunctions", "GetSiteGUIDs()", ex.Message)
+                reportManager._reportLogWriter.WriteToLog("CommonFunctions", "GetSiteGUIDs()", ex.Message)
             End If
-            Logger.GetInstance().LogError("CommonFunctions", "GetSiteGUIDs()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetSiteGUIDs()", ex.Message)
         End Try
 
         Return iQueryStr
@@ -2603,9 +2603,9 @@ Public Class CommonFunctions
             previousSubSiteGUID = Trim(previousSubSiteGUID)
         Catch ex As Exception
             If (Not reportManager Is Nothing) Then
-                reportManager._reportLogWriter.LogError("CommonFunctions", "GetSubSitesGUID()", ex.Message)
+                reportManager._reportLogWriter.WriteToLog("CommonFunctions", "GetSubSitesGUID()", ex.Message)
             End If
-            Logger.GetInstance().LogError("CommonFunctions", "GetSubSitesGUID()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetSubSitesGUID()", ex.Message)
         End Try
         Return previousSubSiteGUID
     End Function
@@ -2635,7 +2635,7 @@ Public Class CommonFunctions
             End If
 
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "ExecuteQuery()", ex.Message & "-" & query, "Calling Function-" & callingFunction)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "ExecuteQuery()", ex.Message & "-" & query, "Calling Function-" & callingFunction)
         Finally
             If Not (sqlcom Is Nothing) Then
                 sqlcom.Dispose()
@@ -2668,9 +2668,9 @@ Public Class CommonFunctions
             Next
         Catch ex As Exception
             If (Not reportManager Is Nothing) Then
-                reportManager._reportLogWriter.LogError("CommonFunctions", "GetSubWebsCount()", web.Url, ex.Message)
+                reportManager._reportLogWriter.WriteToLog("CommonFunctions", "GetSubWebsCount()", web.Url, ex.Message)
             End If
-            Logger.GetInstance().LogError("CommonFunctions", "GetSubWebsCount()", web.Url, ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetSubWebsCount()", web.Url, ex.Message)
         End Try
     End Sub
 
@@ -2693,7 +2693,7 @@ Public Class CommonFunctions
                 End Using
             Next
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "UpdateTableNullValuesToZero()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "UpdateTableNullValuesToZero()", ex.Message)
         End Try
     End Sub
 
@@ -2727,7 +2727,7 @@ Public Class CommonFunctions
             End If
             Return True
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "IsValidWeb()", URL, ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "IsValidWeb()", URL, ex.Message)
         End Try
         Return False
     End Function
@@ -2782,7 +2782,7 @@ Public Class CommonFunctions
                                 dt.Rows.Add(New Object() {Nothing, w.ServerRelativeUrl, w.Url})
                                 recCount = recCount + 1
                             Catch ex As Exception
-                                Logger.GetInstance().LogError("CommonFunctions", "PopulateWebUrlsIntoDatabase", "Web enumeration", ex.Message)
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "PopulateWebUrlsIntoDatabase", "Web enumeration", ex.Message)
                             Finally
                                 If Not (w Is Nothing) Then
                                     w.Dispose()
@@ -2799,7 +2799,7 @@ Public Class CommonFunctions
                         Next
                     End Using
                 Catch ex As Exception
-                    Logger.GetInstance().LogError("CommonFunctions", "PopulateWebUrlsIntoDatabase", "Site enumeration", ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "PopulateWebUrlsIntoDatabase", "Site enumeration", ex.Message)
                 Finally
 
                     ' SPSite objects handed out while enumerating application.Sites are disposed
@@ -2819,7 +2819,7 @@ Public Class CommonFunctions
             dt.Rows.Clear()
 
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "PopulateWebUrlsIntoDatabase", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "PopulateWebUrlsIntoDatabase", ex.Message)
         End Try
     End Sub
 
@@ -2841,7 +2841,7 @@ Public Class CommonFunctions
         Catch ex As Exception
             ' A failed copy is only logged. The caller clears the table afterwards, so those rows
             ' are not written again.
-            Logger.GetInstance().LogError("CommonFunctions", "BulkCopyToSql", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "BulkCopyToSql", ex.Message)
         End Try
     End Sub
 
@@ -2873,7 +2873,7 @@ Public Class CommonFunctions
             End If
 
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "DoesTableExistsInDatabase()", ex.Message, "CallingFunction: " & callingFunction)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "DoesTableExistsInDatabase()", ex.Message, "CallingFunction: " & callingFunction)
         Finally
             If Not SqlDataReader Is Nothing Then
                 SqlDataReader.Close()
@@ -2903,13 +2903,13 @@ Public Class CommonFunctions
                 Err.Clear()
                 web = New SPSite(url).OpenWeb
                 If Err.Number <> 0 Then
-                    Logger.GetInstance().LogError("CommonFunctions", "GetCentralAdminName()", Err.Number & vbTab & Err.Description & vbTab & url)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetCentralAdminName()", Err.Number & vbTab & Err.Description & vbTab & url)
                     Return ""
                 End If
                 Err.Clear()
                 caName = web.Title
                 If Err.Number <> 0 Then
-                    Logger.GetInstance().LogError("CommonFunctions", "GetCentralAdminName()", Err.Number & vbTab & Err.Description & vbTab & url)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetCentralAdminName()", Err.Number & vbTab & Err.Description & vbTab & url)
                     caName = ""
                 End If
                 If Not web Is Nothing Then
@@ -2919,7 +2919,7 @@ Public Class CommonFunctions
                 End If
             End If
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "GetCentralAdminName()", url, ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetCentralAdminName()", url, ex.Message)
         End Try
         Return caName
     End Function
@@ -3022,7 +3022,7 @@ Public Class CommonFunctions
             End If
 
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "FindStartAndEndDate()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "FindStartAndEndDate()", ex.Message)
         End Try
 
     End Sub
@@ -3043,7 +3043,7 @@ Public Class CommonFunctions
         End If
         If Err.Number <> 0 Then
             groupname = groupID
-            Logger.GetInstance().LogError("CommonFunctions", "GetGroupByID() - Get group using ID : " & groupID)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetGroupByID() - Get group using ID : " & groupID)
         End If
         If groupname = "" Then
             groupname = groupID
@@ -3068,7 +3068,7 @@ Public Class CommonFunctions
         'If Not so, return the same ID for the user
         If Err.Number <> 0 Then
             username = userID
-            Logger.GetInstance().LogError("CommonFunctions", "GetUserByID() - Get User using ID : " & userID)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetUserByID() - Get User using ID : " & userID)
         End If
         If username = "" Then
             'UNRESOLVED USERS HANDLING
@@ -3159,7 +3159,7 @@ Public Class CommonFunctions
                 list = Nothing
             End If
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "getItemName()", web.Url, ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "getItemName()", web.Url, ex.Message)
         End Try
         Return retDataTable
     End Function
@@ -3245,7 +3245,7 @@ Public Class CommonFunctions
                 Next
             Next
         Catch ex As Exception
-            Logger.GetInstance().LogError("CommonFunctions", "CheckListTemplate()", web.Url, ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "CheckListTemplate()", web.Url, ex.Message)
 
         End Try
         Return _result

@@ -39,8 +39,8 @@ Public Class ContentAlertsDataCollector
             ' Fill gives the table its column schema, which NewRow relies on.
             _sqlAdcontentAlertsTable.Fill(_dtContentAlertsTable)
         Catch ex As Exception
-            Logger.GetInstance().[Error]("ContentAlertsDataCollector", "New()", New String() {ex.Message})
-            _CommonFunctions._reportLogWriter.[Error](_CommonFunctions.JobID.ToString(), _CommonFunctions.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ContentAlertsDataCollector", "New()", New String() {ex.Message})
+            _CommonFunctions._reportLogWriter.WriteToLog(_CommonFunctions.JobID.ToString(), _CommonFunctions.Url, New String() {"", ex.Message})
         End Try
     End Sub
 #End Region
@@ -148,8 +148,8 @@ Public Class ContentAlertsDataCollector
                 alerts = Nothing
             End If
         Catch ex As Exception
-            Logger.GetInstance().[Error]("ContentAlertsDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
-            _CommonFunctions._reportLogWriter.[Error](_CommonFunctions.JobID.ToString(), _CommonFunctions.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ContentAlertsDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
+            _CommonFunctions._reportLogWriter.WriteToLog(_CommonFunctions.JobID.ToString(), _CommonFunctions.Url, New String() {"", ex.Message})
         End Try
     End Sub
 #End Region

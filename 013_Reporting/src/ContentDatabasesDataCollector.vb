@@ -87,8 +87,8 @@ Public Class ContentDatabasesDataCollector
                 End If
             End If
         Catch ex As Exception
-            Logger.GetInstance().[Error]("ContentDatabasesDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
-            _CommonFunctions._reportLogWriter.[Error](_CommonFunctions.JobID.ToString(), _CommonFunctions.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ContentDatabasesDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
+            _CommonFunctions._reportLogWriter.WriteToLog(_CommonFunctions.JobID.ToString(), _CommonFunctions.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -155,8 +155,8 @@ Public Class ContentDatabasesDataCollector
                 contentDatabaseCollection = Nothing
             End If
         Catch ex As Exception
-            Logger.GetInstance().[Error]("ContentDatabasesDataCollector", "WriteWebApplicationContentDatabaseInfoIntoDB()", New String() {o.Name, ex.Message})
-            _CommonFunctions._reportLogWriter.[Error](_CommonFunctions.JobID.ToString(), _CommonFunctions.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ContentDatabasesDataCollector", "WriteWebApplicationContentDatabaseInfoIntoDB()", New String() {o.Name, ex.Message})
+            _CommonFunctions._reportLogWriter.WriteToLog(_CommonFunctions.JobID.ToString(), _CommonFunctions.Url, New String() {"", ex.Message})
         End Try
     End Sub
 #End Region

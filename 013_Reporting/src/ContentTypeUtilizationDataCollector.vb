@@ -64,8 +64,8 @@ Public Class ContentTypeUtilizationDataCollector
                 WriteContentTypesInformationIntoDB(web)
             End If
         Catch ex As Exception
-            Logger.GetInstance().[Error]("ContentTypeUtilizationDataCollector", "CollectReportData", New String() {ex.Message})
-            _commonFunctions._reportLogWriter.[Error](_commonFunctions.JobID.ToString(), _commonFunctions.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ContentTypeUtilizationDataCollector", "CollectReportData", New String() {ex.Message})
+            _commonFunctions._reportLogWriter.WriteToLog(_commonFunctions.JobID.ToString(), _commonFunctions.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -110,15 +110,15 @@ Public Class ContentTypeUtilizationDataCollector
 
                         End If
                     Catch ex As Exception
-                        Logger.GetInstance().[Error]("ContentTypeUtilizationDataCollector", "GetSiteContentTypesInfoIntoDB()", New String() {"Error retreiving content type", ex.Message})
-                        _commonFunctions._reportLogWriter.[Error](_commonFunctions.JobID.ToString(), _commonFunctions.Url, New String() {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ContentTypeUtilizationDataCollector", "GetSiteContentTypesInfoIntoDB()", New String() {"Error retreiving content type", ex.Message})
+                        _commonFunctions._reportLogWriter.WriteToLog(_commonFunctions.JobID.ToString(), _commonFunctions.Url, New String() {"", ex.Message})
                     End Try
                 Next
                 connection.Close()
             End Using
         Catch ex As Exception
-            Logger.GetInstance().[Error]("ContentTypeUtilizationDataCollector", "GetSiteContentTypesInfoIntoDB()", New String() {o.Url, ex.Message})
-            _commonFunctions._reportLogWriter.[Error](_commonFunctions.JobID.ToString(), _commonFunctions.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ContentTypeUtilizationDataCollector", "GetSiteContentTypesInfoIntoDB()", New String() {o.Url, ex.Message})
+            _commonFunctions._reportLogWriter.WriteToLog(_commonFunctions.JobID.ToString(), _commonFunctions.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -150,8 +150,8 @@ Public Class ContentTypeUtilizationDataCollector
                                     End If
                                 End If
                             Catch ex As Exception
-                                Logger.GetInstance().[Error]("ContentTypeUtilizationDataCollector", "WriteContentTypesInformationIntoDB()", New String() {ex.Message})
-                                _commonFunctions._reportLogWriter.[Error](_commonFunctions.JobID.ToString(), _commonFunctions.Url, New String() {"", ex.Message})
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("ContentTypeUtilizationDataCollector", "WriteContentTypesInformationIntoDB()", New String() {ex.Message})
+                                _commonFunctions._reportLogWriter.WriteToLog(_commonFunctions.JobID.ToString(), _commonFunctions.Url, New String() {"", ex.Message})
                             End Try
                         End While
                     End Using
@@ -159,8 +159,8 @@ Public Class ContentTypeUtilizationDataCollector
                 connection.Close()
             End Using
         Catch ex As Exception
-            Logger.GetInstance().[Error]("ContentTypeUtilizationDataCollector", "WriteContentTypesInformationIntoDB()", New String() {ex.Message})
-            _commonFunctions._reportLogWriter.[Error](_commonFunctions.JobID.ToString(), _commonFunctions.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ContentTypeUtilizationDataCollector", "WriteContentTypesInformationIntoDB()", New String() {ex.Message})
+            _commonFunctions._reportLogWriter.WriteToLog(_commonFunctions.JobID.ToString(), _commonFunctions.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -202,13 +202,13 @@ Public Class ContentTypeUtilizationDataCollector
 
                     End If
                 Catch ex As Exception
-                    Logger.GetInstance().[Error]("ContentTypeUtilizationDataCollector", "WriteContentTypeInformation()", New String() {ex.Message})
-                    _commonFunctions._reportLogWriter.[Error](_commonFunctions.JobID.ToString(), _commonFunctions.Url, New String() {"", ex.Message})
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ContentTypeUtilizationDataCollector", "WriteContentTypeInformation()", New String() {ex.Message})
+                    _commonFunctions._reportLogWriter.WriteToLog(_commonFunctions.JobID.ToString(), _commonFunctions.Url, New String() {"", ex.Message})
                 End Try
             Next
         Catch ex As Exception
-            Logger.GetInstance().[Error]("ContentTypeUtilizationDataCollector", "WriteContentTypeInformation()", New String() {ex.Message})
-            _commonFunctions._reportLogWriter.[Error](_commonFunctions.JobID.ToString(), _commonFunctions.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ContentTypeUtilizationDataCollector", "WriteContentTypeInformation()", New String() {ex.Message})
+            _commonFunctions._reportLogWriter.WriteToLog(_commonFunctions.JobID.ToString(), _commonFunctions.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -250,22 +250,22 @@ Public Class ContentTypeUtilizationDataCollector
 
                                 End If
                             Catch ex As Exception
-                                Logger.GetInstance().[Error]("ContentTypeUtilizationDataCollector", "GetListItemContentTypeCount()", New String() {ex.Message})
-                                _commonFunctions._reportLogWriter.[Error](_commonFunctions.JobID.ToString(), _commonFunctions.Url, New String() {"", ex.Message})
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("ContentTypeUtilizationDataCollector", "GetListItemContentTypeCount()", New String() {ex.Message})
+                                _commonFunctions._reportLogWriter.WriteToLog(_commonFunctions.JobID.ToString(), _commonFunctions.Url, New String() {"", ex.Message})
                             End Try
                         Next
                         ' A null position after the last page ends the loop.
                         oQuery.ListItemCollectionPosition = collListItems.ListItemCollectionPosition
                     Catch ex As Exception
-                        Logger.GetInstance().[Error]("ContentTypeUtilizationDataCollector", "GetListItemContentTypeCount()", New String() {ex.Message})
-                        _commonFunctions._reportLogWriter.[Error](_commonFunctions.JobID.ToString(), _commonFunctions.Url, New String() {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ContentTypeUtilizationDataCollector", "GetListItemContentTypeCount()", New String() {ex.Message})
+                        _commonFunctions._reportLogWriter.WriteToLog(_commonFunctions.JobID.ToString(), _commonFunctions.Url, New String() {"", ex.Message})
                     End Try
                 Loop While oQuery.ListItemCollectionPosition IsNot Nothing
             End If
 
         Catch ex As Exception
-            Logger.GetInstance().[Error]("ContentTypeUtilizationDataCollector", "GetListItemContentTypeCount()", New String() {ex.Message})
-            _commonFunctions._reportLogWriter.[Error](_commonFunctions.JobID.ToString(), _commonFunctions.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ContentTypeUtilizationDataCollector", "GetListItemContentTypeCount()", New String() {ex.Message})
+            _commonFunctions._reportLogWriter.WriteToLog(_commonFunctions.JobID.ToString(), _commonFunctions.Url, New String() {"", ex.Message})
         End Try
         Return count
     End Function
@@ -301,8 +301,8 @@ Public Class ContentTypeUtilizationDataCollector
             _sqlAdContentList.InsertCommand = cb3.GetInsertCommand()
             _sqlAdContentList.Fill(_dtContentlist)
         Catch ex As Exception
-            Logger.GetInstance().[Error]("ContentTypeUtilizationDataCollector", "CreateSiteContentDetailsTable()", New String() {ex.Message})
-            _commonFunctions._reportLogWriter.[Error](_commonFunctions.JobID.ToString(), _commonFunctions.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ContentTypeUtilizationDataCollector", "CreateSiteContentDetailsTable()", New String() {ex.Message})
+            _commonFunctions._reportLogWriter.WriteToLog(_commonFunctions.JobID.ToString(), _commonFunctions.Url, New String() {"", ex.Message})
         End Try
     End Sub
 

@@ -40,8 +40,8 @@ Public Class DataRetrievalSettings
 
             GetWebApplicationDataRetrievalSettingsInformation()
         Catch exception As Exception
-            ReportLogger.WriteErrorLog("DataRetrievalSettings", "CollectReportData()", exception.Message)
-            _reportManager._reportLogWriter.WriteErrorLogInfoForReport(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, exception.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("DataRetrievalSettings", "CollectReportData()", exception.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, exception.Message})
         End Try
     End Sub
 
@@ -79,8 +79,8 @@ Public Class DataRetrievalSettings
                 objWebapps = Nothing
             End If
         Catch ex As Exception
-            ReportLogger.WriteErrorLog("DataRetrievalSettings", "GetWebApplicationDataRetrievalSettingsInformation()", ex.Message)
-            _reportManager._reportLogWriter.WriteErrorLogInfoForReport(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("DataRetrievalSettings", "GetWebApplicationDataRetrievalSettingsInformation()", ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, ex.Message})
         End Try
     End Sub
 
@@ -131,8 +131,8 @@ Public Class DataRetrievalSettings
                 dtReportDataRetrievalServicesInfo.Rows.Clear()
             End If
         Catch ex As Exception
-            ReportLogger.WriteErrorLog("DataRetrievalSettings", "WriteWebApplicationDataRetrievalSettingsInfoIntoDB()", ex.Message)
-            _reportManager._reportLogWriter.WriteErrorLogInfoForReport(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("DataRetrievalSettings", "WriteWebApplicationDataRetrievalSettingsInfoIntoDB()", ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, ex.Message})
         End Try
     End Sub
 

@@ -57,8 +57,8 @@ Public Class DeletedUsersInADDataCollector
             WriteWebUniquePermissionDetailsForDeletedIntoDB(web)
 
         Catch ex As Exception
-            Logger.WriteLog("DeletedUsersInADDataCollector", "CollectReportData()", web.Url, ex.Message)
-            _reportIManager._reportLogWriter.WriteLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("DeletedUsersInADDataCollector", "CollectReportData()", web.Url, ex.Message)
+            _reportIManager._reportLogWriter.WriteToLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
         End Try
 
     End Sub
@@ -195,16 +195,16 @@ Public Class DeletedUsersInADDataCollector
                                                             dataTable.Rows.Clear()
                                                         End If
                                                     Catch ex As Exception
-                                                        Logger.WriteLog("DeletedUsersInADDataCollector", "WriteWebUniquePermissionDetailsForDeletedIntoDB()", "User groups", ex.Message)
-                                                        _reportIManager._reportLogWriter.WriteLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
+                                                        ErrorLog.ActiveErrorLogWriter.WriteToLog("DeletedUsersInADDataCollector", "WriteWebUniquePermissionDetailsForDeletedIntoDB()", "User groups", ex.Message)
+                                                        _reportIManager._reportLogWriter.WriteToLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
                                                     End Try
                                                 Next
 
                                             End If
 
                                         Catch ex As Exception
-                                            Logger.WriteLog("DeletedUsersInADDataCollector", "WriteWebUniquePermissionDetailsForDeletedIntoDB()", "roleassigments", ex.Message)
-                                            _reportIManager._reportLogWriter.WriteLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("DeletedUsersInADDataCollector", "WriteWebUniquePermissionDetailsForDeletedIntoDB()", "roleassigments", ex.Message)
+                                            _reportIManager._reportLogWriter.WriteToLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
 
                                         End Try
                                     Next
@@ -243,8 +243,8 @@ Public Class DeletedUsersInADDataCollector
                                                 dataTable.Rows.Clear()
                                             End If
                                         Catch ex As Exception
-                                            Logger.WriteLog("DeletedUsersInADDataCollector", "WriteWebUniquePermissionDetailsForDeletedIntoDB()", "listItem", listItem2.Name, ex.Message)
-                                            _reportIManager._reportLogWriter.WriteLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("DeletedUsersInADDataCollector", "WriteWebUniquePermissionDetailsForDeletedIntoDB()", "listItem", listItem2.Name, ex.Message)
+                                            _reportIManager._reportLogWriter.WriteToLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
                                         End Try
                                     End If
                                 End If
@@ -270,8 +270,8 @@ Public Class DeletedUsersInADDataCollector
                                         End If
 
                                     Catch ex As Exception
-                                        Logger.WriteLog("DeletedUsersInADDataCollector", "WriteWebUniquePermissionDetailsForDeletedIntoDB()", "childList", childList.Title, ex.Message)
-                                        _reportIManager._reportLogWriter.WriteLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
+                                        ErrorLog.ActiveErrorLogWriter.WriteToLog("DeletedUsersInADDataCollector", "WriteWebUniquePermissionDetailsForDeletedIntoDB()", "childList", childList.Title, ex.Message)
+                                        _reportIManager._reportLogWriter.WriteToLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
                                     End Try
                                 Next
 
@@ -279,20 +279,20 @@ Public Class DeletedUsersInADDataCollector
 
                         End If
                     Catch ex As Exception
-                        Logger.WriteLog("DeletedUsersInADDataCollector", "WriteWebUniquePermissionDetailsForDeletedIntoDB()", "userID", user.Name, ex.Message)
-                        _reportIManager._reportLogWriter.WriteLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("DeletedUsersInADDataCollector", "WriteWebUniquePermissionDetailsForDeletedIntoDB()", "userID", user.Name, ex.Message)
+                        _reportIManager._reportLogWriter.WriteToLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
                     End Try
 
                 Catch ex As Exception
-                    Logger.WriteLog("DeletedUsersInADDataCollector", "WriteWebUniquePermissionDetailsForDeletedIntoDB()", "listUserName", listUserName, ex.Message)
-                    _reportIManager._reportLogWriter.WriteLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("DeletedUsersInADDataCollector", "WriteWebUniquePermissionDetailsForDeletedIntoDB()", "listUserName", listUserName, ex.Message)
+                    _reportIManager._reportLogWriter.WriteToLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
                 End Try
             Next
 
 
         Catch ex As Exception
-            Logger.WriteLog("DeletedUsersInADDataCollector", "WriteWebUniquePermissionDetailsForDeletedIntoDB()", ex.Message)
-            _reportIManager._reportLogWriter.WriteLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("DeletedUsersInADDataCollector", "WriteWebUniquePermissionDetailsForDeletedIntoDB()", ex.Message)
+            _reportIManager._reportLogWriter.WriteToLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
         End Try
 
     End Sub
@@ -380,16 +380,16 @@ Public Class DeletedUsersInADDataCollector
 
                                         End If
                                     Catch ex As Exception
-                                        Logger.WriteLog("DeletedUsersInADDataCollector", "WriteADDeletedUserListDetails()", "userGroup", userGroup.Name, ex.Message)
-                                        _reportIManager._reportLogWriter.WriteLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
+                                        ErrorLog.ActiveErrorLogWriter.WriteToLog("DeletedUsersInADDataCollector", "WriteADDeletedUserListDetails()", "userGroup", userGroup.Name, ex.Message)
+                                        _reportIManager._reportLogWriter.WriteToLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
                                     End Try
                                 Next
 
                             End If
 
                         Catch ex As Exception
-                            Logger.WriteLog("DeletedUsersInADDataCollector", "WriteADDeletedUserListDetails()", "roleMember", ex.Message)
-                            _reportIManager._reportLogWriter.WriteLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("DeletedUsersInADDataCollector", "WriteADDeletedUserListDetails()", "roleMember", ex.Message)
+                            _reportIManager._reportLogWriter.WriteToLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
                         End Try
                     Next
                 End If
@@ -467,16 +467,16 @@ Public Class DeletedUsersInADDataCollector
                                                             dataTable.Rows.Clear()
                                                         End If
                                                     Catch ex As Exception
-                                                        Logger.WriteLog("DeletedUsersInADDataCollector", "WriteADDeletedUserListDetails()", "userGroup", userGroup.Name, ex.Message)
-                                                        _reportIManager._reportLogWriter.WriteLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
+                                                        ErrorLog.ActiveErrorLogWriter.WriteToLog("DeletedUsersInADDataCollector", "WriteADDeletedUserListDetails()", "userGroup", userGroup.Name, ex.Message)
+                                                        _reportIManager._reportLogWriter.WriteToLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
                                                     End Try
                                                 Next
 
                                             End If
 
                                         Catch ex As Exception
-                                            Logger.WriteLog("DeletedUsersInADDataCollector", "WriteADDeletedUserListDetails()", "roleMember", principal.Name, ex.Message)
-                                            _reportIManager._reportLogWriter.WriteLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("DeletedUsersInADDataCollector", "WriteADDeletedUserListDetails()", "roleMember", principal.Name, ex.Message)
+                                            _reportIManager._reportLogWriter.WriteToLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
                                         End Try
                                     Next
                                 End If
@@ -487,8 +487,8 @@ Public Class DeletedUsersInADDataCollector
 
                         spQry.ListItemCollectionPosition = listItemCollection.ListItemCollectionPosition
                     Catch ex As Exception
-                        Logger.WriteLog("DeletedUsersInADDataCollector", "WriteADDeletedUserListDetails()", "listItemcollection", ex.Message)
-                        _reportIManager._reportLogWriter.WriteLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("DeletedUsersInADDataCollector", "WriteADDeletedUserListDetails()", "listItemcollection", ex.Message)
+                        _reportIManager._reportLogWriter.WriteToLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
                     End Try
 
                 Loop While Not spQry.ListItemCollectionPosition Is Nothing
@@ -496,8 +496,8 @@ Public Class DeletedUsersInADDataCollector
 
 
         Catch ex As Exception
-            Logger.WriteLog("DeletedUsersInADDataCollector", "WriteADDeletedUserListDetails()", ex.Message)
-            _reportIManager._reportLogWriter.WriteLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("DeletedUsersInADDataCollector", "WriteADDeletedUserListDetails()", ex.Message)
+            _reportIManager._reportLogWriter.WriteToLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
         End Try
 
     End Sub
@@ -533,8 +533,8 @@ Public Class DeletedUsersInADDataCollector
                                 ' only that row.
                                 listUserNames.Add(drListItem.GetString(0))
                             Catch ex As Exception
-                                Logger.WriteLog("ListReportCategory", "WriteSiteDetailsForAllADUsers()", ex.Message)
-                                _reportIManager._reportLogWriter.WriteLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteSiteDetailsForAllADUsers()", ex.Message)
+                                _reportIManager._reportLogWriter.WriteToLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
                             End Try
                         End While
                     End Using
@@ -543,8 +543,8 @@ Public Class DeletedUsersInADDataCollector
             End Using
 
         Catch ex As Exception
-            Logger.WriteLog("DeletedUsersInADDataCollector", "WriteSiteDetailsForAllADUsers()", ex.Message)
-            _reportIManager._reportLogWriter.WriteLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("DeletedUsersInADDataCollector", "WriteSiteDetailsForAllADUsers()", ex.Message)
+            _reportIManager._reportLogWriter.WriteToLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -567,8 +567,8 @@ Public Class DeletedUsersInADDataCollector
             ' again, and the first Rows.Clear after a write drops them.
             _dataAdapterD.Fill(dataTable)
         Catch ex As Exception
-            Logger.WriteLog("DeletedUsersInADDataCollector", "CreateDataTableforDisabledUsers", ex.Message)
-            _reportIManager._reportLogWriter.WriteLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("DeletedUsersInADDataCollector", "CreateDataTableforDisabledUsers", ex.Message)
+            _reportIManager._reportLogWriter.WriteToLog(_reportIManager.JobID.ToString(), _reportIManager.Url, "", ex.Message)
         End Try
 
     End Sub

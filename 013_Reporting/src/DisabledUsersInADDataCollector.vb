@@ -48,8 +48,8 @@ Public Class DisabledUsersInADDataCollector
             WriteWebUniquePermissionDetailsForDisabledIntoDB(web)
 
         Catch ex As Exception
-            ULSLogger.LogHandledError("DisabledUsersInADDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
-            manager._reportLogWriter.AddLogEntry(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("DisabledUsersInADDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -130,8 +130,8 @@ Public Class DisabledUsersInADDataCollector
                                             dtTable.Rows.Clear()
                                         End If
                                     Catch ex As Exception
-                                        ULSLogger.LogHandledError("DisabledUsersInADDataCollector", "WriteWebUniquePermissionDetailsForDisabledIntoDB()", New String() {"listItem", web.Url, ex.Message})
-                                        manager._reportLogWriter.AddLogEntry(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
+                                        ErrorLog.ActiveErrorLogWriter.WriteToLog("DisabledUsersInADDataCollector", "WriteWebUniquePermissionDetailsForDisabledIntoDB()", New String() {"listItem", web.Url, ex.Message})
+                                        manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
                                     End Try
                                 End If
                                 For Each childList As SPList In web.Lists
@@ -142,24 +142,24 @@ Public Class DisabledUsersInADDataCollector
                                             WriteADUserListDetails(web, childList, listUserName, user)
                                         End If
                                     Catch ex As Exception
-                                        ULSLogger.LogHandledError("DisabledUsersInADDataCollector", "WriteWebUniquePermissionDetailsForDisabledIntoDB()", New String() {"childList", web.Url, ex.Message})
-                                        manager._reportLogWriter.AddLogEntry(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
+                                        ErrorLog.ActiveErrorLogWriter.WriteToLog("DisabledUsersInADDataCollector", "WriteWebUniquePermissionDetailsForDisabledIntoDB()", New String() {"childList", web.Url, ex.Message})
+                                        manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
                                     End Try
                                 Next
                             End If
                         End If
                     Catch ex As Exception
-                        ULSLogger.LogHandledError("DisabledUsersInADDataCollector", "WriteWebUniquePermissionDetailsForDisabledIntoDB()", New String() {"userID", user.Name, ex.Message})
-                        manager._reportLogWriter.AddLogEntry(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("DisabledUsersInADDataCollector", "WriteWebUniquePermissionDetailsForDisabledIntoDB()", New String() {"userID", user.Name, ex.Message})
+                        manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
                     End Try
                 Catch ex As Exception
-                    ULSLogger.LogHandledError("DisabledUsersInADDataCollector", "WriteWebUniquePermissionDetailsForDisabledIntoDB()", New String() {"listUserName", listUserName, ex.Message})
-                    manager._reportLogWriter.AddLogEntry(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("DisabledUsersInADDataCollector", "WriteWebUniquePermissionDetailsForDisabledIntoDB()", New String() {"listUserName", listUserName, ex.Message})
+                    manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
                 End Try
             Next
         Catch ex As Exception
-            ULSLogger.LogHandledError("DisabledUsersInADDataCollector", "WriteWebUniquePermissionDetailsForDisabledIntoDB()", New String() {ex.Message})
-            manager._reportLogWriter.AddLogEntry(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("DisabledUsersInADDataCollector", "WriteWebUniquePermissionDetailsForDisabledIntoDB()", New String() {ex.Message})
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -222,8 +222,8 @@ Public Class DisabledUsersInADDataCollector
                                 sdaDisabledUser.Update(dtTable)
                                 dtTable.Rows.Clear()
                             Catch ex As Exception
-                                ULSLogger.LogHandledError("DisabledUsersInADDataCollector", "WriteADUserListDetails()", New String() {"roleMember", ex.Message})
-                                manager._reportLogWriter.AddLogEntry(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("DisabledUsersInADDataCollector", "WriteADUserListDetails()", New String() {"roleMember", ex.Message})
+                                manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
                             End Try
                         Next
                     End If
@@ -282,29 +282,29 @@ Public Class DisabledUsersInADDataCollector
                                                 sdaDisabledUser.Update(dtTable)
                                                 dtTable.Rows.Clear()
                                             Catch ex As Exception
-                                                ULSLogger.LogHandledError("DisabledUsersInADDataCollector", "WriteADUserListDetails()", New String() {"listitemRoleassign", ex.Message})
-                                                manager._reportLogWriter.AddLogEntry(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
+                                                ErrorLog.ActiveErrorLogWriter.WriteToLog("DisabledUsersInADDataCollector", "WriteADUserListDetails()", New String() {"listitemRoleassign", ex.Message})
+                                                manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
                                             End Try
                                         Next
                                     End If
                                 End If
                             Catch ex As Exception
-                                ULSLogger.LogHandledError("DisabledUsersInADDataCollector", "WriteADUserListDetails()", New String() {"listItem", listItem.Name, ex.Message})
-                                manager._reportLogWriter.AddLogEntry(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("DisabledUsersInADDataCollector", "WriteADUserListDetails()", New String() {"listItem", listItem.Name, ex.Message})
+                                manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
                             End Try
                         Next
                         ' On the last page the position is Nothing, which ends the Do loop.
                         ' Each GetItems call fetches the page that follows this position.
                         query.ListItemCollectionPosition = listItemCol.ListItemCollectionPosition
                     Catch ex As Exception
-                        ULSLogger.LogHandledError("DisabledUsersInADDataCollector", "WriteADUserListDetails()", New String() {"listItemcollection", ex.Message})
-                        manager._reportLogWriter.AddLogEntry(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("DisabledUsersInADDataCollector", "WriteADUserListDetails()", New String() {"listItemcollection", ex.Message})
+                        manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
                     End Try
                 Loop While query.ListItemCollectionPosition IsNot Nothing
             End If
         Catch ex As Exception
-            ULSLogger.LogHandledError("DisabledUsersInADDataCollector", "WriteADUserListDetails()", New String() {ex.Message})
-            manager._reportLogWriter.AddLogEntry(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("DisabledUsersInADDataCollector", "WriteADUserListDetails()", New String() {ex.Message})
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
         End Try
 
     End Sub
@@ -347,8 +347,8 @@ Public Class DisabledUsersInADDataCollector
                         sdaDisabledUser.Update(dtTable)
                         dtTable.Rows.Clear()
                     Catch ex As Exception
-                        ULSLogger.LogHandledError("DisabledUsersInADDataCollector", "WriteADWebDetailsIntoDB()", New String() {"roleassign", ex.Message})
-                        manager._reportLogWriter.AddLogEntry(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("DisabledUsersInADDataCollector", "WriteADWebDetailsIntoDB()", New String() {"roleassign", ex.Message})
+                        manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
                     End Try
 
 
@@ -357,8 +357,8 @@ Public Class DisabledUsersInADDataCollector
             End If
 
         Catch ex As Exception
-            ULSLogger.LogHandledError("DisabledUsersInADDataCollector", "WriteADWebDetailsIntoDB()", New String() {ex.Message})
-            manager._reportLogWriter.AddLogEntry(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("DisabledUsersInADDataCollector", "WriteADWebDetailsIntoDB()", New String() {ex.Message})
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -384,8 +384,8 @@ Public Class DisabledUsersInADDataCollector
                                 If manager.IsCancelRequested(manager.JobID) Then Exit Sub
                                 listUserNames.Add(reader.GetString(0))
                             Catch ex As Exception
-                                ULSLogger.LogHandledError("DisabledUsersInADDataCollector", "WriteSiteDetailsForAllADUsers()", New String() {"Reader", ex.Message})
-                                manager._reportLogWriter.AddLogEntry(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("DisabledUsersInADDataCollector", "WriteSiteDetailsForAllADUsers()", New String() {"Reader", ex.Message})
+                                manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
                             End Try
                         End While
                     End Using
@@ -394,8 +394,8 @@ Public Class DisabledUsersInADDataCollector
             End Using
 
         Catch ex As Exception
-            ULSLogger.LogHandledError("DisabledUsersInADDataCollector", "WriteSiteDetailsForAllADUsers()", New String() {ex.Message})
-            manager._reportLogWriter.AddLogEntry(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("DisabledUsersInADDataCollector", "WriteSiteDetailsForAllADUsers()", New String() {ex.Message})
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -417,8 +417,8 @@ Public Class DisabledUsersInADDataCollector
             ' are then cleared so that only rows added later are sent to the database.
             dtTable.Rows.Clear()
         Catch ex As Exception
-            ULSLogger.LogHandledError("DisabledUsersInADDataCollector", "CreateDataTableforDisabledUsers()", New String() {ex.Message})
-            manager._reportLogWriter.AddLogEntry(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("DisabledUsersInADDataCollector", "CreateDataTableforDisabledUsers()", New String() {ex.Message})
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 #End Region

@@ -90,8 +90,8 @@ Public Class EffectivePermissionsOfListItemsDataCollector
             End If
         Catch ex As Exception
             ' Any failure ends this call. It is logged to both Log and the job's report log.
-            Reporting.Log.WriteEntry("EffectivePermissionsOfListItemsDataCollector", "CollectReportData()", "All Users", ex.Message)
-            _reportMgr._reportLogWriter.WriteEntry(_reportMgr.JobID.ToString, _reportMgr.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfListItemsDataCollector", "CollectReportData()", "All Users", ex.Message)
+            _reportMgr._reportLogWriter.WriteToLog(_reportMgr.JobID.ToString, _reportMgr.Url, "", ex.Message)
         End Try
     End Sub
     ''' <summary>
@@ -155,8 +155,8 @@ Public Class EffectivePermissionsOfListItemsDataCollector
                 UsersCol = Nothing
             End If
         Catch ex As Exception
-            Reporting.Log.WriteEntry("EffectivePermissionsOfListItemsDataCollector", "CallWriteListEffectivePermissionsInfoIntoDBForSpecifieduser()", ex.Message)
-            _reportMgr._reportLogWriter.WriteEntry(_reportMgr.JobID.ToString, _reportMgr.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfListItemsDataCollector", "CallWriteListEffectivePermissionsInfoIntoDBForSpecifieduser()", ex.Message)
+            _reportMgr._reportLogWriter.WriteToLog(_reportMgr.JobID.ToString, _reportMgr.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -226,7 +226,7 @@ Public Class EffectivePermissionsOfListItemsDataCollector
                             Next
                             collectroleAssignments = Nothing
                         Else
-                            Log.WriteEntry("ListReportCategory", "WriteItemEffectivePermissionsInfoIntoDB()", "User '" + UserAccount + "' does not have permission in the item '" + item1.Name + "'")
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteItemEffectivePermissionsInfoIntoDB()", "User '" + UserAccount + "' does not have permission in the item '" + item1.Name + "'")
                         End If
                     Next
                 End If
@@ -252,8 +252,8 @@ Public Class EffectivePermissionsOfListItemsDataCollector
                         checkcamlPermissionInfo = True
                     Catch ex2 As System.Exception
                         checkcamlPermissionInfo = False
-                        Log.WriteEntry("SiteReportCategory", "WriteSiteEffectivePermissionsInfoIntoDB()", Err.Number & vbTab & Err.Description & vbTab & web.Url)
-                        _reportMgr._reportLogWriter.WriteEntry(_reportMgr.JobID.ToString, _reportMgr.Url, "", ex2.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteEffectivePermissionsInfoIntoDB()", Err.Number & vbTab & Err.Description & vbTab & web.Url)
+                        _reportMgr._reportLogWriter.WriteToLog(_reportMgr.JobID.ToString, _reportMgr.Url, "", ex2.Message)
                     End Try
                     If checkcamlPermissionInfo = True Then
                         ' Zero role assignments writes no row for the item.
@@ -287,8 +287,8 @@ Public Class EffectivePermissionsOfListItemsDataCollector
                                     Next
 
                                 Catch ex2 As System.Exception
-                                    Log.WriteEntry("SiteReportCategory", "WriteItemEffectivePermissionsInfoIntoDB()-No such user found in Collection method-", ex2.Message & vbTab & Err.Description & vbTab & web.Url)
-                                    _reportMgr._reportLogWriter.WriteEntry(_reportMgr.JobID.ToString, _reportMgr.Url, "", ex2.Message)
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteItemEffectivePermissionsInfoIntoDB()-No such user found in Collection method-", ex2.Message & vbTab & Err.Description & vbTab & web.Url)
+                                    _reportMgr._reportLogWriter.WriteToLog(_reportMgr.JobID.ToString, _reportMgr.Url, "", ex2.Message)
                                 End Try
 
                                 ' oSPSg is the root web's user information list, set by
@@ -335,8 +335,8 @@ Public Class EffectivePermissionsOfListItemsDataCollector
                                             Dim spuser As SPUser = web.EnsureUser(UserAccount)
                                             parentrow("DisplayName") = spuser.Name
                                         Catch ex As Exception
-                                            Reporting.Log.WriteEntry("EffectivePermissionsOfListItemsDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()", "User Display Name", ex.Message)
-                                            _reportMgr._reportLogWriter.WriteEntry(_reportMgr.JobID.ToString, _reportMgr.Url, "", ex.Message)
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfListItemsDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()", "User Display Name", ex.Message)
+                                            _reportMgr._reportLogWriter.WriteToLog(_reportMgr.JobID.ToString, _reportMgr.Url, "", ex.Message)
                                         End Try
                                         parentrow("JobID") = _reportMgr.JobID
                                         ' "Given directly" only when the reported account equals
@@ -378,8 +378,8 @@ Public Class EffectivePermissionsOfListItemsDataCollector
                                         Dim spuser As SPUser = web.EnsureUser(UserAccount)
                                         parentrowLabel("Display_Name") = spuser.Name
                                     Catch ex As Exception
-                                        Reporting.Log.WriteEntry("EffectivePermissionsOfListItemsDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()", "User Display Name", ex.Message)
-                                        _reportMgr._reportLogWriter.WriteEntry(_reportMgr.JobID.ToString, _reportMgr.Url, "", ex.Message)
+                                        ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfListItemsDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()", "User Display Name", ex.Message)
+                                        _reportMgr._reportLogWriter.WriteToLog(_reportMgr.JobID.ToString, _reportMgr.Url, "", ex.Message)
                                     End Try
                                     parentrowLabel("JobID") = _reportMgr.JobID
                                     parentrowLabel("Permission_Inherited_From") = IIf(String.Equals(UserAccount, Groupname, StringComparison.InvariantCultureIgnoreCase), "Given directly", sAssign.Member.Name)
@@ -400,8 +400,8 @@ Public Class EffectivePermissionsOfListItemsDataCollector
             ' Runs no matter which path wrote rows above.
             Recursive_CSOMFolderPermission(sp_List.RootFolder.SubFolders, squery, UserAccount, sp_List, web)
         Catch ex As Exception
-            Reporting.Log.WriteEntry("EffectivePermissionsOfListItemsDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()", ex.Message, UserAccount, web.Url)
-            _reportMgr._reportLogWriter.WriteEntry(_reportMgr.JobID.ToString, _reportMgr.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfListItemsDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()", ex.Message, UserAccount, web.Url)
+            _reportMgr._reportLogWriter.WriteToLog(_reportMgr.JobID.ToString, _reportMgr.Url, "", ex.Message)
         End Try
 
     End Sub
@@ -479,8 +479,8 @@ Public Class EffectivePermissionsOfListItemsDataCollector
                         checkcamlPermissionInfo = True
                     Catch ex2 As System.Exception
                         checkcamlPermissionInfo = False
-                        Log.WriteEntry("SiteReportCategory", "WriteSiteEffectivePermissionsInfoIntoDB()", Err.Number & vbTab & Err.Description & vbTab & web.Url)
-                        _reportMgr._reportLogWriter.WriteEntry(_reportMgr.JobID.ToString, _reportMgr.Url, "", ex2.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteEffectivePermissionsInfoIntoDB()", Err.Number & vbTab & Err.Description & vbTab & web.Url)
+                        _reportMgr._reportLogWriter.WriteToLog(_reportMgr.JobID.ToString, _reportMgr.Url, "", ex2.Message)
                     End Try
                     If checkcamlPermissionInfo = True Then
                         If (RoleCount <> 0) Then
@@ -506,8 +506,8 @@ Public Class EffectivePermissionsOfListItemsDataCollector
                                     Next
 
                                 Catch ex2 As System.Exception
-                                    Log.WriteEntry("ListReportCategory", "WriteItemEffectivePermissionsInfoIntoDB()-No such user found in Collection method-", ex2.Message & vbTab & Err.Description & vbTab & web.Url)
-                                    _reportMgr._reportLogWriter.WriteEntry(_reportMgr.JobID.ToString, _reportMgr.Url, "", ex2.Message)
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteItemEffectivePermissionsInfoIntoDB()-No such user found in Collection method-", ex2.Message & vbTab & Err.Description & vbTab & web.Url)
+                                    _reportMgr._reportLogWriter.WriteToLog(_reportMgr.JobID.ToString, _reportMgr.Url, "", ex2.Message)
                                 End Try
 
                                 Dim oSPH As SPFieldCollection = oSPSg.Fields
@@ -620,9 +620,9 @@ Public Class EffectivePermissionsOfListItemsDataCollector
             dtListEffectivePermissions.Rows.Clear()
         Catch ex As Exception
             ' A failure loses only this row; the caller carries on.
-            Log.WriteEntry("EffectivePermissionsOfListItemsDataCollector", "AddListPermissionsToDatatable()", Err.Number & vbTab & Err.Description & vbTab & web.Url)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfListItemsDataCollector", "AddListPermissionsToDatatable()", Err.Number & vbTab & Err.Description & vbTab & web.Url)
 
-            _reportMgr._reportLogWriter.WriteEntry(_reportMgr.JobID.ToString(), _reportMgr.Url(), "", ex.Message)
+            _reportMgr._reportLogWriter.WriteToLog(_reportMgr.JobID.ToString(), _reportMgr.Url(), "", ex.Message)
         End Try
     End Sub
 End Class

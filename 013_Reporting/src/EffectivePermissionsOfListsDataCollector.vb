@@ -110,8 +110,8 @@ Public Class EffectivePermissionsOfListsDataCollector
 
         Catch ex As Exception
             ' Any failure ends this call after logging and is not rethrown to the caller.
-            Logging.Log.GetLogger().Error("EffectivePermissionsOfListsDataCollector", "CollectReportData()", New String() {"All Users", ex.Message})
-            _reportManager._reportLogWriter.Error(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfListsDataCollector", "CollectReportData()", New String() {"All Users", ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
         End Try
 
     End Sub
@@ -192,8 +192,8 @@ Public Class EffectivePermissionsOfListsDataCollector
                 grList = Nothing
             End If
         Catch ex As Exception
-            Logging.Log.GetLogger().Error("EffectivePermissionsOfListsDataCollector", "CallWriteListEffectivePermissionsInfoIntoDBForSpecifieduser()", New String() {ex.Message})
-            _reportManager._reportLogWriter.Error(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfListsDataCollector", "CallWriteListEffectivePermissionsInfoIntoDBForSpecifieduser()", New String() {ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
         End Try
 
     End Sub
@@ -285,8 +285,8 @@ Public Class EffectivePermissionsOfListsDataCollector
                         exeptEx = True
                     Catch ex As Exception
                         exeptEx = False
-                        Logging.Log.GetLogger().Error("SiteReportCategory", "WriteSiteEffectivePermissionsInfoIntoDB()", New String() {Err.Number & vbTab & Err.Description & vbTab & objWeb.Url})
-                        _reportManager._reportLogWriter.Error(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteEffectivePermissionsInfoIntoDB()", New String() {Err.Number & vbTab & Err.Description & vbTab & objWeb.Url})
+                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
                     End Try
 
                     If exeptEx Then
@@ -319,8 +319,8 @@ Public Class EffectivePermissionsOfListsDataCollector
                                     Next
 
                                 Catch ex As Exception
-                                    Logging.Log.GetLogger().Error("ListReportCategory", "WriteListffectivePermissionsInfoIntoDB()-No such user found in Collection method-", New String() {ex.Message & vbTab & Err.Description & vbTab & objWeb.Url})
-                                    _reportManager._reportLogWriter.Error(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListffectivePermissionsInfoIntoDB()-No such user found in Collection method-", New String() {ex.Message & vbTab & Err.Description & vbTab & objWeb.Url})
+                                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
                                 End Try
 
 
@@ -368,8 +368,8 @@ Public Class EffectivePermissionsOfListsDataCollector
                                             Dim users As SPUser = objWeb.EnsureUser(userlogin)
                                             rowList("Display_Name") = users.Name
                                         Catch ex As Exception
-                                            Logging.Log.GetLogger().Error("EffectivePermissionsOfListsDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", New String() {"User Display Name", ex.Message})
-                                            _reportManager._reportLogWriter.Error(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfListsDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", New String() {"User Display Name", ex.Message})
+                                            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
                                         End Try
 
 
@@ -411,8 +411,8 @@ Public Class EffectivePermissionsOfListsDataCollector
                                         Dim users As SPUser = objWeb.EnsureUser(userlogin)
                                         rowList("Display_Name") = users.Name
                                     Catch ex As Exception
-                                        Logging.Log.GetLogger().Error("EffectivePermissionsOfListsDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", New String() {"User Display Name", ex.Message})
-                                        _reportManager._reportLogWriter.Error(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+                                        ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfListsDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", New String() {"User Display Name", ex.Message})
+                                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
                                     End Try
 
                                     rowList("JobID") = _reportManager.JobID
@@ -437,8 +437,8 @@ Public Class EffectivePermissionsOfListsDataCollector
                 End If
             End If
         Catch ex As Exception
-            Logging.Log.GetLogger().Error("EffectivePermissionsOfListsDataCollector", "WriteListEffectivePermissionsInfoIntoDB()", New String() {Err.Number & vbTab & ex.Message & vbTab & objWeb.Url})
-            _reportManager._reportLogWriter.Error(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfListsDataCollector", "WriteListEffectivePermissionsInfoIntoDB()", New String() {Err.Number & vbTab & ex.Message & vbTab & objWeb.Url})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
 
         End Try
     End Sub
@@ -502,8 +502,8 @@ Public Class EffectivePermissionsOfListsDataCollector
             da.Update(dt)
             dt.Rows.Clear()
         Catch ex As Exception
-            Logging.Log.GetLogger().Error("EffectivePermissionsOfListsDataCollector", "AddListPermissionsToDatatable()", New String() {Err.Number & vbTab & Err.Description & vbTab & objWeb.Url})
-            _reportManager._reportLogWriter.Error(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfListsDataCollector", "AddListPermissionsToDatatable()", New String() {Err.Number & vbTab & Err.Description & vbTab & objWeb.Url})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 

@@ -63,8 +63,8 @@ Public Class EffectivePermissionsOfSitesDataCollector
                         End If
 
                     Catch ex As Exception
-                        Logger.LogError("EffectivePermissionsOfSitesDataCollector", "CollectReportData()", "All Users", ex.Message)
-                        _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "CollectReportData()", "All Users", ex.Message)
+                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                     End Try
                 Else
                     Try
@@ -82,14 +82,14 @@ Public Class EffectivePermissionsOfSitesDataCollector
                             CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser(web, adUsers)
                         End If
                     Catch ex As Exception
-                        Logger.LogError("EffectivePermissionsOfSitesDataCollector", "CollectReportData()", "Specific", ex.Message)
-                        _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "CollectReportData()", "Specific", ex.Message)
+                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                     End Try
                 End If
             End If
         Catch ex As Exception
-            Logger.LogError("EffectivePermissionsOfSitesDataCollector", "CollectReportData()", web.Url, ex.Message)
-            _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "CollectReportData()", web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -117,8 +117,8 @@ Public Class EffectivePermissionsOfSitesDataCollector
                         ' skipped, and the loop continues.
                         CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser(ownerWeb, objSPListItem(FieldID_Name).ToString(), objSPListItem.DisplayName)
                     Catch ex As Exception
-                        Logger.LogError("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", "ItemEnum", ex.Message)
-                        _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", "ItemEnum", ex.Message)
+                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                     End Try
                 Next
             End If
@@ -128,8 +128,8 @@ Public Class EffectivePermissionsOfSitesDataCollector
                 ' handler, not this Try.
                 userstoWriteInfo = (From user As SPUser In ownerWeb.SiteUsers Where user.IsDomainGroup Select user.LoginName)
             Catch ex As Exception
-                Logger.LogError("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", "User Query", ex.Message)
-                _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", "User Query", ex.Message)
+                _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
             End Try
 
             For Each user As String In userstoWriteInfo
@@ -157,8 +157,8 @@ Public Class EffectivePermissionsOfSitesDataCollector
                                 distinctItemList.Add(user)
                             End If
                         Catch ex As Exception
-                            Logger.LogError("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", "Add to MemColl", ex.Message)
-                            _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", "Add to MemColl", ex.Message)
+                            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                         End Try
 
                         Dim dsUsers As DataTable = Nothing
@@ -169,8 +169,8 @@ Public Class EffectivePermissionsOfSitesDataCollector
                                 _CommonFunctions.GetADGroupMembersTraversal(sDomainName, sFilterOption, sFilterData, user, "", distinctItemList, False, dsUsers, False)
                             End If
                         Catch ex As Exception
-                            Logger.LogError("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", "call GetADMember", ex.Message)
-                            _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", "call GetADMember", ex.Message)
+                            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                         End Try
                         For Each siteUser As String In distinctItemList
                             If _reportManager.IsCancelRequested(_reportManager.JobID) Then
@@ -179,21 +179,21 @@ Public Class EffectivePermissionsOfSitesDataCollector
                             Try
                                 CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser(ownerWeb, siteUser)
                             Catch ex As Exception
-                                Logger.LogError("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", "Enume MemColl", ex.Message)
-                                _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", "Enume MemColl", ex.Message)
+                                _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                             End Try
                         Next
                     End If
 
                 Catch ex As Exception
-                    Logger.LogError("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", "User Enum", ex.Message)
-                    _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", "User Enum", ex.Message)
+                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                 End Try
             Next
 
         Catch ex As Exception
-            Logger.LogError("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", ex.Message, ownerWeb.Url)
-            _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", ex.Message, ownerWeb.Url)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -214,8 +214,8 @@ Public Class EffectivePermissionsOfSitesDataCollector
                 groupwithSameName = (From grp As SPGroup In ownerWeb.Groups Where String.Equals(grp.Name, loginName, StringComparison.InvariantCultureIgnoreCase) Or String.Equals(grp.LoginName, loginName, StringComparison.InvariantCultureIgnoreCase) Select grp)
 
             Catch ex As Exception
-                Logger.LogError("EffectivePermissionsOfSitesDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "get chkGroup", ex.Message, ownerWeb.Url)
-                _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "get chkGroup", ex.Message, ownerWeb.Url)
+                _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
             End Try
 
             ' Stays True unless a row was written for a matching group. A group with no assignment
@@ -252,22 +252,22 @@ Public Class EffectivePermissionsOfSitesDataCollector
                                             'Directly tagged User/Group
                                             AddSiteEffectivePermissionsToDatatable(ownerWeb, spRoleDefinition.Description, "SharePoint Group", permissionLevel, chkGroup, rollAssignment.Member.ToString(), False, "")
                                         Catch ex As Exception
-                                            Logger.LogError("EffectivePermissionsOfSitesDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "enum roleDefinitionBindingCollection", ex.Message)
-                                            _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "enum roleDefinitionBindingCollection", ex.Message)
+                                            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                                         End Try
                                     Next
                                     roleDefinitionBindingCollection = Nothing
                                 End If
 
                             Catch ex As Exception
-                                Logger.LogError("EffectivePermissionsOfSitesDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "enum roleAssignmentCollection", ex.Message)
-                                _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "enum roleAssignmentCollection", ex.Message)
+                                _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                             End Try
                         End If
 
                     Catch ex As Exception
-                        Logger.LogError("EffectivePermissionsOfSitesDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "enum chkgroup", ex.Message)
-                        _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "enum chkgroup", ex.Message)
+                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                     End Try
                 Next
             End If
@@ -325,8 +325,8 @@ Public Class EffectivePermissionsOfSitesDataCollector
                                     End If
                                 Next
                             Catch ex As Exception
-                                Logger.LogError("EffectivePermissionsOfSitesDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()-No such user found in Collection method-", ex.Message & vbTab & Err.Description & vbTab & ownerWeb.Url)
-                                _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()-No such user found in Collection method-", ex.Message & vbTab & Err.Description & vbTab & ownerWeb.Url)
+                                _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                             End Try
 
                             ' This uses the list stored by CollectReportData, so the method must
@@ -375,8 +375,8 @@ Public Class EffectivePermissionsOfSitesDataCollector
                                             Dim user As SPUser = ownerWeb.EnsureUser(loginName)
                                             rowb("Display_Name") = user.Name
                                         Catch ex As Exception
-                                            Logger.LogError("EffectivePermissionsOfSitesDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "User Display Name", ex.Message)
-                                            _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "User Display Name", ex.Message)
+                                            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                                         End Try
 
                                         ' IIf evaluates both branches, so Member.Name is read even
@@ -396,8 +396,8 @@ Public Class EffectivePermissionsOfSitesDataCollector
                                         _sqlAdapter.Update(_dt)
                                         _dt.Rows.Clear()
                                     Catch ex As Exception
-                                        Logger.LogError("EffectivePermissionsOfSitesDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "Insert definitionCount>0", ex.Message)
-                                        _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                                        ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "Insert definitionCount>0", ex.Message)
+                                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                                     End Try
                                 Next
                             Else
@@ -412,8 +412,8 @@ Public Class EffectivePermissionsOfSitesDataCollector
                                         Dim user As SPUser = ownerWeb.EnsureUser(loginName)
                                         rowb("Display_Name") = user.Name
                                     Catch ex As Exception
-                                        Logger.LogError("EffectivePermissionsOfSitesDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "User Display Name", ex.Message)
-                                        _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                                        ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "User Display Name", ex.Message)
+                                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                                     End Try
                                     rowb("Permission_Inherited_From") = IIf(String.Equals(loginName, userCollAdmin, StringComparison.InvariantCultureIgnoreCase), "Given directly", spRoleAssignment.Member.Name)
                                     rowb("JobID") = _reportManager.JobID
@@ -425,8 +425,8 @@ Public Class EffectivePermissionsOfSitesDataCollector
                                     _sqlAdapter.Update(_dt)
                                     _dt.Rows.Clear()
                                 Catch ex As Exception
-                                    Logger.LogError("EffectivePermissionsOfSitesDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "Insert definitionCount=0", ex.Message)
-                                    _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "Insert definitionCount=0", ex.Message)
+                                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                                 End Try
                             End If
                         Next
@@ -438,8 +438,8 @@ Public Class EffectivePermissionsOfSitesDataCollector
 
             End If
         Catch ex As Exception
-            Logger.LogError("EffectivePermissionsOfSitesDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", Err.Number & vbTab & ex.Message & vbTab & ownerWeb.Url)
-            _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", Err.Number & vbTab & ex.Message & vbTab & ownerWeb.Url)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -473,8 +473,8 @@ Public Class EffectivePermissionsOfSitesDataCollector
             _sqlAdapter.Update(_dt)
             _dt.Rows.Clear()
         Catch ex As Exception
-            Logger.LogError("EffectivePermissionsOfSitesDataCollector", "AddSiteEffectivePermissionsToDatatable()", ownerWeb.Url, ex.Message)
-            _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "AddSiteEffectivePermissionsToDatatable()", ownerWeb.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
     End Sub
 End Class

@@ -86,8 +86,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                         _manager.ProcessUpdater(web.Title, "", "", _manager.TotalSiteCount, currentSiteCount, _manager.TotalListCount, currentListCount, _manager.JobID)
                         WriteEffectivePermissionsForAllUsersAtSiteLevel(siteUserInfo, web)
                     Catch ex As Exception
-                        LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "CollectReportData()", "ADSiteSearchScope", web.Url, ex.Message)
-                        _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "CollectReportData()", "ADSiteSearchScope", web.Url, ex.Message)
+                        _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                     End Try
                 ElseIf userString.Contains(";") Then
                     ' Entries are not trimmed. "a; b" passes " b" with a leading space, which then
@@ -129,8 +129,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                             WriteEffectivePermissionsInfoIntoDB(spList, web, siteUserInfo)
                         Next
                     Catch ex As Exception
-                        LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "CollectReportData()", "ADListSearchScope", web.Url, ex.Message)
-                        _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "CollectReportData()", "ADListSearchScope", web.Url, ex.Message)
+                        _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                     End Try
                 ElseIf userString.Contains(";") Then
                     users = Split(userString, ";")
@@ -180,8 +180,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                             WriteItemEffectivePermissionsInfoIntoDB(spList, web, siteUserInfo)
                         Next
                     Catch ex As Exception
-                        LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "CollectReportData()", "ADListItemSearchScope", web.Url, ex.Message)
-                        _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "CollectReportData()", "ADListItemSearchScope", web.Url, ex.Message)
+                        _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                     End Try
                 ElseIf userString.Contains(";") Then
                     users = Split(userString, ";")
@@ -229,8 +229,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
             Next
 
         Catch ex As Exception
-            LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "CollectReportData()", ex.Message)
-            _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "CollectReportData()", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -261,8 +261,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                 End Try
             Next
         Catch ex As Exception
-            LogWriter.Instance.DockitSPMgrServiceLog("ReportScopeExecutor", "CollectReportDataForSubs()", ex.Message, o.Url)
-            _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "CollectReportDataForSubs()", ex.Message, o.Url)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -298,8 +298,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                         Dim subWeb As SPWeb = New SPSite(site.RootWeb.Url).OpenWeb
                         GetSubWebCount(subWeb)
                     Catch ex As Exception
-                        LogWriter.Instance.DockitSPMgrServiceLog("ReportScopeExecutor", "EnumerationForSiteReports()", "Site", ex.Message)
-                        _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "EnumerationForSiteReports()", "Site", ex.Message)
+                        _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                     End Try
                 Next
             End If
@@ -340,8 +340,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                 chkGroup = From s In site.Groups.Cast(Of Object)() Where (String.Equals(CType(s, SPGroup).Name, userOrGroup, StringComparison.InvariantCultureIgnoreCase) Or String.Equals(CType(s, SPGroup).LoginName, userOrGroup, StringComparison.InvariantCultureIgnoreCase)) Select CType(s, SPGroup)
 
             Catch ex As Exception
-                LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "get chkGroup", ex.Message, site.Url)
-                _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "get chkGroup", ex.Message, site.Url)
+                _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
             End Try
 
             'check the user enterd is in siteUserGroups .If yes then get permission      
@@ -378,8 +378,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                                             bIsGroup = False
                                             AddSitePermissionsToDatatable(site, definition.Description, "SharePoint Group", strAccountType, groupUser, siteSPRoleAssig.Member.ToString)
                                         Catch ex As Exception
-                                            LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "enum roleDefinitionBindingCollection", ex.Message)
-                                            _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "enum roleDefinitionBindingCollection", ex.Message)
+                                            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                                         End Try
 
                                     Next
@@ -387,14 +387,14 @@ Public Class EffectivePermissionsOfUsersDataCollector
                                 End If
 
                             Catch ex As Exception
-                                LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "enum roleAssignmentCollection", ex.Message)
-                                _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "enum roleAssignmentCollection", ex.Message)
+                                _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                             End Try
                         End If
 
                     Catch ex As Exception
-                        LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "enum chkgroup", ex.Message)
-                        _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "enum chkgroup", ex.Message)
+                        _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                     End Try
                 Next
             End If
@@ -416,8 +416,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                     validUser = True
                 Catch ex As Exception
                     validUser = False
-                    LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "Not valid user", ex.Message, userOrGroup)
-                    _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "Not valid user", ex.Message, userOrGroup)
+                    _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                 End Try
 
                 If validUser = True Then
@@ -451,8 +451,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                                     End If
                                 Next
                             Catch ex As Exception
-                                LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()-No such user found in Collection method-", ex.Message & vbTab & Err.Description & vbTab & site.Url)
-                                _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()-No such user found in Collection method-", ex.Message & vbTab & Err.Description & vbTab & site.Url)
+                                _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                             End Try
                             Dim listFields As SPFieldCollection = m_SPListsUsers.Fields
                             ' In the user information list, the internal field Name holds the
@@ -497,8 +497,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                                             rowEffectivePermissions.Item("DisplayName") = spUser.Name
                                             rowEffectivePermissions.Item("EmailAddress") = spUser.Email
                                         Catch ex As Exception
-                                            LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "User Display Name", ex.Message)
-                                            _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "User Display Name", ex.Message)
+                                            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                                         End Try
 
                                         rowEffectivePermissions.Item("Permissioninheritedfrom") = IIf(String.Equals(userOrGroup, userName, StringComparison.InvariantCultureIgnoreCase), "Given directly", assignment.Member.Name)
@@ -518,8 +518,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                                         dt_EffectivePermissionsOfUsers.Rows.Clear()
 
                                     Catch ex As Exception
-                                        LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "Insert definitionCount>0", ex.Message)
-                                        _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                                        ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "Insert definitionCount>0", ex.Message)
+                                        _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                                     End Try
                                 Next
                             Else
@@ -538,8 +538,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                                         rowEffectivePermissions.Item("DisplayName") = spUser.Name
                                         rowEffectivePermissions.Item("EmailAddress") = spUser.Email
                                     Catch ex As Exception
-                                        LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "User Display Name", ex.Message)
-                                        _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                                        ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "User Display Name", ex.Message)
+                                        _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                                     End Try
 
                                     rowEffectivePermissions.Item("Permissioninheritedfrom") = IIf(String.Equals(userOrGroup, userName, StringComparison.InvariantCultureIgnoreCase), "Given directly", assignment.Member.Name)
@@ -550,8 +550,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                                     da_EffectivePermissionsOfUsers.Update(dt_EffectivePermissionsOfUsers)
                                     dt_EffectivePermissionsOfUsers.Rows.Clear()
                                 Catch ex As Exception
-                                    LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "Insert definitionCount=0", ex.Message)
-                                    _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "Insert definitionCount=0", ex.Message)
+                                    _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                                 End Try
                             End If
                         Next
@@ -559,13 +559,13 @@ Public Class EffectivePermissionsOfUsersDataCollector
 
                 ElseIf validUser = False Then
 
-                    LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "User/Group '" & userOrGroup & "' cannot be found. " & site.Url)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "User/Group '" & userOrGroup & "' cannot be found. " & site.Url)
 
                 End If
             End If
         Catch ex As Exception
-            LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", CStr(Err.Number) & vbTab & ex.Message & vbTab & site.Url)
-            _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", CStr(Err.Number) & vbTab & ex.Message & vbTab & site.Url)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -600,8 +600,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
             da_EffectivePermissionsOfUsers.Update(dt_EffectivePermissionsOfUsers)
             dt_EffectivePermissionsOfUsers.Rows.Clear()
         Catch ex As Exception
-            LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfSitesDataCollector", "AddSiteEffectivePermissionsToDatatable()", web.Url, ex.Message)
-            _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "AddSiteEffectivePermissionsToDatatable()", web.Url, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -674,8 +674,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                         validUser = True
                     Catch ex As Exception
                         validUser = False
-                        LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", CStr(Err.Number) & vbTab & Err.Description & vbTab & web.Url)
-                        _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", CStr(Err.Number) & vbTab & Err.Description & vbTab & web.Url)
+                        _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                     End Try
 
                     If validUser = True Then
@@ -701,8 +701,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                                         End If
                                     Next
                                 Catch ex As Exception
-                                    LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteListffectivePermissionsInfoIntoDB()-No such user found in Collection method-", ex.Message & vbTab & Err.Description & vbTab & web.Url)
-                                    _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteListffectivePermissionsInfoIntoDB()-No such user found in Collection method-", ex.Message & vbTab & Err.Description & vbTab & web.Url)
+                                    _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                                 End Try
                                 Dim listFields As SPFieldCollection = m_SPListsUsers.Fields
                                 itemGuid = listFields.GetFieldByInternalName("Name").Id
@@ -738,8 +738,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                                             rowEffectivePermissions.Item("DisplayName") = spUser.Name
                                             rowEffectivePermissions.Item("EmailAddress") = spUser.Email
                                         Catch ex As Exception
-                                            LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "User Display Name", ex.Message)
-                                            _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "User Display Name", ex.Message)
+                                            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                                         End Try
 
                                         rowEffectivePermissions.Item("Permissioninheritedfrom") = IIf(String.Equals(userOrGroup, usrName, StringComparison.InvariantCultureIgnoreCase), "Given directly", assignment.Member.Name)
@@ -767,8 +767,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                                         rowEffectivePermissions.Item("DisplayName") = spUser.Name
                                         rowEffectivePermissions.Item("EmailAddress") = spUser.Email
                                     Catch ex As Exception
-                                        LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "User Display Name", ex.Message)
-                                        _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                                        ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "User Display Name", ex.Message)
+                                        _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                                     End Try
 
                                     rowEffectivePermissions.Item("Permissioninheritedfrom") = IIf(String.Equals(userOrGroup, usrName, StringComparison.InvariantCultureIgnoreCase), "Given directly", assignment.Member.Name)
@@ -782,16 +782,16 @@ Public Class EffectivePermissionsOfUsersDataCollector
                         Else
                             ' The name resolved on this list but has no assignments there. That
                             ' case is only logged.
-                            LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteListEffectivePermissionsInfoIntoDB()", "User '" & userOrGroup & "' does not have permission in the list '" & list.Title & "'")
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteListEffectivePermissionsInfoIntoDB()", "User '" & userOrGroup & "' does not have permission in the list '" & list.Title & "'")
                         End If
                     ElseIf validUser = False Then
-                        LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteListEffectivePermissionsInfoIntoDB()", "User/Group '" & userOrGroup & "' cannot be found in the list '" & list.Title & "'")
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteListEffectivePermissionsInfoIntoDB()", "User/Group '" & userOrGroup & "' cannot be found in the list '" & list.Title & "'")
                     End If
                 End If
             End If
         Catch ex As Exception
-            LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteListEffectivePermissionsInfoIntoDB()", ex.Message, web.Url)
-            _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteListEffectivePermissionsInfoIntoDB()", ex.Message, web.Url)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -832,8 +832,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
             da_EffectivePermissionsOfUsers.Update(dt_EffectivePermissionsOfUsers)
             dt_EffectivePermissionsOfUsers.Rows.Clear()
         Catch ex As Exception
-            LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "AddListPermissionsToDatatable()", ex.Message, web.Url)
-            _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "AddListPermissionsToDatatable()", ex.Message, web.Url)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 #End Region
@@ -898,7 +898,7 @@ Public Class EffectivePermissionsOfUsersDataCollector
                             Next
                             listSPRoleAssigns = Nothing
                         Else
-                            LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()", "User '" & userOrGroup & "' does not have permission in the item '" & listItem.Name & "'")
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()", "User '" & userOrGroup & "' does not have permission in the item '" & listItem.Name & "'")
                         End If
                     Next
                 End If
@@ -920,8 +920,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                         validUser = True
                     Catch ex As Exception
                         validUser = False
-                        LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", CStr(Err.Number) & vbTab & Err.Description & vbTab & web.Url)
-                        _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", CStr(Err.Number) & vbTab & Err.Description & vbTab & web.Url)
+                        _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                     End Try
                     If validUser = True Then
                         If definitionCount <> 0 Then
@@ -947,8 +947,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                                         End If
                                     Next
                                 Catch ex As Exception
-                                    LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()-No such user found in Collection method-", ex.Message & vbTab & Err.Description & vbTab & web.Url)
-                                    _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()-No such user found in Collection method-", ex.Message & vbTab & Err.Description & vbTab & web.Url)
+                                    _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                                 End Try
                                 Dim listFields As SPFieldCollection = m_SPListsUsers.Fields
                                 itemGuid = listFields.GetFieldByInternalName("Name").Id
@@ -980,8 +980,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                                             rowEffectivePermissions.Item("DisplayName") = spUser.Name
                                             rowEffectivePermissions.Item("EmailAddress") = spUser.Email
                                         Catch ex As Exception
-                                            LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()", "User Display Name", ex.Message)
-                                            _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()", "User Display Name", ex.Message)
+                                            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                                         End Try
 
                                         rowEffectivePermissions.Item("PermissionInheritedFrom") = IIf(String.Equals(userOrGroup, usrName, StringComparison.InvariantCultureIgnoreCase), "Given directly", assignment.Member.Name)
@@ -1009,8 +1009,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                                         rowEffectivePermissions.Item("DisplayName") = spUser.Name
                                         rowEffectivePermissions.Item("EmailAddress") = spUser.Email
                                     Catch ex As Exception
-                                        LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()", "User Display Name", ex.Message)
-                                        _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                                        ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()", "User Display Name", ex.Message)
+                                        _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                                     End Try
 
                                     rowEffectivePermissions.Item("PermissionInheritedFrom") = IIf(String.Equals(userOrGroup, usrName, StringComparison.InvariantCultureIgnoreCase), "Given directly", assignment.Member.Name)
@@ -1022,10 +1022,10 @@ Public Class EffectivePermissionsOfUsersDataCollector
                                 End If
                             Next
                         Else
-                            LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()", "User '" & userOrGroup & "' does not have permission in the list item'" & listItem.Name & "'")
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()", "User '" & userOrGroup & "' does not have permission in the list item'" & listItem.Name & "'")
                         End If
                     ElseIf validUser = False Then
-                        LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()", "User/Group '" & userOrGroup & "' cannot be found in the list item'" & listItem.Name & "'")
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()", "User/Group '" & userOrGroup & "' cannot be found in the list item'" & listItem.Name & "'")
                     End If
                 Next
             End If
@@ -1034,8 +1034,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
             GetListFolderCollection(list.RootFolder.SubFolders, query, userOrGroup, list, web)
 
         Catch ex As Exception
-            LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()", CStr(Err.Number) & vbTab & ex.Message & vbTab & userOrGroup & vbTab & web.Url)
-            _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()", CStr(Err.Number) & vbTab & ex.Message & vbTab & userOrGroup & vbTab & web.Url)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -1116,8 +1116,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                             validUser = True
                         Catch ex As Exception
                             validUser = False
-                            LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", CStr(Err.Number) & vbTab & Err.Description & vbTab & web.Url)
-                            _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", CStr(Err.Number) & vbTab & Err.Description & vbTab & web.Url)
+                            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                         End Try
                         If validUser = True Then
                             If definitionCount <> 0 Then
@@ -1142,8 +1142,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                                             End If
                                         Next
                                     Catch ex As Exception
-                                        LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()-No such user found in Collection method-", ex.Message & vbTab & Err.Description & vbTab & web.Url)
-                                        _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                                        ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()-No such user found in Collection method-", ex.Message & vbTab & Err.Description & vbTab & web.Url)
+                                        _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                                     End Try
                                     Dim listFields As SPFieldCollection = m_SPListsUsers.Fields
                                     itemGuid = listFields.GetFieldByInternalName("Name").Id
@@ -1173,8 +1173,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                                                 rowEffectivePermissions.Item("DisplayName") = spUser.Name
                                                 rowEffectivePermissions.Item("EmailAddress") = spUser.Email
                                             Catch ex As Exception
-                                                LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()", "User Display Name", ex.Message)
-                                                _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                                                ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()", "User Display Name", ex.Message)
+                                                _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                                             End Try
 
                                             rowEffectivePermissions.Item("PermissionInheritedFrom") = IIf(String.Equals(userOrGroup, usrName, StringComparison.InvariantCultureIgnoreCase), "Given directly", assignment.Member.Name)
@@ -1200,8 +1200,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                                             rowEffectivePermissions.Item("DisplayName") = spUser.Name
                                             rowEffectivePermissions.Item("EmailAddress") = spUser.Email
                                         Catch ex As Exception
-                                            LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()", "User Display Name", ex.Message)
-                                            _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()", "User Display Name", ex.Message)
+                                            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                                         End Try
 
                                         rowEffectivePermissions.Item("PermissionInheritedFrom") = IIf(String.Equals(userOrGroup, usrName, StringComparison.InvariantCultureIgnoreCase), "Given directly", assignment.Member.Name)
@@ -1216,7 +1216,7 @@ Public Class EffectivePermissionsOfUsersDataCollector
                                 Next
                             End If
                         ElseIf validUser = False Then
-                            LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()", "User/Group '" & userOrGroup & "' cannot be found in the list '" & list.Title & "'")
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()", "User/Group '" & userOrGroup & "' cannot be found in the list '" & list.Title & "'")
                         End If
                     End If
 
@@ -1228,8 +1228,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                 End If
 
             Catch ex As Exception
-                LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfUsersDataCollector", "GetListFolderCollection()", ex.Message)
-                _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "GetListFolderCollection()", ex.Message)
+                _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
             End Try
 
         Next
@@ -1264,8 +1264,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                         'For getting site level user
                         WriteEffectivePermissionsInfoIntoDB(web, listItem(userInfoId).ToString, listItem.DisplayName)
                     Catch ex As Exception
-                        LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", "ItemEnum", ex.Message)
-                        _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", "ItemEnum", ex.Message)
+                        _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                     End Try
                 Next
 
@@ -1278,8 +1278,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                 ' actually read by the For Each below, under the method's outer handler.
                 rgSiteUsers = From User As SPUser In web.SiteUsers.Cast(Of Object)() Where User.IsDomainGroup Select User.LoginName
             Catch ex As Exception
-                LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", "User Query", ex.Message)
-                _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", "User Query", ex.Message)
+                _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
             End Try
 
             'Enumerate in the list of User
@@ -1308,8 +1308,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                             If Not genericNodeList.Contains(sField) Then genericNodeList.Add(sField)
 
                         Catch ex As Exception
-                            LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", "Add to MemColl", ex.Message)
-                            _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", "Add to MemColl", ex.Message)
+                            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                         End Try
                         Try
                             ' The traversal runs only when this check returns True. Otherwise only
@@ -1321,8 +1321,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                             End If
 
                         Catch ex As Exception
-                            LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", "call GetADMember", ex.Message)
-                            _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", "call GetADMember", ex.Message)
+                            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                         End Try
 
                         'Enumerate through the generic collection
@@ -1339,20 +1339,20 @@ Public Class EffectivePermissionsOfUsersDataCollector
                             Try
                                 WriteEffectivePermissionsInfoIntoDB(web, item, "")
                             Catch ex As Exception
-                                LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", "Enume MemColl", ex.Message)
-                                _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", "Enume MemColl", ex.Message)
+                                _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                             End Try
                         Next
                     End If
                 Catch ex As Exception
-                    LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", "User Enum", ex.Message)
-                    _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", "User Enum", ex.Message)
+                    _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                 End Try
             Next
 
         Catch ex As Exception
-            LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", ex.Message, web.Url)
-            _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", ex.Message, web.Url)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -1424,8 +1424,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
 
             End If
         Catch ex As Exception
-            LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfListsDataCollector", "CallWriteListEffectivePermissionsInfoIntoDBForSpecifieduser()", ex.Message)
-            _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfListsDataCollector", "CallWriteListEffectivePermissionsInfoIntoDBForSpecifieduser()", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -1496,8 +1496,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
 
             End If
         Catch ex As Exception
-            LogWriter.Instance.DockitSPMgrServiceLog("EffectivePermissionsOfListItemsDataCollector", "CallWriteListEffectivePermissionsInfoIntoDBForSpecifieduser()", ex.Message)
-            _manager._reportLogWriter.WriteToLogFile(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfListItemsDataCollector", "CallWriteListEffectivePermissionsInfoIntoDBForSpecifieduser()", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 

@@ -48,8 +48,8 @@ Public Class FarmFeaturesDataCollector
 
             GetFarmFeaturesInfo()
         Catch ex As Exception
-            _manager._reportLogWriter.WriteLine(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
-            Log.GetInstance.WriteEvent("FarmFeaturesDataCollector", "CollectReportData()", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("FarmFeaturesDataCollector", "CollectReportData()", ex.Message)
         End Try
 
     End Sub
@@ -63,8 +63,8 @@ Public Class FarmFeaturesDataCollector
                 ' collection stays Nothing, so nothing is collected.
                 webServiceCollection = New SPWebServiceCollection(SPFarm.Local)
             Catch exServicecollec As Exception
-                _manager._reportLogWriter.WriteLine(_manager.JobID.ToString(), _manager.Url, "", exServicecollec.Message)
-                Log.GetInstance.WriteEvent("FarmFeaturesDataCollector", "WriteFarmFeaturesInformationIntoDB", "webServiceCollection Error", exServicecollec.Message)
+                _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", exServicecollec.Message)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("FarmFeaturesDataCollector", "WriteFarmFeaturesInformationIntoDB", "webServiceCollection Error", exServicecollec.Message)
             End Try
             Dim localeId As Integer
             ' If the server language cannot be read, no rows are written for this job.
@@ -165,8 +165,8 @@ Public Class FarmFeaturesDataCollector
                                             _tableFarmFeatures.Rows.Clear()
 
                                         Catch exFarmUpdation As Exception
-                                            _manager._reportLogWriter.WriteLine(_manager.JobID.ToString(), _manager.Url, "", exFarmUpdation.Message)
-                                            Log.GetInstance.WriteEvent("FarmFeaturesDataCollector", "WriteFarmFeaturesInformationIntoDB", "Table Upadation", exFarmUpdation.Message)
+                                            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", exFarmUpdation.Message)
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("FarmFeaturesDataCollector", "WriteFarmFeaturesInformationIntoDB", "Table Upadation", exFarmUpdation.Message)
                                         End Try
                                     End If
                                 Next
@@ -217,8 +217,8 @@ Public Class FarmFeaturesDataCollector
                                 _daFarmFeatures.Update(_tableFarmFeatures)
                                 _tableFarmFeatures.Rows.Clear()
                             Catch exFarmUpdation As Exception
-                                _manager._reportLogWriter.WriteLine(_manager.JobID.ToString(), _manager.Url, "", exFarmUpdation.Message)
-                                Log.GetInstance.WriteEvent("FarmFeaturesDataCollector", "WriteFarmFeaturesInformationIntoDB", "Table Updation", exFarmUpdation.Message)
+                                _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", exFarmUpdation.Message)
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("FarmFeaturesDataCollector", "WriteFarmFeaturesInformationIntoDB", "Table Updation", exFarmUpdation.Message)
                             End Try
                         End If
 
@@ -233,8 +233,8 @@ Public Class FarmFeaturesDataCollector
             webServiceCollection = Nothing
 
         Catch ex As Exception
-            _manager._reportLogWriter.WriteLine(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
-            Log.GetInstance.WriteEvent("FarmFeaturesDataCollector", "WriteFarmFeaturesInformationIntoDB", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("FarmFeaturesDataCollector", "WriteFarmFeaturesInformationIntoDB", ex.Message)
 
         End Try
     End Sub
@@ -246,8 +246,8 @@ Public Class FarmFeaturesDataCollector
         Try
             localeId = SPRegionalSettings.GlobalServerLanguage.LCID
         Catch ex As Exception
-            _manager._reportLogWriter.WriteLine(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
-            Log.GetInstance.WriteEvent("FarmFeaturesDataCollector", "GetSharePointLocaleID()", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("FarmFeaturesDataCollector", "GetSharePointLocaleID()", ex.Message)
             ' On failure the out value is 0 and the False result tells the caller not to use it.
             localeId = Nothing
             Return False

@@ -65,8 +65,8 @@ Public Class FileTypesDataCollector
                 _dtFileTypes.Rows.Clear()
             Next
         Catch ex As Exception
-            LogWriter.GetInstance().WriteToLog("FileTypesDataCollector", "CollectReportData()", ex.Message)
-            _manager._reportLogWriter.WriteToReport(_manager.JobID.ToString, _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("FileTypesDataCollector", "CollectReportData()", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
         End Try
     End Sub
 #End Region
@@ -87,8 +87,8 @@ Public Class FileTypesDataCollector
             End If
             Return strResult
         Catch ex As Exception
-            LogWriter.GetInstance().WriteToLog("FileTypesDataCollector", "GetListInternalName()", ex.Message)
-            _manager._reportLogWriter.WriteToReport(_manager.JobID.ToString, _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("FileTypesDataCollector", "GetListInternalName()", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
         End Try
         Return ""
     End Function
@@ -143,8 +143,8 @@ Public Class FileTypesDataCollector
                 GetFileTypes(objSubFolder, colfilestypes, colfilescount, colTotalSize, isLibrary)
             Next
         Catch ex As Exception
-            LogWriter.GetInstance().WriteToLog("FileTypesDataCollector", "GetFileTypes()", ex.Message)
-            _manager._reportLogWriter.WriteToReport(_manager.JobID.ToString, _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("FileTypesDataCollector", "GetFileTypes()", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
         End Try
     End Sub
 

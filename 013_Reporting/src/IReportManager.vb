@@ -26,6 +26,7 @@ Public Interface IReportManager
     Property DataAvailableSince As Date
     Property TotalSiteCount As Integer
     Property TotalListCount As Integer
+    Property _reportLogWriter As IErrorLogWriter
 
     ''' <summary>
     ''' Sites and lists are each reported as a current count against a total, along with the job

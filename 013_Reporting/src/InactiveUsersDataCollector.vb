@@ -113,8 +113,8 @@ Public Class InactiveUsersDataCollector
                                                 End Using
                                             End Using
                                         Catch ex As Exception
-                                            Common.Utils.Spconsole_Error_Log.WriteToLogService.Write_Log.Log_Error("InactiveUsersDataCollector", "CollectReportData()", "Processing Inactive Users detail for All Webs", siteURL, ex.Message)
-                                            _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("InactiveUsersDataCollector", "CollectReportData()", "Processing Inactive Users detail for All Webs", siteURL, ex.Message)
+                                            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                                         End Try
                                     End While
                                 End Using
@@ -131,8 +131,8 @@ Public Class InactiveUsersDataCollector
 
 
                 Catch ex As Exception
-                    Common.Utils.Spconsole_Error_Log.WriteToLogService.Write_Log.Log_Error("InactiveUsersDataCollector", "CollectReportData()", ex.Message)
-                    _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("InactiveUsersDataCollector", "CollectReportData()", ex.Message)
+                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                 End Try
             ElseIf Me._reportManager.Scope = 2 Then
                 Try
@@ -162,13 +162,13 @@ Public Class InactiveUsersDataCollector
                             End Using
 
                         Catch ex As Exception
-                            Common.Utils.Spconsole_Error_Log.WriteToLogService.Write_Log.Log_Error("InactiveUsersDataCollector", "CollectReportData", "Scope 2 loop", link, ex.Message)
-                            _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("InactiveUsersDataCollector", "CollectReportData", "Scope 2 loop", link, ex.Message)
+                            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                         End Try
                     Next
                 Catch ex As Exception
-                    Common.Utils.Spconsole_Error_Log.WriteToLogService.Write_Log.Log_Error("InactiveUsersDataCollector", "CollectReportData", "Scope 2", ex.Message)
-                    _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("InactiveUsersDataCollector", "CollectReportData", "Scope 2", ex.Message)
+                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                 End Try
             ElseIf Me._reportManager.Scope = 1 Then
                 If _reportManager.IsCancelRequested(_reportManager.JobID) Then
@@ -179,8 +179,8 @@ Public Class InactiveUsersDataCollector
                 GetSiteUsersFromIISLog(web.ServerRelativeUrl, web.Url)
             End If
         Catch ex As Exception
-            Common.Utils.Spconsole_Error_Log.WriteToLogService.Write_Log.Log_Error("InactiveUsersDataCollector", "CollectReportData()", ex.Message)
-            _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("InactiveUsersDataCollector", "CollectReportData()", ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -246,8 +246,8 @@ Public Class InactiveUsersDataCollector
                                         End If
                                     End If
                                 Catch ex As Exception
-                                    Common.Utils.Spconsole_Error_Log.WriteToLogService.Write_Log.Log_Error("InactiveUsersDataCollector", "GetSiteUsersFromIISLog()", ex.Message)
-                                    _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("InactiveUsersDataCollector", "GetSiteUsersFromIISLog()", ex.Message)
+                                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                                 End Try
                             End While
                         End Using
@@ -262,8 +262,8 @@ Public Class InactiveUsersDataCollector
                         Dim webobject As SPWeb = New SPSite(SPWebURL).OpenWeb()
                         GetUserDetailsNotVisitedSite(webobject)
                     Catch ex As Exception
-                        Common.Utils.Spconsole_Error_Log.WriteToLogService.Write_Log.Log_Error("InactiveUsersDataCollector", "GetSiteUsersFromIISLog()", ex.Message)
-                        _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("InactiveUsersDataCollector", "GetSiteUsersFromIISLog()", ex.Message)
+                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                     End Try
                     ' The visitor list is a class field shared across sites. It is emptied after
                     ' each site so one site's visitors are not treated as visitors of the next.
@@ -279,16 +279,16 @@ Public Class InactiveUsersDataCollector
                         Dim webobject As SPWeb = New SPSite(SPWebURL).OpenWeb()
                         GetUserDetailsNotVisitedSite(webobject)
                     Catch ex As Exception
-                        Common.Utils.Spconsole_Error_Log.WriteToLogService.Write_Log.Log_Error("InactiveUsersDataCollector", "GetSiteUsersFromIISLog()", ex.Message)
-                        _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("InactiveUsersDataCollector", "GetSiteUsersFromIISLog()", ex.Message)
+                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                     End Try
                 End If
                 SqlConnection.Close()
             End Using
 
         Catch ex As Exception
-            Common.Utils.Spconsole_Error_Log.WriteToLogService.Write_Log.Log_Error("InactiveUsersDataCollector", "GetSiteUsersFromIISLog()", ex.Message)
-            _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("InactiveUsersDataCollector", "GetSiteUsersFromIISLog()", ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -329,8 +329,8 @@ Public Class InactiveUsersDataCollector
                 Return
             End If
         Catch ex As Exception
-            Common.Utils.Spconsole_Error_Log.WriteToLogService.Write_Log.Log_Error("InactiveUsersDataCollector", "WriteInactiveUserDetails()", web.Url, ex.Message)
-            _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("InactiveUsersDataCollector", "WriteInactiveUserDetails()", web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
     End Sub
     ''' <summary>
@@ -379,8 +379,8 @@ Public Class InactiveUsersDataCollector
                                         End If
                                         WriteInactiveUserDetails(web, user, group)
                                     Catch ex As Exception
-                                        Common.Utils.Spconsole_Error_Log.WriteToLogService.Write_Log.Log_Error("InactiveUsersDataCollector", "WriteUserSiteNotVisitedIntoDB()", "Error retrieving group details", ex.Message)
-                                        _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                                        ErrorLog.ActiveErrorLogWriter.WriteToLog("InactiveUsersDataCollector", "WriteUserSiteNotVisitedIntoDB()", "Error retrieving group details", ex.Message)
+                                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                                     End Try
                                 Next
                             Else
@@ -391,8 +391,8 @@ Public Class InactiveUsersDataCollector
                             End If
                         End If
                     Catch ex As Exception
-                        Common.Utils.Spconsole_Error_Log.WriteToLogService.Write_Log.Log_Error("InactiveUsersDataCollector", "WriteUserSiteNotVisitedIntoDB()", web.Url, ex.Message)
-                        _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("InactiveUsersDataCollector", "WriteUserSiteNotVisitedIntoDB()", web.Url, ex.Message)
+                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                     End Try
                 Next
             Else
@@ -414,8 +414,8 @@ Public Class InactiveUsersDataCollector
                                     End If
                                     WriteInactiveUserDetails(web, user, group)
                                 Catch ex As Exception
-                                    Common.Utils.Spconsole_Error_Log.WriteToLogService.Write_Log.Log_Error("InactiveUsersDataCollector", "WriteUserSiteNotVisitedIntoDB()", "failed to retrieve group details", ex.Message)
-                                    _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("InactiveUsersDataCollector", "WriteUserSiteNotVisitedIntoDB()", "failed to retrieve group details", ex.Message)
+                                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                                 End Try
                             Next
 
@@ -428,14 +428,14 @@ Public Class InactiveUsersDataCollector
 
                         End If
                     Catch ex As Exception
-                        Common.Utils.Spconsole_Error_Log.WriteToLogService.Write_Log.Log_Error("InactiveUsersDataCollector", "WriteUserSiteNotVisitedIntoDB()", ex.Message)
-                        _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("InactiveUsersDataCollector", "WriteUserSiteNotVisitedIntoDB()", ex.Message)
+                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                     End Try
                 Next
             End If
         Catch ex As Exception
-            Common.Utils.Spconsole_Error_Log.WriteToLogService.Write_Log.Log_Error("InactiveUsersDataCollector", "WriteUserSiteNotVisitedIntoDB()", "Retrieving Site Usage Details Failed", ex.Message, web.Url)
-            _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("InactiveUsersDataCollector", "WriteUserSiteNotVisitedIntoDB()", "Retrieving Site Usage Details Failed", ex.Message, web.Url)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
     End Sub
 

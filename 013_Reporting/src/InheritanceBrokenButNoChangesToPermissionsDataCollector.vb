@@ -50,8 +50,8 @@ Public Class InheritanceBrokenButNoChangesToPermissionsDataCollector
             WriteSharedWithInfo(web)
             WriteParentPermissionListItemsInfoIntoDB(web, list, 1, 1)
         Catch ex As Exception
-            LoggerManager.Instance.LogError("InheritanceBrokenButNoChangesToPermissionsDataCollector", "CollectReportData()", New String() {If(webApplication Is Nothing, String.Empty, webApplication.Name), ex.Message})
-            _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString, _reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("InheritanceBrokenButNoChangesToPermissionsDataCollector", "CollectReportData()", New String() {If(webApplication Is Nothing, String.Empty, webApplication.Name), ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -111,8 +111,8 @@ Public Class InheritanceBrokenButNoChangesToPermissionsDataCollector
                 isSharedWith = False
             End If
         Catch ex As Exception
-            LoggerManager.Instance.LogError("InheritanceBrokenButNoChangesToPermissionsDataCollector", "WriteParentPermissionSiteInfoIntoDB()", New String() {o.Url, ex.Message})
-            _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString, _reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("InheritanceBrokenButNoChangesToPermissionsDataCollector", "WriteParentPermissionSiteInfoIntoDB()", New String() {o.Url, ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, New String() {"", ex.Message})
         End Try
     End Sub
     ''' <summary>
@@ -146,8 +146,8 @@ Public Class InheritanceBrokenButNoChangesToPermissionsDataCollector
             End If
             Return isSame
         Catch ex As Exception
-            LoggerManager.Instance.LogError("InheritanceBrokenButNoChangesToPermissionsDataCollector", "HasParentPermissions()", New String() {ex.Message})
-            _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString, _reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("InheritanceBrokenButNoChangesToPermissionsDataCollector", "HasParentPermissions()", New String() {ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, New String() {"", ex.Message})
         End Try
     End Function
     Private Sub WriteParentPermissionListItemsInfoIntoDB(ByVal o As SPWeb, ByVal l As SPList, ByVal itemsbatch As Integer, ByVal totalbatch As Integer)
@@ -196,8 +196,8 @@ Public Class InheritanceBrokenButNoChangesToPermissionsDataCollector
                 isSameAsParentPermission = False
             End If
         Catch ex As Exception
-            LoggerManager.Instance.LogError("InheritanceBrokenButNoChangesToPermissionsDataCollector", " WriteParentPermissionListItemsInfoIntoDB()", New String() {ex.Message})
-            _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString, _reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("InheritanceBrokenButNoChangesToPermissionsDataCollector", " WriteParentPermissionListItemsInfoIntoDB()", New String() {ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, New String() {"", ex.Message})
         End Try
 ' The label lies outside the Try. List items are still scanned when the list differs from its
 ' parent or its check throws; only a cancel request skips them.
@@ -280,8 +280,8 @@ DataReconSPLists:
                                 isSameAsParentPerm = False
                             End If
                         Catch ex As Exception
-                            LoggerManager.Instance.LogError("InheritanceBrokenButNoChangesToPermissionsDataCollector", "WriteParentPermissionListInfoIntoDB()-1", New String() {ex.Message})
-                            _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString, _reportManager.Url, New String() {"", ex.Message})
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("InheritanceBrokenButNoChangesToPermissionsDataCollector", "WriteParentPermissionListInfoIntoDB()-1", New String() {ex.Message})
+                            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, New String() {"", ex.Message})
                         End Try
 finished:
                     Next
@@ -293,8 +293,8 @@ finished:
                             WSDT.Rows.Clear()
                         End If
                     Catch ex As Exception
-                        LoggerManager.Instance.LogError("InheritanceBrokenButNoChangesToPermissionsDataCollector", "WriteParentPermissionListInfoIntoDB()", New String() {"Commiting list items data into DB", o.Url, webUrl, ex.Message})
-                        _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString, _reportManager.Url, New String() {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("InheritanceBrokenButNoChangesToPermissionsDataCollector", "WriteParentPermissionListInfoIntoDB()", New String() {"Commiting list items data into DB", o.Url, webUrl, ex.Message})
+                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, New String() {"", ex.Message})
                     Finally
                         ' Set in Finally so the query moves on to the next page even when
                         ' committing this page's rows fails. The loop stops once SharePoint
@@ -302,13 +302,13 @@ finished:
                         spListQuery.ListItemCollectionPosition = collListItems.ListItemCollectionPosition
                     End Try
                 Catch ex As Exception
-                    LoggerManager.Instance.LogError("InheritanceBrokenButNoChangesToPermissionsDataCollector", "WriteParentPermissionListInfoIntoDB()", New String() {"Gathering list items from SharePoint", o.Url, webUrl, ex.Message})
-                    _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString, _reportManager.Url, New String() {"", ex.Message})
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("InheritanceBrokenButNoChangesToPermissionsDataCollector", "WriteParentPermissionListInfoIntoDB()", New String() {"Gathering list items from SharePoint", o.Url, webUrl, ex.Message})
+                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, New String() {"", ex.Message})
                 End Try
             Loop While spListQuery.ListItemCollectionPosition IsNot Nothing
         Catch ex As Exception
-            LoggerManager.Instance.LogError("InheritanceBrokenButNoChangesToPermissionsDataCollector", "WriteParentPermissionListInfoIntoDB()", New String() {ex.Message})
-            _reportManager._reportLogWriter.LogError(_reportManager.JobID.ToString, _reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("InheritanceBrokenButNoChangesToPermissionsDataCollector", "WriteParentPermissionListInfoIntoDB()", New String() {ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 End Class

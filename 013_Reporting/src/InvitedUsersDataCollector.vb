@@ -141,8 +141,8 @@ Public Class InvitedUsersDataCollector
         Catch ex As Exception
             ' Any exception here stops the remaining groups and users for this web and is
             ' logged both to the reporting log and to the job's error writer.
-            ReportingLogger.LogError("InvitedUsersDataCollector", "CollectReportData()", web.Url, ex.Message)
-            manager._reportLogWriter.WriteError(manager.JobID.ToString, manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("InvitedUsersDataCollector", "CollectReportData()", web.Url, ex.Message)
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString, manager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -222,8 +222,8 @@ Public Class InvitedUsersDataCollector
         Catch ex As Exception
             ' A failure on one row is logged here, and the caller goes on with the next
             ' permission level.
-            ReportingLogger.LogError("InvitedUsersDataCollector", "AddSiteInvitedUsersFeatureStatusToDatatable()", _WebDetails.Url, ex.Message)
-            manager._reportLogWriter.WriteError(manager.JobID.ToString, manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("InvitedUsersDataCollector", "AddSiteInvitedUsersFeatureStatusToDatatable()", _WebDetails.Url, ex.Message)
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString, manager.Url, "", ex.Message)
         End Try
     End Sub
 #End Region

@@ -55,8 +55,8 @@ Public Class LastDeletedItemsDataCollector
 
 		Catch ex As Exception
 			' Errors are logged and not rethrown, so the caller sees a normal return.
-			reportManager._reportLogWriter.WriteInformation(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
-			Logger().WriteMessage("LastDeletedItemsDataCollector", "CollectReportData()", web.Url, ex.Message)
+			reportManager._reportLogWriter.WriteToLog(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
+			ErrorLog.ActiveErrorLogWriter.WriteToLog("LastDeletedItemsDataCollector", "CollectReportData()", web.Url, ex.Message)
 		End Try
 	End Sub
 
@@ -237,8 +237,8 @@ Public Class LastDeletedItemsDataCollector
             End If
             web = Nothing
         Catch ex As Exception
-            reportManager._reportLogWriter.WriteInformation(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
-            Logger().WriteMessage("LastDeletedItemsDataCollector", "GetSPDeletedItems()", web.Url, ex.Message)
+            reportManager._reportLogWriter.WriteToLog(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("LastDeletedItemsDataCollector", "GetSPDeletedItems()", web.Url, ex.Message)
         End Try
     End Sub
 
@@ -288,8 +288,8 @@ Public Class LastDeletedItemsDataCollector
             End If
             cmdText = ""
         Catch ex As Exception
-            reportManager._reportLogWriter.WriteInformation(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
-            Logger().WriteMessage("LastDeletedItemsDataCollector", "GetTitleAndUrlOfDeletedItems()", webObj.Url, ex.Message)
+            reportManager._reportLogWriter.WriteToLog(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("LastDeletedItemsDataCollector", "GetTitleAndUrlOfDeletedItems()", webObj.Url, ex.Message)
         End Try
         Return dtNew
 
@@ -354,13 +354,13 @@ Public Class LastDeletedItemsDataCollector
                     dateTimeStr = dateTimeStr & datevalue & " "
                 Next
                 If (Not DateTime.TryParse(dateTimeStr, formatdate)) AndAlso (Not DateTime.TryParseExact(dateTimeStr, New String() {"G", "g", "f", "F"}, DateTimeFormatInfo.CurrentInfo, DateTimeStyles.AdjustToUniversal, formatdate)) Then
-                    Logger().WriteMessage("LastDeletedItemsDataCollector", "FormatDateTime", "Unable to convert string parameter containing DateTime value to current System Regional or Culture Specific")
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("LastDeletedItemsDataCollector", "FormatDateTime", "Unable to convert string parameter containing DateTime value to current System Regional or Culture Specific")
                 End If
             End If
 
         Catch ex As Exception
-            reportManager._reportLogWriter.WriteInformation(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
-            Logger().WriteMessage("LastDeletedItemsDataCollector", "FormatDateTime()", ex.Message)
+            reportManager._reportLogWriter.WriteToLog(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("LastDeletedItemsDataCollector", "FormatDateTime()", ex.Message)
         End Try
         Return formatdate
     End Function
@@ -515,8 +515,8 @@ Public Class LastDeletedItemsDataCollector
                     start_date = dStartTime
                     end_date = dEndTime
                 Catch ex As Exception
-                    reportManager._reportLogWriter.WriteInformation(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
-                    Logger().WriteMessage("LastDeletedItemsDataCollector", "GetStartAndEndTokens()", ex.Message)
+                    reportManager._reportLogWriter.WriteToLog(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("LastDeletedItemsDataCollector", "GetStartAndEndTokens()", ex.Message)
                 End Try
 
             Else
@@ -569,8 +569,8 @@ Public Class LastDeletedItemsDataCollector
                     End If
 
                 Catch ex As Exception
-                    reportManager._reportLogWriter.WriteInformation(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
-                    Logger().WriteMessage("LastDeletedItemsDataCollector", "GetStartAndEndTokens()-2", ex.Message)
+                    reportManager._reportLogWriter.WriteToLog(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("LastDeletedItemsDataCollector", "GetStartAndEndTokens()-2", ex.Message)
 
                 End Try
 
@@ -596,8 +596,8 @@ Public Class LastDeletedItemsDataCollector
             query.Delete = True
 
         Catch ex As Exception
-            reportManager._reportLogWriter.WriteInformation(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
-            Logger().WriteMessage("LastDeletedItemsDataCollector", "GetStartAndEndTokens()", site.Url, ex.Message)
+            reportManager._reportLogWriter.WriteToLog(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("LastDeletedItemsDataCollector", "GetStartAndEndTokens()", site.Url, ex.Message)
         End Try
         Return True
     End Function

@@ -40,8 +40,8 @@ Public Class LastModifiedItemsDataCollector
             If _manager.IsCancelRequested(_manager.JobID) = True Then Exit Sub
             GetSPChanges(web, list)
         Catch ex As Exception
-            _manager._reportLogWriter.WriteLogEntry(_manager.JobID.ToString, _manager.Url, {"", ex.Message})
-            Logging.Logger.GetLogger().WriteLogEntry("LastModifiedItemsDataCollector", "CollectReportData()", {web.Url, ex.Message})
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("LastModifiedItemsDataCollector", "CollectReportData()", {web.Url, ex.Message})
         End Try
     End Sub
 
@@ -83,8 +83,8 @@ Public Class LastModifiedItemsDataCollector
             web = Nothing
             changeCol = Nothing
         Catch ex As Exception
-            _manager._reportLogWriter.WriteLogEntry(_manager.JobID.ToString, _manager.Url, {"", ex.Message})
-            Logging.Logger.GetLogger().WriteLogEntry("LastModifiedItemsDataCollector", "GetSPChanges()", {web.Url, ex.Message})
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("LastModifiedItemsDataCollector", "GetSPChanges()", {web.Url, ex.Message})
         End Try
     End Sub
 
@@ -205,8 +205,8 @@ Public Class LastModifiedItemsDataCollector
                     startDate = dtystdate
                     endDate = dtyenddate
                 Catch ex As Exception
-                    _manager._reportLogWriter.WriteLogEntry(_manager.JobID.ToString, _manager.Url, {"", ex.Message})
-                    Logging.Logger.GetLogger().WriteLogEntry("LastModifiedItemsDataCollector", "GetStartAndEndTokens()-1", {web.Url, ex.Message})
+                    _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, {"", ex.Message})
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("LastModifiedItemsDataCollector", "GetStartAndEndTokens()-1", {web.Url, ex.Message})
                 End Try
             Else
                 Try
@@ -245,8 +245,8 @@ Public Class LastModifiedItemsDataCollector
                         End If
                     End If
                 Catch ex As Exception
-                    _manager._reportLogWriter.WriteLogEntry(_manager.JobID.ToString, _manager.Url, {"", ex.Message})
-                    Logging.Logger.GetLogger().WriteLogEntry("LastModifiedItemsDataCollector", "GetStartAndEndTokens()-2", {web.Url, ex.Message})
+                    _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, {"", ex.Message})
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("LastModifiedItemsDataCollector", "GetStartAndEndTokens()-2", {web.Url, ex.Message})
                 End Try
             End If
 
@@ -266,8 +266,8 @@ Public Class LastModifiedItemsDataCollector
             queryObj.Update = True
 
         Catch ex As Exception
-            _manager._reportLogWriter.WriteLogEntry(_manager.JobID.ToString, _manager.Url, {"", ex.Message})
-            Logging.Logger.GetLogger().WriteLogEntry("LastModifiedItemsDataCollector", "GetStartAndEndTokens()", {web.Url, ex.Message})
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("LastModifiedItemsDataCollector", "GetStartAndEndTokens()", {web.Url, ex.Message})
         End Try
         Return True
     End Function
@@ -423,8 +423,8 @@ Public Class LastModifiedItemsDataCollector
                 changeHT = Nothing
             End If
         Catch ex As Exception
-            _manager._reportLogWriter.WriteLogEntry(_manager.JobID.ToString, _manager.Url, {"", ex.Message})
-            Logging.Logger.GetLogger().WriteLogEntry("LastModifiedItemsDataCollector", "GetSPChangeItems()", {web.Url, ex.Message})
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("LastModifiedItemsDataCollector", "GetSPChangeItems()", {web.Url, ex.Message})
         End Try
     End Sub
 End Class

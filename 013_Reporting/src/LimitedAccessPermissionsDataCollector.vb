@@ -54,8 +54,8 @@ Public Class LimitedAccessPermissionsDataCollector
             ' This runs once per list, and every stored login is checked against that list.
             WriteLimitedListDetailsInfoIntoDB(web, list)
         Catch ex As Exception
-            Logger.GetInstance().DoErrorLog("LimitedAccessPermissionsDataCollector", "CollectReportData()", webApplication.Name, ex.Message)
-            _manager._reportLogWriter.logErrorDetail(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("LimitedAccessPermissionsDataCollector", "CollectReportData()", webApplication.Name, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -144,15 +144,15 @@ Public Class LimitedAccessPermissionsDataCollector
                 Catch ex As Exception
                     ' A failure skips only this assignment. The remaining assignments are still
                     ' processed.
-                    Logger.GetInstance().DoErrorLog("LimitedAccessPermissionsDataCollector", "WriteLimitedSiteUsersIntoDB()", "roleassignments", ex.Message)
-                    _manager._reportLogWriter.logErrorDetail(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("LimitedAccessPermissionsDataCollector", "WriteLimitedSiteUsersIntoDB()", "roleassignments", ex.Message)
+                    _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
                 End Try
             Next
 
 
         Catch ex As Exception
-            Logger.GetInstance().DoErrorLog("LimitedAccessPermissionsDataCollector", "WriteLimitedSiteUsersIntoDB()", TempObject.Url, ex.Message)
-            _manager._reportLogWriter.logErrorDetail(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("LimitedAccessPermissionsDataCollector", "WriteLimitedSiteUsersIntoDB()", TempObject.Url, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -194,8 +194,8 @@ Public Class LimitedAccessPermissionsDataCollector
                                 ' count includes this list.
                                 WriteLimitedUniquePermissionCount(tableName, g_IL)
                             Catch ex As Exception
-                                Logger.GetInstance().DoErrorLog("LimitedAccessPermissionsDataCollector", "WriteLimitedListDetailsInfoIntoDB()", ex.Message)
-                                _manager._reportLogWriter.logErrorDetail(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("LimitedAccessPermissionsDataCollector", "WriteLimitedListDetailsInfoIntoDB()", ex.Message)
+                                _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
                             End Try
 
                         End While
@@ -207,8 +207,8 @@ Public Class LimitedAccessPermissionsDataCollector
 #End Region
 
         Catch ex As Exception
-            Logger.GetInstance().DoErrorLog("LimitedAccessPermissionsDataCollector", "WriteLimitedListDetailsInfoIntoDB()", ex.Message)
-            _manager._reportLogWriter.logErrorDetail(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("LimitedAccessPermissionsDataCollector", "WriteLimitedListDetailsInfoIntoDB()", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -227,8 +227,8 @@ Public Class LimitedAccessPermissionsDataCollector
             DAlimitedAccess.InsertCommand = cb.GetInsertCommand()
             DAlimitedAccess.Fill(dtlimitedSiteDetails)
         Catch ex As Exception
-            Logger.GetInstance().DoErrorLog("LimitedAccessPermissionsDataCollector", "CreateLimitedSiteDetailsTable()", ex.Message)
-            _manager._reportLogWriter.logErrorDetail(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("LimitedAccessPermissionsDataCollector", "CreateLimitedSiteDetailsTable()", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -293,8 +293,8 @@ Public Class LimitedAccessPermissionsDataCollector
                                 End If
                             End If
                         Catch ex As Exception
-                            Logger.GetInstance().DoErrorLog("LimitedAccessPermissionsDataCollector", "WriteLimitedAccessDetails()", ex.Message)
-                            _manager._reportLogWriter.logErrorDetail(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("LimitedAccessPermissionsDataCollector", "WriteLimitedAccessDetails()", ex.Message)
+                            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
                         End Try
                     Next
 
@@ -358,15 +358,15 @@ Public Class LimitedAccessPermissionsDataCollector
                                                 End If
                                             End If
                                         Catch ex As Exception
-                                            Logger.GetInstance().DoErrorLog("LimitedAccessPermissionsDataCollector", "WriteLimitedAccessDetails()", ex.Message)
-                                            _manager._reportLogWriter.logErrorDetail(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("LimitedAccessPermissionsDataCollector", "WriteLimitedAccessDetails()", ex.Message)
+                                            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
                                         End Try
                                     Next
 
                                 End If
                             Catch ex As Exception
-                                Logger.GetInstance().DoErrorLog("LimitedAccessPermissionsDataCollector", "WriteLimitedAccessDetails()", "Processing list items", TempObject.Url, siteSubUrl, ex.Message)
-                                _manager._reportLogWriter.logErrorDetail(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("LimitedAccessPermissionsDataCollector", "WriteLimitedAccessDetails()", "Processing list items", TempObject.Url, siteSubUrl, ex.Message)
+                                _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
                             End Try
                         Next
 
@@ -376,16 +376,16 @@ Public Class LimitedAccessPermissionsDataCollector
                         oQuery.ListItemCollectionPosition = col.ListItemCollectionPosition
 
                     Catch ex As Exception
-                        Logger.GetInstance().DoErrorLog("LimitedAccessPermissionsDataCollector", "WriteLimitedAccessDetails()", "Gathering list items from SharePoint", TempObject.Url, siteSubUrl, ex.Message)
-                        _manager._reportLogWriter.logErrorDetail(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("LimitedAccessPermissionsDataCollector", "WriteLimitedAccessDetails()", "Gathering list items from SharePoint", TempObject.Url, siteSubUrl, ex.Message)
+                        _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
                     End Try
                 Loop While oQuery.ListItemCollectionPosition IsNot Nothing
 
             End If
 
         Catch ex As Exception
-            Logger.GetInstance().DoErrorLog("LimitedAccessPermissionsDataCollector", "WriteLimitedAccessDetails()", ex.Message)
-            _manager._reportLogWriter.logErrorDetail(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("LimitedAccessPermissionsDataCollector", "WriteLimitedAccessDetails()", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -431,8 +431,8 @@ Public Class LimitedAccessPermissionsDataCollector
                 staticodScon.Close()
             End Using
         Catch ex As Exception
-            Logger.GetInstance().DoErrorLog("LimitedAccessPermissionsDataCollector", "WriteLimitedUniquePermissionCount()", ex.Message)
-            _manager._reportLogWriter.logErrorDetail(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("LimitedAccessPermissionsDataCollector", "WriteLimitedUniquePermissionCount()", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
         End Try
     End Sub
 

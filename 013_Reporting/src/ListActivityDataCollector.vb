@@ -42,7 +42,7 @@ Public Class ListActivityDataCollector
             If _manager.IsCancelRequested(_manager.JobID) Then Exit Sub
             GetListActivityInformation(web, list)
         Catch ex As Exception
-            LogWriter.Instance.WriteToLog("ListActivityDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListActivityDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
@@ -82,7 +82,7 @@ Public Class ListActivityDataCollector
             hshTblUser = Nothing
             htblUsersLoginName = Nothing
         Catch ex As Exception
-            LogWriter.Instance.WriteToLog("ListActivityDataCollector", "GetListActivityInformation()", New String() {web.Url, ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListActivityDataCollector", "GetListActivityInformation()", New String() {web.Url, ex.Message})
             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
@@ -230,7 +230,7 @@ Public Class ListActivityDataCollector
                         lastChange = Nothing
                         changes = Nothing
                     Catch ex As Exception
-                        LogWriter.Instance.WriteToLog("ListActivityDataCollector", "GetFirstAndLastActivity()-1", New String() {ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ListActivityDataCollector", "GetFirstAndLastActivity()-1", New String() {ex.Message})
                         _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                     End Try
                 End If
@@ -243,7 +243,7 @@ Public Class ListActivityDataCollector
             _dt.Rows.Clear()
             dr = Nothing
         Catch ex As Exception
-            LogWriter.Instance.WriteToLog("ListActivityDataCollector", "GetFirstAndLastActivity()", New String() {ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListActivityDataCollector", "GetFirstAndLastActivity()", New String() {ex.Message})
             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
@@ -318,7 +318,7 @@ Public Class ListActivityDataCollector
                             'Start check
                             If firstlogTime.Date > tmeStartAt Then
                                 ' This case is only logged. The range is left unchanged.
-                                LogWriter.Instance.WriteToLog("ListActivityDataCollector", "GetStartAndEndTokens()", New String() {"Job not started at given date"})
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("ListActivityDataCollector", "GetStartAndEndTokens()", New String() {"Job not started at given date"})
                             ElseIf firstlogTime.Date = tmeStartAt Then
                                 tmeStartAt = firstlogTime
                             End If
@@ -339,7 +339,7 @@ Public Class ListActivityDataCollector
                             ' Both tests use dates, so this case only logs when the log began
                             ' after the whole range.
                             If firstlogTime.Date > tmeStartAt And firstlogTime.Date > tmeEndAt.Date Then
-                                LogWriter.Instance.WriteToLog("ListActivityDataCollector", "GetStartAndEndTokens()", New String() {"Job not started at given date"})
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("ListActivityDataCollector", "GetStartAndEndTokens()", New String() {"Job not started at given date"})
                             ElseIf firstlogTime.Date = tmeStartAt Then
                                 tmeStartAt = firstlogTime
                                 'Check Log Start in between the Date Range
@@ -363,7 +363,7 @@ Public Class ListActivityDataCollector
                             tmeEndAt = tmeStartAt.AddDays(7)
                             tmeEndAt = tmeEndAt.AddSeconds(-1)
                             If firstlogTime.Date > tmeStartAt And firstlogTime.Date > tmeEndAt.Date Then
-                                LogWriter.Instance.WriteToLog("ListActivityDataCollector", "GetStartAndEndTokens()", New String() {"Job not started at given date"})
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("ListActivityDataCollector", "GetStartAndEndTokens()", New String() {"Job not started at given date"})
                             ElseIf firstlogTime.Date = tmeStartAt Then
                                 tmeStartAt = firstlogTime
                                 'Check Log Start in between the Date Range
@@ -397,7 +397,7 @@ Public Class ListActivityDataCollector
                     startDate = tmeStartAt
                     endDate = tmeEndAt
                 Catch ex As Exception
-                    LogWriter.Instance.WriteToLog("ListActivityDataCollector", "GetStartAndEndTokens()-1", New String() {web.Url, ex.Message})
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ListActivityDataCollector", "GetStartAndEndTokens()-1", New String() {web.Url, ex.Message})
                     _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                 End Try
                 ' After a logged failure in this block, execution still reaches step1. Any start
@@ -451,7 +451,7 @@ Public Class ListActivityDataCollector
                 ' that date.
                 tmeEndAt = New DateTime(tmeEndAt.Year, tmeEndAt.Month, tmeEndAt.Day, 23, 59, 59, DateTimeKind.Local)
                 If firstlogTime.Date > tmeStartAt And firstlogTime.Date > tmeEndAt.Date Then
-                    LogWriter.Instance.WriteToLog("ListActivityDataCollector", "GetStartAndEndTokens()", New String() {"Job not started at given date"})
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ListActivityDataCollector", "GetStartAndEndTokens()", New String() {"Job not started at given date"})
                 ElseIf firstlogTime.Date = tmeStartAt Then
                     tmeStartAt = firstlogTime
                     'Check Log Start in between the Date Range
@@ -459,7 +459,7 @@ Public Class ListActivityDataCollector
                     tmeStartAt = firstlogTime
                 End If
             Catch ex As Exception
-                LogWriter.Instance.WriteToLog("ListActivityDataCollector", "GetStartAndEndTokens()-2", New String() {web.Url, ex.Message})
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ListActivityDataCollector", "GetStartAndEndTokens()-2", New String() {web.Url, ex.Message})
                 _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
             End Try
 
@@ -486,7 +486,7 @@ step1:
             changeQuery.ChangeTokenStart = startToken
             changeQuery.ChangeTokenEnd = endToken
         Catch ex As Exception
-            LogWriter.Instance.WriteToLog("ListActivityDataCollector", "GetStartAndEndTokens()", New String() {web.Url, ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListActivityDataCollector", "GetStartAndEndTokens()", New String() {web.Url, ex.Message})
             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
         End Try
         ' Exceptions caught above still return True. Only cancellation and a missing log start

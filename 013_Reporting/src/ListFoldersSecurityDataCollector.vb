@@ -38,8 +38,8 @@ Public Class ListFoldersSecurityDataCollector
             WriteListFoldersSecurityReportInfoIntoDB(web, list, list.RootFolder)
 
         Catch ex As Exception
-            Logger.GetInstance().DoErrorLog("ListFoldersSecurityDataCollector", "CollectReportData()", web.Url, ex.Message)
-            _manager._reportLogWriter.logErrorDetail(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListFoldersSecurityDataCollector", "CollectReportData()", web.Url, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
         End Try
     End Sub
 #Region "PROPERTIES"
@@ -131,8 +131,8 @@ Public Class ListFoldersSecurityDataCollector
                 WriteListFoldersSecurityReportInfoIntoDB(oWeb, oList, oSubFolder)
             Next oSubFolder
         Catch ex As Exception
-            Logger.GetInstance().DoErrorLog("ListFoldersSecurityDataCollector", "WriteListFoldersSecurityReportInfoIntoDB()", oWeb.Url, ex.Message)
-            _manager._reportLogWriter.logErrorDetail(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListFoldersSecurityDataCollector", "WriteListFoldersSecurityReportInfoIntoDB()", oWeb.Url, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
         End Try
 
     End Sub

@@ -38,8 +38,8 @@ Public Class ListGeneralSettingsDataCollector
             ' row is written.
             WriteListGeneralSettingsReportInfoIntoDB(web, list)
         Catch exception As Exception
-            ReportLogger.WriteErrorLog("ListGeneralSettingsDataCollector", "CollectReportData()", exception.Message)
-            _reportManager._reportLogWriter.WriteErrorLogInfoForReport(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, exception.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListGeneralSettingsDataCollector", "CollectReportData()", exception.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, exception.Message})
         End Try
     End Sub
 
@@ -86,8 +86,8 @@ Public Class ListGeneralSettingsDataCollector
             dataAdapter.Update(dtReportListGeneralSettings)
             dtReportListGeneralSettings.Rows.Clear()
         Catch ex As Exception
-            ReportLogger.WriteErrorLog("ListGeneralSettingsDataCollector", "WriteListGeneralSettingsReportInfoIntoDB()", ex.Message)
-            _reportManager._reportLogWriter.WriteErrorLogInfoForReport(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListGeneralSettingsDataCollector", "WriteListGeneralSettingsReportInfoIntoDB()", ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, ex.Message})
         End Try
     End Sub
 End Class

@@ -128,8 +128,8 @@ Public Class ListHitsDataCollector
 
                                             End Using
                                         Catch ex As Exception
-                                            I2CDB.WriteCustomExceptionLogs("ListHitsDataCollector", "CollectReportData", "Processing usage page hits for every web", strWeb, ex.Message)
-                                            _manager._reportLogWriter.StoreLogInDB(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListHitsDataCollector", "CollectReportData", "Processing usage page hits for every web", strWeb, ex.Message)
+                                            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
                                         End Try
                                     End While
                                 End Using
@@ -137,8 +137,8 @@ Public Class ListHitsDataCollector
 
                         End If
                     Catch ex As Exception
-                        I2CDB.WriteCustomExceptionLogs("ListHitsDataCollector", "CollectReportData", "Scope 1", ex.Message)
-                        _manager._reportLogWriter.StoreLogInDB(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ListHitsDataCollector", "CollectReportData", "Scope 1", ex.Message)
+                        _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
                     End Try
                 Else
                     If _manager.ListTemplates = "All" Then
@@ -168,8 +168,8 @@ Public Class ListHitsDataCollector
                                     Next
                                 End Using
                             Catch ex As Exception
-                                I2CDB.WriteCustomExceptionLogs("ListHitsDataCollector", "CollectReportData()", ex.Message)
-                                _manager._reportLogWriter.StoreLogInDB(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("ListHitsDataCollector", "CollectReportData()", ex.Message)
+                                _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
                             End Try
                         Next
                     Else
@@ -204,16 +204,16 @@ Public Class ListHitsDataCollector
                                     Next
                                 End Using
                             Catch ex As Exception
-                                I2CDB.WriteCustomExceptionLogs("ListHitsDataCollector", "CollectReportData()", ex.Message)
-                                _manager._reportLogWriter.StoreLogInDB(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("ListHitsDataCollector", "CollectReportData()", ex.Message)
+                                _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
                             End Try
                         Next
                     End If
                 End If
             End If
         Catch ex As Exception
-            I2CDB.WriteCustomExceptionLogs("ListHitsDataCollector", "CollectReportData()", web.Url, If(list IsNot Nothing, list.Title, ""), ex.Message)
-            _manager._reportLogWriter.StoreLogInDB(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListHitsDataCollector", "CollectReportData()", web.Url, If(list IsNot Nothing, list.Title, ""), ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
             Return
         End Try
     End Sub
@@ -250,8 +250,8 @@ Public Class ListHitsDataCollector
                     webLevelConnection.Close()
                 End Using
             Catch ex As Exception
-                I2CDB.WriteCustomExceptionLogs("ListHitsDataCollector", "WriteListHitsInfoIntoDBBasedOnIISLog()", "IISBased", ex.Message & vbTab & web.Url)
-                _manager._reportLogWriter.StoreLogInDB(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ListHitsDataCollector", "WriteListHitsInfoIntoDBBasedOnIISLog()", "IISBased", ex.Message & vbTab & web.Url)
+                _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
             End Try
             ' A cancel that arrives between the fetch and the write stores no row for this list.
             If _manager.IsCancelRequested(_manager.JobID) Then
@@ -316,8 +316,8 @@ Public Class ListHitsDataCollector
             End If
             web.Dispose()
         Catch ex As Exception
-            I2CDB.WriteCustomExceptionLogs("ListHitsDataCollector", "WriteListHitsInfoIntoDBBasedOnIISLog()", web.Url, ex.Message)
-            _manager._reportLogWriter.StoreLogInDB(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListHitsDataCollector", "WriteListHitsInfoIntoDBBasedOnIISLog()", web.Url, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 End Class

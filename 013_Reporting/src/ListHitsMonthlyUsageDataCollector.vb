@@ -61,8 +61,8 @@ Public Class ListHitsMonthlyUsageDataCollector
 
             WriteListHitsMonthlyInfoIntoDBUsingIISLog(web, list)
         Catch ex As Exception
-            Logger.WriteTrace("ListHitsMonthlyUsageDataCollector", "CollectReportData()", {web.Url, list.Title, ex.Message})
-            manager._reportLogWriter.WriteLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListHitsMonthlyUsageDataCollector", "CollectReportData()", {web.Url, list.Title, ex.Message})
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
         End Try
     End Sub
     ''' <summary>
@@ -154,8 +154,8 @@ Public Class ListHitsMonthlyUsageDataCollector
                                                 End If
                                             End Using
                                         Catch ex As Exception
-                                            Logger.WriteTrace("ListHitsMonthlyUsageDataCollector", "CollectReportData", {"Processing usage page hits for every web", Url1, ex.Message})
-                                            manager._reportLogWriter.WriteLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListHitsMonthlyUsageDataCollector", "CollectReportData", {"Processing usage page hits for every web", Url1, ex.Message})
+                                            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
                                         End Try
                                     End While
                                 End Using
@@ -163,8 +163,8 @@ Public Class ListHitsMonthlyUsageDataCollector
                         End If
 
                     Catch ex As Exception
-                        Logger.WriteTrace("ListHitsMonthlyUsageDataCollector", "CollectReportData", {"Scope 1", ex.Message})
-                        manager._reportLogWriter.WriteLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ListHitsMonthlyUsageDataCollector", "CollectReportData", {"Scope 1", ex.Message})
+                        manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
                     End Try
                 ElseIf (manager.Scope = 3) Then
                     Try
@@ -191,8 +191,8 @@ Public Class ListHitsMonthlyUsageDataCollector
                                         Next
                                     End Using
                                 Catch ex As Exception
-                                    Logger.WriteTrace("ListHitsMonthlyUsageDataCollector", "WriteListHitsMonthlyInfoIntoDB", {"Scope 1 loop", ex.Message})
-                                    manager._reportLogWriter.WriteLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ListHitsMonthlyUsageDataCollector", "WriteListHitsMonthlyInfoIntoDB", {"Scope 1 loop", ex.Message})
+                                    manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
                                 End Try
                             Else
                                 Try
@@ -218,14 +218,14 @@ Public Class ListHitsMonthlyUsageDataCollector
                                         Next
                                     End Using
                                 Catch ex As Exception
-                                    Logger.WriteTrace("ListHitsMonthlyUsageDataCollector", "WriteListHitsMonthlyInfoIntoDB", {"Scope 1 loop", ex.Message})
-                                    manager._reportLogWriter.WriteLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ListHitsMonthlyUsageDataCollector", "WriteListHitsMonthlyInfoIntoDB", {"Scope 1 loop", ex.Message})
+                                    manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
                                 End Try
                             End If
                         Next
                     Catch ex As Exception
-                        Logger.WriteTrace("ListHitsMonthlyUsageDataCollector", "WriteListHitsMonthlyInfoIntoDB", {"Scope 1", ex.Message})
-                        manager._reportLogWriter.WriteLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ListHitsMonthlyUsageDataCollector", "WriteListHitsMonthlyInfoIntoDB", {"Scope 1", ex.Message})
+                        manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
                     End Try
                 ElseIf (manager.Scope = 2) Then
                     Try
@@ -258,8 +258,8 @@ Public Class ListHitsMonthlyUsageDataCollector
                                         Next
                                     End Using
                                 Catch ex As Exception
-                                    Logger.WriteTrace("ListHitsMonthlyUsageDataCollector", "WriteListHitsMonthlyInfoIntoDB", {"Scope 2 loop", ex.Message})
-                                    manager._reportLogWriter.WriteLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ListHitsMonthlyUsageDataCollector", "WriteListHitsMonthlyInfoIntoDB", {"Scope 2 loop", ex.Message})
+                                    manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
                                 End Try
                             Else
                                 Try
@@ -286,14 +286,14 @@ Public Class ListHitsMonthlyUsageDataCollector
                                         Next
                                     End Using
                                 Catch ex As Exception
-                                    Logger.WriteTrace("ListHitsMonthlyUsageDataCollector", "WriteListHitsMonthlyInfoIntoDB", {"Scope 2 loop", ex.Message})
-                                    manager._reportLogWriter.WriteLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ListHitsMonthlyUsageDataCollector", "WriteListHitsMonthlyInfoIntoDB", {"Scope 2 loop", ex.Message})
+                                    manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
                                 End Try
                             End If
                         Next
                     Catch ex As Exception
-                        Logger.WriteTrace("ListHitsMonthlyUsageDataCollector", "WriteListHitsMonthlyInfoIntoDB", {"Scope 2", ex.Message})
-                        manager._reportLogWriter.WriteLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ListHitsMonthlyUsageDataCollector", "WriteListHitsMonthlyInfoIntoDB", {"Scope 2", ex.Message})
+                        manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
                     End Try
                 ElseIf (manager.Scope = 1) Then
                     If manager.IsCancelRequested(manager.JobID) Then
@@ -393,8 +393,8 @@ Public Class ListHitsMonthlyUsageDataCollector
                 connection1.Close()
             End Using
         Catch ex As Exception
-            Logger.WriteTrace("ListHitsMonthlyUsageDataCollector", "WriteListHitsMonthlyInfoIntoDB()", {ex.Message, web1.Url})
-            manager._reportLogWriter.WriteLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListHitsMonthlyUsageDataCollector", "WriteListHitsMonthlyInfoIntoDB()", {ex.Message, web1.Url})
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
         Finally
             web1.Dispose()
         End Try
@@ -605,8 +605,8 @@ Public Class ListHitsMonthlyUsageDataCollector
                 connection1.Close()
             End Using
         Catch ex As Exception
-            Logger.WriteTrace("ListHitsMonthlyUsageDataCollector", "WriteListHitsMonthlyInfoIntoDBUsingIISLog()", {list.RootFolder.ServerRelativeUrl, ex.Message})
-            manager._reportLogWriter.WriteLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListHitsMonthlyUsageDataCollector", "WriteListHitsMonthlyInfoIntoDBUsingIISLog()", {list.RootFolder.ServerRelativeUrl, ex.Message})
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
         Finally
             currentweb.Dispose()
         End Try

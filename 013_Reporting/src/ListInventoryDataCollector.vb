@@ -46,8 +46,8 @@ Public Class ListInventoryDataCollector
             ' is logged and no rows are written.
             GetListInventoryInfo(web, list)
         Catch ex As Exception
-            I2CE.XRCGen.GetInstance().LogError("ListInventoryDataCollector", "CollectReportData()", New String(1) {web.Url, ex.Message})
-            _reportManager._reportLogWriter.WriteException(_reportManager.JobID.ToString(), _reportManager.Url, New String(1) {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListInventoryDataCollector", "CollectReportData()", New String(1) {web.Url, ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String(1) {"", ex.Message})
         End Try
 
     End Sub
@@ -210,10 +210,10 @@ Public Class ListInventoryDataCollector
                             data.Rows.Clear()
                         Catch ex As Exception
                             'Logging Exception - Writing Exception Details into the ULS and Event Viewer, if a system fails to make connection to database
-                            I2CE.XRCGen.GetInstance().LogError("ListInventoryDataCollector", "WriteListInventoryInfoIntoDB()- Adding to Database", New String(1) {(ex.Message).ToString(), listDefaultView})
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListInventoryDataCollector", "WriteListInventoryInfoIntoDB()- Adding to Database", New String(1) {(ex.Message).ToString(), listDefaultView})
                             ' Each failed row is logged to both the XRCGen log and the job's
                             ' report log, and the loop carries on with the next permission level.
-                            _reportManager._reportLogWriter.WriteException(_reportManager.JobID.ToString(), _reportManager.Url, New String(1) {"", ex.Message})
+                            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String(1) {"", ex.Message})
                         End Try
                     Next roleDefinition
                 Catch ex As Exception
@@ -224,9 +224,9 @@ Public Class ListInventoryDataCollector
             lstSecurity.Clear()
         Catch ex As Exception
             'Logging Exception - Writing Exception Details into the ULS and Event Viewer, if a system fails to make connection to database
-            I2CE.XRCGen.GetInstance().LogError("ListInventoryDataCollector", "WriteListInventoryInfoIntoDB()", New String(0) {ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListInventoryDataCollector", "WriteListInventoryInfoIntoDB()", New String(0) {ex.Message})
             ' Any failure before the permission loop ends the whole list with no rows written.
-            _reportManager._reportLogWriter.WriteException(_reportManager.JobID.ToString(), _reportManager.Url, New String(1) {"", ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String(1) {"", ex.Message})
         End Try
 
     End Sub
@@ -401,8 +401,8 @@ Public Class ListInventoryDataCollector
             End Select
         Catch ex As Exception
             'Logging Exception - Writing Exception Details into the ULS and Event Viewer, if a system fails 
-            I2CE.XRCGen.GetInstance().LogError("ListInventoryDataCollector", "getListTemplateName()", New String(0) {ex.Message})
-            _reportManager._reportLogWriter.WriteException(_reportManager.JobID.ToString(), _reportManager.Url, New String(1) {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListInventoryDataCollector", "getListTemplateName()", New String(0) {ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String(1) {"", ex.Message})
         End Try
 
         Return listProperty
@@ -456,10 +456,10 @@ Public Class ListInventoryDataCollector
                         End If
                     Catch ex As Exception
                         'Logging Exception - Writing Exception Details into the ULS and Event viewer, if a system fails
-                        I2CE.XRCGen.GetInstance().LogError("ListInventoryDataCollector", "getListItemFileTypes()", New String(1) {"Enumerate Types", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ListInventoryDataCollector", "getListItemFileTypes()", New String(1) {"Enumerate Types", ex.Message})
                         ' A failure while counting one type is logged and the remaining types are
                         ' still counted.
-                        _reportManager._reportLogWriter.WriteException(_reportManager.JobID.ToString(), _reportManager.Url, New String(1) {"", ex.Message})
+                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String(1) {"", ex.Message})
                     End Try
                 Next
             End If
@@ -471,8 +471,8 @@ Public Class ListInventoryDataCollector
             End If
         Catch ex As Exception
             'Logging Exception - Writing Exception Details into the ULS and Event viewer, if a system fails
-            I2CE.XRCGen.GetInstance().LogError("ListInventoryDataCollector", "getListItemFileTypes()", New String(0) {ex.Message})
-            _reportManager._reportLogWriter.WriteException(_reportManager.JobID.ToString(), _reportManager.Url, New String(1) {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListInventoryDataCollector", "getListItemFileTypes()", New String(0) {ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String(1) {"", ex.Message})
         End Try
         ' After a failure partway through, the entries built so far are still returned.
         Return fileTypes

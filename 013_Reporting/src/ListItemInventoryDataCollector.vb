@@ -42,8 +42,8 @@ Public Class ListItemInventoryDataCollector
 			WriteListItemInventoryInfoIntoDB(web, list)
 
 		Catch ex As Exception
-			Pelvera.DockitSPMgrService.Logging.LogManager.GetInstance().LogError("ListItemInventoryDataCollector", "CollectReportData()", web.Url, ex.Message)
-			_reportMgr._reportLogWriter.WriteLogEntry(_reportMgr.JobID.ToString(), _reportMgr.Url, "", ex.Message)
+			ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemInventoryDataCollector", "CollectReportData()", web.Url, ex.Message)
+			_reportMgr._reportLogWriter.WriteToLog(_reportMgr.JobID.ToString(), _reportMgr.Url, "", ex.Message)
 		End Try
 	End Sub
 
@@ -175,8 +175,8 @@ Public Class ListItemInventoryDataCollector
 				DocURL = ""
 			End If
 		Catch ex As Exception
-			Pelvera.DockitSPMgrService.Logging.LogManager.GetInstance().LogError("ListItemInventoryDataCollector", "WriteListItemInventoryInfoIntoDB()", SPWeb.Url, ex.Message)
-			_reportMgr._reportLogWriter.WriteLogEntry(_reportMgr.JobID.ToString(), _reportMgr.Url, "", ex.Message)
+			ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemInventoryDataCollector", "WriteListItemInventoryInfoIntoDB()", SPWeb.Url, ex.Message)
+			_reportMgr._reportLogWriter.WriteToLog(_reportMgr.JobID.ToString(), _reportMgr.Url, "", ex.Message)
 		End Try
 
 	End Sub

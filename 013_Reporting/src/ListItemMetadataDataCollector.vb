@@ -146,8 +146,8 @@ Public Class ListItemMetadataDataCollector
 
 
         Catch ex As Exception
-            LogWriter.Instance.WriteToFile("ListItemMetadataDataCollector", "CollectReportData()", _web.Url, ex.Message)
-            _reportManager._reportLogWriter.WriteToFile(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemMetadataDataCollector", "CollectReportData()", _web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
 
         End Try
 
@@ -236,8 +236,8 @@ Public Class ListItemMetadataDataCollector
                 _web.Dispose()
             End If
         Catch ex As Exception
-            LogWriter.Instance.WriteToFile("ListItemMetadataDataCollector", "GetListMetadataInformation()", _web.Url, ex.Message)
-            _reportManager._reportLogWriter.WriteToFile(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemMetadataDataCollector", "GetListMetadataInformation()", _web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
 
     End Sub
@@ -289,8 +289,8 @@ Public Class ListItemMetadataDataCollector
             GetMetadata(list, View, fieldCollectionItem, metadataViewCollection, spQuery)
 
         Catch ex As Exception
-            LogWriter.Instance.WriteToFile("ListItemMetadataDataCollector", "WriteListMetadataInformationIntoDB()", _web.Url, list.RootFolder.Url, ex.Message)
-            _reportManager._reportLogWriter.WriteToFile(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemMetadataDataCollector", "WriteListMetadataInformationIntoDB()", _web.Url, list.RootFolder.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -525,8 +525,8 @@ Public Class ListItemMetadataDataCollector
                 End If
             End If
         Catch ex As Exception
-            LogWriter.Instance.WriteToFile("ListItemMetadataDataCollector", "GetMetadata()", "", _web.Url, list.RootFolder.Url, ex.Message)
-            _reportManager._reportLogWriter.WriteToFile(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemMetadataDataCollector", "GetMetadata()", "", _web.Url, list.RootFolder.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
 
     End Sub
@@ -590,8 +590,8 @@ Public Class ListItemMetadataDataCollector
                 End If
             Next
         Catch ex As Exception
-            LogWriter.Instance.WriteToFile("ListItemMetadataDataCollector", "GetRelatedItemsName()", "", _web.Url, ex.Message)
-            _reportManager._reportLogWriter.WriteToFile(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemMetadataDataCollector", "GetRelatedItemsName()", "", _web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
 
     End Sub
@@ -785,8 +785,8 @@ Public Class ListItemMetadataDataCollector
                 End Try
             Next
         Catch ex As Exception
-            LogWriter.Instance.WriteToFile("ListItemMetadataDataCollector", "SubFoldersInViews()", _web.Url, ex.Message)
-            _reportManager._reportLogWriter.WriteToFile(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemMetadataDataCollector", "SubFoldersInViews()", _web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -934,8 +934,8 @@ Public Class ListItemMetadataDataCollector
                                     End If
                                 Catch ex As Exception
                                     'Code to handle the exception
-                                    LogWriter.Instance.WriteToFile("ListItemMetadataDataCollector", "subFoldersInViews1()", "1", ex.Message)
-                                    _reportManager._reportLogWriter.WriteToFile(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemMetadataDataCollector", "subFoldersInViews1()", "1", ex.Message)
+                                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                                 End Try
                             Next
 
@@ -964,8 +964,8 @@ Public Class ListItemMetadataDataCollector
                             End If
 
                         Catch ex As Exception
-                            LogWriter.Instance.WriteToFile("ListItemMetadataDataCollector", "subFoldersInViews1()", "2", ex.Message)
-                            _reportManager._reportLogWriter.WriteToFile(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemMetadataDataCollector", "subFoldersInViews1()", "2", ex.Message)
+                            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
 
                         End Try
 
@@ -979,8 +979,8 @@ Public Class ListItemMetadataDataCollector
                 End Try
             Next
         Catch ex As Exception
-            LogWriter.Instance.WriteToFile("ListItemMetadataDataCollector", "subFoldersInViews1()", ex.Message)
-            _reportManager._reportLogWriter.WriteToFile(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemMetadataDataCollector", "subFoldersInViews1()", ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -1078,8 +1078,8 @@ Public Class ListItemMetadataDataCollector
                         metadataCollection = metadataCollection.Substring(metadataCollection.IndexOf("#") + 1)
                     End If
                 Catch t As Exception
-                    LogWriter.Instance.WriteToFile("ListItemMetadataDataCollector", "TypeRelatedValuesFormatting() - Type.LookuP", t.Message)
-                    _reportManager._reportLogWriter.WriteToFile(_reportManager.JobID.ToString(), _reportManager.Url, "", t.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemMetadataDataCollector", "TypeRelatedValuesFormatting() - Type.LookuP", t.Message)
+                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", t.Message)
                 End Try
             Case Microsoft.SharePoint.SPFieldType.Invalid
 
@@ -1121,8 +1121,8 @@ Public Class ListItemMetadataDataCollector
                         metadataCollection = metadataCollection.Substring(0, metadataCollection.IndexOf("|"))
                     End If
                 Catch t As Exception
-                    LogWriter.Instance.WriteToFile("ListItemMetadataDataCollector", "TypeRelatedValuesFormatting() - Type.Invalid()", t.Message)
-                    _reportManager._reportLogWriter.WriteToFile(_reportManager.JobID.ToString(), _reportManager.Url, "", t.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemMetadataDataCollector", "TypeRelatedValuesFormatting() - Type.Invalid()", t.Message)
+                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", t.Message)
                 End Try
             Case Microsoft.SharePoint.SPFieldType.AllDayEvent
 
@@ -1246,8 +1246,8 @@ Public Class ListItemMetadataDataCollector
                         metadataCollection = metadataCollection.Substring(metadataCollection.LastIndexOf("#") + 1)
                     Else
                         metadataCollection = metadataCollection
-                        LogWriter.Instance.WriteToFile("ListItemMetadataDataCollector", "TypeRelatedValuesFormatting() - Type.User()", t.Message)
-                        _reportManager._reportLogWriter.WriteToFile(_reportManager.JobID.ToString(), _reportManager.Url, "", t.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemMetadataDataCollector", "TypeRelatedValuesFormatting() - Type.User()", t.Message)
+                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", t.Message)
                     End If
                 End Try
             Case Microsoft.SharePoint.SPFieldType.Calculated
@@ -1298,8 +1298,8 @@ Public Class ListItemMetadataDataCollector
                     End If
 
                 Catch t As Exception
-                    LogWriter.Instance.WriteToFile("ListItemMetadataDataCollector", "TypeRelatedValuesFormatting() - Type.MulitChoice()", t.Message)
-                    _reportManager._reportLogWriter.WriteToFile(_reportManager.JobID.ToString(), _reportManager.Url, "", t.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemMetadataDataCollector", "TypeRelatedValuesFormatting() - Type.MulitChoice()", t.Message)
+                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", t.Message)
                 End Try
             Case Microsoft.SharePoint.SPFieldType.Number
 
@@ -1324,7 +1324,7 @@ Public Class ListItemMetadataDataCollector
                 Catch ex As Exception
                     metadataCollection = metadataCollection
                     If Err.Number <> 13 Then
-                        LogWriter.Instance.WriteToFile("ListItemMetadataDataCollector", "TypeRelatedValuesFormatting() - Type.Number", ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemMetadataDataCollector", "TypeRelatedValuesFormatting() - Type.Number", ex.Message)
                     End If
                 End Try
             Case Microsoft.SharePoint.SPFieldType.CrossProjectLink
@@ -1398,8 +1398,8 @@ Public Class ListItemMetadataDataCollector
             End Select
 
         Catch ex As Exception
-            LogWriter.Instance.WriteToFile("ListItemMetadataDataCollector", "ColumnBasedValueFormatting()", item, ex.Message)
-            _reportManager._reportLogWriter.WriteToFile(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemMetadataDataCollector", "ColumnBasedValueFormatting()", item, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
 
         Return metadataCollection
@@ -1423,7 +1423,7 @@ Public Class ListItemMetadataDataCollector
                 End If
             Next
         Catch ex As Exception
-            LogWriter.Instance.WriteToFile("ListItemMetadataDataCollector", "GetDisplayNameOfField()", internalname, ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemMetadataDataCollector", "GetDisplayNameOfField()", internalname, ex.Message)
         End Try
         Return fieldDisplayName
     End Function
@@ -1443,7 +1443,7 @@ Public Class ListItemMetadataDataCollector
                 End If
             Next
         Catch ex As Exception
-            LogWriter.Instance.WriteToFile("ListItemMetadataDataCollector", "GetInterNameOfField()", diplayname, ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemMetadataDataCollector", "GetInterNameOfField()", diplayname, ex.Message)
         End Try
         Return fieldInterName
     End Function
@@ -1725,12 +1725,12 @@ Public Class ListItemMetadataDataCollector
                         metadataCollection = metadataCollection
                 End Select
             Else
-                LogWriter.Instance.WriteToFile("ListItemMetadataDataCollector", "GetVersionHistoryDetails()", _web.Url)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemMetadataDataCollector", "GetVersionHistoryDetails()", _web.Url)
 
             End If
         Catch ex As Exception
-            LogWriter.Instance.WriteToFile("ListItemMetadataDataCollector", "GetVersionHistoryDetails()", _web.Url, ex.Message)
-            _reportManager._reportLogWriter.WriteToFile(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemMetadataDataCollector", "GetVersionHistoryDetails()", _web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
 
 
@@ -1757,8 +1757,8 @@ Public Class ListItemMetadataDataCollector
                 End If
             Next
         Catch ex As Exception
-            LogWriter.Instance.WriteToFile("ListItemMetadataDataCollector", "GetRelatedItemsForSharePoint2013()", val, ex.Message)
-            _reportManager._reportLogWriter.WriteToFile(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemMetadataDataCollector", "GetRelatedItemsForSharePoint2013()", val, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
 
     End Sub
@@ -1938,8 +1938,8 @@ Public Class ListItemMetadataDataCollector
             End If
 
         Catch ex As Exception
-            LogWriter.Instance.WriteToFile("ListItemMetadataDataCollector", "GetVersionHistoryDetailsForContentType()", _web.Url, ex.Message)
-            _reportManager._reportLogWriter.WriteToFile(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemMetadataDataCollector", "GetVersionHistoryDetailsForContentType()", _web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -2107,8 +2107,8 @@ Public Class ListItemMetadataDataCollector
                         End If
 
                     Catch t As Exception
-                        LogWriter.Instance.WriteToFile("ListItemMetadataDataCollector", "WriteListContentTypeMetadataInformationIntoDB()", "1", _web.Url)
-                        _reportManager._reportLogWriter.WriteToFile(_reportManager.JobID.ToString(), _reportManager.Url, "", t.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemMetadataDataCollector", "WriteListContentTypeMetadataInformationIntoDB()", "1", _web.Url)
+                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", t.Message)
                     End Try
                 Next
 
@@ -2136,11 +2136,11 @@ Public Class ListItemMetadataDataCollector
                         metadataCollection = metadataCollection
                 End Select
             Else
-                LogWriter.Instance.WriteToFile("ListItemMetadataDataCollector", "WriteListContentTypeMetadataInformationIntoDB()", _web.Url)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemMetadataDataCollector", "WriteListContentTypeMetadataInformationIntoDB()", _web.Url)
             End If
         Catch ex As Exception
-            LogWriter.Instance.WriteToFile("ListItemMetadataDataCollector", "WriteListContentTypeMetadataInformationIntoDB()", _web.Url, ex.Message)
-            _reportManager._reportLogWriter.WriteToFile(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemMetadataDataCollector", "WriteListContentTypeMetadataInformationIntoDB()", _web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -2302,7 +2302,7 @@ Public Class ListItemMetadataDataCollector
         ' CollectReportData fail.
         If Not iscolumnLength Then
             If columnsArrayList.Count = 0 Then
-                LogWriter.Instance.WriteToFile("ListItemMetadataDataCollector", "ListMetadataCollections()", "List:  " & list.Title & "does not have the view name: " & view)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemMetadataDataCollector", "ListMetadataCollections()", "List:  " & list.Title & "does not have the view name: " & view)
                 columns = ""
                 Return columns
             End If

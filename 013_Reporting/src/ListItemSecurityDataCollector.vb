@@ -39,9 +39,9 @@ Public Class ListItemSecurityDataCollector
             End If
             WriteListItemSecurityReportInfoIntoDB(web, list)
         Catch ex As Exception
-            DiagnosticsLogger.LogInfo1("ListItemSecurityDataCollector", "CollectReportData()", _
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemSecurityDataCollector", "CollectReportData()", _
                                        web.Url, ex.Message)
-            Me._manager._reportLogWriter.WriteLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
+            Me._manager._reportLogWriter.WriteToLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -115,9 +115,9 @@ Public Class ListItemSecurityDataCollector
             Next listItem
             listItems = Nothing
         Catch ex As Exception
-            DiagnosticsLogger.LogInfo1("ListItemSecurityDataCollector", "WriteListItemSecurityReportInfoIntoDB()", _
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemSecurityDataCollector", "WriteListItemSecurityReportInfoIntoDB()", _
                                        web.Url, ex.Message)
-            Me._manager._reportLogWriter.WriteLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
+            Me._manager._reportLogWriter.WriteToLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
         Finally
         End Try
     End Sub

@@ -107,8 +107,8 @@ Public Class ListItemSummaryDataCollector
             Next
             items = Nothing
         Catch ex As Exception
-            LoggerUtility.ReportLogger.LogError("ListItemSummaryDataCollector", "CollectReportData()", web.Url, ex.Message)
-            _manager._reportLogWriter.WriteLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemSummaryDataCollector", "CollectReportData()", web.Url, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
         End Try
     End Sub
     

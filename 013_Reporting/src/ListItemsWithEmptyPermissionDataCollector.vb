@@ -38,9 +38,9 @@ Public Class ListItemsWithEmptyPermissionDataCollector
             End If
             WriteEmptyPermissionListItemInfoIntoDB(web, list, 1, 1)
         Catch ex As Exception
-            DiagnosticsLogger.LogInfo1("ListItemsWithEmptyPermissionDataCollector", "CollectReportData()", _
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemsWithEmptyPermissionDataCollector", "CollectReportData()", _
                                        web.Url, ex.Message)
-            Me._manager._reportLogWriter.WriteLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
+            Me._manager._reportLogWriter.WriteToLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -89,9 +89,9 @@ Public Class ListItemsWithEmptyPermissionDataCollector
                             Catch ex As Exception
                                 ' A failing item is logged and skipped, and the rest of the page
                                 ' continues.
-                                DiagnosticsLogger.LogInfo1("ListItemsWithEmptyPermissionDataCollector", "WriteEmptyPermissionListItemInfoIntoDB()", "Processing list items", _
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemsWithEmptyPermissionDataCollector", "WriteEmptyPermissionListItemInfoIntoDB()", "Processing list items", _
                                                            web.Url, listName, ex.Message)
-                                Me._manager._reportLogWriter.WriteLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
+                                Me._manager._reportLogWriter.WriteToLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
                             End Try
                         Next
                         Try
@@ -102,9 +102,9 @@ Public Class ListItemsWithEmptyPermissionDataCollector
                                 Me._dt.Rows.Clear()
                             End If
                         Catch ex As Exception
-                            DiagnosticsLogger.LogInfo1("ListItemsWithEmptyPermissionDataCollector", "WriteEmptyPermissionListItemInfoIntoDB()", "Commiting list items data into DB", _
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemsWithEmptyPermissionDataCollector", "WriteEmptyPermissionListItemInfoIntoDB()", "Commiting list items data into DB", _
                                        web.Url, listName, ex.Message)
-                            Me._manager._reportLogWriter.WriteLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
+                            Me._manager._reportLogWriter.WriteToLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
                         Finally
                             ' Runs even when the insert fails, so the query always moves on to the
                             ' next page.
@@ -113,16 +113,16 @@ Public Class ListItemsWithEmptyPermissionDataCollector
                     Catch ex As Exception
                         ' Errors reading a page from SharePoint are logged here without ending the
                         ' method.
-                        DiagnosticsLogger.LogInfo1("ListItemsWithEmptyPermissionDataCollector", "WriteEmptyPermissionListItemInfoIntoDB()", "Gathering list items from SharePoint", _
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemsWithEmptyPermissionDataCollector", "WriteEmptyPermissionListItemInfoIntoDB()", "Gathering list items from SharePoint", _
                                                                web.Url, listName, ex.Message)
-                        Me._manager._reportLogWriter.WriteLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
+                        Me._manager._reportLogWriter.WriteToLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
                     End Try
                 Loop While Not query.ListItemCollectionPosition Is Nothing
             End If
         Catch ex As Exception
-            DiagnosticsLogger.LogInfo1("ListItemsWithEmptyPermissionDataCollector", "WriteEmptyPermissionListItemInfoIntoDB()", _
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemsWithEmptyPermissionDataCollector", "WriteEmptyPermissionListItemInfoIntoDB()", _
                                        listName, ex.Message)
-            Me._manager._reportLogWriter.WriteLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
+            Me._manager._reportLogWriter.WriteToLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
         End Try
     End Sub
 End Class

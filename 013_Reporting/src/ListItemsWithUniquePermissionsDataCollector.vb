@@ -38,9 +38,9 @@ Public Class ListItemsWithUniquePermissionsDataCollector
             End If
             WriteUniquePermissionListItemInfoIntoDB(web, list, 1, 1)
         Catch ex As Exception
-            DiagnosticsLogger.LogInfo1("ListItemsWithUniquePermissionsDataCollector", "CollectReportData()", _
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemsWithUniquePermissionsDataCollector", "CollectReportData()", _
                                        web.Url, ex.Message)
-            Me._manager._reportLogWriter.WriteLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
+            Me._manager._reportLogWriter.WriteToLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -120,8 +120,8 @@ Public Class ListItemsWithUniquePermissionsDataCollector
                                                     Me._dt.Rows.Add(row)
                                                 End If
                                             Catch ex As Exception
-                                                DiagnosticsLogger.LogInfo1("ListItemsWithUniquePermissionsDataCollector", "WriteUniquePermissionListItemInfoIntoDB()", ex.Message)
-                                                Me._manager._reportLogWriter.WriteLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
+                                                ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemsWithUniquePermissionsDataCollector", "WriteUniquePermissionListItemInfoIntoDB()", ex.Message)
+                                                Me._manager._reportLogWriter.WriteToLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
                                             End Try
                                         Next ra
                                     Else
@@ -140,9 +140,9 @@ Public Class ListItemsWithUniquePermissionsDataCollector
                             Catch ex As Exception
                                 ' A failing item is logged and skipped, and the loop moves on to
                                 ' the next item.
-                                DiagnosticsLogger.LogInfo1("ListItemsWithUniquePermissionsDataCollector", "WriteUniquePermissionListItemInfoIntoDB()", "Processing list items", _
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemsWithUniquePermissionsDataCollector", "WriteUniquePermissionListItemInfoIntoDB()", "Processing list items", _
                                                                                       web.Url, listName, ex.Message)
-                                Me._manager._reportLogWriter.WriteLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
+                                Me._manager._reportLogWriter.WriteToLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
                             End Try
                         Next listitem
                         Try
@@ -153,9 +153,9 @@ Public Class ListItemsWithUniquePermissionsDataCollector
                                 Me._dt.Rows.Clear()
                             End If
                         Catch ex As Exception
-                            DiagnosticsLogger.LogInfo1("ListItemsWithUniquePermissionsDataCollector", "WriteUniquePermissionListItemInfoIntoDB()", "Commiting list items data into DB", _
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemsWithUniquePermissionsDataCollector", "WriteUniquePermissionListItemInfoIntoDB()", "Commiting list items data into DB", _
                                        web.Url, listName, ex.Message)
-                            Me._manager._reportLogWriter.WriteLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
+                            Me._manager._reportLogWriter.WriteToLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
                         Finally
                             ' Runs even if the insert fails, so the query always advances. The
                             ' loop ends when SharePoint returns no further position.
@@ -163,15 +163,15 @@ Public Class ListItemsWithUniquePermissionsDataCollector
                         End Try
                     Catch ex As Exception
                         ' Errors reading a page are logged without ending the method.
-                        DiagnosticsLogger.LogInfo1("ListItemsWithUniquePermissionsDataCollector", "WriteUniquePermissionListItemInfoIntoDB()", "Gathering list items from SharePoint", _
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemsWithUniquePermissionsDataCollector", "WriteUniquePermissionListItemInfoIntoDB()", "Gathering list items from SharePoint", _
                                                                web.Url, listName, ex.Message)
-                        Me._manager._reportLogWriter.WriteLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
+                        Me._manager._reportLogWriter.WriteToLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
                     End Try
                 Loop While Not query.ListItemCollectionPosition Is Nothing
             End If
         Catch ex As Exception
-            DiagnosticsLogger.LogInfo1("ListItemsWithUniquePermissionsDataCollector", "WriteUniquePermissionListItemInfoIntoDB()", web.Url, ex.Message)
-            Me._manager._reportLogWriter.WriteLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemsWithUniquePermissionsDataCollector", "WriteUniquePermissionListItemInfoIntoDB()", web.Url, ex.Message)
+            Me._manager._reportLogWriter.WriteToLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
         End Try
     End Sub
 End Class

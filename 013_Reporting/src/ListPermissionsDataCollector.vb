@@ -42,8 +42,8 @@ Public Class ListPermissionsDataCollector
         Catch ex As Exception
             ' Errors go to both the component log and the job log and are not rethrown, so the
             ' caller moves on to the next web or list.
-            Log.ReportLog.LogError("ListPermissionsDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
-            _manager._reportLogWriter.LogError(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListPermissionsDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 #Region "Private methods"
@@ -113,7 +113,7 @@ Public Class ListPermissionsDataCollector
                                         _dtListRoleAssignments.Rows.Clear()
                                         If _dtListRoleAssignments.Rows.Count >= 1000 Then
                                             hasConnectionLost = True
-                                            Log.ReportLog.LogInfo("ListPermissionsDataCollector", "WriteListRoleAssignmentsReportInfoIntoDB()-Group", New String() {"SQL Connection Lost"})
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListPermissionsDataCollector", "WriteListRoleAssignmentsReportInfoIntoDB()-Group", New String() {"SQL Connection Lost"})
                                             Exit Sub
                                         End If
                                     End If
@@ -181,7 +181,7 @@ Public Class ListPermissionsDataCollector
                                 _dtListRoleAssignments.Rows.Clear()
                                 If _dtListRoleAssignments.Rows.Count >= 1000 Then
                                     hasConnectionLost = True
-                                    Log.ReportLog.LogInfo("ListPermissionsDataCollector", "WriteListRoleAssignmentsReportInfoIntoDB()", New String() {"SQL Connection Lost"})
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ListPermissionsDataCollector", "WriteListRoleAssignmentsReportInfoIntoDB()", New String() {"SQL Connection Lost"})
                                     Exit Sub
                                 End If
                             End If
@@ -196,8 +196,8 @@ Public Class ListPermissionsDataCollector
             Next
             roleAssignment = Nothing
         Catch ex As Exception
-            Log.ReportLog.LogError("ListPermissionsDataCollector", "WriteListRoleAssignmentsReportInfoIntoDB()", New String() {web.Url, ex.Message})
-            _manager._reportLogWriter.LogError(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListPermissionsDataCollector", "WriteListRoleAssignmentsReportInfoIntoDB()", New String() {web.Url, ex.Message})
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 #End Region

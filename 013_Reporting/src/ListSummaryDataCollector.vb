@@ -81,8 +81,8 @@ Public Class ListSummaryDataCollector
                 dr = Nothing
             End If
         Catch ex As Exception
-            LoggerUtility.ReportLogger.LogError("ListSummaryDataCollector", "CollectReportData()", web.Url, list.RootFolder.Url, ex.Message)
-            _manager._reportLogWriter.WriteLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListSummaryDataCollector", "CollectReportData()", web.Url, list.RootFolder.Url, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -108,8 +108,8 @@ Public Class ListSummaryDataCollector
             End If
             Return column
         Catch ex As Exception
-            LoggerUtility.ReportLogger.LogError("ListSummaryDataCollector", "GetColCount()", oList.RootFolder.Url, ex.Message)
-            _manager._reportLogWriter.WriteLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListSummaryDataCollector", "GetColCount()", oList.RootFolder.Url, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
             Return 0
         End Try
     End Function
@@ -138,8 +138,8 @@ Public Class ListSummaryDataCollector
 
         Catch ex As Exception
             ' On error the count gathered so far is still returned.
-            LoggerUtility.ReportLogger.LogError("ListSummaryDataCollector", "GetUserCount()", web.Url, ex.Message)
-            _manager._reportLogWriter.WriteLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListSummaryDataCollector", "GetUserCount()", web.Url, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
         End Try
         Return userCount
     End Function

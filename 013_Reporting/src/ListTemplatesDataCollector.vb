@@ -40,8 +40,8 @@ Public Class ListTemplatesDataCollector
             ' no rows are written.
             WriteListTemplatesInfoIntoDB(web)
         Catch exception As Exception
-            ReportLogger.WriteErrorLog("ListTemplatesDataCollector", "CollectReportData()", exception.Message)
-            _reportManager._reportLogWriter.WriteErrorLogInfoForReport(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, exception.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListTemplatesDataCollector", "CollectReportData()", exception.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, exception.Message})
         End Try
     End Sub
 
@@ -81,8 +81,8 @@ Public Class ListTemplatesDataCollector
             Next
             spListTemplateCollection = Nothing
         Catch ex As Exception
-            ReportLogger.WriteErrorLog("ListTemplatesDataCollector", "WriteListTemplatesInfoIntoDB()", ex.Message)
-            _reportManager._reportLogWriter.WriteErrorLogInfoForReport(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListTemplatesDataCollector", "WriteListTemplatesInfoIntoDB()", ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, ex.Message})
         End Try
     End Sub
 End Class

@@ -68,8 +68,8 @@ Public Class ListViewsDataCollector
             Next
             views = Nothing
         Catch ex As Exception
-            LoggerUtility.ReportLogger.LogError("ListViewsDataCollector", "CollectReportData()", web.Url, list.RootFolder.Url, ex.Message)
-            _manager._reportLogWriter.WriteLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListViewsDataCollector", "CollectReportData()", web.Url, list.RootFolder.Url, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
         End Try
     End Sub
 End Class

@@ -92,8 +92,8 @@ Public Class ListVisitsDataCollector
             WriteListVisitsInfoIntoDB(webApplication, web, list, tempListVisitsTable)
             _connection.Close()
         Catch ex As Exception
-            Logging.ExceptionManager.GetManager.Write("ListVisitsDataCollector", "CollectReportData()", web.Url, list.RootFolder.Url, ex.Message)
-            _manager._reportLogWriter.WriteLine(_manager.JobID.ToString, _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListVisitsDataCollector", "CollectReportData()", web.Url, list.RootFolder.Url, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -239,8 +239,8 @@ Public Class ListVisitsDataCollector
                 listVisitsTable.Rows.Clear()
             Next
         Catch ex As Exception
-            Logging.ExceptionManager.GetManager.Write("ListVisitsDataCollector", "WriteListVisitsInfoIntoDB()", iisData.Rows.Count, ex.Message)
-            _manager._reportLogWriter.WriteLine(_manager.JobID.ToString, _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListVisitsDataCollector", "WriteListVisitsInfoIntoDB()", iisData.Rows.Count, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -294,8 +294,8 @@ Public Class ListVisitsDataCollector
             End If
             Return True
         Catch ex As Exception
-            Logging.ExceptionManager.GetManager.Write("ListVisitsDataCollector", "GetListItemFields()", "uriQuery=" & uriQuery, "folderURL=" & folderURL, ex.Message)
-            _manager._reportLogWriter.WriteLine(_manager.JobID.ToString, _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListVisitsDataCollector", "GetListItemFields()", "uriQuery=" & uriQuery, "folderURL=" & folderURL, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
         Finally
             If folder IsNot Nothing Then
                 folder = Nothing
@@ -326,8 +326,8 @@ Public Class ListVisitsDataCollector
                 End If
             End If
         Catch ex As Exception
-            Logging.ExceptionManager.GetManager.Write("ListVisitsDataCollector", "GetListFolderItemInstanceUsingURL()", ex.Message)
-            _manager._reportLogWriter.WriteLine(_manager.JobID.ToString, _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListVisitsDataCollector", "GetListFolderItemInstanceUsingURL()", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
         Finally
             site = Nothing
             siteWeb = Nothing
@@ -402,8 +402,8 @@ Public Class ListVisitsDataCollector
             End If
 
         Catch ex As Exception
-            Logging.ExceptionManager.GetManager.Write("ListVisitsDataCollector", "GetListItemUniqueID()", "URL=" & iisLogURL, ex.Message)
-            _manager._reportLogWriter.WriteLine(_manager.JobID.ToString, _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListVisitsDataCollector", "GetListItemUniqueID()", "URL=" & iisLogURL, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
         Finally
             listItem = Nothing
             siteWeb = Nothing
@@ -432,8 +432,8 @@ Public Class ListVisitsDataCollector
                 End If
             End If
         Catch ex As Exception
-            Logging.ExceptionManager.GetManager.Write("ListVisitsDataCollector", "DBNVL()", ex.Message)
-            _manager._reportLogWriter.WriteLine(_manager.JobID.ToString, _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListVisitsDataCollector", "DBNVL()", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
         End Try
         Return ""
     End Function
@@ -467,15 +467,15 @@ Public Class ListVisitsDataCollector
                     If ex.Message = "Value does not fall within the expected range." Then
                         listItemURL = "<Item deleted>"
                     End If
-                    Logging.ExceptionManager.GetManager.Write("ListVisitsDataCollector", "GetListItemURLUsingUniqueID() - Getting list item URL using ID", ex.Message, listItemID)
-                    _manager._reportLogWriter.WriteLine(_manager.JobID.ToString, _manager.Url, "", ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ListVisitsDataCollector", "GetListItemURLUsingUniqueID() - Getting list item URL using ID", ex.Message, listItemID)
+                    _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
                 End Try
                 listItemID = Nothing
                 listItem = Nothing
             End If
         Catch ex As Exception
-            Logging.ExceptionManager.GetManager.Write("ListVisitsDataCollector", "GetListItemURLUsingUniqueID()", ex.Message, iisLogQuery)
-            _manager._reportLogWriter.WriteLine(_manager.JobID.ToString, _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListVisitsDataCollector", "GetListItemURLUsingUniqueID()", ex.Message, iisLogQuery)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
         End Try
         Return listItemURL
     End Function
@@ -514,8 +514,8 @@ Public Class ListVisitsDataCollector
             If ex.Message = "The system cannot find the file specified." Then
                 listItemURL = "<Item deleted>"
             End If
-            Logging.ExceptionManager.GetManager.Write("ListVisitsDataCollector", "GetListItemURLUsingURL()", ex.Message)
-            _manager._reportLogWriter.WriteLine(_manager.JobID.ToString, _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListVisitsDataCollector", "GetListItemURLUsingURL()", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
         Finally
             site = Nothing
             siteWeb = Nothing
@@ -572,8 +572,8 @@ Public Class ListVisitsDataCollector
             If ex.Message = "The system cannot find the file specified. (Exception from HRESULT: 0x80070002)" Then
                 listItemTitle = "<Item deleted>"
             End If
-            Logging.ExceptionManager.GetManager.Write("ListVisitsDataCollector", "GetListItemTitleUsingURL()", ex.Message)
-            _manager._reportLogWriter.WriteLine(_manager.JobID.ToString, _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListVisitsDataCollector", "GetListItemTitleUsingURL()", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
         Finally
             site = Nothing
             siteWeb = Nothing
@@ -611,8 +611,8 @@ Public Class ListVisitsDataCollector
                         End If
 
                     Catch ex As Exception
-                        Logging.ExceptionManager.GetManager.Write("ListVisitsDataCollector", "GetListItemTitleUsingUniqueID() - Getting list item Folder using ID", ex.Message, listItemID)
-                        _manager._reportLogWriter.WriteLine(_manager.JobID.ToString, _manager.Url, "", ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ListVisitsDataCollector", "GetListItemTitleUsingUniqueID() - Getting list item Folder using ID", ex.Message, listItemID)
+                        _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
                     End Try
 
                     If listItem IsNot Nothing AndAlso flag = False Then
@@ -631,15 +631,15 @@ Public Class ListVisitsDataCollector
                     If ex.Message = "Value does not fall within the expected range." Then
                         listItemTitle = "<Item deleted>"
                     End If
-                    Logging.ExceptionManager.GetManager.Write("ListVisitsDataCollector", "GetListItemTitleUsingUniqueID() - Getting list item using ID", ex.Message, listItemID)
-                    _manager._reportLogWriter.WriteLine(_manager.JobID.ToString, _manager.Url, "", ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ListVisitsDataCollector", "GetListItemTitleUsingUniqueID() - Getting list item using ID", ex.Message, listItemID)
+                    _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
                 End Try
                 listItemID = Nothing
                 listItem = Nothing
             End If
         Catch ex As Exception
-            Logging.ExceptionManager.GetManager.Write("ListVisitsDataCollector", "GetListItemTitleUsingUniqueID()", ex.Message, iisLogQuery)
-            _manager._reportLogWriter.WriteLine(_manager.JobID.ToString, _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListVisitsDataCollector", "GetListItemTitleUsingUniqueID()", ex.Message, iisLogQuery)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
         End Try
         Return listItemTitle
     End Function
@@ -708,7 +708,7 @@ Public Class ListVisitsDataCollector
 
             dt = CommonFunctions.OpenQuery(SQLstring, cntn, perID, toCount)
             If Err.Number Then
-                Logging.ExceptionManager.GetManager.Write("ListVisitsDataCollector", "GetListItemsVisitsCount() - Open Recordset", "")
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ListVisitsDataCollector", "GetListItemsVisitsCount() - Open Recordset", "")
             Else
                 If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
                     Dim moreRows As DataRowCollection = dt.Rows
@@ -727,7 +727,7 @@ Public Class ListVisitsDataCollector
                                     updateCmd.ExecuteNonQuery()
                                 End Using
                             Catch ex As Exception
-                                Logging.ExceptionManager.GetManager.Write("ListVisitsDataCollector", "GetListItemsVisitsCount() - Execute Query", Err.Number & vbTab & Err.Description & vbTab & SQL)
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("ListVisitsDataCollector", "GetListItemsVisitsCount() - Execute Query", Err.Number & vbTab & Err.Description & vbTab & SQL)
                             End Try
                         End If
 
@@ -743,7 +743,7 @@ Public Class ListVisitsDataCollector
             toCount = False
             dt = CommonFunctions.OpenQuery(SQLstring2, cntn, perID1, toCount)
             If Err.Number Then
-                Logging.ExceptionManager.GetManager.Write("ListVisitsDataCollector", "GetListItemsVisitsCount() - Open Recordset", Err.Number & vbTab & Err.Description)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ListVisitsDataCollector", "GetListItemsVisitsCount() - Open Recordset", Err.Number & vbTab & Err.Description)
             Else
                 If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
                     Dim moreRows As DataRowCollection = dt.Rows
@@ -760,7 +760,7 @@ Public Class ListVisitsDataCollector
                                     updateCmd.ExecuteNonQuery()
                                 End Using
                             Catch ex As Exception
-                                Logging.ExceptionManager.GetManager.Write("ListVisitsDataCollector", "GetListItemsVisitsCount() - Execute Query", Err.Number & vbTab & Err.Description & vbTab & SQL)
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("ListVisitsDataCollector", "GetListItemsVisitsCount() - Execute Query", Err.Number & vbTab & Err.Description & vbTab & SQL)
                             End Try
                         End If
                         SQL = ""
@@ -772,8 +772,8 @@ Public Class ListVisitsDataCollector
             End If
             cntn.Close()
         Catch ex As Exception
-            Logging.ExceptionManager.GetManager.Write("ListVisitsDataCollector", "GetListItemsVisitsCount()", ex.Message)
-            _manager._reportLogWriter.WriteLine(_manager.JobID.ToString, _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListVisitsDataCollector", "GetListItemsVisitsCount()", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
         End Try
     End Sub
 

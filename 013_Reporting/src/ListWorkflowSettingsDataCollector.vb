@@ -82,8 +82,8 @@ Public Class ListWorkflowSettingsDataCollector
         Catch ex As Exception
             ' The exception is logged to ULS and to the job's report log and is not rethrown.
             ' The caller carries on with its next list.
-            ULSLogger.WriteLog("ListWorkflowSettingsDataCollector", "CollectReportData()", web.Url, list.RootFolder.Url, ex.Message)
-            _manager._reportLogWriter.WriteLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListWorkflowSettingsDataCollector", "CollectReportData()", web.Url, list.RootFolder.Url, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
         End Try
     End Sub
 

@@ -81,8 +81,8 @@ Public Class ListWorkflowStatusDataCollector
                 WriteListWorkflowStatusInfoIntoDB(web, list, WfStatus, sPStatusColumnCollection, strWfStatus)
             Next
         Catch ex As Exception
-            ULSLogger.WriteLog("ListWorkflowSettingsDataCollector", "CollectReportData()", web.Url, list.RootFolder.Url, ex.Message)
-            _manager._reportLogWriter.WriteLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListWorkflowSettingsDataCollector", "CollectReportData()", web.Url, list.RootFolder.Url, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -102,8 +102,8 @@ Public Class ListWorkflowStatusDataCollector
                 End If
             Next
         Catch ex As Exception
-            ULSLogger.WriteLog("ListWorkflowSettingsDataCollector", "GetWorkflowStatusColumns()", ex.Message)
-            _manager._reportLogWriter.WriteLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListWorkflowSettingsDataCollector", "GetWorkflowStatusColumns()", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -136,8 +136,8 @@ Public Class ListWorkflowStatusDataCollector
             End Select
 
         Catch ex As Exception
-            ULSLogger.WriteLog("ListWorkflowSettingsDataCollector", "GetWorkFlowStatus()", ex.Message)
-            _manager._reportLogWriter.WriteLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListWorkflowSettingsDataCollector", "GetWorkFlowStatus()", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
         End Try
         Return strStatus
     End Function
@@ -167,7 +167,7 @@ Public Class ListWorkflowStatusDataCollector
             Dim objCommon As New CommonFunctions()
             isLibrary = objCommon.IsLibrary(list)
             Dim subFolders As SPFolderCollection = list.RootFolder.SubFolders
-            strQuery = BuildQuery(sPStatusColumnCollection, WfStatus)
+            strQuery = Pelvera.DockitSPMgrService.Reporting.CommonFunctions.MakeCAMLQuery(sPStatusColumnCollection, WfStatus)
             splQuery.Query = strQuery
             ' RecursiveAll returns items inside subfolders as well as the folder items
             ' themselves.
@@ -287,8 +287,8 @@ Public Class ListWorkflowStatusDataCollector
             Next
             listItems = Nothing
         Catch ex As Exception
-            ULSLogger.WriteLog("ListWorkflowSettingsDataCollector", "WriteListWorkflowStatusInfoIntoDB()", web.Url, list.RootFolder.Url, ex.Message)
-            _manager._reportLogWriter.WriteLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListWorkflowSettingsDataCollector", "WriteListWorkflowStatusInfoIntoDB()", web.Url, list.RootFolder.Url, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -342,8 +342,8 @@ Public Class ListWorkflowStatusDataCollector
             End If
             Return canWrite
         Catch ex As Exception
-            ULSLogger.WriteLog("ListWorkflowSettingsDataCollector", "GetWorkflowStatus()", ex.Message)
-            _manager._reportLogWriter.WriteLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListWorkflowSettingsDataCollector", "GetWorkflowStatus()", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
         End Try
         Return False
     End Function

@@ -37,8 +37,8 @@ Public Class ListsWithEmptyPermissionDataCollector
                 WriteEmptyPermissionListInfoIntoDB(web, list_)
             Next
         Catch ex As Exception
-            Log.ReportLog.LogError("ListsWithEmptyPermissionDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
-            _manager._reportLogWriter.LogError(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListsWithEmptyPermissionDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 #End Region
@@ -67,8 +67,8 @@ Public Class ListsWithEmptyPermissionDataCollector
         Catch ex As Exception
             ' A failure on one list is logged here, and the loop over web.Lists continues with the
             ' next list.
-            Log.ReportLog.LogError("ListsWithEmptyPermissionDataCollector", "WriteEmptyPermissionListInfoIntoDB()", New String() {_list.RootFolder.ServerRelativeUrl, ex.Message})
-            _manager._reportLogWriter.LogError(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListsWithEmptyPermissionDataCollector", "WriteEmptyPermissionListInfoIntoDB()", New String() {_list.RootFolder.ServerRelativeUrl, ex.Message})
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 #End Region

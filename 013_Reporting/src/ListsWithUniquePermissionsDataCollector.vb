@@ -34,8 +34,8 @@ Public Class ListsWithUniquePermissionsDataCollector
                 WriteListUniquePermissionBasedonScope(web, list_)
             Next
         Catch ex As Exception
-            Log.ReportLog.LogError("ListsWithUniquePermissionsDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
-            _manager._reportLogWriter.LogError(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListsWithUniquePermissionsDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
         End Try
 
     End Sub
@@ -86,8 +86,8 @@ Public Class ListsWithUniquePermissionsDataCollector
                             Catch ex As Exception
                                 ' A failure on one assignment is logged, and the loop continues
                                 ' with the next assignment.
-                                Log.ReportLog.LogError("ListsWithUniquePermissionsDataCollector", "WriteListUniquePermissionBasedonScope()", New String() {ex.Message})
-                                _manager._reportLogWriter.LogError(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("ListsWithUniquePermissionsDataCollector", "WriteListUniquePermissionBasedonScope()", New String() {ex.Message})
+                                _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
                             End Try
                         Next
                     Else
@@ -106,8 +106,8 @@ Public Class ListsWithUniquePermissionsDataCollector
                 End If
             End If
         Catch ex As Exception
-            Log.ReportLog.LogError("ListsWithUniquePermissionsDataCollector", "WriteListUniquePermissionBasedonScope()", New String() {web.Url, _list.RootFolder.ServerRelativeUrl, ex.Message})
-            _manager._reportLogWriter.LogError(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListsWithUniquePermissionsDataCollector", "WriteListUniquePermissionBasedonScope()", New String() {web.Url, _list.RootFolder.ServerRelativeUrl, ex.Message})
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 

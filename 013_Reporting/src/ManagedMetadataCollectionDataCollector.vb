@@ -19,7 +19,7 @@ Public Class ManagedMetadataCollectionDataCollector
     ''' other's totals.
     ''' </summary>
     Public Shared termTotals As New List(Of Integer)()
-    Private _manager As Pelvera.Management.Report.IReportManager
+    Private _manager As IReportManager
     Private _sqlConnection As System.Data.SqlClient.SqlConnection
     Public Shared columCollectionCount As Integer = 0
     Private ColId As Integer = 0
@@ -79,8 +79,8 @@ Public Class ManagedMetadataCollectionDataCollector
             _da.Fill(_dt)
             GetManagedMetadataInformation()
         Catch ex As Exception
-            Pelvera.DockitSPMgrService.Logging.XrcRlZ.XrcRlZ().O5FiR("ManagedMetadataCollectionDataCollector", "CollectReportData()", {web.Url, ex.Message})
-            _manager._reportLogWriter.O5FiR(_manager.JobID.ToString, _manager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ManagedMetadataCollectionDataCollector", "CollectReportData()", {web.Url, ex.Message})
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, {"", ex.Message})
         End Try
     End Sub
     ''' <summary>
@@ -131,8 +131,8 @@ Public Class ManagedMetadataCollectionDataCollector
                 objWeb = Nothing
             End If
         Catch ex As Exception
-            Pelvera.DockitSPMgrService.Logging.XrcRlZ.XrcRlZ().O5FiR("ManagedMetadataCollectionDataCollector", "GetManagedMetadataInformation()", ex.Message)
-            _manager._reportLogWriter.O5FiR(_manager.JobID.ToString, _manager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ManagedMetadataCollectionDataCollector", "GetManagedMetadataInformation()", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, {"", ex.Message})
         End Try
     End Sub
     ''' <summary>
@@ -286,8 +286,8 @@ Public Class ManagedMetadataCollectionDataCollector
             _columID.Sort()
         Catch ex As Exception
             Dim zone = CommonFunctions.FindUrlZone(_rootDirectoryUrl)
-            Pelvera.DockitSPMgrService.Logging.XrcRlZ.XrcRlZ().O5FiR("ManagedMetadataCollectionDataCollector", "WriteManagedMetadataInformationIntoDB()", webApp.GetResponseUri(zone).ToString, ex.Message)
-            _manager._reportLogWriter.O5FiR(_manager.JobID.ToString, _manager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ManagedMetadataCollectionDataCollector", "WriteManagedMetadataInformationIntoDB()", webApp.GetResponseUri(zone).ToString, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, {"", ex.Message})
         End Try
     End Sub
     ''' <summary>
@@ -328,8 +328,8 @@ Public Class ManagedMetadataCollectionDataCollector
                 End If
             Next
         Catch ex As Exception
-            Pelvera.DockitSPMgrService.Logging.XrcRlZ.XrcRlZ().O5FiR("ManagedMetadataCollectionDataCollector", "getTermNameCollection()", terms.Count.ToString, ex.Message)
-            _manager._reportLogWriter.O5FiR(_manager.JobID.ToString, _manager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ManagedMetadataCollectionDataCollector", "getTermNameCollection()", terms.Count.ToString, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, {"", ex.Message})
         End Try
     End Sub
     ''' <summary>
@@ -414,13 +414,13 @@ Public Class ManagedMetadataCollectionDataCollector
                         End If
                     End If
                 Else
-                    Pelvera.DockitSPMgrService.Logging.XrcRlZ.XrcRlZ().O5FiR("ManagedMetadataCollectionDataCollector", "GetManagedMetadataFormatFields()", "Unable to connect to '" & url & "'. Please ensure the following: " & "URL is a valid web application URL.")
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ManagedMetadataCollectionDataCollector", "GetManagedMetadataFormatFields()", "Unable to connect to '" & url & "'. Please ensure the following: " & "URL is a valid web application URL.")
                 End If
             End If
             Return str
         Catch ex As Exception
-            Pelvera.DockitSPMgrService.Logging.XrcRlZ.XrcRlZ().O5FiR("ManagedMetadataCollectionDataCollector", "GetManagedMetadataFormatFields()", Err.Number & vbTab & Err.Description)
-            _manager._reportLogWriter.O5FiR(_manager.JobID.ToString, _manager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ManagedMetadataCollectionDataCollector", "GetManagedMetadataFormatFields()", Err.Number & vbTab & Err.Description)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, {"", ex.Message})
         End Try
     End Function
     ''' <summary>
@@ -451,7 +451,7 @@ Public Class ManagedMetadataCollectionDataCollector
 
             Next
         Catch ex As Exception
-            Pelvera.DockitSPMgrService.Logging.XrcRlZ.XrcRlZ().O5FiR("ManagedMetadataCollectionDataCollector", "getTermNameCollection()", Err.Number & vbTab & Err.Description)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ManagedMetadataCollectionDataCollector", "getTermNameCollection()", Err.Number & vbTab & Err.Description)
         End Try
     End Sub
     ''' <summary>
@@ -532,11 +532,11 @@ Public Class ManagedMetadataCollectionDataCollector
             End If
             If SPTermStoreCl.Count() = 0 Then
                 If session.OfflineTermStoreNames.Count() <> 0 Then
-                    Pelvera.DockitSPMgrService.Logging.XrcRlZ.XrcRlZ().O5FiR("ManagedMetadataCollectionDataCollector", "WriteTaxonomy()", objSite.Url + "TaxonomySession.OfflineTermStores Count: " + session.OfflineTermStoreNames.Count.ToString)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ManagedMetadataCollectionDataCollector", "WriteTaxonomy()", objSite.Url + "TaxonomySession.OfflineTermStores Count: " + session.OfflineTermStoreNames.Count.ToString)
                 End If
             End If
         Catch ex As Exception
-            Pelvera.DockitSPMgrService.Logging.XrcRlZ.XrcRlZ().O5FiR("ManagedMetadataCollectionDataCollector", "WriteTaxonomy()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ManagedMetadataCollectionDataCollector", "WriteTaxonomy()", ex.Message)
         End Try
     End Sub
     ''' <summary>
@@ -608,7 +608,7 @@ Public Class ManagedMetadataCollectionDataCollector
             Dim valid As Boolean = False
             ' If url is not a scheme based url then invalid.
             If ((LCase(Trim(url)).StartsWith("http://") = False) And (LCase(Trim(url)).StartsWith("https://") = False)) Then
-                Pelvera.DockitSPMgrService.Logging.XrcRlZ.XrcRlZ().O5FiR("ManagedMetadataCollectionDataCollector", "IsValidWebApplication()", "Invalid URI. The format of the URL could not be determined. - " & url)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ManagedMetadataCollectionDataCollector", "IsValidWebApplication()", "Invalid URI. The format of the URL could not be determined. - " & url)
                 Return False
             Else
                 ' OpenWeb on an SPSite built from the URL gives the web at that URL. Its Url
@@ -641,7 +641,7 @@ Public Class ManagedMetadataCollectionDataCollector
                     valid = False
                 End If
                 If valid = False Then
-                    Pelvera.DockitSPMgrService.Logging.XrcRlZ.XrcRlZ().O5FiR("ManagedMetadataCollectionDataCollector", "IsValidWebApplication()", "Unable to connect to '" & urls & "'. Please ensure the following: " & "URL is a valid web application URL.")
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ManagedMetadataCollectionDataCollector", "IsValidWebApplication()", "Unable to connect to '" & urls & "'. Please ensure the following: " & "URL is a valid web application URL.")
                 End If
                 Return valid
             End If

@@ -47,8 +47,8 @@ Public Class ManagedPathsDataCollector
             End If
             GetWebApplicationManagedPath()
         Catch ex As Exception
-            Utils.ExceptionLog("ManagedPathsDataCollector", "CollectReportData()", ex.Message)
-            _rptMgr._reportLogWriter.Log(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ManagedPathsDataCollector", "CollectReportData()", ex.Message)
+            _rptMgr._reportLogWriter.WriteToLog(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -73,7 +73,7 @@ Public Class ManagedPathsDataCollector
                     ' The total is Count + 1 because the Central Administration application is
                     ' reported after the loop. For example, 3 web applications give progress 1/4
                     ' to 3/4, then 4/4.
-                    _rptMgr.ProcessUpdater(spWebAppService.Name, "", "", spWebApps.Count + 1, ManagedPathsTotalCount, , , _rptMgr.JobID)
+                    _rptMgr.ProcessUpdater(spWebAppService.Name, "", "", spWebApps.Count + 1, ManagedPathsTotalCount, 0, 0, _rptMgr.JobID)
                     WriteWebApplicationManagedPathIntoDB(spWebAppService)
                 Next
                 spWebAppService = Nothing
@@ -84,13 +84,13 @@ Public Class ManagedPathsDataCollector
                 ' collection, so it is written separately, last.
                 spWebAppService = SPAdministrationWebApplication.Local
                 ManagedPathsTotalCount = ManagedPathsTotalCount + 1
-                _rptMgr.ProcessUpdater(spWebAppService.Name, "", "", spWebApps.Count + 1, ManagedPathsTotalCount, , , _rptMgr.JobID)
+                _rptMgr.ProcessUpdater(spWebAppService.Name, "", "", spWebApps.Count + 1, ManagedPathsTotalCount, 0, 0, _rptMgr.JobID)
                 WriteWebApplicationManagedPathIntoDB(spWebAppService)
                 spWebApps = Nothing
             End If
         Catch ex As Exception
-            Utils.ExceptionLog("ManagedPathsDataCollector", "GetWebApplicationManagedPath()", ex.Message)
-            _rptMgr._reportLogWriter.Log(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ManagedPathsDataCollector", "GetWebApplicationManagedPath()", ex.Message)
+            _rptMgr._reportLogWriter.WriteToLog(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -143,8 +143,8 @@ Public Class ManagedPathsDataCollector
             End If
         Catch ex As Exception
             ' Errors are logged and swallowed, so the caller goes on to the next web application.
-            Utils.ExceptionLog("ManagedPathsDataCollector", "WriteWebApplicationManagedPathIntoDB()", ex.Message)
-            _rptMgr._reportLogWriter.[Log](_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ManagedPathsDataCollector", "WriteWebApplicationManagedPathIntoDB()", ex.Message)
+            _rptMgr._reportLogWriter.WriteToLog(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
         End Try
     End Sub
 End Class

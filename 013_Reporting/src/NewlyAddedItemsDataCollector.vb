@@ -53,8 +53,8 @@ Public Class NewlyAddedItemsDataCollector
             ' Get the changes for each list
             GetSPChanges(web, list)
         Catch ex As Exception
-            _reportManager._reportLogWriter.LogMessage(_reportManager.JobID.ToString(), _reportManager.Url, ReportingConstants.NewLine, ex.Message)
-            ULSLogging.LogError("NewlyAddedItemsDataCollector", "CollectReportData()", web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, ReportingConstants.NewLine, ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("NewlyAddedItemsDataCollector", "CollectReportData()", web.Url, ex.Message)
         End Try
 
     End Sub
@@ -107,8 +107,8 @@ Public Class NewlyAddedItemsDataCollector
             spweb = Nothing
             spChangeColl = Nothing
         Catch ex As Exception
-            _reportManager._reportLogWriter.LogMessage(_reportManager.JobID.ToString(), _reportManager.Url, ReportingConstants.NewLine, ex.Message)
-            ULSLogging.LogError("NewlyAddedItemsDataCollector", "GetSPChanges()", spweb.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, ReportingConstants.NewLine, ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("NewlyAddedItemsDataCollector", "GetSPChanges()", spweb.Url, ex.Message)
         End Try
 
     End Sub
@@ -241,8 +241,8 @@ Public Class NewlyAddedItemsDataCollector
                         If startDate < spWeb.Created Then startDate = spWeb.Created
                     End If
                 Catch ex As Exception
-                    _reportManager._reportLogWriter.LogMessage(_reportManager.JobID.ToString(), _reportManager.Url, ReportingConstants.NewLine, ex.Message)
-                    ULSLogging.LogError("NewlyAddedItemsDataCollector", "GetStartAndEndTokens()-1", spWeb.Url, ex.Message)
+                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, ReportingConstants.NewLine, ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("NewlyAddedItemsDataCollector", "GetStartAndEndTokens()-1", spWeb.Url, ex.Message)
                 End Try
 
             Else
@@ -286,8 +286,8 @@ Public Class NewlyAddedItemsDataCollector
                         End If
                     End If
                 Catch ex As Exception
-                    _reportManager._reportLogWriter.LogMessage(_reportManager.JobID.ToString(), _reportManager.Url, ReportingConstants.NewLine, ex.Message)
-                    ULSLogging.LogError("NewlyAddedItemsDataCollector", "GetStartAndEndTokens()-2", spWeb.Url, ex.Message)
+                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, ReportingConstants.NewLine, ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("NewlyAddedItemsDataCollector", "GetStartAndEndTokens()-2", spWeb.Url, ex.Message)
                 End Try
 
             End If
@@ -309,8 +309,8 @@ Public Class NewlyAddedItemsDataCollector
 
 
         Catch ex As Exception
-            _reportManager._reportLogWriter.LogMessage(_reportManager.JobID.ToString(), _reportManager.Url, ReportingConstants.NewLine, ex.Message)
-            ULSLogging.LogError("NewlyAddedItemsDataCollector", "GetStartAndEndTokens()", spWeb.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, ReportingConstants.NewLine, ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("NewlyAddedItemsDataCollector", "GetStartAndEndTokens()", spWeb.Url, ex.Message)
         End Try
         Return True
     End Function
@@ -492,8 +492,8 @@ ByRef startToken As SPChangeToken)
 
             End If
         Catch ex As Exception
-            _reportManager._reportLogWriter.LogMessage(_reportManager.JobID.ToString(), _reportManager.Url, ReportingConstants.NewLine, ex.Message)
-            ULSLogging.LogError("NewlyAddedItemsDataCollector", "GetSPChangeItems()", spWeb.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, ReportingConstants.NewLine, ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("NewlyAddedItemsDataCollector", "GetSPChangeItems()", spWeb.Url, ex.Message)
         End Try
     End Sub
 End Class

@@ -107,16 +107,16 @@ Public Class PageHitsDataCollector
                                             WritePageHitsInfoIntoDb(oWeb)
                                         End Using
                                     Catch ex As Exception
-                                        Logger.Instance().Write(Pelvera.DockitSPMgrService.Logging.LoggingLevel.ERROR_, "PageHitsDataCollector", "CollectReportData", "Processing usage page hits for every web", strURL, ex.Message)
-                                        _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+                                        ErrorLog.ActiveErrorLogWriter.WriteToLog("PageHitsDataCollector", "CollectReportData", "Processing usage page hits for every web", strURL, ex.Message)
+                                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
                                     End Try
                                 End While
                             End Using
                         End Using
                     End If
                 Catch ex As Exception
-                    Logger.Instance().Write(Pelvera.DockitSPMgrService.Logging.LoggingLevel.ERROR_, "PageHitsDataCollector", "CollectReportData", "Scope 1", ex.Message)
-                    _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("PageHitsDataCollector", "CollectReportData", "Scope 1", ex.Message)
+                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
                 End Try
 
             ElseIf _reportManager.Scope = 2 Then
@@ -138,13 +138,13 @@ Public Class PageHitsDataCollector
                                 WritePageHitsInfoIntoDb(oWeb)
                             End Using
                         Catch ex As Exception
-                            Logger.Instance().Write(Pelvera.DockitSPMgrService.Logging.LoggingLevel.ERROR_, "PageHitsDataCollector", "CollectReportData", "Scope 2 loop", ex.Message)
-                            _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("PageHitsDataCollector", "CollectReportData", "Scope 2 loop", ex.Message)
+                            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
                         End Try
                     Next
                 Catch ex As Exception
-                    Logger.Instance().Write(Pelvera.DockitSPMgrService.Logging.LoggingLevel.ERROR_, "PageHitsDataCollector", "CollectReportData", "Scope 2", ex.Message)
-                    _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("PageHitsDataCollector", "CollectReportData", "Scope 2", ex.Message)
+                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
                 End Try
 
             ElseIf _reportManager.Scope = 1 Then
@@ -154,8 +154,8 @@ Public Class PageHitsDataCollector
             cn.Close()
 
         Catch ex As Exception
-            Logger.Instance().Write(Pelvera.DockitSPMgrService.Logging.LoggingLevel.ERROR_, "PageHitsDataCollector", "CollectReportData()", web.Url, ex.Message)
-            _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("PageHitsDataCollector", "CollectReportData()", web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
         End Try
 
     End Sub
@@ -226,8 +226,8 @@ Public Class PageHitsDataCollector
                                         reader.Close()
                                     End Using
                                 Catch ex As Exception
-                                    Logger.Instance().Write(Pelvera.DockitSPMgrService.Logging.LoggingLevel.ERROR_, "PageHitsDataCollector", "WritePageHitsInfoIntoDBasedOnIISLog()", "Reader", ex.Message)
-                                    _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("PageHitsDataCollector", "WritePageHitsInfoIntoDBasedOnIISLog()", "Reader", ex.Message)
+                                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
                                 End Try
                             End Using
 
@@ -238,8 +238,8 @@ Public Class PageHitsDataCollector
                                 dCmd.ExecuteNonQuery()
                             End Using
                         Catch ex As Exception
-                            Logger.Instance().Write(Pelvera.DockitSPMgrService.Logging.LoggingLevel.ERROR_, "PageHitsDataCollector", "WritePageHitsInfoIntoDBasedOnIISLog()", "IISBased", ex.Message & vbTab & currentWeb.Url)
-                            _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("PageHitsDataCollector", "WritePageHitsInfoIntoDBasedOnIISLog()", "IISBased", ex.Message & vbTab & currentWeb.Url)
+                            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
                         End Try
 
                         If _reportManager.IsCancelRequested(_reportManager.JobID) Then
@@ -255,8 +255,8 @@ Public Class PageHitsDataCollector
                 connection.Close()
             End Using
         Catch ex As Exception
-            Logger.Instance().Write(Pelvera.DockitSPMgrService.Logging.LoggingLevel.ERROR_, "PageHitsDataCollector", "WritePageHitsInfoIntoDBasedOnIISLog()", ex.Message & vbTab & currentWeb.Url)
-            _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("PageHitsDataCollector", "WritePageHitsInfoIntoDBasedOnIISLog()", ex.Message & vbTab & currentWeb.Url)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -330,8 +330,8 @@ Public Class PageHitsDataCollector
                 End If
             End If
         Catch ex As Exception
-            Logger.Instance().Write(Pelvera.DockitSPMgrService.Logging.LoggingLevel.ERROR_, "PageHitsDataCollector", "WritePageHitsDetailsIntoDbFromWorkTable()", ex.Message)
-            _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("PageHitsDataCollector", "WritePageHitsDetailsIntoDbFromWorkTable()", ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
         End Try
     End Sub
 

@@ -46,8 +46,8 @@ Public Class PageHitsMonthlyUsageDataCollector
             End If
             WriteMonthlyPageHitsInfoIntoDB(web)
         Catch ex As Exception
-            logger.Report("PageHitsMonthlyUsageDataCollector", "CollectReportData()", web.Url, ex.Message)
-            reportManager._reportLogWriter.EventWriter(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("PageHitsMonthlyUsageDataCollector", "CollectReportData()", web.Url, ex.Message)
+            reportManager._reportLogWriter.WriteToLog(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
 
         End Try
     End Sub
@@ -100,8 +100,8 @@ Public Class PageHitsMonthlyUsageDataCollector
                                                 WriteMonthlyPageHitsInfoIntoDBUsingIISLog(spWeb)
                                             End Using
                                         Catch ex As Exception
-                                            logger.Report("PageHitsMonthlyUsageDataCollector", "WriteMonthlyPageHitsInfoIntoDB", "Processing usage page hits for every web", WebUrl, ex.Message)
-                                            reportManager._reportLogWriter.EventWriter(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("PageHitsMonthlyUsageDataCollector", "WriteMonthlyPageHitsInfoIntoDB", "Processing usage page hits for every web", WebUrl, ex.Message)
+                                            reportManager._reportLogWriter.WriteToLog(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
                                         End Try
                                     End While
                                 End Using
@@ -110,8 +110,8 @@ Public Class PageHitsMonthlyUsageDataCollector
                         Con.Close()
                     End Using
                 Catch ex As Exception
-                    logger.Report("PageHitsMonthlyUsageDataCollector", "WriteMonthlyPageHitsInfoIntoDB", "Scope 1", ex.Message)
-                    reportManager._reportLogWriter.EventWriter(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("PageHitsMonthlyUsageDataCollector", "WriteMonthlyPageHitsInfoIntoDB", "Scope 1", ex.Message)
+                    reportManager._reportLogWriter.WriteToLog(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
                 End Try
             Else
                 If reportManager.Scope = 2 Then
@@ -130,13 +130,13 @@ Public Class PageHitsMonthlyUsageDataCollector
                                     WriteMonthlyPageHitsInfoIntoDBUsingIISLog(spWeb)
                                 End Using
                             Catch ex As Exception
-                                logger.Report("PageHitsMonthlyUsageDataCollector", "WriteMonthlyPageHitsInfoIntoDB", "Scope 2 loop", ex.Message)
-                                reportManager._reportLogWriter.EventWriter(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("PageHitsMonthlyUsageDataCollector", "WriteMonthlyPageHitsInfoIntoDB", "Scope 2 loop", ex.Message)
+                                reportManager._reportLogWriter.WriteToLog(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
                             End Try
                         Next
                     Catch ex As Exception
-                        logger.Report("PageHitsMonthlyUsageDataCollector", "WriteMonthlyPageHitsInfoIntoDB", "Scope 2", ex.Message)
-                        reportManager._reportLogWriter.EventWriter(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("PageHitsMonthlyUsageDataCollector", "WriteMonthlyPageHitsInfoIntoDB", "Scope 2", ex.Message)
+                        reportManager._reportLogWriter.WriteToLog(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
                     End Try
                 ElseIf reportManager.Scope = 1 Then
                     reportManager.ProcessUpdater(web.Title, "", "", 1, 1, 0, 0, reportManager.JobID)
@@ -214,8 +214,8 @@ Public Class PageHitsMonthlyUsageDataCollector
                 connectionColumsAndDefaultValue.Close()
             End Using
         Catch ex As Exception
-            logger.Report("PageHitsMonthlyUsageDataCollector", "WriteMonthlyPageHitsInfoIntoDB()", ex.Message + vbTab + web.Url)
-            reportManager._reportLogWriter.EventWriter(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("PageHitsMonthlyUsageDataCollector", "WriteMonthlyPageHitsInfoIntoDB()", ex.Message + vbTab + web.Url)
+            reportManager._reportLogWriter.WriteToLog(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
         Finally
             ' The caller's web is always disposed here, so the caller must not use it afterwards.
             web.Dispose()
@@ -431,8 +431,8 @@ Public Class PageHitsMonthlyUsageDataCollector
                 connectionCoreData.Close()
             End Using
         Catch ex As Exception
-            logger.Report("PageHitsMonthlyUsageDataCollector", "WriteMonthlyPageHitsInfoIntoDBUsingIISLog()", ex.Message + vbTab + web.Url)
-            reportManager._reportLogWriter.EventWriter(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("PageHitsMonthlyUsageDataCollector", "WriteMonthlyPageHitsInfoIntoDBUsingIISLog()", ex.Message + vbTab + web.Url)
+            reportManager._reportLogWriter.WriteToLog(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
         End Try
 
     End Sub

@@ -61,8 +61,8 @@ Public Class PageVisitsDataCollector
             WritePageVisitsInfoIntoDB(webApplication, dTablewebappupload)
             sqlConnection1.Close()
         Catch ex As Exception
-            logger.Report("PageVisitsDataCollector", "CollectReportData()", web.Url, ex.Message)
-            reportManager._reportLogWriter.EventWriter(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("PageVisitsDataCollector", "CollectReportData()", web.Url, ex.Message)
+            reportManager._reportLogWriter.WriteToLog(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -109,8 +109,8 @@ Public Class PageVisitsDataCollector
                 dtablePageVisits.Rows.Clear()
             Next
         Catch ex As Exception
-            logger.Report("PageVisitsDataCollector", "WritePageVisitsInfoIntoDB()", dTable.Rows.Count, ex.Message)
-            reportManager._reportLogWriter.EventWriter(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("PageVisitsDataCollector", "WritePageVisitsInfoIntoDB()", dTable.Rows.Count, ex.Message)
+            reportManager._reportLogWriter.WriteToLog(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
         End Try
     End Sub
 

@@ -49,8 +49,8 @@ Implements ICollectReport
         Catch ex As Exception
             ' Errors are logged to both logs and not rethrown, so one failing site does not stop
             ' the job.
-            dsr.Error("RegionalSettingsDataCollector", "CollectReportData()", web.Url, If(list Is Nothing, "", list.Title), ex.Message)
-            _reportManager._reportLogWriter.WriteException(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("RegionalSettingsDataCollector", "CollectReportData()", web.Url, If(list Is Nothing, "", list.Title), ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -115,8 +115,8 @@ Implements ICollectReport
             End If
 
         Catch ex As Exception
-            dsr.Error("RegionalSettingsDataCollector", "WriteSiteRegionalSettingsInfoIntoDB()", web.Url, ex.Message)
-            _reportManager._reportLogWriter.WriteException(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("RegionalSettingsDataCollector", "WriteSiteRegionalSettingsInfoIntoDB()", web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
         End Try
     End Sub
 End Class

@@ -145,7 +145,7 @@ Public Class ReportScopeExecutor
         Catch ex As Exception
             ' Any failure ends the job's work silently apart from this debug log entry. Callers
             ' get no exception.
-            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "Execute()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "Execute()", ex.Message)
         End Try
     End Sub
 
@@ -181,7 +181,7 @@ Public Class ReportScopeExecutor
                             Dim web As SPWeb = New SPSite(tsite.RootWeb.Url).OpenWeb
                             GetSubWebCount(web)
                         Catch ex As Exception
-                            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "EnumerationForSiteReports()", "Site", ex.Message)
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "EnumerationForSiteReports()", "Site", ex.Message)
                         End Try
                     Next
                 End If
@@ -203,7 +203,7 @@ Public Class ReportScopeExecutor
                             Dim web As SPWeb = New SPSite(tsite.RootWeb.Url).OpenWeb
                             GetSubWebCount(web)
                         Catch ex As Exception
-                            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "EnumerationForSiteReports()", "Site", ex.Message)
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "EnumerationForSiteReports()", "Site", ex.Message)
                         End Try
                     Next
                 End If
@@ -222,7 +222,7 @@ Public Class ReportScopeExecutor
                                 Dim web As SPWeb = New SPSite(tsite.RootWeb.Url).OpenWeb
                                 GetSubWebCount(web)
                             Catch ex As Exception
-                                ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "EnumerationForSiteReports()", "web app", ex.Message)
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "EnumerationForSiteReports()", "web app", ex.Message)
                             End Try
                         Next
                     End If
@@ -237,7 +237,7 @@ Public Class ReportScopeExecutor
                 End If
             End If
         Catch ex As Exception
-            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "GetObjectsTotalCount()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "GetObjectsTotalCount()", ex.Message)
         End Try
     End Sub
 
@@ -366,7 +366,7 @@ Public Class ReportScopeExecutor
                                 Catch ex As Exception
                                     ' One bad row, such as a NULL or relative URL, is logged with
                                     ' its values and the remaining rows are still processed.
-                                    ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "WriteListHitsInitialIntoDB()", "Filtering unwanted entries", allCheck, listAbsoulteUrl, spwebAbsoluteUrl, ex.Message)
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "WriteListHitsInitialIntoDB()", "Filtering unwanted entries", allCheck, listAbsoulteUrl, spwebAbsoluteUrl, ex.Message)
                                 End Try
                             End While
                         End Using
@@ -376,7 +376,7 @@ Public Class ReportScopeExecutor
                 spConn.Close()
             End Using
         Catch ex As Exception
-            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "WriteListHitsInitialIntoDB()", web.Url, ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "WriteListHitsInitialIntoDB()", web.Url, ex.Message)
         End Try
     End Sub
 
@@ -394,26 +394,26 @@ Public Class ReportScopeExecutor
                 Try
                     ListOfUrlToCalculateData.Add(web.Url)
                 Catch ex As Exception
-                    ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "CollectHitsDetailsForListBasedOnScope()", ex.Message, "Scope 3")
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "CollectHitsDetailsForListBasedOnScope()", ex.Message, "Scope 3")
                 End Try
             ElseIf reportManager.Scope = 2 Then
                 Try
                     ListOfUrlToCalculateData.Add(web.Url)
                 Catch ex As Exception
-                    ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "CollectHitsDetailsForListBasedOnScope()", ex.Message, "Scope 2")
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "CollectHitsDetailsForListBasedOnScope()", ex.Message, "Scope 2")
                 End Try
             ElseIf reportManager.Scope = 3 Then
                 Try
                     ListOfUrlToCalculateData.Add(web.Url)
                     CollectSubWebsInToList(web)
                 Catch ex As Exception
-                    ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "CollectHitsDetailsForListBasedOnScope()", ex.Message, "Scope 1")
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "CollectHitsDetailsForListBasedOnScope()", ex.Message, "Scope 1")
                 End Try
             ElseIf reportManager.Scope = 4 Then
                 ListOfUrlToCalculateData.Add("All")
             End If
         Catch ex As Exception
-            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "CollectHitsDetailsForListBasedOnScope()", ex.Message, web.Url)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "CollectHitsDetailsForListBasedOnScope()", ex.Message, web.Url)
         End Try
     End Sub
 
@@ -472,11 +472,11 @@ Public Class ReportScopeExecutor
                                 Exit For
                             End If
                         Catch ex As Exception
-                            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "EnumerationForSiteReports()", "Site", ex.Message)
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "EnumerationForSiteReports()", "Site", ex.Message)
                         End Try
                     Next
                 Catch ex As Exception
-                    ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "EnumerationForSiteReports()", "Scope 1", ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "EnumerationForSiteReports()", "Scope 1", ex.Message)
                 End Try
             ElseIf reportManager.Scope = 2 Then
                 Try
@@ -492,7 +492,7 @@ Public Class ReportScopeExecutor
                         CollectReportDataForSubs(switchWeb, report)
                     End If
                 Catch ex As Exception
-                    ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "EnumerationForSiteReports()", "Scope 2", ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "EnumerationForSiteReports()", "Scope 2", ex.Message)
                 End Try
             ElseIf reportManager.Scope = 1 Then
                 SiteCurrentCount += 1
@@ -531,7 +531,7 @@ Public Class ReportScopeExecutor
                 End If
             End If
         Catch ex As Exception
-            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "EnumerationForSiteReports()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "EnumerationForSiteReports()", ex.Message)
         End Try
     End Sub
 
@@ -564,9 +564,9 @@ Public Class ReportScopeExecutor
             Next
         Catch ex As Exception
             If reportManager IsNot Nothing Then
-                reportManager._reportLogWriter.Log(ReportLogManager.ReportLogLevel.Debug, "CommonFunctions", "CollectReportDataForSubs()", ex.Message)
+                reportManager._reportLogWriter.WriteToLog("CommonFunctions", "CollectReportDataForSubs()", ex.Message)
             End If
-            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "CollectReportDataForSubs()", ex.Message, web.Url)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "CollectReportDataForSubs()", ex.Message, web.Url)
         End Try
     End Sub
 
@@ -615,7 +615,7 @@ Public Class ReportScopeExecutor
                 spConn.Close()
             End Using
         Catch ex As Exception
-            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "WriteItemCountForADUsers()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "WriteItemCountForADUsers()", ex.Message)
         End Try
     End Sub
 
@@ -644,7 +644,7 @@ Public Class ReportScopeExecutor
                                 ' with this open reader.
                                 GetTotalTaxTermCount(TermID, TargetTableName, SourceTableName)
                             Catch ex As Exception
-                                ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "GetTaxTermCount()", "Reaader", ex.Message)
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "GetTaxTermCount()", "Reaader", ex.Message)
                             End Try
                         End While
                     End Using
@@ -652,7 +652,7 @@ Public Class ReportScopeExecutor
                 spconn.Close()
             End Using
         Catch ex As Exception
-            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "GetTaxTermCount()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "GetTaxTermCount()", ex.Message)
         End Try
     End Sub
 
@@ -679,7 +679,7 @@ Public Class ReportScopeExecutor
                 spconn.Close()
             End Using
         Catch ex As Exception
-            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "GetTotalTaxTermCount()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "GetTotalTaxTermCount()", ex.Message)
         End Try
     End Sub
 #End Region
@@ -745,7 +745,7 @@ Public Class ReportScopeExecutor
                 Next
             End If
         Catch ex As Exception
-            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "CollectReportDataForSubsForList()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "CollectReportDataForSubsForList()", ex.Message)
         End Try
     End Sub
 #End Region
@@ -824,7 +824,7 @@ Public Class ReportScopeExecutor
                                 End If
                             End If
                         Catch ex As Exception
-                            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "EnumerationForListReports()", "list", ex.Message)
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "EnumerationForListReports()", "list", ex.Message)
                         End Try
                         ' This sits outside the Try, so for the hit-based reports the
                         ' site-collection loop also stops after the first site collection when
@@ -834,7 +834,7 @@ Public Class ReportScopeExecutor
                         End If
                     Next
                 Catch ex As Exception
-                    ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "EnumerationForListReports()", "Scope 4", ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "EnumerationForListReports()", "Scope 4", ex.Message)
                 End Try
             ElseIf reportManager.Scope = 3 Then
                 Try
@@ -884,7 +884,7 @@ Public Class ReportScopeExecutor
                         End If
                     End If
                 Catch ex As Exception
-                    ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "EnumerationForListReports()", "Scope 3", ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "EnumerationForListReports()", "Scope 3", ex.Message)
                 End Try
             ElseIf reportManager.Scope = 2 Then
                 Try
@@ -926,7 +926,7 @@ Public Class ReportScopeExecutor
                         Next
                     End If
                 Catch ex As Exception
-                    ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "EnumerationForListReports()", "Scope 2", ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "EnumerationForListReports()", "Scope 2", ex.Message)
                 End Try
             ElseIf reportManager.Scope = 1 Then
                 ' Scope 1 expects reportManager.Url to address a list. The constructor opened
@@ -949,7 +949,7 @@ Public Class ReportScopeExecutor
                 visitsReportGenerator.GetListItemsVisitsCount()
             End If
         Catch ex As Exception
-            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "EnumerationForListReports()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "EnumerationForListReports()", ex.Message)
         End Try
     End Sub
 
@@ -996,7 +996,7 @@ Public Class ReportScopeExecutor
                 report.CollectReportData(switchWeb, Nothing, Nothing, centralAdimWebApplication)
             End If
         Catch ex As Exception
-            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "EnumerationForWebApplication()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "EnumerationForWebApplication()", ex.Message)
         End Try
     End Sub
 #End Region
@@ -1056,7 +1056,7 @@ Public Class ReportScopeExecutor
                 report.CollectReportData(Nothing, Nothing, Nothing, Nothing)
             End If
         Catch ex As Exception
-            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "NoScopeReportsEnumeration()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "NoScopeReportsEnumeration()", ex.Message)
         End Try
     End Sub
 
@@ -1083,7 +1083,7 @@ Public Class ReportScopeExecutor
                                 Dim ContentTypeID As String = sdr.GetString(0)
                                 GetContentUsage(ContentTypeID, TargetTableName, SourceTableName)
                             Catch ex As Exception
-                                ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "GetTotalContentUsageCount()", "Reader", ex.Message)
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "GetTotalContentUsageCount()", "Reader", ex.Message)
                             End Try
                         End While
                     End Using
@@ -1091,7 +1091,7 @@ Public Class ReportScopeExecutor
                 spconn.Close()
             End Using
         Catch ex As Exception
-            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "GetTotalContentUsageCount()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "GetTotalContentUsageCount()", ex.Message)
         End Try
     End Sub
 
@@ -1118,7 +1118,7 @@ Public Class ReportScopeExecutor
                 spconn.Close()
             End Using
         Catch ex As Exception
-            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "GetContentUsage()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "GetContentUsage()", ex.Message)
         End Try
     End Sub
 #End Region
@@ -1137,24 +1137,24 @@ Public Class ReportScopeExecutor
                 Try
                     ListOfUrlToCalculateData.Add(web.Url)
                 Catch ex As Exception
-                    ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "CollectHitsDetailsBasedOnScope()", ex.Message, "Scope 3")
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "CollectHitsDetailsBasedOnScope()", ex.Message, "Scope 3")
                 End Try
             ElseIf reportManager.Scope = 2 Then
                 Try
                     ListOfUrlToCalculateData.Add(web.Url)
                     CollectSubWebsInToList(web)
                 Catch ex As Exception
-                    ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "CollectHitsDetailsBasedOnScope()", ex.Message, "Scope 2")
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "CollectHitsDetailsBasedOnScope()", ex.Message, "Scope 2")
                 End Try
             ElseIf reportManager.Scope = 3 Then
                 Try
                     ListOfUrlToCalculateData.Add("All")
                 Catch ex As Exception
-                    ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "CollectHitsDetailsBasedOnScope()", ex.Message, "Scope 1")
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "CollectHitsDetailsBasedOnScope()", ex.Message, "Scope 1")
                 End Try
             End If
         Catch ex As Exception
-            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "CollectHitsDetailsBasedOnScope()", ex.Message, web.Url)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "CollectHitsDetailsBasedOnScope()", ex.Message, web.Url)
         End Try
     End Sub
 
@@ -1179,7 +1179,7 @@ Public Class ReportScopeExecutor
                         ListOfUrlToCalculateData.Add(subweb.Url)
                         CollectSubWebsInToList(subweb)
                     Catch ex As Exception
-                        ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "CollectSubWebsInToList()", "Enumerating each subwebs", ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "CollectSubWebsInToList()", "Enumerating each subwebs", ex.Message)
                     End Try
                 Finally
                     If subweb IsNot Nothing Then
@@ -1191,7 +1191,7 @@ Public Class ReportScopeExecutor
                 End Try
             Next
         Catch ex As Exception
-            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "CollectSubWebsInToList()", ex.Message, subwebUrls)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "CollectSubWebsInToList()", ex.Message, subwebUrls)
         End Try
     End Sub
 
@@ -1286,7 +1286,7 @@ Public Class ReportScopeExecutor
                                         End Using
                                     End If
                                 Catch ex As Exception
-                                    ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "WritePageHitsInitialIntoDB()", "Filtering unwanted entries", allCheck, listAbsoulteUrl, spwebAbsoluteUrl, ex.Message)
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "WritePageHitsInitialIntoDB()", "Filtering unwanted entries", allCheck, listAbsoulteUrl, spwebAbsoluteUrl, ex.Message)
                                 End Try
                             End While
                         End Using
@@ -1294,7 +1294,7 @@ Public Class ReportScopeExecutor
                 End Using
             End Using
         Catch ex As Exception
-            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "WritePageHitsInitialIntoDB()", ex.Message, web.Url)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "WritePageHitsInitialIntoDB()", ex.Message, web.Url)
         End Try
     End Sub
 
@@ -1331,7 +1331,7 @@ Public Class ReportScopeExecutor
                                     UpdateUsageTotalHitsTable(purl)
                                 End If
                             Catch ex As Exception
-                                ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "WriteUsageDetails()", "WebUrl might be null", ex.Message)
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "WriteUsageDetails()", "WebUrl might be null", ex.Message)
                             End Try
                         End While
                     End Using
@@ -1339,7 +1339,7 @@ Public Class ReportScopeExecutor
                 spConn.Close()
             End Using
         Catch ex As Exception
-            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "WriteUsageDetails()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "WriteUsageDetails()", ex.Message)
         End Try
     End Sub
 
@@ -1380,7 +1380,7 @@ Public Class ReportScopeExecutor
                 SpConnDate.Close()
             End Using
         Catch ex As Exception
-            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "UpdateUsageTotalHitsTable", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "UpdateUsageTotalHitsTable", ex.Message)
         End Try
     End Sub
 
@@ -1443,7 +1443,7 @@ Public Class ReportScopeExecutor
                                         End Using
                                     End If
                                 Catch ex As Exception
-                                    ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "WriteSiteHitsInitialIntoDB()", "Filtering unwanted entries", allCheck, listAbsoulteUrl, spwebAbsoluteUrl, ex.Message)
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "WriteSiteHitsInitialIntoDB()", "Filtering unwanted entries", allCheck, listAbsoulteUrl, spwebAbsoluteUrl, ex.Message)
                                 End Try
                             End While
                         End Using
@@ -1453,7 +1453,7 @@ Public Class ReportScopeExecutor
                 spConn.Close()
             End Using
         Catch ex As Exception
-            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "WriteSiteHitsInitialIntoDB()", ex.Message, web.Url)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "WriteSiteHitsInitialIntoDB()", ex.Message, web.Url)
         End Try
     End Sub
 
@@ -1500,7 +1500,7 @@ Public Class ReportScopeExecutor
                                         End Using
                                     End If
                                 Catch ex As Exception
-                                    ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "WriteSiteNotVisitedDetails()", "WebUrl might be null", ex.Message)
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "WriteSiteNotVisitedDetails()", "WebUrl might be null", ex.Message)
                                 End Try
                             End While
                         End Using
@@ -1510,7 +1510,7 @@ Public Class ReportScopeExecutor
                 spConn.Close()
             End Using
         Catch ex As Exception
-            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "WriteSiteNotVisitedDetails()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "WriteSiteNotVisitedDetails()", ex.Message)
         End Try
     End Sub
 
@@ -1558,7 +1558,7 @@ Public Class ReportScopeExecutor
                                     GetStaleListDetailsFromDB(spwebAbsoluteUrl)
                                 End If
                             Catch ex As Exception
-                                ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "WriteStaleListVisitsInitialIntoDB()", "Filtering unwanted entries", allCheck, listAbsoulteUrl, spwebAbsoluteUrl, ex.Message)
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "WriteStaleListVisitsInitialIntoDB()", "Filtering unwanted entries", allCheck, listAbsoulteUrl, spwebAbsoluteUrl, ex.Message)
                             End Try
                         End While
                     End Using
@@ -1566,7 +1566,7 @@ Public Class ReportScopeExecutor
                 spConnChild.Close()
             End Using
         Catch ex As Exception
-            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "WriteStaleListVisitsInitialIntoDB()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "WriteStaleListVisitsInitialIntoDB()", ex.Message)
         End Try
     End Sub
 
@@ -1594,7 +1594,7 @@ Public Class ReportScopeExecutor
                 spConn.Close()
             End Using
         Catch ex As Exception
-            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "GetStaleListDetailsFromDB()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "GetStaleListDetailsFromDB()", ex.Message)
         End Try
     End Sub
 
@@ -1662,7 +1662,7 @@ Public Class ReportScopeExecutor
                                         End Using
                                     End If
                                 Catch ex As Exception
-                                    ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "WriteStaleDocumentsVisitsInitialIntoDB()", "Reader", ex.Message)
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "WriteStaleDocumentsVisitsInitialIntoDB()", "Reader", ex.Message)
                                 End Try
                             End While
                         End Using
@@ -1672,7 +1672,7 @@ Public Class ReportScopeExecutor
                 spConn.Close()
             End Using
         Catch ex As Exception
-            ReportLogManager.Instance.Log(ReportLogManager.ReportLogLevel.Debug, "ReportScopeExecutor", "WriteStaleDocumentsVisitsInitialIntoDB()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "WriteStaleDocumentsVisitsInitialIntoDB()", ex.Message)
         End Try
     End Sub
 

@@ -95,9 +95,9 @@ Public Class PublishingPagesAndLayoutsDataCollector
                         Next
                     End If
                 Catch ex As Exception
-                    Dim loggingService As Logging.LoggingService = Logging.LoggingService.GetInstance
+                    Dim loggingService As IErrorLogWriter = ErrorLog.ActiveErrorLogWriter
                     loggingService.WriteToLog("PublishingPagesAndLayoutsDataCollector", "CollectReportData()", ex.Message)
-                    _reportManager._reportLogWriter.WriteToReportLogMessage(_reportManager.JobID.ToString, _reportManager.Url, String.Empty, ex.Message)
+                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, String.Empty, ex.Message)
                 End Try
 
             End If
@@ -105,9 +105,9 @@ Public Class PublishingPagesAndLayoutsDataCollector
 
         Catch ex As Exception
 
-            Dim loggingService As Logging.LoggingService = Logging.LoggingService.GetInstance
+            Dim loggingService As IErrorLogWriter = ErrorLog.ActiveErrorLogWriter
             loggingService.WriteToLog("PublishingPagesAndLayoutsDataCollector", "CollectReportData()", web.Url, ex.Message)
-            _reportManager._reportLogWriter.WriteToReportLogMessage(_reportManager.JobID.ToString, _reportManager.Url, String.Empty, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, String.Empty, ex.Message)
         End Try
 
     End Sub
@@ -127,15 +127,15 @@ Public Class PublishingPagesAndLayoutsDataCollector
                     If (_reportManager.IsCancelRequested(_reportManager.JobID) = True) Then Exit Function
                     If item.Id.Equals(publishingId) Then Return True
                 Catch ex As Exception
-                    Dim loggingService As Logging.LoggingService = Logging.LoggingService.GetInstance
+                    Dim loggingService As IErrorLogWriter = ErrorLog.ActiveErrorLogWriter
                     loggingService.WriteToLog("PublishingPagesAndLayoutsDataCollector", "CheckPublishingFeature()", "error retrieving featurecollection", ex.Message)
-                    _reportManager._reportLogWriter.WriteToReportLogMessage(_reportManager.JobID.ToString, _reportManager.Url, String.Empty, ex.Message)
+                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, String.Empty, ex.Message)
                 End Try
             Next
         Catch ex As Exception
-            Dim loggingService As Logging.LoggingService = Logging.LoggingService.GetInstance
+            Dim loggingService As IErrorLogWriter = ErrorLog.ActiveErrorLogWriter
             loggingService.WriteToLog("PublishingPagesAndLayoutsDataCollector", "CheckPublishingFeature()", ex.Message)
-            _reportManager._reportLogWriter.WriteToReportLogMessage(_reportManager.JobID.ToString, _reportManager.Url, String.Empty, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, String.Empty, ex.Message)
         End Try
 
         Return False
@@ -236,9 +236,9 @@ Public Class RecycleBinSummaryDataCollector
                 Next
             End If
         Catch ex As Exception
-            Dim loggingService As Logging.LoggingService = Logging.LoggingService.GetInstance
+            Dim loggingService As IErrorLogWriter = ErrorLog.ActiveErrorLogWriter
             loggingService.WriteToLog("RecycleBinSummaryDataCollector", "CollectReportData()", web.Url, ex.Message)
-            _reportManager._reportLogWriter.WriteToReportLogMessage(_reportManager.JobID.ToString, _reportManager.Url, String.Empty, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, String.Empty, ex.Message)
         End Try
     End Sub
 
@@ -284,9 +284,9 @@ Public Class SiteActivityDataCollector
             End If
         Catch ex As Exception
 
-            Dim loggingService As Logging.LoggingService = Logging.LoggingService.GetInstance
+            Dim loggingService As IErrorLogWriter = ErrorLog.ActiveErrorLogWriter
             loggingService.WriteToLog("SiteActivityDataCollector", "CollectReportData()", web.Url, ex.Message)
-            _reportManager._reportLogWriter.WriteToReportLogMessage(_reportManager.JobID.ToString, _reportManager.Url, String.Empty, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, String.Empty, ex.Message)
         End Try
     End Sub
 
@@ -323,9 +323,9 @@ Public Class SiteActivityDataCollector
             arrUsersName = Nothing
             'End Fix for bug 61
         Catch ex As Exception
-            Dim loggingService As Logging.LoggingService = Logging.LoggingService.GetInstance
+            Dim loggingService As IErrorLogWriter = ErrorLog.ActiveErrorLogWriter
             loggingService.WriteToLog("SiteActivityDataCollector", "GetSiteActivities()", web.Url, ex.Message)
-            _reportManager._reportLogWriter.WriteToReportLogMessage(_reportManager.JobID.ToString, _reportManager.Url, String.Empty, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, String.Empty, ex.Message)
         End Try
 
 
@@ -494,9 +494,9 @@ Public Class SiteActivityDataCollector
             mdataAdapter.Update(mDataTable)
             drRow = Nothing
         Catch ex As Exception
-            Dim loggingService As Logging.LoggingService = Logging.LoggingService.GetInstance
+            Dim loggingService As IErrorLogWriter = ErrorLog.ActiveErrorLogWriter
             loggingService.WriteToLog("SiteActivityDataCollector", "GetFirstAndLastActivity()", web.Url, ex.Message)
-            _reportManager._reportLogWriter.WriteToReportLogMessage(_reportManager.JobID.ToString, _reportManager.Url, String.Empty, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, String.Empty, ex.Message)
         End Try
     End Sub
 
@@ -686,9 +686,9 @@ Public Class SiteActivityDataCollector
 
             'End Fix for Bug 510:Issue - Start and end time
         Catch ex As Exception
-            Dim loggingService As Logging.LoggingService = Logging.LoggingService.GetInstance
+            Dim loggingService As IErrorLogWriter = ErrorLog.ActiveErrorLogWriter
             loggingService.WriteToLog("SiteActivityDataCollector", "GetStartAndEndTokens()", web.Url, ex.Message)
-            _reportManager._reportLogWriter.WriteToReportLogMessage(_reportManager.JobID.ToString, _reportManager.Url, String.Empty, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, String.Empty, ex.Message)
         End Try
         Return True
     End Function

@@ -69,8 +69,8 @@ Implements ICollectReport
         Catch ex As Exception
             ' Errors are logged and not rethrown. An exception here ends the whole collection,
             ' while one inside the write method only loses that web application's row.
-            dsr.Error("ResourceThrottlingSettingsDataCollector", "CollectReportData()", ex.Message)
-            _reportManager._reportLogWriter.WriteException(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ResourceThrottlingSettingsDataCollector", "CollectReportData()", ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -125,8 +125,8 @@ Implements ICollectReport
             End If
 
         Catch ex As Exception
-            dsr.Error("ResourceThrottlingSettingsDataCollector", "WriteWebApplicationResourceThrottlingInfoIntoDB()", ex.Message)
-            _reportManager._reportLogWriter.WriteException(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ResourceThrottlingSettingsDataCollector", "WriteWebApplicationResourceThrottlingInfoIntoDB()", ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
         End Try
     End Sub
 End Class

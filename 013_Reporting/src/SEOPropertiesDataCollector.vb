@@ -46,13 +46,13 @@ Public Class SEOPropertiesDataCollector
             If CheckPublishingFeature() = True Then
                 Try
                 Catch ex As Exception
-                    Utils.ExceptionLog("SEOProperties", "CollectReportData()", "SEO", ex.Message)
-                    _rptMgr._reportLogWriter.Log(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("SEOProperties", "CollectReportData()", "SEO", ex.Message)
+                    _rptMgr._reportLogWriter.WriteToLog(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
                 End Try
             End If
         Catch ex As Exception
-            Utils.ExceptionLog("SEOProperties", "CollectReportData()", ex.Message)
-            _rptMgr._reportLogWriter.Log(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SEOProperties", "CollectReportData()", ex.Message)
+            _rptMgr._reportLogWriter.WriteToLog(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -76,13 +76,13 @@ Public Class SEOPropertiesDataCollector
                         Return True
                     End If
                 Catch ex As Exception
-                    Utils.ExceptionLog("PublishingPagesAndLayoutsDataCollector", "CheckPublishingFeature()", "error retrieving featurecollection", ex.Message)
-                    _rptMgr._reportLogWriter.Log(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("PublishingPagesAndLayoutsDataCollector", "CheckPublishingFeature()", "error retrieving featurecollection", ex.Message)
+                    _rptMgr._reportLogWriter.WriteToLog(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
                 End Try
             Next
         Catch ex As Exception
-            Utils.ExceptionLog("SEOProperties", "CheckPublishingFeature()", ex.Message)
-            _rptMgr._reportLogWriter.Log(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SEOProperties", "CheckPublishingFeature()", ex.Message)
+            _rptMgr._reportLogWriter.WriteToLog(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
         End Try
         ' Reached when no definition matches or when reading the collection fails, so errors also
         ' report False.

@@ -58,8 +58,8 @@ Public Class SandboxedSolutionsDataCollector
                 End If
             End If
         Catch ex As Exception
-            _reportManager._reportLogWriter.LogMessage(_reportManager.JobID.ToString(), _reportManager.Url, ReportingConstants.NewLine, ex.Message)
-            ULSLogging.LogError("SandboxedSolutionsDataCollector", "CollectReportData()", web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, ReportingConstants.NewLine, ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SandboxedSolutionsDataCollector", "CollectReportData()", web.Url, ex.Message)
         End Try
     End Sub
 
@@ -145,8 +145,8 @@ Public Class SandboxedSolutionsDataCollector
 
 
                                 Catch ex As Exception
-                                    _reportManager._reportLogWriter.LogMessage(_reportManager.JobID.ToString(), _reportManager.Url, ReportingConstants.NewLine, ex.Message)
-                                    ULSLogging.LogError("SandboxedSolutionsDataCollector", "WriteSandBoxedSolutionsInformationIntoDB", "Table Updation", ex.Message)
+                                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, ReportingConstants.NewLine, ex.Message)
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("SandboxedSolutionsDataCollector", "WriteSandBoxedSolutionsInformationIntoDB", "Table Updation", ex.Message)
                                 End Try
                             End If
                         Next
@@ -160,8 +160,8 @@ Public Class SandboxedSolutionsDataCollector
 
 
         Catch ex As Exception
-            _reportManager._reportLogWriter.LogMessage(_reportManager.JobID.ToString(), _reportManager.Url, ReportingConstants.NewLine, ex.Message)
-            ULSLogging.LogError("SandboxedSolutionsDataCollector", "WriteSandBoxedSolutionsInformationIntoDB", ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, ReportingConstants.NewLine, ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SandboxedSolutionsDataCollector", "WriteSandBoxedSolutionsInformationIntoDB", ex.Message)
         End Try
     End Sub
 #End Region

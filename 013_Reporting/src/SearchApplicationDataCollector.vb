@@ -40,8 +40,8 @@ Public Class SearchApplicationCrawledPropertiesDataCollector
             Next
 
         Catch ex As Exception
-            Utils.ExceptionLog("SearchApplicationCrawledProperties", "CollectReportData()", ex.Message)
-            _rptMgr._reportLogWriter.Log(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SearchApplicationCrawledProperties", "CollectReportData()", ex.Message)
+            _rptMgr._reportLogWriter.WriteToLog(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -101,18 +101,18 @@ Public Class SearchApplicationCrawledPropertiesDataCollector
                         Catch ex As Exception
                             ' The category and property names are logged so the skipped row can be
                             ' identified.
-                            Utils.ExceptionLog("SearchApplicationCrawledProperties", "WriteSearchCrawledPropertiesIntoTable()", cate.Name, crawledProperty.Name, ex.Message)
-                            _rptMgr._reportLogWriter.Log(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("SearchApplicationCrawledProperties", "WriteSearchCrawledPropertiesIntoTable()", cate.Name, crawledProperty.Name, ex.Message)
+                            _rptMgr._reportLogWriter.WriteToLog(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
                         End Try
                     Next
                 Catch ex As Exception
-                    Utils.ExceptionLog("SearchApplicationCrawledProperties", "WriteSearchCrawledPropertiesIntoTable()", cate.Name, ex.Message)
-                    _rptMgr._reportLogWriter.Log(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("SearchApplicationCrawledProperties", "WriteSearchCrawledPropertiesIntoTable()", cate.Name, ex.Message)
+                    _rptMgr._reportLogWriter.WriteToLog(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
                 End Try
             Next
         Catch ex As Exception
-            Utils.ExceptionLog("SearchApplicationCrawledProperties", "WriteSearchCrawledPropertiesIntoTable()", ex.Message)
-            _rptMgr._reportLogWriter.Log(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SearchApplicationCrawledProperties", "WriteSearchCrawledPropertiesIntoTable()", ex.Message)
+            _rptMgr._reportLogWriter.WriteToLog(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
         End Try
 
     End Sub
@@ -184,8 +184,8 @@ Public Class SearchApplicationManagedPropertiesDataCollector
             Next
 
         Catch ex As Exception
-            Utils.ExceptionLog("SearchApplicationManagedProperties", "CollectReportData()", ex.Message)
-            _rptMgr._reportLogWriter.Log(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SearchApplicationManagedProperties", "CollectReportData()", ex.Message)
+            _rptMgr._reportLogWriter.WriteToLog(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -253,14 +253,14 @@ Public Class SearchApplicationManagedPropertiesDataCollector
                 Catch ex As Exception
                     ' A failing property is logged with its ID and skipped. The loop continues
                     ' with the next one.
-                    Utils.ExceptionLog("SearchApplicationManagedProperties", "WriteSearchManagedPropertiesIntoTable()", managedProperty.ID, ex.Message)
-                    _rptMgr._reportLogWriter.Log(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("SearchApplicationManagedProperties", "WriteSearchManagedPropertiesIntoTable()", managedProperty.ID, ex.Message)
+                    _rptMgr._reportLogWriter.WriteToLog(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
                 End Try
             Next
 
         Catch ex As Exception
-            Utils.ExceptionLog("SearchApplicationManagedProperties", "WriteSearchManagedPropertiesIntoTable()", ex.Message)
-            _rptMgr._reportLogWriter.Log(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SearchApplicationManagedProperties", "WriteSearchManagedPropertiesIntoTable()", ex.Message)
+            _rptMgr._reportLogWriter.WriteToLog(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
         End Try
 
     End Sub

@@ -69,8 +69,8 @@ Implements ICollectReport
         Catch ex As Exception
             ' Logged and not rethrown. A failure here ends the collection, while one inside the
             ' write method only loses that row.
-            dsr.Error("SelfServiceSiteManagementDataCollector", "CollectReportData()", ex.Message)
-            _reportManager._reportLogWriter.WriteException(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SelfServiceSiteManagementDataCollector", "CollectReportData()", ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -107,8 +107,8 @@ Implements ICollectReport
             End If
 
         Catch ex As Exception
-            dsr.Error("SelfServiceSiteManagementDataCollector", "WriteWebApplicationSelfServiceSiteManagementInfoIntoDB()", ex.Message)
-            _reportManager._reportLogWriter.WriteException(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SelfServiceSiteManagementDataCollector", "WriteWebApplicationSelfServiceSiteManagementInfoIntoDB()", ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
         End Try
     End Sub
 End Class

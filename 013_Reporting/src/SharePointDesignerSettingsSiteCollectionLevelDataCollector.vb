@@ -53,8 +53,8 @@ Public Class SharePointDesignerSettingsSiteCollectionLevelDataCollector
             Next
 
         Catch ex As Exception
-            LogFile.Log.Error("SharePointDesignerSettingsSiteCollectionLevelDataCollector", "CollectReportData()", web.Url, ex.Message)
-            _reportManager._reportLogWriter.LogCurrentProcessStatus(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePointDesignerSettingsSiteCollectionLevelDataCollector", "CollectReportData()", web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -93,8 +93,8 @@ Public Class SharePointDesignerSettingsSiteCollectionLevelDataCollector
                 End If
             End If
         Catch ex As Exception
-            LogFile.Log.Error("SharePointDesignerSettingsSiteCollectionLevelDataCollector", "WriteSiteCollectionSPDSettingsInfoIntoDB()", ex.Message)
-            _reportManager._reportLogWriter.LogCurrentProcessStatus(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePointDesignerSettingsSiteCollectionLevelDataCollector", "WriteSiteCollectionSPDSettingsInfoIntoDB()", ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
     End Sub
 

@@ -64,8 +64,8 @@ Public Class SharePointDesignerSettingsWebApplicationLevelDataCollector
 
 
         Catch ex As Exception
-            LogFile.Log.Error("SharePointDesignerSettingsWebApplicationLevelDataCollector", "CollectReportData()", web.Url, ex.Message)
-            _reportManager._reportLogWriter.LogCurrentProcessStatus(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePointDesignerSettingsWebApplicationLevelDataCollector", "CollectReportData()", web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
 
         End Try
 
@@ -109,8 +109,8 @@ Public Class SharePointDesignerSettingsWebApplicationLevelDataCollector
 
             End If
         Catch ex As Exception
-            LogFile.Log.Error("SharePointDesignerSettingsWebApplicationLevelDataCollector", "WriteWebApplicationResourceThrottlingInfoIntoDB()", ex.Message)
-            _reportManager._reportLogWriter.LogCurrentProcessStatus(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePointDesignerSettingsWebApplicationLevelDataCollector", "WriteWebApplicationResourceThrottlingInfoIntoDB()", ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
 
     End Sub

@@ -70,8 +70,8 @@ Public Class SharePointObjectsUserPermDataCollector
                             WriteSharePointSiteUserPermissionsInfoIntoDB(siteuserinfolist, web)
                         End If
                     Catch ex As Exception
-                        EventLogger.GetInstance().WriteLog("SharePointObjectsUserPermDataCollector", "CollectReportData()", New String() {"All Users", ex.Message})
-                        Me.manager._reportLogWriter.WriteLog(Me.manager.JobID.ToString(), Me.manager.Url, New String() {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePointObjectsUserPermDataCollector", "CollectReportData()", New String() {"All Users", ex.Message})
+                        Me.manager._reportLogWriter.WriteToLog(Me.manager.JobID.ToString(), Me.manager.Url, New String() {"", ex.Message})
                     End Try
                 Else
                     Try
@@ -95,8 +95,8 @@ Public Class SharePointObjectsUserPermDataCollector
                             WriteSharePointSiteUserPermissionsInfoIntoDBForSpecifieduser(web, sADUsers)
                         End If
                     Catch ex As Exception
-                        EventLogger.GetInstance().WriteLog("SharePointObjectsUserPermDataCollector", "CollectReportData()", New String() {"Specific", ex.Message})
-                        Me.manager._reportLogWriter.WriteLog(Me.manager.JobID.ToString(), Me.manager.Url, New String() {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePointObjectsUserPermDataCollector", "CollectReportData()", New String() {"Specific", ex.Message})
+                        Me.manager._reportLogWriter.WriteToLog(Me.manager.JobID.ToString(), Me.manager.Url, New String() {"", ex.Message})
                     End Try
                 End If
                 ' recursively intiate the calling of the method
@@ -111,8 +111,8 @@ Public Class SharePointObjectsUserPermDataCollector
                 Next
             End If
         Catch ex As Exception
-            EventLogger.GetInstance().WriteLog("SharePointObjectsUserPermDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
-            Me.manager._reportLogWriter.WriteLog(Me.manager.JobID.ToString(), Me.manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePointObjectsUserPermDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
+            Me.manager._reportLogWriter.WriteToLog(Me.manager.JobID.ToString(), Me.manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -168,8 +168,8 @@ Public Class SharePointObjectsUserPermDataCollector
                         ds.Rows.Clear()
                     End If
                 Catch ex As Exception
-                    EventLogger.GetInstance().WriteLog("SharePointObjectsUserPermDataCollector", "WriteSharePointSiteUserPermissionsInfoIntoDB()", New String() {"ADSiteSearchScope", ex.Message})
-                    Me.manager._reportLogWriter.WriteLog(Me.manager.JobID.ToString(), Me.manager.Url, New String() {"", ex.Message})
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePointObjectsUserPermDataCollector", "WriteSharePointSiteUserPermissionsInfoIntoDB()", New String() {"ADSiteSearchScope", ex.Message})
+                    Me.manager._reportLogWriter.WriteToLog(Me.manager.JobID.ToString(), Me.manager.Url, New String() {"", ex.Message})
                 End Try
             End If
 
@@ -260,25 +260,25 @@ Public Class SharePointObjectsUserPermDataCollector
                                                 ds.Rows.Clear()
                                             End If
                                         Catch ex As Exception
-                                            EventLogger.GetInstance().WriteLog("SharePointObjectsUserPermDataCollector", "WriteSharePointSiteUserPermissionsInfoIntoDB()", New String() {"ADListItemSearchScope", ex.Message})
-                                            Me.manager._reportLogWriter.WriteLog(Me.manager.JobID.ToString(), Me.manager.Url, New String() {"", ex.Message})
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePointObjectsUserPermDataCollector", "WriteSharePointSiteUserPermissionsInfoIntoDB()", New String() {"ADListItemSearchScope", ex.Message})
+                                            Me.manager._reportLogWriter.WriteToLog(Me.manager.JobID.ToString(), Me.manager.Url, New String() {"", ex.Message})
                                         End Try
                                     Next
                                 End If
                             End If
                         Catch ex As Exception
-                            EventLogger.GetInstance().WriteLog("SharePointObjectsUserPermDataCollector", "WriteSharePointSiteUserPermissionsInfoIntoDB()", New String() {"childList", ex.Message})
-                            Me.manager._reportLogWriter.WriteLog(Me.manager.JobID.ToString(), Me.manager.Url, New String() {"", ex.Message})
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePointObjectsUserPermDataCollector", "WriteSharePointSiteUserPermissionsInfoIntoDB()", New String() {"childList", ex.Message})
+                            Me.manager._reportLogWriter.WriteToLog(Me.manager.JobID.ToString(), Me.manager.Url, New String() {"", ex.Message})
                         End Try
                     Next
                 Catch ex As Exception
-                    EventLogger.GetInstance().WriteLog("SharePointObjectsUserPermDataCollector", "WriteSharePointSiteUserPermissionsInfoIntoDB()", New String() {"ADListSearchScopeOrADListItemSearchScope", ex.Message})
-                    Me.manager._reportLogWriter.WriteLog(Me.manager.JobID.ToString(), Me.manager.Url, New String() {"", ex.Message})
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePointObjectsUserPermDataCollector", "WriteSharePointSiteUserPermissionsInfoIntoDB()", New String() {"ADListSearchScopeOrADListItemSearchScope", ex.Message})
+                    Me.manager._reportLogWriter.WriteToLog(Me.manager.JobID.ToString(), Me.manager.Url, New String() {"", ex.Message})
                 End Try
             End If
         Catch ex As Exception
-            EventLogger.GetInstance().WriteLog("SharePointObjectsUserPermDataCollector", "WriteSharePointSiteUserPermissionsInfoIntoDB()", New String() {ex.Message})
-            Me.manager._reportLogWriter.WriteLog(Me.manager.JobID.ToString(), Me.manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePointObjectsUserPermDataCollector", "WriteSharePointSiteUserPermissionsInfoIntoDB()", New String() {ex.Message})
+            Me.manager._reportLogWriter.WriteToLog(Me.manager.JobID.ToString(), Me.manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -298,16 +298,16 @@ Public Class SharePointObjectsUserPermDataCollector
                     Try
                         WriteSharePointSiteUserPermissionsInfoIntoDBForSpecifieduser(web, item(colID).ToString())
                     Catch ex As Exception
-                        EventLogger.GetInstance().WriteLog("SharePointObjectsUserPermDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", New String() {"ItemEnum", ex.Message})
-                        Me.manager._reportLogWriter.WriteLog(Me.manager.JobID.ToString(), Me.manager.Url, New String() {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePointObjectsUserPermDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", New String() {"ItemEnum", ex.Message})
+                        Me.manager._reportLogWriter.WriteToLog(Me.manager.JobID.ToString(), Me.manager.Url, New String() {"", ex.Message})
                     End Try
                 Next
             Else
-                EventLogger.GetInstance().WriteLog("SharePointObjectsUserPermDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", New String() {"ItemColl nothing"})
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePointObjectsUserPermDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", New String() {"ItemColl nothing"})
             End If
         Catch ex As Exception
-            EventLogger.GetInstance().WriteLog("SharePointObjectsUserPermDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", New String() {ex.Message, web.Url})
-            Me.manager._reportLogWriter.WriteLog(Me.manager.JobID.ToString(), Me.manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePointObjectsUserPermDataCollector", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", New String() {ex.Message, web.Url})
+            Me.manager._reportLogWriter.WriteToLog(Me.manager.JobID.ToString(), Me.manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -347,8 +347,8 @@ Public Class SharePointObjectsUserPermDataCollector
                         Next
                     End If
                 Catch ex As Exception
-                    EventLogger.GetInstance().WriteLog("SharePointObjectsUserPermDataCollector", "DoesUserHasPermissionToObject()", New String() {ex.Message})
-                    Me.manager._reportLogWriter.WriteLog(Me.manager.JobID.ToString(), Me.manager.Url, New String() {"", ex.Message})
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePointObjectsUserPermDataCollector", "DoesUserHasPermissionToObject()", New String() {ex.Message})
+                    Me.manager._reportLogWriter.WriteToLog(Me.manager.JobID.ToString(), Me.manager.Url, New String() {"", ex.Message})
                 End Try
             Next
             ' Reached only when the loop found no match. An empty assignment collection also ends

@@ -53,8 +53,8 @@ Public Class SiteCollectionAdministratorsDataCollector
 
         Catch ex As Exception
             ' One exception ends the loop, and the remaining site collections are skipped.
-            Logger.WriteLogFile("SiteCollectionAdministratorsDataCollector", "CollectReportData()", web.Url.ToString, ex.Message)
-            rptManager._reportLogWriter.WriteLogEntry(rptManager.JobID.ToString, rptManager.Url(), "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionAdministratorsDataCollector", "CollectReportData()", web.Url.ToString, ex.Message)
+            rptManager._reportLogWriter.WriteToLog(rptManager.JobID.ToString, rptManager.Url(), "", ex.Message)
         End Try
     End Sub
     Private Sub WriteWebApplicationSiteCollectionAdministratorsInfoIntoDB(ByVal webApplicationbj As SPWebApplication, ByVal site As SPSite, ByVal isInitializeColumnInporpration As Boolean)
@@ -110,8 +110,8 @@ Public Class SiteCollectionAdministratorsDataCollector
                 Next
             End If
         Catch ex As Exception
-            Logger.WriteLogFile("SiteCollectionAdministratorsDataCollector", "WriteWebApplicationSiteCollectionAdministratorsInfoIntoDB()", ex.Message)
-            rptManager._reportLogWriter.WriteLogEntry(rptManager.JobID.ToString, rptManager.Url(), "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionAdministratorsDataCollector", "WriteWebApplicationSiteCollectionAdministratorsInfoIntoDB()", ex.Message)
+            rptManager._reportLogWriter.WriteToLog(rptManager.JobID.ToString, rptManager.Url(), "", ex.Message)
         End Try
     End Sub
     ''' <summary>
@@ -229,8 +229,8 @@ Public Class SiteCollectionAdministratorsDataCollector
             End If
 
         Catch ex As Exception
-            Logger.WriteLogFile("SiteCollectionAdministratorsDataCollector", "GetSiteCollectionAdminUsers()", ex.Message)
-            rptManager._reportLogWriter.WriteLogEntry(rptManager.JobID.ToString, rptManager.Url(), "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionAdministratorsDataCollector", "GetSiteCollectionAdminUsers()", ex.Message)
+            rptManager._reportLogWriter.WriteToLog(rptManager.JobID.ToString, rptManager.Url(), "", ex.Message)
         End Try
     End Sub
 End Class

@@ -63,12 +63,12 @@ Public Class SiteCollectionFeaturesDataCollector
                         siteCollectionEntity.Dispose()
                     Next
                 Catch ex As Exception
-                    _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
-                    Logger.GetLogger().Log("SiteCollectionFeaturesDataCollector", "GetWebApplicationSiteCollectionFeaturesInformation()- for connected webapplication, get site in site collection", ex.Message)
+                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionFeaturesDataCollector", "GetWebApplicationSiteCollectionFeaturesInformation()- for connected webapplication, get site in site collection", ex.Message)
                 End Try
             Catch webAppEx As Exception
-                _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", webAppEx.Message)
-                Logger.GetLogger().Log("SiteCollectionFeaturesDataCollector", "GetWebApplicationSiteCollectionFeaturesInformation()- for connected webapplication", webAppEx.Message)
+                _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", webAppEx.Message)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionFeaturesDataCollector", "GetWebApplicationSiteCollectionFeaturesInformation()- for connected webapplication", webAppEx.Message)
             End Try
         Catch globalEx As Exception
         End Try
@@ -96,14 +96,14 @@ Public Class SiteCollectionFeaturesDataCollector
                     webApplicationDisplayName = webApp.Name
                 End If
             Catch iEx As Exception
-                _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", iEx.Message)
-                Logger.GetLogger().Log("SiteCollectionFeaturesDataCollector", "GetWebApplicationSiteCollectionFeatures()-get webapplication name", iEx.Message, webApp.GetResponseUri(serverUri).ToString())
+                _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", iEx.Message)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionFeaturesDataCollector", "GetWebApplicationSiteCollectionFeatures()-get webapplication name", iEx.Message, webApp.GetResponseUri(serverUri).ToString())
             End Try
             Try
                 siteCollectionDisplayName = siteCollection.Url
             Catch iex As Exception
-                _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", iex.Message)
-                Logger.GetLogger().Log("SiteCollectionFeaturesDataCollector", "GetWebApplicationSiteCollectionFeatures()-get site url", iex.Message)
+                _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", iex.Message)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionFeaturesDataCollector", "GetWebApplicationSiteCollectionFeatures()-get site url", iex.Message)
             End Try
 
             ' Checked again after the name lookups, so a cancel that arrives during them skips
@@ -115,8 +115,8 @@ Public Class SiteCollectionFeaturesDataCollector
                 featureEntityEnum = siteCollection.Features
                 WriteFeaturesInfoIntoDB(featureEntityEnum, webApplicationDisplayName, siteCollectionDisplayName)
             Catch ex As Exception
-                _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
-                Logger.GetLogger().Log("SiteCollectionFeaturesDataCollector", "GetWebApplicationSiteCollectionFeatures()", ex.Message, webApp.Name)
+                _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionFeaturesDataCollector", "GetWebApplicationSiteCollectionFeatures()", ex.Message, webApp.Name)
             End Try
         End If
     End Sub
@@ -178,8 +178,8 @@ Public Class SiteCollectionFeaturesDataCollector
                                                 ' still inserted.
                                                 siteCollectionFeaturesCollectionRowEntity("Action_Dependency_Feature") = featureEntity.Definition.Farm.FeatureDefinitions(actionDependency.FeatureId).DisplayName
                                             Catch ex As Exception
-                                                _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
-                                                Logger.GetLogger().Log("SiteCollectionFeaturesDataCollector", "WriteFeaturesInfoIntoDB()- get actionDependency name from farm", ex.Message)
+                                                _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                                                ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionFeaturesDataCollector", "WriteFeaturesInfoIntoDB()- get actionDependency name from farm", ex.Message)
                                             End Try
 
                                             siteCollectionFeaturesCollectionRowEntity("Scope") = featureEntity.FeatureDefinitionScope.ToString()
@@ -191,8 +191,8 @@ Public Class SiteCollectionFeaturesDataCollector
                                             adapterSiteFeaturesCollection.Update(dtSiteFeaturesCollection)
                                             dtSiteFeaturesCollection.Rows.Clear()
                                         Catch ex As Exception
-                                            _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
-                                            Logger.GetLogger().Log("SiteCollectionFeaturesDataCollector", "WriteFeaturesInfoIntoDB()- add feature details into DB (dependency)", ex.Message)
+                                            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionFeaturesDataCollector", "WriteFeaturesInfoIntoDB()- add feature details into DB (dependency)", ex.Message)
                                         End Try
                                     Next
                                     actionDependencies = Nothing
@@ -213,26 +213,26 @@ Public Class SiteCollectionFeaturesDataCollector
                                     adapterSiteFeaturesCollection.Update(dtSiteFeaturesCollection)
                                     dtSiteFeaturesCollection.Rows.Clear()
                                 Catch ex As Exception
-                                    _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
-                                    Logger.GetLogger().Log("SiteCollectionFeaturesDataCollector", "WriteFeaturesInfoIntoDB()- add feature details into DB ", ex.Message)
+                                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionFeaturesDataCollector", "WriteFeaturesInfoIntoDB()- add feature details into DB ", ex.Message)
                                 End Try
                             End If
                         Catch ex As Exception
-                            _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
-                            Logger.GetLogger().Log("SiteCollectionFeaturesDataCollector", "WriteFeaturesInfoIntoDB()- get actionDependencies", ex.Message)
+                            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionFeaturesDataCollector", "WriteFeaturesInfoIntoDB()- get actionDependencies", ex.Message)
                         End Try
                     Catch ex As Exception
-                        _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
-                        Logger.GetLogger().Log("SiteCollectionFeaturesDataCollector", "WriteFeaturesInfoIntoDB()- get featureDefinition", ex.Message)
+                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionFeaturesDataCollector", "WriteFeaturesInfoIntoDB()- get featureDefinition", ex.Message)
                     End Try
                 Next
             Catch ex As Exception
-                _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
-                Logger.GetLogger().Log("SiteCollectionFeaturesDataCollector", "WriteFeaturesInfoIntoDB()", ex.Message)
+                _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionFeaturesDataCollector", "WriteFeaturesInfoIntoDB()", ex.Message)
             End Try
         Else
-            _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", "Unable to get SharePoint locale id")
-            Logger.GetLogger().Log("SiteCollectionFeaturesDataCollector", "WriteFeaturesInfoIntoDB()", "Unable to get SharePoint locale id")
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", "Unable to get SharePoint locale id")
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionFeaturesDataCollector", "WriteFeaturesInfoIntoDB()", "Unable to get SharePoint locale id")
         End If
     End Sub
 End Class

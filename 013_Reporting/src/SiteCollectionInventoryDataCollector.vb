@@ -39,8 +39,8 @@ Public Class SiteCollectionInventoryDataCollector
 			WriteSiteCollectionInventoryIntoDB(web)
 
 		Catch ex As Exception
-			Pelvera.DockitSPMgrService.Logging.LogManager.GetInstance().LogError("SiteCollectionInventoryDataCollector", "CollectReportData()", web.Url, ex.Message)
-			_reportMgr._reportLogWriter.WriteLogEntry(_reportMgr.JobID.ToString(), _reportMgr.Url, "", ex.Message)
+			ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionInventoryDataCollector", "CollectReportData()", web.Url, ex.Message)
+			_reportMgr._reportLogWriter.WriteToLog(_reportMgr.JobID.ToString(), _reportMgr.Url, "", ex.Message)
 		End Try
 	End Sub
 
@@ -102,8 +102,8 @@ Public Class SiteCollectionInventoryDataCollector
 							SPGroupsCollection.Add(SPGroup)
 						End If
 					Catch ex As Exception
-						Pelvera.DockitSPMgrService.Logging.LogManager.GetInstance().LogError("SiteCollectionInventoryDataCollector", "WriteSiteCollectionInventoryIntoDB()-Group", SPWeb.Url, ex.Message)
-						_reportMgr._reportLogWriter.WriteLogEntry(_reportMgr.JobID.ToString(), _reportMgr.Url, "", ex.Message)
+						ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionInventoryDataCollector", "WriteSiteCollectionInventoryIntoDB()-Group", SPWeb.Url, ex.Message)
+						_reportMgr._reportLogWriter.WriteToLog(_reportMgr.JobID.ToString(), _reportMgr.Url, "", ex.Message)
 					End Try
 				Next
 
@@ -181,8 +181,8 @@ Public Class SiteCollectionInventoryDataCollector
 				Next
 			End If
 		Catch ex As Exception
-			Pelvera.DockitSPMgrService.Logging.LogManager.GetInstance().LogError("SiteCollectionInventoryDataCollector", "WriteSiteCollectionInventoryIntoDB()", SPWeb.Url, ex.Message)
-			_reportMgr._reportLogWriter.WriteLogEntry(_reportMgr.JobID.ToString(), _reportMgr.Url, "", ex.Message)
+			ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionInventoryDataCollector", "WriteSiteCollectionInventoryIntoDB()", SPWeb.Url, ex.Message)
+			_reportMgr._reportLogWriter.WriteToLog(_reportMgr.JobID.ToString(), _reportMgr.Url, "", ex.Message)
 		End Try
 	End Sub
 End Class

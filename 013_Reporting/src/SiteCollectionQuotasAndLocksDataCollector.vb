@@ -52,8 +52,8 @@ Public Class SiteCollectionQuotasAndLocksDataCollector
                 End If
             Next
         Catch ex As Exception
-            LogFile.Log.Error("SiteCollectionQuotasAndLocksDataCollector", "CollectReportData()", web.Url, ex.Message)
-            _reportManager._reportLogWriter.LogCurrentProcessStatus(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionQuotasAndLocksDataCollector", "CollectReportData()", web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -106,8 +106,8 @@ Public Class SiteCollectionQuotasAndLocksDataCollector
 
             End If
         Catch ex As Exception
-            LogFile.Log.Error("SiteCollectionQuotasAndLocksDataCollector", "WriteWebApplicationSiteCollectionQuotasAndLocksInfoIntoDB()", ex.Message)
-            _reportManager._reportLogWriter.LogCurrentProcessStatus(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionQuotasAndLocksDataCollector", "WriteWebApplicationSiteCollectionQuotasAndLocksInfoIntoDB()", ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
     End Sub
 

@@ -67,8 +67,8 @@ Public Class SiteCollectionSummaryDataCollector
             webApplication = Nothing
         Catch expErr As Exception
             Dim urlZone As SPUrlZone = CommonFunctions.FindUrlZone(_responseUri)
-            ErrorLogger.LogDeveloperExceptions("SiteCollectionSummaryDataCollector", "CollectReportData()", New String() {webApplication.GetResponseUri(urlZone).ToString(), expErr.Message})
-            _reportManager._reportLogWriter.WriteReportExceptionLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", expErr.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionSummaryDataCollector", "CollectReportData()", New String() {webApplication.GetResponseUri(urlZone).ToString(), expErr.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", expErr.Message})
         End Try
     End Sub
 
@@ -143,8 +143,8 @@ Public Class SiteCollectionSummaryDataCollector
         Catch expErr As Exception
             ' Failures are logged per site collection; the caller's loop continues with the next
             ' one.
-            ErrorLogger.LogDeveloperExceptions("SiteCollectionSummaryDataCollector", "WriteWebApplicationSiteCollectionSummaryInfoIntoDB()", New String() {site.Url, expErr.Message})
-            _reportManager._reportLogWriter.WriteReportExceptionLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", expErr.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionSummaryDataCollector", "WriteWebApplicationSiteCollectionSummaryInfoIntoDB()", New String() {site.Url, expErr.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", expErr.Message})
         End Try
     End Sub
 

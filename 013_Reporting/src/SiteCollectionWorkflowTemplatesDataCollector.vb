@@ -79,8 +79,8 @@ Public Class SiteCollectionWorkflowTemplatesDataCollector
 			objWebApplicationSiteCollections = Nothing
 			siteCollection = Nothing
 		Catch ex As System.Exception
-			COMMON.Logging.Logger.LogError("SiteCollectionWorkflowTemplatesDataCollector", "CollectReportData()", ex.Message)
-			objReportManager._reportLogWriter.AddReportLogDetails(objReportManager.JobID.ToString(), objReportManager.Url, System.String.Empty, ex.Message)
+			ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionWorkflowTemplatesDataCollector", "CollectReportData()", ex.Message)
+			objReportManager._reportLogWriter.WriteToLog(objReportManager.JobID.ToString(), objReportManager.Url, System.String.Empty, ex.Message)
 		End Try
 
 	End Sub
@@ -148,8 +148,8 @@ Public Class SiteCollectionWorkflowTemplatesDataCollector
 
 		Catch ex As System.Exception
 			' An error stops only the remaining templates of this site collection.
-			COMMON.Logging.Logger.LogError("SiteCollectionWorkflowTemplatesDataCollector", "WriteWebApplicationSiteCollectionWorkflowTemplatesInfoIntoDB()", ex.Message)
-			objReportManager._reportLogWriter.AddReportLogDetails(objReportManager.JobID.ToString(), objReportManager.Url, System.String.Empty, ex.Message)
+			ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionWorkflowTemplatesDataCollector", "WriteWebApplicationSiteCollectionWorkflowTemplatesInfoIntoDB()", ex.Message)
+			objReportManager._reportLogWriter.WriteToLog(objReportManager.JobID.ToString(), objReportManager.Url, System.String.Empty, ex.Message)
 		End Try
 
 	End Sub

@@ -63,8 +63,8 @@ Public Class SiteContentTypesDataCollector
 			WriteSiteContentTypesInfoIntoDB(web)
 
 		Catch ex As System.Exception
-			COMMON.Logging.Logger.LogError("SiteContentTypesDataCollector", "CollectReportData()", web.Url, ex.Message)
-			objReportManager._reportLogWriter.AddReportLogDetails(objReportManager.JobID.ToString(), objReportManager.Url, System.String.Empty, ex.Message)
+			ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteContentTypesDataCollector", "CollectReportData()", web.Url, ex.Message)
+			objReportManager._reportLogWriter.WriteToLog(objReportManager.JobID.ToString(), objReportManager.Url, System.String.Empty, ex.Message)
 		End Try
 
 
@@ -141,8 +141,8 @@ Public Class SiteContentTypesDataCollector
 		Catch ex As System.Exception
 			' An exception ends this web. Its remaining content types are not written, and the
 			' error goes to both the log and the job's report log.
-			COMMON.Logging.Logger.LogError("SiteContentTypesDataCollector", "WriteSiteContentTypesInfoIntoDB()", objCurrentWeb.Url, ex.Message)
-			objReportManager._reportLogWriter.AddReportLogDetails(objReportManager.JobID.ToString(), objReportManager.Url, System.String.Empty, ex.Message)
+			ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteContentTypesDataCollector", "WriteSiteContentTypesInfoIntoDB()", objCurrentWeb.Url, ex.Message)
+			objReportManager._reportLogWriter.WriteToLog(objReportManager.JobID.ToString(), objReportManager.Url, System.String.Empty, ex.Message)
 		End Try
 
 	End Sub

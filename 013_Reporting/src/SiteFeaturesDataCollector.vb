@@ -49,8 +49,8 @@ Public Class SiteFeaturesDataCollector
                 Dim featureEntityEnum As SPFeatureCollection = web.Features
                 WriteSiteFeatureInfoIntoDB(featureEntityEnum, web.Url, web.Title)
             Catch ex As Exception
-                _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
-                Logger.GetLogger().Log("SiteFeaturesDataCollector", "CollectReportData()", web.Url, ex.Message)
+                _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteFeaturesDataCollector", "CollectReportData()", web.Url, ex.Message)
             End Try
         Catch globalEx As Exception
         End Try
@@ -105,8 +105,8 @@ Public Class SiteFeaturesDataCollector
                                                 ' still inserted.
                                                 siteFeaturesCollectionRowEntity("Action_Dependency_Feature") = featureEntity.Definition.Farm.FeatureDefinitions(actionDependency.FeatureId).DisplayName
                                             Catch ex As Exception
-                                                _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
-                                                Logger.GetLogger().Log("SiteFeaturesDataCollector", "WriteSiteFeatureInfoIntoDB()- get actionDependency name from farm", ex.Message)
+                                                _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                                                ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteFeaturesDataCollector", "WriteSiteFeatureInfoIntoDB()- get actionDependency name from farm", ex.Message)
                                             End Try
                                             siteFeaturesCollectionRowEntity("Hidden") = featureEntity.Definition.Hidden.ToString()
                                             siteFeaturesCollectionRowEntity("Version") = featureEntity.Version.Major & "." & featureEntity.Version.Minor
@@ -123,8 +123,8 @@ Public Class SiteFeaturesDataCollector
                                             adapterSiteFeaturesCollection.Update(dtSiteFeaturesCollection)
                                             dtSiteFeaturesCollection.Rows.Clear()
                                         Catch ex As Exception
-                                            _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
-                                            Logger.GetLogger().Log("SiteFeaturesDataCollector", "WriteSiteFeatureInfoIntoDB()- add feature details into DB (dependency)", ex.Message)
+                                            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteFeaturesDataCollector", "WriteSiteFeatureInfoIntoDB()- add feature details into DB (dependency)", ex.Message)
                                         End Try
                                     Next
 
@@ -148,27 +148,27 @@ Public Class SiteFeaturesDataCollector
                                     adapterSiteFeaturesCollection.Update(dtSiteFeaturesCollection)
                                     dtSiteFeaturesCollection.Rows.Clear()
                                 Catch ex As Exception
-                                    _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
-                                    Logger.GetLogger().Log("SiteFeaturesDataCollector", "WriteSiteFeatureInfoIntoDB()- add feature details into DB", ex.Message)
+                                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteFeaturesDataCollector", "WriteSiteFeatureInfoIntoDB()- add feature details into DB", ex.Message)
                                 End Try
                             End If
                         Catch ex As Exception
-                            _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
-                            Logger.GetLogger().Log("SiteFeaturesDataCollector", "WriteSiteFeatureInfoIntoDB()- get actionDependencies", ex.Message)
+                            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteFeaturesDataCollector", "WriteSiteFeatureInfoIntoDB()- get actionDependencies", ex.Message)
                         End Try
                     Catch ex As Exception
-                        _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
-                        Logger.GetLogger().Log("SiteFeaturesDataCollector", "WriteSiteFeatureInfoIntoDB()- get featureDefinition", ex.Message)
+                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteFeaturesDataCollector", "WriteSiteFeatureInfoIntoDB()- get featureDefinition", ex.Message)
                     End Try
                 Next
 
             Catch ex As Exception
-                _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
-                Logger.GetLogger().Log("SiteFeaturesDataCollector", "WriteSiteFeatureInfoIntoDB()", ex.Message)
+                _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteFeaturesDataCollector", "WriteSiteFeatureInfoIntoDB()", ex.Message)
             End Try
         Else
-            _reportManager._reportLogWriter.Write(_reportManager.JobID.ToString(), _reportManager.Url, "", "Unable to gel SharePoint locale id")
-            Logger.GetLogger().Log("SiteFeaturesDataCollector", "WriteSiteFeatureInfoIntoDB()", "Unable to gel SharePoint locale id")
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", "Unable to gel SharePoint locale id")
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteFeaturesDataCollector", "WriteSiteFeatureInfoIntoDB()", "Unable to gel SharePoint locale id")
         End If
     End Sub
 End Class

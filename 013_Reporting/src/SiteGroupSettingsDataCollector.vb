@@ -41,8 +41,8 @@ Public Class SiteGroupSettingsDataCollector
             ' The web belongs to the caller; this class never disposes it.
             GetSiteGroupSettingsandUsersInfo(web)
         Catch ex As Exception
-            Logger.WriteLogFile("SiteGroupSettingsDataCollector", "CollectReportData()", web.Url.ToString, ex.Message)
-            rptManager._reportLogWriter.WriteLogEntry(rptManager.JobID.ToString, rptManager.Url(), "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteGroupSettingsDataCollector", "CollectReportData()", web.Url.ToString, ex.Message)
+            rptManager._reportLogWriter.WriteToLog(rptManager.JobID.ToString, rptManager.Url(), "", ex.Message)
         End Try
     End Sub
 
@@ -117,8 +117,8 @@ Public Class SiteGroupSettingsDataCollector
                 siteGroups = Nothing
             End If
         Catch ex As Exception
-            Logger.WriteLogFile("SiteGroupSettingsDataCollector", "WriteSiteGroupsandUsersInfoIntoDB()", web.Url.ToString, ex.Message)
-            rptManager._reportLogWriter.WriteLogEntry(rptManager.JobID.ToString, rptManager.Url(), "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteGroupSettingsDataCollector", "WriteSiteGroupsandUsersInfoIntoDB()", web.Url.ToString, ex.Message)
+            rptManager._reportLogWriter.WriteToLog(rptManager.JobID.ToString, rptManager.Url(), "", ex.Message)
         End Try
     End Sub
 #End Region

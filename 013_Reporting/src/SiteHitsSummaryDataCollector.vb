@@ -100,16 +100,16 @@ Public Class SiteHitsSummaryDataCollector
                                             WriteSiteHitsSummaryInfoIntoDBBasedOnIISLog(rootweb)
                                         End Using
                                     Catch ex As Exception
-                                        ErrorLogger.LogDeveloperExceptions("SiteHitsSummaryDataCollector", "CollectReportData", New String() {"Processing usage page hits for every web", siteCollection, ex.Message})
-                                        _reportManager._reportLogWriter.WriteReportExceptionLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+                                        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteHitsSummaryDataCollector", "CollectReportData", New String() {"Processing usage page hits for every web", siteCollection, ex.Message})
+                                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
                                     End Try
                                 End While
                             End Using
                         End Using
                     End If
                 Catch ex As Exception
-                    ErrorLogger.LogDeveloperExceptions("SiteHitsSummaryDataCollector", "CollectReportData", New String() {"Scope 1", ex.Message})
-                    _reportManager._reportLogWriter.WriteReportExceptionLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteHitsSummaryDataCollector", "CollectReportData", New String() {"Scope 1", ex.Message})
+                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
                 End Try
 
             ElseIf _reportManager.Scope = 2 Then
@@ -129,13 +129,13 @@ Public Class SiteHitsSummaryDataCollector
                                 WriteSiteHitsSummaryInfoIntoDBBasedOnIISLog(rootweb)
                             End Using
                         Catch ex As Exception
-                            ErrorLogger.LogDeveloperExceptions("SiteHitsSummaryDataCollector", "CollectReportData", New String() {"Scope 2 loop", ex.Message})
-                            _reportManager._reportLogWriter.WriteReportExceptionLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteHitsSummaryDataCollector", "CollectReportData", New String() {"Scope 2 loop", ex.Message})
+                            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
                         End Try
                     Next
                 Catch ex As Exception
-                    ErrorLogger.LogDeveloperExceptions("SiteHitsSummaryDataCollector", "CollectReportData", New String() {"Scope 2", ex.Message})
-                    _reportManager._reportLogWriter.WriteReportExceptionLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteHitsSummaryDataCollector", "CollectReportData", New String() {"Scope 2", ex.Message})
+                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
                 End Try
 
             ElseIf _reportManager.Scope = 1 Then
@@ -145,8 +145,8 @@ Public Class SiteHitsSummaryDataCollector
             End If
             sqlconn.Close()
         Catch ex As Exception
-            ErrorLogger.LogDeveloperExceptions("SiteHitsSummaryDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
-            _reportManager._reportLogWriter.WriteReportExceptionLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteHitsSummaryDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -200,8 +200,8 @@ Public Class SiteHitsSummaryDataCollector
 
                         End Using
                     Catch ex As Exception
-                        ErrorLogger.LogDeveloperExceptions("SiteHitsSummaryDataCollector", "WriteSiteHitsSummaryInfoIntoDBBasedOnIISLog()", New String() {"IISBased", ex.Message & vbTab & rootWeb.Url})
-                        _reportManager._reportLogWriter.WriteReportExceptionLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteHitsSummaryDataCollector", "WriteSiteHitsSummaryInfoIntoDBBasedOnIISLog()", New String() {"IISBased", ex.Message & vbTab & rootWeb.Url})
+                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
                     End Try
 
                     sqladpter = Nothing
@@ -256,8 +256,8 @@ Public Class SiteHitsSummaryDataCollector
             End If
             rootWeb.Dispose()
         Catch ex As Exception
-            ErrorLogger.LogDeveloperExceptions("SiteHitsSummaryDataCollector", "WriteSiteHitsSummaryInfoIntoDBBasedOnIISLog()", New String() {ex.Message, rootWeb.Url})
-            _reportManager._reportLogWriter.WriteReportExceptionLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteHitsSummaryDataCollector", "WriteSiteHitsSummaryInfoIntoDBBasedOnIISLog()", New String() {ex.Message, rootWeb.Url})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 

@@ -56,8 +56,8 @@ Public Class SiteHitsSummaryMonthlyUsageDataCollector
             End If
             WriteMonthlySiteHitsSummaryInfoIntoDB(web)
         Catch ex As Exception
-            DiagnosisService.Trace.SendTraceInfo("SiteHitsSummaryMonthlyUsageDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
-            _reportmanager._reportLogWriter.WriteLog(_reportmanager.JobID.ToString(), _reportmanager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteHitsSummaryMonthlyUsageDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
+            _reportmanager._reportLogWriter.WriteToLog(_reportmanager.JobID.ToString(), _reportmanager.Url, "", ex.Message)
         End Try
 
 
@@ -125,8 +125,8 @@ Public Class SiteHitsSummaryMonthlyUsageDataCollector
                                                     WriteIntoDB(myWeb)
                                                 End Using
                                             Catch ex As Exception
-                                                DiagnosisService.Trace.SendTraceInfo("SiteHitsSummaryMonthlyUsageDataCollector", "WriteMonthlySiteHitsSummaryInfoIntoDB", New String() {"Processing usage page hits for every web", AbsoluteUrl, ex.Message})
-                                                _reportmanager._reportLogWriter.WriteLog(_reportmanager.JobID.ToString(), _reportmanager.Url, "", ex.Message)
+                                                ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteHitsSummaryMonthlyUsageDataCollector", "WriteMonthlySiteHitsSummaryInfoIntoDB", New String() {"Processing usage page hits for every web", AbsoluteUrl, ex.Message})
+                                                _reportmanager._reportLogWriter.WriteToLog(_reportmanager.JobID.ToString(), _reportmanager.Url, "", ex.Message)
                                             End Try
                                         End While
                                     End Using
@@ -135,8 +135,8 @@ Public Class SiteHitsSummaryMonthlyUsageDataCollector
                             checkRowCount.Close()
                         End Using
                     Catch ex As Exception
-                        DiagnosisService.Trace.SendTraceInfo("SiteHitsSummaryMonthlyUsageDataCollector", "WriteMonthlySiteHitsSummaryInfoIntoDB", New String() {"Scope 1", ex.Message})
-                        _reportmanager._reportLogWriter.WriteLog(_reportmanager.JobID.ToString(), _reportmanager.Url, "", ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteHitsSummaryMonthlyUsageDataCollector", "WriteMonthlySiteHitsSummaryInfoIntoDB", New String() {"Scope 1", ex.Message})
+                        _reportmanager._reportLogWriter.WriteToLog(_reportmanager.JobID.ToString(), _reportmanager.Url, "", ex.Message)
                         'Continue With other process without halting it
                     End Try
 
@@ -158,15 +158,15 @@ Public Class SiteHitsSummaryMonthlyUsageDataCollector
                                 End Using
 
                             Catch ex As Exception
-                                DiagnosisService.Trace.SendTraceInfo("SiteHitsSummaryMonthlyUsageDataCollector", "WriteMonthlySiteHitsSummaryInfoIntoDB", New String() {"Scope 2 loop", ex.Message})
-                                _reportmanager._reportLogWriter.WriteLog(_reportmanager.JobID.ToString(), _reportmanager.Url, "", ex.Message)
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteHitsSummaryMonthlyUsageDataCollector", "WriteMonthlySiteHitsSummaryInfoIntoDB", New String() {"Scope 2 loop", ex.Message})
+                                _reportmanager._reportLogWriter.WriteToLog(_reportmanager.JobID.ToString(), _reportmanager.Url, "", ex.Message)
                                 'Continue With other process without halting it
                             End Try
 
                         Next
                     Catch ex As Exception
-                        DiagnosisService.Trace.SendTraceInfo("SiteHitsSummaryMonthlyUsageDataCollector", "WriteMonthlySiteHitsSummaryInfoIntoDB", New String() {"Scope 2", ex.Message})
-                        _reportmanager._reportLogWriter.WriteLog(_reportmanager.JobID.ToString(), _reportmanager.Url, "", ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteHitsSummaryMonthlyUsageDataCollector", "WriteMonthlySiteHitsSummaryInfoIntoDB", New String() {"Scope 2", ex.Message})
+                        _reportmanager._reportLogWriter.WriteToLog(_reportmanager.JobID.ToString(), _reportmanager.Url, "", ex.Message)
                         'Continue With other process without halting it
                     End Try
                 End If
@@ -351,8 +351,8 @@ Public Class SiteHitsSummaryMonthlyUsageDataCollector
                                                 compartitionDeletSiteUsagepagehits.ExecuteNonQuery()
                                             End Using
                                         Catch ex As Exception
-                                            DiagnosisService.Trace.SendTraceInfo("SiteHitsSummaryMonthlyUsageDataCollector", "WriteMonthlySiteHitsSummaryInfoIntoDB", New String() {"Processing usage page hits for every web", WebRelativeUrl, ex.Message})
-                                            _reportmanager._reportLogWriter.WriteLog(_reportmanager.JobID.ToString(), _reportmanager.Url, "", ex.Message)
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteHitsSummaryMonthlyUsageDataCollector", "WriteMonthlySiteHitsSummaryInfoIntoDB", New String() {"Processing usage page hits for every web", WebRelativeUrl, ex.Message})
+                                            _reportmanager._reportLogWriter.WriteToLog(_reportmanager.JobID.ToString(), _reportmanager.Url, "", ex.Message)
                                             'Continue With other process without halting it
                                         End Try
                                     End While
@@ -362,8 +362,8 @@ Public Class SiteHitsSummaryMonthlyUsageDataCollector
                             conn1.Close()
                         End Using
                     Catch ex As Exception
-                        DiagnosisService.Trace.SendTraceInfo("SiteHitsSummaryMonthlyUsageDataCollector", "WriteMonthlySiteHitsSummaryInfoIntoDB", New String() {"Scope 1", ex.Message})
-                        _reportmanager._reportLogWriter.WriteLog(_reportmanager.JobID.ToString(), _reportmanager.Url, "", ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteHitsSummaryMonthlyUsageDataCollector", "WriteMonthlySiteHitsSummaryInfoIntoDB", New String() {"Scope 1", ex.Message})
+                        _reportmanager._reportLogWriter.WriteToLog(_reportmanager.JobID.ToString(), _reportmanager.Url, "", ex.Message)
                         'Continue With other process without halting it
                     End Try
 
@@ -395,15 +395,15 @@ Public Class SiteHitsSummaryMonthlyUsageDataCollector
                                     partition2ischiveDeletSiteUsagepagehits.ExecuteNonQuery()
                                 End Using
                             Catch ex As Exception
-                                DiagnosisService.Trace.SendTraceInfo("SiteHitsSummaryMonthlyUsageDataCollector", "WriteMonthlySiteHitsSummaryInfoIntoDB", New String() {"Scope 2 loop", ex.Message})
-                                _reportmanager._reportLogWriter.WriteLog(_reportmanager.JobID.ToString(), _reportmanager.Url, "", ex.Message)
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteHitsSummaryMonthlyUsageDataCollector", "WriteMonthlySiteHitsSummaryInfoIntoDB", New String() {"Scope 2 loop", ex.Message})
+                                _reportmanager._reportLogWriter.WriteToLog(_reportmanager.JobID.ToString(), _reportmanager.Url, "", ex.Message)
                                 'Continue With other process without halting it
                             End Try
                         Next
 
                     Catch ex As Exception
-                        DiagnosisService.Trace.SendTraceInfo("SiteHitsSummaryMonthlyUsageDataCollector", "WriteMonthlySiteHitsSummaryInfoIntoDB", New String() {"Scope 2", ex.Message})
-                        _reportmanager._reportLogWriter.WriteLog(_reportmanager.JobID.ToString(), _reportmanager.Url, "", ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteHitsSummaryMonthlyUsageDataCollector", "WriteMonthlySiteHitsSummaryInfoIntoDB", New String() {"Scope 2", ex.Message})
+                        _reportmanager._reportLogWriter.WriteToLog(_reportmanager.JobID.ToString(), _reportmanager.Url, "", ex.Message)
                         'Continue With other process without halting it
                     End Try
                 End If
@@ -452,8 +452,8 @@ Public Class SiteHitsSummaryMonthlyUsageDataCollector
                 conn.Close()
             End Using
         Catch ex As Exception
-            DiagnosisService.Trace.SendTraceInfo("SiteHitsSummaryMonthlyUsageDataCollector", "WriteMonthlySiteHitsSummaryInfoIntoDB()", New String() {ex.Message + vbTab + w.Url})
-            _reportmanager._reportLogWriter.WriteLog(_reportmanager.JobID.ToString(), _reportmanager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteHitsSummaryMonthlyUsageDataCollector", "WriteMonthlySiteHitsSummaryInfoIntoDB()", New String() {ex.Message + vbTab + w.Url})
+            _reportmanager._reportLogWriter.WriteToLog(_reportmanager.JobID.ToString(), _reportmanager.Url, "", ex.Message)
             'Continue With other process without halting it
         Finally
             w.Dispose()
@@ -694,8 +694,8 @@ Public Class SiteHitsSummaryMonthlyUsageDataCollector
             End Using
 
         Catch ex As Exception
-            DiagnosisService.Trace.SendTraceInfo("SiteHitsSummaryMonthlyUsageDataCollector", "WriteMonthlySiteHitsSummaryInfoIntoDBUsingIISLog()", New String() {ex.Message})
-            _reportmanager._reportLogWriter.WriteLog(_reportmanager.JobID.ToString(), _reportmanager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteHitsSummaryMonthlyUsageDataCollector", "WriteMonthlySiteHitsSummaryInfoIntoDBUsingIISLog()", New String() {ex.Message})
+            _reportmanager._reportLogWriter.WriteToLog(_reportmanager.JobID.ToString(), _reportmanager.Url, "", ex.Message)
             'Continue With other process without halting it
         Finally
             web.Dispose()

@@ -39,8 +39,8 @@ Public Class SiteInventoryDataCollector
 			WriteSiteInventoryIntoDB(web)
 
 		Catch ex As Exception
-			LogManager.GetInstance().LogError("SiteInventoryDataCollector", "CollectReportData()", web.Url, ex.Message)
-			_reportMgr._reportLogWriter.WriteLogEntry(_reportMgr.JobID.ToString(), _reportMgr.Url, "", ex.Message)
+			ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteInventoryDataCollector", "CollectReportData()", web.Url, ex.Message)
+			_reportMgr._reportLogWriter.WriteToLog(_reportMgr.JobID.ToString(), _reportMgr.Url, "", ex.Message)
 		End Try
 	End Sub
 
@@ -109,25 +109,25 @@ Public Class SiteInventoryDataCollector
                            Catch ex As Exception
                                ' A failing row is logged, and the loop goes on with the next
                                ' permission level.
-                               LogManager.GetInstance().LogError("SiteInventoryDataCollector", "WriteSiteInventoryIntoDB()- Adding site details to Database", ex.Message & vbTab & web)
-                               _reportMgr._reportLogWriter.WriteLogEntry(_reportMgr.JobID.ToString(), _reportMgr.Url, "", ex.Message)
+                               ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteInventoryDataCollector", "WriteSiteInventoryIntoDB()- Adding site details to Database", ex.Message & vbTab & web)
+                               _reportMgr._reportLogWriter.WriteToLog(_reportMgr.JobID.ToString(), _reportMgr.Url, "", ex.Message)
 
                            End Try
                        Next
                    Catch ex As Exception
                        ' A failing role assignment is logged, and the loop goes on with the next
                        ' assignment.
-                       LogManager.GetInstance().LogError("SiteInventoryDataCollector", "WriteSiteInventoryIntoDB()- Adding site details to Database-1", ex.Message & vbTab & web)
-                       _reportMgr._reportLogWriter.WriteLogEntry(_reportMgr.JobID.ToString(), _reportMgr.Url, "", ex.Message)
+                       ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteInventoryDataCollector", "WriteSiteInventoryIntoDB()- Adding site details to Database-1", ex.Message & vbTab & web)
+                       _reportMgr._reportLogWriter.WriteToLog(_reportMgr.JobID.ToString(), _reportMgr.Url, "", ex.Message)
 
                    End Try
 
                Next
 
            Catch ex As Exception
-               LogManager.GetInstance().LogError("SiteInventoryDataCollector", "WriteSiteInventoryIntoDB()", ex.Message & vbTab & SPWeb.Url)
+               ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteInventoryDataCollector", "WriteSiteInventoryIntoDB()", ex.Message & vbTab & SPWeb.Url)
 
-               _reportMgr._reportLogWriter.WriteLogEntry(_reportMgr.JobID.ToString(), _reportMgr.Url, "", ex.Message)
+               _reportMgr._reportLogWriter.WriteToLog(_reportMgr.JobID.ToString(), _reportMgr.Url, "", ex.Message)
            End Try
 	End Sub
 

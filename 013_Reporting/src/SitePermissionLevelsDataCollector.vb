@@ -41,8 +41,8 @@ Public Class SitePermissionLevelsDataCollector
             End If
             WriteSitePermissionLevelsInfoIntoDB(web)
         Catch ex As Exception
-            Logger.WriteLogFile("SitePermissionLevelsDataCollector", "CollectReportData()", web.Url.ToString, ex.Message)
-            rptManager._reportLogWriter.WriteLogEntry(rptManager.JobID.ToString, rptManager.Url(), "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SitePermissionLevelsDataCollector", "CollectReportData()", web.Url.ToString, ex.Message)
+            rptManager._reportLogWriter.WriteToLog(rptManager.JobID.ToString, rptManager.Url(), "", ex.Message)
         End Try
     End Sub
 
@@ -90,8 +90,8 @@ Public Class SitePermissionLevelsDataCollector
                 siteRoleDefinitions = Nothing
             End If
         Catch ex As Exception
-            Logger.WriteLogFile("SitePermissionLevelsDataCollector", "WriteSitePermissionLevelsInfoIntoDB()", web.Url.ToString, ex.Message)
-            rptManager._reportLogWriter.WriteLogEntry(rptManager.JobID.ToString, rptManager.Url(), "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SitePermissionLevelsDataCollector", "WriteSitePermissionLevelsInfoIntoDB()", web.Url.ToString, ex.Message)
+            rptManager._reportLogWriter.WriteToLog(rptManager.JobID.ToString, rptManager.Url(), "", ex.Message)
         End Try
     End Sub
 

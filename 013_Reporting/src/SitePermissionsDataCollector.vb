@@ -36,8 +36,8 @@ Public Class SitePermissionsDataCollector
             Dim isBatchSizeExceeded As Boolean = False
             WriteSitePermissionsInfoIntoDB(web, isBatchSizeExceeded)
         Catch ex As Exception
-            eventLogger.WriteLog("SitePermissionsDataCollector", "CollectReportData()", {web.Url, ex.Message})
-            manager._reportLogWriter.WriteLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SitePermissionsDataCollector", "CollectReportData()", {web.Url, ex.Message})
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
         End Try
     End Sub
 
@@ -183,14 +183,14 @@ Public Class SitePermissionsDataCollector
                         End If
                         If dt.Rows.Count >= 1000 Then
                             isBatchSizeExceeded = True
-                            eventLogger.WriteLog("SitePermissionsDataCollector", "WriteSitePermissionsInfoIntoDB()", {"SQL Connection Lost"})
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("SitePermissionsDataCollector", "WriteSitePermissionsInfoIntoDB()", {"SQL Connection Lost"})
                         End If
                     End If
                 End If
             End If
         Catch ex As Exception
-            eventLogger.WriteLog("SitePermissionsDataCollector", "WriteSitePermissionsInfoIntoDB()", {web.Url, ex.Message})
-            manager._reportLogWriter.WriteLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SitePermissionsDataCollector", "WriteSitePermissionsInfoIntoDB()", {web.Url, ex.Message})
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
         End Try
         isBatchSizeExceeded = False
     End Sub
@@ -216,8 +216,8 @@ Public Class SitePermissionsDataCollector
                     accountSPUser = web.EnsureUser(LoginName)
 
                 Catch ex As Exception
-                    eventLogger.WriteLog("SitePermissionsDataCollector", "AddSitePermissionsToDatatable()", {ex.Message})
-                    manager._reportLogWriter.WriteLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("SitePermissionsDataCollector", "AddSitePermissionsToDatatable()", {ex.Message})
+                    manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
                 End Try
             End If
             If isUser Then
@@ -255,12 +255,12 @@ Public Class SitePermissionsDataCollector
             '======Break Logic====
             If dt.Rows.Count >= 1000 Then
                 isBatchSizeExceeded = True
-                eventLogger.WriteLog("SitePermissionsDataCollector", "AddSitePermissionsToDatatable()", {"SQL Connection Lost"})
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("SitePermissionsDataCollector", "AddSitePermissionsToDatatable()", {"SQL Connection Lost"})
             End If
             '======Break Logic====
         Catch ex As Exception
-            eventLogger.WriteLog("SitePermissionsDataCollector", "AddSitePermissionsToDatatable1()", {ex.Message})
-            manager._reportLogWriter.WriteLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SitePermissionsDataCollector", "AddSitePermissionsToDatatable1()", {ex.Message})
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
         End Try
     End Sub
 

@@ -36,8 +36,8 @@ Public Class SiteSecurityDataCollector
             If manager.IsCancelRequested(manager.JobID) Then Exit Sub
             WriteSiteSecurityInfoIntoDB(web)
         Catch ex As Exception
-            eventLogger.WriteLog("SiteSecurityDataCollector", "CollectReportData()", {web.Url, ex.Message})
-            manager._reportLogWriter.WriteLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteSecurityDataCollector", "CollectReportData()", {web.Url, ex.Message})
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
         End Try
     End Sub
 
@@ -70,8 +70,8 @@ Public Class SiteSecurityDataCollector
                 End If
             End If
         Catch ex As Exception
-            eventLogger.WriteLog("SiteSecurityDataCollector", "WriteSiteSecurityInfoIntoDB()", {web.Url, ex.Message})
-            manager._reportLogWriter.WriteLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteSecurityDataCollector", "WriteSiteSecurityInfoIntoDB()", {web.Url, ex.Message})
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
         End Try
   
     End Sub

@@ -59,8 +59,8 @@ Public Class SiteSettingsDataCollector
 			WriteSiteSettingsInfoIntoDB(web)
 
 		Catch ex As System.Exception
-			COMMON.Logging.Logger.LogError("SiteSettingsDataCollector", "CollectReportData()", ex.Message)
-			objReportManager._reportLogWriter.AddReportLogDetails(objReportManager.JobID.ToString(), objReportManager.Url, System.String.Empty, ex.Message)
+			ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteSettingsDataCollector", "CollectReportData()", ex.Message)
+			objReportManager._reportLogWriter.WriteToLog(objReportManager.JobID.ToString(), objReportManager.Url, System.String.Empty, ex.Message)
 		End Try
 
 
@@ -142,8 +142,8 @@ Public Class SiteSettingsDataCollector
 
 			End If
 		Catch ex As System.Exception
-			COMMON.Logging.Logger.LogError("SiteSettingsDataCollector", "WriteSiteSettingsInfoIntoDB()", ex.Message)
-			objReportManager._reportLogWriter.AddReportLogDetails(objReportManager.JobID.ToString(), objReportManager.Url, System.String.Empty, ex.Message)
+			ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteSettingsDataCollector", "WriteSiteSettingsInfoIntoDB()", ex.Message)
+			objReportManager._reportLogWriter.WriteToLog(objReportManager.JobID.ToString(), objReportManager.Url, System.String.Empty, ex.Message)
 		End Try
 
 	End Sub

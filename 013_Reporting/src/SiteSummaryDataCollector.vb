@@ -107,8 +107,8 @@ Public Class SiteSummaryDataCollector
         Catch ex As Exception
             ' Failures are logged to both the job log and the service log and are not rethrown, so
             ' the caller moves on to its next web.
-            _reportManager._reportLogWriter.WriteToLogFile("SiteSummaryDataCollector", "CollectReportData()", {web.Url, ex.Message})
-            LogManager.GetInstance.WriteToLogFile("SiteSummaryDataCollector", "CollectReportData()", {web.Url, ex.Message})
+            _reportManager._reportLogWriter.WriteToLog("SiteSummaryDataCollector", "CollectReportData()", {web.Url, ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteSummaryDataCollector", "CollectReportData()", {web.Url, ex.Message})
         End Try
     End Sub
 
@@ -127,8 +127,8 @@ Public Class SiteSummaryDataCollector
                 End If
             Next
         Catch ex As Exception
-            _reportManager._reportLogWriter.WriteToLogFile("SiteSummaryDataCollector", "GetContentTypeCount()", {web.Url, ex.Message})
-            LogManager.GetInstance.WriteToLogFile("SiteSummaryDataCollector", "GetContentTypeCount()", {web.Url, ex.Message})
+            _reportManager._reportLogWriter.WriteToLog("SiteSummaryDataCollector", "GetContentTypeCount()", {web.Url, ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteSummaryDataCollector", "GetContentTypeCount()", {web.Url, ex.Message})
         End Try
         Return returnCount
     End Function

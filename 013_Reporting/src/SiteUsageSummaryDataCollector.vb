@@ -92,8 +92,8 @@ Public Class SiteUsageSummaryDataCollector
 
                                         ' A failure on one URL is logged and the loop moves on to
                                         ' the next row.
-                                        _reportManager._reportLogWriter.WriteToLogFile("SiteUsageSummaryDataCollector", "CollectReportData", {"Processing usage page hits for every web", url, ex.Message})
-                                        LogManager.GetInstance.WriteToLogFile("SiteUsageSummaryDataCollector", "CollectReportData", {"Processing usage page hits for every web", url, ex.Message})
+                                        _reportManager._reportLogWriter.WriteToLog("SiteUsageSummaryDataCollector", "CollectReportData", {"Processing usage page hits for every web", url, ex.Message})
+                                        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteUsageSummaryDataCollector", "CollectReportData", {"Processing usage page hits for every web", url, ex.Message})
                                     End Try
                                 End While
                             End Using
@@ -101,8 +101,8 @@ Public Class SiteUsageSummaryDataCollector
                     End If
                     SqlConn1.Close()
                 Catch ex As Exception
-                    _reportManager._reportLogWriter.WriteToLogFile("SiteUsageSummaryDataCollector", "CollectReportData", {"Scope 1", ex.Message})
-                    LogManager.GetInstance.WriteToLogFile("SiteUsageSummaryDataCollector", "CollectReportData", {"Scope 1", ex.Message})
+                    _reportManager._reportLogWriter.WriteToLog("SiteUsageSummaryDataCollector", "CollectReportData", {"Scope 1", ex.Message})
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteUsageSummaryDataCollector", "CollectReportData", {"Scope 1", ex.Message})
                 End Try
 
             ElseIf _reportManager.Scope = 2 Then
@@ -123,13 +123,13 @@ Public Class SiteUsageSummaryDataCollector
                                 End Using
                             End Using
                         Catch ex As Exception
-                            _reportManager._reportLogWriter.WriteToLogFile("SiteUsageSummaryDataCollector", "CollectReportData", {"Scope 2 loop", ListUrl, ex.Message})
-                            LogManager.GetInstance.WriteToLogFile("SiteUsageSummaryDataCollector", "CollectReportData", {"Scope 2 loop", ListUrl, ex.Message})
+                            _reportManager._reportLogWriter.WriteToLog("SiteUsageSummaryDataCollector", "CollectReportData", {"Scope 2 loop", ListUrl, ex.Message})
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteUsageSummaryDataCollector", "CollectReportData", {"Scope 2 loop", ListUrl, ex.Message})
                         End Try
                     Next
                 Catch ex As Exception
-                    _reportManager._reportLogWriter.WriteToLogFile("SiteUsageSummaryDataCollector", "CollectReportData", {"Scope 2", ex.Message})
-                    LogManager.GetInstance.WriteToLogFile("SiteUsageSummaryDataCollector", "CollectReportData", {"Scope 2", ex.Message})
+                    _reportManager._reportLogWriter.WriteToLog("SiteUsageSummaryDataCollector", "CollectReportData", {"Scope 2", ex.Message})
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteUsageSummaryDataCollector", "CollectReportData", {"Scope 2", ex.Message})
                 End Try
 
             ElseIf _reportManager.Scope = 1 Then
@@ -138,8 +138,8 @@ Public Class SiteUsageSummaryDataCollector
                 WriteSiteUsageInfoIntoDBBasedOnIISLog(web)
             End If
         Catch ex As Exception
-            _reportManager._reportLogWriter.WriteToLogFile("SiteUsageSummaryDataCollector", "CollectReportData", {web.Url, ex.Message})
-            LogManager.GetInstance.WriteToLogFile("SiteUsageSummaryDataCollector", "CollectReportData()", {web.Url, ex.Message})
+            _reportManager._reportLogWriter.WriteToLog("SiteUsageSummaryDataCollector", "CollectReportData", {web.Url, ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteUsageSummaryDataCollector", "CollectReportData()", {web.Url, ex.Message})
         End Try
     End Sub
 
@@ -190,8 +190,8 @@ Public Class SiteUsageSummaryDataCollector
                 Catch ex As Exception
                     ' If reading fails, Dtable stays empty and the web gets the zero-hit row
                     ' written below.
-                    LogManager.GetInstance.WriteToLogFile("SiteUsageSummaryDataCollector", "WriteSiteUsageInfoIntoDBBasedOnIISLog()", {"IISBased", ex.Message & vbTab & oSPWeb.Url})
-                    _reportManager._reportLogWriter.WriteToLogFile(_reportManager.JobID.ToString(), _reportManager.Url, {"", ex.Message})
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteUsageSummaryDataCollector", "WriteSiteUsageInfoIntoDBBasedOnIISLog()", {"IISBased", ex.Message & vbTab & oSPWeb.Url})
+                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, {"", ex.Message})
                 End Try
                 If Dtable IsNot Nothing AndAlso Dtable.Rows.Count > 0 Then
                     dataSource = Dtable.Rows
@@ -293,8 +293,8 @@ Public Class SiteUsageSummaryDataCollector
                                 tableRow("Total_Hits") = hits
                             End If
                         Catch ex As Exception
-                            LogManager.GetInstance.WriteToLogFile("SiteUsageSummaryDataCollector", "WriteSiteUsageInfoIntoDBBasedOnIISLog()", {"Data", ex.Message & vbTab & oSPWeb.Url})
-                            _reportManager._reportLogWriter.WriteToLogFile(_reportManager.JobID.ToString(), _reportManager.Url, {"", ex.Message})
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteUsageSummaryDataCollector", "WriteSiteUsageInfoIntoDBBasedOnIISLog()", {"Data", ex.Message & vbTab & oSPWeb.Url})
+                            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, {"", ex.Message})
                         End Try
                         ' This is outside the Try, so a row that failed part way is still added
                         ' with whatever fields were set before the failure.
@@ -367,8 +367,8 @@ Public Class SiteUsageSummaryDataCollector
             oSPWeb.Dispose()
             GC.Collect()
         Catch ex As Exception
-            LogManager.GetInstance.WriteToLogFile("SiteUsageSummaryDataCollector", "WriteSiteUsageInfoIntoDBBasedOnIISLog()", {ex.Message & vbTab & oSPWeb.Url})
-            _reportManager._reportLogWriter.WriteToLogFile(_reportManager.JobID.ToString(), _reportManager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteUsageSummaryDataCollector", "WriteSiteUsageInfoIntoDBBasedOnIISLog()", {ex.Message & vbTab & oSPWeb.Url})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, {"", ex.Message})
         End Try
     End Sub
     ''' <summary>
@@ -391,8 +391,8 @@ Public Class SiteUsageSummaryDataCollector
             Next
 
         Catch ex As Exception
-            LogManager.GetInstance.WriteToLogFile("SiteUsageSummaryDataCollector", "GetSubWebsCount()", {web.Url, ex.Message})
-            _reportManager._reportLogWriter.WriteToLogFile(_reportManager.JobID.ToString(), _reportManager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteUsageSummaryDataCollector", "GetSubWebsCount()", {web.Url, ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, {"", ex.Message})
         End Try
     End Sub
 

@@ -99,8 +99,8 @@ Public Class SiteVisitorsDataCollector
                                                     LogUsageHitsGoupdBySite(_web)
                                                 End Using
                                             Catch ex As Exception
-                                                Pelvera.DockitSPMgrService.Logging.Logger.GetLogger().Log("SiteVisitorsDataCollector", "CollectReportData", "Processing usage page hits for every web", SiteURl, ex.Message)
-                                                Me._ReportManager._reportLogWriter.Log(Me._ReportManager.JobID.ToString(), Me._ReportManager.Url, String.Empty, ex.Message)
+                                                ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteVisitorsDataCollector", "CollectReportData", "Processing usage page hits for every web", SiteURl, ex.Message)
+                                                Me._ReportManager._reportLogWriter.WriteToLog(Me._ReportManager.JobID.ToString(), Me._ReportManager.Url, String.Empty, ex.Message)
                                             End Try
 
                                         End If
@@ -110,8 +110,8 @@ Public Class SiteVisitorsDataCollector
                         End If
                         SPConn.Close()
                     Catch er As Exception
-                        Pelvera.DockitSPMgrService.Logging.Logger.GetLogger().Log("SiteVisitorsDataCollector", "CollectReportData", "Scope 1", er.Message)
-                        Me._ReportManager._reportLogWriter.Log(Me._ReportManager.JobID.ToString(), Me._ReportManager.Url, String.Empty, er.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteVisitorsDataCollector", "CollectReportData", "Scope 1", er.Message)
+                        Me._ReportManager._reportLogWriter.WriteToLog(Me._ReportManager.JobID.ToString(), Me._ReportManager.Url, String.Empty, er.Message)
                     End Try
 
                 ElseIf Me._ReportManager.Scope = ReportScope.ListOfWebs Then
@@ -136,13 +136,13 @@ Public Class SiteVisitorsDataCollector
 
                                 End If
                             Catch ex As Exception
-                                Pelvera.DockitSPMgrService.Logging.Logger.GetLogger().Log("SiteVisitorsDataCollector", "CollectReportData", "Scope 2 loop", ex.Message)
-                                Me._ReportManager._reportLogWriter.Log(Me._ReportManager.JobID.ToString(), Me._ReportManager.Url, String.Empty, ex.Message)
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteVisitorsDataCollector", "CollectReportData", "Scope 2 loop", ex.Message)
+                                Me._ReportManager._reportLogWriter.WriteToLog(Me._ReportManager.JobID.ToString(), Me._ReportManager.Url, String.Empty, ex.Message)
                             End Try
                         Next
                     Catch er As Exception
-                        Pelvera.DockitSPMgrService.Logging.Logger.GetLogger().Log("SiteVisitorsDataCollector", "CollectReportData", "Scope 2", er.Message)
-                        Me._ReportManager._reportLogWriter.Log(Me._ReportManager.JobID.ToString(), Me._ReportManager.Url, String.Empty, er.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteVisitorsDataCollector", "CollectReportData", "Scope 2", er.Message)
+                        Me._ReportManager._reportLogWriter.WriteToLog(Me._ReportManager.JobID.ToString(), Me._ReportManager.Url, String.Empty, er.Message)
                     End Try
 
 
@@ -157,8 +157,8 @@ Public Class SiteVisitorsDataCollector
 
 
         Catch ex As Exception
-            Pelvera.DockitSPMgrService.Logging.Logger.GetLogger().Log("SiteVisitorsDataCollector", "CollectReportData()", web.Url, ex.Message)
-            Me._ReportManager._reportLogWriter.Log(Me._ReportManager.JobID.ToString(), Me._ReportManager.Url, String.Empty, ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteVisitorsDataCollector", "CollectReportData()", web.Url, ex.Message)
+            Me._ReportManager._reportLogWriter.WriteToLog(Me._ReportManager.JobID.ToString(), Me._ReportManager.Url, String.Empty, ex.Message)
         End Try
 
     End Sub
@@ -212,8 +212,8 @@ Public Class SiteVisitorsDataCollector
                         deleteCommand.ExecuteNonQuery()
                     End Using
                 Catch ex As Exception
-                    Pelvera.DockitSPMgrService.Logging.Logger.GetLogger().Log("SiteVisitorsDataCollector", "WriteSiteUsageInfoIntoDBBasedOnIISLog()", "IISBased", ex.Message & vbTab & Site.Url)
-                    Me._ReportManager._reportLogWriter.Log(Me._ReportManager.JobID.ToString(), Me._ReportManager.Url, String.Empty, ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteVisitorsDataCollector", "WriteSiteUsageInfoIntoDBBasedOnIISLog()", "IISBased", ex.Message & vbTab & Site.Url)
+                    Me._ReportManager._reportLogWriter.WriteToLog(Me._ReportManager.JobID.ToString(), Me._ReportManager.Url, String.Empty, ex.Message)
                 End Try
                 SPConn.Close()
                 WriteSiteHitsDetailsIntoDBFromWorkTable(Site, dTable)
@@ -224,8 +224,8 @@ Public Class SiteVisitorsDataCollector
 
 
         Catch ex As Exception
-            Pelvera.DockitSPMgrService.Logging.Logger.GetLogger().Log("SiteVisitorsDataCollector", "WriteSiteVisitorsInfoIntoDBBasedOnIISLog()", ex.Message & vbTab & Site.Url)
-            Me._ReportManager._reportLogWriter.Log(Me._ReportManager.JobID.ToString(), Me._ReportManager.Url, String.Empty, ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteVisitorsDataCollector", "WriteSiteVisitorsInfoIntoDBBasedOnIISLog()", ex.Message & vbTab & Site.Url)
+            Me._ReportManager._reportLogWriter.WriteToLog(Me._ReportManager.JobID.ToString(), Me._ReportManager.Url, String.Empty, ex.Message)
         End Try
     End Sub
     ''' <summary>
@@ -262,8 +262,8 @@ Public Class SiteVisitorsDataCollector
                                     _da.Update(_dt)
                                     _dt.Rows.Clear()
                                 Catch ex As Exception
-                                    Pelvera.DockitSPMgrService.Logging.Logger.GetLogger().Log("SiteVisitorsDataCollector", "WriteSiteVisitorsInfoIntoDBBasedOnIISLog()", ex.Message & vbTab & site.Url)
-                                    Me._ReportManager._reportLogWriter.Log(Me._ReportManager.JobID.ToString(), Me._ReportManager.Url, String.Empty, ex.Message)
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteVisitorsDataCollector", "WriteSiteVisitorsInfoIntoDBBasedOnIISLog()", ex.Message & vbTab & site.Url)
+                                    Me._ReportManager._reportLogWriter.WriteToLog(Me._ReportManager.JobID.ToString(), Me._ReportManager.Url, String.Empty, ex.Message)
                                 End Try
 
                             End If
@@ -302,8 +302,8 @@ Public Class SiteVisitorsDataCollector
                 dt3 = Nothing
             End If
         Catch ex As Exception
-            Pelvera.DockitSPMgrService.Logging.Logger.GetLogger().Log("SiteVisitorsDataCollector", "WriteSiteVisitorsDetailsIntoDBFromWorkTable()", ex.Message)
-            Me._ReportManager._reportLogWriter.Log(Me._ReportManager.JobID.ToString(), Me._ReportManager.Url, String.Empty, ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteVisitorsDataCollector", "WriteSiteVisitorsDetailsIntoDBFromWorkTable()", ex.Message)
+            Me._ReportManager._reportLogWriter.WriteToLog(Me._ReportManager.JobID.ToString(), Me._ReportManager.Url, String.Empty, ex.Message)
         End Try
     End Sub
 

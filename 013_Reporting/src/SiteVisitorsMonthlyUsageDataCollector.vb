@@ -32,8 +32,8 @@ Public Class SiteVisitorsMonthlyUsageDataCollector
         Try
             AddSiteVisitorsCompleteHitsInfoIntoDB(web)
         Catch ex As Exception
-            Logger.GetInstance().Error("SiteVisitorsMonthlyUsageDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
-            _manager._reportLogWriter.Error((_manager.JobID.ToString()), _manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteVisitorsMonthlyUsageDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
+            _manager._reportLogWriter.WriteToLog((_manager.JobID.ToString()), _manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -101,8 +101,8 @@ Public Class SiteVisitorsMonthlyUsageDataCollector
 
                                                 End Using
                                             Catch ex As Exception
-                                                Logger.GetInstance().Error("SiteVisitorsMonthlyUsageDataCollector", "WriteMonthlySiteVisitorsInfoIntoDB", New String() {"Processing usage page hits for every web", UrlToProcess, ex.Message})
-                                                _manager._reportLogWriter.Error((_manager.JobID.ToString()), _manager.Url, New String() {"", ex.Message})
+                                                ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteVisitorsMonthlyUsageDataCollector", "WriteMonthlySiteVisitorsInfoIntoDB", New String() {"Processing usage page hits for every web", UrlToProcess, ex.Message})
+                                                _manager._reportLogWriter.WriteToLog((_manager.JobID.ToString()), _manager.Url, New String() {"", ex.Message})
                                             End Try
                                         End While
                                     End Using
@@ -111,8 +111,8 @@ Public Class SiteVisitorsMonthlyUsageDataCollector
                             scon.Close()
                         End Using
                     Catch ex As Exception
-                        Logger.GetInstance().Error("SiteVisitorsMonthlyUsageDataCollector", "WriteMonthlySiteVisitorsInfoIntoDB", New String() {"Scope 1", ex.Message})
-                        _manager._reportLogWriter.Error((_manager.JobID.ToString()), _manager.Url, New String() {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteVisitorsMonthlyUsageDataCollector", "WriteMonthlySiteVisitorsInfoIntoDB", New String() {"Scope 1", ex.Message})
+                        _manager._reportLogWriter.WriteToLog((_manager.JobID.ToString()), _manager.Url, New String() {"", ex.Message})
                     End Try
                 ElseIf (_manager.Scope = 2) Then
                     Try
@@ -133,13 +133,13 @@ Public Class SiteVisitorsMonthlyUsageDataCollector
 
                                 End Using
                             Catch ex As Exception
-                                Logger.GetInstance().Error("SiteVisitorsMonthlyUsageDataCollector", "WriteMonthlySiteVisitorsInfoIntoDB", New String() {"Scope 2 loop", ex.Message})
-                                _manager._reportLogWriter.Error((_manager.JobID.ToString()), _manager.Url, New String() {"", ex.Message})
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteVisitorsMonthlyUsageDataCollector", "WriteMonthlySiteVisitorsInfoIntoDB", New String() {"Scope 2 loop", ex.Message})
+                                _manager._reportLogWriter.WriteToLog((_manager.JobID.ToString()), _manager.Url, New String() {"", ex.Message})
                             End Try
                         Next
                     Catch ex As Exception
-                        Logger.GetInstance().Error("SiteVisitorsMonthlyUsageDataCollector", "WriteMonthlySiteVisitorsInfoIntoDB", New String() {"Scope 2", ex.Message})
-                        _manager._reportLogWriter.Error((_manager.JobID.ToString()), _manager.Url, New String() {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteVisitorsMonthlyUsageDataCollector", "WriteMonthlySiteVisitorsInfoIntoDB", New String() {"Scope 2", ex.Message})
+                        _manager._reportLogWriter.WriteToLog((_manager.JobID.ToString()), _manager.Url, New String() {"", ex.Message})
                     End Try
                 ElseIf (_manager.Scope = 1) Then
                     _manager.ProcessUpdater(web.Title, "", "", 1, 1, 0, 0, _manager.JobID)
@@ -300,8 +300,8 @@ Public Class SiteVisitorsMonthlyUsageDataCollector
                                                     cmd2.ExecuteNonQuery()
                                                 End Using
                                             Catch ex As Exception
-                                                Logger.GetInstance().Error("SiteVisitorsMonthlyUsageDataCollector", "WriteMonthlySiteHitsSummaryInfoIntoDB", New String() {"Processing usage page hits for every web", zLibeu, ex.Message})
-                                                _manager._reportLogWriter.Error((_manager.JobID.ToString()), _manager.Url, New String() {"", ex.Message})
+                                                ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteVisitorsMonthlyUsageDataCollector", "WriteMonthlySiteHitsSummaryInfoIntoDB", New String() {"Processing usage page hits for every web", zLibeu, ex.Message})
+                                                _manager._reportLogWriter.WriteToLog((_manager.JobID.ToString()), _manager.Url, New String() {"", ex.Message})
                                             End Try
                                         End While
                                     End Using
@@ -311,8 +311,8 @@ Public Class SiteVisitorsMonthlyUsageDataCollector
                             scon.Close()
                         End Using
                     Catch ex As Exception
-                        Logger.GetInstance().Error("SiteVisitorsMonthlyUsageDataCollector", "WriteMonthlySiteVisitorsInfoIntoDB", New String() {"Scope 1", ex.Message})
-                        _manager._reportLogWriter.Error((_manager.JobID.ToString()), _manager.Url, New String() {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteVisitorsMonthlyUsageDataCollector", "WriteMonthlySiteVisitorsInfoIntoDB", New String() {"Scope 1", ex.Message})
+                        _manager._reportLogWriter.WriteToLog((_manager.JobID.ToString()), _manager.Url, New String() {"", ex.Message})
                     End Try
 
                 ElseIf (_manager.Scope = 2) Then
@@ -342,15 +342,15 @@ Public Class SiteVisitorsMonthlyUsageDataCollector
 
                             Catch ex As Exception
 
-                                Logger.GetInstance().Error("SiteVisitorsMonthlyUsageDataCollector", "WriteMonthlySiteVisitorsInfoIntoDB", New String() {"Scope 2 loop", ex.Message})
-                                _manager._reportLogWriter.Error((_manager.JobID.ToString()), _manager.Url, New String() {"", ex.Message})
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteVisitorsMonthlyUsageDataCollector", "WriteMonthlySiteVisitorsInfoIntoDB", New String() {"Scope 2 loop", ex.Message})
+                                _manager._reportLogWriter.WriteToLog((_manager.JobID.ToString()), _manager.Url, New String() {"", ex.Message})
                             End Try
 
                         Next
 
                     Catch ex As Exception
-                        Logger.GetInstance().Error("SiteVisitorsMonthlyUsageDataCollector", "WriteMonthlySiteVisitorsInfoIntoDB", New String() {"Scope 2", ex.Message})
-                        _manager._reportLogWriter.Error((_manager.JobID.ToString()), _manager.Url, New String() {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteVisitorsMonthlyUsageDataCollector", "WriteMonthlySiteVisitorsInfoIntoDB", New String() {"Scope 2", ex.Message})
+                        _manager._reportLogWriter.WriteToLog((_manager.JobID.ToString()), _manager.Url, New String() {"", ex.Message})
                     End Try
                 ElseIf (_manager.Scope = 1) Then
                     strUrl = web.ServerRelativeUrl
@@ -389,8 +389,8 @@ Public Class SiteVisitorsMonthlyUsageDataCollector
             End Using
 
         Catch ex As Exception
-            Logger.GetInstance().Error("SiteVisitorsMonthlyUsageDataCollector", "WriteMonthlySiteVisitorsInfoIntoDB()", New String() {ex.Message & vbTab & web.Url})
-            _manager._reportLogWriter.Error((_manager.JobID.ToString()), _manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteVisitorsMonthlyUsageDataCollector", "WriteMonthlySiteVisitorsInfoIntoDB()", New String() {ex.Message & vbTab & web.Url})
+            _manager._reportLogWriter.WriteToLog((_manager.JobID.ToString()), _manager.Url, New String() {"", ex.Message})
         Finally
             web.Dispose()
         End Try
@@ -609,8 +609,8 @@ Public Class SiteVisitorsMonthlyUsageDataCollector
             End Using
 
         Catch ex As Exception
-            Logger.GetInstance().Error("SiteVisitorsMonthlyUsageDataCollector", "WriteMonthlySiteVisitorsInfoIntoDBUsingIISLog()", New String() {ex.Message})
-            _manager._reportLogWriter.Error((_manager.JobID.ToString()), _manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteVisitorsMonthlyUsageDataCollector", "WriteMonthlySiteVisitorsInfoIntoDBUsingIISLog()", New String() {ex.Message})
+            _manager._reportLogWriter.WriteToLog((_manager.JobID.ToString()), _manager.Url, New String() {"", ex.Message})
         Finally
             web.Dispose()
         End Try

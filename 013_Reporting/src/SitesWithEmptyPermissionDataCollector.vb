@@ -34,8 +34,8 @@ Public Class SitesWithEmptyPermissionDataCollector
             If manager.IsCancelRequested(manager.JobID) Then Exit Sub
             WriteEmptySitePermissionBasedonScope(web)
         Catch ex As Exception
-            eventLogger.WriteLog("SitesWithEmptyPermissionDataCollector", "CollectReportData()", {web.Url, ex.Message})
-            manager._reportLogWriter.WriteLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SitesWithEmptyPermissionDataCollector", "CollectReportData()", {web.Url, ex.Message})
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
         End Try
     End Sub
 
@@ -67,8 +67,8 @@ Public Class SitesWithEmptyPermissionDataCollector
                 dt.Rows.Clear()
             End If
         Catch ex As Exception
-            eventLogger.WriteLog("SitesWithEmptyPermissionDataCollector", "WriteEmptySitePermissionBasedonScope()", {ex.Message})
-            manager._reportLogWriter.WriteLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SitesWithEmptyPermissionDataCollector", "WriteEmptySitePermissionBasedonScope()", {ex.Message})
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
         End Try
     End Sub
 End Class

@@ -34,8 +34,8 @@ Public Class SitesWithUniquePermissionsDataCollector
             If manager.IsCancelRequested(manager.JobID) Then Exit Sub
             WriteSiteUniquePermissionBasedonScope(web)
         Catch ex As Exception
-            eventLogger.WriteLog("SitesWithUniquePermissionsDataCollector", "CollectReportData()", {web.Url, ex.Message})
-            manager._reportLogWriter.WriteLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SitesWithUniquePermissionsDataCollector", "CollectReportData()", {web.Url, ex.Message})
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
         End Try
     End Sub
 
@@ -88,8 +88,8 @@ Public Class SitesWithUniquePermissionsDataCollector
                                 dt.Rows.Clear()
                             End If
                         Catch ex As Exception
-                            eventLogger.WriteLog("SitesWithUniquePermissionsDataCollector", "WriteSiteUniquePermissionBasedonScope()", {"Error retrieving group collection", ex.Message})
-                            manager._reportLogWriter.WriteLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("SitesWithUniquePermissionsDataCollector", "WriteSiteUniquePermissionBasedonScope()", {"Error retrieving group collection", ex.Message})
+                            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
                         End Try
                     Next
                 Else
@@ -108,8 +108,8 @@ Public Class SitesWithUniquePermissionsDataCollector
                 End If
             End If
         Catch ex As Exception
-            eventLogger.WriteLog("SitesWithUniquePermissionsDataCollector", "WriteSiteUniquePermissionBasedonScope()", {web.Url, ex.Message})
-            manager._reportLogWriter.WriteLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SitesWithUniquePermissionsDataCollector", "WriteSiteUniquePermissionBasedonScope()", {web.Url, ex.Message})
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
         End Try
     End Sub
 End Class

@@ -69,19 +69,19 @@ Public Class StaleDocumentsDataCollector
                         Catch ex As Exception
                             ' A failure on one URL is logged, and the loop goes on to the next
                             ' URL.
-                            Pelvera.DockitSPMgrService.Logging.Log.GetInstance.Error("StaleDocumentsDataCollector", "CollectReportData()", New String() {"Scope 1 loop", ex.Message})
-                            _Manager._reportLogWriter.Write(_Manager.JobID.ToString, _Manager.Url, New String() {"", ex.Message})
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("StaleDocumentsDataCollector", "CollectReportData()", New String() {"Scope 1 loop", ex.Message})
+                            _Manager._reportLogWriter.WriteToLog(_Manager.JobID.ToString, _Manager.Url, New String() {"", ex.Message})
                         End Try
                     Next
                 End If
             Catch ex1 As Exception
-                Pelvera.DockitSPMgrService.Logging.Log.GetInstance.Error("StaleDocumentsDataCollector", "CollectReportData()", New String() {"Scope 1", ex1.Message})
-                _Manager._reportLogWriter.Write(_Manager.JobID.ToString, _Manager.Url, New String() {"", ex1.Message})
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("StaleDocumentsDataCollector", "CollectReportData()", New String() {"Scope 1", ex1.Message})
+                _Manager._reportLogWriter.WriteToLog(_Manager.JobID.ToString, _Manager.Url, New String() {"", ex1.Message})
             End Try
 
         Catch ex As Exception
-            Pelvera.DockitSPMgrService.Logging.Log.GetInstance.Error("StaleDocumentsDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
-            _Manager._reportLogWriter.Write(_Manager.JobID.ToString, _Manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("StaleDocumentsDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
+            _Manager._reportLogWriter.WriteToLog(_Manager.JobID.ToString, _Manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -188,24 +188,24 @@ Public Class StaleDocumentsDataCollector
                                         End If
                                     End If
                                 Catch ex As Exception
-                                    Pelvera.DockitSPMgrService.Logging.Log.GetInstance.Error("StaleDocumentsDataCollector", "WriteStaleDocumentsInfoIntoDB()", New String() {ex.Message})
-                                    _Manager._reportLogWriter.Write(_Manager.JobID.ToString, _Manager.Url, New String() {"", ex.Message})
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("StaleDocumentsDataCollector", "WriteStaleDocumentsInfoIntoDB()", New String() {ex.Message})
+                                    _Manager._reportLogWriter.WriteToLog(_Manager.JobID.ToString, _Manager.Url, New String() {"", ex.Message})
                                 End Try
                             Next
                             ' The last page returns Nothing as its position, which ends the Do
                             ' loop.
                             q.ListItemCollectionPosition = listCollection.ListItemCollectionPosition
                         Catch ex As Exception
-                            Pelvera.DockitSPMgrService.Logging.Log.GetInstance.Error("StaleDocumentsDataCollector", "WriteStaleDocumentsInfoIntoDB()", New String() {ex.Message})
-                            _Manager._reportLogWriter.Write(_Manager.JobID.ToString, _Manager.Url, New String() {"", ex.Message})
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("StaleDocumentsDataCollector", "WriteStaleDocumentsInfoIntoDB()", New String() {ex.Message})
+                            _Manager._reportLogWriter.WriteToLog(_Manager.JobID.ToString, _Manager.Url, New String() {"", ex.Message})
                         End Try
                     Loop While Not q.ListItemCollectionPosition Is Nothing
                     cn64.Close()
                 End Using
             End If
         Catch ex As Exception
-            Pelvera.DockitSPMgrService.Logging.Log.GetInstance.Error("StaleDocumentsDataCollector", "WriteStaleDocumentsInfoIntoDB()", New String() {"Retrieving List Items information failed", ex.Message})
-            _Manager._reportLogWriter.Write(_Manager.JobID.ToString, _Manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("StaleDocumentsDataCollector", "WriteStaleDocumentsInfoIntoDB()", New String() {"Retrieving List Items information failed", ex.Message})
+            _Manager._reportLogWriter.WriteToLog(_Manager.JobID.ToString, _Manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 End Class

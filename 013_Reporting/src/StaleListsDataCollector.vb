@@ -40,13 +40,13 @@ Public Class StaleListsDataCollector
                     If _Manager.IsCancelRequested(_Manager.JobID) Then Exit Sub
                     FindStaleLists(web, l)
                 Catch ex As Exception
-                    Pelvera.DockitSPMgrService.Logging.Log.GetInstance.Error("StaleListsDataCollector", "CollectReportData()", New String() {l.RootFolder.ServerRelativeUrl, ex.Message})
-                    _Manager._reportLogWriter.Write(_Manager.JobID.ToString, _Manager.Url, New String() {"", ex.Message})
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("StaleListsDataCollector", "CollectReportData()", New String() {l.RootFolder.ServerRelativeUrl, ex.Message})
+                    _Manager._reportLogWriter.WriteToLog(_Manager.JobID.ToString, _Manager.Url, New String() {"", ex.Message})
                 End Try
             Next
         Catch ex1 As Exception
-            Pelvera.DockitSPMgrService.Logging.Log.GetInstance.Error("StaleListsDataCollector", "CollectReportData()", New String() {web.Url, ex1.Message})
-            _Manager._reportLogWriter.Write(_Manager.JobID.ToString, _Manager.Url, New String() {"", ex1.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("StaleListsDataCollector", "CollectReportData()", New String() {web.Url, ex1.Message})
+            _Manager._reportLogWriter.WriteToLog(_Manager.JobID.ToString, _Manager.Url, New String() {"", ex1.Message})
         End Try
 
     End Sub
@@ -112,8 +112,8 @@ Public Class StaleListsDataCollector
                 cn32.Close()
             End Using
         Catch ex As Exception
-            Pelvera.DockitSPMgrService.Logging.Log.GetInstance.Error("StaleListsDataCollector", "WriteUnmodifiedListDetailsIntoDB()", New String() {"Retrieving List Details based on Content Modified Failed", ex.Message, web.Url})
-            _Manager._reportLogWriter.Write(_Manager.JobID.ToString, _Manager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("StaleListsDataCollector", "WriteUnmodifiedListDetailsIntoDB()", New String() {"Retrieving List Details based on Content Modified Failed", ex.Message, web.Url})
+            _Manager._reportLogWriter.WriteToLog(_Manager.JobID.ToString, _Manager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 

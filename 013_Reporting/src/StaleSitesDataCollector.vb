@@ -80,8 +80,8 @@ Public Class StaleSitesDataCollector
                                             End Using
                                         End Using
                                     Catch ex As Exception
-                                        Log.Instance.WriteErrorEntry("StaleSitesDataCollector", "CollectReportData()", "Processing Stale Sites for All Webs", AbsoluteUrl, ex.Message)
-                                        manager._reportLogWriter.ErrorString(manager.JobID.ToString, manager.Url, "", ex.Message)
+                                        ErrorLog.ActiveErrorLogWriter.WriteToLog("StaleSitesDataCollector", "CollectReportData()", "Processing Stale Sites for All Webs", AbsoluteUrl, ex.Message)
+                                        manager._reportLogWriter.WriteToLog(manager.JobID.ToString, manager.Url, "", ex.Message)
 
                                     End Try
                                 End While
@@ -96,8 +96,8 @@ Public Class StaleSitesDataCollector
                     End If
                     con.Close()
                 Catch ex As Exception
-                    Log.Instance.WriteErrorEntry("StaleSitesDataCollector", "CollectReportData()", ex.Message)
-                    manager._reportLogWriter.ErrorString(manager.JobID.ToString, manager.Url, "", ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("StaleSitesDataCollector", "CollectReportData()", ex.Message)
+                    manager._reportLogWriter.WriteToLog(manager.JobID.ToString, manager.Url, "", ex.Message)
                 End Try
             ElseIf manager.Scope = 2 Then
                 Try
@@ -117,13 +117,13 @@ Public Class StaleSitesDataCollector
                                 End Using
                             End Using
                         Catch ex As Exception
-                            Log.Instance.WriteErrorEntry("StaleSitesDataCollector", "CollectReportData()", "Scope 2 loop", url, ex.Message)
-                            manager._reportLogWriter.ErrorString(manager.JobID.ToString, manager.Url, "", ex.Message)
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("StaleSitesDataCollector", "CollectReportData()", "Scope 2 loop", url, ex.Message)
+                            manager._reportLogWriter.WriteToLog(manager.JobID.ToString, manager.Url, "", ex.Message)
                         End Try
                     Next
                 Catch ex As Exception
-                    Log.Instance.WriteErrorEntry("StaleSitesDataCollector", "CollectReportData()", "Scope 2", ex.Message)
-                    manager._reportLogWriter.ErrorString(manager.JobID.ToString, manager.Url, "", ex.Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("StaleSitesDataCollector", "CollectReportData()", "Scope 2", ex.Message)
+                    manager._reportLogWriter.WriteToLog(manager.JobID.ToString, manager.Url, "", ex.Message)
                 End Try
             ElseIf manager.Scope = 1 Then
                 ' Scope 1 checks only the given web and reports progress as one of one.
@@ -131,8 +131,8 @@ Public Class StaleSitesDataCollector
                 GetUnmodifieddSites(web.ServerRelativeUrl)
             End If
         Catch ex As Exception
-            Log.Instance.WriteErrorEntry("StaleSitesDataCollector", "CollectReportData()", web.Url, ex.Message)
-            manager._reportLogWriter.ErrorString(manager.JobID.ToString, manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("StaleSitesDataCollector", "CollectReportData()", web.Url, ex.Message)
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString, manager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -184,8 +184,8 @@ Public Class StaleSitesDataCollector
                                     Dim _web As Microsoft.SharePoint.SPWeb = New Microsoft.SharePoint.SPSite(_reader.GetString(0)).OpenWeb
                                     WriteStaleSitesBasedonIISLog(_web)
                                 Catch ex As Exception
-                                    Log.Instance.WriteErrorEntry("StaleSitesDataCollector", "GetUnModifiedSites()", ex.Message)
-                                    manager._reportLogWriter.ErrorString(manager.JobID.ToString, manager.Url, "", ex.Message)
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("StaleSitesDataCollector", "GetUnModifiedSites()", ex.Message)
+                                    manager._reportLogWriter.WriteToLog(manager.JobID.ToString, manager.Url, "", ex.Message)
                                 End Try
                             End While
                         End Using
@@ -196,8 +196,8 @@ Public Class StaleSitesDataCollector
                 connection.Close()
             End Using
         Catch ex As Exception
-            Log.Instance.WriteErrorEntry("StaleSitesDataCollector", "GetUnModifiedSites()", ex.Message)
-            manager._reportLogWriter.ErrorString(manager.JobID.ToString, manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("StaleSitesDataCollector", "GetUnModifiedSites()", ex.Message)
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString, manager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -254,8 +254,8 @@ Public Class StaleSitesDataCollector
             End If
 
         Catch ex As Exception
-            Log.Instance.WriteErrorEntry("StaleSitesDataCollector", "WriteStaleSitesBasedonIISLog()", ex.Message)
-            manager._reportLogWriter.ErrorString(manager.JobID.ToString, manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("StaleSitesDataCollector", "WriteStaleSitesBasedonIISLog()", ex.Message)
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString, manager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -348,8 +348,8 @@ Public Class StaleSitesDataCollector
             End If
             Return changeObjectModifiedDate
         Catch ex As Exception
-            Log.Instance.WriteErrorEntry("StaleSitesDataCollector", "GetWebChanges()", Err.Number & vbTab & Err.Description & vbTab & web.Url)
-            manager._reportLogWriter.ErrorString(manager.JobID.ToString, manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("StaleSitesDataCollector", "GetWebChanges()", Err.Number & vbTab & Err.Description & vbTab & web.Url)
+            manager._reportLogWriter.WriteToLog(manager.JobID.ToString, manager.Url, "", ex.Message)
         End Try
 
     End Function
@@ -471,10 +471,6 @@ Public Class StaleSitesDataCollector
                             fromDate = web.Created
                         End If
                     End If
-                    ' The adjusted dates are written back to the manager, so code reading
-                    ' StartDate and EndDate afterwards sees these values.
-                    manager.StartDate = fromDate
-                    manager.EndDate = toDate
                 Else
                     If selected Then
                         fromDate = dStartTime
@@ -542,8 +538,8 @@ Public Class StaleSitesDataCollector
                 changeQuery.ChangeTokenStart = startToken
                 changeQuery.ChangeTokenEnd = endToken
             Catch ex As Exception
-                Log.Instance.WriteErrorEntry("StaleSitesDataCollector", "GetStartAndEndTokens()", web.Url, ex.Message)
-                manager._reportLogWriter.ErrorString(manager.JobID.ToString, manager.Url, "", ex.Message)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("StaleSitesDataCollector", "GetStartAndEndTokens()", web.Url, ex.Message)
+                manager._reportLogWriter.WriteToLog(manager.JobID.ToString, manager.Url, "", ex.Message)
             End Try
 
             Return True

@@ -53,8 +53,8 @@ Public Class TaxonomyTermsUtilizationDataCollector
         Catch ex As Exception
             ' Errors go to both the general log and the job log and are not rethrown, so the job
             ' moves on to the next web.
-            Reporting.LogManager.Instance.WriteLog("TaxonomyTermsUtilizationDataCollector", "CollectReportData()", {web.Url, ex.Message})
-            _reportManager._reportLogWriter.writeJobLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("TaxonomyTermsUtilizationDataCollector", "CollectReportData()", {web.Url, ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
         End Try
     End Sub
 
@@ -86,24 +86,24 @@ Public Class TaxonomyTermsUtilizationDataCollector
                                     Dim termss As Taxonomy.TermCollection = termset.Terms
                                     WriteTaxTermDetailsIntoDB(termset, termss, group, tstore)
                                 Catch ex As Exception
-                                    Reporting.LogManager.Instance.WriteLog("TaxonomyTermsUtilizationDataCollector", "GetTaxTermDetails()", {"error retrieving termset", ex.Message})
-                                    _reportManager._reportLogWriter.writeJobLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("TaxonomyTermsUtilizationDataCollector", "GetTaxTermDetails()", {"error retrieving termset", ex.Message})
+                                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
                                 End Try
                             Next
                         Catch ex As Exception
-                            Reporting.LogManager.Instance.WriteLog("TaxonomyTermsUtilizationDataCollector", "GetTaxTermDetails()", {"error retrieving term group", ex.Message})
-                            _reportManager._reportLogWriter.writeJobLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("TaxonomyTermsUtilizationDataCollector", "GetTaxTermDetails()", {"error retrieving term group", ex.Message})
+                            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
                         End Try
                     Next
                 Catch ex As Exception
-                    Reporting.LogManager.Instance.WriteLog("TaxonomyTermsUtilizationDataCollector", "GetTaxTermDetails()", {"error retrieving term store", ex.Message})
-                    _reportManager._reportLogWriter.writeJobLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("TaxonomyTermsUtilizationDataCollector", "GetTaxTermDetails()", {"error retrieving term store", ex.Message})
+                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
 
                 End Try
             Next
         Catch ex As Exception
-            Reporting.LogManager.Instance.WriteLog("TaxonomyTermsUtilizationDataCollector", "GetTaxTermDetails()", {ex.Message})
-            _reportManager._reportLogWriter.writeJobLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("TaxonomyTermsUtilizationDataCollector", "GetTaxTermDetails()", {ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
         End Try
     End Sub
 
@@ -146,8 +146,8 @@ Public Class TaxonomyTermsUtilizationDataCollector
                 End If
 
             Catch ex As Exception
-                Reporting.LogManager.Instance.WriteLog("TaxonomyTermsUtilizationDataCollector", "WriteTaxTermDetailsIntoDB()", {ex.Message})
-                _reportManager._reportLogWriter.writeJobLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("TaxonomyTermsUtilizationDataCollector", "WriteTaxTermDetailsIntoDB()", {ex.Message})
+                _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
             End Try
         Next
     End Sub
@@ -168,8 +168,8 @@ Public Class TaxonomyTermsUtilizationDataCollector
             _taxDataTableAdapter.Fill(_taxDetailsDataTable)
 
         Catch ex As Exception
-            Reporting.LogManager.Instance.WriteLog("TaxonomyTermsUtilizationDataCollector", "CreateTaxDetailsTable()", {ex.Message})
-            _reportManager._reportLogWriter.writeJobLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("TaxonomyTermsUtilizationDataCollector", "CreateTaxDetailsTable()", {ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
         End Try
     End Sub
     ''' <summary>
@@ -192,14 +192,14 @@ Public Class TaxonomyTermsUtilizationDataCollector
                     WriteTaxTermListDetailsInfoIntoDB(web, _list)
 
                 Catch ex As Exception
-                    Reporting.LogManager.Instance.WriteLog("TaxonomyTermsUtilizationDataCollector", "WriteTaxTermIDIntoDB()", {ex.Message})
-                    _reportManager._reportLogWriter.writeJobLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("TaxonomyTermsUtilizationDataCollector", "WriteTaxTermIDIntoDB()", {ex.Message})
+                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
                 End Try
 
             Next
         Catch ex As Exception
-            Reporting.LogManager.Instance.WriteLog("TaxonomyTermsUtilizationDataCollector", "WriteTaxTermIDIntoDB()", {ex.Message})
-            _reportManager._reportLogWriter.writeJobLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("TaxonomyTermsUtilizationDataCollector", "WriteTaxTermIDIntoDB()", {ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
         End Try
     End Sub
 
@@ -272,8 +272,8 @@ Public Class TaxonomyTermsUtilizationDataCollector
                                                         dtRow("JobID") = _reportManager.JobID
                                                         _taxDetailsDataTable.Rows.Add(dtRow)
                                                     Catch ex As Exception
-                                                        Reporting.LogManager.Instance.WriteLog("TaxonomyTermsUtilizationDataCollector", "WriteTaxTermListDetailsInfoIntoDB()", {"error retrieving list item", ex.Message})
-                                                        _reportManager._reportLogWriter.writeJobLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
+                                                        ErrorLog.ActiveErrorLogWriter.WriteToLog("TaxonomyTermsUtilizationDataCollector", "WriteTaxTermListDetailsInfoIntoDB()", {"error retrieving list item", ex.Message})
+                                                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
                                                     End Try
 
                                                 Next
@@ -292,8 +292,8 @@ Public Class TaxonomyTermsUtilizationDataCollector
                                         End If
 
                                     Catch ex As Exception
-                                        Reporting.LogManager.Instance.WriteLog("TaxonomyTermsUtilizationDataCollector", "WriteTaxonomyTermsInfoIntoDB()", {_listItemT.Url, "Split()", ex.Message})
-                                        _reportManager._reportLogWriter.writeJobLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
+                                        ErrorLog.ActiveErrorLogWriter.WriteToLog("TaxonomyTermsUtilizationDataCollector", "WriteTaxonomyTermsInfoIntoDB()", {_listItemT.Url, "Split()", ex.Message})
+                                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
                                     End Try
                                 Next
                                 Try
@@ -306,8 +306,8 @@ Public Class TaxonomyTermsUtilizationDataCollector
                                         _taxDetailsDataTable.Rows.Clear()
                                     End If
                                 Catch ex As Exception
-                                    Reporting.LogManager.Instance.WriteLog("TaxonomyTermsUtilizationDataCollector", "WriteTaxTermListDetailsInfoIntoDB()", {"Bulkcopy to Sql failed", ex.Message})
-                                    _reportManager._reportLogWriter.writeJobLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("TaxonomyTermsUtilizationDataCollector", "WriteTaxTermListDetailsInfoIntoDB()", {"Bulkcopy to Sql failed", ex.Message})
+                                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
                                 Finally
                                     ' The paging position advances here even when the bulk copy
                                     ' fails, so each page is read only once. Because _spQuery is
@@ -317,21 +317,21 @@ Public Class TaxonomyTermsUtilizationDataCollector
                                     _spQuery.ListItemCollectionPosition = _listItems.ListItemCollectionPosition
                                 End Try
                             Catch ex As Exception
-                                Reporting.LogManager.Instance.WriteLog("TaxonomyTermsUtilizationDataCollector", "WriteTaxonomyTermsInfoIntoDB()", {ex.Message})
-                                _reportManager._reportLogWriter.writeJobLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("TaxonomyTermsUtilizationDataCollector", "WriteTaxonomyTermsInfoIntoDB()", {ex.Message})
+                                _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
                             End Try
 
                         Loop While _spQuery.ListItemCollectionPosition IsNot Nothing
                     End If
                 Catch ex As Exception
-                    Reporting.LogManager.Instance.WriteLog("TaxonomyTermsUtilizationDataCollector", "WriteTaxonomyTermsInfoIntoDB()", {"List()", ex.Message})
-                    _reportManager._reportLogWriter.writeJobLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("TaxonomyTermsUtilizationDataCollector", "WriteTaxonomyTermsInfoIntoDB()", {"List()", ex.Message})
+                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
                 End Try
 
             Next
         Catch ex As Exception
-            Reporting.LogManager.Instance.WriteLog("TaxonomyTermsUtilizationDataCollector", "WriteTaxTermListDetailsInfoIntoDB()", {ex.Message})
-            _reportManager._reportLogWriter.writeJobLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("TaxonomyTermsUtilizationDataCollector", "WriteTaxTermListDetailsInfoIntoDB()", {ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
         End Try
 
     End Sub
@@ -363,8 +363,8 @@ Public Class TaxonomyTermsUtilizationDataCollector
             End Using
 
         Catch ex As Exception
-            Reporting.LogManager.Instance.WriteLog("TaxonomyTermsUtilizationDataCollector", "BulkCopyToSql", {ex.Message})
-            _reportManager._reportLogWriter.writeJobLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("TaxonomyTermsUtilizationDataCollector", "BulkCopyToSql", {ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
         End Try
 
 

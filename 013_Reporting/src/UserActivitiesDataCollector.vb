@@ -59,8 +59,8 @@ Public Class UserActivitiesDataCollector
         Catch ex As Exception
             ' Errors are logged to both the job's report log and the general logger. They are not
             ' rethrown, so the caller carries on as if collection had finished.
-            reportmanager._reportLogWriter.LogEntry(reportmanager.JobID.ToString(), reportmanager.Url, "", ex.Message)
-            Logging.Logger.GetInstance().LogException("UserActivitiesDataCollector", "CollectReportData()", web.Url, ex.Message)
+            reportmanager._reportLogWriter.WriteToLog(reportmanager.JobID.ToString(), reportmanager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("UserActivitiesDataCollector", "CollectReportData()", web.Url, ex.Message)
 
 
         End Try
@@ -78,8 +78,8 @@ Public Class UserActivitiesDataCollector
                 GetListOfUrl(site)
             Next
         Catch ex As Exception
-            reportmanager._reportLogWriter.LogEntry(reportmanager.JobID.ToString(), reportmanager.Url, "", ex.Message)
-            Logging.Logger.GetInstance().LogException("UserActivitiesDataCollector", "GetListOfUrl()", web.Url, ex.Message)
+            reportmanager._reportLogWriter.WriteToLog(reportmanager.JobID.ToString(), reportmanager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("UserActivitiesDataCollector", "GetListOfUrl()", web.Url, ex.Message)
 
         End Try
     End Sub
@@ -161,8 +161,8 @@ Public Class UserActivitiesDataCollector
 
             Next
         Catch ex As Exception
-            reportmanager._reportLogWriter.LogEntry(reportmanager.JobID.ToString(), reportmanager.Url, "", ex.Message)
-            Logging.Logger.GetInstance().LogException("UserActivitiesDataCollector", "CollectData()", ex.Message)
+            reportmanager._reportLogWriter.WriteToLog(reportmanager.JobID.ToString(), reportmanager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("UserActivitiesDataCollector", "CollectData()", ex.Message)
 
 
         End Try
@@ -213,8 +213,8 @@ Public Class UserActivitiesDataCollector
                                     adpUserActivities.Update(dtUserActivities)
                                     dtUserActivities.Rows.Clear()
                                 Catch ex As Exception
-                                    reportmanager._reportLogWriter.LogEntry(reportmanager.JobID.ToString(), reportmanager.Url, "", ex.Message)
-                                    Logging.Logger.GetInstance().LogException("UserActivitiesDataCollector", "GetUserActivitiesForSite()", "Reader", ex.Message)
+                                    reportmanager._reportLogWriter.WriteToLog(reportmanager.JobID.ToString(), reportmanager.Url, "", ex.Message)
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("UserActivitiesDataCollector", "GetUserActivitiesForSite()", "Reader", ex.Message)
 
                                 End Try
 
@@ -222,16 +222,16 @@ Public Class UserActivitiesDataCollector
                         End If
                         reader.Close()
                     Catch ex As Exception
-                        reportmanager._reportLogWriter.LogEntry(reportmanager.JobID.ToString(), reportmanager.Url, "", ex.Message)
-                        Logging.Logger.GetInstance().LogException("UserActivitiesDataCollector", "GetUserActivitiesForSite()", "user", ex.Message)
+                        reportmanager._reportLogWriter.WriteToLog(reportmanager.JobID.ToString(), reportmanager.Url, "", ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("UserActivitiesDataCollector", "GetUserActivitiesForSite()", "user", ex.Message)
 
                     End Try
                 Next
             End If
             connection.Close()
         Catch ex As Exception
-            reportmanager._reportLogWriter.LogEntry(reportmanager.JobID.ToString(), reportmanager.Url, "", ex.Message)
-            Logging.Logger.GetInstance().LogException("UserActivitiesDataCollector", "GetUserActivitiesForSite()", ex.Message)
+            reportmanager._reportLogWriter.WriteToLog(reportmanager.JobID.ToString(), reportmanager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("UserActivitiesDataCollector", "GetUserActivitiesForSite()", ex.Message)
 
         End Try
     End Sub
@@ -272,8 +272,8 @@ Public Class UserActivitiesDataCollector
                                     adpUserActivities.Update(dtUserActivities)
                                     dtUserActivities.Rows.Clear()
                                 Catch ex As Exception
-                                    reportmanager._reportLogWriter.LogEntry(reportmanager.JobID.ToString(), reportmanager.Url, "", ex.Message)
-                                    Logging.Logger.GetInstance().LogException("UserActivitiesDataCollector", "GetUserActivitiesForList()", "Reader", ex.Message)
+                                    reportmanager._reportLogWriter.WriteToLog(reportmanager.JobID.ToString(), reportmanager.Url, "", ex.Message)
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("UserActivitiesDataCollector", "GetUserActivitiesForList()", "Reader", ex.Message)
 
                                 End Try
 
@@ -281,16 +281,16 @@ Public Class UserActivitiesDataCollector
                         End If
                         reader.Close()
                     Catch ex As Exception
-                        reportmanager._reportLogWriter.LogEntry(reportmanager.JobID.ToString(), reportmanager.Url, "", ex.Message)
-                        Logging.Logger.GetInstance().LogException("UserActivitiesDataCollector", "GetUserActivitiesForList()", "user", ex.Message)
+                        reportmanager._reportLogWriter.WriteToLog(reportmanager.JobID.ToString(), reportmanager.Url, "", ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("UserActivitiesDataCollector", "GetUserActivitiesForList()", "user", ex.Message)
 
                     End Try
                 Next
             End If
             connection.Close()
         Catch ex As Exception
-            reportmanager._reportLogWriter.LogEntry(reportmanager.JobID.ToString(), reportmanager.Url, "", ex.Message)
-            Logging.Logger.GetInstance().LogException("UserActivitiesDataCollector", "GetUserActivitiesForList()", ex.Message)
+            reportmanager._reportLogWriter.WriteToLog(reportmanager.JobID.ToString(), reportmanager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("UserActivitiesDataCollector", "GetUserActivitiesForList()", ex.Message)
 
         End Try
     End Sub
@@ -341,8 +341,8 @@ Public Class UserActivitiesDataCollector
                                     adpUserActivities.Update(dtUserActivities)
                                     dtUserActivities.Rows.Clear()
                                 Catch ex As Exception
-                                    reportmanager._reportLogWriter.LogEntry(reportmanager.JobID.ToString(), reportmanager.Url, "", ex.Message)
-                                    Logging.Logger.GetInstance().LogException("UserActivitiesDataCollector", "GetUserActivitiesForListItems()", "Reader", ex.Message)
+                                    reportmanager._reportLogWriter.WriteToLog(reportmanager.JobID.ToString(), reportmanager.Url, "", ex.Message)
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("UserActivitiesDataCollector", "GetUserActivitiesForListItems()", "Reader", ex.Message)
 
                                 End Try
 
@@ -350,16 +350,16 @@ Public Class UserActivitiesDataCollector
                         End If
                         reader.Close()
                     Catch ex As Exception
-                        reportmanager._reportLogWriter.LogEntry(reportmanager.JobID.ToString(), reportmanager.Url, "", ex.Message)
-                        Logging.Logger.GetInstance().LogException("UserActivitiesDataCollector", "GetUserActivitiesForListItems()", "User", ex.Message)
+                        reportmanager._reportLogWriter.WriteToLog(reportmanager.JobID.ToString(), reportmanager.Url, "", ex.Message)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("UserActivitiesDataCollector", "GetUserActivitiesForListItems()", "User", ex.Message)
 
                     End Try
                 Next
             End If
             connection.Close()
         Catch ex As Exception
-            reportmanager._reportLogWriter.LogEntry(reportmanager.JobID.ToString(), reportmanager.Url, "", ex.Message)
-            Logging.Logger.GetInstance().LogException("UserActivitiesDataCollector", "GetUserActivitiesForListItems()", ex.Message)
+            reportmanager._reportLogWriter.WriteToLog(reportmanager.JobID.ToString(), reportmanager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("UserActivitiesDataCollector", "GetUserActivitiesForListItems()", ex.Message)
 
         End Try
     End Sub

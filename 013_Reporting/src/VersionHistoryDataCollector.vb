@@ -61,9 +61,9 @@ Public Class VersionHistoryDataCollector
         Catch ex As Exception
             ' Errors are logged to both logs and not rethrown, so the job goes on with its
             ' next call.
-            LogHandler.LogInfo(LogCategory.Exception, "VersionHistoryDataCollector", "CollectReportData()", _
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("VersionHistoryDataCollector", "CollectReportData()", _
                                New String() {web.Url, list.RootFolder.Url, ex.Message})
-            _reportManager._reportLogWriter.LogInfo(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -515,9 +515,9 @@ Public Class VersionHistoryDataCollector
         Catch ex As Exception
             ' The error is logged to both logs. Files, items or subfolders not yet reached in
             ' this call are skipped.
-            LogHandler.LogInfo(LogCategory.Exception, "VersionHistoryDataCollector", "WriteListVersionHistoryReportInfoIntoDB()", _
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("VersionHistoryDataCollector", "WriteListVersionHistoryReportInfoIntoDB()", _
                                New String() {web.Url, ex.Message})
-            _reportManager._reportLogWriter.LogInfo(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -621,9 +621,9 @@ Public Class VersionHistoryDataCollector
                             ColumnValue = ColumnValue.Substring(ColumnValue.IndexOf("#") + 1)
                         End If
                     Catch ex As Exception
-                        LogHandler.LogInfo(LogCategory.Exception, "VersionHistoryDataCollector", "TypeRelatedValuesFormatting() - Type.LookuP", _
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("VersionHistoryDataCollector", "TypeRelatedValuesFormatting() - Type.LookuP", _
                               New String() {ex.Message})
-                        _reportManager._reportLogWriter.LogInfo(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
                     End Try
 
                 ' Invalid-type fields that reach here are split on "|". With two or more bars,
@@ -666,8 +666,8 @@ Public Class VersionHistoryDataCollector
                             ColumnValue = ColumnValue.Substring(0, ColumnValue.IndexOf("|"))
                         End If
                     Catch ex As Exception
-                        LogHandler.LogInfo(LogCategory.Exception, "VersionHistoryDataCollector", "TypeRelatedValuesFormatting() - Type.Invalid()", New String() {ex.Message})
-                        _reportManager._reportLogWriter.LogInfo(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("VersionHistoryDataCollector", "TypeRelatedValuesFormatting() - Type.Invalid()", New String() {ex.Message})
+                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
                     End Try
 
                 Case SPFieldType.AllDayEvent
@@ -800,8 +800,8 @@ Public Class VersionHistoryDataCollector
                             ColumnValue = ColumnValue.Substring(ColumnValue.LastIndexOf("#") + 1)
                         Else
                             ColumnValue = ColumnValue
-                            LogHandler.LogInfo(LogCategory.Exception, "VersionHistoryDataCollector", "TypeRelatedValuesFormatting() - Type.User()", New String() {ex.Message})
-                            _reportManager._reportLogWriter.LogInfo(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("VersionHistoryDataCollector", "TypeRelatedValuesFormatting() - Type.User()", New String() {ex.Message})
+                            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
                         End If
                     End Try
 
@@ -849,8 +849,8 @@ Public Class VersionHistoryDataCollector
                             ColumnValue = ColumnValue.Substring(ColumnValue.IndexOf("#") + 1)
                         End If
                     Catch ex As Exception
-                        LogHandler.LogInfo(LogCategory.Exception, "VersionHistoryDataCollector", "TypeRelatedValuesFormatting() - Type.MulitChoice()", New String() {ex.Message})
-                        _reportManager._reportLogWriter.LogInfo(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("VersionHistoryDataCollector", "TypeRelatedValuesFormatting() - Type.MulitChoice()", New String() {ex.Message})
+                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
                     End Try
 
                 Case SPFieldType.Number
@@ -875,8 +875,8 @@ Public Class VersionHistoryDataCollector
                         End If
                     Catch ex As Exception
                         ColumnValue = ColumnValue
-                        LogHandler.LogInfo(LogCategory.Exception, "VersionHistoryDataCollector", "TypeRelatedValuesFormatting() - Type.Number", New String() {ex.Message})
-                        _reportManager._reportLogWriter.LogInfo(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("VersionHistoryDataCollector", "TypeRelatedValuesFormatting() - Type.Number", New String() {ex.Message})
+                        _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
                     End Try
 
                 Case SPFieldType.Currency
@@ -916,8 +916,8 @@ Public Class VersionHistoryDataCollector
 
             End Select
         Catch ex As Exception
-            LogHandler.LogInfo(LogCategory.Exception, "VersionHistoryDataCollector", "TypeRelatedValuesFormatting()", New String() {ex.Message})
-            _reportManager._reportLogWriter.LogInfo(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("VersionHistoryDataCollector", "TypeRelatedValuesFormatting()", New String() {ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
         End Try
 
         Return ColumnValue
@@ -981,8 +981,8 @@ Public Class VersionHistoryDataCollector
 
             End Select
         Catch ex As Exception
-            LogHandler.LogInfo(LogCategory.Exception, "VersionHistoryDataCollector", "ColumnBasedValueFormatting()", New String() {ex.Message})
-            _reportManager._reportLogWriter.LogInfo(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("VersionHistoryDataCollector", "ColumnBasedValueFormatting()", New String() {ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
         End Try
         Return value
     End Function

@@ -62,8 +62,8 @@ Public Class WebApplicationEmailSettingsDataCollector
 			GetWebApplicationEmailSettingsInformation()
 
 		Catch ex As System.Exception
-			COMMON.Logging.Logger.LogError("WebApplicationEmailSettingsDataCollector", "CollectReportData()", ex.Message)
-			objReportManager._reportLogWriter.AddReportLogDetails(objReportManager.JobID.ToString(), objReportManager.Url, System.String.Empty, ex.Message)
+			ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationEmailSettingsDataCollector", "CollectReportData()", ex.Message)
+			objReportManager._reportLogWriter.WriteToLog(objReportManager.JobID.ToString(), objReportManager.Url, System.String.Empty, ex.Message)
 		End Try
 
 	End Sub
@@ -117,8 +117,8 @@ Public Class WebApplicationEmailSettingsDataCollector
 			' Reached for errors outside the per-web-application write, such as reading the
 			' collection or Central Administration. Any web applications not yet processed are
 			' skipped.
-			COMMON.Logging.Logger.LogError("WebApplicationEmailSettingsDataCollector", "GetWebApplicationEmailSettingsInformation()", ex.Message)
-			objReportManager._reportLogWriter.AddReportLogDetails(objReportManager.JobID.ToString(), objReportManager.Url, System.String.Empty, ex.Message)
+			ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationEmailSettingsDataCollector", "GetWebApplicationEmailSettingsInformation()", ex.Message)
+			objReportManager._reportLogWriter.WriteToLog(objReportManager.JobID.ToString(), objReportManager.Url, System.String.Empty, ex.Message)
 		End Try
 
 
@@ -172,8 +172,8 @@ Public Class WebApplicationEmailSettingsDataCollector
 			End If
 
 		Catch ex As System.Exception
-			COMMON.Logging.Logger.LogError("WebApplicationEmailSettingsDataCollector", "WriteWebApplicationEmailSettingsInfoIntoDB()", ex.Message)
-			objReportManager._reportLogWriter.AddReportLogDetails(objReportManager.JobID.ToString(), objReportManager.Url, System.String.Empty, ex.Message)
+			ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationEmailSettingsDataCollector", "WriteWebApplicationEmailSettingsInfoIntoDB()", ex.Message)
+			objReportManager._reportLogWriter.WriteToLog(objReportManager.JobID.ToString(), objReportManager.Url, System.String.Empty, ex.Message)
 		End Try
 
 	End Sub

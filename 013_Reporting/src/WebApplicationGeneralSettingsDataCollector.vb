@@ -50,8 +50,8 @@ Public Class WebApplicationGeneralSettingsDataCollector
 
         Catch ex As Exception
             ' Errors go to the Windows log and the job log and are not rethrown to the caller.
-            CustomExceptionHandler.WriteToWindowsLog("WebApplicationGeneralSettingsDataCollector", "CollectReportData()", New String() {ex.Message})
-            _reportManager._reportLogWriter.WriteLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationGeneralSettingsDataCollector", "CollectReportData()", New String() {ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
         End Try
 
 
@@ -96,8 +96,8 @@ Public Class WebApplicationGeneralSettingsDataCollector
             End If
 
         Catch ex As Exception
-            CustomExceptionHandler.WriteToWindowsLog("WebApplicationGeneralSettingsDataCollector", "GetWebApplicationGeneralSettingsInformation()", New String() {ex.Message})
-            _reportManager._reportLogWriter.WriteLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationGeneralSettingsDataCollector", "GetWebApplicationGeneralSettingsInformation()", New String() {ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -112,8 +112,8 @@ Public Class WebApplicationGeneralSettingsDataCollector
 
 
         Catch ex As Exception
-            CustomExceptionHandler.WriteToWindowsLog("WebApplicationGeneralSettingsDataCollector", "GetSharePointInstallPath()", New String() {ex.Message})
-            _reportManager._reportLogWriter.WriteLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationGeneralSettingsDataCollector", "GetSharePointInstallPath()", New String() {ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
         End Try
 
         ' On failure callers get an empty path, so each later time-zone lookup fails and returns
@@ -136,8 +136,8 @@ Public Class WebApplicationGeneralSettingsDataCollector
             Return timeZone
 
         Catch ex As Exception
-            CustomExceptionHandler.WriteToWindowsLog("WebApplicationGeneralSettingsDataCollector", "GetTimeZone()", New String() {ex.Message})
-            _reportManager._reportLogWriter.WriteLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationGeneralSettingsDataCollector", "GetTimeZone()", New String() {ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
         End Try
         Return String.Empty
     End Function
@@ -215,8 +215,8 @@ Public Class WebApplicationGeneralSettingsDataCollector
 
             End If
         Catch ex As Exception
-            CustomExceptionHandler.WriteToWindowsLog("WebApplicationGeneralSettingsDataCollector", "WriteWebApplicationGeneralSettingsInfoIntoDB()", New String() {ex.Message})
-            _reportManager._reportLogWriter.WriteLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationGeneralSettingsDataCollector", "WriteWebApplicationGeneralSettingsInfoIntoDB()", New String() {ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
         End Try
 
     End Sub

@@ -67,8 +67,8 @@ Public Class WebApplicationSummaryDataCollector
                 objWebApp = Nothing
             End If
         Catch ex As Exception
-            SPManagementServiceLogWriter.GetDefaultInstance.WriteLogEntry("WebApplicationSummaryDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
-            reportManager._reportLogWriter.Write(reportManager.JobID.ToString, reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationSummaryDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
+            reportManager._reportLogWriter.WriteToLog(reportManager.JobID.ToString, reportManager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -188,8 +188,8 @@ Public Class WebApplicationSummaryDataCollector
         Catch ex As Exception
             ' Errors are logged per web application and swallowed, so one failing application does
             ' not stop the rest.
-            SPManagementServiceLogWriter.GetDefaultInstance.WriteLogEntry("WebApplicationSummaryDataCollector", "WriteWebApplicationSummaryInfoIntoDB()", New String() {objWebApp.Name, ex.Message})
-            reportManager._reportLogWriter.Write(reportManager.JobID.ToString, reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationSummaryDataCollector", "WriteWebApplicationSummaryInfoIntoDB()", New String() {objWebApp.Name, ex.Message})
+            reportManager._reportLogWriter.WriteToLog(reportManager.JobID.ToString, reportManager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 #End Region

@@ -62,8 +62,8 @@ Public Class WebApplicationUseConfirmationAndDeletionDataCollector
             WriteWebApplicationUseConfirmationAndDeletionInfoIntoDB(webApplication)
 
         Catch ex As Exception
-            LogFile.Log.Error("WebApplicationUseConfirmationAndDeletionDataCollector", "CollectReportData()", web.Url, ex.Message)
-            _reportManager._reportLogWriter.LogCurrentProcessStatus(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationUseConfirmationAndDeletionDataCollector", "CollectReportData()", web.Url, ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -101,8 +101,8 @@ Public Class WebApplicationUseConfirmationAndDeletionDataCollector
 
             End If
         Catch ex As Exception
-            LogFile.Log.Error("WebApplicationUseConfirmationAndDeletionDataCollector", "WriteWebApplicationUseConfirmationAndDeletionInfoIntoDB()", ex.Message)
-            _reportManager._reportLogWriter.LogCurrentProcessStatus(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationUseConfirmationAndDeletionDataCollector", "WriteWebApplicationUseConfirmationAndDeletionInfoIntoDB()", ex.Message)
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
     End Sub
 

@@ -146,8 +146,8 @@ Public Class WebPagesDataCollector
                                                                         webPageRow("Total_Size") = CDbl(Format(Math.Round(row("Size") / 1024, 2), "#.00"))
                                                                     End If
                                                                 Catch ex As Exception
-                                                                    CommonFunctions.GetLogger().CreateLogEvent("WebPagesDataCollector", "CollectReportData()-if webpart exist - webpart not nothing", respectiveWebPartTitle, ex.Message)
-                                                                    _manager._reportLogWriter.WriteToReportLogFile(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+                                                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("WebPagesDataCollector", "CollectReportData()-if webpart exist - webpart not nothing", respectiveWebPartTitle, ex.Message)
+                                                                    _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
                                                                 End Try
                                                             Else
                                                                 webPageRow("Total_Size") = CDbl(Format(Math.Round(row("Size") / 1024, 2), "#.00"))
@@ -165,8 +165,8 @@ Public Class WebPagesDataCollector
                                                             _adapter.Update(_reportTable)
                                                             _reportTable.Rows.Clear()
                                                         Catch ex As Exception
-                                                            CommonFunctions.GetLogger().CreateLogEvent("WebPagesDataCollector", "CollectReportData()-webpage doesnot exist- webpart ", ex.Message, web.Url)
-                                                            _manager._reportLogWriter.WriteToReportLogFile(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+                                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebPagesDataCollector", "CollectReportData()-webpage doesnot exist- webpart ", ex.Message, web.Url)
+                                                            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
                                                         End Try
 
                                                     Next
@@ -194,14 +194,14 @@ Public Class WebPagesDataCollector
                                                 End If
                                             End If
                                         Catch ex As Exception
-                                            CommonFunctions.GetLogger().CreateLogEvent("WebPagesDataCollector", "CollectReportData()- webpage doesnot exist  - ", web.Url, ex.Message)
-                                            _manager._reportLogWriter.WriteToReportLogFile(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebPagesDataCollector", "CollectReportData()- webpage doesnot exist  - ", web.Url, ex.Message)
+                                            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
                                         End Try
                                     Next
 
                                 Catch ex As Exception
-                                    CommonFunctions.GetLogger().CreateLogEvent("WebPagesDataCollector", "CollectReportData()- webpage doesnot exist  - ", ex.Message, tableName, webpartName, web.Url)
-                                    _manager._reportLogWriter.WriteToReportLogFile(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("WebPagesDataCollector", "CollectReportData()- webpage doesnot exist  - ", ex.Message, tableName, webpartName, web.Url)
+                                    _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
                                 End Try
 
                             End If
@@ -213,8 +213,8 @@ Public Class WebPagesDataCollector
                 End If
 
             Catch ex As Exception
-                CommonFunctions.GetLogger().CreateLogEvent("WebPagesDataCollector", "CollectReportData()", web.Url, ex.Message)
-                _manager._reportLogWriter.WriteToReportLogFile(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("WebPagesDataCollector", "CollectReportData()", web.Url, ex.Message)
+                _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
 
             End Try
 
@@ -310,8 +310,8 @@ Public Class WebPagesDataCollector
             _whereCond = ""
 
         Catch ex As Exception
-            CommonFunctions.GetLogger().CreateLogEvent("WebPagesDataCollector", "PopulateContentDBRecords()", _web.Url, ex.Message)
-            _manager._reportLogWriter.WriteToReportLogFile(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebPagesDataCollector", "PopulateContentDBRecords()", _web.Url, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
         End Try
 
         Return _dsContentDbProperty
@@ -339,8 +339,8 @@ Public Class WebPagesDataCollector
             End If
 
         Catch ex As Exception
-            CommonFunctions.GetLogger().CreateLogEvent("WebPagesDataCollector", "GetSiteGUID()", _web.Url, ex.Message)
-            _manager._reportLogWriter.WriteToReportLogFile(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebPagesDataCollector", "GetSiteGUID()", _web.Url, ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
         End Try
 
         Return GuidCond

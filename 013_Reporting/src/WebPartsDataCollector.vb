@@ -44,8 +44,8 @@ Public Class WebPartsDataCollector
             GetWebPartsInformation(web)
 
         Catch ex As Exception
-            CustomExceptionHandler.WriteToWindowsLog("WebPartsDataCollector", "CollectReportData()", New String() {ex.Message})
-            _reportManager._reportLogWriter.WriteLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebPartsDataCollector", "CollectReportData()", New String() {ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 
@@ -60,8 +60,8 @@ Public Class WebPartsDataCollector
             End If
 
         Catch ex As Exception
-            CustomExceptionHandler.WriteToWindowsLog("WebPartsDataCollector", "GetLocalizedString()", New String() {ex.Message})
-            _reportManager._reportLogWriter.WriteLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebPartsDataCollector", "GetLocalizedString()", New String() {ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
         End Try
 
         Return s
@@ -122,8 +122,8 @@ Public Class WebPartsDataCollector
                 Next
             End If
         Catch ex As Exception
-            CustomExceptionHandler.WriteToWindowsLog("WebPartsDataCollector", "WriteSiteWebPartsInfoIntoDB()", New String() {ex.Message})
-            _reportManager._reportLogWriter.WriteLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebPartsDataCollector", "WriteSiteWebPartsInfoIntoDB()", New String() {ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 

@@ -180,8 +180,8 @@ Public Class WebPartsUtilizationDataCollector
         Catch ex As Exception
             ' Any failure here ends the remaining steps for this web. It is logged to both the
             ' module log and the job log.
-            _reportLogWriter.LogException("WebPartsUtilizationDataCollector", "CollectReportData()", web.Url)
-            Me._impManager._reportLogWriter.Log(Me._impManager.JobID.ToString, Me._impManager.Url, "", ex.Message)
+            _impManager._reportLogWriter.WriteToLog("WebPartsUtilizationDataCollector", "CollectReportData()", web.Url)
+            Me._impManager._reportLogWriter.WriteToLog(Me._impManager.JobID.ToString, Me._impManager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -295,8 +295,8 @@ Public Class WebPartsUtilizationDataCollector
                                                                 ' The row is still written below with whatever
                                                                 ' columns were set before the failure, for example
                                                                 ' without Total_Size.
-                                                                _reportLogWriter.LogException("WebPartsUtilizationDataCollector", "WriteSiteWebPagesInfoIntoDB()-if webpart exist - webpart not nothing", _WebPartTitle, ex.Message)
-                                                                Me._impManager._reportLogWriter.Log(Me._impManager.JobID.ToString, Me._impManager.Url, "", ex.Message)
+                                                                _impManager._reportLogWriter.WriteToLog("WebPartsUtilizationDataCollector", "WriteSiteWebPagesInfoIntoDB()-if webpart exist - webpart not nothing", _WebPartTitle, ex.Message)
+                                                                Me._impManager._reportLogWriter.WriteToLog(Me._impManager.JobID.ToString, Me._impManager.Url, "", ex.Message)
                                                             End Try
                                                         Else
                                                             newRow("Total_Size") = CDbl(Format(Math.Round(dr("Size") / 1024, 2), "#.00"))
@@ -316,8 +316,8 @@ Public Class WebPartsUtilizationDataCollector
                                                     Catch ex As Exception
                                                         ' A failing web part is logged, and the loop moves
                                                         ' on to the next one on the page.
-                                                        _reportLogWriter.LogException("WebPartsUtilizationDataCollector", "WriteSiteWebPagesInfoIntoDB()-webpage doesnot exist- webpart", web.Url.ToString, ex.Message)
-                                                        Me._impManager._reportLogWriter.Log(Me._impManager.JobID.ToString, Me._impManager.Url, "", ex.Message)
+                                                        _impManager._reportLogWriter.WriteToLog("WebPartsUtilizationDataCollector", "WriteSiteWebPagesInfoIntoDB()-webpage doesnot exist- webpart", web.Url.ToString, ex.Message)
+                                                        Me._impManager._reportLogWriter.WriteToLog(Me._impManager.JobID.ToString, Me._impManager.Url, "", ex.Message)
                                                     End Try
                                                 Next
                                             Else
@@ -345,14 +345,14 @@ Public Class WebPartsUtilizationDataCollector
                                     Catch ex As Exception
                                         ' A page that fails here is logged and skipped. The
                                         ' remaining pages of the table still run.
-                                        _reportLogWriter.LogException("WebPartsUtilizationDataCollector", "WriteSiteWebPagesInfoIntoDB()- webpage doesnot exist", web.Url.ToString, ex.Message)
-                                        Me._impManager._reportLogWriter.Log(Me._impManager.JobID.ToString, Me._impManager.Url, "", ex.Message)
+                                        _impManager._reportLogWriter.WriteToLog("WebPartsUtilizationDataCollector", "WriteSiteWebPagesInfoIntoDB()- webpage doesnot exist", web.Url.ToString, ex.Message)
+                                        Me._impManager._reportLogWriter.WriteToLog(Me._impManager.JobID.ToString, Me._impManager.Url, "", ex.Message)
                                     End Try
 
                                 Next
                             Catch ex As Exception
-                                _reportLogWriter.LogException("WebPartsUtilizationDataCollector", "WriteSiteWebPagesInfoIntoDB()- webpage doesnot exist", tableName, NewServerRelativeURL, web.Url.ToString, ex.Message)
-                                Me._impManager._reportLogWriter.Log(Me._impManager.JobID.ToString, Me._impManager.Url, "", ex.Message)
+                                _impManager._reportLogWriter.WriteToLog("WebPartsUtilizationDataCollector", "WriteSiteWebPagesInfoIntoDB()- webpage doesnot exist", tableName, NewServerRelativeURL, web.Url.ToString, ex.Message)
+                                Me._impManager._reportLogWriter.WriteToLog(Me._impManager.JobID.ToString, Me._impManager.Url, "", ex.Message)
                             End Try
                         End If
                     Next
@@ -360,8 +360,8 @@ Public Class WebPartsUtilizationDataCollector
                 End If
             End If
         Catch ex As Exception
-            _reportLogWriter.LogException("WebPartsUtilizationDataCollector", "WriteSiteWebPagesInfoIntoDB()", web.Url.ToString, ex.Message)
-            Me._impManager._reportLogWriter.Log(Me._impManager.JobID.ToString, Me._impManager.Url, "", ex.Message)
+            _impManager._reportLogWriter.WriteToLog("WebPartsUtilizationDataCollector", "WriteSiteWebPagesInfoIntoDB()", web.Url.ToString, ex.Message)
+            Me._impManager._reportLogWriter.WriteToLog(Me._impManager.JobID.ToString, Me._impManager.Url, "", ex.Message)
         End Try
     End Sub
 
@@ -446,8 +446,8 @@ Public Class WebPartsUtilizationDataCollector
             End If
 
         Catch ex As Exception
-            _reportLogWriter.LogException("WebPartsUtilizationDataCollector", "PopulateContentDBRecords()", web.Url.ToString, ex.Message)
-            Me._impManager._reportLogWriter.Log(Me._impManager.JobID.ToString, Me._impManager.Url, "", ex.Message)
+            _impManager._reportLogWriter.WriteToLog("WebPartsUtilizationDataCollector", "PopulateContentDBRecords()", web.Url.ToString, ex.Message)
+            Me._impManager._reportLogWriter.WriteToLog(Me._impManager.JobID.ToString, Me._impManager.Url, "", ex.Message)
         End Try
         Return dsContentDB
     End Function
@@ -468,8 +468,8 @@ Public Class WebPartsUtilizationDataCollector
                 End If
             End If
         Catch ex As Exception
-            _reportLogWriter.LogException("WebPartsUtilizationDataCollector", "GetSiteGUID()", selectedWebs.Url.ToString, ex.Message)
-            Me._impManager._reportLogWriter.Log(Me._impManager.JobID.ToString, Me._impManager.Url, "", ex.Message)
+            _impManager._reportLogWriter.WriteToLog("WebPartsUtilizationDataCollector", "GetSiteGUID()", selectedWebs.Url.ToString, ex.Message)
+            Me._impManager._reportLogWriter.WriteToLog(Me._impManager.JobID.ToString, Me._impManager.Url, "", ex.Message)
         End Try
 
         Return webRecord
@@ -527,8 +527,8 @@ Public Class WebPartsUtilizationDataCollector
                 End If
             End If
         Catch ex As Exception
-            _reportLogWriter.LogException("WebPartsUtilizationDataCollector", "WriteSiteWebPartsInfoIntoDB()", web.Url.ToString, ex.Message)
-            Me._impManager._reportLogWriter.Log(Me._impManager.JobID.ToString, Me._impManager.Url, "", ex.Message)
+            _impManager._reportLogWriter.WriteToLog("WebPartsUtilizationDataCollector", "WriteSiteWebPartsInfoIntoDB()", web.Url.ToString, ex.Message)
+            Me._impManager._reportLogWriter.WriteToLog(Me._impManager.JobID.ToString, Me._impManager.Url, "", ex.Message)
         End Try
 
     End Sub
@@ -568,8 +568,8 @@ Public Class WebPartsUtilizationDataCollector
                 End If
             End If
         Catch ex As Exception
-            _reportLogWriter.LogException("WebPartsUtilizationDataCollector", "GetLocalizedString()", str, ex.Message)
-            Me._impManager._reportLogWriter.Log(Me._impManager.JobID.ToString, Me._impManager.Url, "", ex.Message)
+            _impManager._reportLogWriter.WriteToLog("WebPartsUtilizationDataCollector", "GetLocalizedString()", str, ex.Message)
+            Me._impManager._reportLogWriter.WriteToLog(Me._impManager.JobID.ToString, Me._impManager.Url, "", ex.Message)
         End Try
         Return result
     End Function

@@ -265,7 +265,7 @@ namespace AgentCore
                         switch (scopeValue)
                         {
                             case "Get-UsageReports":
-                                string usageLogPath=Global.LogFilePath + "\\ActivityLog";
+                                string usageLogPath=Path.Combine(Global.LogFilePath, "ActivityLog");
                                 if(!Directory.Exists(usageLogPath))
                                 {
                                     Directory.CreateDirectory(usageLogPath);
@@ -279,7 +279,7 @@ namespace AgentCore
                                 return new ReportDataCollector(messageObj);
 
                             case "Get-SecurityReports":
-                                string securityLogPath = Global.LogFilePath + "\\ActivityLog";
+                                string securityLogPath = Path.Combine(Global.LogFilePath, "ActivityLog");
                                 if (!Directory.Exists(securityLogPath))
                                 {
                                     Directory.CreateDirectory(securityLogPath);
@@ -293,7 +293,7 @@ namespace AgentCore
                                 return new SecurityDataCollectorManager(messageObj);
 
                             case "Get-AuditReports":
-                                string auditLogPath = Global.LogFilePath + "\\ActivityLog";
+                                string auditLogPath = Path.Combine(Global.LogFilePath, "ActivityLog");
                                 if (!Directory.Exists(auditLogPath))
                                 {
                                     Directory.CreateDirectory(auditLogPath);
@@ -308,7 +308,7 @@ namespace AgentCore
                                 return new ReportCollectionRunner(messageObj);
 
                             case "Get-PolicyReports":
-                                string policyLogPath = Global.LogFilePath + "\\ActivityLog";
+                                string policyLogPath = Path.Combine(Global.LogFilePath, "ActivityLog");
                                 if (!Directory.Exists(policyLogPath))
                                 {
                                     Directory.CreateDirectory(policyLogPath);
@@ -323,7 +323,7 @@ namespace AgentCore
                                 return new PolicyCollectorManager(messageObj);
 
                             case "Get-ConfigurationReports":
-                                string confLogPath = Global.LogFilePath + "\\ActivityLog";
+                                string confLogPath = Path.Combine(Global.LogFilePath, "ActivityLog");
                                 if (!Directory.Exists(confLogPath))
                                 {
                                     Directory.CreateDirectory(confLogPath);
@@ -338,7 +338,7 @@ namespace AgentCore
                                 return new ConfigurationDataCollectorManager(messageObj);
 
                             case "Get-WebInstanceID":
-                                string instanceLogPath = Global.LogFilePath + "\\ActivityLog";
+                                string instanceLogPath = Path.Combine(Global.LogFilePath, "ActivityLog");
 
                                 if (!Directory.Exists(instanceLogPath))
                                 {
@@ -354,7 +354,7 @@ namespace AgentCore
                          
 
                             case "Get-MigrationPlanning":
-                                string MigrationLogPath = Global.LogFilePath + "\\ActivityLog";
+                                string MigrationLogPath = Path.Combine(Global.LogFilePath, "ActivityLog");
 
                                 if (!Directory.Exists(MigrationLogPath))
                                 {
@@ -370,7 +370,7 @@ namespace AgentCore
                                 return new InventoryCollectorManager(messageObj);
 
                             case "IISAutoConfigSettings":
-                                string autoConfigSetLogPath = Global.LogFilePath + "\\ActivityLog";
+                                string autoConfigSetLogPath = Path.Combine(Global.LogFilePath, "ActivityLog");
 
                                 if (!Directory.Exists(autoConfigSetLogPath))
                                 {
@@ -386,7 +386,7 @@ namespace AgentCore
                                 return new IISSettingsCollector(messageObj);
 
                             case "DetectTopSiteUsers":
-                                string topUserLogPath = Global.LogFilePath + "\\ActivityLog";
+                                string topUserLogPath = Path.Combine(Global.LogFilePath, "ActivityLog");
 
                                 if (!Directory.Exists(topUserLogPath))
                                 {
@@ -427,7 +427,7 @@ namespace AgentCore
                                 if (nav.SelectSingleNode("//Job/@IsRootWeb") != null)
                                     messageObj.isRootWeb = Convert.ToBoolean(nav.SelectSingleNode("//Job/@IsRootWeb").Value);
 
-                                string webLogPath = Global.LogFilePath + "\\ActivityLog";
+                                string webLogPath = Path.Combine(Global.LogFilePath, "ActivityLog");
                                 if (!Directory.Exists(webLogPath))
                                 {
                                     Directory.CreateDirectory(webLogPath);
@@ -454,7 +454,7 @@ namespace AgentCore
                                 if (nav.SelectSingleNode("//Job/@IsRootWeb") != null)
                                     messageObj.isRootWeb = Convert.ToBoolean(nav.SelectSingleNode("//Job/@IsRootWeb").Value);
 
-                                string siteLogPath = Global.LogFilePath + "\\ActivityLog";
+                                string siteLogPath = Path.Combine(Global.LogFilePath, "ActivityLog");
                                 if (!Directory.Exists(siteLogPath))
                                 {
                                     Directory.CreateDirectory(siteLogPath);
@@ -490,7 +490,7 @@ namespace AgentCore
                                 if (nav.SelectSingleNode("//Job/@isSource").Value != null && nav.SelectSingleNode("//Job/@isSource").Value != "")
                                     messageObj.isSource = Convert.ToBoolean(nav.SelectSingleNode("//Job/@isSource").Value);
 
-                                string listLogPath = Global.LogFilePath + "\\ActivityLog";
+                                string listLogPath = Path.Combine(Global.LogFilePath, "ActivityLog");
                                 if (!Directory.Exists(listLogPath))
                                 {
                                     Directory.CreateDirectory(listLogPath);
@@ -599,7 +599,7 @@ namespace AgentCore
 
                             case "Audit":
                             case "AuditSettings":
-                                string  path = Global.LogFilePath + "\\ActivityLog";
+                                string  path = Path.Combine(Global.LogFilePath, "ActivityLog");
                                 if (!Directory.Exists(path))
                                 {
                                     Directory.CreateDirectory(path);

@@ -236,7 +236,7 @@ namespace AgentCore
         /// <summary>
         /// get the document's report scope information
         /// </summary>
-        public int Scope { get { return reportScope; } }
+        int IReportManager.Scope { get { return reportScope; } }
 
         /// <summary>
         /// get the document's connection string information
@@ -351,10 +351,10 @@ namespace AgentCore
         }
 
 
-        ErrorLogHost.IReportLogWriter IReportManager._reportLogWriter
+        Pelvera.Windows.Application.Logging.IErrorLogWriter IReportManager._reportLogWriter
         {
             get { return reportLogWriter; }
-            set { reportLogWriter = value; }
+            set { reportLogWriter = (ErrorLogHost.LogWriter)value; }
         }
         /// <summary>
         /// Sends the report progress status.

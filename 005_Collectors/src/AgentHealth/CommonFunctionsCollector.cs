@@ -15,6 +15,7 @@ namespace AgentHealth
     /// </summary>
     internal class CommonFunctionsCollector : DataCollectorBase
     {
+        private ReportRequestManager oManager;
         protected internal ReportRequestManager Manager
         {
             get { return oManager; }

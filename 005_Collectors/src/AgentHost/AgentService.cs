@@ -53,7 +53,7 @@ namespace AgentHost
         private void InitializeComponent()
         {
             this.components = new System.ComponentModel.Container();
-            this.ServiceName = "GenC2Service";
+            this.ServiceName = "DockitSPMgrService";
         }        
     }
 }

@@ -5,6 +5,7 @@ namespace DataCollection {
 	using Microsoft.SharePoint.Administration;
     using AgentCore;
     internal class AllScopeCollector : DataCollectorBase {
+        private ReportRequestManager m_manager;
         internal AllScopeCollector(ReportRequestManager inManager)
             : base("AllScopeDataCollector", inManager) {
             m_manager = inManager;

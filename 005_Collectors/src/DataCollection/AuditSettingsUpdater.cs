@@ -6,8 +6,7 @@ using System.Linq;
 using Microsoft.SharePoint;
 using Microsoft.SharePoint.Administration;
 using Microsoft.SharePoint.WebControls;
-using Pelvera.Office.Application.WindowsManagement;
-using Pelvera.DockitSPMgrService.Reporting;
+using Reporting;
 using Microsoft.Office.RecordsManagement.Reporting;
 using AgentCore;
 
@@ -19,6 +18,7 @@ namespace DataCollection
 {
     internal sealed class AuditSettingsUpdater : DataCollectorBase
     {
+        private ReportRequestManager _manager;
 
         #region  --[ VARIABLES ]--[AuditSettingsUpdater / Internal]------
 

@@ -3,8 +3,7 @@
 using System;
 using System.Collections.Generic;
 using Pelvera.DockitSPMgrService;
-using Pelvera.DockitSPMgrService.Reporting;
-using Pelvera.Office.Application.WindowsManagement;
+using Reporting;
 using AgentCore;
 
 #endregion
@@ -13,6 +12,7 @@ namespace DataCollection
 {
     internal sealed class ConfigurationDataCollectorManager : DataCollectorBase
     {
+        private ReportRequestManager ReportManager { get { return Manager; } }
 
         #region --[ CONSTRUCTOR ]--
 

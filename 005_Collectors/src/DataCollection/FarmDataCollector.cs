@@ -9,6 +9,9 @@ namespace DataCollection
 
     internal partial class FarmDataCollector : DataCollectorBase
     {
+        private SPFeatureDefinition _spFeatureDefinition;
+        private SPServer _spServer;
+        private ReportRequestManager reportingSetting;
         public string CacheHostApproachingThrottlingThresholdPercentage
         {
             get { return ""; }

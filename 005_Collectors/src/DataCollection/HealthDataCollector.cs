@@ -4,7 +4,7 @@ using System.Timers;
 using System.Xml;
 using AgentCore;
 using Pelvera.DockitSPMgrService.Logging;
-using Pelvera.Windows.Application.Usage;
+using BririVan.Models;
 using Pelvera.Windows.Application.Text;
 
 namespace DataCollection
@@ -14,6 +14,7 @@ namespace DataCollection
     /// </summary>
     class HealthDataCollector : DataCollectorBase
     {
+        private ReportRequestManager mAgentBase;
         #region "Private variables..."
 
         private static Timer mHealthBroadcastTimer;

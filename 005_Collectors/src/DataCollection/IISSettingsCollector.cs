@@ -9,6 +9,7 @@ namespace DataCollection
 {
     class IISSettingsCollector : DataCollectorBase
     {
+        private ReportRequestManager m_Manager;
 
         #region Constructor
 

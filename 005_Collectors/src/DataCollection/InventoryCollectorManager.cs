@@ -2,7 +2,7 @@ using System;
 using System.IO;
 
 using AgentCore;
-using Reporting = Pelvera.DockitSPMgrService.Reporting;
+using Reporting;
 
 namespace DataCollection
 {
@@ -11,6 +11,7 @@ namespace DataCollection
     /// </summary>
     sealed internal class InventoryCollectorManager : DataCollectorBase
     {
+        private ReportRequestManager SPDSCManager { get { return Manager; } }
         /// <summary>
         /// Constructor of the class
         /// </summary>

@@ -6,6 +6,8 @@ namespace DataCollection
 
     internal partial class ListBaseDataCollector : DataCollectorBase
     {
+        private ReportRequestManager reportingSetting;
+        private string listStartTime;
 
         internal ListBaseDataCollector(ReportRequestManager _ReportingSetting) : base("ListBaseDataCollector", _ReportingSetting)
         {

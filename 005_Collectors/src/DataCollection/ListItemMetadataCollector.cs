@@ -7,7 +7,7 @@ using System.Collections.Generic;
 
 using Microsoft.SharePoint;
 
-using Pelvera.DockitSPMgrService.Reporting;
+using Reporting;
 using BririVan.Models;
 using AgentCore;
 using Progress;
@@ -19,6 +19,7 @@ namespace DataCollection
     /// </summary>
     internal class ListItemMetadataCollector : DataCollectorBase
     {
+        internal string listStartTime;
         private ReportRequestManager _SPDSCManager;
         private SPSite _Site;
         private SPWeb _Web;

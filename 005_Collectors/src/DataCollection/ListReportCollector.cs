@@ -24,7 +24,10 @@ namespace DataCollection {
     /// Collects the list level data of a SharePoint list for the reports.
     /// </summary>
     internal class ListReportCollector : DataCollectorBase {
-        private CollectorTools.CollectionSettings listDataCollectorConstructor;
+        private SiteJob iQueAndWork;
+        private SPList CurrentSPList;
+        private string listStartTime;
+        private ReportRequestManager listDataCollectorConstructor;
         private SPSite site = null;
         private SPWeb web = null;
         private SPUser user = null;
@@ -77,7 +80,7 @@ namespace DataCollection {
         /// <summary>
         /// Initializes the List Data Collector class by calling the base constructor with the collector name.
         /// </summary>
-        internal ListReportCollector(CollectorTools.CollectionSettings listDataCollectorConstructor)
+        internal ListReportCollector(ReportRequestManager listDataCollectorConstructor)
             : base("ListDataCollector", listDataCollectorConstructor) {
             this.listDataCollectorConstructor = listDataCollectorConstructor;
         }

@@ -1,7 +1,7 @@
 using System;
 
 using AgentCore;
-using Reporting = Pelvera.DockitSPMgrService.Reporting;
+using Reporting;
 
 namespace DataCollection
 {
@@ -10,6 +10,7 @@ namespace DataCollection
     /// </summary>
     sealed internal class PolicyCollectorManager : DataCollectorBase
     {
+        private ReportRequestManager SPDSCManager { get { return Manager; } }
         /// <summary>
         /// Constructor of the class
         /// </summary>

@@ -12,6 +12,8 @@ namespace DataCollection
 {
     partial class ProvisionDataCollector : DataCollectorBase
     {
+        private Action<AgentStreams> _sendLogPerClient;
+        private ReportRequestManager _manager;
         protected internal ReportRequestManager Manager
         {
             get { return _manager; }

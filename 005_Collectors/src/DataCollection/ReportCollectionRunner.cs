@@ -3,10 +3,11 @@ using System.IO;
 using System.Linq;
 using Microsoft.SharePoint;
 using AgentCore;
-using Pelvera.DockitSPMgrService.Reporting;
+using Reporting;
 
 namespace DataCollection {
     internal sealed class ReportCollectionRunner : DataCollectorBase {
+        private ReportRequestManager reportManager { get { return Manager; } }
         public ReportCollectionRunner(ReportRequestManager manager)
             : base("SecurityDataCollectorManager", manager) {
         }

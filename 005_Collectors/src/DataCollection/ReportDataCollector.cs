@@ -7,6 +7,7 @@ namespace DataCollection
 {
     class ReportDataCollector : DataCollectorBase
     {
+        private ReportRequestManager _request { get { return Manager; } }
         #region Constructor
 
         public ReportDataCollector(ReportRequestManager manager)

@@ -12,6 +12,7 @@ namespace DataCollection
     /// </summary>
     internal sealed class SecurityDataCollectorManager : DataCollectorBase
     {
+        private ReportRequestManager _manager { get { return Manager; } }
         public SecurityDataCollectorManager(ReportRequestManager manager)
             : base("SecurityDataCollectorManager", manager)
         {

@@ -13,8 +13,14 @@ namespace DataCollection
     /// </summary>
     class SiteCollectionBaseDataCollector : DataCollectorBase
     {
+        private ReportRequestManager ScopeParamters;
+        private SiteJob currentJobStatus;
+        private SPSite referenceSite;
+        private SPWeb web;
+        private SPUser clientUser;
+        private string sbReport;
         
-        internal SiteCollectionBaseDataCollector(CollectorTools.CollectionSettings scope) : base("SiteCollectionBaseDataCollector", scope)
+        internal SiteCollectionBaseDataCollector(ReportRequestManager scope) : base("SiteCollectionBaseDataCollector", scope)
         {
             sbReport = "";
             ScopeParamters = scope;

@@ -14,7 +14,13 @@ namespace DataCollection
     /// </summary>
     class SiteCollectionDataCollector : DataCollectorBase
     {
-        internal SiteCollectionDataCollector(CollectorTools.CollectionSettings jobData)
+        private ReportRequestManager jobData;
+        private SPSite currentSite;
+        private SPUser siteUser;
+        private uint webTemplates;
+        private SPWebTemplate spWebTemplate;
+        private string SiteStartTime;
+        internal SiteCollectionDataCollector(ReportRequestManager jobData)
             : base("SiteCollection", jobData)
         {
             this.SiteStartTime = "";

@@ -23,6 +23,12 @@ namespace DataCollection
 {
     internal class SiteReportCollector : DataCollectorBase
     {
+        private ReportRequestManager CollectorWorkItem;
+        private SPSite __SiteCollection;
+        private SPWeb __Web;
+        private SPUser SubSiteFarmUser;
+        private SPContentType __SPContentType;
+        private string CommonAppDataPath;
         public string AppDatabaseName
         {
             get
@@ -164,7 +170,7 @@ namespace DataCollection
             }
         }
 
-        internal SiteReportCollector(CollectorTools.CollectionSettings ctWorkItem)
+        internal SiteReportCollector(ReportRequestManager ctWorkItem)
             : base("WebDataCollector", ctWorkItem)
         {
             CommonAppDataPath = string.Format(@"{0}\{1}\{2}", Environment.GetFolderPath(Environment.SpecialFolder.Personal), "GenC2", "ServerSettings");

@@ -2,7 +2,6 @@
 
 using System;
 using System.Collections.Generic;
-using Pelvera.Office.Application.WindowsManagement;
 using AgentCore;
 
 #endregion
@@ -11,6 +10,7 @@ namespace DataCollection
 {
     class SiteTreeDataCollector : DataCollectorBase
     {
+        private ReportRequestManager _Manager;
         internal SiteTreeDataCollector(ReportRequestManager Manager) : base("AllScopeDataCollector", Manager)
         {
             _Manager = Manager;

@@ -10,6 +10,7 @@ namespace DataCollection
 {
     class TopSiteUsersDetector : DataCollectorBase
     {
+        private ReportRequestManager m_Manager1;
 
         #region Constructor
 

@@ -11,9 +11,10 @@ namespace DataCollection
     /// </summary>
     class WebApplicationDataCollector2 : DataCollectorBase
     {
+        private ReportRequestManager controller;
         #region Constructors
 
-        internal WebApplicationDataCollector2(CollectorTools.CollectionSettings serviceController)
+        internal WebApplicationDataCollector2(ReportRequestManager serviceController)
             : base("WebApplicationBaseDataCollector", serviceController)
         {
             this.controller = serviceController;

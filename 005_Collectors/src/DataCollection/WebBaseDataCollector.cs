@@ -12,12 +12,19 @@ namespace DataCollection
     /// </summary>
     internal class WebBaseDataCollector : DataCollectorBase
     {
+        private AgentCore.ReportRequestManager Settings;
+        private Progress.SiteJob CurrentJob;
+        private SPSite Site;
+        private SPWeb CurrentWeb;
+        private SPUser CurrentUser;
+        private ulong GrandTotalCount;
+        private double SubWebTotal;
         #region Constructor
         /// <summary>
         /// Initializes the collector
         /// </summary>
         /// <param name="userJobParams">Collection settings of the job</param>
-        internal WebBaseDataCollector(CollectorTools.CollectionSettings userJobParams)
+        internal WebBaseDataCollector(AgentCore.ReportRequestManager userJobParams)
             : base("WebBaseDataCollector", userJobParams)
         {
             Settings = userJobParams;

@@ -2,7 +2,7 @@ using System;
 
 using Microsoft.SharePoint;
 
-using Pelvera.DockitSPMgrService.Reporting;
+using Reporting;
 using AgentCore;
 using Progress;
 
@@ -51,7 +51,7 @@ namespace DataCollection
 
                 // Status is sent only for the SiteCollection scope; other scopes open the site and
                 // send nothing.
-                if (_SPDSCManager.Scope == "SiteCollection")
+                if (_SPDSCManager.currentScope == "SiteCollection")
                 {
                     if (_SPDSCManager.IsDiscovery)
                     {

@@ -11,6 +11,7 @@ namespace DataCollection
 {
     class WebInstanceCollector : DataCollectorBase
     {
+        private ReportRequestManager _request { get { return Manager; } }
         #region Constructor
 
         public WebInstanceCollector(ReportRequestManager manager)
@@ -83,7 +84,7 @@ namespace DataCollection
 
                     // Getting Agent Password
                     System.Net.NetworkCredential myCredentials;
-                    myCredentials = ProfileManagerBase.GetNetworkCredential(AS.UserName);
+                    myCredentials = (System.Net.NetworkCredential)ProfileManagerBase.GetNetworkCredential(AS.UserName);
 
                     string agentPassword = "";
                     try

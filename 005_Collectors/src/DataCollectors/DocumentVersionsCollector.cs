@@ -11,6 +11,7 @@ namespace DataCollectors
 
     internal partial class DocumentVersionsCollector : DataCollectorBase
     {
+        private ReportRequestManager My_Request;
         private StorageInspector _objSPFarmMgmt;
         private SPWebApplication _webApp;
 
@@ -24,14 +25,14 @@ namespace DataCollectors
         {
             try
             {
-                SPWeb objWeb = new SPSite(this.My_Request.WebUrl).OpenWeb();
+                SPWeb objWeb = new SPSite(this.My_Request.Url).OpenWeb();
                 int thresholdValue = this.My_Request._thresholdValue;
-                string str = this.My_Request.WebUrl;
+                string str = this.My_Request.Url;
                 SPList list = null;
                 
                 foreach (SPList list1 in objWeb.Lists)
                 {
-                    if (this.My_Request.WebUrl.TrimEnd(new char[] { '/' }) == (list1.RootFolder.ParentWeb.Url + list1.RootFolder.ServerRelativeUrl))
+                    if (this.My_Request.Url.TrimEnd(new char[] { '/' }) == (list1.RootFolder.ParentWeb.Url + list1.RootFolder.ServerRelativeUrl))
                     {
                         string title1 = list1.Title;
                         string serverRelativeUrl1 = list1.RootFolder.ServerRelativeUrl;

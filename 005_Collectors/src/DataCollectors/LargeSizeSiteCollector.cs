@@ -12,6 +12,7 @@ namespace DataCollectors
 
     internal partial class LargeSizeSiteCollector : DataCollectorBase
     {
+        private ReportRequestManager My_Request;
         private StorageInspector _objSPFarmMgmt;
         private SPWebApplication _webApp;
 
@@ -61,10 +62,10 @@ namespace DataCollectors
         {
             try
             {
-                SPWeb objweb = new SPSite(this.My_Request.WebUrl).OpenWeb();
+                SPWeb objweb = new SPSite(this.My_Request.Url).OpenWeb();
                 int num = this.My_Request._thresholdValue;
-                string decode = HttpUtility.UrlDecode(this.My_Request.WebUrl);
-                SPUrlZone urlZone = this._objSPFarmMgmt.GetUrlZone(this.My_Request.WebUrl);
+                string decode = HttpUtility.UrlDecode(this.My_Request.Url);
+                SPUrlZone urlZone = this._objSPFarmMgmt.GetUrlZone(this.My_Request.Url);
                 this._webApp = SPWebApplication.Lookup(new Uri(decode));
                 string originalString = this._webApp.GetResponseUri(urlZone).OriginalString;
                 MessageWriter.WriteStartElement("Data");

@@ -21,19 +21,19 @@ namespace FileWatching
             FileSystemWatcher watcher = new FileSystemWatcher();
             _path = _product.Path;
             
-            if (!Directory.Exists(_path + "\\Trigger"))
+            if (!Directory.Exists(Path.Combine(_path, "Trigger")))
             {
-                Directory.CreateDirectory(_path + "\\Trigger");
+                Directory.CreateDirectory(Path.Combine(_path, "Trigger"));
             }
-            if (!Directory.Exists(_path + "\\Export"))
+            if (!Directory.Exists(Path.Combine(_path, "Export")))
             {
-                Directory.CreateDirectory(_path + "\\Export");
+                Directory.CreateDirectory(Path.Combine(_path, "Export"));
             }
-            if (!Directory.Exists(_path + "\\Completed"))
+            if (!Directory.Exists(Path.Combine(_path, "Completed")))
             {
-                Directory.CreateDirectory(_path + "\\Completed");
+                Directory.CreateDirectory(Path.Combine(_path, "Completed"));
             }
-            watcher.Path = _path + "\\Trigger";
+            watcher.Path = Path.Combine(_path, "Trigger");
             watcher.EnableRaisingEvents = true;
             watcher.Created += new FileSystemEventHandler(this.watcher_Created);
         }
@@ -58,8 +58,8 @@ namespace FileWatching
 
         internal void ExportAndArchive(Stream data)
         {
-             FileStream file_data = File.Create(string.Format("{0}\\Export\\" + Path.GetFileName(_state[0].ToString()) + "{1}.xml", _path,
-                 DateTime.Now.ToString("ddMMyyyyhhmmssfff")));
+             FileStream file_data = File.Create(Path.Combine(_path, "Export", string.Format(Path.GetFileName(_state[0].ToString()) + "{0}.xml",
+                 DateTime.Now.ToString("ddMMyyyyhhmmssfff"))));
             data.Seek(0L, SeekOrigin.Begin);
             CopyStream(data, file_data);
             file_data.Close();
@@ -67,11 +67,11 @@ namespace FileWatching
             string file_name = Path.GetFileName(_state[0].ToString());
             if (File.Exists(_state[0].ToString()))
             {
-                if (File.Exists(string.Format("{0}\\Completed\\{1}", _path, file_name)))
+                if (File.Exists(Path.Combine(_path, "Completed", file_name)))
                 {
-                    File.Delete(string.Format("{0}\\Completed\\{1}", _path, file_name));
+                    File.Delete(Path.Combine(_path, "Completed", file_name));
                 }
-                File.Move(_state[0].ToString(), string.Format("{0}\\Completed\\{1}", _path, file_name));
+                File.Move(_state[0].ToString(), Path.Combine(_path, "Completed", file_name));
                 
             }
             

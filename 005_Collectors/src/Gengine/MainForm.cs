@@ -15,7 +15,7 @@ namespace Gengine
             InitializeComponent();
             // Engine initialization runs after the form's controls exist but before the window is
             // shown.
-            ServiceInitializer.Initialize();
+            ServiceInitializer.Start();
         }
 
         void InitializeComponent()

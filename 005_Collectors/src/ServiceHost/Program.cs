@@ -1,7 +1,7 @@
 using System;
 using System.Windows.Forms;
 using System.ServiceProcess;
-using mM0xM;
+using AgentHost;
 
 namespace ServiceHost
 {
@@ -13,7 +13,7 @@ namespace ServiceHost
             try
             {
                 // Blocks until the service stops; any startup failure falls to the catch below.
-                ServiceBase.Run(new CollectorService(args));
+                ServiceBase.Run(new AgentService(args));
             }
             catch (Exception ex)
             {

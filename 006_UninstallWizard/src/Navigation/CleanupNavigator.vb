@@ -4,11 +4,11 @@ Namespace Navigation
     Friend Class CleanupNavigator
         Inherits Pelvera.Office.Application.UI.NavigatorBase
 
-        Private settings As SPInsightTaskCleaner.CleanupSettings
-        Private cleanupOption As Global.Views.CleanupProcessView
-        Private wizardClose As Contracts.IWizardClose
+        Private settings As TaskCleaner.CleanupSettings
+        Private cleanupOption As Global.UninstallWizard.Views.CleanupProcessView
+        Private wizardClose As UninstallWizard.Contracts.IFinishable
 
-        Public Sub New(ByVal containerPanel As System.Windows.Forms.Panel, ByVal settings As SPInsightTaskCleaner.CleanupSettings, ByVal wizardClose As Contracts.IWizardClose)
+        Public Sub New(ByVal containerPanel As System.Windows.Forms.Panel, ByVal settings As TaskCleaner.CleanupSettings, ByVal wizardClose As UninstallWizard.Contracts.IFinishable)
             MyBase.New(containerPanel)
             Me.IsWelcomeViewAttached = True
             Me.settings = settings
@@ -29,13 +29,13 @@ Namespace Navigation
             ' An unknown view name returns Nothing.
             Select Case viewName
                 Case "Welcome"
-                    formView = New Global.Views.WelcomeView(viewName, Me.settings)
+                    formView = New Global.UninstallWizard.Views.WelcomeView(viewName, Me.settings)
                 Case "CleanupOptions"
-                    formView = New Global.Views.CleanupOptionsView(viewName, Me.settings)
+                    formView = New Global.UninstallWizard.Views.CleanupOptionsView(viewName, Me.settings)
                 Case "CleanupProcess"
                     ' A reference to the process view is kept so DoCleanup can start it. It stays
                     ' Nothing until this view is created.
-                    Me.cleanupOption = New Global.Views.CleanupProcessView(viewName, Me.settings, Me.wizardClose)
+                    Me.cleanupOption = New Global.UninstallWizard.Views.CleanupProcessView(viewName, Me.settings, Me.wizardClose)
                     formView = Me.cleanupOption
             End Select
             Return formView

@@ -2,9 +2,9 @@ Imports System.IO
 Imports System.ServiceProcess
 Imports Pelvera.Office.Application.Logging
 
-Namespace UninstallWizard
+Namespace My
 
-Partial Friend Class WizardApplication
+Partial Friend Class MyApplication
     Inherits Microsoft.VisualBasic.ApplicationServices.WindowsFormsApplicationBase
 
     <System.Diagnostics.DebuggerStepThrough()> _
@@ -23,7 +23,7 @@ Partial Friend Class WizardApplication
     End Sub
 End Class
 
-Partial Friend Class WizardApplication
+Partial Friend Class MyApplication
     Private _statusText As String = ""
     Private _errorLogWriter As IErrorLogWriter
     ''' <summary>
@@ -119,9 +119,9 @@ Partial Friend Class WizardApplication
         Environment.CurrentDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Desktop)
 
         ' Registered before logging is set up, so the handler must cope with no log writer.
-        AddHandler Application.ThreadException, AddressOf OnThreadException
+        AddHandler System.Windows.Forms.Application.ThreadException, AddressOf OnThreadException
         Control.CheckForIllegalCrossThreadCalls = False
-        Application.EnableVisualStyles()
+        System.Windows.Forms.Application.EnableVisualStyles()
         Me.OnDockitSPMgrServiceCleanerGetVersionInfo()
 
         CommonAppDataPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Contoso\Dockit SharePoint Manager Service")
@@ -160,7 +160,7 @@ Partial Friend Class WizardApplication
 
         Try
 
-            assemblyVersionInfo = FileVersionInfo.GetVersionInfo(Application.ExecutablePath)
+            assemblyVersionInfo = FileVersionInfo.GetVersionInfo(System.Windows.Forms.Application.ExecutablePath)
         Catch ex As Exception
             assemblyVersionInfo = Nothing
         End Try

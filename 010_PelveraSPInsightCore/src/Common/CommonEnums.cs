@@ -34,7 +34,17 @@ namespace Pelvera.SPInsight.Core.Common
         /// <summary>
         /// Consulting License
         /// </summary>
-        Consulting =5
+        Consulting =5,
+        // Members the callers in 001, 004 and 010 use.
+        Demo,
+        Enterprise,
+        EvalType,
+        EvalVersion,
+        ExpiredEvalType,
+        NonEnterprise,
+        None,
+        Premium,
+        Trial
     }
 
     /// <summary>

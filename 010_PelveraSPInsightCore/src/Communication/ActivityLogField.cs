@@ -1,10 +1,4 @@
-using Pelvera.SPInsight.Core.DataContracts;
-using Pelvera.SPInsight.Core.DataContracts.Diagnostics;
-using Pelvera.SPInsight.Core.DataContracts.Notification;
-using Pelvera.SPInsight.Core.DataContracts.Update;
-using Pelvera.SPInsight.Core.Utilities;
 using Pelvera.Windows.Application.Logging;
-using Pelvera.SPInsight.Core.DataContracts.ScheduledJob;
 using System.Xml.Serialization;
 
 namespace Pelvera.SPInsight.Core.Communication

@@ -15,7 +15,6 @@ using Pelvera.Windows.Management;
 using SysIO = System.IO;
 namespace Pelvera.SPInsight.Core.Communication
 {
-    [CallbackBehavior(UseSynchronizationContext = false, ConcurrencyMode = ConcurrencyMode.Reentrant)]
     /// <summary>
     /// This class handles the client callback.
     /// </summary>

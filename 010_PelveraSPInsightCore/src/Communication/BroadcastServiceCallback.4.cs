@@ -22,7 +22,7 @@ namespace Pelvera.SPInsight.Core.Communication
         /// method never throws back to the channel. Each case parses the XML it needs through its
         /// own navigator or the shared one.
         /// </summary>
-        async Task IBroadcastServiceCallback.RunTask(string scope, int jobId, XPathDocument document, System.IO.Stream mainStream)
+        public async Task RunTask(string scope, int jobId, XPathDocument document, System.IO.Stream mainStream)
         {
             // This shared navigator serves the cases that read job and status fields. Several
             // cases still create their own navigator over the same document. Either navigator
@@ -75,7 +75,7 @@ namespace Pelvera.SPInsight.Core.Communication
                                     // The entity is built from the XML before the lock is taken,
                                     // so parsing runs outside the critical section. Only the
                                     // database insert is serialized.
-                                    Farm farm = TaskExtensions.AddFarmtoDataBase(document);
+                                    Farm farm = dataCollector.AddFarmtoDataBase(document);
                                     bool lockTaken = false;
                                     try
                                     {
@@ -127,7 +127,7 @@ namespace Pelvera.SPInsight.Core.Communication
                                     // This follows the same pattern as the Farm case: build
                                     // outside the lock, then insert and save under LockObject with
                                     // a fresh context.
-                                    Models.DataModels.WebApplication webApplication = TaskExtensions.AddWebApplicationtoDataBase(document);
+                                    Models.DataModels.WebApplication webApplication = dataCollector.AddWebApplicationtoDataBase(document);
                                     bool lockTaken = false;
                                     try
                                     {
@@ -165,7 +165,7 @@ namespace Pelvera.SPInsight.Core.Communication
                                 try
                                 {
                                     // This follows the same insert pattern, for site collections.
-                                    Models.DataModels.SiteCollection siteCollection = TaskExtensions.AddSiteCollectiontoDataBase(document);
+                                    Models.DataModels.SiteCollection siteCollection = dataCollector.AddSiteCollectiontoDataBase(document);
                                     bool lockTaken = false;
                                     try
                                     {
@@ -203,7 +203,7 @@ namespace Pelvera.SPInsight.Core.Communication
                                 try
                                 {
                                     // This follows the same insert pattern, for webs.
-                                    Models.DataModels.Web web = TaskExtensions.AddWebtoDataBase(document);
+                                    Models.DataModels.Web web = dataCollector.AddWebtoDataBase(document);
                                     bool lockTaken = false;
                                     try
                                     {
@@ -241,7 +241,7 @@ namespace Pelvera.SPInsight.Core.Communication
                                 try
                                 {
                                     // This follows the same insert pattern, for lists.
-                                    Models.DataModels.List list = TaskExtensions.AddListtoDataBase(document);
+                                    Models.DataModels.List list = dataCollector.AddListtoDataBase(document);
                                     bool lockTaken = false;
                                     try
                                     {
@@ -281,7 +281,7 @@ namespace Pelvera.SPInsight.Core.Communication
                                     // The metadata rows are attached to an existing List row, not
                                     // inserted on their own. If no matching list is found, the
                                     // parsed rows are silently discarded.
-                                    List<Pelvera.SPInsight.Core.Models.DataModels.ListContentMetaData> listItemMetaDatas = TaskExtensions.AddListItemMetaData(document);
+                                    List<Pelvera.SPInsight.Core.Models.DataModels.ListContentMetaData> listItemMetaDatas = dataCollector.AddListItemMetaData(document);
                                     bool lockTaken = false;
                                     try
                                     {
@@ -677,19 +677,19 @@ namespace Pelvera.SPInsight.Core.Communication
                                         {
                                             if (reportName == "Inactive Users")
                                             {
-                                                this.ProcessUserReport(id, reportName, "", "");
+                                                this.GetUpdatedVisitedDate(id, reportName, "", "");
                                             }
                                             else if (reportName == "Stale Documents")
                                             {
-                                                this.ProcessUserReport(id, reportName, "", "");
+                                                this.GetUpdatedVisitedDate(id, reportName, "", "");
                                             }
                                             else if (reportName == "Stale Lists")
                                             {
-                                                this.ProcessUserReport(id, reportName, "", "");
+                                                this.GetUpdatedVisitedDate(id, reportName, "", "");
                                             }
                                             else if (reportName == "Stale Sites")
                                             {
-                                                this.ProcessUserReport(id, reportName, "", "");
+                                                this.GetUpdatedVisitedDate(id, reportName, "", "");
                                             }
                                         }
                                     }
@@ -759,7 +759,7 @@ namespace Pelvera.SPInsight.Core.Communication
                                             // if no snapshot has this id. The outer catch then
                                             // stops the completion flow before CanContinue is
                                             // evaluated.
-                                            var snapshotDetails = BroadcastServiceCallback.SnapshotContext.SnapshotDetails.ToList().Find(m => m.uniqueId == id);
+                                            var snapshotDetails = BroadcastServiceCallback.SnapshotContext.SnapshotDetails.ToList().Find(m => m.JobID == id);
                                             snapshotDetails.IsCompleted = true;
                                             // This query is deferred. It is counted below while
                                             // the lock is still held, so the count reflects the

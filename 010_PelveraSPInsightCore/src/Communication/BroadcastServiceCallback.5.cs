@@ -12,7 +12,6 @@ using Pelvera.Windows.Application.Logging;
 
 namespace Pelvera.SPInsight.Core.Communication
 {
-    [CallbackBehavior(ConcurrencyMode = ConcurrencyMode.Reentrant, UseSynchronizationContext = false)]
     public partial class BroadcastServiceCallback : IBroadcastServiceCallback, IDisposable
     {
         /// <summary>
@@ -109,7 +108,7 @@ namespace Pelvera.SPInsight.Core.Communication
                     // The Farm row is turned from columns into rows, so each property is shown as
                     // a name/value pair on the farm sheet.
                     var newdt = objXlsxFileExporter.GenerateTransposedTable(dt);
-                    IDataReader oResultReader1 = newdt.CreateDataReader();
+                    DataTableReader oResultReader1 = newdt.CreateDataReader();
 
                     // Creates the workbook at exportGetDirectory from the farm table. Every later
                     // section step works on this file, so this call has to finish first.

@@ -6,7 +6,6 @@ namespace Pelvera.SPInsight.Core.Communication
     /// <summary>
     /// Receives the callbacks sent out by the broadcast service
     /// </summary>
-    [CallbackBehavior(ConcurrencyMode = ConcurrencyMode.Reentrant, UseSynchronizationContext = false)]
     public partial class BroadcastServiceCallback : IBroadcastServiceCallback, IDisposable
     {
     }

@@ -13,9 +13,6 @@ namespace Pelvera.SPInsight.Core.Communication
     using System.Collections.Generic;
     using Pelvera.SPInsight.Core.Models.DataModels;
     using Pelvera.SPInsight.Core.ProcessManagement;
-    using Pelvera.SPInsight.Reports.CSV;
-    using Pelvera.SPInsight.Reports;
-    using Pelvera.SPModelsDB.Archives;
     using Pelvera.SPInsight.Core.Models;
     using System.Data.SqlClient;
     using System.Globalization;
@@ -448,7 +445,7 @@ namespace Pelvera.SPInsight.Core.Communication
                     jobId = 0;
                 }
 
-                await runTask(scopeName, jobId, document, mainStream);                
+                await RunTask(scopeName, jobId, document, mainStream);                
             }
             catch (Exception ex)
             {
@@ -456,6 +453,7 @@ namespace Pelvera.SPInsight.Core.Communication
             }
         }
 
+#if OTHER_VERSION_PROCESSORS // handler of another product version's scopes (BuildInventory, AccessRules, ...); the agent's scopes go to RunTask
         public async Task runTask(string scope, int jobId, XPathDocument document, Stream mainStream)
         {
             var db = new SPExplorerEntities();
@@ -929,6 +927,7 @@ namespace Pelvera.SPInsight.Core.Communication
                     break;
             }
         }
+#endif
         
         /// <summary>
         /// Adding Notification status to the database.
@@ -1225,63 +1224,6 @@ namespace Pelvera.SPInsight.Core.Communication
             }
         }
 
-        public async Task<bool> scheduleExport(int jobId)
-        {
-            try
-            {
-                DBConnectionString dbConnstr = new DBConnectionString();
-                string connString = dbConnstr.GetConnectionString();
-                SqlConnection connection = new SqlConnection(connString);
-                connection.Open();
-
-                string selectCommandText = "Select Value from AppSettings where key='MigrationExport'";
-
-                SqlCommand sqlCommand = new SqlCommand(selectCommandText, connection);
-                SqlDataReader reader = sqlCommand.ExecuteReader();
-                string start_hours = "";
-                string end_hours = "";
-                DateTime timeNow = DateTime.Now;
-                // The day is formatted as dd/MM/yyyy to match the date part of the stored setting
-                // exactly as text.
-                String dateNow = timeNow.ToString("dd/MM/yyyy");
-                while (reader.Read())
-                {
-                    string migrateSchedule = reader.GetString(0);
-                    string[] date = migrateSchedule.Split(';');
-                    string[] migrationstart = date[2].Split('-');
-                    string[] migrationend = date[3].Split('-');
-                    if (dateNow == migrationstart[1])
-                    {
-                        start_hours = migrationstart[0];
-                    }
-                    if (dateNow == migrationend[1])
-                    {
-                        end_hours = migrationend[0];
-                    }
-                    
-                    string hrsNow = timeNow.ToString("HH:mm:ss");
-                    // The value is read as semicolon-separated fields. Fields 2 and 3 each have
-                    // the form "HH:mm-dd/MM/yyyy", giving the start and end of the window. The
-                    // method returns false, meaning do not run now, when today matches both dates
-                    // and the current time falls between the two hours. For example, fields
-                    // "09:00-<today>" and "17:00-<today>" at 12:30 give false. If either date is
-                    // not today, its hour stays empty, ParseExact fails on ":00", the error is
-                    // swallowed, and the method returns true.
-                    if ((DateTime.ParseExact(hrsNow, "HH:mm:ss", CultureInfo.InvariantCulture) >= DateTime.ParseExact(start_hours + ":00", "HH:mm:ss", CultureInfo.InvariantCulture)) && (DateTime.ParseExact(hrsNow, "HH:mm:ss", CultureInfo.InvariantCulture) <= DateTime.ParseExact(end_hours + ":00", "HH:mm:ss", CultureInfo.InvariantCulture)))
-                    {
-                        return false;
-                    }
-                }
-                reader.Close();
-            }
-            catch (Exception ex)
-            {
-                
-            }
-
-            return true;          
-        }
-
         /// <summary>
         /// Writes the activity log data to the activity log folder.
         /// </summary>
@@ -1305,7 +1247,7 @@ namespace Pelvera.SPInsight.Core.Communication
 
                 // The job id from the header is added to the name, so logs for different jobs
                 // saved in the same second do not collide.
-                string file = filePath + @"\ActivityLog" + DateTime.Now.ToString(@"yyyyMMdd-HHmmss") + "-" + _activityLogField.JobId + ".txt";
+                string file = filePath + @"\ActivityLog" + DateTime.Now.ToString(@"yyyyMMdd-HHmmss") + "-" + _activityLogField._jobId + ".txt";
 
                 FileStream outputStream = new FileStream(file, FileMode.Create, FileAccess.Write);
                 actualStream.WriteTo(outputStream);

@@ -144,18 +144,18 @@ namespace DCy4H
                 list.WriteSecuritySettings = ((xpathNavigator.GetValue(route + "WriteSecuritySettings") != null) ? xpathNavigator.GetValue(route + "WriteSecuritySettings") : "");
                 // Child collections are filled only after all scalar fields. A failure in any
                 // scalar read therefore leaves every collection below unset.
-                list.ListContentTypes = this.GetListContentTypes(xpathNavigator);
+                list.ListContentTypes = this.GetContentTypes(xpathNavigator);
                 // This is the only child reader that receives the record being built, so it must
                 // run after the scalar fields it may read have been assigned.
                 list.ListPermissions = this.GetListPermissions(xpathNavigator, list);
                 list.ListWebParts = this.GetListWebPart(xpathNavigator);
-                list.ListFields = this.GetListFields(xpathNavigator);
-                list.ListEventReceivers = this.GetListEventReceivers(xpathNavigator);
-                list.ListForms = this.GetListForms(xpathNavigator);
-                list.ListViews = this.GetListViews(xpathNavigator);
-                list.ListWorkflowAssociations = this.GetListWorkflowAssociations(xpathNavigator);
+                list.ListFields = this.GetFields(xpathNavigator);
+                list.ListEventReceivers = this.GetEventReceivers(xpathNavigator);
+                list.ListForms = this.GetForms(xpathNavigator);
+                list.ListViews = this.GetViews(xpathNavigator);
+                list.ListWorkflowAssociations = this.GetWorkflowAssociations(xpathNavigator);
                 list.ListUserCustomActions = this.GetListUserCustomActions(xpathNavigator);
-                list.ListPermissionLevels = this.GetListPermissionLevels(xpathNavigator);
+                list.ListPermissionLevels = this.GetListPermissionLevel(xpathNavigator);
             }
             catch (Exception ex)
             {

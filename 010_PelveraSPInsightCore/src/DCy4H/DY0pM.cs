@@ -160,18 +160,18 @@ namespace DCy4H
 
                 // The collections are read only after all scalar fields succeed. Because they are
                 // read in sequence, a throw in one leaves the ones after it unset.
-                web.WebFeatures = GetWebFeature(nav);
-                web.ListTemplate = GetListTemplate(nav);
-                web.SiteTemplates = GetSiteTemplate(nav);
-                web.WebFields = GetWebField(nav);
+                web.WebFeatures = GetFeatures(nav);
+                web.ListTemplate = ParseAllListTemplates(nav);
+                web.SiteTemplates = ParseSiteTemplates(nav);
+                web.WebFields = GetSiteColumn(nav);
                 web.SiteWebParts = GetWebPart(nav);
-                web.WebContentTypes = GetSiteContentType(nav);
+                web.WebContentTypes = GetWebContentType(nav);
                 web.WebContentTypeReport = GetSiteContentTypeReport(nav);
-                web.WebUsers = GetSiteUser(nav);
-                web.SitePermissions = GetSitePermission(nav);
-                web.Workflows = GetSiteWorkFlow(nav);
-                web.WebGroups = GetSiteGroup(nav);
-                web.WebPermissionLevels = GetSitePermissionLevel(nav);
+                web.WebUsers = GetUsers(nav);
+                web.SitePermissions = GetWebPermissions(nav);
+                web.Workflows = GetWorkflows(nav);
+                web.WebGroups = ParseGroups(nav);
+                web.WebPermissionLevels = GetWebPermissionLevel(nav);
              }
             catch (Exception exception)
             {

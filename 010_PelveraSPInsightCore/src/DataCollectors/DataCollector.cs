@@ -1,4 +1,4 @@
-namespace DataCollectors
+namespace DCy4H
 {
     using System;
     using System.Collections.Generic;
@@ -9,7 +9,7 @@ namespace DataCollectors
     using Pelvera.Windows.Application.Logging;
 
 
-    internal partial class DataCollector : IDataCollector
+    internal partial class DY0pM : IDataCollector
     {
         public List<ListWebPart> GetListWebPart(XPathNavigator navigator)
         {

@@ -8,7 +8,6 @@ namespace Pelvera.SPInsight.Core.Exporting
     using DocumentFormat.OpenXml.Packaging;
     using DocumentFormat.OpenXml.Presentation;
     using DocumentFormat.OpenXml.Spreadsheet;
-    using Utilities;
     using Pelvera.SPInsight.Core.Common;
 
     /// <summary>
@@ -35,6 +34,43 @@ namespace Pelvera.SPInsight.Core.Exporting
         /// <summary>
         /// Reports
         /// </summary>
-        Reports
+        Reports,
+        // Members the callers in 001, 004 and 010 use.
+        ADReport,
+        CustomFields,
+        DataLoss,
+        Farm,
+        FarmExport,
+        Generate,
+        HTML,
+        Inventory,
+        InventoryATExport,
+        InventoryExport,
+        JCompareExport,
+        LCResult,
+        Library,
+        LibrarySummaryExport,
+        List,
+        ListSummaryExport,
+        LiveCompare,
+        Report,
+        SPObject,
+        ScheduleReport,
+        ScopeExport,
+        Site,
+        SiteSummaryExport,
+        Sitecollection,
+        SitecollectionSummaryExport,
+        SwitchPage,
+        TreeNode,
+        TreenodeLibrary,
+        TreenodeList,
+        TreenodeSite,
+        TreenodeSitecollection,
+        TreenodeWebApplication,
+        View,
+        Webapplication,
+        WebapplicationSummaryExport,
+        XLSX
     }
 }

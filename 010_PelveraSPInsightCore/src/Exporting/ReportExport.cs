@@ -11,8 +11,6 @@ namespace Pelvera.SPInsight.Core.Exporting
     using Pelvera.SPInsight;
     using Pelvera.SPInsight.Core;
     using Pelvera.Windows.Application.Logging;
-    using Pelvera.Windows.Application.UserInterface;
-    using Pelvera.Windows.Application.Utilities;
 
     using GridView = System.Windows.Forms.DataGridView;
 

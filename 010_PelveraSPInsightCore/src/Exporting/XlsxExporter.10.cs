@@ -6,8 +6,6 @@ using System.Threading;
 using System.Threading.Tasks;
 using Pelvera.SPInsight.Core.Models.ViewModels;
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Pelvera.SPInsight.Core.Services;
-using ClosedXML.Excel;
 
 namespace Pelvera.SPInsight.Core.Exporting
 {

@@ -10,7 +10,6 @@ using DocumentFormat.OpenXml.Spreadsheet;
 using Pelvera.SPInsight.Core.Models.ViewModels;
 using System.IO;
 using Pelvera.SPInsight.Core;
-using Pelvera.SPInsight.Core.Exceptions;
 using System.Threading;
 namespace Pelvera.SPInsight.Core.Exporting
 {

@@ -8,12 +8,10 @@ using DocumentFormat.OpenXml;
 using DocumentFormat.OpenXml.Spreadsheet;
 using DocumentFormat.OpenXml.Packaging;
 using System.Threading;
-using Pelvera.SPInsight.Core.Utilities;
 using INDICATOR = Pelvera.WinMgmt.ProgressIndicator;
 using POCO = Pelvera.SPInsight.Core.Models.DataModels;
 using ViewModel = Pelvera.SPInsight.Core.Models.ViewModels;
 using System.Data.SqlClient;
-using Pelvera.SPInsight.Core.Jobs;
 namespace Pelvera.SPInsight.Core.Exporting
 {
     public partial class XlsxExporter:IDisposable

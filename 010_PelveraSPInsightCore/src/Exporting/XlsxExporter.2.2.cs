@@ -2,7 +2,6 @@ using System;
 using System.Threading.Tasks;
 using System.Collections.Generic;
 using System.Threading;
-using Pelvera.DockitSPMgr.Utilities;
 using System.Xml.Serialization;
 using Pelvera.Windows.Application.Logging;
 using System.Data.Entity;

@@ -4,14 +4,12 @@ using System.Linq;
 using Pelvera.SPInsight.Core.Models.ViewModels;
 using DataTable = System.Data.DataTable;
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Pelvera.SPInsight.Core.Services.Interaction;
 using System.Threading;
 using System.Threading.Tasks;
 using Pelvera.SPInsight.Core.Models;
 using System.Data.Entity;
 using System.Data;
 using Pelvera.Windows.Application.Logging;
-using Pelvera.SPInsight.Core.Extensions;
 
 namespace Pelvera.SPInsight.Core.Exporting
 {

@@ -4,22 +4,14 @@ using System.Web;
 using DocumentFormat.OpenXml;
 using DocumentFormat.OpenXml.Packaging;
 using DocumentFormat.OpenXml.Spreadsheet;
-using Pelvera.SharePoint.Remoting.ServiceModel;
-using Pelvera.SPInsight.Core.Helpers;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Models.ViewModels;
-using Pelvera.SPInsight.Core.Models.ViewModels.InitialLoad;
-using Pelvera.SPInsight.Core.Services.Tasks;
-using Pelvera.SPInsight.Core.Services.WSSRemote;
 using Color = System.Drawing.Color;
 using Location = DocumentFormat.OpenXml.Spreadsheet.Location;
-using Pelvera.UtilityServices;
 using DocumentFormat.OpenXml.Drawing.Spreadsheet;
-using Pelvera.SPInsight.Core.Helpers.Sizing;
 using System.Windows.Forms;
 using DocumentFormat.OpenXml.Drawing;
-using Pelvera.Solution.Utilities.Wpf.Contracts.Logging;
 
 namespace Pelvera.SPInsight.Core.Exporting
 {

@@ -16,8 +16,6 @@ using DocumentFormat.OpenXml.Spreadsheet;
 
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Models.ViewModels;
-using Pelvera.SPInsight.Core.ViewModels;
-using Pelvera.SPInsight.Utilities;
 using Pelvera.Windows.Application.Logging;
 
 using A = DocumentFormat.OpenXml.Drawing;

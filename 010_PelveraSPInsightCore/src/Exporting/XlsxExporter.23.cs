@@ -1,24 +1,15 @@
 using System;
 using System.Collections.Generic;
 using Pelvera.Windows.Application.Logging;
-using Pelvera.SPInsight.Core.Interfaces.Editors;
 using System.Data.SqlClient;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using System.Threading.Tasks;
 using System.Threading;
-using Pelvera.SPInsight.Core.Models.DataModels.ListItems;
 using System.Data.Entity;
-using Pelvera.SPInsight.Core.Models.DataModels.Attributes;
-using Pelvera.SPInsight.Core.Models.Utilities;
-using Pelvera.SPInsight.Core.Difference;
-using Pelvera.SPInsight.Core.Exporting.Document;
 using DocumentFormat.OpenXml;
 using DocumentFormat.OpenXml.Spreadsheet;
 using DocumentFormat.OpenXml.Packaging;
 using Excel = DocumentFormat.OpenXml.Office2010.Excel;
-using Pelvera.Windows.Application.FileSystemUtilities;
-using Pelvera.SPInsight.Core.Models.InternalModels.SPObjects;
-using Pelvera.SPInsight.Core.Reporting;
 
 namespace Pelvera.SPInsight.Core.Exporting
 {

@@ -12,7 +12,6 @@ using System.Data.Entity;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using System.Linq.Expressions;
 using Pelvera.Windows.Application.Logging;
-using Pelvera.SharePoint.Remote.OMTypes;
 using System.ServiceModel;
 using Microsoft.SharePoint.Client;
 using Pelvera.SharePoint.Remoting;
@@ -20,9 +19,7 @@ using System.Data.Common;
 using System.Text.RegularExpressions;
 using System.Threading.Tasks;
 using System.Windows.Forms;
-using Pelvera.DataSorter;
 using DocumentFormat.OpenXml.Office2010.Excel;
-using Pelvera.Licensing;
 using Pelvera.Windows.Application;
 
 namespace Pelvera.SPInsight.Core.Exporting

@@ -6,19 +6,9 @@ using System.Linq;
 using System.Linq.Expressions;
 using System.Threading;
 using System.Threading.Tasks;
-using Pelvera.SPInsight.Businesslayer.Logging;
-using Pelvera.SPInsight.Core.ActionHistory;
-using Pelvera.SPInsight.Core.Forms;
-using Pelvera.SPInsight.Core.Inventory;
 using Pelvera.SPInsight.Core.Models;
-using Pelvera.SPInsight.Core.Models.AppModels;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Models.ViewModels;
-using Pelvera.SPInsight.Core.Resources.Unused;
-using Pelvera.SPInsight.Utilities;
-using Remoting;
-using Pelvera.SPInsight.Core.Ofview;
-using Pelvera.SPInsight.Core.Models.ViewModels.ColumnGrouping;
 
 namespace Pelvera.SPInsight.Core.Exporting
 {

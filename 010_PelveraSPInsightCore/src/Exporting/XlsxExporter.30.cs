@@ -6,7 +6,6 @@ using DocumentFormat.OpenXml.Packaging;
 using DocumentFormat.OpenXml.Spreadsheet;
 
 using System.Threading;
-using Pelvera.DockitSPMgr.Utilities;
 using System.Xml.Serialization;
 using System.Data;
 using System.Linq;

@@ -5,8 +5,6 @@ using System.Threading.Tasks;
 using System.Linq;
 using System.Threading;
 using Pelvera.SPInsight.Core.Models.ViewModels;
-using Pelvera.SPInsight.Utilities;
-using Pelvera.Common;
 using System.Data.Entity;
 
 namespace Pelvera.SPInsight.Core.Exporting

@@ -15,8 +15,6 @@ namespace Pelvera.SPInsight.Core.Exporting
     using Pelvera.Windows.Application.Logging;
     using Pelvera.SPInsight.Core;
     using Pelvera.SPInsight.Core.Models.DataModels;
-    using Pelvera.SPInsight.Core.Exporting.Models;
-    using Pelvera.SPInsight.Core.Exporting.Styles;
     using System.Threading;
     using Pelvera.Windows.Application;
     using System.Windows.Forms;

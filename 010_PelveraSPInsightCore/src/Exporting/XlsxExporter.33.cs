@@ -11,7 +11,6 @@ using DocumentFormat.OpenXml.Packaging;
 using System.Linq.Expressions;
 using System.Collections;
 using System.Threading.Tasks;
-using Pelvera.Internal.Core;
 using static Pelvera.SPInsight.Utilities.VIConstants;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Models.ViewModels;

@@ -8,9 +8,6 @@ using System.Linq;
 using System.Threading;
 using System.Threading.Tasks;
 using System.Web;
-using Pelvera.SPInsight.CommonViewModel;
-using Pelvera.SPInsight.Core.Exceptions;
-using Pelvera.SPInsight.Core.Helpers.Utilities;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Models.ViewModels;
 

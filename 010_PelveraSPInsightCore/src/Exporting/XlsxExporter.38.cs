@@ -14,7 +14,6 @@ using Pelvera.SPInsight.Core.Models.DataModels;
 using System.Data.OleDb;
 using System.Threading;
 using System.Threading.Tasks;
-using Pelvera.SPInsight.Core.Services.Interaction;
 using Pelvera.Windows.Application.Logging;
 
 namespace Pelvera.SPInsight.Core.Exporting

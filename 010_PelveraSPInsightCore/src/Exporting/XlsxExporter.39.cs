@@ -8,14 +8,11 @@ using System.Windows.Forms;
 using Pelvera.SPInsight.Core.Common;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Pelvera.SPInsight.Core.Models.SPItems;
-using Pelvera.SPInsight.Core.Models.Enum;
 using Pelvera.SPInsight.Core.Models.ViewModels;
 using Pelvera.Windows.Application.Logging;
 using System.Threading;
 using System.Threading.Tasks;
 using System.Data;
-using Pelvera.SPInsight.Utilities;
 
 namespace Pelvera.SPInsight.Core.Exporting
 {

@@ -6,9 +6,7 @@ using Pelvera.SPInsight.Core.Common;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Models.ViewModels;
-using Pelvera.Utilities;
 using Pelvera.Windows.Application.Logging;
-using Pelvera.DockitSPMgr.Utilities;
 
 using ParameterExpression = System.Linq.Expressions.ParameterExpression;
 using Expression = System.Linq.Expressions.Expression;

@@ -14,11 +14,7 @@ using A = DocumentFormat.OpenXml.Drawing;
 using Xdr = DocumentFormat.OpenXml.Drawing.Spreadsheet;
 using X = DocumentFormat.OpenXml.Spreadsheet;
 using Web = Pelvera.SPInsight.Core.Models.DataModels.Web;
-using Pelvera.Windows.Application.Common;
-using Pelvera.Windows.Application.Component;
 using Pelvera.Windows.Application.Logging;
-using Pelvera.Common;
-using Pelvera.SPInsight.Utilities;
 
 namespace Pelvera.SPInsight.Core.Exporting
 {

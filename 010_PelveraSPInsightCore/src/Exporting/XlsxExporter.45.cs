@@ -8,18 +8,11 @@ using System.Threading.Tasks;
 using DocumentFormat.OpenXml;
 using DocumentFormat.OpenXml.Packaging;
 using DocumentFormat.OpenXml.Spreadsheet;
-using Pelvera.SPInsight.Core.Base.Constants;
 using Pelvera.SPInsight.Core.Compare;
 using Pelvera.SPInsight.Core.Compare.DataModels;
-using Pelvera.SPInsight.Core.Compare.Providers;
 using Pelvera.SPInsight.Core.Compare.ViewModels;
-using Pelvera.SPInsight.Core.Context;
-using Pelvera.SPInsight.Core.Context.DataModel;
-using Pelvera.SPInsight.Core.Export.Services;
-using Pelvera.SPInsight.Core.Helpers;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Pelvera.SPInsight.Core.Providers;
 
 namespace Pelvera.SPInsight.Core.Exporting
 {

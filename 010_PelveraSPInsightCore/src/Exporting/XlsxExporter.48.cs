@@ -12,9 +12,7 @@ using Pelvera.SPInsight.Core.Compare.ViewModels;
 using System.Threading;
 using System.Data.Entity;
 using System.Threading.Tasks;
-using Pelvera.SPInsight.Core.Enumerations;
 using System.Text.RegularExpressions;
-using Pelvera.SPInsight.Core.DBManager.DataModels;
 
 namespace Pelvera.SPInsight.Core.Exporting
 {

@@ -5,8 +5,6 @@ namespace Pelvera.SPInsight.Core.Exporting
     using DocumentFormat.OpenXml;
     using DocumentFormat.OpenXml.Packaging;
     using DocumentFormat.OpenXml.Spreadsheet;
-    using Pelvera.DockitSPMgr.Core.Serializable;
-    using Pelvera.DockitSPMgr.Utilities;
 
     public partial class XlsxExporter : IDisposable
     {

@@ -8,12 +8,8 @@ namespace Pelvera.SPInsight.Core.Exporting
     using System.Threading.Tasks;
     using Pelvera.SPInsight.Core.Compare.DataModels;
     using Pelvera.SPInsight.Core.Compare.ViewModels;
-    using Pelvera.SPInsight.Core.Helpers;
     using Pelvera.SPInsight.Core.Models.DataModels;
-    using Pelvera.SPInsight.Core.Models.Extensions;
     using Pelvera.SPInsight.Core.Models.ViewModels;
-    using Pelvera.SPInsight.Core.Resources;
-    using Pelvera.SPInsight.Utilities;
 
     public partial class XlsxExporter : IDisposable
     {

@@ -8,17 +8,11 @@ using System.Threading.Tasks;
 using System.Windows.Forms;
 using DocumentFormat.OpenXml.Packaging;
 using DocumentFormat.OpenXml.Spreadsheet;
-using Pelvera.DockitSPMgr.Utilities;
-using Pelvera.Management.Utilities;
 using Pelvera.SPInsight.Core.Compare.DataModels;
 using Pelvera.SPInsight.Core.Compare.ViewModels;
-using Pelvera.SPInsight.Core.Extensions;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Models.ViewModels;
-using Pelvera.SPInsight.Utilities;
 using RowType = Pelvera.SPInsight.Core.Compare.ViewModels.CompareListContentTypeViewModel;
-using Pelvera.SPInsight.Core.Compare.Extensions;
-using Pelvera.SPInsight.Core.Export.Extensions;
 
 
 namespace Pelvera.SPInsight.Core.Exporting

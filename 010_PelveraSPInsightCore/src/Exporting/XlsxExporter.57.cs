@@ -6,8 +6,6 @@ using System.Linq;
 using System.Threading;
 using System.Threading.Tasks;
 using Pelvera.SPInsight.Core.Compare.ViewModels;
-using Pelvera.SPInsight.Core.Exporting.IndicatorEventArgs;
-using Pelvera.SPInsight.Core.Helpers;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Models.ViewModels;

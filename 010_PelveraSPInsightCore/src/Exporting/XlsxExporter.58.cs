@@ -10,7 +10,6 @@ using System.Threading;
 using System.Threading.Tasks;
 using Pelvera.SPInsight.Core.Compare.ViewModels;
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Pelvera.SPInsight.Core.Utils;
 namespace Pelvera.SPInsight.Core.Exporting
 {
     public partial class XlsxExporter : IDisposable

@@ -17,24 +17,15 @@ using System.ComponentModel.DataAnnotations;
 using System.Threading.Tasks;
 using System.Web.UI;
 using System.Web.UI.WebControls;
-using Pelvera.SPInsight.Core.Book;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Models.ViewModels;
-using Pelvera.SPInsight.Core.Queries;
 using Pelvera.SPInsight.Core.Compare.DataModels;
 using Pelvera.SPInsight.Core.Compare.ViewModels;
-using Pelvera.SPInsight.Core.ViewModels;
 using List = Pelvera.SPInsight.Core.Queries.List;
-using Pelvera.SPInsight.Core.Querying.QueryModels;
 using System.Xml.XPath;
-using Pelvera.SPInsight.Core.Book.Utilities;
 using DataType = DocumentFormat.OpenXml.Spreadsheet.DataType;
-using Pelvera.SPInsight.Core.Book.Functionality;
 using Pelvera.SPInsight.Core.Models;
-using Pelvera.SPInsight.Core.Models.Enums;
-using Pelvera.SPInsight.Core.Security;
 using Pelvera.SPInsight.Core.Compare;
-using Pelvera.SPInsight.Core.Exporting.Queries;
 
 #endregion
 

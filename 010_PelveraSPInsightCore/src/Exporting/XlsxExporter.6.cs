@@ -5,7 +5,6 @@ using DocumentFormat.OpenXml.Office2010.Drawing;
 using DocumentFormat.OpenXml.Packaging;
 using DocumentFormat.OpenXml.Spreadsheet;
 using Pelvera.Windows.Application.Logging;
-using Pelvera.Windows.Application.Management;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;

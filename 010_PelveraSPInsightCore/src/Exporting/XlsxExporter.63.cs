@@ -17,7 +17,6 @@ namespace Pelvera.SPInsight.Core.Exporting
     using Pelvera.SPInsight.Core.Models;
     using Pelvera.SPInsight.Core.Models.DataModels;
     using Pelvera.SPInsight.Core.Models.ViewModels;
-    using Pelvera.SPInsight.Core.SortModel;
     using k = Pelvera.SPInsight.Core.Models.Common;
     using l = Pelvera.Core.Excel.Model;
     using sl = Pelvera.SPInsight.Core.Excel.Module.Common;

@@ -7,9 +7,7 @@ using System.Linq;
 using System.Data;
 using System.Threading.Tasks;
 using System.Threading;
-using Pelvera.SPInsight.Core.Utilities;
 using Pelvera.SPInsight.Core.Compare.DataModels;
-using Pelvera.SPInsight.Core.Compare.Data;
 using Pelvera.SPInsight.Core.Compare.ViewModels;
 
 

@@ -12,16 +12,12 @@ using DocumentFormat.OpenXml.Spreadsheet;
 using X15 = DocumentFormat.OpenXml.Office2013.Excel;
 using X14 = DocumentFormat.OpenXml.Office2010.Excel;
 using X12ac = DocumentFormat.OpenXml.Office2013.ExcelAc;
-using Pelvera.SPInsight.Core.BusinessRules;
-using Pelvera.SPInsight.Core.BusinessRules.ContentMigrator;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Models;
-using Pelvera.SPInsight.Core.Context;
 using Pelvera.SPInsight.Core.Models.ViewModels;
 using Pelvera.SPInsight.Core.Compare.ViewModels;
 using Pelvera.SPInsight.Core.Exporting;
 using Pelvera.SPInsight.Core.Compare.DataModels;
-using Pelvera.SPInsight.Core.CloudService;
 using SP = Microsoft.SharePoint.Client;
 
 #pragma warning disable 0169, 0414, 0612

@@ -1,6 +1,5 @@
 using Pelvera.SPInsight.Core.Compare.ViewModels;
 using Pelvera.SPInsight.Core.Models.ViewModels;
-using Pelvera.SPInsight.Core.Security.ViewModels;
 using System;
 
 namespace Pelvera.SPInsight.Core.Exporting

@@ -9,13 +9,9 @@ using System.Data;
 using DocumentFormat.OpenXml.Spreadsheet;
 using DocumentFormat.OpenXml.Packaging;
 using DocumentFormat.OpenXml;
-using Pelvera.SPInsight.Core.Exceptions;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.Windows.Application.Logging;
-using Pelvera.Windows.Application.Utility;
-using Pelvera.SPInsight.Data.Models.Implementation.Core.Export;
-using VSPT.Entities.Repository.Implementation;
 namespace Pelvera.SPInsight.Core.Exporting
 {
 

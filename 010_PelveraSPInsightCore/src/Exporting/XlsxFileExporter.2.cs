@@ -4,7 +4,6 @@ using DocumentFormat.OpenXml.Spreadsheet;
 using Pelvera.SharePoint.Remoting;
 using System;
 using System.Linq;
-using Pelvera.SPInsight.Core.Export;
 
 namespace Pelvera.SPInsight.Core.Exporting
 {

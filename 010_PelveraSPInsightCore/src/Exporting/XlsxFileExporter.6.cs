@@ -11,6 +11,7 @@ namespace Pelvera.SPInsight.Core.Exporting
     using System.Threading;
     using DocumentFormat.OpenXml.Office2010.Excel;
     using Pelvera.SPInsight.Core.Models.DataModels;
+    using DataModels = Pelvera.SPInsight.Core.Models.DataModels;
 
     public partial class XlsxFileExporter : IDisposable
     {

@@ -18,6 +18,7 @@ using Pelvera.SharePoint.Remoting;
 using DocumentFormat.OpenXml.Drawing.Spreadsheet;
 using DocumentFormat.OpenXml.Drawing;
 using A = DocumentFormat.OpenXml.Drawing;
+using Hyperlink = DocumentFormat.OpenXml.Spreadsheet.Hyperlink;
 using Xdr = DocumentFormat.OpenXml.Drawing.Spreadsheet;
 
 namespace Pelvera.SPInsight.Core.Exporting

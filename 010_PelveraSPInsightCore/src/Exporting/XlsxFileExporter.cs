@@ -611,24 +611,24 @@ namespace Pelvera.SPInsight.Core.Exporting
         public async Task CreateScheduleReport(DataTableReader dataReader, int scope, int jobId)
         {
             string worksheetName = string.Empty, reportName = string.Empty, filepath = string.Empty;
-            using (PelveraDBEntities entities = new PelveraDBEntities(PelveraDBEntities.GetSqlConnectionString()))
+            using (SharePointContext entities = new SharePointContext(connectionString))
             {
-                var report = (from r in entities.ReportJobs
-                              where r.Id == jobId
+                var report = (from r in entities.Jobs
+                              where r.uniqueId == jobId
                               select r);
 
                 if (report.Count() > 0)
                 {
-                    worksheetName = report.FirstOrDefault().ReportType.ToString();
-                    reportName = report.FirstOrDefault().ReportName;
-                    filepath = report.FirstOrDefault().ReportFilePath;
+                    worksheetName = report.FirstOrDefault().JobType;
+                    reportName = report.FirstOrDefault().JobName;
+                    filepath = excelFileName;
                 }
             }
 
             // With no matching report row, filepath stays string.Empty and DirectoryInfo rejects
             // it with ArgumentException. A folder tree with no files yields null, and
             // fileInfo.FullName then throws NullReferenceException.
-            FileInfo fileInfo = this.GetNewestFile(new DirectoryInfo(filepath));
+            FileInfo fileInfo = new FileInfo(excelFileName);
             // Create on an existing path replaces the file, so the newest report is overwritten
             // rather than a new one added.
             using (var spreadsheet = SpreadsheetDocument.Create(fileInfo.FullName, SpreadsheetDocumentType.Workbook))

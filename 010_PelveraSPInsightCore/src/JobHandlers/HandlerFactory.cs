@@ -1,4 +1,3 @@
-using Pelvera.SPInsight.Core.Utilities;
 
 namespace Pelvera.SPInsight.Core.JobHandlers
 {

@@ -1,12 +1,6 @@
-using Pelvera.SPInsight.Core.DataContracts.Diagnostics;
-using Pelvera.SPInsight.Core.DataContracts.Notification;
-using Pelvera.SPInsight.Core.DataContracts.ScheduledJob;
-using Pelvera.SPInsight.Core.Utilities;
 using Pelvera.Windows.Application.Logging;
-using Pelvera.Windows.Application.Messages;
 using System;
 using System.Xml.XPath;
-using Pelvera.Windows.Management.HealthMonitoring.DataCenter.Common;
 using Pelvera.SPInsight.Core.Communication;
 
 namespace Pelvera.SPInsight.Core.JobHandlers

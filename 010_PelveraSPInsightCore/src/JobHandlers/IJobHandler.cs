@@ -1,4 +1,3 @@
-using Pelvera.SPInsight.Core.DataContracts.Notification;
 
 namespace Pelvera.SPInsight.Core.JobHandlers
 {

@@ -1,10 +1,6 @@
-using Pelvera.SPInsight.Core.DataContracts.Notification;
 using Pelvera.Windows.Application.Logging;
-using Pelvera.Windows.Management.HealthMonitoring.CommunicationManager;
 using System;
 using System.Xml.XPath;
-using Pelvera.SPInsight.Core.Utilities;
-using Pelvera.SPInsight.Core.DataContracts.Update;
 using Pelvera.SPInsight.Core.Communication;
 
 namespace Pelvera.SPInsight.Core.JobHandlers

@@ -1,4 +1,4 @@
-namespace Migrations {
+namespace Pelvera.SPInsight.Core.Migrations {
 
     internal sealed class Configuration : System.Data.Entity.Migrations.DbMigrationsConfiguration<Pelvera.SPInsight.Core.Models.DataModels.SharePointContext> {
 

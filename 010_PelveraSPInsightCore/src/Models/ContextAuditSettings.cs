@@ -1,4 +1,4 @@
-using Pelvera.Windows.Application.Logging.ErrorLog;
+using static Pelvera.Windows.Application.Logging.ErrorLog;
 using System;
 using System.Collections.Generic;
 using System.IO;

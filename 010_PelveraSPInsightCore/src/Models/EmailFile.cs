@@ -7,7 +7,7 @@ using System.Threading.Tasks;
 using Pelvera.SPInsight.Core.Common;
 using Pelvera.SPInsight.Core.Exporting;
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Pelvera.Windows.Application.Logging.ErrorLog;
+using Pelvera.Windows.Application.Logging;
 
 namespace Pelvera.SPInsight.Core.Models
 {

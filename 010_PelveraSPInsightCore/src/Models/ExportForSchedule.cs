@@ -2,7 +2,6 @@ using System.Drawing.Imaging;
 using System.Linq.Expressions;
 using Microsoft.SharePoint.Client;
 using Pelvera.SPInsight.Core.Exporting;
-using Pelvera.SPInsight.Core.Models.Common;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Models.DataModels.UsageReports;
 using Pelvera.SPInsight.Core.Models.ViewModels.AuditReports;
@@ -89,7 +88,6 @@ using ReportSiteInventory = Pelvera.SPInsight.Core.Models.DataModels.MigrationPl
 using ReportListInventory = Pelvera.SPInsight.Core.Models.DataModels.MigrationPlanning.ReportListInventory;
 using ReportSiteCollectionInventory = Pelvera.SPInsight.Core.Models.DataModels.MigrationPlanning.ReportSiteCollectionInventory;
 using ReportListItemInventory = Pelvera.SPInsight.Core.Models.DataModels.MigrationPlanning.ReportListItemInventory;
-using Pelvera.SPInsight.Core.Models.DataModels.Common;
 using ReportUserActivities = Pelvera.SPInsight.Core.Models.DataModels.AuditReports.ReportUserActivities;
 using ReportEffectivePermissionsOfUsers = Pelvera.SPInsight.Core.Models.DataModels.AuditReports.ReportEffectivePermissionsOfUsers;
 using ReportSharePointObjectsUserPerm = Pelvera.SPInsight.Core.Models.DataModels.AuditReports.ReportSharePointObjectsUserPerm;

@@ -5,7 +5,6 @@ using System.Xml.Serialization;
 using System.IO;
 using Pelvera.Windows.Application.Logging;
 using Pelvera.Windows.Application.Schedule;
-using Pelvera.SPInsight.Core.Models.IO;
 
 namespace Pelvera.SPInsight.Core.Models
 {
@@ -65,9 +64,9 @@ namespace Pelvera.SPInsight.Core.Models
             // fails, the error is only logged and serialization is still attempted.
             try
             {
-                if (Models.IO.File.cqd(_filePath + "\\ExportSettings.xml"))
+                if (Models.IO.File.Exists(_filePath + "\\ExportSettings.xml"))
                 {
-                    Models.IO.File.JDuol(_filePath + "\\ExportSettings.xml");
+                    Models.IO.File.Delete(_filePath + "\\ExportSettings.xml");
                 }
             }
             catch (Exception ex)

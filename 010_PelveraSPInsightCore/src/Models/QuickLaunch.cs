@@ -51,7 +51,7 @@ namespace Pelvera.SPInsight.Core.Models
         /// </summary>
         public bool Save()
         {
-            _filePath = Core.Models.TaskManagerBase.SettingsFolderPath;
+            _filePath = Core.TaskManagerBase.SettingsFolderPath;
             if (!Directory.Exists(_filePath))
             {
                 Directory.CreateDirectory(_filePath);

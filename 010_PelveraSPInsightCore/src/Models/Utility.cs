@@ -72,7 +72,7 @@ namespace Pelvera.SPInsight.Core.Models
 
         #region fields
 
-        private static byte[] sharePointPrivateKey = Encoding.ASCII.GetBytes("KEY_HERE");
+        private static byte[] sharePointPrivateKey = Encoding.ASCII.GetBytes("Organize");
 
         #endregion fields
     }

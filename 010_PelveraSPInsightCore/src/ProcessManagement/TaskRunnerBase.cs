@@ -78,6 +78,15 @@ namespace Pelvera.SPInsight.Core.ProcessManagement
 
 		protected SPAuthenticationMode SPAuthenticationMode_;
 
+		/// <summary>
+		/// TaskRunnerCore hands the task name, task type and user name to the constructor in its
+		/// first three arguments; the task type is kept in the second.
+		/// </summary>
+		protected string TaskType
+		{
+			get { return RequestManageServicesUrl_; }
+		}
+
 
 		#endregion
 

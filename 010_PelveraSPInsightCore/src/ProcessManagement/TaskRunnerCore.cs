@@ -26,6 +26,8 @@ namespace Pelvera.SPInsight.Core.ProcessManagement
     using Pelvera.SPInsight.Utilities;
     using Pelvera.Windows.Application.Logging;
     using Binding = Pelvera.SPInsight.Core.Communication.Binding;
+    using SPVersionFamily = Pelvera.SharePoint.Remoting.SPVersionFamily;
+    using Web = Microsoft.SharePoint.Client.Web;
 
     /// <summary>
     /// Runs one task per instance. The task type code picks the path: T101 sends one agent job,
@@ -49,6 +51,10 @@ namespace Pelvera.SPInsight.Core.ProcessManagement
         private DBConnectionString dbConnectionString = new DBConnectionString();
         private string connectionUserName = "";
         private TaskRunnerStatusUpdateEventSource eventSource = new TaskRunnerStatusUpdateEventSource();
+        private string currentTaskName;
+        private string settingsPath;
+        private ICredentials networkCredential;
+        private ICredentials credentials;
 
         /// <summary>
         /// This overload leaves the service field null, because the callback it builds is not
@@ -67,7 +73,7 @@ namespace Pelvera.SPInsight.Core.ProcessManagement
 
         public bool IsCancel { get; set; }
 
-        internal override void UnUtility()
+        internal override void Initialize()
         {
         }
 
@@ -455,7 +461,7 @@ namespace Pelvera.SPInsight.Core.ProcessManagement
                 string jobId = XPathDocumentExtension.GetValue(navigator, @"//TaskHistory/@JobId");
                 this.TaskRunnerEventSource.OnTaskRunnerStatusUpdate(this.taskSettings.SourceSite.URL, "Collecting Report Details", 0x0uL, 0x0uL, 0x0uL, 0x0uL, 0x0uL, 0x0uL, 0x0uL, 0x0uL, 0x0uL, "", 0, 0);
                 NetworkCredential credential = (NetworkCredential)ProfileManagerBase.GetNetworkCredential(this.taskSettings.SourceSite.DomainUserName);
-                this.spRequest = new HttpRequestManager(credential, RequestParity.GetRequestParity(), this.taskSettings.SourceSite.AuthenticationMode);
+                this.spRequest = new HttpRequestManager(credential, this.getRemotingUri(), this.taskSettings.SourceSite.AuthenticationMode);
                 Pelvera.SharePoint.Remoting.SPWeb web = this.spRequest.Connect(this.taskSettings.SourceSite.URL, ref connectMessage, null);
                 // A task name that is not listed collects nothing but still goes on to the
                 // completion handling below.

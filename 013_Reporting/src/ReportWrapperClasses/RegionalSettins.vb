@@ -113,7 +113,7 @@ Class RegionalSettins
             End Select
 
         Catch ex As Exception
-            dsr.Error("RegionalSettingsDataCollector", "GetCalenderType()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("RegionalSettingsDataCollector", "GetCalenderType()", ex.Message)
         End Try
 
         Return calendarType
@@ -134,7 +134,7 @@ Class RegionalSettins
             End If
 
         Catch ex As Exception
-            dsr.Error("RegionalSettingsDataCollector", "GetWorkDays()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("RegionalSettingsDataCollector", "GetWorkDays()", ex.Message)
         End Try
 
         Return workDays

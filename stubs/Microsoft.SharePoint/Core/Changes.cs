@@ -13,6 +13,7 @@ namespace Microsoft.SharePoint
         public SPChangeToken(SPChangeCollection.CollectionScope scope, Guid scopeId, DateTime changeTime)
         {
             Scope = scope; ScopeId = scopeId; ChangeTime = changeTime.Kind == DateTimeKind.Local ? changeTime.ToUniversalTime() : changeTime;
+            ChangeNumber = -1;
         }
         public SPChangeToken(string strChangeToken)
         {
@@ -201,7 +202,7 @@ namespace Microsoft.SharePoint
         public bool View { get; set; }
         public SPChangeToken ChangeTokenStart { get; set; }
         public SPChangeToken ChangeTokenEnd { get; set; }
-        public long FetchLimit { get; set; }
+        public long FetchLimit { get; set; } = 1000;
         public bool RecursiveAll { get; set; }
 
         internal bool Accepts(SPChange c)

@@ -48,9 +48,9 @@ namespace BririVan.Core
 		/// <summary>
 		/// The log folder is a subfolder of the product folder under the public documents folder.
 		/// </summary>
-		private string fd = string.Format("{0}\\{1}\\Log", "C:\\Users\\Public\\Documents", System.Windows.Forms.Application.ProductName);
+		private string fd = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments), System.Windows.Forms.Application.ProductName, "Log");
 
-		private string fe = string.Format("{0}\\{1}", "C:\\Users\\Public\\Documents", System.Windows.Forms.Application.ProductName);
+		private string fe = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments), System.Windows.Forms.Application.ProductName);
 
 		private string ff = System.Windows.Forms.Application.ProductVersion;
 

@@ -128,7 +128,7 @@ namespace BririVan.Core
                 ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().O5FiR("ServiceInitializer", "ActivateBroadCastService", new string[] { "Activating service", serviceUri.AbsoluteUri });
                 // The host is not kept anywhere, so it is never closed here. Opening it fails if
                 // the port is already in use.
-                ServiceHost host = new ServiceHost(typeof(BroadcastService), serviceUri);
+                System.ServiceModel.ServiceHost host = new System.ServiceModel.ServiceHost(typeof(BroadcastService), serviceUri);
                 host.Open();
                 ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().O5FiR("ServiceInitializer", "ActivateBroadCastService", new string[] { "Agent service is now ready" });
                 flag = true;

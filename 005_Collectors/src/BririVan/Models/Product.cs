@@ -74,7 +74,7 @@ namespace BririVan.Models
                 Contact = "Email: support@northwind.example" + "   " + "Web: www.northwind.example";
             }
         }
-        public enum EvalTypeEnum { Expired, Eval, Full, NFRLicense, MultiServer, Consulting };
+        public enum EvalTypeEnum { Expired, Eval, Full, NFRLicense, MultiServer, Consulting, None };
 
         public static string Contact;
 

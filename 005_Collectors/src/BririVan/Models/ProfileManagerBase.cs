@@ -6,7 +6,7 @@ using System.Runtime.InteropServices;
 using System.ServiceProcess;
 using System.Security;
 using Pelvera.DockitSPMgrService.Logging;
-using Pelvera.Office.Application.WindowsManagement;
+using Pelvera.Windows.Application.Text;
 using Pelvera.Windows.Application.Text;
 
 

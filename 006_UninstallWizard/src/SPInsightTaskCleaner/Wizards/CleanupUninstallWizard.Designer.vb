@@ -1,4 +1,4 @@
-Namespace SPInsightTaskCleaner.Wizards
+Namespace TaskCleaner.Wizards
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Class CleanupUninstallWizard
     Inherits System.Windows.Forms.Form

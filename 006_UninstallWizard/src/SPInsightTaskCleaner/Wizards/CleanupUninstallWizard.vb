@@ -1,11 +1,11 @@
-Namespace SPInsightTaskCleaner.Wizards
+Namespace TaskCleaner.Wizards
 
     ''' <summary>
     ''' Wizard form. It implements IWizardClose so the cleanup process view can call Finish when the
     ''' cleanup is done.
     ''' </summary>
     Public Class CleanupUninstallWizard
-        Implements Contracts.IWizardClose
+        Implements UninstallWizard.Contracts.IFinishable
 
         Friend WithEvents Navigator As Pelvera.Office.Application.UI.NavigatorBase
 
@@ -154,7 +154,7 @@ Namespace SPInsightTaskCleaner.Wizards
         ''' Called when last possible page is finished
         ''' </summary>
         ''' <remarks></remarks>
-        Public Sub Finish() Implements Contracts.IWizardClose.Finish
+        Public Sub Finish() Implements UninstallWizard.Contracts.IFinishable.Finish
             Try
                 ' Closes only when the navigator accepts the "finish" step.
                 If Navigator.Navigate("finish") Then
@@ -182,7 +182,7 @@ Namespace SPInsightTaskCleaner.Wizards
 
         Public Sub SetUninstallInvoke(ByVal uninstallInvoke As Boolean)
 
-            Uninstall.Application.UninstallRequested = uninstallInvoke
+            My.Application._uninstallRequested = uninstallInvoke
         End Sub
 
     End Class

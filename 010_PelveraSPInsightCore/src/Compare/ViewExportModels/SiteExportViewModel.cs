@@ -2,7 +2,7 @@ using Pelvera.SPInsight.Core.Compare.ViewModels;
 using System.ComponentModel;
 using System;
 using Microsoft.SharePoint.Client;
-using Pelvera.Windows.Application.Logging.ErrorLog;
+using Pelvera.Windows.Application.Logging;
 
 namespace Pelvera.SPInsight.Core.Compare.ViewExportModels
 {

@@ -1,7 +1,7 @@
 using System.ComponentModel;
 using System;
 using Pelvera.SPInsight.Core.Compare.ViewModels;
-using Pelvera.Windows.Application.Logging.ErrorLog;
+using Pelvera.Windows.Application.Logging;
 
 namespace Pelvera.SPInsight.Core.Compare.ViewExportModels
 {

@@ -1,5 +1,5 @@
 using Pelvera.SPInsight.Core.Compare.ViewModels;
-using Pelvera.Windows.Application.Logging.ErrorLog;
+using Pelvera.Windows.Application.Logging;
 using System.ComponentModel;
 using System;
 

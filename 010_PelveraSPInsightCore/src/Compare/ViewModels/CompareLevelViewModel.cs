@@ -1,4 +1,3 @@
-using Pelvera.SPInsight.Core.Entities;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;

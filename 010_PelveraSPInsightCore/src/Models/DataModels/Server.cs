@@ -38,6 +38,11 @@ namespace Pelvera.SPInsight.Core.Models.DataModels
 
         #region Methods
 
+        internal string GetCompatibility()
+        {
+            return Farm.GetCompatibility(Version);
+        }
+
         /// <summary>
         /// NeedsUpgrade decides first, so CanUpgrade only matters when an upgrade is needed; a
         /// server not needing upgrade reads "Up to date" whatever CanUpgrade says.

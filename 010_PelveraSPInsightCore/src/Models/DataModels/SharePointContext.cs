@@ -6,7 +6,6 @@ using Pelvera.SPInsight.Core.Models.DataModels.UsageReports;
 using Pelvera.SPInsight.Core.Compare;
 using Pelvera.SPInsight.Core.Models.DataModels.PolicyReports;
 using Pelvera.SPInsight.Core.Models.DataModels.Charts;
-using Pelvera.SPInsight.Core.DataModels;
 using Pelvera.SPInsight.Core.Models.DataModels.ConfigurationReports;
 using Pelvera.SPInsight.Core.Models.DataModels.MigrationPlanning;
 
@@ -103,7 +102,7 @@ namespace Pelvera.SPInsight.Core.Models.DataModels
         public DbSet<ListContentMetaData> ListItemMetaDatas { get; set; }
         public DbSet<ListPermissionLevel> ListPermissionLevels { get; set; }
         public DbSet<UrlFavourites> UrlFavourites { get; set; }
-        public DbSet<SiteDetails> SiteDetails { get; set; }
+        public DbSet<Pelvera.SPInsight.Core.Compare.SiteDetails> SiteDetails { get; set; }
         /// <summary>
         /// Several set names below are short or lower case. Code refers to them by these names,
         /// while table names come from the entity types.

@@ -13,7 +13,7 @@ namespace Pelvera.SPInsight.Core.Models.DataModels
     /// <summary>
     /// Type of SP Farm
     /// </summary>
-    public enum SPFarmType { Select, Production, UAT, Development, Test, QA };
+    public enum SPFarmType { Select, Production, UAT, Development, Test, QA, OnPremises, OnlineCrossFarm, OnlineOffice365, OnlineSharePoint, SPAppFarm, SPFrontEndFarm, SPSearchFarm, SPUserProfileFarm, SharePoint2013, Source, Standalone };
 
     /// <summary>
     /// Constants for ServerRole

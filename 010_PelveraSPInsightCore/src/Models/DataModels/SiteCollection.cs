@@ -1,4 +1,3 @@
-using Pelvera.SPInsight.Core.Cache;
 using System.ComponentModel.DataAnnotations;
 using System;
 using System.Collections.Generic;

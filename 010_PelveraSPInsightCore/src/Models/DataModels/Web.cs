@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using Pelvera.DockitSPMgr.Utilities;
 
 using System.ComponentModel.DataAnnotations;
 

@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Pelvera.Windows.Application.Logging.ErrorLog;
+using Pelvera.Windows.Application.Logging;
 using System.ComponentModel;
 namespace Pelvera.SPInsight.Core.Models.ViewModels
 {

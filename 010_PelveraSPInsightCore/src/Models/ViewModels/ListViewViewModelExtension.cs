@@ -6,8 +6,6 @@ using System.Linq;
 namespace Pelvera.SPInsight.Core.Models.ViewModels
 {
     using Pelvera.Windows.Application.Logging;
-    using Pelvera.Windows.Application.UIHelper;
-    using Pelvera.Windows.Application.Translation;
 
     /// <summary>
     /// Display model for one list view, built from a loaded data model and compared property by

@@ -4,8 +4,6 @@ using System.Collections.Generic;
 namespace Pelvera.SPInsight.Core.Models.ViewModels
 {
     using Pelvera.Windows.Application.Logging;
-    using Pelvera.Windows.Application.UIHelper;
-    using Pelvera.Windows.Application.Translation;
     /// <summary>
     /// Display model for a list web part. Every value is copied as a string.
     /// </summary>

@@ -4,8 +4,6 @@ using System.Collections.Generic;
 namespace Pelvera.SPInsight.Core.Models.ViewModels
 {
     using Pelvera.Windows.Application.Logging;
-    using Pelvera.Windows.Application.UIHelper;
-    using Pelvera.Windows.Application.Translation;
     /// <summary>
     /// Display model for the workflow status of one list item. The two DateTime properties default
     /// to DateTime.MinValue when nothing is copied.

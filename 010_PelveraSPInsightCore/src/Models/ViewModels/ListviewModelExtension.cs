@@ -1,6 +1,5 @@
 using System.Collections.Generic;
 using Microsoft.SharePoint.Client;
-using Pelvera.SharePoint.Remoting.Models;
 
 
 namespace Pelvera.SPInsight.Core.Models.ViewModels

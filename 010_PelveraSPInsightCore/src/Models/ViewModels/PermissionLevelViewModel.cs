@@ -3,8 +3,6 @@ using System.Collections.Generic;
 namespace Pelvera.SPInsight.Core.Models.ViewModels
 {
     using Pelvera.Windows.Application.Logging;
-    using Pelvera.Windows.Application.UIHelper;
-    using Pelvera.Windows.Application.Translation;
 
     /// <summary>
     /// Display model for one permission level, built from either a web-level or a list-level

@@ -6,9 +6,6 @@ using System.Windows.Forms;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SharePoint.Remoting;
 using Pelvera.Windows.Application.Logging;
-using Pelvera.SPInsight.Core.CommonLib;
-using Pelvera.SPInsight.Core.Business;
-using Pelvera.SPInsight.Core.Security;
 
 namespace Pelvera.SPInsight.Core.Models.ViewModels
 {
@@ -31,7 +28,7 @@ namespace Pelvera.SPInsight.Core.Models.ViewModels
                 Status = server.Status;
                 TypeName = server.TypeName;
                 Version = server.Version;
-                Upgrade = server.GetUpgradeStatus();
+                Upgrade = server.ReturnCanUpgradeStatus();
                 Compatiblity = server.GetCompatibility();
                 // Enum.Parse is case-sensitive and throws on unknown or empty names. ToString then
                 // normalizes the text to the enum member's exact spelling, so a numeric string

@@ -7,9 +7,6 @@ using System.Windows.Forms;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SharePoint.Remoting;
 using Pelvera.Windows.Application.Logging;
-using Pelvera.SPInsight.Core.CommonLib;
-using Pelvera.SPInsight.Core.Business;
-using Pelvera.SPInsight.Core.Security;
 
 namespace Pelvera.SPInsight.Core.Models.ViewModels
 {

@@ -3,9 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Windows.Forms;
 using Pelvera.Windows.Application.Logging;
-using Pelvera.Windows.Management.DataManagement.BaseViewModel;
-using Pelvera.Windows.Management.DataManagement.Core;
-using Pelvera.Windows.Management.DataManagement.Delta;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using System.ComponentModel;
 

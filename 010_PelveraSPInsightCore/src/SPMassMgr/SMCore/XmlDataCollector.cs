@@ -3,21 +3,19 @@ using Pelvera.Windows.Application.Logging;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Communication;
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Pelvera.Windows.Application.Io.SerializableStorage;
 using System.Windows.Forms;
 using Pelvera.Windows.Application;
-using Pelvera.SPInsight.Core.VM;
 using System.Xml.XPath;
 
-namespace SPMassMgr.SMCore
+namespace DCy4H
 {
-    internal partial class XmlDataCollector : IDataCollector
+    internal partial class DY0pM : IDataCollector
     {
         /// <summary>
         /// The object built here is not stored, so whatever this line does must come from the
         /// BroadcastServiceCallback constructor itself.
         /// </summary>
-        internal XmlDataCollector()
+        internal DY0pM()
         {
             new BroadcastServiceCallback(this);
         }
@@ -71,10 +69,10 @@ namespace SPMassMgr.SMCore
                 // The collections are read last, so any failure in a scalar field above leaves all
                 // of them at their defaults. They take the whole navigator rather than the Farm
                 // node.
-                farm.Servers = getServerCollection(navigator);
-                farm.Services = getSeviceCollection(navigator);
-                farm.FeatureDefinitions = getFeatureDefinitionCollection(navigator);
-                farm.FarmSolutions = getFarmSolutionCollection(navigator);
+                farm.Servers = ParseServers(navigator);
+                farm.Services = ParseServices(navigator);
+                farm.FeatureDefinitions = ParseFeatureDefinitions(navigator);
+                farm.FarmSolutions = ParseFarmSolutions(navigator);
                 #endregion
             }
             catch (Exception ex)
@@ -230,15 +228,15 @@ namespace SPMassMgr.SMCore
                 webApplication.WebServiceName = navigator.GetValue(nodepath + "WebServiceName");
                 // The content databases are read partway through the list. A failure here or in
                 // the application-pool reads after it still keeps every string field above.
-                webApplication.ContentDBs = getContentDbCollection(navigator);
+                webApplication.ContentDBs = ParseContentDatabases(navigator);
                 // The application-pool values come from a nested element, so this path reads a
                 // grandchild of WebApplication.
                 webApplication.ApplicationPool_Name = navigator.GetValue(nodepath + "ApplicationPool/Name");
                 webApplication.ApplicationPool_DisplayName = navigator.GetValue(nodepath + "ApplicationPool/DisplayName");
                 webApplication.ApplicationPool_UserName = navigator.GetValue(nodepath + "ApplicationPool/UserName");
                 webApplication.ApplicationPool_Version = navigator.GetValue(nodepath + "ApplicationPool/Version");
-                webApplication.Features = getFeatureCollection(navigator);
-                webApplication.SitePages = getSPPages(navigator);
+                webApplication.Features = GetWebFeatures(navigator);
+                webApplication.SitePages = ParseSitePages(navigator);
                 #endregion
             }
             catch (Exception ex)
@@ -345,9 +343,9 @@ namespace SPMassMgr.SMCore
                 siteCollection.UserCodeWarningLevel = Convert.ToInt32(navigator.GetValue(nodepath + "Quota/UserCodeWarningLevel"));
                 // The template and solution collections are read last and are reached only if
                 // every conversion above succeeded.
-                siteCollection.CustomListTemplates = getListTempCollection(navigator);
-                siteCollection.CustomWebTemplates = getWebTempCollection(navigator);
-                siteCollection.SiteSolutions = getSiteSolutionCollection(navigator);
+                siteCollection.CustomListTemplates = ParseListTemplates(navigator);
+                siteCollection.CustomWebTemplates = ParseWebTemplates(navigator);
+                siteCollection.SiteSolutions = ParseSiteCollectionSolutions(navigator);
                 #endregion
             }
             catch (Exception ex)

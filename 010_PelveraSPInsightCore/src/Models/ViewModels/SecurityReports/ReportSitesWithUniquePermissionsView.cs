@@ -5,9 +5,6 @@ using System.Windows.Forms;
 using Pelvera.SPInsight.Core.Models.DataModels.SecurityReports;
 using Pelvera.SharePoint.Remoting;
 using Pelvera.Windows.Application.Logging;
-using Pelvera.SPInsight.Core.CommonLib;
-using Pelvera.SPInsight.Core.Business;
-using Pelvera.SPInsight.Core.Security;
 using Pelvera.SPInsight.Core.Models.DataModels;
 
 namespace Pelvera.SPInsight.Core.Models.ViewModels.SecurityReports

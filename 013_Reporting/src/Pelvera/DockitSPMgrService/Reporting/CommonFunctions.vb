@@ -36,7 +36,7 @@ Friend Class CommonFunctions
                 workflowStatusValue = 7
             End If
         Catch ex As Exception
-            Traces.TraceError("CommonFunctions", "GetWorkFlowStatus()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetWorkFlowStatus()", ex.Message)
             Exit Sub
         End Try
     End Sub
@@ -97,7 +97,7 @@ Friend Class CommonFunctions
             query = "<Where>" & query & "</Where>"
             Exit Try
         Catch ex As Exception
-            Traces.TraceError("CommonFunctions", "MakeCAMLQuery()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "MakeCAMLQuery()", ex.Message)
             Exit Try
         Finally
             ' Runs after query is set, so clearing the list does not change the returned text.
@@ -186,7 +186,7 @@ Friend Class CommonFunctions
                 MakeCAMLByRecursive(conditions)
             End If
         Catch ex As Exception
-            Traces.TraceError("CommonFunctions", "MakeCAMLQuery()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "MakeCAMLQuery()", ex.Message)
             Exit Sub
         End Try
     End Sub
@@ -219,7 +219,7 @@ Friend Class CommonFunctions
                 MakeCAMLByRecursive(conditions)
             End If
         Catch ex As Exception
-            Traces.TraceError("CommonFunctions", "MakeCAMLByRecursive()", ex.Message)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "MakeCAMLByRecursive()", ex.Message)
             Exit Sub
         End Try
     End Sub

@@ -10,9 +10,9 @@ using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.Windows.Application.Logging;
 
-namespace Pelvera.DockitSPMgr.Core.Connectors.Reports.DataImportHelpers
+namespace DCy4H
 {
-    partial class DataManager:IDataCollector
+    partial class DY0pM:IDataCollector
     {
         #region Esxisting
         /// <summary>
@@ -214,11 +214,11 @@ namespace Pelvera.DockitSPMgr.Core.Connectors.Reports.DataImportHelpers
         /// </summary>
         /// <param name="navigator">XPath Navigator for the given result</param>
         /// <returns>Returns the list of content type reports for the given result</returns>
-        public List<ListContentTypeReport> GetListContentTypeReport(XPathNavigator navigator)
+        public List<SiteContentTypeReport> GetListContentTypeReport(XPathNavigator navigator)
         {
             // Builds report rows only for content types whose IsContentTypeReport value is true,
             // one row for each pipe-separated entry in ColumnReferences.
-            List<ListContentTypeReport> contentTypeReports = new List<ListContentTypeReport>();
+            List<SiteContentTypeReport> contentTypeReports = new List<SiteContentTypeReport>();
             try
             {
                 // The ids are selected anywhere in the document. If two ContentType elements share
@@ -250,7 +250,7 @@ namespace Pelvera.DockitSPMgr.Core.Connectors.Reports.DataImportHelpers
                         // rows that differ only in ColumnReferences.
                         foreach (string refValue in referencedValues)
                         {
-                            var contentTypeReport = new ListContentTypeReport();
+                            var contentTypeReport = new SiteContentTypeReport();
                             // These paths start with "//", so they take the first matching element
                             // anywhere in the result. Every row therefore carries the same site,
                             // site collection and job values.

@@ -1,0 +1,19 @@
+using AgentCore;
+
+namespace DataCollection
+{
+	internal abstract partial class DataCollectorBase
+	{
+		/// <summary>The request manager of the job this collector runs for.</summary>
+		private ReportRequestManager eb;
+
+		/// <summary>The SharePoint object whose element is being written.</summary>
+		protected object CurrentObject;
+
+		/// <summary>The client's callback channel, under the name some collectors use.</summary>
+		protected BririVan.IBroadcastServiceCallBack NotificationSender
+		{
+			get { return this.BroadcastCallback; }
+		}
+	}
+}

@@ -1,0 +1,64 @@
+namespace Pelvera.SPInsight.Core.Communication
+{
+    using System;
+    using System.ServiceModel;
+
+    /// <summary>
+    /// Opens the duplex channel to an agent's BroadcastService, hosted at
+    /// net.tcp://server:port/BroadcastService/ with the default net.tcp binding; the agent's
+    /// notifications come back to a BroadcastServiceCallback.
+    /// </summary>
+    public partial class Binding : IDisposable
+    {
+        private DuplexChannelFactory<IBroadcastService> factory;
+        private IBroadcastService proxy;
+
+        public IBroadcastService CreateProxy(string serverName, string port)
+        {
+            Close();
+            EndpointAddress address = new EndpointAddress(string.Format("net.tcp://{0}:{1}/BroadcastService/", serverName, port));
+            factory = new DuplexChannelFactory<IBroadcastService>(new InstanceContext(new BroadcastServiceCallback()), new NetTcpBinding(), address);
+            proxy = factory.CreateChannel();
+            return proxy;
+        }
+
+        public IBroadcastService CreateProxy(string serverName, int port)
+        {
+            return CreateProxy(serverName, port.ToString());
+        }
+
+        private void Close()
+        {
+            ICommunicationObject channel = proxy as ICommunicationObject;
+            try
+            {
+                if (channel != null && channel.State == CommunicationState.Opened)
+                {
+                    channel.Close();
+                }
+                if (factory != null && factory.State == CommunicationState.Opened)
+                {
+                    factory.Close();
+                }
+            }
+            catch (Exception)
+            {
+                if (channel != null)
+                {
+                    channel.Abort();
+                }
+                if (factory != null)
+                {
+                    factory.Abort();
+                }
+            }
+            proxy = null;
+            factory = null;
+        }
+
+        public void Dispose()
+        {
+            Close();
+        }
+    }
+}

@@ -1,0 +1,214 @@
+extern alias agent;
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Text;
+using System.Xml.Linq;
+using agent::AgentCore;
+using agent::BririVan;
+using agent::BririVan.Models;
+using Microsoft.SharePoint;
+using Microsoft.SharePoint.Administration;
+using Xunit;
+
+namespace SPInsight.Tests.Part005
+{
+    /// <summary>
+    /// The agent's jobs, each through the request manager as the broadcast service calls it, on a
+    /// small farm loaded into the SharePoint stand-in.
+    /// </summary>
+    [Collection("Part005 farm")]
+    public class AgentJobTests
+    {
+        internal const string FarmXml = @"<Farm Name='TestFarm' BuildVersion='16.0.4351.1000'>
+  <Server Name='SP01' Role='SingleServerFarm' />
+  <CentralAdministration Url='http://sp01:2013'>
+    <ContentDatabase Name='AdminContent' Server='SQL01' />
+    <Site Url='/' Title='Central Administration' Template='CENTRALADMIN#0' Owner='CONTOSO\spadmin' />
+  </CentralAdministration>
+  <WebApplication Name='Intranet' Url='http://intranet' ApplicationPool='IntranetPool'>
+    <ContentDatabase Name='WSS_Content' Server='SQL01' />
+    <Site Url='/' Title='Intranet Home' Template='STS#0' Owner='CONTOSO\spadmin'>
+      <User Login='CONTOSO\jane' Name='Jane Doe' Email='jane@contoso.com' />
+      <List Title='Documents' Template='DocumentLibrary' Url='Shared Documents'>
+        <File Name='Budget.xlsx' Size='8192' />
+      </List>
+      <Web Url='hr' Title='Human Resources' Template='STS#0' />
+    </Site>
+  </WebApplication>
+</Farm>";
+
+        public AgentJobTests()
+        {
+            SPFarm.Local = FarmLoader.Load(XDocument.Parse(FarmXml));
+            // Tests begin behind the licence check: no check has run in this state yet.
+            Product.IsEvalPeriodExpired = false;
+        }
+
+        internal static SPSite Site() { return new SPSite("http://intranet"); }
+
+        /// <summary>Runs one request through the request manager and returns what the client is sent.</summary>
+        internal static List<XElement> Run(string request)
+        {
+            // The activity logs are named to the second; a job's log must not meet the last one's.
+            System.Threading.Thread.Sleep(1100);
+            CallbackRecorder callback = new CallbackRecorder();
+            ReportRequestManager manager = new ReportRequestManager(new MemoryStream(Encoding.UTF8.GetBytes(request)), callback);
+            manager.ProcessRequest();
+            return callback.Messages;
+        }
+
+        internal static XElement DataOf(List<XElement> messages, string scope)
+        {
+            return messages.FirstOrDefault(m => (string)m.Element("Scope") == scope);
+        }
+
+        [Fact]
+        public void GetFarm_sends_the_farm_and_its_servers()
+        {
+            XElement data = DataOf(Run("<AgentMessage><Job Name='Get-Farm' /><JobId>3</JobId><Settings>Full</Settings></AgentMessage>"), "Farm");
+
+            Assert.NotNull(data);
+            Assert.Equal("TestFarm", (string)data.Element("Farm").Element("Name"));
+            Assert.Contains(data.Descendants("Server"), s => (string)s.Element("Name") == "SP01");
+        }
+
+        [Fact]
+        public void GetAll_walks_the_farm_down_to_the_lists()
+        {
+            List<XElement> messages = Run("<AgentMessage><Job Name='Get-All' /><JobId>2</JobId><User>1</User><Scope>Full</Scope><Settings>Full</Settings>" +
+                "<JobType>FullInventory</JobType><ReportName>blank</ReportName></AgentMessage>");
+
+            Assert.NotNull(DataOf(messages, "Farm"));
+            Assert.Contains(messages, m => (string)m.Element("Scope") == "WebApplication" && m.ToString().Contains("Intranet"));
+            Assert.Contains(messages, m => (string)m.Element("Scope") == "List" && m.ToString().Contains("Documents"));
+        }
+
+        [Fact]
+        public void GetWebApplication_sends_the_requested_web_application()
+        {
+            List<XElement> messages = Run("<AgentMessage><Job Name='Get-WebApplication' SiteURL='http://intranet' /><JobId>9</JobId><User>1</User>" +
+                "<Scope>WebApplication</Scope><Settings>Full</Settings><JobType>FullInventory</JobType></AgentMessage>");
+
+            XElement data = DataOf(messages, "WebApplication");
+            Assert.NotNull(data);
+            Assert.Contains("IntranetPool", data.ToString());
+        }
+
+        [Fact]
+        public void GetProvision_checks_the_licence_and_a_refused_licence_stops_the_agent()
+        {
+            List<XElement> provision = Run("<AgentMessage><Job Name='Get-Provision' /><JobId>1</JobId><ServerName>AGENT1</ServerName><Port>8733</Port></AgentMessage>");
+            List<XElement> next = Run("<AgentMessage><Job Name='Get-Farm' /><JobId>10</JobId><ReportName>Farm</ReportName></AgentMessage>");
+
+            // The licence stand-in refuses: nothing is sent, and every later job only answers Completed.
+            Assert.Null(DataOf(provision, "Provision"));
+            Assert.Single(next);
+            Assert.Equal("Completed", (string)next[0].Element("Scope"));
+        }
+
+        [Fact]
+        public void GetSiteCollection_walks_the_site_and_sends_each_web()
+        {
+            Guid rootId;
+            using (SPSite site = Site()) using (SPWeb web = site.OpenWeb()) rootId = web.ID;
+
+            List<XElement> messages = Run("<AgentMessage><Job Name='Get-SiteCollection' SiteURL='http://intranet' WebId='" + rootId +
+                "' IsRootWeb='true' isSource='true' /><JobId>4</JobId><User>1</User><JobType>BuiltIn</JobType><Settings>Full</Settings></AgentMessage>");
+
+            Assert.Contains(messages, m => (string)m.Element("Scope") == "CalculateCountStatus" && (string)m.Element("ListName") == "Documents");
+            List<string> webs = messages.Where(m => (string)m.Element("Scope") == "Web").Select(m => m.ToString()).ToList();
+            Assert.Contains(webs, w => w.Contains("Intranet Home"));
+            Assert.Contains(webs, w => w.Contains("Human Resources"));
+        }
+
+        [Fact]
+        public void GetList_sends_the_list_and_its_items()
+        {
+            Guid webId, listId;
+            using (SPSite site = Site()) using (SPWeb web = site.OpenWeb()) { webId = web.ID; listId = web.Lists["Documents"].ID; }
+
+            List<XElement> messages = Run("<AgentMessage><Job Name='Get-List' SiteURL='http://intranet' WebId='" + webId + "' ListId='" + listId +
+                "' UserId='1' isSource='true' /><JobId>5</JobId><User>1</User><JobType>BuiltIn</JobType><Settings>Full</Settings></AgentMessage>");
+
+            Assert.Contains(messages, m => (string)m.Element("Scope") == "CalculateCountStatus" && (int)m.Element("ListItemCount") == 1);
+            XElement data = DataOf(messages, "List");
+            Assert.NotNull(data);
+            Assert.Contains("Documents", data.ToString());
+        }
+
+        [Fact]
+        public void Heartbeat_is_sent_every_three_seconds()
+        {
+            CallbackRecorder callback = new CallbackRecorder();
+            new ReportRequestManager(new MemoryStream(Encoding.UTF8.GetBytes("<AgentMessage><Job Name='Initiate-HeartbeatService' /><JobId>12</JobId></AgentMessage>")), callback).ProcessRequest();
+
+            System.Threading.Thread.Sleep(3500);
+            XElement beat;
+            lock (callback.Messages) beat = DataOf(callback.Messages, "Heartbeat");
+            Assert.NotNull(beat);
+            Assert.Equal("12", (string)beat.Element("Body").Element("JobId"));
+            Assert.Equal(5, (int)beat.Element("Body").Element("HealthIndex"));
+        }
+
+        [Fact]
+        public void AuditSettings_update_sets_the_requested_flags_on_the_site()
+        {
+            Run("<AgentMessage><Job Name='Audit' /><JobId>6</JobId><User>1</User><AuditUrl>http://intranet</AuditUrl>" +
+                "<CheckView>true</CheckView><CheckDelete>true</CheckDelete><DoNotOverWrite>false</DoNotOverWrite></AgentMessage>");
+
+            using (SPSite site = Site())
+            {
+                SPAuditMaskType flags = site.Audit.AuditFlags;
+                Assert.True(flags.HasFlag(SPAuditMaskType.View));
+                Assert.True(flags.HasFlag(SPAuditMaskType.Delete));
+                Assert.False(flags.HasFlag(SPAuditMaskType.Update));
+            }
+        }
+
+        [Fact]
+        public void IISAutoConfigSettings_sends_each_server_log_folder_as_a_share()
+        {
+            string config = Path.Combine(Path.GetTempPath(), "part005-applicationHost.config");
+            File.WriteAllText(config, "<configuration><system.applicationHost><sites><site name='Intranet' id='2'>" +
+                "<logFile directory='%SystemDrive%\\inetpub\\logs\\LogFiles' /></site></sites></system.applicationHost></configuration>");
+            Environment.SetEnvironmentVariable("IIS_APPLICATIONHOST_CONFIG", config);
+            try
+            {
+                XElement data = DataOf(Run("<AgentMessage><Job Name='IISAutoConfigSettings' /><JobId>8</JobId><agentName>AGENT1</agentName></AgentMessage>"), "IISSettingsAutoConfig");
+
+                XElement info = data.Element("IISInfo");
+                Assert.Equal("SP01", (string)info.Element("FrontEndName"));
+                Assert.Equal(@"\\SP01\C$\inetpub\logs\LogFiles", (string)info.Element("Location"));
+                Assert.Equal("AGENT1", (string)info.Element("AgentName"));
+            }
+            finally
+            {
+                Environment.SetEnvironmentVariable("IIS_APPLICATIONHOST_CONFIG", null);
+            }
+        }
+    }
+
+    /// <summary>The client end of the callback contract: keeps every message it is sent.</summary>
+    internal sealed class CallbackRecorder : IBroadcastServiceCallBack
+    {
+        internal readonly List<XElement> Messages = new List<XElement>();
+
+        public void OnNotificationSend(Stream data)
+        {
+            data.Position = 0;
+            lock (Messages) Messages.Add(XElement.Load(data));
+        }
+
+        public void OnActivityLog(Stream data)
+        {
+            data.Dispose();
+        }
+    }
+
+    [CollectionDefinition("Part005 farm", DisableParallelization = true)]
+    public class Part005FarmCollection
+    {
+    }
+}

@@ -1,0 +1,46 @@
+extern alias agent;
+using System;
+using System.Collections.Generic;
+using System.ServiceModel;
+using System.Xml.Linq;
+using agent::BririVan;
+using Microsoft.SharePoint.Administration;
+using Xunit;
+
+namespace SPInsight.Tests.Part005
+{
+    /// <summary>
+    /// The agent's WCF endpoint, opened as the service opens it, answering a client on a loopback port.
+    /// </summary>
+    [Collection("Part005 farm")]
+    public class BroadcastServiceTests
+    {
+        [Fact]
+        public void Agent_answers_availability_and_details_over_net_tcp()
+        {
+            SPFarm farm = FarmLoader.Load(XDocument.Parse(AgentJobTests.FarmXml));
+            SPFarm.Local = farm;
+            Uri address = new Uri("net.tcp://localhost:18733/BroadcastService/");
+            ServiceHost host = new ServiceHost(typeof(BroadcastService), address);
+            host.Open();
+            try
+            {
+                DuplexChannelFactory<IBroadcastService> factory = new DuplexChannelFactory<IBroadcastService>(new InstanceContext(new CallbackRecorder()), new NetTcpBinding(), new EndpointAddress(address));
+                IBroadcastService agentProxy = factory.CreateChannel();
+
+                Assert.True(agentProxy.IsAgentAvailable());
+                Dictionary<string, string> details = agentProxy.GetAgentDetails();
+                Assert.Equal(farm.Id.ToString(), details["Farm Id"]);
+                Assert.Equal("http://sp01:2013", details["Central Admin Url"].TrimEnd('/'));
+                // The licence stand-in refuses, and the agent reports it so.
+                Assert.Equal("Expired", details["Eval Type"]);
+
+                factory.Close();
+            }
+            finally
+            {
+                host.Close();
+            }
+        }
+    }
+}

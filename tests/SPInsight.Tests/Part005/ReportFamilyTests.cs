@@ -1,0 +1,196 @@
+extern alias agent;
+using System;
+using System.Data.SqlClient;
+using System.Diagnostics;
+using System.IO;
+using System.Linq;
+using System.Net.Sockets;
+using System.Xml.Linq;
+using agent::BririVan.Models;
+using Microsoft.SharePoint.Administration;
+using Xunit;
+
+namespace SPInsight.Tests.Part005
+{
+    /// <summary>
+    /// The report families: the agent decrypts the connection string of the request and hands the
+    /// report to 013's collector, which stores its rows in the report database (the SQL Server
+    /// stand-in on 127.0.0.1, port SQLSTANDIN_PORT or 14330, started here when nothing listens).
+    /// </summary>
+    [Collection("Part005 farm")]
+    public class ReportFamilyTests : IDisposable
+    {
+        private readonly Process server;
+        private readonly string connectionString;
+
+        public ReportFamilyTests()
+        {
+            string port = Environment.GetEnvironmentVariable("SQLSTANDIN_PORT") ?? "14330";
+            string master = "Data Source=127.0.0.1," + port + ";Initial Catalog=master;User ID=sa;Password=StandIn1;Pooling=false";
+            string database = "Agent005_" + Guid.NewGuid().ToString("N").Substring(0, 8);
+            connectionString = master.Replace("Initial Catalog=master", "Initial Catalog=" + database);
+            if (!Listening(int.Parse(port)))
+            {
+                string root = AppDomain.CurrentDomain.BaseDirectory;
+                while (root != null && !File.Exists(Path.Combine(root, "SPInsight.sln"))) root = Path.GetDirectoryName(root.TrimEnd(Path.DirectorySeparatorChar));
+                string dll = Path.Combine(root, "stubs", "SqlServer", "bin", "Debug", "net10.0", "SqlServer.dll");
+                string data = Path.Combine(Path.GetTempPath(), "sqlstandin005_" + Guid.NewGuid().ToString("N"));
+                server = Process.Start(new ProcessStartInfo("dotnet", "\"" + dll + "\" --port " + port + " --data \"" + data + "\"") { UseShellExecute = false, RedirectStandardOutput = true });
+                for (int i = 0; i < 100 && !Listening(int.Parse(port)); i++) System.Threading.Thread.Sleep(200);
+            }
+            Execute(master, "CREATE DATABASE [" + database + "]");
+            Execute(connectionString, "CREATE TABLE ReportBlockedFileTypes (Id int IDENTITY(1,1) PRIMARY KEY, JobId nvarchar(50), WebApplication nvarchar(255), BlockedFileTypes nvarchar(50))");
+
+            string farm = AgentJobTests.FarmXml.Replace("<ContentDatabase Name='WSS_Content' Server='SQL01' />", "<ContentDatabase Name='WSS_Content' Server='SQL01' /><BlockedFileExtension Name='exe' />")
+                .Replace("<Web Url='hr'", "<Group Name='Intranet Members' Role='Contribute'><Member Login='CONTOSO\\jane' /></Group>" +
+                    "<List Title='Docs' Template='DocumentLibrary'><File Name='plan.docx' Size='2048' /></List><Web Url='hr'");
+            SPFarm.Local = FarmLoader.Load(XDocument.Parse(farm));
+            Product.IsEvalPeriodExpired = false;
+        }
+
+        [Fact]
+        public void PolicyReport_stores_the_blocked_file_types_of_each_web_application()
+        {
+            // The desktop side (010) encrypts the connection string twice, with a fixed suffix between.
+            string conString = ClientKey(connectionString);
+
+            AgentJobTests.Run("<AgentMessage><Job Name='Get-PolicyReports' /><ReportName>Blocked File Types</ReportName><JobId>21</JobId>" +
+                "<ReportScope>1</ReportScope><Url>http://intranet</Url><User>1</User><ConString>" + conString + "</ConString></AgentMessage>");
+
+            using (SqlConnection connection = new SqlConnection(connectionString))
+            using (SqlCommand command = new SqlCommand("SELECT WebApplication FROM ReportBlockedFileTypes WHERE JobId = @jobId AND BlockedFileTypes = @type", connection))
+            {
+                command.Parameters.AddWithValue("@jobId", "21");
+                command.Parameters.AddWithValue("@type", "exe");
+                connection.Open();
+                Assert.Equal("Intranet", command.ExecuteScalar());
+            }
+        }
+
+        [Fact]
+        public void DetectTopSiteUsers_fills_in_the_name_and_mail_of_each_stored_user()
+        {
+            Execute(connectionString, "CREATE TABLE TopUsersAndSites (JobId nvarchar(50), UserName nvarchar(255), DisplayName nvarchar(255), EMailId nvarchar(255))");
+            Execute(connectionString, "INSERT INTO TopUsersAndSites (JobId, UserName) VALUES ('22', 'CONTOSO\\jane')");
+            string conString = ClientKey(connectionString);
+
+            AgentJobTests.Run("<AgentMessage><Job Name='DetectTopSiteUsers' /><JobId>22</JobId><Url>http://intranet</Url><ConString>" + conString + "</ConString></AgentMessage>");
+
+            using (SqlConnection connection = new SqlConnection(connectionString))
+            using (SqlCommand command = new SqlCommand("SELECT DisplayName + '|' + EMailId FROM TopUsersAndSites WHERE JobId = '22'", connection))
+            {
+                connection.Open();
+                Assert.Equal("Jane Doe|jane@contoso.com", command.ExecuteScalar());
+            }
+        }
+
+        [Fact]
+        public void ConfigurationReport_stores_the_settings_of_the_web()
+        {
+            CreateReportTable("ReportSiteSettings", "Web_URL", "Web_Title", "Description", "Time_Zone", "Theme", "Template", "Quick_Launch_Enabled", "Tree_View_Enabled", "RSS_Enabled", "Master_Page_Reference_Enabled", "Master_Page_URL");
+
+            RunReport("Get-ConfigurationReports", "Site Settings", 1, "http://intranet");
+
+            Assert.Equal(new[] { "http://intranet|Intranet Home" }, Rows("ReportSiteSettings", "Web_URL", "Web_Title"));
+        }
+
+        [Fact]
+        public void SecurityReport_stores_the_groups_of_the_web()
+        {
+            CreateReportTable("ReportSitePermissions", "Web_URL", "Web_Title", "Unique", "Unique_Ancestor", "Groups_Or_Users", "Account_Type", "Display_Name", "Description", "Group_Owner", "Permission_Levels", "Members");
+
+            RunReport("Get-SecurityReports", "Site Permissions", 1, "http://intranet");
+
+            Assert.Contains("http://intranet|Intranet Members|Contribute|Jane Doe", Rows("ReportSitePermissions", "Web_URL", "Groups_Or_Users", "Permission_Levels", "Members"));
+        }
+
+        [Fact]
+        public void MigrationPlanning_stores_each_web_of_the_web_application()
+        {
+            CreateReportTable("ReportSiteInventory", "SiteTitle", "SiteURL", "Description", "CreatedDate", "ModifiedDate", "Numberofcolumns", "Numberofsubwebs", "Numberoflists", "Numberofgroups", "NumberofContenttypes", "PermissionType", "PermissionLevels", "GroupsOrUsers", "DisplayName");
+
+            RunReport("Get-MigrationPlanning", "Site Inventory", 3, "http://intranet");
+
+            string[] webs = Rows("ReportSiteInventory", "SiteURL", "Numberofsubwebs");
+            Assert.Contains("http://intranet|1", webs);
+            Assert.Contains("http://intranet/hr|0", webs);
+        }
+
+        [Fact]
+        public void UsageReport_stores_the_terms_of_the_term_sets()
+        {
+            CreateReportTable("ReportManagedMetadataCollection", "Web_Application", "Available_Service_Applications", "Group", "Term_Set", "Term_Level1", "Term_Level2");
+            Microsoft.SharePoint.Taxonomy.TermStoreCollection.AddToFarm("Managed Metadata Service").CreateGroup("Company").CreateTermSet("Departments").CreateTerm("Finance", 1033);
+
+            RunReport("Get-UsageReports", "Managed Metadata Collection", 1, "http://intranet");
+
+            Assert.Contains("Intranet|Company|Departments|Finance", Rows("ReportManagedMetadataCollection", "Web_Application", "Group", "Term_Set", "Term_Level1"));
+        }
+
+        [Fact]
+        public void AuditReport_stores_the_check_in_of_the_library()
+        {
+            CreateReportTable("ReportAuditCheckedInItems", "Item_URL", "Item_Type", "Item_Name", "Occurred", "Performed_By");
+            using (Microsoft.SharePoint.SPSite site = new Microsoft.SharePoint.SPSite("http://intranet"))
+            {
+                Microsoft.SharePoint.SPList docs = site.RootWeb.Lists["Docs"];
+                docs.Audit.AuditFlags = Microsoft.SharePoint.SPAuditMaskType.CheckIn;
+                Microsoft.SharePoint.SPFile file = docs.RootFolder.Files["plan.docx"];
+                file.CheckOut();
+                file.CheckIn("reviewed");
+            }
+
+            RunReport("Get-AuditReports", "Audit Checked-In Items", 1, "http://intranet/Docs",
+                "<DateRange>Custom Date</DateRange><StartDate>" + DateTime.Today.AddDays(-30).ToString("s") + "</StartDate><EndDate>" + DateTime.Today.AddDays(1).ToString("s") + "</EndDate>");
+
+            Assert.Equal(new[] { "http://intranet/Docs/plan.docx|plan.docx" }, Rows("ReportAuditCheckedInItems", "Item_URL", "Item_Name"));
+        }
+
+        private void RunReport(string job, string report, int scope, string url, string more = "")
+        {
+            AgentJobTests.Run("<AgentMessage><Job Name='" + job + "' /><ReportName>" + report + "</ReportName><JobId>42</JobId><ReportScope>" + scope +
+                "</ReportScope><Url>" + url + "</Url><User>1</User><ConString>" + ClientKey(connectionString) + "</ConString>" + more + "</AgentMessage>");
+        }
+
+        private void CreateReportTable(string table, params string[] columns)
+        {
+            Execute(connectionString, "CREATE TABLE " + table + " ([Id] int IDENTITY(1,1) PRIMARY KEY, [jobId] int, " + string.Join(", ", columns.Select(c => "[" + c + "] nvarchar(max)")) + ")");
+        }
+
+        private string[] Rows(string table, params string[] columns)
+        {
+            System.Data.DataTable result = new System.Data.DataTable();
+            using (SqlDataAdapter adapter = new SqlDataAdapter("SELECT " + string.Join(", ", columns.Select(c => "[" + c + "]")) + " FROM " + table + " WHERE [jobId] = 42 ORDER BY [Id]", connectionString))
+            {
+                adapter.Fill(result);
+            }
+            return result.Rows.Cast<System.Data.DataRow>().Select(r => string.Join("|", r.ItemArray.Select(Convert.ToString))).ToArray();
+        }
+
+        private static string ClientKey(string cs)
+        {
+            return Pelvera.SPInsight.Core.Models.Utility.Encrypt(Pelvera.SPInsight.Core.Models.Utility.Encrypt(cs) + "SPINSIGHT");
+        }
+
+        private static void Execute(string cs, string sql)
+        {
+            using (SqlConnection connection = new SqlConnection(cs))
+            using (SqlCommand command = new SqlCommand(sql, connection))
+            {
+                connection.Open();
+                command.ExecuteNonQuery();
+            }
+        }
+
+        private static bool Listening(int port)
+        {
+            try { using (TcpClient client = new TcpClient()) { client.Connect("127.0.0.1", port); return true; } }
+            catch (SocketException) { return false; }
+        }
+
+        public void Dispose()
+        {
+            if (server != null && !server.HasExited) server.Kill();
+        }
+    }
+}

@@ -1,0 +1,36 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Xml.XPath;
+using Xunit;
+
+namespace SPInsight.Tests.Part010
+{
+    public class CallbackImportTests
+    {
+        // The Data element the agent's farm collector sends (005 FarmDataCollector), shortened.
+        private const string FarmMessage =
+            "<Data><Scope>Farm</Scope><Farm><JobId>42</JobId><Id>6f1d2b6e-3c1a-4c9e-9a53-0c7f2a9c1d11</Id>" +
+            "<Name>SharePoint_Config</Name><CanRenameOnRestore>False</CanRenameOnRestore><CanUpgrade>True</CanUpgrade>" +
+            "<DisplayName>SharePoint_Config</DisplayName><DiskSizeRequired>0</DiskSizeRequired>" +
+            "<DaysBeforePasswordExpirationToSendEmail>5</DaysBeforePasswordExpirationToSendEmail><IsBackwardsCompatible>True</IsBackwardsCompatible>" +
+            "<PersistedFileChunkSize>4194304</PersistedFileChunkSize><Status>Online</Status><TypeName>SPFarm</TypeName><Version>15.0.4569.1000</Version>" +
+            "<Servers><Server><Name>WFE1</Name><Id>0a6b7d1e-8f7c-4b0a-9d5e-2c3b4a5d6e7f</Id><Role>WebFrontEnd</Role><CanUpgrade>True</CanUpgrade><IsBackwardsCompatible>True</IsBackwardsCompatible><NeedsUpgrade>False</NeedsUpgrade></Server></Servers>" +
+            "</Farm></Data>";
+
+        [Fact]
+        public void FarmMessageBecomesTheFarmRecordWithItsServers()
+        {
+            DCy4H.DY0pM collector = new DCy4H.DY0pM();
+            XPathDocument document = new XPathDocument(new StringReader(FarmMessage));
+
+            Pelvera.SPInsight.Core.Models.DataModels.Farm farm = collector.AddFarmtoDataBase(document);
+
+            Assert.Equal(42, farm.JobId);
+            Assert.Equal(new Guid("6f1d2b6e-3c1a-4c9e-9a53-0c7f2a9c1d11"), farm.Id);
+            Assert.True(farm.CanUpgrade);
+            Assert.Equal("SharePoint 2013", farm.GetCompatibility());
+            Assert.Equal("WFE1", farm.Servers.Single().Name);
+        }
+    }
+}

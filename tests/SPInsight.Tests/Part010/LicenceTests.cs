@@ -1,0 +1,16 @@
+using Pelvera.SPInsight.Common;
+using Xunit;
+
+namespace SPInsight.Tests.Part010
+{
+    [Collection("Part010 data folder")]
+    public class LicenceTests
+    {
+        [Fact]
+        public void EvaluationCheckRefusesWithoutALicence()
+        {
+            Assert.False(EvalChecker.CheckEval(false, false, null));
+            Assert.True(Pelvera.SPInsight.Core.Common.Product.IsEvalPeriodExpired);
+        }
+    }
+}

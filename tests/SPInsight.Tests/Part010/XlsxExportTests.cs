@@ -1,0 +1,47 @@
+using System;
+using System.Data;
+using System.IO;
+using System.Linq;
+using DocumentFormat.OpenXml.Packaging;
+using DocumentFormat.OpenXml.Spreadsheet;
+using Pelvera.SPInsight.Core.Exporting;
+using Xunit;
+
+namespace SPInsight.Tests.Part010
+{
+    public class XlsxExportTests
+    {
+        [Fact]
+        public void ReportRowsAreWrittenToAWorksheetThatOpenXmlReadsBack()
+        {
+            DataTable rows = new DataTable();
+            rows.Columns.Add("Title", typeof(string));
+            rows.Columns.Add("Items", typeof(int));
+            rows.Rows.Add("Documents", 12);
+            rows.Rows.Add("Site Pages", 3);
+            string file = Path.Combine(Path.GetTempPath(), "export010_" + Guid.NewGuid().ToString("N") + ".xlsx");
+            try
+            {
+                XlsxFileExporter exporter = new XlsxFileExporter { excelFileName = file };
+                exporter.OpenDocument("List Inventory", rows.CreateDataReader()).Wait();
+
+                using (SpreadsheetDocument document = SpreadsheetDocument.Open(file, false))
+                {
+                    Assert.Equal("List Inventory", document.WorkbookPart.Workbook.Descendants<Sheet>().Single().Name.Value);
+                    Row[] sheetRows = document.WorkbookPart.WorksheetParts.Single().Worksheet.Descendants<Row>().ToArray();
+                    Assert.Equal(new[] { "List Inventory" }, sheetRows[0].Elements<Cell>().Select(c => c.CellValue.Text));
+                    Assert.Equal(new[] { "Title", "Items" }, sheetRows[1].Elements<Cell>().Select(c => c.CellValue.Text));
+                    Cell[] first = sheetRows[2].Elements<Cell>().ToArray();
+                    Assert.Equal(new[] { "A5", "B5" }, first.Select(c => c.CellReference.Value));
+                    Assert.Equal(new[] { "Documents", "12" }, first.Select(c => c.CellValue.Text));
+                    Assert.True(first[1].DataType.Value == CellValues.Number, first[1].OuterXml);
+                    Assert.Equal(new[] { "Site Pages", "3" }, sheetRows[3].Elements<Cell>().Select(c => c.CellValue.Text));
+                }
+            }
+            finally
+            {
+                File.Delete(file);
+            }
+        }
+    }
+}
