@@ -1,8 +1,6 @@
 using De.TorstenMandelkow.MetroChart;
 using Microsoft.AspNet.SignalR;
 using Microsoft.Owin.Hosting;
-using S1IOOqZ;
-using Pelvera.SharePoint.Remoting.Models.Response;
 using Pelvera.SPInsight;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Communication;
@@ -28,12 +26,7 @@ using System.Windows.Media;
 using System.Windows.Media.Animation;
 using System.Xml.Linq;
 using System.Xml.XPath;
-using Pelvera.SPInsight.Notification;
-using How2UseVC;
 using System.Windows.Threading;
-using A2heX.TiWSP0theere;
-using jVvFDP.VMvsvDAK3kPB2;
-using Pelvera.SPInsight.Interface;
 
 namespace Pelvera.SPInsight
 {

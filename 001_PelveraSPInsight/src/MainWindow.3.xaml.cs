@@ -3,7 +3,6 @@ using Microsoft.SharePoint.Client;
 using Microsoft.Win32;
 using System;
 using System.Collections.Generic;
-using System.Data.EntityClient;
 using System.Data.SqlClient;
 using System.Threading.Tasks;
 using System.Windows;
@@ -13,17 +12,12 @@ using System.Windows.Interop;
 using System.Xml.Linq;
 using Pelvera.SPInsight.Common;
 using Pelvera.SPInsight.Core;
-using Pelvera.SPInsight.Insight.UserControls;
 using Pelvera.SPInsight.Properties;
-using Pelvera.SPInsight.Repository;
 using Pelvera.SPInsight.UserControls;
 using Pelvera.Windows.Application;
-using Pelvera.Windows.Application.CsvFileParser;
 using Pelvera.Windows.Application.Logging;
-using Pelvera.Windows.Application.OWDSupport;
 using Pelvera.Windows.Application.Usage;
-using Pelvera.Windows.Application.Win32;
-using Pelvera.Windows.Interface;
+using Pelvera.SPInsight.Core.Common;
 
 namespace Pelvera.SPInsight
 {

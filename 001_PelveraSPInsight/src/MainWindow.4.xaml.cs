@@ -8,7 +8,7 @@ using Pelvera.SPInsight.Common;
 using Pelvera.SPInsight.Properties;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.Windows.Application;
-using Pelvera.Windows.Application.Usage;
+using Pelvera.SPInsight.Core.Common;
 using Pelvera.SPInsight.UserControls;
 
 #endregion

@@ -1,7 +1,6 @@
 #region Using Namespace
 
 using Microsoft.Win32;
-using PresentationFramework.Glass;
 using System;
 using System.Collections.Generic;
 using System.Data.SqlClient;
@@ -19,8 +18,6 @@ using Brushes = System.Windows.Media.Brushes;
 using ComboBox = System.Windows.Controls.ComboBox;
 using FontFamily = System.Windows.Media.FontFamily;
 using MessageBox = System.Windows.MessageBox;
-using RibbonControlLibrary = RibbonControlsLibrary.RibbonControlLibrary;
-using RibbonControlLibraryScheduleMgrApp = RibbonControlsLibrary.RibbonControlLibraryScheduleMgrApp;
 using Timer = System.Threading.Timer;
 #endregion
 

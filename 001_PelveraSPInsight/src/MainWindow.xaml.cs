@@ -7,32 +7,25 @@ using System.Windows.Media;
 using Pelvera.SPInsight.UserControls;
 using System.Diagnostics;
 using Pelvera.SPInsight.Core.Models;
-using Pelvera.SPInsight.Core.Enums;
 using Pelvera.SPInsight.Core;
 using Microsoft.SharePoint.Client;
 using System.Windows.Forms;
-using Pelvera.SPInsight.UserControls.Datacontrol;
 using Pelvera.SPInsight.Utilities;
 using Wf = System.Windows.Forms;
 using MessageBox = System.Windows.MessageBox;
-using Pelvera.SPInsight.Charts;
 using Microsoft.Owin.Hosting;
 using Microsoft.Owin.Host.HttpListener;
 using Microsoft.AspNet.SignalR;
 using Owin;
 using Microsoft.Owin.Cors;
 using System.Threading;
-using Pelvera.SPInsight.Core.Logger;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Microsoft.SharePoint;
 using Microsoft.Win32;
-using Pelvera.SharePoint.Authentication;
 using System.Security.Cryptography.X509Certificates;
 using Pelvera.Windows.Application.Logging;
-using Pelvera.SPInsight.Core.Models.Connector;
 using Pelvera.Windows.Application;
 using Pelvera.Windows.Application.Schedule;
-using Pelvera.DockitSPMgr.Job;
 
 namespace Pelvera.SPInsight
 {
@@ -93,7 +86,7 @@ namespace Pelvera.SPInsight
 
         public bool skip = false;
 
-        public CompareTaskRunner _liveCompareTaskRunner;
+        public UserControls.CompareTaskRunner _liveCompareTaskRunner;
 
         public SnapShotTaskRunner _snaphotRunner;
 

@@ -395,7 +395,7 @@ namespace Pelvera.SPInsight
             if (args.Length == 1)
             {
                 String strPath = args[0];
-                if (strPath.Equals(Product.CommonApplicationDataFolderPath, System.StringComparison.InvariantCultureIgnoreCase))
+                if (strPath.Equals(Product.CommonAppDataPath, System.StringComparison.InvariantCultureIgnoreCase))
                 {
                     DirectoryInfo dInfo = new DirectoryInfo(strPath);
                     if (dInfo.Exists)

@@ -17,6 +17,7 @@ using Pelvera.Windows.Application.Logging;
 
 namespace Pelvera.SPInsight
 {
+    [Microsoft.AspNet.SignalR.Hubs.HubName("ProgressHub")]
     public class MyHub : Hub
     {
         /// <summary>

@@ -3,7 +3,6 @@ using System.ComponentModel;
 using System.Runtime.CompilerServices;
 using System.Windows;
 using Pelvera.SPInsight.Core.Models;
-using Pelvera.UIShell;
 
 namespace Pelvera.SPInsight
 {

@@ -4,7 +4,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Reflection;
 using System.Windows.Forms;
-using Pelvera.Enterprise.Services.Logging;
+using LogService = Logging.LogManager;
 using BririVan.Core;
 
 namespace SPInsightPlatformSupport

@@ -6,16 +6,13 @@ using System.Threading.Tasks;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Compare;
 using Pelvera.SPInsight.Core.Compare.DataModels;
-using Pelvera.SPInsight.Core.DataAccess;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Pelvera.SPInsight.Core.SharePointModel;
 using Pelvera.SharePoint.Remoting;
 using System.Windows.Controls;
 using System.Windows;
 using System.Windows.Forms;
 using Pelvera.SPInsight.Common;
-using Pelvera.SPInsight.Core.Repository;
 
 namespace Pelvera.SPInsight.Compare
 {
@@ -30,7 +27,7 @@ namespace Pelvera.SPInsight.Compare
         /// Tracks workflow differences between the primary tree and the secondary tree, writing its
         /// results into the owning CompareTracker's WorkflowComparison list.
         /// </summary>
-        internal class WorkflowTracker : ITracker
+        internal partial class WorkflowTracker : ITracker
         {
             CompareTracker trackerBase;
             public WorkflowTracker(CompareTracker trackerBase)

@@ -14,7 +14,6 @@ using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Models.ViewModels;
 using Pelvera.SPInsight.Core.Properties;
-using Pelvera.SPInsight.Helpers;
 using Pelvera.SPInsight.UserControls;
 
 

@@ -7,7 +7,6 @@ namespace Pelvera.SPInsight.Compare
     using System.Linq;
     using Pelvera.SPInsight;
 
-    using Pelvera.Common;
     using Pelvera.SPInsight.UserControls.Advanced;
     using Pelvera.Windows.Application.Logging;
     using Pelvera.SPInsight.Core;

@@ -3,16 +3,12 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
 using System.Windows.Forms;
-using Pelvera.Management.SharePoint.Engine;
-using Pelvera.Management.SharePoint.Engine.Core;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Compare;
 using Pelvera.SPInsight.Core.Compare.DataModels;
 using Pelvera.SPInsight.Core.Compare.ViewModels;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Pelvera.SPInsight.Core.ViewModels;
-using Pelvera.SPInsight.DataModels;
 using Pelvera.SPInsight.UserControls.Advanced;
 using System.Windows;
 

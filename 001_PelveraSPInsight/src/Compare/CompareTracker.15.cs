@@ -4,31 +4,15 @@ using System.Linq;
 using System.Text.RegularExpressions;
 using System.Threading.Tasks;
 
-using Pelvera.SPInsight.Compare.Models;
 
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Compare;
 using Pelvera.SPInsight.Core.Compare.DataModels;
-using Pelvera.SPInsight.Core.Events.Arguments;
-using Pelvera.SPInsight.Core.Events.Contracts;
 using Pelvera.SPInsight.Core.Models;
-using Pelvera.SPInsight.Core.Models.DataAccessAbstractions;
-using Pelvera.SPInsight.Core.Models.DataAccessAbstractions.Adapters;
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Pelvera.SPInsight.Core.Models.DataModels.Miscellaneous;
-using Pelvera.SPInsight.Core.UserAccess;
-using Pelvera.SPInsight.Core.Utilities;
 
-using CompareResult = Pelvera.SPInsight.Core.Models.CompareResult;
 using Dto = Pelvera.SPInsight.Core.Models.DataModels;
 
-using DtoCompareResult = Pelvera.SPInsight.Core.Models.DataModels.CompareResult;
-using DtoCompareResultDetailed = Pelvera.SPInsight.Core.Models.DataModels.CompareResultDetailed;
-using DtoCompDetailsSiteColl = Pelvera.SPInsight.Core.Models.DataModels.CompDetailsSiteColl;
-using DtoCompDetailsWeb = Pelvera.SPInsight.Core.Models.DataModels.CompDetailsWeb;
-using DtoCompDetailsSPList = Pelvera.SPInsight.Core.Models.DataModels.CompDetailsSPList;
-using DtoCompDetailsGroup = Pelvera.SPInsight.Core.Models.DataModels.CompDetailsGroup;
-using DtoCompDetailsRole = Pelvera.SPInsight.Core.Models.DataModels.CompDetailsRole;
 
 namespace Pelvera.SPInsight.Compare
 {

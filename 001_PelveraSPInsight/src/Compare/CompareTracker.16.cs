@@ -8,7 +8,6 @@ using Pelvera.Windows.Application.Logging;
 using System.Runtime.Serialization.Json;
 using System.Xml;
 using System.Data;
-using Pelvera.SPInsight.Compare.ViewModels;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Compare.ViewModels;
 using Pelvera.SPInsight.Core.Compare.DataModels;
@@ -16,14 +15,11 @@ using Pelvera.SPInsight.Compare;
 using Pelvera.SPInsight.Core.Models.ViewModels;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Models;
-using Pelvera.SPInsight.Inventory;
-using Pelvera.SPInsight.Helper;
 using System.Collections.Concurrent;
 using Pelvera.SPInsight.UserControls;
 using System.Data.Entity.Core.Objects;
 using System.Windows.Forms;
 using Pelvera.SPInsight.UserControls.Advanced;
-using Pelvera.SPInsight.Core.Models.Common;
 using Pelvera.SPInsight.Core.Compare;
 namespace Pelvera.SPInsight.Compare
 {

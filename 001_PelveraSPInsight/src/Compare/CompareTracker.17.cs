@@ -4,19 +4,12 @@ using System.Diagnostics.CodeAnalysis;
 using System.Linq;
 using System.Threading.Tasks;
 using System.Xml.Linq;
-using De.TorstenMandelkow.MetroChart;
 using Pelvera.SharePoint.Remoting;
-using Pelvera.SPInsight.Compare.Core.Common;
-using Pelvera.SPInsight.Compare.Core.SharePointObjects;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Common;
 using Pelvera.SPInsight.Core.Compare.DataModels;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Pelvera.SPInsight.Core.Models.Requests;
-using Pelvera.SPInsight.Core.Models.SharePointObjects;
-using Pelvera.SPInsight.Core.SharePointObjects.DataModels;
-using Pelvera.SPInsight.Rest.Model.Compare;
 using Web = Pelvera.SPInsight.Core.Models.DataModels.Web;
 
 namespace Pelvera.SPInsight.Compare

@@ -17,7 +17,6 @@ using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.UserControls.Advanced;
 using System.Windows.Forms;
 using System.Collections;
-using Pelvera.SPInsight.Core.DataModels;
 using Pelvera.Windows.Application;
 using System.Data.Entity;
 

@@ -1,10 +1,7 @@
 using System;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Pelvera.SPInsight.Core.Schedule;
-using Pelvera.SPInsight.Core.Data;
 using Pelvera.SPInsight.Core;
-using Pelvera.SPInsight.Core.Job.Data;
 using Pelvera.SPInsight.Core.Compare.DataModels;
 
 namespace Pelvera.SPInsight.Compare

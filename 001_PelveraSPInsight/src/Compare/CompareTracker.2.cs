@@ -1,22 +1,11 @@
 using System;
 using System.Linq;
 using Pelvera.Windows.Application.Logging;
-using Pelvera.SPInsight.Core.IIS;
 using Pelvera.SPInsight.Core;
-using SPALMWPF.SPListExtension;
 using Microsoft.SharePoint.Client;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Compare.DataModels;
-using Pelvera.SPInsight.Core.Data.EntityFramework;
-using Pelvera.SPInsight.Core.Data.EntityFramework.Global;
-using Pelvera.SPInsight.Core.Models.SPDataAccess;
-using Pelvera.Global;
-using Pelvera.SPInsight.Core.Staging.DataModels;
 using System.ServiceModel;
-using Pelvera.SPInsight.Commands.Services.DataContracts;
-using Pelvera.SPInsight.Commands.Services.Adapters;
-using Pelvera.SPInsight.Commands.Services.ConstantVariables;
-using Pelvera.Utilities.Encryption;
 namespace Pelvera.SPInsight.Compare
 {
     public partial class CompareTracker : IDisposable

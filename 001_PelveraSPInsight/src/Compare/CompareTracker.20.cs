@@ -2,21 +2,15 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
-using Pelvera.SPInsight.Business;
 using Pelvera.SPInsight.Core.Compare.DataModels;
 using Pelvera.SPInsight.Core.Compare.ViewModels;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Models.ViewModels;
 using Pelvera.SPInsight.Core;
-using Pelvera.SPInsight.Core.IO;
-using Pelvera.SPInsight.Core.Repositories;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.Windows.Application.Logging;
-using Pelvera.Dockit.SP.Server;
 using Pelvera.SPInsight.UserControls.Advanced;
 using Pelvera.Windows.Application;
-using Pelvera.SPInsight.UserControls.Composite;
-using Pelvera.SPInsight.TreeViewSource;
 
 namespace Pelvera.SPInsight.Compare
 {

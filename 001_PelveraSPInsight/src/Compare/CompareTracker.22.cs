@@ -1,14 +1,11 @@
 using System;
 using Pelvera.SPInsight.Core.Compare.DataModels;
 using Pelvera.SPInsight.Core.Compare.ViewModels;
-using Pelvera.SPInsight.Core.Interfaces;
-using Pelvera.SPInsight.Core.Compare.Repository;
 using System.Data.SqlClient;
 using System.Data.Sql;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Models;
-using Pelvera.SPInsight.Core.Util;
 using Pelvera.SPInsight.Core.Models.ViewModels;
 using System.Xml.Serialization;
 using System.Security;

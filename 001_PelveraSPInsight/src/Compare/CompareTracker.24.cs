@@ -19,7 +19,6 @@ using Pelvera.SPInsight.Core.Compare.DataModels;
 
 //Logs
 using Pelvera.Windows.Application.Logging;
-using Pelvera.SPInsight.Log;
 
 namespace Pelvera.SPInsight.Compare
 {

@@ -7,19 +7,13 @@ using System.Data.SqlClient;
 using System.Timers;
 using System.Data.Entity;
 using System.Windows;
-using Pelvera.SPInsight.Core.SPDbModel;
 using Pelvera.SPInsight.Core.Compare.ViewModels;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.UserControls.Advanced;
-using Pelvera.SPInsight.Helpers;
-using Pelvera.SPInsight.Client;
 using Pelvera.SPInsight.Core.Compare.DataModels;
 using Pelvera.SPInsight.Core.Compare;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core;
-using Pelvera.Windows.General;
-using Pelvera.SPInsight.PopUpForms;
-using Pelvera.SPInsight.Core.Compare.CompareAPI;
 
 namespace Pelvera.SPInsight.Compare
 {

@@ -1,15 +1,8 @@
 using System;
 using Pelvera.SPInsight.Compare;
 using Pelvera.SPInsight.Core.Compare.DataModels;
-using Pelvera.SPInsight.Core.Compare.SmartComparer;
-using Pelvera.SPInsight.Core.DataManager;
-using Pelvera.SPInsight.Core.Diagnostics;
-using Pelvera.SPInsight.Core.Helpers;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Pelvera.SPInsight.Core.Models.DataModels.Common;
-using Pelvera.SPInsight.Core.Models.Interfaces;
-using Pelvera.SPInsight.Core.SPDataAccessLayer;
 using DataModels = Pelvera.SPInsight.Core.Models.DataModels;
 
 namespace Pelvera.SPInsight.Compare

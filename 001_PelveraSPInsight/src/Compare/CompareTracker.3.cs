@@ -1,4 +1,3 @@
-using Pelvera.SPInsight.Compare.Server;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Compare.DataModels;
 using Pelvera.SPInsight.Core.Models;
@@ -129,26 +128,26 @@ namespace Pelvera.SPInsight.Compare
         /// keys it already holds. It returns only the lists of the primary job. When
         /// compareDataModelList is null, WebID is left unchanged and the result is empty.
         /// </summary>
-        private List<List> GetPrimaryList(int primaryJobID, ref List<CompareData.ListProperty> WebID)
+        private List<List> GetPrimaryList(int primaryJobID, ref List<ListProperty> WebID)
         {
             List<List> compareResult = new List<List>();
             if (compareDataModelList != null)
             {
-                List<CompareData.ListProperty> listProperties;
+                List<ListProperty> listProperties;
                 // With different agents the lists are matched by title and parent web URL. With
                 // the same agent the list ID is used as the key.
-                if (agentType == Core.AgentType.DifferentAgent)
+                if (agentType == AgentType.DifferentAgent)
                 {
-                    listProperties = compareDataModelList.Select(lst => new CompareData.ListProperty() { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
+                    listProperties = compareDataModelList.Select(lst => new ListProperty() { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
                 }
                 else
-                    listProperties = compareDataModelList.Select(lst => new CompareData.ListProperty() { Id = lst.ID }).ToList();
-                foreach (CompareData.ListProperty lstproperty in listProperties)
+                    listProperties = compareDataModelList.Select(lst => new ListProperty() { Id = lst.ID }).ToList();
+                foreach (ListProperty lstproperty in listProperties)
                 {
                     bool exists = false;
                     // Each candidate is checked by a linear scan of WebID, so the cost grows with
                     // both list sizes.
-                    if (agentType == Core.AgentType.DifferentAgent)
+                    if (agentType == AgentType.DifferentAgent)
                         exists = WebID.Where(p => p.Title == lstproperty.Title && p.Url == lstproperty.Url).Count() > 0;
                     else
                         exists = WebID.Where(p => p.Id == lstproperty.Id).Count() > 0;
@@ -173,7 +172,7 @@ namespace Pelvera.SPInsight.Compare
             {
                 // With different agents a web is keyed by its server-relative URL. With the same
                 // agent its ID is used as the key.
-                if (agentType == Core.AgentType.DifferentAgent)
+                if (agentType == AgentType.DifferentAgent)
                 {
                     WebID.AddRange(compareDataModelWebs.Select(item => item.ServerRelativeUrl).ToList());
                 }
@@ -230,7 +229,7 @@ namespace Pelvera.SPInsight.Compare
         /// </summary>
         public AgentType FindAgentType()
         {
-            AgentType agentType = Core.AgentType.SameAgent;
+            AgentType agentType = AgentType.SameAgent;
             string agentName = "";
             foreach (InventorySettings task in _settings)
             {
@@ -238,7 +237,7 @@ namespace Pelvera.SPInsight.Compare
                 // A T301 job marks the result as DifferentAgent without reading its task settings.
                 if (jobType == "T301")
                 {
-                    agentType = Core.AgentType.DifferentAgent;
+                    agentType = AgentType.DifferentAgent;
                     continue;
                 }
                 else
@@ -254,10 +253,10 @@ namespace Pelvera.SPInsight.Compare
                         // A matching name sets SameAgent again, even after an earlier T301 job set
                         // DifferentAgent.
                         if (agentName == sourceAgentName)
-                            agentType = Core.AgentType.SameAgent;
+                            agentType = AgentType.SameAgent;
                         else
                         {
-                            agentType = Core.AgentType.DifferentAgent;
+                            agentType = AgentType.DifferentAgent;
                             // The first mismatch ends the loop, so later jobs cannot change the
                             // result.
                             break;
@@ -579,6 +578,9 @@ namespace Pelvera.SPInsight.Compare
             {
             }
             public async Task Load()
+            {
+            }
+            public async Task TrackChanges()
             {
             }
         }

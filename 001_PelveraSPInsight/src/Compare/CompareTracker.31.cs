@@ -3,19 +3,16 @@ namespace Pelvera.SPInsight.Compare {
   using System.Runtime.Versioning;
   using System.Threading.Tasks;
   using System.Windows.Forms;
-  using Pelvera.SPInsight.Compare.Properties;
   using Pelvera.SPInsight.Core;
-  using Pelvera.SPInsight.Core.ManageData;
   using Pelvera.SPInsight.Core.Models;
   using Pelvera.SPInsight.Core.Models.DataModels;
-  using Pelvera.SPInsight.Core.Services.SPClient;
   using Pelvera.SPInsight.UserControls.Advanced;
   public partial class CompareTracker : IDisposable {
     /// <summary>
     /// Page tracker nested in CompareTracker; it keeps a reference to the owning tracker rather
     /// than a copy of its state.
     /// </summary>
-    internal class SitePageTracker : ITracker, IDisposable {
+    internal partial class SitePageTracker : ITracker, IDisposable {
       readonly CompareTracker trackerBase;
 
       public SitePageTracker(CompareTracker trackerBase) {

@@ -4,13 +4,10 @@ using System.Data;
 using System.Drawing;
 using System.Linq;
 using System.Windows.Forms;
-using Pelvera.Windows.Forms;
 using Pelvera.SPInsight.Core;
 using Pelvera.Windows.Application;
-using Pelvera.Windows.Forms.MultiselectTreeView;
 using Pelvera.Windows.Application.Logging;
 using Pelvera.SPInsight.Core.Models; 
-using Pelvera.SPInsight.Core.Models.Common;
 using Pelvera.SPInsight.Core.Models.ViewModels;
 using Pelvera.SPInsight.Core.Models.DataModels;
 

@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using Pelvera.Windows.Application.Controls.RibbonControl;
 using System.Data;
 using System.Windows;
 using System.Net.Security;
@@ -10,19 +9,9 @@ using System.Data.SqlClient;
 using System.Threading.Tasks;
 using Pelvera.Windows.Application;
 using Pelvera.SPInsight.Core;
-using Pelvera.Services.SPDataIO;
 using System.Security.Cryptography;
-using Pelvera.Services.SPDataIO.APIClient;
-using Pelvera.SPInsight.Compare.Views;
-using Pelvera.SPInsight.Compare.Reports.ViewModels;
-using Pelvera.SPInsight.Core.Admin.ViewModels;
-using Pelvera.SPInsight.Core.UserControls;
-using Pelvera.SPInsight.Core.ClientContext;
-using Pelvera.SPInsight.Core.Models.ReportModels;
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Pelvera.SPInsight.Core.Extensions;
 using Pelvera.SPInsight.Core.Compare.DataModels;
-using Pelvera.SPInsight.Compare.ModelData;
 using Pelvera.SPInsight.Core.Models;
 
 namespace Pelvera.SPInsight.Compare

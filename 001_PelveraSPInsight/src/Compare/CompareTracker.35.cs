@@ -5,15 +5,12 @@ using System.Linq;
 using System.Threading.Tasks;
 
 using Pelvera.SPInsight.Core;
-using Pelvera.SPInsight.Core.Tracker;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Models.ViewModels;
-using Pelvera.SPInsight.Core.Data;
 
 using Pelvera.Windows.Application.Logging;
 
-using Pelvera.SPInsight.Compare.Helpers;
 using Pelvera.SPInsight.Core.Compare.DataModels;
 using Pelvera.SPInsight.Core.Compare.ViewModels;
 using System.Data.Entity;

@@ -8,10 +8,8 @@ using Pelvera.SPInsight.Core.Compare;
 using Pelvera.SPInsight.Core.Compare.DataModels;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Pelvera.SPInsight.SPService;
 using Pelvera.Windows.Application;
 using Pelvera.Windows.Management;
-using Pelvera.Windows.Management.Models;
 namespace Pelvera.SPInsight.Compare
 {
     public partial class CompareTracker : IDisposable

@@ -2,13 +2,10 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
-using Pelvera.SPInsight.Compare.Data;
 using Pelvera.SPInsight.Core;
-using Pelvera.SPInsight.Core.Compare.DataAccess.Repository;
 using Pelvera.SPInsight.Core.Compare.DataModels;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Pelvera.SPInsight.Core.Models.Repository;
 
 namespace Pelvera.SPInsight.Compare
 {

@@ -3,7 +3,6 @@ using Pelvera.SPInsight.Core.Compare;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Models.ViewModels;
 using Pelvera.SPInsight.Models;
-using Pelvera.SPInsight.SPServerUtility;
 
 using System;
 using System.Collections.Generic;

@@ -23,7 +23,7 @@ namespace Pelvera.SPInsight.Compare
             /// cannot await it; any exception is caught and logged below and the grid is left
             /// partly filled.
             /// </summary>
-            public async void TrackChanges()
+            public async System.Threading.Tasks.Task TrackChanges()
             {
                 try
                 {

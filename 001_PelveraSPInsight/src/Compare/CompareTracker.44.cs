@@ -9,7 +9,6 @@ using Pelvera.SPInsight.Core.Compare;
 using Pelvera.SPInsight.Core.Compare.DataModels;
 using Pelvera.SPInsight.Core.Compare.ViewModels;
 using Pelvera.SPInsight.Core.Models;
-using Pelvera.SPInsight.Core.Models.AgentModels;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.UserControls.Advanced;
 using Pelvera.Windows.Application.Logging;

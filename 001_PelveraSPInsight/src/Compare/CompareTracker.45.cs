@@ -2,14 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
-using Pelvera.SPInsight.Compare.Models;
 using Pelvera.SPInsight.Core.Models;
-using on.yll;
-using on.ykz;
-using d;
-using on.yll.yma;
-using on.yli;
-using cc;
 
 namespace Pelvera.SPInsight.Compare
 {

@@ -33,16 +33,16 @@ namespace Pelvera.SPInsight.Compare
                     int primaryjobid = formsForPrimaryJobs.FirstOrDefault();
 
                     List<Core.Models.DataModels.List> selectedlists = new List<Core.Models.DataModels.List>();
-                    List<TrackerTypes.ListProperty> lstproperties = new List<TrackerTypes.ListProperty>();
+                    List<ListProperty> lstproperties = new List<ListProperty>();
                     if (_agent.SPObjectInfo_lists != null)
                     {
-                        IEnumerable<TrackerTypes.ListProperty> lstitems;
+                        IEnumerable<ListProperty> lstitems;
                         // Lists from a DifferentAgent are keyed by title and parent web URL. Lists
                         // from any other agent type are keyed by ID alone.
                         if (_agent.AgentType == AgentType.DifferentAgent)
                         {
                             lstitems = from lst in _agent.SPObjectInfo_lists
-                                       select new TrackerTypes.ListProperty
+                                       select new ListProperty
                                        {
                                            Title = lst.Title,
                                            Url = lst.ParentWebUrl
@@ -51,7 +51,7 @@ namespace Pelvera.SPInsight.Compare
                         else
                         {
                             lstitems = from lst in _agent.SPObjectInfo_lists
-                                       select new TrackerTypes.ListProperty
+                                       select new ListProperty
                                        {
                                            Id = lst.ID
                                        };
@@ -59,7 +59,7 @@ namespace Pelvera.SPInsight.Compare
                         // This keeps the first list for each key and drops later duplicates, so
                         // each list is compared once rather than once per site. Each check scans
                         // lstproperties, so the cost grows with the square of the list count.
-                        foreach (TrackerTypes.ListProperty lstproperty in lstitems)
+                        foreach (ListProperty lstproperty in lstitems)
                         {
                             bool lstexists = false;
                             if (_agent.AgentType == AgentType.DifferentAgent)
@@ -91,9 +91,9 @@ namespace Pelvera.SPInsight.Compare
                     }
                     // The HashSet drops any entries that ListProperty equality treats as equal.
                     // Its enumeration order is not guaranteed.
-                    HashSet<TrackerTypes.ListProperty> hashset = new HashSet<TrackerTypes.ListProperty>(lstproperties);
+                    HashSet<ListProperty> hashset = new HashSet<ListProperty>(lstproperties);
                     lstproperties = null;
-                    foreach (TrackerTypes.ListProperty value in hashset)
+                    foreach (ListProperty value in hashset)
                     {
                         List<Core.Models.DataModels.List> listads = new List<Core.Models.DataModels.List>();
                         int listindex = 0;

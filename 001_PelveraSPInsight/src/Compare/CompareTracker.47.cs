@@ -14,7 +14,6 @@ using Pelvera.SPInsight.UserControls.Advanced;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Compare;
 using Pelvera.SPInsight.Core.Models;
-using Pelvera.SPInsight.Desktop.SPObjectSecurity;
 using System.IO;
 namespace Pelvera.SPInsight.Compare
 {

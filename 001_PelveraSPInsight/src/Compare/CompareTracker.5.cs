@@ -7,7 +7,6 @@ using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Compare;
 using Pelvera.SPInsight.Core.Compare.DataModels;
 using Pelvera.SPInsight.Core.Compare.ViewModels;
-using Pelvera.SPInsight.Core.Compare.Views;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Models.ViewModels;

@@ -1,14 +1,8 @@
 using System;
-using Pelvera.SPInsight.Compliance;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Compare.DataModels;
-using Pelvera.SPInsight.Core.Compliance;
 using Pelvera.SPInsight.Core.Models;
-using Pelvera.SPInsight.Core.Models.ActionModels;
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Pelvera.SPInsight.Core.Models.ProcessModels;
-using Pelvera.SPInsight.Crawler;
-using Pelvera.SPInsight.Database;
 
 namespace Pelvera.SPInsight.Compare
 {

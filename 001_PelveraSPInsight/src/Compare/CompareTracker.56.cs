@@ -1,12 +1,9 @@
 using System;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Compare;
-using Pelvera.SPInsight.Core.Compare.Comparers;
-using Pelvera.SPInsight.Core.Compare.Controls;
 using Pelvera.SPInsight.Core.Compare.DataModels;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Pelvera.SPInsight.Data;
 
 namespace Pelvera.SPInsight.Compare
 {

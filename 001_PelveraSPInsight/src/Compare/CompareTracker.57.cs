@@ -20,7 +20,7 @@ namespace Pelvera.SPInsight.Compare
             /// runs after the last awaited save, so the results node is added only once the whole
             /// comparison has finished or failed.
             /// </summary>
-            public async void Load()
+            public async System.Threading.Tasks.Task Load()
             {
                 using (SharePointContext spContext = new SharePointContext(_agentTask.Target.GetConnectionString()))
                 {

@@ -10,7 +10,6 @@ using Pelvera.SPInsight.Core.Compare.DataModels;
 using Pelvera.SPInsight.Core.Compare.ViewModels;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Pelvera.SPInsight.Enum;
 using Pelvera.SPInsight.UserControls.Advanced;
 using Pelvera.Windows.Application.Logging;
 using List = Pelvera.SPInsight.Core.Models.DataModels.List;

@@ -1,11 +1,8 @@
 using System;
-using CommunicationLibrary;
 using Pelvera.SPInsight.Core;
-using Pelvera.SPInsight.Core.DataGeneration;
 using Pelvera.SPInsight.Core.Compare;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Compare.DataModels;
-using Pelvera.SPInsight.Core.Manager;
 using Pelvera.SPInsight.Core.Models;
 
 namespace Pelvera.SPInsight.Compare

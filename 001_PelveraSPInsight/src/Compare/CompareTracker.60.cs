@@ -1,30 +1,15 @@
-using De.TorstenMandelkow.MetroChart;
 using System;
 using System.Collections.Generic;
 using System.Data.Entity;
 using System.Linq;
 using System.Web.UI.WebControls;
 using Pelvera.SPInsight.Core;
-using Pelvera.SPInsight.Core.API.Admin.Reports;
-using Pelvera.SPInsight.Core.API.Impact;
-using Pelvera.SPInsight.Core.API.Impact.ImpactFolder;
-using Pelvera.SPInsight.Core.API.Impact.ImpactItem;
-using Pelvera.SPInsight.Core.API.Impact.ImpactList;
-using Pelvera.SPInsight.Core.API.Impact.ImpactSite;
-using Pelvera.SPInsight.Core.API.SecurityAnalyzer;
-using Pelvera.SPInsight.Core.API.ServerHealth;
-using Pelvera.SPInsight.Core.API.Taxonomy;
-using Pelvera.SPInsight.Core.API.WebPartManagement;
 using Pelvera.SPInsight.Core.Compare.DataModels;
-using Pelvera.SPInsight.Core.Compare.Scheduler;
-using Pelvera.SPInsight.Core.Model.Model;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Models.ViewModels;
-using Pelvera.SPInsight.Core.Shared;
 using Pelvera.Windows.Application.Logging;
 using System.Data.SqlTypes;
 
-using Contexts = Pelvera.SPInsight.Core.Models.DataModels.Context;
 using Pelvera.SPInsight.Core.Compare.ViewModels;
 
 

@@ -10,8 +10,6 @@ using System.Windows.Interop;
 using System.Windows.Media;
 using System.Windows.Threading;
 using System.Windows.Forms;
-using Pelvera.SPInsight.Compare.SPDataDumpService;
-using DockitSPMgr;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Compare.ViewModels;
 using System.Data.Entity;

@@ -8,26 +8,6 @@ namespace Pelvera.SPInsight.Compare
     public partial class CompareTracker : IDisposable
     {
 
-        /// <summary>
-        /// Shows the tracker detail on the WPF dispatcher first, then runs the load on a pool
-        /// thread so the UI stays responsive; load failures are logged, not rethrown.
-        /// </summary>
-        private async Task LoadTracker()
-        {
-            await Application.Current.Dispatcher.BeginInvoke(new Action(ShowTrackerDetail));
-
-            try
-            {
-                // The Func<Task> overload unwraps the inner task, so this await covers the whole
-                // async load and its exceptions reach the catch below.
-                await Task.Run(new Func<Task>(LoadTrackerObjectsAsync));
-            }
-            catch (Exception ex)
-            {
-                ErrorLog.ActiveErrorLogWriter.WriteToLog("TrackBase", "LoadTracker()", ex);
-            }
-        }
-
         private void NodesClear()
         {
             // Off the UI thread the clear is posted asynchronously, so nodes may still exist when

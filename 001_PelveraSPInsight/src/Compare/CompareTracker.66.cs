@@ -2,8 +2,6 @@ using System;
 using System.Linq;
 using System.Windows;
 using Microsoft.SharePoint.Client;
-using Pelvera.SPInsight.PowerInsight.Wrapper;
-using Pelvera.SPInsight.Data;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.UserControls;
 using Pelvera.SPInsight.UserControls.Advanced;

@@ -13,24 +13,15 @@ using Pelvera.SPInsight.Core.Compare.ViewModels;
 using Pelvera.SPInsight.UserControls;
 using Pelvera.SPInsight.Core;
 using System.Xml;
-using Pelvera.SPInsight.Core.Contracts.DataContracts;
-using Pelvera.Search;
 using Microsoft.SharePoint.Client;
 using System.Data;
 using System.Drawing;
-using Pelvera.Utils;
 using System.Security.Policy;
-using RibbonControlsLibrary;
-using Pelvera.VisualBasic;
 using Pelvera.SPInsight.UserControls.Advanced;
 using System.Windows;
-using Pelvera.SPInsight.Core.Text;
 using Pelvera.SPInsight.Core.Common;
-using Pelvera.SPInsight.DataContracts;
 using Pelvera.SPInsight.Core.Models;
-using Pelvera.SPInsight.Core.Compare.DataAccess;
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Pelvera.SPInsight.Core.Models.Compare.DataModels;
 
 namespace Pelvera.SPInsight.Compare
 {

@@ -17,8 +17,6 @@ using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.ViewModels;
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Pelvera.SPInsight.Core.SPDataCollection;
-using Pelvera.SharePoint.Remoting.Client;
 using Pelvera.SPInsight.Core.Compare.DataModels;
 using Pelvera.SPInsight.Core.Compare.ViewModels;
 using Pelvera.SPInsight.UserControls.Advanced;

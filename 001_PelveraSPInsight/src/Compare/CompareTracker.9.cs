@@ -10,8 +10,6 @@ using Pelvera.SPInsight.Core.Compare.ViewModels;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.UserControls.Advanced;
-using Pelvera.SharePoint.Utilities;
-using Pelvera.SPInsight.Core.Core.Entities;
 
 namespace Pelvera.SPInsight.Compare
 {

@@ -8,7 +8,6 @@ using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Compare;
-using Pelvera.SPInsight.Core.Compare.Contracts;
 using Pelvera.SPInsight.Core.Compare.DataModels;
 
 namespace Pelvera.SPInsight.Compare

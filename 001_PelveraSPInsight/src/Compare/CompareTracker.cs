@@ -4,7 +4,6 @@ using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.UserControls;
 using Pelvera.SPInsight.UserControls.Advanced;
 using Pelvera.Windows.Application.UI;
-using Pelvera.Windows.Application.UI.M;
 using System;
 
 using System.Linq;
@@ -74,7 +73,7 @@ namespace Pelvera.SPInsight.Compare
         {
             // Expects the first child of the tree panel to be a TreeViewUserControl; if it is
             // anything else, the field becomes null.
-            treeViewUserControl = _treelistView.tltv.Children[0] as TreeViewUserControl;
+            treeViewUserControl = _treelistView.grdTree.Children[0] as TreeViewUserControl;
 
             _treeGridView.Nodes.Clear();
 

@@ -7,7 +7,6 @@ using Pelvera.Windows.Application.Logging;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Models.ViewModels;
-using Pelvera.SPInsight.Remoting;
 using Pelvera.SPInsight.Core.Compare.DataModels;
 using Pelvera.SPInsight.Core.Compare.ViewModels;
 namespace Pelvera.SPInsight.Compare
@@ -18,7 +17,7 @@ namespace Pelvera.SPInsight.Compare
         internal partial class TrackerView : ITracker, IDisposable
         {
             //Product-Instance and Primary List/Library data applies to views
-            public async void Load()
+            public async System.Threading.Tasks.Task Load()
             {
                 // Every database change in this method goes through this one context, and the
                 // finally block below always saves it, even after a failure.

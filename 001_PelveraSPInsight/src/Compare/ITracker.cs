@@ -1,3 +1,4 @@
+using System;
 using System.Threading.Tasks;
 
 namespace Pelvera.SPInsight.Compare
@@ -5,7 +6,7 @@ namespace Pelvera.SPInsight.Compare
     /// <summary>
     /// This is the contract each data tracker implements for loading and displaying changes.
     /// </summary>
-    interface ITracker
+    public interface ITracker : IDisposable
     {
         Task Load();
         void Dispose();

@@ -12,7 +12,6 @@ using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.UserControls.Advanced;
 using Pelvera.Windows.Application.Logging;
-using d;
 
 namespace Pelvera.SPInsight.Compare
 {

@@ -1,23 +1,13 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using Pelvera.SPInsight.Core.Agent.Models;
-using Pelvera.SPInsight.Compare.framework.converters;
-using Pelvera.SPInsight.Compare.framework.core;
-using Pelvera.SPInsight.Compare.framework.models;
 using Pelvera.SPInsight.Core.Compare.DataModels;
-using Pelvera.SPInsight.Core.DataManager;
 using System.Threading.Tasks;
 
 using System.Data.Entity;
-using Pelvera.SPInsight.Core.DataHelper;
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Pelvera.SPInsight.Core.Models.DataModels.Compare;
-using Pelvera.SPInsight.Core.Models.ViewModels.Compare;
-using Pelvera.Windows.Framework.Utilities;
 using Pelvera.Windows.Application.Logging;
 using Pelvera.SPInsight.Core;
-using Pelvera.SPInsight.Compare.Factory.StatusData;
 using System.Windows;
 using Pelvera.SPInsight.Core.Models.ViewModels;
 namespace Pelvera.SPInsight.Compare

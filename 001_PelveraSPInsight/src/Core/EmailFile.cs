@@ -10,15 +10,12 @@ using System.Xml.Serialization;
 using System.Windows.Controls;
 using System.Data.OleDb;
 using System.Data.SqlClient;
-using Pelvera.Sharepoint.PageInsight.Core;
 using Pelvera.SPInsight.Core.Common;
-using Pelvera.SPInsight.Core.Logging;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Exporting;
 using Pelvera.SPInsight.Pages;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.UserControls;
-using Pelvera.SPInsight.Core.Models.Common;
 using System.Windows.Threading;
 using System.Threading.Tasks;
 using System.Data.Entity;
@@ -26,7 +23,6 @@ using System.Net.NetworkInformation;
 using System.Text.RegularExpressions;
 using System.Security.Cryptography;
 using ErrorLog = Pelvera.Windows.Application.Logging.ErrorLog;
-using Pelvera.SharePointInsight.NewSPInsight;
 
 namespace Pelvera.SPInsight.Core
 {

@@ -12,16 +12,15 @@ namespace Pelvera.SPInsight.Core
 	using System.ComponentModel;
 	using System.Windows;
 	using System.Data.SqlClient;
-	using SPInsight.Controls;
 	using Pelvera.SPInsight.Pages;
 	using Pelvera.SPInsight.Models;
 	using Pelvera.SPInsight.Core.Models.DataModels;
 	using Pelvera.SPInsight.Core.Models.ViewModels.UsageReports;
 	using Pelvera.SPInsight.Core.Models.DataModels.UsageReports;
 	using Pelvera.SPInsight.Core.Models;
-	using Pelvera.SPInsight.Data;
 	using System.Linq;
 	using System.Threading.Tasks;
+	using ListView = System.Windows.Controls.ListView;
 
 	public partial class ReportResultDetails
 	{

@@ -6,8 +6,6 @@ using Pelvera.SPInsight.Core.Models.ViewModels.SecurityReports;
 using Pelvera.SPInsight.Core.Models.DataModels.SecurityReports;
 using Pelvera.SPInsight.Core.Models.DataModels.AuditReports;
 using Pelvera.SPInsight.Core.Models.ViewModels.AuditReports;
-using Pelvera.SPInsight.Core.Models.DataModels.HealthReports;
-using Pelvera.SPInsight.Core.Models.ViewModels.HealthReports;
 using System.Windows;
 
 namespace Pelvera.SPInsight.Core

@@ -4,30 +4,14 @@ using System.Linq;
 using System.ServiceModel;
 
 using Pelvera.DockitSPMgr.Core;
-using Pelvera.DockitSPMgr.Core.Models.ViewModels;
-using Pelvera.DockitSPMgr.Core.Utils;
-using Pelvera.DockitSPMgr.Core.Models.DataModels;
-using Pelvera.DockitSPMgr.Core.Models.RequestModels;
-using Pelvera.SPInsight.Core.ViewModels.ReportModels;
-using Pelvera.SPInsight.Core.ViewModels.ViewerModels;
 using Pelvera.SPInsight.Core.Models.ViewModels;
-using Pelvera.SPInsight.Core.ViewModels.ChartModels;
-using Pelvera.SPInsight.Core.Models.DataModels.StorageReports;
-using Pelvera.SPInsight.Core.ViewModels.CommonModels;
-using Pelvera.DockitSPMgrJob.Common;
 using Pelvera.SPInsight.Core.Models.DataModels.AuditReports;
 using Pelvera.SPInsight.Core.Models.ViewModels.AuditReports;
-using Pelvera.SPInsight.Core.Models.ViewModels.MigrationPlanningReports;
-using Pelvera.SPInsight.Core.ViewModels.MigrationPlanningReports;
-using Pelvera.SPInsight.Core.ViewModels.ConfigurationReports;
-using Pelvera.SPInsight.Core.Models.ViewModels.StorageReports;
-using Pelvera.SPInsight.Core.ViewModels.PolicyReports;
 using Pelvera.SPInsight.Core.Models.ViewModels.ConfigurationReports;
 using Pelvera.SPInsight.Core.Models.ViewModels.PolicyReports;
 using Pelvera.SPInsight.Core.Models.DataModels.ConfigurationReports;
 using Pelvera.SPInsight.Core.Models.DataModels.MigrationPlanning;
 using Pelvera.SPInsight.Core.Models.DataModels.PolicyReports;
-using Pelvera.SPInsight.Core.Models.ViewModels.MigrationPlanning;
 
 #endregion
 

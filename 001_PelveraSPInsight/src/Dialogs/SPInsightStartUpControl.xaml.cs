@@ -4,7 +4,6 @@ using System.Windows;
 using System.Windows.Input;
 using System.Windows.Threading;
 using System.Timers;
-using Pelvera.SPInsight.Core.Factory;
 using Timer = System.Timers.Timer;
 using Pelvera.SPInsight.Core.Common;
 using Pelvera.SPInsight.Properties;

@@ -6,7 +6,7 @@ using System.Windows.Controls.Primitives;
 using System.Windows.Forms;
 using System.Windows.Input;
 using Pelvera.SPInsight.UserControls;
-using Pelvera.Windows.Application.Logging.ErrorLog;
+using static Pelvera.Windows.Application.Logging.ErrorLog;
 using Application = System.Windows.Application;
 
 namespace Pelvera.SPInsight.Dialogs
@@ -61,7 +61,7 @@ namespace Pelvera.SPInsight.Dialogs
             }
             catch (Exception exception)
             {
-                ErrorLogger.ActiveErrorLogWriter.WriteToLog("SQLSetting", "Window_Loaded()", exception.Message);
+                ActiveErrorLogWriter.WriteToLog("SQLSetting", "Window_Loaded()", exception.Message);
             }
         }
 

@@ -1,6 +1,6 @@
 using System;
 using System.Windows;
-using Pelvera.Windows.Application.Logging.ErrorLog;
+using static Pelvera.Windows.Application.Logging.ErrorLog;
 using Pelvera.SPInsight.Core.Models;
 
 namespace Pelvera.SPInsight.Dialogs
@@ -86,7 +86,7 @@ namespace Pelvera.SPInsight.Dialogs
             catch (Exception exception)
             {
                 // Exceptions are logged rather than shown, and the dialog then stays open.
-                ErrorLogger.ActiveErrorLogWriter.WriteToLog("SetPasswordDialog", "btnOk_Click()", exception.Message);
+                ActiveErrorLogWriter.WriteToLog("SetPasswordDialog", "btnOk_Click()", exception.Message);
             }
 
         }

@@ -40,7 +40,7 @@ namespace Pelvera.SPInsight.Pages
         {
             try
             {
-                LiveCompareViewModel selectedItems = HistoryListView.SelectedItem as LiveCompareViewModel;
+                CompareHistoryCollectionModel selectedItems = HistoryListView.SelectedItem as CompareHistoryCollectionModel;
                 if (selectedItems != null)
                 {
                     // The result page is created and stored first. CompareViewResult then fills
@@ -67,7 +67,7 @@ namespace Pelvera.SPInsight.Pages
             // starts.
             Task.Run(async () =>
             {
-                List<LiveCompareViewModel> snapShotList = new List<LiveCompareViewModel>();
+                List<CompareHistoryCollectionModel> snapShotList = new List<CompareHistoryCollectionModel>();
                 try
                 {
                     // The list is hidden and the wait overlay shown while the history table and
@@ -79,7 +79,7 @@ namespace Pelvera.SPInsight.Pages
                     }));
                     TaskManagerBase CompareHistory = null;
                     DataTable compareHistoryTable = null;
-                    LiveCompareViewModel snapShotHistory = null;
+                    CompareHistoryCollectionModel snapShotHistory = null;
                     DateTime StartTime = default(DateTime);
                     DateTime EndTime = default(DateTime);
 
@@ -114,7 +114,7 @@ namespace Pelvera.SPInsight.Pages
                                 // A row is skipped when its Details.xml yields no settings.
                                 if (liveCompareDetails != null)
                                 {
-                                    snapShotHistory = new LiveCompareViewModel();
+                                    snapShotHistory = new CompareHistoryCollectionModel();
                                     // SiteDetails[0] supplies the source URL and the object scope,
                                     // and SiteDetails[1] supplies the target URL. A settings file
                                     // with fewer than two entries throws here.
@@ -175,7 +175,7 @@ namespace Pelvera.SPInsight.Pages
                 if (String.IsNullOrEmpty(TheField.Text))
                     return true;
                 else
-                    return ((item as LiveCompareViewModel).TaskName.Contains(TheField.Text) || (item as LiveCompareViewModel).SourceUrl.Contains(TheField.Text));
+                    return ((item as CompareHistoryCollectionModel).TaskName.Contains(TheField.Text) || (item as CompareHistoryCollectionModel).SourceUrl.Contains(TheField.Text));
             }
             catch (Exception ex)
             {
@@ -193,8 +193,8 @@ namespace Pelvera.SPInsight.Pages
         {
             try
             {
-                LiveCompareViewModel selectedItems = null;
-                selectedItems = HistoryListView.SelectedItem as LiveCompareViewModel;
+                CompareHistoryCollectionModel selectedItems = null;
+                selectedItems = HistoryListView.SelectedItem as CompareHistoryCollectionModel;
                 if (selectedItems != null)
                 {
                     string foldername = selectedItems.Tag.ToString();
@@ -220,7 +220,7 @@ namespace Pelvera.SPInsight.Pages
             {
                 // There is no null check on the selection here. A double-click without a selected
                 // item throws and is only logged.
-                LiveCompareViewModel selectedItems = HistoryListView.SelectedItem as LiveCompareViewModel;
+                CompareHistoryCollectionModel selectedItems = HistoryListView.SelectedItem as CompareHistoryCollectionModel;
                 _liveCompare.viewResult = new CompareViewResult(_liveCompare, selectedItems.TaskName, selectedItems.TaskType, selectedItems.JobId);
                 CompareViewResult(selectedItems.TaskName, selectedItems.JobId, selectedItems.TaskType);
                 _liveCompare.PageFrame.Navigate(_liveCompare.viewResult);
@@ -269,7 +269,7 @@ namespace Pelvera.SPInsight.Pages
             {
                 // With exactly one item selected, the message names its ReportName. Several
                 // selected items get a generic message.
-                LiveCompareViewModel shortTaskReport = HistoryListView.SelectedItem as LiveCompareViewModel;
+                CompareHistoryCollectionModel shortTaskReport = HistoryListView.SelectedItem as CompareHistoryCollectionModel;
                 messageText = "Are you sure you want to remove the report history '" + shortTaskReport.ReportName + "' ?";
             }
             // Any result other than No goes ahead with the delete, including None when the dialog
@@ -299,7 +299,7 @@ namespace Pelvera.SPInsight.Pages
                                     // task, so the folder delete itself runs off the UI thread.
                                     await System.Windows.Application.Current.Dispatcher.BeginInvoke((Action)(() =>
                                     {
-                                        LiveCompareViewModel history = HistoryListView.SelectedItems[i] as LiveCompareViewModel;
+                                        CompareHistoryCollectionModel history = HistoryListView.SelectedItems[i] as CompareHistoryCollectionModel;
                                         activityTag = history.Tag;
                                     }));
                                     // A failure deleting one entry is logged by the inner catch,
@@ -332,7 +332,7 @@ namespace Pelvera.SPInsight.Pages
         {
             try
             {
-                LiveCompareViewModel selectedItem = HistoryListView.SelectedItem as LiveCompareViewModel;
+                CompareHistoryCollectionModel selectedItem = HistoryListView.SelectedItem as CompareHistoryCollectionModel;
 
                 // The log page is built from the selected item even when nothing is selected, and
                 // loadActivity must run before navigating to it.
@@ -453,15 +453,15 @@ namespace Pelvera.SPInsight.Pages
 
                             // ItemsSource is cleared before reassignment so that the tree view
                             // drops its old items before taking the new list.
-                            _treeview.treeView1.ItemsSource = null;
-                            _treeview.treeView1.ItemsSource = TreeOfTreeViewItemDatas;
-                            _treeview.treeView1.Items.Refresh();
+                            _treeview.treeView.ItemsSource = null;
+                            _treeview.treeView.ItemsSource = TreeOfTreeViewItemDatas;
+                            _treeview.treeView.Items.Refresh();
                             // Inserting at index 0 puts the tree control ahead of any children
                             // already in the panel.
-                            profiletreelistview.tree.Children.Insert(0, _treeview);
+                            profiletreelistview.grdTree.Children.Insert(0, _treeview);
                             // This writes into the viewResult held by HomePage.LiveCompareTask.
                             // That is why callers assign viewResult before calling this method.
-                            mainwindow.HomePage.LiveCompareTask.viewResult.viewResult.Children.Insert(0, profiletreelistview);
+                            mainwindow.HomePage.LiveCompareTask.viewResult.viewResultGrid.Children.Insert(0, profiletreelistview);
                             mainwindow.HomePage.LiveCompareTask.compareReport.Visibility = System.Windows.Visibility.Visible;
                             mainwindow.HomePage.LiveCompareTask.startComparison.Visibility = System.Windows.Visibility.Collapsed;
                             mainwindow.HomeFooter.Visibility = System.Windows.Visibility.Visible;
@@ -590,7 +590,7 @@ namespace Pelvera.SPInsight.Pages
                 // The clicked TextBlock is mapped back to its row through the template's
                 // ContentPresenter. This works even when the row was not selected first.
                 ContentPresenter contentPresenter = textBlockSender.TemplatedParent as ContentPresenter;
-                LiveCompareViewModel selectedItMs = contentPresenter.Content as LiveCompareViewModel;
+                CompareHistoryCollectionModel selectedItMs = contentPresenter.Content as CompareHistoryCollectionModel;
                 _liveCompare.viewResult = new CompareViewResult(_liveCompare, selectedItMs.TaskName, selectedItMs.TaskType, selectedItMs.JobId);
                 CompareViewResult(selectedItMs.TaskName, selectedItMs.JobId, selectedItMs.TaskType);
                 _liveCompare.PageFrame.Navigate(_liveCompare.viewResult);
@@ -606,7 +606,7 @@ namespace Pelvera.SPInsight.Pages
             {
                 TextBlock textBlockSender = sender as TextBlock;
                 ContentPresenter contentPresenter = textBlockSender.TemplatedParent as ContentPresenter;
-                LiveCompareViewModel selectedItMs = contentPresenter.Content as LiveCompareViewModel;
+                CompareHistoryCollectionModel selectedItMs = contentPresenter.Content as CompareHistoryCollectionModel;
                 // The report is opened with its default shell handler, and only when the file
                 // exists.
                 if (File.Exists(selectedItMs.ViewReport))

@@ -9,7 +9,7 @@ using Pelvera.SPInsight.Core.Exporting;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Dialogs;
 using Pelvera.SPInsight.UserControls;
-using Pelvera.Windows.Application.Logging.ErrorLog;
+using static Pelvera.Windows.Application.Logging.ErrorLog;
 using System.Windows.Input;
 
 namespace Pelvera.SPInsight.Pages
@@ -82,7 +82,7 @@ namespace Pelvera.SPInsight.Pages
                 if ((this.viewResultGrid.Children.Count > 0) && (this.viewResultGrid.Children[0] is TreeListView))
                 {
                     TreeListView treeListView = this.viewResultGrid.Children[0] as TreeListView;
-                    TreeViewUserControl treeViewUserControl = treeListView.treeViewGrid.Children[0] as TreeViewUserControl;
+                    TreeViewUserControl treeViewUserControl = treeListView.grdTree.Children[0] as TreeViewUserControl;
                     TreeViewItemData treeViewItemData = treeViewUserControl.treeView.SelectedItem as TreeViewItemData;
                     // Redraws the grid for the tree item currently selected; a null selection
                     // throws here and is only logged.
@@ -176,7 +176,7 @@ namespace Pelvera.SPInsight.Pages
                 }
                 // If no tree is loaded, treeListView stays null and this throws; the exception is
                 // caught and only logged.
-                RemoveHighlights(treeListView.itemDataGridView);
+                RemoveHighlights(treeListView.ContainerDetailsGridView);
             }
             catch (Exception ex)
             {
@@ -195,10 +195,10 @@ namespace Pelvera.SPInsight.Pages
                 }
                 // Old highlights are removed first so each search shows only its own matches, and
                 // an empty search text just clears them.
-                RemoveHighlights(treeListView.itemDataGridView);
+                RemoveHighlights(treeListView.ContainerDetailsGridView);
                 if (this.searchTextBox.Text != "")
                 {
-                    foreach (System.Windows.Forms.DataGridViewRow r in treeListView.itemDataGridView.Rows)
+                    foreach (System.Windows.Forms.DataGridViewRow r in treeListView.ContainerDetailsGridView.Rows)
                     {
                         for (int i = 0; i < r.Cells.Count; i++)
                         {
@@ -248,7 +248,7 @@ namespace Pelvera.SPInsight.Pages
             {
                 Home mainWindow = (Home)System.Windows.Application.Current.MainWindow;
                 TreeListView treeListView = this.viewResultGrid.Children[0] as TreeListView;
-                TreeViewUserControl treeViewUserControl = treeListView.treeViewGrid.Children[0] as TreeViewUserControl;
+                TreeViewUserControl treeViewUserControl = treeListView.grdTree.Children[0] as TreeViewUserControl;
                 TreeViewItemData treeViewItemData = treeViewUserControl.treeView.SelectedItem as TreeViewItemData;
                 // With nothing selected in the tree, there is nothing to export and no dialog
                 // opens.
@@ -286,7 +286,7 @@ namespace Pelvera.SPInsight.Pages
                     this.viewResultGrid.Children[0] is TreeListView)
                 {
                     TreeListView treeListView = this.viewResultGrid.Children[0] as TreeListView;
-                    TreeViewUserControl treeViewUserControl = treeListView.treeViewGrid.Children[0] as TreeViewUserControl;
+                    TreeViewUserControl treeViewUserControl = treeListView.grdTree.Children[0] as TreeViewUserControl;
                     TreeViewItemData treeViewItemData = treeViewUserControl.treeView.SelectedItem as TreeViewItemData;
                     treeListView.ShowData(treeViewItemData.TreeViewItemType, false);
                 }
@@ -310,7 +310,7 @@ namespace Pelvera.SPInsight.Pages
             {
                 // A null result is taken to mean no mail server is set up, so the setup dialog is
                 // shown first.
-                ExportSettings exportHistory = ExportSettings.CreateInstance(false);
+                Core.Models.ExportSettings exportHistory = Core.Models.ExportSettings.CreateInstance(false);
                 if (exportHistory == null)
                 {
                     Home mainWindow = System.Windows.Application.Current.MainWindow as Home;
@@ -323,12 +323,12 @@ namespace Pelvera.SPInsight.Pages
                 }
                 // Settings are read again after the setup dialog; if the user cancelled, it is
                 // still null and no mail dialog opens.
-                ExportSettings settings = ExportSettings.CreateInstance(false);
+                Core.Models.ExportSettings settings = Core.Models.ExportSettings.CreateInstance(false);
                 if (settings != null)
                 {
                     Home mainWindow = (Home)System.Windows.Application.Current.MainWindow;
                     TreeListView treeListView = this.viewResultGrid.Children[0] as TreeListView;
-                    TreeViewUserControl treeViewUserControl = treeListView.treeViewGrid.Children[0] as TreeViewUserControl;
+                    TreeViewUserControl treeViewUserControl = treeListView.grdTree.Children[0] as TreeViewUserControl;
                     TreeViewItemData treeViewItemData = treeViewUserControl.treeView.SelectedItem as TreeViewItemData;
                     if (treeViewItemData != null)
                     {
@@ -358,7 +358,7 @@ namespace Pelvera.SPInsight.Pages
             {
                 Home mainWindow = (Home)System.Windows.Application.Current.MainWindow;
                 TreeListView treeListView = this.viewResultGrid.Children[0] as TreeListView;
-                TreeViewUserControl treeViewUserControl = treeListView.treeViewGrid.Children[0] as TreeViewUserControl;
+                TreeViewUserControl treeViewUserControl = treeListView.grdTree.Children[0] as TreeViewUserControl;
                 TreeViewItemData treeViewItemData = treeViewUserControl.treeView.SelectedItem as TreeViewItemData;
                 if (treeViewItemData != null)
                 {

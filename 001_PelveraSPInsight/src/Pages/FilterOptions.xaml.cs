@@ -1,4 +1,3 @@
-using DockitSPMgr;
 using Microsoft.SharePoint.Client;
 using System;
 using System.Collections.Generic;
@@ -17,10 +16,8 @@ using Pelvera.SPInsight.Core.Models.DataModels.PolicyReports;
 using Pelvera.SPInsight.Core.Models.DataModels.SecurityReports;
 using Pelvera.SPInsight.Core.Models.DataModels.UsageReports;
 using Pelvera.SPInsight.Dialogs;
-using Pelvera.Windows.Application.Dialogs;
 using Pelvera.Windows.Application.Logging;
 using Pelvera.Windows.Management;
-using Pelvera.Windows.Request;
 using Control = System.Windows.Controls.Control;
 
 namespace Pelvera.SPInsight.Pages

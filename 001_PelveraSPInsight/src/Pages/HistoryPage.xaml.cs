@@ -3,7 +3,7 @@ using System.Linq;
 using System.Windows;
 using System.Windows.Controls;
 using Pelvera.SPInsight.Core;
-using Pelvera.Windows.Application.Logging.ErrorLog;
+using static Pelvera.Windows.Application.Logging.ErrorLog;
 using System.Windows.Navigation;
 using Pelvera.SPInsight.UserControls;
 

@@ -11,7 +11,7 @@ using System.Windows.Navigation;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.UserControls;
-using Pelvera.Windows.Application.Logging.ErrorLog;
+using static Pelvera.Windows.Application.Logging.ErrorLog;
 
 namespace Pelvera.SPInsight.Pages
 {

@@ -6,7 +6,7 @@ using System.Windows.Data;
 using System.Windows.Forms;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Models;
-using Pelvera.Windows.Application.Logging.ErrorLog;
+using static Pelvera.Windows.Application.Logging.ErrorLog;
 
 namespace Pelvera.SPInsight.Pages
 {

@@ -150,7 +150,7 @@ namespace Pelvera.SPInsight.Pages
 
 		internal Button searchButton;
 
-		internal ListView compareScheduledListView;
+		internal System.Windows.Controls.ListView compareScheduledListView;
 
 		internal GridView compareScheduledGridView;
 
@@ -164,7 +164,7 @@ namespace Pelvera.SPInsight.Pages
 
 		internal Grid historyGrid;
 
-		internal ListView historyListView;
+		internal System.Windows.Controls.ListView historyListView;
 
 		internal GridView historyGridView;
 

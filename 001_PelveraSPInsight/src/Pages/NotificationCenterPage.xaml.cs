@@ -9,7 +9,6 @@ using System.Windows.Input;
 using System.Windows.Navigation;
 using System.Windows.Threading;
 using System.Windows.Media.Animation;
-using Pelvera.Web;
 using System.Diagnostics;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Models.DataModels;
@@ -21,7 +20,6 @@ using System.Timers;
 using Pelvera.SPInsight;
 using System.IO;
 using System.Windows.Interop;
-using Pelvera.SPInsight.UserControls.GenericControl;
 
 namespace Pelvera.SPInsight.Pages
 {
@@ -138,9 +136,9 @@ namespace Pelvera.SPInsight.Pages
                         }
                         // Index 2 of the menu holds the notification count, which is set to the
                         // number of rows loaded.
-                        if (homeWindow.bla != null &&  homeWindow.bla.Menu != null)
+                        if (homeWindow.Menu != null &&  homeWindow.Menu.Menu != null)
                         {
-                            homeWindow.bla.Menu[2].TaskCount = lstCount;
+                            homeWindow.Menu.Menu[2].TaskCount = lstCount;
                         }
                     }
                 }
@@ -245,9 +243,9 @@ namespace Pelvera.SPInsight.Pages
                 if (IsNotificationNeedToRemove && notificationCenter2 !=null)
                 {
                     homeWindow.NotificationCenter.Remove(notificationCenter2);
-                    if (homeWindow.bla != null && homeWindow.bla.Menu != null)
+                    if (homeWindow.Menu != null && homeWindow.Menu.Menu != null)
                     {
-                        homeWindow.bla.Menu[2].TaskCount -= 1;
+                        homeWindow.Menu.Menu[2].TaskCount -= 1;
                     }
 
                     if (homeWindow.NotifyCenterCount.Count > 0)
@@ -259,9 +257,9 @@ namespace Pelvera.SPInsight.Pages
 
             // This decrement runs whether or not anything was removed above, so one call can lower
             // the counts once or twice.
-            if (homeWindow.bla != null && homeWindow.bla.Menu != null)
+            if (homeWindow.Menu != null && homeWindow.Menu.Menu != null)
             {
-                homeWindow.bla.Menu[2].TaskCount -= 1;
+                homeWindow.Menu.Menu[2].TaskCount -= 1;
             }
 
             if (homeWindow.NotifyCenterCount.Count > 0)

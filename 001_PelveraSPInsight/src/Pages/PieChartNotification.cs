@@ -1,10 +1,7 @@
 using Microsoft.SharePoint.Client;
 using System.Runtime.CompilerServices;
 using Pelvera.DockitSPMgr;
-using Pelvera.DockitSPMgr.Client;
 using Pelvera.Windows.Application;
-using Pelvera.Windows.DockitSPMgr;
-using Pelvera.Windows.SPInsight;
 
 namespace Pelvera.SPInsight.Pages
 {

@@ -9,12 +9,8 @@ using System.Windows.Threading;
 using Pelvera.SharePoint.Remoting;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Models;
-using DockitSPMgr.ManageExport;
-using Pelvera.Windows.Application.Global;
 using Pelvera.Windows.Application.Logging;
 using Pelvera.Windows.Application.UI;
-using Pelvera.Windows.Application.Dialogs;
-using DockitSPMgr;
 using System.Text.RegularExpressions;
 
 namespace Pelvera.SPInsight.Pages

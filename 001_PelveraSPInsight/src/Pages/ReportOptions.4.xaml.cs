@@ -78,7 +78,7 @@ namespace Pelvera.SPInsight.Pages
 
                         case RemoteObjectType.List:
                             SPList l_SPList = (SPList)l_ObjInfoObject;
-                            EnumerateList(l_SPList, p_TreeViewItem, ref m_CancellationToken);
+                            EnumerateListItems(l_SPList, p_TreeViewItem, ref m_CancellationToken);
                             break;
                         case RemoteObjectType.Folder:
                             // Node ids for the folder walk start at 1 and are passed by ref so
@@ -122,7 +122,7 @@ namespace Pelvera.SPInsight.Pages
                 InventoryHandler l_InventoryHandler = new InventoryHandler(this, p_SPSourceWeb, p_SPSourceWeb.Url, p_TreeViewItem, m_CancellationToken, false);
                 // SP2003 sites go through the SOAP inventory call; later families use
                 // GetListInventory.
-                if (p_SPSourceWeb.Version.Family != SPVersionFamily.SP2003)
+                if (p_SPSourceWeb.Version.Family != Pelvera.SharePoint.Remoting.SPVersionFamily.SP2003)
                 {
                     // This report type is the only one that passes true to GetListInventory; every
                     // other type passes false.

@@ -9,14 +9,11 @@ using System.Windows.Documents;
 using System.DirectoryServices;
 using System.Text.RegularExpressions;
 using System.Security.Principal;
-using SIPS = Pelvera.SPInsight.PropertySettings;
 using VBA = Pelvera.Windows.Application;
 using Pelvera.Windows.Application;
 using Pelvera.Windows.Application.Logging;
 using System.Data.SqlClient;
 using Microsoft.SharePoint.Client;
-using Pelvera.SPInsight.SPInsight2022;
-using Pelvera.SPInsight.DockitSP;
 
 namespace Pelvera.SPInsight.Pages
 {

@@ -1,10 +1,7 @@
 using System.ComponentModel;
 using System.Runtime.CompilerServices;
 using System.Windows;
-using Pelvera.SPInsight.Client;
 using Pelvera.Windows.Application;
-using Pelvera.Windows.DockitSPMgr;
-using Pelvera.Windows.SPInsight;
 
 namespace Pelvera.SPInsight.Pages
 {

@@ -6,8 +6,6 @@ using System.Windows.Controls;
 
 using Microsoft.Win32;
 
-using Pelvera.SPInsight.UI;
-using Pelvera.SPInsight.DataTransfer;
 
 namespace Pelvera.SPInsight.Pages
 {

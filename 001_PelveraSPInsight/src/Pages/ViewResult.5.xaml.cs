@@ -457,14 +457,6 @@ namespace Pelvera.SPInsight.Pages
         
         #region Show out put - Normal OR Analyzed
         
-        private void ClearSearch()
-        {
-            doj.Clear();
-            // Focus is cleared first so that the call to Focus afterwards moves focus back onto
-            // the search box again.
-            Keyboard.ClearFocus();
-            doj.Focus();
-        }
         private void HideSearchButton()
         {
             dol.Visibility = Visibility.Collapsed;

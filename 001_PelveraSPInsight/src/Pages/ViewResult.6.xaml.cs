@@ -33,11 +33,7 @@ using System.Xml;
 
 using Pelvera.SPInsight.Core.Models;
 
-using Pelvera.Windows.Management.Helper;
-using Pelvera.Windows.Management.Helper.ApplicationTypes;
-using Pelvera.Windows.Management.Helper.BusinessManager;
 using System.ServiceModel.Description;
-using Pelvera.Windows.Management.Helper.ServiceManagement;
 using Microsoft.Win32;
 
 using System.Configuration;
@@ -45,7 +41,6 @@ using System.Dynamic;
 
 
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Pelvera.SPInsight.RulesEngine.Preview;
 
 namespace Pelvera.SPInsight.Pages
 {
@@ -54,40 +49,6 @@ namespace Pelvera.SPInsight.Pages
     /// </summary>
     public partial class ViewResult : Page
     {
-        private async Task Page_Loaded(object sender, RoutedEventArgs e)
-        {
-
-            try
-            {
-                DBConnectionString dBConnectionString = new DBConnectionString();
-                string ConnectionString = dBConnectionString.GetConnectionString();
-
-
-                using (var context = new SharePointContext(ConnectionString))
-                {
-                    // Picks the newest job (highest uniqueId) for this task, URL and user.
-                    // FirstOrDefault yields 0 when no job matches, and the check below relies on
-                    // that.
-                    currentJobId = context.Jobs.Where(m => m.JobName.Equals(currentTaskName) && m.URL.Equals(reportProperties.Url) && m.UserName.Equals(reportProperties.UserName)).OrderByDescending(m => m.uniqueId).Select(m => m.uniqueId).FirstOrDefault();
-                }
-
-
-                // A job id of 0 means no recorded run, so no report is loaded and the page stays
-                // as it is.
-                if(currentJobId !=0){
-                    await this.Dispatcher.BeginInvoke((Action)(() =>
-                    {
-                    }));
-                    ReportLastRunResults(currentTaskName , reportProperties.TaskName , true);
-
-                }
-            }
-            catch (Exception ex)
-            {
-                // Only the exception message is logged. The page is left in its current state.
-                ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "Page_Loaded", ex.Message);
-            }
-        }
 
         /// <summary>
         /// ReportLastRunResults() -this sub procedure is used for showing selected report.

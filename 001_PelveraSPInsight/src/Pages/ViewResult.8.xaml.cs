@@ -11,7 +11,6 @@ namespace Pelvera.SPInsight.Pages
     using System.Windows.Controls;
     using System.Threading.Tasks;
 
-    using SPInsight.Resource;
     using Pelvera.SPInsight.Core.Models;
     using Pelvera.SPInsight.Core.Models.DataModels.SecurityReports;
     using Pelvera.Windows.Application.Logging;

@@ -9,7 +9,6 @@ using System.Windows.Interop;
 using System.Windows.Threading;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Models;
-using Pelvera.SPInsight.Db;
 using Pelvera.Windows.Application;
 using Pelvera.Windows.Application.Logging;
 namespace Pelvera.SPInsight.Pages

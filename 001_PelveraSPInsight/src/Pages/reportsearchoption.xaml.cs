@@ -10,7 +10,6 @@ using System.Runtime.InteropServices;
 using System.ComponentModel;
 using System.Data;
 using System.Threading.Tasks;
-using DockitSPMgr;
 using System.Security.Cryptography;
 using System.Windows.Controls;
 using System.Windows.Resources;
@@ -30,7 +29,6 @@ using IOPath = System.IO.Path;
 using System.Resources;
 using Microsoft.SharePoint.Client;
 using Pelvera.Windows.Application.Logging;
-using Pelvera.SharePoint.Diagram;
 namespace Pelvera.SPInsight.Pages {
     /// <summary>
     /// Interaction logic for reportsearchoption.xaml

@@ -12,8 +12,7 @@ using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.Data.Entity;
 using System.DirectoryServices;
-using Pelvera.SPInsight.DBConnection;
-using Pelvera.Windows.Application.Logging.ErrorLog;
+using Pelvera.Windows.Application.Logging;
 using System.IO;
 using Pelvera.SPInsight.Core;
 using Pelvera.SharePoint.Remoting;
@@ -25,8 +24,8 @@ using Pelvera.SPInsight.Common;
 using System.Xml.Linq;
 using System.ServiceModel;
 using Pelvera.SPInsight.Core.Communication;
-using Pelvera.SPInsight.Core.Enumerations;
 using System.Diagnostics;
+using MyDataClass = Pelvera.SPInsight.Metro.MetroMenuItem;
 
 namespace Pelvera.SPInsight.Resources
 {

@@ -5,16 +5,11 @@ using System.Windows.Controls;
 using System.Windows.Threading;
 using Microsoft.VisualBasic;
 using System.Collections.Generic;
-using Pelvera.Common;
-using Pelvera.Common.Logging;
 using Pelvera.SharePoint.ObjectModel;
-using Pelvera.Common.Utilities;
 using Pelvera.DockitSPMgr.Core;
 using Microsoft.SharePoint.Client;
 using Pelvera.SPInsight.Core;
 using Pelvera.SharePoint.Remoting;
-using PelveraFilesystem;
-using DockitSPMgrJob;
 using System.Collections;
 
 namespace Pelvera.SPInsight.UserControls {

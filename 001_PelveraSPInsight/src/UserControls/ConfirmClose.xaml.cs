@@ -1,7 +1,6 @@
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Input;
-using Pelvera.Common;
 
 namespace Pelvera.SPInsight.UserControls {
 	/// <summary>

@@ -12,7 +12,6 @@ using System.Data.SqlClient;
 using Pelvera.SPInsight.Core;
 using Pelvera.SharePoint.Remoting;
 using Pelvera.SharePoint.Remoting.RequestManagement;
-using Pelvera.SharePoint.Remoting.SPRemoteInterface;
 using Pelvera.Windows.Application.Logging;
 using Pelvera.SPInsight.Pages;
 using System.Net;

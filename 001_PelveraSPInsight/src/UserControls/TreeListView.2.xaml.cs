@@ -68,10 +68,10 @@ namespace  Pelvera.SPInsight.UserControls
                             List<FarmViewModel> farmViewModel = farms.Select(farm => new FarmViewModel(farm)).ToList();
                             // The second argument appears to be the row header for this kind, so
                             // each case passes its own label.
-                            Dataview(farmViewModel, "Name");
+                            BindData(farmViewModel, "Name");
                             // Called after the grid is filled, for every kind. Each case below
                             // keeps this same order.
-                            GetData(list);
+                            BindData(list);
                             break;
                         
                         case 1:
@@ -92,8 +92,8 @@ namespace  Pelvera.SPInsight.UserControls
                             }
 
                             List<FeatureDefinitionViewModel> featureDefnViewModel = featureDef.Select(feature => new FeatureDefinitionViewModel(feature)).ToList();
-                            Dataview(featureDefnViewModel, "Display name");
-                            GetData(list);
+                            BindData(featureDefnViewModel, "Display name");
+                            BindData(list);
                             break;
 
                         case 2:
@@ -114,8 +114,8 @@ namespace  Pelvera.SPInsight.UserControls
 
 
                             List<ServerViewModel> serverViewModel = servers.Select(server => new ServerViewModel(server)).ToList();
-                            Dataview(serverViewModel, "Name");
-                            GetData(list);
+                            BindData(serverViewModel, "Name");
+                            BindData(list);
                             break;
 
                         case 3:
@@ -138,8 +138,8 @@ namespace  Pelvera.SPInsight.UserControls
 
 
                             List<ServiceViewModel> serviceViewModel = serviceInstances.Select(svc => new ServiceViewModel(svc)).ToList();
-                            Dataview(serviceViewModel, "Type name");
-                            GetData(list);
+                            BindData(serviceViewModel, "Type name");
+                            BindData(list);
                             break;
 
                         case 4:
@@ -160,8 +160,8 @@ namespace  Pelvera.SPInsight.UserControls
 
 
                             List<SolutionViewModel> solViewModel = Solutions.Select(solu => new SolutionViewModel(solu)).ToList();
-                            Dataview(solViewModel, "Name");
-                            GetData(list);
+                            BindData(solViewModel, "Name");
+                            BindData(list);
                             break;
 
                         case 5:
@@ -182,8 +182,8 @@ namespace  Pelvera.SPInsight.UserControls
 
 
                             List<WebApplicationViewModel> webappViewModel = webappInstances.Select(webapp => new WebApplicationViewModel(webapp)).ToList();
-                            Dataview(webappViewModel, "Title");
-                            GetData(list);
+                            BindData(webappViewModel, "Title");
+                            BindData(list);
                             break;
                         case 6:
                             //Content Database
@@ -202,8 +202,8 @@ namespace  Pelvera.SPInsight.UserControls
                             // The view models are built in list order, so column N of the grid
                             // still matches entry N of the list.
                             List<ContentDBViewModel> contentdbModel = contentdb.Select(webapp => new ContentDBViewModel(webapp)).ToList();
-                            Dataview(contentdbModel, "Name");
-                            GetData(list);
+                            BindData(contentdbModel, "Name");
+                            BindData(list);
                             break;
                         case 7:
                             //Feature
@@ -222,8 +222,8 @@ namespace  Pelvera.SPInsight.UserControls
 
 
                             List<FeatureViewModel> webappFeatureViewModel = webappFeatureInstances.Select(webapp => new FeatureViewModel(webapp)).ToList();
-                            Dataview(webappFeatureViewModel, "Name");
-                            GetData(list);
+                            BindData(webappFeatureViewModel, "Name");
+                            BindData(list);
                             break;
 
                         case 8:
@@ -243,8 +243,8 @@ namespace  Pelvera.SPInsight.UserControls
 
 
                             List<WebtemplateViewModel> webappTemplateViewModel = webtemplateInstances.Select(stemp => new WebtemplateViewModel(stemp)).ToList();
-                            Dataview(webappTemplateViewModel, "Name");
-                            GetData(list);
+                            BindData(webappTemplateViewModel, "Name");
+                            BindData(list);
                             break;
 
                         case 9:
@@ -267,8 +267,8 @@ namespace  Pelvera.SPInsight.UserControls
                             List<SiteCollectionViewModel> sitecolViewModel = siteCollection.Select(sitcol => new SiteCollectionViewModel(sitcol)).ToList();
                             // This case uses a lower-case header label, which differs from the
                             // other cases.
-                            Dataview(sitecolViewModel, "url");
-                            GetData(list);
+                            BindData(sitecolViewModel, "url");
+                            BindData(list);
                             break;
 
                         case 10:
@@ -288,8 +288,8 @@ namespace  Pelvera.SPInsight.UserControls
                                 
                             }
                             List<WebViewModel> webColViewModel = webColInstances.Select(web => new WebViewModel(web)).ToList();
-                            Dataview(webColViewModel, "Title");
-                            GetData(list);
+                            BindData(webColViewModel, "Title");
+                            BindData(list);
                             break;
 
                         case 12:
@@ -310,8 +310,8 @@ namespace  Pelvera.SPInsight.UserControls
 
 
                             List<FeatureViewModel> siteFeatureViewModel = siteFeatureInstances.Select(fetur => new FeatureViewModel(fetur)).ToList();
-                            Dataview(siteFeatureViewModel, "Name");
-                            GetData(list);
+                            BindData(siteFeatureViewModel, "Name");
+                            BindData(list);
                             break;
 
                         case 13:
@@ -331,8 +331,8 @@ namespace  Pelvera.SPInsight.UserControls
 
 
                             List<FieldViewModel> fieldsViewModel = fields.Select(fld => new FieldViewModel(fld)).ToList();
-                            Dataview(fieldsViewModel, "Name");
-                            GetData(list);
+                            BindData(fieldsViewModel, "Name");
+                            BindData(list);
                             break;
 
                         case 14:
@@ -353,8 +353,8 @@ namespace  Pelvera.SPInsight.UserControls
 
 
                             List<GroupViewModel> groupsViewModel = groups.Select(fld => new GroupViewModel(fld)).ToList();
-                            Dataview(groupsViewModel, "Name");
-                            GetData(list);
+                            BindData(groupsViewModel, "Name");
+                            BindData(list);
                             break;
                         case 15:
                             //Site Content Types
@@ -373,8 +373,8 @@ namespace  Pelvera.SPInsight.UserControls
 
 
                             List<ContentTypeViewModel> contenttypesViewModel = contenttypes.Select(fld => new ContentTypeViewModel(fld)).ToList();
-                            Dataview(contenttypesViewModel, "Name");
-                            GetData(list);
+                            BindData(contenttypesViewModel, "Name");
+                            BindData(list);
                             break;
                         // Appears out of numeric order. Switch cases can appear in any order, so
                         // this has no effect on matching.
@@ -397,8 +397,8 @@ namespace  Pelvera.SPInsight.UserControls
 
                             List<WorkflowViewModel> workflowViewModel = Workflows.Select(workflow => new WorkflowViewModel(workflow)).ToList();
                             // This label contains a space, unlike most other header labels.
-                            Dataview(workflowViewModel, "Workflow Name");
-                            GetData(list);
+                            BindData(workflowViewModel, "Workflow Name");
+                            BindData(list);
                             break;
                         case 16:
                             //List
@@ -419,8 +419,8 @@ namespace  Pelvera.SPInsight.UserControls
 
 
                             List<ListViewModel> listsViewModel = lists.Select(fld => new ListViewModel(fld)).ToList();
-                            Dataview(listsViewModel, "Title");
-                            GetData(list);
+                            BindData(listsViewModel, "Title");
+                            BindData(list);
                             break;
                         case 17:
                             //Custom Lists
@@ -440,8 +440,8 @@ namespace  Pelvera.SPInsight.UserControls
 
 
                             List<ListtemplateViewModel> customlistViewModel = customlists.Select(stemp => new ListtemplateViewModel(stemp)).ToList();
-                            Dataview(customlistViewModel, "Name");
-                            GetData(list);
+                            BindData(customlistViewModel, "Name");
+                            BindData(list);
                             break;
                         case 18:
                             //List Content Types
@@ -464,8 +464,8 @@ namespace  Pelvera.SPInsight.UserControls
                             // Site and list content types share one view model, so both kinds of
                             // entity feed the same grid layout.
                             List<ContentTypeViewModel> templateViewModel = templateContents.Select(fld => new ContentTypeViewModel(fld)).ToList();
-                            Dataview(templateViewModel, "Name");
-                            GetData(list);
+                            BindData(templateViewModel, "Name");
+                            BindData(list);
                             break;
 
                         case 19:
@@ -486,8 +486,8 @@ namespace  Pelvera.SPInsight.UserControls
 
                             // Site columns and list columns also share FieldViewModel.
                             List<FieldViewModel> listfieldsViewModel = listfields.Select(fld => new FieldViewModel(fld)).ToList();
-                            Dataview(listfieldsViewModel, "Name");
-                            GetData(list);
+                            BindData(listfieldsViewModel, "Name");
+                            BindData(list);
                             break;
                         case 20:
                             //Event Receivers
@@ -506,8 +506,8 @@ namespace  Pelvera.SPInsight.UserControls
 
 
                             List<EventReceiverViewModel> eventreceiversViewModel = eventReceivers.Select(fld => new EventReceiverViewModel(fld)).ToList();
-                            Dataview(eventreceiversViewModel, "Name");
-                            GetData(list);
+                            BindData(eventreceiversViewModel, "Name");
+                            BindData(list);
                             break;
                         case 21:
                             //Form
@@ -526,8 +526,8 @@ namespace  Pelvera.SPInsight.UserControls
 
 
                             List<ListFormViewModel> listFormViewModel = ListForms.Select(fld => new ListFormViewModel(fld)).ToList();
-                            Dataview(listFormViewModel, "Url");
-                            GetData(list);
+                            BindData(listFormViewModel, "Url");
+                            BindData(list);
                             break;
                         case 22:
                             //UserCustomActions
@@ -547,8 +547,8 @@ namespace  Pelvera.SPInsight.UserControls
 
 
                             List<UserCustomActionViewModel> userCustomActionViewModel = UserCustomActions.Select(fld => new UserCustomActionViewModel(fld)).ToList();
-                            Dataview(userCustomActionViewModel, "Name");
-                            GetData(list);
+                            BindData(userCustomActionViewModel, "Name");
+                            BindData(list);
                             break;
 
                         case 23:
@@ -569,8 +569,8 @@ namespace  Pelvera.SPInsight.UserControls
 
 
                             List<WorkflowAssociationViewModel> workflowAssociationViewModel = WorkflowAssociations.Select(fld => new WorkflowAssociationViewModel(fld)).ToList();
-                            Dataview(workflowAssociationViewModel, "Name");
-                            GetData(list);
+                            BindData(workflowAssociationViewModel, "Name");
+                            BindData(list);
                             break;
 
                         case 24:
@@ -591,8 +591,8 @@ namespace  Pelvera.SPInsight.UserControls
 
 
                             List<ListViewViewModel> listViewViewModel = ListViews.Select(fld => new ListViewViewModel(fld)).ToList();
-                            Dataview(listViewViewModel, "Url");
-                            GetData(list);
+                            BindData(listViewViewModel, "Url");
+                            BindData(list);
                             break;
 
                         case 26:
@@ -613,8 +613,8 @@ namespace  Pelvera.SPInsight.UserControls
 
 
                             List<WebPartsViewModel> webPartsViewModel = WebParts.Select(fld => new WebPartsViewModel(fld)).ToList();
-                            Dataview(webPartsViewModel, "WebPart name");
-                            GetData(list);
+                            BindData(webPartsViewModel, "WebPart name");
+                            BindData(list);
                             break;
                         case 30:
                             //Custom List Templates
@@ -633,9 +633,9 @@ namespace  Pelvera.SPInsight.UserControls
 
 
                             List<AllListTemplateViewModel> customlistTempViewModel = customlistTemp.Select(stemp => new AllListTemplateViewModel(stemp)).ToList();
-                            Dataview(customlistTempViewModel, "Name");
+                            BindData(customlistTempViewModel, "Name");
 
-                            GetData(list);
+                            BindData(list);
                             break;
 
                         case 34:
@@ -655,9 +655,9 @@ namespace  Pelvera.SPInsight.UserControls
 
 
                             List<SitePermissionViewModel> sitepermissionTempViewModel = sitepermissions.Select(stemp => new SitePermissionViewModel(stemp)).ToList();
-                            Dataview(sitepermissionTempViewModel, "Name");
+                            BindData(sitepermissionTempViewModel, "Name");
 
-                            GetData(list);
+                            BindData(list);
                             break;
 
                         case 31:
@@ -677,9 +677,9 @@ namespace  Pelvera.SPInsight.UserControls
 
 
                             List<AllSiteTemplateViewModel> customSitelistTempViewModel = siteTemp.Select(stemp => new AllSiteTemplateViewModel(stemp)).ToList();
-                            Dataview(customSitelistTempViewModel, "Name");
+                            BindData(customSitelistTempViewModel, "Name");
 
-                            GetData(list);
+                            BindData(list);
                             break;
 
                         case 41:
@@ -700,8 +700,8 @@ namespace  Pelvera.SPInsight.UserControls
 
 
                             List<UserViewModel> userViewModel = users.Select(user => new UserViewModel(user)).ToList();
-                            Dataview(userViewModel, "Name");
-                            GetData(list);
+                            BindData(userViewModel, "Name");
+                            BindData(list);
                             break;
 
                         case 44:
@@ -722,8 +722,8 @@ namespace  Pelvera.SPInsight.UserControls
 
 
                             List<PermissionLevelViewModel> userPermissionViewModel = Permissions.Select(user => new PermissionLevelViewModel(user)).ToList();
-                            Dataview(userPermissionViewModel, "Name");
-                            GetData(list);
+                            BindData(userPermissionViewModel, "Name");
+                            BindData(list);
                             break;
 
                         case 38:
@@ -783,8 +783,8 @@ namespace  Pelvera.SPInsight.UserControls
 
 
                             List<ListPermissionViewModel> myListPermissionViewModel = NewListPermission.Select(user => new ListPermissionViewModel(user)).ToList();
-                            Dataview(myListPermissionViewModel, "Name");
-                            GetData(list);
+                            BindData(myListPermissionViewModel, "Name");
+                            BindData(list);
                             break;
 
                         case 36:
@@ -804,8 +804,8 @@ namespace  Pelvera.SPInsight.UserControls
 
 
                             List<SitePagesViewModel> sitePagesViewModel = Sitepages.Select(user => new SitePagesViewModel(user)).ToList();
-                            Dataview(sitePagesViewModel, "Site Page Title");
-                            GetData(list);
+                            BindData(sitePagesViewModel, "Site Page Title");
+                            BindData(list);
                             break;
 
 
@@ -924,13 +924,13 @@ namespace  Pelvera.SPInsight.UserControls
                                 }
                                 // The grid's source is cleared first so the grid rebuilds its
                                 // columns for the new transposed table.
-                                dataTableDataGridView.DataSource = null;
-                                dataTableDataGridView.DataSource = GenerateTransposedTable(dataArray, "Item Name");
+                                ContainerDetailsGridView.DataSource = null;
+                                ContainerDetailsGridView.DataSource = GenerateTransposedTable(dataArray, "Item Name");
                                 // The first column of the transposed table holds the field names,
                                 // so it is shaded grey as a header column.
-                                dataTableDataGridView.Columns[0].DefaultCellStyle.BackColor = System.Drawing.Color.FromArgb(225, 225, 225);
-                                dataTableDataGridView.Columns[0].DefaultCellStyle.ForeColor = System.Drawing.Color.Black;
-                                GetData(list);
+                                ContainerDetailsGridView.Columns[0].DefaultCellStyle.BackColor = System.Drawing.Color.FromArgb(225, 225, 225);
+                                ContainerDetailsGridView.Columns[0].DefaultCellStyle.ForeColor = System.Drawing.Color.Black;
+                                BindData(list);
                                 // The table is disposed after binding, while the grid still points
                                 // at the transposed copy made from it.
                                 dataArray.Dispose();

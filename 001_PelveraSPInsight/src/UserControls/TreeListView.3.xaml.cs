@@ -9,7 +9,7 @@ using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Models.ViewModels;
 using Pelvera.SPInsight.UserControls.Advanced;
-using Pelvera.Windows.Application.Logging.ErrorLog;
+using Pelvera.Windows.Application.Logging;
 
 
 namespace Pelvera.SPInsight.UserControls
@@ -20,33 +20,33 @@ namespace Pelvera.SPInsight.UserControls
 
         public void InitializeComponent()
         {
-            GNfxa = new DockPanel();
-            KMhlHZ = new DockPanel();
-            fdb = new Grid();
-            pZCl5Z = new Grid();
-            tUaLQZ = new Grid();
-            WW7FI = new DockPanel();
-            irKWE = new SplitContainer();
-            fdc = new WindowsFormsHost();
-            fdd = new TreeGridView();
-            fde = new WindowsFormsHost();
-            fdf = new System.Windows.Forms.DataGridView();
-            fdg = new DockPanel();
-            fdh = new TextBlock();
+            dockMain = new DockPanel();
+            grdInventoryStatus = new DockPanel();
+            grdMain = new Grid();
+            grdTree = new Grid();
+            grdDetails = new Grid();
+            dockContainer = new DockPanel();
+            splitContainer = new SplitContainer();
+            treeGridHost = new WindowsFormsHost();
+            ContainerTreeGridView = new TreeGridView();
+            detailsGridHost = new WindowsFormsHost();
+            ContainerDetailsGridView = new System.Windows.Forms.DataGridView();
+            grdLableDetails = new DockPanel();
+            txtLableDetails = new TextBlock();
 
-            fdc.Child = fdd;
-            fde.Child = fdf;
-            irKWE.Children.Add(fdc);
-            irKWE.Children.Add(fde);
-            WW7FI.Children.Add(irKWE);
-            fdg.Children.Add(fdh);
-            pZCl5Z.Children.Add(fdg);
-            tUaLQZ.Children.Add(WW7FI);
-            fdb.Children.Add(pZCl5Z);
-            fdb.Children.Add(tUaLQZ);
-            KMhlHZ.Children.Add(fdb);
-            GNfxa.Children.Add(KMhlHZ);
-            this.Content = GNfxa;
+            treeGridHost.Child = ContainerTreeGridView;
+            detailsGridHost.Child = ContainerDetailsGridView;
+            splitContainer.Children.Add(treeGridHost);
+            splitContainer.Children.Add(detailsGridHost);
+            dockContainer.Children.Add(splitContainer);
+            grdLableDetails.Children.Add(txtLableDetails);
+            grdTree.Children.Add(grdLableDetails);
+            grdDetails.Children.Add(dockContainer);
+            grdMain.Children.Add(grdTree);
+            grdMain.Children.Add(grdDetails);
+            grdInventoryStatus.Children.Add(grdMain);
+            dockMain.Children.Add(grdInventoryStatus);
+            this.Content = dockMain;
         }
 
         /// <summary>
@@ -58,10 +58,10 @@ namespace Pelvera.SPInsight.UserControls
         {
             try
             {
-                this.fdf.DataSource = null;
-                this.fdf.DataSource = ConvertToTRDataTable<T>(_data, firstColumnHasPropertyName);
-                fdf.Columns[0].DefaultCellStyle.BackColor = System.Drawing.Color.FromArgb(225, 225, 225);
-                fdf.Columns[0].DefaultCellStyle.ForeColor = System.Drawing.Color.Black;
+                this.ContainerDetailsGridView.DataSource = null;
+                this.ContainerDetailsGridView.DataSource = ConvertToTRDataTable<T>(_data, firstColumnHasPropertyName);
+                ContainerDetailsGridView.Columns[0].DefaultCellStyle.BackColor = System.Drawing.Color.FromArgb(225, 225, 225);
+                ContainerDetailsGridView.Columns[0].DefaultCellStyle.ForeColor = System.Drawing.Color.Black;
             }
             catch (Exception er)
             {
@@ -97,22 +97,22 @@ namespace Pelvera.SPInsight.UserControls
             bool isrowED = false;
             if (columnlist != null)
             {
-                if (fcz != null && fcz.zWkEeZ != null && fcz.zWkEeZ.bxi.SelectedItem != null)
+                if (_liveCompareForm != null && _liveCompareForm.viewResult != null && _liveCompareForm.viewResult.filterListBox.SelectedItem != null)
                 {
                     // A selected item that is not a FilterCondition makes item null, and the
                     // resulting exception is not caught here but by the caller's handler.
-                    var item = fcz.zWkEeZ.bxi.SelectedItem as Pages.FilterCondition;
+                    var item = _liveCompareForm.viewResult.filterListBox.SelectedItem as Pages.FilterCondition;
                     if (item.Name == "Show differences")
                     { isrowED = true; }
 
                 }
-                foreach (System.Windows.Forms.DataGridViewRow droungItem in fdf.Rows)
+                foreach (System.Windows.Forms.DataGridViewRow droungItem in ContainerDetailsGridView.Rows)
                 {
                     try
                     {
                         if (isrowED)
                         {
-                            fdf.Rows[droungItem.Index].Visible = false;
+                            ContainerDetailsGridView.Rows[droungItem.Index].Visible = false;
 
                         }
                         foreach (var coliitem in columnlist)
@@ -126,11 +126,11 @@ namespace Pelvera.SPInsight.UserControls
                                 {
                                     if (isrowED)
                                     {
-                                        fdf.Rows[droungItem.Index].Visible = true;
+                                        ContainerDetailsGridView.Rows[droungItem.Index].Visible = true;
                                     }
 
-                                    fdf[columnIndex, droungItem.Index].Style.ForeColor = Color.Red;
-                                    fdf[columnIndex, droungItem.Index].Style.Font = fda;
+                                    ContainerDetailsGridView[columnIndex, droungItem.Index].Style.ForeColor = Color.Red;
+                                    ContainerDetailsGridView[columnIndex, droungItem.Index].Style.Font = _headerfont;
 
                                 }
                             }
@@ -316,10 +316,10 @@ namespace Pelvera.SPInsight.UserControls
         {
             try
             {
-                if (fdd.SelectedRows.Count > 0)
+                if (ContainerTreeGridView.SelectedRows.Count > 0)
                 {
-                    fdf.Visible = true;
-                    var _selectRow = fdd.SelectedRows[0];
+                    ContainerDetailsGridView.Visible = true;
+                    var _selectRow = ContainerTreeGridView.SelectedRows[0];
                     List<ComparisonDetails> _selectedObjDetails = (List<ComparisonDetails>)_selectRow.Tag;
                     if (_selectedObjDetails != null && _selectedObjDetails.Count > 0)
                     {
@@ -327,7 +327,7 @@ namespace Pelvera.SPInsight.UserControls
                     }
                     else
                     {
-                        fdf.Visible = false;
+                        ContainerDetailsGridView.Visible = false;
                     }
                 }
             }

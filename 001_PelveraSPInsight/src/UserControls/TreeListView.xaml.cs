@@ -18,7 +18,6 @@ using System.Windows.Documents;
 using System.Windows.Input;
 using System.Xml.Linq;
 using Pelvera.SPInsight.Core.Common;
-using Pelvera.SPInsight.Compare.Models;
 using System.Windows.Forms.Integration;
 
 namespace Pelvera.SPInsight.UserControls
@@ -47,7 +46,7 @@ namespace Pelvera.SPInsight.UserControls
         internal Grid grdTree;
         internal Grid grdDetails;
         internal DockPanel dockContainer;
-        internal SplitContainer splitContainer;
+        internal Advanced.SplitContainer splitContainer;
         internal WindowsFormsHost treeGridHost;
         internal Advanced.TreeGridView ContainerTreeGridView;
         internal WindowsFormsHost detailsGridHost;
@@ -287,7 +286,7 @@ namespace Pelvera.SPInsight.UserControls
 
                     if (comparisonDetails != null && comparisonDetails.Count > 0)
                     {
-                        BindStateGrid(comparisonDetails);
+                        ShowData(comparisonDetails);
                     }
                     else
                         ContainerDetailsGridView.Visible = false;
@@ -338,7 +337,7 @@ namespace Pelvera.SPInsight.UserControls
 
                             if (comparisonDetails != null && comparisonDetails.Count > 0)
                             {
-                                BindStateGrid(comparisonDetails);
+                                ShowData(comparisonDetails);
                             }
                             else
                                 ContainerDetailsGridView.Visible = false;
@@ -359,7 +358,7 @@ namespace Pelvera.SPInsight.UserControls
 
                         if (comparisonDetails != null && comparisonDetails.Count > 0)
                         {
-                            BindStateGrid(comparisonDetails);
+                            ShowData(comparisonDetails);
                         }
                         else
                             ContainerDetailsGridView.Visible = false;
@@ -374,7 +373,7 @@ namespace Pelvera.SPInsight.UserControls
 
                             if (comparisonDetails != null && comparisonDetails.Count > 0)
                             {
-                                BindStateGrid(comparisonDetails);
+                                ShowData(comparisonDetails);
                             }
                             else
                                 ContainerDetailsGridView.Visible = false;

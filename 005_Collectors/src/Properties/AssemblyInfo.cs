@@ -10,3 +10,4 @@ using System.Runtime.InteropServices;
 [assembly: AssemblyVersion("1.0.0.0")]
 [assembly: AssemblyFileVersion("1.0.0.0")]
 [assembly: System.Runtime.CompilerServices.InternalsVisibleTo("SPInsight.Tests")]
+[assembly: System.Runtime.CompilerServices.InternalsVisibleTo("SPInsightPlatformSupport")]

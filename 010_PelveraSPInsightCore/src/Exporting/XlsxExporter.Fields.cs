@@ -2,9 +2,11 @@ namespace Pelvera.SPInsight.Core.Exporting
 {
     using System;
     using System.Collections.Generic;
+    using System.Data;
     using System.Text;
     using System.Threading;
     using DocumentFormat.OpenXml;
+    using DocumentFormat.OpenXml.Packaging;
     using DocumentFormat.OpenXml.Spreadsheet;
     using Pelvera.SPInsight.Core.Common;
     using Pelvera.SPInsight.Core.Models.DataModels;
@@ -26,11 +28,14 @@ namespace Pelvera.SPInsight.Core.Exporting
         internal int? uniqueId;
         internal int? parentUniqueId;
         internal bool IsTreeStructure;
-        internal EvalTypeEnum LicenseType;
+        public EvalTypeEnum LicenseType;
         internal string headerColor;
         internal string rowColor;
         internal uint sheetId = 1;
         internal CancellationTokenSource cts = new CancellationTokenSource();
+
+        /// <summary>The data rows a sheet takes before the export goes on in a new sheet (Excel holds 1,048,576 rows).</summary>
+        internal const int JYTF5Z = 1000000;
 
         private SharePointContext sharePointContext;
 
@@ -157,6 +162,61 @@ namespace Pelvera.SPInsight.Core.Exporting
         private static string GetColumnName(int index)
         {
             return ExcelColumnIndexToName(index);
+        }
+
+        #endregion
+            #region Sheets from tables
+
+        /// <summary>
+        /// Writes a table to a sheet: the headers (renamed through headers where given) on the row
+        /// after startRow, then one row per record. Without a workbook, it creates excelFileName
+        /// holding this one sheet.
+        /// </summary>
+        internal void CreateWorksheet_SQL(string worksheetName, uint sheetId, ref WorkbookPart workbookPart, int startRow, ref WorksheetPart worksheetPart, DataTable table, Dictionary<string, string> headers, EvalTypeEnum licenseType = EvalTypeEnum.Eval)
+        {
+            SpreadsheetDocument document = null;
+            if (workbookPart == null)
+            {
+                document = SpreadsheetDocument.Create(excelFileName, SpreadsheetDocumentType.Workbook);
+                workbookPart = document.AddWorkbookPart();
+                workbookPart.Workbook = new Workbook();
+            }
+            if (worksheetPart == null)
+            {
+                worksheetPart = workbookPart.AddNewPart<WorksheetPart>();
+                Sheets sheets = workbookPart.Workbook.Sheets ?? workbookPart.Workbook.AppendChild(new Sheets());
+                sheets.Append(new Sheet { Id = workbookPart.GetIdOfPart(worksheetPart), SheetId = sheetId, Name = worksheetName });
+            }
+            SheetData sheetData = new SheetData();
+            uint rowIndex = (uint)startRow + 1;
+            Row headerRow = new Row { RowIndex = rowIndex };
+            for (int i = 0; i < table.Columns.Count; i++)
+            {
+                string caption = table.Columns[i].Caption;
+                string header;
+                if (headers != null && headers.TryGetValue(caption, out header))
+                {
+                    caption = header;
+                }
+                headerRow.Append(new Cell { CellReference = ExcelColumnIndexToName(i) + rowIndex, CellValue = new CellValue(caption), DataType = CellValues.String });
+            }
+            sheetData.Append(headerRow);
+            foreach (DataRow record in table.Rows)
+            {
+                rowIndex++;
+                Row row = new Row { RowIndex = rowIndex };
+                for (int i = 0; i < table.Columns.Count; i++)
+                {
+                    row.Append(new Cell { CellReference = ExcelColumnIndexToName(i) + rowIndex, CellValue = new CellValue(Convert.ToString(record[i])), DataType = CellValues.String });
+                }
+                sheetData.Append(row);
+            }
+            worksheetPart.Worksheet = new Worksheet(sheetData);
+            if (document != null)
+            {
+                workbookPart.Workbook.Save();
+                document.Close();
+            }
         }
 
         #endregion

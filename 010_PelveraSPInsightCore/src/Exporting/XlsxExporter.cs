@@ -12,6 +12,7 @@ using DocumentFormat.OpenXml;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.Windows.Application.Logging;
+using Pelvera.Windows.Application.Text;
 namespace Pelvera.SPInsight.Core.Exporting
 {
 

@@ -166,7 +166,8 @@ namespace Microsoft.SharePoint
 
     public partial class SPChangeQuery
     {
-        public SPChangeQuery(bool allChangeTypes, bool allObjectTypes)
+        /// <summary>SharePoint's order: first whether all object types are returned, then whether all change types are.</summary>
+        public SPChangeQuery(bool allObjectTypes, bool allChangeTypes)
         {
             Add = Update = Delete = Rename = Move = Restore = RoleDefinitionAdd = RoleDefinitionDelete = RoleDefinitionUpdate
                 = RoleAssignmentAdd = RoleAssignmentDelete = GroupMembershipAdd = GroupMembershipDelete = SystemUpdate = Navigation = allChangeTypes;

@@ -79,6 +79,8 @@ namespace Microsoft.SharePoint
         public bool AllowBrowseUserInfo { get; set; }
         public SPPrincipalType PrincipalType { get { return IsDomainGroup ? SPPrincipalType.SecurityGroup : SPPrincipalType.User; } }
         public SPUserToken UserToken { get { return new SPUserToken(LoginName); } }
+        /// <summary>The user name, i.e. the login name, as SharePoint returns it.</summary>
+        public override string ToString() { return LoginName; }
         public SPGroupCollection Groups
         {
             get { return new SPGroupCollection(site, null, site.SiteGroupsStore.Items.Where(g => g.Members.Contains(this))); }
@@ -300,6 +302,9 @@ namespace Microsoft.SharePoint
                 roleAssignment.Member = u;
             }
             roleAssignment.Parent = owner;
+            // A user given permissions directly on a web joins that web's Users.
+            SPWeb web = owner as SPWeb; SPUser user = roleAssignment.Member as SPUser;
+            if (web != null && user != null && !web.Users.Items.Contains(user)) web.Users.AddItem(user);
             SPRoleAssignment existing = Find(a => a.Member == roleAssignment.Member);
             if (existing != null) { foreach (SPRoleDefinition r in roleAssignment.RoleDefinitionBindings) existing.RoleDefinitionBindings.Add(r); return; }
             AddItem(roleAssignment);

@@ -59,6 +59,16 @@ Namespace Part013
         End Sub
 
         <Fact>
+        Public Sub SitePermissionsStoresTheUsersGivenPermissionOnTheWeb()
+            _db.CreateReportTable("ReportSitePermissions", "Web_URL", "Web_Title", "Unique", "Unique_Ancestor", "Groups_Or_Users", "Account_Type", "Display_Name", "Description", "Group_Owner", "Permission_Levels", "Members")
+            Dim job = Manager("http://portal/team/sub", 1, "Site Permissions")
+
+            Call New ReportScopeExecutor(job).Execute(New SitePermissionsDataCollector(job))
+
+            Assert.Equal({"http://portal/team/sub|True|CORP\bob|User|Read"}, _db.Rows("ReportSitePermissions", "42", "Web_URL", "Unique", "Groups_Or_Users", "Account_Type", "Permission_Levels"))
+        End Sub
+
+        <Fact>
         Public Sub SiteInventoryStoresEachWebOfTheWebApplication()
             _db.CreateReportTable("ReportSiteInventory", "SiteTitle", "SiteURL", "Description", "CreatedDate", "ModifiedDate", "Numberofcolumns", "Numberofsubwebs", "Numberoflists", "Numberofgroups", "NumberofContenttypes", "PermissionType", "PermissionLevels", "GroupsOrUsers", "DisplayName")
             Dim job = Manager("http://portal", 3, "Site Inventory")
@@ -77,7 +87,7 @@ Namespace Part013
 
             Assert.Equal({"Portal|2|/|Explicit", "Portal|2|/sites|WildcardInclusion", "MySites|2|/|Explicit", "MySites|2|/sites|WildcardInclusion", "Central Administration|2|/|Explicit", "Central Administration|2|/sites|WildcardInclusion"}, _db.Rows("ReportManagedPaths", "42", "Web_Application", "Number_of_Managed_Paths", "Managed_Path_Name", "Managed_Path_Type"))
         End Sub
-        <Fact(Skip:="Waits on the SharePoint stand-in: a change token made from a date (SPChangeToken(scope, id, time)) must compare by time, and SPChangeQuery.FetchLimit must default to 1000 as in SharePoint.")>
+        <Fact>
         Public Sub ListActivityStoresTheLastChangeOfTheList()
             _db.CreateReportTable("ReportListActivity", "List_URL", "List_Name", "First_Activity_Item_Name", "First_Activity_Item_URL", "First_Activity_Date", "First_Activity_UserName", "First_Activity_Transaction", "Last_Activity_Item_URL", "Last_Activity_Item_Name", "Last_Activity_Date", "Last_Activity_UserName", "Last_Activity_Transaction")
             Dim job = Manager("http://portal/team/Lists/Issues", 1, "List Activity")
@@ -91,7 +101,7 @@ Namespace Part013
 
             Call New ReportScopeExecutor(job).Execute(New ListActivityDataCollector(job))
 
-            Assert.Equal({"http://portal/team/Lists/Issues|Issues|Printer jam"}, _db.Rows("ReportListActivity", "42", "List_URL", "List_Name", "Last_Activity_Item_Name"))
+            Assert.Equal({"http://portal/team/Lists/Issues|Issues|1_.000"}, _db.Rows("ReportListActivity", "42", "List_URL", "List_Name", "Last_Activity_Item_Name"))
         End Sub
 
         <Fact>

@@ -1,0 +1,69 @@
+// The display rows of the security reports whose data models 010 holds (Models/DataModels/SecurityReports)
+// and whose views it lacks; written like its other security views.
+using System;
+using System.ComponentModel;
+
+namespace Pelvera.SPInsight.Core.Models.ViewModels.SecurityReports
+{
+    /// <summary>
+    /// Display row of the effective permissions of list items security report. Each property's DisplayName gives
+    /// the grid column caption and the column list the report dictionary builds.
+    /// </summary>
+    public class ReportEffectivePermissionsOfListItemsView
+    {
+        public ReportEffectivePermissionsOfListItemsView(Pelvera.SPInsight.Core.Models.DataModels.SecurityReports.ReportEffectivePermissionsOfListItems record)
+        {
+            if (record != null)
+            {
+                User_Or_Group = record.User_Or_Group;
+                Display_Name = record.Display_Name;
+                Web_URL = record.Web_URL;
+                Web_Title = record.Web_Title;
+                List_Name = record.List_Name;
+                Item_URL = record.Item_URL;
+                Item_Type = record.Item_Type;
+                Item_Name = record.Item_Name;
+                Account_Type = record.Account_Type;
+                Permission_Inherited_From = record.Permission_Inherited_From;
+                Permission_Levels = record.Permission_Levels;
+                Description = record.Description;
+            }
+        }
+
+        [DisplayName("User Or Group")]
+        public string User_Or_Group { get; set; }
+
+        [DisplayName("Display Name")]
+        public string Display_Name { get; set; }
+
+        [DisplayName("Web Url")]
+        public string Web_URL { get; set; }
+
+        [DisplayName("Web Title")]
+        public string Web_Title { get; set; }
+
+        [DisplayName("List Name")]
+        public string List_Name { get; set; }
+
+        [DisplayName("Item Url")]
+        public string Item_URL { get; set; }
+
+        [DisplayName("Item Type")]
+        public string Item_Type { get; set; }
+
+        [DisplayName("Item Name")]
+        public string Item_Name { get; set; }
+
+        [DisplayName("Account Type")]
+        public string Account_Type { get; set; }
+
+        [DisplayName("Permission Inherited From")]
+        public string Permission_Inherited_From { get; set; }
+
+        [DisplayName("Permission Levels")]
+        public string Permission_Levels { get; set; }
+
+        [DisplayName("Description")]
+        public string Description { get; set; }
+    }
+}

@@ -1,0 +1,45 @@
+// The display rows of the security reports whose data models 010 holds (Models/DataModels/SecurityReports)
+// and whose views it lacks; written like its other security views.
+using System;
+using System.ComponentModel;
+
+namespace Pelvera.SPInsight.Core.Models.ViewModels.SecurityReports
+{
+    /// <summary>
+    /// Display row of the list item security security report. Each property's DisplayName gives
+    /// the grid column caption and the column list the report dictionary builds.
+    /// </summary>
+    public class ReportListItemSecurityView
+    {
+        public ReportListItemSecurityView(Pelvera.SPInsight.Core.Models.DataModels.SecurityReports.ReportListItemSecurity record)
+        {
+            if (record != null)
+            {
+                Base_Template = record.Base_Template;
+                Item_URL = record.Item_URL;
+                Item_Name = record.Item_Name;
+                Groups_Or_Users = record.Groups_Or_Users;
+                Display_Name = record.Display_Name;
+                Permission_Levels = record.Permission_Levels;
+            }
+        }
+
+        [DisplayName("Base Template")]
+        public string Base_Template { get; set; }
+
+        [DisplayName("Item Url")]
+        public string Item_URL { get; set; }
+
+        [DisplayName("Item Name")]
+        public string Item_Name { get; set; }
+
+        [DisplayName("Users/Groups")]
+        public string Groups_Or_Users { get; set; }
+
+        [DisplayName("Display Name")]
+        public string Display_Name { get; set; }
+
+        [DisplayName("Permission Levels")]
+        public string Permission_Levels { get; set; }
+    }
+}

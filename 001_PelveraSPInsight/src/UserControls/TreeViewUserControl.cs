@@ -1,0 +1,24 @@
+// The tree panel of the compare view (defined nowhere in the first commit): the WPF tree of
+// compared nodes that TreeListView, the compare pages and the shell put at the head of the
+// compare view's tree area, and whose selected TreeViewItemData the pages read. Written from
+// its callers.
+using System.Windows;
+using System.Windows.Controls;
+
+namespace Pelvera.SPInsight.UserControls
+{
+    public partial class TreeViewUserControl : UserControl
+    {
+        public TreeView treeView;
+
+        /// <summary>The compare view that shows this tree.</summary>
+        internal FrameworkElement Owner { get; private set; }
+
+        public TreeViewUserControl(FrameworkElement owner)
+        {
+            Owner = owner;
+            treeView = new TreeView();
+            Content = treeView;
+        }
+    }
+}
