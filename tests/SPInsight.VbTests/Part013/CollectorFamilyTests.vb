@@ -49,23 +49,18 @@ Namespace Part013
 
 
         <Fact>
-        Public Sub SitePermissionsStoresTheGroupMembersOfTheWeb()
+        Public Sub SitePermissionsStoresTheGroupMembersAndUsersOfTheWeb()
             _db.CreateReportTable("ReportSitePermissions", "Web_URL", "Web_Title", "Unique", "Unique_Ancestor", "Groups_Or_Users", "Account_Type", "Display_Name", "Description", "Group_Owner", "Permission_Levels", "Members")
+            Using site As New SPSite("http://portal")
+                Dim direct As New SPRoleAssignment(site.RootWeb.EnsureUser("CORP\ann"))
+                direct.RoleDefinitionBindings.Add(site.RootWeb.RoleDefinitions("Read"))
+                site.RootWeb.RoleAssignments.Add(direct)
+            End Using
             Dim job = Manager("http://portal", 1, "Site Permissions")
 
             Call New ReportScopeExecutor(job).Execute(New SitePermissionsDataCollector(job))
 
-            Assert.Equal({"http://portal|True|Team Members|SharePoint group|Contribute|Ann"}, _db.Rows("ReportSitePermissions", "42", "Web_URL", "Unique", "Groups_Or_Users", "Account_Type", "Permission_Levels", "Members"))
-        End Sub
-
-        <Fact>
-        Public Sub SitePermissionsStoresTheUsersGivenPermissionOnTheWeb()
-            _db.CreateReportTable("ReportSitePermissions", "Web_URL", "Web_Title", "Unique", "Unique_Ancestor", "Groups_Or_Users", "Account_Type", "Display_Name", "Description", "Group_Owner", "Permission_Levels", "Members")
-            Dim job = Manager("http://portal/team/sub", 1, "Site Permissions")
-
-            Call New ReportScopeExecutor(job).Execute(New SitePermissionsDataCollector(job))
-
-            Assert.Equal({"http://portal/team/sub|True|CORP\bob|User|Read"}, _db.Rows("ReportSitePermissions", "42", "Web_URL", "Unique", "Groups_Or_Users", "Account_Type", "Permission_Levels"))
+            Assert.Equal({"http://portal|True|Team Members|SharePoint group|Contribute|Ann", "http://portal|True|CORP\ann|User|Read|"}, _db.Rows("ReportSitePermissions", "42", "Web_URL", "Unique", "Groups_Or_Users", "Account_Type", "Permission_Levels", "Members"))
         End Sub
 
         <Fact>
