@@ -148,8 +148,9 @@ namespace Pelvera.SPInsight.Core
 
         #region Task helpers
 
-        /// <summary>Splits "DOMAIN\user" or "user@domain" into its user and domain parts.</summary>
-        public static void GetUserAndDomainName(string fullUserName, out string userName, out string domainName)
+        /// <summary>Splits "DOMAIN\user" or "user@domain" into its user and domain parts; false when
+        /// the name holds no domain.</summary>
+        public static bool GetUserAndDomainName(string fullUserName, out string userName, out string domainName)
         {
             userName = fullUserName ?? string.Empty;
             domainName = string.Empty;
@@ -158,14 +159,16 @@ namespace Pelvera.SPInsight.Core
             {
                 domainName = userName.Substring(0, index);
                 userName = userName.Substring(index + 1);
-                return;
+                return true;
             }
             index = userName.IndexOf('@');
             if (index >= 0)
             {
                 domainName = userName.Substring(index + 1);
                 userName = userName.Substring(0, index);
+                return true;
             }
+            return false;
         }
 
         /// <summary>A task exists when its settings file is saved under the tasks folder.</summary>

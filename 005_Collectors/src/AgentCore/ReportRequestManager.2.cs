@@ -472,6 +472,11 @@ namespace AgentCore
                                 ErrorLogHost.ErrorLogger.GetForExecution().Log("DataCollectorFactory", "CreateDataCollector", "Data Collection for Web level is started.");
                                 messageObj.siteUrl = nav.SelectSingleNode("//SiteURL").Value;
                                 messageObj.webId = new Guid(nav.SelectSingleNode("//WebId").Value);
+                                string webReportLogPath = Path.Combine(Global.LogFilePath, "ActivityLog");
+                                Directory.CreateDirectory(webReportLogPath);
+                                logHeader.Add("SiteUrl", messageObj.siteUrl);
+                                logHeader.Add("JobId", messageObj.strJobId);
+                                messageObj.CreateLogWriter(webReportLogPath, Global.ShortName, logHeader);
                                 return new SiteReportCollector(messageObj);
 
                             case "Get-List":
@@ -523,6 +528,10 @@ namespace AgentCore
                                 messageObj.jobType = nav.SelectSingleNode("//JobType").Value;
                                 messageObj.initializationrequestReportName = nav.SelectSingleNode("//ReportName").Value;
                                 ErrorLogHost.ErrorLogger.GetForExecution().Log("DataCollectorFactory", "SiteColumns", "Data Collection for SiteColumns scope is started.");
+                                string siteColumnsLogPath = Path.Combine(Global.LogFilePath, "ActivityLog");
+                                Directory.CreateDirectory(siteColumnsLogPath);
+                                logHeader.Add("JobId", messageObj.strJobId);
+                                messageObj.CreateLogWriter(siteColumnsLogPath, Global.ShortName, logHeader);
                                 return new SiteTreeDataCollector(messageObj);
                             case "Get-ContentType":
                                 messageObj.jobType = nav.SelectSingleNode("//JobType").Value;

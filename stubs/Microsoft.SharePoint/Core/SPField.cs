@@ -188,7 +188,7 @@ namespace Microsoft.SharePoint
             EventReceivers = new SPEventReceiverDefinitionCollection();
             WorkflowAssociations = new Workflow.SPWorkflowAssociationCollection();
         }
-        internal SPContentType(string id, string name, string group, SPContentType parent) : this(parent, null, name) { Id = new SPContentTypeId(id); Group = group; }
+        internal SPContentType(string id, string name, string group, SPContentType parent) : this(parent, null, name) { Id = new SPContentTypeId(id); Group = group; Parent = parent ?? this; }
 
         public SPContentTypeId Id { get; private set; }
         public string Name { get; set; }

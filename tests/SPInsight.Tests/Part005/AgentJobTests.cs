@@ -139,6 +139,31 @@ namespace SPInsight.Tests.Part005
         }
 
         [Fact]
+        public void GetWeb_sends_the_web_with_its_content_types()
+        {
+            Guid webId;
+            using (SPSite site = Site()) using (SPWeb web = site.OpenWeb()) webId = web.ID;
+
+            // This farm has no web part gallery: that section fails into the job's activity log.
+            XElement data = DataOf(Run("<AgentMessage><Job Name='Get-Web' /><SiteURL>http://intranet</SiteURL><WebId>" + webId +
+                "</WebId><JobId>7</JobId><User>1</User><Settings>Full</Settings></AgentMessage>"), "Web");
+
+            Assert.NotNull(data);
+            Assert.Contains(data.Descendants("ContentType"), c => (string)c.Element("Name") == "Document" && (string)c.Element("Parent") == "Item");
+        }
+
+        [Fact]
+        public void GetSiteColumns_sends_every_web_of_every_web_application()
+        {
+            List<XElement> messages = Run("<AgentMessage><Job Name='Get-SiteColumns' /><JobId>11</JobId><User>1</User><JobType>BuiltIn</JobType>" +
+                "<ReportName>SiteColumns</ReportName><Settings>Full</Settings></AgentMessage>");
+
+            List<string> webs = messages.Where(m => (string)m.Element("Scope") == "Web").Select(m => (string)m.Descendants("SiteUrl").First()).ToList();
+            Assert.Equal(new[] { "http://intranet", "http://intranet/hr", "http://sp01:2013" }, webs);
+            Assert.Equal("Completed", (string)messages.Last().Element("Scope"));
+        }
+
+        [Fact]
         public void Heartbeat_is_sent_every_three_seconds()
         {
             CallbackRecorder callback = new CallbackRecorder();

@@ -146,6 +146,46 @@ namespace SPInsight.Tests.Part005
             Assert.Equal(new[] { "http://intranet/Docs/plan.docx|plan.docx" }, Rows("ReportAuditCheckedInItems", "Item_URL", "Item_Name"));
         }
 
+        [Fact]
+        public void WebInstanceID_sends_the_agent_account_and_stores_the_site_collection_figures()
+        {
+            Execute(connectionString, "CREATE TABLE PieChartData (WebApplication nvarchar(255), UsedSpace float, WebSize float, WebName nvarchar(255), JobId nvarchar(50))");
+            Execute(connectionString, "CREATE TABLE PieChartDataForQuota (ExistingQuota nvarchar(10), QuotaSet nvarchar(50), QuotaUsed nvarchar(50), WebName nvarchar(255), JobId nvarchar(50))");
+            Execute(connectionString, "CREATE TABLE SiteCollectionDetailsForTableData (WebName nvarchar(255), Created nvarchar(50), LastModified nvarchar(50), SubSites int, Lists int, Items int, Users int, Groups int, JobId nvarchar(50))");
+            // The agent's saved account: the settings file the console writes and the stored profile.
+            string folder = string.Format("{0}\\Pelvera\\{1}", Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Dockit SharePoint Manager Service");
+            string settingsFile = folder + "\\AgentSettings.xml";
+            string before = File.Exists(settingsFile) ? File.ReadAllText(settingsFile) : null;
+            Directory.CreateDirectory(folder);
+            XmlSerializationManager<AgentSettings>.Serialize(new AgentSettings { UserName = "CONTOSO\\agent005" }, settingsFile);
+            ProfileManagerBase.AddProfile("CONTOSO\\agent005", "Secret5!");
+            try
+            {
+                XElement data = AgentJobTests.DataOf(AgentJobTests.Run("<AgentMessage><Job Name='Get-WebInstanceID' /><ReportName>Chart</ReportName><JobId>23</JobId><Url>http://intranet</Url>" +
+                    "<User>1</User><ConString>" + ClientKey(connectionString) + "</ConString></AgentMessage>"), "WebInstanceID");
+
+                Assert.Equal("CONTOSO\\agent005", (string)data.Element("UserName"));
+                Assert.Equal(ClientKey("Secret5!"), (string)data.Element("Password"));
+                Assert.Equal(new[] { "Intranet|Intranet Home" }, Query("SELECT WebApplication + '|' + WebName FROM PieChartData WHERE JobId = '23'"));
+                Assert.Equal(new[] { "Intranet Home|2|3|2" }, Query("SELECT WebName + '|' + CAST(SubSites AS nvarchar(10)) + '|' + CAST(Lists AS nvarchar(10)) + '|' + CAST(Items AS nvarchar(10)) FROM SiteCollectionDetailsForTableData WHERE JobId = '23'"));
+            }
+            finally
+            {
+                ProfileManagerBase.RemoveProfile("CONTOSO\\agent005");
+                if (before == null) File.Delete(settingsFile); else File.WriteAllText(settingsFile, before);
+            }
+        }
+
+        private string[] Query(string sql)
+        {
+            System.Data.DataTable result = new System.Data.DataTable();
+            using (SqlDataAdapter adapter = new SqlDataAdapter(sql, connectionString))
+            {
+                adapter.Fill(result);
+            }
+            return result.Rows.Cast<System.Data.DataRow>().Select(r => Convert.ToString(r[0])).ToArray();
+        }
+
         private void RunReport(string job, string report, int scope, string url, string more = "")
         {
             AgentJobTests.Run("<AgentMessage><Job Name='" + job + "' /><ReportName>" + report + "</ReportName><JobId>42</JobId><ReportScope>" + scope +
