@@ -74,7 +74,8 @@ namespace Pelvera.SPInsight
                 ipyIvZ.IsSelected = true;
                 LoadTaskList();
                 LoadAllSnapshot();
-                EvalCheck();
+                InitializeHeartBeat();
+                CheckLicenseAsync();
                 string domainName = System.Environment.UserName;
                 string Domain = System.Environment.UserDomainName;
                 hkrRBZ.Text = Domain + "\\" + domainName;

@@ -12,6 +12,7 @@ using System.Windows.Interop;
 using System.Xml.Linq;
 using Pelvera.SPInsight.Common;
 using Pelvera.SPInsight.Core;
+using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Properties;
 using Pelvera.SPInsight.UserControls;
 using Pelvera.Windows.Application;
@@ -122,7 +123,7 @@ namespace Pelvera.SPInsight
 
                 if (gng.SelectedItem != null)
                 {
-                    SnapShotTask objTask = gng.SelectedItem as SnapShotTask;
+                    TaskViewModel objTask = gng.SelectedItem as TaskViewModel;
                         string TaskName = objTask.TaskName;
 
                         string Tag = objTask.Tag;
@@ -148,7 +149,7 @@ namespace Pelvera.SPInsight
         {
             try
             {
-                SnapShotTask objTask = gng.SelectedItem as SnapShotTask;
+                TaskViewModel objTask = gng.SelectedItem as TaskViewModel;
                 if (objTask != null)
                 {
                     // Stores the selected task name in _taskName before LoadSnapShotRunner runs.

@@ -23,14 +23,14 @@ namespace Pelvera.SPInsight
         [System.CodeDom.Compiler.GeneratedCodeAttribute("PresentationBuildTasks", "4.0.0.0")]
         [System.Diagnostics.DebuggerNonUserCodeAttribute()]
         [System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Never)]
-        void System.Windows.Markup.IComponentConnector.Connect(int connectionId, object target)
+        public void Connect(int connectionId, object target)
         {
             switch (connectionId)
             {
                 case 1:
                     this.gWpl2Z = ((MainWindow)(target));
-                    this.gWpl2Z.Loaded += new System.Windows.RoutedEventHandler(this.OnapO);
-                    this.gWpl2Z.Closed += new System.EventHandler(this.gqm);
+                    this.gWpl2Z.Loaded += new System.Windows.RoutedEventHandler(this.Window_Loaded);
+                    this.gWpl2Z.Closed += new System.EventHandler(this.MainWindowControl_Closed);
                     return;
                 case 2:
                     this.wqATiZ = ((System.Windows.Controls.Grid)(target));
@@ -42,7 +42,7 @@ namespace Pelvera.SPInsight
                     this.J0dxS = ((System.Windows.Controls.Button)(target));
 
 #line 203 "..\..\MainWindow.xaml"
-                    this.J0dxS.Click += new System.Windows.RoutedEventHandler(this.gqn);
+                    this.J0dxS.Click += new System.Windows.RoutedEventHandler(this.btnActAbout_Checked);
 
 #line default
 #line hidden
@@ -51,7 +51,7 @@ namespace Pelvera.SPInsight
                     this.rHJVz = ((System.Windows.Controls.ListBox)(target));
 
 #line 211 "..\..\MainWindow.xaml"
-                    this.rHJVz.SelectionChanged += new System.Windows.Controls.SelectionChangedEventHandler(this.gqo);
+                    this.rHJVz.SelectionChanged += new System.Windows.Controls.SelectionChangedEventHandler(this.lstActions_SelectionChanged);
 
 #line default
 #line hidden
@@ -99,7 +99,7 @@ namespace Pelvera.SPInsight
                     this.glt = ((System.Windows.Controls.Button)(target));
 
 #line 264 "..\..\MainWindow.xaml"
-                    this.glt.Click += new System.Windows.RoutedEventHandler(this.gqz);
+                    this.glt.Click += new System.Windows.RoutedEventHandler(this.btnLicensing_Click);
 
 #line default
 #line hidden
@@ -114,7 +114,7 @@ namespace Pelvera.SPInsight
                     this.j1n1TZ = ((System.Windows.Controls.Button)(target));
 
 #line 270 "..\..\MainWindow.xaml"
-                    this.j1n1TZ.Click += new System.Windows.RoutedEventHandler(this.gqr);
+                    this.j1n1TZ.Click += new System.Windows.RoutedEventHandler(this.BtnHelp_Click);
 
 #line default
 #line hidden
@@ -123,7 +123,7 @@ namespace Pelvera.SPInsight
                     this.ecL0NZ = ((System.Windows.Controls.Button)(target));
 
 #line 274 "..\..\MainWindow.xaml"
-                    this.ecL0NZ.Click += new System.Windows.RoutedEventHandler(this.gqs);
+                    this.ecL0NZ.Click += new System.Windows.RoutedEventHandler(this.btnUserManual_Click);
 
 #line default
 #line hidden
@@ -132,7 +132,7 @@ namespace Pelvera.SPInsight
                     this.glw = ((System.Windows.Controls.Button)(target));
 
 #line 278 "..\..\MainWindow.xaml"
-                    this.glw.Click += new System.Windows.RoutedEventHandler(this.gqt);
+                    this.glw.Click += new System.Windows.RoutedEventHandler(this.btnContactUs_Click);
 
 #line default
 #line hidden
@@ -141,7 +141,7 @@ namespace Pelvera.SPInsight
                     this.v8cedZ = ((System.Windows.Controls.Button)(target));
 
 #line 282 "..\..\MainWindow.xaml"
-                    this.v8cedZ.Click += new System.Windows.RoutedEventHandler(this.gqu);
+                    this.v8cedZ.Click += new System.Windows.RoutedEventHandler(this.btnBuyNow_Click);
 
 #line default
 #line hidden
@@ -165,7 +165,7 @@ namespace Pelvera.SPInsight
                     this.gmb = ((System.Windows.Controls.Button)(target));
 
 #line 298 "..\..\MainWindow.xaml"
-                    this.gmb.Click += new System.Windows.RoutedEventHandler(this.Eb2uAZ);
+                    this.gmb.Click += new System.Windows.RoutedEventHandler(this.btnBackupFolder_Click);
 
 #line default
 #line hidden
@@ -177,7 +177,7 @@ namespace Pelvera.SPInsight
                     this.gmd = ((System.Windows.Controls.Button)(target));
 
 #line 302 "..\..\MainWindow.xaml"
-                    this.gmd.Click += new System.Windows.RoutedEventHandler(this.i4Aj6);
+                    this.gmd.Click += new System.Windows.RoutedEventHandler(this.btnBackupFolder_Click);
 
 #line default
 #line hidden
@@ -198,7 +198,7 @@ namespace Pelvera.SPInsight
                     this.gmi = ((System.Windows.Controls.Button)(target));
 
 #line 315 "..\..\MainWindow.xaml"
-                    this.gmi.Click += new System.Windows.RoutedEventHandler(this.gqv);
+                    this.gmi.Click += new System.Windows.RoutedEventHandler(this.CsvFileLocationBrowse_Click);
 
 #line default
 #line hidden
@@ -219,7 +219,7 @@ namespace Pelvera.SPInsight
                     this.gmm = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 335 "..\..\MainWindow.xaml"
-                    this.gmm.Click += new System.Windows.RoutedEventHandler(this.gpj);
+                    this.gmm.Click += new System.Windows.RoutedEventHandler(this.Action_ConnectAgent);
 
 #line default
 #line hidden
@@ -228,7 +228,7 @@ namespace Pelvera.SPInsight
                     this.Srx4o = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 339 "..\..\MainWindow.xaml"
-                    this.Srx4o.Click += new System.Windows.RoutedEventHandler(this.gpn);
+                    this.Srx4o.Click += new System.Windows.RoutedEventHandler(this.Action_SqlSetting);
 
 #line default
 #line hidden
@@ -240,7 +240,7 @@ namespace Pelvera.SPInsight
                     this.gmo = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 344 "..\..\MainWindow.xaml"
-                    this.gmo.Click += new System.Windows.RoutedEventHandler(this.GvXZjZ);
+                    this.gmo.Click += new System.Windows.RoutedEventHandler(this.NewTask_Click);
 
 #line default
 #line hidden
@@ -249,7 +249,7 @@ namespace Pelvera.SPInsight
                     this.gmp = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 348 "..\..\MainWindow.xaml"
-                    this.gmp.Click += new System.Windows.RoutedEventHandler(this.gqk);
+                    this.gmp.Click += new System.Windows.RoutedEventHandler(this.GwmbtnEditTask_Click);
 
 #line default
 #line hidden
@@ -258,7 +258,7 @@ namespace Pelvera.SPInsight
                     this.gmq = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 352 "..\..\MainWindow.xaml"
-                    this.gmq.Click += new System.Windows.RoutedEventHandler(this.gql);
+                    this.gmq.Click += new System.Windows.RoutedEventHandler(this.btnDeleteTask_Click);
 
 #line default
 #line hidden
@@ -270,7 +270,7 @@ namespace Pelvera.SPInsight
                     this.gmr = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 357 "..\..\MainWindow.xaml"
-                    this.gmr.Click += new System.Windows.RoutedEventHandler(this.gqj);
+                    this.gmr.Click += new System.Windows.RoutedEventHandler(this.pingAgent_Click);
 
 #line default
 #line hidden
@@ -279,7 +279,7 @@ namespace Pelvera.SPInsight
                     this.bSwE5 = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 361 "..\..\MainWindow.xaml"
-                    this.bSwE5.Click += new System.Windows.RoutedEventHandler(this.nm5aFZ);
+                    this.bSwE5.Click += new System.Windows.RoutedEventHandler(this.unregisterAgent_Click);
 
 #line default
 #line hidden
@@ -288,7 +288,7 @@ namespace Pelvera.SPInsight
                     this.ayan2 = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 365 "..\..\MainWindow.xaml"
-                    this.ayan2.Click += new System.Windows.RoutedEventHandler(this.CPKKX);
+                    this.ayan2.Click += new System.Windows.RoutedEventHandler(this.reprovisionAgent_Click);
 
 #line default
 #line hidden
@@ -300,7 +300,7 @@ namespace Pelvera.SPInsight
                     this.gms = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 370 "..\..\MainWindow.xaml"
-                    this.gms.Click += new System.Windows.RoutedEventHandler(this.gpf);
+                    this.gms.Click += new System.Windows.RoutedEventHandler(this.LaunchViewSnapShot);
 
 #line default
 #line hidden
@@ -309,7 +309,7 @@ namespace Pelvera.SPInsight
                     this.gmt = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 374 "..\..\MainWindow.xaml"
-                    this.gmt.Click += new System.Windows.RoutedEventHandler(this.gpd);
+                    this.gmt.Click += new System.Windows.RoutedEventHandler(this.ViewSnapshotTaskNode_Click);
 
 #line default
 #line hidden
@@ -321,7 +321,7 @@ namespace Pelvera.SPInsight
                     this.gmu = ((System.Windows.Controls.CheckBox)(target));
 
 #line 379 "..\..\MainWindow.xaml"
-                    this.gmu.Click += new System.Windows.RoutedEventHandler(this.gpg);
+                    this.gmu.Click += new System.Windows.RoutedEventHandler(this.CboxViewNodes_Checked);
 
 #line default
 #line hidden
@@ -330,7 +330,7 @@ namespace Pelvera.SPInsight
                     this.KbRou = ((System.Windows.Controls.CheckBox)(target));
 
 #line 380 "..\..\MainWindow.xaml"
-                    this.KbRou.Click += new System.Windows.RoutedEventHandler(this.gpg);
+                    this.KbRou.Click += new System.Windows.RoutedEventHandler(this.CboxViewNodes_Checked);
 
 #line default
 #line hidden
@@ -339,7 +339,7 @@ namespace Pelvera.SPInsight
                     this.mOgDO = ((System.Windows.Controls.CheckBox)(target));
 
 #line 381 "..\..\MainWindow.xaml"
-                    this.mOgDO.Click += new System.Windows.RoutedEventHandler(this.gpg);
+                    this.mOgDO.Click += new System.Windows.RoutedEventHandler(this.CboxViewNodes_Checked);
 
 #line default
 #line hidden
@@ -348,7 +348,7 @@ namespace Pelvera.SPInsight
                     this.gmv = ((System.Windows.Controls.CheckBox)(target));
 
 #line 382 "..\..\MainWindow.xaml"
-                    this.gmv.Click += new System.Windows.RoutedEventHandler(this.gpg);
+                    this.gmv.Click += new System.Windows.RoutedEventHandler(this.CboxViewNodes_Checked);
 
 #line default
 #line hidden
@@ -357,7 +357,7 @@ namespace Pelvera.SPInsight
                     this.kWYXaZ = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 385 "..\..\MainWindow.xaml"
-                    this.kWYXaZ.Click += new System.Windows.RoutedEventHandler(this.gpp);
+                    this.kWYXaZ.Click += new System.Windows.RoutedEventHandler(this.RunTask_Click);
 
 #line default
 #line hidden
@@ -366,7 +366,6 @@ namespace Pelvera.SPInsight
                     this.xveFQ = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 389 "..\..\MainWindow.xaml"
-                    this.xveFQ.Click += new System.Windows.RoutedEventHandler(this.gpq);
 
 #line default
 #line hidden
@@ -375,7 +374,6 @@ namespace Pelvera.SPInsight
                     this.gmw = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 393 "..\..\MainWindow.xaml"
-                    this.gmw.Click += new System.Windows.RoutedEventHandler(this.gpr);
 
 #line default
 #line hidden
@@ -384,7 +382,6 @@ namespace Pelvera.SPInsight
                     this.XiTT = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 397 "..\..\MainWindow.xaml"
-                    this.XiTT.Click += new System.Windows.RoutedEventHandler(this.gps);
 
 #line default
 #line hidden
@@ -396,7 +393,7 @@ namespace Pelvera.SPInsight
                     this.CZlzp = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 402 "..\..\MainWindow.xaml"
-                    this.CZlzp.Click += new System.Windows.RoutedEventHandler(this.gpv);
+                    this.CZlzp.Click += new System.Windows.RoutedEventHandler(this.BtnHelp_Click);
 
 #line default
 #line hidden
@@ -405,7 +402,7 @@ namespace Pelvera.SPInsight
                     this.gmy = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 406 "..\..\MainWindow.xaml"
-                    this.gmy.Click += new System.Windows.RoutedEventHandler(this.EL0agZ);
+                    this.gmy.Click += new System.Windows.RoutedEventHandler(this.btnUserManual_Click);
 
 #line default
 #line hidden
@@ -414,7 +411,7 @@ namespace Pelvera.SPInsight
                     this.gmz = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 410 "..\..\MainWindow.xaml"
-                    this.gmz.Click += new System.Windows.RoutedEventHandler(this.gpu);
+                    this.gmz.Click += new System.Windows.RoutedEventHandler(this.btnContactUs_Click);
 
 #line default
 #line hidden
@@ -423,7 +420,7 @@ namespace Pelvera.SPInsight
                     this.gna = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 414 "..\..\MainWindow.xaml"
-                    this.gna.Click += new System.Windows.RoutedEventHandler(this.gpw);
+                    this.gna.Click += new System.Windows.RoutedEventHandler(this.btnBuyNow_Click);
 
 #line default
 #line hidden
@@ -432,7 +429,7 @@ namespace Pelvera.SPInsight
                     this.gnb = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 418 "..\..\MainWindow.xaml"
-                    this.gnb.Click += new System.Windows.RoutedEventHandler(this.gqx);
+                    this.gnb.Click += new System.Windows.RoutedEventHandler(this.btnLicensing_Click);
 
 #line default
 #line hidden
@@ -444,7 +441,7 @@ namespace Pelvera.SPInsight
                     this.pTFyE = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 423 "..\..\MainWindow.xaml"
-                    this.pTFyE.Click += new System.Windows.RoutedEventHandler(this.Ww5j7Z);
+                    this.pTFyE.Click += new System.Windows.RoutedEventHandler(this.tsbtnClose_Click);
 
 #line default
 #line hidden
@@ -459,7 +456,7 @@ namespace Pelvera.SPInsight
                     this.gne = ((System.Windows.Controls.TabControl)(target));
 
 #line 437 "..\..\MainWindow.xaml"
-                    this.gne.SelectionChanged += new System.Windows.Controls.SelectionChangedEventHandler(this.gpt);
+                    this.gne.SelectionChanged += new System.Windows.Controls.SelectionChangedEventHandler(this.tabctrl_SelectionChanged);
 
 #line default
 #line hidden
@@ -470,7 +467,6 @@ namespace Pelvera.SPInsight
                 case 78:
 
 #line 447 "..\..\MainWindow.xaml"
-                    ((System.Windows.Controls.ScrollViewer)(target)).PreviewMouseWheel += new System.Windows.Input.MouseWheelEventHandler(this.gpo);
 
 #line default
 #line hidden
@@ -479,13 +475,12 @@ namespace Pelvera.SPInsight
                     this.gng = ((System.Windows.Controls.ListView)(target));
 
 #line 449 "..\..\MainWindow.xaml"
-                    this.gng.SelectionChanged += new System.Windows.Controls.SelectionChangedEventHandler(this.gqh);
 
 #line default
 #line hidden
 
 #line 450 "..\..\MainWindow.xaml"
-                    this.gng.MouseDoubleClick += new System.Windows.Input.MouseButtonEventHandler(this.gqi);
+                    this.gng.MouseDoubleClick += new System.Windows.Input.MouseButtonEventHandler(this.GwmbtnEditTask_Click);
 
 #line default
 #line hidden
@@ -502,7 +497,6 @@ namespace Pelvera.SPInsight
                 case 83:
 
 #line 468 "..\..\MainWindow.xaml"
-                    ((System.Windows.Controls.ScrollViewer)(target)).PreviewMouseWheel += new System.Windows.Input.MouseWheelEventHandler(this.gpo);
 
 #line default
 #line hidden
@@ -511,13 +505,12 @@ namespace Pelvera.SPInsight
                     this.gnj = ((System.Windows.Controls.ListView)(target));
 
 #line 470 "..\..\MainWindow.xaml"
-                    this.gnj.SelectionChanged += new System.Windows.Controls.SelectionChangedEventHandler(this.gpl);
 
 #line default
 #line hidden
 
 #line 471 "..\..\MainWindow.xaml"
-                    this.gnj.MouseDoubleClick += new System.Windows.Input.MouseButtonEventHandler(this.DSYGj);
+                    this.gnj.MouseDoubleClick += new System.Windows.Input.MouseButtonEventHandler(this.LaunchViewSnapShot);
 
 #line default
 #line hidden
@@ -553,7 +546,6 @@ namespace Pelvera.SPInsight
                     this.gnr = ((System.Windows.Controls.Button)(target));
 
 #line 515 "..\..\MainWindow.xaml"
-                    this.gnr.Click += new System.Windows.RoutedEventHandler(this.gqa);
 
 #line default
 #line hidden
@@ -562,7 +554,6 @@ namespace Pelvera.SPInsight
                     this.gns = ((System.Windows.Controls.Button)(target));
 
 #line 518 "..\..\MainWindow.xaml"
-                    this.gns.Click += new System.Windows.RoutedEventHandler(this.tNY1vZ);
 
 #line default
 #line hidden
@@ -571,13 +562,11 @@ namespace Pelvera.SPInsight
                     this.TzQ18Z = ((System.Windows.Controls.ListView)(target));
 
 #line 523 "..\..\MainWindow.xaml"
-                    this.TzQ18Z.DataContextChanged += new System.Windows.DependencyPropertyChangedEventHandler(this.gpy);
 
 #line default
 #line hidden
 
 #line 524 "..\..\MainWindow.xaml"
-                    this.TzQ18Z.SelectionChanged += new System.Windows.Controls.SelectionChangedEventHandler(this.gpx);
 
 #line default
 #line hidden
@@ -592,31 +581,28 @@ namespace Pelvera.SPInsight
                     this.gnu = ((System.Windows.Controls.Primitives.ToggleButton)(target));
 
 #line 541 "..\..\MainWindow.xaml"
-                    this.gnu.Click += new System.Windows.RoutedEventHandler(this.gpz);
 
 #line default
 #line hidden
 
 #line 542 "..\..\MainWindow.xaml"
-                    this.gnu.MouseEnter += new System.Windows.Input.MouseEventHandler(this.gqb);
 
 #line default
 #line hidden
 
 #line 543 "..\..\MainWindow.xaml"
-                    this.gnu.MouseLeave += new System.Windows.Input.MouseEventHandler(this.gqc);
 
 #line default
 #line hidden
 
 #line 544 "..\..\MainWindow.xaml"
-                    this.gnu.Checked += new System.Windows.RoutedEventHandler(this.HHppZ);
+                    this.gnu.Checked += new System.Windows.RoutedEventHandler(this.BuyNow_Checked);
 
 #line default
 #line hidden
 
 #line 546 "..\..\MainWindow.xaml"
-                    this.gnu.Unchecked += new System.Windows.RoutedEventHandler(this.jo09n);
+                    this.gnu.Unchecked += new System.Windows.RoutedEventHandler(this.btnFLAbout_Checked);
 
 #line default
 #line hidden
@@ -625,19 +611,16 @@ namespace Pelvera.SPInsight
                     this.gnv = ((System.Windows.Controls.Primitives.ToggleButton)(target));
 
 #line 568 "..\..\MainWindow.xaml"
-                    this.gnv.MouseEnter += new System.Windows.Input.MouseEventHandler(this.gqd);
 
 #line default
 #line hidden
 
 #line 569 "..\..\MainWindow.xaml"
-                    this.gnv.MouseLeave += new System.Windows.Input.MouseEventHandler(this.gqe);
 
 #line default
 #line hidden
 
 #line 570 "..\..\MainWindow.xaml"
-                    this.gnv.Click += new System.Windows.RoutedEventHandler(this.gpz);
 
 #line default
 #line hidden
@@ -713,7 +696,7 @@ namespace Pelvera.SPInsight
                 case 41:
 
 #line 331 "..\..\MainWindow.xaml"
-                    ((System.Windows.Controls.Primitives.ToggleButton)(target)).Click += new System.Windows.RoutedEventHandler(this.gox);
+                    ((System.Windows.Controls.Primitives.ToggleButton)(target)).Click += new System.Windows.RoutedEventHandler(this.ShowBackstage_Click);
 
 #line default
 #line hidden
@@ -721,7 +704,7 @@ namespace Pelvera.SPInsight
                 case 98:
 
 #line 528 "..\..\MainWindow.xaml"
-                    ((System.Windows.Controls.Image)(target)).MouseLeftButtonUp += new System.Windows.Input.MouseButtonEventHandler(this.gqg);
+                    ((System.Windows.Controls.Image)(target)).MouseLeftButtonUp += new System.Windows.Input.MouseButtonEventHandler(this.SendSnapshot_Click);
 
 #line default
 #line hidden

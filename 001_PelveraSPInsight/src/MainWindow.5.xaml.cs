@@ -22,13 +22,13 @@ namespace Pelvera.SPInsight
         /// name, and snapshot settings are tried before live-compare settings. Any exception ends
         /// the load silently, so the grid keeps its loader state.
         /// </summary>
-        private async Task LoadTaskList()
+        internal async Task LoadTaskList()
         {
             try
             {
                 // The loaders are shown through the dispatcher, so the visual change runs on the
                 // UI thread.
-                await Application.Current.Dispatcher.BeginInvoke(new Action(ShowTaskGridLoader));
+                await Application.Current.Dispatcher.BeginInvoke(new Action(StartSearchDisplay));
 
                 List<TaskViewModel> taskList = new List<TaskViewModel>();
 
@@ -163,9 +163,9 @@ namespace Pelvera.SPInsight
                                                       // Assigning an empty list first makes the grid drop
                                                       // its previous items and view before the new list is
                                                       // bound.
-                                                      taskGrid.ItemsSource = blankmodel;
+                                                      gng.ItemsSource = blankmodel;
 
-                                                      taskGrid.ItemsSource = taskList;
+                                                      gng.ItemsSource = taskList;
 
                                                       // For a List<T>, the default view is a
                                                       // ListCollectionView, so the cast to CollectionView
@@ -174,7 +174,7 @@ namespace Pelvera.SPInsight
                                                       // every row falls into one unnamed group.
                                                       var viewItems =
                                                           CollectionViewSource.GetDefaultView(
-                                                              taskGrid.ItemsSource) as CollectionView;
+                                                              gng.ItemsSource) as CollectionView;
 
                                                       PropertyGroupDescription groupDescription =
                                                           new PropertyGroupDescription("SharePointObject");
@@ -184,7 +184,7 @@ namespace Pelvera.SPInsight
                                                       viewItems.GroupDescriptions.Add(groupDescription);
                                                   }));
 
-                await Application.Current.Dispatcher.BeginInvoke(new Action(ShowTaskGrid));
+                await Application.Current.Dispatcher.BeginInvoke(new Action(StopSearchDisplay));
             }
             catch(Exception)
             {
@@ -196,9 +196,9 @@ namespace Pelvera.SPInsight
         /// group and icon, then reloads the task grid. A record whose task settings no longer load
         /// fails at the settings lookup.
         /// </summary>
-        private async Task LoadSnapShotList()
+        internal async Task LoadAllSnapshot()
         {
-            await Application.Current.Dispatcher.BeginInvoke(new Action(ShowActivityLogGridLoader));
+            await Application.Current.Dispatcher.BeginInvoke(new Action(StartExecutionDisplay));
 
             List<SnapShotViewModel> snapShotList = new List<SnapShotViewModel>();
             
@@ -318,13 +318,13 @@ namespace Pelvera.SPInsight
 
                 await Application.Current.Dispatcher.BeginInvoke(new Action(() =>
                                                         {
-                                                            activityLogGrid.ItemsSource = blankmodel;
+                                                            gnj.ItemsSource = blankmodel;
 
-                                                            activityLogGrid.ItemsSource = snapShotList;
+                                                            gnj.ItemsSource = snapShotList;
 
                                                             var viewItems =
                                                                 CollectionViewSource.GetDefaultView(
-                                                                    activityLogGrid.ItemsSource) as
+                                                                    gnj.ItemsSource) as
                                                                 CollectionView;
 
                                                             PropertyGroupDescription groupDescription =
@@ -334,7 +334,7 @@ namespace Pelvera.SPInsight
                                                         }));
             }
 
-            await Application.Current.Dispatcher.BeginInvoke(new Action(ShowActivityLogGrid));
+            await Application.Current.Dispatcher.BeginInvoke(new Action(StopExecutionDisplay));
 
             // Reloading the task list here refreshes the last run time and result, which come from
             // the same history table.

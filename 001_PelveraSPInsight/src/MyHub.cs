@@ -17,7 +17,6 @@ using Pelvera.Windows.Application.Logging;
 
 namespace Pelvera.SPInsight
 {
-    [Microsoft.AspNet.SignalR.Hubs.HubName("ProgressHub")]
     public class MyHub : Hub
     {
         /// <summary>

@@ -173,7 +173,7 @@ Public Class ConfigurationReportsForm
     ''' task history as completed, whether collection succeeded, threw, or was skipped.
     ''' </summary>
     Private Sub Collect()
-        Dim status As RunTaskResult = RunTaskResult.Success
+        Dim status As RunTaskResult = RunTaskResult.Completed
         Try
             If OnBeginCollect() Then
                 Dim _reportDetails As ReportProperties
@@ -381,7 +381,15 @@ Public Class ConfigurationReportsForm
     End Sub
 
     Private Async Sub ConfigurationReportsForm_Load(sender As Object, e As EventArgs)
-        Dim cfg As New Pelvera.SPInsight.SPInsight
+        Try
+            conn = New HubConnection(ServerURI, False)
+            ds = conn.CreateHubProxy("MyHub")
+            Await conn.Start()
+            ds.[On](Of String)("handleReponse", Sub(message) OnResponseReceived(message))
+            TaskStart()
+        Catch ex As Exception
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ConfigurationReportsForm", "Load", ex.Message)
+        End Try
     End Sub
 
     Private Async Sub watcher_Changed(ByVal sender As Object, ByVal e As FileSystemEventArgs)

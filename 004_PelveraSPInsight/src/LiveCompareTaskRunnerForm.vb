@@ -62,8 +62,10 @@ Public Class LiveCompareTaskRunnerForm
     End Sub
 
     Public Async Function ConnectAsync() As Task
-
-
+        connection = New HubConnection(ServerURI, False)
+        HubProxy = connection.CreateHubProxy("MyHub")
+        Await connection.Start()
+        HubProxy.[On](Of String)("handleReponse", Sub(message) OnResponseReceived(message))
     End Function
 
     Private Function OnResponseReceived(ByVal response As String) As Object
@@ -74,7 +76,7 @@ Public Class LiveCompareTaskRunnerForm
 
         Dim strLogFilePath As String = String.Empty
         ' Stays Cancelled if RunTask is never reached or throws.
-        Dim status As RunTaskResult = RunTaskResult.Cancelled
+        Dim status As RunTaskResult = RunTaskResult.ByCancellation
 
         Dim strcompareLogFilePath = Launcher.TaskStarter.TaskRunFolder
         strLogFilePath = Launcher.TaskStarter.TaskHistoryPath
@@ -468,6 +470,12 @@ Public Class LiveCompareTaskRunnerForm
     End Sub
 
     Private Async Sub LiveCompareTaskRunnerForm_Load(sender As Object, e As EventArgs)
+        Try
+            Await ConnectAsync()
+            TaskStart()
+        Catch ex As Exception
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("LiveCompareTaskRunnerForm", "Load", ex.Message)
+        End Try
     End Sub
 
     Private Sub LiveCompareTaskRunnerForm_FormClosing(sender As Object, e As FormClosingEventArgs) Handles MyBase.FormClosing

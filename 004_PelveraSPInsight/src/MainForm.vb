@@ -25,6 +25,8 @@ Public Class MainForm
     Private watcher As FileSystemWatcher = New FileSystemWatcher()
     Private m_TaskRunner As Core.ITaskRunner
     Private m_bCancel As Boolean = False
+    Private ReadOnly ReportPath As String = TaskStarter.TaskHistoryPath
+    Private ReadOnly TaskRunnerWatcherFile As String = Path.Combine(ReportPath, "TaskRunner.watch")
 #End Region
     Private WithEvents eventSource As Core.TaskRunnerStatusUpdateEventSource
     ''' <summary>
@@ -58,7 +60,7 @@ Public Class MainForm
         Dim HubConnection = New Microsoft.AspNet.SignalR.Client.HubConnection(ServerURI, False)
         ' The proxy must be created before Start. It is stored before the await, so it is set even
         ' when Start fails.
-        m_HubProxy = HubConnection.CreateHubProxy("ProgressHub")
+        m_HubProxy = HubConnection.CreateHubProxy("MyHub")
         Await HubConnection.Start()
     End Function
 
@@ -119,7 +121,7 @@ Public Class MainForm
             scheduleStatus.ExportPath = e.ExportPath
             scheduleStatus.ScheduleType = e.ScheduleType
             ' The returned Task is not awaited, so a failed send does not reach this catch.
-            m_HubProxy.Invoke("ScheduleNotificationStatusUpdate", scheduleStatus)
+            m_HubProxy.Invoke("ScheduleNotificationStatusUpdate")
          
         Catch ex As Exception
         End Try
@@ -155,7 +157,7 @@ Public Class MainForm
             If Status = "Completed" Then
 
                 'Job Update
-                m_HubProxy.Invoke("ProgressStatusExit", TaskStarter.TaskName, TaskStarter.TaskType, TaskStarter.JobIds(0), JobAction)
+                m_HubProxy.Invoke("ProgressStatusExit", TaskStarter.OriginalTaskName, TaskStarter.TaskName, TaskStarter.TaskType, TaskStarter.JobIds(0), JobAction)
 
             End If
         Catch ex As Exception
@@ -280,7 +282,7 @@ Public Class MainForm
 
     Private Sub TaskStartThreadProcess()
         'Setup an initial status for the export operation
-        Dim TaskStatus As RunTaskResult = RunTaskResult.Cancelled
+        Dim TaskStatus As RunTaskResult = RunTaskResult.ByCancellation
         Try
             'Start the Classification process which will be running in the background
             If OnBeginCollect() = True Then

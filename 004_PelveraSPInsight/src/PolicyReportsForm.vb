@@ -288,7 +288,7 @@ Public Class PolicyReportsForm
     End Sub
 
     Private Sub Collect()
-        Dim result As RunTaskResult = RunTaskResult.Cancelled
+        Dim result As RunTaskResult = RunTaskResult.ByCancellation
 
         Try
 
@@ -541,6 +541,15 @@ Public Class PolicyReportsForm
 #Region "Form Load"
 
     Private Async Sub PolicyReportsForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs)
+        Try
+            connection = New HubConnection(ServerURI, False)
+            _proxy = connection.CreateHubProxy("MyHub")
+            Await connection.Start()
+            _proxy.[On](Of String)("handleReponse", Sub(message) OnResponseReceived(message))
+            TaskStart()
+        Catch ex As Exception
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("PolicyReportsForm", "Load", ex.Message)
+        End Try
     End Sub
 #End Region
 

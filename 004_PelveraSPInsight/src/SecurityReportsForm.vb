@@ -78,6 +78,20 @@ Public Class SecurityReportsForm
     Private Async Sub Form1_Shown(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Await StartCollection()
     End Sub
+    ''' <summary>
+    ''' Connects to the desktop app's hub, then starts the collection thread.
+    ''' </summary>
+    Private Async Function StartCollection() As Task
+        Try
+            connection = New HubConnection(hostUrl, False)
+            m_hubproxy = connection.CreateHubProxy("MyHub")
+            Await connection.Start()
+            m_hubproxy.[On](Of String)("handleReponse", Sub(message) m_hubproxy_Response_Received(message))
+            TaskStart()
+        Catch ex As Exception
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SecurityReportsForm", "StartCollection", ex.Message)
+        End Try
+    End Function
     Private Function m_hubproxy_Response_Received(errorMsg As String) As Object
         ErrorLog.ActiveErrorLogWriter.WriteToLog("SecurityReportsForm", "OnResponseReceived", errorMsg)
 
@@ -258,7 +272,7 @@ Public Class SecurityReportsForm
     ''' Runs the report collection.
     ''' </summary>
     Private Sub Collect()
-        Dim status As RunTaskResult = RunTaskResult.Success
+        Dim status As RunTaskResult = RunTaskResult.Completed
         Try
             If OnBeginCollect() Then
 
@@ -721,7 +735,7 @@ Public Class SecurityReportsForm
                                                     ' the rows loaded by Fill.
                                                     Ad_DataTable.Rows.Clear()
                                                     lblActionName.Text = "Processing user information (" & countvalue & " of " & totalItemsCount & ") from '" & GCName & "'" & ControlChars.NewLine & "Retrieving user information for '" & samAccountName & "'"
-                                                    m_hubproxy.Invoke("ReportProgressStatus", TaskStarter.TaskName, TaskStarter.TaskType, lblActionName.Text)
+                                                    m_hubproxy.Invoke("ReportProgressStatus", New ReportProgressViewModel With {.jobId = TaskStarter.JobIds(0), .progress = lblActionName.Text, .reportName = TaskStarter.OriginalTaskName, .taskType = TaskStarter.TaskType})
                                                 End If
                                             Catch ex As Exception
                                                 ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetADUserPropertiesforAllUsers()", "failed to retrieve user details from Directory", ex.Message)
@@ -750,7 +764,7 @@ Public Class SecurityReportsForm
                                                 adAdapter.Update(Ad_DataTable)
                                                 Ad_DataTable.Rows.Clear()
                                                 lblActionName.Text = "Processing user information (" & countvalue & " of " & totalItemsCount & ") from '" & GCName & "'" & ControlChars.NewLine & "Retrieving user information for '" & samAccountName & "'"
-                                                m_hubproxy.Invoke("ReportProgressStatus", TaskStarter.TaskName, TaskStarter.TaskType, lblActionName.Text)
+                                                m_hubproxy.Invoke("ReportProgressStatus", New ReportProgressViewModel With {.jobId = TaskStarter.JobIds(0), .progress = lblActionName.Text, .reportName = TaskStarter.OriginalTaskName, .taskType = TaskStarter.TaskType})
                                             Catch ex As Exception
                                                 'Do not display the error message.
                                             End Try

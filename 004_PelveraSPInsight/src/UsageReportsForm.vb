@@ -14,7 +14,7 @@ Public Class UsageReportsForm
 
     Private _timeStarted As Stopwatch = New Stopwatch()
     Private _collapsed As Boolean = False
-    Private _hubName As String
+    Private _hubName As String = "MyHub"
     Private _proxy As IHubProxy
     ''' <summary>
     ''' Local hub endpoint. OnConnect talks to it and every progress message goes through _proxy.
@@ -90,10 +90,10 @@ Public Class UsageReportsForm
 
 
     Private Async Function OnConnect() As Task
+        _connection = New HubConnection(_serverUri, False)
+        _proxy = _connection.CreateHubProxy(_hubName)
         Await _connection.Start()
-        ' The connection must finish starting before a hub method can be invoked, so the Invoke
-        ' waits for Start.
-        Await _proxy.Invoke("Connect", "-1", _hubName)
+        _proxy.[On](Of String)("handleReponse", Sub(message) OnResponseReceived(message))
     End Function
 
     Private Function OnResponseReceived(message As String) As Object
@@ -581,12 +581,17 @@ Public Class UsageReportsForm
     Private Async Sub UsageReportsForm_Load(sender As Object, e As System.EventArgs)
         ' The Load event fires once per form, which keeps the single-start rule for
         ' taskRunnerThread.
-        Start()
+        Try
+            Await OnConnect()
+            Start()
+        Catch ex As Exception
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("UsageReportsForm", "Load", ex.Message)
+        End Try
 
     End Sub
 
 
-    Private Async Sub Directory_Watcher(sender As Object, e As IO.FileSystemEventArgs)
+    Private Async Sub Directory_Watcher(sender As Object, e As System.IO.FileSystemEventArgs)
 
     End Sub
 

@@ -23,9 +23,9 @@ namespace Pelvera.SPInsight.Compare
         /// </summary>
         private void DeleteSPCompareData()
         {
-            // The connection string comes from tfs, and the context is disposed when the block
+            // The connection string comes from DBConnectionString, and the context is disposed when the block
             // ends.
-            using (SharePointContext dataContext = new SharePointContext(tfs.GetConnectionString()))
+            using (SharePointContext dataContext = new SharePointContext(DBConnectionString.GetConnectionString()))
             {
                 // RemoveRange with the DbSet itself as the argument enumerates that set first, so
                 // every row of each table is loaded into memory before it is marked deleted.
@@ -65,13 +65,13 @@ namespace Pelvera.SPInsight.Compare
         /// </summary>
         public async Task LoadTracker()
         {
-            SPTreeNodeInformation compareData = compareTreeNodeInformationList.Find(p => p.SPTreeNodeType == SPTreeNodeType.SiteCollections);
+            SPTreeNodeInformation compareData = nodeInfoList.Find(p => p.SPTreeNodeType == SPTreeNodeType.SiteCollections);
             if (compareData != null)
             {
                 // This reads Items[0] and Items[1] and settings[1], so it needs at least two items
                 // and two settings entries. The task runs on the thread pool alongside the tree
                 // rebuild below.
-                Task<List<FeatureDefinition>> GetFeatures = Task.Run(() => GetSiteTreeNodeData(settings[1].PrimaryJobId,compareData.Items[0].ID, compareData.Items[1].ID,0,string.Empty));
+                Task<List<FeatureDefinition>> GetFeatures = Task.Run(() => GetSiteTreeNodeData(_settings[1].PrimaryJobId,compareData.Items[0].ID, compareData.Items[1].ID,0,string.Empty));
                 // GetType compares the exact runtime type, so only items whose type is exactly
                 // FeatureDefinition are kept. Items of derived types are removed as well.
                 compareData.Items = compareData.Items.Except(compareData.Items.Where(p => p.GetType() != typeof(FeatureDefinition))).ToList();
@@ -120,7 +120,7 @@ namespace Pelvera.SPInsight.Compare
                         item.Child.Add(new SPTreeNodeInformation("List Content with Metadata", "http://www.pelvera.com/spcompare/treenode/files", SPTreeNodeType.ListContents, false, Properties.Resources.Icons_Item_16x16));
                     }
                 }
-                string webApplicationUrl = settings[1].SourceSiteCollectionUrl;
+                string webApplicationUrl = _settings[1].SourceSiteCollectionUrl;
             }
         }
         /// <summary>
@@ -136,7 +136,7 @@ namespace Pelvera.SPInsight.Compare
                 List<ListProperty> listProperties;
                 // With different agents the lists are matched by title and parent web URL. With
                 // the same agent the list ID is used as the key.
-                if (agentType == AgentType.DifferentAgent)
+                if (_agentType == AgentType.DifferentAgent)
                 {
                     listProperties = compareDataModelList.Select(lst => new ListProperty() { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
                 }
@@ -147,7 +147,7 @@ namespace Pelvera.SPInsight.Compare
                     bool exists = false;
                     // Each candidate is checked by a linear scan of WebID, so the cost grows with
                     // both list sizes.
-                    if (agentType == AgentType.DifferentAgent)
+                    if (_agentType == AgentType.DifferentAgent)
                         exists = WebID.Where(p => p.Title == lstproperty.Title && p.Url == lstproperty.Url).Count() > 0;
                     else
                         exists = WebID.Where(p => p.Id == lstproperty.Id).Count() > 0;
@@ -172,7 +172,7 @@ namespace Pelvera.SPInsight.Compare
             {
                 // With different agents a web is keyed by its server-relative URL. With the same
                 // agent its ID is used as the key.
-                if (agentType == AgentType.DifferentAgent)
+                if (_agentType == AgentType.DifferentAgent)
                 {
                     WebID.AddRange(compareDataModelWebs.Select(item => item.ServerRelativeUrl).ToList());
                 }
@@ -196,11 +196,11 @@ namespace Pelvera.SPInsight.Compare
                 // finishes. Exceptions thrown inside the task do not reach the catch below.
                 Task.Run(async () =>
                {
-                   SPTreeNodeInformation compareNodeInformation = injectUserInformation(compareTreeNodeInformationList, compareNode);
+                   SPTreeNodeInformation compareNodeInformation = injectUserInformation(nodeInfoList, compareNode);
                    if (compareNodeInformation != null)
                    {
                        // Data is always read for settings[1].PrimaryJobId.
-                       Task<Dictionary<int, List<SPTreeNodeItem>>> loadTreeNodeDataTask = Task.Run(() => GetExtraListTreeNodeData(compareNodeInformation, false, compareNode, settings[1].PrimaryJobId));
+                       Task<Dictionary<int, List<SPTreeNodeItem>>> loadTreeNodeDataTask = Task.Run(() => GetExtraListTreeNodeData(compareNodeInformation, false, compareNode, _settings[1].PrimaryJobId));
                        Dictionary<int, List<SPTreeNodeItem>> sPCompareTreeNodeItems = await loadTreeNodeDataTask;
                        loadTreeNodeItemToTreeView(sPCompareTreeNodeItems);
                        if (IsPropertyChanged)
@@ -208,9 +208,9 @@ namespace Pelvera.SPInsight.Compare
                            // Only site content types and list views have a property value reload.
                            // Other node types skip this step.
                            if (compareNode == SPTreeNodeType.SiteCollectionContentTypes)
-                               await Task.Run(() => loadSiteContentTypePropertyValues(settings[1].PrimaryJobId));
+                               await Task.Run(() => loadSiteContentTypePropertyValues(_settings[1].PrimaryJobId));
                            else if (compareNode == SPTreeNodeType.ListView)
-                               await Task.Run(() => loadListViewPropertyValues(settings[1].PrimaryJobId));
+                               await Task.Run(() => loadListViewPropertyValues(_settings[1].PrimaryJobId));
                        }
                    }
                });
@@ -302,8 +302,8 @@ namespace Pelvera.SPInsight.Compare
         private void loadTree()
         {
             // This assumes the tree has at least one root item and that it is a TreeViewItemData.
-            TreeViewItemData treeViewNode = (treeViewControl.TreeTask.Items[0] as TreeViewItemData);
-            treeViewNode.TreeNodeInformationList = compareTreeNodeInformationList;
+            TreeViewItemData treeViewNode = (treeViewUserControl.TreeTask.Items[0] as TreeViewItemData);
+            treeViewNode.TreeNodeInformationList = nodeInfoList;
             // Node information is assigned only when the root already has children.
             if (treeViewNode.Children != null && treeViewNode.Children.Count > 0)
                 assignNodeInformation(treeViewNode);
@@ -330,7 +330,7 @@ namespace Pelvera.SPInsight.Compare
         private void finalizationTaskData()
         {
             // Selecting the root node of the tree.
-            TreeViewItemData sharepointNode = (treeViewControl.TreeTask.Items[0] as TreeViewItemData);
+            TreeViewItemData sharepointNode = (treeViewUserControl.TreeTask.Items[0] as TreeViewItemData);
             sharepointNode.Selected = true;
         }
         /// <summary>
@@ -410,7 +410,7 @@ namespace Pelvera.SPInsight.Compare
         }
         private void finalizationSiteCollectionData()
         {
-            TreeViewItemData treeViewNode = (treeViewControl.TreeTask.Items[0] as TreeViewItemData);
+            TreeViewItemData treeViewNode = (treeViewUserControl.TreeTask.Items[0] as TreeViewItemData);
             treeViewNode.Selected = true;
         }
         #region Track Progress
@@ -553,10 +553,10 @@ namespace Pelvera.SPInsight.Compare
             public async Task TrackChanges()
             {
                 // Removes any existing rows so that only the current farms are shown.
-                compareTrackerInstance.compareGridView.Nodes.Clear();
+                compareTrackerInstance._treeGridView.Nodes.Clear();
                 List<string> farmNames = compareTrackerInstance.compareDataModelFarm.Select(m => m.Name).ToList();
                 // All farm names go into one row, with one cell for each farm.
-                TreeGridNode node = compareTrackerInstance.compareGridView.Nodes.Add("");
+                TreeGridNode node = compareTrackerInstance._treeGridView.Nodes.Add("");
                 for (int i = 0; i < farmNames.Count(); i++)
                 {
                     // Cell i must exist, so the grid needs at least as many columns as there are

@@ -204,21 +204,21 @@ namespace Pelvera.SPInsight.Compare
 
                         // Builds the distinct set of lists that own at least one collected form.
                         // The grid gets one top-level node per entry.
-                        List<CompareHelper.ListKey> uniqueLists = new List<CompareHelper.ListKey>();
+                        List<ListProperty> uniqueLists = new List<ListProperty>();
                         foreach (var listformmodel in comparelistformmodel)
                         {
-                            List<CompareHelper.ListKey> listKeys;
+                            List<ListProperty> listKeys;
                             // List IDs cannot be matched across different agents, so lists are
                             // matched by title instead. Under the same agent the list ID is used.
                             if (_liveCompareForm.agentType == AgentType.DifferentAgent)
                             {
                                 listKeys = _liveCompareForm._lists.Where(lst => lst.Title == listformmodel.ListName)
-                                    .Select(lst => new CompareHelper.ListKey() { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
+                                    .Select(lst => new ListProperty() { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
                             }
                             else
                             {
                                 listKeys = _liveCompareForm._lists.Where(lst => lst.ID == listformmodel.ListId)
-                                    .Select(lst => new CompareHelper.ListKey() { Id = lst.ID }).ToList();
+                                    .Select(lst => new ListProperty() { Id = lst.ID }).ToList();
                             }
 
                             foreach (var lstproperty in listKeys)
@@ -244,9 +244,9 @@ namespace Pelvera.SPInsight.Compare
                         }
 
                         // The de-duplication above is already done by the key fields. The HashSet
-                        // only removes entries that ListKey equality also treats as equal.
-                        var finalLists = new HashSet<CompareHelper.ListKey>(uniqueLists);
-                        foreach (CompareHelper.ListKey listproperty in finalLists)
+                        // only removes entries that ListProperty equality also treats as equal.
+                        var finalLists = new HashSet<ListProperty>(uniqueLists);
+                        foreach (ListProperty listproperty in finalLists)
                         {
                             // Holds every job's copy of this list, each shown in its own column of
                             // the same row.

@@ -175,22 +175,22 @@ namespace Pelvera.SPInsight.Compare
                             }
                         }
 
-                        List<TrackerHelper.ListProperty> lstProperties = new List<TrackerHelper.ListProperty>();
+                        List<ListProperty> lstProperties = new List<ListProperty>();
                         foreach (CompareWorkflowAssociationViewModel listFormmodel in lstWorkflowModel)
                         {
-                            List<TrackerHelper.ListProperty> properties;
+                            List<ListProperty> properties;
                             // With different agents lists are identified by title and parent web
                             // URL because their ids differ between jobs; with the same agent the
                             // list id is used.
                             if (compareForm.agentType == AgentType.DifferentAgent)
                             {
                                 properties = compareForm.lists.Where(lst => lst.Title == listFormmodel.ListName && lst.ParentWebUrl == listFormmodel.ParentWebUrl)
-                                    .Select(lst => new TrackerHelper.ListProperty { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
+                                    .Select(lst => new ListProperty { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
                             }
                             else
                             {
                                 properties = compareForm.lists.Where(lst => lst.ID == listFormmodel.ListId)
-                                    .Select(lst => new TrackerHelper.ListProperty { Id = lst.ID }).ToList();
+                                    .Select(lst => new ListProperty { Id = lst.ID }).ToList();
                             }
                             foreach (var lstproperty in properties)
                             {
@@ -216,7 +216,7 @@ namespace Pelvera.SPInsight.Compare
 
                         // Duplicates were already dropped above; the set keeps that guarantee only
                         // as far as ListProperty equality allows.
-                        HashSet<TrackerHelper.ListProperty> uniqueProperties = new HashSet<TrackerHelper.ListProperty>(lstProperties);
+                        HashSet<ListProperty> uniqueProperties = new HashSet<ListProperty>(lstProperties);
 
                         foreach (var listproperty in uniqueProperties)
                         {

@@ -28,17 +28,21 @@ namespace Pelvera.SPInsight.Compare
         ImageList _imageList;
         List<WebApplication> WebApplicationCollection = new List<WebApplication>();
         List<SiteCollection> SiteCollectionCollection = new List<SiteCollection>();
-        List<Web> WebCollection = new List<Web>();
-        List<List> ListCollection = new List<List>();
-        List<Farm> FarmCollection = new List<Farm>();
+        List<Web> compareDataModelWebs = new List<Web>();
+        List<List> compareDataModelList = new List<List>();
+        List<Farm> compareDataModelFarm = new List<Farm>();
         List<SPTreeNode> spTreeNodeInfoList = new List<SPTreeNode>();
         List<SPTreeNodeInformation> nodeInfoList = new List<SPTreeNodeInformation>();
         Dictionary<SPTreeNodeType, string> dictionarynodes = new Dictionary<SPTreeNodeType, string>();
         ProcessStatusUpdater processStatusUpdater = new ProcessStatusUpdater(true);
         SharePointContext _spCtx;
-        Home _homePage;
+        Home home;
         TreeViewUserControl treeViewUserControl;
         internal CancellationTokenSource tokenSource = new CancellationTokenSource();
+        List<TreeViewItemData> TreeViewItemDataOld = new List<TreeViewItemData>();
+        List<TreeViewItemData> TreeViewItemDataNew = new List<TreeViewItemData>();
+        List<TreeViewItemData> NodesTotalInOld = new List<TreeViewItemData>();
+        List<TreeViewItemData> NodesTotalInNew = new List<TreeViewItemData>();
 
         /// <summary>
         /// Takes the main window as Home, so this must be built on the UI thread once the main
@@ -50,8 +54,8 @@ namespace Pelvera.SPInsight.Compare
             _treeGridView = treeGridView;
             _imageList = imageList;
             _treelistView = treelistView;
-            _homePage = System.Windows.Application.Current.MainWindow as Home;
-            _homePage.CBtnFarmTracker.Click += CBtnFarmTracker_Click;
+            home = System.Windows.Application.Current.MainWindow as Home;
+            home.CBtnFarmTracker.Click += CBtnFarmTracker_Click;
         }
         private void CBtnFarmTracker_Click(object sender, RoutedEventArgs e)
         {
@@ -60,9 +64,9 @@ namespace Pelvera.SPInsight.Compare
             if (tokenSource != null)
             {
                 tokenSource.Cancel();
-                _homePage.FarmTrackerStatusTxt.Text = "Retrieving Cancelled";
-                _homePage.CBtnFTLoading.Visibility = Visibility.Collapsed;
-                _homePage.CBtnFarmTracker.Visibility = Visibility.Collapsed;
+                home.FarmTrackerStatusTxt.Text = "Retrieving Cancelled";
+                home.CBtnFTLoading.Visibility = Visibility.Collapsed;
+                home.CBtnFarmTracker.Visibility = Visibility.Collapsed;
             }
         }
         /// <summary>

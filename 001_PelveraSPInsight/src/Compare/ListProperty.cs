@@ -1,6 +1,7 @@
 // The key of a compared list (defined nowhere in the first commit; the trackers name it
-// ListProperty, CompareData.ListProperty and TrackerTypes.ListProperty): its ID when both sides
-// come from one agent, its title and parent web URL otherwise. Two keys are equal when all three
+// ListProperty, CompareData.ListProperty, TrackerTypes.ListProperty, TrackerHelper.ListProperty and
+// CompareHelper.ListKey): its ID when both sides come from one agent, its title and parent web URL
+// otherwise. Two keys are equal when all three
 // values are, so a HashSet of keys holds each list once.
 namespace Pelvera.SPInsight.Compare
 {

@@ -7,8 +7,6 @@ using System.Windows.Controls;
 using System.Windows.Controls.Primitives;
 using System.Windows.Documents;
 using System.Windows.Input;
-using Pelvera.Windows.Application.CommonDialog;
-using Pelvera.Windows.Application.File;
 using Pelvera.Windows.Application.Logging;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using System.Threading.Tasks;

@@ -23,7 +23,6 @@ namespace Pelvera.SPInsight.Dialogs
     using System.Diagnostics;
     using System.Windows.Input;
     using Pelvera.Windows.Application.Logging;
-    using Pelvera.SPInsight.Repository.Sql.Dao;
     using System.Threading.Tasks;
     using Pelvera.SPInsight.Pages;
     /// <summary>

@@ -6,7 +6,6 @@ using System.Windows.Controls;
 using System.Windows.Documents;
 using System.Windows.Input;
 using Pelvera.SPInsight.Core;
-using DockitSPMgr.Controller;
 using System.Net;
 using System.Threading.Tasks;
 using System.Windows.Threading;
@@ -15,7 +14,6 @@ using Pelvera.SharePoint.Remoting.RequestManagement;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.Windows.Application.Logging;
 using Pelvera.SPInsight.Pages;
-using Pelvera.SPInsight.Core.LocalServices;
 
 namespace Pelvera.SPInsight.Dialogs
 {

@@ -9,24 +9,18 @@ using System.Windows.Documents;
 using System.Windows.Input;
 using System.Windows.Media;
 using Pelvera.SharePoint.Remoting;
-using Pelvera.SharePoint.Remoting.Security;
-using Pelvera.Common.Credentials;
 using Pelvera.SharePoint.Remoting.Exceptions;
 using Pelvera.SharePoint.Remoting.RequestManagement;
 using System.Data;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.UserControls;
-using Pelvera.SPInsight.Core.Security;
 using Pelvera.SPInsight.Dialogs;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using System.Windows.Threading;
 using Microsoft.SharePoint.Client;
-using Pelvera.Windows.Application.Network;
 using Pelvera.SPInsight.Properties;
 using System.Threading;
 using Pelvera.Windows.Application.Logging;
-using Pelvera.Common;
-using Pelvera.SPInsight.Pages.Click.Jobs;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Common;
 using Pelvera.SPInsight.Core.Communication;
@@ -34,8 +28,6 @@ using System.Threading.Tasks;
 using System.Data.Entity;
 using System.Net;
 using System.Windows.Interop;
-using Pelvera.SPInsight.Charts;
-using Pelvera.SPInsight.Core.Models.Security;
 namespace Pelvera.SPInsight.Pages
 {
     /// <summary>
@@ -423,7 +415,7 @@ namespace Pelvera.SPInsight.Pages
                                 welcome.MessagePanel.Visibility = Visibility.Visible;
                                 string message = "SharePoint Server '" + welcomeList.agentName + "' is not configured properly or has been removed. Do you wish to configure the target SharePoint Server now?";
                                 ConfirmClose cc = new ConfirmClose();
-                                cc.ConfimTextBlock.Text = message;
+                                cc.txtMessage.Text = message;
                                 cc.Height = 170;
                                 cc.Width = 400;
                                 cc._YesNoPanel.Visibility = Visibility.Visible;
@@ -432,9 +424,9 @@ namespace Pelvera.SPInsight.Pages
                                 if (cc.Result == MessageBoxResult.Yes)
                                 {
                                     RegisterAgent ra = new RegisterAgent(welcome.welcomeSwitchcontext);
-                                    ra.serverName_txtBox.IsEnabled = false;
-                                    ra.serverName_txtBox.Text = welcomeList.agentName;
-                                    ra.port_txtBox.Text = welcomeList.portNumber;
+                                    ra.txtServerName.IsEnabled = false;
+                                    ra.txtServerName.Text = welcomeList.agentName;
+                                    ra.txtPortNumber.Text = welcomeList.portNumber;
                                     ra.Owner = this.home;
                                     ra.Activate();
                                     ra.ShowDialog();
@@ -703,7 +695,7 @@ namespace Pelvera.SPInsight.Pages
                 Home _home = App.Current.MainWindow as Home;
                 MessageBoxResult result = MessageBoxResult.None;
                 ConfirmClose win = new ConfirmClose();
-                win.ConfimTextBlock.Text = message;
+                win.txtMessage.Text = message;
 
                 WindowInteropHelper helper = new WindowInteropHelper(win);
                 helper.Owner = new WindowInteropHelper(_home).Handle;
@@ -1315,7 +1307,7 @@ namespace Pelvera.SPInsight.Pages
                     // The typed text is split into user and domain parts. If it cannot be parsed,
                     // the default Windows credentials are returned instead of a network
                     // credential.
-                    if (TaskManagerBase.GetUserAndDomainName(cbProfileList.Text.Trim(), ref userName, ref domainName))
+                    if (TaskManagerBase.GetUserAndDomainName(cbProfileList.Text.Trim(), out userName, out domainName))
                     {
                         return new System.Net.NetworkCredential(userName, password, domainName);
                     }
@@ -1543,7 +1535,7 @@ namespace Pelvera.SPInsight.Pages
                         // versions load the group through the client object model.
                         if (version.Major != 12)
                         {
-                            Group group = spWeb.ClientContext.Web.SiteGroups.Where(m => m.LoginName == "Farm Administrators").FirstOrDefault();
+                            Microsoft.SharePoint.Client.Group group = spWeb.ClientContext.Web.SiteGroups.Where(m => m.LoginName == "Farm Administrators").FirstOrDefault();
                             if (group != null)
                             {
                                 spWeb.ClientContext.Load(group, m => m.Users);

@@ -1,4 +1,3 @@
-using DockitSPMgr;
 using Microsoft.Win32;
 using System;
 using System.Data;
@@ -21,10 +20,10 @@ using System.ServiceModel;
 using Pelvera.SPInsight.ViewModel;
 using Pelvera.Windows.Application.Schedule;
 using Pelvera.Windows.Application.Logging;
-using Models = Pelvera.SPInsight.Core.Models;
 
 namespace Pelvera.SPInsight.Pages
 {
+    using Models = Pelvera.SPInsight.Core.Models;
     /// <summary>
     /// Interaction logic for ManageScheduleJobs.xaml
     /// </summary>

@@ -39,6 +39,7 @@ namespace Pelvera.SPInsight.Pages
         internal ReportType reportType;
         internal Home window;
         internal BrowseDialogForPublish browseDialogForPublish;
+        internal string SelectedDockitDocURL = "";
         internal SendMail sendMail;
         internal bool _isDashboardTask;
         private ViewResult viewResult;

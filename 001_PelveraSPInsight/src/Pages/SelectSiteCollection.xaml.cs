@@ -16,7 +16,6 @@ using System.Windows.Navigation;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Dialogs;
-using Pelvera.SPInsight.Estimation;
 using Pelvera.SPInsight.Models;
 using Pelvera.SPInsight.UserControls;
 using Pelvera.SPInsight.ViewModel;
@@ -591,9 +590,9 @@ namespace Pelvera.SPInsight.Pages
                                 flag = true;
                                 // The ConnectAgent is stored on the welcome page so the Cancel
                                 // button can reach its cancellation source.
-                                welcomePage.connectAgentControl = new ConnectAgent(this, siteCollectionModel.URL, siteCollectionModel.UserName,true);
+                                welcomePage.connectAgentControl = new ConnectAgent(this, siteCollectionModel.URL, siteCollectionModel.UserName);
 
-                                welcomePage.connectAgentControl.ConnectUsingRecentCredential(siteCollectionModel.URL, user.userName, SecurityMode.Message, user.password, user.AuthenticationMode);
+                                welcomePage.connectAgentControl.ConnectUsingRecentCredential(siteCollectionModel.URL, user.userName, user.AuthenticationMode);
                             }
                             else
                             {

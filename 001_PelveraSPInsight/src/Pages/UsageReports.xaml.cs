@@ -13,7 +13,6 @@ using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Common;
 using Pelvera.SPInsight.Core.Models;
 using System.Windows.Media;
-using SQLDataHelper = Pelvera.SPInsight.Core.Models.DataModels.SQLDataHelper;
 using DBConnectionString = Pelvera.SPInsight.Core.Models.DataModels.DBConnectionString;
 using Pelvera.Windows.Application.Logging;
 using Pelvera.SPInsight.Dialogs;
@@ -210,7 +209,7 @@ namespace Pelvera.SPInsight.Pages
                             reportProperties.TaskName = TaskName;
                             _home.reportContainer.reportTitle.Text = reportTitle;
                             _viewReport = new ViewReport(reportProperties, taskInfo, ReportType.Report, IsScheduleSettingsNeedToApply, isDashBoardTask);
-                            _viewReport.NavigateType = NavigateType;
+                            _viewReport.navigationType = NavigateType;
                             _home.reportContainer.reportFrame.Navigate(_viewReport);
                         }
                     }

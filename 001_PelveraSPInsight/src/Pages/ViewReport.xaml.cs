@@ -247,34 +247,34 @@ namespace Pelvera.SPInsight.Pages
                 if (isScheduleSettingsNeedToApply || isDashboardTask)
                 {
                     menuListBox.SelectedIndex = 0;
-                    viewResult.dnb = ReportState.NewReport;
+                    viewResult.reportViewState = ReportState.NewReport;
                 }
                 else if (jobUniqueId != 0 && job.Status == TaskStatus.Completed)
                 {
                     // Keeps a history view that was set before loading instead of replacing it
                     // with the latest run.
-                    if (viewResult.dnb != ReportState.HistoryOfReport)
+                    if (viewResult.reportViewState != ReportState.HistoryOfReport)
                     {
-                        viewResult.dnb = ReportState.LastRunReport;
+                        viewResult.reportViewState = ReportState.LastRunReport;
                     }
                     menuListBox.SelectedIndex = 1;
                     viewResult.FDwxxZ.Focus();
                 }
-                else if (jobUniqueId != 0 && job.Status == TaskStatus.Running)
+                else if (jobUniqueId != 0 && job.Status == TaskStatus.Started)
                 {
                     menuListBox.SelectedIndex = 1;
-                    viewResult.dnb = ReportState.StatusReport;
+                    viewResult.reportViewState = ReportState.StatusReport;
                 }
-                else if (jobUniqueId != 0 && job.Status == TaskStatus.Failed)
+                else if (jobUniqueId != 0 && job.Status == TaskStatus.TerminatedAbnormally)
                 {
                     menuListBox.SelectedIndex = 1;
-                    viewResult.dnb = ReportState.LastRunReport;
+                    viewResult.reportViewState = ReportState.LastRunReport;
 
                 }
                 else
                 {
                     menuListBox.SelectedIndex = 0;
-                    viewResult.dnb = ReportState.NewReport;
+                    viewResult.reportViewState = ReportState.NewReport;
                 }
 
             }

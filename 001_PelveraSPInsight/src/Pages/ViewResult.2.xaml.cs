@@ -24,7 +24,7 @@ namespace Pelvera.SPInsight.Pages
             {
                 // Inventory reports export only the node selected in the tree. Every other report
                 // type exports the whole report.
-                if (dnd == ReportType.Inventory)
+                if (rpType == ReportType.Inventory)
                 {
                     // The tree is reached by walking the visual layout: the first child of k6CukZ
                     // must be an InventoryViewForm, and the first child of its ModeContainer must

@@ -172,7 +172,7 @@ namespace Pelvera.SPInsight.Pages
                 else
                 {
                     URpEvZ.isPublish = false;
-                    URpEvZ.reportOptionsPage = new ReportOptions(URpEvZ._reportProperties, URpEvZ._scheduleSettings, dnd, false, false);
+                    URpEvZ.reportOptionsPage = new ReportOptions(URpEvZ._reportProperties, URpEvZ._scheduleSettings, rpType, false, false);
                     URpEvZ.ViewReportPage.Navigate(URpEvZ.reportOptionsPage);
                 }
             }

@@ -225,7 +225,7 @@ namespace Pelvera.SPInsight.Pages
                     URpEvZ.dmj = false;
                     // The options page is created only once, on first use. After that the existing
                     // instance is navigated to.
-                    URpEvZ.dmd = new ReportOptions(URpEvZ._reportProperties, URpEvZ.dmh, dnd, false, false);
+                    URpEvZ.dmd = new ReportOptions(URpEvZ._reportProperties, URpEvZ.dmh, rpType, false, false);
                     URpEvZ.dmr.Navigate(URpEvZ.dmd);
                 }
             }
@@ -394,10 +394,10 @@ namespace Pelvera.SPInsight.Pages
                 pane.IsMarquee = true;
                 pane.ProgressValue = 0;
                 pane.ReportName = dmx;
-                pane.ReportType = dnd;
+                pane.ReportType = rpType;
                 pane.ReportStatus = "Report is getting ready...";
                 pane.Category = QNLMI.Category;
-                pane.TaskName = ((TaskBase)dne).SourceTaskName;
+                pane.TaskName = ((TaskBase)objTaskSettings).SourceTaskName;
                 home.NotifyPane.Add(pane);
             }
             catch (Exception ex)
@@ -554,7 +554,7 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         private void AttachEventHandlers()
         {
-            Loaded += dpw;
+            Loaded += Page_Loaded;
             hriOd.Click += CategoryButton_Click;
             PPaMLZ.Click += bDt97;
             IEZ7xZ.Click += dqf;
@@ -563,32 +563,32 @@ namespace Pelvera.SPInsight.Pages
             dod.Click += xm2A3;
             aJ4B8.Click += qbFAs;
             dog.Click += lRPS0;
-            doj.FocusableChanged += dqd;
-            doj.KeyDown += H6x38;
-            doj.SelectionChanged += dqb;
-            dol.Click += dqc;
+            doj.FocusableChanged += TheField_FocusableChanged;
+            doj.KeyDown += TheField_KeyDown;
+            doj.SelectionChanged += TheField_SelectionChanged;
+            dol.Click += closeButton_Click;
             dom.Click += ivYT7Z;
             FDwxxZ.Click += dpx;
-            doo.SelectionChanged += dqg;
-            dot.Click += dqj;
-            dou.Click += dqk;
-            ohzfCZ.Click += dql;
-            dov.Click += dqm;
+            doo.SelectionChanged += InventoryListView_SelectionChanged;
+            dot.Click += btnFirstPageClick;
+            dou.Click += btnLastPageClick;
+            ohzfCZ.Click += btnPreviousPageClick;
+            dov.Click += btNextPageClick;
             x7IeeZ.PreviewTextInput += txtPageLimit_PreviewTextInput;
-            x7IeeZ.KeyDown += dqn;
+            x7IeeZ.KeyDown += txtPageLimit_KeyDown;
             x7IeeZ.PreviewKeyDown += txtPageLimit_PreviewKeyDown;
             x7IeeZ.TextChanged += txtPageLimit_TextChanged;
             x7IeeZ.PreviewMouseRightButtonDown += txtPageLimit_PreviewMouseRightButtonDown;
             BPDujZ.PreviewTextInput += txtCurrentPage_PreviewTextInput;
-            BPDujZ.KeyDown += Qq0zJZ;
+            BPDujZ.KeyDown += txtCurrentPage_KeyDown;
             BPDujZ.PreviewKeyDown += txtCurrentPage_PreviewKeyDown;
             BPDujZ.TextChanged += txtCurrentPage_TextChanged;
             BPDujZ.PreviewMouseRightButtonDown += txtCurrentPage_PreviewMouseRightButtonDown;
             dpb.SizeChanged += AnalyzeView_SizeChanged;
-            dpe.Click += dqh;
-            dpe.KeyDown += QzgV9;
+            dpe.Click += btCancel_Click;
+            dpe.KeyDown += btCancel_KeyDown;
             dpn.Click += FwWFI;
-            dpn.KeyDown += dqo;
+            dpn.KeyDown += RV_KeyDown;
             HeRKW.MouseDown += OldReportsLink_MouseDown;
         }
     }

@@ -182,7 +182,7 @@ namespace Pelvera.SPInsight.Pages
                     }
                 }
                 // A new filter window is created on every load and is bound to this page.
-                this.viewResultFilter = new FilterWindow(this);
+                this.dno = new FilterWindow(this);
 
             }
             catch (Exception ex)

@@ -34,26 +34,26 @@ namespace Pelvera.SPInsight.Pages
 
         private ITaskRunner taskRunner;
         private TaskRunnerStatusUpdateEventSource TaskRunnerEventSource;
-        internal Home homePage;
-        internal int JobIDDat;
+        internal Home dmz;
+        internal int dna;
         private ViewReport viewDesign;
         internal Core.Models.ReportProperties objModelReportProperties;
-        internal ReportState reportState;
+        internal ReportState reportViewState;
         internal Regex regExp;
         private ReportResultDetails reportResultDetails;
         internal ReportType rpType;
         internal HistoryDetails FromMyDashboard;
         internal Core.Models.TaskSettings objTaskSettings;
-        internal InventoryViewForm inventoryViewForm;
+        internal InventoryViewForm _inventoryViewPage;
         internal ListBoxHistoryModel listBoxDetails;
         internal int tempFlag;
-        private FilterWindow filterWindow;
+        private FilterWindow dno;
         internal bool isSnapshot;
         internal ManageScheduleJobs manageScheduleJobs;
         internal bool lastrunflag;
         private int jobIdFlag;
         private int resultCount;
-        internal string taskName = "";
+        internal string dmx = "";
         internal string taskType = "";
         internal CommonFunctions commonFunctions = new CommonFunctions();
         private string searchText = "";
@@ -66,7 +66,7 @@ namespace Pelvera.SPInsight.Pages
         internal bool isFirstLoad = true;
         private int pageNumber = 1;
         private string filterText = "";
-        private DBConnectionString dbConnectionString = new DBConnectionString();
+        private DBConnectionString dns = new DBConnectionString();
         internal string resultFilePath = "";
         private int currentPage = 1;
         private double zoomLevel = 100d;
@@ -105,6 +105,7 @@ namespace Pelvera.SPInsight.Pages
         public ViewResult(ManageScheduleJobs scheduleJobs)
         {
             InitializeComponent();
+            AttachEventHandlers();
             this.manageScheduleJobs = scheduleJobs;
         }
 
@@ -114,6 +115,7 @@ namespace Pelvera.SPInsight.Pages
         public ViewResult(Core.Models.ReportProperties reportProperties, ViewReport viewReport, Core.Models.TaskSettings taskSettings, ReportType reportType)
         {
             InitializeComponent();
+            AttachEventHandlers();
             this.objModelReportProperties = reportProperties;
             this.viewDesign = viewReport;
             this.rpType = reportType;
@@ -129,6 +131,7 @@ namespace Pelvera.SPInsight.Pages
         public ViewResult(HistoryDetails historyDetails)
         {
             InitializeComponent();
+            AttachEventHandlers();
             this.FromMyDashboard = historyDetails;
         }
 
@@ -138,11 +141,12 @@ namespace Pelvera.SPInsight.Pages
         public ViewResult(Core.Models.ReportProperties reportProperties, ViewReport viewReport, Core.Models.TaskSettings taskSettings, ReportType reportType, int jobID)
         {
             InitializeComponent();
+            AttachEventHandlers();
             this.objModelReportProperties = reportProperties;
             this.viewDesign = viewReport;
             this.rpType = reportType;
             this.objTaskSettings = taskSettings;
-            this.JobIDDat = jobID;
+            this.dna = jobID;
             this.taskRunner = new TaskRunnerCore();
             this.TaskRunnerEventSource = this.taskRunner.TaskRunnerEventSource;
             rowRunning.Visibility = System.Windows.Visibility.Collapsed;
@@ -156,9 +160,10 @@ namespace Pelvera.SPInsight.Pages
         public ViewResult(HistoryDetails historyDetails, ListBoxHistoryModel model)
         {
             InitializeComponent();
+            AttachEventHandlers();
             this.FromMyDashboard = historyDetails;
             this.listBoxDetails = model;
-            this.taskName = this.listBoxDetails.TaskName;
+            this.dmx = this.listBoxDetails.TaskName;
             if (this.listBoxDetails.TaskType == "T111")
                 this.rpType = ReportType.CollectUserProperty;
             else if (this.listBoxDetails.TaskType == "T110")
@@ -171,7 +176,7 @@ namespace Pelvera.SPInsight.Pages
                 this.rpType = ReportType.CollectPeopleAndGroups;
             else if (this.listBoxDetails.TaskType == "T106")
                 this.rpType = ReportType.CollectStructure;
-            this.JobIDDat = Convert.ToInt32(this.listBoxDetails.JobID);
+            this.dna = Convert.ToInt32(this.listBoxDetails.JobID);
         }
 
         /// <summary>
@@ -226,7 +231,7 @@ namespace Pelvera.SPInsight.Pages
                 // Matches on both task name and unique id, so at most one job's start time is
                 // read. If no row matches, FirstOrDefault yields null and jobstarted.Value throws,
                 // which is caught below and leaves the label unchanged.
-                var jobstarted = context.Jobs.Where(m => m.JobName == this.taskName && m.uniqueId == this.JobIDDat).OrderByDescending(m => m.uniqueId).Select(m => m.JobStarted).FirstOrDefault();
+                var jobstarted = context.Jobs.Where(m => m.JobName == this.dmx && m.uniqueId == this.dna).OrderByDescending(m => m.uniqueId).Select(m => m.JobStarted).FirstOrDefault();
                 // Compares against local DateTime.Now, so JobStarted has to be stored in local
                 // time for the elapsed value to be right.
                 TimeSpan topDiff = DateTime.Now.Subtract(jobstarted.Value);

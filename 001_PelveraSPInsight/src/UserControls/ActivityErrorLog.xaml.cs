@@ -23,7 +23,7 @@ namespace Pelvera.SPInsight.UserControls
     {
         public HistoryCollectionModel _snapShotViewModel;
         public LiveCompareSettings liveCompareSettings = null;
-        public LiveCompareViewModel _liveCompareViewModel;
+        public CompareHistoryCollectionModel _liveCompareViewModel;
         public List<ErrorActivityLog> errorLog = new List<ErrorActivityLog>();
 
         #region Constructors
@@ -39,7 +39,7 @@ namespace Pelvera.SPInsight.UserControls
             _snapShotViewModel = snapShotViewModel;
         }
 
-        public ActivityErrorLog(LiveCompareViewModel liveCompareViewModel)
+        public ActivityErrorLog(CompareHistoryCollectionModel liveCompareViewModel)
         {
             InitializeComponent();
             _liveCompareViewModel = liveCompareViewModel;

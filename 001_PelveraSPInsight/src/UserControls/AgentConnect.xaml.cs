@@ -392,14 +392,14 @@ namespace Pelvera.SPInsight.UserControls
 
             btnClose.HorizontalAlignment = HorizontalAlignment.Right;
             connectAgent.Text = "View Agents     ";
-            connectAgent.Tag = Core.ActionType.ConnectAgent;
+            connectAgent.Tag = ActionType.ConnectAgent;
             pnlTabStackContent.Children.Add(connectAgent);
             pnlTabStackContent.Children.Add(btnClose);
            
               
             TabItem tbiTabHeader = new TabItem();            
             tbiTabHeader.Content = this;
-            tbiTabHeader.Tag = Core.ActionType.ConnectAgent;
+            tbiTabHeader.Tag = ActionType.ConnectAgent;
             tbiTabHeader.Header = pnlTabStackContent;
             tbiTabHeader.Visibility = Visibility.Visible;
             tbiTabHeader.IsSelected = true;
@@ -414,7 +414,7 @@ namespace Pelvera.SPInsight.UserControls
             {
                 if (item.Tag != null)
                 {
-                    if ((Core.ActionType)item.Tag == Core.ActionType.TakeSnapshot)
+                    if ((ActionType)item.Tag == ActionType.TakeSnapShot)
                     {
                         ifsnapshotTab = true;
                         snapshotTab = item;
@@ -437,7 +437,7 @@ namespace Pelvera.SPInsight.UserControls
                     TakeSnapShot takesnapShot = snapshotTab.Content as TakeSnapShot;
                     if (takesnapShot != null)
                     {
-                        SelectAgent sa = takesnapShot.selectagent;
+                        SelectAgent sa = takesnapShot._agentsSelector;
                         sa.LoadConnectedAgents(false, false);
                         return;
                     }
@@ -452,7 +452,7 @@ namespace Pelvera.SPInsight.UserControls
                 {
                     // Tab tags are cast to ActionType, so every tagged tab in m_TabControl must
                     // carry an ActionType value.
-                    if ((Core.ActionType)item.Tag == (Core.ActionType)tbiTabHeader.Tag)
+                    if ((ActionType)item.Tag == (ActionType)tbiTabHeader.Tag)
                     {
                         ifPresent = true;
                         connectToWhichAgent = item;

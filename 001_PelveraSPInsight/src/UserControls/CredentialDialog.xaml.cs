@@ -69,7 +69,7 @@ namespace Pelvera.SPInsight.UserControls
                 {
                     // A name that cannot be split into user and domain falls back to default
                     // credentials and is logged rather than thrown.
-                    if (TaskManagerBase.GetUserAndDomainName(this.cbUsername.Text.Trim(), ref realUsername, ref realDomain))
+                    if (TaskManagerBase.GetUserAndDomainName(this.cbUsername.Text.Trim(), out realUsername, out realDomain))
                     {
                         return new NetworkCredential(realUsername, password, realDomain);
                     }

@@ -10,12 +10,10 @@ using Pelvera.Windows.Application.Logging;
 using System.Data.SqlClient;
 using System.Data.Entity;
 using Microsoft.SharePoint.Client;
-using Pelvera.Windows.Forms.WPF.Controls;
 using System.Windows.Forms.Integration;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Pelvera.SPInsight.UserControls.GridView;
 
 namespace Pelvera.SPInsight.UserControls
 {

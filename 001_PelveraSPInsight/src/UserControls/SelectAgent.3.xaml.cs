@@ -16,8 +16,6 @@ using Pelvera.SPInsight.Common;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Pelvera.SPInsight.Core.Models.DirectorySettings;
-using Pelvera.SPInsight.Core.Models.IISSettings;
 using Pelvera.SPInsight.Core.ProcessManagement;
 using System.ComponentModel;
 using System.Windows.Media.Effects;
@@ -133,50 +131,6 @@ namespace Pelvera.SPInsight.UserControls
             }
         }
 
-        /// <summary>
-        /// Runs when an agent loads or changes. The connected agent is updated and the dashboard
-        /// refreshed before the Home view reloads its agent list, so that list reads the updated
-        /// agent.
-        /// </summary>
-        async void _eventSource_AgentLoad(object sender, AgentLoadEventArgs e)
-        {
-            try
-            {
-                if (e.IsAgentLoad)
-                {
-                    await UpdateConnectedAgent(e.Agent);
-                    await RefreshDashboardAsync();
-
-                    // home can still be null when this event arrives before SelectAgent_Loaded has
-                    // set it.
-                    if (home == null)
-                        home = Application.Current.MainWindow as Home;
-
-                    if (home.bku.civ != null && home.bku.civ.ejj != null)
-                        home.bku.civ.ejj.LoadConnectedAgents();
-                }
-
-                // The reprovision check runs whether or not IsAgentLoad is set, so a pending
-                // ReprovisionAgent is shown even for events that do not reload an agent.
-                if (this.enhKL.dsj != null)
-                {
-                    if (home == null)
-                        home = Application.Current.MainWindow as Home;
-
-                    if (home.ReprovisionAgent != null)
-                    {
-                        this.enhKL.dsj.showAgentRefresh(home.ReprovisionAgent);
-                        // Switching panels is marshalled to the UI thread because this handler may
-                        // be raised from the task runner's thread.
-                        await Dispatcher.BeginInvoke(new Action(showReprovisionPanel));
-                    }
-                }
-            }
-            catch (Exception ex)
-            {
-                Pelvera.Windows.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("AgentConnect", "_eventSource_AgentLoad", ex.Message);
-            }
-        }
 
         /// <summary>
         /// After an IIS settings change the favourite sites panel is reset and agents are reloaded

@@ -10,7 +10,6 @@ using System.Windows.Media;
 using Pelvera.Windows.Application;
 using System.Threading.Tasks;
 using Pelvera.SPInsight.Core.Models;
-using Pelvera.Windows.Application.Licensing;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Communication;
 using System.Windows.Threading;
@@ -18,14 +17,10 @@ using Pelvera.Windows.Application.Logging;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Dialogs;
 using Pelvera.SPInsight.Core.Common;
-using Pelvera.Windows.Application.Wcf;
 using System.Xaml;
 using System.Windows.Shell;
 using System.Windows.Forms.Integration;
 using System.Windows.Media.Animation;
-using Pelvera.SPInsight.Controllers;
-using Pelvera.SPInsight.Controllers.ViewControllers;
-using Pelvera.SPInsight.UserControls.NodeView;
 namespace Pelvera.SPInsight.UserControls
 {
     /// <summary>

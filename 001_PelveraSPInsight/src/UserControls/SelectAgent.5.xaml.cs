@@ -9,8 +9,6 @@ using System.Data.Entity;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Communication;
-using Pelvera.SPInsight.Core.Communication.Behavior;
-using Pelvera.SPInsight.Core.BehaviorContracts;
 using System.ServiceModel;
 using System.Windows;
 using System.Windows.Threading;
@@ -359,7 +357,7 @@ namespace Pelvera.SPInsight.UserControls
         /// Fills the home list with every stored agent marked Not Connected, without contacting any
         /// agent. The list is always cleared first, so entries from an earlier load disappear.
         /// </summary>
-        private async Task LoadAgentDetails()
+        public async Task LoadAgentDetails()
         {
             try
             {

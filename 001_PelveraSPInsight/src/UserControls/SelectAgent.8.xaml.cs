@@ -11,20 +11,13 @@ namespace Pelvera.SPInsight.UserControls
     using System.Windows.Controls;
     using System.Windows.Media;
     using De.TorstenMandelkow.MetroChart;
-    using Pelvera.SPInsight.Controls;
     using Pelvera.SPInsight.Core;
     using Pelvera.SPInsight.Core.Communication;
-    using Pelvera.SPInsight.Core.IO;
     using Pelvera.SPInsight.Core.Models;
     using Pelvera.SPInsight.Core.Models.DataModels;
-    using Pelvera.SPInsight.Enumeration;
-    using Pelvera.SPInsight.Modelling;
-    using Pelvera.SPInsight.Services;
     using Pelvera.SPInsight.Utilities;
     using Pelvera.Windows.Application;
-    using Pelvera.Windows.Application.DataVisualization;
     using Pelvera.Windows.Application.Logging;
-    using Pelvera.Windows.Management.ManagementDiagnostics;
 
     /// <summary>
     /// Interaction logic for SelectAgent.xaml.
@@ -126,53 +119,6 @@ namespace Pelvera.SPInsight.UserControls
             }
         }
 
-        /// <summary>
-        /// reprovision event for the button control.
-        /// </summary>
-        /// <param name="sender">sender object.</param>
-        /// <param name="e">click event.</param>
-        private async void ReProvisionAgent_Click(object sender, RoutedEventArgs e)
-        {
-            try
-            {
-                Button button = sender as Button;
-                ContentPresenter item = button.TemplatedParent as ContentPresenter;
-                ProvisionManager provisionMgr = new ProvisionManager();
-                AgentViewModel provisionAgent = null;
-                // The content is read through the dispatcher, although an awaited click handler
-                // resumes on the UI thread anyway.
-                await this.Dispatcher.BeginInvoke(new Action(() =>
-                {
-                    provisionAgent = item.Content as AgentViewModel;
-                }));
-
-                if (provisionAgent != null)
-                {
-                    var agentName = provisionAgent.AgentName;
-                    string port = provisionAgent.Port;
-                    // The farm type stored on the agent is converted before it is passed to the
-                    // reprovision message.
-                    var farmType = this.GetFarmType(provisionAgent.FarmType);
-                    provisionMgr.ReProvisionMessage(agentName, port, farmType);
-
-                    // Once the reprovision message has been sent, the diagnosis tile is hidden and
-                    // the agent panels are shown again before the agent list is reloaded.
-                    this.DiagnosisTile.Visibility = Visibility.Collapsed;
-                    this.AgentPropertiesTab.Visibility = Visibility.Visible;
-                    this.agentDetailList.Visibility = Visibility.Visible;
-                    this.agentGrid.Visibility = Visibility.Visible;
-                    this.LoadConnectedAgents(false, false);
-                }
-                else
-                {
-                    MessageBox.Show("please select an agent to reprovision");
-                }
-            }
-            catch (Exception ex)
-            {
-                ErrorLog.ActiveErrorLogWriter.WriteToLog("SelectAgent", "ReProvisionAgent_Click", ex.Message);
-            }
-        }
 
         #endregion "Provision"
 

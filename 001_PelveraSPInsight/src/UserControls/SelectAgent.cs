@@ -18,21 +18,15 @@ using System.Windows.Input;
 using System.Xml.Linq;
 using Pelvera.SharePoint;
 using Pelvera.SPInsight.Core;
-using Pelvera.SPInsight.ExceptionHandling;
 using Pelvera.SPInsight.Pages;
 using Pelvera.SPInsight.Utilities;
 using Pelvera.SPInsight.Dialogs;
 using Pelvera.Windows.Application.Logging;
-using icons = Pelvera.SPInsight.ImageManager;
 using Pelvera.Windows.Application.Schedule;
-using Pelvera.SPInsight.InfoFarm;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using EF = Pelvera.SPInsight.EntityFramework;
-using errorHandler = Pelvera.Windows.Application.Handlers;
-using OScompatibility = Pelvera.Windows.Application.OperatingSystemCompatibility;
 using ScheduleTask = Pelvera.Windows.Application.Schedule.ScheduleTaskSettings;
-using Telemetry = Pelvera.SPInsight.Telemetry;
 
 namespace Pelvera.SPInsight.UserControls
 {

@@ -14,15 +14,11 @@ using System.Collections.ObjectModel;
 using Pelvera.SPInsight.Models;
 using System.Data.SqlClient;
 using System.DirectoryServices;
-using Pelvera.Windows.ApplicationController;
 
 
 
-using Pelvera.SPInsight.Core.Configuration;
 using Pelvera.Windows.Application.Logging;
-using Pelvera.Windows.Application.Controls;
 using System.Windows.Data;
-using Pelvera.SPInsight.Core.ProcessManagement.UserAdmin;
 namespace Pelvera.SPInsight.UserControls
 {
     /// <summary>
@@ -672,44 +668,7 @@ namespace Pelvera.SPInsight.UserControls
 
         }
 
-        public void Load()
-        {
-            try
-            {
-                var configFolderPath = TaskManagerBase.ConfigFolderPath;
-                // If no stored settings exist, CreateInstance(true) is called. Unless it throws,
-                // Asettings is not null afterwards.
-                Asettings = Core.Models.AgentSettings.CreateInstance();
-                if (Asettings == null)
-                {
-                    Asettings = Core.Models.AgentSettings.CreateInstance(true);
-                }
-            }
-            catch (Exception ex)
-            {
-                Pelvera.Windows.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("SelectAgent", "Load", ex.Message);
-            }
-        }
 
-        /// <summary>
-        /// Loading Contex Info
-        /// </summary>
-        public async Task LoadAgentDetails()
-        {
-            try
-            {
-                ConfigurationSettings._filePath = TaskManagerBase.ConfigFolderPath;
-                Asettings = Core.Models.AgentSettings.CreateInstance();
-                if (Asettings == null)
-                {
-                    Asettings = Core.Models.AgentSettings.CreateInstance(true);
-                }
-            }
-            catch (Exception ex)
-            {
-                Pelvera.Windows.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("SelectAgent", "LoadAgentDetails", ex.Message);
-            }
-        }
         #endregion
 
         #region Favourite Agent List functionability
@@ -844,69 +803,6 @@ namespace Pelvera.SPInsight.UserControls
             }
         }
 
-        /// <summary>
-        /// Loading Webapplication Provider
-        /// </summary>
-        /// <returns></returns>
-        public async Task FavoriteWebApplicationLoad()
-        {
-            try
-            {
-                // currentCount and totalCount are set but not read by anything below.
-                int currentCount = 0, totalCount = 0;
-                if (Asettings != null)
-                    totalCount = Asettings.WebApplicationList.Count;
-                List<WebApplicationModel> ListofWebApplications = _webApplicationModel;
-                await ListOfWebApplications.Dispatcher.InvokeAsync(() =>
-                {
-                    // An empty or null input list leaves the favourites and the "and" element
-                    // unchanged.
-                    if (ListofWebApplications != null && ListofWebApplications.Count != 0)
-                    {
-
-                        foreach (WebApplicationModel applicationWeb in ListofWebApplications)
-                        {
-                            // Entries are matched by name, and an empty or null stored name never
-                            // matches. New web applications are added and saved. Known ones copy
-                            // the stored SQL details, counts and settings status onto the incoming
-                            // model.
-                            WebApplicationModel result = Asettings.WebApplicationList.Where(m => m.Name == applicationWeb.Name && m.Name != "" && m.Name != null).FirstOrDefault();
-                            if (result == null)
-                            {
-                                Asettings.WebApplicationList.Add(applicationWeb);
-                                Asettings.Save();
-                            }
-                            else
-                            {
-                                applicationWeb.SqlDatabaseName = result.SqlDatabaseName;
-                                applicationWeb.SqlServerInstance = result.SqlServerInstance;
-                                applicationWeb.NoOfSiteCollections = result.NoOfSiteCollections;
-                                applicationWeb.NoOfWebApplications = result.NoOfWebApplications;
-                                applicationWeb.wSettngStatus = result.wSettngStatus;
-                                Asettings.Save();
-                            }
-                        }
-                        LoadWebAppandContextSettings();
-                        // A new collection replaces the source on every load, so the favourites
-                        // show exactly the current input list.
-                        Webappprovider.Source = new ObservableCollection<WebApplicationModel>();
-                        ObservableCollection<WebApplicationModel> webApplicationFavoritesList = (ObservableCollection<WebApplicationModel>)(Webappprovider.Source);
-                        foreach (WebApplicationModel applicationWeb in ListofWebApplications)
-                        {
-                            webApplicationFavoritesList.Add(applicationWeb);
-                        }
-                        and.Visibility = Visibility.Visible;
-                    }
-
-                });
-
-            }
-            catch (Exception ex)
-            {
-                Pelvera.Windows.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("SelectAgent", "FavoriteWebApplicationLoad", ex.Message);
-            }
-
-        }
         
 
         /// <summary>

@@ -882,7 +882,7 @@ namespace Pelvera.SPInsight.UserControls
                     else
                     {
 
-                        if (TaskManagerBase.GetUserAndDomainName(cmbUserName.Text.Trim(), ref userName, ref domainName))
+                        if (TaskManagerBase.GetUserAndDomainName(cmbUserName.Text.Trim(), out userName, out domainName))
                         {
                             return new NetworkCredential(userName, password, domainName);
                         }

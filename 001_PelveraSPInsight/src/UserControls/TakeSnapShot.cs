@@ -18,15 +18,10 @@ using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Dialogs;
 using Pelvera.SPInsight.Models;
 using Pelvera.SPInsight.Pages;
-using Pelvera.SPInsight.Repository;
 using System.Data.SqlClient;
 using Pelvera.SPInsight.Utilities;
-using Pelvera.SPInsight.Windows;
 using Pelvera.SharePoint.Remoting;
-using Pelvera.Windows.Application.CommonDialogs;
 using Pelvera.Windows.Application.Schedule;
-using Pelvera.Windows.Application.SkipAwareFileDialog;
-using Pelvera.Windows.Management.Xml;
 namespace Pelvera.SPInsight.UserControls
 {
     /// <summary>
@@ -147,7 +142,7 @@ namespace Pelvera.SPInsight.UserControls
                     // looked up by that name.
                     if (Editmode)
                     {
-                        replicationTaskSettings.txtTaskname.IsEnabled = false;
+                        replicationTaskSettings.txtTaskName.IsEnabled = false;
                     }
                     break;
 
@@ -290,7 +285,7 @@ namespace Pelvera.SPInsight.UserControls
                 else if (frmWizard.Content as SnapShotTaskSettings != null)
                 {
 
-                    if (replicationTaskSettings.txtTaskname.Text != "")
+                    if (replicationTaskSettings.txtTaskName.Text != "")
                     {
                         #region replication
                         object rootNode = _dlgFecthChildData.tvSiteNAvigator.SelectedItem;
@@ -352,8 +347,8 @@ namespace Pelvera.SPInsight.UserControls
                         }
 
 
-                        m_TaskSettings.TaskName = replicationTaskSettings.txtTaskname.Text;
-                        m_TaskSettings.Description = replicationTaskSettings.txtTaskDesc.Text;
+                        m_TaskSettings.TaskName = replicationTaskSettings.txtTaskName.Text;
+                        m_TaskSettings.Description = replicationTaskSettings.txtDescription.Text;
                         #endregion
                         DBConnectionString dbConnStr = new DBConnectionString();
                         string connectString = dbConnStr.GetConnectionString();

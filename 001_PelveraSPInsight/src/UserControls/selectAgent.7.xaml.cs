@@ -10,8 +10,6 @@ using System.Windows.Documents;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Utilities;
-using Pelvera.SPInsight.Utilities.Extensions;
-using Pelvera.Windows.Application.Extensions;
 using Pelvera.Windows.Application.Logging;
 using Pelvera.SPInsight.Core.Communication;
 

@@ -44,8 +44,8 @@ namespace Pelvera.SPInsight.UserControls
         {
             InitializeComponent();
             objSendMail = new Pages.SendMail(this);
-            taskManager = takeSnapshot.fbw;
-            editMode = takeSnapshot.fcd;
+            taskManager = takeSnapshot.m_TaskSettings;
+            editMode = takeSnapshot.Editmode;
             LoadScheduleSettings();
             // In edit mode the name and description come from the snapshot task being edited.
             if (editMode)
@@ -872,7 +872,7 @@ namespace Pelvera.SPInsight.UserControls
                 // closes, and only a non-empty value replaces the URL text.
                 publishPath = TBUrl.SelectedItem.ToString();
                 BrowseDialogForPublish browseDialog = new BrowseDialogForPublish(this, BrowseType.BrowseForPublish, publishPath);
-                browseDialog.dys = Core.Exporting.ExportType.LiveCompare;
+                browseDialog.exportType = Core.Exporting.ExportType.LiveCompare;
                 browseDialog.Owner = homeWindow;
                 browseDialog.Activate();
                 browseDialog.ShowDialog();
@@ -880,7 +880,7 @@ namespace Pelvera.SPInsight.UserControls
                 {
                     TBUrl.Text = publishPath;
                 }
-                browseDialog.Vg4K3Z = false;
+                browseDialog.BrowseOjectActive = false;
             }
             catch (Exception ex)
             {

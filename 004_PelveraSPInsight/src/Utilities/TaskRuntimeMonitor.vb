@@ -113,8 +113,8 @@ Public Class TaskRuntimeMonitor
     Dim IsRunning As Boolean = False
     Dim processes As Process() = Nothing
     Try
-      ' Matches every process named TaskRunner on the machine, not only those registered here.
-      processes = Process.GetProcessesByName("TaskRunner")
+      ' Matches every task runner process (DockitSPMgrJob) on the machine, not only those registered here.
+      processes = Process.GetProcessesByName("DockitSPMgrJob")
       If processes IsNot Nothing AndAlso processes.Length >= 1 Then
         IsRunning = True
       End If

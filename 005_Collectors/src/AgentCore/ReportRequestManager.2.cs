@@ -407,6 +407,10 @@ namespace AgentCore
                                 messageObj.jobType = nav.SelectSingleNode("//JobType").Value;
                                 messageObj.initializationrequestReportName = nav.SelectSingleNode("//ReportName").Value;                            
                                 ErrorLogHost.ErrorLogger.GetForExecution().Log("DataCollectorFactory", "CreateDataCollector", "Initialize heart beat service.");                            
+                                string allLogPath = Path.Combine(Global.LogFilePath, "ActivityLog");
+                                Directory.CreateDirectory(allLogPath);
+                                logHeader.Add("JobId", messageObj.strJobId);
+                                messageObj.CreateLogWriter(allLogPath, Global.ShortName, logHeader);
                                 return new AllScopeCollector(messageObj);
 
                             case "Get-Farm":
@@ -416,6 +420,11 @@ namespace AgentCore
                             case "Get-WebApplication":
                                 ErrorLogHost.ErrorLogger.GetForExecution().Log("DataCollectorFactory", "CreateDataCollector", "Data Collection for WebApplication level is started.");
                                 messageObj.siteUrl = nav.SelectSingleNode("//Job/@SiteURL").Value;
+                                string webAppLogPath = Path.Combine(Global.LogFilePath, "ActivityLog");
+                                Directory.CreateDirectory(webAppLogPath);
+                                logHeader.Add("SiteUrl", messageObj.siteUrl);
+                                logHeader.Add("JobId", messageObj.strJobId);
+                                messageObj.CreateLogWriter(webAppLogPath, Global.ShortName, logHeader);
                                 return new WebApplicationDataCollector2(messageObj);
 
                             case "Get-SnapshotWeb":
@@ -538,6 +547,11 @@ namespace AgentCore
                                 messageObj.initializationrequestReportName = nav.SelectSingleNode("//ReportName").Value;
                                 ErrorLogHost.ErrorLogger.GetForExecution().Log("DataCollectorFactory", "CreateDataCollector", "Data Collection for SiteCollection level is started.");
                                 messageObj.siteUrl = nav.SelectSingleNode("//Job/@SiteURL").Value;
+                                string contentTypeLogPath = Path.Combine(Global.LogFilePath, "ActivityLog");
+                                Directory.CreateDirectory(contentTypeLogPath);
+                                logHeader.Add("SiteUrl", messageObj.siteUrl);
+                                logHeader.Add("JobId", messageObj.strJobId);
+                                messageObj.CreateLogWriter(contentTypeLogPath, Global.ShortName, logHeader);
                                 return new ListBaseDataCollector(messageObj);
 
                             case "Get-SubSite":
@@ -546,6 +560,11 @@ namespace AgentCore
                                 messageObj.initializationrequestReportName = nav.SelectSingleNode("//ReportName").Value;
                                 ErrorLogHost.ErrorLogger.GetForExecution().Log("DataCollectorFactory", "CreateDataCollector", "Data Collection for SiteCollection level is started.");
                                 messageObj.siteUrl = nav.SelectSingleNode("//Job/@SiteURL").Value;
+                                string subSiteLogPath = Path.Combine(Global.LogFilePath, "ActivityLog");
+                                Directory.CreateDirectory(subSiteLogPath);
+                                logHeader.Add("SiteUrl", messageObj.siteUrl);
+                                logHeader.Add("JobId", messageObj.strJobId);
+                                messageObj.CreateLogWriter(subSiteLogPath, Global.ShortName, logHeader);
                                 return new ListBaseDataCollector(messageObj);
 
                             case "Get-SiteTemplate":
@@ -553,6 +572,11 @@ namespace AgentCore
                                 messageObj.initializationrequestReportName = nav.SelectSingleNode("//ReportName").Value;
                                 ErrorLogHost.ErrorLogger.GetForExecution().Log("DataCollectorFactory", "CreateDataCollector", "Data Collection for SiteCollection level is started.");
                                 messageObj.siteUrl = nav.SelectSingleNode("//Job/@SiteURL").Value;                            
+                                string siteTemplateLogPath = Path.Combine(Global.LogFilePath, "ActivityLog");
+                                Directory.CreateDirectory(siteTemplateLogPath);
+                                logHeader.Add("SiteUrl", messageObj.siteUrl);
+                                logHeader.Add("JobId", messageObj.strJobId);
+                                messageObj.CreateLogWriter(siteTemplateLogPath, Global.ShortName, logHeader);
                                 return new ListBaseDataCollector(messageObj);
 
                             case "Get-SitePermission":
@@ -561,6 +585,11 @@ namespace AgentCore
                                 messageObj.directoryServerName = nav.SelectSingleNode("//DirectoryServerName").Value;
                                 ErrorLogHost.ErrorLogger.GetForExecution().Log("DataCollectorFactory", "CreateDataCollector", "Data Collection for SiteCollection level is started.");
                                 messageObj.siteUrl = nav.SelectSingleNode("//Job/@SiteURL").Value;
+                                string sitePermissionLogPath = Path.Combine(Global.LogFilePath, "ActivityLog");
+                                Directory.CreateDirectory(sitePermissionLogPath);
+                                logHeader.Add("SiteUrl", messageObj.siteUrl);
+                                logHeader.Add("JobId", messageObj.strJobId);
+                                messageObj.CreateLogWriter(sitePermissionLogPath, Global.ShortName, logHeader);
                                 return new ListBaseDataCollector(messageObj);
 
                             case "Get-WebPart":
@@ -568,6 +597,11 @@ namespace AgentCore
                                 messageObj.initializationrequestReportName = nav.SelectSingleNode("//ReportName").Value;
                                 ErrorLogHost.ErrorLogger.GetForExecution().Log("DataCollectorFactory", "CreateDataCollector", "Data Collection for SiteCollection level is started.");
                                 messageObj.siteUrl = nav.SelectSingleNode("//Job/@SiteURL").Value;
+                                string webPartLogPath = Path.Combine(Global.LogFilePath, "ActivityLog");
+                                Directory.CreateDirectory(webPartLogPath);
+                                logHeader.Add("SiteUrl", messageObj.siteUrl);
+                                logHeader.Add("JobId", messageObj.strJobId);
+                                messageObj.CreateLogWriter(webPartLogPath, Global.ShortName, logHeader);
                                 return new ListBaseDataCollector(messageObj);
 
                             case "Get-Lists":
@@ -576,6 +610,11 @@ namespace AgentCore
                                 messageObj.SubSiteException = nav.SelectSingleNode("//Exceptional").Value;
                                 ErrorLogHost.ErrorLogger.GetForExecution().Log("DataCollectorFactory", "CreateDataCollector", "Data Collection for SiteCollection level is started.");
                                 messageObj.siteUrl = nav.SelectSingleNode("//Job/@SiteURL").Value;
+                                string listsLogPath = Path.Combine(Global.LogFilePath, "ActivityLog");
+                                Directory.CreateDirectory(listsLogPath);
+                                logHeader.Add("SiteUrl", messageObj.siteUrl);
+                                logHeader.Add("JobId", messageObj.strJobId);
+                                messageObj.CreateLogWriter(listsLogPath, Global.ShortName, logHeader);
                                 return new ListBaseDataCollector(messageObj);
                             case "Get-ListPermission":
                                 messageObj.jobType = nav.SelectSingleNode("//JobType").Value;
@@ -583,6 +622,11 @@ namespace AgentCore
                                 messageObj.directoryServerName = nav.SelectSingleNode("//DirectoryServerName").Value;
                                 ErrorLogHost.ErrorLogger.GetForExecution().Log("DataCollectorFactory", "CreateDataCollector", "Data Collection for ListPermission level is started.");
                                 messageObj.siteUrl = nav.SelectSingleNode("//Job/@SiteURL").Value;
+                                string listPermissionLogPath = Path.Combine(Global.LogFilePath, "ActivityLog");
+                                Directory.CreateDirectory(listPermissionLogPath);
+                                logHeader.Add("SiteUrl", messageObj.siteUrl);
+                                logHeader.Add("JobId", messageObj.strJobId);
+                                messageObj.CreateLogWriter(listPermissionLogPath, Global.ShortName, logHeader);
                                 return new ListBaseDataCollector(messageObj);
 
                             case "Get-ListColumns":
@@ -590,6 +634,11 @@ namespace AgentCore
                                 messageObj.initializationrequestReportName = nav.SelectSingleNode("//ReportName").Value;
                                 ErrorLogHost.ErrorLogger.GetForExecution().Log("DataCollectorFactory", "CreateDataCollector", "Data Collection for List level is started.");
                                 messageObj.siteUrl = nav.SelectSingleNode("//Job/@SiteURL").Value;
+                                string listColumnsLogPath = Path.Combine(Global.LogFilePath, "ActivityLog");
+                                Directory.CreateDirectory(listColumnsLogPath);
+                                logHeader.Add("SiteUrl", messageObj.siteUrl);
+                                logHeader.Add("JobId", messageObj.strJobId);
+                                messageObj.CreateLogWriter(listColumnsLogPath, Global.ShortName, logHeader);
                                 return new ListBaseDataCollector(messageObj);
 
                             case "Get-ListTemplate":
@@ -597,6 +646,11 @@ namespace AgentCore
                                 messageObj.initializationrequestReportName = nav.SelectSingleNode("//ReportName").Value;
                                 ErrorLogHost.ErrorLogger.GetForExecution().Log("DataCollectorFactory", "CreateDataCollector", "Data Collection for List level is started.");
                                 messageObj.siteUrl = nav.SelectSingleNode("//Job/@SiteURL").Value;
+                                string listTemplateLogPath = Path.Combine(Global.LogFilePath, "ActivityLog");
+                                Directory.CreateDirectory(listTemplateLogPath);
+                                logHeader.Add("SiteUrl", messageObj.siteUrl);
+                                logHeader.Add("JobId", messageObj.strJobId);
+                                messageObj.CreateLogWriter(listTemplateLogPath, Global.ShortName, logHeader);
                                 return new ListBaseDataCollector(messageObj);
 
                             case "Get-ListContentType":
@@ -604,6 +658,11 @@ namespace AgentCore
                                 messageObj.initializationrequestReportName = nav.SelectSingleNode("//ReportName").Value;
                                 ErrorLogHost.ErrorLogger.GetForExecution().Log("DataCollectorFactory", "CreateDataCollector", "Data Collection for List level is started.");
                                 messageObj.siteUrl = nav.SelectSingleNode("//Job/@SiteURL").Value;
+                                string listContentTypeLogPath = Path.Combine(Global.LogFilePath, "ActivityLog");
+                                Directory.CreateDirectory(listContentTypeLogPath);
+                                logHeader.Add("SiteUrl", messageObj.siteUrl);
+                                logHeader.Add("JobId", messageObj.strJobId);
+                                messageObj.CreateLogWriter(listContentTypeLogPath, Global.ShortName, logHeader);
                                 return new ListBaseDataCollector(messageObj);
 
                             case "Audit":

@@ -1,2 +1,2 @@
-' Lets the tests (tests/SPInsight.VbTests) reach the wizard's Friend views and its My application.
-<Assembly: System.Runtime.CompilerServices.InternalsVisibleTo("SPInsight.VbTests")>
+' Lets the tests (tests/UninstallWizard.Tests) reach the wizard's Friend views and its My application.
+<Assembly: System.Runtime.CompilerServices.InternalsVisibleTo("UninstallWizard.Tests")>

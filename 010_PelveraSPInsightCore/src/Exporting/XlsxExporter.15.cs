@@ -43,7 +43,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     // If no FarmSolution entry exists, FirstOrDefault gives a default pair whose
                     // null Value makes Add throw.
                     exporter.statisticsdictionary.Add(exporter.sptreeNodedictionary.Where(m => m.Key == SPTreeNodeType.FarmSolution).FirstOrDefault().Value, farmsolutions.Count());
-                    exporter.CreateExcelDocument("Summary", null, statisticsdictionary, summarydictionary, exporter.indicator != null ? reportProgress = statusText => exporter.indicator.Message(statusText) : null, cts);
+                    exporter.CreateExcelDocument<FarmSolution>("Summary", null, statisticsdictionary, summarydictionary, exporter.indicator != null ? reportProgress = statusText => exporter.indicator.Message(statusText) : null, cts);
                     exporter.indicator.Action("Summary Page Added");
                     exporter.indicator.OverallProgressValue(100);
                     // Farm solutions go on a separate sheet after the summary, passed as 2.

@@ -13,7 +13,6 @@ using System.ComponentModel.DataAnnotations;
 using System.Data.Entity;
 using Pelvera.SPInsight.Core.Models.ViewModels;
 using Pelvera.SPInsight.Core.Models.DataModels;
-using Ds = Pelvera.SPInsight.Core.Datasets.SiteCollectionDataSet;
 
 namespace Pelvera.SPInsight.Core.Exporting
 {

@@ -32,6 +32,7 @@ namespace Pelvera.SPInsight.Core.Exporting
         internal string headerColor;
         internal string rowColor;
         internal uint sheetId = 1;
+        internal uint ox = 1;
         internal CancellationTokenSource cts = new CancellationTokenSource();
 
         /// <summary>The data rows a sheet takes before the export goes on in a new sheet (Excel holds 1,048,576 rows).</summary>
@@ -87,6 +88,11 @@ namespace Pelvera.SPInsight.Core.Exporting
         private static void ConstructCell(string reference, string value, ref OpenXmlWriter writer, int styleIndex)
         {
             WriteCellValue(reference, value, CellValues.String, ref writer, styleIndex);
+        }
+
+        private static void ConstructNumberCell(string reference, string value, ref OpenXmlWriter writer, int styleIndex)
+        {
+            WriteCellValue(reference, value, CellValues.Number, ref writer, styleIndex);
         }
 
         private static void InsertNumberCell(string reference, string value, ref OpenXmlWriter writer, int styleIndex)
@@ -165,7 +171,23 @@ namespace Pelvera.SPInsight.Core.Exporting
         }
 
         #endregion
-            #region Sheets from tables
+            #region Summary pages
+
+        /// <summary>The summary page of an export that can be cancelled: stops before writing once cancelled.</summary>
+        public async System.Threading.Tasks.Task CreateSummaryPage(string worksheetName, DataTableReader dataReader, Dictionary<string, int?> statisticsDict, Dictionary<string, string> summaryDict, CancellationToken cts, Action<string> shownotification)
+        {
+            cts.ThrowIfCancellationRequested();
+            await CreateSummaryPage(worksheetName, dataReader, statisticsDict, summaryDict, shownotification);
+        }
+
+        public System.Threading.Tasks.Task CreateSummaryPage(string worksheetName, DataTableReader dataReader, Dictionary<string, int?> statisticsDict, Dictionary<string, string> summaryDict, CancellationTokenSource cts, Action<string> shownotification)
+        {
+            return CreateSummaryPage(worksheetName, dataReader, statisticsDict, summaryDict, cts.Token, shownotification);
+        }
+
+        #endregion
+
+        #region Sheets from tables
 
         /// <summary>
         /// Writes a table to a sheet: the headers (renamed through headers where given) on the row

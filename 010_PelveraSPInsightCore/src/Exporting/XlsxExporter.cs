@@ -476,7 +476,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         for (int j = 0; j <= dataReader.FieldCount - 1; j++)
                         {
 
-                            InsertCell(columnLetters[j], dataReader.GetName(j), ref writer, 1);
+                            InsertCell(columnLetters[j] + rowCount.ToString(), dataReader.GetName(j), ref writer, 1);
                         }
                         rowCount++;
                         writer.WriteEndElement();
@@ -719,7 +719,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                             for (int j = 0; j <= dataReader.FieldCount - 1; j++)
                             {
 
-                                InsertCell(columnLetters[j], dataReader.GetName(j), ref writer, 1);
+                                InsertCell(columnLetters[j] + rowCount.ToString(), dataReader.GetName(j), ref writer, 1);
                             }
                             rowCount++;
                             writer.WriteEndElement();

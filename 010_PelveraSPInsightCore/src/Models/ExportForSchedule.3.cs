@@ -19,7 +19,7 @@ namespace Pelvera.SPInsight.Core.Models
 
         /// <summary>
         /// Builds the ordered label/value pairs shown above an exported report, from the task
-        /// settings saved under sourceJobName. If the settings cannot be loaded, the dictionary
+        /// settings saved under the task name. If the settings cannot be loaded, the dictionary
         /// comes back empty. If any step throws, the pairs added so far are still returned.
         /// </summary>
         public Dictionary<string, string> GetReportExportHeaders()
@@ -28,7 +28,7 @@ namespace Pelvera.SPInsight.Core.Models
             TaskSettings settings = null;
             // An empty task type is passed because only the stored settings are read here; this
             // object is not saved back.
-            settings = TaskSettings.CreateInstance(sourceJobName, "");
+            settings = TaskSettings.CreateInstance(_taskName, "");
             try
             {
                 if (settings != null)

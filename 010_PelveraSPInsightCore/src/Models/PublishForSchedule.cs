@@ -184,11 +184,11 @@ namespace Pelvera.SPInsight.Core.Models
                 HttpRequestManager requestManager = null;
                 if (_task != null)
                 {
-                    requestManager = new HttpRequestManager(networkCredential, Helper.Configuration.GetRequestParity(), _task.SourceSite.AuthenticationMode);
+                    requestManager = new HttpRequestManager(networkCredential, RemotingRequest.GetRequestParity(), _task.SourceSite.AuthenticationMode);
                 }
                 else
                 {
-                    requestManager = new HttpRequestManager(networkCredential, Helper.Configuration.GetRequestParity(), _liveCompareSettings.ScheduleInfo.publishAuthendicationMode);
+                    requestManager = new HttpRequestManager(networkCredential, RemotingRequest.GetRequestParity(), _liveCompareSettings.ScheduleInfo.publishAuthendicationMode);
                 }
                 SPWeb iSPWeb = requestManager.Connect(publishURL, ref webUrl, null);
                 SPList iList = null;

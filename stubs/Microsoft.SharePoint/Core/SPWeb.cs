@@ -277,9 +277,16 @@ namespace Microsoft.SharePoint
         public SPListTemplateCollection ListTemplates { get { return SPListTemplateCollection.Defaults(); } }
         public SPWebTemplateCollection GetAvailableWebTemplates(uint lcid) { return SPWebTemplateCollection.Defaults(lcid); }
         public SPWebTemplateCollection GetAvailableWebTemplates(uint lcid, bool doIncludeCrossLanguage) { return SPWebTemplateCollection.Defaults(lcid); }
+        static readonly Dictionary<SPListTemplateType, string[]> SiteCatalogs = new Dictionary<SPListTemplateType, string[]> {
+            { SPListTemplateType.WebPartCatalog, new[] { "Web Part Gallery", "wp" } }, { SPListTemplateType.MasterPageCatalog, new[] { "Master Page Gallery", "masterpage" } },
+            { SPListTemplateType.ListTemplateCatalog, new[] { "List Template Gallery", "lt" } }, { SPListTemplateType.WebTemplateCatalog, new[] { "Site Template Gallery", "wt" } },
+            { SPListTemplateType.SolutionCatalog, new[] { "Solution Gallery", "solutions" } }, { SPListTemplateType.ThemeCatalog, new[] { "Theme Gallery", "theme" } } };
         public SPList GetCatalog(SPListTemplateType typeCatalog)
         {
             SPList list = site.RootWeb.lists.Items.FirstOrDefault(l => l.BaseTemplate == typeCatalog);
+            // Every site collection has its galleries: the first call for one creates it at the root web.
+            string[] gallery;
+            if (list == null && SiteCatalogs.TryGetValue(typeCatalog, out gallery)) list = site.RootWeb.Lists.Add(gallery[0], "", "_catalogs/" + gallery[1], typeCatalog);
             if (list == null) throw new System.IO.FileNotFoundException("Catalog " + typeCatalog + " not found.");
             return list;
         }

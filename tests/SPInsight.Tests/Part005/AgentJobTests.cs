@@ -82,6 +82,8 @@ namespace SPInsight.Tests.Part005
 
             Assert.NotNull(DataOf(messages, "Farm"));
             Assert.Contains(messages, m => (string)m.Element("Scope") == "WebApplication" && m.ToString().Contains("Intranet"));
+            Assert.Contains(messages, m => (string)m.Element("Scope") == "Web" && m.ToString().Contains("Intranet Home"));
+            Assert.Contains(messages, m => (string)m.Element("Scope") == "Web" && m.ToString().Contains("Human Resources"));
             Assert.Contains(messages, m => (string)m.Element("Scope") == "List" && m.ToString().Contains("Documents"));
         }
 
@@ -144,7 +146,6 @@ namespace SPInsight.Tests.Part005
             Guid webId;
             using (SPSite site = Site()) using (SPWeb web = site.OpenWeb()) webId = web.ID;
 
-            // This farm has no web part gallery: that section fails into the job's activity log.
             XElement data = DataOf(Run("<AgentMessage><Job Name='Get-Web' /><SiteURL>http://intranet</SiteURL><WebId>" + webId +
                 "</WebId><JobId>7</JobId><User>1</User><Settings>Full</Settings></AgentMessage>"), "Web");
 
