@@ -54,6 +54,21 @@ namespace Pelvera.SPInsight
 
         public LoginUser LoginUserName { get; set; }
 
+        /// <summary>The provisioned agents the pages share.</summary>
+        public HomeViewModel HomeViewModel { get; set; } = new HomeViewModel();
+
+        /// <summary>The agent chosen for re-provisioning from the agent list.</summary>
+        public AgentViewModel ReprovisionAgent { get; set; }
+
+        /// <summary>The notification whose report the notification center opened last.</summary>
+        public Core.Models.DataModels.NotificationCenter CurrentTask { get; set; }
+
+        /// <summary>The main frame, under the name the dialogs use.</summary>
+        public System.Windows.Controls.Frame frame
+        {
+            get { return mainFrame; }
+        }
+
         public bool isNotifyCenterEnabled { get; set; }
 
         public bool isConnecting { get; set; }

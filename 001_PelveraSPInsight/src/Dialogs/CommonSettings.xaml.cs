@@ -128,7 +128,7 @@ namespace Pelvera.SPInsight.Dialogs
             // Stays None unless the confirm dialog sets its own Result.
             MessageBoxResult Result = MessageBoxResult.None;
             ConfirmClose cc = new ConfirmClose();
-            cc.tblkMessage.Text = message;
+            cc.txtMessage.Text = message;
             cc.Owner = this;
             // Blocks until the confirm dialog closes. Owner is set first, so the confirm dialog
             // centres on this window and stays above it.

@@ -38,7 +38,7 @@ namespace Pelvera.SPInsight.Pages
             InitializeComponent();
             _commonSettings = commonSettings;
             _provisionAgentModel = provisionAgentModel;
-            _provisionPage = commonSettings._welcomePage;
+            _provisionPage = commonSettings.welcomePage;
 
             this.Loaded += ucProvisionSettingsDialog_Loaded;
         }

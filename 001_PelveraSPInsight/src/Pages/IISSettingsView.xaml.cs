@@ -29,7 +29,7 @@ namespace Pelvera.SPInsight.Pages
             InitializeComponent();
             this.provisionAgentModel = agent;
             this.commonSettings = commonSettings;
-            this.mainWindow = commonSettings.mainWindow;
+            this.mainWindow = commonSettings.welcomePage;
             this.Loaded += IISSettingsView_Loaded;
         }
 

@@ -8,6 +8,7 @@ using System.Windows.Navigation;
 using Pelvera.SPInsight.Core;
 using System.Data;
 using Pelvera.Windows.Application.Logging;
+using Pelvera.SPInsight.UserControls;
 
 
 namespace Pelvera.SPInsight.Pages

@@ -113,7 +113,7 @@ namespace Pelvera.SPInsight.UserControls
                     {
                         // BeginInvoke is not awaited, so the error box may appear after the next
                         // step has already started.
-                        this.Dispatcher.BeginInvoke(new Action(() => MessageBox.Show(this.ownerWindow, ex.Message, Pelvera.Windows.Application.Usage.Product.Name ?? "Dockit SharePoint Manager", MessageBoxButton.OK, MessageBoxImage.Hand)));
+                        this.Dispatcher.BeginInvoke(new Action(() => MessageBox.Show(this.ownerWindow, ex.Message, Pelvera.SPInsight.Core.Common.Product.Name ?? "Dockit SharePoint Manager", MessageBoxButton.OK, MessageBoxImage.Hand)));
                         // The flag stops the success message; the next step still runs after a
                         // failure here.
                         flag = true;
@@ -139,7 +139,7 @@ namespace Pelvera.SPInsight.UserControls
                     }
                     catch (Exception ex)
                     {
-                        this.Dispatcher.BeginInvoke(new Action(() => MessageBox.Show(this.ownerWindow, ex.Message, Pelvera.Windows.Application.Usage.Product.Name ?? "Dockit SharePoint Manager", MessageBoxButton.OK, MessageBoxImage.Hand)));
+                        this.Dispatcher.BeginInvoke(new Action(() => MessageBox.Show(this.ownerWindow, ex.Message, Pelvera.SPInsight.Core.Common.Product.Name ?? "Dockit SharePoint Manager", MessageBoxButton.OK, MessageBoxImage.Hand)));
                         flag = true;
                     }
 

@@ -111,19 +111,19 @@ namespace Pelvera.SPInsight.UserControls
         {
             try
             {
-                // ery is the zero-based page index and etg shows it one-based, e.g. index 0 shows
-                // page 1 of esa.
-                if (ery > 0)
+                // WebPageIndex is the zero-based page index and etg shows it one-based, e.g. index 0 shows
+                // page 1 of Webpages.
+                if (WebPageIndex > 0)
                 {
-                    ery--;
+                    WebPageIndex--;
                     // Refreshing the view makes the collection view apply the new page index to
                     // its items.
-                    ERogW.View.Refresh();
-                    etg.Content = ery + 1;
-                    eth.Content = esa;
+                    Webappprovider.View.Refresh();
+                    etg.Content = WebPageIndex + 1;
+                    eth.Content = Webpages;
                     // Back on the first page there is no earlier page, so the previous button etc
                     // is hidden.
-                    if (ery < 1)
+                    if (WebPageIndex < 1)
                     {
                         etc.Visibility = System.Windows.Visibility.Collapsed;
                     }
@@ -196,26 +196,26 @@ namespace Pelvera.SPInsight.UserControls
 
         private void FavouriteSiteCollection(WebApplicationModel webApplication)
         {
-            // Without enhKL there is no frame to navigate, so the request is quietly dropped.
-            if (enhKL != null)
+            // Without _welcomepage there is no frame to navigate, so the request is quietly dropped.
+            if (_welcomepage != null)
             {
                 // A new SelectSiteCollection page is built for every open, so no state from an
                 // earlier site carries over.
-                enhKL.SelectSiteCollection = new SelectSiteCollection(enhKL, webApplication);
-                enhKL.ContentFrame.Navigate(enhKL.SelectSiteCollection);
+                _welcomepage.SelectSiteCollection = new SelectSiteCollection(_welcomepage, webApplication);
+                _welcomepage.ContentFrame.Navigate(_welcomepage.SelectSiteCollection);
             }
         }
 
         private void FavSiteCollectionNext_Click(object sender, RoutedEventArgs e)
         {
-            // Moving forward stops at index esa - 1, the last page; with esa of 0 or 1 the index
+            // Moving forward stops at index Webpages - 1, the last page; with Webpages of 0 or 1 the index
             // never moves.
-            if (ery < (esa - 1))
+            if (WebPageIndex < (Webpages - 1))
             {
-                ery++;
-                ERogW.View.Refresh();
-                etg.Content = ery + 1;
-                eth.Content = esa;
+                WebPageIndex++;
+                Webappprovider.View.Refresh();
+                etg.Content = WebPageIndex + 1;
+                eth.Content = Webpages;
 
             }
             // After any Next click the previous button is shown again, even when the index did not

@@ -37,11 +37,11 @@ namespace Pelvera.SPInsight.UserControls
 
         public static readonly DependencyProperty RecordPerPageProperty =
           DependencyProperty.Register("FavouriteRecordPerPage", typeof(int),
-          typeof(SelectAgent), new PropertyMetadata(6, new PropertyChangedCallback(etp)));
+          typeof(SelectAgent), new PropertyMetadata(6, new PropertyChangedCallback(OnRecordPerPageChanged)));
 
         public static readonly DependencyProperty WebRecordPerPageProperty =
          DependencyProperty.Register("FavouriteWebRecordPerPage", typeof(int),
-         typeof(SelectAgent), new PropertyMetadata(5, new PropertyChangedCallback(etq)));
+         typeof(SelectAgent), new PropertyMetadata(5, new PropertyChangedCallback(OnWebRecordPerPageChanged)));
 
         #endregion
 
@@ -55,9 +55,9 @@ namespace Pelvera.SPInsight.UserControls
                 // handlers are attached to its event source, so agent and IIS notifications reach
                 // this page only through this instance.
                 _taskRunner = new TaskRunnerCore();
-                _taskRunnerNotify = _taskRunner.TaskRunnerEventSource;
-                _taskRunnerNotify.AgentLoad += new AgentLoadEventHandler(_eventSource_AgentLoad);
-                _taskRunnerNotify.IISSettingsLoad += new IISSettingsEventHandler(_eventSource_IISSettingsLoad);
+                _eventSource = _taskRunner.TaskRunnerEventSource;
+                _eventSource.AgentLoad += new AgentLoadEventHandler(_eventSource_AgentLoad);
+                _eventSource.IISSettingsLoad += new IISSettingsEventHandler(_eventSource_IISSettingsLoad);
 
                 // The page relies on the main window being a Home; if it is not, home is null and
                 // the next line throws, which the catch below only logs.
@@ -71,11 +71,11 @@ namespace Pelvera.SPInsight.UserControls
                 {
                     await SiteCollectionLoad();
 
-                    // A null fOT leaves the expanders as the XAML set them; an empty list opens
+                    // A null cInfo leaves the expanders as the XAML set them; an empty list opens
                     // esm and hides the favourites panel instead.
-                    if (fOT != null)
+                    if (cInfo != null)
                     {
-                        if (fOT.Count > 0)
+                        if (cInfo.Count > 0)
                         {
                             esm.IsExpanded = false;
                             expftmm0.IsExpanded = false;
@@ -91,9 +91,9 @@ namespace Pelvera.SPInsight.UserControls
 
                     await FavoriteWebApplicationLoad();
 
-                    if (ert != null)
+                    if (_webApplicationModel != null)
                     {
-                        if (ert.Count > 0)
+                        if (_webApplicationModel.Count > 0)
                         {
                             pgbZm.Visibility = Visibility.Visible;
                         }
@@ -134,16 +134,16 @@ namespace Pelvera.SPInsight.UserControls
 
         /// <summary>
         /// After an IIS settings change the favourite sites panel is reset and agents are reloaded
-        /// with both flags false. Nothing happens until StgBPZ and its bgv exist.
+        /// with both flags false. Nothing happens until settingsDailogue and its bgv exist.
         /// </summary>
         async void _eventSource_IISSettingsLoad(object sender, AgentLoadEventArgs e)
         {
             try
             {
-                if (StgBPZ != null)
-                    if (StgBPZ.bgv != null)
+                if (settingsDailogue != null)
+                    if (settingsDailogue.bgv != null)
                     {
-                        StgBPZ.bgv.showNoFavouriteSitesPanel();
+                        settingsDailogue.bgv.showNoFavouriteSitesPanel();
 
                         await LoadAgentDetails();
 
@@ -244,8 +244,8 @@ namespace Pelvera.SPInsight.UserControls
 
         void showReprovisionPanel()
         {
-            enhKL.dsj.eyk.Visibility = Visibility.Collapsed;
-            enhKL.dsj.eyi.Visibility = Visibility.Visible;
+            _welcomepage.dsj.eyk.Visibility = Visibility.Collapsed;
+            _welcomepage.dsj.eyi.Visibility = Visibility.Visible;
         }
 
         void ShowViewMoreButton()
@@ -255,30 +255,30 @@ namespace Pelvera.SPInsight.UserControls
 
         void ViewFavouriteWebApplications()
         {
-            // The count label and the hiding of eta follow ert.Count, so an empty list shows 0 and
+            // The count label and the hiding of eta follow _webApplicationModel.Count, so an empty list shows 0 and
             // hides eta.
-            esb = ert.Count;
+            WebTotalRecords = _webApplicationModel.Count;
 
-            if (esb == 0)
+            if (WebTotalRecords == 0)
             {
                 eta.Visibility = Visibility.Collapsed;
             }
 
-            etb.Content = esb;
+            etb.Content = WebTotalRecords;
             // Clearing Source before reassigning forces the view to rebuild even when the same
             // collection instance is passed again.
-            ERogW.Source = null;
-            ERogW.Source = ert;
+            Webappprovider.Source = null;
+            Webappprovider.Source = _webApplicationModel;
 
-            eub();
+            LoadFavouriteFarmPager();
 
             // Each call adds another handler to the Filter event, so calling this method
-            // repeatedly adds rg9Jh again each time.
-            ERogW.Filter += new FilterEventHandler(rg9Jh);
+            // repeatedly adds WebView_Filter again each time.
+            Webappprovider.Filter += new FilterEventHandler(WebView_Filter);
 
-            etd.DataContext = ERogW;
+            etd.DataContext = Webappprovider;
 
-            if (ery > 0)
+            if (WebPageIndex > 0)
             {
                 etc.Visibility = Visibility.Visible;
             }
@@ -290,37 +290,37 @@ namespace Pelvera.SPInsight.UserControls
 
         void ViewFavouriteSites()
         {
-            cEkuf = fOT.Count;
+            TotalRecords = cInfo.Count;
 
-            if (cEkuf == 0)
+            if (TotalRecords == 0)
             {
                 eti.Visibility = Visibility.Collapsed;
             }
 
-            etj.Content = cEkuf;
-            eru.Source = null;
-            eru.Source = fOT;
+            etj.Content = TotalRecords;
+            agrListView.Source = null;
+            agrListView.Source = cInfo;
 
-            TIyAL();
+            UpdateRecordPageProperty();
 
-            // As with the web applications view, each call adds another euc handler to the Filter
+            // As with the web applications view, each call adds another View_Filter handler to the Filter
             // event.
-            eru.Filter += new FilterEventHandler(euc);
+            agrListView.Filter += new FilterEventHandler(View_Filter);
 
-            mg6h5Z.DataContext = eru;
+            mg6h5Z.DataContext = agrListView;
 
-            if (erw > 0)
+            if (PageIndex > 0)
             {
-                etk.Visibility = Visibility.Visible;
+                btn_PreviousPage.Visibility = Visibility.Visible;
             }
             else
             {
-                etk.Visibility = Visibility.Collapsed;
+                btn_PreviousPage.Visibility = Visibility.Collapsed;
             }
 
-            // The panel visibility follows fOT.Count directly, so emptying the favourite sites
+            // The panel visibility follows cInfo.Count directly, so emptying the favourite sites
             // hides the whole panel.
-            if (fOT.Count > 0)
+            if (cInfo.Count > 0)
             {
                 wSNjXZ.Visibility = Visibility.Visible;
             }

@@ -40,20 +40,20 @@ namespace Pelvera.SPInsight.UserControls
         internal void LoadFavouriteFarmPager()
         {
             // Rounds the page count up. For example, 25 records at 10 per page gives 2 full pages
-            // plus a remainder of 5, so esa becomes 3. With no records esa stays 0.
-            esa = esb / FavouriteWebRecordPerPage;
-            if ((esb % FavouriteWebRecordPerPage) != 0)
+            // plus a remainder of 5, so Webpages becomes 3. With no records Webpages stays 0.
+            Webpages = WebTotalRecords / FavouriteWebRecordPerPage;
+            if ((WebTotalRecords % FavouriteWebRecordPerPage) != 0)
             {
-                esa++;
+                Webpages++;
             }
-            // ery counts pages from zero, so one is added to show page numbers starting at 1.
-            etg.Content = ery + 1;
-            eth.Content = esa;
+            // WebPageIndex counts pages from zero, so one is added to show page numbers starting at 1.
+            etg.Content = WebPageIndex + 1;
+            eth.Content = Webpages;
 
             // The paging controls appear only when there are more records than fit on one page. A
             // count exactly equal to the page size shows no controls. etc stays collapsed in both
             // branches.
-            if (esb > FavouriteWebRecordPerPage)
+            if (WebTotalRecords > FavouriteWebRecordPerPage)
             {
                 ete.Visibility = Visibility.Visible;
                 etc.Visibility = Visibility.Collapsed;
@@ -69,21 +69,21 @@ namespace Pelvera.SPInsight.UserControls
 
         private void SitecollectionNextClick(object sender, RoutedEventArgs e)
         {
-            // erw is a zero-based page index, so the last valid page is domdt - 1. Clicking past
+            // PageIndex is a zero-based page index, so the last valid page is pages - 1. Clicking past
             // the last page changes nothing.
-            if (erw < domdt - 1)
+            if (PageIndex < pages - 1)
             {
-                erw++;
-                // Refreshing the view runs View_Filter again against the new erw, which swaps in
+                PageIndex++;
+                // Refreshing the view runs View_Filter again against the new PageIndex, which swaps in
                 // the rows for the new page.
-                eru.View.Refresh();
-                etm.Content = erw + 1;
-                etn.Content = domdt;
+                agrListView.View.Refresh();
+                lbl_PageNumber.Content = PageIndex + 1;
+                lbl_TotalPages.Content = pages;
             }
-            // After any Next click etk is shown, even when the index did not move.
-            if (etk.IsVisible != true)
+            // After any Next click btn_PreviousPage is shown, even when the index did not move.
+            if (btn_PreviousPage.IsVisible != true)
             {
-                etk.Visibility = Visibility.Visible;            
+                btn_PreviousPage.Visibility = Visibility.Visible;            
             }
             
         }
@@ -92,12 +92,12 @@ namespace Pelvera.SPInsight.UserControls
         {
             try
             {
-                // The item's position in fOT decides which page it belongs to. An item not found
-                // in fOT gets -1 and is always filtered out.
-                int index = fOT.IndexOf((ContextInfo)e.Item);
-                // Keeps only the items on the current page. With 10 per page and erw = 2, indices
+                // The item's position in cInfo decides which page it belongs to. An item not found
+                // in cInfo gets -1 and is always filtered out.
+                int index = cInfo.IndexOf((ContextInfo)e.Item);
+                // Keeps only the items on the current page. With 10 per page and PageIndex = 2, indices
                 // 20 through 29 are accepted.
-                if (index >= (FavouriteRecordPerPage * erw) && index < (FavouriteRecordPerPage * (erw + 1)))
+                if (index >= (FavouriteRecordPerPage * PageIndex) && index < (FavouriteRecordPerPage * (PageIndex + 1)))
                 {
                     e.Accepted = true;
                 }
@@ -120,10 +120,10 @@ namespace Pelvera.SPInsight.UserControls
             try
             {
                 // Same paging rule as View_Filter, but it uses the web application list,
-                // FavouriteWebRecordPerPage and ery. With 5 per page and ery = 1, indices 5
+                // FavouriteWebRecordPerPage and WebPageIndex. With 5 per page and WebPageIndex = 1, indices 5
                 // through 9 are shown.
-                int index = ert.IndexOf((WebApplicationModel)e.Item);
-                if (index >= (FavouriteWebRecordPerPage * ery) && index < (FavouriteWebRecordPerPage * (ery + 1)))
+                int index = _webApplicationModel.IndexOf((WebApplicationModel)e.Item);
+                if (index >= (FavouriteWebRecordPerPage * WebPageIndex) && index < (FavouriteWebRecordPerPage * (WebPageIndex + 1)))
                 {
                     e.Accepted = true;
                 }
@@ -145,7 +145,7 @@ namespace Pelvera.SPInsight.UserControls
             {
                 // If nothing is selected, win is null and ConnectAgent receives null.
                 ContextInfo win = mg6h5Z.SelectedItem as ContextInfo;
-                enhKL.farmProperty = new ConnectAgent(enhKL, ApplicationMode.NormalMode, win);
+                _welcomepage.farmProperty = new ConnectAgent(_welcomepage, ApplicationMode.NormalMode, win);
             }
         }
 
@@ -167,10 +167,10 @@ namespace Pelvera.SPInsight.UserControls
             shutdownAction.Height = height;
             shutdownAction.Width = 320;
             shutdownAction.ErrorMessage.Text = message;
-            // Setting the owner to err's window handle keeps the confirmation dialog tied to that
+            // Setting the owner to ownerWindow's window handle keeps the confirmation dialog tied to that
             // window. This handle-based owner is used in place of the WPF Owner property.
             System.Windows.Interop.WindowInteropHelper windowInteropHelper = 
-                new System.Windows.Interop.WindowInteropHelper(shutdownAction) { Owner = new System.Windows.Interop.WindowInteropHelper(err).Handle };
+                new System.Windows.Interop.WindowInteropHelper(shutdownAction) { Owner = new System.Windows.Interop.WindowInteropHelper(ownerWindow).Handle };
             shutdownAction.ShowDialog();
             result = shutdownAction.Result;
             return result;
@@ -744,10 +744,10 @@ namespace Pelvera.SPInsight.UserControls
             // Et3hJZ is cleared before the dialog opens.
             Et3hJZ = null;
             Dialogs.SQLSettings sql = new Dialogs.SQLSettings(true, this);
-            // When err is null, the dialog opens without an owner.
-            if (err != null)
+            // When ownerWindow is null, the dialog opens without an owner.
+            if (ownerWindow != null)
             {
-                sql.Owner = err;
+                sql.Owner = ownerWindow;
             }
             sql.Activate();
             sql.ShowDialog();
@@ -756,9 +756,9 @@ namespace Pelvera.SPInsight.UserControls
         private void Provisiondetails(object sender, RoutedEventArgs e)
         {
             Dialogs.SQLSettings sql = new Dialogs.SQLSettings(true, this);
-            if (err != null)
+            if (ownerWindow != null)
             {
-                sql.Owner = err;
+                sql.Owner = ownerWindow;
             }
             sql.Activate();
             sql.ShowDialog();
@@ -783,17 +783,17 @@ namespace Pelvera.SPInsight.UserControls
             // AgentViewModel. A different sender causes a null dereference.
             ContentPresenter contentPresenter = button.TemplatedParent as ContentPresenter;
             AgentViewModel provisionAgent = contentPresenter.Content as AgentViewModel;
-            StgBPZ = new Dialogs.CommonSettings(provisionAgent, enhKL, setting);
-            StgBPZ.Owner = err;
-            StgBPZ.Activate();
-            StgBPZ.ShowDialog();
+            settingsDailogue = new Dialogs.CommonSettings(provisionAgent, _welcomepage, setting);
+            settingsDailogue.Owner = ownerWindow;
+            settingsDailogue.Activate();
+            settingsDailogue.ShowDialog();
         }
 
         private void GotFocus(object sender, MouseButtonEventArgs e)
         {
             Dialogs.SQLSettings sqlSetting = new Dialogs.SQLSettings(true, this);
-            // Unlike GearSetting, this method sets the owner without checking err for null.
-            sqlSetting.Owner = err;
+            // Unlike GearSetting, this method sets the owner without checking ownerWindow for null.
+            sqlSetting.Owner = ownerWindow;
             sqlSetting.Activate();
             sqlSetting.ShowDialog();
         }
@@ -829,7 +829,7 @@ namespace Pelvera.SPInsight.UserControls
                     AgentViewModel agentViewModel = contentPresenter.Content as AgentViewModel;
                     if (agentViewModel != null)
                     {
-                        LoadFarmInCurrentWindow(agentViewModel);
+                        LoadWebapplicationPage(agentViewModel);
                     }
                 }
             }
@@ -846,9 +846,9 @@ namespace Pelvera.SPInsight.UserControls
                 if ((e.Key == Key.Return))
                 {
                     AgentViewModel agentViewModel = Dz0vc.SelectedItem as AgentViewModel;
-                    // A null selection is passed straight to LoadFarmInCurrentWindow. Any
+                    // A null selection is passed straight to LoadWebapplicationPage. Any
                     // resulting exception is logged by the catch.
-                    LoadFarmInCurrentWindow(agentViewModel);
+                    LoadWebapplicationPage(agentViewModel);
                 }
             }
             catch (Exception ex)
@@ -874,9 +874,9 @@ namespace Pelvera.SPInsight.UserControls
                 ContextInfo contextInfo = contentPresenter.Content as ContextInfo;
                 // The favourite list is hidden and the connect panel shown before the ConnectAgent
                 // is created.
-                enhKL.favouriteFarmPanel.Visibility = Visibility.Collapsed;
-                enhKL.connectAgentPanel.Visibility = Visibility.Visible;
-                enhKL.farmProperty = new ConnectAgent(enhKL, ApplicationMode.NormalMode, contextInfo);
+                _welcomepage.favouriteFarmPanel.Visibility = Visibility.Collapsed;
+                _welcomepage.connectAgentPanel.Visibility = Visibility.Visible;
+                _welcomepage.farmProperty = new ConnectAgent(_welcomepage, ApplicationMode.NormalMode, contextInfo);
             }
             catch (Exception ex)
             {
@@ -892,22 +892,22 @@ namespace Pelvera.SPInsight.UserControls
                 ContentPresenter contentPresenter = button.TemplatedParent as ContentPresenter;
                 ContextInfo contextInfo = contentPresenter.Content as ContextInfo;
                 // Each click creates a new ConnectAgent and a new popup, replacing the one held in
-                // enhKL.
-                enhKL.farmProperty = new ConnectAgent(contextInfo, enhKL);
-                enhKL.farmPopup = new Popup();
-                enhKL.farmPopup.PlacementTarget = button;
-                enhKL.farmPopup.Child = enhKL.farmProperty;
-                enhKL.farmPopup.Focusable = true;
+                // _welcomepage.
+                _welcomepage.farmProperty = new ConnectAgent(contextInfo, _welcomepage);
+                _welcomepage.farmPopup = new Popup();
+                _welcomepage.farmPopup.PlacementTarget = button;
+                _welcomepage.farmPopup.Child = _welcomepage.farmProperty;
+                _welcomepage.farmPopup.Focusable = true;
                 // StaysOpen set to false closes the popup on a click outside it. Escape is bound
                 // below for the keyboard case.
-                enhKL.farmPopup.StaysOpen = false;
+                _welcomepage.farmPopup.StaysOpen = false;
                 // A newly created popup starts closed, so this toggle opens it.
-                enhKL.farmPopup.IsOpen = !enhKL.farmPopup.IsOpen;
+                _welcomepage.farmPopup.IsOpen = !_welcomepage.farmPopup.IsOpen;
                 // esd keeps this popup so the Escape handler can read its state.
-                esd = enhKL.farmPopup;
+                esd = _welcomepage.farmPopup;
                 RoutedCommand closeCommand = new RoutedCommand();
                 closeCommand.InputGestures.Add(new KeyGesture(Key.Escape));
-                enhKL.farmPopup.CommandBindings.Add(new CommandBinding(closeCommand, ClosePopupCommand_Executed));
+                _welcomepage.farmPopup.CommandBindings.Add(new CommandBinding(closeCommand, ClosePopupCommand_Executed));
             }
             catch (Exception ex)
             {
@@ -919,11 +919,11 @@ namespace Pelvera.SPInsight.UserControls
         {
             try
             {
-                if (enhKL != null && enhKL.farmPopup != null)
+                if (_welcomepage != null && _welcomepage.farmPopup != null)
                 {
                     // The open state is toggled from esd, which is the popup stored when it was
                     // last opened.
-                    enhKL.farmPopup.IsOpen = !esd.IsOpen;
+                    _welcomepage.farmPopup.IsOpen = !esd.IsOpen;
                 }
             }
             catch (Exception ex)
@@ -936,21 +936,21 @@ namespace Pelvera.SPInsight.UserControls
         {
             try
             {
-                if (erw > 0)
+                if (PageIndex > 0)
                 {
-                    erw--;
-                    eru.View.Refresh();
-                    etm.Content = erw + 1;
-                    etn.Content = domdt;
-                    // When the first page is reached, etk is hidden again.
-                    if (erw < 1)
+                    PageIndex--;
+                    agrListView.View.Refresh();
+                    lbl_PageNumber.Content = PageIndex + 1;
+                    lbl_TotalPages.Content = pages;
+                    // When the first page is reached, btn_PreviousPage is hidden again.
+                    if (PageIndex < 1)
                     {
-                        etk.Visibility = Visibility.Collapsed;
+                        btn_PreviousPage.Visibility = Visibility.Collapsed;
                     }
                 }
                 else
                 {
-                    etk.Visibility = Visibility.Collapsed;
+                    btn_PreviousPage.Visibility = Visibility.Collapsed;
                 }
             }
             catch (Exception ex)
@@ -1157,9 +1157,9 @@ namespace Pelvera.SPInsight.UserControls
         private void Home_Click(object sender, RoutedEventArgs e)
         {
             Dialogs.RegisterAgent registerAgent = new Dialogs.RegisterAgent(this);
-            // The registration dialog is owned by err and is modal, so the page stays blocked
+            // The registration dialog is owned by ownerWindow and is modal, so the page stays blocked
             // until the dialog closes.
-            registerAgent.Owner = err;
+            registerAgent.Owner = ownerWindow;
             registerAgent.Activate();
             registerAgent.ShowDialog();
         }

@@ -87,7 +87,7 @@ namespace Pelvera.SPInsight.UserControls
             // The web application paging values are recomputed before the favourite web
             // application view is refreshed, in the same order as for agents.
             SelectAgent FAgent = (SelectAgent)d;
-            FAgent.UpdateWebRecordPageProperty();
+            FAgent.LoadFavouriteFarmPager();
             FAgent.Webappprovider.View.Refresh();
         }
 

@@ -236,7 +236,7 @@ namespace Pelvera.SPInsight.UserControls
 
                             // The dialog is owned by the parent window so that it stays in front
                             // of it while modal.
-                            control.Owner = (Window)this.ParentWindow;
+                            control.Owner = (Window)this.ownerWindow;
 
                             control.Activate();
 
@@ -255,7 +255,7 @@ namespace Pelvera.SPInsight.UserControls
 
                             control.successMessage.Visibility = Visibility.Collapsed;
 
-                            control.Owner = (Window)this.ParentWindow;
+                            control.Owner = (Window)this.ownerWindow;
 
                             control.Activate();
 
@@ -273,7 +273,7 @@ namespace Pelvera.SPInsight.UserControls
                         // markup.
                         control.txtMessageBar.Text = "Please select an agent to ping.";
 
-                        control.Owner = (Window)this.ParentWindow;
+                        control.Owner = (Window)this.ownerWindow;
 
                         control.Activate();
 

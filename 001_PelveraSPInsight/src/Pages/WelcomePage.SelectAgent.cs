@@ -1,0 +1,31 @@
+namespace Pelvera.SPInsight.Pages
+{
+    using Pelvera.SPInsight.UserControls;
+
+    /// <summary>
+    /// The agent list (SelectAgent) the welcome page shows in homeFrame. The settings pages,
+    /// the connect pages and the dialogs reach it under several names; each name below points
+    /// at this one page.
+    /// </summary>
+    public partial class WelcomePage
+    {
+        /// <summary>The agent list shown in homeFrame.</summary>
+        internal SelectAgent homePage;
+
+        internal SelectAgent app { get { return homePage; } }
+
+        internal SelectAgent siteInsight { get { return homePage; } }
+
+        internal SelectAgent SiteAgentBox { get { return homePage; } }
+
+        internal SelectAgent welcomePageData { get { return homePage; } }
+
+        internal SelectAgent agentSettings { get { return homePage; } }
+
+        internal SelectAgent agentSettingsControl { get { return homePage; } }
+
+        internal SelectAgent sitecollectionpath { get { return homePage; } }
+
+        internal SelectAgent welcomeSwitchcontext { get { return homePage; } }
+    }
+}
