@@ -13,6 +13,12 @@ namespace Pelvera.SPInsight
         /// <summary>The start page shown in the main frame: menu, welcome page and settings.</summary>
         public HomeMain homeMain { get; set; }
 
+        partial void ShowStartPage()
+        {
+            homeMain = new HomeMain();
+            mainFrame.Navigate(homeMain);
+        }
+
         /// <summary>The HomeMain that holds the welcome page (ConnectAgent's name for homeMain).</summary>
         public HomeMain welcomeContainer
         {
@@ -26,6 +32,19 @@ namespace Pelvera.SPInsight
         {
             get { return contextPage; }
             set { contextPage = value; }
+        }
+
+        /// <summary>The context page shown now (the context page's own name for contextPage).</summary>
+        public contextPage activeContextPage
+        {
+            get { return contextPage; }
+            set { contextPage = value; }
+        }
+
+        /// <summary>The main frame, under the name the context page reads its history from.</summary>
+        public System.Windows.Controls.Frame bls
+        {
+            get { return mainFrame; }
         }
 
         /// <summary>The connect page of the site being connected.</summary>

@@ -23,7 +23,11 @@ namespace Pelvera.SPInsight
             RefreshVisibility = new RefreshActionForDashBoard();
             LoginUserName = new LoginUser();
             InitializeComponent();
+            ShowStartPage();
         }
+
+        /// <summary>Puts the start page in the main frame (Home.Pages.cs).</summary>
+        partial void ShowStartPage();
 
         #region Shared state
 

@@ -257,6 +257,17 @@ namespace Pelvera.SPInsight.Core
                 OnPropertyChanged("UserName");
             }
         }
+        /// <summary>The web application the site collection belongs to (ConnectAgent reads it).</summary>
+        private Guid webApplicationUniqueId = Guid.Empty;
+        public Guid WebApplicationUniqueId
+        {
+            get { return webApplicationUniqueId; }
+            set
+            {
+                webApplicationUniqueId = value;
+                OnPropertyChanged("WebApplicationUniqueId");
+            }
+        }
         #endregion
     }
 

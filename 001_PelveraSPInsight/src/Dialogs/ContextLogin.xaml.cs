@@ -53,17 +53,17 @@ namespace Pelvera.SPInsight.Dialogs
                     this.site.welcomePage.ConnectAgent = new ConnectAgent(this.site, this.siteCollectionModel.URL, siteCollectionModel.UserName);
                     this.LayoutRoot.Children.Add(this.site.welcomePage.ConnectAgent);
                     // ParentType is set to 4 in both branches.
-                    this.site.welcomePage.ConnectAgent.ConnectAgentView.ParentType = 4;
+                    this.site.welcomePage.ConnectAgent.btnClose.ParentType = 4;
                 }
                 else
                 {
                     this.welcome.ConnectAgent = new ConnectAgent(this.contextInfo, this.welcome);
                     // Any earlier password is cleared before the control is shown, so the user
                     // always types it again.
-                    this.welcome.ConnectAgent.txtPassword.Password = "";
-                    this.welcome.ConnectAgent.txtPassword.Focus();
+                    this.welcome.ConnectAgent.Password.Password = "";
+                    this.welcome.ConnectAgent.Password.Focus();
                     this.LayoutRoot.Children.Add(this.welcome.ConnectAgent);
-                    this.welcome.ConnectAgent.ConnectAgentView.ParentType = 4;
+                    this.welcome.ConnectAgent.btnClose.ParentType = 4;
                 }
             }
             catch (Exception error)

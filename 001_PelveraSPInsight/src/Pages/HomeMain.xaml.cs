@@ -25,7 +25,7 @@ namespace Pelvera.SPInsight.Pages
         Settings _settings;
         Connect _connect;
         LiveCompare _liveCompare;
-        LiveCompareSettings liveCompareSettings;
+        internal LiveCompareSettings liveCompareSettings;
         NotificationCenterPage _notificationPage;
         TaskBoard _taskBoard;
         

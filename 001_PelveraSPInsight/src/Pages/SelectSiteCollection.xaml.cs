@@ -65,8 +65,20 @@ namespace Pelvera.SPInsight.Pages
         AgentViewModel av;
         internal Popup storeLoginPopUp = new Popup();
         internal Popup SwitchPopUp { get; set; }
-        WelcomePage welcomePage;
+        internal WelcomePage welcomePage;
         internal List<ConnectedUser> links = new List<ConnectedUser>();
+        /// <summary>Cancels the connection the ConnectAgent of this page runs (set by ConnectAgent).</summary>
+        internal System.Threading.CancellationTokenSource Cts;
+        /// <summary>The sign-in dialog NavigateToDashBoard opens; ConnectAgent closes it once connecting starts.</summary>
+        internal ContextLogin credentialDialog;
+        // ConnectAgent's names for this page's parts: the site list, the title, the connecting panel,
+        // the chosen site, the agent list and the sign-in pop-up.
+        internal Grid ContentPanel { get { return gridRecentlyConnected; } }
+        internal StackPanel MessagePanel { get { return stackTitle; } }
+        internal StackPanel SPLC { get { return userDetails; } }
+        internal SiteCollectionModel selectedSite { get { return siteListBox.SelectedItem as SiteCollectionModel; } }
+        internal SelectAgent switchContext { get { return agentSettings; } }
+        internal Popup popup { get { return storeLoginPopUp; } }
 
         #region Events
 
@@ -383,7 +395,7 @@ namespace Pelvera.SPInsight.Pages
             {
                 if (welcomePage.connectAgentControl != null)
                 {
-                    welcomePage.connectAgentControl.source.Cancel();
+                    welcomePage.connectAgentControl.Cts.Cancel();
                 }
             }
 
@@ -414,7 +426,7 @@ namespace Pelvera.SPInsight.Pages
                     // selection.
                     if (selectWebApplication != null)
                     {
-                        av = selectWebApplication.agentManager;
+                        av = selectWebApplication.SelectedAgentModel;
                     }
                     else if (agentSettings != null)
                     {
@@ -504,6 +516,7 @@ namespace Pelvera.SPInsight.Pages
 
                                     siteCollectionModel.Title = siteCollection.Title;
                                     siteCollectionModel.URL = siteCollection.Url;
+                                    siteCollectionModel.WebApplicationUniqueId = siteCollection.WebApplication.UniqueId;
                                     // The stored database value carries an "SPContentDatabase
                                     // Name=" prefix; only the bare database name is shown.
                                     siteCollectionModel.SiteCollectionContentDB = siteCollection.SiteCollectionContentDB.Replace("SPContentDatabase Name=", "");
@@ -609,7 +622,7 @@ namespace Pelvera.SPInsight.Pages
                 if (!flag)
                 {
                     var mw = System.Windows.Application.Current.MainWindow as Home;
-                    ContextLogin login = new ContextLogin(this, siteCollectionModel);
+                    ContextLogin login = credentialDialog = new ContextLogin(this, siteCollectionModel);
                     // The dialog is owned by the main window so it stays above it and blocks it
                     // while open.
                     login.Owner = mw as Home;

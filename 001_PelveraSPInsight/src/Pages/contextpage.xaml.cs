@@ -11,7 +11,7 @@ using Pelvera.Windows.Application.Logging;
 using System.Linq;
 using System.Windows.Navigation;
 using System.IO;
-using MenuItem = Pelvera.SPInsight.Models.MenuItem;
+using MenuItem = Pelvera.SPInsight.Metro.MetroMenuItem;
 
 namespace Pelvera.SPInsight.Pages
 {
