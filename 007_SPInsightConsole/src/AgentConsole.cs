@@ -235,7 +235,7 @@ namespace SPInsightConsole
                 {
                     // A null result from deserialization leaves every field at its designer
                     // default.
-                    agentSettingsDetails = XmlSerializationManager<AgentSettings>.Deserialize(appDataFolder + "\\" + "AgentSettings.xml");
+                    agentSettingsDetails = Pelvera.SPInsight.Core.XmlSerializationManager<AgentSettings>.Deserialize(appDataFolder + "\\" + "AgentSettings.xml");
                     if (agentSettingsDetails != null)
                     {
                         string portdetailsFromSettingsFile = agentSettingsDetails.PortNumber;
@@ -284,7 +284,7 @@ namespace SPInsightConsole
                     Directory.CreateDirectory(appDataFolder);
                 }
                 Log.WriteLog(LogLevel.Information, "ChangePortServices", appDataFolder, "Directory created");
-                XmlSerializationManager<AgentSettings>.Serialize(agentDetails, appDataFolder + "\\" + "AgentSettings.xml");
+                Pelvera.SPInsight.Core.XmlSerializationManager<AgentSettings>.Serialize(agentDetails, appDataFolder + "\\" + "AgentSettings.xml");
             }
             catch (Exception ex)
             {

@@ -93,8 +93,8 @@ namespace AgentCore
                     {
                         messageObj.initializationcongString = nav.SelectSingleNode("//ConString").Value;
 
-                        messageObj.initializationcongString = BririVan.Models.Utility.Decrypt(messageObj.initializationcongString);
-                        messageObj.initializationcongString = BririVan.Models.Utility.Decrypt(messageObj.initializationcongString.Replace("SPINSIGHT", ""));
+                        messageObj.initializationcongString = Pelvera.SPInsight.Core.Models.Utility.Decrypt(messageObj.initializationcongString);
+                        messageObj.initializationcongString = Pelvera.SPInsight.Core.Models.Utility.Decrypt(messageObj.initializationcongString.Replace("SPINSIGHT", ""));
                     }
                     if (nav.SelectSingleNode("//DateRange") != null)
                     {

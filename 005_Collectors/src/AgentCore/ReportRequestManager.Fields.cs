@@ -15,7 +15,7 @@ namespace AgentCore
     internal partial class ReportRequestManager
     {
         internal XPathDocument _document;
-        internal BririVan.IBroadcastServiceCallBack _callBack;
+        internal Pelvera.SPInsight.Core.Communication.IBroadcastServiceCallback _callBack;
         internal FolderWatcher folderWatcher;
         internal XmlWriterSettings xmlSettings;
         internal AgentStreams processStatusMessage;
@@ -107,7 +107,7 @@ namespace AgentCore
         internal ulong iq;
         internal double TaLl;
 
-        internal BririVan.IBroadcastServiceCallBack hq { get { return _callBack; } }
+        internal Pelvera.SPInsight.Core.Communication.IBroadcastServiceCallback hq { get { return _callBack; } }
         internal FolderWatcher hr { get { return folderWatcher; } }
         internal List<string> hs { get { return Settings; } }
         internal string ht { get { return strJobId; } }

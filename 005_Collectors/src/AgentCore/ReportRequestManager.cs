@@ -37,7 +37,7 @@ namespace AgentCore
         /// Constructor.
         /// </summary>
         /// <param name="streamMessage">Stream message object</param>
-        internal ReportRequestManager(Stream streamMessage, BririVan.IBroadcastServiceCallBack callBack)
+        internal ReportRequestManager(Stream streamMessage, Pelvera.SPInsight.Core.Communication.IBroadcastServiceCallback callBack)
         {
            
             ScopeInfo = new List<string>();

@@ -8,16 +8,21 @@ namespace BririVan
     using AgentCore;
     using DataCollection;
     using Models;
+    using Pelvera.SPInsight.Core.Communication;
 
     [ServiceBehavior(InstanceContextMode = InstanceContextMode.PerSession, ConcurrencyMode = ConcurrencyMode.Multiple)]
     public class BroadcastService : IBroadcastService
     {
-        public IBroadcastServiceCallBack _proxy
+        public IBroadcastServiceCallback _proxy
         {
             get
             {
-                return OperationContext.Current.GetCallbackChannel<IBroadcastServiceCallBack>();
+                return OperationContext.Current.GetCallbackChannel<IBroadcastServiceCallback>();
             }
+        }
+
+        public void Dispose()
+        {
         }
 
         public static bool Copy(Stream source, Stream destination)
@@ -45,12 +50,12 @@ namespace BririVan
             if (Copy(data, destination))
             {
                 destination.Position = 0L;
-                Action<CallbackRequest<MemoryStream, IBroadcastServiceCallBack>> processTask = X509 =>
+                Action<CallbackRequest<MemoryStream, IBroadcastServiceCallback>> processTask = X509 =>
                 {
                     ReportRequestManager handler = new ReportRequestManager(X509.RequestStream, X509.Proxy);
                     handler.ProcessRequest();
                 };
-              ThreadPoolHelper.QueueOnThreadPool(new CallbackRequest<MemoryStream, IBroadcastServiceCallBack>(destination, _proxy), processTask);
+              ThreadPoolHelper.QueueOnThreadPool(new CallbackRequest<MemoryStream, IBroadcastServiceCallback>(destination, _proxy), processTask);
             }
         }
 

@@ -11,7 +11,7 @@ namespace DataCollection
 		protected object CurrentObject;
 
 		/// <summary>The client's callback channel, under the name some collectors use.</summary>
-		protected BririVan.IBroadcastServiceCallBack NotificationSender
+		protected Pelvera.SPInsight.Core.Communication.IBroadcastServiceCallback NotificationSender
 		{
 			get { return this.BroadcastCallback; }
 		}

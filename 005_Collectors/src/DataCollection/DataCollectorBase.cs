@@ -7,7 +7,7 @@ namespace DataCollection
 {
 	internal abstract partial class DataCollectorBase : ICollector
 	{
-		protected BririVan.IBroadcastServiceCallBack BroadcastCallback;
+		protected Pelvera.SPInsight.Core.Communication.IBroadcastServiceCallback BroadcastCallback;
 
 		protected string CollectorName;
 

@@ -80,7 +80,7 @@ namespace DataCollection
                 {
                     string tmpPath = string.Format("{0}\\Pelvera\\{1}", Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Dockit SharePoint Manager Service");
                     AgentSettings AS = new AgentSettings();
-                    AS = XmlSerializationManager<AgentSettings>.Deserialize(tmpPath + "\\AgentSettings.xml");
+                    AS = Pelvera.SPInsight.Core.XmlSerializationManager<AgentSettings>.Deserialize(tmpPath + "\\AgentSettings.xml");
 
                     // Getting Agent Password
                     System.Net.NetworkCredential myCredentials;
@@ -89,8 +89,8 @@ namespace DataCollection
                     string agentPassword = "";
                     try
                     {
-                        agentPassword = Utility.Encrypt(myCredentials.Password);
-                        agentPassword = Utility.Encrypt(agentPassword + "SPINSIGHT");
+                        agentPassword = Pelvera.SPInsight.Core.Models.Utility.Encrypt(myCredentials.Password);
+                        agentPassword = Pelvera.SPInsight.Core.Models.Utility.Encrypt(agentPassword + "SPINSIGHT");
                     }
                     catch (Exception ex)
                     {

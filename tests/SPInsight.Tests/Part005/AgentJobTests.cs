@@ -217,7 +217,7 @@ namespace SPInsight.Tests.Part005
     }
 
     /// <summary>The client end of the callback contract: keeps every message it is sent.</summary>
-    internal sealed class CallbackRecorder : IBroadcastServiceCallBack
+    internal sealed class CallbackRecorder : Pelvera.SPInsight.Core.Communication.IBroadcastServiceCallback
     {
         internal readonly List<XElement> Messages = new List<XElement>();
 
@@ -230,6 +230,10 @@ namespace SPInsight.Tests.Part005
         public void OnActivityLog(Stream data)
         {
             data.Dispose();
+        }
+
+        public void Dispose()
+        {
         }
     }
 

@@ -4,6 +4,7 @@ using System.Collections.Generic;
 using System.ServiceModel;
 using System.Xml.Linq;
 using agent::BririVan;
+using Pelvera.SPInsight.Core.Communication;
 using Microsoft.SharePoint.Administration;
 using Xunit;
 

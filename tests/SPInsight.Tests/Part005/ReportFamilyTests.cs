@@ -157,7 +157,7 @@ namespace SPInsight.Tests.Part005
             string settingsFile = folder + "\\AgentSettings.xml";
             string before = File.Exists(settingsFile) ? File.ReadAllText(settingsFile) : null;
             Directory.CreateDirectory(folder);
-            XmlSerializationManager<AgentSettings>.Serialize(new AgentSettings { UserName = "CONTOSO\\agent005" }, settingsFile);
+            Pelvera.SPInsight.Core.XmlSerializationManager<AgentSettings>.Serialize(new AgentSettings { UserName = "CONTOSO\\agent005" }, settingsFile);
             ProfileManagerBase.AddProfile("CONTOSO\\agent005", "Secret5!");
             try
             {

@@ -44,7 +44,7 @@ namespace SPInsight.Tests.Part007
                     Assert.Equal("8799", Field<TextBox>(reloaded, "portNumberTextBox").Text);
                     Assert.Equal(Environment.MachineName, Field<TextBox>(reloaded, "serverNameTextBox").Text);
                 }
-                Assert.Equal("contoso\\agentuser", XmlSerializationManager<AgentSettings>.Deserialize(settingsFile).UserName);
+                Assert.Equal("contoso\\agentuser", Pelvera.SPInsight.Core.XmlSerializationManager<AgentSettings>.Deserialize(settingsFile).UserName);
             }
             finally
             {

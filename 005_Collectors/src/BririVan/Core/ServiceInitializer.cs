@@ -85,7 +85,7 @@ namespace BririVan.Core
                 string propertyPath = string.Format(@"{0}\Pelvera\{1}", Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), Application.ProductName);
                 if (File.Exists(propertyPath + @"\AgentSettings.xml"))
                 {
-                    _settings = XmlSerializationManager<AgentSettings>.Deserialize(propertyPath + @"\AgentSettings.xml");
+                    _settings = Pelvera.SPInsight.Core.XmlSerializationManager<AgentSettings>.Deserialize(propertyPath + @"\AgentSettings.xml");
                     return _settings;
                 }
                 else
@@ -98,7 +98,7 @@ namespace BririVan.Core
                     _settings.PortNumber = defaultPort;
                     if (!Directory.Exists(propertyPath))
                         Directory.CreateDirectory(propertyPath);
-                    XmlSerializationManager<AgentSettings>.Serialize(_settings, propertyPath + @"\AgentSettings.xml");
+                    Pelvera.SPInsight.Core.XmlSerializationManager<AgentSettings>.Serialize(_settings, propertyPath + @"\AgentSettings.xml");
                     return _settings;
                 }
             }
