@@ -47,8 +47,9 @@ namespace Pelvera.SPInsight
             get { return mainFrame; }
         }
 
-        /// <summary>The connect page of the site being connected.</summary>
-        public ConnectAgent connectAgent { get; set; }
+        /// <summary>The context page of the connected site, whose reports, history and task
+        /// parts the task board and the history page open.</summary>
+        public contextPage connectAgent { get { return contextPage; } }
 
         /// <summary>The connect page whose credential pop-up is open.</summary>
         public ConnectAgent activeConnectAgent { get; set; }

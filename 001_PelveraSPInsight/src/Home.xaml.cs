@@ -11,7 +11,7 @@ namespace Pelvera.SPInsight
     /// Application.Current.MainWindow. It holds the breadcrumbs, the notification collections,
     /// the side menu and the state the pages share.
     /// </summary>
-    public partial class Home : Window
+    public partial class Home : MainWindow
     {
         /// <summary>Top-level pages: only one of their breadcrumbs stays at a time.</summary>
         private static readonly string[] TopLevelPages = { "Home", "Live Comparison", "Dashboard", "Settings", "Connect", "SQL Settings", "SharePoint Settings", "Select Site", "Context", "Connect Sites/Lists", "Notification Center", "About", "Help" };

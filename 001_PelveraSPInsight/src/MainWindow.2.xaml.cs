@@ -229,10 +229,10 @@ namespace Pelvera.SPInsight
                 // The activity log is kept under Public Documents and is shared by all users. The
                 // Job, Tasks, Config and CompletedTask folders below are created under the current
                 // user's Documents.
-                vnGfXZ = Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) + @"\Dockit SharePoint Manager\ActivityLog";
-                if (!Directory.Exists(vnGfXZ))
+                LogDirectoryPath = Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments) + @"\Dockit SharePoint Manager\ActivityLog";
+                if (!Directory.Exists(LogDirectoryPath))
                 {
-                    Directory.CreateDirectory(vnGfXZ);
+                    Directory.CreateDirectory(LogDirectoryPath);
                 }
                 //To create job folder
                 string _jobFolderPath = Environment.GetFolderPath(Environment.SpecialFolder.Personal) + @"\Dockit SharePoint Manager\Job";
@@ -277,10 +277,10 @@ namespace Pelvera.SPInsight
                 {
                     Directory.CreateDirectory(appdataPath);
                 }
-                glj = string.Format(@"{0}\{1}", Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments), "Dockit SharePoint Manager");
-                if (!Directory.Exists(glj))
+                filesPath = string.Format(@"{0}\{1}", Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments), "Dockit SharePoint Manager");
+                if (!Directory.Exists(filesPath))
                 {
-                    Directory.CreateDirectory(glj);
+                    Directory.CreateDirectory(filesPath);
                 }
                 // This is where the log writer is created, and every WriteToLog call that runs
                 // earlier depends on it. The log is written to the ErrorLog folder below the
@@ -289,7 +289,7 @@ namespace Pelvera.SPInsight
                 ErrorLog.ActiveErrorLogWriter.ProductLongName = "GenC2.AvalonClient";
                 ErrorLog.ActiveErrorLogWriter.ProductName = "Task Manager";
                 ErrorLog.ActiveErrorLogWriter.ProductVersion = "1.0";
-                ErrorLog.ActiveErrorLogWriter.ErrorLogPath = glj + @"\ErrorLog";
+                ErrorLog.ActiveErrorLogWriter.ErrorLogPath = filesPath + @"\ErrorLog";
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("App Start", "", "");
             }
             catch (Exception ex)
@@ -560,7 +560,7 @@ namespace Pelvera.SPInsight
                     _titlePanel.Children.Add(_closeButton);
                     // The tab item is added to the tab control inside this using block and stays
                     // in the tab control after the block has ended.
-                    using (c.MzOhH _item = new c.MzOhH())
+                    using (DisposableTabItem _item = new DisposableTabItem())
                     {
                         _item.Content = treeGridView;
                         _item.Tag = ActionType.ViewCompare;
@@ -617,7 +617,6 @@ namespace Pelvera.SPInsight
             try
             {
                 StackPanel closeTab = a as StackPanel;
-                new OWDZ8Z.aw();
                 // Queues the tab to be added to the current thread's dispatcher. When this runs on
                 // the UI thread, Dispatcher.Run inside the callback starts a nested message loop
                 // that does not return until the dispatcher shuts down.

@@ -129,7 +129,7 @@ namespace Pelvera.SPInsight
                         string Tag = objTask.Tag;
 
                         string TaskDesc = objTask.TaskDescription;
-                        ModifySnapshotTask(TaskName, Tag, TaskDesc);
+                        RunNowTask(TaskName, Tag, TaskDesc);
                 }
 
             }
@@ -152,7 +152,7 @@ namespace Pelvera.SPInsight
                 TaskViewModel objTask = gng.SelectedItem as TaskViewModel;
                 if (objTask != null)
                 {
-                    // Stores the selected task name in _taskName before LoadSnapShotRunner runs.
+                    // Stores the selected task name in _taskName before EditTask runs.
                     _taskName = objTask.TaskName;
                     TaskType typeOfTask;
                     if (objTask.Tag == "T101")
@@ -163,7 +163,7 @@ namespace Pelvera.SPInsight
                     {
                         typeOfTask = TaskType.T301;
                     }
-                    LoadSnapShotRunner(objTask.TaskName, typeOfTask);
+                    EditTask(objTask.TaskName, typeOfTask);
                 }
             }
             catch (Exception)

@@ -16,9 +16,11 @@ using Pelvera.SPInsight.UserControls;
 namespace Pelvera.SPInsight
 {
     /// <summary>
-    /// Interaction logic for MainWindow.xaml
+    /// Interaction logic for MainWindow: the window has no XAML of its own (its elements are built by
+    /// MainWindow.Join through Connect); it is Home's base, and a XAML root may not be an
+    /// IComponentConnector, so it implements only IStyleConnector.
     /// </summary>
-    public partial class MainWindow : Window, IActions, IDisposable, System.Windows.Markup.IComponentConnector, System.Windows.Markup.IStyleConnector
+    public partial class MainWindow : Window, IActions, IDisposable, System.Windows.Markup.IStyleConnector
     {
         [System.CodeDom.Compiler.GeneratedCodeAttribute("PresentationBuildTasks", "4.0.0.0")]
         [System.Diagnostics.DebuggerNonUserCodeAttribute()]

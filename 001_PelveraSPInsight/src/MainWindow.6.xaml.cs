@@ -237,7 +237,7 @@ namespace Pelvera.SPInsight
         }
 
         /// <summary>
-        /// ItemsCount must not exceed the number of entries in ids.SnapShotActivityItemData, or the
+        /// ItemsCount must not exceed the number of entries in the snapshot list (gnj), or the
         /// lookup by index throws. Zero or a negative count skips deletion and reload but still
         /// clears the tab selection.
         /// </summary>
@@ -256,7 +256,7 @@ namespace Pelvera.SPInsight
                             {
                                 // The delegate captures i. Because the await finishes only after
                                 // the delegate has run, it reads the current iteration's index.
-                                activityTag = this.ExtractActivityTag(ids.SnapShotActivityItemData[i]);
+                                activityTag = this.ExtractActivityTag(gnj.Items[i]);
                             }
                             ));
 

@@ -19,6 +19,7 @@ using ComboBox = System.Windows.Controls.ComboBox;
 using FontFamily = System.Windows.Media.FontFamily;
 using MessageBox = System.Windows.MessageBox;
 using Timer = System.Threading.Timer;
+using Information = Pelvera.SPInsight.Core.Models.TaskViewModel;
 #endregion
 
 namespace Pelvera.SPInsight

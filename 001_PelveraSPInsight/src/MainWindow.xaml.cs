@@ -26,6 +26,7 @@ using System.Security.Cryptography.X509Certificates;
 using Pelvera.Windows.Application.Logging;
 using Pelvera.Windows.Application;
 using Pelvera.Windows.Application.Schedule;
+using TempLog = Pelvera.SPInsight.Core.TaskStatusMonitor;
 
 namespace Pelvera.SPInsight
 {
@@ -525,7 +526,7 @@ namespace Pelvera.SPInsight
                         break;
                     case TaskType.T301:
                         _liveCompareSettings = LiveCompareSettings.CreateInstance(taskname, TaskType.T301.ToString(), TaskManagerBase.TasksFolderPath);
-                        UserControls.LiveCompare livecompare = new UserControls.LiveCompare(_liveCompareSettings, true);
+                        LiveCompare livecompare = new LiveCompare(_liveCompareSettings, true);
                         livecompare.btnTask.Text = "Edit Task ";
                         dPanel = new DockPanel();
                         dPanel.HorizontalAlignment = System.Windows.HorizontalAlignment.Center;
@@ -607,7 +608,7 @@ namespace Pelvera.SPInsight
                         {
                             // false opens the live compare control in create mode rather than edit
                             // mode.
-                            UserControls.LiveCompare LC301Loadobj = new UserControls.LiveCompare(_liveCompareSettings, false);
+                            LiveCompare LC301Loadobj = new LiveCompare(_liveCompareSettings, false);
                             dPanel = new DockPanel();
                             dPanel.Background = System.Windows.Media.Brushes.Transparent;
                             dPanel.HorizontalAlignment = System.Windows.HorizontalAlignment.Stretch;

@@ -518,6 +518,28 @@ namespace Pelvera.SPInsight.Core
             get { return m_provisionAgent; }
         }
 
+        private AgentSettings.AgentSettingsClass m_reportedAgent;
+
+        /// <summary>
+        /// The reported agent's entry in the agent settings (same server name and port), read once;
+        /// null when the event carries no agent or the settings hold no entry for it.
+        /// </summary>
+        public AgentSettings.AgentSettingsClass reportedAgent
+        {
+            get
+            {
+                if (m_reportedAgent == null && m_provisionAgent != null)
+                {
+                    AgentSettings settings = AgentSettings.CreateInstance(false);
+                    if (settings != null)
+                    {
+                        m_reportedAgent = settings.contextList.Find(m => m.AgentName == m_provisionAgent.ServerName && m.Port == m_provisionAgent.Port);
+                    }
+                }
+                return m_reportedAgent;
+            }
+        }
+
         internal AgentLoadEventArgs(bool isAgentLoad, ProvisionAgent provisionAgent)
         {
             this.m_isAgentLoad = isAgentLoad;

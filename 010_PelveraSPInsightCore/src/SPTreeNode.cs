@@ -220,7 +220,7 @@ namespace Pelvera.SPInsight.Core
 	/// One entry per source that a comparison node stands for. Unlike SPTreeNode, UniqueId here
 	/// cannot be null.
 	/// </summary>
-	public class SPTreeNodeInformation
+	public partial class SPTreeNodeInformation
 	{
 		/// <summary>
 		/// Gets or sets the job id.

@@ -20,7 +20,7 @@ namespace Pelvera.SPInsight.Compare
             /// </summary>
             public async Task Load()
             {
-                using (SharePointContext context = new SharePointContext(m_tracker.m_database.GetConnectionString()))
+                using (SharePointContext context = new SharePointContext(m_tracker.DBConnectionString.GetConnectionString()))
                 {
                     #region Clear content type data
                     // These removals of earlier results stay pending until the first save. The
@@ -30,26 +30,26 @@ namespace Pelvera.SPInsight.Compare
                     context.TargetSiteContentTypes.RemoveRange(context.TargetSiteContentTypes);
                     #endregion
                     //Get the primary job id.
-                    int primaryJobID = m_tracker.m_sptreeInfo.Where(m => m.IsPrimary == true).Select(m => m.JobId).FirstOrDefault();
+                    int primaryJobID = m_tracker.nodeInfoList.Where(m => m.IsPrimary == true).Select(m => m.JobId).FirstOrDefault();
                     #region Get Web list
                     List<Web> web = new List<Web>();
                     List<string> checkProperty = new List<string>();
-                    if (m_tracker.m_allWeb != null)
+                    if (m_tracker.compareDataModelWebs != null)
                     {
                         // Sites are matched across jobs by ServerRelativeUrl for DifferentAgent,
                         // otherwise by ID. The same rule picks Name or Id as the content type key
                         // further down.
-                        if (m_tracker.m_agentType == AgentType.DifferentAgent)
+                        if (m_tracker._agentType == AgentType.DifferentAgent)
                         {
-                            checkProperty.AddRange(m_tracker.m_allWeb.Select(item => item.ServerRelativeUrl).ToList());
+                            checkProperty.AddRange(m_tracker.compareDataModelWebs.Select(item => item.ServerRelativeUrl).ToList());
                         }
                         else
                         {
-                            checkProperty.AddRange(m_tracker.m_allWeb.Select(item => item.ID).ToList());
+                            checkProperty.AddRange(m_tracker.compareDataModelWebs.Select(item => item.ID).ToList());
                         }
                         // Only the primary job's webs go into web, so index positions refer to the
                         // primary copy of each site.
-                        web.AddRange(m_tracker.m_allWeb.Where(i => i.JobId == primaryJobID).ToList());
+                        web.AddRange(m_tracker.compareDataModelWebs.Where(i => i.JobId == primaryJobID).ToList());
                     }
                     // The set removes the repeated keys that the same site contributes once per
                     // job, so each site is compared once.
@@ -61,7 +61,7 @@ namespace Pelvera.SPInsight.Compare
                         foreach (string id in objects)
                         {
                             int index = 0;
-                            if (m_tracker.m_agentType == AgentType.DifferentAgent)
+                            if (m_tracker._agentType == AgentType.DifferentAgent)
                             {
                                 index = web.FindIndex(m => m.ServerRelativeUrl == id);
                             }
@@ -74,19 +74,19 @@ namespace Pelvera.SPInsight.Compare
                             // one included.
                             List<Web> site2 = new List<Web>();
 
-                            if (m_tracker.m_agentType == AgentType.DifferentAgent)
+                            if (m_tracker._agentType == AgentType.DifferentAgent)
                             {
-                                site2.AddRange(m_tracker.m_allWeb.Where(m => m.ServerRelativeUrl == id).ToList());
+                                site2.AddRange(m_tracker.compareDataModelWebs.Where(m => m.ServerRelativeUrl == id).ToList());
                             }
                             else
                             {
-                                site2.AddRange(m_tracker.m_allWeb.Where(m => m.ID == id).ToList());
+                                site2.AddRange(m_tracker.compareDataModelWebs.Where(m => m.ID == id).ToList());
                             }
                             #endregion
 
                             foreach (Web site in site2)
                             {
-                                foreach (SPTreeNodeInformation node in m_tracker.m_sptreeInfo)
+                                foreach (SPTreeNodeInformation node in m_tracker.nodeInfoList)
                                 {
                                     // Each site is paired only with the tree nodes of its own job.
                                     if (site.JobId != node.JobId)
@@ -101,7 +101,7 @@ namespace Pelvera.SPInsight.Compare
                                         // if the primary lacks it.
                                         foreach (Web item in site2)
                                         {
-                                            if (m_tracker.m_agentType == AgentType.DifferentAgent)
+                                            if (m_tracker._agentType == AgentType.DifferentAgent)
                                             {
                                                 inheritance.AddRange(item.WebContentTypes.Select(i => i.Name).ToList());
                                             }
@@ -137,7 +137,7 @@ namespace Pelvera.SPInsight.Compare
                                                 // Each child site is again paired only with tree
                                                 // nodes of its own job, which tells whether the
                                                 // child belongs to the primary job.
-                                                foreach (SPTreeNodeInformation info in m_tracker.m_sptreeInfo)
+                                                foreach (SPTreeNodeInformation info in m_tracker.nodeInfoList)
                                                 {
                                                     if (child.JobId != info.JobId)
                                                     {
@@ -151,7 +151,7 @@ namespace Pelvera.SPInsight.Compare
                                                     {
                                                         #region  
                                                         int getId = 0;
-                                                        if (m_tracker.m_agentType == AgentType.DifferentAgent)
+                                                        if (m_tracker._agentType == AgentType.DifferentAgent)
                                                         {
                                                             digginInInheritance = web[index].WebContentTypes.Where(item => item.Name == Name).FirstOrDefault();
                                                         }
@@ -160,7 +160,7 @@ namespace Pelvera.SPInsight.Compare
                                                             digginInInheritance = web[index].WebContentTypes.Where(item => item.Id.ToString() == Name).FirstOrDefault();
                                                         }
 
-                                                        if (m_tracker.m_agentType == AgentType.DifferentAgent)
+                                                        if (m_tracker._agentType == AgentType.DifferentAgent)
                                                         {
                                                             // getId is -1 when the primary site lacks this
                                                             // content type, and no source row is then saved for
@@ -201,7 +201,7 @@ namespace Pelvera.SPInsight.Compare
                                                     SiteContentType childsite = new SiteContentType();
                                                     if (!info.IsPrimary)
                                                     {
-                                                        if (m_tracker.m_agentType == AgentType.DifferentAgent)
+                                                        if (m_tracker._agentType == AgentType.DifferentAgent)
                                                         {
                                                             childsite = child.WebContentTypes.Where(item => item.Name == Name).FirstOrDefault();
                                                         }
@@ -209,7 +209,7 @@ namespace Pelvera.SPInsight.Compare
                                                         {
                                                             childsite = child.WebContentTypes.Where(item => item.Id.ToString() == Name).FirstOrDefault();
                                                         }
-                                                        if (m_tracker.m_agentType == AgentType.DifferentAgent)
+                                                        if (m_tracker._agentType == AgentType.DifferentAgent)
                                                         {
                                                             // These results are discarded. Only childsite is
                                                             // used afterwards.
@@ -320,7 +320,7 @@ namespace Pelvera.SPInsight.Compare
                         context.SaveChanges();
                         #region Tree View
                         // The results node is added whether or not the comparison succeeded.
-                        m_tracker.m_treeNodes.Add(SPTreeNodeType.SiteContentTypes, "Site content types");
+                        m_tracker.dictionarynodes.Add(SPTreeNodeType.SiteContentTypes, "Site content types");
                         #endregion
                     }
                 }

@@ -29,7 +29,7 @@ namespace Pelvera.SPInsight.Compare
             /// <summary>
             /// Fills dockWorkflowResult with one parent row per distinct site and, under the first
             /// matching web of each site, one child row per distinct workflow name. Columns follow
-            /// the order of compareTracker.selectedNodes, so column k holds whatever belongs to the
+            /// the order of compareTracker.nodeInfoList, so column k holds whatever belongs to the
             /// k-th selected job. The objCompareTracker and progress parameters are not read; all
             /// state comes from the compareTracker field.
             /// </summary>
@@ -37,10 +37,10 @@ namespace Pelvera.SPInsight.Compare
             {
                 // The grid is cleared before any query runs, so on an empty store or with no
                 // options selected the result is an empty grid, not stale rows.
-                compareTracker.dockWorkflowResult.Nodes.Clear();
+                compareTracker._treeGridView.Nodes.Clear();
 
                 var comparer = new CompareSiteWorkflowComparer();
-                using (var context = new SharePointContext(compareTracker.sharePointCollection.GetConnectionString()))
+                using (var context = new SharePointContext(compareTracker.DBConnectionString.GetConnectionString()))
                 {
                     // Source workflows that no target row points to. These are listed only when
                     // NotApplicable is chosen, and they carry no Flag or Difference.
@@ -60,7 +60,7 @@ namespace Pelvera.SPInsight.Compare
 
                     var agentDetails = new List<CompareSiteWorkflowViewModel>();
 
-                    if (compareTracker.compareOptions._trackChangesType.Contains(ShowTrackChangesType.NotApplicable))
+                    if (compareTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.NotApplicable))
                     {
                         foreach (var srcTrackDetail in srcDistinctTrackDetails)
                         {
@@ -76,7 +76,7 @@ namespace Pelvera.SPInsight.Compare
                         }
                     }
 
-                    if (compareTracker.compareOptions._trackChangesType.Contains(ShowTrackChangesType.ShowDifferences))
+                    if (compareTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.ShowDifferences))
                     {
                         foreach (var lst in targetSiteWorkflowsWithDifference)
                         {
@@ -122,7 +122,7 @@ namespace Pelvera.SPInsight.Compare
                     // ShowUnprocessedDifferences selects the "Same" rows. Their source rows are
                     // deduplicated against everything added so far, including the sources from the
                     // differences pass.
-                    if (compareTracker.compareOptions._trackChangesType.Contains(ShowTrackChangesType.ShowUnprocessedDifferences))
+                    if (compareTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.ShowUnprocessedDifferences))
                     {
                         foreach (var lst in targetSiteWorkflowsWithoutDifference)
                         {
@@ -159,7 +159,7 @@ namespace Pelvera.SPInsight.Compare
                         }
                     }
 
-                    if (compareTracker.compareOptions._trackChangesType.Contains(ShowTrackChangesType.ShowNewItems))
+                    if (compareTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.ShowNewItems))
                     {
                         foreach (var details in tgtDistinctTrackDetails)
                         {
@@ -184,7 +184,7 @@ namespace Pelvera.SPInsight.Compare
                     // must be made again when matching webs below.
                     foreach (var col in agentDetails)
                     {
-                        if (compareTracker.CompareType == AgentType.DifferentAgent)
+                        if (compareTracker._agentType == AgentType.DifferentAgent)
                         {
                             matchingSitesCollection.Add(col.ServerRelativeUrl);
                         }
@@ -201,32 +201,32 @@ namespace Pelvera.SPInsight.Compare
                     foreach (var site in hashset)
                     {
                         var matchingWebs = new List<Web>();
-                        if (compareTracker.CompareType == AgentType.DifferentAgent)
+                        if (compareTracker._agentType == AgentType.DifferentAgent)
                         {
-                            matchingWebs = compareTracker.webDetails
+                            matchingWebs = compareTracker.compareDataModelWebs
                                 .Where(m => m.ServerRelativeUrl.Equals(site))
                                 .AsEnumerable().Select(m => m).ToList();
                         }
                         else
                         {
-                            matchingWebs = compareTracker.webDetails
-                                .Where(m => m.Id.Equals(site)).AsEnumerable().Select(m => m)
+                            matchingWebs = compareTracker.compareDataModelWebs
+                                .Where(m => m.ID.Equals(site)).AsEnumerable().Select(m => m)
                                 .ToList();
                         }
 
                         TreeGridNode siteNode = null;
                         // Rows must be created on the grid's UI thread. Awaiting the dispatcher
                         // operation makes siteNode set before it is used below.
-                        if (compareTracker.dockWorkflowResult.InvokeRequired)
+                        if (compareTracker._treeGridView.InvokeRequired)
                         {
                             await Application.Current.Dispatcher.BeginInvoke((Action) delegate
                             {
-                                siteNode = compareTracker.dockWorkflowResult.Nodes.Add("");
+                                siteNode = compareTracker._treeGridView.Nodes.Add("");
                             });
                         }
                         else
                         {
-                            siteNode = compareTracker.dockWorkflowResult.Nodes.Add("");
+                            siteNode = compareTracker._treeGridView.Nodes.Add("");
                         }
 
                         foreach (var web in matchingWebs)
@@ -236,14 +236,14 @@ namespace Pelvera.SPInsight.Compare
                             // index depends on how many jobs matched, not on the job's position in
                             // the list.
                             var j = 0;
-                            foreach (var subweb in compareTracker.selectedNodes)
+                            foreach (var subweb in compareTracker.nodeInfoList)
                             {
                                 if (webDetail.JobId == subweb.JobId)
                                 {
                                     var subweburl = webDetail.Url;
                                     // Every matching job writes its URL into the same parent row,
                                     // one cell per job.
-                                    siteNode.Image = compareTracker.imageListImages.Images["site"];
+                                    siteNode.Image = compareTracker._imageList.Images["site"];
                                     var c = siteNode.Cells[j];
                                     c.Value = subweburl;
                                     // Workflow child rows are built only when the web has
@@ -282,7 +282,7 @@ namespace Pelvera.SPInsight.Compare
                                             if (matchingOtherSiteWorkflows.Count > 0)
                                             {
                                                 TreeGridNode siteWorkflowrow = null;
-                                                if (compareTracker.dockWorkflowResult.InvokeRequired)
+                                                if (compareTracker._treeGridView.InvokeRequired)
                                                 {
                                                     await Application.Current.Dispatcher.BeginInvoke((Action) delegate
                                                     {
@@ -298,7 +298,7 @@ namespace Pelvera.SPInsight.Compare
                                                 // that job has the workflow. This keeps each job in
                                                 // its own column and leaves empty cells where the
                                                 // workflow is missing.
-                                                foreach (var sub in compareTracker.selectedNodes)
+                                                foreach (var sub in compareTracker.nodeInfoList)
                                                 {
                                                     foreach (var otherSiteworkflow in matchingOtherSiteWorkflows)
                                                     {
@@ -322,7 +322,7 @@ namespace Pelvera.SPInsight.Compare
                                                             var sitecell1 = siteWorkflowrow.Cells[i] as TreeGridCell;
                                                             sitecell1.Value = subweburlworkflowname;
                                                             sitecell1.ImageVisible = true;
-                                                            siteWorkflowrow.Image = compareTracker.imageListImages.Images["workflow.png"];
+                                                            siteWorkflowrow.Image = compareTracker._imageList.Images["workflow.png"];
                                                             // A single "Different" entry colours the whole row
                                                             // red. The colour is never reset back for other
                                                             // jobs.

@@ -25,7 +25,7 @@ namespace Pelvera.SPInsight.Compare
         {
             private async Task TrackWorkflowsAsync()
             {
-                using (SharePointContext context = new SharePointContext(tracker.connectionInfo.GetConnectionString()))
+                using (SharePointContext context = new SharePointContext(trackerBase.DBConnectionString.GetConnectionString()))
                 {
                     try
                     {
@@ -38,22 +38,22 @@ namespace Pelvera.SPInsight.Compare
                             context.SourceSiteWorkflows.RemoveRange(context.SourceSiteWorkflows);
                             context.TargetSiteWorkflows.RemoveRange(context.TargetSiteWorkflows);
                             // If no node is marked primary, FirstOrDefault yields 0.
-                            int primaryJobID = tracker.siteNodes.Where(m => m.IsPrimary == true).Select(m => m.JobId).FirstOrDefault();
+                            int primaryJobID = trackerBase.nodeInfoList.Where(m => m.IsPrimary == true).Select(m => m.JobId).FirstOrDefault();
                             List<Web> webs = new List<Web>();
                             List<string> ParticularWebUrls = new List<string>();
-                            if (tracker.selectedWebs != null)
+                            if (trackerBase.compareDataModelWebs != null)
                             {
                                 // Sites are keyed by ServerRelativeUrl when the agents differ, and
                                 // by ID otherwise. The same key choice is repeated at every lookup
                                 // below and must stay consistent with this one.
-                                if (tracker.AgentType == AgentType.DifferentAgent)
-                                    ParticularWebUrls.AddRange(tracker.selectedWebs.Select(item => item.ServerRelativeUrl).ToList());
+                                if (trackerBase._agentType == AgentType.DifferentAgent)
+                                    ParticularWebUrls.AddRange(trackerBase.compareDataModelWebs.Select(item => item.ServerRelativeUrl).ToList());
                                 else
-                                    ParticularWebUrls.AddRange(tracker.selectedWebs.Select(item => item.ID).ToList());
+                                    ParticularWebUrls.AddRange(trackerBase.compareDataModelWebs.Select(item => item.ID).ToList());
                                 // Only webs with a non-empty ID or ServerRelativeUrl are kept, so
                                 // positions found in webs refer to this filtered list, not to
                                 // selectedWebs.
-                                webs.AddRange(tracker.selectedWebs.Where((m) => m.ID != String.Empty || m.ServerRelativeUrl != string.Empty ));
+                                webs.AddRange(trackerBase.compareDataModelWebs.Where((m) => m.ID != String.Empty || m.ServerRelativeUrl != string.Empty ));
                             }
                             // The set removes duplicate keys, so each site is processed once even
                             // though several jobs captured it.
@@ -68,23 +68,23 @@ namespace Pelvera.SPInsight.Compare
                                 // index is the first web in webs with this key, or -1 when there
                                 // is none. A value of -1 skips the source lookup and the
                                 // difference calculation below.
-                                if (tracker.AgentType == AgentType.DifferentAgent)
+                                if (trackerBase._agentType == AgentType.DifferentAgent)
                                     index = webs.FindIndex(m => m.ServerRelativeUrl == id);
                                 else
                                     index = webs.FindIndex(m => m.ID == id);
 
                                 // This groups every captured copy of the same site across the
                                 // jobs. The first entry of the group drives the comparison.
-                                if (tracker.AgentType == AgentType.DifferentAgent)
-                                    currentSiteWebs.AddRange(tracker.selectedWebs.Where((m) => m.ServerRelativeUrl == id && (m.ID != String.Empty || m.ServerRelativeUrl != string.Empty )).ToList());
+                                if (trackerBase._agentType == AgentType.DifferentAgent)
+                                    currentSiteWebs.AddRange(trackerBase.compareDataModelWebs.Where((m) => m.ServerRelativeUrl == id && (m.ID != String.Empty || m.ServerRelativeUrl != string.Empty )).ToList());
                                 else
-                                    currentSiteWebs.AddRange(tracker.selectedWebs.Where((m) => m.ID == id && (m.ID !=String.Empty || m.ServerRelativeUrl!=string.Empty )).ToList());
+                                    currentSiteWebs.AddRange(trackerBase.compareDataModelWebs.Where((m) => m.ID == id && (m.ID !=String.Empty || m.ServerRelativeUrl!=string.Empty )).ToList());
 
                                 foreach (Web currentWeb in currentSiteWebs)
                                 {
                                     int nodeCount = 0;
 
-                                    foreach (var node in tracker.siteNodes)
+                                    foreach (var node in trackerBase.nodeInfoList)
                                     {
                                         // A web is handled once for each site node that shares its
                                         // JobId.
@@ -118,7 +118,7 @@ namespace Pelvera.SPInsight.Compare
                                                     {
                                                         int otherNodeCount = 0;
 
-                                                        foreach (var siteNode in tracker.siteNodes)
+                                                        foreach (var siteNode in trackerBase.nodeInfoList)
                                                         {
                                                             // Only nodes whose job captured otherWeb are
                                                             // considered.
@@ -168,8 +168,8 @@ namespace Pelvera.SPInsight.Compare
                                                                 // SPSiteWorkflowName differs from the source's
                                                                 // WorkflowName yields null, and no target row is
                                                                 // written.
-                                                                otherWorkflow = otherWeb.Workflows.Where(m => m.SPSiteWorkflowName == siteWorkflow).FirstOrDefault();
-                                                                int otherwfindex = otherWeb.Workflows.FindIndex(m => m.SPSiteWorkflowName == siteWorkflow);
+                                                                otherWorkflow = otherWeb.Workflows.Where(m => m.WorkflowName == siteWorkflow).FirstOrDefault();
+                                                                int otherwfindex = otherWeb.Workflows.FindIndex(m => m.WorkflowName == siteWorkflow);
 
                                                                 // Differences are only computed when a source
                                                                 // workflow exists. Otherwise details.differences
@@ -267,7 +267,7 @@ namespace Pelvera.SPInsight.Compare
                         // This runs after success or failure. It commits any pending deletions or
                         // additions, and the workflow node is always recorded as tracked.
                         context.SaveChanges();
-                        tracker.trackedNodes.Add(SPTreeNodeType.Workflow, "Workflows");
+                        trackerBase.dictionarynodes.Add(SPTreeNodeType.Workflow, "Workflows");
                     }
                 }
             }

@@ -25,9 +25,9 @@ namespace Pelvera.SPInsight.Compare
         /// </summary>
         internal partial class SiteColumnTracker : ITracker, IDisposable
         {
-            async Task ITracker.Load(Web web)
+            public async Task Load(Web web)
             {
-                using (var context = new SharePointContext(sourceParameter.Settings.GetConnectionString()))
+                using (var context = new SharePointContext(sourceParameter.DBConnectionString.GetConnectionString()))
                 {
                     try
                     {
@@ -41,30 +41,30 @@ namespace Pelvera.SPInsight.Compare
 
                         // FirstOrDefault yields 0 when no job node is marked primary. In that case
                         // no fetched web matches and lstWeb stays empty.
-                        int primaryJobID = sourceParameter.JobNodes.Where(m => m.IsPrimary).Select(m => m.JobId).FirstOrDefault();
+                        int primaryJobID = sourceParameter.nodeInfoList.Where(m => m.IsPrimary).Select(m => m.JobId).FirstOrDefault();
 
                         #endregion Assigning primary job
 
                         List<Web> lstWeb = new List<Web>();
                         List<string> lDistinctWeb = new List<string>();
 
-                        if (sourceParameter.fetchInformation != null)
+                        if (sourceParameter.compareDataModelWebs != null)
                         {
                             // With different agents, copies of one site are matched by
                             // ServerRelativeUrl. Otherwise they are matched by ID. The same key
                             // choice is repeated for webs and for fields below and must stay
                             // consistent.
-                            if (sourceParameter.Agent == AgentType.DifferentAgent)
+                            if (sourceParameter._agentType == AgentType.DifferentAgent)
                             {
-                                lDistinctWeb.AddRange(sourceParameter.fetchInformation.Select(item => item.ServerRelativeUrl).ToList());
+                                lDistinctWeb.AddRange(sourceParameter.compareDataModelWebs.Select(item => item.ServerRelativeUrl).ToList());
                             }
                             else
                             {
-                                lDistinctWeb.AddRange(sourceParameter.fetchInformation.Select(item => item.ID).ToList());
+                                lDistinctWeb.AddRange(sourceParameter.compareDataModelWebs.Select(item => item.ID).ToList());
                             }
                             // lstWeb holds only the primary job's webs. The index computed below
                             // points into this list, not into fetchInformation.
-                            lstWeb.AddRange(sourceParameter.fetchInformation.Where(item => item.JobId == primaryJobID));
+                            lstWeb.AddRange(sourceParameter.compareDataModelWebs.Where(item => item.JobId == primaryJobID));
                         }
 
                         // Deduplicating the keys means each site is processed once, however many
@@ -78,15 +78,15 @@ namespace Pelvera.SPInsight.Compare
 
                             // A value of -1 means the primary job has no copy of this site. Then
                             // no source row is written and no differences are computed for it.
-                            var index = sourceParameter.Agent == AgentType.DifferentAgent ? lstWeb.FindIndex(item => item.ServerRelativeUrl == id) : lstWeb.FindIndex(item => item.ID == id);
+                            var index = sourceParameter._agentType == AgentType.DifferentAgent ? lstWeb.FindIndex(item => item.ServerRelativeUrl == id) : lstWeb.FindIndex(item => item.ID == id);
 
-                            if (sourceParameter.Agent == AgentType.DifferentAgent)
+                            if (sourceParameter._agentType == AgentType.DifferentAgent)
                             {
-                                distictWeb.AddRange(sourceParameter.fetchInformation.Where(item => item.ServerRelativeUrl == id).ToList());
+                                distictWeb.AddRange(sourceParameter.compareDataModelWebs.Where(item => item.ServerRelativeUrl == id).ToList());
                             }
                             else
                             {
-                                distictWeb.AddRange(sourceParameter.fetchInformation.Where(item => item.ID == id).ToList());
+                                distictWeb.AddRange(sourceParameter.compareDataModelWebs.Where(item => item.ID == id).ToList());
                             }
 
                             // Only the first copy of the site does any work, because of the check
@@ -94,7 +94,7 @@ namespace Pelvera.SPInsight.Compare
                             // every copy, including that first one.
                             foreach (Web siteWeb in distictWeb)
                             {
-                                foreach (SPTreeNodeInformation jobNode in sourceParameter.JobNodes)
+                                foreach (SPTreeNodeInformation jobNode in sourceParameter.nodeInfoList)
                                 {
                                     if (siteWeb.JobId == jobNode.JobId)
                                     {
@@ -108,7 +108,7 @@ namespace Pelvera.SPInsight.Compare
                                         {
                                             foreach (Web item in distictWeb)
                                             {
-                                                if (sourceParameter.Agent == AgentType.DifferentAgent)
+                                                if (sourceParameter._agentType == AgentType.DifferentAgent)
                                                 {
                                                     lstFields.AddRange(item.WebFields.Select(field => field.Name).ToList());
                                                 }
@@ -140,13 +140,13 @@ namespace Pelvera.SPInsight.Compare
                                                 // above.
                                                 foreach (Web targetWeb in distictWeb)
                                                 {
-                                                    foreach (SPTreeNodeInformation node in sourceParameter.JobNodes)
+                                                    foreach (SPTreeNodeInformation node in sourceParameter.nodeInfoList)
                                                     {
                                                         if (node.JobId == targetWeb.JobId)
                                                         {
                                                             if (node.IsPrimary && (!index.Equals(-1)))
                                                             {
-                                                                if (sourceParameter.Agent == AgentType.DifferentAgent)
+                                                                if (sourceParameter._agentType == AgentType.DifferentAgent)
                                                                 {
                                                                     // This is null when the column exists only on
                                                                     // non-primary jobs.
@@ -158,7 +158,7 @@ namespace Pelvera.SPInsight.Compare
                                                                 }
 
                                                                 Int32 rowIndex;
-                                                                if (sourceParameter.Agent == AgentType.DifferentAgent)
+                                                                if (sourceParameter._agentType == AgentType.DifferentAgent)
                                                                 {
                                                                     rowIndex = lstWeb[index].WebFields.FindIndex(item => item.Name == siteColumn);
                                                                 }
@@ -199,7 +199,7 @@ namespace Pelvera.SPInsight.Compare
                                                             // other jobs' copies are stored as targets.
                                                             if (!node.IsPrimary)
                                                             {
-                                                                if (sourceParameter.Agent == AgentType.DifferentAgent)
+                                                                if (sourceParameter._agentType == AgentType.DifferentAgent)
                                                                 {
                                                                     SCol = targetWeb.WebFields.Where(item => item.Name == siteColumn).FirstOrDefault();
                                                                 }
@@ -309,7 +309,7 @@ namespace Pelvera.SPInsight.Compare
                         // Dictionary-style Add throws if Web_SiteColumns is already present. A
                         // second Load on the same sourceParameter would fail here, after its data
                         // has been saved.
-                        sourceParameter.LoadedTypes.Add(SPTreeNodeType.Web_SiteColumns, "Site columns");
+                        sourceParameter.dictionarynodes.Add(SPTreeNodeType.Web_SiteColumns, "Site columns");
                     }
                 }
             }

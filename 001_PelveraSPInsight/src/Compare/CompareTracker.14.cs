@@ -21,18 +21,18 @@ namespace Pelvera.SPInsight.Compare
             /// <summary>
             /// Compare Site Column Tracker
             /// </summary>
-            async Task ITracker.Track(CompareTracker tracker)
+            public async Task Track(CompareTracker tracker)
             {
                 try
                 {
 
                     // The grid is emptied first so that running the tracker again rebuilds the
                     // view rather than appending a second copy of every site.
-                    tracker.CompareControl.CompareTreeGrid.Nodes.Clear();
+                    tracker._treeGridView.Nodes.Clear();
 
                     CompareSiteColumnComparer ss = new CompareSiteColumnComparer();
 
-                    using (var context = new SharePointContext(tracker.CompareControl.DataSource.GetConnectionString()))
+                    using (var context = new SharePointContext(tracker.DBConnectionString.GetConnectionString()))
                     {
                         List<CompareTargetSiteColumn> modifiedSites = new List<CompareTargetSiteColumn>(),
                               unModifiedSites = new List<CompareTargetSiteColumn>();
@@ -75,7 +75,7 @@ namespace Pelvera.SPInsight.Compare
                         // Each status filter is checked on its own, so any combination of New,
                         // Modified, Unmodified and Deleted can be active at once. With none
                         // active, the list stays empty and no site nodes are built.
-                        if (tracker.CompareControl.TrackChangesFilter._trackChangesType.Contains(ShowTrackChangesType.New))
+                        if (tracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.New))
                         {
                             foreach (var siteColumn in x)
                             {
@@ -92,7 +92,7 @@ namespace Pelvera.SPInsight.Compare
                             }
                         }
 
-                        if (tracker.CompareControl.TrackChangesFilter._trackChangesType.Contains(ShowTrackChangesType.Modified))
+                        if (tracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.Modified))
                         {
                             foreach (var modifiedSite in modifiedSites)
                             {
@@ -138,7 +138,7 @@ namespace Pelvera.SPInsight.Compare
                             }
                         }
 
-                        if (tracker.CompareControl.TrackChangesFilter._trackChangesType.Contains(ShowTrackChangesType.UnModified))
+                        if (tracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.UnModified))
                         {
                             foreach (var sites in unModifiedSites)
                             {
@@ -182,7 +182,7 @@ namespace Pelvera.SPInsight.Compare
 
                         // Deleted rows come only from target data. No source row is added, so in
                         // the grid these columns appear only in the target jobs' cells.
-                        if (tracker.CompareControl.TrackChangesFilter._trackChangesType.Contains(ShowTrackChangesType.Deleted))
+                        if (tracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.Deleted))
                         {
                             foreach (var deleted in w)
                             {
@@ -207,7 +207,7 @@ namespace Pelvera.SPInsight.Compare
                         List<string> siteList = new List<string>();
                         foreach (CompareSiteColumnViewModel siteColumnList in siteColumnInformation)
                         {
-                            if (tracker.CompareControl.SelectedAgentType == AgentType.DifferentAgent)
+                            if (tracker._agentType == AgentType.DifferentAgent)
                                 siteList.Add(siteColumnList.ServerRelativeUrl);
                             else
                                 siteList.Add(siteColumnList.SiteId);
@@ -230,15 +230,15 @@ namespace Pelvera.SPInsight.Compare
                             #region Pick the sites for current container
                                         List<Web> sortedSites = new List<Web>();
 
-                            if (tracker.CompareControl.SelectedAgentType == AgentType.DifferentAgent)
+                            if (tracker._agentType == AgentType.DifferentAgent)
                             {
                                 // Webs are matched to the key without regard to case, so every
                                 // job's copy of the same site ends up under the one node.
-                                sortedSites = tracker.CompareControl.Webs.Where(web => string.Compare(web.ServerRelativeUrl, site, StringComparison.CurrentCultureIgnoreCase) == 0).AsEnumerable().ToList();
+                                sortedSites = tracker.compareDataModelWebs.Where(web => string.Compare(web.ServerRelativeUrl, site, StringComparison.CurrentCultureIgnoreCase) == 0).AsEnumerable().ToList();
                             }
                             else
                             {
-                                sortedSites = tracker.CompareControl.Webs.Where(web => string.Compare(web.SiteId, site, StringComparison.CurrentCultureIgnoreCase) == 0).AsEnumerable().ToList();
+                                sortedSites = tracker.compareDataModelWebs.Where(web => string.Compare(web.SiteCollectionID, site, StringComparison.CurrentCultureIgnoreCase) == 0).AsEnumerable().ToList();
                             }
                             #endregion
 
@@ -247,16 +247,16 @@ namespace Pelvera.SPInsight.Compare
                             // Nodes are created on the UI thread when the call arrives from
                             // elsewhere. Awaiting the dispatcher's Task guarantees that siteNode
                             // is assigned before the cells are written below.
-                            if (tracker.CompareControl.CompareTreeGrid.InvokeRequired)
+                            if (tracker._treeGridView.InvokeRequired)
                             {
                                 await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(delegate
                                 {
-                                    siteNode = tracker.CompareControl.CompareTreeGrid.Nodes.Add("");
+                                    siteNode = tracker._treeGridView.Nodes.Add("");
                                 })).Task;
                             }
                             else
                             {
-                                siteNode = tracker.CompareControl.CompareTreeGrid.Nodes.Add("");
+                                siteNode = tracker._treeGridView.Nodes.Add("");
                             }
 
                             #endregion
@@ -274,7 +274,7 @@ namespace Pelvera.SPInsight.Compare
                                 #endregion
 
                                 #region For each job, if the site belongs to that job, then display it in the Target column.
-                                foreach (var job in tracker.CompareControl.Jobs)
+                                foreach (var job in tracker.nodeInfoList)
                                 {
                                     if (web.JobId == job.JobId)
                                     {
@@ -282,7 +282,7 @@ namespace Pelvera.SPInsight.Compare
 
                                         // The site node and its image are shared by all webs of
                                         // this key. Each matching job fills only its own cell.
-                                        siteNode.Image = tracker.CompareControl.NodeImages.Images["site"];
+                                        siteNode.Image = tracker._imageList.Images["site"];
                                         var siteCell = siteNode.Cells[index];
                                         siteCell.Value = siteNodeText;
 
@@ -297,7 +297,7 @@ namespace Pelvera.SPInsight.Compare
                                             List<string> siteColumnList = new List<string>();
                                             foreach (CompareSiteColumnViewModel siteColumnInformations in siteColumnInformation)
                                             {
-                                                if (tracker.CompareControl.SelectedAgentType == AgentType.DifferentAgent)
+                                                if (tracker._agentType == AgentType.DifferentAgent)
                                                     siteColumnList.Add(siteColumnInformations.SiteColumnName);
                                                 else
                                                     siteColumnList.Add(siteColumnInformations.SiteColumnId);
@@ -325,7 +325,7 @@ namespace Pelvera.SPInsight.Compare
                                                     // Matching ignores case, in the same way as the site
                                                     // matching, so one row collects each job's entry for
                                                     // that column.
-                                                    if (tracker.CompareControl.SelectedAgentType == AgentType.DifferentAgent)
+                                                    if (tracker._agentType == AgentType.DifferentAgent)
                                                         sortedSiteColumns = siteColumnInformation.Where(siteColumnCompare => string.Compare(siteColumn, siteColumnCompare.SiteColumnName, StringComparison.CurrentCultureIgnoreCase) == 0).ToList();
                                                     else
                                                         sortedSiteColumns = siteColumnInformation.Where(siteColumnCompare => string.Compare(siteColumn, siteColumnCompare.SiteColumnId, StringComparison.CurrentCultureIgnoreCase) == 0).ToList();
@@ -339,7 +339,7 @@ namespace Pelvera.SPInsight.Compare
                                                         // This marshals node creation the same way as the
                                                         // site node, and awaits it so that siteColumnRow is
                                                         // set before its cells are used.
-                                                        if (tracker.CompareControl.CompareTreeGrid.InvokeRequired)
+                                                        if (tracker._treeGridView.InvokeRequired)
                                                         {
                                                             await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(delegate
                                                             {
@@ -361,7 +361,7 @@ namespace Pelvera.SPInsight.Compare
                                                         // order of the Jobs list, so each job's entry for
                                                         // the column lands in the grid column of that job. A
                                                         // job with no entry leaves its cell empty.
-                                                        foreach (var jobInformation in tracker.CompareControl.Jobs)
+                                                        foreach (var jobInformation in tracker.nodeInfoList)
                                                         {
 
                                                             foreach (CompareSiteColumnViewModel siteColumnInformations in sortedSiteColumns)
@@ -389,7 +389,7 @@ namespace Pelvera.SPInsight.Compare
 
                                                                     // The image is set on the row, and its visibility is
                                                                     // then controlled per cell below.
-                                                                    siteColumnRow.Image = tracker.CompareControl.NodeImages.Images["Field"];
+                                                                    siteColumnRow.Image = tracker._imageList.Images["Field"];
                                                                     siteColumnCell.Value = siteColumnText;
 
                                                                     // A single job flagged "Different" turns the whole

@@ -32,9 +32,9 @@ namespace Pelvera.SPInsight.Compare
             /// target parameters are not read; a fresh context is opened instead. Any exception is
             /// logged and swallowed, and the finally block still saves and marks Groups as loaded.
             /// </summary>
-            async Task ITracker.Load(string objectType, SharePointContext source, SharePointContext target)
+            public async Task Load(string objectType, SharePointContext source, SharePointContext target)
             {
-                using (SharePointContext context = new SharePointContext(tracker.connectionProvider.GetConnectionString()))
+                using (SharePointContext context = new SharePointContext(tracker.DBConnectionString.GetConnectionString()))
                 {
                     // Clearing both tables first means each load replaces the previous comparison
                     // rather than appending to it. The removals are only committed by the first
@@ -43,27 +43,27 @@ namespace Pelvera.SPInsight.Compare
                     context.TargetSiteGroups.RemoveRange(context.TargetSiteGroups);
                     // When no tree node is marked primary, FirstOrDefault yields 0, so in the
                     // same-agent case only webs whose JobId is 0 end up in webs.
-                    int primaryJobID = tracker.treeNodeInformationList.Where(m => m.IsPrimary).Select(m => m.JobId).FirstOrDefault();
+                    int primaryJobID = tracker.nodeInfoList.Where(m => m.IsPrimary).Select(m => m.JobId).FirstOrDefault();
 
                     try
                     {
                         List<Web> webs = new List<Web>();
                         List<string> columns = new List<string>();
-                        if (tracker.webList != null)
+                        if (tracker.compareDataModelWebs != null)
                         {
                             // With different agents the same site has different IDs in each run,
                             // so sites are matched by server-relative URL. With the same agent the
                             // site ID is the key.
-                            if (tracker.agentType == AgentType.DifferentAgent)
-                                columns.AddRange(tracker.webList.Select(item => item.ServerRelativeUrl).ToList());
+                            if (tracker._agentType == AgentType.DifferentAgent)
+                                columns.AddRange(tracker.compareDataModelWebs.Select(item => item.ServerRelativeUrl).ToList());
                             else
-                                columns.AddRange(tracker.webList.Select(item => item.ID).ToList());
+                                columns.AddRange(tracker.compareDataModelWebs.Select(item => item.ID).ToList());
                             // webs holds only the primary run's webs in the same-agent case, and
                             // every web in the different-agent case. It is the list that
                             // ifWebIndex points into.
-                            webs.AddRange(tracker.webList.Where(m =>
+                            webs.AddRange(tracker.compareDataModelWebs.Where(m =>
                             {
-                                if (tracker.agentType == AgentType.DifferentAgent)
+                                if (tracker._agentType == AgentType.DifferentAgent)
                                     return (true);
                                 else
                                     return (m.JobId == primaryJobID);
@@ -82,22 +82,22 @@ namespace Pelvera.SPInsight.Compare
                             // written and no differences are computed, but target rows can still
                             // be stored.
                             int ifWebIndex = 0;
-                            if (tracker.agentType == AgentType.DifferentAgent)
+                            if (tracker._agentType == AgentType.DifferentAgent)
                                 ifWebIndex = (webs).FindIndex(m => m.ServerRelativeUrl == id);
                             else
                                 ifWebIndex = (webs).FindIndex(m => m.ID == id);
-                            // All webs sharing the key, from every run, in tracker.webList order.
-                            if (tracker.agentType == AgentType.DifferentAgent)
-                                websToCompare.AddRange((from item in tracker.webList where item.ServerRelativeUrl == id select item).ToList());
+                            // All webs sharing the key, from every run, in tracker.compareDataModelWebs order.
+                            if (tracker._agentType == AgentType.DifferentAgent)
+                                websToCompare.AddRange((from item in tracker.compareDataModelWebs where item.ServerRelativeUrl == id select item).ToList());
                             else
-                                websToCompare.AddRange((from item in tracker.webList where item.ID == id select item).ToList());
+                                websToCompare.AddRange((from item in tracker.compareDataModelWebs where item.ID == id select item).ToList());
 
                             foreach (Web web in websToCompare)
                             {
                                 // This loop only filters. The body runs once for each tree node
                                 // whose JobId matches the web, so a job listed twice repeats the
                                 // work.
-                                foreach (SPTreeNodeInformation treeNodeInformation in tracker.treeNodeInformationList)
+                                foreach (SPTreeNodeInformation treeNodeInformation in tracker.nodeInfoList)
                                 {
                                     if (web.JobId != treeNodeInformation.JobId)
                                         continue;
@@ -109,7 +109,7 @@ namespace Pelvera.SPInsight.Compare
                                     if (web.WebGroups != null)
                                         foreach (Web a in websToCompare)
                                         {
-                                            if (tracker.agentType == AgentType.DifferentAgent)
+                                            if (tracker._agentType == AgentType.DifferentAgent)
                                                 groupColoumns.AddRange(a.WebGroups.Select(item => item.Name).ToList());
                                             else
                                                 groupColoumns.AddRange(a.WebGroups.Select(item => item.ID.ToString()).ToList());
@@ -128,7 +128,7 @@ namespace Pelvera.SPInsight.Compare
                                         Group groupObj1 = new Group();
                                         foreach (Web webToCompare in websToCompare)
                                         {
-                                            foreach (SPTreeNodeInformation spTreeNodeInformation1 in tracker.treeNodeInformationList)
+                                            foreach (SPTreeNodeInformation spTreeNodeInformation1 in tracker.nodeInfoList)
                                             {
                                                 if (webToCompare.JobId == spTreeNodeInformation1.JobId)
                                                 {
@@ -137,7 +137,7 @@ namespace Pelvera.SPInsight.Compare
                                                     if (spTreeNodeInformation1.IsPrimary && !ifWebIndex.Equals(-1))
                                                     {
                                                         int noOfGroup = 0;
-                                                        if (tracker.agentType == AgentType.DifferentAgent)
+                                                        if (tracker._agentType == AgentType.DifferentAgent)
                                                         {
                                                             // FirstOrDefault returns null when the primary web
                                                             // lacks this group. The FindIndex check below guards
@@ -148,7 +148,7 @@ namespace Pelvera.SPInsight.Compare
                                                         {
                                                             groupObj1 = webs[ifWebIndex].WebGroups.Where(m => m.ID.ToString() == siteColumn).FirstOrDefault();
                                                         }
-                                                        if (tracker.agentType == AgentType.DifferentAgent)
+                                                        if (tracker._agentType == AgentType.DifferentAgent)
                                                         {
                                                             noOfGroup = webs[ifWebIndex].WebGroups.FindIndex(m => m.Name == siteColumn);
                                                         }
@@ -184,7 +184,7 @@ namespace Pelvera.SPInsight.Compare
                                                     // Only non-primary runs produce target rows.
                                                     if (!spTreeNodeInformation1.IsPrimary)
                                                     {
-                                                        if (tracker.agentType == AgentType.DifferentAgent)
+                                                        if (tracker._agentType == AgentType.DifferentAgent)
                                                         {
                                                             groupObj2 = webToCompare.WebGroups.Where(m => m.Name == siteColumn).FirstOrDefault();
                                                         }
@@ -193,7 +193,7 @@ namespace Pelvera.SPInsight.Compare
                                                             groupObj2 = webToCompare.WebGroups.Where(m => m.ID.ToString() == siteColumn).FirstOrDefault();
                                                         }
                                                         int noOfGroup = 0;
-                                                        if (tracker.agentType == AgentType.DifferentAgent)
+                                                        if (tracker._agentType == AgentType.DifferentAgent)
                                                         {
                                                             noOfGroup = webToCompare.WebGroups.FindIndex(m => m.Name == siteColumn);
                                                         }
@@ -296,7 +296,7 @@ namespace Pelvera.SPInsight.Compare
                         context.SaveChanges();
                         // Dictionary.Add throws if Groups is already present, so a second load on
                         // the same tracker fails here, after the data has been saved.
-                        tracker.loadedTypes.Add(SPTreeNodeType.Groups, "Groups");
+                        tracker.dictionarynodes.Add(SPTreeNodeType.Groups, "Groups");
                     }
                 }
             }

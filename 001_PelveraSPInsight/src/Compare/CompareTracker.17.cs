@@ -35,7 +35,7 @@ namespace Pelvera.SPInsight.Compare
             /// </summary>
             public async Task Load()
             {
-                SharePointContext sContext;
+                SPTreeNodeInformation sContext;
                 List<Web> webs = new List<Web>();
                 List<string> relativeUrls = new List<string>();
                 HashSet<string> webIds = new HashSet<string>();
@@ -44,15 +44,15 @@ namespace Pelvera.SPInsight.Compare
                 webs.Add(new Web());
                 // The primary job ID is the JobId of the first job marked IsPrimary, or 0 when
                 // none is marked.
-                var cwr = tracker.Jobs.Where(m => m.IsPrimary);
+                var cwr = tracker.nodeInfoList.Where(m => m.IsPrimary);
                 var primaryJobID = cwr.Select(m => m.JobId).FirstOrDefault();
                 List<Web> jsonWebResult = new List<Web>();
                 //find the primary webs
-                for(int i = 0; i < tracker.Jobs.Count(); i++)
+                for(int i = 0; i < tracker.nodeInfoList.Count(); i++)
                 {
-                    if(tracker.Jobs[i].JobId == primaryJobID)
+                    if(tracker.nodeInfoList[i].JobId == primaryJobID)
                     {
-                        sContext = tracker.Jobs[i];
+                        sContext = tracker.nodeInfoList[i];
                         jsonWebResult = await tracker.GetWebs(sContext);
                         foreach (var web in jsonWebResult)
                         {
@@ -73,7 +73,7 @@ namespace Pelvera.SPInsight.Compare
                     Pelvera.SPInsight.Core.SPTreeNodeInformation sRootJob = null, sJJob = null;
                     var jjs = tracker._compareDetails.Where(w => w.JobId == primaryJobID).ToList();
                     rootJob = jjs.FirstOrDefault();
-                    var srootjobs = tracker.Jobs.Where(w => w.IsPrimary).ToList();
+                    var srootjobs = tracker.nodeInfoList.Where(w => w.IsPrimary).ToList();
                     // This assumes at least one job is marked primary, since index 0 is read
                     // directly.
                     sRootJob = srootjobs[0];
@@ -87,7 +87,7 @@ namespace Pelvera.SPInsight.Compare
                                 jids.Find(item => item == id));
                         }
                         string s = count == 1 ? "added" : "removed";
-                        sJJob = tracker.Jobs.Where(w => w.JobType == SPJobType.Compare && w.JobId != primaryJobID).FirstOrDefault();
+                        sJJob = tracker.nodeInfoList.Where(w => w.JobType == SPJobType.Compare && w.JobId != primaryJobID).FirstOrDefault();
                         jJob = tracker._compareDetails.Where(w => w.JobId != primaryJobID && w.JobId != primaryJobID).FirstOrDefault();
                         var fIndex = tracker.SPTreeView._nodeData["Webs"].Folders.FindIndex(list => list.ID == sRootJob.ID);
                         if (s == "removed" && rootJob != null)
@@ -97,7 +97,7 @@ namespace Pelvera.SPInsight.Compare
                             if (fIndex != -1 && tracker.SPTreeView._nodeData["Webs"].Folders[fIndex].Webs.Count > 1)
                             {
                                 if (tracker.SPTreeView._nodeData["Webs"].Folders[fIndex].Webs.RemoveAll(item => item.ID == id) > 0)
-                                    tracker.Jobs.Remove(sJJob);
+                                    tracker.nodeInfoList.Remove(sJJob);
 
                                 jJob.ComparisonResults.RemoveAll(item => item.IsFolder == true && item.IsMissing == true && item.ID == id);
                             }
@@ -126,15 +126,15 @@ namespace Pelvera.SPInsight.Compare
                                 comResult.Url = web.ServerRelativeUrl;
                                 comResult.Type = "SPWeb";
                                 rootJob.ComparisonResults.Add(comResult);
-                                for (int i = 0; i < tracker.Jobs.Count; i++)
+                                for (int i = 0; i < tracker.nodeInfoList.Count; i++)
                                 {
-                                    if (tracker.Jobs[i].IsPrimary == false)
+                                    if (tracker.nodeInfoList[i].IsPrimary == false)
                                     {
                                         // A non-primary job with no web filter takes every added
                                         // web. A job with a filter takes the web only when its URL
                                         // is listed in the filter and no result with that URL is
                                         // already there.
-                                        if (tracker.Jobs[i].ComparisonOption.WebFilter.Count == 0)
+                                        if (tracker.nodeInfoList[i].ComparisonOption.WebFilter.Count == 0)
                                         {
                                             // The same index i is used for Jobs and
                                             // _compareDetails, so the two collections are expected
@@ -144,7 +144,7 @@ namespace Pelvera.SPInsight.Compare
                                         }
                                         else
                                         {
-                                            if (tracker.Jobs[i].ComparisonOption.WebFilter.Where(item => item == web.ServerRelativeUrl && !tracker._compareDetails[i].ComparisonResults.Any(j => j.Url == item)).Any())
+                                            if (tracker.nodeInfoList[i].ComparisonOption.WebFilter.Where(item => item == web.ServerRelativeUrl && !tracker._compareDetails[i].ComparisonResults.Any(j => j.Url == item)).Any())
                                             {
                                                 tracker._compareDetails[i].ComparisonResults.Add(comResult);
                                             }
@@ -164,7 +164,7 @@ namespace Pelvera.SPInsight.Compare
                 foreach (var item in tracker._compareDetails.ToList())
                 {
                     // Comparison details whose job is no longer in Jobs are skipped.
-                    var job = tracker.Jobs.Find(items => items.JobId == item.JobId);
+                    var job = tracker.nodeInfoList.Find(items => items.JobId == item.JobId);
                     if (job == null)
                     {
                         continue;
@@ -183,7 +183,7 @@ namespace Pelvera.SPInsight.Compare
                                 // Source content types are merged by Name. An entry whose Name is
                                 // already present is not added again, so running this more than
                                 // once gives no duplicates.
-                                if (!item.SourceSiteContentType.Any(i => i.Name == content.Name))
+                                if (!item.SourceSiteContentType.Any(i => i.SiteContentTypeName == content.SiteContentTypeName))
                                     toAdd.Add(content);
                             }
                         }
@@ -213,7 +213,7 @@ namespace Pelvera.SPInsight.Compare
                                         {
                                             // Target content types are merged by Name in the same
                                             // way as the source ones.
-                                            if (!cTSct.Data.Any(i => i.Name == content.Name))
+                                            if (!cTSct.Data.Any(i => i.SiteContentTypeName == content.SiteContentTypeName))
                                                 toAdd.Add(content);
                                         }
                                     }

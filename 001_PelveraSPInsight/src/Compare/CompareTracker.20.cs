@@ -35,7 +35,7 @@ namespace Pelvera.SPInsight.Compare
             {
                 // The context is disposed only after the finally block has saved and recorded the
                 // compared type, so that final save always runs against a live context.
-                using (SharePointContext context = new SharePointContext(tracker.settings.GetConnectionString()))
+                using (SharePointContext context = new SharePointContext(tracker.DBConnectionString.GetConnectionString()))
                 {
                     try
                     {
@@ -49,22 +49,22 @@ namespace Pelvera.SPInsight.Compare
                             context.TargetSiteUsers.RemoveRange(context.TargetSiteUsers);
                             // With no primary node selected this yields 0, so no web matches the
                             // primary job and no source records are written.
-                            int primaryJobID = tracker.selectedNodes.Where(m => m.IsPrimary).Select(m => m.JobId).FirstOrDefault();
+                            int primaryJobID = tracker.nodeInfoList.Where(m => m.IsPrimary).Select(m => m.JobId).FirstOrDefault();
                             List<Web> primaryCollection = new List<Web>();
                             List<string> WebIds = new List<string>();
                             // With no webs the key set stays empty and the loop does nothing; only
                             // the table clearing and the final bookkeeping take effect.
-                            if (tracker.webs != null)
+                            if (tracker.compareDataModelWebs != null)
                             {
                                 // Webs are matched across jobs by server-relative URL when the
                                 // jobs come from different agents and by ID otherwise; the same
                                 // choice is applied to users by name or by ID below.
-                                if (tracker.agentType == AgentType.DifferentAgent)
-                                    WebIds.AddRange(tracker.webs.Select(item => item.ServerRelativeUrl).ToList());
+                                if (tracker._agentType == AgentType.DifferentAgent)
+                                    WebIds.AddRange(tracker.compareDataModelWebs.Select(item => item.ServerRelativeUrl).ToList());
                                 else
-                                    WebIds.AddRange(tracker.webs.Select(item => item.ID).ToList());
+                                    WebIds.AddRange(tracker.compareDataModelWebs.Select(item => item.ID).ToList());
 
-                                primaryCollection.AddRange(tracker.webs.Where(m => m.JobId == primaryJobID));
+                                primaryCollection.AddRange(tracker.compareDataModelWebs.Where(m => m.JobId == primaryJobID));
                             }
 
                             // The set removes duplicate keys, so a site present in three jobs is
@@ -78,20 +78,20 @@ namespace Pelvera.SPInsight.Compare
                                 // job does not contain it; -1 suppresses both the source record
                                 // and the difference calculation.
                                 int id1 = 0;
-                                if (tracker.agentType == AgentType.DifferentAgent)
+                                if (tracker._agentType == AgentType.DifferentAgent)
                                     id1 = primaryCollection.FindIndex(m => m.ServerRelativeUrl == id);
                                 else
                                     id1 = primaryCollection.FindIndex(m => m.ID == id);
 
-                                if (tracker.agentType == AgentType.DifferentAgent)
-                                    secondaryCollection.AddRange(tracker.webs.Where(m => m.ServerRelativeUrl == id).ToList());
+                                if (tracker._agentType == AgentType.DifferentAgent)
+                                    secondaryCollection.AddRange(tracker.compareDataModelWebs.Where(m => m.ServerRelativeUrl == id).ToList());
                                 else
-                                    secondaryCollection.AddRange(tracker.webs.Where(m => m.ID == id).ToList());
+                                    secondaryCollection.AddRange(tracker.compareDataModelWebs.Where(m => m.ID == id).ToList());
 
                                 foreach (Web web2 in secondaryCollection)
                                 {
                                     int index = 0;
-                                    foreach (SPTreeNodeInformation information in tracker.selectedNodes)
+                                    foreach (SPTreeNodeInformation information in tracker.nodeInfoList)
                                     {
                                         if (web2.JobId == information.JobId)
                                         {
@@ -103,7 +103,7 @@ namespace Pelvera.SPInsight.Compare
                                             {
                                                 foreach (Web item in secondaryCollection)
                                                 {
-                                                    if (tracker.agentType == AgentType.DifferentAgent)
+                                                    if (tracker._agentType == AgentType.DifferentAgent)
                                                         objectCollection1.AddRange(item.WebUsers.Select(item1 => item1.Name).ToList());
                                                     else
                                                         objectCollection1.AddRange(item.WebUsers.Select(item1 => item1.ID.ToString()).ToList());
@@ -124,7 +124,7 @@ namespace Pelvera.SPInsight.Compare
                                                     foreach (Web web3 in secondaryCollection)
                                                     {
                                                         int index1 = 0;
-                                                        foreach (SPTreeNodeInformation information1 in tracker.selectedNodes)
+                                                        foreach (SPTreeNodeInformation information1 in tracker.nodeInfoList)
                                                         {
                                                             if (information1.JobId == web3.JobId)
                                                             {
@@ -134,11 +134,11 @@ namespace Pelvera.SPInsight.Compare
                                                                 if (information1.IsPrimary && id1 != -1)
                                                                 {
                                                                     int id3 = 0;
-                                                                    if (tracker.agentType == AgentType.DifferentAgent)
+                                                                    if (tracker._agentType == AgentType.DifferentAgent)
                                                                         user = primaryCollection[id1].WebUsers.Where(m => m.Name == id2).FirstOrDefault();
                                                                     else
                                                                         user = primaryCollection[id1].WebUsers.Where(m => m.ID == id2).FirstOrDefault();
-                                                                    if (tracker.agentType == AgentType.DifferentAgent)
+                                                                    if (tracker._agentType == AgentType.DifferentAgent)
                                                                         id3 = primaryCollection[id1].WebUsers.FindIndex(m => m.Name == id2);
                                                                     else
                                                                         id3 = primaryCollection[id1].WebUsers.FindIndex(m => m.ID == id2);
@@ -167,11 +167,11 @@ namespace Pelvera.SPInsight.Compare
                                                                 User user1 = new User();
                                                                 if (!information1.IsPrimary)
                                                                 {
-                                                                    if (tracker.agentType == AgentType.DifferentAgent)
+                                                                    if (tracker._agentType == AgentType.DifferentAgent)
                                                                         user1 = web3.WebUsers.Where(m => m.Name == id2).FirstOrDefault();
                                                                     else
                                                                         user1 = web3.WebUsers.Where(m => m.ID == id2).FirstOrDefault();
-                                                                    if (tracker.agentType == AgentType.DifferentAgent)
+                                                                    if (tracker._agentType == AgentType.DifferentAgent)
                                                                         web3.WebUsers.FindIndex(m => m.Name == id2);
                                                                     else
                                                                         web3.WebUsers.FindIndex(m => m.ID == id2);
@@ -259,7 +259,7 @@ namespace Pelvera.SPInsight.Compare
                         context.SaveChanges();
                         // Dictionary.Add throws if the user type was already recorded, so this
                         // method is expected to run once per tracker.
-                        tracker.comparedTypes.Add(SPTreeNodeType.User, "Users");
+                        tracker.dictionarynodes.Add(SPTreeNodeType.User, "Users");
                     }
                 }
             }

@@ -34,9 +34,9 @@ namespace Pelvera.SPInsight.Compare
             /// every other site. Any exception is only logged. The finally block still saves and
             /// registers the tree node, so a failed run can leave the tables partly filled.
             /// </summary>
-            async Task ITracker.Load(Web web)
+            public async Task Load(Web web)
             {
-                using (SharePointContext context = new SharePointContext(parentFrm.clientWeb.GetConnectionString()))
+                using (SharePointContext context = new SharePointContext(parentFrm.DBConnectionString.GetConnectionString()))
                 {
                     try
                     {
@@ -48,28 +48,28 @@ namespace Pelvera.SPInsight.Compare
                         {
                             // FirstOrDefault gives 0 when no node is marked primary. In that case
                             // spWeb only collects secondary nodes whose JobId is 0.
-                            int primaryJobID = parentFrm.primarySiteTreeNode.Where(m => m.IsPrimary == true).Select(m => m.JobId).FirstOrDefault();
+                            int primaryJobID = parentFrm.nodeInfoList.Where(m => m.IsPrimary == true).Select(m => m.JobId).FirstOrDefault();
                             List<Web> spWeb = new List<Web>();
 
                             List<string> siteServerRelativeUrls = new List<string>();
                             // Bind all the servers relative url of secondary sites
-                            if (parentFrm.secondarySiteTreeNode != null)
+                            if (parentFrm.compareDataModelWebs != null)
                             {
                                 // Sites are keyed by ServerRelativeUrl when the agents differ and
                                 // by ID otherwise. The lookups at lines 70 and 80 must use the
                                 // same key, or no site will match.
-                                if (parentFrm.differentAgentCompare == AgentType.DifferentAgent)
+                                if (parentFrm._agentType == AgentType.DifferentAgent)
                                 {
-                                    siteServerRelativeUrls.AddRange(parentFrm.secondarySiteTreeNode.Select(item => item.ServerRelativeUrl).ToList());
+                                    siteServerRelativeUrls.AddRange(parentFrm.compareDataModelWebs.Select(item => item.ServerRelativeUrl).ToList());
                                 }
                                 else
                                 {
-                                    siteServerRelativeUrls.AddRange(parentFrm.secondarySiteTreeNode.Select(item => item.ID).ToList());
+                                    siteServerRelativeUrls.AddRange(parentFrm.compareDataModelWebs.Select(item => item.ID).ToList());
                                 }
 
                                 // spWeb keeps only the nodes that belong to the primary job. Line
                                 // 124 reads the reference templates from these nodes.
-                                spWeb.AddRange(parentFrm.secondarySiteTreeNode.Where(item => item.JobId == primaryJobID));
+                                spWeb.AddRange(parentFrm.compareDataModelWebs.Where(item => item.JobId == primaryJobID));
                             }
                             // Find the distinct site name and server relative url
                             HashSet<string> sites = new HashSet<string>(siteServerRelativeUrls);
@@ -83,7 +83,7 @@ namespace Pelvera.SPInsight.Compare
                                 // that case no source row is written and no difference is computed
                                 // for that site.
                                 int index = 0;
-                                if (parentFrm.differentAgentCompare == AgentType.DifferentAgent)
+                                if (parentFrm._agentType == AgentType.DifferentAgent)
                                 {
                                     index = spWeb.FindIndex(m => m.ServerRelativeUrl == site);
                                 }
@@ -93,13 +93,13 @@ namespace Pelvera.SPInsight.Compare
                                 }
                                 // get all the secondary site template details
                                 List<Web> secondarySiteTempatedetails = new List<Web>();
-                                if (parentFrm.differentAgentCompare == AgentType.DifferentAgent)
+                                if (parentFrm._agentType == AgentType.DifferentAgent)
                                 {
-                                    secondarySiteTempatedetails.AddRange(parentFrm.secondarySiteTreeNode.Where(item => item.ServerRelativeUrl == site).ToList());
+                                    secondarySiteTempatedetails.AddRange(parentFrm.compareDataModelWebs.Where(item => item.ServerRelativeUrl == site).ToList());
                                 }
                                 else
                                 {
-                                    secondarySiteTempatedetails.AddRange(parentFrm.secondarySiteTreeNode.Where(item => item.ID == site).ToList());
+                                    secondarySiteTempatedetails.AddRange(parentFrm.compareDataModelWebs.Where(item => item.ID == site).ToList());
                                 }
 
                                 // secondarySiteTempatedetails holds every node for this site, one
@@ -107,7 +107,7 @@ namespace Pelvera.SPInsight.Compare
                                 // job in primarySiteTreeNode.
                                 foreach (Web itemWeb in secondarySiteTempatedetails)
                                 {
-                                    foreach (var sessioninfo in parentFrm.primarySiteTreeNode)
+                                    foreach (var sessioninfo in parentFrm.nodeInfoList)
                                     {
                                         if (itemWeb.JobId == sessioninfo.JobId)
                                         {
@@ -140,7 +140,7 @@ namespace Pelvera.SPInsight.Compare
                                                     AllListTemplate listTemplate1 = new AllListTemplate();
                                                     foreach (Web templateWeb in secondarySiteTempatedetails)
                                                     {
-                                                        foreach (var templateSessionInfo in parentFrm.primarySiteTreeNode)
+                                                        foreach (var templateSessionInfo in parentFrm.nodeInfoList)
                                                         {
                                                             if (templateSessionInfo.JobId == templateWeb.JobId)
                                                             {
@@ -279,7 +279,7 @@ namespace Pelvera.SPInsight.Compare
                         context.SaveChanges();
                         // Dictionary.Add throws if ListTemplates was already registered. A second
                         // load on the same form would raise that error from inside finally.
-                        parentFrm.treeNodesRefreshList.Add(SPTreeNodeType.ListTemplates, "List Templates");
+                        parentFrm.dictionarynodes.Add(SPTreeNodeType.ListTemplates, "List Templates");
                     }
                 }
             }

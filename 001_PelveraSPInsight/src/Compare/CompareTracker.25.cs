@@ -33,11 +33,11 @@ namespace Pelvera.SPInsight.Compare
                 {
                     // The grid is rebuilt from scratch on each call, so earlier results never mix
                     // with the current comparison.
-                    insightReport.treegridrptMain.Nodes.Clear();
+                    parentFrm._treeGridView.Nodes.Clear();
                     CompareListTemplateComparer comparer = new CompareListTemplateComparer();
                     // The context lives until the grid is built. Lazy-loaded navigation such as
                     // SourceListTemplate is read inside the loops and needs it open.
-                    using (SharePointContext context = new SharePointContext(insightReport.primary.GetConnectionString()))
+                    using (SharePointContext context = new SharePointContext(parentFrm.DBConnectionString.GetConnectionString()))
                     {
                         List<CompareTargetListTemplate> differentTargetListTemplates = new List<CompareTargetListTemplate>();
                         List<CompareTargetListTemplate> sameTargetListTemplates = new List<CompareTargetListTemplate>();
@@ -61,7 +61,7 @@ namespace Pelvera.SPInsight.Compare
                         // Each section below runs only when its change type is selected in the
                         // session. Missing covers source-only templates, Left covers differing
                         // ones, Same covers identical ones and Right covers target-only ones.
-                        if (insightReport.compareSession._trackChangesType.Contains(ShowTrackChangesType.Missing))
+                        if (parentFrm._treelistView._trackChangesType.Contains(ShowTrackChangesType.Missing))
                         {
                             foreach (var sourceListTemplate in sourceListTemplates)
                             {
@@ -76,7 +76,7 @@ namespace Pelvera.SPInsight.Compare
                                 compareListTemplates.Add(compareListTemplate);
                             }
                         }
-                        if (insightReport.compareSession._trackChangesType.Contains(ShowTrackChangesType.Left))
+                        if (parentFrm._treelistView._trackChangesType.Contains(ShowTrackChangesType.Left))
                         {
                             // Each differing target adds its source template, once, and then its
                             // own row, which carries Flag and Difference.
@@ -119,7 +119,7 @@ namespace Pelvera.SPInsight.Compare
                                 }
                             }
                         }
-                        if (insightReport.compareSession._trackChangesType.Contains(ShowTrackChangesType.Same))
+                        if (parentFrm._treelistView._trackChangesType.Contains(ShowTrackChangesType.Same))
                         {
                             foreach (var targetListTemplate in sameTargetListTemplates)
                             {
@@ -159,7 +159,7 @@ namespace Pelvera.SPInsight.Compare
                             }
                         }
 
-                        if (insightReport.compareSession._trackChangesType.Contains(ShowTrackChangesType.Right))
+                        if (parentFrm._treelistView._trackChangesType.Contains(ShowTrackChangesType.Right))
                         {
                             // Target-only rows have no source counterpart to add, so only the
                             // target row is listed.
@@ -186,7 +186,7 @@ namespace Pelvera.SPInsight.Compare
                         #region groping
                         foreach (CompareListTemplateViewModel list in compareListTemplates)
                         {
-                            if (insightReport._compareAgent == AgentType.DifferentAgent)
+                            if (parentFrm._agentType == AgentType.DifferentAgent)
                             {
                                 webliststring.Add(list.ServerRelativeUrl);
                             }
@@ -206,24 +206,24 @@ namespace Pelvera.SPInsight.Compare
                             List<Web> sources = new List<Web>();
                             // The key is matched against Sources case-insensitively, in the same
                             // form it was collected in, as a URL or as an Id string.
-                            if (insightReport._compareAgent == AgentType.DifferentAgent)
-                                sources = insightReport.Sources.Where(x => x.ServerRelativeUrl.ToLower() == site.ToLower()).AsEnumerable().ToList();
+                            if (parentFrm._agentType == AgentType.DifferentAgent)
+                                sources = parentFrm.compareDataModelWebs.Where(x => x.ServerRelativeUrl.ToLower() == site.ToLower()).AsEnumerable().ToList();
                             else
-                                sources = insightReport.Sources.Where(x => x.Id.ToString().ToLower() == site.ToLower()).AsEnumerable().ToList();
+                                sources = parentFrm.compareDataModelWebs.Where(x => x.ID.ToString().ToLower() == site.ToLower()).AsEnumerable().ToList();
                             TreeGridNode siteNode = null;
                             // The grid may be reached from a non-UI thread. The Add is marshalled
                             // to the dispatcher and awaited, so siteNode is set before the loops
                             // below use it.
-                            if (insightReport.treegridrptMain.InvokeRequired)
+                            if (parentFrm._treeGridView.InvokeRequired)
                             {
                                 await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(delegate
                                 {
-                                    siteNode = insightReport.treegridrptMain.Nodes.Add("");
+                                    siteNode = parentFrm._treeGridView.Nodes.Add("");
                                 }));
                             }
                             else
                             {
-                                siteNode = insightReport.treegridrptMain.Nodes.Add("");
+                                siteNode = parentFrm._treeGridView.Nodes.Add("");
                             }
                             foreach (Web web in sources)
                             {
@@ -231,7 +231,7 @@ namespace Pelvera.SPInsight.Compare
                                 // job. A job's column index is its position in that list, whether
                                 // or not this web belongs to that job.
                                 int columnIndex = 0;
-                                foreach (SPTreeNodeInformation spTreeNodeInfo in insightReport.treeNodeinfo)
+                                foreach (SPTreeNodeInformation spTreeNodeInfo in parentFrm.nodeInfoList)
                                 {
                                     // Only the column of the job that scanned this web gets the
                                     // site URL and icon. The other columns of the site row stay
@@ -240,7 +240,7 @@ namespace Pelvera.SPInsight.Compare
                                     {
                                         // The site cell shows the web URL from the matching job.
                                         string siteName = web.Url;
-                                        siteNode.Image = insightReport.imageListMain.Images["site"];
+                                        siteNode.Image = parentFrm._imageList.Images["site"];
                                         DataGridViewCell cell = siteNode.Cells[columnIndex];
                                         cell.Value = siteName;
                                         // When WebContentTypes is null, this web adds no template
@@ -275,7 +275,7 @@ namespace Pelvera.SPInsight.Compare
                                                         // This is the same dispatcher marshalling as for the
                                                         // site node, so listTemplaterow exists before its
                                                         // cells are written.
-                                                        if (insightReport.treegridrptMain.InvokeRequired)
+                                                        if (parentFrm._treeGridView.InvokeRequired)
                                                         {
                                                             await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(delegate
                                                             {
@@ -289,7 +289,7 @@ namespace Pelvera.SPInsight.Compare
                                                         // The outer loop walks the job columns in the same
                                                         // order as the site row, so column N of a template
                                                         // row matches column N of its site row.
-                                                        foreach (SPTreeNodeInformation newTreeNodeInfo in insightReport.treeNodeinfo)
+                                                        foreach (SPTreeNodeInformation newTreeNodeInfo in parentFrm.nodeInfoList)
                                                         {
                                                             foreach (CompareListTemplateViewModel detaillist in detailedlist)
                                                             {
@@ -318,7 +318,7 @@ namespace Pelvera.SPInsight.Compare
                                                                     // job's cell of the template row.
                                                                     string value = detaillist.ListTemplateName;
                                                                     DataGridViewCell templateCell = listTemplaterow.Cells[columnWebIndex];
-                                                                    listTemplaterow.Image = insightReport.imageListMain.Images["Webtemplates"]; ;
+                                                                    listTemplaterow.Image = parentFrm._imageList.Images["Webtemplates"]; ;
                                                                     templateCell.Value = value;
                                                                     // One Different row in any job colours the whole
                                                                     // template row red. Later Same rows do not reset the

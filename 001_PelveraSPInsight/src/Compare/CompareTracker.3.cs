@@ -120,7 +120,7 @@ namespace Pelvera.SPInsight.Compare
                         item.Child.Add(new SPTreeNodeInformation("List Content with Metadata", "http://www.pelvera.com/spcompare/treenode/files", SPTreeNodeType.ListContents, false, Properties.Resources.Icons_Item_16x16));
                     }
                 }
-                string webApplicationUrl = _settings[1].SourceSiteCollectionUrl;
+                string webApplicationUrl = _settings[1].NodeText;
             }
         }
         /// <summary>
@@ -312,8 +312,8 @@ namespace Pelvera.SPInsight.Compare
         private void initializationFarmData()
         {
             // Hides the tree grid and shows the progress view while farm data loads.
-            compareView.TreeView_Grid.Visibility = Visibility.Collapsed;
-            compareView.ProgressView.Visibility = Visibility.Visible;
+            _treelistView.grdTree.Visibility = Visibility.Collapsed;
+            _treelistView.grdInventoryStatus.Visibility = Visibility.Visible;
         }
         private void finalizationFarmData()
         {

@@ -19,7 +19,7 @@ namespace Pelvera.SPInsight.Compare
 
             private async Task Load(Core.Models.DataModels.Web web)
             {
-                using (var context = new SharePointContext(this.fun.fjk.GetConnectionString()))
+                using (var context = new SharePointContext(this.fun.DBConnectionString.GetConnectionString()))
                 {
                     try
                     {
@@ -31,26 +31,26 @@ namespace Pelvera.SPInsight.Compare
 
                         // FirstOrDefault yields 0 when no node is marked primary, so primaryWebs
                         // then holds only webs whose JobId is 0.
-                        int primaryJobID = this.fun.fjo.Where((SPTreeNodeInformation m) => m.IsPrimary).Select((SPTreeNodeInformation m) => m.JobId).FirstOrDefault();
+                        int primaryJobID = this.fun.nodeInfoList.Where((SPTreeNodeInformation m) => m.IsPrimary).Select((SPTreeNodeInformation m) => m.JobId).FirstOrDefault();
 
                         List<Core.Models.DataModels.Web> primaryWebs = new List<Core.Models.DataModels.Web>();
                         List<string> ids = new List<string>();
-                        if (this.fun.fjl != null)
+                        if (this.fun.compareDataModelWebs != null)
                         {
                             // With DifferentAgent, webs from different scans are matched by
                             // ServerRelativeUrl; otherwise they are matched by ID. The same choice
                             // is repeated below and must stay in step with this one.
-                            if (this.fun.gMqFL == AgentType.DifferentAgent)
+                            if (this.fun._agentType == AgentType.DifferentAgent)
                             {
-                                ids.AddRange((from item in (this.fun.fjl)
+                                ids.AddRange((from item in (this.fun.compareDataModelWebs)
                                               select item.ServerRelativeUrl).ToList());
                             }
                             else
                             {
-                                ids.AddRange((from item in (this.fun.fjl)
+                                ids.AddRange((from item in (this.fun.compareDataModelWebs)
                                               select item.ID).ToList());
                             }
-                            primaryWebs.AddRange((from item in (this.fun.fjl)
+                            primaryWebs.AddRange((from item in (this.fun.compareDataModelWebs)
                                                   where item.JobId == primaryJobID
                                                   select item));
                         }
@@ -62,7 +62,7 @@ namespace Pelvera.SPInsight.Compare
                         {
                             List<Core.Models.DataModels.Web> matchingWebs = new List<Core.Models.DataModels.Web>();
                             int primaryIndex = 0;
-                            if (this.fun.gMqFL == AgentType.DifferentAgent)
+                            if (this.fun._agentType == AgentType.DifferentAgent)
                             {
                                 // A result of -1 means the primary scan has no web with this key.
                                 // Every later use of primaryWebs[primaryIndex] is guarded by that
@@ -73,21 +73,21 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 primaryIndex = primaryWebs.FindIndex((Core.Models.DataModels.Web m) => m.ID == id);
                             }
-                            if (this.fun.gMqFL == AgentType.DifferentAgent)
+                            if (this.fun._agentType == AgentType.DifferentAgent)
                             {
-                                matchingWebs.AddRange((from item in (this.fun.fjl)
+                                matchingWebs.AddRange((from item in (this.fun.compareDataModelWebs)
                                                        where item.ServerRelativeUrl == id
                                                        select item).ToList());
                             }
                             else
                             {
-                                matchingWebs.AddRange((from item in (this.fun.fjl)
+                                matchingWebs.AddRange((from item in (this.fun.compareDataModelWebs)
                                                        where item.ID == id
                                                        select item).ToList());
                             }
                             foreach (Core.Models.DataModels.Web item in matchingWebs)
                             {
-                                foreach (SPTreeNodeInformation node in this.fun.fjo.Where((SPTreeNodeInformation m) => m.JobId == item.JobId))
+                                foreach (SPTreeNodeInformation node in this.fun.nodeInfoList.Where((SPTreeNodeInformation m) => m.JobId == item.JobId))
                                 {
                                     List<string> webPartNames = new List<string>();
                                     // Names are gathered only when item.WebUsers is not null;
@@ -118,7 +118,7 @@ namespace Pelvera.SPInsight.Compare
                                         Core.Models.DataModels.WebPart webpart2 = new Core.Models.DataModels.WebPart();
                                         foreach (Core.Models.DataModels.Web web2 in matchingWebs)
                                         {
-                                            foreach (SPTreeNodeInformation nodeInfo in this.fun.fjo.Where((SPTreeNodeInformation m) => m.JobId == web2.JobId))
+                                            foreach (SPTreeNodeInformation nodeInfo in this.fun.nodeInfoList.Where((SPTreeNodeInformation m) => m.JobId == web2.JobId))
                                             {
                                                 // The source row is written only from a primary
                                                 // node, and only when the primary scan has this
@@ -236,7 +236,7 @@ namespace Pelvera.SPInsight.Compare
                         // were added.
                         context.SaveChanges();
                         // The web-parts category is added whether or not loading succeeded.
-                        this.fun.fjp.Add(SPTreeNodeType.CompareSiteWebParts, "Web parts");
+                        this.fun.dictionarynodes.Add(SPTreeNodeType.CompareSiteWebParts, "Web parts");
                     }
                 }
             }

@@ -10,6 +10,7 @@ using Pelvera.Windows.Application.Logging;
 using Pelvera.SPInsight.Core.Models; 
 using Pelvera.SPInsight.Core.Models.ViewModels;
 using Pelvera.SPInsight.Core.Models.DataModels;
+using Pelvera.SPInsight.UserControls.Advanced;
 
 
 namespace Pelvera.SPInsight.Compare
@@ -20,26 +21,26 @@ namespace Pelvera.SPInsight.Compare
         {
             /// <summary>
             /// Fills the tree grid with one parent row per primary-job site and one child row per
-            /// site page, one column per entry of tracker._settings. Being async void, exceptions
+            /// site page, one column per entry of trackerBase._settings. Being async void, exceptions
             /// surface only through the catch below and callers cannot await completion.
             /// </summary>
             public async void ShowData(WebTemplate model)
             {
                 // The context is disposed when the method returns, so every query below is
                 // materialised with ToList while it is still open.
-                using (SharePointContext db = new SharePointContext(tracker.dataManager.GetConnectionString()))
+                using (SharePointContext db = new SharePointContext(trackerBase.DBConnectionString.GetConnectionString()))
                 {
                 try
                 {
                         // Clearing first means each call rebuilds the grid from scratch instead of
                         // appending to earlier results.
-                        tracker.treeGridView.Nodes.Clear();
+                        trackerBase._treeGridView.Nodes.Clear();
                         // If no node is marked primary, FirstOrDefault yields 0 and the
                         // primary-site lookup runs with job id 0.
-                        int jobid = tracker.treeNodeInformation.Where(m => m.IsPrimary == true).Select(m => m.JobId).FirstOrDefault();
+                        int jobid = trackerBase.nodeInfoList.Where(m => m.IsPrimary == true).Select(m => m.JobId).FirstOrDefault();
                         List<string> pw = new List<string>();
                         List<Web> pwModel = new List<Web>();
-                        pwModel = tracker.GetPrimarySite(jobid, ref pw);
+                        pwModel = trackerBase.GetPrimarySite(jobid, ref pw);
                         // The HashSet drops duplicate site keys so each site gets exactly one
                         // parent row.
                         HashSet<string> purl = new HashSet<string>(pw);
@@ -49,20 +50,20 @@ namespace Pelvera.SPInsight.Compare
                             // Row creation must happen on the grid's UI thread; when called off
                             // that thread the add is marshalled through the WPF dispatcher and
                             // awaited, so row is set before it is used below.
-                            if (tracker.treeGridView.InvokeRequired)
+                            if (trackerBase._treeGridView.InvokeRequired)
                             {
                                 await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(delegate
                                 {
-                                    row = tracker.treeGridView.Nodes.Add("");
+                                    row = trackerBase._treeGridView.Nodes.Add("");
                                 }));
                             }
                             else
                             {                             
-                                row = tracker.treeGridView.Nodes.Add("");
+                                row = trackerBase._treeGridView.Nodes.Add("");
                             }
                             // row is dereferenced here without a null check, so it relies on the
                             // branch above having assigned it.
-                            row.Image = tracker.imageList.Images["site"];
+                            row.Image = trackerBase._imageList.Images["site"];
                                                                                   
                             List<Web> webOrgn = new List<Web>();
                             List<SitePage> addedSitePage = new List<SitePage>();
@@ -72,33 +73,33 @@ namespace Pelvera.SPInsight.Compare
                             // only comparable when the same agent produced them. pnodeIndex stays
                             // -1 when the primary list lacks the site.
                             int pnodeIndex = 0;
-                            if (tracker.agentType == AgentType.DifferentAgent)
+                            if (trackerBase._agentType == AgentType.DifferentAgent)
                                 pnodeIndex = pwModel.FindIndex(m => m.ServerRelativeUrl == Url);
                             else
                                 pnodeIndex = pwModel.FindIndex(m => m.ID == Url);   
                             
                             // webOrgn collects the same site as found in every job; webOrgn[0]
                             // later acts as the single web that builds the page rows.
-                            if (tracker.agentType == AgentType.DifferentAgent)
-                                webOrgn.AddRange(tracker.webs.Where(m => m.ServerRelativeUrl == Url).ToList());
+                            if (trackerBase._agentType == AgentType.DifferentAgent)
+                                webOrgn.AddRange(trackerBase.compareDataModelWebs.Where(m => m.ServerRelativeUrl == Url).ToList());
                             else
-                                webOrgn.AddRange(tracker.webs.Where(m => m.ID == Url).ToList());
+                                webOrgn.AddRange(trackerBase.compareDataModelWebs.Where(m => m.ID == Url).ToList());
 
                             foreach (Web web in webOrgn)
                             {                                   
                                 // o is the column index and advances for every settings entry,
                                 // matched or not, so column positions follow the order of
-                                // tracker._settings.
+                                // trackerBase._settings.
                                 int o = 0;
 
-                                foreach (InventorySettings item in tracker._settings)
+                                foreach (InventorySettings item in trackerBase._settings)
                                 {
                                     if (web.JobId == item.UniqueId)
                                     {                                        
                                         string wurl = web.Url;
                                         List<string> webp = new List<string>();
                                          
-                                     if (tracker.agentType == AgentType.DifferentAgent)
+                                     if (trackerBase._agentType == AgentType.DifferentAgent)
                                     addedSitePage = db.SitePages.Where(m => m.ServerRelativeUrl == web.ServerRelativeUrl && m.JobId == web.JobId).AsEnumerable().ToList();
                                 else
                                     addedSitePage = db.SitePages.Where(m => m.WebId == web.ID && m.JobId == web.JobId).AsEnumerable().ToList();
@@ -110,7 +111,7 @@ namespace Pelvera.SPInsight.Compare
                                         {
                                             foreach (Web site in webOrgn)
                                             {
-                                                if (tracker.agentType == AgentType.DifferentAgent)
+                                                if (trackerBase._agentType == AgentType.DifferentAgent)
                                                     webp.AddRange(db.SitePages.Where(m => m.ServerRelativeUrl == site.ServerRelativeUrl && m.JobId == site.JobId).AsEnumerable().Select(sitepage => sitepage.SitePageTitle.ToString()).ToList());
                                                 else
                                                     webp.AddRange(db.SitePages.Where(m => m.WebId == site.ID && m.JobId == site.JobId).AsEnumerable().Select(sitepage => sitepage.Id.ToString()).ToList());
@@ -130,7 +131,7 @@ namespace Pelvera.SPInsight.Compare
                                             // which avoids one set of duplicate rows per job.
                                             if (web == webOrgn[0])
                                             {                                                
-                                                if (tracker.treeGridView.InvokeRequired)
+                                                if (trackerBase._treeGridView.InvokeRequired)
                                                 {
                                                     await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(delegate
                                                     {     
@@ -149,11 +150,11 @@ namespace Pelvera.SPInsight.Compare
                                                     // settings order, so each job's page lands under its
                                                     // job's column.
                                                     int c = 0;
-                                                    foreach (InventorySettings itm in tracker._settings)
+                                                    foreach (InventorySettings itm in trackerBase._settings)
                                                     {
                                                         if (origineWeb.JobId == itm.UniqueId)
                                                         {
-                                                            if (tracker.agentType == AgentType.DifferentAgent)
+                                                            if (trackerBase._agentType == AgentType.DifferentAgent)
                                                                 addedSitePage = db.SitePages.Where(m => m.ServerRelativeUrl == origineWeb.ServerRelativeUrl && m.JobId == origineWeb.JobId).AsEnumerable().ToList();
                                                             else
                                                                 addedSitePage = db.SitePages.Where(m => m.WebId == origineWeb.ID && m.JobId == origineWeb.JobId).AsEnumerable().ToList();
@@ -166,7 +167,7 @@ namespace Pelvera.SPInsight.Compare
                                                                 // ServerRelativeUrl while the row keys were built
                                                                 // from SitePageTitle, so a match needs both values
                                                                 // to be equal; otherwise both sides use the page Id.
-                                                                if (tracker.agentType == AgentType.DifferentAgent)
+                                                                if (trackerBase._agentType == AgentType.DifferentAgent)
                                                                     index = addedSitePage.FindIndex(m => m.ServerRelativeUrl == Name);
                                                                 else                                                                 
                                                                 index = addedSitePage.FindIndex(m => m.Id == Name);                                                                                                                         
@@ -191,7 +192,7 @@ namespace Pelvera.SPInsight.Compare
                                                                     if (!pnodeIndex.Equals(-1))
                                                                     {
                                                                         Web modelweb = pwModel[pnodeIndex];
-                                                                        if (tracker.agentType == AgentType.DifferentAgent)
+                                                                        if (trackerBase._agentType == AgentType.DifferentAgent)
                                                                             addedSitePage = db.SitePages.Where(m => m.ServerRelativeUrl == modelweb.ServerRelativeUrl && m.JobId == modelweb.JobId).AsEnumerable().ToList();
                                                                         else
                                                                             addedSitePage = db.SitePages.Where(m => m.WebId == modelweb.ID && m.JobId == modelweb.JobId).AsEnumerable().ToList();
@@ -199,7 +200,7 @@ namespace Pelvera.SPInsight.Compare
                                                                         int w = 0;
                                                                         // The primary copy is looked up by SitePageTitle
                                                                         // under DifferentAgent and by Id otherwise.
-                                                                        if (tracker.agentType == AgentType.DifferentAgent)
+                                                                        if (trackerBase._agentType == AgentType.DifferentAgent)
                                                                             w = addedSitePage.FindIndex(m => m.SitePageTitle == Name);
                                                                         else                                                                            
                                                                         w = addedSitePage.FindIndex(m => m.Id == Name);                                                                        

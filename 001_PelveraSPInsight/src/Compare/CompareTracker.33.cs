@@ -21,17 +21,6 @@ namespace Pelvera.SPInsight.Compare
         #region "Internal Class – Start"
         internal partial class ah : ITracker, IDisposable
         {
-            private CompareTracker trackerBase;
-
-            public ah(CompareTracker trackerBase)
-            {
-                this.trackerBase = trackerBase;
-            }
-
-            public void Dispose()
-            {
-            }
-
             /// <summary>
             /// Builds a source tree node for every web of the selected site collection, with its
             /// permission levels. It runs only when no Web node is in SourceData yet, so calling it

@@ -26,7 +26,7 @@ namespace Pelvera.SPInsight.Compare
         {
             /// <summary>
             /// Builds the permission-level tree: one top-level node per site and, under it, one row
-            /// per permission level, with one column per entry in fvn.fjo (matched by JobId). Async
+            /// per permission level, with one column per entry in trackerBase.nodeInfoList (matched by JobId). Async
             /// void, so callers cannot await it, and any exception ends in the catch below and is
             /// only logged.
             /// </summary>
@@ -36,9 +36,9 @@ namespace Pelvera.SPInsight.Compare
                 {
                     // The grid is cleared first so a rerun rebuilds from scratch instead of
                     // appending to the previous result.
-                    fvn.fjs.Nodes.Clear();
+                    trackerBase._treeGridView.Nodes.Clear();
                     ComparePermissionLevelComparer comparer = new ComparePermissionLevelComparer();
-                    using (SharePointContext context = new SharePointContext(fvn.fjk.GetConnectionString()))
+                    using (SharePointContext context = new SharePointContext(trackerBase.DBConnectionString.GetConnectionString()))
                     {
                         List<CompareTargetPermissionLevel> differentLevels = new List<CompareTargetPermissionLevel>();
                         List<CompareTargetPermissionLevel> sameLevels = new List<CompareTargetPermissionLevel>();
@@ -58,7 +58,7 @@ namespace Pelvera.SPInsight.Compare
                         // Each enabled filter adds rows in turn: only-source, different, same,
                         // only-target. The same level can therefore appear once per matching
                         // target, plus once for its source.
-                        if (fvn.fjr._trackChangesType.Contains(ShowTrackChangesType.OnlySource))
+                        if (trackerBase._treelistView._trackChangesType.Contains(ShowTrackChangesType.OnlySource))
                         {
                             foreach (CompareSourcePermissionLevel sourceLevel in sitePermissionLevel)
                             {
@@ -74,7 +74,7 @@ namespace Pelvera.SPInsight.Compare
                                 permissionLevels.Add(cs);
                             }
                         }
-                        if (fvn.fjr._trackChangesType.Contains(ShowTrackChangesType.Different))
+                        if (trackerBase._treelistView._trackChangesType.Contains(ShowTrackChangesType.Different))
                         {
                             foreach (var level in differentLevels)
                             {
@@ -117,7 +117,7 @@ namespace Pelvera.SPInsight.Compare
                                 }
                             }
                         }
-                        if (fvn.fjr._trackChangesType.Contains(ShowTrackChangesType.Same))
+                        if (trackerBase._treelistView._trackChangesType.Contains(ShowTrackChangesType.Same))
                         {
                             foreach (var level in sameLevels)
                             {
@@ -154,7 +154,7 @@ namespace Pelvera.SPInsight.Compare
                                 }
                             }
                         }
-                        if (fvn.fjr._trackChangesType.Contains(ShowTrackChangesType.OnlyTarget))
+                        if (trackerBase._treelistView._trackChangesType.Contains(ShowTrackChangesType.OnlyTarget))
                         {
                             foreach (CompareTargetPermissionLevel targetLevel in siteTarPermissionLevel)
                             {
@@ -177,7 +177,7 @@ namespace Pelvera.SPInsight.Compare
                         List<string> param = new List<string>();
                         foreach (ComparePermissionLevelViewModel web in permissionLevels)
                         {
-                            if (fvn.gMqFL == AgentType.DifferentAgent)
+                            if (trackerBase._agentType == AgentType.DifferentAgent)
                             {
                                 param.Add(web.ServerRelativeUrl);
                             }
@@ -192,38 +192,38 @@ namespace Pelvera.SPInsight.Compare
                         foreach (string site in hashSet)
                         {
                             List<Web> webs = new List<Web>();
-                            if (fvn.gMqFL == AgentType.DifferentAgent)
+                            if (trackerBase._agentType == AgentType.DifferentAgent)
                             {
                                 // Every Web with this key is collected, one per job. Their order
                                 // sets which one counts as webs[0] further down.
-                                webs = fvn.fjl.Where(m => m.ServerRelativeUrl == site).AsEnumerable().ToList();
+                                webs = trackerBase.compareDataModelWebs.Where(m => m.ServerRelativeUrl == site).AsEnumerable().ToList();
                             }
                             else
                             {
-                                webs = fvn.fjl.Where(m => m.Id == site).AsEnumerable().ToList();
+                                webs = trackerBase.compareDataModelWebs.Where(m => m.ID == site).AsEnumerable().ToList();
                             }
                             TreeGridNode siteNode = null;
                             // Nodes are created on the UI thread when called from another thread.
                             // The await waits for the dispatcher operation, so siteNode is set
                             // before it is used.
-                            if (fvn.fjs.InvokeRequired)
+                            if (trackerBase._treeGridView.InvokeRequired)
                             {
                                 await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() =>
                                 {
-                                    siteNode = fvn.fjs.Nodes.Add("");
+                                    siteNode = trackerBase._treeGridView.Nodes.Add("");
                                 }));
                             }
                             else
                             {
-                                siteNode = fvn.fjs.Nodes.Add("");
+                                siteNode = trackerBase._treeGridView.Nodes.Add("");
                             }
                             foreach (Web web in webs)
                             {
                                 // i is the column of the site node for the current job. It
-                                // advances once per fvn.fjo entry, so columns follow the order of
-                                // fvn.fjo.
+                                // advances once per trackerBase.nodeInfoList entry, so columns follow the order of
+                                // trackerBase.nodeInfoList.
                                 int i = 0;
-                                foreach (SPTreeNodeInformation ssp in fvn.fjo)
+                                foreach (SPTreeNodeInformation ssp in trackerBase.nodeInfoList)
                                 {
                                     if (web.JobId == ssp.JobId)
                                     {
@@ -231,7 +231,7 @@ namespace Pelvera.SPInsight.Compare
                                         // The site cell is filled only in the column whose job
                                         // matches this Web. Other columns stay empty and lose
                                         // their image below.
-                                        siteNode.Image = fvn.fjt.Images["site"];
+                                        siteNode.Image = trackerBase._imageList.Images["site"];
                                         DataGridViewCell siteCell = siteNode.Cells[i];
                                         siteCell.Value = data;
                                         if (web.WebFeatures != null)
@@ -242,7 +242,7 @@ namespace Pelvera.SPInsight.Compare
                                             List<string> para = new List<string>();
                                             foreach (ComparePermissionLevelViewModel oop in permissionLevels)
                                             {
-                                                if (fvn.gMqFL == AgentType.DifferentAgent)
+                                                if (trackerBase._agentType == AgentType.DifferentAgent)
                                                 {
                                                     para.Add(oop.PermissionLevelName);
                                                 }
@@ -268,13 +268,13 @@ namespace Pelvera.SPInsight.Compare
                                                 }
                                                 int column = 0;
                                                 List<ComparePermissionLevelViewModel> samSitePermissionLevel;
-                                                if (fvn.gMqFL == AgentType.DifferentAgent)
+                                                if (trackerBase._agentType == AgentType.DifferentAgent)
                                                 {
                                                     // Across agents the site key is compared with
                                                     // SiteUniqueId, while sites were grouped by
                                                     // ServerRelativeUrl. So a row shows up only where
                                                     // those two values are equal.
-                                                    samSitePermissionLevel = permissionLevels.Where(m => m.PermissionLevelName == siteFeature && m.SiteUniqueId == site).ToList();
+                                                    samSitePermissionLevel = permissionLevels.Where(m => m.PermissionLevelName == siteFeature && m.SiteUniqueId.ToString() == site).ToList();
                                                 }
                                                 else
                                                 {
@@ -285,7 +285,7 @@ namespace Pelvera.SPInsight.Compare
                                                 if (samSitePermissionLevel.Count > 0)
                                                 {
                                                     TreeGridNode sitePermissionLevelrow = null;
-                                                    if (fvn.fjs.InvokeRequired)
+                                                    if (trackerBase._treeGridView.InvokeRequired)
                                                     {
                                                         // The row is added on the UI thread for the same
                                                         // reason as the site node, and is ready before its
@@ -299,14 +299,14 @@ namespace Pelvera.SPInsight.Compare
                                                     {
                                                         sitePermissionLevelrow = siteNode.Nodes.Add("");
                                                     }
-                                                    List<SPTreeNodeInformation> ons = fvn.fjo;
+                                                    List<SPTreeNodeInformation> ons = trackerBase.nodeInfoList;
                                                     foreach (SPTreeNodeInformation onn in ons)
                                                     {
                                                         var sitePermissionLevelDetails = samSitePermissionLevel;
                                                         foreach (ComparePermissionLevelViewModel spd in sitePermissionLevelDetails)
                                                         {
                                                             // Each job's entry goes in the column for its
-                                                            // fvn.fjo position, matching the site columns. A job
+                                                            // trackerBase.nodeInfoList position, matching the site columns. A job
                                                             // with no entry leaves its cell empty.
                                                             if (spd.JobId == onn.JobId)
                                                             {

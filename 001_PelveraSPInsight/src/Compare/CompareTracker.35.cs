@@ -44,7 +44,7 @@ namespace Pelvera.SPInsight.Compare
             /// </summary>
             public async Task Load()
             {
-                using (SharePointContext context = new SharePointContext(this.trackerBase.sqlConnect.GetConnectionString()))
+                using (SharePointContext context = new SharePointContext(this.trackerBase.DBConnectionString.GetConnectionString()))
                 {
                     try
                     {
@@ -56,24 +56,24 @@ namespace Pelvera.SPInsight.Compare
                         context.TargetLists.RemoveRange(context.TargetLists);
                         // Job of the primary site. If no tree node is primary, this is the default
                         // value and no list matches it below.
-                        var srcJob = this.trackerBase.gSPTree.Where(m => m.IsPrimary).Select(m => m.JobId).FirstOrDefault();
+                        var srcJob = this.trackerBase.nodeInfoList.Where(m => m.IsPrimary).Select(m => m.JobId).FirstOrDefault();
 
                         List<List> lists = new List<List>();
 
-                        List<ListKey> o1 = new List<ListKey>();
+                        List<ListProperty> o1 = new List<ListProperty>();
 
-                        if (this.trackerBase.gSourceList != null)
+                        if (this.trackerBase.compareDataModelList != null)
                         {
-                            IEnumerable<ListKey> selected;
+                            IEnumerable<ListProperty> selected;
                             // With a different agent, lists are matched by title and parent web
                             // URL rather than by ID. With the same agent the ID is the key.
-                            if (this.trackerBase.gAgentType == AgentType.DifferentAgent)
+                            if (this.trackerBase._agentType == AgentType.DifferentAgent)
                             {
-                                selected = this.trackerBase.gSourceList.Select((lst) => new ListKey { Title = lst.Title, Url = lst.ParentWebUrl });
+                                selected = this.trackerBase.compareDataModelList.Select((lst) => new ListProperty { Title = lst.Title, Url = lst.ParentWebUrl });
                             }
                             else
                             {
-                                selected = this.trackerBase.gSourceList.Select(lst => new ListKey { Id = lst.ID });
+                                selected = this.trackerBase.compareDataModelList.Select(lst => new ListProperty { Id = lst.ID });
                             }
 
 
@@ -85,7 +85,7 @@ namespace Pelvera.SPInsight.Compare
 
                                 bool exists = false;
 
-                                if (this.trackerBase.gAgentType == AgentType.DifferentAgent)
+                                if (this.trackerBase._agentType == AgentType.DifferentAgent)
                                 {
                                     // At scope 3 only the title counts, so lists with the same
                                     // title in different webs collapse into one key.
@@ -111,10 +111,10 @@ namespace Pelvera.SPInsight.Compare
 
                             // Holds only the primary site's lists. The index found below always
                             // points into this subset.
-                            lists.AddRange(this.trackerBase.gSourceList.Where(w => w.JobId == srcJob));
+                            lists.AddRange(this.trackerBase.compareDataModelList.Where(w => w.JobId == srcJob));
                         }
 
-                        HashSet<ListKey> uniqueLists = new HashSet<ListKey>(o1);
+                        HashSet<ListProperty> uniqueLists = new HashSet<ListProperty>(o1);
                         o1 = null;
 
                         foreach (var value in uniqueLists)
@@ -125,7 +125,7 @@ namespace Pelvera.SPInsight.Compare
                             // source entry is written and no differences are computed for the
                             // targets.
                             int index = -1;
-                            if (this.trackerBase.gAgentType == AgentType.DifferentAgent)
+                            if (this.trackerBase._agentType == AgentType.DifferentAgent)
                             {
                                 if (this.trackerBase._settings[0].Scope == 3)
                                 {
@@ -145,20 +145,20 @@ namespace Pelvera.SPInsight.Compare
                             // Every list, from any job, that shares the key: the primary list and
                             // its counterparts on the other sites.
                             List<List> scandList = new List<List>();
-                            if (this.trackerBase.gAgentType == AgentType.DifferentAgent)
+                            if (this.trackerBase._agentType == AgentType.DifferentAgent)
                             {
                                 if (this.trackerBase._settings[0].Scope == 3)
                                 {
-                                    scandList.AddRange(this.trackerBase.gSourceList.Where(w => w.Title == value.Title).ToList<List>());
+                                    scandList.AddRange(this.trackerBase.compareDataModelList.Where(w => w.Title == value.Title).ToList<List>());
                                 }
                                 else
                                 {
-                                    scandList.AddRange(this.trackerBase.gSourceList.Where(w => w.Title == value.Title && w.ParentWebUrl == value.Url).ToList<List>());
+                                    scandList.AddRange(this.trackerBase.compareDataModelList.Where(w => w.Title == value.Title && w.ParentWebUrl == value.Url).ToList<List>());
                                 }
                             }
                             else
                             {
-                                scandList.AddRange(this.trackerBase.gSourceList.Where(w => w.ID == value.Id).ToList<List>());
+                                scandList.AddRange(this.trackerBase.compareDataModelList.Where(w => w.ID == value.Id).ToList<List>());
                             }
                             foreach (List lmain in scandList)
                             {
@@ -171,7 +171,7 @@ namespace Pelvera.SPInsight.Compare
 
                                 // Each list is checked against every tree node. Only the node
                                 // whose job owns the list writes an entry for it.
-                                foreach (var item in this.trackerBase.gSPTree)
+                                foreach (var item in this.trackerBase.nodeInfoList)
                                 {
                                     if (!index.Equals(-1))
                                     {
@@ -352,7 +352,7 @@ namespace Pelvera.SPInsight.Compare
 
                         // Marks the lists step as finished, whether or not the comparison
                         // succeeded.
-                        trackerBase.sitemodelfin.Add(SPTreeNodeType.Lists, "Lists and Libraries");
+                        trackerBase.dictionarynodes.Add(SPTreeNodeType.Lists, "Lists and Libraries");
                     }
                 }
 

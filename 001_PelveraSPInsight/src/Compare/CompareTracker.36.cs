@@ -30,8 +30,8 @@ namespace Pelvera.SPInsight.Compare
                 {
                     // Existing child nodes are cleared first so repeated runs do not stack
                     // duplicate list rows under the report node.
-                    this._compareTracker.CompareReportNode.Nodes.Clear();
-                    SharePointContext context = new SharePointContext(this._compareTracker._dataSource.GetConnectionString());
+                    this.tracker._treeGridView.Nodes.Clear();
+                    SharePointContext context = new SharePointContext(this.tracker.DBConnectionString.GetConnectionString());
                     try
                     {
                         List<Pelvera.SPInsight.Core.Compare.DataModels.CompareTargetList> items = new List<Pelvera.SPInsight.Core.Compare.DataModels.CompareTargetList>();
@@ -62,7 +62,7 @@ namespace Pelvera.SPInsight.Compare
                         // Each enabled track-changes type adds its own group of rows, so a type
                         // that is not selected contributes nothing and an empty selection yields
                         // an empty report.
-                        if (this._compareTracker._trackSettings._trackChangesType.Contains(ShowTrackChangesType.SourceLists))
+                        if (this.tracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.SourceLists))
                         {
                             foreach (Pelvera.SPInsight.Core.Compare.DataModels.CompareSourceList compareSourceList in source2)
                             {
@@ -78,7 +78,7 @@ namespace Pelvera.SPInsight.Compare
                                 });
                             }
                         }
-                        if (this._compareTracker._trackSettings._trackChangesType.Contains(ShowTrackChangesType.Items))
+                        if (this.tracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.Items))
                         {
                             foreach (Pelvera.SPInsight.Core.Compare.DataModels.CompareTargetList compareTargetList in items)
                             {
@@ -125,7 +125,7 @@ namespace Pelvera.SPInsight.Compare
                         }
                         // Matching pairs are added in the same way as different pairs, but with a
                         // separate comparer instance.
-                        if (this._compareTracker._trackSettings._trackChangesType.Contains(ShowTrackChangesType.SameItems))
+                        if (this.tracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.SameItems))
                         {
                             foreach (Pelvera.SPInsight.Core.Compare.DataModels.CompareTargetList compareTargetList2 in targetItems)
                             {
@@ -166,7 +166,7 @@ namespace Pelvera.SPInsight.Compare
                         }
                         // Target-only lists are added without a source row because they have no
                         // source counterpart.
-                        if (this._compareTracker._trackSettings._trackChangesType.Contains(ShowTrackChangesType.ItemsCountsOnly))
+                        if (this.tracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.ItemsCountsOnly))
                         {
                             foreach (Pelvera.SPInsight.Core.Compare.DataModels.CompareTargetList compareTargetList3 in source3)
                             {
@@ -199,9 +199,9 @@ namespace Pelvera.SPInsight.Compare
                                 // properties are built from list title and parent web URL.
                                 // Otherwise only the list ID is taken from lists whose SiteUrl
                                 // equals the row's Url.
-                                if (this._compareTracker._agentType == Pelvera.SPInsight.Core.Compare.AgentType.DifferentAgent)
+                                if (this.tracker._agentType == AgentType.DifferentAgent)
                                 {
-                                    List<Pelvera.SPInsight.Core.Models.DataModels.List> listInformation = this._compareTracker.ListInformation;
+                                    List<Pelvera.SPInsight.Core.Models.DataModels.List> listInformation = this.tracker.compareDataModelList;
                                     IEnumerable<Pelvera.SPInsight.Core.Models.DataModels.List> source6 = Enumerable.Where(listInformation, lst => lst.ParentWebUrl == sitemodel.ParentWebUrl);
                                     list2 = Enumerable.ToList(Enumerable.Select(source6, lst => new ListProperty
                                     {
@@ -211,7 +211,7 @@ namespace Pelvera.SPInsight.Compare
                                 }
                                 else
                                 {
-                                    List<Pelvera.SPInsight.Core.Models.DataModels.List> listInformation2 = this._compareTracker.ListInformation;
+                                    List<Pelvera.SPInsight.Core.Models.DataModels.List> listInformation2 = this.tracker.compareDataModelList;
                                     IEnumerable<Pelvera.SPInsight.Core.Models.DataModels.List> source7 = Enumerable.Where(listInformation2, lst => lst.SiteUrl == sitemodel.Url);
                                     list2 = Enumerable.ToList(Enumerable.Select(source7, lst => new ListProperty
                                     {
@@ -230,7 +230,7 @@ namespace Pelvera.SPInsight.Compare
                                         // This gives one report group per distinct key. The first
                                         // entry of _settings is read, so an empty settings list
                                         // would throw here and be logged.
-                                        if (!(this._compareTracker._agentType == Pelvera.SPInsight.Core.Compare.AgentType.DifferentAgent ? ((this._compareTracker._settings[0].Scope == Pelvera.SPInsight.Core.Scope.List) ? (Enumerable.Count<ListProperty>(Enumerable.Where<ListProperty>(lstproperties, (ListProperty lst) => lst.ListNameViewModel == lstproperty.ListNameViewModel)) > 0) : (Enumerable.Count<ListProperty>(Enumerable.Where<ListProperty>(lstproperties, (ListProperty lst) => lst.ParentWebUrl == lstproperty.ParentWebUrl)) > 0)) : (Enumerable.Count<ListProperty>(Enumerable.Where<ListProperty>(lstproperties, (ListProperty lst) => lst.SiteId == lstproperty.SiteId)) > 0)))
+                                        if (!(this.tracker._agentType == AgentType.DifferentAgent ? ((this.tracker._settings[0].Scope == Pelvera.SPInsight.Core.Scope.List) ? (Enumerable.Count<ListProperty>(Enumerable.Where<ListProperty>(lstproperties, (ListProperty lst) => lst.Title == lstproperty.Title)) > 0) : (Enumerable.Count<ListProperty>(Enumerable.Where<ListProperty>(lstproperties, (ListProperty lst) => lst.Url == lstproperty.Url)) > 0)) : (Enumerable.Count<ListProperty>(Enumerable.Where<ListProperty>(lstproperties, (ListProperty lst) => lst.Id == lstproperty.Id)) > 0)))
                                         {
                                             lstproperties.Add(lstproperty);
                                         }
@@ -252,23 +252,23 @@ namespace Pelvera.SPInsight.Compare
                                 // Rows for a group are chosen using the same key that built the
                                 // group, so these branches must stay in step with the condition
                                 // that filled lstproperties.
-                                if (this._compareTracker._agentType == Pelvera.SPInsight.Core.Compare.AgentType.DifferentAgent)
+                                if (this.tracker._agentType == AgentType.DifferentAgent)
                                 {
-                                    if (this._compareTracker._settings[0].Scope == Pelvera.SPInsight.Core.Scope.List)
+                                    if (this.tracker._settings[0].Scope == Pelvera.SPInsight.Core.Scope.List)
                                     {
                                         List<CompareListViewModel> compareList2 = compareList;
-                                        list3 = Enumerable.ToList<CompareListViewModel>(compareList2.Where(m => m.Url == list.ListNameViewModel).AsEnumerable<CompareListViewModel>());
+                                        list3 = Enumerable.ToList<CompareListViewModel>(compareList2.Where(m => m.Url == list.Title).AsEnumerable<CompareListViewModel>());
                                     }
                                     else
                                     {
                                         List<CompareListViewModel> compareList3 = compareList;
-                                        list3 = Enumerable.ToList<CompareListViewModel>(compareList3.Where(m => m.ParentWebUrl == list.ParentWebUrl).AsEnumerable<CompareListViewModel>());
+                                        list3 = Enumerable.ToList<CompareListViewModel>(compareList3.Where(m => m.ParentWebUrl == list.Url).AsEnumerable<CompareListViewModel>());
                                     }
                                 }
                                 else
                                 {
                                     List<CompareListViewModel> compareList4 = compareList;
-                                    list3 = Enumerable.ToList<CompareListViewModel>(compareList4.Where(m => m.Id == list.SiteId).AsEnumerable<CompareListViewModel>());
+                                    list3 = Enumerable.ToList<CompareListViewModel>(compareList4.Where(m => m.Id == list.Id).AsEnumerable<CompareListViewModel>());
                                 }
                                 // Groups that match no rows get no tree node.
                                 if (list3.Count > 0)
@@ -278,16 +278,16 @@ namespace Pelvera.SPInsight.Compare
                                     // grid control reports it is on another thread. Awaiting
                                     // BeginInvoke means listNode is assigned before the cells
                                     // below are touched.
-                                    if (this._compareTracker.CompareReportNode.InvokeRequired)
+                                    if (this.tracker._treeGridView.InvokeRequired)
                                     {
                                         await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(delegate()
                                         {
-                                            listNode = this._compareTracker.CompareReportNode.Nodes.Add("");
+                                            listNode = this.tracker._treeGridView.Nodes.Add("");
                                         }), new object[0]);
                                     }
                                     else
                                     {
-                                        listNode = this._compareTracker.CompareReportNode.Nodes.Add("");
+                                        listNode = this.tracker._treeGridView.Nodes.Add("");
                                     }
                                     // Each row is placed in the column whose index matches the
                                     // position of its job in _spmgrTreeNodes. For example, a row
@@ -298,7 +298,7 @@ namespace Pelvera.SPInsight.Compare
                                         // num counts every tree node, matched or not, so it stays
                                         // aligned with the column order.
                                         int num = 0;
-                                        foreach (Pelvera.SPInsight.Core.SPTreeNodeInformation spmgrTreeNode in this._compareTracker._spmgrTreeNodes)
+                                        foreach (Pelvera.SPInsight.Core.SPTreeNodeInformation spmgrTreeNode in this.tracker.nodeInfoList)
                                         {
                                             if (compareList5.JobId == spmgrTreeNode.JobId)
                                             {
@@ -325,7 +325,7 @@ namespace Pelvera.SPInsight.Compare
                                                 // ".../images/itdl.png?rev=4" becomes "itdl.png".
                                                 // The key must exist in treeImage, and the node icon
                                                 // ends up as the last matching row's image.
-                                                listNode.Image = this._compareTracker.treeImage.Images[Enumerable.First<string>(Path.GetFileName(compareList5.ImageUrl).Split(new char[]
+                                                listNode.Image = this.tracker._imageList.Images[Enumerable.First<string>(Path.GetFileName(compareList5.ImageUrl).Split(new char[]
                                                 {
                                                     '?'
                                                 }))];
@@ -335,7 +335,7 @@ namespace Pelvera.SPInsight.Compare
                                                 // matches, FirstOrDefault returns null and the
                                                 // tooltip assignment throws, which is logged by the
                                                 // outer catch.
-                                                var listUrl = Enumerable.Select(Enumerable.Where(this._compareTracker.ListInformation, (Pelvera.SPInsight.Core.Models.DataModels.List m) => m.ID == compareList5.Url), (Pelvera.SPInsight.Core.Models.DataModels.List m) => new { Url = m.SiteUrl + "/" + m.RootFolder }).FirstOrDefault();
+                                                var listUrl = Enumerable.Select(Enumerable.Where(this.tracker.compareDataModelList, (Pelvera.SPInsight.Core.Models.DataModels.List m) => m.ID == compareList5.Url), (Pelvera.SPInsight.Core.Models.DataModels.List m) => new { Url = m.SiteUrl + "/" + m.RootFolder }).FirstOrDefault();
                                                 DataGridViewCell cell = listNode.Cells[num];
                                                 cell.Value = url;
                                                 cell.ToolTipText = listUrl.Url;

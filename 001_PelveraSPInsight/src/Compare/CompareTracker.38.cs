@@ -38,7 +38,7 @@ namespace Pelvera.SPInsight.Compare
             /// </summary>
             public async Task Load()
             {
-                using (Pelvera.SPInsight.Core.Models.DataModels.SharePointContext context = new SharePointContext(tracker.JobDatabase.GetConnectionString()))
+                using (Pelvera.SPInsight.Core.Models.DataModels.SharePointContext context = new SharePointContext(compareTracker.DBConnectionString.GetConnectionString()))
                 {
                     try
                     {
@@ -49,29 +49,29 @@ namespace Pelvera.SPInsight.Compare
                         #region Insert the data in to LISTContentType Table
 
                         /*fill the source list content type source for displaying idffernt agent  details to grid*/
-                         var primaryJobId = (from m in tracker.Nodes
+                         var primaryJobId = (from m in compareTracker.nodeInfoList
                                                       where m.IsPrimary
                                                       select m).Select(m=>m.JobId).FirstOrDefault();
 
                          List<Core.Models.DataModels.List> primaryJoblists = new List<Core.Models.DataModels.List>();
-                         List<ListIdentity> targetparameters = new List<ListIdentity>();
-                         if (tracker.Lists != null)
+                         List<ListProperty> targetparameters = new List<ListProperty>();
+                         if (compareTracker.compareDataModelList != null)
                          {
 
                              // With DifferentAgent, lists from different jobs have unrelated ids,
                              // so they are matched by parent web url (and title at list scope);
                              // otherwise the list id is shared across jobs and is used directly.
-                             IEnumerable<ListIdentity> srcparameters = tracker.AgentType == AgentType.DifferentAgent ? tracker.Lists.Select(lst => new ListIdentity { Title = lst.Title, Url = lst.ParentWebUrl }) : tracker.Lists.Select(lst => new ListIdentity { Id = lst.ID });
+                             IEnumerable<ListProperty> srcparameters = compareTracker._agentType == AgentType.DifferentAgent ? compareTracker.compareDataModelList.Select(lst => new ListProperty { Title = lst.Title, Url = lst.ParentWebUrl }) : compareTracker.compareDataModelList.Select(lst => new ListProperty { Id = lst.ID });
                              foreach (var lstproperty in srcparameters)
                              {
                                  bool foo;
-                                 if (tracker.AgentType == AgentType.DifferentAgent)
+                                 if (compareTracker._agentType == AgentType.DifferentAgent)
                                  {
                                      // Only the first settings entry decides the scope; at list
                                      // scope a list is matched by url and title, at any other
                                      // scope by url alone, so all lists of one web fall into the
                                      // same group.
-                                     if (tracker._settings[0].Scope == (int)ScopeType.List)
+                                     if (compareTracker._settings[0].Scope == (int)ScopeType.List)
                                          foo = targetparameters.Where(lst => lst.Title == lstproperty.Title &&
                                                  lst.Url == lstproperty.Url).Count() > 0 ? true : false;
                                      else
@@ -88,31 +88,31 @@ namespace Pelvera.SPInsight.Compare
                              }
                              // primaryJobId is the default Guid when no node is primary, and then
                              // no lists are added here and no source rows are written.
-                             primaryJoblists.AddRange(tracker.Lists.Where(lst => lst.JobId == primaryJobId));
+                             primaryJoblists.AddRange(compareTracker.compareDataModelList.Where(lst => lst.JobId == primaryJobId));
                          }
-                         // ListIdentity does not override Equals or GetHashCode, so this set
+                         // ListProperty does not override Equals or GetHashCode, so this set
                          // compares by reference and removes no further entries; the duplicate
                          // filtering was already done in the loop above.
-                         HashSet<ListIdentity> filteredparameters = new HashSet<ListIdentity>(targetparameters);
+                         HashSet<ListProperty> filteredparameters = new HashSet<ListProperty>(targetparameters);
                          targetparameters = null;
                          foreach (var value in filteredparameters)
                          {
                              // The index is -1 when the primary job has no list matching this
                              // identity; source rows and difference details are then skipped, and
                              // target rows are stored with no Flag.
-                             int primaryidentifier = tracker.AgentType == AgentType.DifferentAgent ?
-                              tracker._settings[0].Scope == (int)ScopeType.List ? primaryJoblists.FindIndex(lst => lst.ParentWebUrl == value.Url && lst.Title == value.Title) : primaryJoblists.FindIndex(lst => lst.ParentWebUrl == value.Url) : primaryJoblists.FindIndex(lst => lst.ID == value.Id);
+                             int primaryidentifier = compareTracker._agentType == AgentType.DifferentAgent ?
+                              compareTracker._settings[0].Scope == (int)ScopeType.List ? primaryJoblists.FindIndex(lst => lst.ParentWebUrl == value.Url && lst.Title == value.Title) : primaryJoblists.FindIndex(lst => lst.ParentWebUrl == value.Url) : primaryJoblists.FindIndex(lst => lst.ID == value.Id);
                              List<Core.Models.DataModels.List> listdata = new List<Core.Models.DataModels.List>();
-                             if (tracker.AgentType == AgentType.DifferentAgent)
-                                 if (tracker._settings[0].Scope == (int)ScopeType.List)
-                                     listdata.AddRange(tracker.Lists.Where(lst => lst.ParentWebUrl == value.Url && lst.Title == value.Title).ToList());
+                             if (compareTracker._agentType == AgentType.DifferentAgent)
+                                 if (compareTracker._settings[0].Scope == (int)ScopeType.List)
+                                     listdata.AddRange(compareTracker.compareDataModelList.Where(lst => lst.ParentWebUrl == value.Url && lst.Title == value.Title).ToList());
                                  else
-                                     listdata.AddRange(tracker.Lists.Where(lst => lst.ParentWebUrl == value.Url).ToList());
+                                     listdata.AddRange(compareTracker.compareDataModelList.Where(lst => lst.ParentWebUrl == value.Url).ToList());
                              else
-                                 listdata.AddRange(tracker.Lists.Where(lst =>lst.ID == value.Id).ToList());
+                                 listdata.AddRange(compareTracker.compareDataModelList.Where(lst =>lst.ID == value.Id).ToList());
                              foreach (var additems in listdata)
                              {
-                                 foreach (var node in tracker.Nodes)
+                                 foreach (var node in compareTracker.nodeInfoList)
                                  {
                                      if (additems.JobId != node.JobId)
                                          continue;
@@ -128,7 +128,7 @@ namespace Pelvera.SPInsight.Compare
                                          // any job's copy of the list gets a row.
                                          foreach (var listproperty in listdata)
                                          {
-                                             if (tracker.AgentType == AgentType.DifferentAgent)
+                                             if (compareTracker._agentType == AgentType.DifferentAgent)
                                                  contenttypenames.AddRange(listproperty.ListContentTypes.Select(item => item.Name).ToList());
                                              else
                                                 contenttypenames.AddRange(listproperty.ListContentTypes.Select(item => item.Id).ToList());
@@ -148,7 +148,7 @@ namespace Pelvera.SPInsight.Compare
                                          ListContentType defaultsrccontenttype = new ListContentType();
                                          foreach (var listitem in listdata)
                                          {
-                                             foreach (var job in tracker.Nodes)
+                                             foreach (var job in compareTracker.nodeInfoList)
                                              {
                                                  if (job.JobId != listitem.JobId)
                                                      continue;
@@ -158,11 +158,11 @@ namespace Pelvera.SPInsight.Compare
                                                  if (job.IsPrimary && !primaryidentifier.Equals(-1))
                                                  {
                                                      int filteredidentifier = -1;
-                                                     if (tracker.AgentType == AgentType.DifferentAgent)
+                                                     if (compareTracker._agentType == AgentType.DifferentAgent)
                                                          defaultsrccontenttype= primaryJoblists[primaryidentifier].ListContentTypes.Where(item => item.Name == props).FirstOrDefault();
                                                      else
                                                          defaultsrccontenttype= primaryJoblists[primaryidentifier].ListContentTypes.Where(item => item.Id == props).FirstOrDefault();
-                                                     if (tracker.AgentType == AgentType.DifferentAgent)
+                                                     if (compareTracker._agentType == AgentType.DifferentAgent)
                                                          filteredidentifier = primaryJoblists[primaryidentifier].ListContentTypes.FindIndex(item => item.Name == props);
                                                      else
                                                          filteredidentifier = primaryJoblists[primaryidentifier].ListContentTypes.FindIndex(item => item.Id == props);
@@ -205,12 +205,12 @@ namespace Pelvera.SPInsight.Compare
                                                  ListContentType defaulttargetcontenttype = new ListContentType();
                                                  if (!job.IsPrimary)
                                                  {
-                                                     if (tracker.AgentType == AgentType.DifferentAgent)
+                                                     if (compareTracker._agentType == AgentType.DifferentAgent)
                                                          defaulttargetcontenttype = listitem.ListContentTypes.Where(item => item.Name == props).FirstOrDefault();
                                                      else
                                                          defaulttargetcontenttype = listitem.ListContentTypes.Where(item => item.Id == props).FirstOrDefault();
                                                      int iterator = 0;
-                                                     if (tracker.AgentType == AgentType.DifferentAgent)
+                                                     if (compareTracker._agentType == AgentType.DifferentAgent)
                                                          iterator = listitem.ListContentTypes.FindIndex(item => item.Name == props);
                                                      else
                                                          iterator = listitem.ListContentTypes.FindIndex(item => item.Id == props);
@@ -305,7 +305,7 @@ namespace Pelvera.SPInsight.Compare
                         context.SaveChanges();
                         // Registers the description once per load; this runs whether or not the
                         // load succeeded.
-                        tracker.jobDescription.Add(SPTreeNodeType.ListContentTypes, "List content types");
+                        compareTracker.dictionarynodes.Add(SPTreeNodeType.ListContentTypes, "List content types");
                     }
                 }
             }

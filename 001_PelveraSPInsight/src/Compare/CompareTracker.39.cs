@@ -49,8 +49,8 @@ namespace Pelvera.SPInsight.Compare
                 var targetnodes = (trackerBase.JobInformation.UserToken.Nodes as IEnumerable<SPTreeNodeInformation>).Where(m => !m.IsPrimary).OrderBy(m => m.JobId).ToArray();
 
                 List<List> targetListData = new List<List>();
-                List<d.t> targetTitleNamePairData = new List<d.t>();
-                HashSet<d.t> tempData = new HashSet<d.t>();
+                List<ListProperty> targetTitleNamePairData = new List<ListProperty>();
+                HashSet<ListProperty> tempData = new HashSet<ListProperty>();
 
                 List<List> inbetweenTargetListData = new List<List>();
 
@@ -93,21 +93,21 @@ namespace Pelvera.SPInsight.Compare
                     // Each target list adds two entries: one keyed by title and parent URL, and
                     // one keyed by ID only. The duplicate checks further down count these entries,
                     // so a list seen under two nodes counts 2 and is treated as repeated.
-                    targetTitleNamePairData.AddRange(comparisonDetails.TargetSporingsAll.Select(m => new d.t() { Title = m.Title, Url = m.ParentWebUrl }));
-                    targetTitleNamePairData.AddRange(comparisonDetails.TargetSporingsAll.Select(m => new d.t() { Id = m.ID }));
+                    targetTitleNamePairData.AddRange(comparisonDetails.TargetSporingsAll.Select(m => new ListProperty() { Title = m.Title, Url = m.ParentWebUrl }));
+                    targetTitleNamePairData.AddRange(comparisonDetails.TargetSporingsAll.Select(m => new ListProperty() { Id = m.ID }));
 
                     // This mirrors the two entries above, but the set keeps each key once.
-                    tempData.UnionWith(comparisonDetails.TargetSporingsAll.Select(m => new d.t() { Title = m.Title, Url = m.ParentWebUrl }));
-                    tempData.UnionWith(comparisonDetails.TargetSporingsAll.Select(m => new d.t() { Id = m.ID }));
+                    tempData.UnionWith(comparisonDetails.TargetSporingsAll.Select(m => new ListProperty() { Title = m.Title, Url = m.ParentWebUrl }));
+                    tempData.UnionWith(comparisonDetails.TargetSporingsAll.Select(m => new ListProperty() { Id = m.ID }));
 
                     // This is a group join followed by DefaultIfEmpty, which makes it a left outer
                     // join. Every source list is kept, and TargetList is null when no target has
                     // the same title and parent URL. The site URL stands in for the parent URL
                     // when the parent URL is null.
                     var joinedLists = from slst in comparisonDetails.SourceSporingsAll.DefaultIfEmpty()
-                                      join tlst in comparisonDetails.TargetSporingsAll on new d.t
+                                      join tlst in comparisonDetails.TargetSporingsAll on new ListProperty
                                       { Title = slst.Title, Url = slst.ParentWebUrl ?? slst.SiteUrl } equals
-                                      new d.t { Title = tlst.Title, Url = tlst.ParentWebUrl ?? tlst.SiteUrl } into gj
+                                      new ListProperty { Title = tlst.Title, Url = tlst.ParentWebUrl ?? tlst.SiteUrl } into gj
                                       from tl in gj.DefaultIfEmpty()
                                       select new { SourceList = slst, TargetList = tl };
 
@@ -169,9 +169,9 @@ namespace Pelvera.SPInsight.Compare
                 // This is the same left outer join as above, run against the primary site's list
                 // information and every target list.
                 var joinedLists2 = from slst in trackerBase.SourceSbtListInformation.DefaultIfEmpty()
-                                   join tlst in TargetAllTemplateLists on new d.t
+                                   join tlst in TargetAllTemplateLists on new ListProperty
                                    { Title = slst.Title, Url = slst.ParentWebUrl ?? slst.SiteUrl } equals
-                                   new d.t { Title = tlst.Title, Url = tlst.ParentWebUrl ?? tlst.SiteUrl } into gj
+                                   new ListProperty { Title = tlst.Title, Url = tlst.ParentWebUrl ?? tlst.SiteUrl } into gj
                                    from tl in gj.DefaultIfEmpty()
                                    select new { SourceList = slst, TargetList = tl };
 

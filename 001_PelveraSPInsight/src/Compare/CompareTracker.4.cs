@@ -28,13 +28,13 @@ namespace Pelvera.SPInsight.Compare
             /// Rebuilds the grid: one root node per farm id found in any job, and under it one row
             /// per feature definition, with one column per job in the order of _settings.
             /// </summary>
-            async Task ITracker.TrackChanges()
+            public async Task TrackChanges()
             {
                 // Clears first, so each call replaces the previous comparison instead of appending
                 // to it.
-                _compareTracker._treegridNodes.Nodes.Clear();
+                _compareTracker._treeGridView.Nodes.Clear();
                 int primaryJobID;
-                var primarytree = _compareTracker._compareTreeNodeListInformation.Where(m => m.IsPrimary);
+                var primarytree = _compareTracker.nodeInfoList.Where(m => m.IsPrimary);
                 // If no entry is marked primary, FirstOrDefault yields 0, so no farm matches the
                 // primary job and every row is treated as having no primary counterpart.
                 var primaryJobInfo = primarytree.Select(m => m.JobId).FirstOrDefault();
@@ -42,12 +42,12 @@ namespace Pelvera.SPInsight.Compare
 
                 List<Farm> farms = new List<Farm>();
                 List<string> ids = new List<string>();
-                if (_compareTracker._cachedCompareFarms != null)
+                if (_compareTracker.compareDataModelFarm != null)
                 {
                     // Ids come from every job, not just the primary one, so a farm that exists
                     // only in a secondary job still gets a root node.
-                    ids.AddRange(_compareTracker._cachedCompareFarms.Select(item=>item.Id.ToString()).ToList());
-                    farms.AddRange(_compareTracker._cachedCompareFarms.Where(w => w.JobId == primaryJobID));
+                    ids.AddRange(_compareTracker.compareDataModelFarm.Select(item=>item.Id.ToString()).ToList());
+                    farms.AddRange(_compareTracker.compareDataModelFarm.Where(w => w.JobId == primaryJobID));
                 }
                 // The set removes duplicates, so a farm id seen in several jobs produces one root
                 // node.
@@ -56,8 +56,8 @@ namespace Pelvera.SPInsight.Compare
                 
                 foreach (var id in allistids)
                 {
-                    TreeGridNode nodefarm = _compareTracker._treegridNodes.Nodes.Add("");
-                    nodefarm.Image = _compareTracker._treegridImagesList.Images["farm"];
+                    TreeGridNode nodefarm = _compareTracker._treeGridView.Nodes.Add("");
+                    nodefarm.Image = _compareTracker._imageList.Images["farm"];
                     bool newAddition = true;
                     // -1 when the primary job has no farm with this id; later steps then mark each
                     // found feature as differing.
@@ -65,7 +65,7 @@ namespace Pelvera.SPInsight.Compare
                     List<Farm> allfarms = new List<Farm>();
                     // Each farm snapshot sharing this id, one per job that scanned it, is placed
                     // in the same row.
-                    allfarms.AddRange(_compareTracker._cachedCompareFarms.Where(w => w.Id == new Guid(id)).ToList());
+                    allfarms.AddRange(_compareTracker.compareDataModelFarm.Where(w => w.Id == new Guid(id)).ToList());
 
                     foreach (Farm farm in allfarms)
                     {
@@ -195,7 +195,7 @@ namespace Pelvera.SPInsight.Compare
                                                             // set it after an earlier job left it blank.
                                                             if (displayName != "")
                                                             {
-                                                                nodeSite.Image = _compareTracker._treegridImagesList.Images["Feature.png"];
+                                                                nodeSite.Image = _compareTracker._imageList.Images["Feature.png"];
                                                             }
                                                             var featureCell = nodeSite.Cells[m];
                                                             featureCell.Value = displayName;
@@ -294,27 +294,27 @@ namespace Pelvera.SPInsight.Compare
             {
                 
                         int primaryJobID;
-                        var primarytree = _compareTracker._compareTreeNodeListInformation.Where(m => m.IsPrimary);
+                        var primarytree = _compareTracker.nodeInfoList.Where(m => m.IsPrimary);
                         var primaryJobInfo = primarytree.Select(m => m.JobId).FirstOrDefault();
                         primaryJobID = primaryJobInfo;
 
                         List<Web> webs = new List<Web>();
                         List<string> ids = new List<string>();
-                        if (_compareTracker._cachedCompareWebs != null)
+                        if (_compareTracker.compareDataModelWebs != null)
                         {
                             // Both IDs and server-relative URLs go into one key set, so a web
                             // matched by ID and by URL can produce two root nodes.
-                            ids.AddRange(_compareTracker._cachedCompareWebs.Select(item => item.ID).ToList());
-                            ids.AddRange(_compareTracker._cachedCompareWebs.Select(item => item.ServerRelativeUrl).ToList());
-                            webs.AddRange(_compareTracker._cachedCompareWebs.Where(w => w.JobId == primaryJobID));
+                            ids.AddRange(_compareTracker.compareDataModelWebs.Select(item => item.ID).ToList());
+                            ids.AddRange(_compareTracker.compareDataModelWebs.Select(item => item.ServerRelativeUrl).ToList());
+                            webs.AddRange(_compareTracker.compareDataModelWebs.Where(w => w.JobId == primaryJobID));
                         }
                         var allistids = new HashSet<String>(ids);
                         ids = null;
 
                         foreach (var id in allistids)
                         {
-                            var node = _compareTracker._treegridNodes.Nodes.Add("");
-                            node.Image = _compareTracker._treegridImagesList.Images["Site"];
+                            var node = _compareTracker._treeGridView.Nodes.Add("");
+                            node.Image = _compareTracker._imageList.Images["Site"];
 
                             bool newNodeToBeTobeMarkedAsRed = true;
 
@@ -326,7 +326,7 @@ namespace Pelvera.SPInsight.Compare
                             List<Web> parenttreeList = new List<Web>();
                             // Gathers the snapshot of this web from every job, matched by either
                             // URL or ID.
-                            parenttreeList.AddRange(_compareTracker._cachedCompareWebs.Where(w => w.ServerRelativeUrl == id || w.ID == id).ToList());
+                            parenttreeList.AddRange(_compareTracker.compareDataModelWebs.Where(w => w.ServerRelativeUrl == id || w.ID == id).ToList());
 
 
                             foreach (Web web in parenttreeList)

@@ -26,7 +26,7 @@ namespace Pelvera.SPInsight.Compare
             {
                 try
                 {
-                    using (var context = new SharePointContext(_jobInfo.ConnectionSettings.GetConnectionString()))
+                    using (var context = new SharePointContext(_jobInfo.DBConnectionString.GetConnectionString()))
                     {
                         try
                         {
@@ -37,33 +37,33 @@ namespace Pelvera.SPInsight.Compare
                             context.TargetListColumns.RemoveRange(context.TargetListColumns);
                             // This is the job id of the primary node. Lists carrying it form the
                             // source side of every comparison.
-                            int primaryJobID = Convert.ToInt32(_jobInfo.Nodes.Where(m => m.IsPrimary == true).Select(m => m.JobId).FirstOrDefault());
-                            List<ListIdentity> ListProperty = new List<ListIdentity>();
+                            int primaryJobID = Convert.ToInt32(_jobInfo.nodeInfoList.Where(m => m.IsPrimary == true).Select(m => m.JobId).FirstOrDefault());
+                            List<ListProperty> ListProperty = new List<ListProperty>();
                             List<List> _tListaddProperty = new List<List>();
-                            List<ListIdentity> source_tListaddProperty = new List<ListIdentity>();
-                            if (_jobInfo._Lists != null)
+                            List<ListProperty> source_tListaddProperty = new List<ListProperty>();
+                            if (_jobInfo.compareDataModelList != null)
                             {
                                 // With DifferentAgent, lists are matched across sites by title and
                                 // parent web URL, or by title alone when the first setting's Scope
                                 // is 3. Otherwise they are matched by list ID. The same rule is
                                 // repeated in the de-duplication, the primary lookup and the
                                 // grouping below, and all copies must stay in step.
-                                if (_jobInfo.agent == AgentType.DifferentAgent)
+                                if (_jobInfo._agentType == AgentType.DifferentAgent)
                                 {
-                                    ListProperty = _jobInfo._Lists.Select(lst => new ListIdentity { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
+                                    ListProperty = _jobInfo.compareDataModelList.Select(lst => new ListProperty { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
                                 }
                                 else 
                                  {
-                                    ListProperty = _jobInfo._Lists.Select(lst => new ListIdentity { Id = lst.ID }).ToList();
+                                    ListProperty = _jobInfo.compareDataModelList.Select(lst => new ListProperty { Id = lst.ID }).ToList();
                                 }
 
                                 // This keeps the first identity of each matching group, so every
                                 // group of corresponding lists is processed once.
-                                foreach (ListIdentity lstproperty in ListProperty)
+                                foreach (ListProperty lstproperty in ListProperty)
                                 {
                                     bool _isExist = false;
 
-                                    if (_jobInfo.agent == AgentType.DifferentAgent)
+                                    if (_jobInfo._agentType == AgentType.DifferentAgent)
                                     {
                                         if (_jobInfo._settings[0].Scope == 3)
                                         {
@@ -85,14 +85,14 @@ namespace Pelvera.SPInsight.Compare
                                 }
 
                                 // Only primary lists are kept here. _srcListIndex indexes into
-                                // this list, not into _jobInfo._Lists.
-                                _tListaddProperty.AddRange(_jobInfo._Lists.Where(m => m.JobId == primaryJobID));
+                                // this list, not into _jobInfo.compareDataModelList.
+                                _tListaddProperty.AddRange(_jobInfo.compareDataModelList.Where(m => m.JobId == primaryJobID));
                             }
 
                             int _Cnt;
                             List<List> _sourceList = new List<List>();
-                            HashSet<ListIdentity> fruits; 
-                            fruits = new HashSet<ListIdentity>(source_tListaddProperty);
+                            HashSet<ListProperty> fruits; 
+                            fruits = new HashSet<ListProperty>(source_tListaddProperty);
                             source_tListaddProperty = null;
                             foreach (var value in fruits)
                             {
@@ -101,7 +101,7 @@ namespace Pelvera.SPInsight.Compare
                                 // source rows are written and no differences are computed for the
                                 // group.
                                 int _srcListIndex = 0;
-                                if (_jobInfo.agent == AgentType.DifferentAgent)
+                                if (_jobInfo._agentType == AgentType.DifferentAgent)
                                 {
                                     if (_jobInfo._settings[0].Scope == 3)
                                     {
@@ -118,25 +118,25 @@ namespace Pelvera.SPInsight.Compare
                                 }
                                 // _sourceList holds every list, primary or not, that matches this
                                 // identity. Each element is one site's copy of the list.
-                                if (_jobInfo.agent == AgentType.DifferentAgent)
+                                if (_jobInfo._agentType == AgentType.DifferentAgent)
                                 {
                                     if (_jobInfo._settings[0].Scope == 3)
                                     {
-                                        _sourceList.AddRange(_jobInfo._Lists.Where(m => m.Title == value.Title).ToList());
+                                        _sourceList.AddRange(_jobInfo.compareDataModelList.Where(m => m.Title == value.Title).ToList());
                                     }
                                     else
                                     {
-                                        _sourceList.AddRange(_jobInfo._Lists.Where(m => m.Title == value.Title && m.ParentWebUrl == value.Url).ToList());
+                                        _sourceList.AddRange(_jobInfo.compareDataModelList.Where(m => m.Title == value.Title && m.ParentWebUrl == value.Url).ToList());
                                     }
                                 }
                                 else
                                 {
-                                    _sourceList.AddRange(_jobInfo._Lists.Where(m => m.ID == value.Id).ToList());
+                                    _sourceList.AddRange(_jobInfo.compareDataModelList.Where(m => m.ID == value.Id).ToList());
                                 }
                                 foreach (List _list in _sourceList)
                                 {
                                     // Lists whose JobId matches no node are skipped entirely.
-                                    foreach (SPTreeNodeInformation Lst in _jobInfo.Nodes)
+                                    foreach (SPTreeNodeInformation Lst in _jobInfo.nodeInfoList)
                                     {
                                         if (_list.JobId == Lst.JobId)
                                         {
@@ -152,7 +152,7 @@ namespace Pelvera.SPInsight.Compare
                                                 // otherwise.
                                                 foreach (var _lst in _sourceList)
                                                 {
-                                                    if (_jobInfo.agent == AgentType.DifferentAgent)
+                                                    if (_jobInfo._agentType == AgentType.DifferentAgent)
                                                     {
                                                         _listoflistColumnNames.AddRange(_lst.ListFields.Select(item => item.Name).ToList());
 
@@ -187,7 +187,7 @@ namespace Pelvera.SPInsight.Compare
 
                                                 foreach (List _compareList in _sourceList)
                                                 {
-                                                    foreach (SPTreeNodeInformation _node in _jobInfo.Nodes)
+                                                    foreach (SPTreeNodeInformation _node in _jobInfo.nodeInfoList)
                                                     {
                                                         if (_node.JobId != _compareList.JobId)
                                                         {
@@ -200,7 +200,7 @@ namespace Pelvera.SPInsight.Compare
                                                         if (_node.IsPrimary && !_srcListIndex.Equals(-1))
                                                         {
                                                             int _index = 0;
-                                                            if (_jobInfo.agent == AgentType.DifferentAgent)
+                                                            if (_jobInfo._agentType == AgentType.DifferentAgent)
                                                             {
                                                                 // sourceTListColumn keeps this value for the later
                                                                 // iterations of the inner loop. Target rows compare
@@ -213,7 +213,7 @@ namespace Pelvera.SPInsight.Compare
                                                             {
                                                                 sourceTListColumn = _tListaddProperty[_srcListIndex].ListFields.Where(item => item.Id == _fruit).FirstOrDefault();
                                                             }
-                                                            if (_jobInfo.agent == AgentType.DifferentAgent)
+                                                            if (_jobInfo._agentType == AgentType.DifferentAgent)
                                                             {
                                                                 _index = _tListaddProperty[_srcListIndex].ListFields.FindIndex(item => item.Name == _fruit);
                                                             }
@@ -273,7 +273,7 @@ namespace Pelvera.SPInsight.Compare
                                                         // primary list never compares against itself.
                                                         if (_node.IsPrimary != true)
                                                         {
-                                                            if (_jobInfo.agent == AgentType.DifferentAgent)
+                                                            if (_jobInfo._agentType == AgentType.DifferentAgent)
                                                             {
                                                                 // The result is null when this site's list lacks the
                                                                 // column. No target row is then written for that
@@ -410,7 +410,7 @@ namespace Pelvera.SPInsight.Compare
                             // the outer catch.
                             context.SaveChanges();
                             // The List columns node is added whether or not loading succeeded.
-                            _jobInfo.TreeNodes.Add(SPTreeNodeType.ListColumn, "List columns");
+                            _jobInfo.dictionarynodes.Add(SPTreeNodeType.ListColumn, "List columns");
                         }
                     }
                 }

@@ -29,9 +29,9 @@ namespace Pelvera.SPInsight.Compare
                 {
                     // Clears existing rows first so a repeated call rebuilds the grid instead of
                     // appending to it.
-                    fya.fjs.Nodes.Clear();
+                    fya._treeGridView.Nodes.Clear();
                     var comparer = new CompareListColumnComparer();
-                    using (var context = new SharePointContext(fya.fjk.GetConnectionString()))
+                    using (var context = new SharePointContext(fya.DBConnectionString.GetConnectionString()))
                     {
                         // A source column counts as source-only when no target column points back
                         // to it.
@@ -56,7 +56,7 @@ namespace Pelvera.SPInsight.Compare
                         // Each enabled change type adds its rows to one shared result list. The
                         // order of the four blocks sets the order rows are found in later, and so
                         // which row fills a cell first.
-                        if (fya.fjr._trackChangesType.Contains(ShowTrackChangesType.Source))
+                        if (fya._treelistView._trackChangesType.Contains(ShowTrackChangesType.Source))
                         {
                             foreach (var k in sourceOnlyColumns)
                             {
@@ -73,7 +73,7 @@ namespace Pelvera.SPInsight.Compare
                                 result.Add(hz);
                             }
                         }
-                        if (fya.fjr._trackChangesType.Contains(ShowTrackChangesType.Different))
+                        if (fya._treelistView._trackChangesType.Contains(ShowTrackChangesType.Different))
                         {
                             foreach (var k in differentColumns)
                             {
@@ -117,7 +117,7 @@ namespace Pelvera.SPInsight.Compare
                                 }
                             }
                         }
-                        if (fya.fjr._trackChangesType.Contains(ShowTrackChangesType.Same))
+                        if (fya._treelistView._trackChangesType.Contains(ShowTrackChangesType.Same))
                         {
                             foreach (var m in sameColumns)
                             {
@@ -156,7 +156,7 @@ namespace Pelvera.SPInsight.Compare
                                 }
                             }
                         }
-                        if (fya.fjr._trackChangesType.Contains(ShowTrackChangesType.Target))
+                        if (fya._treelistView._trackChangesType.Contains(ShowTrackChangesType.Target))
                         {
                             foreach (var n in targetOnlyColumns)
                             {
@@ -178,18 +178,18 @@ namespace Pelvera.SPInsight.Compare
                         // Reduces the result rows to distinct list keys. With a different agent,
                         // lists are matched by title plus parent web URL, or by title alone when
                         // scope is 3. Otherwise they are matched by list ID.
-                        var listProperties = new List<d.t>();
+                        var listProperties = new List<ListProperty>();
                         foreach (var listContentTypemodel in result)
                         {
-                            List<d.t> matches;
-                            if (fya.gMqFL == AgentType.DifferentAgent)
-                                matches = fya.fo4tZ.Where(lst => lst.Title == listContentTypemodel.ListName && lst.ParentWebUrl == listContentTypemodel.ParentWebUrl).Select(lst => new d.t() { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
+                            List<ListProperty> matches;
+                            if (fya._agentType == AgentType.DifferentAgent)
+                                matches = fya.compareDataModelList.Where(lst => lst.Title == listContentTypemodel.ListName && lst.ParentWebUrl == listContentTypemodel.ParentWebUrl).Select(lst => new ListProperty() { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
                             else
-                                matches = fya.fo4tZ.Where(lst => lst.ID == listContentTypemodel.ListId).Select(lst => new d.t() { Id = lst.ID }).ToList();
+                                matches = fya.compareDataModelList.Where(lst => lst.ID == listContentTypemodel.ListId).Select(lst => new ListProperty() { Id = lst.ID }).ToList();
                             foreach (var lstproperty in matches)
                             {
                                 bool count = false;
-                                if (fya.gMqFL == AgentType.DifferentAgent)
+                                if (fya._agentType == AgentType.DifferentAgent)
                                 {
                                     // With scope 3, lists sharing a title in different webs fall
                                     // into one key and so one tree row.
@@ -208,40 +208,40 @@ namespace Pelvera.SPInsight.Compare
                             }
                         }
                         // The duplicate check above already makes the keys distinct; the HashSet
-                        // only drops the same instance twice unless d.t overrides equality.
-                        foreach (var listproperty in new HashSet<d.t>(listProperties))
+                        // only drops the same instance twice unless ListProperty overrides equality.
+                        foreach (var listproperty in new HashSet<ListProperty>(listProperties))
                         {
                             // Collects every stored list that matches the key, one per job, so
                             // they can share a row with one cell per job.
                             var lists = new List<SPList>();
-                            if (fya.gMqFL == AgentType.DifferentAgent)
+                            if (fya._agentType == AgentType.DifferentAgent)
                             {
                                 if (fya._settings[0].Scope == 3)
-                                    lists = fya.fo4tZ.Where(m => m.Title == listproperty.Title).AsEnumerable().ToList();
+                                    lists = fya.compareDataModelList.Where(m => m.Title == listproperty.Title).AsEnumerable().ToList();
                                 else
-                                    lists = fya.fo4tZ.Where(m => m.ParentWebUrl == listproperty.Url && m.Title == listproperty.Title).AsEnumerable().ToList();
+                                    lists = fya.compareDataModelList.Where(m => m.ParentWebUrl == listproperty.Url && m.Title == listproperty.Title).AsEnumerable().ToList();
                             }
                             else
                             {
-                                lists = fya.fo4tZ.Where(m => m.ID == listproperty.Id).AsEnumerable().ToList();
+                                lists = fya.compareDataModelList.Where(m => m.ID == listproperty.Id).AsEnumerable().ToList();
                             }
 
                             TreeGridNode listNode = null;
                             // Nodes are added through the WPF dispatcher when off the UI thread.
                             // The await waits for the queued add, so listNode is set before it is
                             // used below.
-                            if (fya.fjs.InvokeRequired)
-                                await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() => { listNode = fya.fjs.Nodes.Add(""); }));
+                            if (fya._treeGridView.InvokeRequired)
+                                await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() => { listNode = fya._treeGridView.Nodes.Add(""); }));
                             else
-                                listNode = fya.fjs.Nodes.Add("");
+                                listNode = fya._treeGridView.Nodes.Add("");
 
                             foreach (var list in lists)
                             {
                                 // i is the cell index and follows the position of a job in
-                                // fya.fjo. It starts again at 0 for each list, so each list walks
+                                // fya.nodeInfoList. It starts again at 0 for each list, so each list walks
                                 // every job column.
                                 var i = 0;
-                                foreach (var job in fya.fjo)
+                                foreach (var job in fya.nodeInfoList)
                                 {
                                     if (list.JobId == job.JobId)
                                     {
@@ -267,11 +267,11 @@ namespace Pelvera.SPInsight.Compare
                                         // The image key is the file name of ImageUrl with any
                                         // query string removed. For example,
                                         // "/_layouts/images/itgen.png?rev=1" becomes "itgen.png".
-                                        listNode.Image = fya.fjt.Images[System.IO.Path.GetFileName(list.ImageUrl).Split('?').First()];
+                                        listNode.Image = fya._imageList.Images[System.IO.Path.GetFileName(list.ImageUrl).Split('?').First()];
                                         // FirstOrDefault can return null when no list matches, and
                                         // modelnew.Url would then throw. That exception is caught
                                         // by the outer handler.
-                                        var modelnew = fya.fo4tZ.Where(m => m.SiteUrl == list.SiteUrl && m.RootFolder == list.RootFolder).Select(m => new { Url = m.SiteUrl + "/" + m.RootFolder }).FirstOrDefault();
+                                        var modelnew = fya.compareDataModelList.Where(m => m.SiteUrl == list.SiteUrl && m.RootFolder == list.RootFolder).Select(m => new { Url = m.SiteUrl + "/" + m.RootFolder }).FirstOrDefault();
                                         var cell = listNode.Cells[i];
                                         cell.Value = (object)listpath;
                                         cell.ToolTipText = modelnew.Url;
@@ -280,7 +280,7 @@ namespace Pelvera.SPInsight.Compare
                                             List<string> listcolumns = new List<string>();
                                             foreach (var listcolumn in result)
                                             {
-                                                if (fya.gMqFL == AgentType.DifferentAgent)
+                                                if (fya._agentType == AgentType.DifferentAgent)
                                                 {
 
                                                     if (fya._settings[0].Scope == 3)
@@ -319,7 +319,7 @@ namespace Pelvera.SPInsight.Compare
                                                     // job has a match.
                                                     var k = 0;
                                                     List<CompareListColumnViewModel> listcmpmodel = new List<CompareListColumnViewModel>();
-                                                    if (fya.gMqFL == AgentType.DifferentAgent)
+                                                    if (fya._agentType == AgentType.DifferentAgent)
                                                     {
                                                         if (fya._settings[0].Scope == 3)
                                                             listcmpmodel = result.Where(m => m.ListName == list.Title && m.ListColumnName == listColumn).ToList();
@@ -335,7 +335,7 @@ namespace Pelvera.SPInsight.Compare
                                                     if (listcmpmodel.Count > 0)
                                                     {
                                                         TreeGridNode listColumnrow = null;
-                                                        if (fya.fjs.InvokeRequired)
+                                                        if (fya._treeGridView.InvokeRequired)
                                                         {
                                                             await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() => { listColumnrow = listNode.Nodes.Add(""); }));
                                                         }
@@ -343,7 +343,7 @@ namespace Pelvera.SPInsight.Compare
                                                         {
                                                             listColumnrow = listNode.Nodes.Add("");
                                                         }
-                                                        foreach (var node in fya.fjo)
+                                                        foreach (var node in fya.nodeInfoList)
                                                         {
                                                             foreach (var cmpmodel in listcmpmodel)
                                                             {
@@ -361,7 +361,7 @@ namespace Pelvera.SPInsight.Compare
                                                                     lstcmpmodel.Add(abc);
                                                                     var listcolumnname = cmpmodel.ListColumnName;
                                                                     DataGridViewCell xyz = listColumnrow.Cells[k];
-                                                                    listColumnrow.Image = fya.fjt.Images["Field"];
+                                                                    listColumnrow.Image = fya._imageList.Images["Field"];
                                                                     xyz.Value = listcolumnname;
                                                                     // One cell flagged Different colours the whole row
                                                                     // red; the colour is never reset to normal.
@@ -380,7 +380,7 @@ namespace Pelvera.SPInsight.Compare
                                                             k++;
                                                         }
                                                         // Sorting by JobId makes the order of the details on
-                                                        // the row independent of the job order in fya.fjo.
+                                                        // the row independent of the job order in fya.nodeInfoList.
                                                         lstcmpmodel = lstcmpmodel.OrderBy(m => m.JobId).ToList();
                                                         // The comparison details for this column are kept in
                                                         // the row Tag.

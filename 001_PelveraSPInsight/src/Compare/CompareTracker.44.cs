@@ -26,19 +26,19 @@ namespace Pelvera.SPInsight.Compare
             /// column per entry in _jobNodes. Any exception is only logged, so a failure partway
             /// leaves the tree partly filled.
             /// </summary>
-            public async void ShowData(AgentType _agentType, List<CompareEventRecieverViewModel> _listEventRecieverData, List<CompareField> _fieldData, List<CompareContentType> _contenttypeData, List<CompareList> _listData, List<CompareEventRecieverViewModel> _compareLstVM)
+            public async void ShowData(AgentType _agentType, List<CompareEventRecieverViewModel> _listEventRecieverData, List<CompareListColumnViewModel> _fieldData, List<CompareListContentTypeViewModel> _contenttypeData, List<CompareListViewModel> _listData, List<CompareEventRecieverViewModel> _compareLstVM)
             {
                 try
                 {
                     // Clearing first means that each call replaces the tree rather than adding to
                     // it. A filter change must therefore call this again in full.
-                    this._liveCompareForm._treeGridView.Nodes.Clear();
+                    this.compareTracker._treeGridView.Nodes.Clear();
 
                     // This comparer decides whether a source row is already present, so that a
                     // source receiver shared by several target rows is added only once.
                     var comparerlst = new CompareListEventRecieverComparer();
 
-                    using (var context = new SharePointContext(this._liveCompareForm._databaseSettings.GetConnectionString()))
+                    using (var context = new SharePointContext(this.compareTracker.DBConnectionString.GetConnectionString()))
                     {
                         List<CompareTargetListEventReciever> _targetDiff = new List<CompareTargetListEventReciever>();
                         List<CompareTargetListEventReciever> _targetSame = new List<CompareTargetListEventReciever>();
@@ -67,7 +67,7 @@ namespace Pelvera.SPInsight.Compare
                         // Each change type appends to the same flat list in a fixed order:
                         // source-only, different, same, then target-only. Later grouping goes by
                         // name or id, not by this order.
-                        if (this._liveCompareForm._trackChangesOptions._trackChangesType.Contains(ShowTrackChangesType.Source))
+                        if (this.compareTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.Source))
                         {
                             foreach (var item in _sourceEventReceivers)
                             {
@@ -85,7 +85,7 @@ namespace Pelvera.SPInsight.Compare
                             }
                         }
 
-                        if (this._liveCompareForm._trackChangesOptions._trackChangesType.Contains(ShowTrackChangesType.Different))
+                        if (this.compareTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.Different))
                         {
                             foreach (var item in _targetDiff)
                             {
@@ -134,7 +134,7 @@ namespace Pelvera.SPInsight.Compare
                             }
                         }
 
-                        if (this._liveCompareForm._trackChangesOptions._trackChangesType.Contains(ShowTrackChangesType.Same))
+                        if (this.compareTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.Same))
                         {
                             foreach (var item in _targetSame)
                             {
@@ -182,7 +182,7 @@ namespace Pelvera.SPInsight.Compare
 
                         // Target-only rows carry their own Flag and Difference. Source-only rows
                         // never set them, so those rows are never shown in red.
-                        if (this._liveCompareForm._trackChangesOptions._trackChangesType.Contains(ShowTrackChangesType.Target))
+                        if (this.compareTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.Target))
                         {
                             foreach (var item in _targetEventReceivers)
                             {
@@ -204,17 +204,17 @@ namespace Pelvera.SPInsight.Compare
 
                         // This collects the distinct lists that own at least one receiver in the
                         // model. Each distinct list becomes one root row below.
-                        var _siteListUrls = new List<SiteListUrl>();
+                        var _siteListUrls = new List<ListProperty>();
 
                         foreach (var _item in listEventRecieversmodel)
                         {
-                            List<SiteListUrl> _webListsUrl;
+                            List<ListProperty> _webListsUrl;
                             // With different agents, list ids do not match across sites, so lists
                             // are matched by Title and parent web URL. With the same agent, the
                             // list ID is used.
-                            if (this._liveCompareForm._agentType == AgentType.DifferentAgent)
+                            if (this.compareTracker._agentType == AgentType.DifferentAgent)
                             {
-                                _webListsUrl = this._liveCompareForm._lists.Where(lst => lst.Title == _item.ListName).Select(lst => new SiteListUrl()
+                                _webListsUrl = this.compareTracker.compareDataModelList.Where(lst => lst.Title == _item.ListName).Select(lst => new ListProperty()
                                 {
                                     Title = lst.Title,
                                     Url = lst.ParentWebUrl
@@ -222,7 +222,7 @@ namespace Pelvera.SPInsight.Compare
                             }
                             else
                             {
-                                _webListsUrl = this._liveCompareForm._lists.Where(lst => lst.ID == _item.ListId).Select(lst => new SiteListUrl()
+                                _webListsUrl = this.compareTracker.compareDataModelList.Where(lst => lst.ID == _item.ListId).Select(lst => new ListProperty()
                                 {
                                     Id = lst.ID
                                 }).ToList();
@@ -231,12 +231,12 @@ namespace Pelvera.SPInsight.Compare
                             foreach (var _listProperty in _webListsUrl)
                             {
                                 bool blnIsListCacheAvailable = false;
-                                if (this._liveCompareForm._agentType == AgentType.DifferentAgent)
+                                if (this.compareTracker._agentType == AgentType.DifferentAgent)
                                 {
                                     // Scope 3 matches by Title alone, so lists with the same title
                                     // in different webs collapse into one root row. Other scopes
                                     // also require the same parent web URL.
-                                    if (this._liveCompareForm._settings[0].Scope == 3)
+                                    if (this.compareTracker._settings[0].Scope == 3)
                                     {
                                         blnIsListCacheAvailable = _siteListUrls.Where(m => m.Title == _listProperty.Title).Count() > 0;
                                     }
@@ -250,7 +250,7 @@ namespace Pelvera.SPInsight.Compare
                                 {
                                     blnIsListCacheAvailable = _siteListUrls.Where(m => m.Id == _listProperty.Id).Count() > 0;
                                 }
-                                // This linear check is the real dedupe. SiteListUrl is added only
+                                // This linear check is the real dedupe. ListProperty is added only
                                 // when no equal key is already present.
                                 if (!blnIsListCacheAvailable)
                                 {
@@ -259,42 +259,42 @@ namespace Pelvera.SPInsight.Compare
                             }
                         }
 
-                        // The HashSet only removes duplicates if SiteListUrl overrides equality.
+                        // The HashSet only removes duplicates if ListProperty overrides equality.
                         // The list is already unique by the keys checked above.
-                        var _uniqueListUrls = new HashSet<SiteListUrl>(_siteListUrls);
+                        var _uniqueListUrls = new HashSet<ListProperty>(_siteListUrls);
 
                         foreach (var _listProperty in _uniqueListUrls)
                         {
                             // This gathers every list, across all jobs, that shares the key. Each
                             // of them fills one column of the same root row.
                             var _spLists = new List<List>();
-                            if (this._liveCompareForm._agentType == AgentType.DifferentAgent)
+                            if (this.compareTracker._agentType == AgentType.DifferentAgent)
                             {
-                                if (this._liveCompareForm._settings[0].Scope == 3)
+                                if (this.compareTracker._settings[0].Scope == 3)
                                 {
-                                    _spLists = this._liveCompareForm._lists.Where(m => m.Title == _listProperty.Title).AsEnumerable().ToList();
+                                    _spLists = this.compareTracker.compareDataModelList.Where(m => m.Title == _listProperty.Title).AsEnumerable().ToList();
                                 }
                                 else
                                 {
-                                    _spLists = this._liveCompareForm._lists.Where(m => m.Title == _listProperty.Title && m.ParentWebUrl == _listProperty.Url).AsEnumerable().ToList();
+                                    _spLists = this.compareTracker.compareDataModelList.Where(m => m.Title == _listProperty.Title && m.ParentWebUrl == _listProperty.Url).AsEnumerable().ToList();
                                 }
                             }
                             else
                             {
-                                _spLists = this._liveCompareForm._lists.Where(m => m.ID == _listProperty.Id).AsEnumerable().ToList();
+                                _spLists = this.compareTracker.compareDataModelList.Where(m => m.ID == _listProperty.Id).AsEnumerable().ToList();
                             }
 
                             TreeGridNode _rootNode = null;
                             // The tree is a Windows Forms control. When called off its thread, the
                             // node is added through the WPF dispatcher, and the awaited
                             // BeginInvoke completes before _rootNode is read.
-                            if (this._liveCompareForm._treeGridView.InvokeRequired)
+                            if (this.compareTracker._treeGridView.InvokeRequired)
                             {
-                                await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() => _rootNode = this._liveCompareForm._treeGridView.Nodes.Add("")));
+                                await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() => _rootNode = this.compareTracker._treeGridView.Nodes.Add("")));
                             }
                             else
                             {
-                                _rootNode = this._liveCompareForm._treeGridView.Nodes.Add("");
+                                _rootNode = this.compareTracker._treeGridView.Nodes.Add("");
                             }
 
                             foreach (var _list in _spLists)
@@ -303,7 +303,7 @@ namespace Pelvera.SPInsight.Compare
                                 // _colIndex counts every job node, matched or not. That keeps
                                 // column positions aligned with _jobNodes, so a job with no
                                 // matching list leaves an empty cell.
-                                foreach (var _listUrl in this._liveCompareForm._jobNodes)
+                                foreach (var _listUrl in this.compareTracker.nodeInfoList)
                                 {
                                     if (_list.JobId == _listUrl.JobId)
                                     {
@@ -313,7 +313,7 @@ namespace Pelvera.SPInsight.Compare
                                         // "Documents" give "Docs[Documents]" at the root, "Docs
                                         // [Documents]" in a subweb under scope 3, and "/sub/Docs
                                         // [Documents]" otherwise.
-                                        if (this._liveCompareForm._settings[0].Scope == 3)
+                                        if (this.compareTracker._settings[0].Scope == 3)
                                         {
                                             if (_list.ParentWebUrl == "/")
                                             {
@@ -340,12 +340,12 @@ namespace Pelvera.SPInsight.Compare
                                         // The image key is the file name of ImageUrl with any
                                         // query string removed. For example,
                                         // ".../images/itgen.png?rev=1" gives "itgen.png".
-                                        _rootNode.Image = this._liveCompareForm._imageList.Images[Path.GetFileName(_list.ImageUrl).Split('?').First()];
+                                        _rootNode.Image = this.compareTracker._imageList.Images[Path.GetFileName(_list.ImageUrl).Split('?').First()];
 
                                         // The tooltip is SiteUrl joined to RootFolder with "/".
                                         // The lookup uses reference equality on _list, which is
                                         // already in _lists, so a match exists.
-                                        var _firstOrDefault = this._liveCompareForm._lists.Where(m => m == _list).Select(m => new
+                                        var _firstOrDefault = this.compareTracker.compareDataModelList.Where(m => m == _list).Select(m => new
                                         {
                                             Url = m.SiteUrl + "/" + m.RootFolder
                                         }).FirstOrDefault();
@@ -361,9 +361,9 @@ namespace Pelvera.SPInsight.Compare
                                             // mirrors how lists were matched above.
                                             foreach (var item in listEventRecieversmodel)
                                             {
-                                                if (this._liveCompareForm._agentType == AgentType.DifferentAgent)
+                                                if (this.compareTracker._agentType == AgentType.DifferentAgent)
                                                 {
-                                                    if (this._liveCompareForm._settings[0].Scope == 3)
+                                                    if (this.compareTracker._settings[0].Scope == 3)
                                                     {
                                                         if (item.ListName == _list.Title)
                                                         {
@@ -409,9 +409,9 @@ namespace Pelvera.SPInsight.Compare
                                                 // by receiver name only. A receiver with the same
                                                 // name on another list could then fall into this
                                                 // row.
-                                                if (this._liveCompareForm._agentType == AgentType.DifferentAgent)
+                                                if (this.compareTracker._agentType == AgentType.DifferentAgent)
                                                 {
-                                                    if (this._liveCompareForm._settings[0].Scope == 3)
+                                                    if (this.compareTracker._settings[0].Scope == 3)
                                                     {
                                                         lstFiltered = listEventRecieversmodel.Where(m => m.ListEventRecieverName == listColumn).ToList();
                                                     }
@@ -432,7 +432,7 @@ namespace Pelvera.SPInsight.Compare
                                                 // Each child row is added through the dispatcher
                                                 // when needed, the same way as the root row.
                                                 TreeGridNode _listEventReceiverRow = null;
-                                                if (this._liveCompareForm._treeGridView.InvokeRequired)
+                                                if (this.compareTracker._treeGridView.InvokeRequired)
                                                 {
                                                     await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() => _listEventReceiverRow = _rootNode.Nodes.Add("")));
                                                 }
@@ -445,7 +445,7 @@ namespace Pelvera.SPInsight.Compare
                                                 // order. When several receivers share a job, the
                                                 // last one written wins the cell text. Each of them
                                                 // still adds a ComparisonDetails entry.
-                                                foreach (var item in this._liveCompareForm._jobNodes)
+                                                foreach (var item in this.compareTracker.nodeInfoList)
                                                 {
                                                     foreach (var _receiverModel in lstFiltered)
                                                     {

@@ -19,26 +19,7 @@ namespace Pelvera.SPInsight.Compare
 
         internal partial class ListTracker : ITracker, IDisposable
         {
-            #region Construction
-            private CompareTracker tracker;
-
-            /// <summary>
-            /// Keeps a back-reference to the owning CompareTracker, because every step here reads
-            /// and writes that tracker's connection, exchanges, credentials and result collections
-            /// instead of holding its own state.
-            /// </summary>
-            public ListTracker(CompareTracker trackerBase)
-            {
-                tracker = trackerBase;
-            }
-
-            #endregion
-
             #region Tracker Load Changes
-
-            public void Dispose()
-            {
-            }
 
             /// <summary>
             /// Builds the missing-list part of the comparison. It opens the connection and loads
@@ -74,7 +55,7 @@ namespace Pelvera.SPInsight.Compare
                 var lstQueryData = new List<Query>();
                 // Every connection list gives at least one entry in lstList: one per matching
                 // query, or a single fallback entry when it has no query.
-                tracker.Connection.Lists.ForEach(lst =>
+                tracker.Connection.compareDataModelList.ForEach(lst =>
                 {
                     var queryName = "Default View";
                     var listQueryData = tracker.Connection.Queries.FindAll(query => query.List == lst.Title);
@@ -350,7 +331,7 @@ namespace Pelvera.SPInsight.Compare
             {
                 // The primary job id here comes from the first connection list's List_ID, not from
                 // a query as in Load. If Lists is empty this throws.
-                var primaryJobID = tracker.Connection.Lists[0].List_ID;
+                var primaryJobID = tracker.Connection.compareDataModelList[0].List_ID;
                 HashSet<ComparisonDetails> comparisonDetails;
                 // When interim lists are skipped, the row set is filtered through HTotalLists
                 // against the target tree nodes. Otherwise the unsaved results are used directly.

@@ -16,7 +16,7 @@ namespace Pelvera.SPInsight.Compare
         {
             private async Task LoadListForms()
             {
-                Core.Models.DataModels.SharePointContext context = new Core.Models.DataModels.SharePointContext(_agent.FromMgr.GetConnectionString());
+                Core.Models.DataModels.SharePointContext context = new Core.Models.DataModels.SharePointContext(_agent.DBConnectionString.GetConnectionString());
 
                 try
                 {
@@ -29,19 +29,19 @@ namespace Pelvera.SPInsight.Compare
                     // The job ID of the first primary node marks the reference site. With no
                     // primary node FirstOrDefault gives 0, so no list is selected, every listindex
                     // is -1 and no source row is written.
-                    var formsForPrimaryJobs = _agent.SPObjectInfo.Where(m => m.IsPrimary).Select(m => m.JobId);
+                    var formsForPrimaryJobs = _agent.nodeInfoList.Where(m => m.IsPrimary).Select(m => m.JobId);
                     int primaryjobid = formsForPrimaryJobs.FirstOrDefault();
 
                     List<Core.Models.DataModels.List> selectedlists = new List<Core.Models.DataModels.List>();
                     List<ListProperty> lstproperties = new List<ListProperty>();
-                    if (_agent.SPObjectInfo_lists != null)
+                    if (_agent.compareDataModelList != null)
                     {
                         IEnumerable<ListProperty> lstitems;
                         // Lists from a DifferentAgent are keyed by title and parent web URL. Lists
                         // from any other agent type are keyed by ID alone.
-                        if (_agent.AgentType == AgentType.DifferentAgent)
+                        if (_agent._agentType == AgentType.DifferentAgent)
                         {
-                            lstitems = from lst in _agent.SPObjectInfo_lists
+                            lstitems = from lst in _agent.compareDataModelList
                                        select new ListProperty
                                        {
                                            Title = lst.Title,
@@ -50,7 +50,7 @@ namespace Pelvera.SPInsight.Compare
                         }
                         else
                         {
-                            lstitems = from lst in _agent.SPObjectInfo_lists
+                            lstitems = from lst in _agent.compareDataModelList
                                        select new ListProperty
                                        {
                                            Id = lst.ID
@@ -62,7 +62,7 @@ namespace Pelvera.SPInsight.Compare
                         foreach (ListProperty lstproperty in lstitems)
                         {
                             bool lstexists = false;
-                            if (_agent.AgentType == AgentType.DifferentAgent)
+                            if (_agent._agentType == AgentType.DifferentAgent)
                             {
                                 // With Scope 3 the parent web URL is part of the key. Under any
                                 // other scope, lists with the same title on different webs count
@@ -87,7 +87,7 @@ namespace Pelvera.SPInsight.Compare
                         }
                         // selectedlists holds only the reference site's lists. The indexes found
                         // below point into it.
-                        selectedlists.AddRange(_agent.SPObjectInfo_lists.Where(m => m.JobId == primaryjobid));
+                        selectedlists.AddRange(_agent.compareDataModelList.Where(m => m.JobId == primaryjobid));
                     }
                     // The HashSet drops any entries that ListProperty equality treats as equal.
                     // Its enumeration order is not guaranteed.
@@ -97,7 +97,7 @@ namespace Pelvera.SPInsight.Compare
                     {
                         List<Core.Models.DataModels.List> listads = new List<Core.Models.DataModels.List>();
                         int listindex = 0;
-                        if (_agent.AgentType == AgentType.DifferentAgent)
+                        if (_agent._agentType == AgentType.DifferentAgent)
                         {
                             if (_agent._settings[0].Scope == 3)
                             {
@@ -114,27 +114,27 @@ namespace Pelvera.SPInsight.Compare
                         }
                         // listads gathers every site's copy of the current list, so the reference
                         // copy and the target copies are compared together.
-                        if (_agent.AgentType == AgentType.DifferentAgent)
+                        if (_agent._agentType == AgentType.DifferentAgent)
                         {
                             if (_agent._settings[0].Scope == 3)
                             {
-                                listads.AddRange(_agent.SPObjectInfo_lists.Where(lst => lst.Title == value.Title && lst.ParentWebUrl == value.Url).ToList());
+                                listads.AddRange(_agent.compareDataModelList.Where(lst => lst.Title == value.Title && lst.ParentWebUrl == value.Url).ToList());
                             }
                             else
                             {
-                                listads.AddRange(_agent.SPObjectInfo_lists.Where(lst => lst.Title == value.Title).ToList());
+                                listads.AddRange(_agent.compareDataModelList.Where(lst => lst.Title == value.Title).ToList());
                             }
                         }
                         else
                         {
-                            listads.AddRange(_agent.SPObjectInfo_lists.Where(lst => lst.ID == value.Id).ToList());
+                            listads.AddRange(_agent.compareDataModelList.Where(lst => lst.ID == value.Id).ToList());
                         }
                         foreach (Core.Models.DataModels.List listad in listads)
                         {
                             // Each list is paired only with the tree nodes of its own job. A list
                             // therefore runs the form loop once for every node that shares its job
                             // ID.
-                            foreach (SPTreeNodeInformation node in _agent.SPObjectInfo)
+                            foreach (SPTreeNodeInformation node in _agent.nodeInfoList)
                             {
                                 if (listad.JobId != node.JobId)
                                 {
@@ -148,7 +148,7 @@ namespace Pelvera.SPInsight.Compare
                                     // gets a key.
                                     foreach (Core.Models.DataModels.List formlist in listads)
                                     {
-                                        if (_agent.AgentType == AgentType.DifferentAgent)
+                                        if (_agent._agentType == AgentType.DifferentAgent)
                                         {
                                             // For DifferentAgent the key is the form URL with its
                                             // first segment cut off, for example
@@ -177,7 +177,7 @@ namespace Pelvera.SPInsight.Compare
                                         foreach (Core.Models.DataModels.List m in listads)
                                         {
                                             int formindex = 0;
-                                            foreach (SPTreeNodeInformation ak in _agent.SPObjectInfo)
+                                            foreach (SPTreeNodeInformation ak in _agent.nodeInfoList)
                                             {
                                                 if (ak.JobId != m.JobId)
                                                 {
@@ -188,7 +188,7 @@ namespace Pelvera.SPInsight.Compare
                                                 if (ak.IsPrimary && !listindex.Equals(-1))
                                                 {
                                                     formindex = 0;
-                                                    if (_agent.AgentType == AgentType.DifferentAgent)
+                                                    if (_agent._agentType == AgentType.DifferentAgent)
                                                     {
                                                         // The form must sit at "/<node relative
                                                         // URL>/Forms/<key>.aspx". A form stored at any other
@@ -199,7 +199,7 @@ namespace Pelvera.SPInsight.Compare
                                                     {
                                                         sourceformitem = selectedlists[listindex].ListForms.Where(item => item.Name == Name && item.Url == "/" + ak.RelativeUrl + "/Forms/" + Name + ".aspx").FirstOrDefault();
                                                     }
-                                                    if (_agent.AgentType == AgentType.DifferentAgent)
+                                                    if (_agent._agentType == AgentType.DifferentAgent)
                                                     {
                                                         formindex = selectedlists[listindex].ListForms.FindIndex(form => (form.Name == Name && form.Url == "/" + ak.RelativeUrl + "/Forms/" + Name + ".aspx") || (form.Url == "/" + ak.RelativeUrl + "/Forms/" + Name + ".aspx"));
                                                     }
@@ -247,7 +247,7 @@ namespace Pelvera.SPInsight.Compare
                                                 // Target rows come only from non-primary nodes.
                                                 if (!ak.IsPrimary)
                                                 {
-                                                    if (_agent.AgentType == AgentType.DifferentAgent)
+                                                    if (_agent._agentType == AgentType.DifferentAgent)
                                                     {
                                                         targetformitem = m.ListForms.Where(item => item.Name == Name && item.Url == "/" + ak.RelativeUrl + "/Forms/" + Name + ".aspx").FirstOrDefault();
                                                     }
@@ -350,7 +350,7 @@ namespace Pelvera.SPInsight.Compare
                     try
                     {
                         context.SaveChanges();
-                        _agent.Stats.Add(SPTreeNodeType.ListForms, "Forms");
+                        _agent.dictionarynodes.Add(SPTreeNodeType.ListForms, "Forms");
                     }
                     finally
                     {

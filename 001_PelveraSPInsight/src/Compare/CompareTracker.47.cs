@@ -25,17 +25,17 @@ namespace Pelvera.SPInsight.Compare
             /// This is async void, so the caller cannot await it or see its errors. Any exception
             /// is caught below and only logged, and the grid can be left partly filled.
             /// </summary>
-            public async override void ShowData(LiveCompareForm liveCompareForm, AgentType agentType)
+            public async void ShowData(CompareTracker liveCompareForm, AgentType agentType)
             {
                 try
                 {
                     // The grid is cleared first, so each call rebuilds the whole tree from the
                     // database rather than adding to the last result.
-                    _liveCompareForm.grdSPCompareInsight.Nodes.Clear();
+                    _liveCompareForm._treeGridView.Nodes.Clear();
                     // Compares view models so a source form is listed once, even when several
                     // target forms point back to it.
                     CompareListFormComparer CompareListFormComparer = new CompareListFormComparer();
-                    using (var context = new Pelvera.SPInsight.Core.Models.DataModels.SharePointContext(_liveCompareForm._database.GetConnectionString()))
+                    using (var context = new Pelvera.SPInsight.Core.Models.DataModels.SharePointContext(_liveCompareForm.DBConnectionString.GetConnectionString()))
                     {
                         List<CompareTargetListForm> differentTargetlistForms = new List<CompareTargetListForm>();
                         List<CompareTargetListForm> sameTargetListForms = new List<CompareTargetListForm>();
@@ -73,7 +73,7 @@ namespace Pelvera.SPInsight.Compare
                         // Each change type is added only when the user's track settings include
                         // it. With none enabled the list stays empty and no list nodes are
                         // created.
-                        if (_liveCompareForm._trackSettings._trackChangesType.Contains(ShowTrackChangesType.Deleted))
+                        if (_liveCompareForm._treelistView._trackChangesType.Contains(ShowTrackChangesType.Deleted))
                         {
                             // Deleted forms have no target side, so Flag and Difference stay unset
                             // and the row is drawn without red marking.
@@ -92,7 +92,7 @@ namespace Pelvera.SPInsight.Compare
                                 comparelistformmodel.Add(itemm);
                             }
                         }
-                        if (_liveCompareForm._trackSettings._trackChangesType.Contains(ShowTrackChangesType.Difference))
+                        if (_liveCompareForm._treelistView._trackChangesType.Contains(ShowTrackChangesType.Difference))
                         {
                             // Each differing pair gives two rows: the source form, added once, and
                             // the target form, which carries the Flag and Difference text.
@@ -140,7 +140,7 @@ namespace Pelvera.SPInsight.Compare
                         }
                         // Matching pairs are handled like differing ones. Their Flag is "Same", so
                         // they are never coloured red.
-                        if (_liveCompareForm._trackSettings._trackChangesType.Contains(ShowTrackChangesType.Same))
+                        if (_liveCompareForm._treelistView._trackChangesType.Contains(ShowTrackChangesType.Same))
                         {
                             foreach (var sameTargetListForm in sameTargetListForms)
                             {
@@ -182,7 +182,7 @@ namespace Pelvera.SPInsight.Compare
                         }
                         // Added forms exist only on the target side, so no source row is made for
                         // them.
-                        if (_liveCompareForm._trackSettings._trackChangesType.Contains(ShowTrackChangesType.Added))
+                        if (_liveCompareForm._treelistView._trackChangesType.Contains(ShowTrackChangesType.Added))
                         {
                             foreach (var addedTargetListForm in addedTargetlistForms)
                             {
@@ -210,21 +210,21 @@ namespace Pelvera.SPInsight.Compare
                             List<ListProperty> listKeys;
                             // List IDs cannot be matched across different agents, so lists are
                             // matched by title instead. Under the same agent the list ID is used.
-                            if (_liveCompareForm.agentType == AgentType.DifferentAgent)
+                            if (_liveCompareForm._agentType == AgentType.DifferentAgent)
                             {
-                                listKeys = _liveCompareForm._lists.Where(lst => lst.Title == listformmodel.ListName)
+                                listKeys = _liveCompareForm.compareDataModelList.Where(lst => lst.Title == listformmodel.ListName)
                                     .Select(lst => new ListProperty() { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
                             }
                             else
                             {
-                                listKeys = _liveCompareForm._lists.Where(lst => lst.ID == listformmodel.ListId)
+                                listKeys = _liveCompareForm.compareDataModelList.Where(lst => lst.ID == listformmodel.ListId)
                                     .Select(lst => new ListProperty() { Id = lst.ID }).ToList();
                             }
 
                             foreach (var lstproperty in listKeys)
                             {
                                 bool isListed = false;
-                                if (_liveCompareForm.agentType == AgentType.DifferentAgent)
+                                if (_liveCompareForm._agentType == AgentType.DifferentAgent)
                                 {
                                     // With Scope 3 only the title is compared, so lists with the
                                     // same title under different webs merge into one node.
@@ -251,32 +251,32 @@ namespace Pelvera.SPInsight.Compare
                             // Holds every job's copy of this list, each shown in its own column of
                             // the same row.
                             List<Pelvera.SPInsight.Core.Models.DataModels.List> uniqueListFormslist = new List<Pelvera.SPInsight.Core.Models.DataModels.List>();
-                            if (_liveCompareForm.agentType == AgentType.DifferentAgent)
+                            if (_liveCompareForm._agentType == AgentType.DifferentAgent)
                             {
                                 if (_liveCompareForm._settings[0].Scope == 3)
-                                    uniqueListFormslist = _liveCompareForm._lists.Where(m => m.Title == listproperty.Title).AsEnumerable().ToList();
+                                    uniqueListFormslist = _liveCompareForm.compareDataModelList.Where(m => m.Title == listproperty.Title).AsEnumerable().ToList();
                                 else
-                                    uniqueListFormslist = _liveCompareForm._lists.Where(m => m.Title == listproperty.Title && m.ParentWebUrl == listproperty.Url).AsEnumerable().ToList();
+                                    uniqueListFormslist = _liveCompareForm.compareDataModelList.Where(m => m.Title == listproperty.Title && m.ParentWebUrl == listproperty.Url).AsEnumerable().ToList();
                             }
                             else
                             {
-                                uniqueListFormslist = _liveCompareForm._lists.Where(m => m.ID == listproperty.Id).AsEnumerable().ToList();
+                                uniqueListFormslist = _liveCompareForm.compareDataModelList.Where(m => m.ID == listproperty.Id).AsEnumerable().ToList();
                             }
 
                             TreeGridNode gridNode = null;
                             // Grid nodes must be created on the UI thread. When called from
                             // another thread, the add is sent to the dispatcher and awaited before
                             // gridNode is used.
-                            if (_liveCompareForm.grdSPCompareInsight.InvokeRequired)
+                            if (_liveCompareForm._treeGridView.InvokeRequired)
                             {
                                 await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() =>
                                 {
-                                    gridNode = _liveCompareForm.grdSPCompareInsight.Nodes.Add("");
+                                    gridNode = _liveCompareForm._treeGridView.Nodes.Add("");
                                 }));
                             }
                             else
                             {
-                                gridNode = _liveCompareForm.grdSPCompareInsight.Nodes.Add("");
+                                gridNode = _liveCompareForm._treeGridView.Nodes.Add("");
                             }
 
                             foreach (var list in uniqueListFormslist)
@@ -285,7 +285,7 @@ namespace Pelvera.SPInsight.Compare
                                 // _spTreeNodeInformation. Column n therefore always belongs to the
                                 // n-th compared job.
                                 int index1 = 0;
-                                foreach (SPTreeNodeInformation spTreeNodeInformation in _liveCompareForm._spTreeNodeInformation)
+                                foreach (SPTreeNodeInformation spTreeNodeInformation in _liveCompareForm.nodeInfoList)
                                 {
                                     if (list.JobId == spTreeNodeInformation.JobId)
                                     {
@@ -313,12 +313,12 @@ namespace Pelvera.SPInsight.Compare
                                         // The image key is the file name with any query string
                                         // removed, e.g. "/images/itgen.png?rev=2" becomes
                                         // "itgen.png".
-                                        gridNode.Image = _liveCompareForm.imageList1.Images[Path.GetFileName(list.ImageUrl).Split('?').First()];
+                                        gridNode.Image = _liveCompareForm._imageList.Images[Path.GetFileName(list.ImageUrl).Split('?').First()];
 
                                         // The tooltip shows the full list address, made from the
                                         // site URL and the root folder of this job's copy of the
                                         // list.
-                                        var sitetitleurl = _liveCompareForm._lists.Where(m => m.ID == list.ID && m.JobId == list.JobId).Select(m => new { Url = m.SiteUrl + "/" + m.RootFolder }).FirstOrDefault();
+                                        var sitetitleurl = _liveCompareForm.compareDataModelList.Where(m => m.ID == list.ID && m.JobId == list.JobId).Select(m => new { Url = m.SiteUrl + "/" + m.RootFolder }).FirstOrDefault();
                                         DataGridViewCell cell = gridNode.Cells[index1];
                                         cell.Value = espsURL;
                                         cell.ToolTipText = sitetitleurl.Url;
@@ -331,7 +331,7 @@ namespace Pelvera.SPInsight.Compare
                                             List<string> litsIDs = new List<string>();
                                             foreach (var listFormModel in comparelistformmodel)
                                             {
-                                                if (_liveCompareForm.agentType == AgentType.DifferentAgent)
+                                                if (_liveCompareForm._agentType == AgentType.DifferentAgent)
                                                 {
                                                     if (_liveCompareForm._settings[0].Scope == 3)
                                                     {
@@ -366,7 +366,7 @@ namespace Pelvera.SPInsight.Compare
                                                     // title, URL or ID rule that grouped the list above.
                                                     // This keeps the children in line with their parent
                                                     // node.
-                                                    if (_liveCompareForm.agentType == AgentType.DifferentAgent)
+                                                    if (_liveCompareForm._agentType == AgentType.DifferentAgent)
                                                     {
                                                         if (_liveCompareForm._settings[0].Scope == 3)
                                                             listitems = comparelistformmodel.Where(m => m.ListName == list.Title).ToList();
@@ -384,7 +384,7 @@ namespace Pelvera.SPInsight.Compare
                                                         // One child row is created for each key in listids,
                                                         // using the same dispatcher rule as the parent node.
                                                         TreeGridNode listFormsline = null;
-                                                        if (_liveCompareForm.grdSPCompareInsight.InvokeRequired)
+                                                        if (_liveCompareForm._treeGridView.InvokeRequired)
                                                         {
                                                             await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() =>
                                                             {
@@ -399,7 +399,7 @@ namespace Pelvera.SPInsight.Compare
                                                         // The job loop is the outer loop so that index
                                                         // matches the column order of the parent row. A job
                                                         // with no form for this list leaves its cell empty.
-                                                        foreach (SPTreeNodeInformation spTreeNodeInformation1 in _liveCompareForm._spTreeNodeInformation)
+                                                        foreach (SPTreeNodeInformation spTreeNodeInformation1 in _liveCompareForm.nodeInfoList)
                                                         {
                                                             foreach (var listform in listitems)
                                                             {
@@ -421,7 +421,7 @@ namespace Pelvera.SPInsight.Compare
 
                                                                     string listformurl = listform.ListFormUrl;
                                                                     DataGridViewCell cell1 = listFormsline.Cells[index];
-                                                                    listFormsline.Image = _liveCompareForm.imageList1.Images["form"];
+                                                                    listFormsline.Image = _liveCompareForm._imageList.Images["form"];
                                                                     cell1.Value = listformurl;
 
                                                                     // One differing form is enough to show the whole

@@ -16,14 +16,14 @@ namespace Pelvera.SPInsight.Compare
         {
             /// <summary>
             /// Rebuilds the stored list user custom action comparison for every list gathered in
-            /// _compare.Lsts. The primary job's actions are saved as sources and every other job's
+            /// _compare.compareDataModelList. The primary job's actions are saved as sources and every other job's
             /// matching actions as targets, each marked Same or Different. The web argument is not
             /// read here. Because the method is async void, the caller cannot await it, and an
             /// exception raised after the first await is caught only by the catch block below.
             /// </summary>
             public async void Load(Web web)
             {
-                using (var context = new SharePointContext(_compare.SPInsightContext.GetConnectionString()))
+                using (var context = new SharePointContext(_compare.DBConnectionString.GetConnectionString()))
                 {
                     try
                     {
@@ -35,18 +35,18 @@ namespace Pelvera.SPInsight.Compare
                         // If no tree node is marked primary, this is the default JobId. Then no
                         // list matches in lstlists, listposition stays -1 and no source rows are
                         // written.
-                        var primaryJobID = _compare.treeNodeInformation.Where(m => m.IsPrimary).Select(m => m.JobId).FirstOrDefault();
+                        var primaryJobID = _compare.nodeInfoList.Where(m => m.IsPrimary).Select(m => m.JobId).FirstOrDefault();
                         List<List> lstlists = new System.Collections.Generic.List<List>();
                         List<ListProperty> lstmergelists = new List<ListProperty>();
-                        if (_compare.Lsts != null)
+                        if (_compare.compareDataModelList != null)
                         {
                             List<ListProperty> lstproperties = new List<ListProperty>();
                             // With different agents, list IDs from separate captures are not
                             // comparable, so lists are matched by title and parent web URL instead
                             // of by ID.
-                            if (_compare._agent == AgentType.DifferentAgent)
+                            if (_compare._agentType == AgentType.DifferentAgent)
                             {
-                                lstproperties = _compare.Lsts.Select(lst => new ListProperty
+                                lstproperties = _compare.compareDataModelList.Select(lst => new ListProperty
                                 {
                                     Title = lst.Title,
                                     Url = lst.ParentWebUrl
@@ -54,7 +54,7 @@ namespace Pelvera.SPInsight.Compare
                             }
                             else
                             {
-                                lstproperties = _compare.Lsts.Select(lst => new ListProperty
+                                lstproperties = _compare.compareDataModelList.Select(lst => new ListProperty
                                 {
                                     Id = lst.ID
                                 }).ToList();
@@ -67,7 +67,7 @@ namespace Pelvera.SPInsight.Compare
                             foreach (var lstproperty in lstproperties)
                             {
                                 bool count = false;
-                                if (_compare._agent == AgentType.DifferentAgent)
+                                if (_compare._agentType == AgentType.DifferentAgent)
                                 {
                                     // Scope 3 matches on title alone, so lists with the same title
                                     // in different webs are treated as one list.
@@ -92,7 +92,7 @@ namespace Pelvera.SPInsight.Compare
                             }
                             // Only the primary job's lists are kept here. Source actions are
                             // always read from these lists, through listposition.
-                            lstlists.AddRange(_compare.Lsts.Where(lst => lst.JobId == primaryJobID));
+                            lstlists.AddRange(_compare.compareDataModelList.Where(lst => lst.JobId == primaryJobID));
                         }
                         // HashSet on ListProperty adds nothing beyond the loop above unless
                         // ListProperty overrides equality. The loop already removed duplicate
@@ -104,7 +104,7 @@ namespace Pelvera.SPInsight.Compare
                             List<List> CompareLists = new List<List>();
                             var listposition = 0;
                                                         
-                            if (_compare._agent == AgentType.DifferentAgent)
+                            if (_compare._agentType == AgentType.DifferentAgent)
                             {
                                 if (_compare._settings[0].Scope == 3)
                                 {
@@ -123,29 +123,29 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 listposition = lstlists.FindIndex(lst => lst.ID == listproperty.Id);
                             }
-                            if (_compare._agent == AgentType.DifferentAgent)
+                            if (_compare._agentType == AgentType.DifferentAgent)
                             {
                                 if (_compare._settings[0].Scope == 3)
                                 {
                                     // Collects this list from every job, primary and targets
                                     // alike, under the same key used for deduplication.
-                                    CompareLists.AddRange(_compare.Lsts.Where(lst =>  lst.Title == listproperty.Title).ToList());
+                                    CompareLists.AddRange(_compare.compareDataModelList.Where(lst =>  lst.Title == listproperty.Title).ToList());
                                 }
                                 else
                                 {
-                                    CompareLists.AddRange(_compare.Lsts.Where(lst => lst.Title == listproperty.Title && lst.ParentWebUrl == listproperty.Url).ToList());
+                                    CompareLists.AddRange(_compare.compareDataModelList.Where(lst => lst.Title == listproperty.Title && lst.ParentWebUrl == listproperty.Url).ToList());
                                 }
                             }
                             else
                             {
-                                CompareLists.AddRange(_compare.Lsts.Where(lst => lst.ID == listproperty.Id).ToList());
+                                CompareLists.AddRange(_compare.compareDataModelList.Where(lst => lst.ID == listproperty.Id).ToList());
                             }
 
                             foreach (var jobListitems in CompareLists)
                             {
                                 // Processes each compared list only under the tree nodes whose job
                                 // captured it.
-                                foreach (var treenodeInfo in _compare.treeNodeInformation)
+                                foreach (var treenodeInfo in _compare.nodeInfoList)
                                 {
                                     if (jobListitems.JobId != treenodeInfo.JobId)
                                     {
@@ -161,7 +161,7 @@ namespace Pelvera.SPInsight.Compare
                                         // action present in only one job is still visited.
                                         foreach (List wst in CompareLists)
                                         {
-                                            if (_compare._agent == AgentType.DifferentAgent)
+                                            if (_compare._agentType == AgentType.DifferentAgent)
                                             {
                                                 usercustomactions.AddRange(wst.ListUserCustomActions.Select(item => item.Title).ToList());
                                             }
@@ -187,7 +187,7 @@ namespace Pelvera.SPInsight.Compare
                                             var Compareusercustomactionname = new UserCustomAction();
                                             foreach (var listitem in CompareLists)
                                             {
-                                                foreach (var treenode in _compare.treeNodeInformation)
+                                                foreach (var treenode in _compare.nodeInfoList)
                                                 {
                                                     if (treenode.JobId != listitem.JobId)
                                                     {
@@ -199,7 +199,7 @@ namespace Pelvera.SPInsight.Compare
                                                     if (treenode.IsPrimary && listposition != -1)
                                                     {
                                                         var listusercustomactionPosition = 0;
-                                                        if (_compare._agent == AgentType.DifferentAgent)
+                                                        if (_compare._agentType == AgentType.DifferentAgent)
                                                         {
                                                             // The result is null when the primary list lacks
                                                             // this action. The null is reused below to skip the
@@ -210,17 +210,17 @@ namespace Pelvera.SPInsight.Compare
                                                         {
                                                             Compareusercustomactionname = lstlists[listposition].ListUserCustomActions.Where(m => m.Id == usercustomactionitem).FirstOrDefault();
                                                         }
-                                                        if (_compare._agent == AgentType.DifferentAgent)
+                                                        if (_compare._agentType == AgentType.DifferentAgent)
                                                         {
                                                             // Restricts the match to actions whose ParentWebUrl
                                                             // equals the web of the list driving the rows. An
                                                             // action recorded under another web gets no source
                                                             // row.
-                                                            listusercustomactionPosition = lstlists[listposition].ListUserCustomActions.FindIndex(m => m.Title == usercustomactionitem && m.ParentWebUrl == jobListitems.ParentWebUrl);
+                                                            listusercustomactionPosition = lstlists[listposition].ListUserCustomActions.FindIndex(m => m.Title == usercustomactionitem && m.List.ParentWebUrl == jobListitems.ParentWebUrl);
                                                         }
                                                         else
                                                         {
-                                                            listusercustomactionPosition = lstlists[listposition].ListUserCustomActions.FindIndex(m => m.Id == usercustomactionitem && m.ParentWebUrl == jobListitems.ParentWebUrl);
+                                                            listusercustomactionPosition = lstlists[listposition].ListUserCustomActions.FindIndex(m => m.Id == usercustomactionitem && m.List.ParentWebUrl == jobListitems.ParentWebUrl);
                                                         }
                                                         if (!listusercustomactionPosition.Equals(-1))
                                                         {
@@ -267,7 +267,7 @@ namespace Pelvera.SPInsight.Compare
                                                     {
                                                         continue;
                                                     }
-                                                    if (_compare._agent == AgentType.DifferentAgent)
+                                                    if (_compare._agentType == AgentType.DifferentAgent)
                                                     {
                                                         targetusercustomactionname = listitem.ListUserCustomActions.Where(m => m.Title == usercustomactionitem).FirstOrDefault();
                                                     }
@@ -373,7 +373,7 @@ namespace Pelvera.SPInsight.Compare
                         // The node type is registered whether or not the load succeeded.
                         // Dictionary.Add throws if the key is already present, for example when
                         // Load runs a second time on the same _compare.
-                        _compare.objSPTreeNodeType.Add(SPTreeNodeType.Usercustomaction, "User Custom Actions");
+                        _compare.dictionarynodes.Add(SPTreeNodeType.Usercustomaction, "User Custom Actions");
                     }
                 }
             }

@@ -26,7 +26,7 @@ namespace Pelvera.SPInsight.Compare
             /// </summary>
             public async Task Load(List<Web> Sites)
             {
-                using (SharePointContext context = new SharePointContext(this.fmw.fjk.GetConnectionString()))
+                using (SharePointContext context = new SharePointContext(this._compareTracker.DBConnectionString.GetConnectionString()))
                 {
                     try
                     {
@@ -37,29 +37,29 @@ namespace Pelvera.SPInsight.Compare
                         context.TargetSites.RemoveRange(context.TargetSites);
                         // If no job is marked primary this is 0, so every web in fjl counts as a
                         // comparison candidate.
-                        int primaryJobID = (from m in this.fmw.fjo
+                        int primaryJobID = (from m in this._compareTracker.nodeInfoList
                                             where m.IsPrimary == true
                                             select m.JobId).FirstOrDefault();
                         List<Web> comparisionWeb = new List<Web>();
                         List<string> distinct = new List<string>();
 
 
-                        if (fmw.fjl != null)
+                        if (_compareTracker.compareDataModelWebs != null)
                         {
                             // With different agents the same site has different IDs per job, so
                             // sites are keyed by ServerRelativeUrl; otherwise the shared ID is the
                             // key.
-                            if (fmw.gMqFL == AgentType.DifferentAgent)
+                            if (_compareTracker._agentType == AgentType.DifferentAgent)
                             {
-                                distinct.AddRange((fmw.fjl.Select(item => item.ServerRelativeUrl)).ToList());
+                                distinct.AddRange((_compareTracker.compareDataModelWebs.Select(item => item.ServerRelativeUrl)).ToList());
                             }
                             else
                             {
-                                distinct.AddRange((fmw.fjl.Select(item => item.ID)).ToList());
+                                distinct.AddRange((_compareTracker.compareDataModelWebs.Select(item => item.ID)).ToList());
                             }
                             // Only non-primary webs go into comparisionWeb, so index below points
                             // into this reduced list, not into fjl.
-                            comparisionWeb.AddRange(fmw.fjl.Where(m => m.JobId != primaryJobID));
+                            comparisionWeb.AddRange(_compareTracker.compareDataModelWebs.Where(m => m.JobId != primaryJobID));
 
                         }
 
@@ -76,20 +76,20 @@ namespace Pelvera.SPInsight.Compare
                             // The key gathered above for different agents is ServerRelativeUrl,
                             // but the lookups here match on Url, so a key only finds webs whose
                             // Url equals that value.
-                            if (fmw.gMqFL == AgentType.DifferentAgent)
+                            if (_compareTracker._agentType == AgentType.DifferentAgent)
                                 index = comparisionWeb.FindIndex(x => x.Url == id);
                             else
                                 index = comparisionWeb.FindIndex(x => x.ID == id);
-                            if (fmw.gMqFL == AgentType.DifferentAgent)
-                                siteComparisionWeb.AddRange(fmw.fjl.Where(x => x.Url == id).ToList());
+                            if (_compareTracker._agentType == AgentType.DifferentAgent)
+                                siteComparisionWeb.AddRange(_compareTracker.compareDataModelWebs.Where(x => x.Url == id).ToList());
                             else
-                                siteComparisionWeb.AddRange(fmw.fjl.Where(x => x.ID == id).ToList());
+                                siteComparisionWeb.AddRange(_compareTracker.compareDataModelWebs.Where(x => x.ID == id).ToList());
                             foreach (var _web in siteComparisionWeb)
                             {
                                 // j counts fjo entries but is not read in this method.
                                 int j = 0;
                                 Web sourceweb = new Web();
-                                foreach (var dbSite in fmw.fjo)
+                                foreach (var dbSite in _compareTracker.nodeInfoList)
                                 {
                                     // index is -1 when no web has the key; then no source is
                                     // recorded and no differences are computed for the pair.
@@ -191,12 +191,12 @@ namespace Pelvera.SPInsight.Compare
                         // try body is caught.
                         context.SaveChanges();
                         // The Sites node is registered whether or not the load succeeded.
-                        fmw.fjp.Add(SPTreeNodeType.Sites, "Sites");
+                        _compareTracker.dictionarynodes.Add(SPTreeNodeType.Sites, "Sites");
                     }
 
                     // With ServerRelativeUrl scope, change tracking follows straight after the
                     // tables are filled.
-                    if (fmw._settings[0].Scope == SPTreeNodeType.ServerRelativeUrl)
+                    if (_compareTracker._settings[0].Scope == (int)SPTreeNodeType.ServerRelativeUrl)
                     {
                         TrackChanges();
                     }
@@ -211,26 +211,26 @@ namespace Pelvera.SPInsight.Compare
             {
                 try
                 {
-                    using (SharePointContext context = new SharePointContext(this.fmw.fjk.GetConnectionString()))
+                    using (SharePointContext context = new SharePointContext(this._compareTracker.DBConnectionString.GetConnectionString()))
                     {
                         var sourceTargetComparer = new CompareSiteComparer();
                         List<CompareTargetSite> dbTargetSites = context.TargetSites.ToList();
                         // targetSites is the filtered query minus every row in TargetSites under
                         // CompareSiteComparer, so it can only hold items that comparer treats as
                         // different from all stored rows.
-                        List<CompareTargetSite> targetSites = context.TargetSites.Include(x => x.SourceSite).Where(x => x.SourceSite.JobId == fmw.fjn.jobId).ToList().Except(dbTargetSites, sourceTargetComparer).Cast<CompareTargetSite>().ToList();
+                        List<CompareTargetSite> targetSites = context.TargetSites.Include(x => x.SourceSite).Where(x => x.SourceSite.jobId == _compareTracker.fjn.jobId).ToList().Except(dbTargetSites, sourceTargetComparer).Cast<CompareTargetSite>().ToList();
 
                         // Keeps the sites whose ServerRelativeUrl is not already stored as a Url
                         // of a primary source.
-                        List<CompareSiteViewModel> viewEntityCollectionClone = sitesViewModel.Where(m => !(from c in context.SourceSites where c.JobId == fmw.fjn.primaryJobID select c.Url).Contains(m.ServerRelativeUrl)).ToList();
+                        List<CompareSiteViewModel> viewEntityCollectionClone = sitesViewModel.Where(m => !(from c in context.SourceSites where c.jobId == _compareTracker.fjn.primaryJobID select c.Url).Contains(m.ServerRelativeUrl)).ToList();
                         // Also adds sites with no target of the same ServerRelativeUrl; a site
                         // meeting both tests appears twice.
                         viewEntityCollectionClone.AddRange(sitesViewModel.Where(t => targetSites.Where(item => item.ServerRelativeUrl.Equals(t.ServerRelativeUrl)).Count() == 0));
 
-                        if (fmw._settings[0].Scope == SPTreeNodeType.ServerRelativeUrl)
+                        if (_compareTracker._settings[0].Scope == (int)SPTreeNodeType.ServerRelativeUrl)
                         {
                             // The base site's child sites are added to the list that is compared.
-                            var baseSite = context.TargetSites.FirstOrDefault(m => m.ServerRelativeUrl == fmw.fjm.ServerRelativeUrl && m.JobId == fmw.fjn.jobId);
+                            var baseSite = context.TargetSites.FirstOrDefault(m => m.ServerRelativeUrl == _compareTracker.fjm.ServerRelativeUrl && m.jobId == _compareTracker.fjn.jobId);
 
                             if (baseSite != null)
                             {
@@ -238,8 +238,8 @@ namespace Pelvera.SPInsight.Compare
                             }
                         }
 
-                        SiteCompareProperty compareProperty = new SiteCompareProperty(fmw.fjk, fmw._settings[0]);
-                        AgentType agentType = fmw.fjk.GagentType;
+                        SiteCompareProperty compareProperty = new SiteCompareProperty(_compareTracker.DBConnectionString, _compareTracker._settings[0]);
+                        AgentType agentType = _compareTracker._agentType;
                         // comparisions is indexed by j further down, so its order is assumed to
                         // line up with the fjo entries.
                         List<ComparisonDetails> comparisions = compareProperty.Compare(viewEntityCollectionClone, agentType);
@@ -247,17 +247,17 @@ namespace Pelvera.SPInsight.Compare
                         // Same filter as above, taken as distinct ServerRelativeUrl values. In the
                         // same-agent case these values are matched against Id, so a key finds a
                         // site only where Id equals that value.
-                        var hash = new HashSet<string>((from m in sitesViewModel where !(from c in context.SourceSites where c.JobId == fmw.fjn.primaryJobID select c.Url).Contains(m.ServerRelativeUrl) select m.ServerRelativeUrl));
+                        var hash = new HashSet<string>((from m in sitesViewModel where !(from c in context.SourceSites where c.jobId == _compareTracker.fjn.primaryJobID select c.Url).Contains(m.ServerRelativeUrl) select m.ServerRelativeUrl));
                         foreach (var site in hash)
                         {
                             CompareSourceSite source = new CompareSourceSite();
                             List<CompareSiteViewModel> siteComparisonSites = new List<CompareSiteViewModel>();
                             int index = 0;
-                            if (fmw.gMqFL == AgentType.DifferentAgent)
+                            if (_compareTracker._agentType == AgentType.DifferentAgent)
                                 index = sitesViewModel.FindIndex(x => x.ServerRelativeUrl == site);
                             else
                                 index = sitesViewModel.FindIndex(x => x.Id == site);
-                            if (fmw.gMqFL == AgentType.DifferentAgent)
+                            if (_compareTracker._agentType == AgentType.DifferentAgent)
                                 siteComparisonSites.AddRange(viewEntityCollectionClone.Where(x => x.ServerRelativeUrl == site).ToList());
                             else
                                 siteComparisonSites.AddRange(viewEntityCollectionClone.Where(x => x.Id == site).ToList());
@@ -266,7 +266,7 @@ namespace Pelvera.SPInsight.Compare
                                 int j = 0;
                                 CompareSiteViewModel sourceweb = new CompareSiteViewModel();
 
-                                foreach (var dbSite in fmw.fjo)
+                                foreach (var dbSite in _compareTracker.nodeInfoList)
                                 {
                                     {
                                         // When no site has the key, continue skips the rest of the

@@ -22,7 +22,7 @@ namespace Pelvera.SPInsight.Compare
         {
             /// <summary>
             /// Fills the tree grid with one top-level row per list and one child row per list whose
-            /// actions changed; each job in gax.fjo gets its own column. It is async void, so
+            /// actions changed; each job in gax.nodeInfoList gets its own column. It is async void, so
             /// callers cannot await it, and any exception is caught and logged here instead of
             /// reaching the caller.
             /// </summary>
@@ -32,12 +32,12 @@ namespace Pelvera.SPInsight.Compare
                 {
                     // The grid is cleared first so that rows from an earlier call never mix with
                     // the rows rebuilt below.
-                    gax.fjs.Nodes.Clear();
+                    gax._treeGridView.Nodes.Clear();
                     var comparer = new Pelvera.SPInsight.Core.Compare.ViewModels.CompareUserCustomActionComparer();
                     // The context is disposed in the finally block, so every query against it,
                     // including the deferred ones enumerated later in this method, has to finish
                     // before that block runs.
-                    var context = new Pelvera.SPInsight.Core.Models.DataModels.SharePointContext(gax.fjk.GetConnectionString());
+                    var context = new Pelvera.SPInsight.Core.Models.DataModels.SharePointContext(gax.DBConnectionString.GetConnectionString());
 
                     try
                     {
@@ -76,7 +76,7 @@ namespace Pelvera.SPInsight.Compare
                         // Each branch runs only if its change type is selected in
                         // _trackChangesType. If none is selected, changes stays empty and only
                         // nothing is shown for the lists.
-                        if (gax.fjr._trackChangesType.Contains(ShowTrackChangesType.New))
+                        if (gax._treelistView._trackChangesType.Contains(ShowTrackChangesType.New))
                         {
                             // New entries copy no Flag or Difference, so their rows are never
                             // coloured red and their details carry no differences.
@@ -100,7 +100,7 @@ namespace Pelvera.SPInsight.Compare
                         // Each target row adds up to two entries: the source action it points to,
                         // added once under the comparer so several targets sharing a source do not
                         // repeat it, and then the target row itself, which is always added.
-                        if (gax.fjr._trackChangesType.Contains(ShowTrackChangesType.Modified))
+                        if (gax._treelistView._trackChangesType.Contains(ShowTrackChangesType.Modified))
                         {
                             foreach (var tActions in source_actions)
                             {
@@ -141,7 +141,7 @@ namespace Pelvera.SPInsight.Compare
                         // This has the same shape as the Modified branch, but it runs over rows
                         // flagged "Same". The comparer check also stops a source entry already
                         // added by the Modified branch from being added a second time.
-                        if (gax.fjr._trackChangesType.Contains(ShowTrackChangesType.Renamed))
+                        if (gax._treelistView._trackChangesType.Contains(ShowTrackChangesType.Renamed))
                         {
                             foreach (var tActions in target_actions)
                             {
@@ -183,7 +183,7 @@ namespace Pelvera.SPInsight.Compare
 
                         // Deleted entries come straight from the target row, so they carry the
                         // target's Flag and Difference.
-                        if (gax.fjr._trackChangesType.Contains(ShowTrackChangesType.Deleted))
+                        if (gax._treelistView._trackChangesType.Contains(ShowTrackChangesType.Deleted))
                         {
                             foreach (var tActions in target_actions_difference)
                             {
@@ -208,19 +208,19 @@ namespace Pelvera.SPInsight.Compare
                         // This builds a list of distinct list keys from the changes. With
                         // DifferentAgent the key is Title plus Url, and otherwise it is Id only,
                         // so list1 entries in that case have a null Title.
-                        var listProperties = new List<d.t>();
+                        var listProperties = new List<ListProperty>();
 
                         foreach (var listFormmodel in changes)
                         {
 
-                            List<d.t> list1;
-                            if (gax.gMqFL == AgentType.DifferentAgent)
+                            List<ListProperty> list1;
+                            if (gax._agentType == AgentType.DifferentAgent)
                             {
-                                list1 = gax.fo4tZ.Where(lst => lst.Title == listFormmodel.ListName).Select(lst => new d.t { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
+                                list1 = gax.compareDataModelList.Where(lst => lst.Title == listFormmodel.ListName).Select(lst => new ListProperty { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
                             }
                             else
                             {
-                                list1 = gax.fo4tZ.Where(lst => lst.Title == listFormmodel.ListName).Select(lst => new d.t { Id = lst.ID }).ToList();
+                                list1 = gax.compareDataModelList.Where(lst => lst.Title == listFormmodel.ListName).Select(lst => new ListProperty { Id = lst.ID }).ToList();
                             }
 
 
@@ -230,7 +230,7 @@ namespace Pelvera.SPInsight.Compare
                                 // The duplicate test must match the key that list1 actually
                                 // filled. In the non-DifferentAgent branch only Id is set, so
                                 // comparing Title there compares null with null.
-                                if (gax.gMqFL == AgentType.DifferentAgent)
+                                if (gax._agentType == AgentType.DifferentAgent)
                                 {
                                     if (gax._settings[0].Scope == 3)
                                     {
@@ -250,9 +250,9 @@ namespace Pelvera.SPInsight.Compare
                             }
                         }
 
-                        // HashSet dedupes by the Equals of d.t, which this file does not show; the
+                        // HashSet dedupes by the Equals of ListProperty, which this file does not show; the
                         // found checks above already filter duplicates on the chosen key.
-                        var distinctListProperties = new HashSet<d.t>(listProperties);
+                        var distinctListProperties = new HashSet<ListProperty>(listProperties);
 
                         foreach (var listproperty in distinctListProperties)
                         {
@@ -260,43 +260,43 @@ namespace Pelvera.SPInsight.Compare
                             var lists = new List<Pelvera.SPInsight.Core.Models.DataModels.List>();
                             // Every list with the same key is collected, usually one per job, so a
                             // single top-level row spans all job columns.
-                            if (gax.gMqFL == AgentType.DifferentAgent)
+                            if (gax._agentType == AgentType.DifferentAgent)
                             {
                                 if (gax._settings[0].Scope == 3)
                                 {
-                                    lists = gax.fo4tZ.Where(m => m.Title == listproperty.Title && m.ParentWebUrl == listproperty.Url).AsEnumerable().ToList();
+                                    lists = gax.compareDataModelList.Where(m => m.Title == listproperty.Title && m.ParentWebUrl == listproperty.Url).AsEnumerable().ToList();
                                 }
                                 else
                                 {
-                                    lists = gax.fo4tZ.Where(m => m.Title == listproperty.Title).AsEnumerable().ToList();
+                                    lists = gax.compareDataModelList.Where(m => m.Title == listproperty.Title).AsEnumerable().ToList();
                                 }
                             }
                             else
                             {
-                                lists = gax.fo4tZ.Where(m => m.ID == listproperty.Id).AsEnumerable().ToList();
+                                lists = gax.compareDataModelList.Where(m => m.ID == listproperty.Id).AsEnumerable().ToList();
                             }
                             TreeGridNode listRow = null;
                             // Row creation is marshalled to the WPF dispatcher when the grid is
                             // accessed off its UI thread. Awaiting BeginInvoke's operation makes
                             // sure listRow is set before it is used.
-                            if (gax.fjs.InvokeRequired)
+                            if (gax._treeGridView.InvokeRequired)
                             {
                                 await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() =>
                                 {
-                                    listRow = gax.fjs.Nodes.Add("");
+                                    listRow = gax._treeGridView.Nodes.Add("");
                                 }));
                             }
                             else
                             {
-                                listRow = gax.fjs.Nodes.Add("");
+                                listRow = gax._treeGridView.Nodes.Add("");
                             }
                             foreach (Pelvera.SPInsight.Core.Models.DataModels.List list in lists)
                             {
                                 int listColumn = 0;
-                                // Columns follow the order of gax.fjo: listColumn advances once
+                                // Columns follow the order of gax.nodeInfoList: listColumn advances once
                                 // per job, whether or not this list belongs to that job, so cell N
                                 // always belongs to the Nth job.
-                                foreach (var jobNode in gax.fjo)
+                                foreach (var jobNode in gax.nodeInfoList)
                                 {
                                     if (list.JobId == jobNode.JobId)
                                     {
@@ -333,13 +333,13 @@ namespace Pelvera.SPInsight.Compare
                                         // query string removed. For example,
                                         // "/_layouts/images/itdl.png?rev=1" gives the key
                                         // "itdl.png".
-                                        listRow.Image = gax.fjt.Images[Path.GetFileName(list.ImageUrl).Split('?').First()];
+                                        listRow.Image = gax._imageList.Images[Path.GetFileName(list.ImageUrl).Split('?').First()];
 
                                         // listurll is null when no list's SiteUrl + "/" +
                                         // RootFolder equals this list's RootFolder. The tooltip
                                         // assignment below then throws, and the exception ends up
                                         // in the outer catch.
-                                        var listurll = gax.fo4tZ.Where(m => m.SiteUrl + "/" + m.RootFolder == list.RootFolder).Select(m => new
+                                        var listurll = gax.compareDataModelList.Where(m => m.SiteUrl + "/" + m.RootFolder == list.RootFolder).Select(m => new
                                         {
                                             Url = m.SiteUrl + "/" + m.RootFolder
                                         }).FirstOrDefault();
@@ -358,7 +358,7 @@ namespace Pelvera.SPInsight.Compare
                                                 // The names collected here decide how many times the
                                                 // loop below runs. In the non-DifferentAgent case
                                                 // the key is UserCustomActionId instead of the name.
-                                                if (gax.gMqFL == AgentType.DifferentAgent)
+                                                if (gax._agentType == AgentType.DifferentAgent)
                                                 {
                                                     if (gax._settings[0].Scope == 3)
                                                     {
@@ -391,7 +391,7 @@ namespace Pelvera.SPInsight.Compare
                                                     var std = 0;
                                                     var jobdetails = new List<Pelvera.SPInsight.Core.Models.ComparisonDetails>();
                                                     var actions = new List<Pelvera.SPInsight.Core.Compare.ViewModels.CompareUserCustomActionViewModel>();
-                                                    if (gax.gMqFL == AgentType.DifferentAgent)
+                                                    if (gax._agentType == AgentType.DifferentAgent)
                                                     {
                                                         if (gax._settings[0].Scope == 3)
                                                         {
@@ -416,7 +416,7 @@ namespace Pelvera.SPInsight.Compare
                                                     {
 
                                                         TreeGridNode listRow1 = null;
-                                                        if (gax.fjs.InvokeRequired)
+                                                        if (gax._treeGridView.InvokeRequired)
                                                         {
                                                             await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() =>
                                                             {
@@ -429,10 +429,10 @@ namespace Pelvera.SPInsight.Compare
                                                         }
 
                                                         // Within one child row, column std is the job's
-                                                        // position in gax.fjo. If several actions share a
+                                                        // position in gax.nodeInfoList. If several actions share a
                                                         // job, the last one overwrites the cell, while each
                                                         // of them still adds its own details entry.
-                                                        foreach (var fo0 in gax.fjo)
+                                                        foreach (var fo0 in gax.nodeInfoList)
                                                         {
                                                             foreach (var actionChanges in actions)
                                                             {
@@ -457,7 +457,7 @@ namespace Pelvera.SPInsight.Compare
                                                                     var value = actionChanges.UserCustomActionName;
                                                                     DataGridViewCell cell1 = listRow1.Cells[std];
 
-                                                                    listRow1.Image = gax.fjt.Images["CustomAction"];
+                                                                    listRow1.Image = gax._imageList.Images["CustomAction"];
                                                                     cell1.Value = value;
 
                                                                     // A single "Different" action turns the whole child

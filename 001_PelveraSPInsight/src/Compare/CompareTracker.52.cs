@@ -30,8 +30,8 @@ namespace Pelvera.SPInsight.Compare
                     
                     #region ListViews
                     CompareListViewViewComparer comparer = new CompareListViewViewComparer();
-                    _form.uctreegridview1.Nodes.Clear();
-                    using (var context = new SharePointContext(_form._compare.GetConnectionString()))
+                    _form._treeGridView.Nodes.Clear();
+                    using (var context = new SharePointContext(_form.DBConnectionString.GetConnectionString()))
                     {
                         List<CompareTargetListView> targetAfter = new List<CompareTargetListView>();
                         List<CompareTargetListView> targetBefore = new List<CompareTargetListView>();
@@ -54,7 +54,7 @@ namespace Pelvera.SPInsight.Compare
                         
                         //Comparing the lists
                         List<CompareListViewViewModel> modellistView = new List<CompareListViewViewModel>();
-                        if (_form._filter._trackChangesType.Contains(ShowTrackChangesType.AfterOnly))
+                        if (_form._treelistView._trackChangesType.Contains(ShowTrackChangesType.AfterOnly))
                         {
                             foreach (CompareSourceListView m in listunMatchedAfter)
                             {
@@ -72,7 +72,7 @@ namespace Pelvera.SPInsight.Compare
                             }
                         }
 
-                        if (_form._filter._trackChangesType.Contains(ShowTrackChangesType.Different))
+                        if (_form._treelistView._trackChangesType.Contains(ShowTrackChangesType.Different))
                         {
                             foreach (CompareTargetListView m in targetAfter)
                             {
@@ -119,7 +119,7 @@ namespace Pelvera.SPInsight.Compare
                             }
                         }
 
-                        if (_form._filter._trackChangesType.Contains(ShowTrackChangesType.Same))
+                        if (_form._treelistView._trackChangesType.Contains(ShowTrackChangesType.Same))
                         {
                             foreach (CompareTargetListView m in targetBefore)
                             {
@@ -162,7 +162,7 @@ namespace Pelvera.SPInsight.Compare
                             }
                         }
 
-                        if (_form._filter._trackChangesType.Contains(ShowTrackChangesType.BeforeOnly))
+                        if (_form._treelistView._trackChangesType.Contains(ShowTrackChangesType.BeforeOnly))
                         {
                             // These rows have no source counterpart, so only the target-side
                             // fields are copied.
@@ -183,19 +183,19 @@ namespace Pelvera.SPInsight.Compare
                                 modellistView.Add(containsListView);
                             }
                         }
-                        List<SPTree.DummyClasses.DummyList> methods = new List<SPTree.DummyClasses.DummyList>();
+                        List<ListProperty> methods = new List<ListProperty>();
                         
                         foreach (CompareListViewViewModel listFormmodel in modellistView)
                         {
-                            List<SPTree.DummyClasses.DummyList> filteredList = new List<SPTree.DummyClasses.DummyList>();
+                            List<ListProperty> filteredList = new List<ListProperty>();
                             // A different agent matches lists across jobs by parent web URL and
                             // title, because IDs differ between sites. Otherwise the list ID
                             // identifies the list.
                             if (_form._agentType == AgentType.DifferentAgent)
                             {
-                                filteredList = _form._lists
+                                filteredList = _form.compareDataModelList
                             .Where(lst => lst.ParentWebUrl == listFormmodel.ParentWebUrl && lst.Title == listFormmodel.ListName)
-                            .Select(lst => new SPTree.DummyClasses.DummyList()
+                            .Select(lst => new ListProperty()
                             {
                                 Title = lst.Title,
                                 Url = lst.ParentWebUrl
@@ -203,9 +203,9 @@ namespace Pelvera.SPInsight.Compare
                             }
                             else
                             {
-                                filteredList = _form._lists
+                                filteredList = _form.compareDataModelList
                                 .Where(lst => lst.ID == listFormmodel.ListId)
-                            .Select(lst => new SPTree.DummyClasses.DummyList()
+                            .Select(lst => new ListProperty()
                             {
                                 Id = lst.ID
                             }).ToList();
@@ -240,7 +240,7 @@ namespace Pelvera.SPInsight.Compare
 
                         // methods already holds no duplicates under the Exist rules. The HashSet
                         // uses reference equality on DummyList, so it drops nothing further.
-                        HashSet<SPTree.DummyClasses.DummyList> hList = new HashSet<SPTree.DummyClasses.DummyList>(methods);
+                        HashSet<ListProperty> hList = new HashSet<ListProperty>(methods);
                         foreach (var listproperty in hList)
                         {
                             var treeList = new List<List>();
@@ -248,32 +248,32 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 if (_form._settings[0].Scope == 3)
                                 {
-                                    treeList = _form._lists.Where(m => m.ParentWebUrl == listproperty.Url).AsEnumerable().ToList();
+                                    treeList = _form.compareDataModelList.Where(m => m.ParentWebUrl == listproperty.Url).AsEnumerable().ToList();
                                 }
                                 else
                                 {
-                                    treeList = _form._lists.Where(m => m.ParentWebUrl == listproperty.Url && m.Title == listproperty.Title).AsEnumerable().ToList();
+                                    treeList = _form.compareDataModelList.Where(m => m.ParentWebUrl == listproperty.Url && m.Title == listproperty.Title).AsEnumerable().ToList();
                                 }
 
                             }
                             else
                             {
-                                treeList = _form._lists.Where(m => m.ID == listproperty.Id).AsEnumerable().ToList();
+                                treeList = _form.compareDataModelList.Where(m => m.ID == listproperty.Id).AsEnumerable().ToList();
                             }
                             TreeGridNode ListNode = null;
-                            if (_form.uctreegridview1.InvokeRequired)
+                            if (_form._treeGridView.InvokeRequired)
                             {
                                 // When the grid is off its thread, the node is created through the
                                 // WPF dispatcher and awaited, so ListNode is set before the cells
                                 // below use it.
                                 await System.Windows.Application.Current.Dispatcher.BeginInvoke((Action)delegate
                                 {
-                                    ListNode = _form.uctreegridview1.Nodes.Add(""); //Set TreeNode for additional rows
+                                    ListNode = _form._treeGridView.Nodes.Add(""); //Set TreeNode for additional rows
                                 });
                             }
                             else
                             {
-                                ListNode = _form.uctreegridview1.Nodes.Add(""); //Set TreeNode for additional rows
+                                ListNode = _form._treeGridView.Nodes.Add(""); //Set TreeNode for additional rows
                             }
                             
                             foreach (var list in treeList)
@@ -282,7 +282,7 @@ namespace Pelvera.SPInsight.Compare
                                 // j is the column index. It advances once per job node, for each
                                 // list, so cell j lines up with the j-th job column whether or not
                                 // this list belongs to that job.
-                                foreach (SPTreeNodeInformation column in _form._jobNodes)
+                                foreach (SPTreeNodeInformation column in _form.nodeInfoList)
                                 {
                                     if (list.JobId == column.JobId)
                                     {
@@ -318,8 +318,8 @@ namespace Pelvera.SPInsight.Compare
                                         // The image key is the file name of ImageUrl with any
                                         // query string removed. For example,
                                         // "/_layouts/images/list.png?rev=2" gives "list.png".
-                                        ListNode.Image = _form.imageList1.Images[Path.GetFileName(list.ImageUrl).Split('?')[0]];
-                                        var tret = _form._lists.Where(m => m.ID == list.ID).Select(m => new { Url = m.SiteUrl + "/" + m.RootFolder }).FirstOrDefault();
+                                        ListNode.Image = _form._imageList.Images[Path.GetFileName(list.ImageUrl).Split('?')[0]];
+                                        var tret = _form.compareDataModelList.Where(m => m.ID == list.ID).Select(m => new { Url = m.SiteUrl + "/" + m.RootFolder }).FirstOrDefault();
                                         var listCell = ListNode.Cells[j];
                                         listCell.Value = cell_Title;
                                         listCell.ToolTipText = tret.Url;
@@ -390,7 +390,7 @@ namespace Pelvera.SPInsight.Compare
                                                     if (unionListViews.Count > 0)
                                                     {
                                                         TreeGridNode listViewrow = null;
-                                                        if (_form.uctreegridview1.InvokeRequired)
+                                                        if (_form._treeGridView.InvokeRequired)
                                                         {
                                                             await System.Windows.Application.Current.Dispatcher.BeginInvoke((Action)delegate
                                                             {
@@ -404,7 +404,7 @@ namespace Pelvera.SPInsight.Compare
                                                         // rowCount advances once per job node, so each view
                                                         // cell sits under the matching job column. A job
                                                         // with no matching row leaves its cell empty.
-                                                        foreach (SPTreeNodeInformation column2 in _form._jobNodes)
+                                                        foreach (SPTreeNodeInformation column2 in _form.nodeInfoList)
                                                         {
                                                             foreach (CompareListViewViewModel listViewItem in unionListViews)
                                                             {
@@ -424,7 +424,7 @@ namespace Pelvera.SPInsight.Compare
                                                                     objDetails.Add(details);
                                                                     string cell_Url = listViewItem.ListViewUrl;
                                                                     var cell_ForViewsCustomAction = listViewrow.Cells[rowCount];
-                                                                    listViewrow.Image=_form.imageList1.Images["view.png"];
+                                                                    listViewrow.Image=_form._imageList.Images["view.png"];
                                                                     cell_ForViewsCustomAction.Value = cell_Url;
                                                                     // One "Different" row from any job colours the whole
                                                                     // view row red.

@@ -39,7 +39,7 @@ namespace Pelvera.SPInsight.Compare
             {
                 // Builds the entity context on the connection string taken from fjk. It is
                 // disposed in the outermost finally block, whether the load succeeds or fails.
-                SharePointContext sharePointContext = new SharePointContext(context.Connection.fjk.GetConnectionString());
+                SharePointContext sharePointContext = new SharePointContext(context.Connection.DBConnectionString.GetConnectionString());
 
                 try
                 {
@@ -56,7 +56,7 @@ namespace Pelvera.SPInsight.Compare
                         // If no snapshot is marked primary, FirstOrDefault yields 0. Then
                         // listItems stays empty, every index lookup returns -1, and no source rows
                         // are written.
-                        var primaryJobs = context.Connection.fjo.Where(m => m.IsPrimary);
+                        var primaryJobs = context.Connection.nodeInfoList.Where(m => m.IsPrimary);
                         int primaryJobID = primaryJobs.Select(m => m.JobId).FirstOrDefault();
 
                         #region NewLogic
@@ -66,31 +66,31 @@ namespace Pelvera.SPInsight.Compare
                         // matches the current key.
                         List<Pelvera.SPInsight.Core.Models.DataModels.List> listItems = new List<Pelvera.SPInsight.Core.Models.DataModels.List>();
                         List<Pelvera.SPInsight.Core.Models.DataModels.List> retListItems = new List<Pelvera.SPInsight.Core.Models.DataModels.List>();
-                        List<d.t> listprop = new List<d.t>();
-                        List<d.t> properties;
+                        List<ListProperty> listprop = new List<ListProperty>();
+                        List<ListProperty> properties;
 
 
                         // If fo4tZ is null, nothing is collected. testProp is then empty and the
                         // method only clears the old rows and registers the node type.
-                        if (context.Connection.fo4tZ != null)
+                        if (context.Connection.compareDataModelList != null)
                         {
                             // With DifferentAgent, lists are keyed by title and parent web URL,
                             // because IDs are not comparable across agents. Otherwise only the
                             // list ID is copied into the key.
-                            if (context.Connection.gMqFL == AgentType.DifferentAgent)
-                                properties = context.Connection.fo4tZ.Select(lst => new d.t { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
+                            if (context.Connection._agentType == AgentType.DifferentAgent)
+                                properties = context.Connection.compareDataModelList.Select(lst => new ListProperty { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
                             else
-                                properties = context.Connection.fo4tZ.Select(lst => new d.t { Id = lst.ID }).ToList();
+                                properties = context.Connection.compareDataModelList.Select(lst => new ListProperty { Id = lst.ID }).ToList();
 
                             // This removes duplicate keys before matching. With scope 3 under
                             // DifferentAgent, both URL and title must match. In every other case
                             // only the title is compared.
-                            foreach (d.t lstproperty in properties)
+                            foreach (ListProperty lstproperty in properties)
                             {
 
                                 bool Count = false;
 
-                                if (context.Connection.gMqFL == AgentType.DifferentAgent)
+                                if (context.Connection._agentType == AgentType.DifferentAgent)
                                 {
                                     if (context.Connection._settings[0].Scope == 3)
                                         Count = (listprop.Where(m => m.Url == lstproperty.Url && m.Title == lstproperty.Title).Count() > 0) ? true : false;
@@ -106,12 +106,12 @@ namespace Pelvera.SPInsight.Compare
 
                             // The index into this list is what later finds the primary copy of
                             // each list.
-                            listItems.AddRange(context.Connection.fo4tZ.Where(m => m.JobId == primaryJobID));
+                            listItems.AddRange(context.Connection.compareDataModelList.Where(m => m.JobId == primaryJobID));
                         }
 
-                        // This drops keys that are equal under d.t's own equality, on top of the
+                        // This drops keys that are equal under ListProperty's own equality, on top of the
                         // title or URL checks above.
-                        HashSet<d.t> testProp = new HashSet<d.t>(listprop);
+                        HashSet<ListProperty> testProp = new HashSet<ListProperty>(listprop);
                         listprop = null;
                         foreach (var value in testProp)
                         {
@@ -125,25 +125,25 @@ namespace Pelvera.SPInsight.Compare
                             // list than the targets it is compared with. An index of -1 means the
                             // primary snapshot lacks this list, so no source row is written and no
                             // difference is computed.
-                            if (context.Connection.gMqFL == AgentType.DifferentAgent)
+                            if (context.Connection._agentType == AgentType.DifferentAgent)
                             {
                                 if (context.Connection._settings[0].Scope == 3)
-                                    index = listItems.FindIndex(m => m.Url == value.Url && m.Title == value.Title);
+                                    index = listItems.FindIndex(m => m.ParentWebUrl == value.Url && m.Title == value.Title);
                                 else
                                     index = listItems.FindIndex(m => m.Title == value.Title);
                             }
                             else
                                 index = listItems.FindIndex(m => m.Title == value.Title);
 
-                            if (context.Connection.gMqFL == AgentType.DifferentAgent)
+                            if (context.Connection._agentType == AgentType.DifferentAgent)
                             {
                                 if (context.Connection._settings[0].Scope == 3)
-                                    retListItems.AddRange(context.Connection.fo4tZ.Where(m => m.Url == value.Url && m.Title == value.Title).ToList());
+                                    retListItems.AddRange(context.Connection.compareDataModelList.Where(m => m.ParentWebUrl == value.Url && m.Title == value.Title).ToList());
                                 else
-                                    retListItems.AddRange(context.Connection.fo4tZ.Where(m => m.Title == value.Title).ToList());
+                                    retListItems.AddRange(context.Connection.compareDataModelList.Where(m => m.Title == value.Title).ToList());
                             }
                             else
-                                retListItems.AddRange(context.Connection.fo4tZ.Where(m => m.Title == value.Title).ToList());
+                                retListItems.AddRange(context.Connection.compareDataModelList.Where(m => m.Title == value.Title).ToList());
 
 
 
@@ -153,7 +153,7 @@ namespace Pelvera.SPInsight.Compare
                                 // Only snapshot nodes whose JobId equals the list's JobId are
                                 // processed. That is at most once per list when job IDs are unique
                                 // among the nodes.
-                                foreach (SPTreeNodeInformation node in context.Connection.fjo)
+                                foreach (SPTreeNodeInformation node in context.Connection.nodeInfoList)
                                 {
 
                                     if (item.JobId != node.JobId)
@@ -172,7 +172,7 @@ namespace Pelvera.SPInsight.Compare
                                     {
                                         foreach (var workflowassociation in retListItems)
                                         {
-                                            if (!(context.Connection.gMqFL == AgentType.DifferentAgent))
+                                            if (!(context.Connection._agentType == AgentType.DifferentAgent))
                                                 workflowAssociationName.AddRange(workflowassociation.ListWorkflowAssociations.Select(item1 => item1.Id).ToList());
                                             else
                                                 workflowAssociationName.AddRange(workflowassociation.ListWorkflowAssociations.Select(item1 => item1.Name).ToList());
@@ -197,7 +197,7 @@ namespace Pelvera.SPInsight.Compare
 
                                         foreach (var list in retListItems)
                                         {
-                                            foreach (SPTreeNodeInformation node1 in context.Connection.fjo)
+                                            foreach (SPTreeNodeInformation node1 in context.Connection.nodeInfoList)
                                             {
                                                 if (node1.JobId != list.JobId)
                                                     continue;
@@ -209,12 +209,12 @@ namespace Pelvera.SPInsight.Compare
                                                 {
                                                     int index1 = 0;
 
-                                                    if (!(context.Connection.gMqFL == AgentType.DifferentAgent))
+                                                    if (!(context.Connection._agentType == AgentType.DifferentAgent))
                                                         wa = listItems[index].ListWorkflowAssociations.Where(item1 => item1.Id == name).FirstOrDefault();
                                                     else
                                                         wa = listItems[index].ListWorkflowAssociations.Where(item1 => item1.Name == name).FirstOrDefault();
 
-                                                    if (!(context.Connection.gMqFL == AgentType.DifferentAgent))
+                                                    if (!(context.Connection._agentType == AgentType.DifferentAgent))
                                                         index1 = listItems[index].ListWorkflowAssociations.FindIndex(item1 => item1.Id == name);
                                                     else
                                                         index1 = listItems[index].ListWorkflowAssociations.FindIndex(item1 => item1.Name == name);
@@ -265,7 +265,7 @@ namespace Pelvera.SPInsight.Compare
 
                                                 if (!node1.IsPrimary)
                                                 {
-                                                    if (!(context.Connection.gMqFL == AgentType.DifferentAgent))
+                                                    if (!(context.Connection._agentType == AgentType.DifferentAgent))
                                                         wa1 = list.ListWorkflowAssociations.Where(item1 => item1.Id == name).FirstOrDefault();
                                                     else
                                                         wa1 = list.ListWorkflowAssociations.Where(item1 => item1.Name == name).FirstOrDefault();
@@ -389,7 +389,7 @@ namespace Pelvera.SPInsight.Compare
                         sharePointContext.SaveChanges();
                         // The WorkflowAssociation node is registered even after a failure, as long
                         // as this SaveChanges succeeds.
-                        context.Connection.fjp.Add(SPTreeNodeType.WorkflowAssociation, "Workflow Association");
+                        context.Connection.dictionarynodes.Add(SPTreeNodeType.WorkflowAssociation, "Workflow Association");
                     }
                     finally
                     {

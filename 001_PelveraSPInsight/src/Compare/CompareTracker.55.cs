@@ -30,11 +30,11 @@ namespace Pelvera.SPInsight.Compare
                 {
                     // Clearing first means every call rebuilds the grid from the database instead
                     // of appending to earlier rows.
-                    compareForm.treeGridSyncronizer1.Nodes.Clear();
+                    compareForm._treeGridView.Nodes.Clear();
                     CompareListWorkflowComparer comparer = new CompareListWorkflowComparer();
                     // The context lives for the whole method because lstSource and lstTarget are
                     // queries that run when enumerated further down.
-                    using (var context = new SharePointContext(compareForm.connectionManager.GetConnectionString()))
+                    using (var context = new SharePointContext(compareForm.DBConnectionString.GetConnectionString()))
                     {
                         var lstDifferent = new List<CompareTargetWorkflowAssociation>();
                         var lstSame = new List<CompareTargetWorkflowAssociation>();
@@ -57,7 +57,7 @@ namespace Pelvera.SPInsight.Compare
 
                         // Each change filter adds its own rows; with none selected,
                         // lstWorkflowModel stays empty and the grid ends up cleared.
-                        if (compareForm.parentAgent._trackChangesType.Contains(ShowTrackChangesType.Missing))
+                        if (compareForm._treelistView._trackChangesType.Contains(ShowTrackChangesType.Missing))
                         {
                             foreach (var item in lstSource)
                             {
@@ -75,7 +75,7 @@ namespace Pelvera.SPInsight.Compare
                             }
                         }
 
-                        if (compareForm.parentAgent._trackChangesType.Contains(ShowTrackChangesType.Difference))
+                        if (compareForm._treelistView._trackChangesType.Contains(ShowTrackChangesType.Difference))
                         {
                             foreach (var item in lstDifferent)
                             {
@@ -117,7 +117,7 @@ namespace Pelvera.SPInsight.Compare
                             }
                         }
 
-                        if (compareForm.parentAgent._trackChangesType.Contains(ShowTrackChangesType.Same))
+                        if (compareForm._treelistView._trackChangesType.Contains(ShowTrackChangesType.Same))
                         {
                             foreach (var item in lstSame)
                             {
@@ -155,7 +155,7 @@ namespace Pelvera.SPInsight.Compare
                             }
                         }
 
-                        if (compareForm.parentAgent._trackChangesType.Contains(ShowTrackChangesType.Modified))
+                        if (compareForm._treelistView._trackChangesType.Contains(ShowTrackChangesType.Modified))
                         {
                             foreach (var item in lstTarget)
                             {
@@ -182,20 +182,20 @@ namespace Pelvera.SPInsight.Compare
                             // With different agents lists are identified by title and parent web
                             // URL because their ids differ between jobs; with the same agent the
                             // list id is used.
-                            if (compareForm.agentType == AgentType.DifferentAgent)
+                            if (compareForm._agentType == AgentType.DifferentAgent)
                             {
-                                properties = compareForm.lists.Where(lst => lst.Title == listFormmodel.ListName && lst.ParentWebUrl == listFormmodel.ParentWebUrl)
+                                properties = compareForm.compareDataModelList.Where(lst => lst.Title == listFormmodel.ListName && lst.ParentWebUrl == listFormmodel.ParentWebUrl)
                                     .Select(lst => new ListProperty { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
                             }
                             else
                             {
-                                properties = compareForm.lists.Where(lst => lst.ID == listFormmodel.ListId)
+                                properties = compareForm.compareDataModelList.Where(lst => lst.ID == listFormmodel.ListId)
                                     .Select(lst => new ListProperty { Id = lst.ID }).ToList();
                             }
                             foreach (var lstproperty in properties)
                             {
                                 bool exists = false;
-                                if (compareForm.agentType == AgentType.DifferentAgent)
+                                if (compareForm._agentType == AgentType.DifferentAgent)
                                 {
                                     // When Scope is 3 the URL is left out of the duplicate check,
                                     // so lists sharing a title across webs produce a single list
@@ -222,37 +222,37 @@ namespace Pelvera.SPInsight.Compare
                         {
                             TreeGridNode ListNode = null;
                             List<List> matchedLists = new List<List>();
-                            if (compareForm.agentType == AgentType.DifferentAgent)
+                            if (compareForm._agentType == AgentType.DifferentAgent)
                             {
                                 if (compareForm._settings[0].Scope == 3)
-                                    matchedLists = compareForm.lists.Where(l => l.Title == listproperty.Title).AsEnumerable().ToList();
+                                    matchedLists = compareForm.compareDataModelList.Where(l => l.Title == listproperty.Title).AsEnumerable().ToList();
                                 else
-                                    matchedLists = compareForm.lists.Where(l => l.Title == listproperty.Title && l.ParentWebUrl == listproperty.Url).AsEnumerable().ToList();
+                                    matchedLists = compareForm.compareDataModelList.Where(l => l.Title == listproperty.Title && l.ParentWebUrl == listproperty.Url).AsEnumerable().ToList();
                             }
                             else
                             {
-                                matchedLists = compareForm.lists.Where(l => l.ID == listproperty.Id).AsEnumerable().ToList();
+                                matchedLists = compareForm.compareDataModelList.Where(l => l.ID == listproperty.Id).AsEnumerable().ToList();
                             }
 
                             // Nodes must be created on the UI thread; when called off it, the add
                             // is marshalled through the WPF dispatcher and awaited so ListNode is
                             // set before it is used below.
-                            if (compareForm.treeGridSyncronizer1.InvokeRequired)
+                            if (compareForm._treeGridView.InvokeRequired)
                             {
                                 await System.Windows.Application.Current.Dispatcher.BeginInvoke((Action)(() =>
                                 {
-                                    ListNode = compareForm.treeGridSyncronizer1.Nodes.Add("");
+                                    ListNode = compareForm._treeGridView.Nodes.Add("");
                                 }));
                             }
                             else
                             {
-                                ListNode = compareForm.treeGridSyncronizer1.Nodes.Add("");
+                                ListNode = compareForm._treeGridView.Nodes.Add("");
                             }
 
                             foreach (List list in matchedLists)
                             {
                                 int j = 0;
-                                foreach (SPTreeNodeInformation item in compareForm.trackingNodes)
+                                foreach (SPTreeNodeInformation item in compareForm.nodeInfoList)
                                 {
                                     if (list.JobId == item.JobId)
                                     {
@@ -285,7 +285,7 @@ namespace Pelvera.SPInsight.Compare
                                         // The image key is the file name of ImageUrl with any
                                         // query string removed, e.g.
                                         // "/_layouts/images/itgen.png?rev=1" gives "itgen.png".
-                                        ListNode.Image = compareForm.imageList1.Images[Path.GetFileName(list.ImageUrl).Split('?').First()];
+                                        ListNode.Image = compareForm._imageList.Images[Path.GetFileName(list.ImageUrl).Split('?').First()];
                                         DataGridViewCell row = ListNode.Cells[j];
                                         row.Value = name;
 
@@ -296,7 +296,7 @@ namespace Pelvera.SPInsight.Compare
                                             List<string> listInformation = new List<string>();
                                             foreach (CompareWorkflowAssociationViewModel res in lstWorkflowModel)
                                             {
-                                                if (compareForm.agentType == AgentType.DifferentAgent)
+                                                if (compareForm._agentType == AgentType.DifferentAgent)
                                                 {
                                                     if (compareForm._settings[0].Scope == 3)
                                                     {
@@ -338,7 +338,7 @@ namespace Pelvera.SPInsight.Compare
                                                 {
                                                     int i = 0;
                                                     List<CompareWorkflowAssociationViewModel> lstWorkflowRow = new List<CompareWorkflowAssociationViewModel>();
-                                                    if (compareForm.agentType == AgentType.DifferentAgent)
+                                                    if (compareForm._agentType == AgentType.DifferentAgent)
                                                     {
                                                         if (compareForm._settings[0].Scope == 3)
                                                         {
@@ -359,7 +359,7 @@ namespace Pelvera.SPInsight.Compare
                                                     if (lstWorkflowRow.Count > 0)
                                                     {
                                                         TreeGridNode listWorkflowrow = null;
-                                                        if (compareForm.treeGridSyncronizer1.InvokeRequired)
+                                                        if (compareForm._treeGridView.InvokeRequired)
                                                         {
                                                             await System.Windows.Application.Current.Dispatcher.BeginInvoke((Action)(() =>
                                                             {
@@ -375,7 +375,7 @@ namespace Pelvera.SPInsight.Compare
                                                         // tracked job; i advances once per tracked job
                                                         // whether or not that job has a matching workflow,
                                                         // which keeps cells aligned with the headers.
-                                                        foreach (SPTreeNodeInformation tracking in compareForm.trackingNodes)
+                                                        foreach (SPTreeNodeInformation tracking in compareForm.nodeInfoList)
                                                         {
                                                             foreach (var workflow in lstWorkflowRow)
                                                             {
@@ -394,7 +394,7 @@ namespace Pelvera.SPInsight.Compare
                                                                     listDetails.Add(details);
                                                                     var value = workflow.WorkflowAssociationName;
                                                                     DataGridViewCell cell = listWorkflowrow.Cells[i];
-                                                                    listWorkflowrow.Image = compareForm.imageList1.Images["workflow.png"];
+                                                                    listWorkflowrow.Image = compareForm._imageList.Images["workflow.png"];
                                                                     cell.Value = value;
                                                                     if (workflow.Flag == "Different")
                                                                     {

@@ -7,10 +7,10 @@ using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Models.ViewModels;
 using Pelvera.SPInsight.Core;
 using Pelvera.Windows.Application.Logging;
-using Models = Pelvera.SPInsight.Core.Models;
 
 namespace Pelvera.SPInsight.Compare
 {
+    using Models = Pelvera.SPInsight.Core.Models;
     public partial class CompareTracker : IDisposable
     {
         internal partial class ListPermissionTracker : ITracker, IDisposable
@@ -22,7 +22,7 @@ namespace Pelvera.SPInsight.Compare
             /// </summary>
             public async System.Threading.Tasks.Task Load()
             {
-                using (SharePointContext spContext = new SharePointContext(_agentTask.Target.GetConnectionString()))
+                using (SharePointContext spContext = new SharePointContext(_form.DBConnectionString.GetConnectionString()))
                 {
                     try
                     {
@@ -34,36 +34,36 @@ namespace Pelvera.SPInsight.Compare
 
                         // Zero when no scanned node is flagged primary; then no list matches the
                         // primary job and sourceLists stays empty.
-                        int primaryJobID = _agentTask.ScannedNodes.Where(m => m.IsPrimary == true).Select(m => m.JobId).FirstOrDefault();
+                        int primaryJobID = _form.nodeInfoList.Where(m => m.IsPrimary == true).Select(m => m.JobId).FirstOrDefault();
                         List<Models.DataModels.List> sourceLists = new List<Models.DataModels.List>();
 
-                        List<ListKey> srcListPermissionList = new List<ListKey>();
+                        List<ListProperty> srcListPermissionList = new List<ListProperty>();
 
                         // With no lists, uniqueSourceLists is empty, nothing is compared, and only
                         // the cleared tables and the results node remain.
-                        if (_agentTask.Lists != null)
+                        if (_form.compareDataModelList != null)
                         {
-                            List<ListKey> uniquelists;
+                            List<ListProperty> uniquelists;
                             // Lists from a different agent have different IDs, so they are matched
                             // by title and parent web URL; otherwise the list ID is the key.
-                            if (_agentTask.AgentType == AgentType.DifferentAgent)
+                            if (_form._agentType == AgentType.DifferentAgent)
                             {
-                                uniquelists = _agentTask.Lists.Select(lst => new ListKey { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
+                                uniquelists = _form.compareDataModelList.Select(lst => new ListProperty { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
                             }
                             else
                             {
-                                uniquelists = _agentTask.Lists.Select(lst => new ListKey { Id = lst.ID }).ToList();
+                                uniquelists = _form.compareDataModelList.Select(lst => new ListProperty { Id = lst.ID }).ToList();
                             }
 
                             foreach (var lstproperty in uniquelists)
                             {
                                 bool exists = false;
-                                if (_agentTask.AgentType == AgentType.DifferentAgent)
+                                if (_form._agentType == AgentType.DifferentAgent)
                                 {
                                     // Scope 3 treats lists with the same title as duplicates
                                     // across webs; other scopes de-duplicate by parent web URL
                                     // only.
-                                    if (_agentTask._settings[0].Scope == 3)
+                                    if (_form._settings[0].Scope == 3)
                                         exists = srcListPermissionList.Where(x => x.Title == lstproperty.Title).Count() > 0;
                                     else
                                         exists = srcListPermissionList.Where(x => x.Url == lstproperty.Url).Count() > 0;
@@ -79,12 +79,12 @@ namespace Pelvera.SPInsight.Compare
 
                             // Only lists from the primary job are source candidates; their
                             // positions drive indexOfPrimaryListPermission.
-                            sourceLists.AddRange(_agentTask.Lists.Where(lst => lst.JobId == primaryJobID));
+                            sourceLists.AddRange(_form.compareDataModelList.Where(lst => lst.JobId == primaryJobID));
                         }
 
-                        // The HashSet relies on ListKey equality; without an override it compares
+                        // The HashSet relies on ListProperty equality; without an override it compares
                         // references and removes nothing beyond the loop above.
-                        var uniqueSourceLists = new HashSet<ListKey>(srcListPermissionList);
+                        var uniqueSourceLists = new HashSet<ListProperty>(srcListPermissionList);
                         srcListPermissionList = null;
 
                         foreach (var value in uniqueSourceLists)
@@ -94,9 +94,9 @@ namespace Pelvera.SPInsight.Compare
                             // -1 when the key has no list in the primary job; such keys still
                             // produce target rows but never source rows or differences.
                             int indexOfPrimaryListPermission = 0;
-                            if (_agentTask.AgentType == AgentType.DifferentAgent)
+                            if (_form._agentType == AgentType.DifferentAgent)
                             {
-                                if (_agentTask._settings[0].Scope == 3)
+                                if (_form._settings[0].Scope == 3)
                                 {
                                     // Both scope branches match on title and parent web URL, so
                                     // scope does not change the lookup here.
@@ -114,20 +114,20 @@ namespace Pelvera.SPInsight.Compare
 
                             // Gathers the same list from every scanned job, the primary and the
                             // others, so they can be compared side by side.
-                            if (_agentTask.AgentType == AgentType.DifferentAgent)
+                            if (_form._agentType == AgentType.DifferentAgent)
                             {
-                                if (_agentTask._settings[0].Scope == 3)
+                                if (_form._settings[0].Scope == 3)
                                 {
-                                    primaryListPermissions.AddRange(_agentTask.Lists.Where(m => m.Title == value.Title && m.ParentWebUrl == value.Url).ToList());
+                                    primaryListPermissions.AddRange(_form.compareDataModelList.Where(m => m.Title == value.Title && m.ParentWebUrl == value.Url).ToList());
                                 }
                                 else
                                 {
-                                    primaryListPermissions.AddRange(_agentTask.Lists.Where(m => m.Title == value.Title && m.ParentWebUrl == value.Url).ToList());
+                                    primaryListPermissions.AddRange(_form.compareDataModelList.Where(m => m.Title == value.Title && m.ParentWebUrl == value.Url).ToList());
                                 }
                             }
                             else
                             {
-                                primaryListPermissions.AddRange(_agentTask.Lists.Where(m => m.ID == value.Id).ToList());
+                                primaryListPermissions.AddRange(_form.compareDataModelList.Where(m => m.ID == value.Id).ToList());
                             }
 
                             // Every list in the group is visited, but the check before the source
@@ -137,7 +137,7 @@ namespace Pelvera.SPInsight.Compare
                                 // Counted but never read.
                                 int scannedJobCount = 0;
 
-                                foreach (var job in _agentTask.ScannedNodes)
+                                foreach (var job in _form.nodeInfoList)
                                 {
                                     // Runs only for the scanned job that owns this list; jobs with
                                     // no list in the group add nothing.
@@ -169,7 +169,7 @@ namespace Pelvera.SPInsight.Compare
                                                 // catch logs it.
                                                 if (permissionType == "Inherited")
                                                 {
-                                                    var web = _agentTask.Webs.Where(m => m.JobId == jobId && m.Url == uniqueAncestor).FirstOrDefault();
+                                                    var web = _form.compareDataModelWebs.Where(m => m.JobId == jobId && m.Url == uniqueAncestor).FirstOrDefault();
 
                                                     var listPermissions = web.SitePermissions.Where(m => m.Type == "Unique").ToList();
 
@@ -199,7 +199,7 @@ namespace Pelvera.SPInsight.Compare
 
                                                 // Different agents are matched by permission name,
                                                 // same agent by permission Id, as with lists.
-                                                if (_agentTask.AgentType == AgentType.DifferentAgent)
+                                                if (_form._agentType == AgentType.DifferentAgent)
                                                 {
                                                     srcUniqueListPermissionList.AddRange(compareSourceList.ListPermissions.Select(m => m.Name).ToList());
                                                 }
@@ -242,7 +242,7 @@ namespace Pelvera.SPInsight.Compare
 
                                                 if (permissionType == "Inherited")
                                                 {
-                                                    var web = _agentTask.Webs.Where(m => m.JobId == jobId && m.Url == uniqueAncestor).FirstOrDefault();
+                                                    var web = _form.compareDataModelWebs.Where(m => m.JobId == jobId && m.Url == uniqueAncestor).FirstOrDefault();
 
                                                     var listPermissions = web.SitePermissions.Where(m => m.Type == "Unique").ToList();
 
@@ -276,7 +276,7 @@ namespace Pelvera.SPInsight.Compare
 
                                                 // Walks the scanned nodes to find the job that owns
                                                 // this list; index is counted but never read.
-                                                foreach (var scanNode in _agentTask.ScannedNodes)
+                                                foreach (var scanNode in _form.nodeInfoList)
                                                 {
 
                                                     if (scanNode.JobId != compareSourceList.JobId) continue;
@@ -287,7 +287,7 @@ namespace Pelvera.SPInsight.Compare
                                                     if (scanNode.IsPrimary && !indexOfPrimaryListPermission.Equals(-1))
                                                     {
                                                         indexOfTargetListPermission = 0;
-                                                        if (_agentTask.AgentType == AgentType.DifferentAgent)
+                                                        if (_form._agentType == AgentType.DifferentAgent)
                                                         {
                                                             // Different agents match site-collection entries
                                                             // with uniqueId 0; same agent matches those with a
@@ -299,7 +299,7 @@ namespace Pelvera.SPInsight.Compare
                                                             listPermission = compareSourceList.ListPermissions.Where(p => p.Name == unqItem && p.Type == "SiteCollection" && p.Id == null).FirstOrDefault();
                                                         }
 
-                                                        if (_agentTask.AgentType == AgentType.DifferentAgent)
+                                                        if (_form._agentType == AgentType.DifferentAgent)
                                                         {
                                                             // The index filter is wider than the lookup above
                                                             // for different agents, letting List-type entries
@@ -352,7 +352,7 @@ namespace Pelvera.SPInsight.Compare
                                                     // primary job these objects are made and dropped.
                                                     if (!scanNode.IsPrimary)
                                                     {
-                                                        if (_agentTask.AgentType == AgentType.DifferentAgent)
+                                                        if (_form._agentType == AgentType.DifferentAgent)
                                                         {
                                                             targetListPermission = compareSourceList.ListPermissions.Where(p => p.Name == unqItem && p.uniqueId == 0 && p.Type == "SiteCollection").FirstOrDefault();
                                                         }
@@ -463,7 +463,7 @@ namespace Pelvera.SPInsight.Compare
                         spContext.SaveChanges();
                         // The results node is added even after a failure, so the view still shows
                         // a List Permission node, possibly empty or partial.
-                        _agentTask.NewNodes.Add(SPTreeNodeType.LstPermission, "List Permission");
+                        _form.dictionarynodes.Add(SPTreeNodeType.LstPermission, "List Permission");
                     }
                 }
             }

@@ -41,9 +41,9 @@ namespace Pelvera.SPInsight.Compare
                 {
                     // The grid is cleared first so that each call replaces the previous contents
                     // rather than appending to them.
-                    this._form.trackerTreeGrid.Nodes.Clear();
+                    this._form._treeGridView.Nodes.Clear();
                     CompareListPermissionComparer listPermissionComparer = new CompareListPermissionComparer();
-                    SharePointContext context = new SharePointContext(this._form.jobDatabase.GetConnectionString());
+                    SharePointContext context = new SharePointContext(this._form.DBConnectionString.GetConnectionString());
                     try
                     {
                         List<CompareTargetListPermission> differentPermissions = new List<CompareTargetListPermission>();
@@ -63,7 +63,7 @@ namespace Pelvera.SPInsight.Compare
                         List<CompareListPermissionViewModel> permissionViewModels = new List<CompareListPermissionViewModel>();
                         // Each change type is added only when it is selected in the filter
                         // settings. Clearing all four types leaves the grid empty.
-                        if (this._form.filterSettings._trackChangesType.Contains(ShowTrackChangesType.SourceOnly))
+                        if (this._form._treelistView._trackChangesType.Contains(ShowTrackChangesType.SourceOnly))
                         {
                             foreach (CompareSourceListPermission current in sourceOnlyPermissions)
                             {
@@ -80,7 +80,7 @@ namespace Pelvera.SPInsight.Compare
                                 permissionViewModels.Add(listpermission2);
                             }
                         }
-                        if (this._form.filterSettings._trackChangesType.Contains(ShowTrackChangesType.Changed))
+                        if (this._form._treelistView._trackChangesType.Contains(ShowTrackChangesType.Changed))
                         {
                             foreach (CompareTargetListPermission current in differentPermissions)
                             {
@@ -125,7 +125,7 @@ namespace Pelvera.SPInsight.Compare
                                 }
                             }
                         }
-                        if (this._form.filterSettings._trackChangesType.Contains(ShowTrackChangesType.Same))
+                        if (this._form._treelistView._trackChangesType.Contains(ShowTrackChangesType.Same))
                         {
                             foreach (CompareTargetListPermission current in samePermissions)
                             {
@@ -165,7 +165,7 @@ namespace Pelvera.SPInsight.Compare
                                 }
                             }
                         }
-                        if (this._form.filterSettings._trackChangesType.Contains(ShowTrackChangesType.TargetOnly))
+                        if (this._form._treelistView._trackChangesType.Contains(ShowTrackChangesType.TargetOnly))
                         {
                             foreach (CompareTargetListPermission current in targetOnlyPermissions)
                             {
@@ -191,21 +191,21 @@ namespace Pelvera.SPInsight.Compare
                             // With different agents, the IDs do not line up between sides, so
                             // lists are matched by title and web URL. Otherwise the list's WebID
                             // is matched against the model's ListId.
-                            if (this._form.agentType == AgentType.DifferentAgent)
-                                lmdList = this._form.lists.Where<List>(lst => lst.SiteUrl != current.ParentWebUrl).Select<List, ListProperty>(lst => new ListProperty()
+                            if (this._form._agentType == AgentType.DifferentAgent)
+                                lmdList = this._form.compareDataModelList.Where<List>(lst => lst.SiteUrl != current.ParentWebUrl).Select<List, ListProperty>(lst => new ListProperty()
                                 {
                                     Title = lst.Title,
                                     Url = lst.ParentWebUrl
                                 }).ToList<ListProperty>();
                             else
-                                lmdList = this._form.lists.Where<List>(lst => lst.WebID == current.ListId).Select<List, ListProperty>(lst => new ListProperty()
+                                lmdList = this._form.compareDataModelList.Where<List>(lst => lst.ParentWebID == current.ListId).Select<List, ListProperty>(lst => new ListProperty()
                                 {
                                     Id = lst.ID
                                 }).ToList<ListProperty>();
                             foreach (ListProperty lstproperty in lmdList)
                             {
                                 bool flag1 = false;
-                                if (this._form.agentType == AgentType.DifferentAgent)
+                                if (this._form._agentType == AgentType.DifferentAgent)
                                 {
                                     // At site collection scope only the URL is compared. At other
                                     // scopes the title must also match, so that lists with the
@@ -227,28 +227,28 @@ namespace Pelvera.SPInsight.Compare
                         foreach (ListProperty listproperty in distinctListProperties)
                         {
                             List<List> lists = new List<List>();
-                            if (this._form.agentType == AgentType.DifferentAgent)
+                            if (this._form._agentType == AgentType.DifferentAgent)
                             {
                                 // At site collection scope, lists are grouped by title alone, so a
                                 // list with that title from every job falls into one group.
                                 if (this._form._settings[0].Scope == SiteCollectionScope)
-                                    lists = this._form.lists.Where<List>(m => m.Title == listproperty.Title).AsEnumerable<List>().ToList<List>();
+                                    lists = this._form.compareDataModelList.Where<List>(m => m.Title == listproperty.Title).AsEnumerable<List>().ToList<List>();
                                 else
-                                    lists = this._form.lists.Where<List>(m => m.Title == listproperty.Title && m.ParentWebUrl == listproperty.Url).AsEnumerable<List>().ToList<List>();
+                                    lists = this._form.compareDataModelList.Where<List>(m => m.Title == listproperty.Title && m.ParentWebUrl == listproperty.Url).AsEnumerable<List>().ToList<List>();
                             }
                             else
-                                lists = this._form.lists.Where<List>(m => m.ID == listproperty.Id).AsEnumerable<List>().ToList<List>();
+                                lists = this._form.compareDataModelList.Where<List>(m => m.ID == listproperty.Id).AsEnumerable<List>().ToList<List>();
                             TreeGridNode listNode = null;
                             // The node is added through the WPF dispatcher when off the grid's
                             // thread. The dispatcher call is awaited so that listNode is assigned
                             // before the loop below reads it.
-                            if (this._form.trackerTreeGrid.InvokeRequired)
+                            if (this._form._treeGridView.InvokeRequired)
                                 await System.Windows.Application.Current.Dispatcher.BeginInvoke((Action) (() =>
                                 {
-                                    listNode = this._form.trackerTreeGrid.Nodes.Add("");
+                                    listNode = this._form._treeGridView.Nodes.Add("");
                                 }));
                             else
-                                listNode = this._form.trackerTreeGrid.Nodes.Add("");
+                                listNode = this._form._treeGridView.Nodes.Add("");
                             foreach (List list in lists)
                             {
                                 // The column index advances for every tree node entry, including
@@ -256,7 +256,7 @@ namespace Pelvera.SPInsight.Compare
                                 // column of its job. For example, a list from the third job lands
                                 // in column 2.
                                 int columnIndex = 0;
-                                foreach (SPTreeNodeInformation nodeInformation in this._form.treeNodeInformation)
+                                foreach (SPTreeNodeInformation nodeInformation in this._form.nodeInfoList)
                                 {
                                     if (list.JobId == nodeInformation.JobId)
                                     {
@@ -277,15 +277,15 @@ namespace Pelvera.SPInsight.Compare
                                         else
                                             listDisplayName = string.Format("{0}/{1} [{2}]", (object) list.ParentWebUrl, (object) list.RootFolder, (object) list.Title);
                                         TreeGridNode treeGridNode = listNode;
-                                        ImageList.ImageCollection images = this._form.treeImageList.Images;
+                                        ImageList.ImageCollection images = this._form._imageList.Images;
                                         // The image key is the file name of ImageUrl with any
                                         // query string removed. For example,
                                         // "/images/itdl.png?rev=2" becomes "itdl.png".
                                         treeGridNode.Image = images[Path.GetFileName(list.ImageUrl).Split('?')[0]];
-                                        List<List> list1 = this._form.lists;
+                                        List<List> list1 = this._form.compareDataModelList;
                                         // The tooltip URL is the site URL plus the root folder of
                                         // the first list on the same web.
-                                        var siteInfo = list1.Where<List>(m => m.WebID == list.WebID).Select<List, UrlInfo<string>>(m => new UrlInfo<string>(m.SiteUrl + "/" + m.RootFolder)).FirstOrDefault<UrlInfo<string>>();
+                                        var siteInfo = list1.Where<List>(m => m.ParentWebID == list.ParentWebID).Select<List, UrlInfo<string>>(m => new UrlInfo<string>(m.SiteUrl + "/" + m.RootFolder)).FirstOrDefault<UrlInfo<string>>();
                                         DataGridViewCell listFullName = listNode.Cells[columnIndex];
                                         listFullName.Value = (object) listDisplayName;
                                         listFullName.ToolTipText = siteInfo.Url;
@@ -297,7 +297,7 @@ namespace Pelvera.SPInsight.Compare
                                                 // The keys follow the same matching rule as the
                                                 // grouping above. Names are used with different
                                                 // agents and IDs otherwise.
-                                                if (this._form.agentType == AgentType.DifferentAgent)
+                                                if (this._form._agentType == AgentType.DifferentAgent)
                                                 {
                                                     if (this._form._settings[0].Scope == SiteCollectionScope)
                                                     {
@@ -325,7 +325,7 @@ namespace Pelvera.SPInsight.Compare
                                                 {
                                                     int permissionColumnIndex = 0;
                                                     List<CompareListPermissionViewModel> listPermissionModels = new List<CompareListPermissionViewModel>();
-                                                    if (this._form.agentType == AgentType.DifferentAgent)
+                                                    if (this._form._agentType == AgentType.DifferentAgent)
                                                     {
                                                         if (this._form._settings[0].Scope == SiteCollectionScope)
                                                             listPermissionModels = permissionViewModels.Where<CompareListPermissionViewModel>(m => m.ListPermissionName == listPermission && m.ListName == list.Title).ToList<CompareListPermissionViewModel>();
@@ -340,14 +340,14 @@ namespace Pelvera.SPInsight.Compare
                                                         // The row is created the same way as the list node,
                                                         // and the call is awaited so listPermissionrow is
                                                         // set before cells are filled.
-                                                        if (this._form.trackerTreeGrid.InvokeRequired)
+                                                        if (this._form._treeGridView.InvokeRequired)
                                                             await System.Windows.Application.Current.Dispatcher.BeginInvoke((Action) (() =>
                                                             {
                                                                 listPermissionrow = listNode.Nodes.Add("");
                                                             }));
                                                         else
                                                             listPermissionrow = listNode.Nodes.Add("");
-                                                        foreach (SPTreeNodeInformation treeNodeInformation in this._form.treeNodeInformation)
+                                                        foreach (SPTreeNodeInformation treeNodeInformation in this._form.nodeInfoList)
                                                         {
                                                             foreach (CompareListPermissionViewModel listPermissionModel in listPermissionModels)
                                                             {
@@ -361,8 +361,8 @@ namespace Pelvera.SPInsight.Compare
                                                                     // same job.
                                                                     if (listPermissionModel.ListPermissionUniqueId == 0)
                                                                     {
-                                                                        string serverReativeWeb = this._form.webs.Where<Web>(m => m.WebID == list.WebID && m.JobId == listPermissionModel.JobId).Select<Web, string>(m => m.FirstUniqueAncestorWeb).FirstOrDefault<string>();
-                                                                        string url = this._form.webs.Where<Web>(m => m.ServerRelativeUrl == serverReativeWeb && m.JobId == listPermissionModel.JobId).Select<Web, string>(m => m.ServerRelativeUrl).FirstOrDefault<string>();
+                                                                        string serverReativeWeb = this._form.compareDataModelWebs.Where<Web>(m => m.ID == list.ParentWebID && m.JobId == listPermissionModel.JobId).Select<Web, string>(m => m.FirstUniqueAncestorWeb).FirstOrDefault<string>();
+                                                                        string url = this._form.compareDataModelWebs.Where<Web>(m => m.ServerRelativeUrl == serverReativeWeb && m.JobId == listPermissionModel.JobId).Select<Web, string>(m => m.ServerRelativeUrl).FirstOrDefault<string>();
                                                                         comparisonDetails.Id = listPermissionModel.ListPermissionId;
                                                                         comparisonDetails.Url = url;
                                                                         comparisonDetails.Name = listPermissionModel.ListPermissionName;
@@ -374,7 +374,7 @@ namespace Pelvera.SPInsight.Compare
                                                                     comparisonDetailsList.Add(comparisonDetails);
                                                                     string str = listPermissionModel.ListPermissionName;
                                                                     DataGridViewCell cell = listPermissionrow.Cells[permissionColumnIndex];
-                                                                    listPermissionrow.Image = this._form.treeImageList.Images["groups"];
+                                                                    listPermissionrow.Image = this._form._imageList.Images["groups"];
                                                                     cell.Value = (object) str;
                                                                     // A single job flagged Different colours the whole
                                                                     // row red.

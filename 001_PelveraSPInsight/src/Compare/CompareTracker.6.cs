@@ -18,6 +18,11 @@ namespace Pelvera.SPInsight.Compare
     {
         internal partial class v : Core.Compare.ITracker, IDisposable
         {
+            public void TrackChanges()
+            {
+                var rebuild = LoadTrackedSitesAsync();
+            }
+
             /// <summary>
             /// Rebuilds the site grid from the compare tables: one row per distinct site key, one
             /// column per job, with the per-job differences kept in the row's Tag. Which categories
@@ -28,9 +33,9 @@ namespace Pelvera.SPInsight.Compare
             {
                 try
                 {
-                    _compareTracker._siteTreeGrid.Nodes.Clear();
+                    _compareTracker._treeGridView.Nodes.Clear();
                     CompareSiteComparer siteComparer = new CompareSiteComparer();
-                    using (SharePointContext context = new SharePointContext(_compareTracker._connection.GetConnectionString()))
+                    using (SharePointContext context = new SharePointContext(_compareTracker.DBConnectionString.GetConnectionString()))
                     {
                         List<CompareTargetSite> differentTargetSiteList = new List<CompareTargetSite>();
                         List<CompareTargetSite> sameTargetSiteList = new List<CompareTargetSite>();
@@ -48,7 +53,7 @@ namespace Pelvera.SPInsight.Compare
                         differentTargetSiteList = differentTargetSites.ToList();
                         sameTargetSiteList = sameTargetSites.ToList();
                         List<CompareSiteViewModel> siteList = new List<CompareSiteViewModel>();
-                        if (_compareTracker._trackChangesSettings._trackChangesType.Contains(ShowTrackChangesType.SiteDeleted))
+                        if (_compareTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.SiteDeleted))
                         {
                             // This enumerates the IQueryable, so the query against the database
                             // runs now, inside the using block.
@@ -65,7 +70,7 @@ namespace Pelvera.SPInsight.Compare
                                 siteList.Add(item);
                             }
                         }
-                        if (_compareTracker._trackChangesSettings._trackChangesType.Contains(ShowTrackChangesType.AllTrackChanges))
+                        if (_compareTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.AllTrackChanges))
                         {
                             foreach (CompareTargetSite compareTargetSite in differentTargetSiteList)
                             {
@@ -105,7 +110,7 @@ namespace Pelvera.SPInsight.Compare
                                 }
                             }
                         }
-                        if (_compareTracker._trackChangesSettings._trackChangesType.Contains(ShowTrackChangesType.ModifiedAndNewSite))
+                        if (_compareTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.ModifiedAndNewSite))
                         {
                             foreach (CompareTargetSite compareTargetSite2 in sameTargetSiteList)
                             {
@@ -142,7 +147,7 @@ namespace Pelvera.SPInsight.Compare
                                 }
                             }
                         }
-                        if (_compareTracker._trackChangesSettings._trackChangesType.Contains(ShowTrackChangesType.SiteNew))
+                        if (_compareTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.SiteNew))
                         {
                             foreach (CompareTargetSite compareTargetSite3 in sourceSiteTobeDeleted)
                             {
@@ -193,16 +198,16 @@ namespace Pelvera.SPInsight.Compare
                             // Off the UI thread, the node is added through the WPF dispatcher.
                             // Awaiting the operation makes sure siteNode is assigned before the
                             // loop below uses it.
-                            if (_compareTracker._siteTreeGrid.InvokeRequired)
+                            if (_compareTracker._treeGridView.InvokeRequired)
                             {
                                 await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() =>
                                 {
-                                    siteNode = _compareTracker._siteTreeGrid.Nodes.Add("");
+                                    siteNode = _compareTracker._treeGridView.Nodes.Add("");
                                 }));
                             }
                             else
                             {
-                                siteNode = _compareTracker._siteTreeGrid.Nodes.Add("");
+                                siteNode = _compareTracker._treeGridView.Nodes.Add("");
                             }
                             foreach (CompareSiteViewModel compareSiteViewModel4 in matchingSites)
                             {
@@ -210,7 +215,7 @@ namespace Pelvera.SPInsight.Compare
                                 // _treeNodeInformationList, one per job. It restarts at 0 for each
                                 // matching site.
                                 int num = 0;
-                                foreach (SPTreeNodeInformation sptreeNodeInformation in _compareTracker._treeNodeInformationList)
+                                foreach (SPTreeNodeInformation sptreeNodeInformation in _compareTracker.nodeInfoList)
                                 {
                                     // A cell is filled only for the column whose job matches this
                                     // entry. When two entries share a key and a job, the later

@@ -29,7 +29,7 @@ namespace Pelvera.SPInsight.Compare
             /// </summary>
             public async void Track()
             {
-                using (var context = new SharePointContext(m_referenceFetcher.ConnectionArgument.GetConnectionString()))
+                using (var context = new SharePointContext(m_referenceFetcher.DBConnectionString.GetConnectionString()))
                 {
                     try
                     {
@@ -41,32 +41,32 @@ namespace Pelvera.SPInsight.Compare
 
                         // Yields 0 when no node is marked primary, and then no list matches the
                         // primary filter further down.
-                        int primaryJobID = m_referenceFetcher.JobTreeNodeList.Where(m => m.IsPrimary == true).Select(m => m.JobId).FirstOrDefault();
+                        int primaryJobID = m_referenceFetcher.nodeInfoList.Where(m => m.IsPrimary == true).Select(m => m.JobId).FirstOrDefault();
 
                         List<List> lstContentMetadataList = new List<List>();
-                        List<WebGallery> lstwebGallery;
-                        var arrProperty = new List<WebGallery>();
+                        List<ListProperty> lstwebGallery;
+                        var arrProperty = new List<ListProperty>();
 
                         // With no fetched lists nothing is collected, and the run only commits the
                         // removals and registers the job.
-                        if (m_referenceFetcher.ListCount != null)
+                        if (m_referenceFetcher.compareDataModelList != null)
                         {
                             // With a different agent on each side, list IDs cannot be matched
                             // across sites, so lists are keyed by title and parent web URL;
                             // otherwise the list ID is the key.
-                            if (m_referenceFetcher.AgentType == AgentType.DifferentAgent)
+                            if (m_referenceFetcher._agentType == AgentType.DifferentAgent)
                             {
-                                lstwebGallery = m_referenceFetcher.ListCount.Select(lst => new WebGallery { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
+                                lstwebGallery = m_referenceFetcher.compareDataModelList.Select(lst => new ListProperty { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
                             }
                             else
                             {
-                                lstwebGallery = m_referenceFetcher.ListCount.Select(lst => new WebGallery { Id = lst.ID }).ToList();
+                                lstwebGallery = m_referenceFetcher.compareDataModelList.Select(lst => new ListProperty { Id = lst.ID }).ToList();
                             }
 
                             foreach (var lstproperty in lstwebGallery)
                             {
                                 var property = false;
-                                if (m_referenceFetcher.AgentType == AgentType.DifferentAgent)
+                                if (m_referenceFetcher._agentType == AgentType.DifferentAgent)
                                 {
                                     // Scope 3 matches on each list's own parent web; any other
                                     // scope compares against the configured source site URL, so
@@ -74,7 +74,7 @@ namespace Pelvera.SPInsight.Compare
                                     if (m_referenceFetcher._settings[0].Scope == 3)
                                         property = arrProperty.Where(lst => lst.Url == lstproperty.Url && lst.Title == lstproperty.Title).Count() > 0;
                                     else
-                                        property = arrProperty.Where(lst => lst.Url == m_referenceFetcher._settings[0].SourceSiteUrl && lst.Title == lstproperty.Title).Count() > 0;
+                                        property = arrProperty.Where(lst => lst.Url == m_referenceFetcher._settings[0].NodeText && lst.Title == lstproperty.Title).Count() > 0;
                                 }
                                 else
                                 {
@@ -89,12 +89,12 @@ namespace Pelvera.SPInsight.Compare
                             // Only the primary job's lists go into lstContentMetadataList, so
                             // metaList indexes a primary list or is -1 when the primary side has
                             // no such list.
-                            lstContentMetadataList.AddRange(m_referenceFetcher.ListCount.Where(list => list.JobId == primaryJobID));
+                            lstContentMetadataList.AddRange(m_referenceFetcher.compareDataModelList.Where(list => list.JobId == primaryJobID));
                         }
 
                         //Step 1:
-                        HashSet<WebGallery> lstHashFinal = new HashSet<WebGallery>(arrProperty);//Remove duplicate entry from list
-                        // WebGallery objects are built fresh per list, so unless WebGallery
+                        HashSet<ListProperty> lstHashFinal = new HashSet<ListProperty>(arrProperty);//Remove duplicate entry from list
+                        // ListProperty objects are built fresh per list, so unless ListProperty
                         // overrides equality this set removes no further entries; de-duplication
                         // comes from the arrProperty check above.
                         arrProperty = null;
@@ -104,12 +104,12 @@ namespace Pelvera.SPInsight.Compare
                             List<List> lstSource = new List<List>();
                             int metaList = 0;
 
-                            if (m_referenceFetcher.AgentType == AgentType.DifferentAgent)
+                            if (m_referenceFetcher._agentType == AgentType.DifferentAgent)
                             {
                                 if (m_referenceFetcher._settings[0].Scope == 3)
                                     metaList = lstContentMetadataList.FindIndex(lst => lst.ParentWebUrl == value.Url && lst.Title == value.Title);
                                 else
-                                    metaList = lstContentMetadataList.FindIndex(lst => lst.ParentWebUrl == m_referenceFetcher._settings[0].SourceSiteUrl && lst.Title == value.Title);
+                                    metaList = lstContentMetadataList.FindIndex(lst => lst.ParentWebUrl == m_referenceFetcher._settings[0].NodeText && lst.Title == value.Title);
                             }
                             else
                             {
@@ -118,21 +118,21 @@ namespace Pelvera.SPInsight.Compare
 
                             // lstSource gathers the same logical list from every job, primary and
                             // targets alike.
-                            if (m_referenceFetcher.AgentType == AgentType.DifferentAgent)
+                            if (m_referenceFetcher._agentType == AgentType.DifferentAgent)
                             {
                                 if (m_referenceFetcher._settings[0].Scope == 3)
-                                    lstSource.AddRange(m_referenceFetcher.ListCount.Where(lst => lst.ParentWebUrl == value.Url && lst.Title == value.Title).ToList());
+                                    lstSource.AddRange(m_referenceFetcher.compareDataModelList.Where(lst => lst.ParentWebUrl == value.Url && lst.Title == value.Title).ToList());
                                 else
-                                    lstSource.AddRange(m_referenceFetcher.ListCount.Where(lst => lst.ParentWebUrl == m_referenceFetcher._settings[0].SourceSiteUrl && lst.Title == value.Title).ToList());
+                                    lstSource.AddRange(m_referenceFetcher.compareDataModelList.Where(lst => lst.ParentWebUrl == m_referenceFetcher._settings[0].NodeText && lst.Title == value.Title).ToList());
                             }
                             else
                             {
-                                lstSource.AddRange(m_referenceFetcher.ListCount.Where(lst => lst.ID == value.Id).ToList());
+                                lstSource.AddRange(m_referenceFetcher.compareDataModelList.Where(lst => lst.ID == value.Id).ToList());
                             }
 
                             foreach (var ListInfo in lstSource)
                             {
-                                foreach (var jobNode in m_referenceFetcher.JobTreeNodeList)
+                                foreach (var jobNode in m_referenceFetcher.nodeInfoList)
                                 {
                                     if (ListInfo.JobId != jobNode.JobId)
                                         continue;
@@ -147,7 +147,7 @@ namespace Pelvera.SPInsight.Compare
                                     {
                                         foreach (var sourceList in lstSource)
                                         {
-                                            if (m_referenceFetcher.AgentType == AgentType.DifferentAgent)
+                                            if (m_referenceFetcher._agentType == AgentType.DifferentAgent)
                                             {
                                                 // Key by item name across agents and by item ID
                                                 // otherwise, matching the list-level keying above.
@@ -177,7 +177,7 @@ namespace Pelvera.SPInsight.Compare
 
                                         foreach (var targetInfo in lstSource)
                                         {
-                                            foreach (var treeNode in m_referenceFetcher.JobTreeNodeList)
+                                            foreach (var treeNode in m_referenceFetcher.nodeInfoList)
                                             {
                                                 if (treeNode.JobId != targetInfo.JobId)
                                                     continue;
@@ -189,12 +189,12 @@ namespace Pelvera.SPInsight.Compare
                                                 {
                                                     int i = 0;
 
-                                                    if (m_referenceFetcher.AgentType == AgentType.DifferentAgent)
+                                                    if (m_referenceFetcher._agentType == AgentType.DifferentAgent)
                                                         listListItem = lstContentMetadataList[metaList].ListItemMetaDatas.Where(lst => lst.ItemName == name).FirstOrDefault();
                                                     else
                                                         listListItem = lstContentMetadataList[metaList].ListItemMetaDatas.Where(lst => lst.Id == int.Parse(name)).FirstOrDefault();
 
-                                                    if (m_referenceFetcher.AgentType == AgentType.DifferentAgent)
+                                                    if (m_referenceFetcher._agentType == AgentType.DifferentAgent)
                                                         i = lstContentMetadataList[metaList].ListItemMetaDatas.FindIndex(item => item.ItemName == name);
                                                     else
                                                         i = lstContentMetadataList[metaList].ListItemMetaDatas.FindIndex(item => item.Id == int.Parse(name));
@@ -246,7 +246,7 @@ namespace Pelvera.SPInsight.Compare
 
                                                 if (!treeNode.IsPrimary)
                                                 {
-                                                    if (m_referenceFetcher.AgentType == AgentType.DifferentAgent)
+                                                    if (m_referenceFetcher._agentType == AgentType.DifferentAgent)
                                                         targetListItem = targetInfo.ListItemMetaDatas.Where(lst => lst.ItemName == name).FirstOrDefault();
                                                     else
                                                         targetListItem = targetInfo.ListItemMetaDatas.Where(lst => lst.Id == int.Parse(name)).FirstOrDefault();
@@ -349,7 +349,7 @@ namespace Pelvera.SPInsight.Compare
                         context.SaveChanges();
                         // Dictionary.Add throws if this node type is already registered, so a
                         // second run on the same fetcher fails here.
-                        m_referenceFetcher.JobId.Add(SPTreeNodeType.TargetSiteListWithMetadata, "List Content with Metadata");
+                        m_referenceFetcher.dictionarynodes.Add(SPTreeNodeType.TargetSiteListWithMetadata, "List Content with Metadata");
                     }
 
 

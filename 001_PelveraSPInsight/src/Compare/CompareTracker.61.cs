@@ -30,7 +30,7 @@ namespace Pelvera.SPInsight.Compare
             /// <summary>
             /// Rebuilds the result tree grid from the saved comparison tables. Each top-level node
             /// is one list and each child row is one list item or document. There is one cell
-            /// column per job, in the order of trackerForm.jobNodes. Which rows appear depends on
+            /// column per job, in the order of trackerForm.nodeInfoList. Which rows appear depends on
             /// the ShowTrackChangesType values in the filter settings.
             /// </summary>
             public async Task GetListSettings()
@@ -39,7 +39,7 @@ namespace Pelvera.SPInsight.Compare
                 {
                     // The grid is cleared before any query runs, so a failure further down leaves
                     // it empty or partly filled rather than mixed with an earlier result.
-                    trackerForm.resultTreeGrid.Nodes.Clear();
+                    trackerForm._treeGridView.Nodes.Clear();
                     // The comparer keeps the same source item from being added twice when several
                     // target rows point back to it.
                     CompareListContentMetadataComparer comparer = new CompareListContentMetadataComparer();
@@ -47,7 +47,7 @@ namespace Pelvera.SPInsight.Compare
                     List<CompareListContentMetadataViewModel> compareDetails = new List<CompareListContentMetadataViewModel>();
                     List<CompareTargetListContentMetadata> sameListContentMetadataDetails = new List<CompareTargetListContentMetadata>();
                     List<CompareTargetListContentMetadata> diffListContentMetadataDetails = new List<CompareTargetListContentMetadata>();
-                    using (var context = new SharePointContext(trackerForm.databaseSettings.GetConnectionString()))
+                    using (var context = new SharePointContext(trackerForm.DBConnectionString.GetConnectionString()))
                     {
 
                         #region Tracker
@@ -75,7 +75,7 @@ namespace Pelvera.SPInsight.Compare
                         // Each of the four blocks runs only when its change type is selected.
                         // Their order sets the order of compareDetails: source-only, differences,
                         // same, target-only.
-                        if (trackerForm.filterSettings._trackChangesType.Contains(ShowTrackChangesType.Source))
+                        if (trackerForm._treelistView._trackChangesType.Contains(ShowTrackChangesType.Source))
                         {
                             foreach (var listContentMetadatamodel in noneListContentMetadataDetails)
                             {
@@ -93,7 +93,7 @@ namespace Pelvera.SPInsight.Compare
                                 compareDetails.Add(source);
                             }
                         }
-                        if (trackerForm.filterSettings._trackChangesType.Contains(ShowTrackChangesType.Differences))
+                        if (trackerForm._treelistView._trackChangesType.Contains(ShowTrackChangesType.Differences))
                         {
                             foreach (var listContentMetadatamodel in diffListContentMetadataDetails)
                             {
@@ -139,7 +139,7 @@ namespace Pelvera.SPInsight.Compare
                                 }
                             }
                         }
-                        if (trackerForm.filterSettings._trackChangesType.Contains(ShowTrackChangesType.Same))
+                        if (trackerForm._treelistView._trackChangesType.Contains(ShowTrackChangesType.Same))
                         {
                             foreach (var listContentMetadatamodel in sameListContentMetadataDetails)
                             {
@@ -184,7 +184,7 @@ namespace Pelvera.SPInsight.Compare
                         }
                         // Target-only rows have no source counterpart, so only the target side is
                         // added.
-                        if (trackerForm.filterSettings._trackChangesType.Contains(ShowTrackChangesType.Target))
+                        if (trackerForm._treelistView._trackChangesType.Contains(ShowTrackChangesType.Target))
                         {
                             foreach (var listContentMetadatamodel in targetOnlyListContentMetadataDetails)
                             {
@@ -209,9 +209,9 @@ namespace Pelvera.SPInsight.Compare
                         #endregion
 
                         // Collects one identity per list that has at least one row to show. The
-                        // lists come from trackerForm.comparedLists, which holds the list metadata
+                        // lists come from trackerForm.compareDataModelList, which holds the list metadata
                         // of every job.
-                        List<ListIdentity> lists = new List<ListIdentity>();
+                        List<ListProperty> lists = new List<ListProperty>();
 
                         foreach (var listContentMetadatamodel in compareDetails)
                         {
@@ -219,8 +219,8 @@ namespace Pelvera.SPInsight.Compare
                             // different agents, IDs do not carry across, so lists match on parent
                             // web URL plus title. Otherwise they match on list ID. Only the fields
                             // used for that match are filled in the identity.
-                            var targetURLCollection = trackerForm.agentType == AgentType.DifferentAgent ? trackerForm.comparedLists.Where(listobj => listobj.ParentWebUrl == listContentMetadatamodel.ParentWebUrl && listobj.Title == listContentMetadatamodel.ListName).Select(lst => new ListIdentity { Title = lst.Title, Url = lst.ParentWebUrl }).ToList() :
-                                 trackerForm.comparedLists.Where(listobj => listobj.ID == listContentMetadatamodel.ListId).Select(lst => new ListIdentity { Id = lst.ID }).ToList();
+                            var targetURLCollection = trackerForm._agentType == AgentType.DifferentAgent ? trackerForm.compareDataModelList.Where(listobj => listobj.ParentWebUrl == listContentMetadatamodel.ParentWebUrl && listobj.Title == listContentMetadatamodel.ListName).Select(lst => new ListProperty { Title = lst.Title, Url = lst.ParentWebUrl }).ToList() :
+                                 trackerForm.compareDataModelList.Where(listobj => listobj.ID == listContentMetadatamodel.ListId).Select(lst => new ListProperty { Id = lst.ID }).ToList();
 
                             foreach (var lstproperty in targetURLCollection)
                             {
@@ -228,7 +228,7 @@ namespace Pelvera.SPInsight.Compare
                                 // different-agent compare with Scope 3 the key is the title alone,
                                 // so lists with the same title under different webs are merged
                                 // into one node. With any other scope the key is the URL.
-                                var resultcount = trackerForm.agentType == AgentType.DifferentAgent ? (trackerForm._settings[0].Scope == 3 ? (lists.Where(ls => ls.Title == lstproperty.Title).Count()) : (lists.Where(ls => ls.Url == lstproperty.Url).Count()))
+                                var resultcount = trackerForm._agentType == AgentType.DifferentAgent ? (trackerForm._settings[0].Scope == 3 ? (lists.Where(ls => ls.Title == lstproperty.Title).Count()) : (lists.Where(ls => ls.Url == lstproperty.Url).Count()))
                                                                                                      : (lists.Where(ls => ls.Id == lstproperty.Id).Count());
                                 // A count of zero means this identity is not yet in the
                                 // collection.
@@ -238,25 +238,25 @@ namespace Pelvera.SPInsight.Compare
                                 }
                             }
                         }
-                        HashSet<ListIdentity> listURLCollection = new HashSet<ListIdentity>(lists);
-                        foreach (ListIdentity listproperty in listURLCollection)
+                        HashSet<ListProperty> listURLCollection = new HashSet<ListProperty>(lists);
+                        foreach (ListProperty listproperty in listURLCollection)
                         {
                             List<List> listsdata = new List<List>();
                             // Gathers every job's copy of this list. One tree node then holds all
                             // of them side by side, one column per job. The lookup key must match
                             // the key used when building the lists collection above.
-                            listsdata = trackerForm.agentType == AgentType.DifferentAgent ? (trackerForm._settings[0].Scope == 3 ? (trackerForm.comparedLists.Where(ls => ls.Title == listproperty.Title).AsEnumerable()).ToList()
-                                : (trackerForm.comparedLists.Where(ls => ls.Url == listproperty.Url).AsEnumerable()).ToList()) :
-                                                                         (trackerForm.comparedLists.Where(ls => ls.ID == listproperty.Id).AsEnumerable()).ToList();
+                            listsdata = trackerForm._agentType == AgentType.DifferentAgent ? (trackerForm._settings[0].Scope == 3 ? (trackerForm.compareDataModelList.Where(ls => ls.Title == listproperty.Title).AsEnumerable()).ToList()
+                                : (trackerForm.compareDataModelList.Where(ls => ls.ParentWebUrl == listproperty.Url).AsEnumerable()).ToList()) :
+                                                                         (trackerForm.compareDataModelList.Where(ls => ls.ID == listproperty.Id).AsEnumerable()).ToList();
                             TreeGridNode ListNode = null;
                             // The node is added on the dispatcher thread when the grid is accessed
                             // from another thread. The await waits only for BeginInvoke to queue
                             // the delegate and return its operation, so the delegate has not
                             // necessarily run yet.
-                            if (trackerForm.resultTreeGrid.InvokeRequired)
-                                await System.Windows.Application.Current.Dispatcher.BeginInvoke((Action)(() => ListNode = trackerForm.resultTreeGrid.Nodes.Add("")));
+                            if (trackerForm._treeGridView.InvokeRequired)
+                                await System.Windows.Application.Current.Dispatcher.BeginInvoke((Action)(() => ListNode = trackerForm._treeGridView.Nodes.Add("")));
                             else
-                                ListNode = trackerForm.resultTreeGrid.Nodes.Add("");
+                                ListNode = trackerForm._treeGridView.Nodes.Add("");
 
                             foreach (var list in listsdata)
                             {
@@ -264,7 +264,7 @@ namespace Pelvera.SPInsight.Compare
                                 // every job node, matched or not, so column n always belongs to
                                 // jobNodes[n].
                                 int co = 0;
-                                foreach (var jobNode in trackerForm.jobNodes)
+                                foreach (var jobNode in trackerForm.nodeInfoList)
                                 {
                                     if (list.JobId == jobNode.JobId)
                                     {
@@ -295,11 +295,11 @@ namespace Pelvera.SPInsight.Compare
                                         // The image list is keyed by bare file name, so the path
                                         // and any query string are stripped. For example,
                                         // "/_layouts/images/itdl.png?rev=1" becomes "itdl.png".
-                                        ListNode.Image = trackerForm.fileImageList.Images[Path.GetFileName(list.ImageUrl).Split('?').First()];
+                                        ListNode.Image = trackerForm._imageList.Images[Path.GetFileName(list.ImageUrl).Split('?').First()];
                                         // The tooltip shows the list address built as SiteUrl +
                                         // "/" + RootFolder, taken from the compared list with the
                                         // same ID.
-                                        var targetUrl = trackerForm.comparedLists.Where(m => m.ID == list.ID).Select(m => new UrlInfo<string>(m.SiteUrl + "/" + m.RootFolder)).FirstOrDefault();
+                                        var targetUrl = trackerForm.compareDataModelList.Where(m => m.ID == list.ID).Select(m => new UrlInfo<string>(m.SiteUrl + "/" + m.RootFolder)).FirstOrDefault();
                                         DataGridViewCell clm = ListNode.Cells[co];
                                         clm.Value = RootSite;
                                         clm.ToolTipText = targetUrl.Url;
@@ -312,7 +312,7 @@ namespace Pelvera.SPInsight.Compare
                                             List<string> listobjs = new List<string>();
                                             foreach (var listobj in compareDetails)
                                             {
-                                                if (trackerForm.agentType == AgentType.DifferentAgent)
+                                                if (trackerForm._agentType == AgentType.DifferentAgent)
                                                 {
                                                     if (trackerForm._settings[0].Scope == 3)
                                                     {
@@ -350,7 +350,7 @@ namespace Pelvera.SPInsight.Compare
                                                 {
                                                     int col = 0;
                                                     List<CompareListContentMetadataViewModel> listContentMetadataDetails = new List<CompareListContentMetadataViewModel>();
-                                                    if (trackerForm.agentType == AgentType.DifferentAgent)
+                                                    if (trackerForm._agentType == AgentType.DifferentAgent)
                                                     {
                                                         if (trackerForm._settings[0].Scope == 3)
                                                         {
@@ -368,7 +368,7 @@ namespace Pelvera.SPInsight.Compare
                                                     if (listContentMetadataDetails.Count > 0)
                                                     {
                                                         TreeGridNode listContentMetadatarow = null;
-                                                        if (trackerForm.resultTreeGrid.InvokeRequired)
+                                                        if (trackerForm._treeGridView.InvokeRequired)
                                                             await System.Windows.Application.Current.Dispatcher.BeginInvoke((Action)(() => listContentMetadatarow = ListNode.Nodes.Add("")));
                                                         else
                                                             listContentMetadatarow = ListNode.Nodes.Add("");
@@ -376,7 +376,7 @@ namespace Pelvera.SPInsight.Compare
                                                         // per job node, so each item's name lands in that
                                                         // job's column. When no entry exists for a job, that
                                                         // cell stays empty.
-                                                        foreach (var node in trackerForm.jobNodes)
+                                                        foreach (var node in trackerForm.nodeInfoList)
                                                         {
                                                             foreach (var row in listContentMetadataDetails)
                                                             {
@@ -400,7 +400,7 @@ namespace Pelvera.SPInsight.Compare
                                                                     // without a recognised extension still get an image.
                                                                     // Every job's entry overwrites the row image, so the
                                                                     // last matching job decides which icon is shown.
-                                                                    listContentMetadatarow.Image = trackerForm.fileImageList.Images["items.gif"];
+                                                                    listContentMetadatarow.Image = trackerForm._imageList.Images["items.gif"];
                                                                     Cell.Value = DisplayText;
 
                                                                     // Folders are checked before file names. The
@@ -410,56 +410,56 @@ namespace Pelvera.SPInsight.Compare
                                                                     // ".xsl" test is reached.
                                                                     if (row.ContentType == "Folder")
                                                                     {
-                                                                        listContentMetadatarow.Image = trackerForm.fileImageList.Images["folder.gif"];
+                                                                        listContentMetadatarow.Image = trackerForm._imageList.Images["folder.gif"];
                                                                     }
 
                                                                     else if (DisplayText.ToLower().Contains(".pdf"))
                                                                     {
-                                                                        listContentMetadatarow.Image = trackerForm.fileImageList.Images["icpdf.png"];
+                                                                        listContentMetadatarow.Image = trackerForm._imageList.Images["icpdf.png"];
                                                                     }
                                                                     else if (DisplayText.ToLower().Contains(".txt"))
                                                                     {
-                                                                        listContentMetadatarow.Image = trackerForm.fileImageList.Images["ictxt.gif"];
+                                                                        listContentMetadatarow.Image = trackerForm._imageList.Images["ictxt.gif"];
                                                                     }
                                                                     else if (DisplayText.ToLower().Contains(".html") || DisplayText.ToLower().Contains(".aspx"))
                                                                     {
-                                                                        listContentMetadatarow.Image = trackerForm.fileImageList.Images["ichtm.gif"];
+                                                                        listContentMetadatarow.Image = trackerForm._imageList.Images["ichtm.gif"];
                                                                     }
                                                                     else if (DisplayText.ToLower().Contains(".xlsx") || DisplayText.ToLower().Contains(".xls"))
                                                                     {
-                                                                        listContentMetadatarow.Image = trackerForm.fileImageList.Images["icxlsx.png"];
+                                                                        listContentMetadatarow.Image = trackerForm._imageList.Images["icxlsx.png"];
                                                                     }
                                                                     else if (DisplayText.ToLower().Contains(".png"))
                                                                     {
-                                                                        listContentMetadatarow.Image = trackerForm.fileImageList.Images["icpng.gif"];
+                                                                        listContentMetadatarow.Image = trackerForm._imageList.Images["icpng.gif"];
                                                                     }
                                                                     else if (DisplayText.ToLower().Contains(".eml"))
                                                                     {
-                                                                        listContentMetadatarow.Image = trackerForm.fileImageList.Images["iceml.gif"];
+                                                                        listContentMetadatarow.Image = trackerForm._imageList.Images["iceml.gif"];
                                                                     }
                                                                     else if (DisplayText.ToLower().Contains(".zip"))
                                                                     {
-                                                                        listContentMetadatarow.Image = trackerForm.fileImageList.Images["iczip.gif"];
+                                                                        listContentMetadatarow.Image = trackerForm._imageList.Images["iczip.gif"];
                                                                     }
                                                                     else if (DisplayText.ToLower().Contains(".doc"))
                                                                     {
-                                                                        listContentMetadatarow.Image = trackerForm.fileImageList.Images["icdoc.png"];
+                                                                        listContentMetadatarow.Image = trackerForm._imageList.Images["icdoc.png"];
                                                                     }
                                                                     else if (DisplayText.ToLower().Contains(".css"))
                                                                     {
-                                                                        listContentMetadatarow.Image = trackerForm.fileImageList.Images["iccss.gif"];
+                                                                        listContentMetadatarow.Image = trackerForm._imageList.Images["iccss.gif"];
                                                                     }
                                                                     else if (DisplayText.ToLower().Contains(".xml"))
                                                                     {
-                                                                        listContentMetadatarow.Image = trackerForm.fileImageList.Images["icxml.gif"];
+                                                                        listContentMetadatarow.Image = trackerForm._imageList.Images["icxml.gif"];
                                                                     }
                                                                     else if (DisplayText.ToLower().Contains(".xsl"))
                                                                     {
-                                                                        listContentMetadatarow.Image = trackerForm.fileImageList.Images["icxsl.gif"];
+                                                                        listContentMetadatarow.Image = trackerForm._imageList.Images["icxsl.gif"];
                                                                     }
                                                                     else if (DisplayText.ToLower().Contains(".jpg"))
                                                                     {
-                                                                        listContentMetadatarow.Image = trackerForm.fileImageList.Images["icjpg.gif"];
+                                                                        listContentMetadatarow.Image = trackerForm._imageList.Images["icjpg.gif"];
                                                                     }
 
                                                                     // One "Different" entry in any job column turns the

@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Data.Entity;
 using System.Linq;
+using System.Threading.Tasks;
 using System.Runtime.Serialization.Json;
 using System.Windows;
 using System.Windows.Forms;
@@ -19,13 +20,12 @@ namespace Pelvera.SPInsight.Compare
     {
         /// <summary>
         /// Loads every selected scan job into shared per-level lists and adds one read-only tree
-        /// column per job, then builds the tree. Being async void, it reports failures only through
-        /// the log below.
+        /// column per job, then builds the tree. It reports failures only through the log below.
         /// </summary>
-        private async void DifferenceViewerForm_Load()
+        private async Task StartInventory()
         {
-            this.AgentType = this.FindAgentType();
-            this.SPContext = new SharePointContext(this._connectionSettings.GetConnectionString());
+            this._agentType = this.FindAgentType();
+            this._spCtx = new SharePointContext(this.DBConnectionString.GetConnectionString());
 
             try
             {
@@ -34,17 +34,18 @@ namespace Pelvera.SPInsight.Compare
                 // Sorting by UniqueId fixes the column order and decides which job counts as
                 // primary: the one with the lowest UniqueId.
                 _settings = _settings.OrderBy(m => m.UniqueId).ToList();
+                _settings.ForEach(m => m.PrimaryJobId = _settings[0].UniqueId);
 
                 foreach (var setting in _settings)
                 {
                     #region Advanced
                     // Each job's records are appended, so after the loop each list holds the rows
                     // of all jobs together, told apart by JobId.
-                    this.Farms.AddRange(await SPContext.Farms.Where(m => m.JobId == setting.UniqueId).ToListAsync());
-                    this.WebApplications.AddRange(await this.SPContext.WebApplications.AsNoTracking().Where(m => m.JobId == setting.UniqueId).ToListAsync());
-                    this.SiteCollections.AddRange(await this.SPContext.SiteCollections.AsNoTracking().Where(m => m.JobId == setting.UniqueId).ToListAsync());
-                    this.Webs.AddRange(await this.SPContext.Webs.AsNoTracking().Where(m => m.JobId == setting.UniqueId).ToListAsync());
-                    this.Lists.AddRange(await this.SPContext.Lists.AsNoTracking().Where(m => m.JobId == setting.UniqueId).ToListAsync());
+                    this.compareDataModelFarm.AddRange(await _spCtx.Farms.Where(m => m.JobId == setting.UniqueId).ToListAsync());
+                    this.WebApplicationCollection.AddRange(await this._spCtx.WebApplications.AsNoTracking().Where(m => m.JobId == setting.UniqueId).ToListAsync());
+                    this.SiteCollectionCollection.AddRange(await this._spCtx.SiteCollections.AsNoTracking().Where(m => m.JobId == setting.UniqueId).ToListAsync());
+                    this.compareDataModelWebs.AddRange(await this._spCtx.Webs.AsNoTracking().Where(m => m.JobId == setting.UniqueId).ToListAsync());
+                    this.compareDataModelList.AddRange(await this._spCtx.Lists.AsNoTracking().Where(m => m.JobId == setting.UniqueId).ToListAsync());
                     #endregion
                     #region TEST
                     var subTreeInformation = new SPTreeNodeInformation();
@@ -55,7 +56,7 @@ namespace Pelvera.SPInsight.Compare
                     // Despite its name, this reads the stored start time of the job in the current
                     // iteration, not only the primary one. It is null when that job has no
                     // SiteDetails row.
-                    string primaryStartTime = this.SPContext.SiteDetails.Where(m => m.JobId == setting.UniqueId).Select(m => m.StartTime).FirstOrDefault();
+                    string primaryStartTime = this._spCtx.SiteDetails.Where(m => m.JobId == setting.UniqueId).Select(m => m.StartTime).FirstOrDefault();
 
                     // Only the first job after sorting is flagged IsPrimary. The column setup is
                     // otherwise the same in both branches.
@@ -82,8 +83,8 @@ namespace Pelvera.SPInsight.Compare
                         // Columns belong to the UI thread, so they are added through the WPF
                         // dispatcher. Awaiting the operation keeps columns in job order, matching
                         // the order of entries in TreeAction.
-                        await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() => { this.trvMain.Columns.Add(column); }));
-                        this.TreeAction.Add(subTreeInformation);
+                        await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() => { this._treeGridView.Columns.Add(column); }));
+                        this.nodeInfoList.Add(subTreeInformation);
                     }
                     else
                     {
@@ -102,8 +103,8 @@ namespace Pelvera.SPInsight.Compare
                         
                         column.CellTemplate = new TreeGridCell();
                         column.ReadOnly = true;
-                        await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() => { this.trvMain.Columns.Add(column); }));
-                        this.TreeAction.Add(subTreeInformation);
+                        await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() => { this._treeGridView.Columns.Add(column); }));
+                        this.nodeInfoList.Add(subTreeInformation);
                     }
 
                     #endregion
@@ -112,20 +113,20 @@ namespace Pelvera.SPInsight.Compare
 
                 // Lists are re-sorted after merging so records from all jobs are ordered by
                 // UniqueId before the tree objects are sorted and loaded.
-                if (this.Farms != null)
-                    this.Farms = this.Farms.OrderBy(m => m.UniqueId).ToList();
+                if (this.compareDataModelFarm != null)
+                    this.compareDataModelFarm = this.compareDataModelFarm.OrderBy(m => m.uniqueId).ToList();
 
-                if (this.WebApplications != null)
-                    this.WebApplications = this.WebApplications.OrderBy(m => m.UniqueId).ToList();
+                if (this.WebApplicationCollection != null)
+                    this.WebApplicationCollection = this.WebApplicationCollection.OrderBy(m => m.uniqueId).ToList();
 
-                if (this.SiteCollections != null)
-                    this.SiteCollections = this.SiteCollections.OrderBy(m => m.UniqueId).ToList();
+                if (this.SiteCollectionCollection != null)
+                    this.SiteCollectionCollection = this.SiteCollectionCollection.OrderBy(m => m.uniqueId).ToList();
 
-                if (this.Webs != null)
-                    this.Webs = this.Webs.OrderBy(m => m.UniqueId).ToList();
+                if (this.compareDataModelWebs != null)
+                    this.compareDataModelWebs = this.compareDataModelWebs.OrderBy(m => m.uniqueId).ToList();
 
-                if (this.Lists != null)
-                    this.Lists = this.Lists.OrderBy(m => m.UniqueId).ToList();
+                if (this.compareDataModelList != null)
+                    this.compareDataModelList = this.compareDataModelList.OrderBy(m => m.uniqueId).ToList();
 
                 // These steps rely on every job's data and column already being present, so they
                 // run only after the loop.
@@ -151,7 +152,7 @@ namespace Pelvera.SPInsight.Compare
             }
 
             // Runs on both the success and the failure path.
-            await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(this.EndLoad));
+            await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(this.finalizationTracking));
         }
     }
 }

@@ -14,7 +14,7 @@ namespace Pelvera.SPInsight.Compare
             try
             {
                 Dictionary<SPTreeNodeType, string> keyValuePairs1 = new Dictionary<SPTreeNodeType, string>();
-                keyValuePairs1 = this.TreeViewKeyValuePairs;
+                keyValuePairs1 = this.dictionarynodes;
                 for (int index = 0; index < keyValuePairs1.Count; ++index)
                 {
                     // A failure here is logged for this category only, and the loop goes on with
@@ -25,7 +25,7 @@ namespace Pelvera.SPInsight.Compare
                         // Awaiting the dispatcher operation makes each category finish loading
                         // before the next starts. If ItemsSource is not a List<TreeViewItemData>,
                         // the cast passes null.
-                        await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action((() => this.LoadTreeViewItems(this.TrackerView.NodesTreeView.ItemsSource as List<TreeViewItemData>, type))));
+                        await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action((() => this.LoadTreeViewItems(this.treeViewUserControl.TreeTask.ItemsSource as List<TreeViewItemData>, type))));
                     }
                     catch (Exception ex)
                     {

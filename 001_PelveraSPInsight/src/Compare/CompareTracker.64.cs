@@ -21,7 +21,7 @@ namespace Pelvera.SPInsight.Compare
                     // Cancellation is checked only between loaders, never during a Load call. A
                     // cancel requested mid-load takes effect once that loader finishes, and the
                     // method then returns without raising the final step callback.
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     // Each loader is created inside a using block, so it is disposed as soon as
                     // its Load completes, or throws, before the next loader is created.
@@ -36,7 +36,7 @@ namespace Pelvera.SPInsight.Compare
                     // This is the only point in the partial sequence where a step callback (Step2)
                     // is raised outside a loader block. It fires after the check, so it appears
                     // only when the run was not cancelled after the first loader.
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     await Application.Current.Dispatcher.BeginInvoke(new Action(OnPartialCompareStep2));
 
@@ -48,7 +48,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareInfoPathParser parser = new CompareInfoPathParser(this))
                     {
@@ -56,7 +56,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareFarmSolutionParser parser = new CompareFarmSolutionParser(this))
                     {
@@ -64,7 +64,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareFarmTimerJobParser parser = new CompareFarmTimerJobParser(this))
                     {
@@ -72,7 +72,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareFarmWebParser parser = new CompareFarmWebParser(this))
                     {
@@ -80,7 +80,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareSPIFarmParser parser = new CompareSPIFarmParser(this))
                     {
@@ -88,7 +88,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareSPISiteParser parser = new CompareSPISiteParser(this))
                     {
@@ -96,7 +96,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     // In both sequences the alert loader runs after the site loader and before the
                     // managed properties loader, so any result from the alert loader that relies
@@ -107,7 +107,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareManagedPropertiesParser parser = new CompareManagedPropertiesParser(this))
                     {
@@ -124,7 +124,7 @@ namespace Pelvera.SPInsight.Compare
                     // The full sequence starts with the loader that has no counterpart in the
                     // partial sequence, then continues through the list, farm and site loaders. It
                     // ends with the same ten loaders, in the same order, as the partial sequence.
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareCILParser parser = new CompareCILParser(this))
                     {
@@ -136,7 +136,7 @@ namespace Pelvera.SPInsight.Compare
                     // check before it.
                     await Application.Current.Dispatcher.BeginInvoke(new Action(OnFullCompareStep2));
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareWebTemplateParser parser = new CompareWebTemplateParser(this))
                     {
@@ -144,7 +144,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareContentTypeParser parser = new CompareContentTypeParser(this))
                     {
@@ -152,7 +152,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     // The list loader runs before the list content type and list item loaders, and
                     // the content type loader before the list content type loader. Reordering
@@ -163,7 +163,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareListContentTypeParser parser = new CompareListContentTypeParser(this))
                     {
@@ -171,7 +171,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareListItemParser parser = new CompareListItemParser(this))
                     {
@@ -179,7 +179,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareWebPartParser parser = new CompareWebPartParser(this))
                     {
@@ -187,7 +187,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareImportedErrorFileParser parser = new CompareImportedErrorFileParser(this))
                     {
@@ -195,7 +195,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareFarmParser parser = new CompareFarmParser(this))
                     {
@@ -203,7 +203,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareTimerJobParser parser = new CompareTimerJobParser(this))
                     {
@@ -211,7 +211,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareWebApplicationParser parser = new CompareWebApplicationParser(this))
                     {
@@ -219,7 +219,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareSiteParser parser = new CompareSiteParser(this))
                     {
@@ -227,7 +227,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareWebParser parser = new CompareWebParser(this))
                     {
@@ -235,7 +235,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     // From here on the loaders match the partial sequence one for one: full steps
                     // 15 to 24 correspond to partial steps 3 and 4 to 11, each shifted by 12 or
@@ -247,7 +247,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareSecureStoreAdminParser parser = new CompareSecureStoreAdminParser(this))
                     {
@@ -255,7 +255,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareInfoPathParser parser = new CompareInfoPathParser(this))
                     {
@@ -263,7 +263,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareFarmSolutionParser parser = new CompareFarmSolutionParser(this))
                     {
@@ -271,7 +271,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareFarmTimerJobParser parser = new CompareFarmTimerJobParser(this))
                     {
@@ -279,7 +279,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareFarmWebParser parser = new CompareFarmWebParser(this))
                     {
@@ -287,7 +287,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareSPIFarmParser parser = new CompareSPIFarmParser(this))
                     {
@@ -295,7 +295,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareSPISiteParser parser = new CompareSPISiteParser(this))
                     {
@@ -303,7 +303,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareAlertParser parser = new CompareAlertParser(this))
                     {
@@ -311,7 +311,7 @@ namespace Pelvera.SPInsight.Compare
                         await parser.Load();
                     }
 
-                    if (_CancellationTokenSource.IsCancellationRequested) { return; }
+                    if (tokenSource.IsCancellationRequested) { return; }
 
                     using (CompareManagedPropertiesParser parser = new CompareManagedPropertiesParser(this))
                     {

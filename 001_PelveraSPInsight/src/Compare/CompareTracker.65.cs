@@ -12,42 +12,42 @@ namespace Pelvera.SPInsight.Compare
         {
             // Off the UI thread the clear is posted asynchronously, so nodes may still exist when
             // this returns.
-            if (uxTreeGridBase.InvokeRequired)
+            if (_treeGridView.InvokeRequired)
             {
-                uxTreeGridBase.BeginInvoke(
+                _treeGridView.BeginInvoke(
                     new Action(ClearNodes));
             }
             else
             {
-                uxTreeGridBase.Nodes.Clear();
+                _treeGridView.Nodes.Clear();
             }
         }
         private void RefreshGridView()
         {
-            uxTreeGridBase.Refresh();
+            _treeGridView.Refresh();
         }
         private void NodesToExpanded()
         {
-            if (uxTreeGridBase.Nodes.Count > 0)
-                uxTreeGridBase.Nodes[0].Expand();
+            if (_treeGridView.Nodes.Count > 0)
+                _treeGridView.Nodes[0].Expand();
         }
         private void NodesToCollapse()
         {
-            if (uxTreeGridBase.Nodes.Count > 0)
-                uxTreeGridBase.Nodes[0].Collapse();
+            if (_treeGridView.Nodes.Count > 0)
+                _treeGridView.Nodes[0].Collapse();
         }
 
         private void AllNodesToExpanded()
         {
             // The count is read once; adding nodes during the loop won't extend it.
-            for (int index = uxTreeGridBase.Nodes.Count, nodeIndex = 0; nodeIndex < index; nodeIndex++)
+            for (int index = _treeGridView.Nodes.Count, nodeIndex = 0; nodeIndex < index; nodeIndex++)
             {
-                uxTreeGridBase.Nodes[nodeIndex].Expand();
+                _treeGridView.Nodes[nodeIndex].Expand();
             }
         }
         private void ClearNodes()
         {
-            uxTreeGridBase.Nodes.Clear();
+            _treeGridView.Nodes.Clear();
         }
     }
 }

@@ -49,7 +49,7 @@ namespace Pelvera.SPInsight.Compare
                         }
                         break;
                     case SPTreeNodeType.Farm:
-                        using (Farms farms = new Farms(this))
+                        using (FarmDataTracker farms = new FarmDataTracker(this))
                         {
                             if (IsPropertyChanged)
                             {
@@ -79,7 +79,7 @@ namespace Pelvera.SPInsight.Compare
                         }
                         break;
                     case SPTreeNodeType.Site_Collections:
-                        using (SiteCollections siteCollections = new SiteCollections(this))
+                        using (z siteCollections = new z(this))
                         {
                             if (IsPropertyChanged)
                             {
@@ -89,7 +89,7 @@ namespace Pelvera.SPInsight.Compare
                         }
                         break;
                     case SPTreeNodeType.Site_Collection:
-                        using (SiteCollection siteCollection = new SiteCollection(this))
+                        using (z siteCollection = new z(this))
                         {
                             if (IsPropertyChanged)
                             {
@@ -109,7 +109,7 @@ namespace Pelvera.SPInsight.Compare
                         }
                         break;
                     case SPTreeNodeType.Web:
-                        using (Webs webs = new Webs(this))
+                        using (WebTracker webs = new WebTracker(this))
                         {
                             if (IsPropertyChanged)
                             {
@@ -304,61 +304,61 @@ namespace Pelvera.SPInsight.Compare
                 // delegates run on the control's thread in the order they were posted, so refresh,
                 // expand, collapse and expand-all keep their sequence. They are not awaited, so
                 // MergeData may return before they run.
-                if (this.dataImport.InvokeRequired)
+                if (this._treeGridView.InvokeRequired)
                 {
-                    this.dataImport.BeginInvoke(new Action(delegate()
+                    this._treeGridView.BeginInvoke(new Action(delegate()
                     {
-                        this.dataImport.Refresh();
+                        this._treeGridView.Refresh();
                     }));
                 }
                 else
                 {
-                    this.dataImport.Refresh();
+                    this._treeGridView.Refresh();
                 }
 
                 // Nodes[0] requires at least one top-level node. On an empty grid the direct call
                 // throws and the catch ends the method, so Visible is not set. A posted call
                 // throws on the interface thread instead.
-                if (this.dataImport.InvokeRequired)
+                if (this._treeGridView.InvokeRequired)
                 {
-                    this.dataImport.BeginInvoke(new Action(delegate()
+                    this._treeGridView.BeginInvoke(new Action(delegate()
                     {
                         // Runs when the delegate is executed, after the posted Refresh, so it sees
                         // the refreshed node list.
-                        this.dataImport.Nodes[0].Expand();
+                        this._treeGridView.Nodes[0].Expand();
                     }));
                 }
                 else
                 {
-                    this.dataImport.Nodes[0].Expand();
+                    this._treeGridView.Nodes[0].Expand();
                 }
 
                 // The first node is expanded and then collapsed before the loop below expands
                 // every top-level node again, which includes this one. It therefore ends expanded.
-                if (this.dataImport.InvokeRequired)
+                if (this._treeGridView.InvokeRequired)
                 {
-                    this.dataImport.BeginInvoke(new Action(delegate()
+                    this._treeGridView.BeginInvoke(new Action(delegate()
                     {
-                        this.dataImport.Nodes[0].Collapse();
+                        this._treeGridView.Nodes[0].Collapse();
                     }));
                 }
                 else
                 {
-                    this.dataImport.Nodes[0].Collapse();
+                    this._treeGridView.Nodes[0].Collapse();
                 }
 
-                if (this.dataImport.InvokeRequired)
+                if (this._treeGridView.InvokeRequired)
                 {
                    
-                    this.dataImport.BeginInvoke(new Action(delegate()
+                    this._treeGridView.BeginInvoke(new Action(delegate()
                     {
                         // i holds the top-level node count read when this delegate runs, and j
                         // walks from 0 to i - 1. For example, with 3 nodes, nodes 0, 1 and 2 are
                         // expanded. Only top-level nodes are touched; their children keep whatever
                         // state Expand gives them.
-                        for (int i = dataImport.Nodes.Count,j=0; j < i;j++ )
+                        for (int i = _treeGridView.Nodes.Count,j=0; j < i;j++ )
                         {
-                            this.dataImport.Nodes[j].Expand();
+                            this._treeGridView.Nodes[j].Expand();
                         }
                     }));
                 }
@@ -366,13 +366,13 @@ namespace Pelvera.SPInsight.Compare
                 {
                     // The count is read once before the loop, so nodes added while expanding are
                     // not visited.
-                    for (int i = dataImport.Nodes.Count, j = 0; j < i; j++)
+                    for (int i = _treeGridView.Nodes.Count, j = 0; j < i; j++)
                     {
-                        this.dataImport.Nodes[j].Expand();
+                        this._treeGridView.Nodes[j].Expand();
                     }
                 }
                 // The grid is shown only after every earlier step completed without throwing.
-                this.dataImport.Visible = true;                                   
+                this._treeGridView.Visible = true;                                   
                 }
             catch (Exception)
             {

@@ -36,7 +36,7 @@ namespace Pelvera.SPInsight.Compare
                     // Clearing first keeps rows from a previous load from mixing with this one.
                     _compareTracker._treeGridView.Nodes.Clear();
                     var comparer = new CompareSiteCollectionComparer();
-                    using (var context = new SharePointContext(_compareTracker._compareDatabase.GetConnectionString()))
+                    using (var context = new SharePointContext(_compareTracker.DBConnectionString.GetConnectionString()))
                     {
                         // Source site collections that no target row points back to by uniqueId,
                         // meaning they exist only in the source job.
@@ -51,7 +51,7 @@ namespace Pelvera.SPInsight.Compare
                         List<CompareSiteCollectionViewModel> models = new List<CompareSiteCollectionViewModel>();
                         // Sites missing from the target are listed when the view is All or
                         // MissingInSource.
-                        if (_compareTracker._compareSettings._trackChangesType.Contains(ShowTrackChangesType.All) || _compareTracker._compareSettings._trackChangesType.Contains(ShowTrackChangesType.MissingInSource))
+                        if (_compareTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.All) || _compareTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.MissingInSource))
                         {
                             foreach (var sourceSite in csm)
                             {
@@ -67,7 +67,7 @@ namespace Pelvera.SPInsight.Compare
 
                         // Only the RunningSite view adds differing pairs, each source followed by
                         // its target.
-                        if (_compareTracker._compareSettings._trackChangesType.Contains(ShowTrackChangesType.RunningSite))
+                        if (_compareTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.RunningSite))
                         {
                             foreach (var targetSite in _differentSiteNodes)
                             {
@@ -102,7 +102,7 @@ namespace Pelvera.SPInsight.Compare
                             }
                         }
                         // Unchanged pairs are only included in the All view.
-                        if (_compareTracker._compareSettings._trackChangesType.Contains(ShowTrackChangesType.All))
+                        if (_compareTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.All))
                         {
                             foreach (var targetSite in _sameSiteNode)
                             {
@@ -135,7 +135,7 @@ namespace Pelvera.SPInsight.Compare
                         }
                         // Sites present only in the target are listed when the view is All or
                         // MissingInTarget.
-                        if (_compareTracker._compareSettings._trackChangesType.Contains(ShowTrackChangesType.All) || _compareTracker._compareSettings._trackChangesType.Contains(ShowTrackChangesType.MissingInTarget))
+                        if (_compareTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.All) || _compareTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.MissingInTarget))
                         {
                             // Target rows whose linked source uniqueId is not among the source
                             // site collections, meaning they exist only in the target job.
@@ -176,7 +176,7 @@ namespace Pelvera.SPInsight.Compare
                         {
                             
                             ComparisonDetails com;
-                            CompareSiteCollectionNode siteCollectionNode = null;
+                            TreeGridNode siteCollectionNode = null;
                             List<ComparisonDetails> _compareItem = new List<ComparisonDetails>();
                             List<CompareSiteCollectionViewModel> newmodels = new List<CompareSiteCollectionViewModel>();
                             if (_compareTracker._agentType == AgentType.DifferentAgent)
@@ -212,7 +212,7 @@ namespace Pelvera.SPInsight.Compare
                                 // Column index follows the order of _jobNodes, so the first job
                                 // fills cell 0, the second cell 1, and so on.
                                 Int32 column = 0;
-                                foreach (var jobmodel in _compareTracker._jobNodes)
+                                foreach (var jobmodel in _compareTracker.nodeInfoList)
                                 {
                                     if (model.JobId == jobmodel.JobId)
                                     {

@@ -38,7 +38,7 @@ namespace Pelvera.SPInsight.Compare
             /// </summary>
             public async Task TrackSiteFeature()
             {
-                using (SharePointContext context = new SharePointContext(foa.fjk.GetConnectionString()))
+                using (SharePointContext context = new SharePointContext(tracker.DBConnectionString.GetConnectionString()))
                 {
                     try
                     {
@@ -49,26 +49,26 @@ namespace Pelvera.SPInsight.Compare
                         // SaveChangesAsync or the finally block.
                         context.SourceSiteFeatures.RemoveRange(context.SourceSiteFeatures);
                         context.TargetSiteFeatures.RemoveRange(context.TargetSiteFeatures);
-                        var newprimary1 = new { primaryJobID = foa.fjo.Where(m => m.IsPrimary == true).Select(m => m.JobId).FirstOrDefault() };
+                        var newprimary1 = new { primaryJobID = tracker.nodeInfoList.Where(m => m.IsPrimary == true).Select(m => m.JobId).FirstOrDefault() };
                         List<Web> sourceWebs = new List<Web>();
                         List<string> sourceWebs1 = new List<string>();
                         // With a different agent on each side, webs are matched by server-relative
                         // URL, because IDs differ between farms. With the same agent they are
                         // matched by ID.
-                        if (foa.fjl != null)
+                        if (tracker.compareDataModelWebs != null)
                         {
-                            if (foa.gMqFL == AgentType.DifferentAgent)
+                            if (tracker._agentType == AgentType.DifferentAgent)
                             {
-                                sourceWebs1.AddRange(foa.fjl.Select(item => item.ServerRelativeUrl).ToList());
+                                sourceWebs1.AddRange(tracker.compareDataModelWebs.Select(item => item.ServerRelativeUrl).ToList());
 
                             }
                             else
                             {
-                                sourceWebs1.AddRange(foa.fjl.Select(item => item.ID).ToList());
+                                sourceWebs1.AddRange(tracker.compareDataModelWebs.Select(item => item.ID).ToList());
                             }
                             // Only webs that carry a feature list can be the source web located by
                             // j. A web with a null WebFeatures gives j = -1 and no source row.
-                            sourceWebs.AddRange(foa.fjl.Where(item => item.WebFeatures != null));
+                            sourceWebs.AddRange(tracker.compareDataModelWebs.Where(item => item.WebFeatures != null));
                         }
                         // Duplicate keys collapse here, so each web key is processed once even
                         // when several jobs hold the same web.
@@ -78,7 +78,7 @@ namespace Pelvera.SPInsight.Compare
                         {
                             List<Web> targetWebs = new List<Web>();
                             int j = 0;
-                            if (foa.gMqFL == AgentType.DifferentAgent)
+                            if (tracker._agentType == AgentType.DifferentAgent)
                             {
                                 // j indexes sourceWebs, which is filtered, and not fjl. FindIndex
                                 // returns the first match, which may belong to any job and not
@@ -91,13 +91,13 @@ namespace Pelvera.SPInsight.Compare
                                 j = sourceWebs.FindIndex(m => m.ID == id);
                             }
 
-                            if (foa.gMqFL == AgentType.DifferentAgent)
+                            if (tracker._agentType == AgentType.DifferentAgent)
                             {
-                                targetWebs.AddRange(foa.fjl.Where(item => item.ServerRelativeUrl == id).ToList());
+                                targetWebs.AddRange(tracker.compareDataModelWebs.Where(item => item.ServerRelativeUrl == id).ToList());
                             }
                             else
                             {
-                                targetWebs.AddRange(foa.fjl.Where(item => item.ID == id).ToList());
+                                targetWebs.AddRange(tracker.compareDataModelWebs.Where(item => item.ID == id).ToList());
                             }
 
                             // targetWebs holds every job's copy of the same web. Only the first
@@ -105,7 +105,7 @@ namespace Pelvera.SPInsight.Compare
                             // is written once per key and not once per job.
                             foreach (Web web in targetWebs)
                             {
-                                foreach (SPTreeNodeInformation webInformation in foa.fjo)
+                                foreach (SPTreeNodeInformation webInformation in tracker.nodeInfoList)
                                 {
                                     if (web.JobId != webInformation.JobId)
                                         continue;
@@ -120,7 +120,7 @@ namespace Pelvera.SPInsight.Compare
                                         // where it is null.
                                         foreach (Web web1 in targetWebs)
                                         {
-                                            if (foa.gMqFL == AgentType.DifferentAgent)
+                                            if (tracker._agentType == AgentType.DifferentAgent)
                                             {
                                                 // Features are keyed by display name across agents
                                                 // and by feature Id within one agent, matching the
@@ -148,7 +148,7 @@ namespace Pelvera.SPInsight.Compare
                                         SiteFeature siteFeature1 = new SiteFeature();
                                         foreach (Web targetWeb in targetWebs)
                                         {
-                                            foreach (SPTreeNodeInformation information in foa.fjo)
+                                            foreach (SPTreeNodeInformation information in tracker.nodeInfoList)
                                             {
                                                 if (information.JobId == targetWeb.JobId)
                                                 {
@@ -162,7 +162,7 @@ namespace Pelvera.SPInsight.Compare
                                                     if (information.IsPrimary && !j.Equals(-1))
                                                     {
                                                         int i = 0;
-                                                        if (foa.gMqFL == AgentType.DifferentAgent)
+                                                        if (tracker._agentType == AgentType.DifferentAgent)
                                                         {
                                                             siteFeature1 = sourceWebs[j].WebFeatures.Where(item => item.DisplayName == siteFeature).FirstOrDefault();
 
@@ -172,7 +172,7 @@ namespace Pelvera.SPInsight.Compare
                                                             siteFeature1 = sourceWebs[j].WebFeatures.Where(item => item.Id.ToString() == siteFeature).FirstOrDefault();
                                                         }
 
-                                                        if (foa.gMqFL == AgentType.DifferentAgent)
+                                                        if (tracker._agentType == AgentType.DifferentAgent)
                                                         {
                                                             // When siteFeature1 is null, reading its DisplayName
                                                             // or Id throws, and the catch ends the whole
@@ -213,7 +213,7 @@ namespace Pelvera.SPInsight.Compare
                                                     SiteFeature entity = new SiteFeature();
                                                     if (!information.IsPrimary)
                                                     {
-                                                        if (foa.gMqFL == AgentType.DifferentAgent)
+                                                        if (tracker._agentType == AgentType.DifferentAgent)
                                                         {
                                                             entity = targetWeb.WebFeatures.Where(item => item.DisplayName == siteFeature).FirstOrDefault();
                                                         }
@@ -222,7 +222,7 @@ namespace Pelvera.SPInsight.Compare
                                                             entity = targetWeb.WebFeatures.Where(item => item.Id.ToString() == siteFeature).FirstOrDefault();
                                                         }
 
-                                                        if (foa.gMqFL == AgentType.DifferentAgent)
+                                                        if (tracker._agentType == AgentType.DifferentAgent)
                                                         {
                                                             // The result is discarded, so these calls only
                                                             // matter for the exception they throw when entity is
@@ -343,7 +343,7 @@ namespace Pelvera.SPInsight.Compare
                         context.SaveChanges();
                         // Registers the category once per run. Whether running this method twice
                         // causes a duplicate-key failure depends on fjp's Add.
-                        foa.fjp.Add(SPTreeNodeType.SiteFeatures, "Site features");
+                        tracker.dictionarynodes.Add(SPTreeNodeType.SiteFeatures, "Site features");
                     }
                 }
             }

@@ -26,10 +26,10 @@ namespace Pelvera.SPInsight.Compare
                     CompareSiteFeatureComparer siteFeatureComparer = new CompareSiteFeatureComparer();
                     // Old nodes are cleared before loading so a repeated load does not stack rows
                     // from an earlier run.
-                    _compareView.TreeGridView.Nodes.Clear();
+                    tracker._treeGridView.Nodes.Clear();
                     // The context is disposed when the block ends, so all database reads must
                     // finish inside it; the queries are run by the loops before that point.
-                    using (SharePointContext context = new SharePointContext(_compareView.ConnectionSettings.GetConnectionString()))
+                    using (SharePointContext context = new SharePointContext(tracker.DBConnectionString.GetConnectionString()))
                     {
                         List<CompareTargetSiteFeature> siteFeaturesToBeDeleted = new List<CompareTargetSiteFeature>();
                         List<CompareTargetSiteFeature> siteFeaturesDifferences = new List<CompareTargetSiteFeature>();
@@ -65,7 +65,7 @@ namespace Pelvera.SPInsight.Compare
                         // Each filter block appends to one shared list, so the order of the blocks
                         // decides which entry the duplicate checks keep: added first, then
                         // different, then deleted, then matching.
-                        if (_compareView.TrackChangesSettings._trackChangesType.Contains(ShowTrackChangesType.Added))
+                        if (tracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.Added))
                         {
                             foreach (CompareSourceSiteFeature siteFeature in siteFeaturesToBeAdded)
                             {
@@ -83,7 +83,7 @@ namespace Pelvera.SPInsight.Compare
                             }
                         }
 
-                        if (_compareView.TrackChangesSettings._trackChangesType.Contains(ShowTrackChangesType.Different))
+                        if (tracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.Different))
                         {
                             foreach (CompareTargetSiteFeature siteFeature in siteFeaturesDifferences)
                             {
@@ -133,7 +133,7 @@ namespace Pelvera.SPInsight.Compare
                             }
                         }
 
-                        if (_compareView.TrackChangesSettings._trackChangesType.Contains(ShowTrackChangesType.Deleted))
+                        if (tracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.Deleted))
                         {
                             foreach (CompareTargetSiteFeature siteFeature in siteFeaturesToBeDeleted)
                             {
@@ -177,7 +177,7 @@ namespace Pelvera.SPInsight.Compare
                             }
                         }
 
-                        if (_compareView.TrackChangesSettings._trackChangesType.Contains(ShowTrackChangesType.Matching))
+                        if (tracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.Matching))
                         {
                             // Matching entries are added with no duplicate check against the
                             // earlier passes.
@@ -206,7 +206,7 @@ namespace Pelvera.SPInsight.Compare
                             // different agents, and by SiteId otherwise; the same choice is made
                             // again when looking up webs and feature names, and the three must
                             // stay in step.
-                            if (_compareView.CurrentAgentType == AgentType.DifferentAgent)
+                            if (tracker._agentType == AgentType.DifferentAgent)
                             {
                                 sites.Add(siteFeature.ServerRelativeUrl);
                             }
@@ -222,49 +222,49 @@ namespace Pelvera.SPInsight.Compare
                         foreach (var site in distinctSites)
                         {
                             List<Web> tempSites = new List<Web>();
-                            if (_compareView.CurrentAgentType == AgentType.DifferentAgent)
+                            if (tracker._agentType == AgentType.DifferentAgent)
                             {
                                 // A site key can match more than one web, for example one per job,
                                 // and each of those webs fills its own columns in the same site
                                 // node.
-                                tempSites = (from s in _compareView.Webs
+                                tempSites = (from s in tracker.compareDataModelWebs
                                              where s.ServerRelativeUrl == site
                                              select s).AsEnumerable().Select(s => s).ToList();
                             }
                             else
                             {
-                                tempSites = (from s in _compareView.Webs
-                                             where s.SiteId == site
+                                tempSites = (from s in tracker.compareDataModelWebs
+                                             where s.SiteCollectionID == site
                                              select s).AsEnumerable().Select(s => s).ToList();
                             }
 
                             TreeGridNode siteNode = null;
 
-                            if (_compareView.TreeGridView.InvokeRequired)
+                            if (tracker._treeGridView.InvokeRequired)
                             {
                                 // The node is created through the WPF dispatcher when the grid
                                 // reports it is on another thread; siteNode stays null until that
                                 // callback has run.
                                 await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() =>
                                 {
-                                    siteNode = _compareView.TreeGridView.Nodes.Add("");
+                                    siteNode = tracker._treeGridView.Nodes.Add("");
                                 }));
                             }
                             else
                             {
-                                siteNode = _compareView.TreeGridView.Nodes.Add("");
+                                siteNode = tracker._treeGridView.Nodes.Add("");
                             }
                             foreach (Web web in tempSites)
                             {
                                 int columnNumber = 0;
-                                foreach (SPTreeNodeInformation url in _compareView.SelectedJobs)
+                                foreach (SPTreeNodeInformation url in tracker.nodeInfoList)
                                 {
                                     if (web.JobId == url.JobId)
                                     {
                                         string siteUrl = web.Url;
                                         // The site image is set each time a web matches a job; the
                                         // cell text is the web's URL for that job's column.
-                                        siteNode.Image = _compareView.TreeImageList.Images["site"];
+                                        siteNode.Image = tracker._imageList.Images["site"];
                                         siteNode.Cells[columnNumber].Value = siteUrl;
                                         // Feature rows are built only for webs that have a
                                         // WebFeatures collection; a web where it is null still
@@ -276,7 +276,7 @@ namespace Pelvera.SPInsight.Compare
 
                                             foreach (CompareSiteFeatureViewModel siteFeature in siteFeatures)
                                             {
-                                                if (_compareView.CurrentAgentType == AgentType.DifferentAgent)
+                                                if (tracker._agentType == AgentType.DifferentAgent)
                                                 {
                                                     featuresName.Add(siteFeature.SiteFeatureName);
                                                 }
@@ -302,7 +302,7 @@ namespace Pelvera.SPInsight.Compare
                                                 {
                                                     int featureColumnNumber = 0;
                                                     List<CompareSiteFeatureViewModel> tempsiteFeatures = new List<CompareSiteFeatureViewModel>();
-                                                    if (_compareView.CurrentAgentType == AgentType.DifferentAgent)
+                                                    if (tracker._agentType == AgentType.DifferentAgent)
                                                     {
                                                         tempsiteFeatures = (from lists in siteFeatures
                                                                             where lists.SiteFeatureName == feature
@@ -318,7 +318,7 @@ namespace Pelvera.SPInsight.Compare
                                                     if (tempsiteFeatures.Count > 0)
                                                     {
                                                         TreeGridNode siteFeaturerow = null;
-                                                        if (_compareView.TreeGridView.InvokeRequired)
+                                                        if (tracker._treeGridView.InvokeRequired)
                                                         {
                                                             // The await only waits for the dispatcher to accept
                                                             // the work; siteFeaturerow is assigned inside the
@@ -333,7 +333,7 @@ namespace Pelvera.SPInsight.Compare
                                                         {
                                                             siteFeaturerow = siteNode.Nodes.Add("");
                                                         }
-                                                        foreach (SPTreeNodeInformation jobNode in _compareView.SelectedJobs)
+                                                        foreach (SPTreeNodeInformation jobNode in tracker.nodeInfoList)
                                                         {
                                                             // For each job column, every feature of this name or
                                                             // id whose JobId equals the job's writes into the
@@ -367,9 +367,9 @@ namespace Pelvera.SPInsight.Compare
                                                                     // The feature image is set only when an image list
                                                                     // exists; the site image above does not check for a
                                                                     // null list.
-                                                                    if (_compareView.TreeImageList != null)
+                                                                    if (tracker._imageList != null)
                                                                     {
-                                                                        siteFeaturerow.Image = _compareView.TreeImageList.Images["Feature.png"];
+                                                                        siteFeaturerow.Image = tracker._imageList.Images["Feature.png"];
                                                                     }
 
                                                                     // Red is set on the whole row as soon as any job's

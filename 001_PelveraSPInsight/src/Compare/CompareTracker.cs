@@ -39,6 +39,7 @@ namespace Pelvera.SPInsight.Compare
         Home home;
         TreeViewUserControl treeViewUserControl;
         internal CancellationTokenSource tokenSource = new CancellationTokenSource();
+        bool _isRenderCompleted;
         List<TreeViewItemData> TreeViewItemDataOld = new List<TreeViewItemData>();
         List<TreeViewItemData> TreeViewItemDataNew = new List<TreeViewItemData>();
         List<TreeViewItemData> NodesTotalInOld = new List<TreeViewItemData>();
@@ -87,6 +88,22 @@ namespace Pelvera.SPInsight.Compare
                 await ProcessHelper.CreateDifference(this);
 
             });
+        }
+
+        /// <summary>
+        /// The node kinds the loaded inventory holds data for, in the order their differences are
+        /// marked.
+        /// </summary>
+        internal List<SPTreeNodeType> LoadedNodeTypes()
+        {
+            List<SPTreeNodeType> types = new List<SPTreeNodeType>();
+            if (compareDataModelFarm.Count > 0)
+                types.Add(SPTreeNodeType.Farm);
+            if (SiteCollectionCollection.Count > 0)
+                types.Add(SPTreeNodeType.Site_Collections);
+            if (compareDataModelWebs.Count > 0)
+                types.Add(SPTreeNodeType.Web);
+            return types;
         }
 
         /// <summary>
@@ -167,6 +184,26 @@ namespace Pelvera.SPInsight.Compare
                 {
                     LoadTreeViewItems(item.Children.ToList(), type);
                 }
+            }
+        }
+    }
+
+    /// <summary>
+    /// Marks the differences of a compare once both sides are loaded.
+    /// </summary>
+    internal static class ProcessHelper
+    {
+        /// <summary>
+        /// Each node kind the inventory holds data for is loaded into its Source/Target tables,
+        /// its changes are tracked and the tree grid is refreshed; a cancelled compare stops here.
+        /// </summary>
+        public static async Task CreateDifference(CompareTracker tracker)
+        {
+            foreach (SPTreeNodeType nodeType in tracker.LoadedNodeTypes())
+            {
+                if (tracker.tokenSource.IsCancellationRequested)
+                    return;
+                await tracker.MergeData(nodeType, true);
             }
         }
     }

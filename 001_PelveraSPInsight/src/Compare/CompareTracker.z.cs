@@ -35,7 +35,7 @@ namespace Pelvera.SPInsight.Compare
             {
                 // Uses a separate context built from the tracker's connection string. TrackChanges
                 // reads the same tables through reportMgr.context.
-                using (var context = new SharePointContext(this.trackerBase.context.GetConnectionString()))
+                using (var context = new SharePointContext(this.trackerBase.DBConnectionString.GetConnectionString()))
                 {
                     try
                     {
@@ -47,7 +47,7 @@ namespace Pelvera.SPInsight.Compare
                         // FirstOrDefault yields the default job id when no node is marked primary.
                         // In that case no source row is written and every captured record is
                         // treated as a target.
-                        var primaryJobID = this.trackerBase.nodeList.Where(m => m.IsPrimary)
+                        var primaryJobID = this.trackerBase.nodeInfoList.Where(m => m.IsPrimary)
                                 .Select(m => m.JobId)
                                 .FirstOrDefault();
 
@@ -56,17 +56,17 @@ namespace Pelvera.SPInsight.Compare
                         // DifferentAgent reports match site collections across jobs by
                         // server-relative URL. Other report types match them by site collection
                         // Id.
-                        if (this.trackerBase.sourceSiteCollectionList != null)
+                        if (this.trackerBase.SiteCollectionCollection != null)
                         {
-                            if (this.trackerBase.reportType == AgentType.DifferentAgent)
+                            if (this.trackerBase._agentType == AgentType.DifferentAgent)
                             {
-                                refSites.AddRange(this.trackerBase.sourceSiteCollectionList.Select(item => item.ServerRelativeURL).ToList());
+                                refSites.AddRange(this.trackerBase.SiteCollectionCollection.Select(item => item.ServerRelativeURL).ToList());
                             }
                             else
-                                refSites.AddRange(this.trackerBase.sourceSiteCollectionList.Select(item => item.Id.ToString()).ToList());
+                                refSites.AddRange(this.trackerBase.SiteCollectionCollection.Select(item => item.Id.ToString()).ToList());
                             // Only the primary job's records can serve as the reference side of a
                             // comparison.
-                            refSiteCollection.AddRange(this.trackerBase.sourceSiteCollectionList.Where(w => w.JobId == primaryJobID));
+                            refSiteCollection.AddRange(this.trackerBase.SiteCollectionCollection.Where(w => w.JobId == primaryJobID));
                         }
 
                         // A site captured by several jobs appears once per job in refSites. The
@@ -79,7 +79,7 @@ namespace Pelvera.SPInsight.Compare
                             CompareSourceSiteCollection CompareSourceItem = new CompareSourceSiteCollection();
                             List<SiteCollection> compareSiteCollectionList = new List<SiteCollection>();
                             int curIndex = 0;
-                            if (this.trackerBase.reportType == AgentType.DifferentAgent)
+                            if (this.trackerBase._agentType == AgentType.DifferentAgent)
                             {
                                 // Stays -1 when the primary job did not capture this site. Then no
                                 // source row is stored and no differences are computed for its
@@ -91,12 +91,12 @@ namespace Pelvera.SPInsight.Compare
 
                             // Collects every job's record for this site, including the primary
                             // one, using the same key as refSites.
-                            if (this.trackerBase.reportType == AgentType.DifferentAgent)
+                            if (this.trackerBase._agentType == AgentType.DifferentAgent)
                             {
-                                compareSiteCollectionList.AddRange(this.trackerBase.sourceSiteCollectionList.Where(item => item.ServerRelativeURL == site).ToList());
+                                compareSiteCollectionList.AddRange(this.trackerBase.SiteCollectionCollection.Where(item => item.ServerRelativeURL == site).ToList());
                             }
                             else
-                                compareSiteCollectionList.AddRange(this.trackerBase.sourceSiteCollectionList.Where(item => item.Id.ToString() == site).ToList());
+                                compareSiteCollectionList.AddRange(this.trackerBase.SiteCollectionCollection.Where(item => item.Id.ToString() == site).ToList());
 
                             foreach (var item in compareSiteCollectionList)
                             {
@@ -105,7 +105,7 @@ namespace Pelvera.SPInsight.Compare
 
                                 // Each record is checked against every node. Only the node whose
                                 // JobId matches the record produces output.
-                                foreach (var m in this.trackerBase.nodeList)
+                                foreach (var m in this.trackerBase.nodeInfoList)
                                 {
                                     if (!curIndex.Equals(-1))
                                     {
@@ -212,7 +212,7 @@ namespace Pelvera.SPInsight.Compare
                         // Runs even after an exception, so pending removals and additions are
                         // committed either way. The result category node is also always added.
                         context.SaveChanges();
-                        this.trackerBase.compnodeList.Add(SPTreeNodeType.CompareSiteCollection, "Site collection settings");
+                        this.trackerBase.dictionarynodes.Add(SPTreeNodeType.CompareSiteCollection, "Site collection settings");
                     }
                 }
             }
@@ -225,15 +225,15 @@ namespace Pelvera.SPInsight.Compare
                 List<CompareTargetSiteCollection> CompareTargetSiteList = new List<CompareTargetSiteCollection>();
                 List<CompareTargetSiteCollection> CompareSourceSiteList = new List<CompareTargetSiteCollection>();
 
-                var compareSourceList = from target in this.trackerBase.reportMgr.context.SourceSiteCollection
+                var compareSourceList = from target in this.trackerBase._spCtx.SourceSiteCollection
                                         select target;
 
-                var compareTargetlist = from source in this.trackerBase.reportMgr.context.TargetSiteCollection
+                var compareTargetlist = from source in this.trackerBase._spCtx.TargetSiteCollection
                                         select source;
 
                 // Targets reached through a source row's TargetSiteCollection, meaning those
                 // linked to a primary record.
-                CompareSourceSiteList = compareSourceList.SelectMany(m => m.TargetSiteCollection).ToList();
+                CompareSourceSiteList = compareSourceList.SelectMany(m => m.TargetedSiteCollection).ToList();
                 CompareTargetSiteList = compareTargetlist.ToList();
 
                 // duplicates keeps the stored target rows that also appear among the linked
@@ -244,7 +244,7 @@ namespace Pelvera.SPInsight.Compare
                 List<string> refSites = new List<string>();
                 // Sites are always grouped by server-relative URL here. The filter inside the
                 // loop, however, uses SiteCollectionId for reports other than DifferentAgent.
-                refSites.AddRange(this.trackerBase.sourceSiteCollectionList.Select(item => item.ServerRelativeURL).ToList());
+                refSites.AddRange(this.trackerBase.SiteCollectionCollection.Select(item => item.ServerRelativeURL).ToList());
                 var uniqueSites = new HashSet<string>(refSites);
 
                 foreach (var site in uniqueSites)
@@ -254,12 +254,12 @@ namespace Pelvera.SPInsight.Compare
                     // SiteCollectionNode is assigned before the next line runs.
                     Application.Current.Dispatcher.Invoke(new Action(delegate()
                     {
-                        SiteCollectionNode = this.trackerBase.compResultMgr.CompResultTreeGridView.Nodes.Add("");
+                        SiteCollectionNode = this.trackerBase._treeGridView.Nodes.Add("");
                     }));
                     SiteCollectionNode.ShowCheckBox = false;
                     // Unlinked targets fall back to their own job id and uniqueId. TargetSite is
                     // the job id of the first linked target for the same site.
-                    if (this.trackerBase.reportType == AgentType.DifferentAgent)
+                    if (this.trackerBase._agentType == AgentType.DifferentAgent)
                         compareSourceNode = duplicates.Where(m => m.ServerRelativeUrl == site).Select(m => new CompareSiteCollectionViewModel()
                         {
                             Title = m.Url,
@@ -267,8 +267,8 @@ namespace Pelvera.SPInsight.Compare
                             ServerRelativeUrl = m.ServerRelativeUrl,
                             SiteCollectionId = m.SiteCollectionId,
                             JobId = m.SourceSiteCollection == null ? m.jobId : m.SourceSiteCollection.jobId,
-                            Status = m.Flag == "Same" ? CompareStatus.Same : CompareStatus.Different,
-                            ChildNodeData = m.Difference,
+                            Flag = m.Flag,
+                            Difference = m.Difference,
                             SiteCollectionUniqueId = m.SourceSiteCollection == null ? m.uniqueId : m.SourceSiteCollection.uniqueId,
                             TargetSite = same.Where(k => k.ServerRelativeUrl == site).Select(k => k.jobId).FirstOrDefault()
                         }).Distinct().ToList();
@@ -280,8 +280,8 @@ namespace Pelvera.SPInsight.Compare
                             ServerRelativeUrl = m.ServerRelativeUrl,
                             SiteCollectionId = m.SiteCollectionId,
                             JobId = m.SourceSiteCollection == null ? m.jobId : m.SourceSiteCollection.jobId,
-                            Status = m.Flag == "Same" ? CompareStatus.Same : CompareStatus.Different,
-                            ChildNodeData = m.Difference,
+                            Flag = m.Flag,
+                            Difference = m.Difference,
                             SiteCollectionUniqueId = m.SourceSiteCollection == null ? m.uniqueId : m.SourceSiteCollection.uniqueId,
                             TargetSite = same.Where(k => k.SiteCollectionId == site).Select(k => k.jobId).FirstOrDefault()
                         }).Distinct().ToList();

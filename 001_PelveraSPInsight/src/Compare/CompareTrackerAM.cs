@@ -21,7 +21,7 @@ namespace Pelvera.SPInsight.Compare
             {
                 // Every database change in this method goes through this one context, and the
                 // finally block below always saves it, even after a failure.
-                using (var context = new SharePointContext(_owner.Repository.GetConnectionString()))
+                using (var context = new SharePointContext(_owner.DBConnectionString.GetConnectionString()))
                 {
                     try
                     {
@@ -32,20 +32,20 @@ namespace Pelvera.SPInsight.Compare
 
                         // If no selected node is primary, this is the default JobId, and
                         // primaryLists below is filtered by that value.
-                        var primaryJobID = _owner.SelectedNodes.Where(m => m.IsPrimary == true).Select(m => m.JobId).FirstOrDefault();
+                        var primaryJobID = _owner.nodeInfoList.Where(m => m.IsPrimary == true).Select(m => m.JobId).FirstOrDefault();
 
                         var primaryLists = new List<List>();
                         var lstProperties = new List<ListProperty>();
-                        if (_owner.Lists != null)
+                        if (_owner.compareDataModelList != null)
                         {
                             // In DifferentAgent mode, lists are matched by title and parent web
                             // URL; otherwise they are matched by list ID.
-                            var sourceProperties = _owner.AgentMode == AgentType.DifferentAgent ?
-                                                    _owner.Lists.Select(lst => new ListProperty()
+                            var sourceProperties = _owner._agentType == AgentType.DifferentAgent ?
+                                                    _owner.compareDataModelList.Select(lst => new ListProperty()
                                                     {
                                                         Title = lst.Title,
                                                         Url = lst.ParentWebUrl
-                                                    }).ToList() : _owner.Lists.Select(lst => new ListProperty()
+                                                    }).ToList() : _owner.compareDataModelList.Select(lst => new ListProperty()
                                                     {
                                                         Id = lst.ID
                                                     }).ToList();
@@ -55,7 +55,7 @@ namespace Pelvera.SPInsight.Compare
                             foreach (var instance in sourceProperties)
                             {
                                 bool existInPrimary;
-                                if (_owner.AgentMode == AgentType.DifferentAgent)
+                                if (_owner._agentType == AgentType.DifferentAgent)
                                 {
                                     // With Scope 3, the title alone is the key, so lists with the
                                     // same title in different webs count as one list.
@@ -68,8 +68,8 @@ namespace Pelvera.SPInsight.Compare
                                     lstProperties.Add(instance);
                             }
                             // primaryLists holds only the lists from the primary job. The index
-                            // found below points into this list, not into _owner.Lists.
-                            primaryLists.AddRange(_owner.Lists.Where(lst => lst.JobId == primaryJobID));
+                            // found below points into this list, not into _owner.compareDataModelList.
+                            primaryLists.AddRange(_owner.compareDataModelList.Where(lst => lst.JobId == primaryJobID));
                         }
                         var uniqueLstProperties = new HashSet<ListProperty>(lstProperties);
                         lstProperties = null;
@@ -81,7 +81,7 @@ namespace Pelvera.SPInsight.Compare
                             // index stays -1 when the list is not in the primary job. In that case
                             // no source row is written and no differences are computed, but target
                             // rows are still written.
-                            if (_owner.AgentMode == AgentType.DifferentAgent)
+                            if (_owner._agentType == AgentType.DifferentAgent)
                             {
                                 if (_owner._settings[0].Scope == 3)
                                     index = primaryLists.FindIndex(lst => (lst.Title == value.Title));
@@ -92,18 +92,18 @@ namespace Pelvera.SPInsight.Compare
                                 index = primaryLists.FindIndex(lst => (lst.ID == value.Id));
                             // updatedLists gathers the matching list from every job, primary and
                             // instances alike, using the same key rule as above.
-                            if (_owner.AgentMode == AgentType.DifferentAgent)
+                            if (_owner._agentType == AgentType.DifferentAgent)
                             {
                                 if (_owner._settings[0].Scope == 3)
-                                    updatedLists.AddRange(_owner.Lists.Where(lst => lst.Title == value.Title).ToList());
+                                    updatedLists.AddRange(_owner.compareDataModelList.Where(lst => lst.Title == value.Title).ToList());
                                 else
-                                    updatedLists.AddRange(_owner.Lists.Where(lst => lst.Title == value.Title && lst.ParentWebUrl == value.Url).ToList());
+                                    updatedLists.AddRange(_owner.compareDataModelList.Where(lst => lst.Title == value.Title && lst.ParentWebUrl == value.Url).ToList());
                             }
                             else
-                                updatedLists.AddRange(_owner.Lists.Where(lst => lst.ID == value.Id).ToList());
+                                updatedLists.AddRange(_owner.compareDataModelList.Where(lst => lst.ID == value.Id).ToList());
                             foreach (var lst in updatedLists)
                             {
-                                foreach (var node in _owner.SelectedNodes)
+                                foreach (var node in _owner.nodeInfoList)
                                 {
                                     #region view insertion
                                     try
@@ -131,7 +131,7 @@ namespace Pelvera.SPInsight.Compare
                                                     // A URL with no '/' after position 0 makes IndexOf
                                                     // return -1, Substring then throws, and the catch
                                                     // below logs it, so that list's views are left out.
-                                                    if (_owner.AgentMode == AgentType.DifferentAgent)
+                                                    if (_owner._agentType == AgentType.DifferentAgent)
                                                         viewIds.AddRange(viewList.ListViews.Select(view => view.Url.Substring(view.Url.IndexOf('/', 1))).ToList());
                                                     else
                                                         viewIds.AddRange(viewList.ListViews.Select(view => view.ID).ToList());
@@ -161,7 +161,7 @@ namespace Pelvera.SPInsight.Compare
                                             Pelvera.SPInsight.Core.Models.DataModels.ListView spsViewA = new Pelvera.SPInsight.Core.Models.DataModels.ListView();
                                             foreach (var instanceList in updatedLists)
                                             {
-                                                foreach (var instanceNode in _owner.SelectedNodes)
+                                                foreach (var instanceNode in _owner.nodeInfoList)
                                                 {
                                                     if (instanceNode.JobId != instanceList.JobId)
                                                         continue;
@@ -172,12 +172,12 @@ namespace Pelvera.SPInsight.Compare
                                                     {
                                                         //Get the values for source
                                                         int sourceViewUid = 0;
-                                                        if (_owner.AgentMode == AgentType.DifferentAgent)
+                                                        if (_owner._agentType == AgentType.DifferentAgent)
                                                             spsViewA = primaryLists[index].ListViews.Where(myItem => myItem.Url.Substring(myItem.Url.IndexOf('/', 1)) == item).FirstOrDefault();
                                                         else
                                                             spsViewA = primaryLists[index].ListViews.Where(myItem => myItem.ID == item).FirstOrDefault();
 
-                                                        if (_owner.AgentMode == AgentType.DifferentAgent)
+                                                        if (_owner._agentType == AgentType.DifferentAgent)
                                                             sourceViewUid = primaryLists[index].ListViews.FindIndex(delegate(Pelvera.SPInsight.Core.Models.DataModels.ListView myItem) { return (myItem.Url.Substring(myItem.Url.IndexOf('/', 1)) == item); });
                                                         else
                                                             sourceViewUid = primaryLists[index].ListViews.FindIndex(delegate(Pelvera.SPInsight.Core.Models.DataModels.ListView myItem) { return (myItem.ID == item); });
@@ -228,7 +228,7 @@ namespace Pelvera.SPInsight.Compare
                                                         continue;
 
                                                     //Get the values for clone
-                                                    if (_owner.AgentMode == AgentType.DifferentAgent)
+                                                    if (_owner._agentType == AgentType.DifferentAgent)
                                                         targetViewA = instanceList.ListViews.Where(myItem => myItem.Url.Substring(myItem.Url.IndexOf('/', 1)) == item).FirstOrDefault();
                                                     else
                                                         targetViewA = instanceList.ListViews.Where(myItem => myItem.ID == item).FirstOrDefault();
@@ -332,7 +332,7 @@ namespace Pelvera.SPInsight.Compare
                         context.SaveChanges();
                         // The Views tab is marked as compared on every run, whether it succeeded
                         // or failed.
-                        _owner.ComparedTabs.Add(SPTreeNodeType.View, "Views");
+                        _owner.dictionarynodes.Add(SPTreeNodeType.View, "Views");
                     }
                 }
             }

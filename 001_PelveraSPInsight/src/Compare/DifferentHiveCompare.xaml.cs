@@ -26,9 +26,9 @@ namespace Pelvera.SPInsight.Compare
             {
                 try
                 {
-                    owner.treeGridDifferentHive.Nodes.Clear();
+                    owner._treeGridView.Nodes.Clear();
                     var comparer = new CompareSiteGroupComparer();
-                    using (var context = new SharePointContext(owner.processInfo.GetConnectionString()))
+                    using (var context = new SharePointContext(owner.DBConnectionString.GetConnectionString()))
                     {
                         List<CompareTargetGroup> newAllCompareTargetGroup = new List<CompareTargetGroup>();
                         List<CompareTargetGroup> uniquetargetGroup = new List<CompareTargetGroup>();
@@ -51,7 +51,7 @@ namespace Pelvera.SPInsight.Compare
                         var siteGroupRows = new List<CompareGroupViewModel>();
                         // Deleted rows carry no Flag or Difference, so they never turn red and
                         // their details hold no differences.
-                        if (owner.trectrChanges._trackChangesType.Contains(ShowTrackChangesType.DeletedGroup))
+                        if (owner._treelistView._trackChangesType.Contains(ShowTrackChangesType.DeletedGroup))
                         {
                             foreach (var data in sourceGroup)
                             {
@@ -70,7 +70,7 @@ namespace Pelvera.SPInsight.Compare
                             }
                         }
 
-                        if (owner.trectrChanges._trackChangesType.Contains(ShowTrackChangesType.MatchDifference))
+                        if (owner._treelistView._trackChangesType.Contains(ShowTrackChangesType.MatchDifference))
                         {
                             foreach (var diff in newAllCompareTargetGroup)
                             {
@@ -118,7 +118,7 @@ namespace Pelvera.SPInsight.Compare
                             }
                         }
 
-                        if (owner.trectrChanges._trackChangesType.Contains(ShowTrackChangesType.MatchNoDifference))
+                        if (owner._treelistView._trackChangesType.Contains(ShowTrackChangesType.MatchNoDifference))
                         {
                             foreach (var data in uniquetargetGroup)
                             {
@@ -162,7 +162,7 @@ namespace Pelvera.SPInsight.Compare
                         }
 
                         // New rows are added with no duplicate check.
-                        if (owner.trectrChanges._trackChangesType.Contains(ShowTrackChangesType.New))
+                        if (owner._treelistView._trackChangesType.Contains(ShowTrackChangesType.New))
                         {
                             foreach (var data in targetGroup)
                             {
@@ -189,7 +189,7 @@ namespace Pelvera.SPInsight.Compare
                             // The site key depends on the agent. DifferentAgent matches sites by
                             // server-relative URL and other agents by SiteId, and the web lookup
                             // below uses the same choice. Both places must be changed together.
-                            if (owner.agent == AgentType.DifferentAgent)
+                            if (owner._agentType == AgentType.DifferentAgent)
                             {
                                 nodelist.Add(siteNode.ServerRelativeUrl);
                             }
@@ -205,39 +205,39 @@ namespace Pelvera.SPInsight.Compare
 
                         foreach (var site in newSiteNodeList)
                         {
-                            TreeGridView.TreeGridNode siteNode = null;
+                            TreeGridNode siteNode = null;
                             List<Web> hives = new List<Web>();
-                            if (owner.agent == AgentType.DifferentAgent)
+                            if (owner._agentType == AgentType.DifferentAgent)
                             {
-                                hives = owner.list_webs.Where(m => site.ToString() == m.targetWebServerRelativeUrl)
+                                hives = owner.compareDataModelWebs.Where(m => site.ToString() == m.ServerRelativeUrl)
                                     .AsEnumerable().ToList();
                             }
                             else
                             {
-                                hives = owner.list_webs.Where(m => site.ToString() == m.targetWebId)
+                                hives = owner.compareDataModelWebs.Where(m => site.ToString() == m.ID)
                                     .AsEnumerable().ToList();
                             }
 
-                            if (owner.treeGridDifferentHive.InvokeRequired)
+                            if (owner._treeGridView.InvokeRequired)
                             {
                                 // The awaited BeginInvoke finishes only when the add has run, so
                                 // siteNode is set before the cells below are written. Without the
                                 // await, siteNode could still be null at that point.
                                 await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(delegate ()
                                 {
-                                    siteNode = owner.treeGridDifferentHive.Nodes.Add("");
+                                    siteNode = owner._treeGridView.Nodes.Add("");
                                 }));
                             }
                             else
                             {
-                                siteNode = owner.treeGridDifferentHive.Nodes.Add("");
+                                siteNode = owner._treeGridView.Nodes.Add("");
                             }
 
                             foreach (var web in hives)
                             {
                                 int newSiteCounter = 0;
 
-                                var webtrackerProperty = owner.comparePair;
+                                var webtrackerProperty = owner.nodeInfoList;
                                 // newSiteCounter is reset for each web and advances once per
                                 // compare pair. The site URL is written only into the column whose
                                 // pair JobId equals the web's JobId.
@@ -246,7 +246,7 @@ namespace Pelvera.SPInsight.Compare
                                     if (web.JobId == site_node.JobId)
                                     {
                                         var siteValue = web.Url;
-                                        siteNode.Image = owner.treeGridImages.Images["site"];
+                                        siteNode.Image = owner._imageList.Images["site"];
                                         var headerCell = siteNode.Cells[newSiteCounter];
                                         headerCell.Value = siteValue;
 
@@ -259,7 +259,7 @@ namespace Pelvera.SPInsight.Compare
                                                 // Groups are keyed by name for DifferentAgent and by
                                                 // SiteGroupId otherwise, the same choice used when
                                                 // the matching rows are selected below.
-                                                if (owner.agent == AgentType.DifferentAgent)
+                                                if (owner._agentType == AgentType.DifferentAgent)
                                                 { nodeList.Add(siteNodee.SiteGroupName); }
                                                 else { nodeList.Add(siteNodee.SiteGroupId); }
 
@@ -286,7 +286,7 @@ namespace Pelvera.SPInsight.Compare
 
                                                 int siteCounter = 0;
                                                 List<CompareGroupViewModel> userMembershipFlag = new List<CompareGroupViewModel>();
-                                                if (owner.agent == AgentType.DifferentAgent)
+                                                if (owner._agentType == AgentType.DifferentAgent)
                                                 {
 
                                                     userMembershipFlag = siteGroupRows.Where(m => m.SiteGroupName == column.ToString()).ToList();
@@ -298,8 +298,8 @@ namespace Pelvera.SPInsight.Compare
 
                                                 if (userMembershipFlag.Count > 0)
                                                 {
-                                                    TreeGridView.TreeGridNode siteGrouprow = null;
-                                                    if (owner.treeGridDifferentHive.InvokeRequired)
+                                                    TreeGridNode siteGrouprow = null;
+                                                    if (owner._treeGridView.InvokeRequired)
                                                     {
                                                         // Awaited for the same reason as the site node:
                                                         // siteGrouprow must exist before its cells are set
@@ -314,7 +314,7 @@ namespace Pelvera.SPInsight.Compare
                                                         siteGrouprow = siteNode.Nodes.Add("");
                                                     }
 
-                                                    foreach (var compareProperty in owner.comparePair)
+                                                    foreach (var compareProperty in owner.nodeInfoList)
                                                     {
                                                         foreach (var user in userMembershipFlag)
                                                         {
@@ -341,7 +341,7 @@ namespace Pelvera.SPInsight.Compare
                                                                 // came from. A pair with no matching row leaves its
                                                                 // cell empty, and that cell's image is hidden below.
                                                                 var groupHeaderCell = siteGrouprow.Cells[siteCounter];
-                                                                siteGrouprow.Image = owner.treeGridImages.Images["groups"];
+                                                                siteGrouprow.Image = owner._imageList.Images["groups"];
                                                                 groupHeaderCell.Value = webValue;
 
                                                                 // One row marked Different colours the whole group

@@ -4,12 +4,10 @@ using System.Threading.Tasks;
 namespace Pelvera.SPInsight.Compare
 {
     /// <summary>
-    /// This is the contract each data tracker implements for loading and displaying changes.
+    /// This is the mark each data tracker carries; each loads and tracks its changes through its own Load/TrackChanges forms.
     /// </summary>
     public interface ITracker : IDisposable
     {
-        Task Load();
         void Dispose();
-        Task TrackChanges();
     }
 }

@@ -32,9 +32,9 @@ namespace Pelvera.SPInsight.Compare
                 {
                     // Clears the grid first so that calling this again replaces the rows instead
                     // of adding a second copy of them.
-                    this.fxb.fjs.Nodes.Clear();
+                    this.fxb._treeGridView.Nodes.Clear();
                     CompareListContentTypeComparer comparer = new CompareListContentTypeComparer();
-                    using (SharePointContext context = new SharePointContext(this.fxb.fjk.GetConnectionString()))
+                    using (SharePointContext context = new SharePointContext(this.fxb.DBConnectionString.GetConnectionString()))
                     {
                         List<CompareTargetListContentType> differentContentTypes = new List<CompareTargetListContentType>();
                         List<CompareTargetListContentType> sameContentTypes = new List<CompareTargetListContentType>();
@@ -64,7 +64,7 @@ namespace Pelvera.SPInsight.Compare
                         // Each block below adds rows only when its change kind is selected in
                         // _trackChangesType. If no kind is selected, the list stays empty and the
                         // grid ends up with no rows.
-                        if (this.fxb.fjr._trackChangesType.Contains(ShowTrackChangesType.SourceOnly))
+                        if (this.fxb._treelistView._trackChangesType.Contains(ShowTrackChangesType.SourceOnly))
                         {
                             foreach (CompareSourceListContentType sourceContentType in sourceOnlyContentTypes)
                             {
@@ -81,7 +81,7 @@ namespace Pelvera.SPInsight.Compare
                                 listContentTypes.Add(viewModel);
                             }
                         }
-                        if (this.fxb.fjr._trackChangesType.Contains(ShowTrackChangesType.Different))
+                        if (this.fxb._treelistView._trackChangesType.Contains(ShowTrackChangesType.Different))
                         {
                             foreach (CompareTargetListContentType targetContentType in differentContentTypes)
                             {
@@ -123,7 +123,7 @@ namespace Pelvera.SPInsight.Compare
                                 }
                             }
                         }
-                        if (this.fxb.fjr._trackChangesType.Contains(ShowTrackChangesType.Same))
+                        if (this.fxb._treelistView._trackChangesType.Contains(ShowTrackChangesType.Same))
                         {
                             foreach (CompareTargetListContentType targetContentType in sameContentTypes)
                             {
@@ -162,7 +162,7 @@ namespace Pelvera.SPInsight.Compare
                                 }
                             }
                         }
-                        if (this.fxb.fjr._trackChangesType.Contains(ShowTrackChangesType.TargetOnly))
+                        if (this.fxb._treelistView._trackChangesType.Contains(ShowTrackChangesType.TargetOnly))
                         {
                             foreach (CompareTargetListContentType targetContentType in targetOnlyContentTypes)
                             {
@@ -181,39 +181,39 @@ namespace Pelvera.SPInsight.Compare
                                 listContentTypes.Add(viewModel);
                             }
                         }
-                        List<t> listProperties = new List<t>();
+                        List<ListProperty> listProperties = new List<ListProperty>();
                         foreach (CompareListContentTypeViewModel listContentTypemodel in listContentTypes)
                         {
-                            List<t> matchedLists = null;
+                            List<ListProperty> matchedLists = null;
                             // With DifferentAgent, lists are matched by title plus parent web URL.
                             // Otherwise they are matched by list ID, and only Id is filled in.
-                            if (this.fxb.gMqFL == AgentType.DifferentAgent)
+                            if (this.fxb._agentType == AgentType.DifferentAgent)
                             {
-                                matchedLists = this.fxb.fo4tZ.Where(lst => lst.Title == listContentTypemodel.ListName && lst.ParentWebUrl == listContentTypemodel.ParentWebUrl).Select(lst => new t { Title = lst.Title, Url = lst.ParentWebUrl }).ToList<t>();
+                                matchedLists = this.fxb.compareDataModelList.Where(lst => lst.Title == listContentTypemodel.ListName && lst.ParentWebUrl == listContentTypemodel.ParentWebUrl).Select(lst => new ListProperty { Title = lst.Title, Url = lst.ParentWebUrl }).ToList<ListProperty>();
                             }
                             else
                             {
-                                matchedLists = this.fxb.fo4tZ.Where(lst => lst.ID == listContentTypemodel.ListId).Select(lst => new t { Id = lst.ID }).ToList<t>();
+                                matchedLists = this.fxb.compareDataModelList.Where(lst => lst.ID == listContentTypemodel.ListId).Select(lst => new ListProperty { Id = lst.ID }).ToList<ListProperty>();
                             }
-                            foreach (t lstproperty in matchedLists)
+                            foreach (ListProperty lstproperty in matchedLists)
                             {
                                 // Skips a key that has already been collected, so each list key
                                 // appears once in listProperties.
                                 bool exists = false;
-                                if (this.fxb.gMqFL == AgentType.DifferentAgent)
+                                if (this.fxb._agentType == AgentType.DifferentAgent)
                                 {
                                     if (this.fxb._settings[0].Scope == 3)
                                     {
-                                        exists = listProperties.Where(p => p.Title == lstproperty.Title && p.Url == lstproperty.Url).Count<t>() > 0;
+                                        exists = listProperties.Where(p => p.Title == lstproperty.Title && p.Url == lstproperty.Url).Count<ListProperty>() > 0;
                                     }
                                     else
                                     {
-                                        exists = listProperties.Where(p => p.Url == lstproperty.Url && p.Title == lstproperty.Title).Count<t>() > 0;
+                                        exists = listProperties.Where(p => p.Url == lstproperty.Url && p.Title == lstproperty.Title).Count<ListProperty>() > 0;
                                     }
                                 }
                                 else
                                 {
-                                    exists = listProperties.Where(p => p.Id == lstproperty.Id).Count<t>() > 0;
+                                    exists = listProperties.Where(p => p.Id == lstproperty.Id).Count<ListProperty>() > 0;
                                 }
                                 if (!exists)
                                 {
@@ -221,41 +221,41 @@ namespace Pelvera.SPInsight.Compare
                                 }
                             }
                         }
-                        HashSet<t> distinctListProperties = new HashSet<t>(listProperties);
-                        foreach (t listproperty in distinctListProperties)
+                        HashSet<ListProperty> distinctListProperties = new HashSet<ListProperty>(listProperties);
+                        foreach (ListProperty listproperty in distinctListProperties)
                         {
                             // Collects every list that shares this key, one per compared job. All
                             // of them share the single parent row created below.
                             List<List> lists = new List<List>();
-                            if (this.fxb.gMqFL == AgentType.DifferentAgent)
+                            if (this.fxb._agentType == AgentType.DifferentAgent)
                             {
                                 if (this.fxb._settings[0].Scope == 3)
                                 {
-                                    lists = this.fxb.fo4tZ.Where(l => l.Title == listproperty.Title && l.ParentWebUrl == listproperty.Url).AsEnumerable<List>().ToList<List>();
+                                    lists = this.fxb.compareDataModelList.Where(l => l.Title == listproperty.Title && l.ParentWebUrl == listproperty.Url).AsEnumerable<List>().ToList<List>();
                                 }
                                 else
                                 {
-                                    lists = this.fxb.fo4tZ.Where(l => l.ParentWebUrl == listproperty.Url && l.Title == listproperty.Title).AsEnumerable<List>().ToList<List>();
+                                    lists = this.fxb.compareDataModelList.Where(l => l.ParentWebUrl == listproperty.Url && l.Title == listproperty.Title).AsEnumerable<List>().ToList<List>();
                                 }
                             }
                             else
                             {
-                                lists = this.fxb.fo4tZ.Where(l => l.ID == listproperty.Id).AsEnumerable<List>().ToList<List>();
+                                lists = this.fxb.compareDataModelList.Where(l => l.ID == listproperty.Id).AsEnumerable<List>().ToList<List>();
                             }
                             TreeGridNode listNode = null;
                             // When called off the UI thread, the node is added through the WPF
                             // dispatcher. Awaiting the operation makes sure listNode has been
                             // assigned before the code below reads it.
-                            if (this.fxb.fjs.InvokeRequired)
+                            if (this.fxb._treeGridView.InvokeRequired)
                             {
                                 await System.Windows.Application.Current.Dispatcher.BeginInvoke((Action)(() =>
                                 {
-                                    listNode = this.fxb.fjs.Nodes.Add("");
+                                    listNode = this.fxb._treeGridView.Nodes.Add("");
                                 }), new object[0]);
                             }
                             else
                             {
-                                listNode = this.fxb.fjs.Nodes.Add("");
+                                listNode = this.fxb._treeGridView.Nodes.Add("");
                             }
                             foreach (List list in lists)
                             {
@@ -263,7 +263,7 @@ namespace Pelvera.SPInsight.Compare
                                 // job, so a list only fills the column of the job it belongs to,
                                 // and the other columns stay empty.
                                 int columnIndex = 0;
-                                foreach (SPTreeNodeInformation nodeInformation in this.fxb.fjo)
+                                foreach (SPTreeNodeInformation nodeInformation in this.fxb.nodeInfoList)
                                 {
                                     if (list.JobId == nodeInformation.JobId)
                                     {
@@ -295,8 +295,8 @@ namespace Pelvera.SPInsight.Compare
                                         // The image key is the file name with any query string
                                         // removed. For example, "/_layouts/images/itdl.png?rev=23"
                                         // becomes "itdl.png".
-                                        listNode.Image = this.fxb.fjt.Images[Path.GetFileName(list.ImageUrl).Split('?').First<string>()];
-                                        var listUrl = this.fxb.fo4tZ.Where(m => m.ID == list.ID).Select(m => new { Url = string.Concat(m.SiteUrl, "/", m.RootFolder) }).FirstOrDefault();
+                                        listNode.Image = this.fxb._imageList.Images[Path.GetFileName(list.ImageUrl).Split('?').First<string>()];
+                                        var listUrl = this.fxb.compareDataModelList.Where(m => m.ID == list.ID).Select(m => new { Url = string.Concat(m.SiteUrl, "/", m.RootFolder) }).FirstOrDefault();
                                         DataGridViewCell listCell = listNode.Cells[columnIndex];
                                         listCell.Value = listTitle;
                                         listCell.ToolTipText = listUrl.Url;
@@ -308,7 +308,7 @@ namespace Pelvera.SPInsight.Compare
                                                 // Content types are keyed by name for DifferentAgent
                                                 // and by content type ID otherwise. This matches the
                                                 // way lists are matched above.
-                                                if (this.fxb.gMqFL == AgentType.DifferentAgent)
+                                                if (this.fxb._agentType == AgentType.DifferentAgent)
                                                 {
                                                     if (this.fxb._settings[0].Scope == 3)
                                                     {
@@ -343,7 +343,7 @@ namespace Pelvera.SPInsight.Compare
                                                 }
                                                 int jobIndex = 0;
                                                 List<CompareListContentTypeViewModel> matchedContentTypes = new List<CompareListContentTypeViewModel>();
-                                                if (this.fxb.gMqFL == AgentType.DifferentAgent)
+                                                if (this.fxb._agentType == AgentType.DifferentAgent)
                                                 {
                                                     if (this.fxb._settings[0].Scope == 3)
                                                     {
@@ -367,7 +367,7 @@ namespace Pelvera.SPInsight.Compare
                                                 // Uses the same dispatcher pattern as the list node.
                                                 // listContentTyperow must be set before its cells
                                                 // are touched.
-                                                if (this.fxb.fjs.InvokeRequired)
+                                                if (this.fxb._treeGridView.InvokeRequired)
                                                 {
                                                     await System.Windows.Application.Current.Dispatcher.BeginInvoke((Action)(() =>
                                                     {
@@ -381,7 +381,7 @@ namespace Pelvera.SPInsight.Compare
                                                 // jobIndex moves one column per job whether or not
                                                 // that job has this content type. This keeps the
                                                 // cells lined up with the list columns.
-                                                foreach (SPTreeNodeInformation jobNode in this.fxb.fjo)
+                                                foreach (SPTreeNodeInformation jobNode in this.fxb.nodeInfoList)
                                                 {
                                                     foreach (CompareListContentTypeViewModel contentTypeModel in matchedContentTypes)
                                                     {
@@ -402,7 +402,7 @@ namespace Pelvera.SPInsight.Compare
                                                             comparisonDetails.Add(details);
                                                             string contentTypeName = contentTypeModel.ListContentTypeName;
                                                             DataGridViewCell contentTypeCell = listContentTyperow.Cells[jobIndex];
-                                                            listContentTyperow.Image = this.fxb.fjt.Images["ContentType"];
+                                                            listContentTyperow.Image = this.fxb._imageList.Images["ContentType"];
                                                             contentTypeCell.Value = contentTypeName;
                                                             // Red is set on the row's default style, so a single
                                                             // "Different" entry for any job colors the whole

@@ -18,7 +18,7 @@ namespace Pelvera.SPInsight.Compare
         {
             internal async Task LoadListEventReceiversAsync()
             {
-                using (SharePointContext context = new SharePointContext(IntoBase._dataManager.GetConnectionString()))
+                using (SharePointContext context = new SharePointContext(IntoBase.DBConnectionString.GetConnectionString()))
                 {
                     try
                     {
@@ -31,12 +31,12 @@ namespace Pelvera.SPInsight.Compare
                             context.TargetListEventRecievers.RemoveRange(context.TargetListEventRecievers);
                             // FirstOrDefault yields 0 when no node is primary, so no list matches
                             // and every pos below is -1.
-                            int primaryJobID = (from m in IntoBase._treenodeInfo
+                            int primaryJobID = (from m in IntoBase.nodeInfoList
                                                 where m.IsPrimary
                                                 select m.JobId).FirstOrDefault<int>();
                             List<List> respectiveListEventReceievers = new List<List>();
                             List<ListProperty> uniqueLists = new List<ListProperty>();
-                            if (IntoBase._curLists != null)
+                            if (IntoBase.compareDataModelList != null)
                             {
                                 IEnumerable<ListProperty> enumerable;
                                 // Lists from different agents are identified by title, plus parent
@@ -45,7 +45,7 @@ namespace Pelvera.SPInsight.Compare
                                 // below and must be kept in step.
                                 if (IntoBase._agentType == AgentType.DifferentAgent)
                                 {
-                                    enumerable = from lst in IntoBase._curLists
+                                    enumerable = from lst in IntoBase.compareDataModelList
                                                  select new ListProperty
                                                  {
                                                      Title = lst.Title,
@@ -54,7 +54,7 @@ namespace Pelvera.SPInsight.Compare
                                 }
                                 else
                                 {
-                                    enumerable = from lst in IntoBase._curLists
+                                    enumerable = from lst in IntoBase.compareDataModelList
                                                  select new ListProperty
                                                  {
                                                      Id = lst.ID
@@ -71,7 +71,7 @@ namespace Pelvera.SPInsight.Compare
                                         // At web scope, lists with equal titles are treated as one
                                         // list regardless of URL. Only the first entry of
                                         // _settings decides the scope.
-                                        if (IntoBase._settings[0].Scope == (AgentScope)ScopeEnum.Web)
+                                        if (IntoBase._settings[0].Scope == (int)ScopeType.Web)
                                         {
                                             exists = uniqueLists.Where(m => m.Title == lstproperty.Title).Count() > 0;
                                         }
@@ -92,7 +92,7 @@ namespace Pelvera.SPInsight.Compare
                                 // Only lists from the primary job are kept here; pos below indexes
                                 // into this list, and -1 means the primary job has no list
                                 // matching that key.
-                                respectiveListEventReceievers.AddRange(IntoBase._curLists.Where(m => m.JobId == primaryJobID));
+                                respectiveListEventReceievers.AddRange(IntoBase.compareDataModelList.Where(m => m.JobId == primaryJobID));
                             }
                             // The HashSet adds no further deduplication beyond the loop above,
                             // unless ListProperty defines its own equality.
@@ -103,7 +103,7 @@ namespace Pelvera.SPInsight.Compare
                                 int pos = 0;
                                 if (IntoBase._agentType == AgentType.DifferentAgent)
                                 {
-                                    if (IntoBase._settings[0].Scope == (AgentScope)ScopeEnum.Web)
+                                    if (IntoBase._settings[0].Scope == (int)ScopeType.Web)
                                     {
                                         pos = respectiveListEventReceievers.FindIndex(m => m.Title == listproperty.Title);
                                     }
@@ -118,22 +118,22 @@ namespace Pelvera.SPInsight.Compare
                                 }
                                 if (IntoBase._agentType == AgentType.DifferentAgent)
                                 {
-                                    if (IntoBase._settings[0].Scope == (AgentScope)ScopeEnum.Web)
+                                    if (IntoBase._settings[0].Scope == (int)ScopeType.Web)
                                     {
-                                        sourceListEventReceievers.AddRange(IntoBase._curLists.Where(m => m.Title == listproperty.Title).ToList());
+                                        sourceListEventReceievers.AddRange(IntoBase.compareDataModelList.Where(m => m.Title == listproperty.Title).ToList());
                                     }
                                     else
                                     {
-                                        sourceListEventReceievers.AddRange(IntoBase._curLists.Where(m => m.Title == listproperty.Title && m.ParentWebUrl == listproperty.Url).ToList());
+                                        sourceListEventReceievers.AddRange(IntoBase.compareDataModelList.Where(m => m.Title == listproperty.Title && m.ParentWebUrl == listproperty.Url).ToList());
                                     }
                                 }
                                 else
                                 {
-                                    sourceListEventReceievers.AddRange(IntoBase._curLists.Where(m => m.ID == listproperty.Id).ToList());
+                                    sourceListEventReceievers.AddRange(IntoBase.compareDataModelList.Where(m => m.ID == listproperty.Id).ToList());
                                 }
                                 foreach (List list in sourceListEventReceievers)
                                 {
-                                    foreach (SPTreeNodeInformation info in IntoBase._treenodeInfo)
+                                    foreach (SPTreeNodeInformation info in IntoBase.nodeInfoList)
                                     {
                                         if (list.JobId != info.JobId)
                                         {
@@ -175,7 +175,7 @@ namespace Pelvera.SPInsight.Compare
                                             EventReceiver listEventReceiver = new EventReceiver();
                                             foreach (List targetList in sourceListEventReceievers)
                                             {
-                                                foreach (SPTreeNodeInformation node in IntoBase._treenodeInfo)
+                                                foreach (SPTreeNodeInformation node in IntoBase.nodeInfoList)
                                                 {
                                                     if (node.JobId != targetList.JobId)
                                                     {
@@ -357,7 +357,7 @@ namespace Pelvera.SPInsight.Compare
                         // still committed and the event receiver status is always reported. If
                         // this SaveChanges throws, the status is not added.
                         context.SaveChanges();
-                        IntoBase._globalStatus.Add(SPTreeNodeType.EventReceiver, "Event receivers");
+                        IntoBase.dictionarynodes.Add(SPTreeNodeType.EventReceiver, "Event receivers");
                     }
                 }
             }

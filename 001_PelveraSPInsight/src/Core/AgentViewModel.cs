@@ -282,6 +282,61 @@ namespace Pelvera.SPInsight.Core
                 OnPropertyChanged("DisconnectedVisibility");
             }
         }
+
+        /// <summary>
+        /// The SQL Server instance the agent reported.
+        /// </summary>
+        private string sqlServerInstance = "";
+        public string SQLServerInstance
+        {
+            get { return sqlServerInstance; }
+            set
+            {
+                sqlServerInstance = value;
+                OnPropertyChanged("SQLServerInstance");
+            }
+        }
+
+        /// <summary>
+        /// Further values the agent reported, by name.
+        /// </summary>
+        public System.Collections.Generic.Dictionary<string, object> ExtendedProperties { get; set; }
+
+        /// <summary>
+        /// The agent this row stands for (the row itself), as the agent manager names it.
+        /// </summary>
+        public AgentViewModel CurrentAgent
+        {
+            get { return this; }
+        }
+
+        /// <summary>
+        /// Pack URI of the icon shown beside the agent's status.
+        /// </summary>
+        private string agentIconSource = "";
+        public string AgentIconSource
+        {
+            get { return agentIconSource; }
+            set
+            {
+                agentIconSource = value;
+                OnPropertyChanged("AgentIconSource");
+            }
+        }
+
+        /// <summary>
+        /// Brush of the status mark: the ConnectedBrush or ErrorBrush resource after a ping.
+        /// </summary>
+        private System.Windows.Media.Brush statusBrush;
+        public System.Windows.Media.Brush StatusBrush
+        {
+            get { return statusBrush; }
+            set
+            {
+                statusBrush = value;
+                OnPropertyChanged("StatusBrush");
+            }
+        }
         #endregion
 
     }

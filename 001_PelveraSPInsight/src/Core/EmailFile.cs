@@ -23,6 +23,7 @@ using System.Net.NetworkInformation;
 using System.Text.RegularExpressions;
 using System.Security.Cryptography;
 using ErrorLog = Pelvera.Windows.Application.Logging.ErrorLog;
+using ExportSettings = Pelvera.SPInsight.Core.Models.ExportSettings;
 
 namespace Pelvera.SPInsight.Core
 {

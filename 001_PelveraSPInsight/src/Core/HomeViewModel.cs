@@ -9,5 +9,8 @@ namespace Pelvera.SPInsight.Core
     public class HomeViewModel : ViewModelBase
     {
         public ObservableCollection<AgentViewModel> AgentCollection { get; set; } = new ObservableCollection<AgentViewModel>();
+
+        /// <summary>The agent connected now; the agent list copies each reported agent's details into it.</summary>
+        public AgentViewModel agent { get; set; } = new AgentViewModel();
     }
 }

@@ -91,6 +91,31 @@ namespace Pelvera.SPInsight.Core
         public Guid WebApplicationUniqueId { get; set; }
 
         public string portNumber { get; set; }
+
+        /// <summary>The agent name (agentName), as the provisioning code names it.</summary>
+        public string AgentName { get { return agentName; } set { agentName = value; } }
+
+        /// <summary>The url (webUrl); for a provisioned farm, the farm's name.</summary>
+        public string Url { get { return webUrl; } set { webUrl = value; } }
+
+        public string Username { get { return userName; } set { userName = value; } }
+
+        public string Password { get; set; }
+
+        /// <summary>The ProvisionAgents row of the agent.</summary>
+        public int AgentID { get; set; }
+
+        public string FarmName { get; set; }
+
+        /// <summary>The server the agent runs on.</summary>
+        public string MachineName { get; set; }
+
+        public bool IsLocalMachine { get; set; }
+
+        public string AgentImage { get; set; }
+
+        /// <summary>The process of the farm in memory, when one is known.</summary>
+        public int? MemoryProcessId { get; set; }
     }
 
 

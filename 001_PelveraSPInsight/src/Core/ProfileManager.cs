@@ -261,5 +261,25 @@ namespace Pelvera.SPInsight.Core
             return status;
         }
         #endregion
+
+        #region SwitchContext
+        /// <summary>The url of the site context the profiles are used for now.</summary>
+        public static string CurrentContext { get; private set; }
+
+        /// <summary>
+        /// Makes the site context an agent reported the current one; an empty context leaves the
+        /// current one as it is.
+        /// </summary>
+        public static System.Threading.Tasks.Task SwitchContext(string contextUrl)
+        {
+            return System.Threading.Tasks.Task.Run(() =>
+            {
+                if (!string.IsNullOrEmpty(contextUrl))
+                {
+                    CurrentContext = contextUrl;
+                }
+            });
+        }
+        #endregion
     }
 }

@@ -36,13 +36,13 @@ namespace Pelvera.SPInsight.Core
 		{
 			this.nyeizZ = jobid;
 			this.reportTitle = reporName;
-			this.aqu = listView;
-			this.aqv = ListViewGrid;
-			this.zWkEeZ = viewResult;
+			this.reportResultListView = listView;
+			this.reportResultGridview = ListViewGrid;
+			this.view = viewResult;
 		}
 
 		/// <summary>
-		/// Used for export only. aqu and aqv stay null, so column-building paths cannot be used
+		/// Used for export only. reportResultListView and reportResultGridview stay null, so column-building paths cannot be used
 		/// with this instance.
 		/// </summary>
 		public ReportResultDetails(string reporName, int jobid, string filePath, ViewResult viewResult)
@@ -50,7 +50,7 @@ namespace Pelvera.SPInsight.Core
 			this.nyeizZ = jobid;
 			this.reportTitle = reporName;
 			this.exportFilePath = filePath;
-			this.zWkEeZ = viewResult;
+			this.view = viewResult;
 		}
 
 		/// <summary>
@@ -70,15 +70,15 @@ namespace Pelvera.SPInsight.Core
 		}
 
 		/// <summary>
-		/// Columns are built on the UI thread first, because BindWorkSite receives IsrX8 and
+		/// Columns are built on the UI thread first, because BindWorkSite receives SelectColumns and
 		/// BuildReportColumns extends it. Task.Run keeps the calling code off the dispatcher while
 		/// the columns are built.
 		/// </summary>
 		async void LoadReport<T>()
 		{
-			await Task.Run(()=> zWkEeZ.Dispatcher.Invoke(new Action(() => { BuildReportColumns<T>(); })));
+			await Task.Run(()=> view.Dispatcher.Invoke(new Action(() => { BuildReportColumns<T>(); })));
 
-			var report = new BindWorkSite<T>(nyeizZ, taskPath, zWkEeZ, zWkEeZ.dnd,zWkEeZ.IsrX8.ToString(), "JobId", "DESC", Settings.Current.UserSettings.MaxRecordResultView, evalType);
+			var report = new BindWorkSite<T>(nyeizZ, taskPath, view, view.rpType,view.SelectColumns.ToString(), "JobId", "DESC", view.B9E6l, evalType);
 
 			await report.Connect();
 
@@ -86,7 +86,7 @@ namespace Pelvera.SPInsight.Core
 
 			// The loaded rows are handed to the view on the dispatcher thread, since they bind to
 			// WPF controls.
-			zWkEeZ.Dispatcher.Invoke(new Action(() => { BindReportView(reportTypes); }));
+			view.Dispatcher.Invoke(new Action(() => { BindReportView(reportTypes); }));
 		}
 
 		DataTemplate CreateHighlightTemplate(string templateBindingName)
@@ -95,7 +95,7 @@ namespace Pelvera.SPInsight.Core
 			factory.SetBinding(TextBlock.TextProperty, new Binding(templateBindingName));
 			// The binding path is whatever doj.Text holds when the template is created. It is not
 			// updated later.
-			factory.SetBinding(HighlightTextBlock.HighlightTextProperty, new Binding(zWkEeZ.doj.Text));
+			factory.SetBinding(HighlightTextBlock.HighlightTextProperty, new Binding(view.doj.Text));
 			factory.SetValue(HighlightTextBlock.HighlightBackgroundProperty, Brushes.LightGray);
 			var template = new DataTemplate();
 			template.VisualTree = factory;
@@ -112,15 +112,15 @@ namespace Pelvera.SPInsight.Core
 
 				// The prefix ends with a comma so that the column text appended later follows it
 				// as a list.
-				zWkEeZ.IsrX8 = Settings.Current.MinReportFileds.ReportContentDatabases + ",";
+				view.SelectColumns = "[Id] , [jobId] ,";
 				
 				ReportingSchemaVersionEnum versionEnum = default(ReportingSchemaVersionEnum);
 
 				var reportName = typeof(ReportContentDatabases).Name;
 				
-				await zWkEeZ.Dispatcher.Invoke(new Func<Task<string>>(async () => { return await GetSchemaVersion(); }));
+				await view.Dispatcher.Invoke(new Func<Task<string>>(async () => { return await GetSchemaVersion(); }));
 				versionEnum = default(ReportingSchemaVersionEnum);
-				await zWkEeZ.Dispatcher.Invoke(new Func<Task<string>>(async () => { return await GetSchemaVersion(); }));
+				await view.Dispatcher.Invoke(new Func<Task<string>>(async () => { return await GetSchemaVersion(); }));
 				if (versionEnum == ReportingSchemaVersionEnum.V2007)
 				{
 					LoadReport<ReportContentDatabasesView2007>();
@@ -129,20 +129,18 @@ namespace Pelvera.SPInsight.Core
 				{
 					LoadReport<ReportContentDatabasesView>();
 
-					ReportContentDatabasesView view = new ReportContentDatabasesView();
-
-					zWkEeZ.Dispatcher.Invoke(new Action(() => { view = (ReportContentDatabasesView)FillOtherFields(view, reportName); }));
+					ReportContentDatabasesView contentDatabasesView = new ReportContentDatabasesView(null);
 					
 
 
-					PropertyDescriptorCollection properties = TypeDescriptor.GetProperties(view.GetType());
+					PropertyDescriptorCollection properties = TypeDescriptor.GetProperties(contentDatabasesView.GetType());
 
-					zWkEeZ.Dispatcher.Invoke(new Action(() => {
+					view.Dispatcher.Invoke(new Action(() => {
 
 						// Columns are rebuilt from scratch on each load, so the grid always
 						// matches the properties of the view type and never keeps columns from an
 						// earlier report.
-						aqv.Columns.Clear();
+						reportResultGridview.Columns.Clear();
 
 						foreach (PropertyDescriptor prop in properties)
 						{
@@ -151,30 +149,28 @@ namespace Pelvera.SPInsight.Core
 							column.Width = double.NaN;
 							column.DisplayMemberBinding = new Binding(prop.Name);
 							column.Header = prop.DisplayName;
-							aqv.Columns.Add(column);
+							reportResultGridview.Columns.Add(column);
 
-							// jobId and Id still get grid columns but are left out of IsrX8. For
+							// jobId and Id still get grid columns but are left out of SelectColumns. For
 							// example, a property Name shown as "Database Name" appends "[Name] as
-							// [Database Name] ," to IsrX8.
-							if (prop.Name != "jobId" && prop.Name != "Id") { zWkEeZ.IsrX8 = zWkEeZ.IsrX8 + "[" + prop.Name + "] as [" + prop.DisplayName + "] ,"; }
+							// [Database Name] ," to SelectColumns.
+							if (prop.Name != "jobId" && prop.Name != "Id") { view.SelectColumns = view.SelectColumns + "[" + prop.Name + "] as [" + prop.DisplayName + "] ,"; }
 
 						}
 						// TrimEnd removes only the final comma, leaving the space before it. If
 						// the view has no properties, the comma that ends the settings prefix is
 						// what gets trimmed.
-						zWkEeZ.IsrX8 = zWkEeZ.IsrX8.TrimEnd(',');
+						view.SelectColumns = view.SelectColumns.TrimEnd(',');
 					}));
 
-					// This must run after the dispatcher block above, because it passes the IsrX8
+					// This must run after the dispatcher block above, because it passes the SelectColumns
 					// text that the block has just extended.
-					var report = new BindWorkSite<ReportContentDatabasesView>(nyeizZ, taskPath, zWkEeZ, zWkEeZ.dnd, zWkEeZ.IsrX8.ToString(), "JobId", "DESC", Settings.Current.UserSettings.MaxRecordResultView, evalType);
-					// The cast throws if doj.ItemsSource is not a DataSource.
-					zWkEeZ.doj.Text = ((DataSource)zWkEeZ.doj.ItemsSource).Name;
+					var report = new BindWorkSite<ReportContentDatabasesView>(nyeizZ, taskPath, view, view.rpType, view.SelectColumns.ToString(), "JobId", "DESC", view.B9E6l, evalType);
 					await report.Connect();
 
 					var reportTypes2 = new ObservableCollection<ReportContentDatabasesView>(report.MData);
 
-					zWkEeZ.Dispatcher.Invoke(new Action(() => { BindReportView(reportTypes2); }));
+					view.Dispatcher.Invoke(new Action(() => { BindReportView(reportTypes2); }));
 				}
 
 				break;
@@ -252,7 +248,7 @@ namespace Pelvera.SPInsight.Core
 					headerText.Add("URL:", info.ReportInfo.reportURL);
 					try
 					{
-						int totalRecords = this.zWkEeZ.XZxcL;
+						int totalRecords = this.view.XZxcL;
 						// Worked example: Product not trial, this.evalType Trial, RecordCount 500,
 						// 800 rows gives 500. With RecordCount 0, MinRecordCount 100 and 150 rows
 						// it gives 100, and with 40 rows it gives 40.
@@ -268,7 +264,7 @@ namespace Pelvera.SPInsight.Core
 							}
 							else
 							{
-								headerText.Add("Number of Records:", this.zWkEeZ.XZxcL.ToString());
+								headerText.Add("Number of Records:", this.view.XZxcL.ToString());
 							}
 						}
 						else if (Product.EvalType == EvalTypeEnum.Trial || (this.evalType == EvalTypeEnum.Trial))
@@ -279,12 +275,12 @@ namespace Pelvera.SPInsight.Core
 							}
 							else
 							{
-								headerText.Add("Number of Records:", this.zWkEeZ.XZxcL.ToString());
+								headerText.Add("Number of Records:", this.view.XZxcL.ToString());
 							}
 						}
 						else
 						{
-							headerText.Add("Number of Records:", this.zWkEeZ.XZxcL.ToString());
+							headerText.Add("Number of Records:", this.view.XZxcL.ToString());
 						}
 					}
 					catch (Exception)
@@ -347,7 +343,7 @@ namespace Pelvera.SPInsight.Core
 		}
 
 		/// <summary>
-		/// This must run on the dispatcher thread because it changes aqv.Columns. It needs the
+		/// This must run on the dispatcher thread because it changes reportResultGridview.Columns. It needs the
 		/// constructor that supplies the grid.
 		/// </summary>
 		void BuildReportColumns<T>()
@@ -355,7 +351,7 @@ namespace Pelvera.SPInsight.Core
 			PropertyDescriptorCollection properties = TypeDescriptor.GetProperties(typeof(T));
 
 
-			aqv.Columns.Clear();
+			reportResultGridview.Columns.Clear();
 			foreach (PropertyDescriptor prop in properties)
 			{
 				var column = new GridViewColumn();
@@ -365,17 +361,17 @@ namespace Pelvera.SPInsight.Core
 				GridViewColumnHeaderSort.SetPropertyName(column, prop.Name);
 				column.DisplayMemberBinding = new Binding(prop.Name);
 				column.Header = prop.DisplayName;
-				aqv.Columns.Add(column);
-				if (prop.Name != "jobId" && prop.Name != "Id") zWkEeZ.IsrX8 = zWkEeZ.IsrX8 + "[" + prop.Name + "] as [" + prop.DisplayName + "] ,";
+				reportResultGridview.Columns.Add(column);
+				if (prop.Name != "jobId" && prop.Name != "Id") view.SelectColumns = view.SelectColumns + "[" + prop.Name + "] as [" + prop.DisplayName + "] ,";
 
 
 			}
-			zWkEeZ.IsrX8 = zWkEeZ.IsrX8.TrimEnd(',');
+			view.SelectColumns = view.SelectColumns.TrimEnd(',');
 		}
 
 		async Task RefreshDataViewer()
 		{
-			await zWkEeZ.Dispatcher.Invoke(new Func<Task>(async () =>
+			await view.Dispatcher.Invoke(new Func<Task>(async () =>
 						{
 							await BindDataViewer();
 						}));
@@ -384,11 +380,28 @@ namespace Pelvera.SPInsight.Core
 		}
 
 
+		/// <summary>
+		/// Shows the loaded rows in the result list and marks the report as done.
+		/// </summary>
+		void BindReportView<T>(ObservableCollection<T> rows)
+		{
+			reportResultListView.ItemsSource = rows;
+			ShowDoneStatus();
+		}
+
+		/// <summary>
+		/// Loads the report's rows again.
+		/// </summary>
+		Task BindDataViewer()
+		{
+			return LoadReportDetails();
+		}
+
 		void ShowResultPanel()
 		{
-			zWkEeZ.don.Visibility = Visibility.Collapsed;
-			zWkEeZ.dpd.Visibility = Visibility.Visible;
-			zWkEeZ.dos.Visibility = Visibility.Collapsed;
+			view.don.Visibility = Visibility.Collapsed;
+			view.dpd.Visibility = Visibility.Visible;
+			view.dos.Visibility = Visibility.Collapsed;
 		}
 
 		/// <summary>
@@ -402,31 +415,31 @@ namespace Pelvera.SPInsight.Core
 				string strTaskId = "";
 				// Maps the report type to a task id. A type not listed leaves the id empty, and
 				// the history lookup proceeds with that.
-				if (zWkEeZ.dnd == ReportType.Web)
+				if (view.rpType == ReportType.Web)
 				{
 					strTaskId = "T106";
 				}
-				else if (zWkEeZ.dnd == ReportType.WebApplication)
+				else if (view.rpType == ReportType.WebApplication)
 				{
 					strTaskId = "T107";
 				}
-				else if (zWkEeZ.dnd == ReportType.FarmEnvironment)
+				else if (view.rpType == ReportType.FarmEnvironment)
 				{
 					strTaskId = "T108";
 				}
-				else if (zWkEeZ.dnd == ReportType.ServerMachine)
+				else if (view.rpType == ReportType.ServerMachine)
 				{
 					strTaskId = "T109";
 				}
-				else if (zWkEeZ.dnd == ReportType.ServerEnvironment)
+				else if (view.rpType == ReportType.ServerEnvironment)
 				{
 					strTaskId = "T110";
 				}
-				else if (zWkEeZ.dnd == ReportType.SiteCollection)
+				else if (view.rpType == ReportType.SiteCollection)
 				{
 					strTaskId = "T111";
 				}
-				else if (zWkEeZ.dnd == ReportType.MigrationPlanning)
+				else if (view.rpType == ReportType.MigrationPlanning)
 				{
 					strTaskId = "T101";
 				}

@@ -21,10 +21,10 @@ namespace Pelvera.SPInsight.Core
         /// </summary>
         public async void GetReportResultDetailsDataTable<T>(string sName)
         {
-            zWkEeZ.IsrX8 = "";
+            view.SelectColumns = "";
             // Awaiting the DispatcherOperation defers loading the result grid to the UI thread, so
             // grid work runs where WPF controls may be touched.
-            await Application.Current.Dispatcher.BeginInvoke(new Action(avx<T>));
+            await Application.Current.Dispatcher.BeginInvoke(new Action(LoadReport<T>));
         }
 
         #region "Methods"
@@ -60,8 +60,8 @@ namespace Pelvera.SPInsight.Core
         /// </summary>
         private void ShowDoneStatus()
         {
-            zWkEeZ.don.Visibility = Visibility.Visible;
-            zWkEeZ.dpd.Visibility = Visibility.Collapsed;
+            view.don.Visibility = Visibility.Visible;
+            view.dpd.Visibility = Visibility.Collapsed;
         }
         #endregion
     }

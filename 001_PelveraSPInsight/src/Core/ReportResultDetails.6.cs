@@ -26,7 +26,7 @@ namespace Pelvera.SPInsight.Core
                 // dispatcher and the await waits for that read to finish.
                 await System.Windows.Application.Current.Dispatcher.BeginInvoke((Action)(() =>
                {
-                   foreach (System.Windows.Controls.GridViewColumn column in reportView.gridView.Columns)
+                   foreach (System.Windows.Controls.GridViewColumn column in reportResultGridview.Columns)
                    {
                        value += "[" + column.Header.ToString() + "],";
                    }

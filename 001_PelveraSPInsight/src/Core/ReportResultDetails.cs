@@ -1,5 +1,7 @@
 using System.Windows.Controls;
 
+using Pelvera.SPInsight.Core.Common;
+
 using Pelvera.SPInsight.Pages;
 
 namespace Pelvera.SPInsight.Core
@@ -18,5 +20,19 @@ namespace Pelvera.SPInsight.Core
         private GridView reportResultGridview;
         private Pelvera.SPInsight.Core.Exporting.XlsxExporter _xlsxExporter;
         private ViewResult view;
+        /// <summary>
+        /// The job whose rows are shown or exported.
+        /// </summary>
+        internal int nyeizZ;
+
+        // The names the export, mail and publish windows use for the task, the result type and
+        // the licence type.
+        internal string taskName { get { return taskPath; } set { taskPath = value; } }
+        internal string TaskName { get { return taskPath; } set { taskPath = value; } }
+        internal ResultType typeOfResult { get { return resultType; } set { resultType = value; } }
+        internal ResultType Type { get { return resultType; } set { resultType = value; } }
+        internal EvalTypeEnum agentLicenseType { get { return evalType; } set { evalType = value; } }
+        internal EvalTypeEnum agentlicenseType { get { return evalType; } set { evalType = value; } }
+        internal EvalTypeEnum AgentLicenseType { get { return evalType; } set { evalType = value; } }
     }
 }

@@ -131,6 +131,21 @@ namespace Pelvera.SPInsight.Core
                 OnPropertyChanged("Color");
             }
         }
+
+        /// <summary>
+        /// The farm record a provisioned agent is saved under: its id, farm, server, login and
+        /// the window that owns its dialogs.
+        /// </summary>
+        public int Id { get; set; }
+        public int FarmId { get; set; }
+        public string FarmName { get; set; }
+        public string ApplicationName { get; set; }
+        public CommonUtil.ApplicationType ApplicationType { get; set; }
+        public string MachineName { get; set; }
+        public string LoginUsername { get; set; }
+        public string LoginPassword { get; set; }
+        public bool SavePassword { get; set; }
+        public IntPtr? ParentHandle { get; set; }
         #endregion
     }
 

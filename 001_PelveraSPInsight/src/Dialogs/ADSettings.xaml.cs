@@ -6,7 +6,6 @@ using System.Windows.Input;
 using System.Windows.Shapes;
 using Pelvera.Windows.Application.Logging;
 using System.DirectoryServices;
-using Pelvera.SPInsight.DataHelper;
 using Pelvera.SPInsight.UserControls;
 using System.IO;
 using Pelvera.SPInsight.Core.Models;

@@ -44,6 +44,11 @@ namespace Pelvera.SPInsight.Dialogs
         /// </summary>
         internal ADSettingsView adSettings;
         /// <summary>
+        /// The IIS settings page, refreshed by the connected agent's handler when the agent
+        /// reports the IIS settings it detected.
+        /// </summary>
+        internal IISSettingsView bgv { get { return iisSettings; } }
+        /// <summary>
         /// Instance of the Agent
         /// </summary>
         internal AgentViewModel agent;
@@ -71,6 +76,20 @@ namespace Pelvera.SPInsight.Dialogs
             this.iisSettings = new IISSettingsView(this.agent, this);
             this.adSettings = new ADSettingsView(this.agent, this);
         }       
+
+        /// <summary>
+        /// Opened from the connect page to tell the user what the agent reported; it shows the
+        /// message under the given title instead of the settings pages.
+        /// </summary>
+        public CommonSettings(Connect connect, string title, string message)
+        {
+            InitializeComponent();
+            this.Title = title;
+            titleText.Text = title;
+            messageText.Text = message;
+            messageText.Visibility = Visibility.Visible;
+            contentGrid.Visibility = Visibility.Collapsed;
+        }
 
         #endregion        
 

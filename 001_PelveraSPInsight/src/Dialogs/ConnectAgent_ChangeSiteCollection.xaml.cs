@@ -148,7 +148,7 @@ namespace Pelvera.SPInsight.Dialogs
 
                 // Holding the view model's lock keeps two loads from interleaving their Add calls
                 // into the same collection.
-                lock (mainViewModel.fie)
+                lock (mainViewModel.syncLock)
                 {
                     try
                     {

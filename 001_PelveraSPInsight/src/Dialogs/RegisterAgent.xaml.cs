@@ -514,22 +514,22 @@ namespace Pelvera.SPInsight.Dialogs
                     foreach (var profile in profiles.ToList())
                     {
                         su = new SelectedUser();
-                        su.SUserName = profile;
+                        su.Name = profile;
                         suser.Add(su);
                     }
                     this.cmbUserName.ItemsSource = suser;
-                    this.cmbUserName.DisplayMemberPath = "SUserName";
+                    this.cmbUserName.DisplayMemberPath = "Name";
                     this.cmbUserName.Items.Refresh();
                 }
                 else
                 {
                     us = new SelectedUser();
-                    us.SUserName = this.cmbUserName.Text;
+                    us.Name = this.cmbUserName.Text;
                     suser.Remove(us);
-                    us.SUserName = "";
+                    us.Name = "";
                     suser.Add(us);
                     this.cmbUserName.ItemsSource = suser;
-                    this.cmbUserName.DisplayMemberPath = "SUserName";
+                    this.cmbUserName.DisplayMemberPath = "Name";
                     this.txtPassword.Password = null;
                     this.cmbUserName.Items.Refresh();
                 }

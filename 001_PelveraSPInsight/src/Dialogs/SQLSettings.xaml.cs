@@ -27,11 +27,20 @@ namespace Pelvera.SPInsight.Dialogs
         internal Popup popup;
 
         internal bool hasAgent;
+
+        internal bool fromSettings { get { return hasAgent; } set { hasAgent = value; } }
+
+        internal SelectAgent sqlServerDetails { get { return agent; } }
         
         /// <summary>
         /// hasAgent is not set here and is read only when the window loads, so callers must assign
         /// it before the window is shown.
         /// </summary>
+        public SQLSettings()
+        {
+            this.InitializeComponent();
+        }
+
         public SQLSettings(bool isLoadNeeded, SelectAgent agent)
         {
             this.InitializeComponent();

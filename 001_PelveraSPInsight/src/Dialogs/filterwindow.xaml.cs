@@ -25,16 +25,16 @@ namespace Pelvera.SPInsight.Dialogs
         {
             InitializeComponent();
             this._viewResult = viewResult;
-            closeButton.Part_Close.Click += Part_Close_Click;
+            closeButton.button.Click += Part_Close_Click;
         }
 
         private void Part_Close_Click(object sender, RoutedEventArgs e)
         {
             try
             {
-                // Tells the result view the close button was pressed, as opposed to another way of
-                // hiding.
-                _viewResult.isCloseClick = true;
+                // Tells the result view the filter window was closed, as the filter page's OK and
+                // Cancel do, so its filter button opens the window again.
+                _viewResult.dnm = true;
             }
             catch (Exception ex)
             {

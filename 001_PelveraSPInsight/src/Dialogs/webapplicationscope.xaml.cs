@@ -166,7 +166,7 @@ namespace Pelvera.SPInsight.Dialogs
                             // filled before the credential is built.
                             await this.Dispatcher.BeginInvoke(new Action(() =>
                             {
-                                List<AgentViewModel> agentList = sharepointobj.AgentManager.agentPage.agentView.agentGrid.ItemsSource as List<AgentViewModel>;
+                                List<AgentViewModel> agentList = sharepointobj.AgentManager.AgentCollection.ToList();
                                 // Throws a null reference when no grid row has this agent name;
                                 // the outer catch turns that into false.
                                 AgentViewModel AgentDet = agentList.Where(c => c.AgentName == agentName).FirstOrDefault();

@@ -14,6 +14,16 @@ namespace Pelvera.SPInsight.Pages
     public partial class AgentNotExits : Page
     {
         Home _Home;
+
+        /// <summary>The message the callers fill in (txtAgentNotExists) under the names they use.</summary>
+        internal TextBlock lblValueErrorCode { get { return txtAgentNotExists; } }
+        internal TextBlock msg { get { return txtAgentNotExists; } }
+        internal TextBlock bst { get { return txtAgentNotExists; } }
+        internal TextBlock txt5 { get { return txtAgentNotExists; } }
+
+        /// <summary>The licence key request link, shown when the evaluation has ended.</summary>
+        internal TextBlock purchaseHealthDash { get { return lnkLicenseKey; } }
+        internal TextBlock IPksf { get { return lnkLicenseKey; } }
         public AgentNotExits(Home home)
         {
             InitializeComponent();

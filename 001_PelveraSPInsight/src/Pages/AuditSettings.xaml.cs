@@ -293,9 +293,9 @@ namespace Pelvera.SPInsight.Pages
                 try
                 {
                     string errorMessage = "";
-                    SPWeb web = _home.agent.graphAgent.remoteAgent.Connect(tempUrl, out errorMessage, null);
+                    SPWeb web = _agent.requestManger.Connect(tempUrl, out errorMessage, null);
                     var oldWebSiteUrl = web.TopSiteUrl;
-                    spcredentials = (System.Net.NetworkCredential)_home.agent.graphAgent.remoteAgent.Credentials;
+                    spcredentials = (System.Net.NetworkCredential)_agent.requestManger.Credentials;
                     // An empty user name on the remote agent's credentials selects an anonymous
                     // request manager; the credentials passed here are always null.
                     if (spcredentials.UserName == "")
@@ -307,13 +307,13 @@ namespace Pelvera.SPInsight.Pages
                     // decoded path differs from its Url.
                     if (spWeb == null)
                     {
-                        spWeb = _home.agent.graphAgent.remoteAgent.Connect(tempUrl, out user, null);
+                        spWeb = _agent.requestManger.Connect(tempUrl, out user, null);
                     }
                     else
                     {
                         if (tempUrl != spWeb.Url)
                         {
-                            spWeb = _home.agent.graphAgent.remoteAgent.Connect(tempUrl, out user, null);
+                            spWeb = _agent.requestManger.Connect(tempUrl, out user, null);
                         }
                     }
 

@@ -14,7 +14,7 @@ namespace Pelvera.SPInsight.Pages
     {
         SearchResultCollection nameColl;
         internal SendMail sendMail;
-        CheckName checkName = new CheckName();
+        internal CheckName checkName = new CheckName();
         public CheckNames(SearchResultCollection nameColl, SendMail sendMail)
         {
             InitializeComponent();

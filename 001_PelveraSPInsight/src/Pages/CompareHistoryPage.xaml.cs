@@ -335,11 +335,11 @@ namespace Pelvera.SPInsight.Pages
                 CompareHistoryCollectionModel selectedItem = HistoryListView.SelectedItem as CompareHistoryCollectionModel;
 
                 // The log page is built from the selected item even when nothing is selected, and
-                // loadActivity must run before navigating to it.
+                // RetrieveActivityLog must run before navigating to it.
                 ActivityErrorLog activityLog = new ActivityErrorLog(selectedItem);
                 if (activityLog != null)
                 {
-                    activityLog.loadActivity();
+                    activityLog.RetrieveActivityLog();
                     _liveCompare.PageFrame.Navigate(activityLog);
                 }
             }
@@ -569,7 +569,7 @@ namespace Pelvera.SPInsight.Pages
             // A width of 0 collapses the main window's left column, and the show button restores
             // it to 130. The two arrow buttons swap visibility so that only the applicable one is
             // shown.
-            mywindow.HomePage.Content.ColumnDefinitions[0].Width = new GridLength(0);
+            ((Grid)mywindow.HomePage.Content).ColumnDefinitions[0].Width = new GridLength(0);
             LoadAllsnapshophide.Visibility = System.Windows.Visibility.Collapsed;
             LoadAllsnapshopshow.Visibility = System.Windows.Visibility.Visible;
         }
@@ -577,7 +577,7 @@ namespace Pelvera.SPInsight.Pages
         private void LoadAllsnapshopshow_Click(object sender, RoutedEventArgs e)
         {
             Home mywindow = System.Windows.Application.Current.MainWindow as Home;
-            mywindow.HomePage.Content.ColumnDefinitions[0].Width = new GridLength(130);
+            ((Grid)mywindow.HomePage.Content).ColumnDefinitions[0].Width = new GridLength(130);
             LoadAllsnapshophide.Visibility = System.Windows.Visibility.Visible;
             LoadAllsnapshopshow.Visibility = System.Windows.Visibility.Collapsed;
         }

@@ -26,6 +26,10 @@ namespace Pelvera.SPInsight.Pages
         internal string taskName = "";
         internal string taskType = "";
         internal string jobId = "";
+
+        // The names the hub and the schedule page use for the grid the result tree goes in.
+        internal Grid resultPanel { get { return viewResultGrid; } }
+        internal Grid ResultPanel { get { return viewResultGrid; } }
         /// <summary>
         /// The task name, type and job id are kept so publish can look up the settings of this
         /// task; the task name also titles export and e-mail.

@@ -16,6 +16,7 @@ namespace Pelvera.SPInsight.Pages
 		internal SelectWebApplication ucSelectWebApplication;
 		public Home _home;
 		internal ConnectAgent ucConnectAgent;
+		internal SelectSite ucSelectSite;
 
 		public Connect()
 		{
@@ -58,10 +59,16 @@ namespace Pelvera.SPInsight.Pages
                     ucSelectWebApplication = new SelectWebApplication(this);
                     ConnectFrame.Navigate(ucSelectWebApplication);
                 }
+                else if (ConnectList.SelectedIndex == 2)
+                {
+                    ucSelectSite = new SelectSite(ucSelectAgent);
+                    ConnectFrame.Navigate(ucSelectSite);
+                }
                 else if (ConnectList.SelectedIndex == 3)
                 {
-                    // ConnectAgent receives whatever SiteCollectionInfo holds at this moment.
-                    ucConnectAgent = new ConnectAgent(SiteCollectionInfo, null, "");
+                    // ConnectAgent receives whatever SiteCollectionInfo holds at this moment, and
+                    // the site chosen on Select Site.
+                    ucConnectAgent = new ConnectAgent(SiteCollectionInfo, ucSelectSite != null && ucSelectSite.lstSites.SelectedItem is SiteModel ? ((SiteModel)ucSelectSite.lstSites.SelectedItem).URL : null, "");
                     ConnectFrame.Navigate(ucConnectAgent);
                 }
             }
@@ -143,8 +150,8 @@ namespace Pelvera.SPInsight.Pages
                 }
                 else if (e.Content is SelectSite)
                 {
-                    // Select Site is opened from another panel rather than from the menu handler,
-                    // so it is matched here by content type.
+                    // Select Site is opened by the menu handler (index 2) and matched here by
+                    // content type.
                     ConnectList.SelectedIndex = 2;
                     SelectSite suc = (e.Content as SelectSite);
                     AddBreadcumb(suc.Title);

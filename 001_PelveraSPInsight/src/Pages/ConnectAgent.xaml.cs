@@ -1445,10 +1445,10 @@ namespace Pelvera.SPInsight.Pages
             {
                 // Nothing is recorded when the setting collection is null. Duplicate URLs are not
                 // added twice.
-                if (Settings.Default.FavouriteURL != null && !Settings.Default.FavouriteURL.Contains(url))
+                if (Properties.Settings.Default.FavouriteURL != null && !Properties.Settings.Default.FavouriteURL.Contains(url))
                 {
-                    Settings.Default.FavouriteURL.Add(url);
-                    Settings.Default.Save();
+                    Properties.Settings.Default.FavouriteURL.Add(url);
+                    Properties.Settings.Default.Save();
                 }
             }
             catch (Exception ex)

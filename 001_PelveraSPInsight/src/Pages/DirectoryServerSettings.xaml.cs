@@ -277,7 +277,7 @@ namespace Pelvera.SPInsight.Pages
                             // holds a placeholder text.
                             if (_cf.IsProfileExists(specificUserName))
                             {
-                                NetworkCredential networkCrendail = _cf.GetNetworkCredential(specificUserName);
+                                NetworkCredential networkCrendail = (NetworkCredential)_cf.GetNetworkCredential(specificUserName);
                                 pwdbx.Password = networkCrendail.Password;
                             }
                             else

@@ -97,7 +97,7 @@ namespace Pelvera.SPInsight.Pages
         {
             // Cancel also sets DialogResult to true, so the caller cannot tell cancel from OK by
             // DialogResult alone; FilterDialogClosed is set on both paths.
-            _viewResult.FilterDialogClosed = true;
+            _viewResult.dnm = true;
             filterWindow.DialogResult = true;
             filterWindow.Close();
         }
@@ -111,8 +111,8 @@ namespace Pelvera.SPInsight.Pages
                 // undoes any earlier filter.
                 if (AllRecordsRadioButton.IsChecked == true)
                 {
-                    await _viewResult.ListProducts(_viewResult.TableName);
-                    _viewResult.ResultPanel.Visibility = Visibility.Visible;
+                    await _viewResult.LoadGridData(_viewResult.tableName);
+                    _viewResult.resultViewGrid.Visibility = Visibility.Visible;
                     _viewResult.FilterQuery = "";
                     ClearFilterButton.Visibility = Visibility.Hidden;
                     _viewResult.IsFilterApplied = false;
@@ -139,7 +139,7 @@ namespace Pelvera.SPInsight.Pages
                             }
                             // The condition 1=2 matches no rows, so this copies only the column
                             // layout of the report table into an empty FilterTempTable.
-                            sqlCommand = new SqlCommand("select * into FilterTempTable from " + _viewResult.TableName + " where 1=2", sqlConnection);
+                            sqlCommand = new SqlCommand("select * into FilterTempTable from " + _viewResult.tableName + " where 1=2", sqlConnection);
                             sqlCommand.ExecuteNonQuery();
                         }
                         catch (Exception ex)
@@ -170,11 +170,11 @@ namespace Pelvera.SPInsight.Pages
                         // GetQueryForFilter produces for them.
                         if (_viewResult.ReportName == "Disabled Users in AD" || _viewResult.ReportName == "Deleted Users in AD" || _viewResult.ReportName == "Limited Access Permissions" || _viewResult.ReportName == "Content Type Utilization" || _viewResult.ReportName == "Taxonomy Terms Utilization")
                         {
-                            sqlCommand = new SqlCommand("Select count(*) from " + _viewResult.TableName + " u " + query + " and jobId = " + _viewResult.JobId + "", sqlConnection);
+                            sqlCommand = new SqlCommand("Select count(*) from " + _viewResult.tableName + " u " + query + " and jobId = " + _viewResult.dna + "", sqlConnection);
                         }
                         else
                         {
-                            sqlCommand = new SqlCommand("Select count(*) from " + _viewResult.TableName + " " + query + " and jobId = " + _viewResult.JobId + "", sqlConnection);
+                            sqlCommand = new SqlCommand("Select count(*) from " + _viewResult.tableName + " " + query + " and jobId = " + _viewResult.dna + "", sqlConnection);
                         }
                         sqlConnection.Open();
                         // The count comes from the same WHERE clause as the insert, so it equals
@@ -233,11 +233,11 @@ namespace Pelvera.SPInsight.Pages
                             // query already ends with a space, so "and jobId" follows it without a
                             // separator. The same ColumnNames list names both the insert and the
                             // select columns, so the order and count match.
-                            query = "insert into FilterTempTable(" + _viewResult.ColumnNames + ") Select " + _viewResult.ColumnNames + " from " + _viewResult.TableName + " u " + query + "and jobId = " + _viewResult.JobId + "";
+                            query = "insert into FilterTempTable(" + _viewResult.ColumnNames + ") Select " + _viewResult.ColumnNames + " from " + _viewResult.tableName + " u " + query + "and jobId = " + _viewResult.dna + "";
                         }
                         else
                         {
-                            query = "insert into FilterTempTable(" + _viewResult.ColumnNames + ") Select " + _viewResult.ColumnNames + " from " + _viewResult.TableName + " " + query + "and jobId = " + _viewResult.JobId + "";
+                            query = "insert into FilterTempTable(" + _viewResult.ColumnNames + ") Select " + _viewResult.ColumnNames + " from " + _viewResult.tableName + " " + query + "and jobId = " + _viewResult.dna + "";
                         }
 
                         // This command reuses the connection opened for the count query; it is
@@ -247,8 +247,8 @@ namespace Pelvera.SPInsight.Pages
                         sqlConnection.Close();
                         // The grid is reloaded from FilterTempTable, so it shows only the rows
                         // copied by the insert above.
-                        await _viewResult.ListProducts("FilterTempTable");
-                        _viewResult.ResultPanel.Visibility = Visibility.Visible;
+                        await _viewResult.LoadGridData("FilterTempTable");
+                        _viewResult.resultViewGrid.Visibility = Visibility.Visible;
                         // This assumes the main window is Home; with any other main window hm is
                         // null and the next line throws into the catch below.
                         Home hm = Application.Current.MainWindow as Home;
@@ -265,7 +265,7 @@ namespace Pelvera.SPInsight.Pages
                 }
                 // The window closes after both modes, including when the inner steps failed and
                 // were only logged.
-                _viewResult.FilterDialogClosed = true;
+                _viewResult.dnm = true;
                 filterWindow.DialogResult = true;
                 filterWindow.Close();
             }
@@ -342,13 +342,13 @@ namespace Pelvera.SPInsight.Pages
 
                     if (showMoreColumns != null)
                     {
-                        comboboxModel = showMoreColumns.ColumnComboBox.SelectedItem as ComboboxModel;
+                        comboboxModel = showMoreColumns.columnName.SelectedItem as ComboboxModel;
 
                         columnField = comboboxModel.Name;
 
-                        selectoperator = showMoreColumns.OperatorComboBox.SelectedItem as string;
+                        selectoperator = showMoreColumns.MoreColCombo.SelectedItem as string;
 
-                        filter = EscapeSqlValue(showMoreColumns.FilterValueTextBox.Text);
+                        filter = EscapeSqlValue(showMoreColumns.valueText.Text);
 
                         // Extra rows are trimmed, so a value of only spaces counts as empty.
                         if (!String.IsNullOrEmpty(filter)) { filter = filter.Trim(); }
@@ -362,8 +362,8 @@ namespace Pelvera.SPInsight.Pages
                             // If neither And nor Or is checked, ct stays empty and the condition
                             // is appended with no connector.
                             string ct = "";
-                            if (showMoreColumns.AndRadioButton.IsChecked == true) { ct = " and "; }
-                            else if (showMoreColumns.OrRadioButton.IsChecked == true) { ct = " or "; }
+                            if (showMoreColumns.andRadioButton.IsChecked == true) { ct = " and "; }
+                            else if (showMoreColumns.orRadioButton.IsChecked == true) { ct = " or "; }
                             // Each extra row is combined with the text built so far, left to
                             // right, with no brackets, so SQL's usual precedence (AND before OR)
                             // applies across rows.
@@ -2779,10 +2779,10 @@ namespace Pelvera.SPInsight.Pages
             {
                 // The unfiltered table is reloaded first, and the filter state is reset only after
                 // that succeeds.
-                await _viewResult.ListProducts(_viewResult.TableName);
-                _viewResult.ResultPanel.Visibility = Visibility.Visible;
+                await _viewResult.LoadGridData(_viewResult.tableName);
+                _viewResult.resultViewGrid.Visibility = Visibility.Visible;
                 _viewResult.FilterQuery = "";
-                _viewResult.FilterDialogClosed = true;
+                _viewResult.dnm = true;
                 _viewResult.IsFilterApplied = false;
                 // The window closes before the button is hidden; the button belongs to this page,
                 // which is no longer shown.

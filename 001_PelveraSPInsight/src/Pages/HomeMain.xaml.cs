@@ -49,7 +49,7 @@ namespace Pelvera.SPInsight.Pages
             _notificationPage = new NotificationCenterPage();
             if (_home.isNotifyCenterEnabled)
             {
-                _notificationPage.recentSortBy();
+                _notificationPage.LoadNotification();
             }
             // These collections are replaced with new, empty ones on every first load, so any
             // entries added before this point are dropped.

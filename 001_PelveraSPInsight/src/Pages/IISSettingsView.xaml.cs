@@ -456,6 +456,15 @@ namespace Pelvera.SPInsight.Pages
             }
         }
 
+        /// <summary>
+        /// Called when the agent reports the IIS settings it detected after Auto Configure: the
+        /// list is reloaded, which also collapses the "configuring" panel.
+        /// </summary>
+        internal void showNoFavouriteSitesPanel()
+        {
+            LoadIISDetails();
+        }
+
         private void AddNewIISSettings(object sender, RoutedEventArgs e)
         {
             AddIISSettings();

@@ -4,10 +4,10 @@ using Pelvera.SharePoint.Remoting.RequestManagement;
 using System.Threading;
 using System.Windows.Controls;
 using Pelvera.SharePoint.ObjectModel;
-using Pelvera.Utility;
 using System.Windows.Threading;
 using Pelvera.SPInsight.UserControls;
 using Pelvera.SPInsight.Pages;
+using Pelvera.SPInsight.Core.Models;
 using System.Globalization;
 
 namespace Pelvera.SPInsight.Pages

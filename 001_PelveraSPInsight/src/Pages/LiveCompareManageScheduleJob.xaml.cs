@@ -371,6 +371,14 @@ namespace Pelvera.SPInsight.Pages
 			LoadScheduledJobs();
 		}
 
+		/// <summary>
+		/// Reloads the scheduled compares once a run has executed, so its last and next run show.
+		/// </summary>
+		public void RefreshScheduleListOnExcute()
+		{
+			LoadScheduledJobs();
+		}
+
 		private void delete_Click(object a, RoutedEventArgs e)
 		{
 			try
@@ -595,9 +603,9 @@ namespace Pelvera.SPInsight.Pages
 				if (dataModel.StartTime != "No scheduled reports found")
 				{
 					CompareHistoryCollectionModel cmModel = historyListView.SelectedItem as CompareHistoryCollectionModel;
-					liveCompare.compareViewResult = new CompareViewResult(liveCompare, cmModel.TaskName, cmModel.TaskType, cmModel.JobId);
+					liveCompare.viewResult = new CompareViewResult(liveCompare, cmModel.TaskName, cmModel.TaskType, cmModel.JobId);
 					CompareViewResult(cmModel.TaskName, cmModel.JobId, cmModel.TaskType);
-					liveCompare.resultFrame.Navigate(liveCompare.compareViewResult);
+					liveCompare.PageFrame.Navigate(liveCompare.viewResult);
 				}
 			}
 			catch (Exception ex)
@@ -671,7 +679,7 @@ namespace Pelvera.SPInsight.Pages
 				t.treeview.ItemsSource = dataitems;
 				t.treeview.Items.Refresh();
 				listView.treeColumnContainer.Children.Insert(0, t);
-				home.pages.liveCompare.compareViewResult.resultPanel.Children.Insert(0, listView);
+				home.pages.liveCompare.viewResult.resultPanel.Children.Insert(0, listView);
 				home.pages.liveCompare.resultGrid.Visibility = Visibility.Visible;
 				home.pages.liveCompare.settingsGrid.Visibility = Visibility.Collapsed;
 				home.compareResultGrid.Visibility = Visibility.Visible;
@@ -899,7 +907,7 @@ namespace Pelvera.SPInsight.Pages
 				searchButton.Click += new RoutedEventHandler(searchButton_Click);
 				break;
 			case 11:
-				compareScheduledListView = (ListView)target;
+				compareScheduledListView = (System.Windows.Controls.ListView)target;
 				compareScheduledListView.SizeChanged += new SizeChangedEventHandler(compareScheduledListView_SizeChanged);
 				compareScheduledListView.SelectionChanged += new SelectionChangedEventHandler(compareScheduledListView_SelectionChanged);
 				break;
@@ -922,7 +930,7 @@ namespace Pelvera.SPInsight.Pages
 				historyGrid = (Grid)target;
 				break;
 			case 20:
-				historyListView = (ListView)target;
+				historyListView = (System.Windows.Controls.ListView)target;
 				historyListView.SizeChanged += new SizeChangedEventHandler(HistoryListView_SizeChanged);
 				break;
 			case 22:

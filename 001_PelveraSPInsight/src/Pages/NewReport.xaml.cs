@@ -26,6 +26,51 @@ namespace Pelvera.SPInsight.Pages
         internal InventoryPage inventoryReports;
         internal reportSearchoption searchOption;
 
+        // The names the notification and breadcrumb code (Resources/Generic) gives the same
+        // members: the category list, the frame, the connection, the task, the category pages.
+        internal ListBox newNavigation { get { return reportList; } }
+        internal Frame newReportFrame { get { return contextFrame; } }
+        internal FrameworkElement reportHeader { get { return NR4FoZ; } }
+        internal ConnectAgent reportPanel { get { return mainpage; } }
+        internal TaskSettings reportContext { get { return _quickLaunch; } }
+        internal AuditReports auditReportPage { get { return auditReports; } set { auditReports = value; } }
+        internal SecurityReports securityReportPage { get { return securityReports; } set { securityReports = value; } }
+        internal PolicyReports policyReportPage { get { return policyReports; } set { policyReports = value; } }
+        internal UsageReports usageAnalysisReportPage { get { return permissionReports; } set { permissionReports = value; } }
+        internal ConfigurationReports auditReportPage2 { get { return configurationReports; } set { configurationReports = value; } }
+        internal InventoryPage inventory { get { return inventoryReports; } set { inventoryReports = value; } }
+        internal MigrationPlanning migration { get { return migrationPlanning; } set { migrationPlanning = value; } }
+        // ... the names the notification center gives them.
+        internal ListBox tabC { get { return reportList; } }
+        internal Frame auditScreen { get { return contextFrame; } }
+        internal FrameworkElement grdInventory { get { return NR4FoZ; } }
+        internal ConnectAgent versioningHelper { get { return mainpage; } }
+        internal TaskSettings context { get { return _quickLaunch; } }
+        internal AuditReports formsFrame { get { return auditReports; } set { auditReports = value; } }
+        internal SecurityReports securityScreenFrame { get { return securityReports; } set { securityReports = value; } }
+        internal PolicyReports policyScreenFrame { get { return policyReports; } set { policyReports = value; } }
+        internal UsageReports usageScreenFrame { get { return permissionReports; } set { permissionReports = value; } }
+        internal ConfigurationReports configurationScreenFrame { get { return configurationReports; } set { configurationReports = value; } }
+        internal InventoryPage inventoryScreenFrame { get { return inventoryReports; } set { inventoryReports = value; } }
+        internal MigrationPlanning migrationScreenFrame { get { return migrationPlanning; } set { migrationPlanning = value; } }
+        // ... the names the schedule list (ManageScheduleJobs) gives them.
+        internal ListBox Controlmenu { get { return reportList; } }
+        internal Frame navReports { get { return contextFrame; } }
+        internal ConnectAgent connectAgent { get { return mainpage; } }
+        internal TaskSettings CheckRights { get { return _quickLaunch; } }
+        internal AuditReports AuditReports { get { return auditReports; } set { auditReports = value; } }
+        internal SecurityReports SecurityReports { get { return securityReports; } set { securityReports = value; } }
+        internal PolicyReports PolicyReports { get { return policyReports; } set { policyReports = value; } }
+        internal UsageReports UsageReports { get { return permissionReports; } set { permissionReports = value; } }
+        internal ConfigurationReports ConfigurationReports { get { return configurationReports; } set { configurationReports = value; } }
+        internal MigrationPlanning MigrationPlanning { get { return migrationPlanning; } set { migrationPlanning = value; } }
+        // ... and the names the dashboard (ContextDashBoard) gives them.
+        internal ListBox tab_Main { get { return reportList; } }
+        internal Frame mainFrame { get { return contextFrame; } }
+        internal TaskSettings _mainPath { get { return _quickLaunch; } }
+        internal UsageReports usageReports { get { return permissionReports; } set { permissionReports = value; } }
+        internal bool IsDetailedViewNeeded;
+
         public NewReport(ConnectAgent agent, TaskSettings taskSettings)
         {
             InitializeComponent();

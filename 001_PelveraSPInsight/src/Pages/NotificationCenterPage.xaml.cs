@@ -383,7 +383,7 @@ namespace Pelvera.SPInsight.Pages
                             if (homeWindow.objHome.taskCompareViewPage == null)
                             {
                                 homeWindow.objHome.manager = LiveCompareSettings.CreateInstance(center.ReportName, TaskType.T301.ToString(), Pelvera.SPInsight.Core.TaskManagerBase.TasksFolderPath);
-                                homeWindow.objHome.taskCompareViewPage = new Pelvera.SPInsight.UserControls.LiveCompare(homeWindow.objHome.manager, false);
+                                homeWindow.objHome.taskCompareViewPage = new Pelvera.SPInsight.LiveCompare(homeWindow.objHome.manager, false);
                             }
                             homeWindow.objHome.newframe.Navigate(homeWindow.objHome.taskCompareViewPage);
                             homeWindow.AddBreadcrumb(homeWindow.objHome.taskCompareViewPage.Title, homeWindow.objHome.taskCompareViewPage.Name, null);

@@ -190,7 +190,7 @@ namespace Pelvera.SPInsight.Pages
 		/// </summary>
 		private void btnReset_Click(object sender, RoutedEventArgs e)
 		{
-			settings.djc.SelectedIndex = 0;
+			settings.TabSettings.SelectedIndex = 0;
 		}
 
 		/// <summary>

@@ -60,13 +60,13 @@ namespace Pelvera.SPInsight.Pages
         /// Selects the named report and opens it, as a double-click on it would; a title the
         /// category does not hold opens nothing.
         /// </summary>
-        internal void DisplayReportDetail(string reportName, bool isScheduleSettingsNeedToApply, bool isDashBoardTask = false)
+        internal void DisplayReportDetail(string reportName, bool isScheduleSettingsNeedToApply, bool isDashBoardTask = false, string taskName = null)
         {
             try
             {
                 ListBoxItem item = reportListBox.Items.OfType<ListBoxItem>().FirstOrDefault(m => m.Content.ToString() == reportName);
                 reportListBox.SelectedItem = item;
-                Navigating(item, isScheduleSettingsNeedToApply, isDashBoardTask);
+                Navigating(item, isScheduleSettingsNeedToApply, isDashBoardTask, taskName);
             }
             catch (Exception ex)
             {
@@ -79,7 +79,43 @@ namespace Pelvera.SPInsight.Pages
             DisplayReportDetail(reportName, false);
         }
 
-        internal void Navigating(ListBoxItem item, bool isScheduleSettingsNeedToApply, bool isDashBoardTask = false)
+        /// <summary>
+        /// Opens the named report, as the notification and breadcrumb code (Resources/Generic)
+        /// calls it.
+        /// </summary>
+        internal void ExecuteReport(string reportName, bool isScheduleSettingsNeedToApply, string taskName)
+        {
+            DisplayReportDetail(reportName, isScheduleSettingsNeedToApply, false, taskName);
+        }
+
+        internal void ExecuteReport(string reportName, bool isScheduleSettingsNeedToApply, bool isDashBoardTask, string taskName)
+        {
+            DisplayReportDetail(reportName, isScheduleSettingsNeedToApply, isDashBoardTask, taskName);
+        }
+
+        // The same, as the notification center, the schedule list and the dashboard call it.
+        internal void LoadReportsCenter(string reportName, bool isScheduleSettingsNeedToApply, string taskName) { ExecuteReport(reportName, isScheduleSettingsNeedToApply, taskName); }
+        internal void LoadReportsCenter(string reportName, bool isScheduleSettingsNeedToApply, bool isDashBoardTask, string taskName) { ExecuteReport(reportName, isScheduleSettingsNeedToApply, isDashBoardTask, taskName); }
+        internal void LoadReportsCenter(string reportName) { ExecuteReport(reportName); }
+        // The task board opens a running task's report under the name LoadReport.
+        internal void LoadReport(string reportName, bool isScheduleSettingsNeedToApply, string taskName) { ExecuteReport(reportName, isScheduleSettingsNeedToApply, taskName); }
+        internal void LoadReport(string reportName, bool isScheduleSettingsNeedToApply, bool isDashBoardTask, string taskName) { ExecuteReport(reportName, isScheduleSettingsNeedToApply, isDashBoardTask, taskName); }
+        internal void LoadReport(string reportName) { ExecuteReport(reportName); }
+        internal void SelectScheduleTask(string reportName, bool isScheduleSettingsNeedToApply, string taskName) { ExecuteReport(reportName, isScheduleSettingsNeedToApply, taskName); }
+        internal void SelectScheduleTask(string reportName, bool isScheduleSettingsNeedToApply, bool isDashBoardTask, string taskName) { ExecuteReport(reportName, isScheduleSettingsNeedToApply, isDashBoardTask, taskName); }
+        internal void SelectionChanged(string reportName, bool isScheduleSettingsNeedToApply, bool isDashBoardTask, string taskName) { ExecuteReport(reportName, isScheduleSettingsNeedToApply, isDashBoardTask, taskName); }
+
+        internal void ExecuteReport(string reportName)
+        {
+            DisplayReportDetail(reportName, false);
+        }
+
+        /// <summary>
+        /// The report page last opened from this category.
+        /// </summary>
+        internal ViewReport reportAndScheduleTask { get { return viewReport; } }
+
+        internal void Navigating(ListBoxItem item, bool isScheduleSettingsNeedToApply, bool isDashBoardTask = false, string taskName = null)
         {
             // Page construction and navigation touch WPF objects, so they run on the dispatcher.
             Task.Run(async () =>
@@ -95,6 +131,8 @@ namespace Pelvera.SPInsight.Pages
                             if (reportItem != null)
                                 reportItem.AddBreadcrumb(title);
                             ReportProperties reportProperties = new ReportProperties(title, connectAgent._url, connectAgent.userID, connectAgent.UserName);
+                            // A schedule opened for editing names its task, whose saved settings the options load.
+                            reportProperties.TaskName = taskName;
                             viewReport = new ViewReport(reportProperties, taskSettings, reportType, isScheduleSettingsNeedToApply, isDashBoardTask);
                             NavigationService.Navigate(viewReport);
                         }

@@ -19,6 +19,7 @@ using System.Windows.Input;
 using System.Diagnostics;
 using Pelvera.SPInsight.Utilities;
 using System.Windows.Interop;
+using ListType = Pelvera.SPInsight.Core.Models.ListType;
 
 namespace Pelvera.SPInsight.Pages
 {

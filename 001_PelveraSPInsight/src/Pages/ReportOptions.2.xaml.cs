@@ -42,21 +42,21 @@ namespace Pelvera.SPInsight.Pages
                 // the middle option, and nothing here makes it visible again.
                 if (category == "Site")
                 {
-                    cwr.Content = "Connected site only";
-                    cws.Content = "Connected site and sub sites";
-                    cwt.Content = "All sites in web application";
+                    radioButtonScopeCurrentWeb.Content = "Connected site only";
+                    radioButtonScopeSite.Content = "Connected site and sub sites";
+                    radioButtonScopeWeb.Content = "All sites in web application";
                 }
                 else if (category == "List")
                 {
-                    cwr.Content = "Connected list only";
-                    cws.Content = "All lists in the connected site";
-                    cwt.Content = "All lists in the connected site and its sub sites";
+                    radioButtonScopeCurrentWeb.Content = "Connected list only";
+                    radioButtonScopeSite.Content = "All lists in the connected site";
+                    radioButtonScopeWeb.Content = "All lists in the connected site and its sub sites";
                 }
                 else if (category == "WebApp")
                 {
-                    cwr.Content = "Connected web application";
-                    cws.Visibility = Visibility.Collapsed;
-                    cwt.Content = "All web applications";
+                    radioButtonScopeCurrentWeb.Content = "Connected web application";
+                    radioButtonScopeSite.Visibility = Visibility.Collapsed;
+                    radioButtonScopeWeb.Content = "All web applications";
                 }
 
             }
@@ -78,11 +78,11 @@ namespace Pelvera.SPInsight.Pages
                 if (!hasDateRange)
                 {
                     cwx.Visibility = Visibility.Collapsed;
-                    cwz.Visibility = Visibility.Collapsed;
+                    cmbDateOptionsExpdr.Visibility = Visibility.Collapsed;
                 }
                 else
                 {
-                    cwz.SelectedIndex = 0;
+                    cmbDateOptionsExpdr.SelectedIndex = 0;
                 }
 
             }
@@ -110,11 +110,11 @@ namespace Pelvera.SPInsight.Pages
             string category = "";
             try
             {
-                if (cvy.Contains(reportName))
+                if (reportWithScope.Contains(reportName))
                     category = "Site";
-                else if (cvz.Contains(reportName))
+                else if (reportWithScopeWithItems.Contains(reportName))
                     category = "List";
-                else if (ll8TiZ.Contains(reportName))
+                else if (scopeReportsWhichHaveOnlyApplications.Contains(reportName))
                     category = "WebApp";
                 else
                     return category;
@@ -143,33 +143,33 @@ namespace Pelvera.SPInsight.Pages
                 // leaves them both hidden.
                 cxc.Visibility = Visibility.Collapsed;
                 PQsYz.Visibility = Visibility.Collapsed;
-                if (cwz.SelectedItem != null)
+                if (cmbDateOptionsExpdr.SelectedItem != null)
                 {
                     // The N-duration box is shown either for the cxa item or for any of the three
                     // "Last N" texts. The custom date panel is handled the same way through cxb or
                     // "Custom Date".
-                    if (cwz.SelectedItem.Equals(cxa) || cwz.SelectedItem.ToString() == "Last N Days" || cwz.SelectedItem.ToString() == "Last N Weeks" || cwz.SelectedItem.ToString() == "Last N Months")
+                    if (cmbDateOptionsExpdr.SelectedItem.Equals(cxa) || cmbDateOptionsExpdr.SelectedItem.ToString() == "Last N Days" || cmbDateOptionsExpdr.SelectedItem.ToString() == "Last N Weeks" || cmbDateOptionsExpdr.SelectedItem.ToString() == "Last N Months")
                     {
                         cxc.Visibility = Visibility.Visible;
                     }
-                    else if (cwz.SelectedItem.Equals(cxb) || cwz.SelectedItem.ToString() == "Custom Date")
+                    else if (cmbDateOptionsExpdr.SelectedItem.Equals(cxb) || cmbDateOptionsExpdr.SelectedItem.ToString() == "Custom Date")
                     {
 
                         // The custom range defaults to the last 30 days, ending today. Choosing
                         // this option again resets any dates entered before.
-                        cxf.SelectedDate = DateTime.Now.Date.AddDays(-(30));
-                        VhaDJZ.SelectedDate = DateTime.Now.Date;
+                        DatePickerStartDateExpdr.SelectedDate = DateTime.Now.Date.AddDays(-(30));
+                        DatePickerEndDateExpdr.SelectedDate = DateTime.Now.Date;
                         PQsYz.Visibility = Visibility.Visible;
                     }
-                    if (cwz.SelectedItem.ToString() == "Last N Months")
+                    if (cmbDateOptionsExpdr.SelectedItem.ToString() == "Last N Months")
                     {
                         cxe.Content = "Months";
                     }
-                    else if (cwz.SelectedItem.ToString() == "Last N Weeks")
+                    else if (cmbDateOptionsExpdr.SelectedItem.ToString() == "Last N Weeks")
                     {
                         cxe.Content = "Weeks";
                     }
-                    else if (cwz.SelectedItem.ToString() == "Last N Days")
+                    else if (cmbDateOptionsExpdr.SelectedItem.ToString() == "Last N Days")
                     {
                         cxe.Content = "Days";
                     }
@@ -195,13 +195,13 @@ namespace Pelvera.SPInsight.Pages
             try
             {
                 // Without schedule settings the button does nothing, because the dialog works on
-                // cvj.
-                if (cvj != null && cvj.ScheduleSettings != null)
+                // taskSettings.
+                if (taskSettings != null && taskSettings.ScheduleSettings != null)
                 {
                     var mainWindow = System.Windows.Application.Current.MainWindow as Home;
-                    var setPasswordDialog = new SetPasswordDialog(cvj);
+                    var setPasswordDialog = new SetPasswordDialog(taskSettings);
                     setPasswordDialog.Owner = mainWindow;
-                    setPasswordDialog.Cp6k2Z.Focus();
+                    setPasswordDialog.txtPassword.Focus();
                     setPasswordDialog.Activate();
                     setPasswordDialog.ShowDialog();
                 }
@@ -228,35 +228,35 @@ namespace Pelvera.SPInsight.Pages
                     // Checking the box fills the run-as account with the current Windows domain
                     // and user name, which replaces anything typed before.
                     cxz.Text = Environment.UserDomainName + "\\" + Environment.UserName;
-                    cxw.IsExpanded = true;
-                    cxy.IsEnabled = true;
+                    expanderSchedule.IsExpanded = true;
+                    gridScheduleSettings.IsEnabled = true;
                     // Each dependent control follows its own check box, so turning scheduling back
                     // on restores the earlier sub-choices.
-                    if (czc.IsChecked == true)
+                    if (checkBoxCreateExcel.IsChecked == true)
                     {
-                        czd.IsEnabled = true;
+                        groupBoxFileShare.IsEnabled = true;
                     }
                     else
-                        czd.IsEnabled = false;
-                    if (vTWeK.IsChecked == true)
+                        groupBoxFileShare.IsEnabled = false;
+                    if (checkBoxToSharePoint.IsChecked == true)
                     {
-                        czr.IsEnabled = true;
+                        groupBoxSharePointSite.IsEnabled = true;
                     }
                     else
-                        czr.IsEnabled = false;
-                    if (czl.IsChecked == true)
+                        groupBoxSharePointSite.IsEnabled = false;
+                    if (chkMail.IsChecked == true)
                     {
-                        czm.IsEnabled = true;
+                        sendEmail.IsEnabled = true;
                     }
                     else
-                        czm.IsEnabled = false;
+                        sendEmail.IsEnabled = false;
 
 
                 }
                 else
                 {
-                    cxw.IsExpanded = false;
-                    cxy.IsEnabled = false;
+                    expanderSchedule.IsExpanded = false;
+                    gridScheduleSettings.IsEnabled = false;
                 }
             }
             catch (Exception ex)
@@ -303,21 +303,21 @@ namespace Pelvera.SPInsight.Pages
             {
                 // Each branch sets every panel explicitly, so the result depends only on the
                 // selected item. An item that matches none leaves the panels unchanged.
-                if (cya.SelectedItem == h5K5x)
+                if (cmbScheduleFrequency.SelectedItem == h5K5x)
                 {
                     Fjn23Z.Visibility = Visibility.Visible;
                     cyn.Visibility = Visibility.Hidden;
                     cyi.Visibility = Visibility.Hidden;
                     cyf.Visibility = cye.Visibility = Visibility.Visible;
                 }
-                if (cya.SelectedItem == X828x)
+                if (cmbScheduleFrequency.SelectedItem == X828x)
                 {
                     Fjn23Z.Visibility = Visibility.Hidden;
                     cyn.Visibility = Visibility.Visible;
                     cyi.Visibility = Visibility.Hidden;
                     cyf.Visibility = cye.Visibility = Visibility.Visible;
                 }
-                if (cya.SelectedItem == gz8MH)
+                if (cmbScheduleFrequency.SelectedItem == gz8MH)
                 {
                     cyi.Visibility = Visibility.Visible;
                     cyn.Visibility = Visibility.Hidden;
@@ -325,14 +325,14 @@ namespace Pelvera.SPInsight.Pages
                     cyf.Visibility = cye.Visibility = Visibility.Visible;
                 }
                 // Only this item hides cyf and cye as well; every other mode keeps them visible.
-                if (cya.SelectedItem == cyc)
+                if (cmbScheduleFrequency.SelectedItem == cyc)
                 {
                     cyi.Visibility = Visibility.Hidden;
                     cyn.Visibility = Visibility.Hidden;
                     Fjn23Z.Visibility = Visibility.Hidden;
                     cyf.Visibility = cye.Visibility = Visibility.Hidden;
                 }
-                if (cya.SelectedItem == cyb)
+                if (cmbScheduleFrequency.SelectedItem == cyb)
                 {
                     cyi.Visibility = Visibility.Hidden;
                     cyn.Visibility = Visibility.Hidden;
@@ -351,12 +351,9 @@ namespace Pelvera.SPInsight.Pages
         {
             try
             {
-                // UtS1zZ is checked before cvf, so when both are set the page returns to UtS1zZ.
-                // When both are null nothing happens.
-                if (UtS1zZ != null)
-                    UtS1zZ.dkj.cqu.Navigate(UtS1zZ);
-                else if (cvf != null)
-                    cvf.dew.cqu.Navigate(cvf);
+                // Discarding goes back to the page the options were opened from.
+                if (NavigationService != null && NavigationService.CanGoBack)
+                    NavigationService.GoBack();
             }
             catch (Exception ex)
             {
@@ -376,26 +373,26 @@ namespace Pelvera.SPInsight.Pages
                 cxg.Visibility = Visibility.Collapsed;
                 XlQiX.Visibility = Visibility.Collapsed;
                 rVaDv.Visibility = Visibility.Collapsed;
-                czf.Visibility = Visibility.Collapsed;
+                ErrorMsgForStorageReportPath.Visibility = Visibility.Collapsed;
                 czj.Visibility = Visibility.Collapsed;
                 czn.Visibility = Visibility.Collapsed;
                 sBnnV.Visibility = Visibility.Collapsed;
                 QmWGl.Visibility = Visibility.Collapsed;
-                cwk.Visibility = Visibility.Collapsed;
-                FIP0yZ.IsEnabled = true;
-                czy.Visibility = System.Windows.Visibility.Visible;
+                urlErrorPanel.Visibility = Visibility.Collapsed;
+                btnGenerate.IsEnabled = true;
+                progressPanel.Visibility = System.Windows.Visibility.Visible;
                 MyHub.isTaskRefreshNeeded = true;
-                cvp = System.Windows.Application.Current.MainWindow as Home;
+                window = System.Windows.Application.Current.MainWindow as Home;
 
                 #region Check Eval period expired or not
                 // An expired evaluation and a demo licence both block generation. The page
                 // navigates to the locked notice instead of continuing.
                 if (Pelvera.SPInsight.Core.Common.Product.IsEvalPeriodExpired || Pelvera.SPInsight.Core.Common.Product.EvalType == EvalTypeEnum.Demo)
                 {
-                    AgentNotExits locked = new AgentNotExits(cvp);
+                    AgentNotExits locked = new AgentNotExits(window);
                     locked.bst.Text = "Your trial period or license has expired. You will no longer be able to generate new reports. \n Register the product with a license key or purchase a product license to unlock all features of the product. \n Please contact Pelvera Sales Team at sales@vendor.example to purchase a product license or issue a new license key.";
                     locked.IPksf.Visibility = Visibility.Visible;
-                    cvp.bls.Navigate(locked);
+                    window.bls.Navigate(locked);
                     return;
                 }
                 #endregion Check Eval period expired or not
@@ -403,12 +400,12 @@ namespace Pelvera.SPInsight.Pages
                 #region Validate site URL
                 // An empty or whitespace-only URL stops generation before any password prompt. The
                 // button is enabled again so the user can retry.
-                if (cwi.Text.Trim() == "")
+                if (txtBrowseCurrentSiteCollectionURL.Text.Trim() == "")
                 {
-                    cwl.Text = "Enter a valid URL";
-                    cwk.Visibility = Visibility.Visible;
-                    czy.Visibility = System.Windows.Visibility.Hidden;
-                    FIP0yZ.IsEnabled = true;
+                    lblUrlError.Text = "Enter a valid URL";
+                    urlErrorPanel.Visibility = Visibility.Visible;
+                    progressPanel.Visibility = System.Windows.Visibility.Hidden;
+                    btnGenerate.IsEnabled = true;
                     return;
                 }
                 #endregion Validate site URL
@@ -417,19 +414,19 @@ namespace Pelvera.SPInsight.Pages
                 // A scheduled run needs a password that has been changed first. The dialog is
                 // shown once, and if the password is still unchanged when it closes, generation
                 // stops.
-                if (l8t9d.IsChecked.Value && !cvj.ScheduleSettings.HasPasswordChanged)
+                if (btnApplySchedules.IsChecked.Value && !taskSettings.ScheduleSettings.HasPasswordChanged)
                 {
-                    var setPasswordDialog = new SetPasswordDialog(cvj);
-                    setPasswordDialog.Owner = cvp;
-                    setPasswordDialog.Cp6k2Z.Focus();
+                    var setPasswordDialog = new SetPasswordDialog(taskSettings);
+                    setPasswordDialog.Owner = window;
+                    setPasswordDialog.txtPassword.Focus();
                     setPasswordDialog.Activate();
                     setPasswordDialog.ShowDialog();
-                    if (!cvj.ScheduleSettings.HasPasswordChanged)
+                    if (!taskSettings.ScheduleSettings.HasPasswordChanged)
                     {
                         cyd.Text = "Password is blank or incorrect";
                         XlQiX.Visibility = Visibility.Visible;
-                        czy.Visibility = System.Windows.Visibility.Hidden;
-                        FIP0yZ.IsEnabled = true;
+                        progressPanel.Visibility = System.Windows.Visibility.Hidden;
+                        btnGenerate.IsEnabled = true;
                         return;
                     }
                 }
@@ -437,7 +434,9 @@ namespace Pelvera.SPInsight.Pages
 
                 // A fresh token source is created for every run that passes validation, so a
                 // cancel left over from an earlier run does not apply to the new one.
-                cvk = new CancellationTokenSource();
+                cancellationTokenSource = new CancellationTokenSource();
+                // The checks and the run go on off the UI thread; they reach the controls through the dispatcher.
+                System.Threading.Tasks.Task.Run(() => InitializeReportOptions());
             }
             catch (Exception ex)
             {
@@ -490,27 +489,27 @@ namespace Pelvera.SPInsight.Pages
                 {
                     string separator = "\\";
                     // Leading backslashes are trimmed from the stored user name before the
-                    // credential lookup. This permanently changes the value held in cvj.
-                    cvj.SourceSite.DomainUserName = cvj.SourceSite.DomainUserName.TrimStart(separator.ToCharArray());
-                    credential = ProfileManagerBase.GetNetworkCredential(cvj.SourceSite.DomainUserName);
-                    cvm = new HttpRequestManager(credential, RequestParityProvider.GetRequestParity(), cvj.SourceSite.Provider);
+                    // credential lookup. This permanently changes the value held in taskSettings.
+                    taskSettings.SourceSite.DomainUserName = taskSettings.SourceSite.DomainUserName.TrimStart(separator.ToCharArray());
+                    credential = (NetworkCredential)ProfileManagerBase.GetNetworkCredential(taskSettings.SourceSite.DomainUserName);
+                    requestManager = new HttpRequestManager(credential, RequestParityProvider.GetRequestParity(), taskSettings.SourceSite.Provider);
                     string connectMessage = "";
                     // The publish URL is connected twice: once here to read its top site URL, and
-                    // again below through cvh. The two top site URLs must match for the URL to
+                    // again below through currentSPWeb. The two top site URLs must match for the URL to
                     // pass.
-                    SPWeb publishWeb = cvm.Connect(reqURL, ref connectMessage, null);
+                    SPWeb publishWeb = requestManager.Connect(reqURL, ref connectMessage, null);
                     string topSiteUrl = publishWeb.TopSiteUrl;
-                    // cvh is reconnected only when it is null or points at a different URL, so a
+                    // currentSPWeb is reconnected only when it is null or points at a different URL, so a
                     // repeat check of the same URL reuses the earlier connection.
-                    if (cvh == null)
+                    if (currentSPWeb == null)
                     {
-                        cvh = cvm.Connect(reqURL, ref strMessage, null);
+                        currentSPWeb = requestManager.Connect(reqURL, ref strMessage, null);
                     }
-                    else if (reqURL != cvh.Url)
+                    else if (reqURL != currentSPWeb.Url)
                     {
-                        cvh = cvm.Connect(reqURL, ref strMessage, null);
+                        currentSPWeb = requestManager.Connect(reqURL, ref strMessage, null);
                     }
-                    if (cvh.TopSiteUrl != topSiteUrl)
+                    if (currentSPWeb.TopSiteUrl != topSiteUrl)
                     {
                         isValid = false;
                     }
@@ -520,15 +519,15 @@ namespace Pelvera.SPInsight.Pages
                     isValid = false;
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportOptions", "IsValidPublishUrl", ex.Message);
                 }
-                // A connection failure or a mismatched site collection returns false before cvh is
-                // used below, so cvh is never read in a failed state here.
+                // A connection failure or a mismatched site collection returns false before currentSPWeb is
+                // used below, so currentSPWeb is never read in a failed state here.
                 if (!isValid)
                 {
                     return false;
                 }
                 // A URL equal to the web URL itself cannot be a library, so it starts as invalid.
                 // The list check below can still accept it when webURL differs.
-                if (reqURL == cvh.Url)
+                if (reqURL == currentSPWeb.Url)
                 {
                     isValid = false;
                 }
@@ -537,7 +536,7 @@ namespace Pelvera.SPInsight.Pages
                 if (webURL == "" || webURL != reqURL)
                 {
                     RemoteObjectType objType = 0;
-                    object remoteObject = cvh.GetRemoteObject(reqURL, ref objType);
+                    object remoteObject = currentSPWeb.GetRemoteObject(reqURL, ref objType);
                     if (objType == RemoteObjectType.List)
                     {
                         SPList list = (SPList)remoteObject;
@@ -573,11 +572,11 @@ namespace Pelvera.SPInsight.Pages
                 sharepointCreatedDate = DateTime.MinValue;
                 // For major version 12 the date checks are skipped and any range is accepted; the
                 // site creation date is never read for that version.
-                if (cvh.Version.Major.ToString() == "12")
+                if (currentSPWeb.Version.Major.ToString() == "12")
                 {
                     return true;
                 }
-                sharepointCreatedDate = cvh.ClientContext.Web.Created;
+                sharepointCreatedDate = currentSPWeb.ClientContext.Web.Created;
 
                 // Age of the site in whole calendar days, used as the upper limit for the "Last N"
                 // ranges. A site created 45 days ago gives 45 days, 6 weeks (45 / 7) and 1 month
@@ -588,31 +587,31 @@ namespace Pelvera.SPInsight.Pages
                 if (sharepointCreatedDate.Date == DateTime.Now.Date)
                     noofdays = 1;
                 // to check date range
-                if (cwz.Text == "Custom Date")
+                if (cmbDateOptionsExpdr.Text == "Custom Date")
                 {
-                    if (cxf.Text == "" || VhaDJZ.Text == "")
+                    if (DatePickerStartDateExpdr.Text == "" || DatePickerEndDateExpdr.Text == "")
                     {
                         U9TV5.Text = "Please enter a valid date range.";
                         cxg.Visibility = Visibility.Visible;
-                        czy.Visibility = System.Windows.Visibility.Hidden;
-                        FIP0yZ.IsEnabled = true;
+                        progressPanel.Visibility = System.Windows.Visibility.Hidden;
+                        btnGenerate.IsEnabled = true;
                         return false;
                     }
                     // Only the first matching branch runs. A start date that gets clamped leaves
                     // the end date unchecked in this call, and a start after the end is not
                     // detected here.
-                    if (cxf.SelectedDate.Value < sharepointCreatedDate.Date)
-                        cxf.SelectedDate = sharepointCreatedDate.Date;
-                    else if (cxf.SelectedDate.Value > DateTime.Now.Date)
-                        cxf.SelectedDate = DateTime.Now.Date;
-                    else if (VhaDJZ.SelectedDate.Value > DateTime.Now.Date)
-                        VhaDJZ.SelectedDate = DateTime.Now.Date;
-                    else if (VhaDJZ.SelectedDate.Value < sharepointCreatedDate.Date)
-                        VhaDJZ.SelectedDate = sharepointCreatedDate.Date;
+                    if (DatePickerStartDateExpdr.SelectedDate.Value < sharepointCreatedDate.Date)
+                        DatePickerStartDateExpdr.SelectedDate = sharepointCreatedDate.Date;
+                    else if (DatePickerStartDateExpdr.SelectedDate.Value > DateTime.Now.Date)
+                        DatePickerStartDateExpdr.SelectedDate = DateTime.Now.Date;
+                    else if (DatePickerEndDateExpdr.SelectedDate.Value > DateTime.Now.Date)
+                        DatePickerEndDateExpdr.SelectedDate = DateTime.Now.Date;
+                    else if (DatePickerEndDateExpdr.SelectedDate.Value < sharepointCreatedDate.Date)
+                        DatePickerEndDateExpdr.SelectedDate = sharepointCreatedDate.Date;
                 }
                 else
                 {
-                    if (cwz.Text == "Last N Days")
+                    if (cmbDateOptionsExpdr.Text == "Last N Days")
                     {
                         int days = 0;
                         try
@@ -621,38 +620,38 @@ namespace Pelvera.SPInsight.Pages
                             // outside the Int16 range, which is -32768 to 32767. Every such input
                             // ends up in the message below. Zero and negative values are not
                             // rejected here.
-                            days = Convert.ToInt16(cxd.Text);
+                            days = Convert.ToInt16(txtBoxLastDaysExpdr.Text);
                         }
                         catch (Exception)
                         {
                             U9TV5.Text = "Enter a valid duration in days.";
                             cxg.Visibility = Visibility.Visible;
-                            czy.Visibility = System.Windows.Visibility.Hidden;
-                            FIP0yZ.IsEnabled = true;
+                            progressPanel.Visibility = System.Windows.Visibility.Hidden;
+                            btnGenerate.IsEnabled = true;
                             return false;
                         }
                         if (days > noofdays)
                         {
                             U9TV5.Text = "the data is available for " + noofdays.ToString() + " day(s) only.";
                             cxg.Visibility = Visibility.Visible;
-                            czy.Visibility = System.Windows.Visibility.Hidden;
-                            FIP0yZ.IsEnabled = true;
+                            progressPanel.Visibility = System.Windows.Visibility.Hidden;
+                            btnGenerate.IsEnabled = true;
                             return false;
                         }
                     }
-                    else if (cwz.Text == "Last N Weeks")
+                    else if (cmbDateOptionsExpdr.Text == "Last N Weeks")
                     {
                         int weeks = 0;
                         try
                         {
-                            weeks = Convert.ToInt16(cxd.Text);
+                            weeks = Convert.ToInt16(txtBoxLastDaysExpdr.Text);
                         }
                         catch (Exception)
                         {
                             U9TV5.Text = "Enter a valid duration in weeks.";
                             cxg.Visibility = Visibility.Visible;
-                            czy.Visibility = System.Windows.Visibility.Hidden;
-                            FIP0yZ.IsEnabled = true;
+                            progressPanel.Visibility = System.Windows.Visibility.Hidden;
+                            btnGenerate.IsEnabled = true;
                             return false;
                         }
                         // Integer division rounds down, so only complete weeks count. A site 20
@@ -662,24 +661,24 @@ namespace Pelvera.SPInsight.Pages
                         {
                             U9TV5.Text = " the data is available for " + (noofdays / 7).ToString() + " week(s) only.";
                             cxg.Visibility = Visibility.Visible;
-                            czy.Visibility = System.Windows.Visibility.Hidden;
-                            FIP0yZ.IsEnabled = true;
+                            progressPanel.Visibility = System.Windows.Visibility.Hidden;
+                            btnGenerate.IsEnabled = true;
                             return false;
                         }
                     }
-                    else if (cwz.Text == "Last N Months")
+                    else if (cmbDateOptionsExpdr.Text == "Last N Months")
                     {
                         int months = 0;
                         try
                         {
-                            months = Convert.ToInt16(cxd.Text);
+                            months = Convert.ToInt16(txtBoxLastDaysExpdr.Text);
                         }
                         catch (Exception)
                         {
                             U9TV5.Text = "Enter a valid duration in Months";
                             cxg.Visibility = Visibility.Visible;
-                            czy.Visibility = System.Windows.Visibility.Hidden;
-                            FIP0yZ.IsEnabled = true;
+                            progressPanel.Visibility = System.Windows.Visibility.Hidden;
+                            btnGenerate.IsEnabled = true;
                             return false;
                         }
                         // A month is counted as 30 days and rounded down, so a site 59 days old
@@ -689,8 +688,8 @@ namespace Pelvera.SPInsight.Pages
                         {
                             U9TV5.Text = " the data is available for " + (noofdays / 30).ToString() + " month(s) only.";
                             cxg.Visibility = Visibility.Visible;
-                            czy.Visibility = System.Windows.Visibility.Hidden;
-                            FIP0yZ.IsEnabled = true;
+                            progressPanel.Visibility = System.Windows.Visibility.Hidden;
+                            btnGenerate.IsEnabled = true;
                             return false;
                         }
                     }
@@ -700,7 +699,7 @@ namespace Pelvera.SPInsight.Pages
             catch (Exception ex)
             {
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportOptions", "IsValidDateRange", ex.Message);
-                // Any failure, including a null cvh or a connection error while reading
+                // Any failure, including a null currentSPWeb or a connection error while reading
                 // Web.Created, rejects the range. This happens without setting the message shown
                 // to the user.
                 return false;
@@ -716,16 +715,16 @@ namespace Pelvera.SPInsight.Pages
                 List<String> checkedItems = new List<String>();
                 // The "full" check box and the customization flag are opposites. Checking full
                 // turns customization off and stores "Full" as the only setting.
-                if (snapshotSettings.ezl.IsChecked.Value)
+                if (snapshotSettings.rbFullSnapShot.IsChecked.Value)
                 {
-                    cvj.InventoryCustomization.ApplyCustomization = false;
+                    taskSettings.InventoryCustomization.ApplyCustomization = false;
                 }
                 else
                 {
-                    cvj.InventoryCustomization.ApplyCustomization = true;
+                    taskSettings.InventoryCustomization.ApplyCustomization = true;
                 }
 
-                if (snapshotSettings.ezl.IsChecked.Value)
+                if (snapshotSettings.rbFullSnapShot.IsChecked.Value)
                 {
                     checkedItems.Add("Full");
                 }
@@ -733,13 +732,13 @@ namespace Pelvera.SPInsight.Pages
                 {
                     // Only the first root of the tree is read. Its header comes first in the
                     // comma-separated list, followed by the checked nodes collected under it.
-                    Models.TreeViewModel parent = snapshotSettings.ezm.Items[0] as Models.TreeViewModel;
+                    Models.TreeViewModel parent = snapshotSettings.tvSchema.Items[0] as Models.TreeViewModel;
                     checkedItems.Add(parent.Header);
                     snapshotSettings.GetAllCheckedNodes(ref checkedItems, parent);
                 }
                 // The settings are stored as one comma-joined string. A header that itself
                 // contains a comma would be split into two items when the string is read back.
-                cvj.InventoryCustomization.Settings = string.Join(",", checkedItems);
+                taskSettings.InventoryCustomization.Settings = string.Join(",", checkedItems);
             }
             catch (Exception ex)
             {
@@ -755,41 +754,41 @@ namespace Pelvera.SPInsight.Pages
             {
                 // Only exact text matches set the settings. Any other value leaves the existing
                 // settings unchanged.
-                if (cwb == "Document all site settings")
+                if (selectedReportName == "Document all site settings")
                 {
-                    cvj.InventoryCustomization.Settings = "Sites,Site Collection Settings,Sub Sites";
+                    taskSettings.InventoryCustomization.Settings = "Sites,Site Collection Settings,Sub Sites";
                 }
-                else if (cwb == "Document all list settings")
+                else if (selectedReportName == "Document all list settings")
                 {
-                    cvj.InventoryCustomization.Settings = "Sites,Sub Sites,Lists and Libraries";
+                    taskSettings.InventoryCustomization.Settings = "Sites,Sub Sites,Lists and Libraries";
                 }
-                else if (cwb == "Document all security settings")
+                else if (selectedReportName == "Document all security settings")
                 {
-                    cvj.InventoryCustomization.Settings = "Sites,Groups,Users,Site Permissions,Permission Levels,Sub Sites,Lists and Libraries,List Permissions";
+                    taskSettings.InventoryCustomization.Settings = "Sites,Groups,Users,Site Permissions,Permission Levels,Sub Sites,Lists and Libraries,List Permissions";
                 }
-                else if (cwb == "Document all content types")
+                else if (selectedReportName == "Document all content types")
                 {
-                    cvj.InventoryCustomization.Settings = "Sites,Sub Sites,Lists and Libraries";
+                    taskSettings.InventoryCustomization.Settings = "Sites,Sub Sites,Lists and Libraries";
                 }
-                else if (cwb == "Document all workflows")
+                else if (selectedReportName == "Document all workflows")
                 {
-                    cvj.InventoryCustomization.Settings = "Sites,Workflows,Lists and Libraries,Workflow Association";
+                    taskSettings.InventoryCustomization.Settings = "Sites,Workflows,Lists and Libraries,Workflow Association";
                 }
-                else if (cwb == "Document all web parts")
+                else if (selectedReportName == "Document all web parts")
                 {
-                    cvj.InventoryCustomization.Settings = "Sites,Sub Sites,Lists and Libraries";
+                    taskSettings.InventoryCustomization.Settings = "Sites,Sub Sites,Lists and Libraries";
                 }
-                else if (cwb == "Document all site pages")
+                else if (selectedReportName == "Document all site pages")
                 {
-                    cvj.InventoryCustomization.Settings = "Sites,Workflows,Lists and Libraries,Workflow Association";
+                    taskSettings.InventoryCustomization.Settings = "Sites,Workflows,Lists and Libraries,Workflow Association";
                 }
-                else if (cwb == "Document all list content with metadata")
+                else if (selectedReportName == "Document all list content with metadata")
                 {
-                    cvj.InventoryCustomization.Settings = "Sites,Sub Sites,Lists and Libraries,List Content With Metadata";
+                    taskSettings.InventoryCustomization.Settings = "Sites,Sub Sites,Lists and Libraries,List Content With Metadata";
                 }
-                else if (cwb == "Document everything")
+                else if (selectedReportName == "Document everything")
                 {
-                    cvj.InventoryCustomization.Settings = "Full";
+                    taskSettings.InventoryCustomization.Settings = "Full";
                 }
             }
 
@@ -815,7 +814,7 @@ namespace Pelvera.SPInsight.Pages
             try
             {
                 // Returns false when the name is absent or the lookup throws.
-                if (gxeGQ.Contains(reportName))
+                if (reportWithScope.Contains(reportName))
                 {
                     result = true;
                 }

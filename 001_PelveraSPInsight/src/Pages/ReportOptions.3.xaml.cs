@@ -20,6 +20,8 @@ using Pelvera.SPInsight.Properties;
 using Pelvera.SPInsight.UserControls;
 using Pelvera.Windows.Application.Logging;
 
+using ListType = Pelvera.SPInsight.UserControls.ListType;
+
 namespace Pelvera.SPInsight.Pages
 {
     /// <summary>
@@ -110,14 +112,14 @@ namespace Pelvera.SPInsight.Pages
                     // A fresh source is made for each load and kept in the shared field and in the
                     // header's Tag. OnCancelClick reads the Tag, so cancel affects this node even
                     // after another node has started a load and replaced the field.
-                    cvk = new CancellationTokenSource();
-                    CancellationToken token = cvk.Token;
+                    cancellationTokenSource = new CancellationTokenSource();
+                    CancellationToken token = cancellationTokenSource.Token;
 
                     loadSubWeb = null;
                     SPWeb web = null;
                     bool isSiteConnected = true;
 
-                    headerPanel.Tag = cvk;
+                    headerPanel.Tag = cancellationTokenSource;
 
                     // Only trees whose name contains "SourceView" are loaded. For any other tree
                     // nothing starts and loadSubWeb stays null.
@@ -135,7 +137,7 @@ namespace Pelvera.SPInsight.Pages
                             if (headerPanel.Uid == "1")
                             {
                                 TaskFactory factory = Task.Factory;
-                                Action action2 = action ?? delegate
+                                Action action2 = action ?? (Action)delegate
                                 {
                                     string empty;
                                     Action action3 = null;
@@ -151,7 +153,7 @@ namespace Pelvera.SPInsight.Pages
                                         // reported from here and the spinner is left in place,
                                         // because the restore step below runs only after a
                                         // successful connect.
-                                        web = cvm.Connect(url, ref empty, null);
+                                        web = requestManager.Connect(url, ref empty, null);
                                     }
                                     catch (Exception ex4)
                                     {
@@ -165,8 +167,8 @@ namespace Pelvera.SPInsight.Pages
                                         // arrives and returns nothing that is used here. The
                                         // header is restored only after it returns.
                                         EnumerateWeb(web, IsSubSite: true, ref token, item);
-                                        Dispatcher dispatcher = WsSXk.MessageLabel.Dispatcher;
-                                        Action action4 = action3 ?? delegate
+                                        Dispatcher dispatcher = Dispatcher;
+                                        Action action4 = action3 ?? (Action)delegate
                                         {
                                             // These two values are never used. The icon is chosen
                                             // from the Uid alone.
@@ -202,7 +204,7 @@ namespace Pelvera.SPInsight.Pages
                                 TaskFactory<Dictionary<int, NodeDetails>> factory2 = Task<Dictionary<int, NodeDetails>>.Factory;
                                 // The lambda captures web, which is still null at this point on
                                 // this branch.
-                                func = (func ?? (() => LoadSubWebs(url, item, ref token, web)));
+                                func = (func ?? (Func<Dictionary<int, NodeDetails>>)(() => GetSourceObject(url, item, ref token, web)));
                                 loadSubWeb = factory2.StartNew(func, token);
                             }
                         }
@@ -323,10 +325,10 @@ namespace Pelvera.SPInsight.Pages
             {
                 try
                 {
-                    this.ihYhR.Clear();
-                    string url = this.cwi.Text.Trim();
-                    this.cvk = new CancellationTokenSource();
-                    CancellationToken token = this.cvk.Token;
+                    this.loadedUrls.Clear();
+                    string url = this.txtBrowseCurrentSiteCollectionURL.Text.Trim();
+                    this.cancellationTokenSource = new CancellationTokenSource();
+                    CancellationToken token = this.cancellationTokenSource.Token;
 
                     if (!string.IsNullOrEmpty(url))
                     {
@@ -363,7 +365,7 @@ namespace Pelvera.SPInsight.Pages
             {
                 // This runs in finally, so the entered address is saved as a favourite even when
                 // it is empty or the connection fails. Duplicates are skipped in SaveFavouriteUrl.
-                this.SaveFavouriteUrl(this.cwi.Text.Trim());
+                this.SaveFavouriteUrl(this.txtBrowseCurrentSiteCollectionURL.Text.Trim());
             }
         }
 
@@ -371,15 +373,15 @@ namespace Pelvera.SPInsight.Pages
         {
             // On first run the setting is null. It is created and saved empty here, because
             // SaveFavouriteUrl only adds to an existing collection.
-            if (Settings.Default.FavouriteURL != null)
+            if (Properties.Settings.Default.FavouriteURL != null)
             {
-                this.cwe = Settings.Default.FavouriteURL;
-                this.cwi.AddCollection(this.cwe);
+                this.favouriteUrls = Properties.Settings.Default.FavouriteURL;
+                this.txtBrowseCurrentSiteCollectionURL.AddCollection(this.favouriteUrls);
             }
             else
             {
-                Settings.Default.FavouriteURL = new StringCollection();
-                Settings.Default.Save();
+                Properties.Settings.Default.FavouriteURL = new StringCollection();
+                Properties.Settings.Default.Save();
             }
         }
 
@@ -387,10 +389,10 @@ namespace Pelvera.SPInsight.Pages
         {
             // The comparison is exact and case-sensitive, so the same address with different
             // casing or a trailing slash is stored twice.
-            if ((Settings.Default.FavouriteURL != null) && !Settings.Default.FavouriteURL.Contains(enteredKeyword))
+            if ((Properties.Settings.Default.FavouriteURL != null) && !Properties.Settings.Default.FavouriteURL.Contains(enteredKeyword))
             {
-                Settings.Default.FavouriteURL.Add(enteredKeyword);
-                Settings.Default.Save();
+                Properties.Settings.Default.FavouriteURL.Add(enteredKeyword);
+                Properties.Settings.Default.Save();
             }
         }
 
@@ -542,7 +544,7 @@ namespace Pelvera.SPInsight.Pages
 
                 // A URL that has already been loaded is not fetched again. The else branch below
                 // only puts the buttons back to their idle state.
-                if (item != null && !ihYhR.Contains(url))
+                if (item != null && !loadedUrls.Contains(url))
                 {
 
                     Action action = null;
@@ -554,10 +556,10 @@ namespace Pelvera.SPInsight.Pages
                         CircularProgressBar border = new CircularProgressBar();
                         header.Children.Insert(0, border);
 
-                        this.cvk = new CancellationTokenSource();
-                        CancellationToken token = cvk.Token;
+                        this.cancellationTokenSource = new CancellationTokenSource();
+                        CancellationToken token = cancellationTokenSource.Token;
 
-                        header.Tag = cvk;
+                        header.Tag = cancellationTokenSource;
 
                         SPWeb web = null;
                         bool isSiteConnected = true;
@@ -571,7 +573,7 @@ namespace Pelvera.SPInsight.Pages
                             if (header.Uid == "1")
                             {
                                 TaskFactory factory = Task.Factory;
-                                Action action2 = action ?? delegate
+                                Action action2 = action ?? (Action)delegate
                                 {
                                     string empty;
                                     Action action3 = null;
@@ -583,7 +585,7 @@ namespace Pelvera.SPInsight.Pages
                                         }
                                         url = HttpUtility.UrlDecode(url);
                                         empty = string.Empty;
-                                        web = cvm.Connect(url, ref empty, null);
+                                        web = requestManager.Connect(url, ref empty, null);
                                     }
                                     catch (Exception ex4)
                                     {
@@ -594,8 +596,8 @@ namespace Pelvera.SPInsight.Pages
                                     if (isSiteConnected)
                                     {
                                         EnumerateWeb(web, IsSubSite: true, ref token, item);
-                                        Dispatcher dispatcher = WsSXk.MessageLabel.Dispatcher;
-                                        Action action4 = action3 ?? delegate
+                                        Dispatcher dispatcher = Dispatcher;
+                                        Action action4 = action3 ?? (Action)delegate
                                         {
                                             StackPanel stackPanel = item.Header as StackPanel;
                                             int result2 = 0;
@@ -619,7 +621,7 @@ namespace Pelvera.SPInsight.Pages
                             else
                             {
                                 TaskFactory<Dictionary<int, NodeDetails>> factory2 = Task<Dictionary<int, NodeDetails>>.Factory;
-                                func = (func ?? (() => LoadSubWebs(url, item, ref token, web)));
+                                func = (func ?? (Func<Dictionary<int, NodeDetails>>)(() => GetSourceObject(url, item, ref token, web)));
                                 loadSubWeb = factory2.StartNew(func, token);
                             }
                         }
@@ -635,7 +637,7 @@ namespace Pelvera.SPInsight.Pages
                             {
                                 if (!x.IsCanceled)
                                 {
-                                    ihYhR.Add(url);
+                                    loadedUrls.Add(url);
                                 }
                                 AddNodes(x.Result, ref item);
                             };
@@ -672,7 +674,7 @@ namespace Pelvera.SPInsight.Pages
 
         /// <summary>
         /// Connects to the source site, records the user ID, root-web flag, server version and
-        /// provider in cvj.SourceSite, and fills the user list that the selected report needs. It
+        /// provider in taskSettings.SourceSite, and fills the user list that the selected report needs. It
         /// always returns null.
         /// </summary>
         private Dictionary<int, NodeDetails> LoadSite(string url, ref CancellationToken cancellationToken, NetworkCredential credential)
@@ -687,44 +689,44 @@ namespace Pelvera.SPInsight.Pages
                     }
                     url = HttpUtility.UrlDecode(url);
                     string message = string.Empty;
-                    // cvh keeps the connected site for later use by this page.
-                    cvh = cvm.Connect(url, ref message, null);
-                    string userId = cvh.QueryUserID(credential.UserName, UserIDQueryType.LoginName, ref message);
-                    cvj.SourceSite.UserId = userId;
+                    // currentSPWeb keeps the connected site for later use by this page.
+                    currentSPWeb = requestManager.Connect(url, ref message, null);
+                    string userId = currentSPWeb.QueryUserID(credential.UserName, UserIDQueryType.LoginName, ref message);
+                    taskSettings.SourceSite.UserId = userId;
 
-                    SPWeb rootWeb = cvh.GetRootWeb(cvh);
-                    if (rootWeb != null && rootWeb.Url == cvh.Url)
+                    SPWeb rootWeb = currentSPWeb.GetRootWeb(currentSPWeb);
+                    if (rootWeb != null && rootWeb.Url == currentSPWeb.Url)
                     {
-                        cvj.SourceSite.IsRootWeb = true;
+                        taskSettings.SourceSite.IsRootWeb = true;
                     }
 
-                    SiteDetails sourceSite = cvj.SourceSite;
-                    int majorVersion = cvh.Version.Major;
+                    SiteDetails sourceSite = taskSettings.SourceSite;
+                    int majorVersion = currentSPWeb.Version.Major;
                     sourceSite.ServerVersion = majorVersion.ToString();
                     // Formats the full version as four parts, for example 15.0.4569.1000.
-                    cvj.SourceSite.ServerFullVersion = string.Format("{0}.{1}.{2}.{3}", cvh.Version.Major, cvh.Version.Minor, cvh.Version.Phase, cvh.Version.Increment);
-                    cvj.SourceSite.Provider = cvm.Provider;
+                    taskSettings.SourceSite.ServerFullVersion = string.Format("{0}.{1}.{2}.{3}", currentSPWeb.Version.Major, currentSPWeb.Version.Minor, currentSPWeb.Version.Phase, currentSPWeb.Version.Increment);
+                    taskSettings.SourceSite.Provider = requestManager.Provider;
 
-                    // cwb holds the selected report name, and these string comparisons decide
+                    // selectedReportName holds the selected report name, and these string comparisons decide
                     // which users are listed.
-                    if (cwb == "User Visits")
+                    if (selectedReportName == "User Visits")
                     {
                         try
                         {
-                            foreach (SharePointUser user in cvh.AllUsers)
+                            foreach (SharePointUser user in currentSPWeb.AllUsers)
                             {
                                 if (!user.IsDomainGroup)
                                 {
                                     string loginName = user.LoginName.Split('|').LastOrDefault();
-                                    cvr.Add(new ComboboxModel { DisplayName = user.Name, Name = loginName });
+                                    lstComboModel.Add(new ComboboxModel { DisplayName = user.Name, Name = loginName });
                                 }
                             }
                             // The users are collected on the worker thread and bound on the UI
-                            // thread. cvr is appended to and never cleared here, so connecting
+                            // thread. lstComboModel is appended to and never cleared here, so connecting
                             // again adds the same users once more.
                             this.Dispatcher.BeginInvoke(new Action(() =>
                             {
-                                cxr.ItemsSource = cvr;
+                                UsersListBox.ItemsSource = lstComboModel;
                             }));
                         }
                         catch (Exception ex)
@@ -732,22 +734,22 @@ namespace Pelvera.SPInsight.Pages
                             ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportOptions", "Load", ex.Message);
                         }
                     }
-                    else if (cwb == "Inaccessible Objects")
+                    else if (selectedReportName == "Inaccessible Objects")
                     {
                         try
                         {
-                            foreach (SharePointUser user in cvh.AllUsers)
+                            foreach (SharePointUser user in currentSPWeb.AllUsers)
                             {
                                 // Inaccessible-object reports keep the full login name, claims
                                 // prefix included.
                                 if (!user.IsDomainGroup)
                                 {
-                                    cvr.Add(new ComboboxModel { DisplayName = user.Name, Name = user.LoginName });
+                                    lstComboModel.Add(new ComboboxModel { DisplayName = user.Name, Name = user.LoginName });
                                 }
                             }
                             this.Dispatcher.BeginInvoke(new Action(() =>
                             {
-                                cxr.ItemsSource = cvr;
+                                UsersListBox.ItemsSource = lstComboModel;
                             }));
                         }
                         catch (Exception ex)
@@ -755,19 +757,19 @@ namespace Pelvera.SPInsight.Pages
                             ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportOptions", "Load", ex.Message);
                         }
                     }
-                    else if (cwb == "Effective Permissions of Sites" || cwb == "Effective Permissions of Lists" || cwb == "Effective Permissions of List Items" || cwb == "Effective Permissions of Users")
+                    else if (selectedReportName == "Effective Permissions of Sites" || selectedReportName == "Effective Permissions of Lists" || selectedReportName == "Effective Permissions of List Items" || selectedReportName == "Effective Permissions of Users")
                     {
                         try
                         {
                             // Permission reports list site users and groups, so groups are
                             // included here.
-                            foreach (SiteUserGroup.UserGroupRow row in cvh.SiteUserGroup)
+                            foreach (SiteUserGroup.UserGroupRow row in currentSPWeb.SiteUserGroup)
                             {
-                                cvr.Add(new ComboboxModel { DisplayName = row.Name, Name = row.LoginName });
+                                lstComboModel.Add(new ComboboxModel { DisplayName = row.Name, Name = row.LoginName });
                             }
                             this.Dispatcher.BeginInvoke(new Action(() =>
                             {
-                                cxr.ItemsSource = cvr;
+                                UsersListBox.ItemsSource = lstComboModel;
                             }));
                         }
                         catch (Exception ex)
@@ -790,7 +792,7 @@ namespace Pelvera.SPInsight.Pages
 
         /// <summary>
         /// Builds the inventory of one web under the given tree node. The report types listed in
-        /// cvz first store site values through SaveValue. The tree is then filled by an
+        /// reportWithScopeWithItems first store site values through SaveValue. The tree is then filled by an
         /// InventoryHandler as items arrive, and the method always returns null.
         /// </summary>
         public Dictionary<int, NodeDetails> EnumerateWeb(SPWeb web, bool IsSubSite, ref CancellationToken cancellationToken, TreeViewItem treeViewitem)
@@ -798,9 +800,9 @@ namespace Pelvera.SPInsight.Pages
             try
             {
                 TreeViewItem item = treeViewitem;
-                if (cvz.Contains(cwb))
+                if (reportWithScopeWithItems.Contains(selectedReportName))
                 {
-                    SaveValue(web, ref cancellationToken, item);
+                    EnumerateList(web, ref cancellationToken, item);
                 }
 
                 try

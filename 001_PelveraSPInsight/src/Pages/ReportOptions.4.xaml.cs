@@ -17,6 +17,8 @@ using Pelvera.SPInsight.Dialogs;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.Core.Models;
 
+using ListType = Pelvera.SPInsight.Core.Models.ListType;
+
 namespace Pelvera.SPInsight.Pages
 {
     /// <summary>
@@ -56,7 +58,7 @@ namespace Pelvera.SPInsight.Pages
                     string l_BucketFilePath = string.Empty;
                     // This replaces the passed-in web for the rest of the method only; the
                     // caller's reference is left as it was.
-                    p_SPSourceWeb = _TaskManager.Connect(p_StrSourceObjectURL, ref l_BucketFilePath, null);
+                    p_SPSourceWeb = requestManager.Connect(p_StrSourceObjectURL, ref l_BucketFilePath, null);
                 }
 
                 catch (Exception ex)
@@ -85,7 +87,7 @@ namespace Pelvera.SPInsight.Pages
                             // that nested calls keep counting from where the last one stopped.
                             int NodeId = 1;
                             SPFolder l_SPSubFolder = (SPFolder)l_ObjInfoObject;
-                            EnumerateDirectories(l_SPSubFolder.ContainingList, l_SPSubFolder, p_TreeViewItem, ref NodeId, l_SPSubFolder.AbsoluteUrl, ref m_CancellationToken);
+                            ProcessItems(l_SPSubFolder.ContainingList, l_SPSubFolder, p_TreeViewItem, ref NodeId, l_SPSubFolder.AbsoluteUrl, ref m_CancellationToken);
                             break;
 
                     }
@@ -126,7 +128,7 @@ namespace Pelvera.SPInsight.Pages
                 {
                     // This report type is the only one that passes true to GetListInventory; every
                     // other type passes false.
-                    if (SelectedSnapShotType == "Checked Out Documents (Library Only)")
+                    if (selectedReportName == "Checked Out Documents (Library Only)")
                     {
                         p_SPSourceWeb.GetListInventory(l_InventoryHandler, true);
                     }
@@ -264,7 +266,7 @@ namespace Pelvera.SPInsight.Pages
                     }
 
                     string l_BucketFilePath = string.Empty;
-                    l_SPSourceWeb = _TaskManager.Connect(l_StrSourceObjectURl, ref l_BucketFilePath, null);
+                    l_SPSourceWeb = requestManager.Connect(l_StrSourceObjectURl, ref l_BucketFilePath, null);
                 }
 
                 catch (Exception ex)
@@ -333,7 +335,7 @@ namespace Pelvera.SPInsight.Pages
 
             // The item may be built from a background task, so all tree changes are marshalled to
             // the tree's dispatcher.
-            ReportOptionsPage.SourceView.Dispatcher.Invoke((Action)(() =>
+            SourceView.Dispatcher.Invoke((Action)(() =>
                 {
                     TreeViewItem treeViewItem = new TreeViewItem();
                     TreeViewItem treeViewItem1 = new TreeViewItem();
@@ -347,7 +349,7 @@ namespace Pelvera.SPInsight.Pages
                     {
                         ParentNode = treeViewItem;
                         treeViewItem.IsExpanded = true;
-                        ReportOptionsPage.SourceView.Items.Add(treeViewItem);
+                        SourceView.Items.Add(treeViewItem);
                     }
                     else
                     {
@@ -467,7 +469,7 @@ namespace Pelvera.SPInsight.Pages
                         // cancelled. It is not cancellable itself, so the node is always restored.
                         l_Task.ContinueWith((x) =>
                         {
-                            ReportOptionsPage.SourceView.Dispatcher.Invoke((Action)(() =>
+                            SourceView.Dispatcher.Invoke((Action)(() =>
                             {
                                 StackPanel header = selectedItem.Header as StackPanel;
                                 int index = 0;
@@ -554,11 +556,11 @@ namespace Pelvera.SPInsight.Pages
                     // before comparing.
                     if (l_IntNodeType == (int)TreeViewNodeType.WEB)
                     {
-                        _SettingsEntity.SourceSite.Scope = 2;
-                        _SettingsEntity.SourceSite.WebId = l_NodeData.ID.ToLowerInvariant();
-                        _SettingsEntity.jobType = "SnapShot-Web";
-                        _SettingsEntity.SourceSite.URL = url;
-                        txtCategoryPath.Text = l_NodeData.URL;
+                        taskSettings.SourceSite.Scope = 2;
+                        taskSettings.SourceSite.WebId = l_NodeData.ID.ToLowerInvariant();
+                        taskSettings.jobType = "SnapShot-Web";
+                        taskSettings.SourceSite.URL = url;
+                        txtBrowseCurrentSiteCollectionURL.Text = l_NodeData.URL;
                         id = "Site";
                     }
                     else if (l_IntNodeType == (int)TreeViewNodeType.FOLDER)
@@ -570,41 +572,41 @@ namespace Pelvera.SPInsight.Pages
                     }
                     else
                     {
-                        txtCategoryPath.Text = l_NodeData.URL;
-                        _SettingsEntity.SourceSite.Scope = 3;
-                        _SettingsEntity.SourceSite.WebId = Parentid;
-                        _SettingsEntity.SourceSite.URL = url;
-                        _SettingsEntity.SourceSite.ListId = l_NodeData.ID.ToLowerInvariant();
+                        txtBrowseCurrentSiteCollectionURL.Text = l_NodeData.URL;
+                        taskSettings.SourceSite.Scope = 3;
+                        taskSettings.SourceSite.WebId = Parentid;
+                        taskSettings.SourceSite.URL = url;
+                        taskSettings.SourceSite.ListId = l_NodeData.ID.ToLowerInvariant();
                         // Every non-web, non-folder node that is not the recycle bin is recorded
                         // as DOCLIB_LIST.
                         if (l_IntNodeType == (int)TreeViewNodeType.RECYCLE_BIN)
                         {
-                            _SettingsEntity.SourceSite.ListType = ListType.RECYCLEBIN;
+                            taskSettings.SourceSite.ListType = ListType.RECYCLEBIN;
                         }
                         else
                         {
-                            _SettingsEntity.SourceSite.ListType = ListType.DOCLIB_LIST;
+                            taskSettings.SourceSite.ListType = ListType.DOCLIB_LIST;
                         }
 
-                        _SettingsEntity.jobType = "SnapShot-List";
+                        taskSettings.jobType = "SnapShot-List";
                         id = "List";
                     }
                     if (id != "")
                     {
                         // The snapshot type swaps the options tab for a new SnapShotSettings panel
                         // built for "Site" or "List". Any other type shows the options tab.
-                        if (SelectedSnapShotType == "SharePoint Snapshot")
+                        if (selectedReportName == "SharePoint Snapshot")
                         {
-                            RepOptTab.Visibility = System.Windows.Visibility.Hidden;
-                            SnapShotGrid.Children.Clear();
+                            borderForScopeControls.Visibility = System.Windows.Visibility.Hidden;
+                            scopeSnapShotPanelLstExpndr.Children.Clear();
                             SnapShotSettings UGrid = new SnapShotSettings(id);
-                            SnapShotGrid.Children.Insert(0, UGrid);
-                            SnapShotGrid.Visibility = Visibility.Visible;
+                            scopeSnapShotPanelLstExpndr.Children.Insert(0, UGrid);
+                            scopeSnapShotPanelLstExpndr.Visibility = Visibility.Visible;
                         }
                         else
                         {
-                            RepOptTab.Visibility = System.Windows.Visibility.Visible;
-                            SnapShotGrid.Visibility = Visibility.Hidden;
+                            borderForScopeControls.Visibility = System.Windows.Visibility.Visible;
+                            scopeSnapShotPanelLstExpndr.Visibility = Visibility.Hidden;
                         }
                     }
                 }
@@ -637,17 +639,17 @@ namespace Pelvera.SPInsight.Pages
         {
             try
             {
-                ReportOptionErrMsg.Visibility = System.Windows.Visibility.Hidden;
+                urlErrorPanel.Visibility = System.Windows.Visibility.Hidden;
                 BrowseDialogForPublish l_BrowseDialog = new BrowseDialogForPublish(this, BrowseType.BrowseForReportOptions);
-                l_BrowseDialog.Owner = this._HomeInfinity;
+                l_BrowseDialog.Owner = this.window;
                 l_BrowseDialog.Activate();
                 l_BrowseDialog.ShowDialog();
                 // SelectedDockitDocURL is set by the browse dialog. When it is empty, the current
                 // path and Tag are kept.
                 if (SelectedDockitDocURL != "")
                 {
-                    txtCategoryPath.Text = SelectedDockitDocURL;
-                    txtCategoryPath.Tag = SelectedDockitDocURL;
+                    txtBrowseCurrentSiteCollectionURL.Text = SelectedDockitDocURL;
+                    txtBrowseCurrentSiteCollectionURL.Tag = SelectedDockitDocURL;
                 }
             }
 
@@ -667,12 +669,12 @@ namespace Pelvera.SPInsight.Pages
         {
             try
             {
-                if (mainGrid.RowDefinitions.Count > 2)
+                if (groupBoxWhatComponent.RowDefinitions.Count > 2)
                 {
                     // The two star rows split the height 82:18 toward the site area; Collapsed
                     // reverses this to 18:82.
-                    mainGrid.RowDefinitions[1].Height = new GridLength(82, GridUnitType.Star);
-                    mainGrid.RowDefinitions[2].Height = new GridLength(18, GridUnitType.Star);
+                    groupBoxWhatComponent.RowDefinitions[1].Height = new GridLength(82, GridUnitType.Star);
+                    groupBoxWhatComponent.RowDefinitions[2].Height = new GridLength(18, GridUnitType.Star);
                 }
             }
             catch (Exception ex)
@@ -688,10 +690,10 @@ namespace Pelvera.SPInsight.Pages
         {
             try
             {
-                if (mainGrid.RowDefinitions.Count > 2)
+                if (groupBoxWhatComponent.RowDefinitions.Count > 2)
                 {
-                    mainGrid.RowDefinitions[1].Height = new GridLength(18, GridUnitType.Star);
-                    mainGrid.RowDefinitions[2].Height = new GridLength(82, GridUnitType.Star);
+                    groupBoxWhatComponent.RowDefinitions[1].Height = new GridLength(18, GridUnitType.Star);
+                    groupBoxWhatComponent.RowDefinitions[2].Height = new GridLength(82, GridUnitType.Star);
                 }
             }
             catch (Exception ex)
@@ -730,10 +732,10 @@ namespace Pelvera.SPInsight.Pages
                 l_UserData.Name = CBox.Tag.ToString();
                 // Each check adds a new entry keyed by the Tag text. Unchecking removes the first
                 // entry whose Name matches.
-                SelectedUsers.Add(l_UserData);
+                selectedEffectivePermsSites.Add(l_UserData);
                 // The source is set again and refreshed so that the list shows the change to
-                // SelectedUsers.
-                SelectedUsersList.ItemsSource = SelectedUsers;
+                // selectedEffectivePermsSites.
+                SelectedUsersList.ItemsSource = selectedEffectivePermsSites;
                 SelectedUsersList.Items.Refresh();
             }
             catch (Exception ex)
@@ -760,9 +762,9 @@ namespace Pelvera.SPInsight.Pages
                 ListBoxItem PItem = b.TemplatedParent as ListBoxItem;
                 PItem.IsSelected = true;
                 PItem.Focus();
-                SelectedUser l_UserData = SelectedUsers.Where(m => m.Name == CBox.Tag.ToString()).FirstOrDefault();
-                SelectedUsers.Remove(l_UserData);
-                SelectedUsersList.ItemsSource = SelectedUsers;
+                SelectedUser l_UserData = selectedEffectivePermsSites.Where(m => m.Name == CBox.Tag.ToString()).FirstOrDefault();
+                selectedEffectivePermsSites.Remove(l_UserData);
+                SelectedUsersList.ItemsSource = selectedEffectivePermsSites;
                 SelectedUsersList.Items.Refresh();
             }
 
@@ -783,14 +785,14 @@ namespace Pelvera.SPInsight.Pages
             try
             {
                 // When neither option is checked, both controls keep their current visibility.
-                if (AllUserOpt.IsChecked == true)
+                if (rboAllUsers.IsChecked == true)
                 {
-                    SelectUserLable.Visibility = System.Windows.Visibility.Hidden;
+                    labelSelectedUserName.Visibility = System.Windows.Visibility.Hidden;
                     UsersListBox.Visibility = System.Windows.Visibility.Hidden;
                 }
-                else if (PermissionOpt.IsChecked == true)
+                else if (rboSelectedUsers.IsChecked == true)
                 {
-                    SelectUserLable.Visibility = System.Windows.Visibility.Visible;
+                    labelSelectedUserName.Visibility = System.Windows.Visibility.Visible;
                     UsersListBox.Visibility = System.Windows.Visibility.Visible;
                 }
             }
@@ -812,42 +814,42 @@ namespace Pelvera.SPInsight.Pages
         {
             try
             {
-                // && binds tighter than ||, so the FileSystemSnapShot check applies only to the
-                // SISnapShotType test.
-                if (ReportOptionTitles.Contains(SelectedSnapShotType) || SISnapShotType.Contains(SelectedSnapShotType) && FileSystemSnapShot.IsChecked == true)
+                // && binds tighter than ||, so the radioButtonScopeWeb check applies only to the
+                // reportWithScopeWithoutInvitedOptions test.
+                if (scopeReportsWhichHaveOnlyApplications.Contains(selectedReportName) || reportWithScopeWithoutInvitedOptions.Contains(selectedReportName) && radioButtonScopeWeb.IsChecked == true)
                 {
-                    txtCategoryPath.IsEnabled = false;
-                    DockitWatermarkTextBox.Visibility = System.Windows.Visibility.Hidden;
+                    txtBrowseCurrentSiteCollectionURL.IsEnabled = false;
+                    brsDlg.Visibility = System.Windows.Visibility.Hidden;
                 }
                 else
                 {
-                    txtCategoryPath.IsEnabled = true;
-                    DockitWatermarkTextBox.Visibility = System.Windows.Visibility.Visible;
+                    txtBrowseCurrentSiteCollectionURL.IsEnabled = true;
+                    brsDlg.Visibility = System.Windows.Visibility.Visible;
                 }
-                if (MultipleScanStatusType.Contains(SelectedSnapShotType))
+                if (reportWithScopeWithItems.Contains(selectedReportName))
                 {
-                    if (IncludeActiveDirectoryDetails.IsChecked == true)
+                    if (radioButtonScopeCurrentWeb.IsChecked == true)
                     {
-                        ShowUserPasswordStatus.IsEnabled = false;
+                        gridListSelection.IsEnabled = false;
                     }
                     else
                     {
-                        ShowUserPasswordStatus.IsEnabled = true;
+                        gridListSelection.IsEnabled = true;
                     }
                 }
                 // This block runs after the one above and sets the watermark visibility again, so
-                // it decides the final visibility. txtCategoryPath is only ever disabled here,
+                // it decides the final visibility. txtBrowseCurrentSiteCollectionURL is only ever disabled here,
                 // never re-enabled.
-                if ((SnapshotNamesTitle.Contains(SelectedSnapShotType) && FileSystemSnapShot.IsChecked == true)
-                    || (MultipleScanStatusType.Contains(SelectedSnapShotType) && ScanStatusOption.IsChecked == true)
-                    || SISnapShotType.Contains(SelectedSnapShotType))
+                if ((scopeReportsWhichHaveOnlySites.Contains(selectedReportName) && radioButtonScopeWeb.IsChecked == true)
+                    || (reportWithScopeWithItems.Contains(selectedReportName) && radioButtonScopeWebWithItems.IsChecked == true)
+                    || reportWithScopeWithoutInvitedOptions.Contains(selectedReportName))
                 {
-                    DockitWatermarkTextBox.Visibility = System.Windows.Visibility.Hidden;
-                    txtCategoryPath.IsEnabled = false;
+                    brsDlg.Visibility = System.Windows.Visibility.Hidden;
+                    txtBrowseCurrentSiteCollectionURL.IsEnabled = false;
                 }
                 else
                 {
-                    DockitWatermarkTextBox.Visibility = System.Windows.Visibility.Visible;
+                    brsDlg.Visibility = System.Windows.Visibility.Visible;
                 }
             }
             catch (Exception ex)
@@ -887,11 +889,11 @@ namespace Pelvera.SPInsight.Pages
                 folderPath.ShowDialog();
                 if (folderPath.SelectedPath != "")
                 {
-                    txtStoragePath.Text = folderPath.SelectedPath;
+                    txtBoxSaveAsExcel.Text = folderPath.SelectedPath;
                 }
                 else
                 {
-                    txtStoragePath.Text = TaskManagerBase.ExportFolderPath;    //Default StoragePath
+                    txtBoxSaveAsExcel.Text = TaskManagerBase.ExportFolderPath;    //Default StoragePath
                 }
             }
             catch (Exception ex)
@@ -927,7 +929,7 @@ namespace Pelvera.SPInsight.Pages
             try
             {
                 // With no timestamp, the path goes back to the plain snapshot report path.
-                StorageReportPath.Text = SnapshotReportPath;
+                txtBoxHtmlExcelCSVName.Text = exportFileName;
             }
 
             #region Catch
@@ -966,7 +968,7 @@ namespace Pelvera.SPInsight.Pages
                 // click made once settings already exist.
                 if (l_Settings != null)
                 {
-                    _DisplayNameManager.GetDisplayNames(ref list);
+                    sendMail.GetDisplayNames(ref txtToAddress);
                 }
             }
             catch (Exception ex)
@@ -979,14 +981,14 @@ namespace Pelvera.SPInsight.Pages
         #region FileExportSettings_Checked
         private void FileExportSettings_Checked(object sender, RoutedEventArgs e)
         {
-            StoragePathGrid.IsEnabled = true;
+            groupBoxFileShare.IsEnabled = true;
         }
         #endregion
 
         #region FileExportSettings_Unchecked
         private void FileExportSettings_Unchecked(object sender, RoutedEventArgs e)
         {
-            StoragePathGrid.IsEnabled = false;
+            groupBoxFileShare.IsEnabled = false;
         }
         #endregion
 
@@ -1010,7 +1012,7 @@ namespace Pelvera.SPInsight.Pages
                 ExportSettings l_SavedSettings = ExportSettings.CreateInstance(false);
                 if (l_SavedSettings != null)
                 {
-                    ToMailIdTextBox.IsEnabled = true;
+                    txtToAddress.IsEnabled = true;
                 }
             }
             catch (Exception ex)
@@ -1023,7 +1025,7 @@ namespace Pelvera.SPInsight.Pages
         #region EmailCheckBox_Unchecked
         private void EmailCheckBox_Unchecked(object sender, RoutedEventArgs e)
         {
-            ToMailIdTextBox.IsEnabled = false;
+            txtToAddress.IsEnabled = false;
         }
         #endregion
 
@@ -1060,16 +1062,16 @@ namespace Pelvera.SPInsight.Pages
             try
             {
                 BrowseDialogForPublish l_BrowseDialog = new BrowseDialogForPublish(this, true, BrowseType.BrowseForPublish);
-                l_BrowseDialog.Owner = this._HomeInfinity;
+                l_BrowseDialog.Owner = this.window;
                 l_BrowseDialog.Activate();
                 l_BrowseDialog.ShowDialog();
                 if (SelectedDockitDocURL != "")
                 {
-                    txtURL.Text = SelectedDockitDocURL;
+                    txtPublishPath.Text = SelectedDockitDocURL;
                 }
                 // The Tag is set even when nothing was picked, so an empty selection clears it
                 // while the visible text stays.
-                txtURL.Tag = SelectedDockitDocURL;
+                txtPublishPath.Tag = SelectedDockitDocURL;
                 l_BrowseDialog.BrowseOjectActive = false;
             }
 
@@ -1088,19 +1090,19 @@ namespace Pelvera.SPInsight.Pages
         {
             // Turning export settings on also enables file export, and the main button becomes
             // Save. Turning them off clears all three outputs and shows Proceed.
-            FileExportSettings.IsChecked = true;
-            btnSaveReport.Content = "Save";
+            checkBoxCreateExcel.IsChecked = true;
+            btnGenerate.Content = "Save";
         }
         #endregion
 
         #region ExportSettings_Unchecked
         private void ExportSettings_Unchecked(object sender, RoutedEventArgs e)
         {
-            FileExportSettings.IsChecked = false;
-            EmailCheckBox.IsChecked = false;
-            PShellCheckBox.IsChecked = false;
-            btnSaveReport.Content = "Proceed";
-            grdStatus.Visibility = System.Windows.Visibility.Hidden;
+            checkBoxCreateExcel.IsChecked = false;
+            chkMail.IsChecked = false;
+            checkBoxToSharePoint.IsChecked = false;
+            btnGenerate.Content = "Proceed";
+            progressPanel.Visibility = System.Windows.Visibility.Hidden;
         }
         #endregion
 
@@ -1109,15 +1111,15 @@ namespace Pelvera.SPInsight.Pages
         {
             try
             {
-                if (IncludeCorporateDetailsForUser.IsChecked == true)
+                if (radioButtonDomainScopeConnectedWebApplication.IsChecked == true)
                 {
-                    txtCategoryPath.IsEnabled = false;
-                    DockitWatermarkTextBox.IsEnabled = false;
+                    txtBrowseCurrentSiteCollectionURL.IsEnabled = false;
+                    brsDlg.IsEnabled = false;
                 }
                 else
                 {
-                    txtCategoryPath.IsEnabled = true;
-                    DockitWatermarkTextBox.IsEnabled = true;
+                    txtBrowseCurrentSiteCollectionURL.IsEnabled = true;
+                    brsDlg.IsEnabled = true;
 
 
                 }

@@ -95,8 +95,8 @@ namespace Pelvera.SPInsight.Pages
                 {
                     if (System.Windows.Input.Keyboard.Modifiers == System.Windows.Input.ModifierKeys.Control)
                     {
-                        cvw = cxd.Text;
-                        cvv = true;
+                        textBeforePaste = txtBoxLastDaysExpdr.Text;
+                        pasteCheckPending = true;
                     }
                 }
             }
@@ -115,12 +115,12 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         private void WorningClick(object sender, RoutedEventArgs e)
         {
-            czy.Visibility = Visibility.Collapsed;
+            progressPanel.Visibility = Visibility.Collapsed;
             try
             {
-                if (cvk != null)
+                if (cancellationTokenSource != null)
                 {
-                    cvk.Cancel();
+                    cancellationTokenSource.Cancel();
                 }
             }
             catch (Exception ex)
@@ -130,7 +130,7 @@ namespace Pelvera.SPInsight.Pages
                 MessageBox.Show(ex.Message);
             }
             // This runs after the catch, so the button comes back even when cancellation threw.
-            FIP0yZ.IsEnabled = true;
+            btnGenerate.IsEnabled = true;
 
         }
 
@@ -161,7 +161,7 @@ namespace Pelvera.SPInsight.Pages
 
         private void ExporttxtBoxFormat_PreviewKeyDown(object sender, System.Windows.Input.KeyEventArgs e)
         {
-            czf.Visibility = Visibility.Collapsed;
+            ErrorMsgForStorageReportPath.Visibility = Visibility.Collapsed;
         }
 
         private void NdaysBox_PreviewTextInput(object sender, System.Windows.Input.TextCompositionEventArgs e)
@@ -189,17 +189,17 @@ namespace Pelvera.SPInsight.Pages
             // filtered in NdaysBox_PreviewTextInput, so a paste is the only way non-digits can get
             // in. The flag is cleared even when the text is valid, so later edits are not checked
             // against stale saved text.
-            if (cvv)
+            if (pasteCheckPending)
             {
                 // Putting back the saved text raises TextChanged again. The flag is still set at
                 // that point, so the restored text is checked once more before the flag is cleared
                 // below.
-                if (IsValidnumber(cxd.Text) == false)
+                if (IsValidnumber(txtBoxLastDaysExpdr.Text) == false)
                 {
-                    cxd.Text = cvw;
+                    txtBoxLastDaysExpdr.Text = textBeforePaste;
                     e.Handled = true;
                 }
-                cvv = false;
+                pasteCheckPending = false;
             }
         }
 
@@ -210,17 +210,17 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         private void SetAutoCompleteItems()
         {
-            if (!cvk.IsCancellationRequested)
+            if (!cancellationTokenSource.IsCancellationRequested)
             {
-                if (cvp.bkv.ccm.Content is ViewReport)
+                if (window.bkv.ccm.Content is ViewReport)
                 {
-                    ViewReport vs = cvp.bkv.ccm.Content as ViewReport;
+                    ViewReport vs = window.bkv.ccm.Content as ViewReport;
                     // This resets the view's state for a new report before any panels are shown:
                     // the counter is set to zero, the two values are copied from this page, and
                     // the state is set to NewReport.
                     vs.zWkEeZ.dna = 0;
-                    vs.zWkEeZ.dmx = cwb;
-                    vs.zWkEeZ.dnd = cvo;
+                    vs.zWkEeZ.dmx = selectedReportName;
+                    vs.zWkEeZ.dnd = reportType;
                     vs.zWkEeZ.dnb = ReportState.NewReport;
                     // Only the progress element and its "Validating" text stay visible. The other
                     // panels are collapsed, so no results from an earlier report show while the
@@ -247,14 +247,14 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         private void ResetBindingReport()
         {
-            if (!cvk.IsCancellationRequested)
+            if (!cancellationTokenSource.IsCancellationRequested)
             {
-                ViewReport itemSelected = cvp.bkv.ccm.Content as ViewReport;
+                ViewReport itemSelected = window.bkv.ccm.Content as ViewReport;
                 if ((itemSelected != null) && (itemSelected.dmd != null))
                 {
                     // The panel is collapsed before navigating, so the returning page does not
                     // briefly show a stale status.
-                    itemSelected.dmd.czy.Visibility = System.Windows.Visibility.Collapsed;
+                    itemSelected.dmd.progressPanel.Visibility = System.Windows.Visibility.Collapsed;
                     itemSelected.dmr.Navigate(itemSelected.dmd);
                 }
             }

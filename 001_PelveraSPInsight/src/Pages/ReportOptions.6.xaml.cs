@@ -11,13 +11,13 @@ namespace Pelvera.SPInsight.Pages
         private void PtdCancelExport()
         {
             // The Show helpers share one pattern. They expand Seb0UZ so the message is visible,
-            // hide czy while keeping its layout space, and re-enable FIP0yZ so the user can
+            // hide progressPanel while keeping its layout space, and re-enable btnGenerate so the user can
             // correct the input and retry.
             this.Seb0UZ.IsExpanded = true;
             this.czh.Text = "Export Location is blank or invalid";
-            this.czf.Visibility = System.Windows.Visibility.Visible;
-            this.czy.Visibility = System.Windows.Visibility.Hidden;
-            this.FIP0yZ.IsEnabled = true;
+            this.ErrorMsgForStorageReportPath.Visibility = System.Windows.Visibility.Visible;
+            this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
+            this.btnGenerate.IsEnabled = true;
         }
 
         /// <summary>
@@ -27,9 +27,9 @@ namespace Pelvera.SPInsight.Pages
         {
             this.Seb0UZ.IsExpanded = true;
             this.czh.Text = "Export Location is invalid.";
-            this.czf.Visibility = System.Windows.Visibility.Visible;
-            this.czy.Visibility = System.Windows.Visibility.Hidden;
-            this.FIP0yZ.IsEnabled = true;
+            this.ErrorMsgForStorageReportPath.Visibility = System.Windows.Visibility.Visible;
+            this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
+            this.btnGenerate.IsEnabled = true;
         }
 
         /// <summary>
@@ -38,8 +38,8 @@ namespace Pelvera.SPInsight.Pages
         private void HideExportLocationError()
         {
             // Collapsed removes the error element from layout entirely, unlike the Hidden state
-            // used for czy, which keeps its space.
-            this.czf.Visibility = System.Windows.Visibility.Collapsed;
+            // used for progressPanel, which keeps its space.
+            this.ErrorMsgForStorageReportPath.Visibility = System.Windows.Visibility.Collapsed;
         }
 
         /// <summary>
@@ -50,8 +50,8 @@ namespace Pelvera.SPInsight.Pages
             this.Seb0UZ.IsExpanded = true;
             this.czk.Text = "File Name is blank or invalid";
             this.czj.Visibility = System.Windows.Visibility.Visible;
-            this.czy.Visibility = System.Windows.Visibility.Hidden;
-            this.FIP0yZ.IsEnabled = true;
+            this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
+            this.btnGenerate.IsEnabled = true;
         }
 
         /// <summary>
@@ -62,8 +62,8 @@ namespace Pelvera.SPInsight.Pages
             this.Seb0UZ.IsExpanded = true;
             this.czk.Text = "File Name is blank or invalid";
             this.czj.Visibility = System.Windows.Visibility.Visible;
-            this.czy.Visibility = System.Windows.Visibility.Hidden;
-            this.FIP0yZ.IsEnabled = true;
+            this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
+            this.btnGenerate.IsEnabled = true;
         }
 
         /// <summary>
@@ -82,8 +82,8 @@ namespace Pelvera.SPInsight.Pages
             this.Seb0UZ.IsExpanded = true;
             this.czk.Text = "File Name is blank or invalid";
             this.czj.Visibility = System.Windows.Visibility.Visible; ;
-            this.czy.Visibility = System.Windows.Visibility.Hidden;
-            this.FIP0yZ.IsEnabled = true;
+            this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
+            this.btnGenerate.IsEnabled = true;
         }
 
         /// <summary>
@@ -94,8 +94,8 @@ namespace Pelvera.SPInsight.Pages
             this.Seb0UZ.IsExpanded = true;
             this.czp.Text = "To address must be a valid e-mail address";
             this.czn.Visibility = System.Windows.Visibility.Visible;
-            this.czy.Visibility = System.Windows.Visibility.Hidden;
-            this.FIP0yZ.IsEnabled = true;
+            this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
+            this.btnGenerate.IsEnabled = true;
         }
 
         /// <summary>
@@ -114,8 +114,8 @@ namespace Pelvera.SPInsight.Pages
             this.Seb0UZ.IsExpanded = true;
             this.czp.Text = "To address must be a valid e-mail address";
             this.czn.Visibility = System.Windows.Visibility.Visible;
-            this.czy.Visibility = System.Windows.Visibility.Hidden;
-            this.FIP0yZ.IsEnabled = true;
+            this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
+            this.btnGenerate.IsEnabled = true;
         }
 
         /// <summary>
@@ -126,8 +126,8 @@ namespace Pelvera.SPInsight.Pages
             this.Seb0UZ.IsExpanded = true;
             this.czp.Text = "To address must be a valid e-mail address";
             this.czn.Visibility = System.Windows.Visibility.Visible;
-            this.czy.Visibility = System.Windows.Visibility.Hidden;
-            this.FIP0yZ.IsEnabled = true;
+            this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
+            this.btnGenerate.IsEnabled = true;
         }
 
         /// <summary>
@@ -138,8 +138,8 @@ namespace Pelvera.SPInsight.Pages
             this.Seb0UZ.IsExpanded = true;
             this.czu.Text = "Library Location is blank or invalid";
             this.QmWGl.Visibility = System.Windows.Visibility.Visible;
-            this.czy.Visibility = System.Windows.Visibility.Hidden;
-            this.FIP0yZ.IsEnabled = true;
+            this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
+            this.btnGenerate.IsEnabled = true;
         }
 
         /// <summary>
@@ -155,10 +155,10 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         private void ShowPublishPathInvalidError()
         {
-            // Unlike the other Show helpers, this one collapses czy instead of hiding it and
-            // leaves FIP0yZ unchanged. It also makes czu itself visible before setting its text.
+            // Unlike the other Show helpers, this one collapses progressPanel instead of hiding it and
+            // leaves btnGenerate unchanged. It also makes czu itself visible before setting its text.
             this.Seb0UZ.IsExpanded = true;
-            this.czy.Visibility = System.Windows.Visibility.Collapsed;
+            this.progressPanel.Visibility = System.Windows.Visibility.Collapsed;
             this.QmWGl.Visibility = System.Windows.Visibility.Visible;
             this.czu.Visibility = System.Windows.Visibility.Visible;
             this.czu.Text = "Publish Path is Invalid.";
@@ -172,8 +172,8 @@ namespace Pelvera.SPInsight.Pages
             this.Seb0UZ.IsExpanded = true;
             this.czw.Text = "File Name is blank or invalid";
             this.sBnnV.Visibility = System.Windows.Visibility.Visible;
-            this.czy.Visibility = System.Windows.Visibility.Hidden;
-            this.FIP0yZ.IsEnabled = true;
+            this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
+            this.btnGenerate.IsEnabled = true;
         }
 
         /// <summary>
@@ -184,8 +184,8 @@ namespace Pelvera.SPInsight.Pages
             this.Seb0UZ.IsExpanded = true;
             this.czw.Text = "File Name is blank or invalid";
             this.sBnnV.Visibility = System.Windows.Visibility.Visible;
-            this.czy.Visibility = System.Windows.Visibility.Hidden;
-            this.FIP0yZ.IsEnabled = true;
+            this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
+            this.btnGenerate.IsEnabled = true;
         }
 
         /// <summary>
@@ -204,8 +204,8 @@ namespace Pelvera.SPInsight.Pages
             this.Seb0UZ.IsExpanded = true;
             this.czw.Text = "File Name is blank or invalid";
             this.sBnnV.Visibility = System.Windows.Visibility.Visible;
-            this.czy.Visibility = System.Windows.Visibility.Hidden;
-            this.FIP0yZ.IsEnabled = true;
+            this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
+            this.btnGenerate.IsEnabled = true;
         }
 
         /// <summary>
@@ -280,8 +280,8 @@ namespace Pelvera.SPInsight.Pages
         private void ResetFilterType()
         {
             // The Clear step comes first, so repeated calls always leave exactly one item, "All".
-            this.cxi.Items.Clear();
-            this.cxi.Items.Add("All");
+            this.cmbListSelection.Items.Clear();
+            this.cmbListSelection.Items.Add("All");
         }
 
         /// <summary>
@@ -289,20 +289,20 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         public async System.Threading.Tasks.Task InitializeReportOptions()
         {
-            // dcj is queued on the dispatcher and awaited before hF2hSZ runs. The result of hF2hSZ
-            // then selects either dan or the dck dispatcher step.
-            await Dispatcher.BeginInvoke((System.Action)dcj);
+            // SetAutoCompleteItems is queued on the dispatcher and awaited before ValidationGivenReportDetailsAsync runs. The result of ValidationGivenReportDetailsAsync
+            // then selects either RunReportAsync or the ResetBindingReport dispatcher step.
+            await Dispatcher.BeginInvoke((System.Action)SetAutoCompleteItems);
 
             if
             (
-                await hF2hSZ() == true
+                await ValidationGivenReportDetailsAsync() == true
             )
             {
-                await dan();
+                await RunReportAsync();
             }
             else
             {
-                await Dispatcher.BeginInvoke((System.Action)dck);
+                await Dispatcher.BeginInvoke((System.Action)ResetBindingReport);
             }
         }
 
@@ -311,7 +311,7 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         private async System.Threading.Tasks.Task RefreshOnDispatcherAsync()
         {
-            await Dispatcher.BeginInvoke((System.Action)dcl);
+            await Dispatcher.BeginInvoke((System.Action)ResetBindingReport);
         }
 
         /// <summary>
@@ -323,33 +323,33 @@ namespace Pelvera.SPInsight.Pages
             try
             {
                 // Failures are collected in result rather than returned at once, so every
-                // applicable inline error is shown in one pass. Only the AVqQUZ check stops
+                // applicable inline error is shown in one pass. Only the IsValidURL check stops
                 // validation immediately.
                 var result = true;
 
                 if
                 (
-                    await AVqQUZ() != true
+                    await IsValidURL() != true
                 )
                 {
                     return false;
                 }
 
-                // The TgXSHZ check runs only when cwc is set, and its failure sets result to false
+                // The IsValidDateRange check runs only when cwc is set, and its failure sets result to false
                 // without stopping the remaining checks.
-                if (this.cwc)
+                if (this.reportProperties.HasDateRange)
                 {
                     await Dispatcher.BeginInvoke((System.Action)delegate
                     {
                         // Each dispatcher block checks cancellation first. A cancelled run skips
                         // that check and leaves result as it was, so cancellation alone never
                         // turns a passing result into a failure.
-                        if (this.cvk.IsCancellationRequested)
+                        if (this.cancellationTokenSource.IsCancellationRequested)
                         {
                             return;
                         }
 
-                        if (TgXSHZ() != true)
+                        if (IsValidDateRange() != true)
                         {
                             result = false;
                         }
@@ -360,49 +360,49 @@ namespace Pelvera.SPInsight.Pages
                 // matched by exact, case-sensitive string.
                 if
                 (
-                    this.cwb == "Effective Permissions of Sites"
+                    this.selectedReportName == "Effective Permissions of Sites"
                     ||
-                    this.cwb == "Effective Permissions of Lists"
+                    this.selectedReportName == "Effective Permissions of Lists"
                     ||
-                    this.cwb == "Effective Permissions of List Items"
+                    this.selectedReportName == "Effective Permissions of List Items"
                     ||
-                    this.cwb == "Effective Permissions of Users"
+                    this.selectedReportName == "Effective Permissions of Users"
                     ||
-                    this.cwb == "User Visits"
+                    this.selectedReportName == "User Visits"
                     ||
-                    this.cwb == "Inaccessible Objects"
+                    this.selectedReportName == "Inaccessible Objects"
                 )
                 {
                     await Dispatcher.BeginInvoke((System.Action)delegate
                     {
-                        if (this.cvk.IsCancellationRequested)
+                        if (this.cancellationTokenSource.IsCancellationRequested)
                         {
                             return;
                         }
 
-                        // The rule fails only when cxp is checked and the cxu list is empty. A
+                        // The rule fails only when rboSelectedUsers is checked and the SelectedUsersList list is empty. A
                         // null IsChecked is treated as unchecked.
                         if
                         (
-                            this.cxp.IsChecked == true
+                            this.rboSelectedUsers.IsChecked == true
                             &&
-                            this.cxu.Items.Count == 0
+                            this.SelectedUsersList.Items.Count == 0
                         )
                         {
                             this.cxt.Text = "Select atleast one user.";
                             this.rVaDv.Visibility = System.Windows.Visibility.Visible;
-                            this.czy.Visibility = System.Windows.Visibility.Hidden;
-                            this.FIP0yZ.IsEnabled = true;
+                            this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
+                            this.btnGenerate.IsEnabled = true;
                             result = false;
                         }
                     });
                 }
 
-                // The dap check runs outside the dispatcher and is awaited directly. A false
+                // The ValidateExportSettings check runs outside the dispatcher and is awaited directly. A false
                 // result marks validation as failed but the delivery checks still run.
                 if
                 (
-                    await dap() != true
+                    await ValidateExportSettings() != true
                 )
                 {
                     result = false;
@@ -410,7 +410,7 @@ namespace Pelvera.SPInsight.Pages
 
                 await Dispatcher.BeginInvoke((System.Action)delegate
                 {
-                    if (this.cvk.IsCancellationRequested)
+                    if (this.cancellationTokenSource.IsCancellationRequested)
                     {
                         return;
                     }
@@ -420,13 +420,13 @@ namespace Pelvera.SPInsight.Pages
                     // returns false.
                     if
                     (
-                        this.l8t9d.IsChecked.Value
+                        this.btnApplySchedules.IsChecked.Value
                         &&
-                        this.czc.IsChecked == false
+                        this.checkBoxCreateExcel.IsChecked == false
                         &&
-                        this.vTWeK.IsChecked == false
+                        this.checkBoxToSharePoint.IsChecked == false
                         &&
-                        this.czl.IsChecked == false
+                        this.chkMail.IsChecked == false
                     )
                     {
                         // ShowDialog blocks inside this dispatcher callback until the user closes
@@ -434,7 +434,7 @@ namespace Pelvera.SPInsight.Pages
                         // checks wait for it.
                         var MessageBox = new Pelvera.SPInsight.UserControls.ReportMessageBox();
                         MessageBox.tbxMessage.Text = "Please select any one delivery option.";
-                        MessageBox.Owner = this.cvp;
+                        MessageBox.Owner = this.window;
                         MessageBox.Activate();
                         MessageBox.ShowDialog();
                         result = false;
@@ -443,24 +443,24 @@ namespace Pelvera.SPInsight.Pages
 
                 await Dispatcher.BeginInvoke((System.Action)delegate
                 {
-                    if (this.cvk.IsCancellationRequested)
+                    if (this.cancellationTokenSource.IsCancellationRequested)
                     {
                         return;
                     }
 
-                    // The overwrite question is asked only when czc is checked. A missing file
+                    // The overwrite question is asked only when checkBoxCreateExcel is checked. A missing file
                     // means no question and no change to result.
-                    if (this.czc.IsChecked == true)
+                    if (this.checkBoxCreateExcel.IsChecked == true)
                     {
                         // The folder text and the stored file name are joined with a backslash, so
                         // "C:\Reports" and "a.xlsx" give "C:\Reports\a.xlsx".
-                        var fileName = this.cze.Text + "\\" + this.cvx;
+                        var fileName = this.txtBoxSaveAsExcel.Text + "\\" + this.exportFileName;
 
                         if (System.IO.File.Exists(fileName))
                         {
                             // The Windows Forms message box is used here for a Yes/No question.
                             // Its result decides whether the existing file is removed.
-                            var quary = System.Windows.Forms.MessageBox.Show("A file with the name " + this.cvx + " already exists in the given path. Would you like to replace it?", "Dockit SharePoint Manager", System.Windows.Forms.MessageBoxButtons.YesNo, System.Windows.Forms.MessageBoxIcon.Question);
+                            var quary = System.Windows.Forms.MessageBox.Show("A file with the name " + this.exportFileName + " already exists in the given path. Would you like to replace it?", "Dockit SharePoint Manager", System.Windows.Forms.MessageBoxButtons.YesNo, System.Windows.Forms.MessageBoxIcon.Question);
 
                             if (quary == System.Windows.Forms.DialogResult.Yes)
                             {

@@ -36,7 +36,7 @@ namespace Pelvera.SPInsight.Pages
             {
                 // Convert.ToBoolean(null) yields false, so a cancelled run reports the settings as
                 // not valid without touching the UI.
-                if (cancellationSource.IsCancellationRequested) return Convert.ToBoolean(null);
+                if (cancellationTokenSource.IsCancellationRequested) return Convert.ToBoolean(null);
                 bool exportCheck = false;
                 string exportPath = "";
                 bool emailCheck = false;
@@ -50,15 +50,17 @@ namespace Pelvera.SPInsight.Pages
                 // thread.
                 await Application.Current.Dispatcher.BeginInvoke((Action)delegate
                 {
-                    exportCheck = chkExportReports.IsChecked == true;
-                    exportPath = txtExportPath.Text;
-                    emailCheck = chkEmailNotification.IsChecked == true;
+                    exportCheck = checkBoxCreateExcel.IsChecked == true;
+                    exportPath = txtBoxSaveAsExcel.Text;
+                    exportFileName = txtBoxHtmlExcelCSVName.Text;
+                    publishFileName = kxpPDZ.Text;
+                    emailCheck = chkMail.IsChecked == true;
                     toAddress = txtToAddress.Text;
                     // The Tag can hold a resolved address when the text box shows something else,
                     // such as a display name. It is kept as null when absent so the e-mail branch
                     // can tell it apart from an empty tag.
                     toAddressTag = txtToAddress.Tag != null ? txtToAddress.Tag.ToString() : null;
-                    publishCheck = chkPublishReports.IsChecked == true;
+                    publishCheck = checkBoxToSharePoint.IsChecked == true;
                     publishPath = txtPublishPath.Text;
                     publishPathTag = txtPublishPath.Tag != null ? txtPublishPath.Tag.ToString() : null;
                 });
@@ -96,15 +98,15 @@ namespace Pelvera.SPInsight.Pages
                     {
                         // Expands the name template. Angle brackets are dropped, then the
                         // placeholder words are replaced. For example, "<ReportName_Timestamp>"
-                        // with reportName "Sales" becomes "Sales_" followed by the time in
+                        // with selectedReportName "Sales" becomes "Sales_" followed by the time in
                         // yyyyMMdd-HHmmss form. The substitution is literal, so any other
                         // occurrence of "ReportName" or "Timestamp" in a typed name is replaced as
                         // well.
-                        exportFileName = exportFileName.Replace("<", ""); exportFileName = exportFileName.Replace(">", ""); exportFileName = exportFileName.Replace("ReportName", reportName);
+                        exportFileName = exportFileName.Replace("<", ""); exportFileName = exportFileName.Replace(">", ""); exportFileName = exportFileName.Replace("ReportName", selectedReportName);
                         exportFileName = exportFileName.Replace("Timestamp", DateTime.Now.ToString("yyyyMMdd-HHmmss"));
-                        // The check runs after substitution, so characters coming from reportName
+                        // The check runs after substitution, so characters coming from selectedReportName
                         // are also tested.
-                        if (invalidFileNameChars.IsMatch(exportFileName.TrimStart()))
+                        if (invalidNameCharacters.IsMatch(exportFileName.TrimStart()))
                         {
                             await Application.Current.Dispatcher.BeginInvoke((Action)delegate
                             {
@@ -234,10 +236,10 @@ namespace Pelvera.SPInsight.Pages
                     if (publishFileName.TrimStart() != "")
                     {
                         // This uses the same template expansion as the export name, so both files
-                        // get the same reportName and timestamp format.
-                        publishFileName = publishFileName.Replace("<", ""); publishFileName = publishFileName.Replace(">", ""); publishFileName = publishFileName.Replace("ReportName", reportName);
+                        // get the same selectedReportName and timestamp format.
+                        publishFileName = publishFileName.Replace("<", ""); publishFileName = publishFileName.Replace(">", ""); publishFileName = publishFileName.Replace("ReportName", selectedReportName);
                         publishFileName = publishFileName.Replace("Timestamp", DateTime.Now.ToString("yyyyMMdd-HHmmss"));
-                        if (invalidFileNameChars.IsMatch(publishFileName.TrimStart()))
+                        if (invalidNameCharacters.IsMatch(publishFileName.TrimStart()))
                         {
                             await Application.Current.Dispatcher.BeginInvoke((Action)delegate
                             {

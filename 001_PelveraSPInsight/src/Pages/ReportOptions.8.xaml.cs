@@ -51,17 +51,17 @@ namespace Pelvera.SPInsight.Pages
                 string tempUrl = "";
                 string UrlTagForBrowse = "";
                 // Both text boxes must be read on the UI thread, so the dispatcher call is awaited
-                // before tempUrl is used. The browse value is found by walking from lU4UL's first
+                // before tempUrl is used. The browse value is found by walking from txtBrowseCurrentSiteCollectionURL's first
                 // visual child up to its Border parent.
                 await this.Dispatcher.BeginInvoke((Action)(() =>
                 {
-                    DependencyObject child = VisualTreeHelper.GetChild(lU4UL, 0);
+                    DependencyObject child = VisualTreeHelper.GetChild(txtBrowseCurrentSiteCollectionURL, 0);
                     DependencyObject parent = Pelvera.Windows.Application.UI.VisualTreeHelpers.GetParent(child);
                     if (parent is System.Windows.Controls.Border)
                     {
                         UrlTagForBrowse = (((System.Windows.Controls.Border)parent).Child as System.Windows.Controls.TextBox).Text.Trim();
                     }
-                    tempUrl = this.LSWmT.Text.Trim();
+                    tempUrl = this.txtBrowseCurrentSiteCollectionURL.Text.Trim();
                 }));
                 // A trailing '%' suggests an escaped address, so it is unescaped once here and
                 // URL-decoded again below. For example "a%2520b" ends up as "a b".
@@ -79,31 +79,31 @@ namespace Pelvera.SPInsight.Pages
                     statusText = "";
                     // This is the top-site URL of the address the page was opened with. The
                     // entered address is accepted only when it resolves to the same top site.
-                    string oldWebSiteUrl = cvm.Connect(QNLMI.Url, ref statusText, null).TopSiteUrl;
+                    string oldWebSiteUrl = requestManager.Connect(reportProperties.Url, ref statusText, null).TopSiteUrl;
                     string str = "\\";
-                    cvj.SourceSite.DomainUserName = cvj.SourceSite.DomainUserName.TrimStart(str.ToCharArray());
-                    networkCredential = (System.Net.NetworkCredential)Pelvera.SPInsight.Core.ProfileManagerBase.GetNetworkCredential(cvj.SourceSite.DomainUserName);
-                    networkCredential2 = (System.Net.NetworkCredential)cvm.Credentials;
+                    taskSettings.SourceSite.DomainUserName = taskSettings.SourceSite.DomainUserName.TrimStart(str.ToCharArray());
+                    networkCredential = (System.Net.NetworkCredential)Pelvera.SPInsight.Core.ProfileManagerBase.GetNetworkCredential(taskSettings.SourceSite.DomainUserName);
+                    networkCredential2 = (System.Net.NetworkCredential)requestManager.Credentials;
                     // When the current manager has an empty user name, it is rebuilt with the
                     // credential stored for the source site.
                     if (networkCredential2.UserName == "")
                     {
-                        cvm = new HttpRequestManager(networkCredential, RequestParityProvider.GetRequestParity(), cvj.SourceSite.Provider);
+                        requestManager = new HttpRequestManager(networkCredential, RequestParityProvider.GetRequestParity(), taskSettings.SourceSite.Provider);
                     }
                     // The connection is reused only while the decoded address matches its URL. Any
                     // change forces a new connection.
-                    if (cvh == null)
+                    if (currentSPWeb == null)
                     {
-                        cvh = cvm.Connect(tempUrl, ref statusText, null);
+                        currentSPWeb = requestManager.Connect(tempUrl, ref statusText, null);
                     }
                     else
                     {
-                        if (tempUrl != cvh.Url)
+                        if (tempUrl != currentSPWeb.Url)
                         {
-                            cvh = cvm.Connect(tempUrl, ref statusText, null);
+                            currentSPWeb = requestManager.Connect(tempUrl, ref statusText, null);
                         }
                     }
-                    if (cvh.TopSiteUrl == oldWebSiteUrl)
+                    if (currentSPWeb.TopSiteUrl == oldWebSiteUrl)
                     {
                         result = true;
                     }
@@ -112,8 +112,8 @@ namespace Pelvera.SPInsight.Pages
                         result = false;
                         await this.Dispatcher.BeginInvoke((Action)(() =>
                         {
-                            this.cwk.Visibility = System.Windows.Visibility.Visible;
-                            this.cwl.Text = "Please enter a web application url";
+                            this.urlErrorPanel.Visibility = System.Windows.Visibility.Visible;
+                            this.lblUrlError.Text = "Please enter a web application url";
                         }));
                     }
                 }
@@ -125,8 +125,8 @@ namespace Pelvera.SPInsight.Pages
                     // message to appear.
                     this.Dispatcher.BeginInvoke((Action)(() =>
                     {
-                        this.cwk.Visibility = System.Windows.Visibility.Visible;
-                        this.cwl.Text = "Please enter a web application url";
+                        this.urlErrorPanel.Visibility = System.Windows.Visibility.Visible;
+                        this.lblUrlError.Text = "Please enter a web application url";
                     }));
                 }
 
@@ -135,11 +135,11 @@ namespace Pelvera.SPInsight.Pages
                     return false;
                 }
                 // An address equal to the connection URL and one that differs both show a message
-                // when cwb is in cvz. The lambda sets result on the UI thread, and because that
+                // when selectedReportName is in reportWithScopeWithItems. The lambda sets result on the UI thread, and because that
                 // call is awaited, the change is seen before the checks further down.
-                if (tempUrl == cvh.Url)
+                if (tempUrl == currentSPWeb.Url)
                 {
-                    if (Enumerable.Contains<string>(cvz, cwb))
+                    if (Enumerable.Contains<string>(reportWithScopeWithItems, selectedReportName))
                     {
                         Dispatcher dispatcher = this.Dispatcher;
                         if (action == null)
@@ -147,7 +147,7 @@ namespace Pelvera.SPInsight.Pages
                             action = delegate
                             {
                                 result = false;
-                                this.oJ3SE.Text = "Please enter a web url";
+                                this.lblUrlError.Text = "Please enter a web url";
                             };
                         }
                         await dispatcher.BeginInvoke(action);
@@ -155,7 +155,7 @@ namespace Pelvera.SPInsight.Pages
                 }
                 else
                 {
-                    if (Enumerable.Contains<string>(cvz, cwb))
+                    if (Enumerable.Contains<string>(reportWithScopeWithItems, selectedReportName))
                     {
                         Dispatcher dispatcher = this.Dispatcher;
                         if (action1 == null)
@@ -163,7 +163,7 @@ namespace Pelvera.SPInsight.Pages
                             action1 = delegate
                             {
                                 result = false;
-                                this.oJ3SE.Text = "Given URL appears to be a Site URL. Please select an appropriate Report Scope.";
+                                this.lblUrlError.Text = "Given URL appears to be a Site URL. Please select an appropriate Report Scope.";
                             };
                         }
                         await dispatcher.BeginInvoke(action1);
@@ -174,58 +174,58 @@ namespace Pelvera.SPInsight.Pages
                 if (UrlTagForBrowse == "" || UrlTagForBrowse != tempUrl)
                 {
                     RemoteObjectType remoteType = 0;
-                    cvh.GetRemoteObject(tempUrl, ref remoteType);
+                    currentSPWeb.GetRemoteObject(tempUrl, ref remoteType);
 
                     await this.Dispatcher.BeginInvoke((Action)(() =>
                     {
                         // If cancellation was requested, result keeps its earlier value and the
                         // scope checks are skipped.
-                        if (cvk.IsCancellationRequested)
+                        if (cancellationTokenSource.IsCancellationRequested)
                         {
                             return;
                         }
                         if (remoteType == RemoteObjectType.WebsiteObject)
                         {
-                            if (Enumerable.Contains<string>(cvz, cwb) && cwr.IsChecked == true)
+                            if (Enumerable.Contains<string>(reportWithScopeWithItems, selectedReportName) && radioButtonScopeCurrentWeb.IsChecked == true)
                             {
                                 result = true;
                             }
                             else
                             {
-                                this.cwl.Text = "Please enter a web url";
-                                this.cwk.Visibility = System.Windows.Visibility.Visible;
-                                this.czy.Visibility = System.Windows.Visibility.Hidden;
-                                FIP0yZ.IsEnabled = true;
+                                this.lblUrlError.Text = "Please enter a web url";
+                                this.urlErrorPanel.Visibility = System.Windows.Visibility.Visible;
+                                this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
+                                btnGenerate.IsEnabled = true;
                                 result = false;
                             }
                         }
                         else if (remoteType == RemoteObjectType.SiteObject || remoteType == RemoteObjectType.SiteSubscriptionObject)
                         {
-                            if (Enumerable.Contains<string>(cvz, cwb) && cwr.IsChecked == true)
+                            if (Enumerable.Contains<string>(reportWithScopeWithItems, selectedReportName) && radioButtonScopeCurrentWeb.IsChecked == true)
                             {
-                                this.cwl.Text = "Given URL appears to be a Site URL. Please select an appropriate Report Scope.";
-                                this.cwk.Visibility = System.Windows.Visibility.Visible;
-                                this.czy.Visibility = System.Windows.Visibility.Hidden;
-                                FIP0yZ.IsEnabled = true;
+                                this.lblUrlError.Text = "Given URL appears to be a Site URL. Please select an appropriate Report Scope.";
+                                this.urlErrorPanel.Visibility = System.Windows.Visibility.Visible;
+                                this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
+                                btnGenerate.IsEnabled = true;
                                 result = false;
                             }
                             else
                             {
-                                this.cwl.Text = "Please enter a web url";
-                                this.cwk.Visibility = System.Windows.Visibility.Visible;
-                                this.czy.Visibility = System.Windows.Visibility.Hidden;
-                                FIP0yZ.IsEnabled = true;
+                                this.lblUrlError.Text = "Please enter a web url";
+                                this.urlErrorPanel.Visibility = System.Windows.Visibility.Visible;
+                                this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
+                                btnGenerate.IsEnabled = true;
                                 result = false;
                             }
                         }
-                        else if (Enumerable.Contains<string>(cvz, cwb))
+                        else if (Enumerable.Contains<string>(reportWithScopeWithItems, selectedReportName))
                         {
-                            if (cwr.IsChecked == true)
+                            if (radioButtonScopeCurrentWeb.IsChecked == true)
                             {
-                                this.cwl.Text = "Given URL appears to be a Site URL. Please select an appropriate Report Scope.";
-                                this.cwk.Visibility = System.Windows.Visibility.Visible;
-                                this.czy.Visibility = System.Windows.Visibility.Hidden;
-                                FIP0yZ.IsEnabled = true;
+                                this.lblUrlError.Text = "Given URL appears to be a Site URL. Please select an appropriate Report Scope.";
+                                this.urlErrorPanel.Visibility = System.Windows.Visibility.Visible;
+                                this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
+                                btnGenerate.IsEnabled = true;
                                 result = false;
                             }
                             else
@@ -233,32 +233,32 @@ namespace Pelvera.SPInsight.Pages
                                 result = true;
                             }
                         }
-                        else if (Enumerable.Contains<string>(ll8TiZ, cwb))
+                        else if (Enumerable.Contains<string>(scopeReportsWhichHaveOnlyApplications, selectedReportName))
                         {
-                            if (cwr.IsChecked == true)
+                            if (radioButtonScopeCurrentWeb.IsChecked == true)
                             {
                                 // In the web-application scope, the address must be the root web
                                 // of its site collection.
-                                SPWeb rootWeb = cvh.GetRootWeb(cvh);
-                                if (rootWeb.Url != cvh.Url)
+                                SPWeb rootWeb = currentSPWeb.GetRootWeb(currentSPWeb);
+                                if (rootWeb.Url != currentSPWeb.Url)
                                 {
-                                    this.cwl.Text = "Please enter a web application url";
-                                    this.cwk.Visibility = System.Windows.Visibility.Visible;
-                                    this.czy.Visibility = System.Windows.Visibility.Hidden;
-                                    FIP0yZ.IsEnabled = true;
+                                    this.lblUrlError.Text = "Please enter a web application url";
+                                    this.urlErrorPanel.Visibility = System.Windows.Visibility.Visible;
+                                    this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
+                                    btnGenerate.IsEnabled = true;
                                     result = false;
                                 }
                             }
                         }
-                        else if (cwt.IsChecked == true)
+                        else if (radioButtonScopeWeb.IsChecked == true)
                         {
-                            SPWeb rootWeb = cvh.GetRootWeb(cvh);
-                            if (rootWeb.Url != cvh.Url)
+                            SPWeb rootWeb = currentSPWeb.GetRootWeb(currentSPWeb);
+                            if (rootWeb.Url != currentSPWeb.Url)
                             {
-                                this.cwl.Text = "Please enter a web application url";
-                                this.cwk.Visibility = System.Windows.Visibility.Visible;
-                                this.czy.Visibility = System.Windows.Visibility.Hidden;
-                                FIP0yZ.IsEnabled = true;
+                                this.lblUrlError.Text = "Please enter a web application url";
+                                this.urlErrorPanel.Visibility = System.Windows.Visibility.Visible;
+                                this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
+                                btnGenerate.IsEnabled = true;
                                 result = false;
                             }
                         }
@@ -275,59 +275,59 @@ namespace Pelvera.SPInsight.Pages
         }
 
         /// <summary>
-        /// Connects if no connection exists yet, then fills cxi with list template names. ddj runs
-        /// before the connection attempt and ddk after it, both on the UI thread.
+        /// Connects if no connection exists yet, then fills cmbListSelection with list template names. ShowProgressLoader runs
+        /// before the connection attempt and ResetFilterType after it, both on the UI thread.
         /// </summary>
-        private async Task btnlistTypes_Click(object sender, System.Windows.RoutedEventArgs e)
+        private async void btnlistTypes_Click(object sender, System.Windows.RoutedEventArgs e)
         {
             try
             {
-                await Dispatcher.BeginInvoke(new Action(ddj));
+                await Dispatcher.BeginInvoke(new Action(ShowProgressLoader));
 
-                if (cvh == null)
+                if (currentSPWeb == null)
                 {
                     // This uses the same normalisation as IsValidURL (trim trailing slashes, then
                     // URL-decode), so the cached connection URL compares equal to what that method
                     // builds.
-                    if (this.FHnhGZ.EndsWith("/"))
+                    if (this._currentScopeURL.EndsWith("/"))
                     {
-                        this.FHnhGZ = this.FHnhGZ.TrimEnd('/');
+                        this._currentScopeURL = this._currentScopeURL.TrimEnd('/');
                     }
-                    this.FHnhGZ = System.Web.HttpUtility.UrlDecode(this.FHnhGZ);
+                    this._currentScopeURL = System.Web.HttpUtility.UrlDecode(this._currentScopeURL);
 
                     string statusText = "";
-                    cvh = cvm.Connect(this.FHnhGZ, ref statusText, null);
+                    currentSPWeb = requestManager.Connect(this._currentScopeURL, ref statusText, null);
                 }
 
-                await Dispatcher.BeginInvoke(new Action(ddk));
+                await Dispatcher.BeginInvoke(new Action(ResetFilterType));
 
                 // The templates are fetched off the UI thread, and only the list update is
                 // marshalled back.
-                List<ListTemplate> listTemplatesCollection = cvh.GetListTemplates();
+                List<ListTemplate> listTemplatesCollection = currentSPWeb.GetListTemplates();
 
                 await Dispatcher.BeginInvoke((Action)(() =>
                 {
                     foreach (ListTemplate listTemplate in listTemplatesCollection)
                     {
-                        switch (cwb)
+                        switch (selectedReportName)
                         {
                             case "Checked Out Documents (Library Only)":
                                 // For the checked-out-documents report, only templates with base
                                 // type "1" are listed. Any other report lists every template.
                                 if (listTemplate.TemplateBaseType == "1")
                                 {
-                                    cxi.Items.Add(listTemplate.TemplateDisplayName);
+                                    cmbListSelection.Items.Add(listTemplate.TemplateDisplayName);
                                 }
                                 break;
                             default:
-                                cxi.Items.Add(listTemplate.TemplateDisplayName);
+                                cmbListSelection.Items.Add(listTemplate.TemplateDisplayName);
                                 break;
                         }
                     }
 
                     // Setting SelectedIndex to 0 on an empty list leaves nothing selected and does
                     // not throw.
-                    cxi.SelectedIndex = 0;
+                    cmbListSelection.SelectedIndex = 0;
                     Xc0oqZ.Visibility = Visibility.Collapsed;
                 }));
             }

@@ -82,18 +82,18 @@ namespace Pelvera.SPInsight.Pages
                     cxz.Text = task.ScheduleSettings.UserName;
                     string password = task.ScheduleSettings.UserName;
                     this.DwktD.SelectedDate = Convert.ToDateTime(task.ScheduleSettings.StartDate);
-                    // The cya index follows a fixed order: 0 Daily, 1 Weekly, 2 Monthly (both
+                    // The cmbScheduleFrequency index follows a fixed order: 0 Daily, 1 Weekly, 2 Monthly (both
                     // variants), 3 Once, 4 At System startup. SaveScheduleSettings switches on
-                    // both the text and the index of cya, so the combo items must keep this order
+                    // both the text and the index of cmbScheduleFrequency, so the combo items must keep this order
                     // and wording.
                     switch (task.ScheduleSettings.ScheduleRunType)
                     {
                         case ScheduleTaskRunType.Daily:
                             cyg.NumValue = task.ScheduleSettings.DaysInterval;
-                            cya.SelectedIndex = 0;
+                            cmbScheduleFrequency.SelectedIndex = 0;
                             break;
                         case ScheduleTaskRunType.Weekly:
-                            cya.SelectedIndex = 1;
+                            cmbScheduleFrequency.SelectedIndex = 1;
                             cyo.NumValue = task.ScheduleSettings.WeeksInterval;
                             string weekin = task.ScheduleSettings.SelectedWeekDays;
                             // Weekdays are stored in upper case and joined with " | ".
@@ -128,7 +128,7 @@ namespace Pelvera.SPInsight.Pages
                             }
                             break;
                         case ScheduleTaskRunType.Monthly:
-                            cya.SelectedIndex = 2;
+                            cmbScheduleFrequency.SelectedIndex = 2;
                             string result = task.ScheduleSettings.SelectedMonths;
                             // A stored value such as "JANUARY | MARCH" is turned into
                             // "january,march" for the picker text.
@@ -142,7 +142,7 @@ namespace Pelvera.SPInsight.Pages
                             cyk.NumValue = task.ScheduleSettings.DayOfMonth;
                             break;
                         case ScheduleTaskRunType.MonthlyDOW:
-                            cya.SelectedIndex = 2;
+                            cmbScheduleFrequency.SelectedIndex = 2;
                             string mdow = task.ScheduleSettings.SelectedMonths;
                             mdow = mdow.Replace(" | ", ",").ToLower();
                             DhbTyZ.Text = mdow.ToLower();
@@ -152,10 +152,10 @@ namespace Pelvera.SPInsight.Pages
                             cG4BVZ.SelectedIndex = (int)task.ScheduleSettings.WeekDays;
                             break;
                         case ScheduleTaskRunType.Once:
-                            cya.SelectedIndex = 3;
+                            cmbScheduleFrequency.SelectedIndex = 3;
                             break;
                         case ScheduleTaskRunType.OnSystemStart:
-                            cya.SelectedIndex = 4;
+                            cmbScheduleFrequency.SelectedIndex = 4;
                            break;
                     }
                     // This is set after the switch so the calendar opens on the start date
@@ -175,7 +175,7 @@ namespace Pelvera.SPInsight.Pages
         }
 
         /// <summary>
-        /// Copies the page controls into the schedule settings of cvj. It returns false only when
+        /// Copies the page controls into the schedule settings of taskSettings. It returns false only when
         /// the password is empty, and in that case errorMessage is set. If an exception occurs,
         /// errorMessage gets its message and the flag is returned as it stood, so callers should
         /// check errorMessage as well as the result.
@@ -185,13 +185,13 @@ namespace Pelvera.SPInsight.Pages
             bool blal = true;
             try
             {
-                // Nothing is written unless l8t9d is checked and cvj exists; in that case the
+                // Nothing is written unless btnApplySchedules is checked and taskSettings exists; in that case the
                 // method returns true unchanged.
-                if (l8t9d.IsChecked.Value && cvj != null)
+                if (btnApplySchedules.IsChecked.Value && taskSettings != null)
                 {
                     // Saving goes on even when the password is missing; only the result and the
                     // message show the problem.
-                    if (cvj.ScheduleSettings.Password == ""  || cvj.ScheduleSettings.Password == null)
+                    if (taskSettings.ScheduleSettings.Password == ""  || taskSettings.ScheduleSettings.Password == null)
                     {
                         blal = false;
                         errorMessage = "Password cannot be empty";
@@ -200,23 +200,23 @@ namespace Pelvera.SPInsight.Pages
                     {
                         blal = true;
                     }
-                    cvj.ScheduleSettings.ScheduleTaskName = cvj.TaskName;
+                    taskSettings.ScheduleSettings.ScheduleTaskName = taskSettings.TaskName;
                     // The runner path is a static value rebuilt from the startup folder on every
                     // save.
                     Windows.Application.Schedule.ScheduleTaskSettings.ScheduleTaskRunnerAbsolutePath = System.Windows.Forms.Application.StartupPath + "\\DockitSPMgrJob.exe";
-                    cvj.ScheduleSettings.EnableSchedule = true;
+                    taskSettings.ScheduleSettings.EnableSchedule = true;
                     // An empty user name box keeps the user name that was stored before.
                     if (cxz.Text != null && cxz.Text != "")
                     {
-                        cvj.ScheduleSettings.UserName = cxz.Text;
+                        taskSettings.ScheduleSettings.UserName = cxz.Text;
                     }
-                    // The cases compare against the display text of cya. Renaming an item in the
+                    // The cases compare against the display text of cmbScheduleFrequency. Renaming an item in the
                     // combo without changing it here would skip setting the run type.
-                    switch (cya.Text)
+                    switch (cmbScheduleFrequency.Text)
                     {
                         case "Daily":
                             {
-                                cvj.ScheduleSettings.ScheduleRunType =
+                                taskSettings.ScheduleSettings.ScheduleRunType =
                                 ScheduleTaskRunType.Daily;
 
                                 Grid grd = cyg.Content as Grid;
@@ -224,18 +224,18 @@ namespace Pelvera.SPInsight.Pages
 
                                 // Reads the inner TextBox of cyg. Convert.ToInt32 throws on
                                 // non-numeric text, and that exception ends in the catch below.
-                                cvj.ScheduleSettings.DaysInterval
+                                taskSettings.ScheduleSettings.DaysInterval
                                     = Convert.ToInt32(txtBox.Text);
                             }
                             break;
                         case "Weekly":
                             {
-                                cvj.ScheduleSettings.ScheduleRunType =
+                                taskSettings.ScheduleSettings.ScheduleRunType =
                                 ScheduleTaskRunType.Weekly;
                                 Grid grd = cyg.Content as Grid;
                                 TextBox txtBox = grd.Children[0] as TextBox;
 
-                                cvj.ScheduleSettings.WeeksInterval =
+                                taskSettings.ScheduleSettings.WeeksInterval =
                                     Convert.ToInt32(cyo.NumValue);
 
                                 // Builds an upper-case " | "-joined list such as "MONDAY |
@@ -270,20 +270,20 @@ namespace Pelvera.SPInsight.Pages
                                 {
                                     selectedWeekDays += (string.Empty == selectedWeekDays ? "" : " | ") + "Saturday";
                                 }
-                                cvj.ScheduleSettings.SelectedWeekDays = selectedWeekDays.ToUpper();
+                                taskSettings.ScheduleSettings.SelectedWeekDays = selectedWeekDays.ToUpper();
                             }
                             break;
                         case "Monthly":
                             {
                                 if ((bool)cyj.IsChecked)
                                 {
-                                    cvj.ScheduleSettings.ScheduleRunType =
+                                    taskSettings.ScheduleSettings.ScheduleRunType =
                                     ScheduleTaskRunType.Monthly;
 
                                     Grid grd = cyg.Content as Grid;
                                     TextBox txtBox = grd.Children[0] as TextBox;
 
-                                    cvj.ScheduleSettings.DayOfMonth =
+                                    taskSettings.ScheduleSettings.DayOfMonth =
                                         Convert.ToInt32(cyk.NumValue);
 
                                     string selectedMonths = "";
@@ -306,7 +306,7 @@ namespace Pelvera.SPInsight.Pages
 
                                     }
                                     selectedMonths = selectedMonths.ToUpper();
-                                    cvj.ScheduleSettings.SelectedMonths = selectedMonths;
+                                    taskSettings.ScheduleSettings.SelectedMonths = selectedMonths;
                                 }
                                 else
                                 {
@@ -329,26 +329,26 @@ namespace Pelvera.SPInsight.Pages
                                         }
                                         selectedMonths = selectedMonths.ToUpper();
                                     }
-                                    cvj.ScheduleSettings.SelectedMonths = selectedMonths;
-                                    cvj.ScheduleSettings.ScheduleRunType = ScheduleTaskRunType.MonthlyDOW;
+                                    taskSettings.ScheduleSettings.SelectedMonths = selectedMonths;
+                                    taskSettings.ScheduleSettings.ScheduleRunType = ScheduleTaskRunType.MonthlyDOW;
                                     // The combo indexes are cast directly to the enums. An index
                                     // of -1, meaning nothing is selected, becomes an enum value of
                                     // -1.
-                                    cvj.ScheduleSettings.WeekPart = (ScheduleTaskWeekPart)cym.SelectedIndex;
+                                    taskSettings.ScheduleSettings.WeekPart = (ScheduleTaskWeekPart)cym.SelectedIndex;
 
 
-                                    cvj.ScheduleSettings.WeekDays = (ScheduleTaskWeekDays)(cG4BVZ.SelectedIndex);
+                                    taskSettings.ScheduleSettings.WeekDays = (ScheduleTaskWeekDays)(cG4BVZ.SelectedIndex);
                                 }
                             }
                             break;
                         case "Once":
-                            cvj.ScheduleSettings.ScheduleRunType =
+                            taskSettings.ScheduleSettings.ScheduleRunType =
                                 ScheduleTaskRunType.Once;
-                            cvj.ScheduleSettings.StartDate =
+                            taskSettings.ScheduleSettings.StartDate =
                                 this.DwktD.SelectedDate.Value.ToString();
                             break;
                         case "At System startup":
-                            cvj.ScheduleSettings.ScheduleRunType =
+                            taskSettings.ScheduleSettings.ScheduleRunType =
                                 ScheduleTaskRunType.OnSystemStart;
                             break;
                     }
@@ -356,23 +356,23 @@ namespace Pelvera.SPInsight.Pages
                     // time. Once (3) stores only the time, because its date was set in the case
                     // above. Startup (4) stores neither. SelectedDate.Value and Value.Value throw
                     // when the picker is empty, and the catch below reports this.
-                    switch (cya.SelectedIndex)
+                    switch (cmbScheduleFrequency.SelectedIndex)
                     {
                         case 0:
                         case 1:
                         case 2:
-                            cvj.ScheduleSettings.StartDate =
+                            taskSettings.ScheduleSettings.StartDate =
                                 this.DwktD.SelectedDate.Value.ToString();
 
 
-                            cvj.ScheduleSettings.StartTime =
+                            taskSettings.ScheduleSettings.StartTime =
                                 this.z0zW2Z.Value.Value.ToString("HH:mm");
 
 
-                            cvj.ScheduleInfo.ScheduleStartTime = this.z0zW2Z.Value.Value.ToString("HH:mm");
+                            taskSettings.ScheduleInfo.ScheduleStartTime = this.z0zW2Z.Value.Value.ToString("HH:mm");
                             break;
                         case 3:
-                            cvj.ScheduleSettings.StartTime =
+                            taskSettings.ScheduleSettings.StartTime =
                             this.z0zW2Z.Value.Value.ToString("HH:mm");
                             break;
 
@@ -398,30 +398,30 @@ namespace Pelvera.SPInsight.Pages
             try
             {
                 NetworkCredential credentials = null;
-                ihYhR.Clear();
-                string rootsite = cwi.Text.Trim();
-                FHnhGZ = rootsite;
+                loadedUrls.Clear();
+                string rootsite = txtBrowseCurrentSiteCollectionURL.Text.Trim();
+                _currentScopeURL = rootsite;
 
                 if (!string.IsNullOrEmpty(rootsite))
                 {
-                    cvj.SourceSite.URL = FHnhGZ;
+                    taskSettings.SourceSite.URL = _currentScopeURL;
                     // In Credentials mode the manager is created with null credentials and ADFS,
                     // and sign-in happens through cwn navigating to the site so that its cookies
                     // can be obtained.
-                    if (cvj.SourceSite.AuthenticationMode == SharePoint.Remoting.RequestManagement.SPAuthenticationMode.Credentials)
+                    if (taskSettings.SourceSite.AuthenticationMode == SharePoint.Remoting.RequestManagement.SPAuthenticationMode.Credentials)
                     {                      
-                        cvm = new SharePoint.Remoting.RequestManagement.HttpRequestManager(credentials, RequestParityProvider.GetRequestParity(), cvj.SourceSite.AuthenticationMode, SharePoint.Remoting.RequestManagement.StsProvider.ADFS, null);                      
-                        GetOAuthCookies(FHnhGZ);  
+                        requestManager = new SharePoint.Remoting.RequestManagement.HttpRequestManager(credentials, RequestParityProvider.GetRequestParity(), taskSettings.SourceSite.AuthenticationMode, SharePoint.Remoting.RequestManagement.StsProvider.ADFS, null);                      
+                        GetOAuthCookies(_currentScopeURL);  
                     }
                     else
                     {                      
                         // In other modes the stored credential for DomainUserName is used. The
                         // credential the manager actually holds is then passed on to the overload
                         // that takes credentials.
-                        credentials = (NetworkCredential)(Core.ProfileManagerBase.GetNetworkCredential(cvj.SourceSite.DomainUserName));                       
-                        cvm = new SharePoint.Remoting.RequestManagement.HttpRequestManager(credentials, RequestParityProvider.GetRequestParity(), cvj.SourceSite.AuthenticationMode);                       
-                        credentials = (NetworkCredential)cvm.Credentials;                       
-                        Connect(credentials);
+                        credentials = (NetworkCredential)(Core.ProfileManagerBase.GetNetworkCredential(taskSettings.SourceSite.DomainUserName));                       
+                        requestManager = new SharePoint.Remoting.RequestManagement.HttpRequestManager(credentials, RequestParityProvider.GetRequestParity(), taskSettings.SourceSite.AuthenticationMode);                       
+                        credentials = (NetworkCredential)requestManager.Credentials;                       
+                        ConnectSourceSite(credentials);
                     }
                 }
                 else
@@ -438,7 +438,7 @@ namespace Pelvera.SPInsight.Pages
             }
             finally
             {
-                PopulateSites(cwi.Text.Trim());
+                SaveFavouriteUrl(txtBrowseCurrentSiteCollectionURL.Text.Trim());
             }
         }
 
@@ -463,7 +463,7 @@ namespace Pelvera.SPInsight.Pages
             try
             {
                 StackPanel sp = new StackPanel();
-                sp.Orientation = Orientation.Horizontal;
+                sp.Orientation = System.Windows.Controls.Orientation.Horizontal;
                 Image img = new Image();
                 img.Margin = new Thickness(2);
 
@@ -503,7 +503,7 @@ namespace Pelvera.SPInsight.Pages
                 Image imgref = new Image();
                 imgref.Source = new BitmapImage(new Uri("pack://application:,,,/Dockit SharePoint Manager;component/Images/refresh.png"));
                 btn.Content = imgref;
-                btn.Click += Refresh_Click;
+                btn.Click += OnExpand;
 
                 Button btnRemove = new Button();
                 btnRemove.Style = this.Resources["BackGroundLessMetroWindowButtonStyle"] as Style;
@@ -512,7 +512,7 @@ namespace Pelvera.SPInsight.Pages
                 btnRemove.Width = 16;
                 btnRemove.Cursor = System.Windows.Input.Cursors.Hand;
                 btnRemove.Visibility = Visibility.Collapsed;
-                btnRemove.Click += btnRemove_Click;
+                btnRemove.Click += OnCancelClick;
                 btnRemove.VerticalAlignment = VerticalAlignment.Center;
                 btnRemove.HorizontalAlignment = HorizontalAlignment.Center;
                 btnRemove.Padding = new Thickness(0, 2, 0, 0);
@@ -562,7 +562,7 @@ namespace Pelvera.SPInsight.Pages
             try
             {
                 StackPanel sp = new StackPanel();
-                sp.Orientation = Orientation.Horizontal;
+                sp.Orientation = System.Windows.Controls.Orientation.Horizontal;
                 Image img = new Image();
                 img.Margin = new Thickness(2);
 
@@ -592,7 +592,7 @@ namespace Pelvera.SPInsight.Pages
                 Image imgref = new Image();
                 imgref.Source = new BitmapImage(new Uri("pack://application:,,,/DockitSPMgr;component/Images/refresh.png"));
                 btn.Content = imgref;
-                btn.Click += Refresh_Click;
+                btn.Click += OnExpand;
 
                 Button btnR = new Button();
                 btnR.ToolTip = "Cancel";
@@ -602,7 +602,7 @@ namespace Pelvera.SPInsight.Pages
                 btnR.Cursor = System.Windows.Input.Cursors.Hand;
                 btnR.Background = Brushes.Transparent;
                 btnR.Visibility = Visibility.Collapsed;
-                btnR.Click += btnRemove_Click;
+                btnR.Click += OnCancelClick;
                 btnR.VerticalAlignment = VerticalAlignment.Center;
                 btnR.HorizontalAlignment = HorizontalAlignment.Center;
                 btnR.Padding = new Thickness(0, 2, 0, 0);

@@ -263,7 +263,7 @@ namespace Pelvera.SPInsight.Pages
                 taskSettings.SourceSite.SiteCollectionURL = reportProperties.Url;
                 taskSettings.SourceSite.Scope = 2;
 
-                reportOptionsMainLoading.cancelHolderYes.Click += new RoutedEventHandler(reportOptionsMainLoading_CancelYes_Click);
+                reportOptionsMainLoading.cancelHolderYes.Click += new RoutedEventHandler(WorningClick);
 
                 // LoadData must run before the grid row heights and visibility rules below, which
                 // read controls it may fill in.
@@ -547,7 +547,7 @@ namespace Pelvera.SPInsight.Pages
 
                 // Runs after the possible swap above, so the schedule controls show the edited
                 // task's settings when one was loaded.
-                ReportSchedule(taskSettings);
+                LoadScheduleSettings(taskSettings);
 
                 try
                 {
@@ -601,7 +601,7 @@ namespace Pelvera.SPInsight.Pages
                 // cleared and their groups are disabled.
                 if (btnApplySchedules.IsChecked == false)
                 {
-                    checkBoxSendMail.IsChecked = false;
+                    chkMail.IsChecked = false;
                     checkBoxCreateExcel.IsChecked = false;
                     checkBoxToSharePoint.IsChecked = false;
                     sendEmail.IsEnabled = false;
@@ -666,5 +666,251 @@ namespace Pelvera.SPInsight.Pages
             }
         }
         #endregion Controls Creation
+    }
+
+    /// <summary>
+    /// ReportOptions: the fields the pieces share that no piece declares, and the last step of
+    /// Generate (after the checks of InitializeReportOptions): the report's task is saved with its
+    /// delivery and schedule settings and, unless it is scheduled, the task runner is started with
+    /// the task name.
+    /// </summary>
+    public partial class ReportOptions : Page
+    {
+        internal string exportFileName = "";
+        internal string publishFileName = "";
+        private bool pasteCheckPending;
+        private string textBeforePaste = "";
+        private StringCollection favouriteUrls;
+        private List<string> loadedUrls = new List<string>();
+
+        // The names the result pages (ViewReport, ViewResult) give the page's controls and lists.
+        internal bool cwd;
+        internal AutoCompleteTextBox cwi { get { return txtBrowseCurrentSiteCollectionURL; } }
+        internal CheckBox l8t9d { get { return btnApplySchedules; } }
+        internal CheckBox chkReportOptions { get { return btnApplySchedules; } }
+        internal CheckBox czc { get { return checkBoxCreateExcel; } }
+        internal CheckBox czl { get { return chkMail; } }
+        internal CheckBox vTWeK { get { return checkBoxToSharePoint; } }
+        internal Grid czd { get { return groupBoxFileShare; } }
+        internal Grid czm { get { return sendEmail; } }
+        internal Grid czr { get { return groupBoxSharePointSite; } }
+        internal string[] WebInstanceReports { get { return usageReportWithOptionalMail; } }
+        // The web application scope dialog hands the report and its type on to the result page.
+        internal string Report { get { return selectedReportName; } }
+        internal ReportType Actions { get { return reportType; } }
+
+        /// <summary>
+        /// Fills what the page offers before the report's settings are applied: the favourite
+        /// site URLs and the scope captions of the report's category.
+        /// </summary>
+        private void LoadData()
+        {
+            LoadFavouriteUrls();
+            LoadScopeOption(GetReportCategory(selectedReportName));
+        }
+
+        /// <summary>
+        /// True when the report runs on a chosen scope (sites, lists, web applications).
+        /// </summary>
+        private bool isReportSupportingScopes(string reportName)
+        {
+            return GetReportCategory(reportName) != "" || reportWithScopeWithoutInvitedOptions.Contains(reportName) || scopeReportsWhichHaveOnlySites.Contains(reportName);
+        }
+
+        /// <summary>
+        /// Shows the scope choice for a report that has one; an inventory report's snapshot
+        /// panel is shown in its place later.
+        /// </summary>
+        private void LogicForScopeSelectorAndScopeSnapshot(bool createScopeControls)
+        {
+            borderForScopeControls.Visibility = createScopeControls ? Visibility.Visible : Visibility.Collapsed;
+            scopeSnapShotPanelLstExpndr.Visibility = Visibility.Collapsed;
+        }
+
+        /// <summary>
+        /// The kind of date list the report takes: stale and monthly reports got theirs on load,
+        /// the other date range reports get the full list, the rest none.
+        /// </summary>
+        private string GetPrimaryKeywordsForTimeFrame(string reportName)
+        {
+            if (reportName.StartsWith("Stale"))
+                return "Stale";
+            if (reportName.EndsWith("Monthly Usage"))
+                return "Monthly";
+            return DoesReportHasDateRangeOption(reportName) ? "DateRange" : "";
+        }
+
+        /// <summary>
+        /// Fills the date list for the kind of report and selects the saved range, or the first.
+        /// </summary>
+        private void AddDateOptionItemsAndSetDefaultSelectedValue(string primaryKeywords)
+        {
+            if (primaryKeywords == "")
+            {
+                LoadDateRangeOption(false);
+                return;
+            }
+            if (primaryKeywords == "DateRange")
+            {
+                cmbDateOptionsExpdr.Items.Clear();
+                foreach (string option in new[] { "This Week", "Last Week", "Last N Weeks", "Last N Days", "This Month", "Last Month", "Last N Months", "Custom Date" })
+                    cmbDateOptionsExpdr.Items.Add(option);
+            }
+            if (reportProperties.HasDateRange)
+                cmbDateOptionsExpdr.Text = reportProperties.DateRange;
+            if (cmbDateOptionsExpdr.SelectedIndex < 0)
+                cmbDateOptionsExpdr.SelectedIndex = 0;
+        }
+
+        /// <summary>
+        /// Goes on with the report once the web application scope dialog has accepted the
+        /// credentials: Generate, with its licence check, its checks and the run.
+        /// </summary>
+        internal void LoadActions()
+        {
+            Dispatcher.BeginInvoke(new Action(GenerateReport));
+        }
+
+        /// <summary>
+        /// A dashboard task opens with its schedule applied and shown.
+        /// </summary>
+        private void ShowSchedule()
+        {
+            btnApplySchedules.IsChecked = true;
+            expanderSchedule.IsExpanded = true;
+            gridScheduleSettings.IsEnabled = true;
+        }
+
+        /// <summary>
+        /// Copies the page's choices into the task, saves it (the schedule with it) and, when no
+        /// schedule is applied, starts DockitSPMgrJob.exe with the task name.
+        /// </summary>
+        private async System.Threading.Tasks.Task RunReportAsync()
+        {
+            bool scheduled = false;
+            bool saved = false;
+            try
+            {
+                await Dispatcher.BeginInvoke((Action)delegate
+                {
+                    try
+                    {
+                        if (cancellationTokenSource.IsCancellationRequested)
+                            return;
+                        ReportInformation info = taskSettings.ReportInfo;
+                        info.reportName = selectedReportName;
+                        info.reportURL = txtBrowseCurrentSiteCollectionURL.Text.Trim();
+                        info.reportScope = radioButtonScopeCurrentWeb.IsChecked == true ? 1 : radioButtonScopeWeb.IsChecked == true ? 3 : radioButtonScopeWebWithItems.IsChecked == true ? 4 : 2;
+                        info.reportHasDateRange = reportProperties.HasDateRange;
+                        if (info.reportHasDateRange)
+                        {
+                            info.ReportdateRange = cmbDateOptionsExpdr.Text;
+                            int.TryParse(txtBoxLastDaysExpdr.Text, out info.reportDays);
+                            info.reportStartDate = DatePickerStartDateExpdr.SelectedDate ?? DateTime.MinValue;
+                            info.reportEndDate = DatePickerEndDateExpdr.SelectedDate ?? DateTime.MinValue;
+                        }
+                        info.reportuserId = reportUserId;
+                        info.reportUserName = UserName;
+                        if (rboSelectedUsers.IsChecked == true)
+                            info.reportADUserNames = string.Join(",", selectedEffectivePermsSites.Select(m => m.Name));
+                        if (cmbListSelection.SelectedItem != null && cmbListSelection.SelectedIndex > 0)
+                            info.ListTemplates = cmbListSelection.SelectedItem.ToString();
+
+                        taskSettings.SourceSite.URL = info.reportURL;
+                        taskSettings.SourceSite.Scope = info.reportScope;
+                        taskSettings.TaskType = GetReportTaskType(out info.reportCategory);
+                        taskSettings.TaskName = _isScheduleEditApply && !string.IsNullOrEmpty(reportProperties.TaskName) ? reportProperties.TaskName : selectedReportName;
+                        taskSettings.SourceTaskName = taskSettings.TaskName;
+
+                        taskSettings.DeliveryOption.IsExportNeeded = checkBoxCreateExcel.IsChecked == true;
+                        taskSettings.DeliveryOption.ExportPath = txtBoxSaveAsExcel.Text;
+                        taskSettings.DeliveryOption.FileName = exportFileName;
+                        taskSettings.DeliveryOption.IsEmailNeeded = chkMail.IsChecked == true;
+                        taskSettings.DeliveryOption.EmailAddress = txtToAddress.Tag != null ? txtToAddress.Tag.ToString() : txtToAddress.Text;
+
+                        scheduled = btnApplySchedules.IsChecked == true;
+                        string errorMessage = "";
+                        if (!SaveScheduleSettings(ref errorMessage))
+                        {
+                            cyd.Text = errorMessage;
+                            XlQiX.Visibility = Visibility.Visible;
+                            progressPanel.Visibility = Visibility.Hidden;
+                            btnGenerate.IsEnabled = true;
+                            return;
+                        }
+                        if (!scheduled)
+                            taskSettings.ScheduleSettings.EnableSchedule = false;
+                        saved = taskSettings.Save();
+                    }
+                    catch (Exception ex)
+                    {
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportOptions", "RunReport", ex.Message);
+                    }
+                });
+
+                if (!saved || scheduled || cancellationTokenSource.IsCancellationRequested)
+                    return;
+
+                TaskManagerBase.RunTaskNow = true;
+                System.Diagnostics.Process runner = new System.Diagnostics.Process();
+                runner.EnableRaisingEvents = true;
+                runner.Exited += new EventHandler(taskMonitor.TaskRunnerProcess_Exited);
+                runner.StartInfo.FileName = System.Windows.Forms.Application.StartupPath + "\\DockitSPMgrJob.exe";
+                runner.StartInfo.Arguments = "\"" + (taskSettings.TaskName ?? string.Empty).Replace("\"", "\\\"") + "\" /noprompt";
+                runner.StartInfo.Verb = "Open";
+                runner.Start();
+                taskMonitor.AddTaskToRunningList(taskSettings.TaskName, runner);
+                MyHub.isTaskRefreshNeeded = true;
+            }
+            catch (Exception ex)
+            {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportOptions", "RunReport", ex.Message);
+            }
+            finally
+            {
+                await Dispatcher.BeginInvoke((Action)delegate
+                {
+                    progressPanel.Visibility = Visibility.Collapsed;
+                    btnGenerate.IsEnabled = true;
+                });
+            }
+        }
+
+        /// <summary>
+        /// The task type and category the runner and the result views know the report by (as the
+        /// result page's regenerate sets them).
+        /// </summary>
+        private string GetReportTaskType(out string category)
+        {
+            if (usageReportWithOptionalMail.Contains(selectedReportName) || selectedReportName == "User Visits")
+            {
+                category = "WebInstance";
+                return selectedReportName == "User Visits" ? "T106" : "T108";
+            }
+            switch (reportType)
+            {
+                case ReportType.Security:
+                    category = "Security";
+                    return "T107";
+                case ReportType.Configuration:
+                    category = "Configuration";
+                    return "T110";
+                case ReportType.Compliance:
+                    category = "Audit & Compliance";
+                    return "T106";
+                case ReportType.Policy:
+                    category = "Policy";
+                    return "T109";
+                case ReportType.MigrationPlanning:
+                    category = "MigrationPlanning";
+                    return "T111";
+                case ReportType.Inventory:
+                    category = "Inventory";
+                    return "T111";
+                default:
+                    category = "Usage";
+                    return "T108";
+            }
+        }
     }
 }

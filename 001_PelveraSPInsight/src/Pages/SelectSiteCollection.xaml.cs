@@ -79,6 +79,9 @@ namespace Pelvera.SPInsight.Pages
         internal SiteCollectionModel selectedSite { get { return siteListBox.SelectedItem as SiteCollectionModel; } }
         internal SelectAgent switchContext { get { return agentSettings; } }
         internal Popup popup { get { return storeLoginPopUp; } }
+        // Resources/Generic's names for the site list and the chosen site.
+        internal System.Windows.Controls.ListView siteCollectionList { get { return siteListBox; } }
+        internal SiteCollectionModel siteCollection { get { return selectedSite; } }
 
         #region Events
 

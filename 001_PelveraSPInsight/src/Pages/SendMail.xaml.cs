@@ -20,6 +20,8 @@ using Win32 = Microsoft.Win32;
 using System.Text.RegularExpressions;
 using System.DirectoryServices;
 using Pelvera.SPInsight.UserControls;
+using ExportSettings = Pelvera.SPInsight.Core.Models.ExportSettings;
+using EmailFile = Pelvera.SPInsight.Core.EmailFile;
 
 
 namespace Pelvera.SPInsight.Pages
@@ -32,7 +34,7 @@ namespace Pelvera.SPInsight.Pages
         private string _fileNames = string.Empty;
         private string _reportProperties = "";
         private ViewResult _viewResult;
-        internal string Result = "";
+        internal string taskName = "";
         internal ReportOptions _reportoptions;
         ExportType ExportType;
         List<SPTreeNodeInformation> LevelLists = null;
@@ -41,6 +43,7 @@ namespace Pelvera.SPInsight.Pages
 
         internal string CurrentName { get; set; }
         internal string CurrentEmailId { get; set; }
+        internal TextBox subjectTextBox { get { return VPNid; } }
 
         /// <summary>
         /// Subject box starts with the report properties text; this constructor and the tree-node
@@ -163,15 +166,15 @@ namespace Pelvera.SPInsight.Pages
                     EmailFile email = new EmailFile();
                     email._reportName = _reportProperties;
                     // Task name falls back in order: virtual report task, side-panel selection,
-                    // _TaskName, Result, then the report properties text.
+                    // _TaskName, taskName, then the report properties text.
                     if (_viewResult != null && _viewResult.virtualReportModel != null && _viewResult.virtualReportModel.TaskName != null && _viewResult.virtualReportModel.TaskName != "")
                         email._taskName = _viewResult.virtualReportModel.TaskName;
                     else if (_viewResult != null && _viewResult.SelectedReport != null && _viewResult.SelectedReport.sidepanel.selectedItem != null)
                         email._taskName = _viewResult.SelectedReport.sidepanel.selectedItem.TaskName;
                     else if (_viewResult != null && _viewResult._TaskName != "")
                         email._taskName = _viewResult._TaskName;
-                    else if (Result != "")
-                        email._taskName = Result;
+                    else if (taskName != "")
+                        email._taskName = taskName;
                     else
                         email._taskName = _reportProperties;
 
@@ -487,8 +490,8 @@ namespace Pelvera.SPInsight.Pages
 
                         // Reads the picker's choice after it closes; what it holds if the picker
                         // was cancelled depends on CheckNames.
-                        this.CurrentName = cn.mcn.DisplayName;
-                        this.CurrentEmailId = cn.mcn.mailId;
+                        this.CurrentName = cn.checkName.DisplayName;
+                        this.CurrentEmailId = cn.checkName.mailId;
                         IsValidName = true;
                     }
                     else if (objSearchResultCollection.Count == 1)

@@ -189,6 +189,19 @@ namespace Pelvera.SPInsight.Pages
         /// A null title does nothing. Exceptions raised while opening are logged and never reach
         /// the caller.
         /// </summary>
+        // The names the context page and the notification code (Resources/Generic) call
+        // Report_Loaded and the opened report by.
+        internal void DisplayReportDetail(string reportTitle, bool IsScheduleSettingsNeedToApply, bool isDashBoardTask, NavigationType NavigateType) { Report_Loaded(reportTitle, IsScheduleSettingsNeedToApply, isDashBoardTask, NavigateType); }
+        internal void ExecuteReport(string reportTitle, bool IsScheduleSettingsNeedToApply, bool isDashBoardTask, NavigationType NavigateType, string TaskName) { Report_Loaded(reportTitle, IsScheduleSettingsNeedToApply, isDashBoardTask, NavigateType, TaskName); }
+        internal ViewReport reportAndScheduleTask { get { return _viewReport; } }
+        internal void LoadReportsCenter(string reportTitle, bool IsScheduleSettingsNeedToApply, bool isDashBoardTask, NavigationType NavigateType, string TaskName) { Report_Loaded(reportTitle, IsScheduleSettingsNeedToApply, isDashBoardTask, NavigateType, TaskName); }
+        internal void LoadReport(string reportTitle, bool IsScheduleSettingsNeedToApply, bool isDashBoardTask, NavigationType NavigateType, string TaskName) { Report_Loaded(reportTitle, IsScheduleSettingsNeedToApply, isDashBoardTask, NavigateType, TaskName); }
+        internal void SelectScheduleTask(string reportTitle, bool IsScheduleSettingsNeedToApply, bool isDashBoardTask, NavigationType NavigateType, string TaskName) { Report_Loaded(reportTitle, IsScheduleSettingsNeedToApply, isDashBoardTask, NavigateType, TaskName); }
+        internal void SelectionChanged(string reportTitle, bool IsScheduleSettingsNeedToApply, bool isDashBoardTask, NavigationType NavigateType, string TaskName) { Report_Loaded(reportTitle, IsScheduleSettingsNeedToApply, isDashBoardTask, NavigateType, TaskName); }
+        // The dashboard picks its reports by position in the hits and visits list and in the summary list.
+        internal ListBox cmb_DateRange { get { return VisitsBox; } }
+        internal ListBox cmbSummaryDateCriteria { get { return ActivitiesBox; } }
+
         internal void Report_Loaded(string reportTitle, bool IsScheduleSettingsNeedToApply, [Optional] bool isDashBoardTask, [Optional] NavigationType NavigateType, [Optional] string TaskName)
         {
             Task.Run(async () =>

@@ -21,6 +21,18 @@ namespace Pelvera.SPInsight.Pages
         internal ReportOptions reportOptions; internal string jobName = "", reportText = ""; internal string description = "";
         internal TaskSettings taskSettings; internal ReportType reportType; internal bool isScheduleSettingsNeedToApply;
         internal NavigationType navigationType; internal bool isDashboardTask; internal ViewResult viewResult; internal int jobUniqueId;
+        internal bool isPublish;
+
+        // The names the report options page uses for the result page, the options page and the frame.
+        internal ViewResult zWkEeZ { get { return viewResult; } }
+        internal ViewResult reportResult { get { return viewResult; } }
+        internal ViewResult reportPage { get { return viewResult; } }
+        internal Frame reportFrame { get { return contentFrame; } }
+        internal ListBox reportTabControl { get { return menuListBox; } }
+        internal NavigationType Bindtype { get { return navigationType; } set { navigationType = value; } }
+        internal Frame innerFrame { get { return contentFrame; } }
+        internal ReportOptions dmd { get { return reportOptions; } set { reportOptions = value; } }
+        internal Frame dmr { get { return contentFrame; } }
 
         #endregion
 
@@ -399,39 +411,39 @@ namespace Pelvera.SPInsight.Pages
                 {
                     case ReportType.Usage:
                         homeWindow.bkv.mg6h5Z.SelectedIndex = 2;
-                        homeWindow.bkv.cbx.cqt.SelectedIndex = 3;
+                        homeWindow.bkv.cbx.reportList.SelectedIndex = 3;
                         homeWindow.bkv.ccm.NavigationService.Navigate(homeWindow.bkv.cbx);
-                        homeWindow.bkv.cbx.cqu.NavigationService.Navigate(homeWindow.bkv.cbx.X0lWP);
+                        homeWindow.bkv.cbx.contextFrame.Navigate(homeWindow.bkv.cbx.permissionReports);
                         break;
                     case ReportType.Configuration:
                         homeWindow.bkv.mg6h5Z.SelectedIndex = 2;
-                        homeWindow.bkv.cbx.cqt.SelectedIndex = 4;
+                        homeWindow.bkv.cbx.reportList.SelectedIndex = 4;
                         homeWindow.bkv.ccm.NavigationService.Navigate(homeWindow.bkv.cbx);
-                        homeWindow.bkv.cbx.cqu.NavigationService.Navigate(homeWindow.bkv.cbx.u1IrvZ);
+                        homeWindow.bkv.cbx.contextFrame.Navigate(homeWindow.bkv.cbx.configurationReports);
                         break;
                     case ReportType.Compliance:
                         homeWindow.bkv.mg6h5Z.SelectedIndex = 2;
-                        homeWindow.bkv.cbx.cqt.SelectedIndex = 0;
+                        homeWindow.bkv.cbx.reportList.SelectedIndex = 0;
                         homeWindow.bkv.ccm.NavigationService.Navigate(homeWindow.bkv.cbx);
-                        homeWindow.bkv.cbx.cqu.NavigationService.Navigate(homeWindow.bkv.cbx.cqk);
+                        homeWindow.bkv.cbx.contextFrame.Navigate(homeWindow.bkv.cbx.auditReports);
                         break;
                     case ReportType.Security:
                         homeWindow.bkv.mg6h5Z.SelectedIndex = 2;
-                        homeWindow.bkv.cbx.cqt.SelectedIndex = 1;
+                        homeWindow.bkv.cbx.reportList.SelectedIndex = 1;
                         homeWindow.bkv.ccm.NavigationService.Navigate(homeWindow.bkv.cbx);
-                        homeWindow.bkv.cbx.cqu.NavigationService.Navigate(homeWindow.bkv.cbx.cql);
+                        homeWindow.bkv.cbx.contextFrame.Navigate(homeWindow.bkv.cbx.securityReports);
                         break;
                     case ReportType.Inventory:
                         homeWindow.bkv.mg6h5Z.SelectedIndex = 2;
-                        homeWindow.bkv.cbx.cqt.SelectedIndex = 5;
+                        homeWindow.bkv.cbx.reportList.SelectedIndex = 5;
                         homeWindow.bkv.ccm.NavigationService.Navigate(homeWindow.bkv.cbx);
-                        homeWindow.bkv.cbx.cqu.NavigationService.Navigate(homeWindow.bkv.cbx.cqq);
+                        homeWindow.bkv.cbx.contextFrame.Navigate(homeWindow.bkv.cbx.inventoryReports);
                         break;
                     case ReportType.Policy:
                         homeWindow.bkv.mg6h5Z.SelectedIndex = 2;
-                        homeWindow.bkv.cbx.cqt.SelectedIndex = 2;
+                        homeWindow.bkv.cbx.reportList.SelectedIndex = 2;
                         homeWindow.bkv.ccm.NavigationService.Navigate(homeWindow.bkv.cbx);
-                        homeWindow.bkv.cbx.cqu.NavigationService.Navigate(homeWindow.bkv.cbx.cqm);
+                        homeWindow.bkv.cbx.contextFrame.Navigate(homeWindow.bkv.cbx.policyReports);
                         break;
                     default:
                         homeWindow.bkv.ccm.NavigationService.GoBack();
@@ -459,6 +471,15 @@ namespace Pelvera.SPInsight.Pages
             }
         }
 
+
+        /// <summary>
+        /// Gives the results the whole window (the result page's zoom, which hides this button
+        /// until it is undone).
+        /// </summary>
+        private void ZoomIn_Click(object sender, RoutedEventArgs e)
+        {
+            viewResult.ZoomInAction();
+        }
 
         private void viewResult_Loaded(object sender, System.Windows.Navigation.NavigationEventArgs e)
         {

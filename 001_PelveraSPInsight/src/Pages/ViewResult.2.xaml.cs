@@ -66,23 +66,24 @@ namespace Pelvera.SPInsight.Pages
                 {
                     Export export = new Export(ExportType.Report, dmx, dna, this);
 
-                    // Report name precedence: a non-empty QNLMI.TaskName, then dmx when QNLMI
-                    // exists but has an empty task name, then the task selected in FbdbS's grid,
+                    // Report name precedence: a non-empty objModelReportProperties.TaskName, then dmx when
+                    // objModelReportProperties exists but has an empty task name, then the run selected in
+                    // the history list,
                     // then dmy, and finally dmx.
-                    if (QNLMI != null)
+                    if (objModelReportProperties != null)
                     {
-                        if (QNLMI.TaskName != "")
+                        if (objModelReportProperties.TaskName != "")
                         {
-                            export.ReportName = QNLMI.TaskName;
+                            export.ReportName = objModelReportProperties.TaskName;
                         }
                         else
                         {
                             export.ReportName = dmx;
                         }
                     }
-                    else if (FbdbS != null && FbdbS.dataGridContainer.selectedItem != null)
+                    else if (FromMyDashboard != null && FromMyDashboard.historyBox.SelectedItem != null)
                     {
-                        export.ReportName = FbdbS.dataGridContainer.selectedItem.TaskName;
+                        export.ReportName = ((ListBoxHistoryModel)FromMyDashboard.historyBox.SelectedItem).TaskName;
                     }
                     else if (dmy != "")
                     {
@@ -119,9 +120,9 @@ namespace Pelvera.SPInsight.Pages
                 // is still true. Further clicks do nothing until other code sets it to true again.
                 if (dnm == true)
                 {
-                    // When ZI3nwZ is true, the existing dno is reused, which keeps the filter
+                    // When isBackClick is true, the existing dno is reused, which keeps the filter
                     // window from the earlier open.
-                    if (!ZI3nwZ)
+                    if (!isBackClick)
                     {
                         this.dno = new FilterWindow(this);
                     }
@@ -231,6 +232,15 @@ namespace Pelvera.SPInsight.Pages
             {
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "closeButton_Click", ex.Message);
             }
+        }
+
+        /// <summary>
+        /// Closes the search: clears the search text and hides the clear button.
+        /// </summary>
+        private void DisposeView()
+        {
+            doj.Text = "";
+            dol.Visibility = Visibility.Collapsed;
         }
 
         private void TheField_FocusableChanged(object sender, DependencyPropertyChangedEventArgs e)

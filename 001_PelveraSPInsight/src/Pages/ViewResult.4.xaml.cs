@@ -36,7 +36,7 @@ namespace Pelvera.SPInsight.Pages
                     using (SharePointContext context = new SharePointContext(str))
                     {
                         CancelJobId = (from m in context.Jobs where (m.JobName == dmx) 
-                                                                    && (m.URL == QNLMI.Url)
+                                                                    && (m.URL == objModelReportProperties.Url)
                                                               orderby m.uniqueId descending
                                                                        select m.uniqueId).FirstOrDefault();
                     }
@@ -83,7 +83,7 @@ namespace Pelvera.SPInsight.Pages
                 {
                     ProvisionAgent farmAgents;
 
-                    string url = QNLMI.Url;
+                    string url = objModelReportProperties.Url;
                     var psc = cnt_Farm.ProvisionSiteCollections.AsNoTracking().Where(m =>
                                                     m.Url.ToUpper() == url.ToUpper() || url.ToUpper().StartsWith(m.Url.ToUpper())).AsEnumerable();
                     if (psc.Count() > 0)
@@ -138,42 +138,50 @@ namespace Pelvera.SPInsight.Pages
             ReCreateReport();
         }
 
+        /// <summary>
+        /// The new report button opens the report options to create the report.
+        /// </summary>
+        private void btnNewReport_Click(object sender, RoutedEventArgs e)
+        {
+            ReCreateReport();
+        }
+
         public void ReCreateReport()
         {
-            if (URpEvZ != null)
+            if (viewDesign != null)
             {
                 Home homeWindow = Application.Current.MainWindow as Home;
 
                 ColumnDefinition coltreemenu = new ColumnDefinition();
                 coltreemenu.Width = new GridLength(100, GridUnitType.Auto);
-                homeWindow.sidePanel.mainGrid.ColumnDefinitions[0].Width = new GridLength(30, GridUnitType.Auto);
-                homeWindow.sidePanel.border.Visibility = System.Windows.Visibility.Visible;
+                homeWindow.bkv.ccl.ColumnDefinitions[0].Width = new GridLength(30, GridUnitType.Auto);
+                homeWindow.bkv.ccf.Visibility = System.Windows.Visibility.Visible;
                 aJ4B8.Visibility = System.Windows.Visibility.Visible;
                 dog.Visibility = System.Windows.Visibility.Hidden;
-                if (URpEvZ.reportOptionsPage != null)
+                if (viewDesign.reportOptions != null)
                 {
-                    URpEvZ._scheduleSettings.ScheduleSettings.HasPasswordChanged = false;
-                    URpEvZ.isPublish = false;
-                    URpEvZ.reportOptionsPage.IsPublishedReport = false;
-                    URpEvZ.ViewReportPage.Navigate(URpEvZ.reportOptionsPage);
-                    URpEvZ.reportOptionsPage.cboActivate.IsChecked = false;
+                    viewDesign.taskSettings.ScheduleSettings.HasPasswordChanged = false;
+                    viewDesign.isPublish = false;
+                    viewDesign.reportOptions.cwd = false;
+                    viewDesign.contentFrame.Navigate(viewDesign.reportOptions);
+                    viewDesign.reportOptions.l8t9d.IsChecked = false;
 
-                    if (!URpEvZ.reportOptionsPage.cboActivate.IsChecked == true)
+                    if (!viewDesign.reportOptions.l8t9d.IsChecked == true)
                     {
-                        URpEvZ.reportOptionsPage.chkScheduleOnProvision.IsChecked = false;
-                        URpEvZ.reportOptionsPage.chkGenerateAndNotifyNoChange.IsChecked = false;
-                        URpEvZ.reportOptionsPage.chkEmailGenerated.IsChecked = false;
-                        URpEvZ.reportOptionsPage.btnSchedule.IsEnabled = false;
-                        URpEvZ.reportOptionsPage.btnAlerts.IsEnabled = false;
-                        URpEvZ.reportOptionsPage.btnReportOptions.IsEnabled = false;
+                        viewDesign.reportOptions.czc.IsChecked = false;
+                        viewDesign.reportOptions.czl.IsChecked = false;
+                        viewDesign.reportOptions.vTWeK.IsChecked = false;
+                        viewDesign.reportOptions.czd.IsEnabled = false;
+                        viewDesign.reportOptions.czm.IsEnabled = false;
+                        viewDesign.reportOptions.czr.IsEnabled = false;
                     }
 
                 }
                 else
                 {
-                    URpEvZ.isPublish = false;
-                    URpEvZ.reportOptionsPage = new ReportOptions(URpEvZ._reportProperties, URpEvZ._scheduleSettings, rpType, false, false);
-                    URpEvZ.ViewReportPage.Navigate(URpEvZ.reportOptionsPage);
+                    viewDesign.isPublish = false;
+                    viewDesign.reportOptions = new ReportOptions(viewDesign._reportProperties, viewDesign.taskSettings, rpType, false, false);
+                    viewDesign.contentFrame.Navigate(viewDesign.reportOptions);
                 }
             }
         }
@@ -307,7 +315,7 @@ namespace Pelvera.SPInsight.Pages
                         endrow = 0;
 
                         //// set start and end row
-                        startRow = QCSSJZ * limit;
+                        startRow = currentPage * limit;
                         startRow = dnu + startRow;
                         endrow = (startRow + limit) - 1;
 
@@ -318,13 +326,13 @@ namespace Pelvera.SPInsight.Pages
                             //// copy the ressult to the data table
                             DataTable dtbl = new DataTable();
                             SqlConnection conn = new SqlConnection(sqlConnectionString);
-                            SqlCommand cmd = new SqlCommand("select * from " + fEC2PZ + " where id between @startRow and @endRow and jobId = @jobId ", conn);
+                            SqlCommand cmd = new SqlCommand("select * from " + selectedTable + " where id between @startRow and @endRow and jobId = @jobId ", conn);
                             cmd.Parameters.AddWithValue("@startRow", startRow);
                             cmd.Parameters.AddWithValue("@endRow", endrow);
                             cmd.Parameters.AddWithValue("@jobId", dna);
                             SqlDataAdapter adapter = new SqlDataAdapter(cmd);
                             adapter.Fill(dtbl);
-                            QCSSJZ = QCSSJZ + 1;
+                            currentPage = currentPage + 1;
 
                             //// bind the data to the grid
                             doo.ItemsSource = dtbl.DefaultView;
@@ -339,7 +347,7 @@ namespace Pelvera.SPInsight.Pages
                                 doy.Content = dnn + " - " + dnt;
                             }
                             //// if current page is equal to the total page , take limit from the total count
-                            else if (QCSSJZ == Convert.ToInt32(dnw))
+                            else if (currentPage == Convert.ToInt32(dnw))
                             {
                                 doy.Content = dnn + " - " + dnt;
                             }
@@ -359,12 +367,12 @@ namespace Pelvera.SPInsight.Pages
                 case 3:
                     try
                     {
-                        if (QCSSJZ > 1)
+                        if (currentPage > 1)
                         {
                             //// set start & end row
                             int startRowNumber = 0;
                             int endRowNumber = 0;
-                            endRowNumber = QCSSJZ * limit;
+                            endRowNumber = currentPage * limit;
                             endRowNumber = endRowNumber - limit;
                             startRowNumber = endRowNumber - limit + dnu;
                             endRowNumber = startRowNumber + limit - 1;
@@ -373,13 +381,13 @@ namespace Pelvera.SPInsight.Pages
                             string sqlConnectionString = dns.GetConnectionString();
 
                             SqlConnection conn = new SqlConnection(sqlConnectionString);
-                            SqlCommand cmd = new SqlCommand("select * from " + fEC2PZ + " where id between @startRow and @endRow and jobId = @jobId ", conn);
+                            SqlCommand cmd = new SqlCommand("select * from " + selectedTable + " where id between @startRow and @endRow and jobId = @jobId ", conn);
                             cmd.Parameters.AddWithValue("@startRow", startRowNumber);
                             cmd.Parameters.AddWithValue("@endRow", endRowNumber);
                             cmd.Parameters.AddWithValue("@jobId", dna);
                             SqlDataAdapter adapter = new SqlDataAdapter(cmd);
                             adapter.Fill(dtbl);
-                            QCSSJZ = QCSSJZ - 1;
+                            currentPage = currentPage - 1;
 
                             //// bind the data to the grid
                             doo.ItemsSource = dtbl.DefaultView;
@@ -418,13 +426,13 @@ namespace Pelvera.SPInsight.Pages
                         string sqlConnectionString = dns.GetConnectionString();
 
                         SqlConnection conn = new SqlConnection(sqlConnectionString);
-                        SqlCommand cmd = new SqlCommand("select * from " + fEC2PZ + " where id between @startRow and @endRow and jobId = @jobId ", conn);
+                        SqlCommand cmd = new SqlCommand("select * from " + selectedTable + " where id between @startRow and @endRow and jobId = @jobId ", conn);
                         cmd.Parameters.AddWithValue("@startRow", fstStartRow);
                         cmd.Parameters.AddWithValue("@endRow", fstEndrow);
                         cmd.Parameters.AddWithValue("@jobId", dna);
                         SqlDataAdapter adapter = new SqlDataAdapter(cmd);
                         adapter.Fill(resultFirstTable);
-                        QCSSJZ = 1;
+                        currentPage = 1;
 
                         //// bind the data to the grid
                         doo.ItemsSource = resultFirstTable.DefaultView;
@@ -439,7 +447,7 @@ namespace Pelvera.SPInsight.Pages
                             doy.Content = dnn + " - " + dnt;
                         }
                         //// if current page is equal to the total page , take limit from the total count
-                        else if (QCSSJZ == Convert.ToInt32(dnw))
+                        else if (currentPage == Convert.ToInt32(dnw))
                         {
                             doy.Content = dnn + " - " + dnt;
                         }
@@ -470,13 +478,13 @@ namespace Pelvera.SPInsight.Pages
                         DataTable resultLastTable = new DataTable();
                         string sqlConnectionString = dns.GetConnectionString();
                         SqlConnection conn = new SqlConnection(sqlConnectionString);
-                        SqlCommand cmd = new SqlCommand("select * from " + fEC2PZ + " where id between @startRow and @endRow and jobId = @jobId ", conn);
+                        SqlCommand cmd = new SqlCommand("select * from " + selectedTable + " where id between @startRow and @endRow and jobId = @jobId ", conn);
                         cmd.Parameters.AddWithValue("@startRow", lstStartRow);
                         cmd.Parameters.AddWithValue("@endRow", lstEndrow);
                         cmd.Parameters.AddWithValue("@jobId", dna);
                         SqlDataAdapter adapter = new SqlDataAdapter(cmd);
                         adapter.Fill(resultLastTable);
-                        QCSSJZ = (int)dnw;
+                        currentPage = (int)dnw;
 
                         //// bind the data to the grid
                         doo.ItemsSource = resultLastTable.DefaultView;
@@ -494,9 +502,9 @@ namespace Pelvera.SPInsight.Pages
                             doy.Content = dnn + " - " + dnt;
                         }
                         //// if current page is equal to the total page , take limit from the total count
-                        else if (QCSSJZ == Convert.ToInt32(dnw))
+                        else if (currentPage == Convert.ToInt32(dnw))
                         {
-                            dnn = ((QCSSJZ - 1) * Convert.ToInt32(B9E6l)) + 1;
+                            dnn = ((currentPage - 1) * Convert.ToInt32(B9E6l)) + 1;
                             doy.Content = dnn + " - " + dnt;
                         }
                         else
@@ -511,7 +519,7 @@ namespace Pelvera.SPInsight.Pages
                     break;
             }
 
-            BPDujZ.Text = QCSSJZ.ToString();
+            BPDujZ.Text = currentPage.ToString();
             dox.Content = dnw;
         }
 
@@ -555,7 +563,7 @@ namespace Pelvera.SPInsight.Pages
                         string sqlConnectionString = dns.GetConnectionString();
 
                         SqlConnection conn = new SqlConnection(sqlConnectionString);
-                        SqlCommand cmd = new SqlCommand("select * from " + fEC2PZ + " where id between @startRow and @endRow and jobId = @jobId ", conn);
+                        SqlCommand cmd = new SqlCommand("select * from " + selectedTable + " where id between @startRow and @endRow and jobId = @jobId ", conn);
                         cmd.Parameters.AddWithValue("@startRow", customStartRow);
                         cmd.Parameters.AddWithValue("@endRow", customendrow);
                         cmd.Parameters.AddWithValue("@jobId", dna);
@@ -563,7 +571,7 @@ namespace Pelvera.SPInsight.Pages
                         adapter.Fill(currentPageTable);
 
                         //// set counter
-                        QCSSJZ = customPage;
+                        currentPage = customPage;
 
                         //// bind the data to the grid
                         doo.ItemsSource = currentPageTable.DefaultView;
@@ -579,14 +587,14 @@ namespace Pelvera.SPInsight.Pages
                         }
 
                         //// if current page is equal to the total page , take limit from the total count
-                        if (QCSSJZ == Convert.ToInt32(dnw))
+                        if (currentPage == Convert.ToInt32(dnw))
                         {
-                            dnn = ((QCSSJZ - 1) * Convert.ToInt32(B9E6l)) + 1;
+                            dnn = ((currentPage - 1) * Convert.ToInt32(B9E6l)) + 1;
                             doy.Content = dnn + " - " + dnt;
                             return;
                         }
 
-                        dnn = ((QCSSJZ - 1) * Convert.ToInt32(B9E6l)) + 1;
+                        dnn = ((currentPage - 1) * Convert.ToInt32(B9E6l)) + 1;
                         doy.Content = dnn + " - " + System.Convert.ToInt32(dnn + (System.Convert.ToInt32(B9E6l) - 1));
                     }
                     else if (customPage > dnw)
@@ -631,7 +639,7 @@ namespace Pelvera.SPInsight.Pages
                     if (pg > 0)
                     {
                         B9E6l = pg;
-                        ListProducts(fEC2PZ);
+                        LoadGridData(selectedTable);
                     }
                 }
             }

@@ -45,9 +45,9 @@ namespace Pelvera.SPInsight.Pages
                 // This moves to the old-reports view. Nothing happens when the object holding
                 // those views is not set.
                 v.bkv.mg6h5Z.SelectedIndex = 2;
-                v.bkv.cbx.cqt.SelectedIndex = 0;
+                v.bkv.cbx.reportList.SelectedIndex = 0;
                 v.bkv.ccm.NavigationService.Navigate(v.bkv.cbx);
-                v.bkv.cbx.cqu.NavigationService.Navigate(v.bkv.cbx.cqk);
+                v.bkv.cbx.contextFrame.Navigate(v.bkv.cbx.auditReports);
             }
         }
         private void ContentView_SizeChanged(object sender,SizeChangedEventArgs e)
@@ -164,13 +164,13 @@ namespace Pelvera.SPInsight.Pages
                 if (textBlock.Text == "History")
                 {
                     Home home = Application.Current.MainWindow as Home;
-                    home.bkv.cbz.BQ1cL.Navigate(home.bkv.cbz.FbdbS);
+                    home.bkv.historypage.HistoryFrame.Navigate(home.bkv.historypage._HistoryDetails);
                 }
                 else if (textBlock.Text == "Scheduled Reports")
                 {
 
                     Home home = Application.Current.MainWindow as Home;
-                    home.bkv.ccm.Navigate(home.bkv.cbw);
+                    home.bkv.ccm.Navigate(home.bkv.jobsettings);
                 }
             }
             catch (Exception ex)
@@ -188,7 +188,7 @@ namespace Pelvera.SPInsight.Pages
         private void ModifyReport_Click(object sender, RoutedEventArgs e)
         {
             // Nothing happens unless the object holding the report options is set.
-            if (URpEvZ != null)
+            if (viewDesign != null)
             {
                 Home home = Application.Current.MainWindow as Home;
                 // Leaving full screen happens first, so the options are shown with the side pane
@@ -201,32 +201,32 @@ namespace Pelvera.SPInsight.Pages
                 // When the options page already exists it is reused, and its password-changed
                 // flag, its check boxes and the controls that depend on them are reset before it
                 // is shown.
-                if (URpEvZ.dmd != null)
+                if (viewDesign.reportOptions != null)
                 {
-                    ((TaskBase)URpEvZ.dmh).ScheduleSettings.HasPasswordChanged= false;
-                    URpEvZ.dmj = false;
-                    URpEvZ.dmd.cwd = false;
-                    URpEvZ.dmr.Navigate(URpEvZ.dmd);
+                    ((TaskBase)viewDesign.taskSettings).ScheduleSettings.HasPasswordChanged= false;
+                    viewDesign.isPublish = false;
+                    viewDesign.reportOptions.cwd = false;
+                    viewDesign.contentFrame.Navigate(viewDesign.reportOptions);
                     // The box is unchecked on the line above, so the branch after it always runs
                     // and turns off the three related check boxes and the dependent controls.
-                    URpEvZ.dmd.l8t9d.IsChecked = false;
-                    if (URpEvZ.dmd.l8t9d.IsChecked == false)
+                    viewDesign.reportOptions.l8t9d.IsChecked = false;
+                    if (viewDesign.reportOptions.l8t9d.IsChecked == false)
                     {
-                        URpEvZ.dmd.czc.IsChecked = false;
-                        URpEvZ.dmd.czl.IsChecked = false;
-                        URpEvZ.dmd.vTWeK.IsChecked = false;
-                        URpEvZ.dmd.czd.IsEnabled = false;
-                        URpEvZ.dmd.czm.IsEnabled = false;
-                        URpEvZ.dmd.czr.IsEnabled = false;
+                        viewDesign.reportOptions.czc.IsChecked = false;
+                        viewDesign.reportOptions.czl.IsChecked = false;
+                        viewDesign.reportOptions.vTWeK.IsChecked = false;
+                        viewDesign.reportOptions.czd.IsEnabled = false;
+                        viewDesign.reportOptions.czm.IsEnabled = false;
+                        viewDesign.reportOptions.czr.IsEnabled = false;
                     }
                 }
                 else
                 {
-                    URpEvZ.dmj = false;
+                    viewDesign.isPublish = false;
                     // The options page is created only once, on first use. After that the existing
                     // instance is navigated to.
-                    URpEvZ.dmd = new ReportOptions(URpEvZ._reportProperties, URpEvZ.dmh, rpType, false, false);
-                    URpEvZ.dmr.Navigate(URpEvZ.dmd);
+                    viewDesign.reportOptions = new ReportOptions(viewDesign._reportProperties, viewDesign.taskSettings, rpType, false, false);
+                    viewDesign.contentFrame.Navigate(viewDesign.reportOptions);
                 }
             }
         }
@@ -396,7 +396,7 @@ namespace Pelvera.SPInsight.Pages
                 pane.ReportName = dmx;
                 pane.ReportType = rpType;
                 pane.ReportStatus = "Report is getting ready...";
-                pane.Category = QNLMI.Category;
+                pane.Category = objModelReportProperties.Category;
                 pane.TaskName = ((TaskBase)objTaskSettings).SourceTaskName;
                 home.NotifyPane.Add(pane);
             }
@@ -530,7 +530,7 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         private void UpdatePageCount()
         {
-            BPDujZ.Text = Convert.ToString(QCSSJZ);
+            BPDujZ.Text = Convert.ToString(currentPage);
             // pageCount is shared by every instance of this page because it is static, and it is
             // rounded up here so that a part-filled last page still counts. For example, 2.3
             // becomes 3.
@@ -538,6 +538,14 @@ namespace Pelvera.SPInsight.Pages
             dox.Content = pageCount;
         }
         #endregion
+
+        /// <summary>
+        /// The full screen and normal view buttons switch the layout as F11 does.
+        /// </summary>
+        private void FullScreenButton_Click(object sender, RoutedEventArgs e)
+        {
+            FullScreen_KeyDown(sender, new KeyEventArgs(Keyboard.PrimaryDevice, PresentationSource.FromVisual(this), 0, Key.F11) { RoutedEvent = Keyboard.KeyDownEvent });
+        }
 
         private async void HideStatusGrid()
         {
@@ -556,19 +564,19 @@ namespace Pelvera.SPInsight.Pages
         {
             Loaded += Page_Loaded;
             hriOd.Click += CategoryButton_Click;
-            PPaMLZ.Click += bDt97;
-            IEZ7xZ.Click += dqf;
-            pTAB1.Click += z58uSZ;
-            doc.Click += JU9nyZ;
-            dod.Click += xm2A3;
-            aJ4B8.Click += qbFAs;
-            dog.Click += lRPS0;
+            PPaMLZ.Click += ModifyReport_Click;
+            IEZ7xZ.Click += regenerateButton_Click;
+            pTAB1.Click += customFilter_Click;
+            doc.Click += exportButton_Click;
+            dod.Click += emailButton_Click;
+            aJ4B8.Click += FullScreenButton_Click;
+            dog.Click += FullScreenButton_Click;
             doj.FocusableChanged += TheField_FocusableChanged;
             doj.KeyDown += TheField_KeyDown;
             doj.SelectionChanged += TheField_SelectionChanged;
             dol.Click += closeButton_Click;
-            dom.Click += ivYT7Z;
-            FDwxxZ.Click += dpx;
+            dom.Click += publishButton_Click;
+            FDwxxZ.Click += btnResetColWidthInRepoRuntime_Click;
             doo.SelectionChanged += InventoryListView_SelectionChanged;
             dot.Click += btnFirstPageClick;
             dou.Click += btnLastPageClick;
@@ -587,7 +595,7 @@ namespace Pelvera.SPInsight.Pages
             dpb.SizeChanged += AnalyzeView_SizeChanged;
             dpe.Click += btCancel_Click;
             dpe.KeyDown += btCancel_KeyDown;
-            dpn.Click += FwWFI;
+            dpn.Click += (closeSender, closeArgs) => HideStatusGrid();
             dpn.KeyDown += RV_KeyDown;
             HeRKW.MouseDown += OldReportsLink_MouseDown;
         }

@@ -54,7 +54,7 @@ namespace Pelvera.SPInsight.Pages
         /// ReportLastRunResults() -this sub procedure is used for showing selected report.
         /// </summary>
 
-        private void ReportLastRunResults(string reportName,string TaskName, bool IsStatusTextVisible)
+        internal void ReportLastRunResults(string reportName,string TaskName, bool IsStatusTextVisible)
         {
             // The work runs off the UI thread, so every control change goes through the
             // Dispatcher.
@@ -73,7 +73,7 @@ namespace Pelvera.SPInsight.Pages
                         resultViewGrid.Visibility = System.Windows.Visibility.Collapsed;
                     }));
 
-                    currentTaskName = reportName;
+                    dmx = reportName;
 
                     // This Action wraps an async lambda, so it runs as async void. Errors after
                     // its first await are caught only by the inner try, not by the outer one.
@@ -92,11 +92,11 @@ namespace Pelvera.SPInsight.Pages
                             #endregion 
                                 #region IsTaskNotificationNeedsRefresh&&LoadReportDetails
 
-                                // This reads currentJobId and currentTaskName, so Page_Loaded or
+                                // This reads dna and dmx, so Page_Loaded or
                                 // ShowResults must set them before this method is called.
-                                reportResultDetails = new ReportResultDetails(currentTaskName, currentJobId, jobsComboBox, tasksComboBox, this);
-                                reportResultDetails.ResultType = Core.ResultType.View;
-                                reportResultDetails.JobType = TaskName;
+                                reportResultDetails = new ReportResultDetails(dmx, dna, jobsComboBox, tasksComboBox, this);
+                                reportResultDetails.resultType = Core.ResultType.View;
+                                reportResultDetails.taskPath = TaskName;
                                 await reportResultDetails.LoadReportDetails();
                                 #endregion
 
@@ -141,7 +141,7 @@ namespace Pelvera.SPInsight.Pages
                                 if (jobsComboBox.Items.Count <= 1)
                                     jobsLabel.Visibility = System.Windows.Visibility.Collapsed;
 
-                                if (TaskNames.Contains(currentTaskName))
+                                if (reportNames.Contains(dmx))
                                 {
                                     // Keeps the grid at three rows: the original row, a 5px
                                     // separator, then the star-sized last-run row. With one row
@@ -170,7 +170,7 @@ namespace Pelvera.SPInsight.Pages
                                 }
                                 else
                                 {
-                                    // Tasks not in TaskNames have no last-run area, so rows after
+                                    // Tasks not in reportNames have no last-run area, so rows after
                                     // index 0 are taken out here.
                                     if (grow.RowDefinitions.Count > 1)
                                     {
@@ -211,7 +211,7 @@ namespace Pelvera.SPInsight.Pages
                                     // The message names the stored SQL profile so the user knows
                                     // which one to recreate in Profile Manager.
                                     objAgent.msg.Text = "Unable to establish SQL connection as the stored profile '" + settings.SourceSQL.Username + "' is not found.\nPlease create a new stored profile for SQL Server connection in Profile Manager applet.";
-                                    objHome.MainFrame.Navigate(objAgent);
+                                    objHome.mainFrame.Navigate(objAgent);
 
                                 }
                             }
@@ -231,7 +231,7 @@ namespace Pelvera.SPInsight.Pages
             });
         }
 
-        private async Task ShowResults(HistoryCollectionModel selectedItem)
+        internal async Task ShowResults(HistoryCollectionModel selectedItem)
         {
             try
             {
@@ -247,8 +247,8 @@ namespace Pelvera.SPInsight.Pages
                     {
                         // ReportLastRunResults reads these fields, so they must be set before it
                         // is called.
-                        this.currentJobId = Convert.ToInt32(selectedItem.JobId);
-                        this.currentTaskName = selectedItem.TaskName;
+                        this.dna = Convert.ToInt32(selectedItem.JobId);
+                        this.dmx = selectedItem.TaskName;
 
                         layoutGrid.Visibility = System.Windows.Visibility.Collapsed;
                         ReportLastRunResults(selectedItem.ReportName, selectedItem.TaskName, false);
@@ -260,14 +260,14 @@ namespace Pelvera.SPInsight.Pages
 
                     // With no history item chosen, the task's own properties decide which view
                     // opens.
-                    if (this.taskProperties.TaskType == "T106" || this.taskProperties.TaskType == "T107" || this.taskProperties.TaskType == "T108" || this.taskProperties.TaskType == "T109" || this.taskProperties.TaskType == "T110" || this.taskProperties.TaskType == "T111" || this.taskProperties.TaskType == "T101")
+                    if (this.listBoxDetails.TaskType == "T106" || this.listBoxDetails.TaskType == "T107" || this.listBoxDetails.TaskType == "T108" || this.listBoxDetails.TaskType == "T109" || this.listBoxDetails.TaskType == "T110" || this.listBoxDetails.TaskType == "T111" || this.listBoxDetails.TaskType == "T101")
                     {
-                        if (this.taskProperties.TaskType == "T101")
-                            await ViewSnapshot(this.taskProperties.TaskName, this.taskProperties.TaskType, Convert.ToInt32(this.taskProperties.JobID));
+                        if (this.listBoxDetails.TaskType == "T101")
+                            await ViewSnapshot(this.listBoxDetails.TaskName, this.listBoxDetails.TaskType, Convert.ToInt32(this.listBoxDetails.JobID));
                         else
                         {
                             layoutGrid.Visibility = System.Windows.Visibility.Collapsed;
-                            ReportLastRunResults(selectedItem.ReportName, selectedItem.TaskName, false);
+                            ReportLastRunResults(this.dmx, this.listBoxDetails.TaskName, false);
                         }
                     }
                 }
@@ -285,7 +285,7 @@ namespace Pelvera.SPInsight.Pages
             selectGrid.Visibility = System.Windows.Visibility.Collapsed;
         }
 
-        private async Task ViewSnapshot(string TaskName, string TaskType, int jobId)
+        internal async Task ViewSnapshot(string TaskName, string TaskType, int jobId)
         {
             try
             {

@@ -43,7 +43,7 @@ namespace Pelvera.SPInsight.Pages
             try
             {
                 this.IsIndicatorBusy = false;
-                this.SPInsightHome = (Application.Current.MainWindow as Home);
+                this.dmz = (Application.Current.MainWindow as Home);
                 if (this.ReportItem != null)
                 {
                     this.ReportName = this.ReportItem.Name;
@@ -51,11 +51,11 @@ namespace Pelvera.SPInsight.Pages
                     // Only LastRunReport with a nonzero task id goes through this branch. Every
                     // other combination goes through the else branch below, where a nonzero task
                     // id forces the LastRunReport state.
-                    if (this.ReportType == ReportType.LastRunReport && this.CurrentTaskId != 0)
+                    if (this.rpType == ReportType.LastRunReport && this.dna != 0)
                     {
                         if (this.reportViewState == ReportState.HistoryOfReport)
                         {
-                            await this.ViewSnapshot(this.ReportItem.Name, "T101", Convert.ToInt32(this.CurrentTaskId));
+                            await this.ViewSnapshot(this.ReportItem.Name, "T101", Convert.ToInt32(this.dna));
                         }
                         else if (this.reportViewState == ReportState.StatusReport)
                         {
@@ -71,9 +71,8 @@ namespace Pelvera.SPInsight.Pages
 
                             if (obj != null)
                             {
-                                // Status is compared in lower case, so "Running" and "RUNNING"
-                                // both count as running.
-                                List<RunningTasksDetails.RunningTasksDetailsClass> tasks = obj.TasksDetailsList.Where(n => n.Status.ToLower() == "running").ToList();
+                                // The task runner keeps only the running tasks in this list.
+                                List<RunningTasksDetails.RunningTasksDetailsClass> tasks = obj.TasksDetailsList.ToList();
                                 // While any task is running, no snapshot is loaded. The grid, log,
                                 // previous-report and generate controls are hidden, and only the
                                 // filter-report button stays visible.
@@ -93,12 +92,12 @@ namespace Pelvera.SPInsight.Pages
                                 {
                                     // With no running tasks, or with no details object, the saved
                                     // snapshot for this task id is shown instead.
-                                    await this.ViewSnapshot(this.ReportItem.Name, "T101", Convert.ToInt32(this.CurrentTaskId));
+                                    await this.ViewSnapshot(this.ReportItem.Name, "T101", Convert.ToInt32(this.dna));
                                 }
                             }
                             else
                             {
-                                await this.ViewSnapshot(this.ReportItem.Name, "T101", Convert.ToInt32(this.CurrentTaskId));
+                                await this.ViewSnapshot(this.ReportItem.Name, "T101", Convert.ToInt32(this.dna));
                             }
                         }
                         else if (this.reportViewState == ReportState.NewReport)
@@ -118,7 +117,7 @@ namespace Pelvera.SPInsight.Pages
                             // the dashboard button is shown; exactly one of the two ends up
                             // visible. IsChecked.Value throws when the box is in the indeterminate
                             // state, and the catch below would then log the error.
-                            if (this.SettingsWindowControl.ReportSettingsView.chkReportOptions.IsChecked.Value)
+                            if (this.viewDesign.reportOptions.chkReportOptions.IsChecked.Value)
                             {
                                 reportOptionsPanel.Visibility = Visibility.Visible;
                                 btnDashboard.Visibility = Visibility.Collapsed;
@@ -134,7 +133,7 @@ namespace Pelvera.SPInsight.Pages
                     {
                         // A nonzero task id overrides whatever state was set before, so the
                         // last-run view takes precedence over history or new-report.
-                        if (this.CurrentTaskId != 0)
+                        if (this.dna != 0)
                             this.reportViewState = ReportState.LastRunReport;
 
                         if (this.reportViewState == ReportState.LastRunReport)
@@ -157,7 +156,7 @@ namespace Pelvera.SPInsight.Pages
                             btnResportGenerate.Visibility = Visibility.Collapsed;
                             btnViewFilterReport.Visibility = Visibility.Collapsed;
                             reportOptionsPanel.Visibility = Visibility.Collapsed;
-                            if (this.SettingsWindowControl.ReportSettingsView.chkReportOptions.IsChecked.Value)
+                            if (this.viewDesign.reportOptions.chkReportOptions.IsChecked.Value)
                             {
                                 reportOptionsPanel.Visibility = Visibility.Visible;
                                 btnDashboard.Visibility = Visibility.Collapsed;
@@ -169,6 +168,11 @@ namespace Pelvera.SPInsight.Pages
                             }
                         }
                     }
+                }
+                else if (this.listBoxDetails != null)
+                {
+                    // Opened from a history entry: the run it names is shown.
+                    await this.ShowResults(null);
                 }
                 // Only the first row definition of repGrid is kept. Rows are removed from the last
                 // index down so that each RemoveAt leaves the indexes still to be visited
@@ -194,6 +198,24 @@ namespace Pelvera.SPInsight.Pages
         }
 
         /// <summary>
+        /// Shows the last run of the report (the job in dna), with its status.
+        /// </summary>
+        private Task LastRunTask()
+        {
+            ReportLastRunResults(this.dmx, this.ReportItem.TaskName, true);
+            return Task.CompletedTask;
+        }
+
+        /// <summary>
+        /// Shows an earlier run of the report (the job in dna).
+        /// </summary>
+        private Task HistoryOfReportTask()
+        {
+            ReportLastRunResults(this.dmx, this.ReportItem.TaskName, false);
+            return Task.CompletedTask;
+        }
+
+        /// <summary>
         /// Regenerates the report.
         /// </summary>
         private async Task ReGenerateReport()
@@ -207,11 +229,11 @@ namespace Pelvera.SPInsight.Pages
                    
                 }));
                 string reportName = this.ReportName;
-                if (this.SettingsWindowControl.ReportSettingsView != null)
+                if (this.viewDesign.reportOptions != null)
                 {
                     // "User Visits" is treated as a web-instance report even when the name is not
                     // in the WebInstanceReports list, and it gets its own task type.
-                    if ((this.SettingsWindowControl.ReportSettingsView.WebInstanceReports.Contains(reportName) || this.ReportName == "User Visits"))
+                    if ((this.viewDesign.reportOptions.WebInstanceReports.Contains(reportName) || this.ReportName == "User Visits"))
                     {
                         this.ReportItem.Category = "WebInstance";
                         if (this.ReportName == "User Visits")
@@ -219,34 +241,34 @@ namespace Pelvera.SPInsight.Pages
                         else
                             this.reportGenerator.TaskType = "T108";
                     }
-                    else if (this.ReportType == Core.Models.ReportType.Usage)
+                    else if (this.rpType == Core.Models.ReportType.Usage)
                     {
                         this.ReportItem.Category = "Usage";
                         this.reportGenerator.TaskType = "T108";
                     }
-                    else if (this.ReportType == Core.Models.ReportType.Security)
+                    else if (this.rpType == Core.Models.ReportType.Security)
                     {
                         this.ReportItem.Category = "Security";
                         this.reportGenerator.TaskType = "T107";
                     }
-                    else if (this.ReportType == Core.Models.ReportType.Configuration)
+                    else if (this.rpType == Core.Models.ReportType.Configuration)
                     {
                         this.ReportItem.Category = "Configuration";
                         this.reportGenerator.TaskType = "T110";
                     }
-                    else if (this.ReportType == Core.Models.ReportType.Compliance)
+                    else if (this.rpType == Core.Models.ReportType.Compliance)
                     {
                         // Compliance reports share their task type with "User Visits" but use a
                         // different category.
                         this.ReportItem.Category = "Audit & Compliance";
                         this.reportGenerator.TaskType = "T106";
                     }
-                    else if (this.ReportType == Core.Models.ReportType.Policy)
+                    else if (this.rpType == Core.Models.ReportType.Policy)
                     {
                         this.ReportItem.Category = "Policy";
                         this.reportGenerator.TaskType = "T109";
                     }
-                    else if (this.ReportType == Core.Models.ReportType.MigrationPlanning)
+                    else if (this.rpType == Core.Models.ReportType.MigrationPlanning)
                     {
                         this.ReportItem.Category = "MigrationPlanning";
                         this.reportGenerator.TaskType = "T111";
@@ -315,8 +337,8 @@ namespace Pelvera.SPInsight.Pages
                             Process p = new Process();
                             p.EnableRaisingEvents = true;
                             // Raising events is enabled on the line above so that the Exited
-                            // handler on the home window runs when the job process ends.
-                            p.Exited += new EventHandler(this.homeWindow.TaskRunnerProcess_Exited);
+                            // handler of the task monitor runs when the job process ends.
+                            p.Exited += new EventHandler(this.taskRuntimeMonitor.TaskRunnerProcess_Exited);
                             p.StartInfo.FileName = System.Windows.Forms.Application.StartupPath + "\\DockitSPMgrJob.exe";
                             string arg2 = "/noprompt";
                             // The task name is wrapped in double quotes and any inner quotes are
@@ -327,9 +349,9 @@ namespace Pelvera.SPInsight.Pages
                             p.StartInfo.Verb = "Open";
                             p.Start();
 
-                            // The process is registered with the home window after Start, so the
+                            // The process is registered with the task monitor after Start, so the
                             // running list only holds a process that has already started.
-                            this.homeWindow.AddTaskToRunningList(this.reportGenerator.TaskName, p);
+                            this.taskRuntimeMonitor.AddTaskToRunningList(this.reportGenerator.TaskName, p);
                         }
                         catch (Exception ae)
                         {

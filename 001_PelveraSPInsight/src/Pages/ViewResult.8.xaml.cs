@@ -32,7 +32,7 @@ namespace Pelvera.SPInsight.Pages
         {
             // Only the list for the current report type is walked. Any type other than Security
             // falls back to the user access list.
-            if (currentReportType == ReportType.Security)
+            if (rpType == ReportType.Security)
             {
                 await FindListViewItem(lvwSecurityReport);
             }
@@ -53,10 +53,10 @@ namespace Pelvera.SPInsight.Pages
                 await Dispatcher.BeginInvoke(new Action(() =>
                 {
                     ChkAllcheckbox.IsEnabled = false;
-                    this.pbReportLoading.Visibility = System.Windows.Visibility.Hidden;
+                    this.ProgressbarLabel.Visibility = System.Windows.Visibility.Hidden;
                 }));
 
-                if (currentReportType == ReportType.Security)
+                if (rpType == ReportType.Security)
                 {
                     await FindListViewItem(lvwSecurityReport);
                 }
@@ -101,6 +101,7 @@ namespace Pelvera.SPInsight.Pages
         }
 
         private List<ReportDeletedSiteDetails> lstReportDeletedSiteDetails = new List<ReportDeletedSiteDetails>();
+        private List<ReportDeletedSiteDetails> lstDeletedSitesReports = new List<ReportDeletedSiteDetails>();
 
         private async Task getDeletedFiles()
         {
@@ -114,7 +115,7 @@ namespace Pelvera.SPInsight.Pages
                     // Rows are matched on the current job and on the login name, which is taken
                     // from the second column (index 1) of the selected row.
                     lstReportDeletedSiteDetails = lstDeletedSitesReports.Where
-                        (m => m.jobId == this.currentJobId && m.Login_Name == selectedItem.Row.ItemArray[1].ToString()).ToList();
+                        (m => m.jobId == this.dna && m.Login_Name == selectedItem.Row.ItemArray[1].ToString()).ToList();
 
                     await Dispatcher.BeginInvoke(new Action(() =>
                     {
@@ -130,6 +131,23 @@ namespace Pelvera.SPInsight.Pages
         }
 
         #endregion
+
+        /// <summary>
+        /// Opens every expander inside the given list item.
+        /// </summary>
+        private void ExpandListViewItem(DependencyObject item)
+        {
+            for (int i = 0; i < VisualTreeHelper.GetChildrenCount(item); i++)
+            {
+                DependencyObject child = VisualTreeHelper.GetChild(item, i);
+                Expander expander = child as Expander;
+                if (expander != null)
+                {
+                    expander.IsExpanded = true;
+                }
+                ExpandListViewItem(child);
+            }
+        }
 
         #region Find ListView Item
         /// <summary>

@@ -36,17 +36,17 @@ namespace Pelvera.SPInsight.Pages
 				{
 					this.currentPage = 1;
 				}));
-				string connectionString = this.project.GetConnectionString();
+				string connectionString = this.dns.GetConnectionString();
 				SqlConnection connect = new SqlConnection(connectionString);
 				SqlCommand cmd = new SqlCommand();
 				await Application.Current.Dispatcher.BeginInvoke(new Action(() =>
 				{
-					this.listView.Items.Clear();
-					this.metroGrid.Columns.Clear();
-					// Page size is fixed at 500 rows; the pager must agree with rowCount or the ID
+					ClearResultTable();
+					this.doo.ItemsSource = null;
+					// Page size is fixed at 500 rows; the page limit box must agree with it or the ID
 					// window below drifts from the displayed page.
-					this.rowCount = 500;
-					this.pager.RowCount = 500;
+					this.B9E6l = 500;
+					this.SetPageLimitText();
 				}));
 				connect.Open();
 				try
@@ -56,14 +56,14 @@ namespace Pelvera.SPInsight.Pages
 					cmd.Parameters.AddWithValue("@jobId", this.jobId);
 					// If the job has no rows, min(ID) returns DBNull and the cast throws; the
 					// catch logs it and firstID keeps its previous value.
-					this.firstID = (int)cmd.ExecuteScalar();
+					this.dnu = (int)cmd.ExecuteScalar();
 					cmdText = "Select Count(ID) from " + tableName + " where jobId = @jobId";
 					cmd = new SqlCommand(cmdText, connect);
 					cmd.Parameters.AddWithValue("@jobId", this.jobId);
-					this.permanentRowCount = (int)cmd.ExecuteScalar();
+					this.dnt = (int)cmd.ExecuteScalar();
 					await Application.Current.Dispatcher.BeginInvoke(new Action(() =>
 					{
-						this.pager.TotalRows = this.permanentRowCount;
+						this.ShowRecordCount();
 					}));
 				}
 				catch (Exception ex)
@@ -108,10 +108,10 @@ namespace Pelvera.SPInsight.Pages
 						}
 					}
 				}
-				cmd.Parameters.AddWithValue("@firstId", this.firstID);
+				cmd.Parameters.AddWithValue("@firstId", this.dnu);
 				// Paging is by ID range, so with firstID 1001 and 500 rows the window is 1001 to
 				// 1500; gaps in IDs make a page hold fewer rows.
-				cmd.Parameters.AddWithValue("@lastId", (double)this.firstID + (double)this.rowCount - 1.0);
+				cmd.Parameters.AddWithValue("@lastId", (double)this.dnu + (double)this.B9E6l - 1.0);
 				cmd.Parameters.AddWithValue("@jobId", this.jobId);
 				SqlDataAdapter sda = new SqlDataAdapter(cmd);
 				try
@@ -119,26 +119,25 @@ namespace Pelvera.SPInsight.Pages
 					try
 					{
 						this.pageNumber = 1;
-						sda.Fill(items);
+						sda.Fill(dtResult);
 						connect.Close();
-						// Integer division drops a partial last page: 1234 rows at 500 per page
-						// gives 2.
-						totalPages = this.permanentRowCount / this.rowCount;
-						if (items.Rows.Count > 0)
+						// A partly filled last page counts: 1234 rows at 500 per page gives 3.
+						this.dnw = Math.Ceiling((double)this.dnt / this.B9E6l);
+						if (dtResult.Rows.Count > 0)
 						{
 							await Application.Current.Dispatcher.BeginInvoke(new Action(() =>
 							{
 								this.LoadPointerPopUp();
 							}));
-							items.Dispose();
+							dtResult.Dispose();
 						}
 						else
 						{
 							await Application.Current.Dispatcher.BeginInvoke(new Action(() =>
 							{
-								this.metroGrid.ItemsSource = null;
+								this.doo.ItemsSource = null;
 							}));
-							items.Dispose();
+							dtResult.Dispose();
 						}
 					}
 					catch (Exception ex2)
@@ -164,11 +163,32 @@ namespace Pelvera.SPInsight.Pages
 				ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "ListProducts", ex3.Message);
 			}
 		}
+		/// <summary>
+		/// Shows the first page just loaded: one grid column per column of the table, then the
+		/// rows, the range shown and the page count.
+		/// </summary>
+		private void LoadPointerPopUp()
+		{
+			GridView gridView = this.doo.View as GridView;
+			gridView.Columns.Clear();
+			foreach (System.Data.DataColumn column in dtResult.Columns)
+			{
+				GridViewColumn gridViewColumn = new GridViewColumn();
+				gridViewColumn.Header = column.ColumnName;
+				gridViewColumn.DisplayMemberBinding = new System.Windows.Data.Binding("[" + column.ColumnName + "]");
+				gridView.Columns.Add(gridViewColumn);
+			}
+			this.dnn = 1;
+			this.BindResult();
+			pageCount = this.dnw;
+			this.UpdatePageCount();
+			this.doo.Visibility = Visibility.Visible;
+		}
 		private async Task SetScrollViewer()
 		{
 			// Additional reports are shown in the second list view; every other type uses the
 			// first.
-			if (reportType == ReportType.Additional)
+			if (rpType == ReportType.Additional)
 			{
 				await FindListViewItem(lvReport2);
 			}

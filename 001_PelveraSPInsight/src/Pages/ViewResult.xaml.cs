@@ -62,7 +62,7 @@ namespace Pelvera.SPInsight.Pages
         internal string lastJobId = "";
         internal string sourceName = "";
         internal string sourceType = "";
-        internal string reportTitle = "";
+        internal string reportTitle { get { return dmx; } set { dmx = value; } }
         internal bool isFirstLoad = true;
         private int pageNumber = 1;
         private string filterText = "";
@@ -70,6 +70,126 @@ namespace Pelvera.SPInsight.Pages
         internal string resultFilePath = "";
         private int currentPage = 1;
         private double zoomLevel = 100d;
+
+        // Paging of the result table: the first row id of the job, the number of rows, the number
+        // of the first row shown, the number of pages and the rows per page. selectedTable is the
+        // table shown (a report table or FilterTempTable), tableName the report table behind it.
+        internal int dnu;
+        internal int dnt;
+        internal int dnn = 1;
+        internal double dnw;
+        internal int B9E6l = 500;
+        internal int XZxcL;
+        internal string tableName = "";
+        internal string selectedTable = "";
+        // The text of a page box before a paste, and whether that paste is still to be checked.
+        private string dnr = "";
+        private bool dnq;
+        // The filter: whether its window may open (cleared while it is open), whether the window
+        // and its page are reused, and what the filter page hands back.
+        internal bool dnm = true;
+        internal bool isBackClick;
+        internal string ColumnNames = "";
+        internal string SelectColumns = "";
+        internal string FilterQuery = "";
+        internal bool IsFilterApplied;
+        internal int FilteredRecordCount;
+        internal string dmy = "";
+        internal bool IsIndicatorBusy;
+
+        // The names the report options page and the filter use for the report name, the state
+        // and the report type of this page.
+        internal string ReportName { get { return dmx; } set { dmx = value; } }
+        internal Core.Models.ReportProperties ReportItem { get { return objModelReportProperties; } }
+        internal Core.Models.TaskSettings reportGenerator { get { return objTaskSettings; } }
+        internal ReportState dnb { get { return reportViewState; } set { reportViewState = value; } }
+        internal ReportType dnd { get { return rpType; } set { rpType = value; } }
+        internal GridView ReportGridView { get { return doo.View as GridView; } }
+
+        // The names the export, mail and publish windows use for the report's properties, the
+        // task name kept beside them, the SQL of the filtered view, the grid holding an
+        // inventory view, the number of records and the report category.
+        internal Core.Models.ReportProperties QueryDetails { get { return objModelReportProperties; } }
+        internal Core.Models.ReportProperties rp { get { return objModelReportProperties; } }
+        internal Core.Models.ReportProperties virtualReportModel { get { return objModelReportProperties; } }
+        internal Core.Models.ReportProperties liveCompareSettings { get { return objModelReportProperties; } }
+        internal string reviewTaskName { get { return dmy; } }
+        internal string TaskName { get { return dmy; } }
+        internal string _TaskName { get { return dmy; } }
+        internal string filterName { get { return dmy; } }
+        internal string QueryToExportData { get { return FilterQuery; } }
+        internal string reportQuery { get { return FilterQuery; } }
+        internal Grid resultContainer { get { return k6CukZ; } }
+        internal Grid pageMain { get { return k6CukZ; } }
+        internal int pageNumberRange { get { return XZxcL; } }
+        internal ReportType ReportCategory { get { return rpType; } }
+        internal ReportType reportType { get { return rpType; } set { rpType = value; } }
+        internal string VmrlSelection { get { return FilterQuery; } }
+
+        /// <summary>
+        /// The run picked in the history list this page was opened from, under the names the
+        /// export, mail and publish windows reach it by.
+        /// </summary>
+        internal class HistorySelection
+        {
+            private readonly HistoryDetails history;
+
+            internal HistorySelection(HistoryDetails history)
+            {
+                this.history = history;
+            }
+
+            internal HistorySelection sidepanel { get { return this; } }
+            internal HistorySelection ddlFilterTask { get { return this; } }
+            internal HistorySelection objTadpui { get { return this; } }
+            internal HistorySelection view { get { return this; } }
+
+            internal ListBoxHistoryModel selectedItem
+            {
+                get { return history == null ? null : history.historyBox.SelectedItem as ListBoxHistoryModel; }
+            }
+        }
+
+        internal HistorySelection SelectedReport { get { return new HistorySelection(FromMyDashboard); } }
+        internal HistorySelection exportOptions { get { return new HistorySelection(FromMyDashboard); } }
+        internal HistorySelection TargetUser { get { return new HistorySelection(FromMyDashboard); } }
+        internal HistorySelection taskList { get { return new HistorySelection(FromMyDashboard); } }
+
+        // The names the schedule and history pages use for the title, the heading, the page's
+        // grid, the title bar and the task shown.
+        internal TextBlock txtName { get { return PageTitle; } }
+        internal TextBlock taskName { get { return PageTitle; } }
+        internal TextBlock txtislandHeader { get { return ViewTabHeading; } }
+        internal TextBlock title { get { return ViewTabHeading; } }
+        internal Grid layoutRoot { get { return mainGrid; } }
+        internal Grid resultGrid { get { return mainGrid; } }
+        internal Grid gridRoot { get { return dob; } }
+        internal string reportid { get { return dmx; } set { dmx = value; } }
+
+        // The names the hub uses for the job, the task settings, the running panel, the progress
+        // text and the command buttons it hides while the report runs.
+        internal int jobId { get { return dna; } set { dna = value; } }
+        internal Core.Models.TaskSettings ReportInfoModel { get { return objTaskSettings; } }
+        internal Grid CancelReportGrid { get { return dpg; } }
+        internal Button CancelButton { get { return dpe; } }
+        internal TextBlock ReportResultTextBlock { get { return dpf; } }
+        internal Button FilterNavigatorButton { get { return pTAB1; } }
+        internal Button ReloadButton { get { return IEZ7xZ; } }
+
+        // The names the web application scope dialog uses when it resets this page for a new
+        // report (the same reset the report options page makes under its own names).
+        internal int loadReportFlag { get { return dna; } set { dna = value; } }
+        internal string Report { get { return dmx; } set { dmx = value; } }
+        internal ReportType Actions { get { return rpType; } set { rpType = value; } }
+        internal ReportState reportState { get { return reportViewState; } set { reportViewState = value; } }
+        internal UIElement resultPanel { get { return doo; } }
+        internal UIElement progressPanel { get { return dpd; } }
+        internal UIElement exportButton { get { return doh; } }
+        internal UIElement saveButton { get { return dob; } }
+        internal UIElement filterPanel { get { return pEJ2aZ; } }
+        internal TextBlock progressTextBlock { get { return dpf; } }
+        internal UIElement noDataTextBlock { get { return dos; } }
+        internal UIElement errorPanel { get { return dpe; } }
 
         #endregion Fields
 
@@ -387,14 +507,14 @@ namespace Pelvera.SPInsight.Pages
                     AgentNotExits Agents = new AgentNotExits(home);
                     Agents.txt5.Text = "Your evaluation period has expired. For purchase please visit";
                     Agents.purchaseHealthDash.Visibility = Visibility.Visible;
-                    home.mainframe.Navigate(Agents);
+                    home.mainFrame.Navigate(Agents);
                     return;
             }
 
             // Re-reads properties and type from the view's data store so the report is regenerated
             // with the current design settings, not the ones this page was built with.
-            this.objModelReportProperties = this.viewDesign.dataStore.reportProperties;
-            this.rpType = this.viewDesign.dataStore.reportType;
+            this.objModelReportProperties = this.viewDesign._reportProperties;
+            this.rpType = this.viewDesign.reportType;
 
             this.ReGenerateReport();
             }
@@ -419,8 +539,8 @@ namespace Pelvera.SPInsight.Pages
             {
 
             Home home = System.Windows.Application.Current.MainWindow as Home;
-            home.navigationMenu.tpAlert.Visibility = Visibility.Collapsed;
-            home.navigationMenu.grdMainMenu.ColumnDefinitions[0].Width = new GridLength(0);
+            home.bkv.ccn.Visibility = Visibility.Collapsed;
+            home.bkv.ccl.ColumnDefinitions[0].Width = new GridLength(0);
             // Only the visibility change is guarded. The row height line below runs whether or not
             // viewDesign is set.
             if (this.viewDesign != null)
@@ -457,12 +577,12 @@ namespace Pelvera.SPInsight.Pages
             ColumnDefinition colMaincol = new ColumnDefinition();
 
             colMaincol.Width = new GridLength(100, GridUnitType.Auto);
-                home.navigationMenu.grdMainMenu.ColumnDefinitions[0].Width = new GridLength(30, GridUnitType.Auto);
+                home.bkv.ccl.ColumnDefinitions[0].Width = new GridLength(30, GridUnitType.Auto);
                 RowDefinition MaincolRow = new RowDefinition();
             MaincolRow.Height = new GridLength(30);
             if (this.viewDesign != null)
                 this.viewDesign.ZoomIn.Visibility = Visibility.Visible;
-            home.navigationMenu.tpAlert.Visibility = Visibility.Visible;
+            home.bkv.ccn.Visibility = Visibility.Visible;
                 if (this.FromMyDashboard != null || this.manageScheduleJobs!=null)
                 {
                     mainGrid.RowDefinitions[0].Height = new GridLength(30, GridUnitType.Auto);

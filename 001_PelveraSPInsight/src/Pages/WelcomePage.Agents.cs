@@ -1,5 +1,8 @@
 namespace Pelvera.SPInsight.Pages
 {
+    using System.Windows;
+    using System.Windows.Controls;
+    using System.Windows.Controls.Primitives;
     using Pelvera.SPInsight.Dialogs;
     using Pelvera.SPInsight.UserControls;
 
@@ -27,5 +30,42 @@ namespace Pelvera.SPInsight.Pages
 
         /// <summary>The credential dialog the connect page opens.</summary>
         internal ContextLogin credentialDialog;
+
+        /// <summary>The connect page of a favourite farm (the same page as _dataNavigationPage).</summary>
+        internal ConnectAgent farmProperty { get { return _dataNavigationPage; } set { _dataNavigationPage = value; } }
+
+        /// <summary>The popup a favourite farm's connect page opens in.</summary>
+        internal Popup farmPopup;
+
+        /// <summary>The browsing panel, hidden while a favourite farm is connected.</summary>
+        internal UIElement favouriteFarmPanel { get { return browseNavigationPanel; } }
+
+        /// <summary>The frame of the connect page, shown while a favourite farm is connected.</summary>
+        internal Frame connectAgentPanel { get { return dataNavigationPageFrame; } }
+
+        internal SelectSiteCollection SelectSiteCollection { get { return selectSiteCollection; } set { selectSiteCollection = value; } }
+
+        /// <summary>The frame of the site collections (ExtensionFrame).</summary>
+        internal Frame ContentFrame { get { return ExtensionFrame; } }
+
+        /// <summary>
+        /// The agent status area of this page: reprovisioningPanel is shown in place of
+        /// agentDetailsPanel while an agent is re-provisioned.
+        /// </summary>
+        internal WelcomePage agentStatusControl { get { return this; } }
+
+        internal WelcomePage dsj { get { return this; } }
+
+        internal UIElement agentDetailsPanel { get { return MessagePanel; } }
+
+        internal UIElement eyk { get { return agentDetailsPanel; } }
+
+        internal UIElement eyi { get { return reprovisioningPanel; } }
+
+        /// <summary>The connect page's frame, hidden when the agent commands are shown again.</summary>
+        internal UIElement grdHomePage { get { return dataNavigationPageFrame; } }
+
+        /// <summary>The agent commands: the agent list with its web applications and site collections.</summary>
+        internal UIElement grdAgentCommands { get { return browseNavigationPanel; } }
     }
 }

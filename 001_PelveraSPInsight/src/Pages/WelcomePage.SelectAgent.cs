@@ -12,6 +12,15 @@ namespace Pelvera.SPInsight.Pages
         /// <summary>The agent list shown in homeFrame.</summary>
         internal SelectAgent homePage;
 
+        /// <summary>
+        /// Creates the agent list for this welcome page and shows it in homeFrame.
+        /// </summary>
+        partial void ShowAgentList()
+        {
+            homePage = new SelectAgent(this);
+            homeFrame.Navigate(homePage);
+        }
+
         internal SelectAgent app { get { return homePage; } }
 
         internal SelectAgent siteInsight { get { return homePage; } }
@@ -27,5 +36,9 @@ namespace Pelvera.SPInsight.Pages
         internal SelectAgent sitecollectionpath { get { return homePage; } }
 
         internal SelectAgent welcomeSwitchcontext { get { return homePage; } }
+
+        internal SelectAgent tvSqlDetailsUserControl { get { return homePage; } }
+
+        internal SelectAgent spConnect { get { return homePage; } }
     }
 }

@@ -19,7 +19,11 @@ namespace Pelvera.SPInsight.Pages
         {
             InitializeComponent();
             this.homeMain = homeMain;
+            ShowAgentList();
         }
+
+        /// <summary>Shows the agent list in homeFrame (WelcomePage.SelectAgent.cs).</summary>
+        partial void ShowAgentList();
 
         /// <summary>The frame that shows the agent list (IISSettingsPage's name for homeFrame).</summary>
         internal Frame HomeMainFrame

@@ -132,7 +132,7 @@ namespace Pelvera.SPInsight.Pages
                     if (currentTask != null)
                     {
                         currentTask.SourceSite.URL = mainpage.SearchUrlBox.Text;
-                        currentTask.SourceSite.UserId = mainpage.UserId.ToString();
+                        currentTask.SourceSite.UserId = mainpage.userID.ToString();
                     }
 
                     // While a ViewReport result is on screen, the Reports entry leaves it in place
@@ -232,7 +232,7 @@ namespace Pelvera.SPInsight.Pages
                         if (currentTask != null)
                         {
                             currentTask.SourceSite.URL = mainpage.SearchUrlBox.Text;
-                            currentTask.SourceSite.UserId = mainpage.UserId.ToString();
+                            currentTask.SourceSite.UserId = mainpage.userID.ToString();
                         }
 
                         newReport = new NewReport(mainpage, currentTask);
@@ -796,7 +796,7 @@ namespace Pelvera.SPInsight.Pages
                         if (currentTask != null)
                         {
                             currentTask.SourceSite.URL = mainpage.SearchUrlBox.Text;
-                            currentTask.SourceSite.UserId = mainpage.UserId.ToString();
+                            currentTask.SourceSite.UserId = mainpage.userID.ToString();
                         }
 
                         if (!(contextFrame.Content is ViewReport))

@@ -246,7 +246,7 @@ namespace Pelvera.SPInsight.Resources
                     {
                         // Selected index 2 is treated as the live compare tab being already shown.
                         // Otherwise the compare page is created on first use and navigated to.
-                        if (Home.homeMain.Navigation.SelectedIndex != 2)
+                        if (Home.homeMain.agentListBox.SelectedIndex != 2)
                         {
                             if (Home.homeMain.liveCompare == null)
                             {
@@ -398,7 +398,7 @@ namespace Pelvera.SPInsight.Resources
                             // and checked straight away with the stored-profile password marker.
                             if (ctxInfo != null)
                             {
-                                Home.homeMain.connectPage.connectedAgents.agentList.SelectedItem = ctxInfo;
+                                Home.homeMain.connectPage.connectedAgents.mg6h5Z.SelectedItem = ctxInfo;
                                 Home.homeMain.connectPage.connectAgent = new ConnectAgent(Home.homeMain.connectPage, ApplicationMode.NotificationMode, ctxInfo);
                             }
                             else
@@ -548,7 +548,7 @@ namespace Pelvera.SPInsight.Resources
             // the proxy call.
             if (serverName != "" && serverPort != "")
             {
-                IReportCancelStatus client = binding.CreateProxy(serverName, serverPort);
+                IBroadcastService client = binding.CreateProxy(serverName, serverPort);
                 client.ProcessMessage(stream);
             }
         }
@@ -1250,7 +1250,7 @@ namespace Pelvera.SPInsight.Resources
                 var MyAnimationStoryboard = new Storyboard();
                 MyAnimationStoryboard.Children.Add(animation);
                 MyAnimationStoryboard.Begin(Home.homeMain.StackBox);
-                MetroMenuItem item = (Home.homeMain.Navigation.SelectedItem as MetroMenuItem);
+                MetroMenuItem item = (Home.homeMain.agentListBox.SelectedItem as MetroMenuItem);
                 // On collapse, the selected menu item hides its label. A null selection throws
                 // here.
                 if (!isChange)

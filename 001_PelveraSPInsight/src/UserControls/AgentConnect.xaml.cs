@@ -32,6 +32,8 @@ namespace Pelvera.SPInsight.UserControls
         private ITaskRunner taskRunner;
         private TaskRunnerStatusUpdateEventSource _eventSource;
         private IActions actions;
+        /// <summary>The grid of registered agents (agentList), as the main window names it.</summary>
+        internal System.Windows.Controls.ListView connectedAgentsGrid { get { return agentList; } }
         /// <summary>
         /// The parameterless constructor loads the agents at once. It has no main window, so
         /// actions and _mainWindow stay null.

@@ -19,7 +19,7 @@ namespace Pelvera.SPInsight.UserControls
             reportOptions.SelectedDockitDocURL = string.Empty;
             reportOptions.browseDialogForPublish = this;
             requestManager = reportOptions.requestManager;
-            topSiteUrl = publishLocation && reportOptions.txtURL.Text.Trim() != "" ? reportOptions.txtURL.Text.Trim() : reportOptions._currentScopeURL;
+            topSiteUrl = publishLocation && reportOptions.txtPublishPath.Text.Trim() != "" ? reportOptions.txtPublishPath.Text.Trim() : reportOptions._currentScopeURL;
         }
     }
 }

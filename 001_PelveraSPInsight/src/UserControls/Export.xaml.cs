@@ -55,6 +55,8 @@ namespace Pelvera.SPInsight.UserControls
        
         
        internal string ecg = "";
+        internal string taskName { get { return ecf; } set { ecf = value; } }
+        internal string ReportName { get { return ecg; } set { ecg = value; } }
 
         private delegate void FileNameHandler(string value);
 
@@ -230,6 +232,7 @@ namespace Pelvera.SPInsight.UserControls
                 switch (_exportType)
                 {
                     case Pelvera.SPInsight.Core.Exporting.ExportType.SPObject:
+                    case Pelvera.SPInsight.Core.Exporting.ExportType.TreeNode:
 
                         {
                             // When any settings were passed in, each snapshot is written to its
@@ -314,6 +317,7 @@ namespace Pelvera.SPInsight.UserControls
                         break;
 
                     case Pelvera.SPInsight.Core.Exporting.ExportType.LCResult:
+                    case Pelvera.SPInsight.Core.Exporting.ExportType.View:
                         {
                             // Both licence levels default to NonEnterprise and keep that value
                             // when no live compare settings are found.
@@ -354,6 +358,7 @@ namespace Pelvera.SPInsight.UserControls
                             break;
                         }
                     case Pelvera.SPInsight.Core.Exporting.ExportType.ADReport:
+                    case Pelvera.SPInsight.Core.Exporting.ExportType.Report:
                         {
                             // The agent licence also defaults to NonEnterprise when no task
                             // settings are found for ecg.

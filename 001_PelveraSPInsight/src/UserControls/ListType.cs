@@ -11,6 +11,8 @@ namespace Pelvera.SPInsight.UserControls
         Links = 103,
         Contacts = 105,
         Events = 106,
+        // The calendar (events) list, which TakeSnapShot saves as an Outlook list.
+        OutLookCalendar = Events,
         Tasks = 107,
         DiscussionBoard = 108,
         PictureLibrary = 109,

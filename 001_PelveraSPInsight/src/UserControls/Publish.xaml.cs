@@ -462,7 +462,7 @@ namespace Pelvera.SPInsight.UserControls
                                 // The report path uses the site explorer's request manager from
                                 // the main window, so that connection's session and provider apply
                                 // here.
-                                listWeb = _home.homePage.siteExplorer.SourceRequestManager.Connect(givenUrl, ref fileUrl, null);
+                                listWeb = _home.homePage.siteExplorer.requestManger.Connect(givenUrl, ref fileUrl, null);
                                 RemoteObjectType objectType = default(RemoteObjectType);
                                 listWeb.GetRemoteObject(givenUrl, ref objectType);
                                 if (objectType != RemoteObjectType.List)
@@ -768,7 +768,7 @@ namespace Pelvera.SPInsight.UserControls
                 }
                 else
                 {
-                    publishWeb = _home.homePage.siteExplorer.SourceRequestManager.Connect(url, ref webUrl, null);
+                    publishWeb = _home.homePage.siteExplorer.requestManger.Connect(url, ref webUrl, null);
                 }
                 SPList list = null;
                 if (url.EndsWith("/"))

@@ -136,7 +136,7 @@ namespace Pelvera.SPInsight.UserControls
         /// After an IIS settings change the favourite sites panel is reset and agents are reloaded
         /// with both flags false. Nothing happens until settingsDailogue and its bgv exist.
         /// </summary>
-        async void _eventSource_IISSettingsLoad(object sender, AgentLoadEventArgs e)
+        async void _eventSource_IISSettingsLoad(object sender, IISSettingsEventArgs e)
         {
             try
             {

@@ -46,7 +46,7 @@ namespace Pelvera.SPInsight.UserControls
 
                 if (Home.HomeViewModel.AgentCollection != null)
                 {
-                    AgentViewModel provisionAgent = Home.HomeViewModel.AgentCollection.Where(m => m.AgentName == agent.ServerName && m.Port == agent.WCFPort).FirstOrDefault();
+                    AgentViewModel provisionAgent = Home.HomeViewModel.AgentCollection.Where(m => m.AgentName == agent.ServerName && m.Port == agent.Port).FirstOrDefault();
 
                     if (provisionAgent != null)
                     {

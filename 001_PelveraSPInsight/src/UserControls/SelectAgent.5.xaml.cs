@@ -24,20 +24,20 @@ namespace Pelvera.SPInsight.UserControls
         /// progress and colour, and refreshes the combo box. Any exception outside the per-agent
         /// probe is logged, and the rest of the refresh is skipped.
         /// </summary>
-        private async Task LoadConnectedAgents()
+        public async Task LoadConnectedAgents(bool IsExpandNeed = false, bool IsClearNeeded = false)
         {
             try
             {
-                SPInsightHomeControl home = null;
+                Home home = null;
 
-                // The current view is read on the dispatcher thread, and the await makes sure home
-                // is set before use. If the current view is not the home control, home stays null,
+                // The main window is read on the dispatcher thread, and the await makes sure home
+                // is set before use. If the main window is not Home, home stays null,
                 // and the first use below throws into the outer catch.
                 await comboSelectAgent.Dispatcher.BeginInvoke((Action)delegate
                   {
-                      if (MainWindow != null && MainWindow.CurrentView != null && MainWindow.CurrentView is SPInsightHomeControl)
+                      if (Application.Current.MainWindow is Home)
                       {
-                          home = MainWindow.CurrentView as SPInsightHomeControl;
+                          home = Application.Current.MainWindow as Home;
                       }
                   });
 
@@ -122,9 +122,8 @@ namespace Pelvera.SPInsight.UserControls
 
                             if (iisSettings != null)
                             {
-                                // The IIS check matches on server name only. The directory check
-                                // below also requires the port to match.
-                                if (iisSettings.IISLogList.Where(m => m.Agent.GetIdFromServerName == provisionAgent.AgentName).Count() > 0)
+                                // The IIS and directory checks match on the agent's server name.
+                                if (iisSettings.IISLogList.Where(m => m.AgentName == provisionAgent.AgentName).Count() > 0)
                                 {
                                     provisionAgent.SettingsProgress = provisionAgent.SettingsProgress + 25;
                                 }
@@ -132,7 +131,7 @@ namespace Pelvera.SPInsight.UserControls
 
                             if (adSettings != null)
                             {
-                                if (adSettings.ADSettingsInfoList.Where(m => m.Agent.GetIdFromServerName == provisionAgent.AgentName && m.Agent.Port == provisionAgent.Port).Count() > 0)
+                                if (adSettings.ADSettingsInfoList.Where(m => m.AgentName == provisionAgent.AgentName).Count() > 0)
                                 {
                                     provisionAgent.SettingsProgress = provisionAgent.SettingsProgress + 25;
                                 }

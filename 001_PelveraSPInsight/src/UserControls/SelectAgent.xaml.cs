@@ -192,7 +192,7 @@ namespace Pelvera.SPInsight.UserControls
                 WebApplicationModel webApp = ListOfWebApplications.SelectedItem as WebApplicationModel;
                 if (webApp != null)
                 {
-                    GoToWebApplicationPage(webApp);
+                    FavouriteSiteCollection(webApp);
                 }
             }
             catch (Exception ex)
@@ -220,17 +220,6 @@ namespace Pelvera.SPInsight.UserControls
             {
                 Pelvera.Windows.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("SelectAgent", "SiteCollectionFavoriteItem_MouseDoubleClick", ex.Message);
             }
-        }
-
-        /// <summary>
-        /// Handlng Iis event For Unknown agent
-        /// </summary>
-        /// <param name="sender"></param>
-        /// <param name="e"></param>
-        private async void _eventSource_IISSettingsLoad(object sender, Pelvera.SPInsight.Core.IISSettingsEventArgs e)
-        {
-            // Any IIS settings report reloads the whole agent list.
-            LoadConnectedAgents();
         }
 
         /// <summary>
@@ -283,7 +272,7 @@ namespace Pelvera.SPInsight.UserControls
                 // The file path is set before CreateInstance so that the settings are read from
                 // the task manager's config folder.
                 ConfigurationSettings._filePath = TaskManagerBase.ConfigFolderPath;
-                ConfigurationSettings Settings = ConfigurationSettings.CreateInstance();
+                ConfigurationSettings Settings = ConfigurationSettings.CreateInstance(false);
                 #region Sql server connected
 
                 // A null Settings means no SQL Server has been configured, so the page shows the
@@ -472,11 +461,16 @@ namespace Pelvera.SPInsight.UserControls
 
                     }
                 }
+                // The agent the callback stored after provisioning or re-provisioning joins the agent list.
+                if (e.Agent != null && e.Agent.ServerName != null)
+                {
+                    AddProvisionAgentToViewer(e.Agent);
+                }
                 await RefreshRegisteredAgentStatus(selectedagentname);
 
                 // When the cache agent database is installed, the agent tab gets a new
                 // SelectAgent, which builds its own task runner and subscriptions. Otherwise the
-                // Connect page's window is shown modally, with no owner and collapsed.
+                // SQL settings window is shown modally, with no owner.
                 if (_connect != null && _connect.FIinstallStatus.CacheAgentDBinstalled)
                 {
                     SelectAgent selAgent = new SelectAgent(_connect);
@@ -485,10 +479,10 @@ namespace Pelvera.SPInsight.UserControls
                 else
                 {
                     Dialogs.SQLSettings sql = new Dialogs.SQLSettings();
-                    _connect._connect.Owner = null;
-                    _connect._connect.Visibility = Visibility.Collapsed;
-                    _connect._connect.Activate();
-                    _connect._connect.ShowDialog();
+                    sql.Owner = null;
+                    sql.Visibility = Visibility.Collapsed;
+                    sql.Activate();
+                    sql.ShowDialog();
                 }
             }
             catch (Exception ex)
@@ -539,65 +533,6 @@ namespace Pelvera.SPInsight.UserControls
             {
                 Pelvera.Windows.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("SelectAgent", "ConnectButton_Click", ex.Message);
             }
-        }
-
-        /// <summary>
-        /// The parameters are optional and default to false.
-        /// </summary>
-        public void LoadConnectedAgents(bool IsExpandNeed = false, bool IsClearNeeded = false)
-        {
-            // Settings load on a worker thread. All changes to controls are sent through the
-            // dispatcher because WPF controls may only be touched on their own thread.
-            Task.Run(async () =>
-            {
-                await LoadAgentDetails();
-                agentsList.Dispatcher.InvokeAsync(async () =>
-               {
-                   ObservableCollection<AgentViewModel> agentdata = new ObservableCollection<AgentViewModel>();
-
-                   if (Asettings != null && Asettings.contextList != null && Asettings.contextList.Count > 0)
-                   {
-                       // Every stored agent whose SettingsProgress is not "CompletedProgress" is
-                       // asked to load with the status "Connecting.."; its reply comes back
-                       // through the AgentLoad event. ToList iterates a copy, so the stored list
-                       // can change without breaking this loop.
-                       Asettings.contextList.ToList().ForEach(a => { if (a.SettingsProgress != "CompletedProgress") { Pelvera.SPInsight.Core.Models.DataModels.ProvisionAgent pagent = new Pelvera.SPInsight.Core.Models.DataModels.ProvisionAgent { agentName = a.AgentName, agentStatus = "Connecting..", farmId = a.FarmId, CentralAdminUrl = a.CentralAdminUrl, type = AgentType.Remote }; _taskRunner.RequestAgentLoad(pagent); } });
-
-                       AgentsCount.Text = "AGENTS (" + Asettings.contextList.Count + ")";
-
-                       // The displayed agents come from AgentSettings.LoadAll. The stored context
-                       // list only adds SQL and count details to them.
-                       ObservableCollection<AgentViewModel> cList = SPInsight.Core.Models.AgentSettings.LoadAll();
-                       foreach (var model in cList)
-                           model.IconColorString = ColorsList.ColorName.FirstOrDefault(n => n.FirstOrDefault().ContainsKey(model.Color)).FirstOrDefault().FirstOrDefault(a => a.Key == model.Color).Value;
-
-                       foreach (var a in cList)
-                       {
-                           // Only connected agents take the SQL database, instance and site and
-                           // web application counts, from stored entries matching both agent name
-                           // and farm id.
-                           if (a.AgentStatus.ToString() == "Connected")
-                           {
-                               Asettings.contextList.Where(m => m.AgentName == a.AgentName && m.FarmId == a.FarmId).ToList().ForEach(a_agent =>
-                               {
-                                   a.SqlDatabaseName = a_agent.SqlDatabaseName;
-                                   a.SqlServerInstance = a_agent.SqlServerInstance;
-                                   a.NoOfSiteCollections = a_agent.NoOfSiteCollections;
-                                   a.NoOfWebApplications = a_agent.NoOfWebApplications;
-                               });
-                           }
-                           agentdata.Add(a);
-                       }
-
-                       // The merged agents are written back to the stored settings before the list
-                       // is bound.
-                       UpdateAgentDetailstoXML(agentdata);
-                       agentsList.ItemsSource = agentdata;
-                   }
-                   else
-                   { AgentsCount.Text = "AGENTS (0)"; grd_noAgents.Visibility = Visibility.Visible; }
-               });
-            });
         }
 
         /// <summary>
@@ -827,7 +762,7 @@ namespace Pelvera.SPInsight.UserControls
             try
             {
                 ConfigurationSettings._filePath = TaskManagerBase.ConfigFolderPath;
-                ConfigurationSettings Settings = ConfigurationSettings.CreateInstance();
+                ConfigurationSettings Settings = ConfigurationSettings.CreateInstance(false);
                 // With no SQL settings, or when an exception is logged, the check returns false.
                 if (Settings != null)
                 {

@@ -29,6 +29,8 @@ namespace Pelvera.SPInsight.UserControls
         internal SelectAgent agentSettings;
         private Connect connect;
         internal WelcomePage welcomePage;
+        /// <summary>The welcome page (welcomePage), as the AD settings dialog names it.</summary>
+        internal WelcomePage resultSpinship { get { return welcomePage; } }
         internal IISSettings iisSettings;
         internal DirectorySettings directorySettings;
         internal List<WebApplicationModel> webApplicationList;

@@ -16,5 +16,11 @@ namespace Pelvera.SPInsight.UserControls
         {
             InitializeComponent();
         }
+
+        // MainWindow's names for the running task's name, description, status and progress.
+        internal TextBlock txtTaskName { get { return NameText; } }
+        internal TextBlock txtTaskDescription { get { return DescriptionText; } }
+        internal TextBlock lblLogo { get { return StatusText; } }
+        internal ProgressBar appCommonProgress { get { return ProgressBar; } }
     }
 }

@@ -946,6 +946,7 @@ namespace Pelvera.SPInsight.UserControls
         internal SQLSettings settingsWindow;
         private ConfigurationSettings configurationSettings;
         internal bool skipPassword = false;
+        internal bool haveAgent;
 
         #endregion end
 

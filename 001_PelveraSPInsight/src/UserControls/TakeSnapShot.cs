@@ -52,6 +52,8 @@ namespace Pelvera.SPInsight.UserControls
 
             m_TaskSettings = taskSettings;
             Editmode = isEditMode;
+            // The shell window hosts the wizard's tab; saving closes the tab through it.
+            mainFormActions = System.Windows.Application.Current.MainWindow as IActions;
             this.Resources["ThemeBrush"] = System.Windows.Application.Current.Resources["ThemeBrush"];
             MetroMenu menu = new MetroMenu("Settings");
             lstMenus.DataContext = menu; 

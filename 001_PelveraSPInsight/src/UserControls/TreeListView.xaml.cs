@@ -44,6 +44,10 @@ namespace Pelvera.SPInsight.UserControls
         internal DockPanel grdInventoryStatus;
         internal Grid grdMain;
         internal Grid grdTree;
+        // The names the hub, the main window and the schedule page use for the tree panel.
+        internal Grid treeViewGrid { get { return grdTree; } }
+        internal Grid treeGridViewControlPart { get { return grdTree; } }
+        internal Grid treeColumnContainer { get { return grdTree; } }
         internal Grid grdDetails;
         internal DockPanel dockContainer;
         internal Advanced.SplitContainer splitContainer;

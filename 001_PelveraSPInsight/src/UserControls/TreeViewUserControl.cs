@@ -11,6 +11,13 @@ namespace Pelvera.SPInsight.UserControls
     {
         public TreeView treeView;
 
+        // The names the shell, MyHub, the compare tracker and the compare schedule page use for
+        // the tree.
+        public TreeView treeViewItems { get { return treeView; } }
+        public TreeView treeview { get { return treeView; } }
+        public TreeView TreeTask { get { return treeView; } }
+        public TreeView fgs { get { return treeView; } }
+
         /// <summary>The compare view that shows this tree.</summary>
         internal FrameworkElement Owner { get; private set; }
 

@@ -75,9 +75,9 @@ namespace Pelvera.SPInsight.UserControls
         {
             dpEndDate.SelectedDateFormat = System.Windows.Controls.DatePickerFormat.Short;
             DateSelectorDatePicker.SelectedDateFormat = System.Windows.Controls.DatePickerFormat.Short;
-            // Settings are re-read from storage on every call, so a reload discards unsaved edits
-            // held in this object.
-            liveCompareSettings.Read();
+            // The live-compare settings are re-read from storage on every call, so a reload discards
+            // unsaved edits held in them; a snapshot task keeps the settings it was opened with.
+            if (liveCompareSettings != null) liveCompareSettings.Read();
             Dictionary<string, object> monthsList = new Dictionary<string, object>();
             // Keys and values are identical, and "Select All" is the first entry so it heads the
             // multi-select list.
@@ -235,23 +235,23 @@ namespace Pelvera.SPInsight.UserControls
                 }
                 else
                 {
-                    UserNameBox.Text = liveCompareSettings.ScheduleSettings.UserName;
-                    string userName = liveCompareSettings.ScheduleSettings.UserName;
-                    TaskTypeComboBox.SelectedIndex = (int)liveCompareSettings.ScheduleSettings.ScheduleRunType;
-                    DateSelectorDatePicker.DisplayDate = Convert.ToDateTime(liveCompareSettings.ScheduleSettings.StartDate);
-                    string startTime = liveCompareSettings.ScheduleSettings.StartTime;
+                    UserNameBox.Text = taskManager.ScheduleSettings.UserName;
+                    string userName = taskManager.ScheduleSettings.UserName;
+                    TaskTypeComboBox.SelectedIndex = (int)taskManager.ScheduleSettings.ScheduleRunType;
+                    DateSelectorDatePicker.DisplayDate = Convert.ToDateTime(taskManager.ScheduleSettings.StartDate);
+                    string startTime = taskManager.ScheduleSettings.StartTime;
                     tpTimeSelect.Value = Convert.ToDateTime(startTime);
-                    ScheduleTaskRunType runType = liveCompareSettings.ScheduleSettings.ScheduleRunType;
+                    ScheduleTaskRunType runType = taskManager.ScheduleSettings.ScheduleRunType;
                     switch (runType)
                     {
                         case ScheduleTaskRunType.Daily:
                             TaskTypeComboBox.SelectedIndex = 0;
-                            txtDays.NumValue = (int)liveCompareSettings.ScheduleSettings.DaysInterval;
+                            txtDays.NumValue = (int)taskManager.ScheduleSettings.DaysInterval;
                             break;
                         case ScheduleTaskRunType.Weekly:
                             TaskTypeComboBox.SelectedIndex = 1;
-                            txtWeeks.Content = liveCompareSettings.ScheduleSettings.WeeksInterval;
-                            string selectedWeekDays = liveCompareSettings.ScheduleSettings.SelectedWeekDays;
+                            txtWeeks.Content = taskManager.ScheduleSettings.WeeksInterval;
+                            string selectedWeekDays = taskManager.ScheduleSettings.SelectedWeekDays;
                             SundayCheckBox.IsChecked = selectedWeekDays.IndexOf(SundayCheckBox.Content.ToString().ToUpper()) > -1;
                             MondayCheckBox.IsChecked = selectedWeekDays.IndexOf(MondayCheckBox.Content.ToString().ToUpper()) > -1;
                             TuesdayCheckBox.IsChecked = selectedWeekDays.IndexOf(TuesdayCheckBox.Content.ToString().ToUpper()) > -1;
@@ -262,18 +262,18 @@ namespace Pelvera.SPInsight.UserControls
                             break;
                         case ScheduleTaskRunType.Monthly:
                             TaskTypeComboBox.SelectedIndex = 2;
-                            string monthsList1 = liveCompareSettings.ScheduleSettings.SelectedMonths;
+                            string monthsList1 = taskManager.ScheduleSettings.SelectedMonths;
                             MonthlyDaysOptionRadioButton.IsChecked = true;
                             MonthlyOnRadioButton.IsChecked = false;
-                            txtDayOfMonth.NumValue = liveCompareSettings.ScheduleSettings.DayOfMonth;
+                            txtDayOfMonth.NumValue = taskManager.ScheduleSettings.DayOfMonth;
                             break;
                         case ScheduleTaskRunType.DayOfTheWeekOfEveryMonth:
                             TaskTypeComboBox.SelectedIndex = 2;
-                            string monthsList2 = liveCompareSettings.ScheduleSettings.SelectedMonths;
+                            string monthsList2 = taskManager.ScheduleSettings.SelectedMonths;
                             MonthlyDaysOptionRadioButton.IsChecked = false;
                             MonthlyOnRadioButton.IsChecked = true;
-                            cmbWeekPartList.SelectedIndex = (int)liveCompareSettings.ScheduleSettings.WeekPart;
-                            cmbWeekDaysList.SelectedIndex = (int)liveCompareSettings.ScheduleSettings.WeekDays;
+                            cmbWeekPartList.SelectedIndex = (int)taskManager.ScheduleSettings.WeekPart;
+                            cmbWeekDaysList.SelectedIndex = (int)taskManager.ScheduleSettings.WeekDays;
                             break;
                         case ScheduleTaskRunType.Once:
                             TaskTypeComboBox.SelectedIndex = 3;
@@ -291,11 +291,11 @@ namespace Pelvera.SPInsight.UserControls
                         ToMBSettings.IsEnabled = false;
                         StkPnlExportToWss.IsEnabled = false;
                     }
-                    if (liveCompareSettings.ScheduleInfo.isExportNeeded)
+                    if (taskManager.ScheduleInfo.isExportNeeded)
                     {
                         ExportChkBx.IsChecked = true;
-                        txtfolderpath.Text = liveCompareSettings.ScheduleInfo.exportPath;
-                        TextBoxExporttoFilename.Text = liveCompareSettings.ScheduleInfo.exportFileName;
+                        txtfolderpath.Text = taskManager.ScheduleInfo.exportPath;
+                        TextBoxExporttoFilename.Text = taskManager.ScheduleInfo.exportFileName;
                     }
                     else
                     {
@@ -303,11 +303,11 @@ namespace Pelvera.SPInsight.UserControls
                         ExportChkBx.IsChecked = false;
                         TextBoxExporttoFilename.Text = "<ReportName>-<Timestamp>";
                     }
-                    if (liveCompareSettings.ScheduleInfo.isPublishNeeded)
+                    if (taskManager.ScheduleInfo.isPublishNeeded)
                     {
                         ChkBox_ExportToWss.IsChecked = true;
-                        TBUrl.Text = liveCompareSettings.ScheduleInfo.publishPath;
-                        TextBoxExporttoWssFilename.Text = liveCompareSettings.ScheduleInfo.publishFileName;
+                        TBUrl.Text = taskManager.ScheduleInfo.publishPath;
+                        TextBoxExporttoWssFilename.Text = taskManager.ScheduleInfo.publishFileName;
                     }
                     else
                     {
@@ -315,11 +315,11 @@ namespace Pelvera.SPInsight.UserControls
                         ChkBox_ExportToWss.IsChecked = false;
                         TextBoxExporttoWssFilename.Text = "<ReportName>-<Timestamp>";
                     }
-                    if (liveCompareSettings.ScheduleInfo.isEmailNeeded)
+                    if (taskManager.ScheduleInfo.isEmailNeeded)
                     {
                         EmailChkBx.IsChecked = true;
-                        CommaSeperatedTextBox.Text = liveCompareSettings.ScheduleInfo.toAddress;
-                        EmailDescriptionTextBox.Text = liveCompareSettings.ScheduleInfo.emailDescription;
+                        CommaSeperatedTextBox.Text = taskManager.ScheduleInfo.toAddress;
+                        EmailDescriptionTextBox.Text = taskManager.ScheduleInfo.emailDescription;
                     }
                     else
                     {

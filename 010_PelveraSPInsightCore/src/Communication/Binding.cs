@@ -22,6 +22,12 @@ namespace Pelvera.SPInsight.Core.Communication
             return proxy;
         }
 
+        /// <summary>The proxy CreateProxy opened last (null once closed).</summary>
+        public IBroadcastService Proxy
+        {
+            get { return proxy; }
+        }
+
         public IBroadcastService CreateProxy(string serverName, int port)
         {
             return CreateProxy(serverName, port.ToString());

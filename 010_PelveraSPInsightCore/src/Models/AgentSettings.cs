@@ -128,6 +128,15 @@ namespace Pelvera.SPInsight.Core.Models
             public string StatusImage = "";
             [XmlAttribute]
             public string Parenthesis = "";
+            /// <summary>The SQL Server instance the agent reported.</summary>
+            [XmlAttribute]
+            public string SQLServerInstance = "";
+            /// <summary>The event the agent reported last, when its status is UnKnown.</summary>
+            [XmlAttribute]
+            public string eventname = "";
+            /// <summary>The url of the site context the agent was connected to last.</summary>
+            [XmlAttribute]
+            public string ContextInfo = "";
 
 }
         #endregion

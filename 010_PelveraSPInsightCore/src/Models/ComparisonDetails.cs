@@ -6,7 +6,7 @@ namespace Pelvera.SPInsight.Core.Models
     /// <summary>
     /// Records the differences found for one node in a compare job.
     /// </summary>
-    public class ComparisonDetails
+    public partial class ComparisonDetails
     {
         public int JobId { get; set; }
         /// <summary>

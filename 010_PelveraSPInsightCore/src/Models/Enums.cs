@@ -169,6 +169,13 @@ namespace Pelvera.SPInsight.Core.Models
         /// <summary>
         /// Library
         /// </summary>
-        Library
+        Library,
+        // A snapshot's list source (TakeSnapShot, the history pages): a calendar list, any
+        // other list, a document library, or folders.
+        OutLook, ContentList, DocumentLibrary, Folders,
+        // The publishing pages and style libraries, which the task list groups on their own.
+        PagesLibrary, StyleLibrary,
+        // The report options' browse tree: a document library or the recycle bin picked as the source.
+        DOCLIB_LIST, RECYCLEBIN
     }
 }

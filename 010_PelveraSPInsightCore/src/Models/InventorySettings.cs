@@ -30,5 +30,7 @@ namespace Pelvera.SPInsight.Core.Models
         public int Version { get; set; }
         public string NodeText { get; set; }
         public string Settings { get; set; }
+        /// <summary>The UniqueId of the primary job of the compare this record takes part in.</summary>
+        public int PrimaryJobId { get; set; }
     }
 }

@@ -114,7 +114,7 @@ namespace Pelvera.SPInsight.UserControls.Advanced
         }
     }
 
-    public class TreeGridNode : DataGridViewRow
+    public partial class TreeGridNode : DataGridViewRow
     {
         private readonly TreeGridView _grid;
         private readonly TreeGridNode _parent;

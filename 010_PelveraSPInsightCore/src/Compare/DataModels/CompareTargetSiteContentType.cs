@@ -4,7 +4,7 @@ namespace Pelvera.SPInsight.Core.Compare.DataModels
     /// One target-side site content type row of a comparison job, scoped to a site and paired with
     /// its source row.
     /// </summary>
-    public class CompareTargetSiteContentType
+    public partial class CompareTargetSiteContentType
     {
         /// <summary>
         /// This attribute makes uniqueId the primary key, separate from SiteContentTypeUniqueId.

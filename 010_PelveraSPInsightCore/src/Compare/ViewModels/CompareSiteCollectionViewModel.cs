@@ -44,6 +44,12 @@ namespace Pelvera.SPInsight.Core.Compare.ViewModels
         /// Difference
         /// </summary>
         public string Difference { get; set; }
+
+        /// <summary>
+        /// Title shown for the site collection, and the job id of its first linked target
+        /// </summary>
+        public string Title { get; set; }
+        public int TargetSite { get; set; }
     }
 
     /// <summary>

@@ -55,7 +55,7 @@ namespace Pelvera.SPInsight.Core.Compare.ViewModels
     /// Matches site rows. IsSource is excluded, so a source row and a target row with equal fields
     /// compare equal.
     /// </summary>
-    public class CompareSiteComparer : IEqualityComparer<CompareSiteViewModel>
+    public partial class CompareSiteComparer : IEqualityComparer<CompareSiteViewModel>
     {
         #region IEqualityComparer<CompareSiteViewModel> Members
 

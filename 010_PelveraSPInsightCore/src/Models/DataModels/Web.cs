@@ -8,7 +8,7 @@ namespace Pelvera.SPInsight.Core.Models.DataModels
     /// <summary>
     /// A snapshot of one web's properties for one job.
     /// </summary>
-    public class Web
+    public partial class Web
     {
         /// <summary>
         /// This is the storage key. ID below keeps the web's own identifier as text, so the same

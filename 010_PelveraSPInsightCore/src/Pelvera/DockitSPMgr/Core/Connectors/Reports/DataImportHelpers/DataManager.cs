@@ -163,7 +163,7 @@ namespace DCy4H
                 foreach (XPathNavigator ctype in ctypesList)
                 {
                     var lstcType = new ListContentType();
-                    
+                    lstcType.Id = ctype.Value;
                     lstcType.Description = navigator.GetValue("//ContentType[Id='" + ctype + "']/Description");
                     lstcType.DescriptionResource = navigator.GetValue("//ContentType[Id='" + ctype + "']/DescriptionResource");
                     lstcType.DisplayFormTemplateName = navigator.GetValue("//ContentType[Id='" + ctype + "']/DisplayFormTemplateName");

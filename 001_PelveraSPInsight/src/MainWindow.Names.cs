@@ -1,0 +1,334 @@
+using System;
+using System.Collections.Generic;
+using System.Collections.ObjectModel;
+using System.IO;
+using System.Linq;
+using System.Threading.Tasks;
+using System.Windows;
+using System.Windows.Controls;
+using Pelvera.SPInsight.Core;
+using Pelvera.SPInsight.Core.Models;
+using Pelvera.Windows.Application.Logging;
+
+namespace Pelvera.SPInsight
+{
+    /// <summary>
+    /// The main window's elements (MainWindow.Elements.cs, by connection id) under the other
+    /// names its pieces and the hub use, and the task list helpers they call. The window is laid
+    /// out as: the start screen (gll) and the main grid (gmj) with the ribbon (gmk); in the main
+    /// grid, gnc splits the task tabs (gnd/gne) from the running-task log pane (gno: YD3st with
+    /// the log list TzQ18Z) by the splitter gnn; the nine side panels of the ribbon's views
+    /// (gob ... goj) follow.
+    /// </summary>
+    public partial class MainWindow
+    {
+        /// <summary>The task tabs (runners, results, settings).</summary>
+        internal TabControl tabMaintain
+        {
+            get { return gne; }
+        }
+
+        internal TabControl TabList
+        {
+            get { return gne; }
+        }
+
+        internal TabControl m_TabControl
+        {
+            get { return gne; }
+        }
+
+        internal TabControl tabControlActionPanels
+        {
+            get { return gne; }
+        }
+
+        /// <summary>The snapshot list.</summary>
+        internal System.Windows.Controls.ListView UITabs
+        {
+            get { return gnj; }
+        }
+
+        /// <summary>The running-task log list (its DataContext is the list of TaskStatusMonitor).</summary>
+        internal System.Windows.Controls.ListView TaskListControl
+        {
+            get { return TzQ18Z; }
+        }
+
+        internal System.Windows.Controls.ListView TaskLog
+        {
+            get { return TzQ18Z; }
+        }
+
+        /// <summary>The saved task list.</summary>
+        internal System.Windows.Controls.ListView memberList
+        {
+            get { return gng; }
+        }
+
+        internal Microsoft.Windows.Controls.Ribbon.Ribbon tsRibbon
+        {
+            get { return gmk; }
+        }
+
+        /// <summary>The start screen and the main grid.</summary>
+        internal Grid HomeScreen
+        {
+            get { return gll; }
+        }
+
+        internal Grid StartPanel
+        {
+            get { return gll; }
+        }
+
+        internal Grid MainGrid
+        {
+            get { return gmj; }
+        }
+
+        internal Grid ResultHost
+        {
+            get { return gmj; }
+        }
+
+        /// <summary>The grid of the task tabs and the log pane, and its parts.</summary>
+        internal Grid snapShotAnalyzerGrid
+        {
+            get { return gnc; }
+        }
+
+        internal Border snapShotAnalyzer
+        {
+            get { return gnd; }
+        }
+
+        internal GridSplitter PropertiesSplitter_Copy
+        {
+            get { return gnn; }
+        }
+
+        internal Border rightPane
+        {
+            get { return gno; }
+        }
+
+        internal Border TasksPanel
+        {
+            get { return gno; }
+        }
+
+        internal Grid snapShotTaskRunnerLogView
+        {
+            get { return YD3st; }
+        }
+
+        internal Grid MyProfile_Copy
+        {
+            get { return YD3st; }
+        }
+
+        internal Border snapShotTaskRunnerLogBorder
+        {
+            get { return Xsh7q; }
+        }
+
+        internal Border LogoPanel
+        {
+            get { return Xsh7q; }
+        }
+
+        /// <summary>The side panels of the ribbon's views, in the order of the window.</summary>
+        internal DockPanel NewSnapshotPanel
+        {
+            get { return gob; }
+        }
+
+        internal DockPanel NewComparePanel
+        {
+            get { return god; }
+        }
+
+        internal DockPanel SnapshotListPanel
+        {
+            get { return goe; }
+        }
+
+        internal DockPanel CompareListPanel
+        {
+            get { return gof; }
+        }
+
+        internal DockPanel ScheduleListPanel
+        {
+            get { return gog; }
+        }
+
+        internal DockPanel PropertiesPanel
+        {
+            get { return goh; }
+        }
+
+        internal DockPanel SettingsPanel
+        {
+            get { return KoKYUZ; }
+        }
+
+        internal DockPanel HistoryPanel
+        {
+            get { return WSM71; }
+        }
+
+        internal DockPanel HelpPanel
+        {
+            get { return goj; }
+        }
+
+        /// <summary>The count label of the task list.</summary>
+        internal System.Windows.Controls.Label tasklabel = new System.Windows.Controls.Label();
+
+        /// <summary>The number of saved tasks in the task list.</summary>
+        internal int activeTaskCount
+        {
+            get { return gng.Items.Count; }
+        }
+
+        private void btnSelectAll_Click(object sender, RoutedEventArgs e)
+        {
+            gng.SelectAll();
+        }
+
+        private void btnUnselectAll_Click(object sender, RoutedEventArgs e)
+        {
+            gng.UnselectAll();
+        }
+
+        /// <summary>Deletes the tasks selected in the task list, then reloads the list.</summary>
+        private async Task DeleteSelectedTask()
+        {
+            List<TaskViewModel> selected = null;
+            await Dispatcher.BeginInvoke(new Action(() => selected = gng.SelectedItems.OfType<TaskViewModel>().ToList()));
+            TaskManagerBase taskManager = new TaskManagerBase();
+            foreach (TaskViewModel task in selected)
+            {
+                taskManager.DeleteTask(task.TaskName);
+            }
+            await LoadTaskList();
+        }
+
+        /// <summary>Deletes the files left in the temporary folder.</summary>
+        private async Task TempFileDeletion()
+        {
+            await Task.Run(() =>
+            {
+                foreach (string file in Directory.GetFiles(TaskManagerBase.TempFolderPath))
+                {
+                    try
+                    {
+                        File.Delete(file);
+                    }
+                    catch (Exception ex)
+                    {
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("MainWindow", "TempFileDeletion", file, ex.Message);
+                    }
+                }
+            });
+        }
+
+        /// <summary>
+        /// Goes back to a snapshot task from its run in the snapshot list: the task's saved
+        /// settings open in the snapshot editor, from where it can be changed and run again.
+        /// </summary>
+        private void RevertToSnapShot(string taskName)
+        {
+            EditTask(taskName, TaskType.T101);
+        }
+
+        /// <summary>The history folder of a run in the snapshot list (empty for any other item).</summary>
+        private string ExtractActivityTag(object snapshotItem)
+        {
+            SnapShotViewModel snapshot = snapshotItem as SnapShotViewModel;
+            return snapshot == null ? string.Empty : snapshot.Tag;
+        }
+
+        /// <summary>The list nodes of a compare result: one per part of a list the compare tracks.</summary>
+        private static readonly KeyValuePair<string, SPTreeNodeType>[] ListTreeNodes =
+        {
+            new KeyValuePair<string, SPTreeNodeType>("Columns", SPTreeNodeType.Columns),
+            new KeyValuePair<string, SPTreeNodeType>("Views", SPTreeNodeType.Views),
+            new KeyValuePair<string, SPTreeNodeType>("Content Types", SPTreeNodeType.ListContentTypes),
+            new KeyValuePair<string, SPTreeNodeType>("Forms", SPTreeNodeType.Forms),
+            new KeyValuePair<string, SPTreeNodeType>("Event Receivers", SPTreeNodeType.ListEventReceivers),
+            new KeyValuePair<string, SPTreeNodeType>("User Custom Actions", SPTreeNodeType.UserCustomActions),
+            new KeyValuePair<string, SPTreeNodeType>("Workflow Associations", SPTreeNodeType.WorkFlowAssociations),
+            new KeyValuePair<string, SPTreeNodeType>("Permissions", SPTreeNodeType.ListPermissions),
+            new KeyValuePair<string, SPTreeNodeType>("Content with Metadata", SPTreeNodeType.ContentMetaData),
+            new KeyValuePair<string, SPTreeNodeType>("Web Parts", SPTreeNodeType.ListWebParts),
+        };
+
+        /// <summary>The site nodes of a compare result: one per part of a site the compare tracks.</summary>
+        private static readonly KeyValuePair<string, SPTreeNodeType>[] SiteTreeNodes =
+        {
+            new KeyValuePair<string, SPTreeNodeType>("Features", SPTreeNodeType.Features),
+            new KeyValuePair<string, SPTreeNodeType>("Site Columns", SPTreeNodeType.SiteColumns),
+            new KeyValuePair<string, SPTreeNodeType>("Groups", SPTreeNodeType.Groups),
+            new KeyValuePair<string, SPTreeNodeType>("Site Content Types", SPTreeNodeType.SiteContentTypes),
+            new KeyValuePair<string, SPTreeNodeType>("Site Templates", SPTreeNodeType.SiteTemplates),
+            new KeyValuePair<string, SPTreeNodeType>("List Templates", SPTreeNodeType.ListTemplates),
+            new KeyValuePair<string, SPTreeNodeType>("Permissions", SPTreeNodeType.SitePermissions),
+            new KeyValuePair<string, SPTreeNodeType>("Permission Levels", SPTreeNodeType.PermissionLevels),
+            new KeyValuePair<string, SPTreeNodeType>("Web Parts", SPTreeNodeType.WebParts),
+            new KeyValuePair<string, SPTreeNodeType>("Lists", SPTreeNodeType.Lists),
+        };
+
+        private static TreeViewItemData CreateTreeNode(KeyValuePair<string, SPTreeNodeType> node, string url, string image)
+        {
+            return new TreeViewItemData
+            {
+                Title = node.Key,
+                TreeViewItemType = node.Value,
+                Url = url,
+                Image = image,
+                Children = new ObservableCollection<TreeViewItemData>()
+            };
+        }
+
+        /// <summary>Adds the nodes of a compared list or library under its node.</summary>
+        private static void AddListTreeViewItems(TreeViewItemData listNode, string url)
+        {
+            foreach (KeyValuePair<string, SPTreeNodeType> node in ListTreeNodes)
+            {
+                listNode.Children.Add(CreateTreeNode(node, url, @"../Images/itgen.png"));
+            }
+        }
+
+        internal void AddListTreeViewItems(ref TreeViewItemData listNode, LiveCompareSettingsSite site)
+        {
+            AddListTreeViewItems(listNode, site.SourceSite.URL);
+        }
+
+        internal void AddListTreeViewItems(ref TreeViewItemData listNode, TaskSettings task)
+        {
+            AddListTreeViewItems(listNode, task.SourceSite.URL);
+        }
+
+        /// <summary>Adds the nodes of a compared site to the list of site nodes.</summary>
+        private static void AddSiteTreeViewItems(List<TreeViewItemData> siteNodes, string url)
+        {
+            foreach (KeyValuePair<string, SPTreeNodeType> node in SiteTreeNodes)
+            {
+                siteNodes.Add(CreateTreeNode(node, url, @"/Images/SharePointFoundation16.png"));
+            }
+        }
+
+        internal void AddSiteTreeViewItems(ref List<TreeViewItemData> siteNodes, LiveCompareSettingsSite site)
+        {
+            AddSiteTreeViewItems(siteNodes, site.SourceSite.URL);
+        }
+
+        internal void AddSiteTreeViewItems(ref List<TreeViewItemData> siteNodes, TaskSettings task)
+        {
+            AddSiteTreeViewItems(siteNodes, task.SourceSite.URL);
+        }
+    }
+}
