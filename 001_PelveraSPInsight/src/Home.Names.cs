@@ -69,11 +69,6 @@ namespace Pelvera.SPInsight
             get { return contextPage; }
         }
 
-        internal contextPage sidePanel
-        {
-            get { return contextPage; }
-        }
-
         /// <summary>The context page's menu (index 2 opens the reports).</summary>
         internal ListBox mainMenuTab
         {
@@ -133,12 +128,7 @@ namespace Pelvera.SPInsight
             get { return HomeViewModel; }
         }
 
-        /// <summary>The main frame, under the names the pages navigate it by.</summary>
-        internal Frame MainFrame
-        {
-            get { return mainFrame; }
-        }
-
+        /// <summary>The main frame, under the name the pages navigate it by.</summary>
         internal Frame switcher
         {
             get { return mainFrame; }

@@ -23,7 +23,10 @@ namespace Pelvera.SPInsight
             RefreshVisibility = new RefreshActionForDashBoard();
             LoginUserName = new LoginUser();
             InitializeComponent();
-            ShowStartPage();
+            taskHost.Content = wqATiZ;
+            // MainWindow's Window_Loaded, wired first, checks the stored SQL settings
+            // (CheckSqlSettings sets _isConfigurationCompleted); the start page comes after it.
+            Loaded += (sender, e) => ShowStartPage();
         }
 
         /// <summary>Puts the start page in the main frame (Home.Pages.cs).</summary>
@@ -76,8 +79,6 @@ namespace Pelvera.SPInsight
         public bool isNotifyCenterEnabled { get; set; }
 
         public bool isConnecting { get; set; }
-
-        public bool _isConfigurationCompleted { get; set; }
 
         public bool IsDashboardSiteCollectionRefreshNeeded { get; set; }
 

@@ -118,6 +118,7 @@ namespace Pelvera.SPInsight
             // from that location.
             ConfigurationSettings._filePath = TaskManagerBase.ConfigFolderPath;
             ConfigurationSettings _configSettings = ConfigurationSettings.CreateInstance(false);
+            _isConfigurationCompleted = _configSettings != null;
             // A null result is taken to mean there are no saved SQL settings. The main panels are
             // hidden so the settings view is the only thing in the workspace.
             if (_configSettings == null)

@@ -184,6 +184,9 @@ namespace Pelvera.SPInsight
             get { return goj; }
         }
 
+        /// <summary>True once CheckSqlSettings has found the stored SQL settings.</summary>
+        public bool _isConfigurationCompleted { get; set; }
+
         /// <summary>The count label of the task list.</summary>
         internal System.Windows.Controls.Label tasklabel = new System.Windows.Controls.Label();
 

@@ -269,12 +269,6 @@ namespace Pelvera.SPInsight.Pages
             set { contextFrame.Navigate(value); }
         }
 
-        /// <summary>The result view the frame shows, if any.</summary>
-        internal ViewResult cbz
-        {
-            get { return contextFrame.Content as ViewResult; }
-        }
-
         /// <summary>Removes the report crumb a finished report view leaves (CleanHistoryBreadCrumb).</summary>
         internal void ccr()
         {

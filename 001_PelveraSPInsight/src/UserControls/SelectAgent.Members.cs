@@ -94,8 +94,8 @@ namespace Pelvera.SPInsight.UserControls
         /// <summary>The favourite site contexts (cInfo).</summary>
         internal List<ContextInfo> contexts { get { return cInfo; } }
 
-        /// <summary>The agent chooser (comboSelectAgent).</summary>
-        internal ComboBox cbAgent { get { return comboSelectAgent; } }
+        /// <summary>The agent chosen in the agent list, as the connect page reads it.</summary>
+        internal ListBox cbAgent { get { return agentsList; } }
 
         /// <summary>The list of the favourite site collections (mg6h5Z), whose items are ContextInfo.</summary>
         internal ListBox dataCollection { get { return mg6h5Z; } }
