@@ -305,6 +305,9 @@ namespace Pelvera.SPInsight.Core
         /// <summary>
         /// The agent this row stands for (the row itself), as the agent manager names it.
         /// </summary>
+        /// <summary>The agent's row Id in the ProvisionAgents table.</summary>
+        public int ID { get; set; }
+
         public AgentViewModel CurrentAgent
         {
             get { return this; }

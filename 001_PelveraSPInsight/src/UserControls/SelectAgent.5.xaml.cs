@@ -77,6 +77,7 @@ namespace Pelvera.SPInsight.UserControls
 
                             Pelvera.SPInsight.Core.AgentViewModel provisionAgent = new Core.AgentViewModel();
                             provisionAgent.AgentName = agent.ServerName;
+                            provisionAgent.ID = agent.Id;
                             provisionAgent.Port = agent.Port;
                             provisionAgent.Tag = agent.Farm.Id;
                             provisionAgent.FarmType = agent.FarmType;
@@ -386,6 +387,7 @@ namespace Pelvera.SPInsight.UserControls
 
                                 Pelvera.SPInsight.Core.AgentViewModel provisionAgent = new Core.AgentViewModel();
                                 provisionAgent.AgentName = agent.ServerName;
+                                provisionAgent.ID = agent.Id;
                                 provisionAgent.Port = agent.Port;
                                 // Farm is read through the navigation property. A row without a
                                 // farm throws, and the catch ends the whole load, leaving only the

@@ -91,6 +91,9 @@ namespace Pelvera.SPInsight.UserControls
         /// <summary>The agent chosen in the agent list.</summary>
         internal AgentViewModel connectedAgent { get { return agentsList.SelectedItem as AgentViewModel; } }
 
+        /// <summary>The agents the agent list shows (the shell's AgentCollection).</summary>
+        internal ObservableCollection<AgentViewModel> agentViewCollection { get { return home.HomeViewModel.AgentCollection; } }
+
         /// <summary>The favourite site contexts (cInfo).</summary>
         internal List<ContextInfo> contexts { get { return cInfo; } }
 

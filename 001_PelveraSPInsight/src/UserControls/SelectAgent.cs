@@ -687,7 +687,7 @@ namespace Pelvera.SPInsight.UserControls
                 // closes without a choice.
                 if (CloseAction("Are you sure that you want to remove SharePoint Server '" + provisionAgent.AgentName + "'?", 130) != MessageBoxResult.No)
                 {
-                    RemoveAgent(provisionAgent, true);
+                    RemoveProvisioningAgent(provisionAgent, true);
                 }
                 this.Cursor = Cursors.Arrow;
             }
@@ -696,6 +696,26 @@ namespace Pelvera.SPInsight.UserControls
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("SelectAgent", "RemoveButtonClick", ex.Message);
             }
         }
+
+        internal void RemoveProvisioningAgent(AgentViewModel provisionAgent, bool isLoadNeeded)
+        {
+            // The stored record is removed on a thread-pool task. The change to the bound
+            // collection is then sent back to the UI thread through the dispatcher, and the list
+            // layout is refreshed there.
+            Task.Run(() =>
+            {
+                // The record is removed from storage before the list entry. If the removal throws,
+                // the list stays unchanged.
+                ManageProcess.RemoveAgentFromList(provisionAgent.ID);
+
+                System.Windows.Application.Current.Dispatcher.Invoke(() =>
+                {
+                    agentViewCollection.Remove(provisionAgent);
+                    mg6h5Z.UpdateLayout();
+                });
+            });
+        }
+
 
         private async void TestDatabaseClick(object sender, RoutedEventArgs e)
         {

@@ -535,6 +535,67 @@ namespace Pelvera.SPInsight.UserControls
             }
         }
 
+#if OTHER_VERSION_AGENT_MODEL // another version's agent model (a string SettingsProgress, AgentSettings.LoadAll, ColorsList, ProvisionAgent.agentName/agentStatus/farmId/type, ITaskRunner.RequestAgentLoad); the built overload is SelectAgent.5's
+        /// <summary>
+        /// The parameters are optional and default to false.
+        /// </summary>
+        public void LoadConnectedAgents(bool IsExpandNeed = false, bool IsClearNeeded = false)
+        {
+            // Settings load on a worker thread. All changes to controls are sent through the
+            // dispatcher because WPF controls may only be touched on their own thread.
+            Task.Run(async () =>
+            {
+                await LoadAgentDetails();
+                agentsList.Dispatcher.InvokeAsync(async () =>
+               {
+                   ObservableCollection<AgentViewModel> agentdata = new ObservableCollection<AgentViewModel>();
+
+                   if (Asettings != null && Asettings.contextList != null && Asettings.contextList.Count > 0)
+                   {
+                       // Every stored agent whose SettingsProgress is not "CompletedProgress" is
+                       // asked to load with the status "Connecting.."; its reply comes back
+                       // through the AgentLoad event. ToList iterates a copy, so the stored list
+                       // can change without breaking this loop.
+                       Asettings.contextList.ToList().ForEach(a => { if (a.SettingsProgress != "CompletedProgress") { Pelvera.SPInsight.Core.Models.DataModels.ProvisionAgent pagent = new Pelvera.SPInsight.Core.Models.DataModels.ProvisionAgent { agentName = a.AgentName, agentStatus = "Connecting..", farmId = a.FarmId, CentralAdminUrl = a.CentralAdminUrl, type = AgentType.Remote }; _taskRunner.RequestAgentLoad(pagent); } });
+
+                       AgentsCount.Text = "AGENTS (" + Asettings.contextList.Count + ")";
+
+                       // The displayed agents come from AgentSettings.LoadAll. The stored context
+                       // list only adds SQL and count details to them.
+                       ObservableCollection<AgentViewModel> cList = SPInsight.Core.Models.AgentSettings.LoadAll();
+                       foreach (var model in cList)
+                           model.IconColorString = ColorsList.ColorName.FirstOrDefault(n => n.FirstOrDefault().ContainsKey(model.Color)).FirstOrDefault().FirstOrDefault(a => a.Key == model.Color).Value;
+
+                       foreach (var a in cList)
+                       {
+                           // Only connected agents take the SQL database, instance and site and
+                           // web application counts, from stored entries matching both agent name
+                           // and farm id.
+                           if (a.AgentStatus.ToString() == "Connected")
+                           {
+                               Asettings.contextList.Where(m => m.AgentName == a.AgentName && m.FarmId == a.FarmId).ToList().ForEach(a_agent =>
+                               {
+                                   a.SqlDatabaseName = a_agent.SqlDatabaseName;
+                                   a.SqlServerInstance = a_agent.SqlServerInstance;
+                                   a.NoOfSiteCollections = a_agent.NoOfSiteCollections;
+                                   a.NoOfWebApplications = a_agent.NoOfWebApplications;
+                               });
+                           }
+                           agentdata.Add(a);
+                       }
+
+                       // The merged agents are written back to the stored settings before the list
+                       // is bound.
+                       UpdateAgentDetailstoXML(agentdata);
+                       agentsList.ItemsSource = agentdata;
+                   }
+                   else
+                   { AgentsCount.Text = "AGENTS (0)"; grd_noAgents.Visibility = Visibility.Visible; }
+               });
+            });
+        }
+#endif
+
         /// <summary>
         /// Updating agents
         /// </summary>

@@ -84,6 +84,20 @@ namespace Pelvera.SPInsight.Utilities
             });
         }
 
+        /// <summary>Removes the agent of that Id from the ProvisionAgents table.</summary>
+        public static void RemoveAgentFromList(int id)
+        {
+            using (SharePointContext context = new SharePointContext(new DBConnectionString().GetConnectionString()))
+            {
+                ProvisionAgent agent = context.ProvisionAgents.Find(id);
+                if (agent != null)
+                {
+                    context.ProvisionAgents.Remove(agent);
+                    context.SaveChanges();
+                }
+            }
+        }
+
         /// <summary>The machine file of this computer; null when it has none.</summary>
         public static Machine GetMachineInfo()
         {
