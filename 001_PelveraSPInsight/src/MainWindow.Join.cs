@@ -155,6 +155,12 @@ namespace Pelvera.SPInsight
             gni.Content = snapshotGrid;
             gne.Items.Add(gnf);
             gne.Items.Add(gni);
+            // The wizards (TakeSnapShot, LiveCompare) are pages, which may stand only in a window
+            // or a frame: a tab shows its content in a frame.
+            FrameworkElementFactory tabFrame = new FrameworkElementFactory(typeof(Frame));
+            tabFrame.SetValue(Frame.NavigationUIVisibilityProperty, System.Windows.Navigation.NavigationUIVisibility.Hidden);
+            tabFrame.SetBinding(ContentControl.ContentProperty, new System.Windows.Data.Binding("Content") { RelativeSource = System.Windows.Data.RelativeSource.TemplatedParent });
+            gne.ContentTemplate = new DataTemplate { VisualTree = tabFrame };
             gnd.Child = gne;
 
             // The running-task log pane, right of the splitter.
