@@ -716,7 +716,6 @@ namespace Pelvera.SPInsight.UserControls
             });
         }
 
-
         private async void TestDatabaseClick(object sender, RoutedEventArgs e)
         {
             try
