@@ -216,9 +216,10 @@ namespace Pelvera.SPInsight
             button.Label = label;
         }
 
-        private static void AddRibbonGroup(RibbonGroup group, string header, params object[] items)
+        private void AddRibbonGroup(RibbonGroup group, string header, params object[] items)
         {
             group.Header = header;
+            ipyIvZ.Items.Add(group);
             foreach (object item in items)
             {
                 group.Items.Add(item);
