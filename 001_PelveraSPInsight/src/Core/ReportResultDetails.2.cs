@@ -54,7 +54,7 @@ namespace Pelvera.SPInsight.Core
 		}
 
 		/// <summary>
-		/// Returns null for any report name other than "Content Databases".
+		/// The view type whose rows show a report; null for a title ReportDictionary does not list.
 		/// </summary>
 		public Type GetClassProperties(string reportName)
 		{
@@ -65,7 +65,7 @@ namespace Pelvera.SPInsight.Core
 				
 				default:
 				
-					return null;
+					return GetReportViewType(reportName);
 			}
 		}
 
@@ -103,7 +103,8 @@ namespace Pelvera.SPInsight.Core
 		}
 		public async Task LoadReportDetails()
 		{
-			// Only "Content Databases" is handled. Any other title leaves the view unchanged.
+			// The filter and the paging read the report's table from the view.
+			view.tableName = GetReportTableName(this.reportTitle);
 			switch (this.reportTitle.Trim())
 			{
 				#region WebApplication node reports
@@ -177,6 +178,14 @@ namespace Pelvera.SPInsight.Core
 
 				#endregion
 
+				default:
+				// Every other title loads the rows of the view type that ReportDictionary lists for it.
+				Type viewType = GetClassProperties(this.reportTitle.Trim());
+				if (viewType != null)
+				{
+					GetType().GetMethod("GetReportResultDetailsDataTable").MakeGenericMethod(viewType).Invoke(this, new object[] { this.reportTitle });
+				}
+				break;
 			}
 		}
 

@@ -34,5 +34,41 @@ namespace Pelvera.SPInsight.Core
         internal EvalTypeEnum agentLicenseType { get { return evalType; } set { evalType = value; } }
         internal EvalTypeEnum agentlicenseType { get { return evalType; } set { evalType = value; } }
         internal EvalTypeEnum AgentLicenseType { get { return evalType; } set { evalType = value; } }
+
+        /// <summary>
+        /// ReportDictionary's maps of the report titles, built once.
+        /// </summary>
+        private static readonly Pelvera.SPInsight.Models.ReportDictionary reportDictionary = new Pelvera.SPInsight.Models.ReportDictionary();
+
+        /// <summary>
+        /// The view type that ReportDictionary lists for a report title, or null.
+        /// </summary>
+        public static System.Type GetReportViewType(string reportTitle)
+        {
+            System.Type viewType;
+            reportDictionary._reportViews.TryGetValue(reportTitle.Trim(), out viewType);
+            return viewType;
+        }
+
+        /// <summary>
+        /// The table that holds a report title's rows (the record type its view is built from, the
+        /// table 013's collectors write), or null for a title with no view.
+        /// </summary>
+        public static string GetReportTableName(string reportTitle)
+        {
+            System.Type viewType = GetReportViewType(reportTitle);
+            if (viewType == null)
+            {
+                return null;
+            }
+            foreach (System.Reflection.ConstructorInfo constructor in viewType.GetConstructors())
+            {
+                if (constructor.GetParameters().Length == 1)
+                {
+                    return constructor.GetParameters()[0].ParameterType.Name;
+                }
+            }
+            return null;
+        }
     }
 }

@@ -28,6 +28,11 @@ namespace Pelvera.SPInsight.Models
         /// lower-case, so callers must lower-case a column name before looking for it in a list.
         /// </summary>
         public Dictionary<string, List<string>> _reportandColumns = new Dictionary<string, List<string>>();
+        /// <summary>
+        /// Keyed by display title: the view type whose properties give that report's columns, filled
+        /// beside the column map.
+        /// </summary>
+        public Dictionary<string, Type> _reportViews = new Dictionary<string, Type>();
 
         /// <summary>
         /// Builds both lookups. Any exception inside either step is discarded, so construction
@@ -71,7 +76,7 @@ namespace Pelvera.SPInsight.Models
                             // TypeDescriptor.GetProperties(Type) returns the public properties of
                             // the view type. Each descriptor's DisplayName is the [DisplayName]
                             // attribute text when one is present, or otherwise the property name.
-                            PropertyDescriptorCollection ReportContentAlertsCol = TypeDescriptor.GetProperties(typeof(ReportContentAlertsView));
+                            PropertyDescriptorCollection ReportContentAlertsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportContentAlertsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportContentAlertsCol)
                             {
                                 // Lower-cased with the invariant culture, so the stored names do
@@ -86,63 +91,63 @@ namespace Pelvera.SPInsight.Models
                             // single Add after the switch and the list is stored under the title.
                             break;
                         case "Content Databases":
-                            PropertyDescriptorCollection ReportContentDatabasesCol = TypeDescriptor.GetProperties(typeof(ReportContentDatabasesView));
+                            PropertyDescriptorCollection ReportContentDatabasesCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportContentDatabasesView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportContentDatabasesCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Content Type Utilization":
-                            PropertyDescriptorCollection ReportContentTypeUtilizationCol = TypeDescriptor.GetProperties(typeof(ReportContentTypeUtilizationView));
+                            PropertyDescriptorCollection ReportContentTypeUtilizationCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportContentTypeUtilizationView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportContentTypeUtilizationCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "File Types":
-                            PropertyDescriptorCollection ReportFileTypesCol = TypeDescriptor.GetProperties(typeof(ReportFileTypesView));
+                            PropertyDescriptorCollection ReportFileTypesCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportFileTypesView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportFileTypesCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Inactive Users":
-                            PropertyDescriptorCollection ReportInactiveUsersCol = TypeDescriptor.GetProperties(typeof(ReportInactiveUsersView));
+                            PropertyDescriptorCollection ReportInactiveUsersCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportInactiveUsersView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportInactiveUsersCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Invited Users - Feature Status":
-                            PropertyDescriptorCollection ReportInvitedUsersCol = TypeDescriptor.GetProperties(typeof(ReportInvitedUsersFeatureStatusView));
+                            PropertyDescriptorCollection ReportInvitedUsersCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportInvitedUsersFeatureStatusView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportInvitedUsersCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "List Activity":
-                            PropertyDescriptorCollection ReportListActivityCol = TypeDescriptor.GetProperties(typeof(ReportListActivityView));
+                            PropertyDescriptorCollection ReportListActivityCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportListActivityView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportListActivityCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "List Columns":
-                            PropertyDescriptorCollection ReportListColumnsCol = TypeDescriptor.GetProperties(typeof(ReportListColumnsView));
+                            PropertyDescriptorCollection ReportListColumnsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportListColumnsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportListColumnsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "List Hits":
-                            PropertyDescriptorCollection ReportListHitsCol = TypeDescriptor.GetProperties(typeof(ReportListHitsView));
+                            PropertyDescriptorCollection ReportListHitsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportListHitsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportListHitsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "List Hits - Monthly Usage":
-                            PropertyDescriptorCollection ReportListHitsMonthCol = TypeDescriptor.GetProperties(typeof(ReportListHitsMonthlyUsageView));
+                            PropertyDescriptorCollection ReportListHitsMonthCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportListHitsMonthlyUsageView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportListHitsMonthCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
@@ -159,126 +164,126 @@ namespace Pelvera.SPInsight.Models
                             // Moves to the next report without running the common Add below.
                             continue;
                         case "List Item Summary":
-                            PropertyDescriptorCollection ReportListItemsSummCol = TypeDescriptor.GetProperties(typeof(ReportListItemSummaryView));
+                            PropertyDescriptorCollection ReportListItemsSummCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportListItemSummaryView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportListItemsSummCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "List Summary":
-                            PropertyDescriptorCollection ReportListSummaryCol = TypeDescriptor.GetProperties(typeof(ReportListSummaryView));
+                            PropertyDescriptorCollection ReportListSummaryCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportListSummaryView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportListSummaryCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "List Views":
-                            PropertyDescriptorCollection ReportListViewsCol = TypeDescriptor.GetProperties(typeof(ReportListViewsView));
+                            PropertyDescriptorCollection ReportListViewsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportListViewsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportListViewsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "List Visits":
-                            PropertyDescriptorCollection ReportListVisitsCol = TypeDescriptor.GetProperties(typeof(ReportListVisitsView));
+                            PropertyDescriptorCollection ReportListVisitsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportListVisitsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportListVisitsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "List Workflow Settings":
-                            PropertyDescriptorCollection ReportListWorkflowSetCol = TypeDescriptor.GetProperties(typeof(ReportListWorkFlowSettingsView));
+                            PropertyDescriptorCollection ReportListWorkflowSetCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportListWorkFlowSettingsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportListWorkflowSetCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "List Workflow Status":
-                            PropertyDescriptorCollection ReportListworkFlowCol = TypeDescriptor.GetProperties(typeof(ReportListWorkFlowStatusView));
+                            PropertyDescriptorCollection ReportListworkFlowCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportListWorkFlowStatusView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportListworkFlowCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Managed Metadata Collection":
-                            PropertyDescriptorCollection ReportManagedMetaCol = TypeDescriptor.GetProperties(typeof(ReportManagedMetadataCollectionView));
+                            PropertyDescriptorCollection ReportManagedMetaCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportManagedMetadataCollectionView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportManagedMetaCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Page Hits":
-                            PropertyDescriptorCollection ReportPageHitsCol = TypeDescriptor.GetProperties(typeof(ReportPageHitsView));
+                            PropertyDescriptorCollection ReportPageHitsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportPageHitsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportPageHitsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Page Hits - Monthly Usage":
-                            PropertyDescriptorCollection ReportPageUsageCol = TypeDescriptor.GetProperties(typeof(ReportPageHitsMonthlyUsageView));
+                            PropertyDescriptorCollection ReportPageUsageCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportPageHitsMonthlyUsageView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportPageUsageCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Page Visits":
-                            PropertyDescriptorCollection ReportPageVisitsCol = TypeDescriptor.GetProperties(typeof(ReportPageVisitsView));
+                            PropertyDescriptorCollection ReportPageVisitsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportPageVisitsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportPageVisitsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Publishing Pages and Layouts":
-                            PropertyDescriptorCollection ReportPublishPageCol = TypeDescriptor.GetProperties(typeof(ReportPublishingPagesAndLayoutsView));
+                            PropertyDescriptorCollection ReportPublishPageCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportPublishingPagesAndLayoutsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportPublishPageCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Recycle Bin Summary":
-                            PropertyDescriptorCollection ReportRecyclebinCol = TypeDescriptor.GetProperties(typeof(ReportRecycleBinSummaryView));
+                            PropertyDescriptorCollection ReportRecyclebinCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportRecycleBinSummaryView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportRecyclebinCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Site Activity":
-                            PropertyDescriptorCollection ReportSiteActivityCol = TypeDescriptor.GetProperties(typeof(ReportSiteActivityView));
+                            PropertyDescriptorCollection ReportSiteActivityCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSiteActivityView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportSiteActivityCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Site Collection Summary":
-                            PropertyDescriptorCollection ReportSiteCollectSummaryCol = TypeDescriptor.GetProperties(typeof(ReportSiteCollectionSummaryView));
+                            PropertyDescriptorCollection ReportSiteCollectSummaryCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSiteCollectionSummaryView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportSiteCollectSummaryCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Site Hits Summary":
-                            PropertyDescriptorCollection ReportSiteHitsSummaryCol = TypeDescriptor.GetProperties(typeof(ReportSiteHitsSummaryView));
+                            PropertyDescriptorCollection ReportSiteHitsSummaryCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSiteHitsSummaryView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportSiteHitsSummaryCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Site Hits Summary - Monthly Usage":
-                            PropertyDescriptorCollection ReportSiteHitsSummaMonthlyCol = TypeDescriptor.GetProperties(typeof(ReportSiteHitsSummaryMonthlyUsageView));
+                            PropertyDescriptorCollection ReportSiteHitsSummaMonthlyCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSiteHitsSummaryMonthlyUsageView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportSiteHitsSummaMonthlyCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Site Summary":
-                            PropertyDescriptorCollection sitesummCol = TypeDescriptor.GetProperties(typeof(ReportSiteSummaryView));
+                            PropertyDescriptorCollection sitesummCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSiteSummaryView));
                             foreach (System.ComponentModel.PropertyDescriptor col in sitesummCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Site Usage Summary":
-                            PropertyDescriptorCollection usagesummCol = TypeDescriptor.GetProperties(typeof(ReportSiteUsageSummaryView));
+                            PropertyDescriptorCollection usagesummCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSiteUsageSummaryView));
                             foreach (System.ComponentModel.PropertyDescriptor col in usagesummCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
@@ -286,98 +291,98 @@ namespace Pelvera.SPInsight.Models
                             break;
 
                         case "Site Visitors":
-                            PropertyDescriptorCollection sitevisitorsCol = TypeDescriptor.GetProperties(typeof(ReportSiteVisitorsView));
+                            PropertyDescriptorCollection sitevisitorsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSiteVisitorsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in sitevisitorsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Site Visitors - Monthly Usage":
-                            PropertyDescriptorCollection sitevisitorsMonthCol = TypeDescriptor.GetProperties(typeof(ReportSiteVisitorsMonthlyUsageView));
+                            PropertyDescriptorCollection sitevisitorsMonthCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSiteVisitorsMonthlyUsageView));
                             foreach (System.ComponentModel.PropertyDescriptor col in sitevisitorsMonthCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Stale Documents":
-                            PropertyDescriptorCollection psdocCol = TypeDescriptor.GetProperties(typeof(ReportStaleDocumentsView));
+                            PropertyDescriptorCollection psdocCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportStaleDocumentsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in psdocCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Stale Lists":
-                            PropertyDescriptorCollection pslistCol = TypeDescriptor.GetProperties(typeof(ReportStaleListsView));
+                            PropertyDescriptorCollection pslistCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportStaleListsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in pslistCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Stale Sites":
-                            PropertyDescriptorCollection GSStale = TypeDescriptor.GetProperties(typeof(ReportStaleSitesView));
+                            PropertyDescriptorCollection GSStale = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportStaleSitesView));
                             foreach (System.ComponentModel.PropertyDescriptor col in GSStale)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Taxonomy Terms Utilization":
-                            PropertyDescriptorCollection taxCol = TypeDescriptor.GetProperties(typeof(ReportTaxonomyTermsUtilizationView));
+                            PropertyDescriptorCollection taxCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportTaxonomyTermsUtilizationView));
                             foreach (System.ComponentModel.PropertyDescriptor col in taxCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Version History":
-                            PropertyDescriptorCollection ReportVersionCol = TypeDescriptor.GetProperties(typeof(ReportVersionHistoryView));
+                            PropertyDescriptorCollection ReportVersionCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportVersionHistoryView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportVersionCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Web Application Summary":
-                            PropertyDescriptorCollection ReportWebCol = TypeDescriptor.GetProperties(typeof(ReportWebApplicationSummaryView));
+                            PropertyDescriptorCollection ReportWebCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportWebApplicationSummaryView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportWebCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Web Pages":
-                            PropertyDescriptorCollection ReportWebPagesCol = TypeDescriptor.GetProperties(typeof(ReportWebPagesView));
+                            PropertyDescriptorCollection ReportWebPagesCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportWebPagesView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReportWebPagesCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Web Parts Utilization":
-                            PropertyDescriptorCollection Utilization = TypeDescriptor.GetProperties(typeof(ReportWebPartsUtilizationView));
+                            PropertyDescriptorCollection Utilization = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportWebPartsUtilizationView));
                             foreach (System.ComponentModel.PropertyDescriptor col in Utilization)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Authentication Providers":
-                            PropertyDescriptorCollection SecAuthCol = TypeDescriptor.GetProperties(typeof(ReportAuthenticationProvidersView));
+                            PropertyDescriptorCollection SecAuthCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportAuthenticationProvidersView));
                             foreach (System.ComponentModel.PropertyDescriptor col in SecAuthCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Deleted Users in AD":
-                            PropertyDescriptorCollection DeletedADCol = TypeDescriptor.GetProperties(typeof(ReportDeletedUsersInADView));
+                            PropertyDescriptorCollection DeletedADCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportDeletedUsersInADView));
                             foreach (System.ComponentModel.PropertyDescriptor col in DeletedADCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Disabled Users in AD":
-                            PropertyDescriptorCollection DisabledADCol = TypeDescriptor.GetProperties(typeof(ReportDisabledUsersInADView));
+                            PropertyDescriptorCollection DisabledADCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportDisabledUsersInADView));
                             foreach (System.ComponentModel.PropertyDescriptor col in DisabledADCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Effective Permissions of Users":
-                            PropertyDescriptorCollection EffectivePermissionUserCol = TypeDescriptor.GetProperties(typeof(ReportEffectivePermissionsOfUsersView));
+                            PropertyDescriptorCollection EffectivePermissionUserCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportEffectivePermissionsOfUsersView));
                             foreach (System.ComponentModel.PropertyDescriptor col in EffectivePermissionUserCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
@@ -389,238 +394,238 @@ namespace Pelvera.SPInsight.Models
                         case "Inheritance Broken but no changes to Permission":
                             // Columns for this title come from ReportSameAsParentPermissionsView,
                             // whatever that type is named.
-                            PropertyDescriptorCollection InheritanceCol = TypeDescriptor.GetProperties(typeof(ReportSameAsParentPermissionsView));
+                            PropertyDescriptorCollection InheritanceCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSameAsParentPermissionsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in InheritanceCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Limited Access Permissions":
-                            PropertyDescriptorCollection LimitAccessCol = TypeDescriptor.GetProperties(typeof(ReportLimitedAccessPermissionsView));
+                            PropertyDescriptorCollection LimitAccessCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportLimitedAccessPermissionsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in LimitAccessCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "List Folders Security":
-                            PropertyDescriptorCollection ListFolderSecurityCol = TypeDescriptor.GetProperties(typeof(ReportListFoldersSecurityView));
+                            PropertyDescriptorCollection ListFolderSecurityCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportListFoldersSecurityView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ListFolderSecurityCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "List Item Security":
-                            PropertyDescriptorCollection ListitemSecurityCol = TypeDescriptor.GetProperties(typeof(ReportListItemSecurityView));
+                            PropertyDescriptorCollection ListitemSecurityCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportListItemSecurityView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ListitemSecurityCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "List Items with Empty Permission":
-                            PropertyDescriptorCollection ListItemEmptyCol = TypeDescriptor.GetProperties(typeof(ReportListItemsWithEmptyPermissionView));
+                            PropertyDescriptorCollection ListItemEmptyCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportListItemsWithEmptyPermissionView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ListItemEmptyCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "List Items with Unique Permissions":
-                            PropertyDescriptorCollection ListItemUniqueCol = TypeDescriptor.GetProperties(typeof(ReportListItemsWithUniquePermissionsView));
+                            PropertyDescriptorCollection ListItemUniqueCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportListItemsWithUniquePermissionsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ListItemUniqueCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "List Permissions":
-                            PropertyDescriptorCollection ListPermissionCol = TypeDescriptor.GetProperties(typeof(ReportListPermissionsView));
+                            PropertyDescriptorCollection ListPermissionCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportListPermissionsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ListPermissionCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Lists with Empty Permission":
-                            PropertyDescriptorCollection ListEmptyCol = TypeDescriptor.GetProperties(typeof(ReportListsWithEmptyPermissionView));
+                            PropertyDescriptorCollection ListEmptyCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportListsWithEmptyPermissionView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ListEmptyCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Lists with Unique Permissions":
-                            PropertyDescriptorCollection ListUniqueCol = TypeDescriptor.GetProperties(typeof(ReportListsWithUniquePermissionsView));
+                            PropertyDescriptorCollection ListUniqueCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportListsWithUniquePermissionsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ListUniqueCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Site Collection Administrators":
-                            PropertyDescriptorCollection SiteCollAdmCol = TypeDescriptor.GetProperties(typeof(ReportSiteCollectionAdministratorsView));
+                            PropertyDescriptorCollection SiteCollAdmCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSiteCollectionAdministratorsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in SiteCollAdmCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Site Group Settings":
-                            PropertyDescriptorCollection SiteGroupCol = TypeDescriptor.GetProperties(typeof(ReportSiteGroupSettingsView));
+                            PropertyDescriptorCollection SiteGroupCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSiteGroupSettingsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in SiteGroupCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Site Permission Levels":
-                            PropertyDescriptorCollection SitePermLevelCol = TypeDescriptor.GetProperties(typeof(ReportSitePermissionLevelsView));
+                            PropertyDescriptorCollection SitePermLevelCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSitePermissionLevelsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in SitePermLevelCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Site Permissions":
-                            PropertyDescriptorCollection SitePermCol = TypeDescriptor.GetProperties(typeof(ReportSitePermissionsView));
+                            PropertyDescriptorCollection SitePermCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSitePermissionsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in SitePermCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Site Security":
-                            PropertyDescriptorCollection SiteSecurityCol = TypeDescriptor.GetProperties(typeof(ReportSiteSecurityView));
+                            PropertyDescriptorCollection SiteSecurityCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSiteSecurityView));
                             foreach (System.ComponentModel.PropertyDescriptor col in SiteSecurityCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Sites with Empty Permission":
-                            PropertyDescriptorCollection SiteEmptyCol = TypeDescriptor.GetProperties(typeof(ReportSitesWithEmptyPermissionView));
+                            PropertyDescriptorCollection SiteEmptyCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSitesWithEmptyPermissionView));
                             foreach (System.ComponentModel.PropertyDescriptor col in SiteEmptyCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Sites with Unique Permissions":
-                            PropertyDescriptorCollection SiteUniqueCol = TypeDescriptor.GetProperties(typeof(ReportSitesWithUniquePermissionsView));
+                            PropertyDescriptorCollection SiteUniqueCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSitesWithUniquePermissionsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in SiteUniqueCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Audit Checked-In Items":
-                            PropertyDescriptorCollection AuditCheckedInCol = TypeDescriptor.GetProperties(typeof(ReportAuditCheckedInItemsView));
+                            PropertyDescriptorCollection AuditCheckedInCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportAuditCheckedInItemsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in AuditCheckedInCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Audit Checked-Out Items":
-                            PropertyDescriptorCollection AuditCheckedOutCol = TypeDescriptor.GetProperties(typeof(ReportAuditCheckedOutItemsView));
+                            PropertyDescriptorCollection AuditCheckedOutCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportAuditCheckedOutItemsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in AuditCheckedOutCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Audit Copied Items":
-                            PropertyDescriptorCollection AuditCopiedCol = TypeDescriptor.GetProperties(typeof(ReportAuditCopiedItemsView));
+                            PropertyDescriptorCollection AuditCopiedCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportAuditCopiedItemsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in AuditCopiedCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Audit Custom Events":
-                            PropertyDescriptorCollection AuditCustomEventCol = TypeDescriptor.GetProperties(typeof(ReportAuditCustomEventsView));
+                            PropertyDescriptorCollection AuditCustomEventCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportAuditCustomEventsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in AuditCustomEventCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Audit Deleted Lists":
-                            PropertyDescriptorCollection AuditDeletedListsCol = TypeDescriptor.GetProperties(typeof(ReportAuditDeletedListsView));
+                            PropertyDescriptorCollection AuditDeletedListsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportAuditDeletedListsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in AuditDeletedListsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Audit Deleted Sites":
-                            PropertyDescriptorCollection AuditDeletedSitesCol = TypeDescriptor.GetProperties(typeof(ReportAuditDeletedSitesView));
+                            PropertyDescriptorCollection AuditDeletedSitesCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportAuditDeletedSitesView));
                             foreach (System.ComponentModel.PropertyDescriptor col in AuditDeletedSitesCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Audit Group Member Changes":
-                            PropertyDescriptorCollection AuditGroupMemberCol = TypeDescriptor.GetProperties(typeof(ReportAuditGroupMemberChangesView));
+                            PropertyDescriptorCollection AuditGroupMemberCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportAuditGroupMemberChangesView));
                             foreach (System.ComponentModel.PropertyDescriptor col in AuditGroupMemberCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Audit Item Actions":
-                            PropertyDescriptorCollection AuditItemActionCol = TypeDescriptor.GetProperties(typeof(ReportAuditItemActionsView));
+                            PropertyDescriptorCollection AuditItemActionCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportAuditItemActionsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in AuditItemActionCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Audit Log Trimming":
-                            PropertyDescriptorCollection AuditLogTrimmingCol = TypeDescriptor.GetProperties(typeof(ReportAuditLogTrimmingView));
+                            PropertyDescriptorCollection AuditLogTrimmingCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportAuditLogTrimmingView));
                             foreach (System.ComponentModel.PropertyDescriptor col in AuditLogTrimmingCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Audit Page Visits":
-                            PropertyDescriptorCollection AuditPageVisitsCol = TypeDescriptor.GetProperties(typeof(ReportAuditPageVisitsView));
+                            PropertyDescriptorCollection AuditPageVisitsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportAuditPageVisitsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in AuditPageVisitsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Audit Permission Changes":
-                            PropertyDescriptorCollection AuditPermissionCol = TypeDescriptor.GetProperties(typeof(ReportAuditPermissionChangesView));
+                            PropertyDescriptorCollection AuditPermissionCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportAuditPermissionChangesView));
                             foreach (System.ComponentModel.PropertyDescriptor col in AuditPermissionCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Audit Permission Level Changes":
-                            PropertyDescriptorCollection AuditPermissionLevelCol = TypeDescriptor.GetProperties(typeof(ReportAuditPermissionLevelChangesView));
+                            PropertyDescriptorCollection AuditPermissionLevelCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportAuditPermissionLevelChangesView));
                             foreach (System.ComponentModel.PropertyDescriptor col in AuditPermissionLevelCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Audit Profile Changed":
-                            PropertyDescriptorCollection AuditProfileChangeCol = TypeDescriptor.GetProperties(typeof(ReportAuditProfileChangedView));
+                            PropertyDescriptorCollection AuditProfileChangeCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportAuditProfileChangedView));
                             foreach (System.ComponentModel.PropertyDescriptor col in AuditProfileChangeCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Audit Renamed Items":
-                            PropertyDescriptorCollection AuditRenamedItemsCol = TypeDescriptor.GetProperties(typeof(ReportAuditRenamedItemsView));
+                            PropertyDescriptorCollection AuditRenamedItemsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportAuditRenamedItemsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in AuditRenamedItemsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Audit Restored Items":
-                            PropertyDescriptorCollection AuditRestoreditemsCol = TypeDescriptor.GetProperties(typeof(ReportAuditRestoredItemsView));
+                            PropertyDescriptorCollection AuditRestoreditemsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportAuditRestoredItemsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in AuditRestoreditemsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Audit Search":
-                            PropertyDescriptorCollection AuditSearchCol = TypeDescriptor.GetProperties(typeof(ReportAuditSearchView));
+                            PropertyDescriptorCollection AuditSearchCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportAuditSearchView));
                             foreach (System.ComponentModel.PropertyDescriptor col in AuditSearchCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Audit Settings Changes":
-                            PropertyDescriptorCollection AuditSettingsChangeCol = TypeDescriptor.GetProperties(typeof(ReportAuditSettingsChangesView));
+                            PropertyDescriptorCollection AuditSettingsChangeCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportAuditSettingsChangesView));
                             foreach (System.ComponentModel.PropertyDescriptor col in AuditSettingsChangeCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Audit Visited Items":
-                            PropertyDescriptorCollection AuditVisitedItemsCol = TypeDescriptor.GetProperties(typeof(ReportAuditVisitedItemsView));
+                            PropertyDescriptorCollection AuditVisitedItemsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportAuditVisitedItemsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in AuditVisitedItemsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
@@ -629,7 +634,7 @@ namespace Pelvera.SPInsight.Models
                         // The parentheses are part of the title and must match the
                         // BindReportDictionary entry exactly.
                         case "Checked Out Documents (Library Only)":
-                            PropertyDescriptorCollection AuditCheckedDocsCol = TypeDescriptor.GetProperties(typeof(ReportCheckedOutDocumentsLibraryOnlyView));
+                            PropertyDescriptorCollection AuditCheckedDocsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportCheckedOutDocumentsLibraryOnlyView));
                             foreach (System.ComponentModel.PropertyDescriptor col in AuditCheckedDocsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
@@ -638,231 +643,231 @@ namespace Pelvera.SPInsight.Models
                         // The title says visits but the columns come from
                         // ReportUserActivitiesView. This case is the only link between the two.
                         case "User Visits":
-                            PropertyDescriptorCollection AuditUserVisitsCol = TypeDescriptor.GetProperties(typeof(ReportUserActivitiesView));
+                            PropertyDescriptorCollection AuditUserVisitsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportUserActivitiesView));
                             foreach (System.ComponentModel.PropertyDescriptor col in AuditUserVisitsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Farm Features":
-                            PropertyDescriptorCollection FarmFeatureCol = TypeDescriptor.GetProperties(typeof(ReportFarmFeaturesView));
+                            PropertyDescriptorCollection FarmFeatureCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportFarmFeaturesView));
                             foreach (System.ComponentModel.PropertyDescriptor col in FarmFeatureCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Last Deleted Items":
-                            PropertyDescriptorCollection LastDeletedItemsCol = TypeDescriptor.GetProperties(typeof(ReportLastDeletedItemsView));
+                            PropertyDescriptorCollection LastDeletedItemsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportLastDeletedItemsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in LastDeletedItemsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Last Modified Items":
-                            PropertyDescriptorCollection LastModifiedItemsCol = TypeDescriptor.GetProperties(typeof(ReportLastModifiedItemsView));
+                            PropertyDescriptorCollection LastModifiedItemsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportLastModifiedItemsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in LastModifiedItemsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Newly Added Items":
-                            PropertyDescriptorCollection NewlyAddedItemsCol = TypeDescriptor.GetProperties(typeof(ReportNewlyAddedItemsView));
+                            PropertyDescriptorCollection NewlyAddedItemsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportNewlyAddedItemsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in NewlyAddedItemsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Sandboxed Solutions":
-                            PropertyDescriptorCollection SandboxedSolutionsCol = TypeDescriptor.GetProperties(typeof(ReportSandboxedSolutionsView));
+                            PropertyDescriptorCollection SandboxedSolutionsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSandboxedSolutionsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in SandboxedSolutionsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Site Collection Features":
-                            PropertyDescriptorCollection SiteCollectionFeaturesCol = TypeDescriptor.GetProperties(typeof(ReportSiteCollectionFeaturesView));
+                            PropertyDescriptorCollection SiteCollectionFeaturesCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSiteCollectionFeaturesView));
                             foreach (System.ComponentModel.PropertyDescriptor col in SiteCollectionFeaturesCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Site Features":
-                            PropertyDescriptorCollection SiteFeaturesCol = TypeDescriptor.GetProperties(typeof(ReportSiteFeaturesView));
+                            PropertyDescriptorCollection SiteFeaturesCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSiteFeaturesView));
                             foreach (System.ComponentModel.PropertyDescriptor col in SiteFeaturesCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Web Application Features":
-                            PropertyDescriptorCollection WebApplicationFeaturesCol = TypeDescriptor.GetProperties(typeof(ReportWebApplicationFeaturesView));
+                            PropertyDescriptorCollection WebApplicationFeaturesCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportWebApplicationFeaturesView));
                             foreach (System.ComponentModel.PropertyDescriptor col in WebApplicationFeaturesCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Web Application User Permissions":
-                            PropertyDescriptorCollection WebApplicationuserPermissionsCol = TypeDescriptor.GetProperties(typeof(ReportWebApplicationUserPermissionsView));
+                            PropertyDescriptorCollection WebApplicationuserPermissionsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportWebApplicationUserPermissionsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in WebApplicationuserPermissionsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Web Part Pages Security":
-                            PropertyDescriptorCollection WebPartPagesSecurityCol = TypeDescriptor.GetProperties(typeof(ReportWebPartPagesSecurityView));
+                            PropertyDescriptorCollection WebPartPagesSecurityCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportWebPartPagesSecurityView));
                             foreach (System.ComponentModel.PropertyDescriptor col in WebPartPagesSecurityCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Alternate Access Mappings":
-                            PropertyDescriptorCollection AlternateAccessMappingsCol = TypeDescriptor.GetProperties(typeof(ReportAlternateAccessMappingsView));
+                            PropertyDescriptorCollection AlternateAccessMappingsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportAlternateAccessMappingsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in AlternateAccessMappingsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Alternate Access Mappings - External Resource":
-                            PropertyDescriptorCollection AlternateAccessMappingsMappingExternalResourceCol = TypeDescriptor.GetProperties(typeof(ReportAlternateAccessMappingsExternalResourceView));
+                            PropertyDescriptorCollection AlternateAccessMappingsMappingExternalResourceCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportAlternateAccessMappingsExternalResourceView));
                             foreach (System.ComponentModel.PropertyDescriptor col in AlternateAccessMappingsMappingExternalResourceCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Data Retrieval Settings":
-                            PropertyDescriptorCollection DataRetrievalSettingsCol = TypeDescriptor.GetProperties(typeof(ReportDataRetrievalSettingsView));
+                            PropertyDescriptorCollection DataRetrievalSettingsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportDataRetrievalSettingsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in DataRetrievalSettingsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "List General Settings":
-                            PropertyDescriptorCollection ListGeneralSettingsCol = TypeDescriptor.GetProperties(typeof(ReportListGeneralSettingsView));
+                            PropertyDescriptorCollection ListGeneralSettingsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportListGeneralSettingsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ListGeneralSettingsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "List Templates":
-                            PropertyDescriptorCollection ListTemplatesCol = TypeDescriptor.GetProperties(typeof(ReportListTemplatesView));
+                            PropertyDescriptorCollection ListTemplatesCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportListTemplatesView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ListTemplatesCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Managed Paths":
-                            PropertyDescriptorCollection ManagedPathsCol = TypeDescriptor.GetProperties(typeof(ReportManagedPathsView));
+                            PropertyDescriptorCollection ManagedPathsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportManagedPathsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ManagedPathsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Site Collection Workflow Templates":
-                            PropertyDescriptorCollection SiteCollectionWorkflowCol = TypeDescriptor.GetProperties(typeof(ReportSiteCollectionWorkflowTemplatesView));
+                            PropertyDescriptorCollection SiteCollectionWorkflowCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSiteCollectionWorkflowTemplatesView));
                             foreach (System.ComponentModel.PropertyDescriptor col in SiteCollectionWorkflowCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Site Columns":
-                            PropertyDescriptorCollection SiteColumnsCol = TypeDescriptor.GetProperties(typeof(ReportSiteColumnsView));
+                            PropertyDescriptorCollection SiteColumnsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSiteColumnsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in SiteColumnsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Site Content Types":
-                            PropertyDescriptorCollection SiteContentTypesCol = TypeDescriptor.GetProperties(typeof(ReportSiteContentTypesView));
+                            PropertyDescriptorCollection SiteContentTypesCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSiteContentTypesView));
                             foreach (System.ComponentModel.PropertyDescriptor col in SiteContentTypesCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Site Settings":
-                            PropertyDescriptorCollection SiteSettingsCol = TypeDescriptor.GetProperties(typeof(ReportSiteSettingsView));
+                            PropertyDescriptorCollection SiteSettingsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSiteSettingsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in SiteSettingsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Site Templates":
-                            PropertyDescriptorCollection SiteTemplatesCol = TypeDescriptor.GetProperties(typeof(ReportSiteTemplatesView));
+                            PropertyDescriptorCollection SiteTemplatesCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSiteTemplatesView));
                             foreach (System.ComponentModel.PropertyDescriptor col in SiteTemplatesCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Web Application E-Mail Settings":
-                            PropertyDescriptorCollection WebAppEmailSettingsCol = TypeDescriptor.GetProperties(typeof(ReportWebApplicationEmailSettingsView));
+                            PropertyDescriptorCollection WebAppEmailSettingsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportWebApplicationEmailSettingsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in WebAppEmailSettingsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Web Application General Settings":
-                            PropertyDescriptorCollection WebAppGeneralSettingsCol = TypeDescriptor.GetProperties(typeof(ReportWebApplicationGeneralSettingsView));
+                            PropertyDescriptorCollection WebAppGeneralSettingsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportWebApplicationGeneralSettingsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in WebAppGeneralSettingsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Web Parts":
-                            PropertyDescriptorCollection WebPartsCol = TypeDescriptor.GetProperties(typeof(ReportWebPartsView));
+                            PropertyDescriptorCollection WebPartsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportWebPartsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in WebPartsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Regional Settings":
-                            PropertyDescriptorCollection ReginalSettingsCol = TypeDescriptor.GetProperties(typeof(ReportRegionalSettingsView));
+                            PropertyDescriptorCollection ReginalSettingsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportRegionalSettingsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ReginalSettingsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Resource Throttling Settings":
-                            PropertyDescriptorCollection ResourceThrottlingSettingsCol = TypeDescriptor.GetProperties(typeof(ReportResourceThrottlingSettingsView));
+                            PropertyDescriptorCollection ResourceThrottlingSettingsCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportResourceThrottlingSettingsView));
                             foreach (System.ComponentModel.PropertyDescriptor col in ResourceThrottlingSettingsCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "SharePoint Designer Settings - Site Collection Level":
-                            PropertyDescriptorCollection SharepointDesignerSettingsSiteCollectionLevelCol = TypeDescriptor.GetProperties(typeof(ReportSharePointDesignerSettingsSiteCollectionLevelView));
+                            PropertyDescriptorCollection SharepointDesignerSettingsSiteCollectionLevelCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSharePointDesignerSettingsSiteCollectionLevelView));
                             foreach (System.ComponentModel.PropertyDescriptor col in SharepointDesignerSettingsSiteCollectionLevelCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "SharePoint Designer Settings - Web Application Level":
-                            PropertyDescriptorCollection SharepointDesignerSettingsWebApplicationLevelCol = TypeDescriptor.GetProperties(typeof(ReportSharePointDesignerSettingsWebApplicationLevelView));
+                            PropertyDescriptorCollection SharepointDesignerSettingsWebApplicationLevelCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSharePointDesignerSettingsWebApplicationLevelView));
                             foreach (System.ComponentModel.PropertyDescriptor col in SharepointDesignerSettingsWebApplicationLevelCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Blocked File Types":
-                            PropertyDescriptorCollection BlockedFileTypesCol = TypeDescriptor.GetProperties(typeof(ReportBlockedFileTypesView));
+                            PropertyDescriptorCollection BlockedFileTypesCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportBlockedFileTypesView));
                             foreach (System.ComponentModel.PropertyDescriptor col in BlockedFileTypesCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Self Service Site Management":
-                            PropertyDescriptorCollection SelfServiceSiteManagementCol = TypeDescriptor.GetProperties(typeof(ReportSelfServiceSiteManagementView));
+                            PropertyDescriptorCollection SelfServiceSiteManagementCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSelfServiceSiteManagementView));
                             foreach (System.ComponentModel.PropertyDescriptor col in SelfServiceSiteManagementCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Site Collection Quotas and Locks":
-                            PropertyDescriptorCollection SiteCollectionQuotasAndLocksCol = TypeDescriptor.GetProperties(typeof(ReportSiteCollectionQuotasAndLocksView));
+                            PropertyDescriptorCollection SiteCollectionQuotasAndLocksCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSiteCollectionQuotasAndLocksView));
                             foreach (System.ComponentModel.PropertyDescriptor col in SiteCollectionQuotasAndLocksCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Web Application Use Confirmation and Deletion":
-                            PropertyDescriptorCollection WebApplicationUseConfirmationAndDeletionCol = TypeDescriptor.GetProperties(typeof(ReportWebApplicationUseConfirmationAndDeletionView));
+                            PropertyDescriptorCollection WebApplicationUseConfirmationAndDeletionCol = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportWebApplicationUseConfirmationAndDeletionView));
                             foreach (System.ComponentModel.PropertyDescriptor col in WebApplicationUseConfirmationAndDeletionCol)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
@@ -872,49 +877,49 @@ namespace Pelvera.SPInsight.Models
                         // than View. The rule is the same: every public property becomes a
                         // lower-case column name.
                         case "List Inventory":
-                            PropertyDescriptorCollection ListInventoryView = TypeDescriptor.GetProperties(typeof(ReportListInventoryViewModel));
+                            PropertyDescriptorCollection ListInventoryView = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportListInventoryViewModel));
                             foreach (System.ComponentModel.PropertyDescriptor col in ListInventoryView)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "List Item Inventory":
-                            PropertyDescriptorCollection ListItemInventoryView = TypeDescriptor.GetProperties(typeof(ReportListItemInventoryViewModel));
+                            PropertyDescriptorCollection ListItemInventoryView = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportListItemInventoryViewModel));
                             foreach (System.ComponentModel.PropertyDescriptor col in ListItemInventoryView)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Site Collection Inventory":
-                            PropertyDescriptorCollection SiteCollectionInventoryView = TypeDescriptor.GetProperties(typeof(ReportSiteCollectionInventoryViewModel));
+                            PropertyDescriptorCollection SiteCollectionInventoryView = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSiteCollectionInventoryViewModel));
                             foreach (System.ComponentModel.PropertyDescriptor col in SiteCollectionInventoryView)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Site Inventory":
-                            PropertyDescriptorCollection SiteInventoryView = TypeDescriptor.GetProperties(typeof(ReportSiteInventoryViewModel));
+                            PropertyDescriptorCollection SiteInventoryView = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSiteInventoryViewModel));
                             foreach (System.ComponentModel.PropertyDescriptor col in SiteInventoryView)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Search Application Managed Properties":
-                            PropertyDescriptorCollection SearchAppManagedPropertiesView = TypeDescriptor.GetProperties(typeof(ReportSearchApplicationManagedPropertiesView));
+                            PropertyDescriptorCollection SearchAppManagedPropertiesView = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSearchApplicationManagedPropertiesView));
                             foreach (System.ComponentModel.PropertyDescriptor col in SearchAppManagedPropertiesView)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "Search Application Crawled Properties":
-                            PropertyDescriptorCollection SearchAppCrawledPropertiesView = TypeDescriptor.GetProperties(typeof(ReportSearchApplicationCrawledPropertiesView));
+                            PropertyDescriptorCollection SearchAppCrawledPropertiesView = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSearchApplicationCrawledPropertiesView));
                             foreach (System.ComponentModel.PropertyDescriptor col in SearchAppCrawledPropertiesView)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
                             }
                             break;
                         case "SEO Properties":
-                            PropertyDescriptorCollection SEOPropertiesView = TypeDescriptor.GetProperties(typeof(ReportSEOPropertiesView));
+                            PropertyDescriptorCollection SEOPropertiesView = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSEOPropertiesView));
                             foreach (PropertyDescriptor col in SEOPropertiesView)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
@@ -924,7 +929,7 @@ namespace Pelvera.SPInsight.Models
                         // The title and the type name share no words, so this case is the only
                         // place the two are tied together.
                         case "Inaccessible Objects":
-                            PropertyDescriptorCollection SharePointObjectsUserPermissionView = TypeDescriptor.GetProperties(typeof(ReportSharePointObjectsUserPermView));
+                            PropertyDescriptorCollection SharePointObjectsUserPermissionView = TypeDescriptor.GetProperties(_reportViews[report.Value] = typeof(ReportSharePointObjectsUserPermView));
                             foreach (PropertyDescriptor col in SharePointObjectsUserPermissionView)
                             {
                                 colList.Add(col.DisplayName.ToLowerInvariant());
