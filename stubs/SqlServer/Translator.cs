@@ -195,8 +195,15 @@ namespace SqlServerStandIn
                 var hints = new Dictionary<string, SqlType>(StringComparer.OrdinalIgnoreCase);
                 string sql = TSql.Join(Translate(query, hints));
                 var shape = RunSqlite(sql, vars, hints, true);
-                var cols = shape.Result.Columns.Select(c => "[" + c.Name + "] " + SqliteDecl(c.Type) + (c.Type.IsString ? " COLLATE NOCASE" : ""));
+                string identity = CopiedIdentity(query);
+                var cols = shape.Result.Columns.Select(c => "[" + c.Name + "] " + (string.Equals(c.Name, identity, StringComparison.OrdinalIgnoreCase) ? "INTEGER PRIMARY KEY AUTOINCREMENT" : SqliteDecl(c.Type) + (c.Type.IsString ? " COLLATE NOCASE" : "")));
                 RunSqlite("CREATE TABLE [" + table + "] (" + string.Join(", ", cols) + ")", vars);
+                var copied = shape.Result.Columns.FirstOrDefault(c => string.Equals(c.Name, identity, StringComparison.OrdinalIgnoreCase));
+                if (!table.StartsWith("#"))
+                {
+                    ForgetTable(table);
+                    if (copied != null) RecordIdentity(table, copied.Name, copied.Type.ToDeclaration());
+                }
                 AddDateTriggers(table, vars);
                 var o = RunSqlite("INSERT INTO [" + table + "] " + sql, vars);
                 o.CurCmd = 0xC3;
@@ -210,6 +217,31 @@ namespace SqlServerStandIn
                 o.CurCmd = 0xC1;
                 emit(o);
             }
+        }
+
+        /// <summary>
+        /// SELECT ... INTO keeps the IDENTITY of a column that the select list copies as it is
+        /// (by name or through *) from the one table of its FROM clause, as SQL Server does; no
+        /// join, grouping or union. Returns that column's name, or null.
+        /// </summary>
+        string CopiedIdentity(List<Tok> query)
+        {
+            int from = IndexAtDepth0(query, "FROM");
+            if (from < 0 || from + 1 >= query.Count || !query[from + 1].IsName) return null;
+            foreach (string word in new[] { "JOIN", "GROUP", "UNION", "DISTINCT" })
+                if (IndexAtDepth0(query, word) >= 0) return null;
+            int end = IndexAtDepth0(query, "WHERE", from);
+            if (query.GetRange(from, (end < 0 ? query.Count : end) - from).Any(t => t.Kind == TokKind.Comma)) return null;
+            string source = query[from + 1].Text;
+            var id = TableColumns(source).Values.FirstOrDefault(c => c.Identity);
+            if (id == null) return null;
+            foreach (var item in SelectItems(query, out _))
+            {
+                Tok last = item[item.Count - 1];
+                if (!(item.Count == 1 || (item.Count == 3 && item[1].Kind == TokKind.Dot))) continue;
+                if ((last.Kind == TokKind.Op && last.Text == "*") || (last.IsName && string.Equals(last.Text, id.Name, StringComparison.OrdinalIgnoreCase))) return id.Name;
+            }
+            return null;
         }
 
         static int IndexAtDepth0(List<Tok> st, string word, int from = 0)

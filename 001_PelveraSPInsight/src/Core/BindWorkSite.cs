@@ -13,14 +13,12 @@ namespace Pelvera.SPInsight.Core
 {
     /// <summary>
     /// Reads one job's rows of a report table into rows of the report's view type T. The table is
-    /// the one of the record type T is built from (the parameter of T's constructor), the columns
-    /// are the select list the result page built ("[Name] as [Display Name]", ...), and each
-    /// column is set on the property of T whose name or display name it carries.
+    /// the one of the record type T is built from (the parameter of T's constructor); each row's
+    /// columns are set on the record's properties of the same name, and T is built from the record.
     /// </summary>
     public class BindWorkSite<T>
     {
         private readonly int jobId;
-        private readonly string columns;
         private readonly string orderBy;
         private readonly string direction;
         private readonly int maxRecords;
@@ -30,7 +28,6 @@ namespace Pelvera.SPInsight.Core
         public BindWorkSite(int jobId, string taskPath, System.Windows.Controls.Page viewResult, ReportType reportType, string columns, string orderBy, string direction, int maxRecords, EvalTypeEnum evalType)
         {
             this.jobId = jobId;
-            this.columns = columns;
             this.orderBy = orderBy;
             this.direction = direction;
             this.maxRecords = maxRecords;
@@ -47,9 +44,9 @@ namespace Pelvera.SPInsight.Core
                     constructor = candidate;
                 }
             }
-            string table = constructor.GetParameters()[0].ParameterType.Name;
-            PropertyDescriptorCollection properties = TypeDescriptor.GetProperties(typeof(T));
-            string query = "select top (@maxRecords) " + columns + " from [" + table + "] where jobId = @jobId order by [" + orderBy + "] " + (direction == "DESC" ? "DESC" : "ASC");
+            Type recordType = constructor.GetParameters()[0].ParameterType;
+            PropertyDescriptorCollection properties = TypeDescriptor.GetProperties(recordType);
+            string query = "select top (@maxRecords) * from [" + recordType.Name + "] where jobId = @jobId order by [" + orderBy + "] " + (direction == "DESC" ? "DESC" : "ASC");
 
             using (SqlConnection connection = new SqlConnection(new DBConnectionString().GetConnectionString()))
             {
@@ -62,20 +59,17 @@ namespace Pelvera.SPInsight.Core
                     {
                         while (await reader.ReadAsync())
                         {
-                            T row = (T)constructor.Invoke(new object[] { null });
+                            object record = Activator.CreateInstance(recordType);
                             for (int i = 0; i < reader.FieldCount; i++)
                             {
-                                string name = reader.GetName(i);
-                                foreach (PropertyDescriptor property in properties)
+                                PropertyDescriptor property = properties.Find(reader.GetName(i), true);
+                                if (property != null && !property.IsReadOnly && !reader.IsDBNull(i))
                                 {
-                                    if (!property.IsReadOnly && !reader.IsDBNull(i) && (property.Name == name || property.DisplayName == name))
-                                    {
-                                        Type type = Nullable.GetUnderlyingType(property.PropertyType) ?? property.PropertyType;
-                                        property.SetValue(row, Convert.ChangeType(reader.GetValue(i), type));
-                                    }
+                                    Type type = Nullable.GetUnderlyingType(property.PropertyType) ?? property.PropertyType;
+                                    property.SetValue(record, Convert.ChangeType(reader.GetValue(i), type));
                                 }
                             }
-                            MData.Add(row);
+                            MData.Add((T)constructor.Invoke(new object[] { record }));
                         }
                     }
                 }

@@ -14,7 +14,7 @@ namespace Pelvera.SPInsight.Pages
     /// What the report category pages of the new-report page share (audit, security, policy,
     /// configuration, migration planning, inventory): a list of report titles; a double-click or
     /// Enter on a title, or DisplayReportDetail with a title, opens that report's ViewReport in the
-    /// frame that hosts the category page.
+    /// context page's frame, as the usage reports page does.
     /// </summary>
     public class ReportCategoryPage : Page
     {
@@ -134,7 +134,10 @@ namespace Pelvera.SPInsight.Pages
                             // A schedule opened for editing names its task, whose saved settings the options load.
                             reportProperties.TaskName = taskName;
                             viewReport = new ViewReport(reportProperties, taskSettings, reportType, isScheduleSettingsNeedToApply, isDashBoardTask);
-                            NavigationService.Navigate(viewReport);
+                            // The report opens in the context page's frame, where a run's end looks for it.
+                            Home home = Application.Current.MainWindow as Home;
+                            home.reportContainer.reportTitle.Text = title;
+                            home.reportContainer.reportFrame.Navigate(viewReport);
                         }
                     }
                     catch (Exception ex)

@@ -248,7 +248,7 @@ namespace Pelvera.SPInsight.Pages
                         // ReportLastRunResults reads these fields, so they must be set before it
                         // is called.
                         this.dna = Convert.ToInt32(selectedItem.JobId);
-                        this.dmx = selectedItem.TaskName;
+                        this.dmy = selectedItem.TaskName;
 
                         layoutGrid.Visibility = System.Windows.Visibility.Collapsed;
                         ReportLastRunResults(selectedItem.ReportName, selectedItem.TaskName, false);
@@ -267,7 +267,7 @@ namespace Pelvera.SPInsight.Pages
                         else
                         {
                             layoutGrid.Visibility = System.Windows.Visibility.Collapsed;
-                            ReportLastRunResults(this.dmx, this.listBoxDetails.TaskName, false);
+                            ReportLastRunResults(this.dmy, this.listBoxDetails.TaskName, false);
                         }
                     }
                 }

@@ -53,6 +53,7 @@ namespace Pelvera.SPInsight.Pages
         internal bool lastrunflag;
         private int jobIdFlag;
         private int resultCount;
+        // The report's title; the task's name is dmy, kept apart from it.
         internal string dmx = "";
         internal string taskType = "";
         internal CommonFunctions commonFunctions = new CommonFunctions();
@@ -283,7 +284,7 @@ namespace Pelvera.SPInsight.Pages
             AttachEventHandlers();
             this.FromMyDashboard = historyDetails;
             this.listBoxDetails = model;
-            this.dmx = this.listBoxDetails.TaskName;
+            this.dmy = this.listBoxDetails.TaskName;
             if (this.listBoxDetails.TaskType == "T111")
                 this.rpType = ReportType.CollectUserProperty;
             else if (this.listBoxDetails.TaskType == "T110")
@@ -351,7 +352,7 @@ namespace Pelvera.SPInsight.Pages
                 // Matches on both task name and unique id, so at most one job's start time is
                 // read. If no row matches, FirstOrDefault yields null and jobstarted.Value throws,
                 // which is caught below and leaves the label unchanged.
-                var jobstarted = context.Jobs.Where(m => m.JobName == this.dmx && m.uniqueId == this.dna).OrderByDescending(m => m.uniqueId).Select(m => m.JobStarted).FirstOrDefault();
+                var jobstarted = context.Jobs.Where(m => m.JobName == this.dmy && m.uniqueId == this.dna).OrderByDescending(m => m.uniqueId).Select(m => m.JobStarted).FirstOrDefault();
                 // Compares against local DateTime.Now, so JobStarted has to be stored in local
                 // time for the elapsed value to be right.
                 TimeSpan topDiff = DateTime.Now.Subtract(jobstarted.Value);

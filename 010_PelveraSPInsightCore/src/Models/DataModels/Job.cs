@@ -24,5 +24,9 @@ namespace Pelvera.SPInsight.Core.Models.DataModels
         public string TaskResult { get; set; }
         public string URL { get; set; }
         public string UserName { get; set; }
+        /// <summary>
+        /// The content database report rows of this job (column ReportInfo_JobId of that table).
+        /// </summary>
+        public virtual ICollection<Pelvera.SPInsight.Core.Models.DataModels.UsageReports.ReportContentDatabases> ReportContentDatabases { get; set; }
     }
 }

@@ -401,6 +401,8 @@ namespace Pelvera.SPInsight.Core.Models.DataModels
             // ListContentMetaData rows are reached through the ListItemMetaDatas collection on
             // List and through the ListItemMetaDatas set on this context.
             modelBuilder.Entity<ListContentMetaData>().HasRequired(s => s.lists).WithMany(w => w.ListItemMetaDatas).WillCascadeOnDelete(true);
+            // A content database report row may name its job as ReportInfo (column ReportInfo_JobId).
+            modelBuilder.Entity<Job>().HasMany(j => j.ReportContentDatabases).WithOptional().Map(m => m.MapKey("ReportInfo_JobId"));
             
             // Called after the custom rules so the base class can apply its own configuration. The
             // rules above have already been added to modelBuilder by this point.
