@@ -3,6 +3,7 @@ namespace Pelvera.SPInsight.Core.Exporting
     using System;
     using System.Collections.Generic;
     using System.Data;
+    using System.Linq;
     using System.Text;
     using System.Threading;
     using DocumentFormat.OpenXml;
@@ -191,8 +192,8 @@ namespace Pelvera.SPInsight.Core.Exporting
 
         /// <summary>
         /// Writes a table to a sheet: the headers (renamed through headers where given) on the row
-        /// after startRow, then one row per record. Without a workbook, it creates excelFileName
-        /// holding this one sheet.
+        /// after startRow, then one row per record, as many as the evaluation limits of the other
+        /// writers here let out. Without a workbook, it creates excelFileName holding this one sheet.
         /// </summary>
         internal void CreateWorksheet_SQL(string worksheetName, uint sheetId, ref WorkbookPart workbookPart, int startRow, ref WorksheetPart worksheetPart, DataTable table, Dictionary<string, string> headers, EvalTypeEnum licenseType = EvalTypeEnum.Eval)
         {
@@ -223,7 +224,12 @@ namespace Pelvera.SPInsight.Core.Exporting
                 headerRow.Append(new Cell { CellReference = ExcelColumnIndexToName(i) + rowIndex, CellValue = new CellValue(caption), DataType = CellValues.String });
             }
             sheetData.Append(headerRow);
-            foreach (DataRow record in table.Rows)
+            int recordLimit = int.MaxValue;
+            if (Product.EvalType != EvalTypeEnum.Eval && AgentLicenseType == EvalTypeEnum.Eval)
+                recordLimit = Product.RecordCount > 0 ? Product.RecordCount : Product.MinRecordCount;
+            else if ((Product.EvalType == EvalTypeEnum.Eval || AgentLicenseType == EvalTypeEnum.Eval) && Product.RecordCount > 0)
+                recordLimit = Product.RecordCount;
+            foreach (DataRow record in table.Rows.Cast<DataRow>().Take(recordLimit))
             {
                 rowIndex++;
                 Row row = new Row { RowIndex = rowIndex };

@@ -82,15 +82,15 @@ namespace Pelvera.SPInsight.Core.Exporting
         }
 
         /// <summary>
-        /// Selects the data for the export type. The evaluation flag passed to each model is true
-        /// only for an evaluation licence. For every type except CustomFields, the fetched table is
-        /// not written anywhere here.
+        /// Selects the data for the export type and writes it to excelFileName. The evaluation flag
+        /// passed to each model is true only for an evaluation licence. A tree node's export (TreeNode,
+        /// XLSX, SwitchPage) takes the table of the node's type; a snapshot's (SPObject) its inventory.
         /// </summary>
         public async Task ExportExcel()
         {
             DataTable exportDataTable = new DataTable();
             exportDataTable.Clear();
-            switch (exportType)
+            switch (NodeExportType())
             {
                 #region SummaryExport
 
@@ -186,6 +186,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                 #region Inventory
                 case ExportType.Inventory:
+                case ExportType.SPObject:
                     inventoryListModel = new List<InventorySettings>();
                     ListDataGridModel entireInventoryListModel = new ListDataGridModel();
                     if (LicenseType == EvalTypeEnum.Eval)
@@ -235,6 +236,32 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                     break;
                     #endregion
+            }
+            if (exportType != ExportType.CustomFields)
+            {
+                WorkbookPart tableWorkbookPart = null;
+                WorksheetPart tableWorksheetPart = null;
+                CreateWorksheet_SQL("Sheet1", 1, ref tableWorkbookPart, 0, ref tableWorksheetPart, exportDataTable, null, LicenseType);
+            }
+        }
+
+        /// <summary>The export type whose table a tree node's export writes: that of the node's type.</summary>
+        private ExportType NodeExportType()
+        {
+            if (exportType != ExportType.TreeNode && exportType != ExportType.XLSX && exportType != ExportType.SwitchPage)
+                return exportType;
+            switch (_nodeType)
+            {
+                case SPTreeNodeType.Farm: return ExportType.Farm;
+                case SPTreeNodeType.WebApplication: return ExportType.Webapplication;
+                case SPTreeNodeType.SiteCollection:
+                case SPTreeNodeType.Sitecollection: return ExportType.Sitecollection;
+                case SPTreeNodeType.Site:
+                case SPTreeNodeType.Web:
+                case SPTreeNodeType.SubSite: return ExportType.Site;
+                case SPTreeNodeType.Library: return ExportType.Library;
+                case SPTreeNodeType.List: return ExportType.List;
+                default: return exportType;
             }
         }
 

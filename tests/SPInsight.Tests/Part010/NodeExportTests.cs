@@ -1,0 +1,58 @@
+using System;
+using System.IO;
+using System.Linq;
+using DocumentFormat.OpenXml.Packaging;
+using DocumentFormat.OpenXml.Spreadsheet;
+using Pelvera.SPInsight.Core;
+using Pelvera.SPInsight.Core.Common;
+using Pelvera.SPInsight.Core.Exporting;
+using Pelvera.SPInsight.Core.Models.DataModels;
+using Xunit;
+
+namespace SPInsight.Tests.Part010
+{
+    /// <summary>Needs the SQL Server stand-in (stubs/SqlServer) on 127.0.0.1,14330, as .ci/run starts it.</summary>
+    [Collection("Part010 data folder")]
+    public class NodeExportTests
+    {
+        [Fact]
+        public void ATreeNodeExportWritesTheRowsOfTheSelectedNode()
+        {
+            string connectionString = "Data Source=127.0.0.1,14330;Initial Catalog=SPInsight010Node_" + Guid.NewGuid().ToString("N").Substring(0, 8) + ";User ID=sa;Password=StandIn#1";
+            string file = Path.Combine(Path.GetTempPath(), "node010_" + Guid.NewGuid().ToString("N") + ".xlsx");
+            int jobId, tasksId;
+            using (SharePointContext context = new SharePointContext(connectionString))
+            {
+                Job job = new Job { JobName = "Inventory", JobType = "T101", JobStatus = "Completed", TaskName = "Inventory", JobStarted = DateTime.Now };
+                context.Jobs.Add(job);
+                context.SaveChanges();
+                jobId = job.uniqueId;
+                context.Lists.Add(new List { JobId = jobId, Title = "Documents", BaseType = "DocumentLibrary" });
+                List tasks = new List { JobId = jobId, Title = "Tasks", BaseType = "GenericList" };
+                context.Lists.Add(tasks);
+                context.SaveChanges();
+                tasksId = tasks.uniqueId;
+            }
+            try
+            {
+                using (XlsxExporter exporter = new XlsxExporter(null, connectionString, file, jobId, SPTreeNodeType.List, ExportType.TreeNode, tasksId, 0, false, Product.EvalType))
+                {
+                    exporter.ExportExcel().Wait();
+                }
+
+                using (SpreadsheetDocument document = SpreadsheetDocument.Open(file, false))
+                {
+                    Row[] rows = document.WorkbookPart.WorksheetParts.Single().Worksheet.Descendants<Row>().ToArray();
+                    string[] headers = rows[0].Elements<Cell>().Select(c => c.CellValue.Text).ToArray();
+                    Assert.Equal(2, rows.Length);
+                    Assert.Equal("Tasks", rows[1].Elements<Cell>().ElementAt(Array.IndexOf(headers, "Title")).CellValue.Text);
+                    Assert.Equal(jobId.ToString(), rows[1].Elements<Cell>().ElementAt(Array.IndexOf(headers, "JobId")).CellValue.Text);
+                }
+            }
+            finally
+            {
+                File.Delete(file);
+            }
+        }
+    }
+}
