@@ -105,6 +105,12 @@ namespace Pelvera.SPInsight.Core
 		{
 			// The filter and the paging read the report's table from the view.
 			view.tableName = GetReportTableName(this.reportTitle);
+			// An export writes the job's rows of the report's table to exportFilePath.
+			if (resultType == ResultType.Export)
+			{
+				ExportToExcel("select * from [" + view.tableName + "] where jobId = @jobId", new SqlParameter("@jobId", nyeizZ));
+				return;
+			}
 			switch (this.reportTitle.Trim())
 			{
 				#region WebApplication node reports
@@ -473,10 +479,11 @@ namespace Pelvera.SPInsight.Core
 			}
 		}
 		/// <summary>
-		/// Runs the given SQL text as is and streams the rows into the workbook at exportFilePath.
-		/// Any failure is swallowed, so the caller gets no signal and the file may not be written.
+		/// Runs the given SQL text with its parameters and streams the rows into the workbook at
+		/// exportFilePath. Any failure is swallowed, so the caller gets no signal and the file may
+		/// not be written.
 		/// </summary>
-		void ExportToExcel(string sqlQueryText)
+		void ExportToExcel(string sqlQueryText, params SqlParameter[] parameters)
 		{
 			try
 			{
@@ -490,6 +497,7 @@ namespace Pelvera.SPInsight.Core
 				sqlCommand = new SqlCommand();
 				sqlCommand.Connection = sqlConnection;
 				sqlCommand.CommandText = sqlQueryText;
+				sqlCommand.Parameters.AddRange(parameters);
 				reader = sqlCommand.ExecuteReader();
 				XlsxExporter excelPageExporter = new XlsxExporter() { excelFileName = exportFilePath };
 				// Headers are computed while the reader is still open, since
