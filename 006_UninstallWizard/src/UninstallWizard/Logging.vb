@@ -32,6 +32,11 @@ Friend NotInheritable Class ErrorLogger
 
     Private ReadOnly _writer As IErrorLogWriter
 
+    ''' <summary>
+    ''' The file of the log that Dispose closed last.
+    ''' </summary>
+    Private Shared _closedLogFile As String = String.Empty
+
     Friend Sub New(ByVal writer As IErrorLogWriter)
         Me._writer = writer
     End Sub
@@ -43,20 +48,21 @@ Friend NotInheritable Class ErrorLogger
     End Sub
 
     ''' <summary>
-    ''' The file entries go to; empty while no log is open.
+    ''' The file entries go to; once the log is closed, the file it wrote to (empty if none was open).
     ''' </summary>
     Public Function GetLoggerFilePath() As String
         If Me._writer Is Nothing OrElse Me._writer.ErrorLogFile Is Nothing Then
-            Return String.Empty
+            Return _closedLogFile
         End If
         Return Me._writer.ErrorLogFile
     End Function
 
     ''' <summary>
-    ''' Closes the log file; later entries are dropped.
+    ''' Closes the log file; later entries are dropped, and GetLoggerFilePath still names the file.
     ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         If Me._writer IsNot Nothing Then
+            _closedLogFile = Me.GetLoggerFilePath()
             CType(Me._writer, IDisposable).Dispose()
             If ErrorLog.ActiveErrorLogWriter Is Me._writer Then
                 ErrorLog.ActiveErrorLogWriter = Nothing

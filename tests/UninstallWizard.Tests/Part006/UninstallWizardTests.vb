@@ -58,16 +58,20 @@ Namespace Part006
 
         <Fact>
         Public Sub RemoveDataDeletesTheAgentFolderAndLeavesTheOthers()
-            ' The wizard names its folder by a Windows path; under Mono that path is a folder name
-            ' in the current directory, so the test points it at a folder of its own.
+            ' The wizard starts on the desktop with its log open; a folder of the test's own stands
+            ' for the desktop, holding the agent's folder as the agent makes it there.
             Dim workFolder As String = Path.Combine(Path.GetTempPath(), "Part006-" & Guid.NewGuid().ToString("N"))
-            Dim agentFolder As String = Path.Combine(workFolder, "C:\\Users\\Public\\Documents\Dockit SharePoint Manager Service")
+            Dim agentFolder As String = Path.Combine(workFolder, "Dockit SharePoint Manager Service")
             Dim otherFolder As String = Path.Combine(workFolder, "Other Application")
             Directory.CreateDirectory(Path.Combine(agentFolder, "Trigger"))
             Directory.CreateDirectory(otherFolder)
             Dim previousDirectory As String = Environment.CurrentDirectory
+            Dim previousDesktop As String = Environment.GetEnvironmentVariable("XDG_DESKTOP_DIR")
             Try
-                Environment.CurrentDirectory = workFolder
+                Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", workFolder)
+                Dim onStartup As MethodInfo = GetType(Microsoft.VisualBasic.ApplicationServices.WindowsFormsApplicationBase).GetMethod("OnStartup", BindingFlags.Instance Or BindingFlags.NonPublic)
+                Dim startup As New Microsoft.VisualBasic.ApplicationServices.StartupEventArgs(New ObjectModel.ReadOnlyCollection(Of String)(New String() {}))
+                Assert.True(CBool(onStartup.Invoke(Global.My.MyProject.Application, New Object() {startup})))
                 Dim settings As New TaskCleaner.CleanupSettings()
                 settings.CleanupWorkerFiles = True
                 Dim view As New UninstallWizard.Views.CleanupProcessView("CleanupProcess", settings, Me)
@@ -77,6 +81,7 @@ Namespace Part006
                 Assert.False(Directory.Exists(agentFolder))
                 Assert.True(Directory.Exists(otherFolder))
             Finally
+                Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", previousDesktop)
                 Environment.CurrentDirectory = previousDirectory
                 Directory.Delete(workFolder, True)
             End Try

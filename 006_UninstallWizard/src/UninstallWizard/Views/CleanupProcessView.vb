@@ -159,7 +159,7 @@ Friend Class CleanupProcessView
                 TaskLogsPath = ""
                 TaskPath = ""
                 Try
-                    Dim programDir As String = "C:\\Users\\Public\\Documents\Dockit SharePoint Manager Service"
+                    Dim programDir As String = System.IO.Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonDocuments), "Dockit SharePoint Manager Service")
 
                     If System.IO.Directory.Exists(programDir) Then
                         ' The log file is deleted only when the program folder exists. The logger
