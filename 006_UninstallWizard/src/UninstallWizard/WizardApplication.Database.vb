@@ -26,12 +26,12 @@ Partial Friend Class MyApplication
     End Sub
 
     ''' <summary>
-    ''' Removes the job information kept in the database, for a service that stays installed, and closes
-    ''' the instance.
+    ''' Removes the job information kept in the database (table Job, as 010's SharePointContext builds it),
+    ''' for a service that stays installed, and closes the instance.
     ''' </summary>
     Friend Sub InitializeDatabase()
         If Me._databaseInstance IsNot Nothing Then
-            Global.UninstallWizard.Views.CleanupProcessView.ExecuteQuery("DELETE FROM Jobs", Me._databaseInstance, "InitializeDatabase")
+            Global.UninstallWizard.Views.CleanupProcessView.ExecuteQuery("DELETE FROM Job", Me._databaseInstance, "InitializeDatabase")
             Me._databaseInstance.Close()
             Me._databaseInstance = Nothing
         End If

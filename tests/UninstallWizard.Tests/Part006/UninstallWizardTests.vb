@@ -2,6 +2,7 @@ Imports System.Collections.Generic
 Imports System.Reflection
 Imports System.Windows.Forms
 Imports Pelvera.Office.Application.UI
+Imports Pelvera.SPInsight.Core.Models.DataModels
 
 Namespace Part006
 
@@ -67,6 +68,13 @@ Namespace Part006
             Directory.CreateDirectory(otherFolder)
             Dim previousDirectory As String = Environment.CurrentDirectory
             Dim previousDesktop As String = Environment.GetEnvironmentVariable("XDG_DESKTOP_DIR")
+            ' The service's database, on the SQL Server stand-in, under a name of the test's own.
+            Dim database As String = "Data Source=127.0.0.1,14330;Initial Catalog=Part006_" & Guid.NewGuid().ToString("N").Substring(0, 8) & ";User ID=sa;Password=sa"
+            Global.My.MySettings.Default("DatabaseConnectionString") = database
+            Using context As New SharePointContext(database)
+                context.Jobs.Add(New Job With {.JobName = "Farm Inventory", .JobType = "T101", .JobStatus = "Completed", .TaskName = "", .JobStarted = DateTime.Now})
+                context.SaveChanges()
+            End Using
             Try
                 Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", workFolder)
                 Dim onStartup As MethodInfo = GetType(Microsoft.VisualBasic.ApplicationServices.WindowsFormsApplicationBase).GetMethod("OnStartup", BindingFlags.Instance Or BindingFlags.NonPublic)
@@ -80,6 +88,9 @@ Namespace Part006
 
                 Assert.False(Directory.Exists(agentFolder))
                 Assert.True(Directory.Exists(otherFolder))
+                Using context As New SharePointContext(database)
+                    Assert.Equal(0, context.Jobs.Count())
+                End Using
             Finally
                 Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", previousDesktop)
                 Environment.CurrentDirectory = previousDirectory
