@@ -1,53 +1,96 @@
 using System;
-using System.Collections.Generic;
 using System.IO;
 using System.Reflection;
+using System.Runtime.InteropServices;
 using Xunit;
 using PlatformSupport = SPInsightPlatformSupport.SPInsightPlatformSupport;
 
 namespace SPInsight.Tests.Part009
 {
-    /// <summary>The launcher's choice of installer. WinForms under Mono needs a display (xvfb-run).</summary>
-    public class PlatformSupportTests
+    /// <summary>
+    /// The launcher starts the installer of the chosen or detected version from beside its exe. It runs
+    /// from "/" as the README starts it (MONO_IOMAP=all, from the run settings), where the folder it
+    /// cuts from its CodeBase is found. WinForms under Mono needs a display (xvfb-run).
+    /// </summary>
+    [Collection("Part009 working folder")]
+    public class PlatformSupportTests : IDisposable
     {
-        /// <summary>The lines of the launcher's log, opened as the launcher opens it on load.</summary>
-        private static string[] LogLines()
+        private static readonly string[] Versions = { "2007", "2010", "2013", "2016" };
+        private readonly string exeFolder = Path.GetDirectoryName(new Uri(typeof(PlatformSupport).Assembly.CodeBase).LocalPath);
+        private readonly string marker = Path.Combine(Path.GetTempPath(), "Part009-" + Guid.NewGuid().ToString("N"));
+        private readonly string previousDirectory = Environment.CurrentDirectory;
+
+        [DllImport("libc")]
+        private static extern int chmod(string path, int mode);
+
+        [DllImport("libc")]
+        private static extern int creat(string path, int mode);
+
+        [DllImport("libc")]
+        private static extern int close(int fd);
+
+        [DllImport("libc")]
+        private static extern int unlink(string path);
+
+        /// <summary>Harmless installers beside the exe: each writes its version to the marker file.</summary>
+        public PlatformSupportTests()
         {
-            typeof(PlatformSupport).GetMethod("InitializeLoggingService", BindingFlags.Static | BindingFlags.NonPublic).Invoke(null, null);
-            Assembly logging = typeof(PlatformSupport).GetField("_product", BindingFlags.Static | BindingFlags.NonPublic).FieldType.Assembly;
-            object writer = logging.GetType("Logging.LogManager").GetProperty("ActiveLogWriter").GetValue(null);
-            string logFile = (string)writer.GetType().GetProperty("LogFilePath").GetValue(writer);
-            List<string> lines = new List<string>();
-            using (StreamReader reader = new StreamReader(new FileStream(logFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)))
+            foreach (string version in Versions)
             {
-                string line;
-                while ((line = reader.ReadLine()) != null)
-                {
-                    lines.Add(line);
-                }
+                string installer = Path.Combine(exeFolder, "Dockit SharePoint Manager Service[" + version + "].msi");
+                File.WriteAllText(installer, "#!/bin/sh\necho " + version + " > '" + marker + "'\n");
+                chmod(installer, Convert.ToInt32("755", 8));
             }
-            return lines.ToArray();
+            // The log is opened as the launcher's Load opens it.
+            typeof(PlatformSupport).GetMethod("InitializeLoggingService", BindingFlags.Static | BindingFlags.NonPublic).Invoke(null, null);
+            Environment.CurrentDirectory = "/";
         }
 
-        [Theory]
-        [InlineData(0, "Dockit SharePoint Manager Service[2007].msi")]
-        [InlineData(1, "Dockit SharePoint Manager Service[2010].msi")]
-        [InlineData(2, "Dockit SharePoint Manager Service[2013].msi")]
-        [InlineData(3, "Dockit SharePoint Manager Service[2016].msi")]
-        public void ExecuteCommandStartsTheInstallerOfTheVersionFromTheExeFolder(int versionCode, string installer)
+        public void Dispose()
         {
-            string exeFolder = Path.GetDirectoryName(new Uri(typeof(PlatformSupport).Assembly.CodeBase).LocalPath).Replace('/', '\\').TrimStart('\\');
-            LogLines();
+            Environment.CurrentDirectory = previousDirectory;
+            foreach (string version in Versions)
+            {
+                File.Delete(Path.Combine(exeFolder, "Dockit SharePoint Manager Service[" + version + "].msi"));
+            }
+            File.Delete(marker);
+        }
+
+        [Fact]
+        public void ChosenVersionStartsItsInstallerBesideTheExe()
+        {
             using (PlatformSupport form = new PlatformSupport())
             {
-                form.ExecuteCommand(versionCode);
+                form.ExecuteCommand(1);
             }
 
-            string[] lines = LogLines();
-            int start = Array.FindLastIndex(lines, line => line.EndsWith("\tprocess going to start"));
-            Assert.Contains("/i \"" + exeFolder + "\\" + installer + "\"", lines[start]);
-            // No installer is beside the test's exe, so starting it fails and the launcher says so.
-            Assert.Contains("\tprocess stopped due to \t", lines[start + 1]);
+            Assert.Equal("2010", File.ReadAllText(marker).Trim());
         }
+
+        [Fact]
+        public void InstalledHiveStartsTheInstallerOfItsVersion()
+        {
+            // The launcher looks for the hive by its Windows path, a file name in the working folder here.
+            string hive = "/C:\\Program Files\\Common Files\\Microsoft Shared\\Web Server Extensions\\15\\ISAPI\\Microsoft.SharePoint.dll";
+            close(creat(hive, Convert.ToInt32("644", 8)));
+            try
+            {
+                using (PlatformSupport form = new PlatformSupport())
+                {
+                    form.SharePointLoad();
+                }
+            }
+            finally
+            {
+                unlink(hive);
+            }
+
+            Assert.Equal("2013", File.ReadAllText(marker).Trim());
+        }
+    }
+
+    [CollectionDefinition("Part009 working folder", DisableParallelization = true)]
+    public class WorkingFolderCollection
+    {
     }
 }
