@@ -2,6 +2,7 @@ Imports System.Collections.Generic
 Imports System.Reflection
 Imports System.Windows.Forms
 Imports Pelvera.Office.Application.UI
+Imports Pelvera.SPInsight.Core.Models.DataModels
 
 Namespace Part006
 
@@ -58,16 +59,27 @@ Namespace Part006
 
         <Fact>
         Public Sub RemoveDataDeletesTheAgentFolderAndLeavesTheOthers()
-            ' The wizard names its folder by a Windows path; under Mono that path is a folder name
-            ' in the current directory, so the test points it at a folder of its own.
+            ' The wizard starts on the desktop with its log open; a folder of the test's own stands
+            ' for the desktop, holding the agent's folder as the agent makes it there.
             Dim workFolder As String = Path.Combine(Path.GetTempPath(), "Part006-" & Guid.NewGuid().ToString("N"))
-            Dim agentFolder As String = Path.Combine(workFolder, "C:\\Users\\Public\\Documents\Dockit SharePoint Manager Service")
+            Dim agentFolder As String = Path.Combine(workFolder, "Dockit SharePoint Manager Service")
             Dim otherFolder As String = Path.Combine(workFolder, "Other Application")
             Directory.CreateDirectory(Path.Combine(agentFolder, "Trigger"))
             Directory.CreateDirectory(otherFolder)
             Dim previousDirectory As String = Environment.CurrentDirectory
+            Dim previousDesktop As String = Environment.GetEnvironmentVariable("XDG_DESKTOP_DIR")
+            ' The service's database, on the SQL Server stand-in, under a name of the test's own.
+            Dim database As String = "Data Source=127.0.0.1,14330;Initial Catalog=Part006_" & Guid.NewGuid().ToString("N").Substring(0, 8) & ";User ID=sa;Password=sa"
+            Global.My.MySettings.Default("DatabaseConnectionString") = database
+            Using context As New SharePointContext(database)
+                context.Jobs.Add(New Job With {.JobName = "Farm Inventory", .JobType = "T101", .JobStatus = "Completed", .TaskName = "", .JobStarted = DateTime.Now})
+                context.SaveChanges()
+            End Using
             Try
-                Environment.CurrentDirectory = workFolder
+                Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", workFolder)
+                Dim onStartup As MethodInfo = GetType(Microsoft.VisualBasic.ApplicationServices.WindowsFormsApplicationBase).GetMethod("OnStartup", BindingFlags.Instance Or BindingFlags.NonPublic)
+                Dim startup As New Microsoft.VisualBasic.ApplicationServices.StartupEventArgs(New ObjectModel.ReadOnlyCollection(Of String)(New String() {}))
+                Assert.True(CBool(onStartup.Invoke(Global.My.MyProject.Application, New Object() {startup})))
                 Dim settings As New TaskCleaner.CleanupSettings()
                 settings.CleanupWorkerFiles = True
                 Dim view As New UninstallWizard.Views.CleanupProcessView("CleanupProcess", settings, Me)
@@ -76,7 +88,11 @@ Namespace Part006
 
                 Assert.False(Directory.Exists(agentFolder))
                 Assert.True(Directory.Exists(otherFolder))
+                Using context As New SharePointContext(database)
+                    Assert.Equal(0, context.Jobs.Count())
+                End Using
             Finally
+                Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", previousDesktop)
                 Environment.CurrentDirectory = previousDirectory
                 Directory.Delete(workFolder, True)
             End Try
