@@ -1,83 +1,74 @@
 Imports System.Net
 Imports System.Reflection
-Imports System.ServiceModel
 Imports System.Threading
 Imports Launcher
+Imports Microsoft.SharePoint.Administration
 Imports Pelvera.SPInsight.Core
-Imports Pelvera.SPInsight.Core.Communication
 Imports Pelvera.SPInsight.Core.Models
 Imports Pelvera.SPInsight.Core.Models.DataModels
 
 Namespace Part004
 
-    ''' <summary>An agent on a loopback port: keeps the request and answers "Completed" through the client's callback.</summary>
-    <ServiceBehavior(InstanceContextMode:=InstanceContextMode.Single, ConcurrencyMode:=ConcurrencyMode.Multiple)>
-    Public Class LoopbackAgent
-        Implements IBroadcastService
-
-        Public Request As String
-        Public ReadOnly Answered As New ManualResetEventSlim(False)
-
-        Public Sub ProcessMessage(ByVal data As System.IO.Stream) Implements IBroadcastService.ProcessMessage
-            Request = New System.IO.StreamReader(data).ReadToEnd()
-            Dim jobId As String = XElement.Parse(Request).Element("Header").Element("JobId").Value
-            Dim answer As String = "<Data><Scope>Completed</Scope><JobId>" & jobId & "</JobId><ReportName>Snapshot</ReportName></Data>"
-            Dim callback As IBroadcastServiceCallback = OperationContext.Current.GetCallbackChannel(Of IBroadcastServiceCallback)()
-            ThreadPool.QueueUserWorkItem(Sub(state)
-                                             callback.OnNotificationSend(New System.IO.MemoryStream(System.Text.Encoding.UTF8.GetBytes(answer)))
-                                             Answered.Set()
-                                         End Sub)
-        End Sub
-
-        Public Function IsAgentAvailable() As Boolean Implements IBroadcastService.IsAgentAvailable
-            Return True
-        End Function
-
-        Public Function GetAgentDetails() As Dictionary(Of String, String) Implements IBroadcastService.GetAgentDetails
-            Return New Dictionary(Of String, String)()
-        End Function
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-        End Sub
+    ''' <summary>The runner's tests share its static state and the SharePoint stand-in's farm: they run alone.</summary>
+    <CollectionDefinition("Part004 task starter", DisableParallelization:=True)>
+    Public Class TaskStarterCollection
     End Class
 
     ''' <summary>
-    ''' A snapshot task (T101) run by its window's worker, behind the licence check, as Main leaves it:
-    ''' the request the worker writes reaches an agent over WCF and the agent's answer goes back
-    ''' through the callback channel. Needs a display (xvfb-run).
+    ''' A snapshot task (T101) run as Main runs it once the licence check has passed: the Jobs row,
+    ''' the window's worker sending the request to the agent (005's BroadcastService on a loopback
+    ''' port, on a farm in the SharePoint stand-in), and the agent's answers imported by the
+    ''' client's callback. Needs a display (xvfb-run) and the SQL Server stand-in on 127.0.0.1,14330.
     ''' </summary>
     <Collection("Part004 task starter")>
     Public Class SnapshotRunTests
 
+        Private Const FarmXml As String =
+            "<Farm Name='RunnerFarm'><Server Name='SP01' Role='SingleServerFarm' />" &
+            "<CentralAdministration Url='http://ca:2013'><Site Url='/' Title='Central Administration' Owner='CORP\admin' /></CentralAdministration>" &
+            "<WebApplication Name='Portal' Url='http://portal'><ContentDatabase Name='WSS_Content' Server='SQL01' />" &
+            "  <Site Url='/' Title='Home' Owner='CORP\admin'><User Login='CORP\ann' Name='Ann' />" &
+            "    <List Title='Docs' Template='DocumentLibrary'><File Name='plan.docx' Size='2048' /></List>" &
+            "    <Web Url='team' Title='Team'><List Title='Tasks' Template='Tasks'><Item Title='Review' /></List></Web>" &
+            "  </Site>" &
+            "  <Site Url='/sites/hr' Title='HR' Owner='CORP\admin'><List Title='Forms' Template='DocumentLibrary' /></Site>" &
+            "</WebApplication>" &
+            "<WebApplication Name='MySites' Url='http://my'><Site Url='/' Title='My' Owner='CORP\admin' /></WebApplication>" &
+            "</Farm>"
+
         <Fact>
-        Public Sub SnapshotRequestReachesTheAgentAndItsAnswerComesBack()
+        Public Sub SnapshotOfTheFarmIsImportedAndTheJobCompletes()
             Dim taskName As String = "Part004 Run " & Guid.NewGuid().ToString("N")
             ConfigurationSettings._filePath = TaskManagerBase.ConfigFolderPath
             Dim configFile As String = System.IO.Path.Combine(TaskManagerBase.ConfigFolderPath, "ConfigurationSettings.xml")
-            Dim createdConfig As Boolean = Not System.IO.File.Exists(configFile)
-            If createdConfig Then
-                ' No database here: a closed loopback port, so the saves the run attempts fail (this takes about a minute)
-                Dim configuration As New ConfigurationSettings()
-                configuration.SourceSQL.ServerName = "127.0.0.1,1"
-                configuration.SourceSQL.DatabaseName = "SPInsight004"
-                Assert.True(configuration.Save())
-            End If
+            Dim savedConfig As String = If(System.IO.File.Exists(configFile), System.IO.File.ReadAllText(configFile), Nothing)
+            Dim configuration As New ConfigurationSettings()
+            configuration.SourceSQL.ServerName = "127.0.0.1,14330"
+            configuration.SourceSQL.DatabaseName = "SPInsight004_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+            configuration.SourceSQL.AuthenticationMode = "SQL Server Authentication"
+            configuration.SourceSQL.Username = "sa"
+            Assert.True(ProfileManagerBase.AddProfile("sa", "StandIn#1"))
+            Assert.True(configuration.Save())
+            Dim connectionString As String = New DBConnectionString().GetConnectionString()
+
+            SPFarm.Local = FarmLoader.Load(XDocument.Parse(FarmXml))
             Dim listener As New Sockets.TcpListener(IPAddress.Loopback, 0)
             listener.Start()
             Dim port As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
             listener.Stop()
-            Dim agent As New LoopbackAgent()
-            Dim host As New ServiceHost(agent)
-            host.AddServiceEndpoint(GetType(IBroadcastService), New NetTcpBinding(), String.Format("net.tcp://127.0.0.1:{0}/BroadcastService/", port))
-            host.Open()
+            ' The agent opens its endpoint as ServiceInitializer does, on a thread of its own: the
+            ' service type on a base address
+            Dim host As New System.ServiceModel.ServiceHost(GetType(BririVan.BroadcastService), New Uri(String.Format("net.tcp://localhost:{0}/BroadcastService/", port)))
+            Dim agentStart As New Thread(Sub() host.Open())
+            agentStart.Start()
+            agentStart.Join()
             Try
                 Dim settings As TaskSettings = TaskSettings.CreateInstance("", "T101")
                 settings.TaskName = taskName
                 settings.SourceTaskName = taskName
-                settings.SourceSite.Scope = 2
-                settings.SourceSite.URL = "http://sharepoint.local/sites/demo"
-                settings.jobType = "SnapShot-Web"
-                settings.SourceAgent.AgentName = "127.0.0.1"
+                settings.SourceSite.Scope = 0
+                settings.SourceSite.URL = "http://portal"
+                settings.SourceAgent.AgentName = "localhost"
                 settings.SourceAgent.AgentPortNumber = port.ToString()
                 settings.TaskType = "T101"
                 settings.InventoryCustomization.Settings = "Full"
@@ -89,38 +80,44 @@ Namespace Part004
                 TaskStarter.JobIds.Clear()
                 TaskStarter.TaskHistoryPath = String.Format("{0}\{1}\{2:yyyyMMdd-HHmmss}", TaskManagerBase.TaskHistoryFolderPath, taskName, TaskStarter.StartTime)
                 TaskStarter.TaskRunFolder = String.Format("{0}\{1:yyyyMMdd-HHmmss}", taskName, TaskStarter.StartTime)
-                ' The history row that UpdateTaskHistory adds once the Jobs row is saved
-                Dim jobId As Integer = 7
-                TaskStarter.JobIds.Add(jobId)
                 System.IO.Directory.CreateDirectory(TaskStarter.TaskHistoryPath)
-                Using history As New TaskHistoryBase(taskName, "T101", System.IO.Path.Combine(TaskStarter.TaskHistoryPath, "TaskHistory.xml"))
-                    history.TaskHistoryTable.Rows.Add(taskName, "T101", TaskStarter.StartTime, TaskStarter.StartTime, "Terminated abnormally", "", False, True, jobId.ToString(), TaskStarter.TaskRunFolder)
-                    history.SaveHistory()
-                End Using
+                TaskStarter.UpdateTaskHistory("Terminated abnormally", False)
+                Dim jobId As Integer = Assert.Single(TaskStarter.JobIds)
                 TaskStarter.Credentials = CredentialCache.DefaultCredentials
 
                 ' The window's TaskStart, which its Load calls once the hub is connected; the window's
-                ' thread keeps pumping messages while the worker runs
+                ' thread keeps pumping messages while the worker runs and the answers come in
+                Dim job As Job = Nothing
                 Using taskForm As System.Windows.Forms.Form = TaskStarter.CreateTaskForm("T101")
                     Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
                     taskForm.GetType().GetMethod("TaskStart", flags).Invoke(taskForm, Nothing)
                     Dim worker As Thread = CType(taskForm.GetType().GetField("m_TaskRunnerThread", flags).GetValue(taskForm), Thread)
-                    Dim deadline As Date = Now.AddSeconds(120)
-                    While worker.IsAlive AndAlso Now < deadline
+                    Dim deadline As Date = Now.AddSeconds(180)
+                    Do
                         System.Windows.Forms.Application.DoEvents()
-                        Thread.Sleep(20)
-                    End While
+                        Thread.Sleep(200)
+                        Using context As New SharePointContext(connectionString)
+                            job = context.Jobs.AsNoTracking().Single(Function(j) j.uniqueId = jobId)
+                        End Using
+                    Loop Until (Not worker.IsAlive AndAlso job.Status = TaskStatus.Completed) OrElse Now > deadline
                 End Using
 
-                Assert.True(agent.Answered.Wait(TimeSpan.FromSeconds(10)))
-                Dim job As XElement = XElement.Parse(agent.Request).Element("Body").Element("Job")
-                Assert.Equal("Get-SnapshotWeb", job.Attribute("Name").Value)
-                Assert.Equal("http://sharepoint.local/sites/demo", job.Attribute("SiteURL").Value)
-                Assert.Equal(jobId.ToString(), XElement.Parse(agent.Request).Element("Header").Element("JobId").Value)
+                Assert.Equal("Completed", job.JobStatus)
+                Assert.Equal(TaskStatus.Completed, job.Status)
+                Using context As New SharePointContext(connectionString)
+                    Dim applications As List(Of String) = context.WebApplications.Where(Function(w) w.JobId = jobId).Select(Function(w) w.Title).ToList()
+                    Assert.Contains("Portal", applications)
+                    Assert.Contains("MySites", applications)
+                    Assert.Equal(3, context.SiteCollections.Where(Function(s) s.JobId = jobId AndAlso Not s.url.StartsWith("http://ca")).Count())
+                    Assert.Contains("http://portal/team", context.Webs.Where(Function(w) w.JobId = jobId).Select(Function(w) w.Url).ToList())
+                    Dim lists As List(Of String) = context.Lists.Where(Function(l) l.JobId = jobId).Select(Function(l) l.Title).ToList()
+                    Assert.Contains("Tasks", lists)
+                    Assert.Contains("Forms", lists)
+                End Using
 
             Finally
                 host.Abort()
-                If createdConfig Then System.IO.File.Delete(configFile)
+                If savedConfig Is Nothing Then System.IO.File.Delete(configFile) Else System.IO.File.WriteAllText(configFile, savedConfig)
                 For Each folder As String In New String() {System.IO.Path.Combine(TaskManagerBase.TasksFolderPath, taskName), System.IO.Path.Combine(TaskManagerBase.TaskHistoryFolderPath, taskName)}
                     If System.IO.Directory.Exists(folder) Then System.IO.Directory.Delete(folder, True)
                 Next
