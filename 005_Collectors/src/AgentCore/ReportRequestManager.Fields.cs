@@ -179,7 +179,7 @@ namespace AgentCore
         internal ulong ProcessedWebCount { get { return xe2MS; } }
         internal ulong ProcessedListCount { get { return xWpNE; } }
         internal ulong Items { get { return iq; } set { iq = value; } }
-        internal ulong CollectedItems { get { return iq; } set { iq = value; } }
+        internal float CollectedItems { get { return iq; } set { iq = (ulong)value; } }
 
         internal List<string> Scope { get { return Settings; } }
         internal List<string> Fullscan { get { return Settings; } }
@@ -231,7 +231,7 @@ namespace AgentCore
         internal string JobTemplate { get { return jobType; } }
         internal ulong ProcessedListItemsCount { get { return iq; } set { iq = value; } }
         internal ulong ProcessedListsCount { get { return xWpNE; } set { xWpNE = value; } }
-        internal ulong RowCount { get { return VzurA; } set { VzurA = value; } }
+        internal double RowCount { get { return VzurA; } set { VzurA = (ulong)value; } }
         internal double SiteProgressCount { get { return TaLl; } set { TaLl = value; } }
         internal string DirectoryServerConnectOption { get { return directoryServerName; } }
         internal bool NonroleBasedpermissionsOnly;

@@ -97,9 +97,8 @@ namespace DataCollection
                             {
                                 try
                                 {
-                                    // Both operands appear to be integers here, so the division
-                                    // truncates before multiplying: 5 of 20 items gives 0, not 25,
-                                    // and only a complete count gives 100.
+                                    // CollectedItems is a float, so 5 of 20 items gives 25; where no
+                                    // count was taken (TotalCount 0) it is infinite or NaN, and nothing throws.
                                     _SPDSCManager.Progress = (_SPDSCManager.CollectedItems / TotalCount) * 100;
 
                                     using (SiteProgress status = new SiteProgress())

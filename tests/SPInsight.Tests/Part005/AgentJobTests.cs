@@ -88,14 +88,15 @@ namespace SPInsight.Tests.Part005
         }
 
         [Fact]
-        public void GetWebApplication_sends_the_requested_web_application()
+        public void GetWebApplication_sends_the_requested_web_application_down_to_its_list_items()
         {
             List<XElement> messages = Run("<AgentMessage><Job Name='Get-WebApplication' SiteURL='http://intranet' /><JobId>9</JobId><User>1</User>" +
-                "<Scope>WebApplication</Scope><Settings>Full</Settings><JobType>FullInventory</JobType></AgentMessage>");
+                "<Scope>Full</Scope><Settings>Full</Settings><JobType>FullInventory</JobType></AgentMessage>");
 
             XElement data = DataOf(messages, "WebApplication");
             Assert.NotNull(data);
             Assert.Contains("IntranetPool", data.ToString());
+            Assert.Contains(messages, m => (string)m.Element("Scope") == "ListItem" && m.ToString().Contains("Budget.xlsx"));
         }
 
         [Fact]
