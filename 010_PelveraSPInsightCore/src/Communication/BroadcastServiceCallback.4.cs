@@ -301,10 +301,9 @@ namespace Pelvera.SPInsight.Core.Communication
                                             {
                                                 // ToList loads every List row into memory before
                                                 // filtering, so the lookup cost grows with the size
-                                                // of the table. The match requires both uniqueId
-                                                // equal to the job id and the same ListId. Find
-                                                // returns the first match only.
-                                                ctxList = (ctx.Lists.ToList()).Find(m => m.uniqueId == jobid && m.ListId == listId);
+                                                // of the table. The match requires the same job and
+                                                // the same ListId. Find returns the first match only.
+                                                ctxList = (ctx.Lists.ToList()).Find(m => m.JobId == jobid && m.ListId == listId);
                                                 if (ctxList != null)
                                                 {
                                                     // This adds to the navigation collection of the
