@@ -375,7 +375,7 @@ namespace Pelvera.SPInsight.Resources
                             Home.contextPage.newReport.newNavigation.SelectedIndex = 5;
                             if (Home.contextPage.newReport.migration == null)
                             {
-                                Home.contextPage.newReport.migration = new MigrationPlanning(Home.contextPage.newReport, Home.contextPage.newReport.reportPanel, Home.contextPage.newReport.reportContext);
+                                Home.contextPage.newReport.migration = new Pages.MigrationPlanning(Home.contextPage.newReport, Home.contextPage.newReport.reportPanel, Home.contextPage.newReport.reportContext);
                                 Home.contextPage.newReport.newReportFrame.NavigationService.Navigate(Home.contextPage.newReport.migration);
                             }
                             RemoveBreadCrumbItem();

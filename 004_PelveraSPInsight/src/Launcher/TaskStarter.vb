@@ -315,8 +315,23 @@ Module TaskStarter
 
                         End Try
 
-                        Dim taskForm As Form = CreateTaskForm(TaskType)
-                        If Not taskForm Is Nothing Then System.Windows.Forms.Application.Run(taskForm)
+                        If TaskType = "T101" Then
+                            System.Windows.Forms.Application.Run(New Pelvera.SPInsight.MainForm())
+                        ElseIf TaskType = "T106" Then
+                            System.Windows.Forms.Application.Run(New Pelvera.SPInsight.AuditReportsForm())
+                        ElseIf TaskType = "T107" Then
+                            System.Windows.Forms.Application.Run(New Pelvera.SPInsight.SecurityReportsForm())
+                        ElseIf TaskType = "T108" Then
+                            System.Windows.Forms.Application.Run(New Pelvera.SPInsight.UsageReportsForm())
+                        ElseIf TaskType = "T109" Then
+                            System.Windows.Forms.Application.Run(New Pelvera.SPInsight.PolicyReportsForm())
+                        ElseIf TaskType = "T110" Then
+                            System.Windows.Forms.Application.Run(New Pelvera.SPInsight.ConfigurationReportsForm())
+                        ElseIf TaskType = "T111" Then
+                            System.Windows.Forms.Application.Run(New Pelvera.SPInsight.MigrationPlanning())
+                        Else
+                            System.Windows.Forms.Application.Run(New Pelvera.SPInsight.LiveCompareTaskRunnerForm())
+                        End If
 
                         If Not LoginDialog Is Nothing Then
 
@@ -352,29 +367,6 @@ Module TaskStarter
             ErrorLog.CloseErrorLogWriter(LogWriter)
         End Try
     End Sub
-
-    ' The task window for a task type
-    Friend Function CreateTaskForm(ByVal taskType As String) As Form
-        If taskType = "T101" Then
-            Return New Pelvera.SPInsight.MainForm()
-        ElseIf taskType = "T106" Then
-            LogWriter.WriteToLog("Startup", "Main", TaskName, TaskType, "No task window exists for this task type")
-            Return Nothing
-        ElseIf taskType = "T107" Then
-            Return New Pelvera.SPInsight.SecurityReportsForm()
-        ElseIf taskType = "T108" Then
-            Return New Pelvera.SPInsight.UsageReportsForm()
-        ElseIf taskType = "T109" Then
-            Return New Pelvera.SPInsight.PolicyReportsForm()
-        ElseIf taskType = "T110" Then
-            Return New Pelvera.SPInsight.ConfigurationReportsForm()
-        ElseIf taskType = "T111" Then
-            LogWriter.WriteToLog("Startup", "Main", TaskName, TaskType, "No task window exists for this task type")
-            Return Nothing
-        Else
-            Return New Pelvera.SPInsight.LiveCompareTaskRunnerForm()
-        End If
-    End Function
 
     Private Function ApplyArguments(ByVal args As String()) As Boolean
         If args.Length = 2 Then
@@ -471,8 +463,7 @@ Module TaskStarter
     ' Conditions: 
     ' No args need to be set 
     ' will check about parameters
-    Friend Function ParseCommandLineOptions(Optional ByVal commandLineArgs As String() = Nothing) As Boolean
-        If commandLineArgs Is Nothing Then commandLineArgs = Environment.GetCommandLineArgs()
+    Private Function ParseCommandLineOptions() As Boolean
 
         ' Key values when promoting to job task
         UserAccount = System.Environment.UserDomainName.ToString() & "\" & Environment.UserName.ToString
@@ -480,9 +471,9 @@ Module TaskStarter
 
         Dim taskNameRetrieved As Boolean = False
 
-        If commandLineArgs.Length >= 2 Or commandLineArgs.Length <= 9 Then
+        If Environment.GetCommandLineArgs().Length >= 2 Or Environment.GetCommandLineArgs().Length <= 9 Then
 
-            Dim numberOfArguments As Integer = commandLineArgs.Length
+            Dim numberOfArguments As Integer = Environment.GetCommandLineArgs().Length
 
             ' Do not see job scheduler to have validation for user input
             ' Parameters come from the determinant XML file  which will have fixed structure
@@ -490,7 +481,7 @@ Module TaskStarter
             Dim cmdLineArgIsPassword As TriState = Microsoft.VisualBasic.TriState.UseDefault
             Dim skipExeName As Boolean = True
             Dim inputVal As String
-            For Each inputVal In commandLineArgs
+            For Each inputVal In Environment.GetCommandLineArgs()
                 inputVal = inputVal.Trim()
 
                 If skipExeName Then

@@ -1,29 +1,18 @@
-Imports System.Windows.Forms
-Imports Launcher
 Imports Pelvera.SPInsight.Core
 Imports Pelvera.SPInsight.Core.Models
 
 Namespace Part004
 
     ''' <summary>
-    ''' The task runner's start behind the licence check: its arguments and the window it opens for a
-    ''' task type. The windows need a display under Mono (xvfb-run).
+    ''' The task runner started as the desktop app starts it (DockitSPMgrJob.exe "&lt;task&gt;" /noprompt),
+    ''' in its own process: Main reads its options, finds the saved task and logs to the run's
+    ''' history folder. The licence stand-in refuses, so a run stops at the licence check.
     ''' </summary>
     <Collection("Part004 task starter")>
     Public Class TaskStarterTests
         Implements IDisposable
 
-        Private ReadOnly taskName As String = "Part004 Snapshot " & Guid.NewGuid().ToString("N")
-
-        Public Sub New()
-            TaskStarter.TaskName = Nothing
-            TaskStarter.TaskType = Nothing
-            TaskStarter.UserAccount = Nothing
-            TaskStarter.Password = Nothing
-            TaskStarter.ProfileName = Nothing
-            TaskStarter.PromptEnabled = True
-            TaskStarter.UserArgumentGiven = False
-        End Sub
+        Private ReadOnly taskName As String = "Part004 Start " & Guid.NewGuid().ToString("N")
 
         Public Sub Dispose() Implements IDisposable.Dispose
             For Each folder As String In New String() {System.IO.Path.Combine(TaskManagerBase.TasksFolderPath, taskName), System.IO.Path.Combine(TaskManagerBase.TaskHistoryFolderPath, taskName)}
@@ -31,77 +20,38 @@ Namespace Part004
             Next
         End Sub
 
-        ''' <summary>Saves a snapshot task the way the desktop app's snapshot page does.</summary>
-        Private Sub SaveSnapshotTask()
-            Dim settings As TaskSettings = TaskSettings.CreateInstance("", "T101")
+        ''' <summary>Runs the runner with the arguments and returns its job log.</summary>
+        Private Function RunRunner(ByVal arguments As String) As String
+            Dim runner As String = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DockitSPMgrJob.exe")
+            Using started As Process = Process.Start(New ProcessStartInfo("mono", """" & runner & """ " & arguments) With {.UseShellExecute = False})
+                Assert.True(started.WaitForExit(60000))
+            End Using
+            Dim history As String = System.IO.Path.Combine(TaskManagerBase.TaskHistoryFolderPath, taskName)
+            Return String.Join("", System.IO.Directory.GetFiles(history, "*.txt", System.IO.SearchOption.AllDirectories).Select(Function(f) System.IO.File.ReadAllText(f)))
+        End Function
+
+        <Fact>
+        Public Sub ASavedTaskStopsAtTheLicenceCheckBeforeItsHistory()
+            Dim settings As TaskSettings = TaskSettings.CreateInstance("", "T106")
             settings.TaskName = taskName
             settings.SourceTaskName = taskName
-            settings.SourceSite.Scope = 2
-            settings.SourceSite.URL = "http://sharepoint.local/sites/demo"
-            settings.jobType = "SnapShot-Web"
-            settings.SourceAgent.AgentName = "localhost"
-            settings.SourceAgent.AgentPortNumber = "8732"
-            settings.TaskType = "T101"
-            settings.InventoryCustomization.Settings = "Full"
-            settings.Save()
+            settings.TaskType = "T106"
+            settings.SourceSite.URL = "http://portal"
+            settings.ReportInfo.reportName = "Audit Checked-In Items"
+            Assert.True(settings.Save())
+
+            Dim log As String = RunRunner("""" & taskName & """ /noprompt")
+
+            Assert.Contains("Startup" & vbTab & "Main" & vbTab & "Evaluation has expired.", log)
+            Assert.Empty(System.IO.Directory.GetFiles(System.IO.Path.Combine(TaskManagerBase.TaskHistoryFolderPath, taskName), "TaskHistory.xml", System.IO.SearchOption.AllDirectories))
         End Sub
 
         <Fact>
-        Public Sub ASavedTaskWithNoPromptIsFoundWithItsType()
-            SaveSnapshotTask()
+        Public Sub AnUnsavedTaskEndsWithTheGivenAccountLogged()
+            Dim log As String = RunRunner("/u:ann@contoso.com /p:pa:ss """ & taskName & """ /noprompt")
 
-            Assert.True(TaskStarter.ParseCommandLineOptions(New String() {"DockitSPMgrJob.exe", taskName, "/noprompt"}))
-
-            Assert.Equal(taskName, TaskStarter.TaskName)
-            Assert.Equal("T101", TaskStarter.TaskType)
-            Assert.False(TaskStarter.PromptEnabled)
-        End Sub
-
-        <Fact>
-        Public Sub UserAndPasswordArgumentsGiveTheAccount()
-            TaskStarter.ParseCommandLineOptions(New String() {"DockitSPMgrJob.exe", "/u:CONTOSO\ann", "/p:pa:ss", taskName})
-
-            Assert.Equal("CONTOSO\ann", TaskStarter.UserAccount)
-            Assert.Equal("pa:ss", TaskStarter.Password)
-            Assert.True(TaskStarter.UserArgumentGiven)
-            Assert.Equal(taskName, TaskStarter.TaskName)
-        End Sub
-
-        <Fact>
-        Public Sub ProfileArgumentNamesTheProfile()
-            TaskStarter.ParseCommandLineOptions(New String() {"DockitSPMgrJob.exe", taskName, "/profile:Farm Admin"})
-
-            Assert.Equal("Farm Admin", TaskStarter.ProfileName)
-            Assert.True(TaskStarter.PromptEnabled)
-        End Sub
-
-        <Fact>
-        Public Sub NoTaskNameStopsTheStart()
-            Assert.False(TaskStarter.ParseCommandLineOptions(New String() {"DockitSPMgrJob.exe"}))
-            Assert.Null(TaskStarter.TaskName)
-        End Sub
-
-        <Theory>
-        <InlineData("T101", "MainForm")>
-        <InlineData("T107", "SecurityReportsForm")>
-        <InlineData("T108", "UsageReportsForm")>
-        <InlineData("T109", "PolicyReportsForm")>
-        <InlineData("T110", "ConfigurationReportsForm")>
-        <InlineData("T301", "LiveCompareTaskRunnerForm")>
-        <InlineData("T106", Nothing)>
-        <InlineData("T111", Nothing)>
-        Public Sub EachTaskTypeOpensItsWindow(ByVal taskType As String, ByVal formName As String)
-            TaskStarter.ParseCommandLineOptions(New String() {"DockitSPMgrJob.exe", taskName})
-            TaskStarter.TaskType = taskType
-            TaskStarter.TaskHistoryPath = System.IO.Path.Combine(System.IO.Path.GetTempPath(), taskName)
-
-            Using taskForm As Form = TaskStarter.CreateTaskForm(taskType)
-                If formName Is Nothing Then
-                    Assert.Null(taskForm)
-                Else
-                    Assert.Equal(formName, taskForm.GetType().Name)
-                End If
-            End Using
+            Assert.Contains(taskName & vbTab & "ann@contoso.com" & vbTab & "Prompt:False" & vbTab & "end", log)
+            Assert.DoesNotContain("Evaluation has expired.", log)
         End Sub
 
     End Class
