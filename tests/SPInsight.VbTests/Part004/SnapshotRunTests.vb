@@ -75,7 +75,9 @@ Namespace Part004
                 settings.Save()
 
                 ' What Main does once the licence check has passed
-                Assert.True(TaskStarter.ParseCommandLineOptions(New String() {"DockitSPMgrJob.exe", taskName, "/noprompt"}))
+                TaskStarter.TaskName = taskName
+                TaskStarter.PromptEnabled = False
+                TaskStarter.RetrieveTaskType()
                 TaskStarter.StartTime = Now
                 TaskStarter.JobIds.Clear()
                 TaskStarter.TaskHistoryPath = String.Format("{0}\{1}\{2:yyyyMMdd-HHmmss}", TaskManagerBase.TaskHistoryFolderPath, taskName, TaskStarter.StartTime)
@@ -88,7 +90,7 @@ Namespace Part004
                 ' The window's TaskStart, which its Load calls once the hub is connected; the window's
                 ' thread keeps pumping messages while the worker runs and the answers come in
                 Dim job As Job = Nothing
-                Using taskForm As System.Windows.Forms.Form = TaskStarter.CreateTaskForm("T101")
+                Using taskForm As System.Windows.Forms.Form = New Pelvera.SPInsight.MainForm()
                     Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
                     taskForm.GetType().GetMethod("TaskStart", flags).Invoke(taskForm, Nothing)
                     Dim worker As Thread = CType(taskForm.GetType().GetField("m_TaskRunnerThread", flags).GetValue(taskForm), Thread)
