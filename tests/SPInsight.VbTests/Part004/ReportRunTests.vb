@@ -1,6 +1,5 @@
 Imports System.Net
 Imports System.Reflection
-Imports System.ServiceModel
 Imports System.Threading
 Imports Launcher
 Imports Microsoft.SharePoint.Administration
