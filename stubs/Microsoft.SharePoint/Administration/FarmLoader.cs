@@ -99,6 +99,7 @@ namespace Microsoft.SharePoint.Administration
         static void LoadWebApplication(SPWebApplication app, XElement w)
         {
             if (A(w, "Id") != null) app.Id = new Guid(A(w, "Id"));
+            app.IisSettings[SPUrlZone.Default].PreferredInstanceId = int.Parse(A(w, "IisSiteId", "0"));
             if (A(w, "ApplicationPool") != null) app.ApplicationPool = new SPApplicationPool(A(w, "ApplicationPool")) { Username = A(w, "ApplicationPoolAccount") };
             foreach (XElement u in w.Elements("AlternateUrl"))
             {
@@ -106,6 +107,7 @@ namespace Microsoft.SharePoint.Administration
                 app.AlternateUrls.Add(new SPAlternateUrl(A(u, "Url"), zone));
                 if (!app.IisSettings.ContainsKey(zone)) app.IisSettings[zone] = new SPIisSettings(app.Name + " (" + zone + ")", new Uri(A(u, "Url")));
                 app.IisSettings[zone].AllowAnonymous = B(u, "AllowAnonymous");
+                app.IisSettings[zone].PreferredInstanceId = int.Parse(A(u, "IisSiteId", "0"));
             }
             foreach (XElement p in w.Elements("ManagedPath"))
                 if (!app.Prefixes.Contains(A(p, "Name"))) app.Prefixes.Add(A(p, "Name"), En(p, "Type", SPPrefixType.WildcardInclusion));
@@ -159,7 +161,7 @@ namespace Microsoft.SharePoint.Administration
                     Event = En(a, "Event", SPAuditEventType.View),
                     EventName = A(a, "EventName"),
                     ItemType = En(a, "ItemType", SPAuditItemType.Document),
-                    ItemId = A(a, "ItemId") == null ? Guid.NewGuid() : new Guid(A(a, "ItemId")),
+                    ItemId = A(a, "ItemId") == null ? ObjectAt(site, A(a, "DocLocation", "")) : new Guid(A(a, "ItemId")),
                     DocLocation = A(a, "DocLocation", ""),
                     UserId = user == null ? -1 : user.ID,
                     Occurred = DateTime.TryParse(A(a, "Occurred", ""), System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.AdjustToUniversal, out occurred) ? occurred : DateTime.UtcNow,
@@ -171,8 +173,24 @@ namespace Microsoft.SharePoint.Administration
             }
         }
 
+        /// <summary>The id of the web, list or file at a site-relative location (as audit entries name them).</summary>
+        static Guid ObjectAt(SPSite site, string location)
+        {
+            string path = "/" + location;
+            foreach (SPWeb w in site.AllWebs)
+            {
+                if (string.Equals(w.ServerRelativeUrl, SPSite.NormalizePath(path), StringComparison.OrdinalIgnoreCase)) return w.ID;
+                SPList list = w.Lists.Cast<SPList>().FirstOrDefault(l => string.Equals(l.RootFolder.ServerRelativeUrl, path, StringComparison.OrdinalIgnoreCase));
+                if (list != null) return list.ID;
+                SPFile file = w.GetFile(path);
+                if (file.Exists) return file.UniqueId;
+            }
+            return Guid.NewGuid();
+        }
+
         static void LoadWebContent(SPWeb web, XElement e)
         {
+            if (A(e, "Author") != null) web.Author = web.EnsureUser(A(e, "Author"));
             foreach (XElement f in e.Elements("WebFeature")) web.Features.Add(new Guid(A(f, "Id")), true);
             foreach (XElement p in e.Elements("Permission"))
             {
@@ -196,6 +214,7 @@ namespace Microsoft.SharePoint.Administration
             string title = A(l, "Title");
             string url = A(l, "Url") ?? ((type == SPListTemplateType.DocumentLibrary || type == SPListTemplateType.PictureLibrary) ? title.Replace(" ", "") : "Lists/" + title.Replace(" ", ""));
             SPList list = web.Lists.Add(title, A(l, "Description", ""), url, type);
+            if (A(l, "Author") != null) list.Author = web.EnsureUser(A(l, "Author"));
             list.EnableVersioning = B(l, "Versioning");
             list.Hidden = B(l, "Hidden");
             foreach (XElement f in l.Elements("Field"))

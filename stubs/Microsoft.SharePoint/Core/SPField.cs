@@ -65,7 +65,9 @@ namespace Microsoft.SharePoint
         {
             get
             {
-                return "<Field ID=\"{" + Id + "}\" Type=\"" + SecurityElement.Escape(TypeAsString) + "\" Name=\"" + SecurityElement.Escape(InternalName)
+                // Built-in fields come from SharePoint's schema, the others from the web that made them.
+                string source = FromBaseType ? "http://schemas.microsoft.com/sharepoint/v3" : "{" + (ParentFields != null && ParentFields.Web != null ? ParentFields.Web.ID : Guid.Empty) + "}";
+                return "<Field ID=\"{" + Id + "}\" SourceID=\"" + source + "\" Type=\"" + SecurityElement.Escape(TypeAsString) + "\" Name=\"" + SecurityElement.Escape(InternalName)
                     + "\" StaticName=\"" + SecurityElement.Escape(StaticName) + "\" DisplayName=\"" + SecurityElement.Escape(Title)
                     + "\" Group=\"" + SecurityElement.Escape(Group ?? "") + "\" Required=\"" + (Required ? "TRUE" : "FALSE") + "\" Hidden=\"" + (Hidden ? "TRUE" : "FALSE") + "\" />";
             }
@@ -151,6 +153,7 @@ namespace Microsoft.SharePoint
             if (library)
             {
                 Builtin("File_x0020_Size", "File Size", SPFieldType.Lookup, true, true, "_Hidden");
+                Builtin("File_x0020_Type", "File Type", SPFieldType.Text, true, true, "_Hidden");
                 Builtin("CheckoutUser", "Checked Out To", SPFieldType.User, false, true, "_Hidden");
             }
             else Builtin("Attachments", "Attachments", SPFieldType.Attachments, false, false, "_Hidden");
@@ -274,6 +277,7 @@ namespace Microsoft.SharePoint
         {
             var system = new SPContentType("0x", "System", "_Hidden", null) { Hidden = true };
             var item = new SPContentType("0x01", "Item", "List Content Types", system);
+            item.FieldLinks.Add(new SPFieldLink(web.Fields.GetFieldByInternalName("Title")));
             var document = new SPContentType("0x0101", "Document", "Document Content Types", item);
             var folder = new SPContentType("0x0120", "Folder", "Folder Content Types", item);
             var page = new SPContentType("0x010100C568DB52D9D0A14D9B2FDCC96666E9F2007948130EC3DB064584E219954237AF39", "Page", "Publishing Content Types", document);

@@ -76,7 +76,9 @@ namespace Microsoft.SharePoint
         public DateTime Created { get; set; }
         public DateTime LastItemModifiedDate { get; set; }
         public DateTime LastItemDeletedDate { get; set; }
-        public SPUser Author { get; set; }
+        /// <summary>Who created the list; the web's author unless set.</summary>
+        public SPUser Author { get { return author ?? web.Author; } set { author = value; } }
+        SPUser author;
         public bool Hidden { get; set; }
         public bool EnableVersioning { get; set; }
         public bool EnableMinorVersions { get; set; }

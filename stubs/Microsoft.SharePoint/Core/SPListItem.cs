@@ -46,7 +46,7 @@ namespace Microsoft.SharePoint
             SPContentType ct = list.ContentTypes.Items.FirstOrDefault();
             if (type == SPFileSystemObjectType.Folder) ct = list.ParentWeb.AvailableContentTypes.FindFor("Folder") ?? ct;
             if (ct != null) { Values["ContentType"] = ct.Name; Values["ContentTypeId"] = ct.Id.ToString(); }
-            if (type == SPFileSystemObjectType.File && hasFile) file = new SPFile(this);
+            if (type == SPFileSystemObjectType.File && hasFile) { file = new SPFile(this); Values["File_x0020_Type"] = System.IO.Path.GetExtension(Name).TrimStart('.'); }
             if (type == SPFileSystemObjectType.Folder) folder = new SPFolder(list.ParentWeb, list, this, FolderUrl.TrimEnd('/') + "/" + Values["FileLeafRef"]);
         }
 

@@ -59,7 +59,7 @@ namespace Microsoft.SharePoint
             WorkflowAssociations = new SPWorkflowAssociationCollection();
             Audit = new SPAudit(site, this);
             rootFolder = new SPFolder(this, null, null, ServerRelativeUrl);
-            if (parent == null) { HasUniqueRoleAssignments = true; contentTypes.AddDefaults(); fields.AddSiteDefaults(); }
+            if (parent == null) { HasUniqueRoleAssignments = true; fields.AddSiteDefaults(); contentTypes.AddDefaults(); }
         }
 
         /// <summary>An SPWeb that does not exist (OpenWeb on an unknown URL).</summary>
@@ -87,7 +87,9 @@ namespace Microsoft.SharePoint
         public SPRegionalSettings RegionalSettings { get; set; }
         public Hashtable AllProperties { get; private set; }
         public SPPropertyBag Properties { get; private set; }
-        public SPUser Author { get; set; }
+        /// <summary>Who created the web; the site collection's owner unless set.</summary>
+        public SPUser Author { get { return author ?? site.Owner; } set { author = value; } }
+        SPUser author;
         public SPAudit Audit { get; private set; }
         public SPAlertCollection Alerts { get; private set; }
         public SPUserCustomActionCollection UserCustomActions { get; private set; }

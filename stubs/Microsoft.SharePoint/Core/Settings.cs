@@ -275,8 +275,11 @@ namespace Microsoft.SharePoint
 
     public partial class SPSite
     {
-        public int AuditLogTrimmingRetention { get; set; }
-        public bool TrimAuditLog { get; set; }
+        // Kept by the site collection, as every SPSite opened on it reads the same settings.
+        public int AuditLogTrimmingRetention { get { return S.auditLogTrimmingRetention; } set { S.auditLogTrimmingRetention = value; } }
+        public bool TrimAuditLog { get { return S.trimAuditLog; } set { S.trimAuditLog = value; } }
+        int auditLogTrimmingRetention;
+        bool trimAuditLog;
         public string AuditLogTrimmingCallout { get; set; }
         public bool AllowDesigner { get; set; } = true;
         public bool AllowMasterPageEditing { get; set; } = true;

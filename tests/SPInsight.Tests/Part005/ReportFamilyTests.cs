@@ -8,6 +8,7 @@ using System.Net.Sockets;
 using System.Xml.Linq;
 using agent::BririVan.Models;
 using Microsoft.SharePoint.Administration;
+using Pelvera.SPInsight.Core.Models.DataModels;
 using Xunit;
 
 namespace SPInsight.Tests.Part005
@@ -18,31 +19,48 @@ namespace SPInsight.Tests.Part005
     /// stand-in on 127.0.0.1, port SQLSTANDIN_PORT or 14330, started here when nothing listens).
     /// </summary>
     [Collection("Part005 farm")]
-    public class ReportFamilyTests : IDisposable
+    public class ReportFamilyTests : IClassFixture<ReportFamilyTests.ReportDatabase>
     {
-        private readonly Process server;
         private readonly string connectionString;
 
-        public ReportFamilyTests()
+        /// <summary>The report database, created once for the class as the desktop creates it: through 010's EF context.</summary>
+        public sealed class ReportDatabase : IDisposable
         {
-            string port = Environment.GetEnvironmentVariable("SQLSTANDIN_PORT") ?? "14330";
-            string master = "Data Source=127.0.0.1," + port + ";Initial Catalog=master;User ID=sa;Password=StandIn1;Pooling=false";
-            string database = "Agent005_" + Guid.NewGuid().ToString("N").Substring(0, 8);
-            connectionString = master.Replace("Initial Catalog=master", "Initial Catalog=" + database);
-            if (!Listening(int.Parse(port)))
-            {
-                string root = AppDomain.CurrentDomain.BaseDirectory;
-                while (root != null && !File.Exists(Path.Combine(root, "SPInsight.sln"))) root = Path.GetDirectoryName(root.TrimEnd(Path.DirectorySeparatorChar));
-                string dll = Path.Combine(root, "stubs", "SqlServer", "bin", "Debug", "net10.0", "SqlServer.dll");
-                string data = Path.Combine(Path.GetTempPath(), "sqlstandin005_" + Guid.NewGuid().ToString("N"));
-                server = Process.Start(new ProcessStartInfo("dotnet", "\"" + dll + "\" --port " + port + " --data \"" + data + "\"") { UseShellExecute = false, RedirectStandardOutput = true });
-                for (int i = 0; i < 100 && !Listening(int.Parse(port)); i++) System.Threading.Thread.Sleep(200);
-            }
-            Execute(master, "CREATE DATABASE [" + database + "]");
-            Execute(connectionString, "CREATE TABLE ReportBlockedFileTypes (Id int IDENTITY(1,1) PRIMARY KEY, JobId nvarchar(50), WebApplication nvarchar(255), BlockedFileTypes nvarchar(50))");
+            private readonly Process server;
+            internal readonly string ConnectionString;
 
-            string farm = AgentJobTests.FarmXml.Replace("<ContentDatabase Name='WSS_Content' Server='SQL01' />", "<ContentDatabase Name='WSS_Content' Server='SQL01' /><BlockedFileExtension Name='exe' />")
+            public ReportDatabase()
+            {
+                string port = Environment.GetEnvironmentVariable("SQLSTANDIN_PORT") ?? "14330";
+                ConnectionString = "Data Source=127.0.0.1," + port + ";Initial Catalog=Agent005_" + Guid.NewGuid().ToString("N").Substring(0, 8) + ";User ID=sa;Password=StandIn1;Pooling=false";
+                if (!Listening(int.Parse(port)))
+                {
+                    string root = AppDomain.CurrentDomain.BaseDirectory;
+                    while (root != null && !File.Exists(Path.Combine(root, "SPInsight.sln"))) root = Path.GetDirectoryName(root.TrimEnd(Path.DirectorySeparatorChar));
+                    string dll = Path.Combine(root, "stubs", "SqlServer", "bin", "Debug", "net10.0", "SqlServer.dll");
+                    string data = Path.Combine(Path.GetTempPath(), "sqlstandin005_" + Guid.NewGuid().ToString("N"));
+                    server = Process.Start(new ProcessStartInfo("dotnet", "\"" + dll + "\" --port " + port + " --data \"" + data + "\"") { UseShellExecute = false, RedirectStandardOutput = true });
+                    for (int i = 0; i < 100 && !Listening(int.Parse(port)); i++) System.Threading.Thread.Sleep(200);
+                }
+                using (SharePointContext context = new SharePointContext(ConnectionString))
+                {
+                    context.Database.Initialize(false);
+                }
+            }
+
+            public void Dispose()
+            {
+                if (server != null && !server.HasExited) server.Kill();
+            }
+        }
+
+        public ReportFamilyTests(ReportDatabase database)
+        {
+            connectionString = database.ConnectionString;
+            string farm = AgentJobTests.FarmXml.Replace("<File Name='Budget.xlsx'", "<Field Name='Department' /><File Name='Budget.xlsx'")
+                .Replace("<ContentDatabase Name='WSS_Content' Server='SQL01' />", "<ContentDatabase Name='WSS_Content' Server='SQL01' /><BlockedFileExtension Name='exe' />")
                 .Replace("<Web Url='hr'", "<Group Name='Intranet Members' Role='Contribute'><Member Login='CONTOSO\\jane' /></Group>" +
+                    "<AuditEntry Event='View' User='CONTOSO\\jane' ItemType='Document' DocLocation='Shared Documents/Budget.xlsx' Occurred='2026-06-02T08:30:00Z' />" +
                     "<List Title='Docs' Template='DocumentLibrary'><File Name='plan.docx' Size='2048' /></List><Web Url='hr'");
             SPFarm.Local = FarmLoader.Load(XDocument.Parse(farm));
             Product.IsEvalPeriodExpired = false;
@@ -70,14 +88,13 @@ namespace SPInsight.Tests.Part005
         [Fact]
         public void DetectTopSiteUsers_fills_in_the_name_and_mail_of_each_stored_user()
         {
-            Execute(connectionString, "CREATE TABLE TopUsersAndSites (JobId nvarchar(50), UserName nvarchar(255), DisplayName nvarchar(255), EMailId nvarchar(255))");
-            Execute(connectionString, "INSERT INTO TopUsersAndSites (JobId, UserName) VALUES ('22', 'CONTOSO\\jane')");
+            Execute(connectionString, "INSERT INTO TopUsersAndSites (jobID, UserName, Hits) VALUES (22, 'CONTOSO\\jane', 1)");
             string conString = ClientKey(connectionString);
 
             AgentJobTests.Run("<AgentMessage><Job Name='DetectTopSiteUsers' /><JobId>22</JobId><Url>http://intranet</Url><ConString>" + conString + "</ConString></AgentMessage>");
 
             using (SqlConnection connection = new SqlConnection(connectionString))
-            using (SqlCommand command = new SqlCommand("SELECT DisplayName + '|' + EMailId FROM TopUsersAndSites WHERE JobId = '22'", connection))
+            using (SqlCommand command = new SqlCommand("SELECT DisplayName + '|' + EMailId FROM TopUsersAndSites WHERE jobID = 22", connection))
             {
                 connection.Open();
                 Assert.Equal("Jane Doe|jane@contoso.com", command.ExecuteScalar());
@@ -87,8 +104,6 @@ namespace SPInsight.Tests.Part005
         [Fact]
         public void ConfigurationReport_stores_the_settings_of_the_web()
         {
-            CreateReportTable("ReportSiteSettings", "Web_URL", "Web_Title", "Description", "Time_Zone", "Theme", "Template", "Quick_Launch_Enabled", "Tree_View_Enabled", "RSS_Enabled", "Master_Page_Reference_Enabled", "Master_Page_URL");
-
             RunReport("Get-ConfigurationReports", "Site Settings", 1, "http://intranet");
 
             Assert.Equal(new[] { "http://intranet|Intranet Home" }, Rows("ReportSiteSettings", "Web_URL", "Web_Title"));
@@ -97,8 +112,6 @@ namespace SPInsight.Tests.Part005
         [Fact]
         public void SecurityReport_stores_the_groups_of_the_web()
         {
-            CreateReportTable("ReportSitePermissions", "Web_URL", "Web_Title", "Unique", "Unique_Ancestor", "Groups_Or_Users", "Account_Type", "Display_Name", "Description", "Group_Owner", "Permission_Levels", "Members");
-
             RunReport("Get-SecurityReports", "Site Permissions", 1, "http://intranet");
 
             Assert.Contains("http://intranet|Intranet Members|Contribute|Jane Doe", Rows("ReportSitePermissions", "Web_URL", "Groups_Or_Users", "Permission_Levels", "Members"));
@@ -107,8 +120,6 @@ namespace SPInsight.Tests.Part005
         [Fact]
         public void MigrationPlanning_stores_each_web_of_the_web_application()
         {
-            CreateReportTable("ReportSiteInventory", "SiteTitle", "SiteURL", "Description", "CreatedDate", "ModifiedDate", "Numberofcolumns", "Numberofsubwebs", "Numberoflists", "Numberofgroups", "NumberofContenttypes", "PermissionType", "PermissionLevels", "GroupsOrUsers", "DisplayName");
-
             RunReport("Get-MigrationPlanning", "Site Inventory", 3, "http://intranet");
 
             string[] webs = Rows("ReportSiteInventory", "SiteURL", "Numberofsubwebs");
@@ -119,7 +130,6 @@ namespace SPInsight.Tests.Part005
         [Fact]
         public void UsageReport_stores_the_terms_of_the_term_sets()
         {
-            CreateReportTable("ReportManagedMetadataCollection", "Web_Application", "Available_Service_Applications", "Group", "Term_Set", "Term_Level1", "Term_Level2");
             Microsoft.SharePoint.Taxonomy.TermStoreCollection.AddToFarm("Managed Metadata Service").CreateGroup("Company").CreateTermSet("Departments").CreateTerm("Finance", 1033);
 
             RunReport("Get-UsageReports", "Managed Metadata Collection", 1, "http://intranet");
@@ -130,7 +140,6 @@ namespace SPInsight.Tests.Part005
         [Fact]
         public void AuditReport_stores_the_check_in_of_the_library()
         {
-            CreateReportTable("ReportAuditCheckedInItems", "Item_URL", "Item_Type", "Item_Name", "Occurred", "Performed_By");
             using (Microsoft.SharePoint.SPSite site = new Microsoft.SharePoint.SPSite("http://intranet"))
             {
                 Microsoft.SharePoint.SPList docs = site.RootWeb.Lists["Docs"];
@@ -147,11 +156,26 @@ namespace SPInsight.Tests.Part005
         }
 
         [Fact]
+        public void Site_list_audit_and_content_type_reports_store_what_the_farm_file_holds()
+        {
+            string library = "http://intranet/Shared Documents";
+
+            RunReport("Get-UsageReports", "Site Summary", 1, "http://intranet");
+            RunReport("Get-UsageReports", "List Summary", 1, library);
+            RunReport("Get-MigrationPlanning", "List Inventory", 1, library);
+            RunReport("Get-AuditReports", "Audit Visited Items", 1, library, "<DateRange>Custom Date</DateRange><StartDate>2026-06-01</StartDate><EndDate>2026-06-30</EndDate>");
+            RunReport("Get-ConfigurationReports", "Site Content Types", 1, "http://intranet");
+
+            Assert.Equal(new[] { "http://intranet|CONTOSO\\spadmin|1" }, Rows("ReportSiteSummary", "Web_URL", "Author", "Number_Of_Sub_Webs"));
+            Assert.Equal(new[] { "http://intranet/Shared Documents|spadmin|1" }, Rows("ReportListSummary", "List_URL", "Author", "Number_Of_Items"));
+            Assert.Equal(new[] { "http://intranet/Shared Documents/Forms/AllItems.aspx|xlsx: 1; |1" }, Rows("ReportListInventory", "ListUrl", "FileType", "NumberOfColumns"));
+            Assert.Equal(new[] { "http://intranet/Shared Documents/Budget.xlsx|Document|Budget.xlsx|Jane Doe" }, Rows("ReportAuditVisitedItems", "Item_URL", "Item_Type", "Item_Name", "Performed_By"));
+            Assert.Contains("Document|Title", Rows("ReportSiteContentTypes", "Content_Type", "Column_References"));
+        }
+
+        [Fact]
         public void WebInstanceID_sends_the_agent_account_and_stores_the_site_collection_figures()
         {
-            Execute(connectionString, "CREATE TABLE PieChartData (WebApplication nvarchar(255), UsedSpace float, WebSize float, WebName nvarchar(255), JobId nvarchar(50))");
-            Execute(connectionString, "CREATE TABLE PieChartDataForQuota (ExistingQuota nvarchar(10), QuotaSet nvarchar(50), QuotaUsed nvarchar(50), WebName nvarchar(255), JobId nvarchar(50))");
-            Execute(connectionString, "CREATE TABLE SiteCollectionDetailsForTableData (WebName nvarchar(255), Created nvarchar(50), LastModified nvarchar(50), SubSites int, Lists int, Items int, Users int, Groups int, JobId nvarchar(50))");
             // The agent's saved account: the settings file the console writes and the stored profile.
             string folder = string.Format("{0}\\Pelvera\\{1}", Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Dockit SharePoint Manager Service");
             string settingsFile = folder + "\\AgentSettings.xml";
@@ -166,8 +190,8 @@ namespace SPInsight.Tests.Part005
 
                 Assert.Equal("CONTOSO\\agent005", (string)data.Element("UserName"));
                 Assert.Equal(ClientKey("Secret5!"), (string)data.Element("Password"));
-                Assert.Equal(new[] { "Intranet|Intranet Home" }, Query("SELECT WebApplication + '|' + WebName FROM PieChartData WHERE JobId = '23'"));
-                Assert.Equal(new[] { "Intranet Home|2|3|2" }, Query("SELECT WebName + '|' + CAST(SubSites AS nvarchar(10)) + '|' + CAST(Lists AS nvarchar(10)) + '|' + CAST(Items AS nvarchar(10)) FROM SiteCollectionDetailsForTableData WHERE JobId = '23'"));
+                Assert.Equal(new[] { "Intranet|Intranet Home" }, Query("SELECT WebApplicationName + '|' + SiteCollectionName FROM PieChartData WHERE jobID = 23"));
+                Assert.Equal(new[] { "Intranet Home|2|3|2" }, Query("SELECT SiteCollectionName + '|' + CAST(TotalSites AS nvarchar(10)) + '|' + CAST(TotalLists AS nvarchar(10)) + '|' + CAST(TotalListItems AS nvarchar(10)) FROM SiteCollectionDetailsForTableData WHERE jobID = 23"));
             }
             finally
             {
@@ -190,11 +214,6 @@ namespace SPInsight.Tests.Part005
         {
             AgentJobTests.Run("<AgentMessage><Job Name='" + job + "' /><ReportName>" + report + "</ReportName><JobId>42</JobId><ReportScope>" + scope +
                 "</ReportScope><Url>" + url + "</Url><User>1</User><ConString>" + ClientKey(connectionString) + "</ConString>" + more + "</AgentMessage>");
-        }
-
-        private void CreateReportTable(string table, params string[] columns)
-        {
-            Execute(connectionString, "CREATE TABLE " + table + " ([Id] int IDENTITY(1,1) PRIMARY KEY, [jobId] int, " + string.Join(", ", columns.Select(c => "[" + c + "] nvarchar(max)")) + ")");
         }
 
         private string[] Rows(string table, params string[] columns)
@@ -226,11 +245,6 @@ namespace SPInsight.Tests.Part005
         {
             try { using (TcpClient client = new TcpClient()) { client.Connect("127.0.0.1", port); return true; } }
             catch (SocketException) { return false; }
-        }
-
-        public void Dispose()
-        {
-            if (server != null && !server.HasExited) server.Kill();
         }
     }
 }
