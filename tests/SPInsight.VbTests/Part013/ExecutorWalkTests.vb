@@ -9,7 +9,7 @@ Namespace Part013
     ''' ReportScopeExecutor's walk over each category and scope, on a farm with two web
     ''' applications: which webs, lists and web applications it hands to the collector.
     ''' </summary>
-    <CollectionDefinition("SharePoint farm")>
+    <CollectionDefinition("SharePoint farm", DisableParallelization:=True)>
     Public Class SharePointFarmCollection
         Implements ICollectionFixture(Of ReportDatabase)
     End Class
@@ -76,7 +76,10 @@ Namespace Part013
         <InlineData("No Scope", 2, "http://portal", "Inaccessible Objects", "http://portal;http://portal/sites/hr")>
         Public Sub ExecutorVisitsTheObjectsOfTheCategoryAndScope(category As String, scope As Integer, url As String, reportName As String, expected As String)
             SPFarm.Local = TwoWebApplicationFarm()
-            Dim manager As New TestReportManager With {.Category = category, .Scope = scope, .Url = url, .ReportName = reportName}
+            ' The request as the agent parses it; the walk is then run with a collector that records.
+            Dim manager As IReportManager = AgentRequest.NewManager("Get-ConfigurationReports", reportName, scope, url)
+            AgentRequest.ParseRequest(manager)
+            manager.Category = category
             Dim collector As New RecordingCollector()
 
             Dim executor As New ReportScopeExecutor(manager)

@@ -6,8 +6,8 @@ Imports System.Net.Sockets
 
 Namespace Part013
     ''' <summary>
-    ''' The report database the collectors write to: the SQL Server stand-in on 127.0.0.1 (port
-    ''' from SQLSTANDIN_PORT, else 14330). When nothing listens there, the stand-in built beside
+    ''' The report database the collectors write to, created through 010's EF context on the SQL
+    ''' Server stand-in on 127.0.0.1 (port from SQLSTANDIN_PORT, else 14330). When nothing listens there, the stand-in built beside
     ''' the solution is started for the tests and stopped after them. Nothing is started until a
     ''' test asks for the database.
     ''' </summary>
@@ -34,13 +34,14 @@ Namespace Part013
             If Not Listening(CInt(port)) Then
                 StartStandIn(port)
             End If
-            Using connection As New SqlConnection(master)
-                connection.Open()
-                Using command As New SqlCommand("CREATE DATABASE [" & database & "]", connection)
-                    command.ExecuteNonQuery()
-                End Using
-            End Using
             _connectionString = master.Replace("Initial Catalog=master", "Initial Catalog=" & database)
+            ' Created as the desktop creates it: 010's EF context, migrated to its model on first use.
+            AgentRequest.OnOwnThread(
+                Sub()
+                    Using context As New Pelvera.SPInsight.Core.Models.DataModels.SharePointContext(_connectionString)
+                        context.Database.Initialize(False)
+                    End Using
+                End Sub)
         End Sub
 
         Private Sub StartStandIn(port As String)
@@ -71,16 +72,15 @@ Namespace Part013
             End Try
         End Function
 
-        ''' <summary>
-        ''' Creates a report table as the desktop's data model declares it: an identity Id, the
-        ''' jobId and the named text columns.
-        ''' </summary>
-        Public Sub CreateReportTable(table As String, ParamArray columns As String())
-            Execute("CREATE TABLE " & table & " ([Id] int IDENTITY(1,1) PRIMARY KEY, [jobId] int, " & String.Join(", ", columns.Select(Function(c) "[" & c & "] nvarchar(max)")) & ")")
-        End Sub
+        ''' <summary>The tests' own reads and writes: in no transaction that a test thread carries.</summary>
+        Private ReadOnly Property OwnConnectionString As String
+            Get
+                Return ConnectionString & ";Enlist=false"
+            End Get
+        End Property
 
         Public Sub Execute(sql As String)
-            Using connection As New SqlConnection(ConnectionString)
+            Using connection As New SqlConnection(OwnConnectionString)
                 connection.Open()
                 Using command As New SqlCommand(sql, connection)
                     command.ExecuteNonQuery()
@@ -93,7 +93,7 @@ Namespace Part013
         ''' </summary>
         Public Function Rows(table As String, jobId As String, ParamArray columns As String()) As String()
             Dim result As New DataTable()
-            Using adapter As New SqlDataAdapter("SELECT " & String.Join(", ", columns.Select(Function(c) "[" & c & "]")) & " FROM " & table & " WHERE [jobId] = @jobId ORDER BY [Id]", ConnectionString)
+            Using adapter As New SqlDataAdapter("SELECT " & String.Join(", ", columns.Select(Function(c) "[" & c & "]")) & " FROM " & table & " WHERE [jobId] = @jobId ORDER BY [Id]", OwnConnectionString)
                 adapter.SelectCommand.Parameters.AddWithValue("@jobId", CInt(jobId))
                 adapter.Fill(result)
             End Using
