@@ -32,7 +32,14 @@ namespace Pelvera.SPInsight.Models
         /// Keyed by display title: the view type whose properties give that report's columns, filled
         /// beside the column map.
         /// </summary>
-        public Dictionary<string, Type> _reportViews = new Dictionary<string, Type>();
+        public Dictionary<string, Type> _reportViews = new Dictionary<string, Type>
+        {
+            // Titles the filter knows (GetCollectionClass) that the title map above has no entry for.
+            { "Effective Permissions of List Items", typeof(ReportEffectivePermissionsOfListItemsView) },
+            { "Effective Permissions of Lists", typeof(ReportEffectivePermissionsOfListsView) },
+            { "Effective Permissions of Sites", typeof(ReportEffectivePermissionsOfSitesView) },
+            { "Site Workflows", typeof(ReportSiteWorkflowsView) }
+        };
 
         /// <summary>
         /// Builds both lookups. Any exception inside either step is discarded, so construction

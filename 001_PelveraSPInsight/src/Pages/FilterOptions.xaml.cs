@@ -2567,7 +2567,7 @@ namespace Pelvera.SPInsight.Pages
                         }
                     case "Web Parts":
                         {
-                            GetColumnsForFilter<ReportWebParts>();
+                            GetColumnsForFilter<ReportConfigWebParts>();
                             break;
                         }
                     case "Regional Settings":
