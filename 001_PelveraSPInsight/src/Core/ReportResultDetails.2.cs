@@ -78,7 +78,7 @@ namespace Pelvera.SPInsight.Core
 		{
 			await Task.Run(()=> view.Dispatcher.Invoke(new Action(() => { BuildReportColumns<T>(); })));
 
-			var report = new BindWorkSite<T>(nyeizZ, taskPath, view, view.rpType,view.SelectColumns.ToString(), "JobId", "DESC", view.B9E6l, evalType);
+			var report = new BindWorkSite<T>(nyeizZ, taskPath, view, view.rpType,view.SelectColumns.ToString(), "JobId", "DESC", Settings.Current.UserSettings.MaxRecordResultView, evalType);
 
 			await report.Connect();
 
@@ -119,7 +119,7 @@ namespace Pelvera.SPInsight.Core
 
 				// The prefix ends with a comma so that the column text appended later follows it
 				// as a list.
-				view.SelectColumns = "[Id] , [jobId] ,";
+				view.SelectColumns = Settings.Current.MinReportFileds.ReportContentDatabases + ",";
 				
 				ReportingSchemaVersionEnum versionEnum = default(ReportingSchemaVersionEnum);
 
@@ -136,8 +136,9 @@ namespace Pelvera.SPInsight.Core
 				{
 					LoadReport<ReportContentDatabasesView>();
 
-					ReportContentDatabasesView contentDatabasesView = new ReportContentDatabasesView(null);
-					
+					ReportContentDatabasesView contentDatabasesView = new ReportContentDatabasesView();
+
+					view.Dispatcher.Invoke(new Action(() => { contentDatabasesView = (ReportContentDatabasesView)FillOtherFields(contentDatabasesView, reportName); }));
 
 
 					PropertyDescriptorCollection properties = TypeDescriptor.GetProperties(contentDatabasesView.GetType());
@@ -172,7 +173,9 @@ namespace Pelvera.SPInsight.Core
 
 					// This must run after the dispatcher block above, because it passes the SelectColumns
 					// text that the block has just extended.
-					var report = new BindWorkSite<ReportContentDatabasesView>(nyeizZ, taskPath, view, view.rpType, view.SelectColumns.ToString(), "JobId", "DESC", view.B9E6l, evalType);
+					var report = new BindWorkSite<ReportContentDatabasesView>(nyeizZ, taskPath, view, view.rpType, view.SelectColumns.ToString(), "JobId", "DESC", Settings.Current.UserSettings.MaxRecordResultView, evalType);
+					// The cast throws if doj.ItemsSource is not a DataSource.
+					view.doj.Text = ((DataSource)view.doj.ItemsSource).Name;
 					await report.Connect();
 
 					var reportTypes2 = new ObservableCollection<ReportContentDatabasesView>(report.MData);

@@ -1,3 +1,5 @@
+using System.ComponentModel;
+using System.Data.SqlClient;
 using System.Windows.Controls;
 
 using Pelvera.SPInsight.Core.Common;
@@ -69,6 +71,37 @@ namespace Pelvera.SPInsight.Core
                 }
             }
             return null;
+        }
+
+        /// <summary>
+        /// Fills the fields of a report's row view (those the minimum fields Id and jobId leave) from
+        /// the job's first row of the report's table (reportName), each from the column of its own
+        /// name; a field with no such column keeps its value. Returns the view.
+        /// </summary>
+        object FillOtherFields(object reportView, string reportName)
+        {
+            PropertyDescriptorCollection properties = TypeDescriptor.GetProperties(reportView);
+            using (SqlConnection connection = new SqlConnection(new Models.DataModels.DBConnectionString().GetConnectionString()))
+            {
+                connection.Open();
+                SqlCommand command = new SqlCommand("select top 1 * from [" + reportName + "] where jobId = @jobId order by [Id]", connection);
+                command.Parameters.AddWithValue("@jobId", nyeizZ);
+                using (SqlDataReader reader = command.ExecuteReader())
+                {
+                    if (reader.Read())
+                    {
+                        for (int i = 0; i < reader.FieldCount; i++)
+                        {
+                            PropertyDescriptor property = properties.Find(reader.GetName(i), true);
+                            if (property != null && !property.IsReadOnly && !reader.IsDBNull(i))
+                            {
+                                property.SetValue(reportView, System.Convert.ChangeType(reader.GetValue(i), System.Nullable.GetUnderlyingType(property.PropertyType) ?? property.PropertyType));
+                            }
+                        }
+                    }
+                }
+            }
+            return reportView;
         }
     }
 }

@@ -16,6 +16,13 @@ namespace Pelvera.SPInsight.Core.Models.ViewModels.UsageReports
     public class ReportContentDatabasesView
     {
         /// <summary>
+        /// A row with no record yet: every property at its default, as with a null record.
+        /// </summary>
+        public ReportContentDatabasesView()
+        {
+        }
+
+        /// <summary>
         /// A null record leaves every property at its default: strings null and counts 0. Such a
         /// row still renders, but with blank names and zero counts.
         /// </summary>
