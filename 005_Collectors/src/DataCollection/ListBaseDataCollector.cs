@@ -43,6 +43,18 @@ namespace DataCollection
                         SendProgressStatus(dataSP);
                     }
 
+                    // Get-Lists (Exceptional "Lists") names the site collection only, no web or list:
+                    // every list of each of its webs is collected, and the walk sends its own progress.
+                    if (reportingSetting.SubSiteException == "Lists")
+                    {
+                        using (Microsoft.SharePoint.SPSite site = new Microsoft.SharePoint.SPSite(reportingSetting.SPSiteURL))
+                            foreach (Microsoft.SharePoint.SPWeb web in site.AllWebs)
+                            {
+                                reportingSetting.WebId = web.ID;
+                                success = GetListandListItemDetails(web.Lists, web.Url);
+                            }
+                        return success;
+                    }
                     ListReportCollector listDataCollector = new ListReportCollector(reportingSetting);
                     // When the metadata step runs, its result replaces this one, so a failure in
                     // the list collection is not returned.

@@ -142,6 +142,20 @@ namespace SPInsight.Tests.Part005
         }
 
         [Fact]
+        public void GetLists_sends_the_lists_of_every_web_of_the_site_collection()
+        {
+            using (SPSite site = Site()) using (SPWeb web = site.OpenWeb("hr")) web.Lists.Add("Policies", "", SPListTemplateType.GenericList);
+
+            // As the task runner sends it for a GetList task: the site collection's URL, no web or list.
+            List<XElement> messages = Run("<AgentMessage><Header><JobId>13</JobId></Header><Body><Job Name='Get-Lists' SiteURL='http://intranet' /><Scope>SiteCollection</Scope>" +
+                "<JobType>BuiltIn</JobType><ReportName>GetList</ReportName><Exceptional>Lists</Exceptional><User>1</User><Settings>Lists</Settings></Body></AgentMessage>");
+
+            List<XElement> lists = messages.Where(m => (string)m.Element("Scope") == "List").ToList();
+            Assert.Contains(lists, l => (string)l.Element("SiteUrl") == "http://intranet" && l.ToString().Contains("Documents"));
+            Assert.Contains(lists, l => (string)l.Element("SiteUrl") == "http://intranet/hr" && l.ToString().Contains("Policies"));
+        }
+
+        [Fact]
         public void GetWeb_sends_the_web_with_its_content_types()
         {
             Guid webId;
