@@ -98,6 +98,7 @@ namespace DCy4H
                 // The list ID is kept as the raw string, with no GUID parsing. An empty string
                 // means the snapshot had no ID.
                 list.ID = ((xpathNavigator.GetValue(route + "ID") != null) ? xpathNavigator.GetValue(route + "ID") : "");
+                list.ListId = list.ID;
                 list.ImageUrl = ((xpathNavigator.GetValue(route + "ImageUrl") != null) ? xpathNavigator.GetValue(route + "ImageUrl") : "");
                 list.IsInformationRightsManagementEnabled = ((xpathNavigator.GetValue(route + "IsInformationRightsManagementEnabled") != null) ? xpathNavigator.GetValue(route + "IsInformationRightsManagementEnabled") : "");
                 list.IsInformationRightsManagementExpired = ((xpathNavigator.GetValue(route + "IsInformationRightsManagementExpired") != null) ? xpathNavigator.GetValue(route + "IsInformationRightsManagementExpired") : "");

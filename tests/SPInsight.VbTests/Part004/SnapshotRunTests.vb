@@ -113,6 +113,7 @@ Namespace Part004
                     Dim lists As List(Of String) = context.Lists.Where(Function(l) l.JobId = jobId).Select(Function(l) l.Title).ToList()
                     Assert.Contains("Tasks", lists)
                     Assert.Contains("Forms", lists)
+                    Assert.Contains("plan.docx", context.ListItemMetaDatas.Where(Function(m) m.lists.JobId = jobId AndAlso m.lists.Title = "Docs").Select(Function(m) m.ItemName).ToList())
                 End Using
 
             Finally
