@@ -302,12 +302,12 @@ namespace Pelvera.SPInsight.Core
         /// </summary>
         public System.Collections.Generic.Dictionary<string, object> ExtendedProperties { get; set; }
 
-        /// <summary>
-        /// The agent this row stands for (the row itself), as the agent manager names it.
-        /// </summary>
         /// <summary>The agent's row Id in the ProvisionAgents table.</summary>
         public int ID { get; set; }
 
+        /// <summary>
+        /// The agent this row stands for (the row itself), as the agent manager names it.
+        /// </summary>
         public AgentViewModel CurrentAgent
         {
             get { return this; }

@@ -36,14 +36,7 @@ namespace Pelvera.SPInsight.Core
 
         public async Task Connect()
         {
-            ConstructorInfo constructor = null;
-            foreach (ConstructorInfo candidate in typeof(T).GetConstructors())
-            {
-                if (candidate.GetParameters().Length == 1)
-                {
-                    constructor = candidate;
-                }
-            }
+            ConstructorInfo constructor = ReportResultDetails.GetRecordConstructor(typeof(T));
             Type recordType = constructor.GetParameters()[0].ParameterType;
             PropertyDescriptorCollection properties = TypeDescriptor.GetProperties(recordType);
             string query = "select top (@maxRecords) * from [" + recordType.Name + "] where jobId = @jobId order by [" + orderBy + "] " + (direction == "DESC" ? "DESC" : "ASC");
@@ -60,15 +53,7 @@ namespace Pelvera.SPInsight.Core
                         while (await reader.ReadAsync())
                         {
                             object record = Activator.CreateInstance(recordType);
-                            for (int i = 0; i < reader.FieldCount; i++)
-                            {
-                                PropertyDescriptor property = properties.Find(reader.GetName(i), true);
-                                if (property != null && !property.IsReadOnly && !reader.IsDBNull(i))
-                                {
-                                    Type type = Nullable.GetUnderlyingType(property.PropertyType) ?? property.PropertyType;
-                                    property.SetValue(record, Convert.ChangeType(reader.GetValue(i), type));
-                                }
-                            }
+                            ReportResultDetails.FillFromRow(record, properties, reader);
                             MData.Add((T)constructor.Invoke(new object[] { record }));
                         }
                     }

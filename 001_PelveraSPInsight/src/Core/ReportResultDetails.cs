@@ -63,11 +63,21 @@ namespace Pelvera.SPInsight.Core
             {
                 return null;
             }
+            System.Reflection.ConstructorInfo constructor = GetRecordConstructor(viewType);
+            return constructor == null ? null : constructor.GetParameters()[0].ParameterType.Name;
+        }
+
+        /// <summary>
+        /// The constructor that builds a row view of viewType from one record of the report's table
+        /// (its only parameter), or null.
+        /// </summary>
+        internal static System.Reflection.ConstructorInfo GetRecordConstructor(System.Type viewType)
+        {
             foreach (System.Reflection.ConstructorInfo constructor in viewType.GetConstructors())
             {
                 if (constructor.GetParameters().Length == 1)
                 {
-                    return constructor.GetParameters()[0].ParameterType.Name;
+                    return constructor;
                 }
             }
             return null;
@@ -90,18 +100,28 @@ namespace Pelvera.SPInsight.Core
                 {
                     if (reader.Read())
                     {
-                        for (int i = 0; i < reader.FieldCount; i++)
-                        {
-                            PropertyDescriptor property = properties.Find(reader.GetName(i), true);
-                            if (property != null && !property.IsReadOnly && !reader.IsDBNull(i))
-                            {
-                                property.SetValue(reportView, System.Convert.ChangeType(reader.GetValue(i), System.Nullable.GetUnderlyingType(property.PropertyType) ?? property.PropertyType));
-                            }
-                        }
+                        FillFromRow(reportView, properties, reader);
                     }
                 }
             }
             return reportView;
+        }
+
+        /// <summary>
+        /// Sets each column of the reader's current row on the property of its own name among
+        /// properties (those of record); a read-only property, or one whose column is missing or
+        /// null, keeps its value.
+        /// </summary>
+        internal static void FillFromRow(object record, PropertyDescriptorCollection properties, SqlDataReader reader)
+        {
+            for (int i = 0; i < reader.FieldCount; i++)
+            {
+                PropertyDescriptor property = properties.Find(reader.GetName(i), true);
+                if (property != null && !property.IsReadOnly && !reader.IsDBNull(i))
+                {
+                    property.SetValue(record, System.Convert.ChangeType(reader.GetValue(i), System.Nullable.GetUnderlyingType(property.PropertyType) ?? property.PropertyType));
+                }
+            }
         }
     }
 }

@@ -829,6 +829,7 @@ namespace Pelvera.SPInsight.UserControls
                     AgentViewModel agentViewModel = contentPresenter.Content as AgentViewModel;
                     if (agentViewModel != null)
                     {
+                        Dz0vc.SelectedItem = agentViewModel;
                         LoadWebapplicationPage(agentViewModel);
                     }
                 }

@@ -119,7 +119,7 @@ namespace Pelvera.SPInsight.UserControls
             _ImageList = imageListForm.imageList13;
             // The tracker receives the tree grid, the image list and this control, so it must be
             // built after _ImageList is assigned. The database context is created from the same
-            // connection field in both full constructors.
+            // connection field in every full constructor.
             _trackerBase = new CompareTracker(this.inventorySettings, ContainerTreeGridView, _ImageList, this);
             db = new SharePointContext(connection.GetConnectionString());
             this.Loaded += new RoutedEventHandler(TreeListView_Loaded);
@@ -133,6 +133,14 @@ namespace Pelvera.SPInsight.UserControls
         public TreeListView(List<InventorySettings> inventorySettings, MainWindow mainWindow)
         {
             InitializeComponent();
+            this.inventorySettings = inventorySettings;
+            _headerfont = new Font(ContainerDetailsGridView.Font, System.Drawing.FontStyle.Bold);
+            homeWindow = mainWindow as Home;
+            imageListForm = new ImageListForm();
+            _ImageList = imageListForm.imageList13;
+            _trackerBase = new CompareTracker(this.inventorySettings, ContainerTreeGridView, _ImageList, this);
+            db = new SharePointContext(connection.GetConnectionString());
+            this.Loaded += new RoutedEventHandler(TreeListView_Loaded);
         }
 
         /// <summary>
