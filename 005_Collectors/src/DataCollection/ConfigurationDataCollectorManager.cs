@@ -92,6 +92,13 @@ namespace DataCollection
                     ICollectReport collectData8 = new SiteSettingsDataCollector((IReportManager)this.Manager);
                     siteSettingsColl.Execute(collectData8);
                 }
+                else if (category == "Site Workflows")
+                {
+                    // Site Workflows
+                    ReportScopeExecutor siteWorkflowsColl = new ReportScopeExecutor((IReportManager)this.Manager);
+                    ICollectReport collectData15 = new SiteWorkflowsDataCollector((IReportManager)this.Manager);
+                    siteWorkflowsColl.Execute(collectData15);
+                }
                 else if (category == "Web Application E-Mail Settings")
                 {
                     // Web Application E-Mail Settings

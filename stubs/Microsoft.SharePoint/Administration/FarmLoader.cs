@@ -4,9 +4,11 @@
 // the farm is empty. See farm.example.xml beside this project for the format.
 using System;
 using System.Configuration;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Xml.Linq;
+using Microsoft.SharePoint.Workflow;
 
 namespace Microsoft.SharePoint.Administration
 {
@@ -63,6 +65,7 @@ namespace Microsoft.SharePoint.Administration
                     farm.Solutions.Add(new SPSolution(A(s, "Name")) { Deployed = B(s, "Deployed"), LastOperationEndTime = DateTime.Now });
                 foreach (XElement f in root.Elements("FeatureDefinition"))
                     farm.FeatureDefinitions.Add(new SPFeatureDefinition(new Guid(A(f, "Id")), A(f, "Name"), En(f, "Scope", SPFeatureScope.Web)) { Hidden = B(f, "Hidden") });
+                foreach (XElement f in root.Elements("Feature")) farm.ContentService.Features.Add(new Guid(A(f, "Id")), true);
                 foreach (XElement q in root.Elements("QuotaTemplate"))
                     farm.ContentService.QuotaTemplates.Add(new SPQuotaTemplate { Name = A(q, "Name"), StorageMaximumLevel = long.Parse(A(q, "StorageMaximumLevel", "0")), StorageWarningLevel = long.Parse(A(q, "StorageWarningLevel", "0")) });
 
@@ -200,6 +203,7 @@ namespace Microsoft.SharePoint.Administration
                 web.RoleAssignments.Add(assignment);
             }
             foreach (XElement l in e.Elements("List")) LoadList(web, l);
+            foreach (XElement a in e.Elements("WorkflowAssociation")) LoadWorkflowAssociation(web, a);
             foreach (XElement w in e.Elements("Web"))
             {
                 SPWeb child = web.Webs.Add(A(w, "Url"), A(w, "Title", A(w, "Url")), A(w, "Description", ""), uint.Parse(A(w, "Language", "1033")), A(w, "Template", "STS#0"), B(w, "UniquePermissions"), false);
@@ -237,6 +241,44 @@ namespace Microsoft.SharePoint.Administration
                 }
             }
             if (B(l, "UniquePermissions")) list.BreakRoleInheritance(true);
+        }
+
+        static readonly string[] TaskFields = { "AssignedTo", "DueDate", "Status", "WorkflowOutcome" };
+        static readonly SPFieldType[] TaskFieldTypes = { SPFieldType.User, SPFieldType.DateTime, SPFieldType.Choice, SPFieldType.Text };
+
+        /// <summary>A workflow associated with the web (its template found or added by name), the
+        /// workflows running on the web from it and their tasks, kept as items of its task list.</summary>
+        static void LoadWorkflowAssociation(SPWeb web, XElement a)
+        {
+            string templateName = A(a, "Template", A(a, "Name"));
+            SPWorkflowTemplate template = web.WorkflowTemplates.GetTemplateByName(templateName, CultureInfo.InvariantCulture)
+                ?? web.WorkflowTemplates.Add(new SPWorkflowTemplate(Guid.NewGuid(), templateName));
+            string taskListTitle = A(a, "TaskList", "Workflow Tasks");
+            SPList tasks = web.Lists.TryGetList(taskListTitle) ?? web.Lists.Add(taskListTitle, "", "Lists/" + taskListTitle.Replace(" ", ""), SPListTemplateType.Tasks);
+            for (int i = 0; i < TaskFields.Length; i++)
+                if (!tasks.Fields.ContainsField(TaskFields[i])) tasks.Fields.Add(TaskFields[i], TaskFieldTypes[i], false);
+            SPWorkflowAssociation association = SPWorkflowAssociation.CreateWebAssociation(template, A(a, "Name"), tasks, null);
+            association.ParentWeb = web;
+            association.TaskList = tasks;
+            web.WorkflowAssociations.Add(association);
+            foreach (XElement w in a.Elements("Workflow"))
+            {
+                var workflow = new SPWorkflow(null, association);
+                workflow.AuthorUser = A(w, "Initiator") == null ? web.Site.Owner : web.EnsureUser(A(w, "Initiator"));
+                workflow.Author = workflow.AuthorUser.ID;
+                DateTime d;
+                if (DateTime.TryParse(A(w, "Started", ""), CultureInfo.InvariantCulture, DateTimeStyles.None, out d)) workflow.Created = d;
+                workflow.Modified = DateTime.TryParse(A(w, "LastRun", ""), CultureInfo.InvariantCulture, DateTimeStyles.None, out d) ? d : workflow.Created;
+                workflow.InternalState = En(w, "State", SPWorkflowState.Running);
+                web.Workflows.Add(workflow);
+                foreach (XElement t in w.Elements("Task"))
+                {
+                    var task = new SPWorkflowTask(tasks, tasks.NextItemId++);
+                    SetValues(task, t);
+                    task.Update();
+                    workflow.Tasks.AddItem(task);
+                }
+            }
         }
 
         static void LoadTermStore(XElement t)

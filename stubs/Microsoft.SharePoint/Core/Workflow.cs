@@ -138,7 +138,7 @@ namespace Microsoft.SharePoint.Workflow
 
     public partial class SPWorkflowTask : SPListItem
     {
-        internal SPWorkflowTask(SPList list, int id) : base(list, id, SPFileSystemObjectType.File, null, null, false) { }
+        internal SPWorkflowTask(SPList list, int id) : base(list, id, SPFileSystemObjectType.File, list.RootFolder.ServerRelativeUrl, null, false) { }
         public static bool AlterTask(SPListItem task, System.Collections.Hashtable htData, bool fSynchronous) { foreach (System.Collections.DictionaryEntry e in htData) task[(string)e.Key] = e.Value; task.Update(); return true; }
         public static System.Collections.Hashtable GetExtendedPropertiesAsHashtable(SPListItem task) { return new System.Collections.Hashtable(); }
     }

@@ -22,6 +22,7 @@ namespace SPInsight.Tests.Part005
     public class ReportFamilyTests : IClassFixture<ReportFamilyTests.ReportDatabase>
     {
         private readonly string connectionString;
+        private readonly string farm;
 
         /// <summary>The report database, created once for the class as the desktop creates it: through 010's EF context.</summary>
         public sealed class ReportDatabase : IDisposable
@@ -57,7 +58,8 @@ namespace SPInsight.Tests.Part005
         public ReportFamilyTests(ReportDatabase database)
         {
             connectionString = database.ConnectionString;
-            string farm = AgentJobTests.FarmXml.Replace("<File Name='Budget.xlsx'", "<Field Name='Department' /><File Name='Budget.xlsx'")
+            farm = AgentJobTests.FarmXml.Replace("<File Name='Budget.xlsx'", "<Field Name='Department' /><File Name='Budget.xlsx'")
+                .Replace("<Server Name='SP01' Role='SingleServerFarm' />", "<Server Name='SP01' Role='SingleServerFarm' /><FeatureDefinition Id='3c577815-7658-4d4f-a347-cfbb370700a7' Name='SpellChecking' Scope='Farm' /><Feature Id='3c577815-7658-4d4f-a347-cfbb370700a7' />")
                 .Replace("<ContentDatabase Name='WSS_Content' Server='SQL01' />", "<ContentDatabase Name='WSS_Content' Server='SQL01' /><BlockedFileExtension Name='exe' />")
                 .Replace("<Web Url='hr'", "<Group Name='Intranet Members' Role='Contribute'><Member Login='CONTOSO\\jane' /></Group>" +
                     "<AuditEntry Event='View' User='CONTOSO\\jane' ItemType='Document' DocLocation='Shared Documents/Budget.xlsx' Occurred='2026-06-02T08:30:00Z' />" +
@@ -107,6 +109,26 @@ namespace SPInsight.Tests.Part005
             RunReport("Get-ConfigurationReports", "Site Settings", 1, "http://intranet");
 
             Assert.Equal(new[] { "http://intranet|Intranet Home" }, Rows("ReportSiteSettings", "Web_URL", "Web_Title"));
+        }
+
+        [Fact]
+        public void ConfigurationReport_stores_the_workflows_running_on_each_web()
+        {
+            SPFarm.Local = FarmLoader.Load(XDocument.Parse(farm.Replace("<Web Url='hr' Title='Human Resources' Template='STS#0' />", "<Web Url='hr' Title='Human Resources' Template='STS#0'>" +
+                "<WorkflowAssociation Name='Site Review'><Workflow Initiator='CONTOSO\\jane'><Task Title='Review the site' AssignedTo='CONTOSO\\jane' DueDate='2026-06-12T17:00:00' Status='Not Started' /></Workflow></WorkflowAssociation></Web>")));
+
+            RunReport("Get-ConfigurationReports", "Site Workflows", 2, "http://intranet");
+
+            Assert.Equal(new[] { "http://intranet/hr|Site Review|CONTOSO\\jane|Running|Review the site|CONTOSO\\jane|Not Started" },
+                Rows("ReportSiteWorkflows", "Web_URL", "Workflow_Name", "Initiator", "Workflow_Status", "Task_Title", "Task_Assigned_To", "Task_Status"));
+        }
+
+        [Fact]
+        public void AuditReport_stores_the_features_activated_on_the_farm()
+        {
+            RunReport("Get-AuditReports", "Farm Features", 1, "http://intranet");
+
+            Assert.Equal(new[] { "SpellChecking|False|1.0" }, Rows("ReportFarmFeatures", "feature_Name", "hidden", "version"));
         }
 
         [Fact]
