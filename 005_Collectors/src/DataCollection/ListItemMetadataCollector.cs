@@ -199,7 +199,7 @@ namespace DataCollection
 
                             // Rewinding lets the receiver read the message from its first byte.
                             Streams.MessageStream.Position = 0;
-                            BroadcastCallback.OnNotificationSend(Streams.MessageStream);
+                            base.EndCollect();
                         }
                         catch (Exception ex)
                         {

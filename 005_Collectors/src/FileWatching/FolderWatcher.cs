@@ -12,6 +12,7 @@ namespace FileWatching
     {
         private IFSMessageListener _listener;
         private object[] _state;
+        private int _exported;
         public string _path = "";
         private ProductDetails _product = new ProductDetails();
         
@@ -58,8 +59,8 @@ namespace FileWatching
 
         internal void ExportAndArchive(Stream data)
         {
-             FileStream file_data = File.Create(Path.Combine(_path, "Export", string.Format(Path.GetFileName(_state[0].ToString()) + "{0}.xml",
-                 DateTime.Now.ToString("ddMMyyyyhhmmssfff"))));
+             FileStream file_data = File.Create(Path.Combine(_path, "Export", string.Format(Path.GetFileName(_state[0].ToString()) + "{0}_{1}.xml",
+                 DateTime.Now.ToString("ddMMyyyyhhmmssfff"), Interlocked.Increment(ref _exported))));
             data.Seek(0L, SeekOrigin.Begin);
             CopyStream(data, file_data);
             file_data.Close();

@@ -18,6 +18,10 @@ namespace SPInsight.Tests.Part005
     [Collection("Part005 farm")]
     public class TriggerFolderTests
     {
+        // The agent sets up one request manager, and with it its folder watcher, for its whole run.
+        static readonly ReportRequestManager Agent;
+        static TriggerFolderTests() { Agent = new ReportRequestManager(); }
+
         [Fact]
         public void Request_in_trigger_folder_is_answered_in_export_folder()
         {
@@ -26,7 +30,6 @@ namespace SPInsight.Tests.Part005
             string root = new ProductDetails().Path;
             string name = "farm-" + System.Guid.NewGuid().ToString("N") + ".xml";
 
-            ReportRequestManager service = new ReportRequestManager();
             File.WriteAllText(Path.Combine(root, "Trigger", name), "<AgentMessage><Job Name='Get-Farm' /><JobId>11</JobId></AgentMessage>");
 
             string answer = null;
@@ -39,6 +42,27 @@ namespace SPInsight.Tests.Part005
             Thread.Sleep(300);
             Assert.Equal("TestFarm", (string)XElement.Load(answer).Element("Farm").Element("Name"));
             Assert.True(File.Exists(Path.Combine(root, "Completed", name)));
+        }
+
+        [Fact]
+        public void Every_answer_of_a_request_gets_its_own_file_in_export_folder()
+        {
+            SPFarm.Local = FarmLoader.Load(XDocument.Parse(AgentJobTests.FarmXml));
+            Product.IsEvalPeriodExpired = false;
+            string root = new ProductDetails().Path;
+            string name = "webapp-" + System.Guid.NewGuid().ToString("N") + ".xml";
+            File.WriteAllText(Path.Combine(root, "Trigger", name), "<AgentMessage><Job Name='Get-WebApplication' SiteURL='http://intranet' />" +
+                "<JobId>9</JobId><User>1</User><Scope>Full</Scope><Settings>Full</Settings><JobType>FullInventory</JobType></AgentMessage>");
+
+            // The walk's last answer is its Completed record.
+            string[] answers = new string[0];
+            for (int i = 0; i < 300 && !answers.Any(a => a.Contains("<Scope>Completed</Scope>")); i++)
+            {
+                Thread.Sleep(100);
+                answers = Directory.GetFiles(Path.Combine(root, "Export"), name + "*.xml").Select(File.ReadAllText).ToArray();
+            }
+            Assert.Equal(new[] { "Completed", "List", "List", "List", "ListItem", "SiteCollection", "Web", "Web", "WebApplication" },
+                answers.Select(a => (string)XElement.Parse(a).Element("Scope")).OrderBy(s => s));
         }
     }
 }
