@@ -73,7 +73,7 @@ Public Class ListFoldersSecurityDataCollector
                 Dim siteUrl = ""
                 Dim folderName = ""
                 ' Both branches give the site collection's root web URL. ServerRelativeUrl is
-                ' appended to it without a separator.
+                ' appended to its scheme and host.
                 If oFolder.ParentWeb.IsRootWeb Then
                     siteUrl = oFolder.ParentWeb.Url
                 Else
@@ -90,7 +90,7 @@ Public Class ListFoldersSecurityDataCollector
                         dtFoldersBreakRoleInheritanceSet("Base_Template") = (CType(oList.BaseTemplate, SPListTemplateType)).ToString()
                         dtFoldersBreakRoleInheritanceSet("Folder_Name") = oFolder.Name
                         dtFoldersBreakRoleInheritanceSet("JobID") = _manager.JobID
-                        folderName = siteUrl & oFolder.ServerRelativeUrl
+                        folderName = New Uri(siteUrl).GetLeftPart(UriPartial.Authority) & oFolder.ServerRelativeUrl
 
                         dtFoldersBreakRoleInheritanceSet("Folder_URL") = folderName
                         dtFoldersBreakRoleInheritanceSet("Groups_Or_Users") = oRoleAssignment.Member.LoginName

@@ -288,7 +288,7 @@ Public Class ListHitsDataCollector
                 aRow = _finalTable.NewRow
                 aRow.Item("JobID") = _manager.JobID
                 If flag = True Then
-                    aRow.Item("List_URL") = web.Url & list.RootFolder.ServerRelativeUrl
+                    aRow.Item("List_URL") = New Uri(web.Url).GetLeftPart(UriPartial.Authority) & list.RootFolder.ServerRelativeUrl
                     aRow.Item("List_Name") = list.Title
                     aRow.Item("Total_Hits") = Total_Hits
                     ' The date goes through its short date text, which keeps only the day and
@@ -296,7 +296,7 @@ Public Class ListHitsDataCollector
                     aRow.Item("Last_Accessed_Date") = DateTime.Parse(lastAccessDate.ToShortDateString())
                     aRow.Item("Last_Accessed_Date_Hits") = Last_Accessed_Date_Hits
                 Else
-                    aRow.Item("List_URL") = web.Url & list.RootFolder.ServerRelativeUrl
+                    aRow.Item("List_URL") = New Uri(web.Url).GetLeftPart(UriPartial.Authority) & list.RootFolder.ServerRelativeUrl
                     aRow.Item("List_Name") = list.Title
                     aRow.Item("Total_Hits") = 0
                     aRow.Item("Last_Accessed_Date_Hits") = 0

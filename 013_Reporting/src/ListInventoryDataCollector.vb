@@ -163,7 +163,7 @@ Public Class ListInventoryDataCollector
                             'Adding ListTitle to data row
                             myNewRow.Item("ListTitle") = list.Title
                             'Adding ListURL to data row
-                            myNewRow.Item("ListURL") = CurrentWeb.Url + list.DefaultViewUrl
+                            myNewRow.Item("ListURL") = New Uri(CurrentWeb.Url).GetLeftPart(UriPartial.Authority) + list.DefaultViewUrl
                             'Adding CreatedDate to data row
                             myNewRow.Item("CreatedDate") = list.Created
                             'Adding ModifiedDate to data row

@@ -74,11 +74,11 @@ Public Class ListItemSecurityDataCollector
                     ' Library items take their URL from the file path. Other lists build it from
                     ' the root folder plus the item Title, so that URL depends on Title.
                     If I2CDB.IsLibrary(list) Then
-                        listItemWebURL = webURL & listItem.File.ServerRelativeUrl
+                        listItemWebURL = New Uri(webURL).GetLeftPart(UriPartial.Authority) & listItem.File.ServerRelativeUrl
                         row("Item_URL") = listItemWebURL
                         row("Item_Name") = listItem.Name
                     Else
-                        listItemWebURL = webURL & list.RootFolder.ServerRelativeUrl & "/" & listItem.Title
+                        listItemWebURL = New Uri(webURL).GetLeftPart(UriPartial.Authority) & list.RootFolder.ServerRelativeUrl & "/" & listItem.Title
 
                         row("Item_URL") = listItemWebURL
                         ' An item that is neither a File nor a Folder gets no Item_Name.

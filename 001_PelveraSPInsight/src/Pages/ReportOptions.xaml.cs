@@ -813,7 +813,7 @@ namespace Pelvera.SPInsight.Pages
                         info.reportUserName = UserName;
                         if (rboSelectedUsers.IsChecked == true)
                             info.reportADUserNames = string.Join(",", selectedEffectivePermsSites.Select(m => m.Name));
-                        if (cmbListSelection.SelectedItem != null && cmbListSelection.SelectedIndex > 0)
+                        if (cmbListSelection.SelectedItem != null)
                             info.ListTemplates = cmbListSelection.SelectedItem.ToString();
 
                         taskSettings.SourceSite.URL = info.reportURL;

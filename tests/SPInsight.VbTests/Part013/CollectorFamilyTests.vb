@@ -44,6 +44,14 @@ Namespace Part013
         End Sub
 
         <Fact>
+        Public Sub ListInventoryForAllTemplatesStoresTheListsOfTheWebAndItsSubwebsWithTheirUrls()
+            ' The request carries <ListTemplates>All</ListTemplates>, as the desktop saves the report's "All".
+            Run("Get-MigrationPlanning", "List Inventory", 3, "http://portal/team")
+
+            Assert.Equal({"Tasks|http://portal/team/Lists/Tasks/AllItems.aspx", "Issues|http://portal/team/Lists/Issues/AllItems.aspx", "Notes|http://portal/team/sub/Lists/Notes/AllItems.aspx"}, _db.Rows("ReportListInventory", "42", "ListTitle", "ListURL").Distinct())
+        End Sub
+
+        <Fact>
         Public Sub DeletedUsersInADStoresWhereTheDeletedUserHasAccess()
             _db.Execute("INSERT INTO ReportDeletedUsersInAD ([jobId], [Login_Name], [Display_Name]) VALUES (42, 'CORP\ann', 'Ann')")
 
