@@ -105,6 +105,12 @@ namespace Pelvera.SPInsight.Core
 		{
 			// The filter and the paging read the report's table from the view.
 			view.tableName = GetReportTableName(this.reportTitle);
+			// 013 keeps the monthly usage reports and List Item Metadata in a table of their own per
+			// job, named by the report's table and the job id (ReportListHitsMonthlyUsage7).
+			if (this.reportTitle.Trim().EndsWith("Monthly Usage") || this.reportTitle.Trim() == "List Item Metadata")
+			{
+				view.tableName = "Report" + this.reportTitle.Trim().Replace(" - ", "").Replace(" ", "") + nyeizZ;
+			}
 			// An export writes the job's rows of the report's table to exportFilePath.
 			if (resultType == ResultType.Export)
 			{
@@ -134,8 +140,6 @@ namespace Pelvera.SPInsight.Core
 				}
 				else
 				{
-					LoadReport<ReportContentDatabasesView>();
-
 					ReportContentDatabasesView contentDatabasesView = new ReportContentDatabasesView();
 
 					view.Dispatcher.Invoke(new Action(() => { contentDatabasesView = (ReportContentDatabasesView)FillOtherFields(contentDatabasesView, reportName); }));
@@ -186,6 +190,16 @@ namespace Pelvera.SPInsight.Core
 				break;
 
 				#endregion
+
+				case "List Hits - Monthly Usage":
+				case "Page Hits - Monthly Usage":
+				case "Site Hits Summary - Monthly Usage":
+				case "Site Visitors - Monthly Usage":
+				case "List Item Metadata":
+				// Their grid shows the job table's own columns (the months, the list's fields),
+				// which the filter and the export read from it too.
+				await view.LoadGridData(view.tableName);
+				break;
 
 				default:
 				// Every other title loads the rows of the view type that ReportDictionary lists for it.

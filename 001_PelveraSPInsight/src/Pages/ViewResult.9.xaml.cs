@@ -164,8 +164,9 @@ namespace Pelvera.SPInsight.Pages
 			}
 		}
 		/// <summary>
-		/// Shows the first page just loaded: one grid column per column of the table, then the
-		/// rows, the range shown and the page count.
+		/// Shows the first page just loaded: one grid column per column of the table but its keys
+		/// Id and jobId (the filter copies the shown columns with the job id), then the rows, the
+		/// range shown and the page count.
 		/// </summary>
 		private void LoadPointerPopUp()
 		{
@@ -173,6 +174,8 @@ namespace Pelvera.SPInsight.Pages
 			gridView.Columns.Clear();
 			foreach (System.Data.DataColumn column in dtResult.Columns)
 			{
+				if (column.ColumnName.ToLower() == "id" || column.ColumnName.ToLower() == "jobid")
+					continue;
 				GridViewColumn gridViewColumn = new GridViewColumn();
 				gridViewColumn.Header = column.ColumnName;
 				gridViewColumn.DisplayMemberBinding = new System.Windows.Data.Binding("[" + column.ColumnName + "]");

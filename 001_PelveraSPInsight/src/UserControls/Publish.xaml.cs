@@ -551,7 +551,7 @@ namespace Pelvera.SPInsight.UserControls
                         }
                         else if (_viewResult.reportQuery == "")
                         {
-                            Task.Run(async () =>
+                            await Task.Run(async () =>
                             {
                                 // These five reports join a summary table to a detail table with a
                                 // full join, so rows that have no match on either side still

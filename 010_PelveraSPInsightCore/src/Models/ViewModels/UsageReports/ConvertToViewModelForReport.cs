@@ -38,10 +38,7 @@ namespace Pelvera.SPInsight.Core.Models.ViewModels.UsageReports
                     Database_Status = contentData.Database_Status;
                     Database_Server = contentData.Database_Server;
                     Current_Number_Of_Sites = contentData.Current_Number_Of_Sites;
-                    // The property is spelled Exits_In_Farm but the source member is
-                    // Exists_In_Farm. Only the caption "Exists in Farm" reaches the reader, so
-                    // keep both names as they are unless every binding is updated.
-                    Exits_In_Farm = contentData.Exists_In_Farm;
+                    Exists_In_Farm = contentData.Exists_In_Farm;
                     Attached_To_Farm = contentData.Attached_To_Farm;
                     Site_Level_Warning = contentData.Site_Level_Warning;
                     Maximum_Number_Of_Sites = contentData.Maximum_Number_Of_Sites;
@@ -85,7 +82,7 @@ namespace Pelvera.SPInsight.Core.Models.ViewModels.UsageReports
         }
 
         [System.ComponentModel.DisplayName("Exists in Farm")]
-        public string Exits_In_Farm
+        public string Exists_In_Farm
         {
             get;
             set;

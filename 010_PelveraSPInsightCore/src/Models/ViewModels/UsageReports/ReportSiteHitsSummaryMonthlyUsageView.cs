@@ -5,13 +5,12 @@ using System.ComponentModel;
 namespace Pelvera.SPInsight.Core.Models.ViewModels.UsageReports
 {
     /// <summary>
-    /// One row of the monthly site hits report. It maps the source's camel-case webURL, webTitle
-    /// and totalHits onto underscored names.
+    /// One row of the monthly site hits report, named as the columns of the job's table.
     /// </summary>
     public class ReportSiteHitsSummaryMonthlyUsageView
     {
         /// <summary>
-        /// A null record yields null strings and Total_Hits 0. Copy failures are swallowed.
+        /// A null record yields null strings and totalHits 0. Copy failures are swallowed.
         /// </summary>
         public ReportSiteHitsSummaryMonthlyUsageView(ReportSiteHitsSummaryMonthlyUsage siteMonth)
         {
@@ -19,9 +18,9 @@ namespace Pelvera.SPInsight.Core.Models.ViewModels.UsageReports
             {
                 if (siteMonth != null)
                 {
-                    this.Web_URL = siteMonth.webURL;
-                    this.Web_Title =  siteMonth.webTitle;
-                    this.Total_Hits = siteMonth.totalHits;
+                    this.webURL = siteMonth.webURL;
+                    this.webTitle =  siteMonth.webTitle;
+                    this.totalHits = siteMonth.totalHits;
                 }
             }catch(Exception ex)
             {
@@ -29,12 +28,12 @@ namespace Pelvera.SPInsight.Core.Models.ViewModels.UsageReports
         }
 
         [DisplayName("Web Url")]
-        public string Web_URL { get; set; }
+        public string webURL { get; set; }
 
         [DisplayName("Web Title")]
-        public string Web_Title { get; set; }
+        public string webTitle { get; set; }
 
         [DisplayName("Total Hits")]
-        public int Total_Hits { get; set; }
+        public int totalHits { get; set; }
     }
 }

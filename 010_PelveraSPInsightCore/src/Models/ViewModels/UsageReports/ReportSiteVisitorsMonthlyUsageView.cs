@@ -23,7 +23,7 @@ namespace Pelvera.SPInsight.Core.Models.ViewModels.UsageReports
 
                    this.webTitle = sitevisitMon.webTitle;
 
-                   this.user = sitevisitMon.user;
+                   this.UserName = sitevisitMon.user;
                    this.lastAccessedDate = sitevisitMon.lastAccessedDate;
                    this.totalHits = sitevisitMon.totalHits;
 
@@ -43,7 +43,7 @@ namespace Pelvera.SPInsight.Core.Models.ViewModels.UsageReports
         public string webTitle { get; set; }
 
         [DisplayName("User")]
-        public string user { get; set; }
+        public string UserName { get; set; }
 
         [DisplayName("Last Accessed Date")]
         public DateTime lastAccessedDate { get; set; }
