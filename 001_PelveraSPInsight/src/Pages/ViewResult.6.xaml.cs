@@ -186,6 +186,10 @@ namespace Pelvera.SPInsight.Pages
 
                                     resultLabel.Visibility = System.Windows.Visibility.Visible;
                                     resultViewGrid.Visibility = System.Windows.Visibility.Collapsed;
+                                    // The reports kept in a table per job have their rows in doo
+                                    // (LoadGridData), so their grid shows as the filter shows it.
+                                    if (dmx.Trim().EndsWith("Monthly Usage") || dmx.Trim() == "List Item Metadata")
+                                        resultViewGrid.Visibility = System.Windows.Visibility.Visible;
                                     ViewTabHeading.Visibility = System.Windows.Visibility.Collapsed;
                                     prerequisteView.Visibility = System.Windows.Visibility.Collapsed;
                                 }
