@@ -45,6 +45,24 @@ Public Class SEOPropertiesDataCollector
             End If
             If CheckPublishingFeature() = True Then
                 Try
+                    If PublishingWeb.IsPublishingWeb(web) Then
+                        For Each page As PublishingPage In PublishingWeb.GetPublishingWeb(web).GetPublishingPages()
+                            If _rptMgr.IsCancelRequested(_rptMgr.JobID) = True Then
+                                Return
+                            End If
+                            Dim dr As DataRow = _dtSeoProperties.NewRow()
+                            dr("PageUrl") = web.Url & "/" & page.Url
+                            dr("PageTitle") = page.Title
+                            dr("BrowserTitle") = Convert.ToString(page.ListItem("SeoBrowserTitle"))
+                            dr("MetaDescription") = Convert.ToString(page.ListItem("SeoMetaDescription"))
+                            dr("Keywords") = Convert.ToString(page.ListItem("SeoKeywords"))
+                            dr("ExcludeFromSearchEngines") = Convert.ToString(page.ListItem("RobotsNoIndex"))
+                            dr("JobID") = _rptMgr.JobID
+                            _dtSeoProperties.Rows.Add(dr)
+                            adpt.Update(_dtSeoProperties)
+                            _dtSeoProperties.Rows.Clear()
+                        Next
+                    End If
                 Catch ex As Exception
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("SEOProperties", "CollectReportData()", "SEO", ex.Message)
                     _rptMgr._reportLogWriter.WriteToLog(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)

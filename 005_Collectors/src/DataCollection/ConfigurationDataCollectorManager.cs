@@ -85,6 +85,20 @@ namespace DataCollection
                     ICollectReport collectData7 = new SiteContentTypesDataCollector((IReportManager)this.Manager);
                     siteContentTypesColl.Execute(collectData7);
                 }
+                else if (category == "Site Columns")
+                {
+                    // Site Columns
+                    ReportScopeExecutor siteColumnsColl = new ReportScopeExecutor((IReportManager)this.Manager);
+                    ICollectReport collectData16 = new SiteColumnsDataCollector((IReportManager)this.Manager);
+                    siteColumnsColl.Execute(collectData16);
+                }
+                else if (category == "Site Templates")
+                {
+                    // Site Templates
+                    ReportScopeExecutor siteTemplatesColl = new ReportScopeExecutor((IReportManager)this.Manager);
+                    ICollectReport collectData17 = new SiteTemplatesDataCollector((IReportManager)this.Manager);
+                    siteTemplatesColl.Execute(collectData17);
+                }
                 else if (category == "Site Settings")
                 {
                     // Site Settings

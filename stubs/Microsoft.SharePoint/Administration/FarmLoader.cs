@@ -154,6 +154,8 @@ namespace Microsoft.SharePoint.Administration
                 }
             }
             foreach (XElement f in s.Elements("Feature")) site.Features.Add(new Guid(A(f, "Id")), true);
+            foreach (XElement t in s.Elements("WebTemplate"))
+                site.CustomWebTemplates.Add(new SPWebTemplate(A(t, "Name"), A(t, "Title", A(t, "Name")), int.Parse(A(t, "Id", "1")), web.Language) { Description = A(t, "Description", ""), DisplayCategory = A(t, "Category", "Custom"), IsCustomTemplate = true });
             LoadWebContent(web, s);
             foreach (XElement a in s.Elements("AuditEntry"))
             {
@@ -195,6 +197,14 @@ namespace Microsoft.SharePoint.Administration
         {
             if (A(e, "Author") != null) web.Author = web.EnsureUser(A(e, "Author"));
             foreach (XElement f in e.Elements("WebFeature")) web.Features.Add(new Guid(A(f, "Id")), true);
+            foreach (XElement f in e.Elements("Field"))
+                web.Fields.Add(new SPField(web.Fields, A(f, "Type", "Text"), A(f, "Name")) { Group = A(f, "Group", "Custom Columns"), Description = A(f, "Description", ""), Required = B(f, "Required"), DefaultValue = A(f, "Default") });
+            foreach (XElement c in e.Elements("ContentType"))
+            {
+                var type = new SPContentType(web.AvailableContentTypes[A(c, "Parent", "Item")], web.ContentTypes, A(c, "Name")) { Group = A(c, "Group", "Custom Content Types") };
+                foreach (XElement r in c.Elements("FieldRef")) type.FieldLinks.Add(new SPFieldLink(web.AvailableFields[A(r, "Name")]));
+                web.ContentTypes.Add(type);
+            }
             foreach (XElement p in e.Elements("Permission"))
             {
                 SPPrincipal principal = A(p, "Group") != null ? (SPPrincipal)web.SiteGroups[A(p, "Group")] : web.EnsureUser(A(p, "Login"));

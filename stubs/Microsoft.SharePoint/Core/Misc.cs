@@ -275,7 +275,7 @@ namespace Microsoft.SharePoint
         public string Title { get; private set; }
         public int ID { get; private set; }
         public uint Lcid { get; private set; }
-        public string Description { get; private set; }
+        public string Description { get; internal set; }
         public bool IsHidden { get; set; }
         public bool IsRootWebOnly { get; set; }
         public bool IsSubWebOnly { get; set; }
@@ -303,6 +303,12 @@ namespace Microsoft.SharePoint
                 new SPWebTemplate("BLANKINTERNET#0", "Publishing Site", 53, lcid) { DisplayCategory = "Publishing" },
             });
         }
+    }
+
+    public partial class SPSite
+    {
+        /// <summary>The site collection's own web templates (its solution gallery's), offered beside the defaults.</summary>
+        internal readonly List<SPWebTemplate> CustomWebTemplates = new List<SPWebTemplate>();
     }
 
     public partial class SPTimeZone

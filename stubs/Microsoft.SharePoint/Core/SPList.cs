@@ -237,6 +237,7 @@ namespace Microsoft.SharePoint
                 || templateType == SPListTemplateType.WebTemplateCatalog || templateType == SPListTemplateType.ThemeCatalog)
                 list = new SPDocumentLibrary(web, title, description, templateType, url);
             else list = new SPList(web, title, description, templateType, url);
+            if (list is SPDocumentLibrary && Same(title, "Pages")) Publishing.PublishingWeb.AddPageFields(list);
             AddItem(list);
             web.Site.RecordChange(new SPChangeList(SPChangeType.Add, list.ID, web.ID));
             return list;

@@ -277,8 +277,8 @@ namespace Microsoft.SharePoint
         public bool RecycleBinEnabled { get; set; }
 
         public SPListTemplateCollection ListTemplates { get { return SPListTemplateCollection.Defaults(); } }
-        public SPWebTemplateCollection GetAvailableWebTemplates(uint lcid) { return SPWebTemplateCollection.Defaults(lcid); }
-        public SPWebTemplateCollection GetAvailableWebTemplates(uint lcid, bool doIncludeCrossLanguage) { return SPWebTemplateCollection.Defaults(lcid); }
+        public SPWebTemplateCollection GetAvailableWebTemplates(uint lcid) { return new SPWebTemplateCollection(SPWebTemplateCollection.Defaults(lcid).Items.Concat(site.CustomWebTemplates)); }
+        public SPWebTemplateCollection GetAvailableWebTemplates(uint lcid, bool doIncludeCrossLanguage) { return GetAvailableWebTemplates(lcid); }
         static readonly Dictionary<SPListTemplateType, string[]> SiteCatalogs = new Dictionary<SPListTemplateType, string[]> {
             { SPListTemplateType.WebPartCatalog, new[] { "Web Part Gallery", "wp" } }, { SPListTemplateType.MasterPageCatalog, new[] { "Master Page Gallery", "masterpage" } },
             { SPListTemplateType.ListTemplateCatalog, new[] { "List Template Gallery", "lt" } }, { SPListTemplateType.WebTemplateCatalog, new[] { "Site Template Gallery", "wt" } },

@@ -541,6 +541,7 @@ namespace Microsoft.SharePoint
         }
         public string SourceId { get { return ParentList != null ? "{" + ParentList.ID + "}" : "http://schemas.microsoft.com/sharepoint/v3"; } }
         public int Version { get; set; } = 1;
+        public bool PushChangesToLists { get; set; }
         public bool AllowDeletion { get { return CanBeDeleted; } }
         public bool CanBeDisplayedInEditForm { get { return !ReadOnlyField && !Hidden; } }
         public bool CanToggleHidden { get; set; }

@@ -28,6 +28,14 @@ namespace Microsoft.SharePoint.Publishing
         public PublishingPageCollection GetPublishingPages() { return new PublishingPageCollection(this, PagesList.Items.Items.Where(i => i.File != null).Select(i => new PublishingPage(this, i))); }
         public PageLayoutCollection GetAvailablePageLayouts() { return new PageLayoutCollection(GetPublishingPages().Items.Select(p => p.Layout).Where(l => l != null).GroupBy(l => l.ServerRelativeUrl).Select(g => g.First())); }
         public void Close() { }
+
+        /// <summary>The search engine fields that a publishing web's Pages library gives its pages.</summary>
+        internal static void AddPageFields(SPList pages)
+        {
+            string[,] seo = { { "SeoBrowserTitle", "Browser Title", "Text" }, { "SeoMetaDescription", "Meta Description", "Note" }, { "SeoKeywords", "Meta Keywords", "Note" }, { "RobotsNoIndex", "Hide from Internet Search Engines", "Boolean" } };
+            for (int i = 0; i < seo.GetLength(0); i++)
+                pages.Fields.Add(new SPField(pages.Fields, seo[i, 2], seo[i, 1]) { InternalName = seo[i, 0], StaticName = seo[i, 0], Group = "_Hidden" });
+        }
     }
 
     public partial class PublishingPage

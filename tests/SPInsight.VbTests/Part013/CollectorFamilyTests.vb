@@ -86,6 +86,26 @@ Namespace Part013
         End Sub
 
         <Fact>
+        Public Sub SiteColumnsSiteTemplatesAndSeoPropertiesStoreWhatTheFarmDefinesOnTheWeb()
+            SPFarm.Local = FarmLoader.Load(Xml.Linq.XDocument.Parse(
+                "<Farm><FeatureDefinition Id='f6924d36-2fa8-4f0b-b16d-06b7250180fa' Name='PublishingSite' Scope='Site' />" &
+                "<WebApplication Name='Portal' Url='http://portal'><Site Url='/' Title='Home' Owner='CORP\admin'>" &
+                "<WebTemplate Name='PROJECT#0' Title='Contoso Project' Category='Contoso' Id='10001' />" &
+                "<Field Name='Region' Type='Choice' Group='Contoso' Required='true' Default='North' />" &
+                "<ContentType Name='Contract' Parent='Document'><FieldRef Name='Region' /></ContentType>" &
+                "<List Title='Pages' Template='DocumentLibrary'><File Name='about.aspx' Title='About' SeoBrowserTitle='About us' SeoMetaDescription='Who we are' SeoKeywords='team' RobotsNoIndex='True' /></List>" &
+                "</Site></WebApplication></Farm>"))
+
+            Run("Get-ConfigurationReports", "Site Columns", 1, "http://portal")
+            Run("Get-ConfigurationReports", "Site Templates", 1, "http://portal")
+            Run("Get-ConfigurationReports", "SEO Properties", 1, "http://portal")
+
+            Assert.Equal({"http://portal|Region|Choice|Contoso|True|North|Contract"}, _db.Rows("ReportSiteColumns", "42", "Web_URL", "Column_Name", "Type_Internal_Name", "Group", "Required", "Default_Value", "Used_In_Web_Content_Types"))
+            Assert.Equal("http://portal|Contoso|Contoso Project|PROJECT#0|10001", _db.Rows("ReportSiteTemplates", "42", "Web_URL", "Category", "Template_Title", "Template_Name", "Template_ID").Last())
+            Assert.Equal({"http://portal/Pages/about.aspx|About|About us|Who we are|team|True"}, _db.Rows("ReportSEOProperties", "42", "PageUrl", "PageTitle", "BrowserTitle", "MetaDescription", "Keywords", "ExcludeFromSearchEngines"))
+        End Sub
+
+        <Fact>
         Public Sub PageHitsStagesTheJobsUsageRowsAndStoresThePagesOfTheWeb()
             ' The runner (010's TaskRunnerCore) makes this table with this statement before it asks for usage.
             _db.Execute("Create table ReportListOfURL ([id] int identity(1,1) , [URL] varchar(2500), [AbsoluteUrl] varchar(2500))")
