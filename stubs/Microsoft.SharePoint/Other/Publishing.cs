@@ -1,5 +1,6 @@
 // Stand-in for SharePoint Server publishing (Microsoft.SharePoint.Publishing.dll): a publishing
-// web is a web with a "Pages" library; its pages are that library's .aspx files.
+// web is a web with a "Pages" library; its pages are that library's .aspx files, with the search
+// engine fields (SeoBrowserTitle, SeoMetaDescription, SeoKeywords, RobotsNoIndex) the library gives them.
 using System;
 using System.Collections.Generic;
 using System.Linq;
