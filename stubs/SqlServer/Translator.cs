@@ -868,7 +868,7 @@ namespace SqlServerStandIn
                 identities.Add((name, type.ToDeclaration()));
                 return "[" + name + "] INTEGER PRIMARY KEY AUTOINCREMENT";
             }
-            return "[" + name + "] " + SqliteDecl(type) + (notNull ? " NOT NULL" : "") + (rest.Count > 0 ? " " + string.Join(" ", rest) : "") + (type.IsString ? " COLLATE NOCASE" : "");
+            return "[" + name + "] " + SqliteDecl(type) + (notNull ? " NOT NULL" : "") + (rest.Count > 0 ? " " + string.Join(" ", rest) : "") + (type.IsString || type.Name == "uniqueidentifier" ? " COLLATE NOCASE" : "");
         }
 
         string TableConstraint(List<Tok> def)

@@ -89,6 +89,7 @@ namespace Microsoft.SharePoint.Administration
                 }
             }
             finally { SwapLocal(previous); }
+            ContentDatabaseStore.Write(farm);
             return farm;
         }
 
@@ -238,6 +239,7 @@ namespace Microsoft.SharePoint.Administration
                     SPFile file = folder.Files.Add(A(x, "Name"), new byte[int.Parse(A(x, "Size", "0"))]);
                     SetValues(file.Item, x);
                     file.Item.SystemUpdate(false);
+                    foreach (XElement p in x.Elements("WebPart")) ContentDatabaseStore.AddWebPart(file, A(p, "Title"), int.Parse(A(p, "Size", "0")));
                 }
             }
             if (B(l, "UniquePermissions")) list.BreakRoleInheritance(true);

@@ -235,7 +235,7 @@ namespace Microsoft.SharePoint.Administration
         public string Server { get; set; }
         public string DatabaseConnectionString
         {
-            get { return connectionString ?? ("Data Source=" + (Server ?? ".") + ";Initial Catalog=" + Name + ";Integrated Security=True"); }
+            get { return connectionString ?? ContentDatabaseStore.ConnectionString(Name) ?? ("Data Source=" + (Server ?? ".") + ";Initial Catalog=" + Name + ";Integrated Security=True"); }
             set { connectionString = value; }
         }
         string connectionString;

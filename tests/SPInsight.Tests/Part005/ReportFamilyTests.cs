@@ -43,6 +43,8 @@ namespace SPInsight.Tests.Part005
                     server = Process.Start(new ProcessStartInfo("dotnet", "\"" + dll + "\" --port " + port + " --data \"" + data + "\"") { UseShellExecute = false, RedirectStandardOutput = true });
                     for (int i = 0; i < 100 && !Listening(int.Parse(port)); i++) System.Threading.Thread.Sleep(200);
                 }
+                // The farm's content databases live on the same server (the SharePoint stand-in writes them when a farm loads).
+                Environment.SetEnvironmentVariable("SPSTUB_CONTENT_SQL", "Data Source=127.0.0.1," + port + ";User ID=sa;Password=StandIn1;Pooling=false");
                 using (SharePointContext context = new SharePointContext(ConnectionString))
                 {
                     context.Database.Initialize(false);
@@ -51,6 +53,7 @@ namespace SPInsight.Tests.Part005
 
             public void Dispose()
             {
+                Environment.SetEnvironmentVariable("SPSTUB_CONTENT_SQL", null);
                 if (server != null && !server.HasExited) server.Kill();
             }
         }
@@ -63,7 +66,9 @@ namespace SPInsight.Tests.Part005
                 .Replace("<ContentDatabase Name='WSS_Content' Server='SQL01' />", "<ContentDatabase Name='WSS_Content' Server='SQL01' /><BlockedFileExtension Name='exe' />")
                 .Replace("<Web Url='hr'", "<Group Name='Intranet Members' Role='Contribute'><Member Login='CONTOSO\\jane' /></Group>" +
                     "<AuditEntry Event='View' User='CONTOSO\\jane' ItemType='Document' DocLocation='Shared Documents/Budget.xlsx' Occurred='2026-06-02T08:30:00Z' />" +
-                    "<List Title='Docs' Template='DocumentLibrary'><File Name='plan.docx' Size='2048' /></List><Web Url='hr'");
+                    "<List Title='Docs' Template='DocumentLibrary'><File Name='plan.docx' Size='2048' /></List>" +
+                    "<List Title='Site Pages' Template='WebPageLibrary' Url='SitePages'><File Name='Home.aspx' Size='2048'><WebPart Title='Welcome' Size='1024' /></File><File Name='About.aspx' Size='1024' /></List>" +
+                    "<List Title='Web Part Gallery' Template='WebPartCatalog' Url='_catalogs/wp'><File Name='Welcome.webpart' Size='2048' Title='Welcome' /></List><Web Url='hr'");
             SPFarm.Local = FarmLoader.Load(XDocument.Parse(farm));
             Product.IsEvalPeriodExpired = false;
         }
@@ -178,7 +183,7 @@ namespace SPInsight.Tests.Part005
         }
 
         [Fact]
-        public void Site_list_audit_and_content_type_reports_store_what_the_farm_file_holds()
+        public void Site_list_audit_content_type_and_page_reports_store_what_the_farm_file_holds()
         {
             string library = "http://intranet/Shared Documents";
 
@@ -193,6 +198,13 @@ namespace SPInsight.Tests.Part005
             Assert.Equal(new[] { "http://intranet/Shared Documents/Forms/AllItems.aspx|xlsx: 1; |1" }, Rows("ReportListInventory", "ListUrl", "FileType", "NumberOfColumns"));
             Assert.Equal(new[] { "http://intranet/Shared Documents/Budget.xlsx|Document|Budget.xlsx|Jane Doe" }, Rows("ReportAuditVisitedItems", "Item_URL", "Item_Type", "Item_Name", "Performed_By"));
             Assert.Contains("Document|Title", Rows("ReportSiteContentTypes", "Content_Type", "Column_References"));
+
+            // Web Pages reads the pages of the web and their web parts from the content database.
+            RunReport("Get-UsageReports", "Web Pages", 1, "http://intranet");
+            Assert.Equal(new[] { "/SitePages/Home.aspx|Welcome|2|3", "/SitePages/About.aspx||1|1" }, Rows("ReportWebPages", "Web_Page_Url", "Web_Part_Title", "Page_Size", "Total_Size"));
+            RunReport("Get-UsageReports", "Web Parts Utilization", 1, "http://intranet");
+            // Its join reads every stored page row, the Web Pages job's too, so each match may stand twice.
+            Assert.Equal(new[] { "Welcome.webpart|Home|/SitePages/Home.aspx" }, Rows("ReportWebPartsUtilization", "Web_Part_Name", "Web_Page_Title", "Web_Page_Url").Distinct());
         }
 
         [Fact]
@@ -213,7 +225,7 @@ namespace SPInsight.Tests.Part005
                 Assert.Equal("CONTOSO\\agent005", (string)data.Element("UserName"));
                 Assert.Equal(ClientKey("Secret5!"), (string)data.Element("Password"));
                 Assert.Equal(new[] { "Intranet|Intranet Home" }, Query("SELECT WebApplicationName + '|' + SiteCollectionName FROM PieChartData WHERE jobID = 23"));
-                Assert.Equal(new[] { "Intranet Home|2|3|2" }, Query("SELECT SiteCollectionName + '|' + CAST(TotalSites AS nvarchar(10)) + '|' + CAST(TotalLists AS nvarchar(10)) + '|' + CAST(TotalListItems AS nvarchar(10)) FROM SiteCollectionDetailsForTableData WHERE jobID = 23"));
+                Assert.Equal(new[] { "Intranet Home|2|5|5" }, Query("SELECT SiteCollectionName + '|' + CAST(TotalSites AS nvarchar(10)) + '|' + CAST(TotalLists AS nvarchar(10)) + '|' + CAST(TotalListItems AS nvarchar(10)) FROM SiteCollectionDetailsForTableData WHERE jobID = 23"));
             }
             finally
             {
