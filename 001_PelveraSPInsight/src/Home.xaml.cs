@@ -141,12 +141,6 @@ namespace Pelvera.SPInsight
             }
         }
 
-        /// <summary>The title bar's Sign Out runs the header's sign-out (Resources/Generic).</summary>
-        private void SignoutButton_Click(object sender, RoutedEventArgs e)
-        {
-            Application.Current.Resources.MergedDictionaries.OfType<Pelvera.SPInsight.Resources.Generic>().First().SignOutButton_Click(sender, e);
-        }
-
         #endregion
     }
 }

@@ -1321,7 +1321,7 @@ namespace Pelvera.SPInsight.Resources
             t.DataContext = home.BackControl;
         }
 
-        internal void SignOutButton_Click(object sender, RoutedEventArgs e)
+        void SignOutButton_Click(object sender, RoutedEventArgs e)
         {
             try
             {

@@ -119,7 +119,7 @@ namespace Pelvera.SPInsight.UserControls
             _ImageList = imageListForm.imageList13;
             // The tracker receives the tree grid, the image list and this control, so it must be
             // built after _ImageList is assigned. The database context is created from the same
-            // connection field in every full constructor.
+            // connection field in both full constructors.
             _trackerBase = new CompareTracker(this.inventorySettings, ContainerTreeGridView, _ImageList, this);
             db = new SharePointContext(connection.GetConnectionString());
             this.Loaded += new RoutedEventHandler(TreeListView_Loaded);
@@ -130,17 +130,9 @@ namespace Pelvera.SPInsight.UserControls
         /// </summary>
         /// <param name="inventorySettings">InventorySettings</param>
         /// <param name="mainWindow">MainWindow</param>
-        public TreeListView(List<InventorySettings> inventorySettings, MainWindow mainWindow)
+        public TreeListView(List<InventorySettings> inventorySettings, MainWindow mainWindow) : this(inventorySettings)
         {
-            InitializeComponent();
-            this.inventorySettings = inventorySettings;
-            _headerfont = new Font(ContainerDetailsGridView.Font, System.Drawing.FontStyle.Bold);
             homeWindow = mainWindow as Home;
-            imageListForm = new ImageListForm();
-            _ImageList = imageListForm.imageList13;
-            _trackerBase = new CompareTracker(this.inventorySettings, ContainerTreeGridView, _ImageList, this);
-            db = new SharePointContext(connection.GetConnectionString());
-            this.Loaded += new RoutedEventHandler(TreeListView_Loaded);
         }
 
         /// <summary>
