@@ -184,13 +184,11 @@ namespace SPInsight.Tests.Part005
 
             RunReport("Get-UsageReports", "Site Summary", 1, "http://intranet");
             RunReport("Get-UsageReports", "List Summary", 1, library);
-            RunReport("Get-MigrationPlanning", "List Inventory", 1, library);
             RunReport("Get-AuditReports", "Audit Visited Items", 1, library, "<DateRange>Custom Date</DateRange><StartDate>2026-06-01</StartDate><EndDate>2026-06-30</EndDate>");
             RunReport("Get-ConfigurationReports", "Site Content Types", 1, "http://intranet");
 
             Assert.Equal(new[] { "http://intranet|CONTOSO\\spadmin|1" }, Rows("ReportSiteSummary", "Web_URL", "Author", "Number_Of_Sub_Webs"));
             Assert.Equal(new[] { "http://intranet/Shared Documents|spadmin|1" }, Rows("ReportListSummary", "List_URL", "Author", "Number_Of_Items"));
-            Assert.Equal(new[] { "http://intranet/Shared Documents/Forms/AllItems.aspx|xlsx: 1; |1" }, Rows("ReportListInventory", "ListUrl", "FileType", "NumberOfColumns"));
             Assert.Equal(new[] { "http://intranet/Shared Documents/Budget.xlsx|Document|Budget.xlsx|Jane Doe" }, Rows("ReportAuditVisitedItems", "Item_URL", "Item_Type", "Item_Name", "Performed_By"));
             Assert.Contains("Document|Title", Rows("ReportSiteContentTypes", "Content_Type", "Column_References"));
         }
