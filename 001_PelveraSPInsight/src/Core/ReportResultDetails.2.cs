@@ -140,6 +140,8 @@ namespace Pelvera.SPInsight.Core
 				}
 				else
 				{
+					LoadReport<ReportContentDatabasesView>();
+
 					ReportContentDatabasesView contentDatabasesView = new ReportContentDatabasesView();
 
 					view.Dispatcher.Invoke(new Action(() => { contentDatabasesView = (ReportContentDatabasesView)FillOtherFields(contentDatabasesView, reportName); }));
@@ -394,7 +396,8 @@ namespace Pelvera.SPInsight.Core
 				column.DisplayMemberBinding = new Binding(prop.Name);
 				column.Header = prop.DisplayName;
 				reportResultGridview.Columns.Add(column);
-				if (prop.Name != "jobId" && prop.Name != "Id") view.SelectColumns = view.SelectColumns + "[" + prop.Name + "] as [" + prop.DisplayName + "] ,";
+				// Content Databases' LoadReportDetails has listed its columns already; they are not listed twice.
+				if (prop.Name != "jobId" && prop.Name != "Id" && !view.SelectColumns.Contains("[" + prop.Name + "] as [")) view.SelectColumns = view.SelectColumns + "[" + prop.Name + "] as [" + prop.DisplayName + "] ,";
 
 
 			}
