@@ -174,6 +174,7 @@ namespace Microsoft.SharePoint.Administration
                     MachineIP = A(a, "MachineIP", "127.0.0.1"),
                 });
             }
+            FinishTimes(site);
         }
 
         /// <summary>The id of the web, list or file at a site-relative location (as audit entries name them).</summary>
@@ -210,6 +211,7 @@ namespace Microsoft.SharePoint.Administration
                 if (B(w, "UniquePermissions")) child.BreakRoleInheritance(true);
                 LoadWebContent(child, w);
             }
+            LoadWebTimes(web, e);
         }
 
         static void LoadList(SPWeb web, XElement l)
@@ -223,6 +225,7 @@ namespace Microsoft.SharePoint.Administration
             list.Hidden = B(l, "Hidden");
             foreach (XElement f in l.Elements("Field"))
                 list.Fields.Add(A(f, "Name"), En(f, "Type", SPFieldType.Text), B(f, "Required"));
+            foreach (XElement f in l.Elements("Field")) list.Fields[A(f, "Name")].ShowInVersionHistory = B(f, "ShowInVersionHistory");
             foreach (XElement x in l.Elements())
             {
                 if (x.Name == "Folder") list.RootFolder.SubFolders.Add(A(x, "Name"));
@@ -231,6 +234,7 @@ namespace Microsoft.SharePoint.Administration
                     SPListItem item = list.Items.Add();
                     SetValues(item, x);
                     item.Update();
+                    LoadItemTimes(item, x);
                 }
                 else if (x.Name == "File")
                 {
@@ -238,9 +242,11 @@ namespace Microsoft.SharePoint.Administration
                     SPFile file = folder.Files.Add(A(x, "Name"), new byte[int.Parse(A(x, "Size", "0"))]);
                     SetValues(file.Item, x);
                     file.Item.SystemUpdate(false);
+                    LoadItemTimes(file.Item, x);
                 }
             }
             if (B(l, "UniquePermissions")) list.BreakRoleInheritance(true);
+            LoadListTimes(list, l);
         }
 
         static readonly string[] TaskFields = { "AssignedTo", "DueDate", "Status", "WorkflowOutcome" };

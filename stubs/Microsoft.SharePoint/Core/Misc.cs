@@ -372,7 +372,7 @@ namespace Microsoft.SharePoint
         internal SPRecycleBinItem(SPWeb web, string title, string dirName, string leafName, SPRecycleBinItemType type, SPUser deletedBy)
         {
             ID = Guid.NewGuid(); WebId = web.ID; SiteId = web.Site.ID; Title = title; DirName = dirName; LeafName = leafName; ItemType = type;
-            ItemState = SPRecycleBinItemState.FirstStageRecycleBin; DeletedBy = deletedBy; DeletedDate = DateTime.Now;
+            ItemState = SPRecycleBinItemState.FirstStageRecycleBin; DeletedBy = deletedBy; DeletedDate = DateTime.Now; Web = web;
             DeletedByName = deletedBy == null ? "" : deletedBy.Name; DeletedByEmail = deletedBy == null ? "" : deletedBy.Email; AuthorName = DeletedByName;
         }
         public Guid ID { get; private set; }
@@ -429,7 +429,7 @@ namespace Microsoft.SharePoint
         public string AlertTemplateName { get; set; }
         public string Filter { get; set; }
         public SPAlertStatus Status { get; set; }
-        public System.Collections.Specialized.StringDictionary Properties { get; } = new System.Collections.Specialized.StringDictionary();
+        public SPPropertyBag Properties { get; } = new SPPropertyBag();
         public void Update() { }
     }
 

@@ -228,7 +228,7 @@ namespace Microsoft.SharePoint
         public string Url { get { return "_vti_history/" + ID + "/" + file.Url; } }
         public byte[] OpenBinary() { return (byte[])content.Clone(); }
         public Stream OpenBinaryStream() { return new MemoryStream(content, false); }
-        public System.Collections.Hashtable Properties { get { return new System.Collections.Hashtable(); } }
+        public System.Collections.Hashtable Properties { get { return new System.Collections.Hashtable { { "vti_sourcecontrolversion", "V" + VersionLabel } }; } }
     }
 
     public partial class SPFileVersionCollection : SPStoreCollection<SPFileVersion>

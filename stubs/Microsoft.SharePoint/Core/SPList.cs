@@ -173,7 +173,8 @@ namespace Microsoft.SharePoint
             web.Site.RecordChange(new SPChangeItem(SPChangeType.Delete, item.ID, ID, web.ID, item.UniqueId));
             if (recycle)
                 web.Site.RecycleBin.AddItem(new SPRecycleBinItem(web, item.Title, item.FolderUrl, item.Name,
-                    item.FileCore != null ? SPRecycleBinItemType.File : SPRecycleBinItemType.ListItem, web.CurrentUser));
+                    item.FileCore != null ? SPRecycleBinItemType.File : SPRecycleBinItemType.ListItem, web.CurrentUser)
+                    { Author = item.AuthorUser, AuthorName = item.AuthorUser == null ? "" : item.AuthorUser.Name, AuthorEmail = item.AuthorUser == null ? "" : item.AuthorUser.Email, Size = item.FileCore == null ? 0 : item.FileCore.TotalLength });
         }
 
         public SPChangeToken CurrentChangeToken { get { return web.Site.CurrentChangeToken; } }

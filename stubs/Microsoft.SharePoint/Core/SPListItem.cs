@@ -103,6 +103,8 @@ namespace Microsoft.SharePoint
         public string ProgId { get; set; }
         public SPModerationInformation ModerationInformation { get; set; }
         public SPListItemVersion LatestVersion { get { return Versions[0]; } }
+        /// <summary>The user in the item's Author value.</summary>
+        internal SPUser AuthorUser { get { string s = Convert.ToString(Values["Author"]); return list.ParentWeb.SiteUsers.Find(u => s.StartsWith(u.ID + ";#")); } }
 
         protected internal override SPSecurableObject ParentSecurable { get { return list; } }
         internal override SPWeb OwningWeb { get { return list.ParentWeb; } }

@@ -61,7 +61,8 @@ namespace Microsoft.SharePoint.Publishing
                 string s = Convert.ToString(layout);
                 if (string.IsNullOrEmpty(s)) return null;
                 string url = s.Split(',')[0].Trim();
-                return new PageLayout(url, s.Contains(",") ? s.Substring(s.IndexOf(',') + 1).Trim() : System.IO.Path.GetFileNameWithoutExtension(url));
+                SPFile file = item.ParentList.ParentWeb.Site.RootWeb.GetFile(url);
+                return new PageLayout(url, s.Contains(",") ? s.Substring(s.IndexOf(',') + 1).Trim() : System.IO.Path.GetFileNameWithoutExtension(url)) { ListItem = file.Exists ? file.Item : null };
             }
         }
         public void Update() { item.Update(); }

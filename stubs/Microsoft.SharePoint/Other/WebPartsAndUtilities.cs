@@ -82,7 +82,7 @@ namespace Microsoft.SharePoint.Utilities
         }
         public static string FormatSize(long size)
         {
-            if (size < 1024) return size.ToString(CultureInfo.CurrentCulture) + " bytes";
+            if (size < 1024) return "< 1 KB";
             if (size < 1024L * 1024) return (size / 1024.0).ToString("0.#", CultureInfo.CurrentCulture) + " KB";
             if (size < 1024L * 1024 * 1024) return (size / 1048576.0).ToString("0.#", CultureInfo.CurrentCulture) + " MB";
             return (size / 1073741824.0).ToString("0.##", CultureInfo.CurrentCulture) + " GB";
