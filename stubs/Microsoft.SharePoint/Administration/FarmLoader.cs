@@ -2,6 +2,7 @@
 // The file's path comes from the environment variable SPSTUB_FARM_FILE or, when that is unset,
 // from the appSettings key "SharePointFarmFile" of the running program's .config. Without either
 // the farm is empty. See farm.example.xml beside this project for the format.
+// Times and changes, alerts, list workflows and file versions are read in FarmLoader.History.cs.
 using System;
 using System.Configuration;
 using System.Globalization;
