@@ -43,6 +43,8 @@ namespace SPInsight.Tests.Part005
                     server = Process.Start(new ProcessStartInfo("dotnet", "\"" + dll + "\" --port " + port + " --data \"" + data + "\"") { UseShellExecute = false, RedirectStandardOutput = true });
                     for (int i = 0; i < 100 && !Listening(int.Parse(port)); i++) System.Threading.Thread.Sleep(200);
                 }
+                // The farm's content databases live on the same server (the SharePoint stand-in writes them when a farm loads).
+                Environment.SetEnvironmentVariable("SPSTUB_CONTENT_SQL", "Data Source=127.0.0.1," + port + ";User ID=sa;Password=StandIn1;Pooling=false");
                 using (SharePointContext context = new SharePointContext(ConnectionString))
                 {
                     context.Database.Initialize(false);
@@ -51,6 +53,7 @@ namespace SPInsight.Tests.Part005
 
             public void Dispose()
             {
+                Environment.SetEnvironmentVariable("SPSTUB_CONTENT_SQL", null);
                 if (server != null && !server.HasExited) server.Kill();
             }
         }
@@ -63,7 +66,9 @@ namespace SPInsight.Tests.Part005
                 .Replace("<ContentDatabase Name='WSS_Content' Server='SQL01' />", "<ContentDatabase Name='WSS_Content' Server='SQL01' /><BlockedFileExtension Name='exe' />")
                 .Replace("<Web Url='hr'", "<Group Name='Intranet Members' Role='Contribute'><Member Login='CONTOSO\\jane' /></Group>" +
                     "<AuditEntry Event='View' User='CONTOSO\\jane' ItemType='Document' DocLocation='Shared Documents/Budget.xlsx' Occurred='2026-06-02T08:30:00Z' />" +
-                    "<List Title='Docs' Template='DocumentLibrary'><File Name='plan.docx' Size='2048' /></List><Web Url='hr'");
+                    "<List Title='Docs' Template='DocumentLibrary'><File Name='plan.docx' Size='2048' /></List>" +
+                    "<List Title='Site Pages' Template='WebPageLibrary' Url='SitePages'><File Name='Home.aspx' Size='2048'><WebPart Title='Welcome' Size='1024' /></File><File Name='About.aspx' Size='1024' /></List>" +
+                    "<List Title='Web Part Gallery' Template='WebPartCatalog' Url='_catalogs/wp'><File Name='Welcome.webpart' Size='2048' Title='Welcome' /></List><Web Url='hr'");
             SPFarm.Local = FarmLoader.Load(XDocument.Parse(farm));
             Product.IsEvalPeriodExpired = false;
         }
@@ -178,9 +183,30 @@ namespace SPInsight.Tests.Part005
         }
 
         [Fact]
-        public void Site_list_audit_and_content_type_reports_store_what_the_farm_file_holds()
+        public void Site_list_audit_content_type_and_page_reports_store_what_the_farm_file_holds()
         {
             string library = "http://intranet/Shared Documents";
+
+            RunReport("Get-UsageReports", "Site Summary", 1, "http://intranet");
+            RunReport("Get-UsageReports", "List Summary", 1, library);
+            RunReport("Get-MigrationPlanning", "List Inventory", 1, library);
+            RunReport("Get-AuditReports", "Audit Visited Items", 1, library, "<DateRange>Custom Date</DateRange><StartDate>2026-06-01</StartDate><EndDate>2026-06-30</EndDate>");
+            RunReport("Get-ConfigurationReports", "Site Content Types", 1, "http://intranet");
+
+            Assert.Equal(new[] { "http://intranet|CONTOSO\\spadmin|1" }, Rows("ReportSiteSummary", "Web_URL", "Author", "Number_Of_Sub_Webs"));
+            Assert.Equal(new[] { "http://intranet/Shared Documents|spadmin|1" }, Rows("ReportListSummary", "List_URL", "Author", "Number_Of_Items"));
+            Assert.Equal(new[] { "http://intranet/Shared Documents/Forms/AllItems.aspx|xlsx: 1; |1" }, Rows("ReportListInventory", "ListUrl", "FileType", "NumberOfColumns"));
+            Assert.Equal(new[] { "http://intranet/Shared Documents/Budget.xlsx|Document|Budget.xlsx|Jane Doe" }, Rows("ReportAuditVisitedItems", "Item_URL", "Item_Type", "Item_Name", "Performed_By"));
+            Assert.Contains("Document|Title", Rows("ReportSiteContentTypes", "Content_Type", "Column_References"));
+
+            // Web Pages reads the pages of the web and their web parts from the content database.
+            RunReport("Get-UsageReports", "Web Pages", 1, "http://intranet");
+            Assert.Equal(new[] { "/SitePages/Home.aspx|Welcome|2|3", "/SitePages/About.aspx||1|1" }, Rows("ReportWebPages", "Web_Page_Url", "Web_Part_Title", "Page_Size", "Total_Size"));
+            RunReport("Get-UsageReports", "Web Parts Utilization", 1, "http://intranet");
+            // Its join reads every stored page row, the Web Pages job's too, so each match may stand twice.
+            Assert.Equal(new[] { "Welcome.webpart|Home|/SitePages/Home.aspx" }, Rows("ReportWebPartsUtilization", "Web_Part_Name", "Web_Page_Title", "Web_Page_Url").Distinct());
+
+            // The times and changes, alerts, list workflows, versions and page layouts of a dated web.
             SPFarm.Local = FarmLoader.Load(XDocument.Parse(farm.Replace("<Server Name='SP01' Role='SingleServerFarm' />", "<Server Name='SP01' Role='SingleServerFarm' /><FeatureDefinition Id='f6924d36-2fa8-4f0b-b16d-06b7250180fa' Name='PublishingSite' Scope='Site' />")
                 .Replace("<Web Url='hr' Title='Human Resources' Template='STS#0' />", "<List Title='Master Page Gallery' Template='MasterPageCatalog' Url='_catalogs/masterpage'><File Name='ArticleLeft.aspx' Size='3072' /></List>" +
                 "<Web Url='hr' Title='Human Resources' Template='STS#0' Created='2026-05-01T09:00:00'><List Title='Policies' Template='DocumentLibrary' Created='2026-05-02T09:00:00'><Field Name='Department' ShowInVersionHistory='true' />" +
@@ -190,12 +216,6 @@ namespace SPInsight.Tests.Part005
                 "<List Title='Pages' Template='DocumentLibrary' Url='Pages'><File Name='home.aspx' Size='2048' PublishingPageLayout='/_catalogs/masterpage/ArticleLeft.aspx, Article Left' /></List>" +
                 "<Alert Title='Policy changes' User='CONTOSO\\jane' List='Policies' Frequency='Daily' Time='2026-06-01T08:00:00' /><Change Kind='Update' Time='2026-06-20T09:00:00' /></Web>")));
             string policies = "http://intranet/hr/Policies", june = "<DateRange>Custom Date</DateRange><StartDate>2026-06-01</StartDate><EndDate>2026-06-30</EndDate>";
-
-            RunReport("Get-UsageReports", "Site Summary", 1, "http://intranet");
-            RunReport("Get-UsageReports", "List Summary", 1, library);
-            RunReport("Get-MigrationPlanning", "List Inventory", 1, library);
-            RunReport("Get-AuditReports", "Audit Visited Items", 1, library, "<DateRange>Custom Date</DateRange><StartDate>2026-06-01</StartDate><EndDate>2026-06-30</EndDate>");
-            RunReport("Get-ConfigurationReports", "Site Content Types", 1, "http://intranet");
             // The desktop makes the web list before a usage run (010's TaskRunnerCore); the agent's web instance job fills it.
             Execute(connectionString, "Create table ReportListOfURL ([id] int identity(1,1) , [URL] varchar(2500), [AbsoluteUrl] varchar(2500))");
             RunReport("Get-WebInstanceID", "Stale Sites", 1, "http://intranet");
@@ -206,11 +226,6 @@ namespace SPInsight.Tests.Part005
             foreach (string report in new[] { "Last Modified Items", "Newly Added Items" })
                 RunReport("Get-AuditReports", report, 1, policies, june);
 
-            Assert.Equal(new[] { "http://intranet|CONTOSO\\spadmin|1" }, Rows("ReportSiteSummary", "Web_URL", "Author", "Number_Of_Sub_Webs"));
-            Assert.Equal(new[] { "http://intranet/Shared Documents|spadmin|1" }, Rows("ReportListSummary", "List_URL", "Author", "Number_Of_Items"));
-            Assert.Equal(new[] { "http://intranet/Shared Documents/Forms/AllItems.aspx|xlsx: 1; |1" }, Rows("ReportListInventory", "ListUrl", "FileType", "NumberOfColumns"));
-            Assert.Equal(new[] { "http://intranet/Shared Documents/Budget.xlsx|Document|Budget.xlsx|Jane Doe" }, Rows("ReportAuditVisitedItems", "Item_URL", "Item_Type", "Item_Name", "Performed_By"));
-            Assert.Contains("Document|Title", Rows("ReportSiteContentTypes", "Content_Type", "Column_References"));
             Assert.Equal(new[] { "http://intranet/hr|06/20/2026 09:00:00|SharePoint site is updated" }, Rows("ReportSiteActivity", "Web_URL", "Last_Activity_Date", "Last_Activity_Transaction"));
             Assert.Equal(new[] { "Policy changes|CONTOSO\\jane|Policies|Daily" }, Rows("ReportContentAlerts", "Alert_Title", "Owner", "List_Name", "Alert_Frequency"));
             Assert.Equal(new[] { "old|/hr/Archive|06/15/2026 09:00:00|Jane Doe" }, Rows("ReportRecycleBinSummary", "Item_Name", "Original_Location", "Deleted_Date", "Deleted_By"));
@@ -244,7 +259,7 @@ namespace SPInsight.Tests.Part005
                 Assert.Equal("CONTOSO\\agent005", (string)data.Element("UserName"));
                 Assert.Equal(ClientKey("Secret5!"), (string)data.Element("Password"));
                 Assert.Equal(new[] { "Intranet|Intranet Home" }, Query("SELECT WebApplicationName + '|' + SiteCollectionName FROM PieChartData WHERE jobID = 23"));
-                Assert.Equal(new[] { "Intranet Home|2|3|2" }, Query("SELECT SiteCollectionName + '|' + CAST(TotalSites AS nvarchar(10)) + '|' + CAST(TotalLists AS nvarchar(10)) + '|' + CAST(TotalListItems AS nvarchar(10)) FROM SiteCollectionDetailsForTableData WHERE jobID = 23"));
+                Assert.Equal(new[] { "Intranet Home|2|5|5" }, Query("SELECT SiteCollectionName + '|' + CAST(TotalSites AS nvarchar(10)) + '|' + CAST(TotalLists AS nvarchar(10)) + '|' + CAST(TotalListItems AS nvarchar(10)) FROM SiteCollectionDetailsForTableData WHERE jobID = 23"));
             }
             finally
             {
