@@ -3,8 +3,9 @@
 // Server stand-in, stubs/SqlServer), without a database; then each content database is the
 // database of its name there (SPDatabase.DatabaseConnectionString), and loading a farm writes into
 // it, for the farm's webs, the rows that the collectors read directly: AllDocs (the lists' files),
-// AllDocVersions (their versions) and AllWebParts (the web parts of the pages), with only the
-// columns those queries read. Without the variable nothing is written.
+// AllDocVersions (their versions), AllWebParts (the web parts of the pages) and RecycleBin (the
+// files in the recycle bin, whose AllDocs rows stay), with only the columns those queries read, and
+// an empty EventCache. Without the variable nothing is written.
 using System;
 using System.Collections.Generic;
 using System.Data.SqlClient;
@@ -61,6 +62,13 @@ namespace Microsoft.SharePoint.Administration
                     "SetupPathUser nvarchar(255) NULL, DeleteTransactionId varbinary(16) NOT NULL)").ExecuteNonQuery();
                 Command(connection, "CREATE TABLE AllDocVersions (Id uniqueidentifier NOT NULL, Size int NULL, DeleteTransactionId varbinary(16) NOT NULL)").ExecuteNonQuery();
                 Command(connection, "CREATE TABLE AllWebParts (tp_ID uniqueidentifier NOT NULL, tp_Size int NOT NULL)").ExecuteNonQuery();
+                Command(connection, "IF OBJECT_ID('RecycleBin') IS NOT NULL DROP TABLE RecycleBin").ExecuteNonQuery();
+                Command(connection, "IF OBJECT_ID('EventCache') IS NOT NULL DROP TABLE EventCache").ExecuteNonQuery();
+                Command(connection, "CREATE TABLE RecycleBin (DocId uniqueidentifier NOT NULL, Title nvarchar(255) NULL, DeleteUserId int NOT NULL, AuthorId int NOT NULL)").ExecuteNonQuery();
+                Command(connection, "CREATE TABLE EventCache (DocId uniqueidentifier NOT NULL, EventType int NOT NULL, EventTime datetime NOT NULL, ModifiedBy nvarchar(255) NULL)").ExecuteNonQuery();
+                foreach (SPSite site in sites)
+                    foreach (SPRecycleBinItem item in site.RecycleBin.Items.Where(i => i.ItemType == SPRecycleBinItemType.File))
+                        Write(connection, site, item);
                 foreach (SPSite site in sites)
                     foreach (SPWeb web in site.AllWebs)
                         foreach (SPList list in web.Lists)
@@ -82,6 +90,16 @@ namespace Microsoft.SharePoint.Administration
             SPLimitedWebPartManager manager = file.GetLimitedWebPartManager(PersonalizationScope.Shared);
             foreach (StatedWebPart part in manager.WebParts.OfType<StatedWebPart>())
                 Command(connection, "INSERT INTO AllWebParts (tp_ID, tp_Size) VALUES (@p0, @p1)", manager.GetStorageKey(part), part.Size).ExecuteNonQuery();
+        }
+
+        static void Write(SqlConnection connection, SPSite site, SPRecycleBinItem item)
+        {
+            int dot = item.LeafName.LastIndexOf('.');
+            Command(connection, "INSERT INTO AllDocs (Id, SiteId, WebId, DirName, LeafName, Extension, Size, TimeCreated, TimeLastModified, SetupPathUser, DeleteTransactionId) " +
+                "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, NULL, 0x01)", item.DocId, site.ID, item.WebId, item.DirName.TrimStart('/'), item.LeafName,
+                dot < 0 ? "" : item.LeafName.Substring(dot + 1), (int)item.Size, item.TimeCreated.ToUniversalTime(), item.DeletedDate.ToUniversalTime()).ExecuteNonQuery();
+            Command(connection, "INSERT INTO RecycleBin (DocId, Title, DeleteUserId, AuthorId) VALUES (@p0, @p1, @p2, @p3)", item.DocId, item.LeafName,
+                item.DeletedBy == null ? 0 : item.DeletedBy.ID, item.Author == null ? 0 : item.Author.ID).ExecuteNonQuery();
         }
 
         static SqlCommand Command(SqlConnection connection, string sql, params object[] values)

@@ -400,6 +400,8 @@ namespace Microsoft.SharePoint
         public string ImageUrl { get { return "/_layouts/15/images/icgen.gif"; } }
         public string ProgId { get; set; }
         public SPWeb Web { get; internal set; }
+        internal Guid DocId;
+        internal DateTime TimeCreated;
         public void Delete() { }
         public void Restore() { }
     }

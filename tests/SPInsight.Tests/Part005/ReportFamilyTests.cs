@@ -225,6 +225,7 @@ namespace SPInsight.Tests.Part005
                 RunReport("Get-UsageReports", report, 1, policies, june);
             foreach (string report in new[] { "Last Modified Items", "Newly Added Items" })
                 RunReport("Get-AuditReports", report, 1, policies, june);
+            RunReport("Get-AuditReports", "Last Deleted Items", 1, "http://intranet/hr/Archive", june);
 
             Assert.Equal(new[] { "http://intranet/hr|06/20/2026 09:00:00|SharePoint site is updated" }, Rows("ReportSiteActivity", "Web_URL", "Last_Activity_Date", "Last_Activity_Transaction"));
             Assert.Equal(new[] { "Policy changes|CONTOSO\\jane|Policies|Daily" }, Rows("ReportContentAlerts", "Alert_Title", "Owner", "List_Name", "Alert_Frequency"));
@@ -239,6 +240,7 @@ namespace SPInsight.Tests.Part005
             Assert.Equal(new[] { "leave.docx|2|HR", "leave.docx|1|Admin", "rules.docx|1|", "forms.docx|1|" }, Rows("ReportVersionHistory", "Item_URL", "Version_ID", "Changed_Value").Select(r => r.Substring(9)));
             Assert.Equal(new[] { "leave.docx|06/10/2026 09:00:00" }, Rows("ReportLastModifiedItems", "item_Name", "modified_Date"));
             Assert.Equal(new[] { "rules.docx|06/05/2026 09:00:00" }, Rows("ReportNewlyAddedItems", "item_Name", "created_Date"));
+            Assert.Equal(new[] { "old.docx|06/15/2026 09:00:00|CONTOSO\\jane" }, Rows("ReportLastDeletedItems", "Item_Name", "Deleted_Date", "Deleted_By_UserName"));
         }
 
         [Fact]
