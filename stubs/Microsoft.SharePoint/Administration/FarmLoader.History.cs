@@ -27,7 +27,7 @@ namespace Microsoft.SharePoint.Administration
             c.ChangeToken = new SPChangeToken(SPChangeCollection.CollectionScope.Site, c.SiteId, c.Time) { ChangeNumber = c.ChangeToken.ChangeNumber };
         }
 
-        /// <summary>A web's Created time (its Add change), its Change entries.</summary>
+        /// <summary>A web's Created time (its Add change), its Change entries and its alerts.</summary>
         static void LoadWebTimes(SPWeb web, XElement e)
         {
             if (T(e, "Created") != null) { web.Created = T(e, "Created").Value; Stamp(web, web.Created, c => c is SPChangeWeb && ((SPChangeWeb)c).Id == web.ID && c.ChangeType == SPChangeType.Add); }
@@ -67,7 +67,7 @@ namespace Microsoft.SharePoint.Administration
             DateTime? created = T(x, "Created"), modified = T(x, "Modified");
             if (created != null && modified == null) item.Values["Modified"] = item.Values["Created"];
             Stamp(web, created, c => c is SPChangeItem && ((SPChangeItem)c).UniqueId == item.UniqueId && c.ChangeType == SPChangeType.Add);
-            // A file's properties are saved by an update as it is loaded: that update is its Modified time, or is dropped.
+            // A file's properties are saved by an update as it is loaded; where the farm file gives its times, that update gives way to them.
             if (item.File != null && (created != null || modified != null))
             {
                 SPChange saved = web.Site.Store.ChangeLog.Last(c => c is SPChangeItem && ((SPChangeItem)c).UniqueId == item.UniqueId && c.ChangeType == SPChangeType.Update);
