@@ -2,6 +2,7 @@
 // The file's path comes from the environment variable SPSTUB_FARM_FILE or, when that is unset,
 // from the appSettings key "SharePointFarmFile" of the running program's .config. Without either
 // the farm is empty. See farm.example.xml beside this project for the format.
+// Times and changes, alerts, list workflows and file versions are read in FarmLoader.History.cs.
 using System;
 using System.Configuration;
 using System.Globalization;
@@ -177,6 +178,7 @@ namespace Microsoft.SharePoint.Administration
                     MachineIP = A(a, "MachineIP", "127.0.0.1"),
                 });
             }
+            FinishTimes(site);
         }
 
         /// <summary>The id of the web, list or file at a site-relative location (as audit entries name them).</summary>
@@ -221,6 +223,7 @@ namespace Microsoft.SharePoint.Administration
                 if (B(w, "UniquePermissions")) child.BreakRoleInheritance(true);
                 LoadWebContent(child, w);
             }
+            LoadWebTimes(web, e);
         }
 
         static void LoadList(SPWeb web, XElement l)
@@ -234,6 +237,7 @@ namespace Microsoft.SharePoint.Administration
             list.Hidden = B(l, "Hidden");
             foreach (XElement f in l.Elements("Field"))
                 list.Fields.Add(A(f, "Name"), En(f, "Type", SPFieldType.Text), B(f, "Required"));
+            foreach (XElement f in l.Elements("Field")) list.Fields[A(f, "Name")].ShowInVersionHistory = B(f, "ShowInVersionHistory");
             foreach (XElement x in l.Elements())
             {
                 if (x.Name == "Folder") list.RootFolder.SubFolders.Add(A(x, "Name"));
@@ -242,6 +246,7 @@ namespace Microsoft.SharePoint.Administration
                     SPListItem item = list.Items.Add();
                     SetValues(item, x);
                     item.Update();
+                    LoadItemTimes(item, x);
                 }
                 else if (x.Name == "File")
                 {
@@ -250,9 +255,11 @@ namespace Microsoft.SharePoint.Administration
                     SetValues(file.Item, x);
                     file.Item.SystemUpdate(false);
                     foreach (XElement p in x.Elements("WebPart")) ContentDatabaseStore.AddWebPart(file, A(p, "Title"), int.Parse(A(p, "Size", "0")));
+                    LoadItemTimes(file.Item, x);
                 }
             }
             if (B(l, "UniquePermissions")) list.BreakRoleInheritance(true);
+            LoadListTimes(list, l);
         }
 
         static readonly string[] TaskFields = { "AssignedTo", "DueDate", "Status", "WorkflowOutcome" };
