@@ -2,6 +2,9 @@
 // The file's path comes from the environment variable SPSTUB_FARM_FILE or, when that is unset,
 // from the appSettings key "SharePointFarmFile" of the running program's .config. Without either
 // the farm is empty. See farm.example.xml beside this project for the format.
+// The file also states external-resource URLs (ExternalResource), a web application's features, mail
+// settings (Mail) and RightsMask, a site's TrimAuditLog and sandboxed solutions (SandboxedSolution), a
+// file's CheckOut and an item's own Permission elements; the User Information List gets the site's users.
 using System;
 using System.Configuration;
 using System.Globalization;
@@ -69,6 +72,13 @@ namespace Microsoft.SharePoint.Administration
                 foreach (XElement q in root.Elements("QuotaTemplate"))
                     farm.ContentService.QuotaTemplates.Add(new SPQuotaTemplate { Name = A(q, "Name"), StorageMaximumLevel = long.Parse(A(q, "StorageMaximumLevel", "0")), StorageWarningLevel = long.Parse(A(q, "StorageWarningLevel", "0")) });
 
+                foreach (XElement r in root.Elements("ExternalResource"))
+                {
+                    var urls = new SPAlternateUrlCollection(A(r, "Name"));
+                    urls.Add(new SPAlternateUrl(A(r, "Url"), SPUrlZone.Default));
+                    foreach (XElement u in r.Elements("AlternateUrl")) urls.Add(new SPAlternateUrl(A(u, "Url"), En(u, "Zone", SPUrlZone.Default)));
+                    farm.ExternalResources.Add(urls);
+                }
                 foreach (XElement t in root.Elements("TermStore")) LoadTermStore(t);
                 foreach (XElement a in root.Elements("SearchServiceApplication")) LoadSearchApplication(a);
 
@@ -117,6 +127,16 @@ namespace Microsoft.SharePoint.Administration
             foreach (XElement d in w.Elements("ContentDatabase"))
                 app.ContentDatabases.Add(A(d, "Server"), A(d, "Name"));
             foreach (XElement b in w.Elements("BlockedFileExtension")) app.BlockedFileExtensions.Add(A(b, "Name"));
+            foreach (XElement f in w.Elements("Feature")) app.Features.Add(new Guid(A(f, "Id")), true);
+            app.RightsMask = En(w, "RightsMask", app.RightsMask);
+            foreach (XElement m in w.Elements("Mail"))
+            {
+                if (A(m, "OutboundServer") != null) app.OutboundMailServiceInstance = new SPOutboundMailServiceInstance(A(m, "OutboundServer"));
+                app.OutboundMailSenderAddress = A(m, "From", "");
+                app.OutboundMailReplyToAddress = A(m, "ReplyTo", "");
+                app.OutboundMailCodePage = int.Parse(A(m, "CodePage", "65001"));
+                app.IncomingEmailServerAddress = A(m, "IncomingServer", "");
+            }
             foreach (XElement s in w.Elements("Site")) LoadSite(app, s);
         }
 
@@ -132,6 +152,10 @@ namespace Microsoft.SharePoint.Administration
             }
             if (A(s, "StorageUsed") != null) site.Usage = new SPSite.UsageInfo { Storage = long.Parse(A(s, "StorageUsed")) };
             if (A(s, "QuotaMaximum") != null) site.Quota.StorageMaximumLevel = long.Parse(A(s, "QuotaMaximum"));
+            site.TrimAuditLog = B(s, "TrimAuditLog");
+            site.AuditLogTrimmingRetention = int.Parse(A(s, "AuditLogTrimmingRetention", "0"));
+            foreach (XElement u in s.Elements("SandboxedSolution"))
+                site.Solutions.Add(new SPUserSolution(A(u, "Name"), A(u, "Id") == null ? Guid.NewGuid() : new Guid(A(u, "Id")), En(u, "Status", SPUserSolutionStatus.Activated)));
             SPWeb web = site.RootWeb;
             foreach (XElement u in s.Elements("User"))
             {
@@ -173,6 +197,26 @@ namespace Microsoft.SharePoint.Administration
                     MachineName = A(a, "MachineName", Environment.MachineName),
                     MachineIP = A(a, "MachineIP", "127.0.0.1"),
                 });
+            }
+            LoadUserInformation(web, s);
+        }
+
+        /// <summary>The User Information List holds an item per user of the site collection (the system
+        /// account aside), its ID the user's: Title the name, Name the login, EMail, JobTitle.</summary>
+        static void LoadUserInformation(SPWeb web, XElement s)
+        {
+            SPList info = web.SiteUserInfoList;
+            foreach (SPUser user in web.SiteUsers)
+            {
+                if (SPUserCollection.Same(user.LoginName, "SHAREPOINT\\system")) continue;
+                XElement u = s.Elements("User").FirstOrDefault(x => SPUserCollection.Same(A(x, "Login"), user.LoginName));
+                info.NextItemId = user.ID;
+                SPListItem item = info.Items.Add();
+                item["Title"] = user.Name;
+                item["Name"] = user.LoginName;
+                item["EMail"] = user.Email;
+                item["JobTitle"] = u == null ? "" : A(u, "JobTitle", "");
+                item.Update();
             }
         }
 
@@ -231,6 +275,7 @@ namespace Microsoft.SharePoint.Administration
                     SPListItem item = list.Items.Add();
                     SetValues(item, x);
                     item.Update();
+                    LoadItemState(item, x);
                 }
                 else if (x.Name == "File")
                 {
@@ -238,9 +283,33 @@ namespace Microsoft.SharePoint.Administration
                     SPFile file = folder.Files.Add(A(x, "Name"), new byte[int.Parse(A(x, "Size", "0"))]);
                     SetValues(file.Item, x);
                     file.Item.SystemUpdate(false);
+                    LoadItemState(file.Item, x);
                 }
             }
             if (B(l, "UniquePermissions")) list.BreakRoleInheritance(true);
+        }
+
+        /// <summary>An Item's or File's CheckOut (the file checked out by User, at Date in UTC, of Type) and
+        /// Permission elements (the item stops inheriting its permissions and gives these, as a Web's do).</summary>
+        static void LoadItemState(SPListItem item, XElement x)
+        {
+            SPWeb web = item.ParentList.ParentWeb;
+            foreach (XElement c in x.Elements("CheckOut"))
+            {
+                DateTime d;
+                item.File.CheckedOutByUser = web.EnsureUser(A(c, "User"));
+                item.File.CheckedOutDate = DateTime.TryParse(A(c, "Date", ""), CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal, out d) ? d : DateTime.UtcNow;
+                item.File.CheckOutType = En(c, "Type", SPFile.SPCheckOutType.Online);
+                item.File.Level = SPFileLevel.Checkout;
+            }
+            foreach (XElement p in x.Elements("Permission"))
+            {
+                item.BreakRoleInheritance(true);
+                SPPrincipal principal = A(p, "Group") != null ? (SPPrincipal)web.SiteGroups[A(p, "Group")] : web.EnsureUser(A(p, "Login"));
+                var assignment = new SPRoleAssignment(principal);
+                assignment.RoleDefinitionBindings.Add(web.RoleDefinitions[A(p, "Role", "Read")]);
+                item.RoleAssignments.Add(assignment);
+            }
         }
 
         static readonly string[] TaskFields = { "AssignedTo", "DueDate", "Status", "WorkflowOutcome" };

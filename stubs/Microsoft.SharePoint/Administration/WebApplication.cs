@@ -197,12 +197,8 @@ namespace Microsoft.SharePoint.Administration
         }
 
         /// <summary>Finds the web application that answers on the URL's scheme, host and port.</summary>
-        public static SPWebApplication Lookup(Uri requestUri)
-        {
-            SPWebApplication app = FindByUrl(requestUri);
-            if (app == null) throw new System.IO.FileNotFoundException("The Web application at " + requestUri + " could not be found.");
-            return app;
-        }
+        /// <summary>Finds the web application that answers on the URL, or null when none does.</summary>
+        public static SPWebApplication Lookup(Uri requestUri) { return FindByUrl(requestUri); }
 
         internal static SPWebApplication FindByUrl(Uri requestUri)
         {

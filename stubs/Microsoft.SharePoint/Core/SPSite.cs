@@ -52,6 +52,11 @@ namespace Microsoft.SharePoint
             eventReceivers = new SPEventReceiverDefinitionCollection();
             rootWeb = new SPWeb(this, null, ServerRelativeUrl, title, template);
             rootWeb.Lists.Add("User Information List", "", "_catalogs/users", SPListTemplateType.UserInformation).Hidden = true;
+            // Its items are the users: Title the name, Name the account, EMail and JobTitle.
+            SPFieldCollection userFields = rootWeb.Lists["User Information List"].Fields;
+            userFields.Add(new SPField(userFields, "Text", "Account") { InternalName = "Name", StaticName = "Name" });
+            userFields.Add("EMail", SPFieldType.Text, false);
+            userFields.Add("JobTitle", SPFieldType.Text, false);
         }
 
         public SPSite(string requestUrl) : this(requestUrl, (SPUserToken)null) { }

@@ -27,7 +27,9 @@ namespace Microsoft.SharePoint.Administration
     {
         public int DaysBeforePasswordExpirationToSendEmail { get; set; } = 5;
         public long PersistedFileChunkSize { get; set; } = 4194304;
-        public SPAlternateUrlCollectionManager AlternateUrlCollections { get { return new SPAlternateUrlCollectionManager(AllWebApplications().Select(a => a.AlternateUrls)); } }
+        public SPAlternateUrlCollectionManager AlternateUrlCollections { get { return new SPAlternateUrlCollectionManager(AllWebApplications().Select(a => a.AlternateUrls).Concat(ExternalResources)); } }
+        /// <summary>The alternate URLs of resources outside the farm (farm file ExternalResource).</summary>
+        internal readonly List<SPAlternateUrlCollection> ExternalResources = new List<SPAlternateUrlCollection>();
     }
 
     public partial class SPAlternateUrlCollectionManager : Microsoft.SharePoint.SPTypedCollection<SPAlternateUrlCollection>
@@ -44,7 +46,9 @@ namespace Microsoft.SharePoint.Administration
 
     public partial class SPAlternateUrlCollection
     {
-        public string DisplayName { get { return app == null ? "" : app.DisplayName; } }
+        readonly string name;
+        internal SPAlternateUrlCollection(string name) : this((SPWebApplication)null) { this.name = name; }
+        public string DisplayName { get { return app == null ? name ?? "" : app.DisplayName; } }
     }
 
     public partial class SPServer
@@ -350,7 +354,9 @@ namespace Microsoft.SharePoint
         public SPUserResource TitleResource { get { return new SPUserResource("Title", Title); } }
         public string RequestAccessEmail { get; set; } = "";
         public bool RequestAccessEnabled { get { return !string.IsNullOrEmpty(RequestAccessEmail); } }
-        public SPWorkflowTemplateCollection WorkflowTemplates { get; } = new SPWorkflowTemplateCollection();
+        /// <summary>The site collection's workflow templates, kept by its root web.</summary>
+        public SPWorkflowTemplateCollection WorkflowTemplates { get { return IsRootWeb ? workflowTemplates : Site.RootWeb.WorkflowTemplates; } }
+        readonly SPWorkflowTemplateCollection workflowTemplates = new SPWorkflowTemplateCollection();
         public SPWorkflowCollection Workflows { get; } = new SPWorkflowCollection();
         public WebASPXPageIndexMode ASPXPageIndexMode { get; set; }
         public bool ASPXPageIndexed { get; set; }

@@ -162,15 +162,14 @@ namespace Microsoft.SharePoint.Workflow
         }
         public static void CancelWorkflow(SPWorkflow workflow) { workflow.InternalState = SPWorkflowState.Cancelled; workflow.StatusValue = SPWorkflowStatus.Canceled; }
         public int CountWorkflows(SPWorkflowAssociation association) { return association.RunningInstances; }
-        public int CountWorkflows(SPWorkflowTemplate template, SPSite site) { return CountWorkflowAssociations(template, site).Values.Sum(); }
-        public Dictionary<Guid, int> CountWorkflowAssociations(SPWorkflowTemplate template, SPSite site)
+        public int CountWorkflows(SPWorkflowTemplate template, SPSite site) { return AssociationsOf(template, site).Sum(a => a.RunningInstances); }
+        public int CountWorkflowAssociations(SPWorkflowTemplate template, SPSite site) { return AssociationsOf(template, site).Count(); }
+
+        /// <summary>The associations of the site collection's webs and lists made from the template.</summary>
+        static IEnumerable<SPWorkflowAssociation> AssociationsOf(SPWorkflowTemplate template, SPSite site)
         {
-            var counts = new Dictionary<Guid, int>();
-            foreach (SPWeb web in site.AllWebs)
-                foreach (SPList list in web.Lists)
-                    foreach (SPWorkflowAssociation a in list.WorkflowAssociations)
-                        if (a.BaseId == template.Id) counts[a.Id] = a.RunningInstances;
-            return counts;
+            return site.AllWebs.Cast<SPWeb>().SelectMany(w => w.WorkflowAssociations.Cast<SPWorkflowAssociation>().Concat(w.Lists.Cast<SPList>().SelectMany(l => l.WorkflowAssociations.Cast<SPWorkflowAssociation>())))
+                .Where(a => a.BaseId == template.Id);
         }
     }
 

@@ -106,9 +106,15 @@ namespace SPInsight.Tests.Part005
         [Fact]
         public void ConfigurationReport_stores_the_settings_of_the_web()
         {
+            SPFarm.Local = FarmLoader.Load(XDocument.Parse(farm.Replace("<CentralAdministration ", "<ExternalResource Name='Wiki' Url='http://wiki'><AlternateUrl Url='https://wiki.contoso.com' Zone='Internet' /></ExternalResource><CentralAdministration ")
+                .Replace("<ContentDatabase Name='WSS_Content'", "<Mail OutboundServer='smtp.contoso.com' From='sp@contoso.com' ReplyTo='help@contoso.com' /><ContentDatabase Name='WSS_Content'")));
             RunReport("Get-ConfigurationReports", "Site Settings", 1, "http://intranet");
+            RunReport("Get-ConfigurationReports", "Alternate Access Mappings - External Resource", 1, "http://intranet");
+            RunReport("Get-ConfigurationReports", "Web Application E-Mail Settings", 1, "http://intranet");
 
             Assert.Equal(new[] { "http://intranet|Intranet Home" }, Rows("ReportSiteSettings", "Web_URL", "Web_Title"));
+            Assert.Equal(new[] { "Wiki|http://wiki/|Default", "Wiki|https://wiki.contoso.com/|Internet" }, Rows("ReportAlternateAccessMappingsExternalResource", "Web_Application", "Internal_URL", "URL_Zone"));
+            Assert.Equal("Intranet|sp@contoso.com|help@contoso.com|smtp.contoso.com", Rows("ReportWebApplicationEmailSettings", "Web_Application", "From_Address", "Reply_To_Address", "Outbound_SMTP_Server")[0]);
         }
 
         [Fact]
@@ -118,25 +124,52 @@ namespace SPInsight.Tests.Part005
                 "<WorkflowAssociation Name='Site Review'><Workflow Initiator='CONTOSO\\jane'><Task Title='Review the site' AssignedTo='CONTOSO\\jane' DueDate='2026-06-12T17:00:00' Status='Not Started' /></Workflow></WorkflowAssociation></Web>")));
 
             RunReport("Get-ConfigurationReports", "Site Workflows", 2, "http://intranet");
+            RunReport("Get-ConfigurationReports", "Site Collection Workflow Templates", 1, "http://intranet");
 
             Assert.Equal(new[] { "http://intranet/hr|Site Review|CONTOSO\\jane|Running|Review the site|CONTOSO\\jane|Not Started" },
                 Rows("ReportSiteWorkflows", "Web_URL", "Workflow_Name", "Initiator", "Workflow_Status", "Task_Title", "Task_Assigned_To", "Task_Status"));
+            Assert.Equal(new[] { "Intranet|http://intranet|Site Review|1|1" }, Rows("ReportSiteCollectionWorkflowTemplates", "Web_Application", "Site_URL", "Workflow_Template_Name", "Associations", "In_Progress"));
         }
 
         [Fact]
         public void AuditReport_stores_the_features_activated_on_the_farm()
         {
+            SPFarm.Local = FarmLoader.Load(XDocument.Parse(farm.Replace("<CentralAdministration ", "<FeatureDefinition Id='893627d9-b5ef-482d-a3bf-2a605175ac36' Name='OfficeWebApps' Scope='WebApplication' /><CentralAdministration ")
+                .Replace("ApplicationPool='IntranetPool'>", "ApplicationPool='IntranetPool' RightsMask='ViewListItems, OpenItems'><Feature Id='893627d9-b5ef-482d-a3bf-2a605175ac36' />")
+                .Replace("Owner='CONTOSO\\spadmin'>", "Owner='CONTOSO\\spadmin' TrimAuditLog='true'><SandboxedSolution Name='timesheet.wsp' Status='Activated' />" +
+                    "<AuditEntry Event='EventsDeleted' User='CONTOSO\\spadmin' ItemType='Site' DocLocation='' Occurred='2026-06-03T00:00:00Z' EventData='&lt;DeleteEntriesInfo&gt;&lt;Rows&gt;4&lt;/Rows&gt;&lt;EndDate&gt;2026-05-01T00:00:00Z&lt;/EndDate&gt;&lt;/DeleteEntriesInfo&gt;' />")
+                .Replace("<File Name='Budget.xlsx' Size='8192' />", "<File Name='Budget.xlsx' Size='8192'><CheckOut User='CONTOSO\\jane' Date='2026-06-10T09:00:00Z' /></File>")));
             RunReport("Get-AuditReports", "Farm Features", 1, "http://intranet");
+            RunReport("Get-AuditReports", "Web Application Features", 1, "http://intranet");
+            RunReport("Get-AuditReports", "Web Application User Permissions", 1, "http://intranet");
+            RunReport("Get-AuditReports", "Sandboxed Solutions", 1, "http://intranet");
+            RunReport("Get-AuditReports", "Audit Log Trimming", 1, "http://intranet", "<DateRange>Custom Date</DateRange><StartDate>2026-06-01</StartDate><EndDate>2026-06-30</EndDate>");
+            RunReport("Get-AuditReports", "Checked Out Documents (Library Only)", 1, "http://intranet/Shared Documents");
 
             Assert.Equal(new[] { "SpellChecking|False|1.0" }, Rows("ReportFarmFeatures", "feature_Name", "hidden", "version"));
+            Assert.Equal(new[] { "Intranet|OfficeWebApps" }, Rows("ReportWebApplicationFeatures", "Web_Application", "Feature_Name"));
+            Assert.Equal("Intranet|ViewListItems, OpenItems", Rows("ReportWebApplicationUserPermissions", "Web_Application", "User_Permissions")[0]);
+            Assert.Equal(new[] { "Intranet|http://intranet|timesheet.wsp|Activated" }, Rows("ReportSandboxedSolutions", "Web_Application", "Site_Collection_URL", "Solution_Name", "Solution_Status"));
+            Assert.Equal(new[] { "http://intranet|4|spadmin" }, Rows("ReportAuditLogTrimming", "Web_URL", "Number_of_Rows_Deleted", "Performed_By"));
+            Assert.Equal(new[] { "http://intranet/Shared Documents/Budget.xlsx|CONTOSO\\jane|Online" }, Rows("ReportCheckedOutDocumentsLibraryOnly", "Item_URL", "Checked_Out_By", "Check_Out_Status"));
         }
 
         [Fact]
         public void SecurityReport_stores_the_groups_of_the_web()
         {
+            SPFarm.Local = FarmLoader.Load(XDocument.Parse(farm.Replace("<File Name='Budget.xlsx' Size='8192' />", "<File Name='Budget.xlsx' Size='8192'><Permission Login='CONTOSO\\john' Role='Read' /></File>")
+                .Replace("<Web Url='hr'", "<User Login='CONTOSO\\john' Name='John Smith' JobTitle='Analyst' /><Permission Login='CONTOSO\\john' Role='Limited Access' /><Web Url='hr'")));
             RunReport("Get-SecurityReports", "Site Permissions", 1, "http://intranet");
+            RunReport("Get-SecurityReports", "Effective Permissions of Users", 1, "http://intranet", "<ReportADScope>ADSiteSearchScope</ReportADScope><ReportADUsers>All users/groups in the site collection</ReportADUsers>");
+            RunReport("Get-SecurityReports", "Limited Access Permissions", 1, "http://intranet/Shared Documents");
+            RunReport("Get-SecurityReports", "List Items with Unique Permissions", 1, "http://intranet/Shared Documents");
 
             Assert.Contains("http://intranet|Intranet Members|Contribute|Jane Doe", Rows("ReportSitePermissions", "Web_URL", "Groups_Or_Users", "Permission_Levels", "Members"));
+            string[] users = Rows("ReportEffectivePermissionsOfUsers", "UserOrGroup", "URL", "PermissionInheritedFrom", "permissionLevels");
+            Assert.Contains("CONTOSO\\jane|http://intranet|Intranet Members|Contribute", users);
+            Assert.Contains("CONTOSO\\john|http://intranet|Given directly|Limited Access", users);
+            Assert.Equal(new[] { "CONTOSO\\john|John Smith|User|Analyst|1 object" }, Rows("ReportLimitedAccessPermissions", "Login_Name", "Display_Name", "Account_Type", "Job_Title", "Permissions_Count"));
+            Assert.Contains("http://intranet/Shared Documents/Budget.xlsx|CONTOSO\\john|Limited Access, Read", Rows("ReportListItemsWithUniquePermissions", "Item_URL", "Group_Or_Users", "Permission_Levels"));
         }
 
         [Fact]
@@ -213,7 +246,8 @@ namespace SPInsight.Tests.Part005
                 Assert.Equal("CONTOSO\\agent005", (string)data.Element("UserName"));
                 Assert.Equal(ClientKey("Secret5!"), (string)data.Element("Password"));
                 Assert.Equal(new[] { "Intranet|Intranet Home" }, Query("SELECT WebApplicationName + '|' + SiteCollectionName FROM PieChartData WHERE jobID = 23"));
-                Assert.Equal(new[] { "Intranet Home|2|3|2" }, Query("SELECT SiteCollectionName + '|' + CAST(TotalSites AS nvarchar(10)) + '|' + CAST(TotalLists AS nvarchar(10)) + '|' + CAST(TotalListItems AS nvarchar(10)) FROM SiteCollectionDetailsForTableData WHERE jobID = 23"));
+                // Two files and the User Information List's two users (the owner and Jane).
+                Assert.Equal(new[] { "Intranet Home|2|3|4" }, Query("SELECT SiteCollectionName + '|' + CAST(TotalSites AS nvarchar(10)) + '|' + CAST(TotalLists AS nvarchar(10)) + '|' + CAST(TotalListItems AS nvarchar(10)) FROM SiteCollectionDetailsForTableData WHERE jobID = 23"));
             }
             finally
             {
