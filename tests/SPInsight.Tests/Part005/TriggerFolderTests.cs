@@ -61,7 +61,8 @@ namespace SPInsight.Tests.Part005
                 Thread.Sleep(100);
                 answers = Directory.GetFiles(Path.Combine(root, "Export"), name + "*.xml").Select(File.ReadAllText).ToArray();
             }
-            Assert.Equal(new[] { "Completed", "List", "List", "List", "ListItem", "SiteCollection", "Web", "Web", "WebApplication" },
+            // Items of the library and of the User Information List (its users).
+            Assert.Equal(new[] { "Completed", "List", "List", "List", "ListItem", "ListItem", "SiteCollection", "Web", "Web", "WebApplication" },
                 answers.Select(a => (string)XElement.Parse(a).Element("Scope")).OrderBy(s => s));
         }
     }
