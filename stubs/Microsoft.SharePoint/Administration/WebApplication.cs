@@ -196,8 +196,7 @@ namespace Microsoft.SharePoint.Administration
             return root == null ? null : new Uri(root, path);
         }
 
-        /// <summary>Finds the web application that answers on the URL's scheme, host and port.</summary>
-        /// <summary>Finds the web application that answers on the URL, or null when none does.</summary>
+        /// <summary>Finds the web application that answers on the URL's scheme, host and port, or null when none does.</summary>
         public static SPWebApplication Lookup(Uri requestUri) { return FindByUrl(requestUri); }
 
         internal static SPWebApplication FindByUrl(Uri requestUri)
