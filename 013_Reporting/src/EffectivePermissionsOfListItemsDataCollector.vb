@@ -47,6 +47,7 @@ Public Class EffectivePermissionsOfListItemsDataCollector
     ''' </summary>
     Public Sub CollectReportData(web As Microsoft.SharePoint.SPWeb, Optional list As Microsoft.SharePoint.SPList = Nothing, Optional listItem As Microsoft.SharePoint.SPListItem = Nothing, Optional webApplication As Microsoft.SharePoint.Administration.SPWebApplication = Nothing) Implements ICollectReport.CollectReportData
         Try
+            strItemUserAccountName = _reportMgr.ADUsers
             If _reportMgr.IsCancelRequested(_reportMgr.JobID) Then
                 Return
             End If

@@ -56,6 +56,7 @@ Public Class EffectivePermissionsOfListsDataCollector
     ''' <param name="webApplication">The web application.</param>
     Public Sub CollectReportData(ByVal web As SPWeb, Optional ByVal list As SPList = Nothing, Optional ByVal listItem As SPListItem = Nothing, Optional ByVal webApplication As Microsoft.SharePoint.Administration.SPWebApplication = Nothing) Implements ICollectReport.CollectReportData
         Try
+            debugValue = _reportManager.ADUsers
             ' Cancellation is checked before and inside every loop. Rows already written stay
             ' in the table.
             If _reportManager.IsCancelRequested(_reportManager.JobID) Then Return

@@ -801,7 +801,7 @@ namespace Pelvera.SPInsight.Pages
                         info.reportName = selectedReportName;
                         info.reportURL = txtBrowseCurrentSiteCollectionURL.Text.Trim();
                         info.reportScope = radioButtonScopeCurrentWeb.IsChecked == true ? 1 : radioButtonScopeWeb.IsChecked == true ? 3 : radioButtonScopeWebWithItems.IsChecked == true ? 4 : 2;
-                        info.reportHasDateRange = reportProperties.HasDateRange;
+                        info.reportHasDateRange = reportProperties.HasDateRange || GetPrimaryKeywordsForTimeFrame(selectedReportName) != "";
                         if (info.reportHasDateRange)
                         {
                             info.ReportdateRange = cmbDateOptionsExpdr.Text;
@@ -811,8 +811,10 @@ namespace Pelvera.SPInsight.Pages
                         }
                         info.reportuserId = reportUserId;
                         info.reportUserName = UserName;
-                        if (rboSelectedUsers.IsChecked == true)
-                            info.reportADUserNames = string.Join(",", selectedEffectivePermsSites.Select(m => m.Name));
+                        // The collectors read "All users/groups in the site collection" or logins separated by ";",
+                        // and the object kinds by their search scope names, separated by "," as the agent splits them.
+                        info.reportADUserNames = rboSelectedUsers.IsChecked == true ? string.Join(";", selectedEffectivePermsSites.Select(m => m.Name)) : "All users/groups in the site collection";
+                        info.reportADScope = "ADSiteSearchScope,ADListSearchScope,ADListItemSearchScope";
                         if (cmbListSelection.SelectedItem != null)
                             info.ListTemplates = cmbListSelection.SelectedItem.ToString();
 
@@ -902,10 +904,8 @@ namespace Pelvera.SPInsight.Pages
                     category = "Policy";
                     return "T109";
                 case ReportType.MigrationPlanning:
-                    category = "MigrationPlanning";
-                    return "T111";
                 case ReportType.Inventory:
-                    category = "Inventory";
+                    category = "MigrationPlanning";
                     return "T111";
                 default:
                     category = "Usage";

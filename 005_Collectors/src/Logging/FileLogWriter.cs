@@ -93,13 +93,15 @@ namespace Logging
 
         private void CreateLogFile()
         {
-            // Second-resolution timestamp; a rollover within the same second as the previous file
-            // produces the same name.
+            // Second-resolution timestamp; a file opened within the same second as an earlier one
+            // of the same name gets a number after the timestamp.
             extFileName = DateTime.Now.ToString("yyyyMMddTHHmmss");
 
             logFilePath = string.Format("{0}\\{1}_{2}.txt", filePath, fileName, extFileName);
+            for (int copy = 1; File.Exists(logFilePath); copy++)
+                logFilePath = string.Format("{0}\\{1}_{2}_{3}.txt", filePath, fileName, extFileName, copy);
 
-            // When the name already exists the writer is closed and this throws, which during
+            // When the file cannot be opened the writer is closed and this throws, which during
             // rollover propagates out of WriteLine.
             if (logFileStream == null && !File.Exists(logFilePath))
             {
