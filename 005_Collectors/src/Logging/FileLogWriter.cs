@@ -93,15 +93,13 @@ namespace Logging
 
         private void CreateLogFile()
         {
-            // Second-resolution timestamp; a file opened within the same second as an earlier one
-            // of the same name gets a number after the timestamp.
-            extFileName = DateTime.Now.ToString("yyyyMMddTHHmmss");
+            // Millisecond timestamp, so that a request that follows another within the same second
+            // gets a log of its own.
+            extFileName = DateTime.Now.ToString("yyyyMMddTHHmmssfff");
 
             logFilePath = string.Format("{0}\\{1}_{2}.txt", filePath, fileName, extFileName);
-            for (int copy = 1; File.Exists(logFilePath); copy++)
-                logFilePath = string.Format("{0}\\{1}_{2}_{3}.txt", filePath, fileName, extFileName, copy);
 
-            // When the file cannot be opened the writer is closed and this throws, which during
+            // When the name already exists the writer is closed and this throws, which during
             // rollover propagates out of WriteLine.
             if (logFileStream == null && !File.Exists(logFilePath))
             {

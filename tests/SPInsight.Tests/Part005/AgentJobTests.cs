@@ -51,8 +51,6 @@ namespace SPInsight.Tests.Part005
         /// <summary>Runs one request through the request manager and returns what the client is sent.</summary>
         internal static List<XElement> Run(string request)
         {
-            // The activity logs are named to the second; a job's log must not meet the last one's.
-            System.Threading.Thread.Sleep(1100);
             CallbackRecorder callback = new CallbackRecorder();
             ReportRequestManager manager = new ReportRequestManager(new MemoryStream(Encoding.UTF8.GetBytes(request)), callback);
             manager.ProcessRequest();
@@ -85,6 +83,17 @@ namespace SPInsight.Tests.Part005
             Assert.Contains(messages, m => (string)m.Element("Scope") == "Web" && m.ToString().Contains("Intranet Home"));
             Assert.Contains(messages, m => (string)m.Element("Scope") == "Web" && m.ToString().Contains("Human Resources"));
             Assert.Contains(messages, m => (string)m.Element("Scope") == "List" && m.ToString().Contains("Documents"));
+        }
+
+        [Fact]
+        public void Two_requests_within_one_second_are_both_answered()
+        {
+            // As the desktop asks for User Visits: the web instance first, then the report at once,
+            // each with an activity log of the same name and second.
+            string request = "<AgentMessage><Job Name='Get-WebInstanceID' /><ReportName>User Visits</ReportName><JobId>14</JobId><Url>http://intranet</Url><User>1</User></AgentMessage>";
+
+            Assert.NotNull(DataOf(Run(request), "WebInstanceID"));
+            Assert.NotNull(DataOf(Run(request), "WebInstanceID"));
         }
 
         [Fact]

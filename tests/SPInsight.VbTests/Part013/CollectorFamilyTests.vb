@@ -62,6 +62,14 @@ Namespace Part013
         End Sub
 
         <Fact>
+        Public Sub EffectivePermissionsOfListsStoresTheRightsOfEachRequestedUser()
+            ' The desktop saves the selected users as logins separated by ";".
+            Run("Get-SecurityReports", "Effective Permissions of Lists", 3, "http://portal/team", "<ReportADUsers>CORP\ann;CORP\bob</ReportADUsers>")
+
+            Assert.Equal({"Tasks|CORP\ann|Contribute|Team Members", "Issues|CORP\ann|Contribute|Team Members", "Notes|CORP\bob|Read|Given directly"}, _db.Rows("ReportEffectivePermissionsOfLists", "42", "List_Name", "User_Or_Group", "Permission_Levels", "Permission_Inherited_From"))
+        End Sub
+
+        <Fact>
         Public Sub SearchCrawledPropertiesStoresEachPropertyOfTheSearchApplication()
             Dim app As New Microsoft.Office.Server.Search.Administration.SearchServiceApplication("Search Service Application")
             Microsoft.Office.Server.Search.Administration.SearchService.Service.SearchApplications.Add(app)
@@ -119,8 +127,6 @@ Namespace Part013
         End Function
 
         Friend Function NewManager(job As String, reportName As String, scope As Integer, url As String, Optional connectionString As String = "", Optional more As String = "") As IReportManager
-            ' The activity logs are named to the second; a job's log must not meet the last one's.
-            Threading.Thread.Sleep(1100)
             ' The desktop (010) encrypts the connection string twice, with a fixed suffix between.
             Dim conString As String = Pelvera.SPInsight.Core.Models.Utility.Encrypt(Pelvera.SPInsight.Core.Models.Utility.Encrypt(connectionString) & "SPINSIGHT")
             Dim request As String = "<AgentMessage><Job Name='" & job & "' /><ReportName>" & reportName & "</ReportName><JobId>42</JobId><ReportScope>" & scope &
