@@ -44,11 +44,26 @@ Namespace Part013
         End Sub
 
         <Fact>
-        Public Sub ListInventoryForAllTemplatesStoresTheListsOfTheWebAndItsSubwebsWithTheirUrls()
+        Public Sub ListReportsStoreTheUrlsOfTheListsItemsAndFoldersOfSubwebsAndSiteCollections()
+            ' A library, a folder and a file of the /sites/hr site collection, readable by Ann.
+            Using site As New SPSite("http://portal/sites/hr")
+                Dim reader As New SPRoleAssignment(site.RootWeb.EnsureUser("CORP\ann"))
+                reader.RoleDefinitionBindings.Add(site.RootWeb.RoleDefinitions("Read"))
+                site.RootWeb.RoleAssignments.Add(reader)
+                site.RootWeb.Lists("Forms").RootFolder.SubFolders.Add("Leave")
+                site.RootWeb.Lists("Forms").RootFolder.Files.Add("request.docx", New Byte(9) {})
+            End Using
+
             ' The request carries <ListTemplates>All</ListTemplates>, as the desktop saves the report's "All".
             Run("Get-MigrationPlanning", "List Inventory", 3, "http://portal/team")
+            Run("Get-UsageReports", "List Hits", 1, "http://portal/sites/hr/Forms")
+            Run("Get-SecurityReports", "List Item Security", 1, "http://portal/sites/hr/Forms")
+            Run("Get-SecurityReports", "List Folders Security", 1, "http://portal/sites/hr/Forms")
 
             Assert.Equal({"Tasks|http://portal/team/Lists/Tasks/AllItems.aspx", "Issues|http://portal/team/Lists/Issues/AllItems.aspx", "Notes|http://portal/team/sub/Lists/Notes/AllItems.aspx"}, _db.Rows("ReportListInventory", "42", "ListTitle", "ListURL").Distinct())
+            Assert.Equal({"http://portal/sites/hr/Forms|Forms"}, _db.Rows("ReportListHits", "42", "List_URL", "List_Name"))
+            Assert.Equal({"http://portal/sites/hr/Forms/request.docx|CORP\ann|Read"}, _db.Rows("ReportListItemSecurity", "42", "Item_URL", "Groups_Or_Users", "Permission_Levels"))
+            Assert.Equal({"http://portal/sites/hr/Forms/Leave|CORP\ann|Read"}, _db.Rows("ReportListFoldersSecurity", "42", "Folder_URL", "Groups_Or_Users", "Permission_Levels"))
         End Sub
 
         <Fact>
@@ -91,6 +106,26 @@ Namespace Part013
             Run("Get-ConfigurationReports", "Web Parts", 1, "http://portal")
 
             Assert.Equal({"http://portal|ContentEditor.webpart|_catalogs/wp|2"}, _db.Rows("ReportConfigWebParts", "42", "Web_URL", "Web_Part_Name", "Parent_Folder", "Size"))
+        End Sub
+
+        <Fact>
+        Public Sub SiteColumnsSiteTemplatesAndSeoPropertiesStoreWhatTheFarmDefinesOnTheWeb()
+            SPFarm.Local = FarmLoader.Load(Xml.Linq.XDocument.Parse(
+                "<Farm><FeatureDefinition Id='f6924d36-2fa8-4f0b-b16d-06b7250180fa' Name='PublishingSite' Scope='Site' />" &
+                "<WebApplication Name='Portal' Url='http://portal'><Site Url='/' Title='Home' Owner='CORP\admin'>" &
+                "<WebTemplate Name='PROJECT#0' Title='Contoso Project' Category='Contoso' Id='10001' />" &
+                "<Field Name='Region' Type='Choice' Group='Contoso' Required='true' Default='North' />" &
+                "<ContentType Name='Contract' Parent='Document'><FieldRef Name='Region' /></ContentType>" &
+                "<List Title='Pages' Template='DocumentLibrary'><File Name='about.aspx' Title='About' SeoBrowserTitle='About us' SeoMetaDescription='Who we are' SeoKeywords='team' RobotsNoIndex='True' /></List>" &
+                "</Site></WebApplication></Farm>"))
+
+            Run("Get-ConfigurationReports", "Site Columns", 1, "http://portal")
+            Run("Get-ConfigurationReports", "Site Templates", 1, "http://portal")
+            Run("Get-ConfigurationReports", "SEO Properties", 1, "http://portal")
+
+            Assert.Equal({"http://portal|Region|Choice|Contoso|True|North|Contract"}, _db.Rows("ReportSiteColumns", "42", "Web_URL", "Column_Name", "Type_Internal_Name", "Group", "Required", "Default_Value", "Used_In_Web_Content_Types"))
+            Assert.Equal("http://portal|Contoso|Contoso Project|PROJECT#0|10001", _db.Rows("ReportSiteTemplates", "42", "Web_URL", "Category", "Template_Title", "Template_Name", "Template_ID").Last())
+            Assert.Equal({"http://portal/Pages/about.aspx|About|About us|Who we are|team|True"}, _db.Rows("ReportSEOProperties", "42", "PageUrl", "PageTitle", "BrowserTitle", "MetaDescription", "Keywords", "ExcludeFromSearchEngines"))
         End Sub
 
         <Fact>
