@@ -93,9 +93,9 @@ namespace Logging
 
         private void CreateLogFile()
         {
-            // Second-resolution timestamp; a rollover within the same second as the previous file
-            // produces the same name.
-            extFileName = DateTime.Now.ToString("yyyyMMddTHHmmss");
+            // Millisecond timestamp, so that a request that follows another within the same second
+            // gets a log of its own.
+            extFileName = DateTime.Now.ToString("yyyyMMddTHHmmssfff");
 
             logFilePath = string.Format("{0}\\{1}_{2}.txt", filePath, fileName, extFileName);
 
