@@ -541,7 +541,8 @@ Public Class SiteHitsSummaryMonthlyUsageDataCollector
                                 End If
 
 
-                                dt.Rows.Add(_reportmanager.JobID, webUrl, webTitle, reader.GetString(0), lastAccessedDate.ToShortDateString(), reader.GetInt32(3), 1)
+                                Dim newRow As DataRow = dt.Rows.Add(_reportmanager.JobID, webUrl, webTitle, reader.GetString(0), lastAccessedDate.ToShortDateString(), reader.GetInt32(3))
+                                newRow(monthName & currentRowYear) = 1
                             Else
                                 Dim dd = reader.GetString(0)
                                 Dim totalhit = reader.GetInt32(3)

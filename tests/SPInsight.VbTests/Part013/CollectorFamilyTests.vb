@@ -86,6 +86,56 @@ Namespace Part013
         End Sub
 
         <Fact>
+        Public Sub UsageReportsFollowTheIISLogThatTheDesktopStoresForTheJob()
+            ' The desktop's settings (its database, the IIS log folder) and a W3C log of two users,
+            ' two pages and two months.
+            Dim files As String() = {Path.Combine(Pelvera.SPInsight.Core.TaskManagerBase.ConfigFolderPath, "ConfigurationSettings.xml"), Pelvera.SPInsight.Core.TaskBase.GetIISLogFileInfo()}
+            Dim saved As String() = Array.ConvertAll(files, Function(f) If(File.Exists(f), File.ReadAllText(f), Nothing))
+            Dim logs As String = Path.Combine(Path.GetTempPath(), "iislogs_" & Guid.NewGuid().ToString("N"))
+            Directory.CreateDirectory(logs)
+            File.WriteAllLines(Path.Combine(logs, "u_ex2610.log"), {"#Fields: date time s-ip cs-method cs-uri-stem cs-uri-query s-port cs-username c-ip",
+                "2026-10-30 09:00:00 10.0.0.1 GET /team/Lists/Issues/AllItems.aspx - 80 CORP\ann 10.0.0.5",
+                "2026-11-02 10:00:00 10.0.0.1 GET /team/Lists/Issues/AllItems.aspx - 80 CORP\bob 10.0.0.6",
+                "2026-11-03 11:00:00 10.0.0.1 GET /team/Lists/Issues/DispForm.aspx ID=1 80 CORP\ann 10.0.0.5",
+                "2026-11-03 12:00:00 10.0.0.1 GET /team/Lists/Issues/DispForm.aspx ID=1 80 CORP\bob 10.0.0.6"})
+            Using db As New ReportDatabase()
+                Try
+                    Pelvera.SPInsight.Core.Models.ConfigurationSettings._filePath = Pelvera.SPInsight.Core.TaskManagerBase.ConfigFolderPath
+                    Dim configuration As New Pelvera.SPInsight.Core.Models.ConfigurationSettings()
+                    configuration.SourceSQL.ServerName = New SqlClient.SqlConnectionStringBuilder(db.ConnectionString).DataSource
+                    configuration.SourceSQL.DatabaseName = New SqlClient.SqlConnectionStringBuilder(db.ConnectionString).InitialCatalog
+                    configuration.SourceSQL.AuthenticationMode = "SQL Server Authentication"
+                    configuration.SourceSQL.Username = "sa"
+                    Assert.True(Pelvera.SPInsight.Core.ProfileManagerBase.AddProfile("sa", "StandIn1"))
+                    Assert.True(configuration.Save())
+                    Dim iis As New Pelvera.SPInsight.Core.Models.IISSettings()
+                    iis.IISLogList.Add(New Pelvera.SPInsight.Core.Models.IISSettings.IISSettingsClass With {.FrontEndServer = "WFE1", .IISPath = logs, .AgentName = "agent"})
+                    Assert.True(iis.Save())
+                    ' As the runner asks for usage: the URL table (TaskRunnerCore's statement), the
+                    ' agent's WebInstanceID filling it, then the desktop's callback storing the job's
+                    ' IIS log before it sends the report requests.
+                    db.Execute("Create table ReportListOfURL ([id] int identity(1,1) , [URL] varchar(2500), [AbsoluteUrl] varchar(2500))")
+                    AgentRequest.ProcessRequest(AgentRequest.NewManager("Get-WebInstanceID", "Site Hits Summary", 1, "http://portal", db.ConnectionString))
+                    Dim prop As New Pelvera.SPInsight.Core.Models.ReportProperties("Site Hits Summary", "http://portal/team", 1, "CORP\admin") With {.DateRange = "Custom Date", .StartDate = #10/1/2026#, .EndDate = #11/30/2026#}
+                    AgentRequest.OnOwnThread(Sub() Call New Pelvera.SPInsight.Common.CommonFunctions().ProcessIISLog(prop, 42, "", ""))
+
+                    AgentRequest.ProcessRequest(AgentRequest.NewManager("Get-UsageReports", "List Visits", 1, "http://portal/team/Lists/Issues", db.ConnectionString))
+                    AgentRequest.ProcessRequest(AgentRequest.NewManager("Get-UsageReports", "Site Hits Summary", 1, "http://portal/team", db.ConnectionString))
+                    AgentRequest.ProcessRequest(AgentRequest.NewManager("Get-UsageReports", "Site Hits Summary - Monthly Usage", 1, "http://portal/team", db.ConnectionString))
+
+                    Assert.Equal({"/team/Lists/Issues/AllItems.aspx|CORP\ann|View item", "/team/Lists/Issues/AllItems.aspx|CORP\bob|View item", "/team/Lists/Issues/DispForm.aspx?ID=1|CORP\ann|View properties", "/team/Lists/Issues/DispForm.aspx?ID=1|CORP\bob|View properties"}, db.Rows("ReportListVisits", "42", "Item_Visit_URL", "Visited_By", "Action"))
+                    Assert.Equal({"http://portal/team|4|" & New Date(2026, 11, 3).ToString() & "|2"}, db.Rows("ReportSiteHitsSummary", "42", "Web_URL", "Total_Hits", "Recent_Day", "Recent_Day_Hits"))
+                    Assert.Equal({"http://portal/team|4|1|3"}, db.Rows("ReportSiteHitsSummaryMonthlyUsage42", "42", "webURL", "totalHits", "October 2026", "November 2026"))
+                Finally
+                    For i As Integer = 0 To files.Length - 1
+                        If saved(i) Is Nothing Then File.Delete(files(i)) Else File.WriteAllText(files(i), saved(i))
+                    Next
+                    Directory.Delete(logs, True)
+                End Try
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub PageHitsStagesTheJobsUsageRowsAndStoresThePagesOfTheWeb()
             ' The runner (010's TaskRunnerCore) makes this table with this statement before it asks for usage.
             _db.Execute("Create table ReportListOfURL ([id] int identity(1,1) , [URL] varchar(2500), [AbsoluteUrl] varchar(2500))")

@@ -15,7 +15,11 @@ namespace Pelvera.SPInsight.Core.Models.DataModels
         public string time { get; set; }
         public string cip { get; set; }
         public string uristem { get; set; }
+        public string uriQuery { get; set; }
         public string username { get; set; }
         public int jobId { get; set; }
+        /// <summary>The request's method (cs-method), counted into ReportUsageHitsTables.GetMethodCount.</summary>
+        [System.ComponentModel.DataAnnotations.Schema.NotMapped]
+        public string method { get; set; }
     }
 }

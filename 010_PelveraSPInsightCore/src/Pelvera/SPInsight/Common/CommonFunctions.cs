@@ -16,7 +16,8 @@ namespace Pelvera.SPInsight.Common
     /// <summary>
     /// Requests to the agent and the IIS log work of the usage reports and the dashboard: the W3C
     /// logs found in the folders of the IIS settings are read into ReportIISLogEntries for a job,
-    /// and the dashboard's hourly hits are counted from them into LineChartData.
+    /// with their totals per page and user in ReportUsageHitsTables, and the dashboard's hourly
+    /// hits are counted from them into LineChartData.
     /// </summary>
     public partial class CommonFunctions : IDisposable
     {
@@ -52,7 +53,8 @@ namespace Pelvera.SPInsight.Common
         }
 
         /// <summary>
-        /// Stores the IIS log entries of the report's period whose page lies under the report URL.
+        /// Stores the IIS log entries of the report's period whose page lies under the report URL,
+        /// and their totals per page and user.
         /// The log folders are reached with the rights of this process.
         /// </summary>
         public void ProcessIISLog(ReportProperties reportProperties, int jobId, string userName, string password)
@@ -63,6 +65,13 @@ namespace Pelvera.SPInsight.Common
                 using (SharePointContext context = new SharePointContext(new DBConnectionString().GetConnectionString()))
                 {
                     context.ReportIISLogData.AddRange(entries);
+                    // The usage reports read the hits per page and user: all of them, those of the
+                    // most recent day, of the 31 days up to it, and the GET requests.
+                    foreach (var hits in entries.GroupBy(e => new { e.uristem, e.username }))
+                    {
+                        DateTime recent = hits.Max(e => e.date);
+                        context.ReportUsageTable.Add(new ReportUsageHitsTables { URL = hits.Key.uristem, UserName = hits.Key.username, TotalHits = hits.Count(), RecentDate = recent, RecentDayHits = hits.Count(e => e.date == recent), Last31DayHits = hits.Count(e => e.date > recent.AddDays(-31)), GetMethodCount = hits.Count(e => e.method == "GET"), jobId = jobId });
+                    }
                     context.SaveChanges();
                 }
             }
@@ -155,7 +164,8 @@ namespace Pelvera.SPInsight.Common
                         {
                             continue;
                         }
-                        entries.Add(new ReportIISLogEntries { date = date, time = value("time"), cip = value("c-ip"), uristem = uriStem, username = value("cs-username"), jobId = jobId });
+                        string uriQuery = value("cs-uri-query");
+                        entries.Add(new ReportIISLogEntries { date = date, time = value("time"), cip = value("c-ip"), uristem = uriStem, uriQuery = uriQuery == null || uriQuery == "-" ? "" : uriQuery, username = value("cs-username"), method = value("cs-method"), jobId = jobId });
                     }
                 }
             }
