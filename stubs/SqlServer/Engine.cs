@@ -298,6 +298,10 @@ namespace SqlServerStandIn
                     }
                 }
                 if (c.Type == null && hints != null && hints.TryGetValue(c.Name, out SqlType hinted)) c.Type = hinted;
+                // MIN or MAX of a column of the statement's first table has that column's type
+                var minMax = System.Text.RegularExpressions.Regex.Match(c.Type == null ? c.Name : "", @"^(?i:min|max)\s*\(\s*[\[""]?(\w+)[\]""]?\s*\)$");
+                var from = System.Text.RegularExpressions.Regex.Match(minMax.Success ? raw.sqlite3_sql(stmt).utf8_to_string() : "", @"(?i)\bfrom\s+(?:[\[""]?dbo[\]""]?\s*\.\s*)?[\[""]?(\w+)");
+                if (from.Success && TableColumns(from.Groups[1].Value).TryGetValue(minMax.Groups[1].Value, out ColumnInfo aggregated)) c.Type = aggregated.Type;
                 // SQL Server gives an expression without an alias no name
                 if (c.BaseTable == null && hints != null && !hints.ContainsKey(c.Name) && !IsIdentifier(c.Name)) c.Name = "";
                 if (c.Type == null) c.Type = SqlType.Parse(decl);
