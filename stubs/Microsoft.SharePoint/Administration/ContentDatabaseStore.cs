@@ -4,7 +4,7 @@
 // database of its name there (SPDatabase.DatabaseConnectionString), and loading a farm writes into
 // it, for the farm's webs, the rows that the collectors read directly: AllDocs (the lists' files),
 // AllDocVersions (their versions), AllWebParts (the web parts of the pages) and RecycleBin (the
-// files in the recycle bin, whose AllDocs rows stay), with only the columns those queries read, and
+// files and list items in the recycle bin, whose AllDocs rows stay), with only the columns those queries read, and
 // an empty EventCache. Without the variable nothing is written.
 using System;
 using System.Collections.Generic;
@@ -67,7 +67,7 @@ namespace Microsoft.SharePoint.Administration
                 Command(connection, "CREATE TABLE RecycleBin (DocId uniqueidentifier NOT NULL, Title nvarchar(255) NULL, DeleteUserId int NOT NULL, AuthorId int NOT NULL)").ExecuteNonQuery();
                 Command(connection, "CREATE TABLE EventCache (DocId uniqueidentifier NOT NULL, EventType int NOT NULL, EventTime datetime NOT NULL, ModifiedBy nvarchar(255) NULL)").ExecuteNonQuery();
                 foreach (SPSite site in sites)
-                    foreach (SPRecycleBinItem item in site.RecycleBin.Items.Where(i => i.ItemType == SPRecycleBinItemType.File))
+                    foreach (SPRecycleBinItem item in site.RecycleBin.Items)
                         Write(connection, site, item);
                 foreach (SPSite site in sites)
                     foreach (SPWeb web in site.AllWebs)
@@ -98,7 +98,7 @@ namespace Microsoft.SharePoint.Administration
             Command(connection, "INSERT INTO AllDocs (Id, SiteId, WebId, DirName, LeafName, Extension, Size, TimeCreated, TimeLastModified, SetupPathUser, DeleteTransactionId) " +
                 "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, NULL, 0x01)", item.DocId, site.ID, item.WebId, item.DirName.TrimStart('/'), item.LeafName,
                 dot < 0 ? "" : item.LeafName.Substring(dot + 1), (int)item.Size, item.TimeCreated.ToUniversalTime(), item.DeletedDate.ToUniversalTime()).ExecuteNonQuery();
-            Command(connection, "INSERT INTO RecycleBin (DocId, Title, DeleteUserId, AuthorId) VALUES (@p0, @p1, @p2, @p3)", item.DocId, item.LeafName,
+            Command(connection, "INSERT INTO RecycleBin (DocId, Title, DeleteUserId, AuthorId) VALUES (@p0, @p1, @p2, @p3)", item.DocId, item.ItemType == SPRecycleBinItemType.File ? item.LeafName : item.Title,
                 item.DeletedBy == null ? 0 : item.DeletedBy.ID, item.Author == null ? 0 : item.Author.ID).ExecuteNonQuery();
         }
 

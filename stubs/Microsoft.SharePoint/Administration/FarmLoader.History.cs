@@ -1,6 +1,7 @@
 // Stand-in for SharePoint's server object model: the part of the farm file loader (FarmLoader.cs)
 // that reads times and changes, alerts, list workflows and file versions. Times in the farm file
-// are UTC. See farm.example.xml beside this project for the format.
+// are UTC; a Site's Created dates its root web (and the User Information List's items). See
+// farm.example.xml beside this project for the format.
 using System;
 using System.Collections.Generic;
 using System.Globalization;

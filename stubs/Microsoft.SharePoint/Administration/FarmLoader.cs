@@ -202,12 +202,12 @@ namespace Microsoft.SharePoint.Administration
                     MachineIP = A(a, "MachineIP", "127.0.0.1"),
                 });
             }
-            FinishTimes(site);
             LoadUserInformation(web, s);
+            FinishTimes(site);
         }
 
         /// <summary>The User Information List holds an item per user of the site collection (the system
-        /// account aside), its ID the user's: Title the name, Name the login, EMail, JobTitle.</summary>
+        /// account aside), its ID the user's: Title the name, Name the login, EMail, JobTitle; added when the root web was.</summary>
         static void LoadUserInformation(SPWeb web, XElement s)
         {
             SPList info = web.SiteUserInfoList;
@@ -222,6 +222,7 @@ namespace Microsoft.SharePoint.Administration
                 item["EMail"] = user.Email;
                 item["JobTitle"] = u == null ? "" : A(u, "JobTitle", "");
                 item.Update();
+                Stamp(web, web.Created.ToUniversalTime());
             }
         }
 

@@ -51,6 +51,7 @@ namespace Microsoft.SharePoint
             userCustomActions = new SPUserCustomActionCollection();
             eventReceivers = new SPEventReceiverDefinitionCollection();
             rootWeb = new SPWeb(this, null, ServerRelativeUrl, title, template);
+            RecordChange(new SPChangeWeb(SPChangeType.Add, rootWeb.ID));
             rootWeb.Lists.Add("User Information List", "", "_catalogs/users", SPListTemplateType.UserInformation).Hidden = true;
             // Its items are the users: Title the name, Name the account, EMail and JobTitle.
             SPFieldCollection userFields = rootWeb.Lists["User Information List"].Fields;

@@ -133,7 +133,7 @@ namespace Microsoft.SharePoint.Workflow
         public SPWorkflowCollection() { }
         public SPWorkflowCollection(IEnumerable<SPWorkflow> items) : base(items) { }
         public SPWorkflow this[Guid instanceId] { get { return Find(w => w.InstanceId == instanceId); } }
-        public SPWorkflow Add(SPWorkflow workflow) { if (workflow.ParentAssociation != null) workflow.ParentAssociation.RunningInstances++; return AddItem(workflow); }
+        public SPWorkflow Add(SPWorkflow workflow) { if (workflow.ParentAssociation != null && (workflow.InternalState & SPWorkflowState.Running) != 0) workflow.ParentAssociation.RunningInstances++; return AddItem(workflow); }
     }
 
     public partial class SPWorkflowTask : SPListItem
