@@ -47,14 +47,19 @@ namespace FileWatching
 
         private void DoWork(object state)
         {
-            this._state = state as object[];
-            XPathDocument document;
-            using (XmlReader reader = XmlReader.Create(this._state[0].ToString(), new XmlReaderSettings { DtdProcessing = DtdProcessing.Prohibit, XmlResolver = null }))
+            // Requests that arrive together share this watcher's state and its listener, so they
+            // run one after the other.
+            lock (this)
             {
-                document = new XPathDocument(reader);
+                this._state = state as object[];
+                XPathDocument document;
+                using (XmlReader reader = XmlReader.Create(this._state[0].ToString(), new XmlReaderSettings { DtdProcessing = DtdProcessing.Prohibit, XmlResolver = null }))
+                {
+                    document = new XPathDocument(reader);
+                }
+                ErrorLogHost.ErrorLogger.GetLogger().WriteError("FSMessageWatcher", "InvokePushMessage", new string[] { "Task has started" });
+                this._listener.ProcessRequest(document);
             }
-            ErrorLogHost.ErrorLogger.GetLogger().WriteError("FSMessageWatcher", "InvokePushMessage", new string[] { "Task has started" });
-            this._listener.ProcessRequest(document);
         }
 
         internal void ExportAndArchive(Stream data)

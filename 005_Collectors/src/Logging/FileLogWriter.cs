@@ -16,6 +16,7 @@ namespace Logging
         string logFilePath;
         IDictionary<string, string> logHeaderCollection;
         object _lock = new object();
+        static int logCount;
 
         FileStream logFileStream;
         StreamWriter logStreamWriter;
@@ -93,9 +94,9 @@ namespace Logging
 
         private void CreateLogFile()
         {
-            // Millisecond timestamp, so that a request that follows another within the same second
-            // gets a log of its own.
-            extFileName = DateTime.Now.ToString("yyyyMMddTHHmmssfff");
+            // Millisecond timestamp and the number of the log in this run, so that requests that
+            // start together each get a log of their own.
+            extFileName = DateTime.Now.ToString("yyyyMMddTHHmmssfff") + "_" + System.Threading.Interlocked.Increment(ref logCount);
 
             logFilePath = string.Format("{0}\\{1}_{2}.txt", filePath, fileName, extFileName);
 

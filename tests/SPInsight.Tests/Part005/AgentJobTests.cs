@@ -86,14 +86,19 @@ namespace SPInsight.Tests.Part005
         }
 
         [Fact]
-        public void Two_requests_within_one_second_are_both_answered()
+        public void Two_requests_that_arrive_together_are_both_answered()
         {
-            // As the desktop asks for User Visits: the web instance first, then the report at once,
-            // each with an activity log of the same name and second.
+            // As the desktop asks for User Visits: two requests that arrive together run at once,
+            // each on a thread and a request manager of its own, each with an activity log of its own.
             string request = "<AgentMessage><Job Name='Get-WebInstanceID' /><ReportName>User Visits</ReportName><JobId>14</JobId><Url>http://intranet</Url><User>1</User></AgentMessage>";
+            List<XElement>[] answers = new List<XElement>[2];
+            System.Threading.Barrier together = new System.Threading.Barrier(2);
+            System.Threading.Thread[] requests = answers.Select((a, i) => new System.Threading.Thread(() => { together.SignalAndWait(); answers[i] = Run(request); })).ToArray();
+            Array.ForEach(requests, w => w.Start());
+            Array.ForEach(requests, w => w.Join());
 
-            Assert.NotNull(DataOf(Run(request), "WebInstanceID"));
-            Assert.NotNull(DataOf(Run(request), "WebInstanceID"));
+            Assert.NotNull(DataOf(answers[0], "WebInstanceID"));
+            Assert.NotNull(DataOf(answers[1], "WebInstanceID"));
         }
 
         [Fact]

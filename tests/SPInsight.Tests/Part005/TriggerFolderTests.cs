@@ -45,6 +45,30 @@ namespace SPInsight.Tests.Part005
         }
 
         [Fact]
+        public void Two_requests_dropped_together_are_each_answered_under_their_own_name()
+        {
+            SPFarm.Local = FarmLoader.Load(XDocument.Parse(AgentJobTests.FarmXml));
+            Product.IsEvalPeriodExpired = false;
+            string root = new ProductDetails().Path;
+            string[] names = { "web-" + System.Guid.NewGuid().ToString("N") + ".xml", "web-" + System.Guid.NewGuid().ToString("N") + ".xml" };
+            for (int i = 0; i < 2; i++)
+            {
+                File.WriteAllText(Path.Combine(root, names[i]), "<AgentMessage><Job Name='Get-WebInstanceID' /><ReportName>User Visits</ReportName><JobId>" + (20 + i) + "</JobId><Url>http://intranet</Url><User>1</User></AgentMessage>");
+            }
+            foreach (string name in names)
+            {
+                File.Move(Path.Combine(root, name), Path.Combine(root, "Trigger", name));
+            }
+
+            for (int i = 0; i < 100 && !names.All(n => File.Exists(Path.Combine(root, "Completed", n))); i++)
+            {
+                Thread.Sleep(100);
+            }
+            Thread.Sleep(300);
+            Assert.Equal(new[] { "20", "21" }, names.Select(n => Directory.GetFiles(Path.Combine(root, "Export"), n + "*.xml").Select(a => (string)XElement.Load(a).Element("JobID")).Single()));
+        }
+
+        [Fact]
         public void Every_answer_of_a_request_gets_its_own_file_in_export_folder()
         {
             SPFarm.Local = FarmLoader.Load(XDocument.Parse(AgentJobTests.FarmXml));

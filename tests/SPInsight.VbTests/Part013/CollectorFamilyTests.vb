@@ -131,7 +131,7 @@ Namespace Part013
         <Fact>
         Public Sub UsageReportsFollowTheIISLogThatTheDesktopStoresForTheJob()
             ' The desktop's settings (its database, the IIS log folder) and a W3C log of two users,
-            ' two pages and two months.
+            ' two pages and two months, and a page of "Shared Documents" in December.
             Dim files As String() = {Path.Combine(Pelvera.SPInsight.Core.TaskManagerBase.ConfigFolderPath, "ConfigurationSettings.xml"), Pelvera.SPInsight.Core.TaskBase.GetIISLogFileInfo()}
             Dim saved As String() = Array.ConvertAll(files, Function(f) If(File.Exists(f), File.ReadAllText(f), Nothing))
             Dim logs As String = Path.Combine(Path.GetTempPath(), "iislogs_" & Guid.NewGuid().ToString("N"))
@@ -140,7 +140,11 @@ Namespace Part013
                 "2026-10-30 09:00:00 10.0.0.1 GET /team/Lists/Issues/AllItems.aspx - 80 CORP\ann 10.0.0.5",
                 "2026-11-02 10:00:00 10.0.0.1 GET /team/Lists/Issues/AllItems.aspx - 80 CORP\bob 10.0.0.6",
                 "2026-11-03 11:00:00 10.0.0.1 GET /team/Lists/Issues/DispForm.aspx ID=1 80 CORP\ann 10.0.0.5",
-                "2026-11-03 12:00:00 10.0.0.1 GET /team/Lists/Issues/DispForm.aspx ID=1 80 CORP\bob 10.0.0.6"})
+                "2026-11-03 12:00:00 10.0.0.1 GET /team/Lists/Issues/DispForm.aspx ID=1 80 CORP\bob 10.0.0.6",
+                "2026-12-01 09:00:00 10.0.0.1 GET /team/Shared%20Documents/Forms/AllItems.aspx - 80 CORP\cat 10.0.0.7"})
+            Using site As New SPSite("http://portal/team")
+                site.OpenWeb().Lists.Add("Documents", "", "Shared Documents", SPListTemplateType.DocumentLibrary)
+            End Using
             Using db As New ReportDatabase()
                 Try
                     Pelvera.SPInsight.Core.Models.ConfigurationSettings._filePath = Pelvera.SPInsight.Core.TaskManagerBase.ConfigFolderPath
@@ -169,6 +173,12 @@ Namespace Part013
                     Assert.Equal({"/team/Lists/Issues/AllItems.aspx|CORP\ann|View item", "/team/Lists/Issues/AllItems.aspx|CORP\bob|View item", "/team/Lists/Issues/DispForm.aspx?ID=1|CORP\ann|View properties", "/team/Lists/Issues/DispForm.aspx?ID=1|CORP\bob|View properties"}, db.Rows("ReportListVisits", "42", "Item_Visit_URL", "Visited_By", "Action"))
                     Assert.Equal({"http://portal/team|4|" & New Date(2026, 11, 3).ToString() & "|2"}, db.Rows("ReportSiteHitsSummary", "42", "Web_URL", "Total_Hits", "Recent_Day", "Recent_Day_Hits"))
                     Assert.Equal({"http://portal/team|4|1|3"}, db.Rows("ReportSiteHitsSummaryMonthlyUsage42", "42", "webURL", "totalHits", "October 2026", "November 2026"))
+
+                    ' List Hits of December, its log stored as the callback stores it for that request.
+                    prop = New Pelvera.SPInsight.Core.Models.ReportProperties("List Hits", "http://portal/team/Shared Documents", 1, "CORP\admin") With {.DateRange = "Custom Date", .StartDate = #12/1/2026#, .EndDate = #12/31/2026#}
+                    AgentRequest.OnOwnThread(Sub() Call New Pelvera.SPInsight.Common.CommonFunctions().ProcessIISLog(prop, 42, "", ""))
+                    AgentRequest.ProcessRequest(AgentRequest.NewManager("Get-UsageReports", "List Hits", 1, "http://portal/team/Shared Documents", db.ConnectionString))
+                    Assert.Equal({"http://portal/team/Shared Documents|Documents|1|1"}, db.Rows("ReportListHits", "42", "List_URL", "List_Name", "Total_Hits", "Last_Accessed_Date_Hits"))
                 Finally
                     For i As Integer = 0 To files.Length - 1
                         If saved(i) Is Nothing Then File.Delete(files(i)) Else File.WriteAllText(files(i), saved(i))

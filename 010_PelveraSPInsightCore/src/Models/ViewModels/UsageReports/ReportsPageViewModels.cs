@@ -21,7 +21,7 @@ namespace Pelvera.SPInsight.Core.Models.ViewModels.UsageReports
                 {
                     this.Web_URL = pageHit.Web_URL;
                     this.Web_Title = pageHit.Web_Title;
-                    this.File_URL = pageHit.Web_URL;
+                    this.File_URL = pageHit.File_URL;
                     this.Total_Hits = pageHit.Total_Hits;
                     this.Recent_Day = pageHit.Recent_Day;
                     this.Recent_Day_Hits = pageHit.Recent_Day_Hits;

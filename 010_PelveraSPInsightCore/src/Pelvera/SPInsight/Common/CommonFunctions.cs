@@ -94,7 +94,7 @@ namespace Pelvera.SPInsight.Common
             {
                 using (SharePointContext context = new SharePointContext(new DBConnectionString().GetConnectionString()))
                 {
-                    string path = GetPath(url);
+                    string path = Uri.UnescapeDataString(GetPath(url));
                     var hours = context.ReportIISLogData.Where(e => e.jobId == jobId).ToList()
                         .Where(e => e.uristem != null && e.uristem.StartsWith(path, StringComparison.OrdinalIgnoreCase))
                         .GroupBy(e => (e.time ?? "00").Split(':')[0])
@@ -165,7 +165,7 @@ namespace Pelvera.SPInsight.Common
                             continue;
                         }
                         string uriQuery = value("cs-uri-query");
-                        entries.Add(new ReportIISLogEntries { date = date, time = value("time"), cip = value("c-ip"), uristem = uriStem, uriQuery = uriQuery == null || uriQuery == "-" ? "" : uriQuery, username = value("cs-username"), method = value("cs-method"), jobId = jobId });
+                        entries.Add(new ReportIISLogEntries { date = date, time = value("time"), cip = value("c-ip"), uristem = Uri.UnescapeDataString(uriStem), uriQuery = uriQuery == null || uriQuery == "-" ? "" : uriQuery, username = value("cs-username"), method = value("cs-method"), jobId = jobId });
                     }
                 }
             }
