@@ -131,7 +131,7 @@ Public Class LastDeletedItemsDataCollector
                                         newrow = rows(0)
                                         If newrow IsNot Nothing Then
                                             If Not IsDBNull(newrow("DirName")) Then
-                                                newDeletedrow("Item_URL") = web.Url + "/" + newrow("DirName") & "/" & newrow("title")
+                                                newDeletedrow("Item_URL") = New Uri(web.Url).GetLeftPart(UriPartial.Authority) + "/" + newrow("DirName") & "/" & newrow("title")
                                             End If
                                             If Not IsDBNull(newrow("title")) Then
                                                 newDeletedrow("Item_Name") = newrow("title")

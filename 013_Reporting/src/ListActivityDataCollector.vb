@@ -108,7 +108,8 @@ Public Class ListActivityDataCollector
             If _manager.IsCancelRequested(_manager.JobID) Then Exit Sub
 
             ' This returns False when the job is cancelled or the list has no change-log start
-            ' date. The row is still written in that case, holding only the URL and the name.
+            ' date. The row is still built in that case, holding only the URL and the name, and
+            ' its insert fails (no JobID, no dates).
             Dim changetoken As Boolean = GetStartAndEndTokens(list.ParentWeb, fromChangeToken, endChangeToken, changeQuery, list)
             'Create a New Row in DataTable
             dr = _dt.NewRow()
@@ -118,7 +119,7 @@ Public Class ListActivityDataCollector
             If changetoken Then
                 changes = list.GetChanges(changeQuery) 'Get List Change collection according to ChangeQuery
                 ' Only a non-empty change set fills the activity columns. An empty one still
-                ' leaves a row for the list.
+                ' leaves a row for the list, which the insert refuses.
                 If changes IsNot Nothing And changes.Count > 0 Then
                     'VD-391 Change to token at overall job level, to report what activity is available.
                     Dim firstChangeDate As DateTime = ObjCommonFunctions.GetFirstChangeTime(changes)
@@ -243,6 +244,8 @@ Public Class ListActivityDataCollector
             _dt.Rows.Clear()
             dr = Nothing
         Catch ex As Exception
+            ' A row whose insert failed is dropped too, so the next list's insert does not resend it.
+            _dt.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListActivityDataCollector", "GetFirstAndLastActivity()", New String() {ex.Message})
             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
         End Try

@@ -212,12 +212,11 @@ Public Class RecycleBinSummaryDataCollector
                         dr("created_By") = item.AuthorName.ToString()
                         dr("created_By_ID") = item.Author.ID.ToString()
                         dr("created_By_Email") = item.AuthorEmail.ToString()
-                        ' Items under 1 KB are stored as 1 instead of the "< 1 KB" text;
-                        ' larger items store the text FormatSize returns.
+                        ' The size is stored in KB; items under 1 KB are stored as 1.
                         If SPUtility.FormatSize(item.Size) = "< 1 KB" Then
                             dr("size") = 1.0
                         Else
-                            dr("size") = SPUtility.FormatSize(item.Size)
+                            dr("size") = item.Size / 1024
                         End If
 
                         dr("JobID") = _reportManager.JobID
@@ -339,8 +338,8 @@ Public Class SiteActivityDataCollector
     ''' <remarks></remarks>
 
     Private Sub GetFirstAndLastActivity_WAP(ByVal web As SPWeb, ByVal usersLoginNames As Hashtable, arrUsersID As Hashtable)
-        ' Writes one row for the web with its first and last change in the window. The row is
-        ' written even when no change is found.
+        ' Writes one row for the web with its first and last change in the window. A web
+        ' without changes has no activity dates, and the insert of its row fails.
         Dim spChangeQuery As SPChangeQuery = Nothing
         Dim spChangeCollection As SPChangeCollection = Nothing
         Dim spchanges As New DataTable
@@ -367,8 +366,8 @@ Public Class SiteActivityDataCollector
 
 
             If (_reportManager.IsCancelRequested(_reportManager.JobID) = True) Then Exit Sub
-            ' The row is started before checking for changes, so every valid web gets a row.
-            ' With no changes, only the URL, title and job id are filled.
+            ' The row is started before checking for changes. With no changes, only the URL,
+            ' title and job id are filled, and its insert fails.
             drRow = mDataTable.NewRow
             drRow.Item("web_Url") = web.Url
             drRow.Item("web_Title") = web.Title
@@ -489,11 +488,12 @@ Public Class SiteActivityDataCollector
                 End If
             End If
             ' After Update the row is Unchanged and stays in mDataTable, so later webs insert
-            ' only their own new row.
+            ' only their own new row. A row whose insert failed is cleared in the Catch.
             mDataTable.Rows.Add(drRow)
             mdataAdapter.Update(mDataTable)
             drRow = Nothing
         Catch ex As Exception
+            mDataTable.Rows.Clear()
             Dim loggingService As IErrorLogWriter = ErrorLog.ActiveErrorLogWriter
             loggingService.WriteToLog("SiteActivityDataCollector", "GetFirstAndLastActivity()", web.Url, ex.Message)
             _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, String.Empty, ex.Message)

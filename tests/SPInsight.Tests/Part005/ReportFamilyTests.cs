@@ -243,16 +243,18 @@ namespace SPInsight.Tests.Part005
                 "<Web Url='hr' Title='Human Resources' Template='STS#0' Created='2026-05-01T09:00:00'><List Title='Policies' Template='DocumentLibrary' Created='2026-05-02T09:00:00'><Field Name='Department' ShowInVersionHistory='true' />" +
                 "<File Name='leave.docx' Size='4096' Department='HR' Created='2026-05-03T09:00:00' Modified='2026-06-10T09:00:00'><Version Department='Admin' Modified='2026-05-03T09:00:00' /></File><File Name='rules.docx' Size='512' Created='2026-06-05T09:00:00' /><File Name='forms.docx' Size='512' Created='2026-03-02T09:00:00' />" +
                 "<WorkflowAssociation Name='Approval' Description='Approve policies'><Workflow Item='leave.docx' Initiator='CONTOSO\\jane' Started='2026-06-11T09:00:00' Status='InProgress' /></WorkflowAssociation></List>" +
-                "<List Title='Archive' Template='DocumentLibrary'><File Name='old.docx' Size='512' Created='2026-06-04T09:00:00'><Change Kind='Delete' Time='2026-06-15T09:00:00' By='CONTOSO\\jane' /></File></List>" +
+                "<List Title='Archive' Template='DocumentLibrary'><File Name='old.docx' Size='2048' Created='2026-06-04T09:00:00'><Change Kind='Delete' Time='2026-06-15T09:00:00' By='CONTOSO\\jane' /></File></List>" +
                 "<List Title='Pages' Template='DocumentLibrary' Url='Pages'><File Name='home.aspx' Size='2048' PublishingPageLayout='/_catalogs/masterpage/ArticleLeft.aspx, Article Left' /></List>" +
                 "<Alert Title='Policy changes' User='CONTOSO\\jane' List='Policies' Frequency='Daily' Time='2026-06-01T08:00:00' /><Change Kind='Update' Time='2026-06-20T09:00:00' /></Web>")));
             string policies = "http://intranet/hr/Policies", june = "<DateRange>Custom Date</DateRange><StartDate>2026-06-01</StartDate><EndDate>2026-06-30</EndDate>";
             // The desktop makes the web list before a usage run (010's TaskRunnerCore); the agent's web instance job fills it.
             Execute(connectionString, "Create table ReportListOfURL ([id] int identity(1,1) , [URL] varchar(2500), [AbsoluteUrl] varchar(2500))");
             RunReport("Get-WebInstanceID", "Stale Sites", 1, "http://intranet");
-            foreach (string report in new[] { "Site Activity", "Content Alerts", "Recycle Bin Summary", "Publishing Pages and Layouts", "Stale Sites" })
+            RunReport("Get-UsageReports", "Site Activity", 2, "http://intranet", june);
+            foreach (string report in new[] { "Content Alerts", "Recycle Bin Summary", "Publishing Pages and Layouts", "Stale Sites" })
                 RunReport("Get-UsageReports", report, 1, "http://intranet/hr", june);
-            foreach (string report in new[] { "List Activity", "Stale Lists", "Stale Documents", "List Workflow Settings", "List Workflow Status", "Version History" })
+            RunReport("Get-UsageReports", "List Activity", 3, "http://intranet", june + "<ListTemplates>All</ListTemplates>");
+            foreach (string report in new[] { "Stale Lists", "Stale Documents", "List Workflow Settings", "List Workflow Status", "Version History" })
                 RunReport("Get-UsageReports", report, 1, policies, june);
             foreach (string report in new[] { "Last Modified Items", "Newly Added Items" })
                 RunReport("Get-AuditReports", report, 1, policies, june);
@@ -260,10 +262,10 @@ namespace SPInsight.Tests.Part005
 
             Assert.Equal(new[] { "http://intranet/hr|06/20/2026 09:00:00|SharePoint site is updated" }, Rows("ReportSiteActivity", "Web_URL", "Last_Activity_Date", "Last_Activity_Transaction"));
             Assert.Equal(new[] { "Policy changes|CONTOSO\\jane|Policies|Daily" }, Rows("ReportContentAlerts", "Alert_Title", "Owner", "List_Name", "Alert_Frequency"));
-            Assert.Equal(new[] { "old|/hr/Archive|06/15/2026 09:00:00|Jane Doe" }, Rows("ReportRecycleBinSummary", "Item_Name", "Original_Location", "Deleted_Date", "Deleted_By"));
+            Assert.Equal(new[] { "old|/hr/Archive|06/15/2026 09:00:00|Jane Doe|2" }, Rows("ReportRecycleBinSummary", "Item_Name", "Original_Location", "Deleted_Date", "Deleted_By", "Size"));
             Assert.Equal(new[] { "http://intranet/hr/Pages/home.aspx|ArticleLeft.aspx|3" }, Rows("ReportPublishingPagesAndLayouts", "Page_URL", "Layout_Name", "Layout_Size"));
             Assert.Equal(new[] { "http://intranet/hr|05/01/2026 09:00:00" }, Rows("ReportStaleSites", "Web_URL", "Created_Date"));
-            Assert.Equal(new[] { "rules.docx|06/05/2026 09:00:00|leave.docx|06/10/2026 09:00:00" }, Rows("ReportListActivity", "First_Activity_Item_Name", "First_Activity_Date", "Last_Activity_Item_Name", "Last_Activity_Date"));
+            Assert.Equal(new[] { "rules.docx|06/05/2026 09:00:00|leave.docx|06/10/2026 09:00:00", "|06/15/2026 09:00:00||06/15/2026 09:00:00" }, Rows("ReportListActivity", "First_Activity_Item_Name", "First_Activity_Date", "Last_Activity_Item_Name", "Last_Activity_Date"));
             Assert.Equal(new[] { "http://intranet/hr/Pages" }, Rows("ReportStaleLists", "List_URL"));
             Assert.Equal(new[] { "forms.docx|03/02/2026 09:00:00" }, Rows("ReportStaleDocuments", "Item_Name", "Last_Modified_Date"));
             Assert.Equal(new[] { "Approval|Approve policies" }, Rows("ReportListWorkflowSettings", "Workflow_Name", "Description"));
@@ -271,7 +273,7 @@ namespace SPInsight.Tests.Part005
             Assert.Equal(new[] { "leave.docx|2|HR", "leave.docx|1|Admin", "rules.docx|1|", "forms.docx|1|" }, Rows("ReportVersionHistory", "Item_URL", "Version_ID", "Changed_Value").Select(r => r.Substring(9)));
             Assert.Equal(new[] { "leave.docx|06/10/2026 09:00:00" }, Rows("ReportLastModifiedItems", "item_Name", "modified_Date"));
             Assert.Equal(new[] { "rules.docx|06/05/2026 09:00:00" }, Rows("ReportNewlyAddedItems", "item_Name", "created_Date"));
-            Assert.Equal(new[] { "old.docx|06/15/2026 09:00:00|CONTOSO\\jane" }, Rows("ReportLastDeletedItems", "Item_Name", "Deleted_Date", "Deleted_By_UserName"));
+            Assert.Equal(new[] { "http://intranet/hr/Archive/old.docx|old.docx|06/15/2026 09:00:00|CONTOSO\\jane" }, Rows("ReportLastDeletedItems", "Item_URL", "Item_Name", "Deleted_Date", "Deleted_By_UserName"));
         }
 
         [Fact]
