@@ -335,9 +335,9 @@ namespace Pelvera.SPInsight.Pages
                     return false;
                 }
 
-                // The IsValidDateRange check runs only when cwc is set, and its failure sets result to false
-                // without stopping the remaining checks.
-                if (this.reportProperties.HasDateRange)
+                // The IsValidDateRange check runs for every report whose range RunReportAsync saves, and its
+                // failure sets result to false without stopping the remaining checks.
+                if (this.reportProperties.HasDateRange || GetPrimaryKeywordsForTimeFrame(this.selectedReportName) != "")
                 {
                     await Dispatcher.BeginInvoke((System.Action)delegate
                     {

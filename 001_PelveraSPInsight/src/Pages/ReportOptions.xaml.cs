@@ -436,8 +436,8 @@ namespace Pelvera.SPInsight.Pages
 
                 if (selectedReportName == "User Visits" )
                 {
-                    selectedUserVisitControl.Visibility = System.Windows.Visibility.Visible;
-                    listBoxSelectedUserVisits.Visibility = System.Windows.Visibility.Visible;
+                    labelSelectedUserName.Visibility = System.Windows.Visibility.Visible;
+                    userSelectionPanel.Visibility = System.Windows.Visibility.Visible;
                 }
 
                 // User and directory reports replace the site scope choice with a domain scope,

@@ -162,6 +162,8 @@ Namespace Part013
                     Dim prop As New Pelvera.SPInsight.Core.Models.ReportProperties("Site Hits Summary", "http://portal/team", 1, "CORP\admin") With {.DateRange = "Custom Date", .StartDate = #10/1/2026#, .EndDate = #11/30/2026#}
                     AgentRequest.OnOwnThread(Sub() Call New Pelvera.SPInsight.Common.CommonFunctions().ProcessIISLog(prop, 42, "", ""))
 
+                    ' The page saves the users picked for User Visits as logins joined with ";".
+                    AgentRequest.ProcessRequest(AgentRequest.NewManager("Get-AuditReports", "User Visits", 1, "http://portal/team", db.ConnectionString, "<ReportADUsers>CORP\ann;CORP\bob</ReportADUsers><ReportADScope>ADSiteSearchScope</ReportADScope>"))
                     AgentRequest.ProcessRequest(AgentRequest.NewManager("Get-UsageReports", "List Visits", 1, "http://portal/team/Lists/Issues", db.ConnectionString))
                     AgentRequest.ProcessRequest(AgentRequest.NewManager("Get-UsageReports", "Site Hits Summary", 1, "http://portal/team", db.ConnectionString))
                     AgentRequest.ProcessRequest(AgentRequest.NewManager("Get-UsageReports", "Site Hits Summary - Monthly Usage", 1, "http://portal/team", db.ConnectionString))
@@ -169,6 +171,7 @@ Namespace Part013
                     Assert.Equal({"/team/Lists/Issues/AllItems.aspx|CORP\ann|View item", "/team/Lists/Issues/AllItems.aspx|CORP\bob|View item", "/team/Lists/Issues/DispForm.aspx?ID=1|CORP\ann|View properties", "/team/Lists/Issues/DispForm.aspx?ID=1|CORP\bob|View properties"}, db.Rows("ReportListVisits", "42", "Item_Visit_URL", "Visited_By", "Action"))
                     Assert.Equal({"http://portal/team|4|" & New Date(2026, 11, 3).ToString() & "|2"}, db.Rows("ReportSiteHitsSummary", "42", "Web_URL", "Total_Hits", "Recent_Day", "Recent_Day_Hits"))
                     Assert.Equal({"http://portal/team|4|1|3"}, db.Rows("ReportSiteHitsSummaryMonthlyUsage42", "42", "webURL", "totalHits", "October 2026", "November 2026"))
+                    Assert.Equal({"http://portal/team|CORP\ann|" & New Date(2026, 11, 3).ToString(), "http://portal/team|CORP\bob|" & New Date(2026, 11, 3).ToString()}, db.Rows("ReportUserActivities", "42", "Url", "UserName", "VisitedOn"))
                 Finally
                     For i As Integer = 0 To files.Length - 1
                         If saved(i) Is Nothing Then File.Delete(files(i)) Else File.WriteAllText(files(i), saved(i))
