@@ -61,7 +61,7 @@ Public Class EffectivePermissionsOfListItemsDataCollector
                     ' list passed in is reported, not a list from w.
                     If w.IsRootWeb = True Then
                         oSPSg = w.SiteUserInfoList
-                        WitemEffectivePermissionsInfoIntoDB(list, w, oSPSg)
+                        WitemEffectivePermissionsInfoIntoDB(list, web, oSPSg)
                     End If
                 Next
             Else
@@ -334,7 +334,7 @@ Public Class EffectivePermissionsOfListItemsDataCollector
                                             ' it is not there yet. If it fails, the row is still
                                             ' written without a display name.
                                             Dim spuser As SPUser = web.EnsureUser(UserAccount)
-                                            parentrow("DisplayName") = spuser.Name
+                                            parentrow("Display_Name") = spuser.Name
                                         Catch ex As Exception
                                             ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfListItemsDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()", "User Display Name", ex.Message)
                                             _reportMgr._reportLogWriter.WriteToLog(_reportMgr.JobID.ToString, _reportMgr.Url, "", ex.Message)

@@ -73,7 +73,7 @@ Public Class EffectivePermissionsOfListsDataCollector
                     If _reportManager.IsCancelRequested(_reportManager.JobID) Then Return
                     If objWeb.IsRootWeb Then
                         cSiteUsers = objWeb.SiteUserInfoList
-                        CallWriteListEffectivePermissionsInfoIntoDBForSpecifieduser(list, objWeb, cSiteUsers)
+                        CallWriteListEffectivePermissionsInfoIntoDBForSpecifieduser(list, web, cSiteUsers)
 
 
                     End If

@@ -317,9 +317,12 @@ Public Class LastModifiedItemsDataCollector
                             If strtype = True Then
                                 Dim spReportItem As SPListItem = Nothing
                                 itemID = itemChange.Id
-                                ' An item that no longer exists makes GetItemById throw, which
-                                ' also ends this run through the catch below.
-                                spReportItem = spList.GetItemById(itemID)
+                                ' An item that no longer exists makes GetItemById throw; it is
+                                ' skipped.
+                                Try
+                                    spReportItem = spList.GetItemById(itemID)
+                                Catch
+                                End Try
                                 If Not spReportItem Is Nothing Then
                                     Dim reportRow As DataRow = Nothing
                                     reportRow = dtLastModified.NewRow()

@@ -368,7 +368,10 @@ ByRef startToken As SPChangeToken)
                             If includeList Then
                                 Dim listItemChanged As SPListItem = Nothing
 
-                                listItemChanged = aList.GetItemById(CInt(changeItem.Id))
+                                Try
+                                    listItemChanged = aList.GetItemById(CInt(changeItem.Id))
+                                Catch
+                                End Try
 
                                 If listItemChanged IsNot Nothing Then
                                     Dim datarow As DataRow = Nothing

@@ -163,11 +163,13 @@ namespace SPInsight.Tests.Part005
         public void SecurityReport_stores_the_groups_of_the_web()
         {
             SPFarm.Local = FarmLoader.Load(XDocument.Parse(farm.Replace("<File Name='Budget.xlsx' Size='8192' />", "<File Name='Budget.xlsx' Size='8192'><Permission Login='CONTOSO\\john' Role='Read' /></File>")
-                .Replace("<Web Url='hr'", "<User Login='CONTOSO\\john' Name='John Smith' JobTitle='Analyst' /><Permission Login='CONTOSO\\john' Role='Limited Access' /><Web Url='hr'")));
+                .Replace("<Web Url='hr'", "<User Login='CONTOSO\\john' Name='John Smith' JobTitle='Analyst' /><Permission Login='CONTOSO\\john' Role='Limited Access' /><Web Url='hr'")
+                .Replace("Title='Human Resources' Template='STS#0' />", "Title='Human Resources' Template='STS#0'><List Title='Minutes' Template='DocumentLibrary'><File Name='june.docx' Size='512' /></List></Web>")));
             RunReport("Get-SecurityReports", "Site Permissions", 1, "http://intranet");
             RunReport("Get-SecurityReports", "Effective Permissions of Users", 1, "http://intranet", "<ReportADScope>ADSiteSearchScope</ReportADScope><ReportADUsers>All users/groups in the site collection</ReportADUsers>");
             RunReport("Get-SecurityReports", "Limited Access Permissions", 1, "http://intranet/Shared Documents");
             RunReport("Get-SecurityReports", "List Items with Unique Permissions", 1, "http://intranet/Shared Documents");
+            RunReport("Get-SecurityReports", "Effective Permissions of List Items", 1, "http://intranet/hr/Minutes", "<ReportADUsers>All users/groups in the site collection</ReportADUsers>");
 
             Assert.Contains("http://intranet|Intranet Members|Contribute|Jane Doe", Rows("ReportSitePermissions", "Web_URL", "Groups_Or_Users", "Permission_Levels", "Members"));
             string[] users = Rows("ReportEffectivePermissionsOfUsers", "UserOrGroup", "URL", "PermissionInheritedFrom", "permissionLevels");
@@ -175,6 +177,7 @@ namespace SPInsight.Tests.Part005
             Assert.Contains("CONTOSO\\john|http://intranet|Given directly|Limited Access", users);
             Assert.Equal(new[] { "CONTOSO\\john|John Smith|User|Analyst|1 object" }, Rows("ReportLimitedAccessPermissions", "Login_Name", "Display_Name", "Account_Type", "Job_Title", "Permissions_Count"));
             Assert.Contains("http://intranet/Shared Documents/Budget.xlsx|CONTOSO\\john|Limited Access, Read", Rows("ReportListItemsWithUniquePermissions", "Item_URL", "Group_Or_Users", "Permission_Levels"));
+            Assert.Contains("http://intranet/hr|Minutes/june.docx|CONTOSO\\jane|Jane Doe|Contribute", Rows("ReportEffectivePermissionsOfListItems", "Web_URL", "Item_URL", "User_Or_Group", "Display_Name", "Permission_Levels"));
         }
 
         [Fact]
@@ -242,10 +245,13 @@ namespace SPInsight.Tests.Part005
                 .Replace("<Web Url='hr' Title='Human Resources' Template='STS#0' />", "<List Title='Master Page Gallery' Template='MasterPageCatalog' Url='_catalogs/masterpage'><File Name='ArticleLeft.aspx' Size='3072' /></List>" +
                 "<Web Url='hr' Title='Human Resources' Template='STS#0' Created='2026-05-01T09:00:00'><List Title='Policies' Template='DocumentLibrary' Created='2026-05-02T09:00:00'><Field Name='Department' ShowInVersionHistory='true' />" +
                 "<File Name='leave.docx' Size='4096' Department='HR' Created='2026-05-03T09:00:00' Modified='2026-06-10T09:00:00'><Version Department='Admin' Modified='2026-05-03T09:00:00' /></File><File Name='rules.docx' Size='512' Created='2026-06-05T09:00:00' /><File Name='forms.docx' Size='512' Created='2026-03-02T09:00:00' />" +
+                "<File Name='draft.docx' Size='512' Created='2026-06-06T09:00:00' Modified='2026-06-07T09:00:00' /><File Name='memo.docx' Size='512' Created='2026-06-08T09:00:00' />" +
                 "<WorkflowAssociation Name='Approval' Description='Approve policies'><Workflow Item='leave.docx' Initiator='CONTOSO\\jane' Started='2026-06-11T09:00:00' Status='InProgress' /></WorkflowAssociation></List>" +
                 "<List Title='Archive' Template='DocumentLibrary'><File Name='old.docx' Size='512' Created='2026-06-04T09:00:00'><Change Kind='Delete' Time='2026-06-15T09:00:00' By='CONTOSO\\jane' /></File></List>" +
                 "<List Title='Pages' Template='DocumentLibrary' Url='Pages'><File Name='home.aspx' Size='2048' PublishingPageLayout='/_catalogs/masterpage/ArticleLeft.aspx, Article Left' /></List>" +
                 "<Alert Title='Policy changes' User='CONTOSO\\jane' List='Policies' Frequency='Daily' Time='2026-06-01T08:00:00' /><Change Kind='Update' Time='2026-06-20T09:00:00' /></Web>")));
+            // An item deleted after its changes of June: the item reports pass over it.
+            new Microsoft.SharePoint.SPSite("http://intranet/hr").OpenWeb().Lists["Policies"].RootFolder.Files["draft.docx"].Delete();
             string policies = "http://intranet/hr/Policies", june = "<DateRange>Custom Date</DateRange><StartDate>2026-06-01</StartDate><EndDate>2026-06-30</EndDate>";
             // The desktop makes the web list before a usage run (010's TaskRunnerCore); the agent's web instance job fills it.
             Execute(connectionString, "Create table ReportListOfURL ([id] int identity(1,1) , [URL] varchar(2500), [AbsoluteUrl] varchar(2500))");
@@ -268,9 +274,9 @@ namespace SPInsight.Tests.Part005
             Assert.Equal(new[] { "forms.docx|03/02/2026 09:00:00" }, Rows("ReportStaleDocuments", "Item_Name", "Last_Modified_Date"));
             Assert.Equal(new[] { "Approval|Approve policies" }, Rows("ReportListWorkflowSettings", "Workflow_Name", "Description"));
             Assert.Equal(new[] { "leave.docx|In Progress|CONTOSO\\jane|06/11/2026 09:00:00" }, Rows("ReportListWorkflowStatus", "Item_Name", "Workflow_Status", "Initiator", "Started_On"));
-            Assert.Equal(new[] { "leave.docx|2|HR", "leave.docx|1|Admin", "rules.docx|1|", "forms.docx|1|" }, Rows("ReportVersionHistory", "Item_URL", "Version_ID", "Changed_Value").Select(r => r.Substring(9)));
+            Assert.Equal(new[] { "leave.docx|2|HR", "leave.docx|1|Admin", "rules.docx|1|", "forms.docx|1|", "memo.docx|1|" }, Rows("ReportVersionHistory", "Item_URL", "Version_ID", "Changed_Value").Select(r => r.Substring(9)));
             Assert.Equal(new[] { "leave.docx|06/10/2026 09:00:00" }, Rows("ReportLastModifiedItems", "item_Name", "modified_Date"));
-            Assert.Equal(new[] { "rules.docx|06/05/2026 09:00:00" }, Rows("ReportNewlyAddedItems", "item_Name", "created_Date"));
+            Assert.Equal(new[] { "rules.docx|06/05/2026 09:00:00", "memo.docx|06/08/2026 09:00:00" }, Rows("ReportNewlyAddedItems", "item_Name", "created_Date"));
             Assert.Equal(new[] { "old.docx|06/15/2026 09:00:00|CONTOSO\\jane" }, Rows("ReportLastDeletedItems", "Item_Name", "Deleted_Date", "Deleted_By_UserName"));
         }
 

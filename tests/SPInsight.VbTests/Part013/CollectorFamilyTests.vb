@@ -82,6 +82,11 @@ Namespace Part013
             Run("Get-SecurityReports", "Effective Permissions of Lists", 3, "http://portal/team", "<ReportADUsers>CORP\ann;CORP\bob</ReportADUsers>")
 
             Assert.Equal({"Tasks|CORP\ann|Contribute|Team Members", "Issues|CORP\ann|Contribute|Team Members", "Notes|CORP\bob|Read|Given directly"}, _db.Rows("ReportEffectivePermissionsOfLists", "42", "List_Name", "User_Or_Group", "Permission_Levels", "Permission_Inherited_From"))
+
+            ' The desktop's default: every user of the site collection, here on a list of a sub-web.
+            Run("Get-SecurityReports", "Effective Permissions of Lists", 1, "http://portal/team/sub/Lists/Notes", "<ReportADUsers>All users/groups in the site collection</ReportADUsers>")
+
+            Assert.Equal("http://portal/team/sub|Sub|Notes|CORP\bob", _db.Rows("ReportEffectivePermissionsOfLists", "42", "Web_URL", "Web_Title", "List_Name", "User_Or_Group").Last())
         End Sub
 
         <Fact>
