@@ -6,6 +6,9 @@
 // The file also states external-resource URLs (ExternalResource), a web application's features, mail
 // settings (Mail) and RightsMask, a site's TrimAuditLog and sandboxed solutions (SandboxedSolution), a
 // file's CheckOut and an item's own Permission elements; the User Information List gets the site's users.
+// Policy values are attributes named as the settings they set: a web application's resource throttling,
+// self-service site creation, site use confirmation and deletion and SharePoint Designer settings, a site's
+// SharePoint Designer settings and QuotaTemplate, a web's Locale and TimeZone; an Item's or File's Author and Editor.
 using System;
 using System.Configuration;
 using System.Globalization;
@@ -48,6 +51,7 @@ namespace Microsoft.SharePoint.Administration
         static string A(XElement e, string name, string fallback = null) { XAttribute a = e.Attribute(name); return a == null ? fallback : a.Value; }
         static bool B(XElement e, string name) { return string.Equals(A(e, name), "true", StringComparison.OrdinalIgnoreCase); }
         static T En<T>(XElement e, string name, T fallback) where T : struct { T v; return Enum.TryParse(A(e, name) ?? "", true, out v) ? v : fallback; }
+        static T V<T>(XElement e, string name, T fallback) { return A(e, name) == null ? fallback : (T)Convert.ChangeType(A(e, name), typeof(T), CultureInfo.InvariantCulture); }
 
         public static SPFarm Load(XDocument document)
         {
@@ -131,6 +135,27 @@ namespace Microsoft.SharePoint.Administration
             foreach (XElement b in w.Elements("BlockedFileExtension")) app.BlockedFileExtensions.Add(A(b, "Name"));
             foreach (XElement f in w.Elements("Feature")) app.Features.Add(new Guid(A(f, "Id")), true);
             app.RightsMask = En(w, "RightsMask", app.RightsMask);
+            // Resource throttling, self-service site creation, site use confirmation and deletion (periods in days), SharePoint Designer.
+            app.MaxItemsPerThrottledOperation = V(w, "MaxItemsPerThrottledOperation", app.MaxItemsPerThrottledOperation);
+            app.AllowOMCodeOverrideThrottleSettings = V(w, "AllowOMCodeOverrideThrottleSettings", app.AllowOMCodeOverrideThrottleSettings);
+            app.MaxItemsPerThrottledOperationOverride = V(w, "MaxItemsPerThrottledOperationOverride", app.MaxItemsPerThrottledOperationOverride);
+            app.MaxQueryLookupFields = V(w, "MaxQueryLookupFields", app.MaxQueryLookupFields);
+            app.UnthrottledPrivilegedOperationWindowEnabled = V(w, "UnthrottledPrivilegedOperationWindowEnabled", app.UnthrottledPrivilegedOperationWindowEnabled);
+            app.DailyStartUnthrottledPrivilegedOperationsHour = V(w, "DailyStartUnthrottledPrivilegedOperationsHour", app.DailyStartUnthrottledPrivilegedOperationsHour);
+            app.DailyStartUnthrottledPrivilegedOperationsMinute = V(w, "DailyStartUnthrottledPrivilegedOperationsMinute", app.DailyStartUnthrottledPrivilegedOperationsMinute);
+            app.DailyUnthrottledPrivilegedOperationsDuration = V(w, "DailyUnthrottledPrivilegedOperationsDuration", app.DailyUnthrottledPrivilegedOperationsDuration);
+            app.MaxUniquePermScopesPerList = V(w, "MaxUniquePermScopesPerList", app.MaxUniquePermScopesPerList);
+            app.ChangeLogRetentionPeriod = TimeSpan.FromDays(V(w, "ChangeLogRetentionPeriod", app.ChangeLogRetentionPeriod.TotalDays));
+            app.SelfServiceSiteCreationEnabled = V(w, "SelfServiceSiteCreationEnabled", app.SelfServiceSiteCreationEnabled);
+            app.RequireContactForSelfServiceSiteCreation = V(w, "RequireContactForSelfServiceSiteCreation", app.RequireContactForSelfServiceSiteCreation);
+            app.SendUnusedSiteCollectionNotifications = V(w, "SendUnusedSiteCollectionNotifications", app.SendUnusedSiteCollectionNotifications);
+            app.UnusedSiteNotificationPeriod = TimeSpan.FromDays(V(w, "UnusedSiteNotificationPeriod", app.UnusedSiteNotificationPeriod.TotalDays));
+            app.AutomaticallyDeleteUnusedSiteCollections = V(w, "AutomaticallyDeleteUnusedSiteCollections", app.AutomaticallyDeleteUnusedSiteCollections);
+            app.UnusedSiteNotificationsBeforeDeletion = V(w, "UnusedSiteNotificationsBeforeDeletion", app.UnusedSiteNotificationsBeforeDeletion);
+            app.AllowDesigner = V(w, "AllowDesigner", app.AllowDesigner);
+            app.AllowRevertFromTemplate = V(w, "AllowRevertFromTemplate", app.AllowRevertFromTemplate);
+            app.AllowMasterPageEditing = V(w, "AllowMasterPageEditing", app.AllowMasterPageEditing);
+            app.ShowURLStructure = V(w, "ShowURLStructure", app.ShowURLStructure);
             foreach (XElement m in w.Elements("Mail"))
             {
                 if (A(m, "OutboundServer") != null) app.OutboundMailServiceInstance = new SPOutboundMailServiceInstance(A(m, "OutboundServer"));
@@ -153,9 +178,15 @@ namespace Microsoft.SharePoint.Administration
                 app.ContentDatabases[db].Sites.AddItem(site);
             }
             if (A(s, "StorageUsed") != null) site.Usage = new SPSite.UsageInfo { Storage = long.Parse(A(s, "StorageUsed")) };
+            SPQuotaTemplate quota = SPWebService.ContentService.QuotaTemplates[A(s, "QuotaTemplate", "")];
+            if (quota != null) site.Quota = new SPQuota { QuotaID = quota.QuotaID, StorageMaximumLevel = quota.StorageMaximumLevel, StorageWarningLevel = quota.StorageWarningLevel };
             if (A(s, "QuotaMaximum") != null) site.Quota.StorageMaximumLevel = long.Parse(A(s, "QuotaMaximum"));
             site.TrimAuditLog = B(s, "TrimAuditLog");
             site.AuditLogTrimmingRetention = int.Parse(A(s, "AuditLogTrimmingRetention", "0"));
+            site.AllowDesigner = V(s, "AllowDesigner", site.AllowDesigner);
+            site.AllowRevertFromTemplate = V(s, "AllowRevertFromTemplate", site.AllowRevertFromTemplate);
+            site.AllowMasterPageEditing = V(s, "AllowMasterPageEditing", site.AllowMasterPageEditing);
+            site.ShowURLStructure = V(s, "ShowURLStructure", site.ShowURLStructure);
             foreach (XElement u in s.Elements("SandboxedSolution"))
                 site.Solutions.Add(new SPUserSolution(A(u, "Name"), A(u, "Id") == null ? Guid.NewGuid() : new Guid(A(u, "Id")), En(u, "Status", SPUserSolutionStatus.Activated)));
             SPWeb web = site.RootWeb;
@@ -225,7 +256,7 @@ namespace Microsoft.SharePoint.Administration
             }
         }
 
-        /// <summary>The id of the web, list or file at a site-relative location (as audit entries name them).</summary>
+        /// <summary>The id of the web, list, file or list item at a site-relative location (as audit entries name them).</summary>
         static Guid ObjectAt(SPSite site, string location)
         {
             string path = "/" + location;
@@ -236,6 +267,8 @@ namespace Microsoft.SharePoint.Administration
                 if (list != null) return list.ID;
                 SPFile file = w.GetFile(path);
                 if (file.Exists) return file.UniqueId;
+                SPListItem item = w.Lists.Cast<SPList>().SelectMany(l => l.Items.Cast<SPListItem>()).FirstOrDefault(i => string.Equals(SPSite.NormalizePath(w.ServerRelativeUrl + "/" + i.Url), path, StringComparison.OrdinalIgnoreCase));
+                if (item != null) return item.UniqueId;
             }
             return Guid.NewGuid();
         }
@@ -243,6 +276,8 @@ namespace Microsoft.SharePoint.Administration
         static void LoadWebContent(SPWeb web, XElement e)
         {
             if (A(e, "Author") != null) web.Author = web.EnsureUser(A(e, "Author"));
+            web.RegionalSettings.LocaleId = V(e, "Locale", web.RegionalSettings.LocaleId);
+            if (A(e, "TimeZone") != null) web.RegionalSettings.TimeZone = new SPTimeZone(web.RegionalSettings.TimeZone.ID, TimeZoneInfo.FindSystemTimeZoneById(A(e, "TimeZone")));
             foreach (XElement f in e.Elements("WebFeature")) web.Features.Add(new Guid(A(f, "Id")), true);
             foreach (XElement f in e.Elements("Field"))
                 web.Fields.Add(new SPField(web.Fields, A(f, "Type", "Text"), A(f, "Name")) { Group = A(f, "Group", "Custom Columns"), Description = A(f, "Description", ""), Required = B(f, "Required"), DefaultValue = A(f, "Default") });
@@ -420,6 +455,11 @@ namespace Microsoft.SharePoint.Administration
                 else item[a.Name.LocalName] = a.Value;
             }
             foreach (XElement v in x.Elements("Value")) item[A(v, "Field")] = v.Value;
+            // Author and Editor (logins; the Editor is the Author when not given) are user values, and a file's Author and ModifiedBy.
+            SPUser author = A(x, "Author") == null ? null : item.ParentList.ParentWeb.EnsureUser(A(x, "Author"));
+            SPUser editor = A(x, "Editor") == null ? author : item.ParentList.ParentWeb.EnsureUser(A(x, "Editor"));
+            if (author != null) { item["Author"] = author.ID + ";#" + author.Name; if (item.File != null) item.File.Author = author; }
+            if (editor != null) { item["Editor"] = editor.ID + ";#" + editor.Name; if (item.File != null) item.File.ModifiedBy = editor; }
         }
     }
 

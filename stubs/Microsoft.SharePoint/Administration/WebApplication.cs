@@ -274,7 +274,8 @@ namespace Microsoft.SharePoint.Administration
     public partial class SPQuotaTemplateCollection : Microsoft.SharePoint.SPTypedCollection<SPQuotaTemplate>
     {
         public SPQuotaTemplate this[string name] { get { return Find(q => Same(q.Name, name)); } }
-        public SPQuotaTemplate Add(SPQuotaTemplate q) { return AddItem(q); }
+        /// <summary>Adds a template, giving it the next quota id (0 stands for no template).</summary>
+        public SPQuotaTemplate Add(SPQuotaTemplate q) { q.QuotaID = (ushort)(Count + 1); return AddItem(q); }
     }
 
     public partial class SPQuota

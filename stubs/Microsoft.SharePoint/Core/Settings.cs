@@ -327,7 +327,7 @@ namespace Microsoft.SharePoint
         public SPWorkflowManager WorkflowManager { get { return new SPWorkflowManager(); } }
         public SPList GetCatalog(SPListTemplateType typeCatalog) { return RootWeb.GetCatalog(typeCatalog); }
         public SPListTemplateCollection GetCustomListTemplates(SPWeb web) { return new SPListTemplateCollection(Enumerable.Empty<SPListTemplate>()); }
-        public SPWebTemplateCollection GetWebTemplates(uint lcid) { return SPWebTemplateCollection.Defaults(lcid); }
+        public SPWebTemplateCollection GetWebTemplates(uint lcid) { return new SPWebTemplateCollection(SPWebTemplateCollection.Defaults(lcid).Items.Concat(S.CustomWebTemplates)); }
     }
 
     public enum WebASPXPageIndexMode { Automatic = 0, Always = 1, Never = 2 }

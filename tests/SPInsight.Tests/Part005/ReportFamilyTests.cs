@@ -143,7 +143,7 @@ namespace SPInsight.Tests.Part005
                 .Replace("ApplicationPool='IntranetPool'>", "ApplicationPool='IntranetPool' RightsMask='ViewListItems, OpenItems'><Feature Id='893627d9-b5ef-482d-a3bf-2a605175ac36' />")
                 .Replace("Owner='CONTOSO\\spadmin'>", "Owner='CONTOSO\\spadmin' TrimAuditLog='true'><SandboxedSolution Name='timesheet.wsp' Status='Activated' />" +
                     "<AuditEntry Event='EventsDeleted' User='CONTOSO\\spadmin' ItemType='Site' DocLocation='' Occurred='2026-06-03T00:00:00Z' EventData='&lt;DeleteEntriesInfo&gt;&lt;Rows&gt;4&lt;/Rows&gt;&lt;EndDate&gt;2026-05-01T00:00:00Z&lt;/EndDate&gt;&lt;/DeleteEntriesInfo&gt;' />")
-                .Replace("<File Name='Budget.xlsx' Size='8192' />", "<File Name='Budget.xlsx' Size='8192'><CheckOut User='CONTOSO\\jane' Date='2026-06-10T09:00:00Z' /></File>")));
+                .Replace("<File Name='Budget.xlsx' Size='8192' />", "<File Name='Budget.xlsx' Size='8192' Author='CONTOSO\\john'><CheckOut User='CONTOSO\\jane' Date='2026-06-10T09:00:00Z' /></File>")));
             RunReport("Get-AuditReports", "Farm Features", 1, "http://intranet");
             RunReport("Get-AuditReports", "Web Application Features", 1, "http://intranet");
             RunReport("Get-AuditReports", "Web Application User Permissions", 1, "http://intranet");
@@ -156,7 +156,7 @@ namespace SPInsight.Tests.Part005
             Assert.Equal("Intranet|ViewListItems, OpenItems", Rows("ReportWebApplicationUserPermissions", "Web_Application", "User_Permissions")[0]);
             Assert.Equal(new[] { "Intranet|http://intranet|timesheet.wsp|Activated" }, Rows("ReportSandboxedSolutions", "Web_Application", "Site_Collection_URL", "Solution_Name", "Solution_Status"));
             Assert.Equal(new[] { "http://intranet|4|spadmin" }, Rows("ReportAuditLogTrimming", "Web_URL", "Number_of_Rows_Deleted", "Performed_By"));
-            Assert.Equal(new[] { "http://intranet/Shared Documents/Budget.xlsx|CONTOSO\\jane|Online" }, Rows("ReportCheckedOutDocumentsLibraryOnly", "Item_URL", "Checked_Out_By", "Check_Out_Status"));
+            Assert.Equal(new[] { "http://intranet/Shared Documents/Budget.xlsx|CONTOSO\\john|CONTOSO\\jane|Online" }, Rows("ReportCheckedOutDocumentsLibraryOnly", "Item_URL", "Created_By", "Checked_Out_By", "Check_Out_Status"));
         }
 
         [Fact]

@@ -129,6 +129,21 @@ Namespace Part013
         End Sub
 
         <Fact>
+        Public Sub QuotasAndThrottlingStoreTheTemplatesAndSettingsTheFarmFileNames()
+            SPFarm.Local = FarmLoader.Load(Xml.Linq.XDocument.Parse(
+                "<Farm><QuotaTemplate Name='Team 500 MB' StorageMaximumLevel='524288000' /><QuotaTemplate Name='Team 2 GB' StorageMaximumLevel='2147483648' />" &
+                "<WebApplication Name='Portal' Url='http://portal' MaxItemsPerThrottledOperation='10000'>" &
+                "<Site Url='/' Title='Home' Owner='CORP\admin' QuotaTemplate='Team 2 GB' /><Site Url='/sites/hr' Title='HR' Owner='CORP\admin' QuotaTemplate='Team 500 MB' />" &
+                "</WebApplication></Farm>"))
+
+            Run("Get-PolicyReports", "Site Collection Quotas and Locks", 1, "http://portal")
+            Run("Get-PolicyReports", "Resource Throttling Settings", 1, "http://portal")
+
+            Assert.Equal({"http://portal|Team 2 GB|2048", "http://portal/sites/hr|Team 500 MB|500"}, _db.Rows("ReportSiteCollectionQuotasAndLocks", "42", "SiteURL", "QuotaTemplate", "StorageMaximumLevelinMB"))
+            Assert.Equal({"Portal|10000"}, _db.Rows("ReportResourceThrottlingSettings", "42", "WebApplication", "ListViewThreshold"))
+        End Sub
+
+        <Fact>
         Public Sub UsageReportsFollowTheIISLogThatTheDesktopStoresForTheJob()
             ' The desktop's settings (its database, the IIS log folder) and a W3C log of two users,
             ' two pages and two months.
