@@ -2,6 +2,7 @@ extern alias agent;
 using System;
 using System.Collections.Generic;
 using System.ServiceModel;
+using System.Threading;
 using System.Xml.Linq;
 using agent::BririVan;
 using Pelvera.SPInsight.Core.Communication;
@@ -23,11 +24,15 @@ namespace SPInsight.Tests.Part005
             SPFarm.Local = farm;
             Uri address = new Uri("net.tcp://localhost:18733/BroadcastService/");
             ServiceHost host = new ServiceHost(typeof(BroadcastService), address);
-            host.Open();
+            // Opened on a thread of its own, as 004's run does: Mono's host leaves a transaction scope
+            // open on the thread that opens it, which later database work on this thread would meet.
+            Thread opener = new Thread(host.Open);
+            opener.Start();
+            opener.Join();
             try
             {
-                DuplexChannelFactory<IBroadcastService> factory = new DuplexChannelFactory<IBroadcastService>(new InstanceContext(new CallbackRecorder()), new NetTcpBinding(), new EndpointAddress(address));
-                IBroadcastService agentProxy = factory.CreateChannel();
+                // The desktop's client, whose binding flows no transaction.
+                IBroadcastService agentProxy = new Binding().CreateProxy("localhost", 18733);
 
                 Assert.True(agentProxy.IsAgentAvailable());
                 Dictionary<string, string> details = agentProxy.GetAgentDetails();
@@ -35,12 +40,10 @@ namespace SPInsight.Tests.Part005
                 Assert.Equal("http://sp01:2013", details["Central Admin Url"].TrimEnd('/'));
                 // The licence stand-in refuses, and the agent reports it so.
                 Assert.Equal("Expired", details["Eval Type"]);
-
-                factory.Close();
             }
             finally
             {
-                host.Close();
+                host.Abort();
             }
         }
     }
