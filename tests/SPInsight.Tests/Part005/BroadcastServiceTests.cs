@@ -24,7 +24,7 @@ namespace SPInsight.Tests.Part005
             SPFarm.Local = farm;
             Uri address = new Uri("net.tcp://localhost:18733/BroadcastService/");
             ServiceHost host = new ServiceHost(typeof(BroadcastService), address);
-            // Opened on a thread of its own, as 004's run does: Mono's host leaves a transaction scope
+            // Opened on a thread of its own, as the VB tests' RunnerRun does: Mono's host leaves a transaction scope
             // open on the thread that opens it, which later database work on this thread would meet.
             Thread opener = new Thread(host.Open);
             opener.Start();
