@@ -393,8 +393,9 @@ namespace Pelvera.SharePoint.Remoting
         }
 
         /// <summary>
-        /// What <paramref name="url"/> points at, below this web: the web itself, a list, a folder or a
-        /// file. Returns the SPWeb, SPList, SPFolder or SPFile, or null with Invalid when nothing matches.
+        /// What <paramref name="url"/> points at, below this web: the web itself (Unknown: the callers
+        /// take the connected web's own URL as neither a site to refuse nor a list or folder), a list, a
+        /// folder or a file. Returns the SPWeb, SPList, SPFolder or SPFile, or null with Invalid when nothing matches.
         /// </summary>
         public object GetRemoteObject(string url, ref RemoteObjectType objectType)
         {
@@ -403,7 +404,7 @@ namespace Pelvera.SharePoint.Remoting
             string target = Uri.UnescapeDataString(uri.AbsolutePath).TrimEnd('/');
             if (string.Equals(target, this.ServerRelativeUrl.TrimEnd('/'), StringComparison.OrdinalIgnoreCase))
             {
-                objectType = this.IsRootWeb ? RemoteObjectType.SiteObject : RemoteObjectType.WebsiteObject;
+                objectType = RemoteObjectType.Unknown;
                 return this;
             }
             var list = this.GetList(target);
@@ -487,7 +488,7 @@ namespace Pelvera.SharePoint.Remoting
             return web;
         }
 
-        /// <summary>Reads the web's title and description, and its version from the answer's headers.</summary>
+        /// <summary>Reads the web's title and description, its version from the answer's headers and, from 2010 on, its client context's web.</summary>
         internal void LoadWebProperties()
         {
             WebHeaderCollection headers;
@@ -498,6 +499,9 @@ namespace Pelvera.SharePoint.Remoting
             if (this.ClientContext == null && this.Version.Major >= 14)
             {
                 this.ClientContext = this.RequestManager.CreateClientContext(this.Url);
+                // The callers read the context's web (its Created and SiteGroups) without loading it.
+                this.ClientContext.Load(this.ClientContext.Web, w => w.Created, w => w.SiteGroups);
+                this.ClientContext.ExecuteQuery();
             }
         }
 

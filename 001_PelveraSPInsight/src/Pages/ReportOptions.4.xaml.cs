@@ -650,6 +650,7 @@ namespace Pelvera.SPInsight.Pages
                 {
                     txtBrowseCurrentSiteCollectionURL.Text = SelectedDockitDocURL;
                     txtBrowseCurrentSiteCollectionURL.Tag = SelectedDockitDocURL;
+                    Connect();
                 }
             }
 

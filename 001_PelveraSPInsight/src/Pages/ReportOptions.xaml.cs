@@ -256,6 +256,7 @@ namespace Pelvera.SPInsight.Pages
 
                 txtBrowseCurrentSiteCollectionURL.Text = reportProperties.Url;
                 txtBrowseCurrentSiteCollectionURL.Tag =  (object)reportProperties.Url;
+                Connect();
                 reportUserId = reportProperties.UserId;
                 UserName = reportProperties.UserName;
                 // Scope 2 is the starting value. The saved report scope, a schedule being edited
@@ -801,6 +802,8 @@ namespace Pelvera.SPInsight.Pages
                         info.reportName = selectedReportName;
                         info.reportURL = txtBrowseCurrentSiteCollectionURL.Text.Trim();
                         info.reportScope = radioButtonScopeCurrentWeb.IsChecked == true ? 1 : radioButtonScopeWeb.IsChecked == true ? 3 : radioButtonScopeWebWithItems.IsChecked == true ? 4 : 2;
+                        if (selectedReportName == "User Visits" || selectedReportName == "Effective Permissions of Users" || selectedReportName == "Inaccessible Objects")
+                            info.reportScope = radioButtonDomainScopeConnectedWebApplication.IsChecked == true ? 2 : 1;
                         info.reportHasDateRange = reportProperties.HasDateRange || GetPrimaryKeywordsForTimeFrame(selectedReportName) != "";
                         if (info.reportHasDateRange)
                         {
