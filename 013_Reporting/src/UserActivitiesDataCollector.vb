@@ -30,6 +30,7 @@ Public Class UserActivitiesDataCollector
         adpUserActivities.InsertCommand = commandBuilder.GetInsertCommand
         adpUserActivities.Fill(dtUserActivities)
         ' Every entry is queried as a user name, including an empty one from a trailing ";".
+        ' "All users" is replaced by the site collection's users in CollectReportData.
         arrUsers = Split(reportmanager.ADUsers, ";")
         lstSiteUrls.Clear()
     End Sub
@@ -44,6 +45,11 @@ Public Class UserActivitiesDataCollector
                 Return
             End If
 
+            ' With this exact text, ignoring case, the users of the walked site collection are
+            ' queried, as the page lists them: no domain groups, the login after "|".
+            If String.Equals(reportmanager.ADUsers, "All users/groups in the site collection", StringComparison.InvariantCultureIgnoreCase) Then
+                arrUsers = (From user As SPUser In web.AllUsers Where Not user.IsDomainGroup Select user.LoginName.Split("|"c).Last()).ToArray()
+            End If
             ' The list is cleared here so that calling this again on the same instance does not
             ' carry over URLs from an earlier scope.
             lstSiteUrls.Clear()

@@ -188,6 +188,8 @@ Namespace Part013
 
                     ' The page saves the users picked for User Visits as logins joined with ";".
                     AgentRequest.ProcessRequest(AgentRequest.NewManager("Get-AuditReports", "User Visits", 1, "http://portal/team", db.ConnectionString, "<ReportADUsers>CORP\ann;CORP\bob</ReportADUsers><ReportADScope>ADSiteSearchScope</ReportADScope>"))
+                    ' And with the page's default, "All users": each user of the site collection who visited.
+                    AgentRequest.ProcessRequest(AgentRequest.NewManager("Get-AuditReports", "User Visits", 1, "http://portal/team", db.ConnectionString, "<ReportADUsers>All users/groups in the site collection</ReportADUsers><ReportADScope>ADSiteSearchScope</ReportADScope>"))
                     AgentRequest.ProcessRequest(AgentRequest.NewManager("Get-UsageReports", "List Visits", 1, "http://portal/team/Lists/Issues", db.ConnectionString))
                     AgentRequest.ProcessRequest(AgentRequest.NewManager("Get-UsageReports", "Site Hits Summary", 1, "http://portal/team", db.ConnectionString))
                     AgentRequest.ProcessRequest(AgentRequest.NewManager("Get-UsageReports", "Site Hits Summary - Monthly Usage", 1, "http://portal/team", db.ConnectionString))
@@ -195,7 +197,7 @@ Namespace Part013
                     Assert.Equal({"/team/Lists/Issues/AllItems.aspx|CORP\ann|View item", "/team/Lists/Issues/AllItems.aspx|CORP\bob|View item", "/team/Lists/Issues/DispForm.aspx?ID=1|CORP\ann|View properties", "/team/Lists/Issues/DispForm.aspx?ID=1|CORP\bob|View properties"}, db.Rows("ReportListVisits", "42", "Item_Visit_URL", "Visited_By", "Action"))
                     Assert.Equal({"http://portal/team|4|" & New Date(2026, 11, 3).ToString() & "|2"}, db.Rows("ReportSiteHitsSummary", "42", "Web_URL", "Total_Hits", "Recent_Day", "Recent_Day_Hits"))
                     Assert.Equal({"http://portal/team|4|1|3"}, db.Rows("ReportSiteHitsSummaryMonthlyUsage42", "42", "webURL", "totalHits", "October 2026", "November 2026"))
-                    Assert.Equal({"http://portal/team|CORP\ann|" & New Date(2026, 11, 3).ToString(), "http://portal/team|CORP\bob|" & New Date(2026, 11, 3).ToString()}, db.Rows("ReportUserActivities", "42", "Url", "UserName", "VisitedOn"))
+                    Assert.Equal({"http://portal/team|CORP\ann|" & New Date(2026, 11, 3).ToString(), "http://portal/team|CORP\bob|" & New Date(2026, 11, 3).ToString(), "http://portal/team|CORP\ann|" & New Date(2026, 11, 3).ToString(), "http://portal/team|CORP\bob|" & New Date(2026, 11, 3).ToString()}, db.Rows("ReportUserActivities", "42", "Url", "UserName", "VisitedOn"))
 
                     ' List Hits of December, its log stored as the callback stores it for that request.
                     prop = New Pelvera.SPInsight.Core.Models.ReportProperties("List Hits", "http://portal/team/Shared Documents", 1, "CORP\admin") With {.DateRange = "Custom Date", .StartDate = #12/1/2026#, .EndDate = #12/31/2026#}
