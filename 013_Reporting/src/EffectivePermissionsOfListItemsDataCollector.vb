@@ -370,7 +370,7 @@ Public Class EffectivePermissionsOfListItemsDataCollector
                                     parentrowLabel = dtListEffectivePermissions.NewRow()
                                     parentrowLabel("Web_URL") = web.Url
                                     parentrowLabel("Web_Title") = web.Title
-                                    parentrowLabel("List_Title") = sp_List.Title
+                                    parentrowLabel("List_Name") = sp_List.Title
                                     parentrowLabel("Item_URL") = item1.Url
                                     parentrowLabel("Item_Type") = item1.ContentType.Name
                                     parentrowLabel("Item_Name") = item1.Name
@@ -556,7 +556,7 @@ Public Class EffectivePermissionsOfListItemsDataCollector
                                     parentrowLabel = dtListEffectivePermissions.NewRow()
                                     parentrowLabel("Web_URL") = web.Url
                                     parentrowLabel("Web_Title") = web.Title
-                                    parentrowLabel("List_Title") = sp_List.Title
+                                    parentrowLabel("List_Name") = sp_List.Title
                                     parentrowLabel("Item_URL") = item1.Url
                                     parentrowLabel("Item_Type") = item1.ContentType.Name
                                     parentrowLabel("Item_Name") = item1.Name

@@ -406,7 +406,7 @@ Public Class EffectivePermissionsOfListsDataCollector
                                     rowList = dt.NewRow()
                                     rowList("Web_URL") = objWeb.Url
                                     rowList("Web_Title") = objWeb.Title
-                                    rowList("List_Title") = objList.Title
+                                    rowList("List_Name") = objList.Title
                                     rowList("User_Or_Group") = userlogin
                                     Try
                                         Dim users As SPUser = objWeb.EnsureUser(userlogin)

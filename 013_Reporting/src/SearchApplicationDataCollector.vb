@@ -206,7 +206,7 @@ Public Class SearchApplicationManagedPropertiesDataCollector
 
                     ' Columns 2 to 14 are set by position and depend on the table's column order.
                     dr(2) = service.DisplayName
-                    dr(3) = managedProperty.ID
+                    dr(3) = managedProperty.Name
                     dr(4) = managedProperty.ManagedType.ToString()
 
                     Dim aliases As String = String.Empty

@@ -71,9 +71,9 @@ Public Class SiteGroupSettingsDataCollector
                     row("Web_URL") = web.Url
                     row("Web_Title") = web.Title
                     row("Group_Name") = siteGroup.Name
-                    ' Holds HasUniqueRoleAssignments as text, so "True" means the web has its own
-                    ' role assignments.
-                    row("Inherit_Permissions") = web.HasUniqueRoleAssignments.ToString
+                    ' Holds the inverse of HasUniqueRoleAssignments as text, so "True" means the web
+                    ' inherits its role assignments.
+                    row("Inherit_Permissions") = IIf(web.HasUniqueRoleAssignments = False, "True", "False")
                     row("View_Membership") = IIf(siteGroup.OnlyAllowMembersViewMembership = True, "Group Members", "Everyone")
                     row("Edit_Membership") = IIf(siteGroup.AllowMembersEditMembership = False, "Group Owner", "Group Members")
                     row("Join_Or_Leave_Group") = siteGroup.AllowRequestToJoinLeave

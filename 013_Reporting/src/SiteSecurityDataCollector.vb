@@ -56,8 +56,8 @@ Public Class SiteSecurityDataCollector
                     dRow("Allow_Unsafe_Updates") = web.AllowUnsafeUpdates
                     dRow("Authentication_Mode") = web.AuthenticationMode.ToString()
                     dRow("Has_External_Security_Provider") = web.HasExternalSecurityProvider
-                    dRow("Inherits_Role_Assignments") = web.HasUniqueRoleAssignments
-                    dRow("Inherits_Role_Definitions") = web.HasUniqueRoleDefinitions
+                    dRow("Inherits_Role_Assignments") = IIf(web.HasUniqueRoleAssignments = False, "True", "False")
+                    dRow("Inherits_Role_Definitions") = IIf(web.HasUniqueRoleDefinitions = False, "True", "False")
                     dRow("Request_Access_Enabled") = web.RequestAccessEnabled
                     dRow("Request_Access_EMail") = web.RequestAccessEmail
                     dRow("JobID") = manager.JobID

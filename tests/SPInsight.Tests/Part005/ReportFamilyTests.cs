@@ -169,7 +169,16 @@ namespace SPInsight.Tests.Part005
             RunReport("Get-SecurityReports", "Effective Permissions of Users", 1, "http://intranet", "<ReportADScope>ADSiteSearchScope</ReportADScope><ReportADUsers>All users/groups in the site collection</ReportADUsers>");
             RunReport("Get-SecurityReports", "Limited Access Permissions", 1, "http://intranet/Shared Documents");
             RunReport("Get-SecurityReports", "List Items with Unique Permissions", 1, "http://intranet/Shared Documents");
+            // Jane's own assignment on june.docx binds no permission level.
+            using (Microsoft.SharePoint.SPSite site = new Microsoft.SharePoint.SPSite("http://intranet/hr"))
+            {
+                Microsoft.SharePoint.SPListItem june = site.OpenWeb().Lists["Minutes"].Items[0];
+                june.BreakRoleInheritance(true);
+                june.RoleAssignments.Add(site.OpenWeb().EnsureUser("CONTOSO\\jane"));
+            }
             RunReport("Get-SecurityReports", "Effective Permissions of List Items", 1, "http://intranet/hr/Minutes", "<ReportADUsers>All users/groups in the site collection</ReportADUsers>");
+            RunReport("Get-SecurityReports", "Site Security", 2, "http://intranet");
+            RunReport("Get-SecurityReports", "Site Group Settings", 2, "http://intranet");
 
             Assert.Contains("http://intranet|Intranet Members|Contribute|Jane Doe", Rows("ReportSitePermissions", "Web_URL", "Groups_Or_Users", "Permission_Levels", "Members"));
             string[] users = Rows("ReportEffectivePermissionsOfUsers", "UserOrGroup", "URL", "PermissionInheritedFrom", "permissionLevels");
@@ -177,7 +186,12 @@ namespace SPInsight.Tests.Part005
             Assert.Contains("CONTOSO\\john|http://intranet|Given directly|Limited Access", users);
             Assert.Equal(new[] { "CONTOSO\\john|John Smith|User|Analyst|1 object" }, Rows("ReportLimitedAccessPermissions", "Login_Name", "Display_Name", "Account_Type", "Job_Title", "Permissions_Count"));
             Assert.Contains("http://intranet/Shared Documents/Budget.xlsx|CONTOSO\\john|Limited Access, Read", Rows("ReportListItemsWithUniquePermissions", "Item_URL", "Group_Or_Users", "Permission_Levels"));
-            Assert.Contains("http://intranet/hr|Minutes/june.docx|CONTOSO\\jane|Jane Doe|Contribute", Rows("ReportEffectivePermissionsOfListItems", "Web_URL", "Item_URL", "User_Or_Group", "Display_Name", "Permission_Levels"));
+            string[] items = Rows("ReportEffectivePermissionsOfListItems", "Web_URL", "Item_URL", "User_Or_Group", "Display_Name", "Permission_Levels");
+            Assert.Contains("http://intranet/hr|Minutes/june.docx|CONTOSO\\jane|Jane Doe|Contribute", items);
+            Assert.Contains("http://intranet/hr|Minutes/june.docx|CONTOSO\\jane|Jane Doe|", items);
+            // The root web has its own permissions; hr inherits them.
+            Assert.Equal(new[] { "http://intranet|False", "http://intranet/hr|True" }, Rows("ReportSiteSecurity", "Web_URL", "Inherits_Role_Assignments"));
+            Assert.Equal(new[] { "http://intranet|Intranet Members|False", "http://intranet/hr|Intranet Members|True" }, Rows("ReportSiteGroupSettings", "Web_URL", "Group_Name", "Inherit_Permissions"));
         }
 
         [Fact]

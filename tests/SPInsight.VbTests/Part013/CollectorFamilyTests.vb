@@ -78,10 +78,14 @@ Namespace Part013
 
         <Fact>
         Public Sub EffectivePermissionsOfListsStoresTheRightsOfEachRequestedUser()
+            ' Ann's assignment on the sub-web binds no permission level: its row names the list all the same.
+            Using site As New SPSite("http://portal/team/sub")
+                site.OpenWeb().RoleAssignments.Add(site.OpenWeb().EnsureUser("CORP\ann"))
+            End Using
             ' The desktop saves the selected users as logins separated by ";".
             Run("Get-SecurityReports", "Effective Permissions of Lists", 3, "http://portal/team", "<ReportADUsers>CORP\ann;CORP\bob</ReportADUsers>")
 
-            Assert.Equal({"Tasks|CORP\ann|Contribute|Team Members", "Issues|CORP\ann|Contribute|Team Members", "Notes|CORP\bob|Read|Given directly"}, _db.Rows("ReportEffectivePermissionsOfLists", "42", "List_Name", "User_Or_Group", "Permission_Levels", "Permission_Inherited_From"))
+            Assert.Equal({"Tasks|CORP\ann|Contribute|Team Members", "Issues|CORP\ann|Contribute|Team Members", "Notes|CORP\ann||Given directly", "Notes|CORP\bob|Read|Given directly"}, _db.Rows("ReportEffectivePermissionsOfLists", "42", "List_Name", "User_Or_Group", "Permission_Levels", "Permission_Inherited_From"))
 
             ' The desktop's default: every user of the site collection, here on a list of a sub-web.
             Run("Get-SecurityReports", "Effective Permissions of Lists", 1, "http://portal/team/sub/Lists/Notes", "<ReportADUsers>All users/groups in the site collection</ReportADUsers>")
@@ -90,15 +94,18 @@ Namespace Part013
         End Sub
 
         <Fact>
-        Public Sub SearchCrawledPropertiesStoresEachPropertyOfTheSearchApplication()
+        Public Sub SearchPropertiesStoreEachPropertyOfTheSearchApplication()
             Dim app As New Microsoft.Office.Server.Search.Administration.SearchServiceApplication("Search Service Application")
             Microsoft.Office.Server.Search.Administration.SearchService.Service.SearchApplications.Add(app)
             Dim category = New Microsoft.Office.Server.Search.Administration.Schema(app).AllCategories.Create("SharePoint", Guid.NewGuid())
             category.CreateCrawledProperty("ows_Title", False, category.Propset, 31)
+            Call New Microsoft.Office.Server.Search.Administration.Schema(app).AllManagedProperties.Create("Department", Microsoft.Office.Server.Search.Administration.ManagedDataType.Text)
 
             Run("Get-ConfigurationReports", "Search Application Crawled Properties", 1, "http://portal")
 
             Assert.Equal({"Search Service Application|SharePoint|ows_Title|Text|False"}, _db.Rows("ReportSearchApplicationCrawledProperties", "42", "ServiceName", "CategoryName", "PropertyName", "Type", "IncludedInIndex"))
+            Run("Get-ConfigurationReports", "Search Application Managed Properties", 1, "http://portal")
+            Assert.Equal({"Search Service Application|Department|Text"}, _db.Rows("ReportSearchApplicationManagedProperties", "42", "ServiceName", "PropertyName", "Type"))
         End Sub
 
         <Fact>
