@@ -85,6 +85,7 @@ Public Class AuditSettingsChangesDataCollector
             ' every recorded mask change, and a change inside the report window can take its Old
             ' Settings from a change before it.
             auditQueryObj = New SPAuditQuery(web.Site)
+            _settingsTable = New DataTable
             _settingsTable.Columns.Add("Occurred")
             _settingsTable.Columns.Add("Old Settings")
             _settingsTable.Columns.Add("New Settings")

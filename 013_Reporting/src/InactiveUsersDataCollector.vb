@@ -306,7 +306,7 @@ Public Class InactiveUsersDataCollector
             End If
             Dim row As DataRow
             row = ds.NewRow
-            ' Indexes 1 to 6 follow the column order of ReportInactiveUsers as read in the
+            ' Indexes 1 to 5 follow the column order of ReportInactiveUsers as read in the
             ' constructor. Reordering that table's columns shifts every value written here.
             row.Item(1) = web.Url
             row.Item(2) = web.Title
@@ -317,7 +317,7 @@ Public Class InactiveUsersDataCollector
             If Groups IsNot Nothing Then
                 row.Item(5) = Groups.Name
             Else
-                row.Item(6) = ""
+                row.Item(5) = ""
             End If
             ds.Rows.Add(row)
             ' Each row is saved on its own and the table is then emptied. Only the just-added row

@@ -421,11 +421,11 @@ ByRef startToken As SPChangeToken)
                                     End If
 
                                     Dim createdBy As String
-                                    createdBy = listItemChanged("Editor").ToString()
+                                    createdBy = listItemChanged("Author").ToString()
                                     ' Lookup text has the form "12;#Display Name", so this keeps
                                     ' the part after the first "#". With no "#", InStr returns 0
                                     ' and the whole string is kept.
-                                    createdBy = Mid(createdBy, InStr(listItemChanged("Editor").ToString(), "#") + 1)
+                                    createdBy = Mid(createdBy, InStr(listItemChanged("Author").ToString(), "#") + 1)
                                     If Not IsDBNull(itemPath) Then
 
                                         datarow.Item("Item_URL") = spWeb.Url & "/" & itemPath

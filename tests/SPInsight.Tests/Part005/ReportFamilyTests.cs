@@ -246,7 +246,7 @@ namespace SPInsight.Tests.Part005
                 .Replace("<Web Url='hr' Title='Human Resources' Template='STS#0' />", "<List Title='Master Page Gallery' Template='MasterPageCatalog' Url='_catalogs/masterpage'><File Name='ArticleLeft.aspx' Size='3072' /></List>" +
                 "<Web Url='hr' Title='Human Resources' Template='STS#0' Created='2026-05-01T09:00:00'><List Title='Policies' Template='DocumentLibrary' Created='2026-05-02T09:00:00'><Field Name='Department' ShowInVersionHistory='true' />" +
                 "<File Name='leave.docx' Size='4096' Department='HR' Created='2026-05-03T09:00:00' Modified='2026-06-10T09:00:00'><Version Department='Admin' Modified='2026-05-03T09:00:00' /></File><File Name='rules.docx' Size='512' Created='2026-06-05T09:00:00' /><File Name='forms.docx' Size='512' Created='2026-03-02T09:00:00' />" +
-                "<File Name='draft.docx' Size='512' Created='2026-06-06T09:00:00' Modified='2026-06-07T09:00:00' /><File Name='memo.docx' Size='512' Created='2026-06-08T09:00:00' />" +
+                "<File Name='draft.docx' Size='512' Created='2026-06-06T09:00:00' Modified='2026-06-07T09:00:00' /><File Name='memo.docx' Size='512' Created='2026-06-08T09:00:00' Author='CONTOSO\\jane' Editor='CONTOSO\\spadmin' />" +
                 "<WorkflowAssociation Name='Approval' Description='Approve policies'><Workflow Item='leave.docx' Initiator='CONTOSO\\jane' Started='2026-06-11T09:00:00' Status='InProgress' /></WorkflowAssociation></List>" +
                 "<List Title='Archive' Template='DocumentLibrary'><File Name='old.docx' Size='2048' Created='2026-06-04T09:00:00'><Change Kind='Delete' Time='2026-06-15T09:00:00' By='CONTOSO\\jane' /></File></List>" +
                 "<List Title='Pages' Template='DocumentLibrary' Url='Pages'><File Name='home.aspx' Size='2048' PublishingPageLayout='/_catalogs/masterpage/ArticleLeft.aspx, Article Left' /></List>" +
@@ -282,6 +282,7 @@ namespace SPInsight.Tests.Part005
             Assert.Equal(new[] { "leave.docx|2|HR", "leave.docx|1|Admin", "rules.docx|1|", "forms.docx|1|", "memo.docx|1|" }, Rows("ReportVersionHistory", "Item_URL", "Version_ID", "Changed_Value").Select(r => r.Substring(9)));
             Assert.Equal(new[] { "leave.docx|06/10/2026 09:00:00" }, Rows("ReportLastModifiedItems", "item_Name", "modified_Date"));
             Assert.Equal(new[] { "rules.docx|06/05/2026 09:00:00", "memo.docx|06/08/2026 09:00:00" }, Rows("ReportNewlyAddedItems", "item_Name", "created_Date"));
+            Assert.Equal("memo.docx|Jane Doe|CONTOSO\\jane", Rows("ReportNewlyAddedItems", "item_Name", "Created_By_Display_Name", "Created_By_UserName").Last());
             Assert.Equal(new[] { "http://intranet/hr/Archive/old.docx|old.docx|06/15/2026 09:00:00|CONTOSO\\jane", "http://intranet/Lists/Tasks/Order chairs|Order chairs|06/16/2026 09:00:00|CONTOSO\\jane" }, Rows("ReportLastDeletedItems", "Item_URL", "Item_Name", "Deleted_Date", "Deleted_By_UserName"));
         }
 

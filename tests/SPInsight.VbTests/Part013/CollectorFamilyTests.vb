@@ -188,6 +188,7 @@ Namespace Part013
 
                     ' The page saves the users picked for User Visits as logins joined with ";".
                     AgentRequest.ProcessRequest(AgentRequest.NewManager("Get-AuditReports", "User Visits", 1, "http://portal/team", db.ConnectionString, "<ReportADUsers>CORP\ann;CORP\bob</ReportADUsers><ReportADScope>ADSiteSearchScope</ReportADScope>"))
+                    AgentRequest.ProcessRequest(AgentRequest.NewManager("Get-UsageReports", "Inactive Users", 1, "http://portal/team", db.ConnectionString))
                     AgentRequest.ProcessRequest(AgentRequest.NewManager("Get-UsageReports", "List Visits", 1, "http://portal/team/Lists/Issues", db.ConnectionString))
                     AgentRequest.ProcessRequest(AgentRequest.NewManager("Get-UsageReports", "Site Hits Summary", 1, "http://portal/team", db.ConnectionString))
                     AgentRequest.ProcessRequest(AgentRequest.NewManager("Get-UsageReports", "Site Hits Summary - Monthly Usage", 1, "http://portal/team", db.ConnectionString))
@@ -196,6 +197,8 @@ Namespace Part013
                     Assert.Equal({"http://portal/team|4|" & New Date(2026, 11, 3).ToString() & "|2"}, db.Rows("ReportSiteHitsSummary", "42", "Web_URL", "Total_Hits", "Recent_Day", "Recent_Day_Hits"))
                     Assert.Equal({"http://portal/team|4|1|3"}, db.Rows("ReportSiteHitsSummaryMonthlyUsage42", "42", "webURL", "totalHits", "October 2026", "November 2026"))
                     Assert.Equal({"http://portal/team|CORP\ann|" & New Date(2026, 11, 3).ToString(), "http://portal/team|CORP\bob|" & New Date(2026, 11, 3).ToString()}, db.Rows("ReportUserActivities", "42", "Url", "UserName", "VisitedOn"))
+                    ' Ann and Bob visited the web; its owner and the system account, in no group, did not.
+                    Assert.Equal({"http://portal/team|CORP\admin|", "http://portal/team|SHAREPOINT\system|"}, db.Rows("ReportInactiveUsers", "42", "Web_URL", "Login_Name", "Groups"))
 
                     ' List Hits of December, its log stored as the callback stores it for that request.
                     prop = New Pelvera.SPInsight.Core.Models.ReportProperties("List Hits", "http://portal/team/Shared Documents", 1, "CORP\admin") With {.DateRange = "Custom Date", .StartDate = #12/1/2026#, .EndDate = #12/31/2026#}
@@ -209,6 +212,18 @@ Namespace Part013
                     Directory.Delete(logs, True)
                 End Try
             End Using
+        End Sub
+
+        <Fact>
+        Public Sub AuditSettingsChangesStoresTheMaskChangesOfEachWeb()
+            ' A mask change in the second site collection, read after the webs of the first.
+            Using site As New SPSite("http://portal/sites/hr")
+                site.Audit.WriteAuditEvent(SPAuditEventType.AuditMaskChange, "", "<NewAuditMask>16</NewAuditMask>")
+            End Using
+
+            Run("Get-AuditReports", "Audit Settings Changes", 3, "http://portal", "<DateRange>Today</DateRange>")
+
+            Assert.Equal({"http://portal/sites/hr||""Editing items"""}, _db.Rows("ReportAuditSettingsChanges", "42", "Web_URL", "Old_Settings", "New_Settings"))
         End Sub
 
         <Fact>
