@@ -3,9 +3,9 @@
 // Server stand-in, stubs/SqlServer), without a database; then each content database is the
 // database of its name there (SPDatabase.DatabaseConnectionString), and loading a farm writes into
 // it, for the farm's webs, the rows that the collectors read directly: AllDocs (the lists' files),
-// AllDocVersions (their versions), AllWebParts (the web parts of the pages) and RecycleBin (the
-// files and list items in the recycle bin, whose AllDocs rows stay), with only the columns those queries read, and
-// an empty EventCache. Without the variable nothing is written.
+// AllDocVersions (their versions), AllWebParts (the web parts of the pages), RecycleBin (the
+// files and list items in the recycle bin, whose AllDocs rows stay) and EventCache (the last update of each of
+// these, by its last editor), with only the columns those queries read. Without the variable nothing is written.
 using System;
 using System.Collections.Generic;
 using System.Data.SqlClient;
@@ -100,6 +100,10 @@ namespace Microsoft.SharePoint.Administration
                 dot < 0 ? "" : item.LeafName.Substring(dot + 1), (int)item.Size, item.TimeCreated.ToUniversalTime(), item.DeletedDate.ToUniversalTime()).ExecuteNonQuery();
             Command(connection, "INSERT INTO RecycleBin (DocId, Title, DeleteUserId, AuthorId) VALUES (@p0, @p1, @p2, @p3)", item.DocId, item.ItemType == SPRecycleBinItemType.File ? item.LeafName : item.Title,
                 item.DeletedBy == null ? 0 : item.DeletedBy.ID, item.Author == null ? 0 : item.Author.ID).ExecuteNonQuery();
+            // Its last update (event 8194), by the item's last editor.
+            SPChange update = site.Store.ChangeLog.OfType<SPChangeItem>().LastOrDefault(c => c.UniqueId == item.DocId && c.ChangeType == SPChangeType.Update);
+            if (update != null)
+                Command(connection, "INSERT INTO EventCache (DocId, EventType, EventTime, ModifiedBy) VALUES (@p0, @p1, @p2, @p3)", item.DocId, 8194, update.Time.ToUniversalTime(), item.EditorName).ExecuteNonQuery();
         }
 
         static SqlCommand Command(SqlConnection connection, string sql, params object[] values)

@@ -1,5 +1,5 @@
 // Stand-in for SharePoint's server object model: the part of the farm file loader (FarmLoader.cs)
-// that reads times and changes, alerts, list workflows and file versions. Times in the farm file
+// that reads times and changes, alerts, list workflows (with their Author) and file versions. Times in the farm file
 // are UTC; a Site's Created dates its root web (and the User Information List's items). See
 // farm.example.xml beside this project for the format.
 using System;
@@ -143,6 +143,8 @@ namespace Microsoft.SharePoint.Administration
             association.Description = A(a, "Description", "");
             association.AllowManual = B(a, "AllowManual"); association.AutoStartCreate = B(a, "AutoStartCreate"); association.AutoStartChange = B(a, "AutoStartChange");
             association.Created = T(a, "Created") ?? association.Created; association.Modified = T(a, "Modified") ?? association.Created;
+            // Its author (a login; default the owner) associated it on the web, so is one of the web's users.
+            association.Author = web.Users.Add((A(a, "Author") == null ? web.Site.Owner : web.EnsureUser(A(a, "Author"))).LoginName, "", "", "").ID;
             list.WorkflowAssociations.Add(association);
             string column = list.Fields.Add(A(a, "Name"), SPFieldType.WorkflowStatus, false);
             foreach (XElement w in a.Elements("Workflow"))

@@ -7,8 +7,9 @@
 // settings (Mail) and RightsMask, a site's TrimAuditLog and sandboxed solutions (SandboxedSolution), a
 // file's CheckOut and an item's own Permission elements; the User Information List gets the site's users.
 // Policy values are attributes named as the settings they set: a web application's resource throttling,
-// self-service site creation, site use confirmation and deletion and SharePoint Designer settings, a site's
-// SharePoint Designer settings and QuotaTemplate, a web's Locale and TimeZone; an Item's or File's Author and Editor.
+// self-service site creation, site use confirmation and deletion and SharePoint Designer settings, DefaultQuotaTemplate
+// and DefaultTimeZone, a site's SharePoint Designer settings and QuotaTemplate, a web's Locale and TimeZone; an Item's
+// or File's Author and Editor. A web workflow's Task is dated by its Created and Modified, else by its workflow's Started and LastRun.
 using System;
 using System.Configuration;
 using System.Globalization;
@@ -156,6 +157,8 @@ namespace Microsoft.SharePoint.Administration
             app.AllowRevertFromTemplate = V(w, "AllowRevertFromTemplate", app.AllowRevertFromTemplate);
             app.AllowMasterPageEditing = V(w, "AllowMasterPageEditing", app.AllowMasterPageEditing);
             app.ShowURLStructure = V(w, "ShowURLStructure", app.ShowURLStructure);
+            app.DefaultQuotaTemplate = A(w, "DefaultQuotaTemplate", app.DefaultQuotaTemplate);
+            app.DefaultTimeZone = V(w, "DefaultTimeZone", app.DefaultTimeZone);
             foreach (XElement m in w.Elements("Mail"))
             {
                 if (A(m, "OutboundServer") != null) app.OutboundMailServiceInstance = new SPOutboundMailServiceInstance(A(m, "OutboundServer"));
@@ -252,6 +255,7 @@ namespace Microsoft.SharePoint.Administration
                 item["Name"] = user.LoginName;
                 item["EMail"] = user.Email;
                 item["JobTitle"] = u == null ? "" : A(u, "JobTitle", "");
+                item["Created"] = item["Modified"] = web.Created;
                 item.Update();
                 Stamp(web, web.Created.ToUniversalTime());
             }
@@ -397,10 +401,14 @@ namespace Microsoft.SharePoint.Administration
                 web.Workflows.Add(workflow);
                 foreach (XElement t in w.Elements("Task"))
                 {
+                    // A task without its own times was created when the workflow started and modified when it last ran.
+                    var x = new XElement(t);
+                    if (A(t, "Created") == null) { x.SetAttributeValue("Created", A(w, "Started")); if (A(t, "Modified") == null) x.SetAttributeValue("Modified", A(w, "LastRun")); }
                     var task = new SPWorkflowTask(tasks, tasks.NextItemId++);
-                    SetValues(task, t);
+                    SetValues(task, x);
                     task.Update();
                     workflow.Tasks.AddItem(task);
+                    LoadItemTimes(task, x);
                 }
             }
         }

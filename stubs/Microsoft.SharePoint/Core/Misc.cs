@@ -402,6 +402,7 @@ namespace Microsoft.SharePoint
         public SPWeb Web { get; internal set; }
         internal Guid DocId;
         internal DateTime TimeCreated;
+        internal string EditorName;
         public void Delete() { }
         public void Restore() { }
     }

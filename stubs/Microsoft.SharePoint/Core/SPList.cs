@@ -174,7 +174,8 @@ namespace Microsoft.SharePoint
             if (recycle)
                 web.Site.RecycleBin.AddItem(new SPRecycleBinItem(web, item.Title, item.FolderUrl, item.Name,
                     item.FileCore != null ? SPRecycleBinItemType.File : SPRecycleBinItemType.ListItem, web.CurrentUser)
-                    { Author = item.AuthorUser, AuthorName = item.AuthorUser == null ? "" : item.AuthorUser.Name, AuthorEmail = item.AuthorUser == null ? "" : item.AuthorUser.Email, Size = item.FileCore == null ? 0 : item.FileCore.TotalLength, DocId = item.UniqueId, TimeCreated = item.FileCore == null ? Convert.ToDateTime(item["Created"]) : item.FileCore.TimeCreated });
+                    { Author = item.AuthorUser, AuthorName = item.AuthorUser == null ? "" : item.AuthorUser.Name, AuthorEmail = item.AuthorUser == null ? "" : item.AuthorUser.Email, Size = item.FileCore == null ? 0 : item.FileCore.TotalLength, DocId = item.UniqueId, TimeCreated = item.FileCore == null ? Convert.ToDateTime(item["Created"]) : item.FileCore.TimeCreated,
+                      EditorName = Convert.ToString(item.Values["Editor"]).Split(new[] { ";#" }, StringSplitOptions.None).Last() });
         }
 
         public SPChangeToken CurrentChangeToken { get { return web.Site.CurrentChangeToken; } }

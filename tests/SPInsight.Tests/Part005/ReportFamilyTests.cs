@@ -126,7 +126,7 @@ namespace SPInsight.Tests.Part005
         public void ConfigurationReport_stores_the_workflows_running_on_each_web()
         {
             SPFarm.Local = FarmLoader.Load(XDocument.Parse(farm.Replace("<Web Url='hr' Title='Human Resources' Template='STS#0' />", "<Web Url='hr' Title='Human Resources' Template='STS#0'>" +
-                "<WorkflowAssociation Name='Site Review'><Workflow Initiator='CONTOSO\\jane'><Task Title='Review the site' AssignedTo='CONTOSO\\jane' DueDate='2026-06-12T17:00:00' Status='Not Started' /></Workflow><Workflow Initiator='CONTOSO\\jane' State='Completed' /></WorkflowAssociation></Web>")));
+                "<WorkflowAssociation Name='Site Review'><Workflow Initiator='CONTOSO\\jane' Started='2026-06-04T09:00:00' LastRun='2026-06-05T10:30:00'><Task Title='Review the site' AssignedTo='CONTOSO\\jane' DueDate='2026-06-12T17:00:00' Status='Not Started' /></Workflow><Workflow Initiator='CONTOSO\\jane' State='Completed' /></WorkflowAssociation></Web>")));
 
             RunReport("Get-ConfigurationReports", "Site Workflows", 2, "http://intranet");
             RunReport("Get-ConfigurationReports", "Site Collection Workflow Templates", 1, "http://intranet");
@@ -134,6 +134,9 @@ namespace SPInsight.Tests.Part005
             Assert.Equal(new[] { "http://intranet/hr|Site Review|CONTOSO\\jane|Running|Review the site|CONTOSO\\jane|Not Started", "http://intranet/hr|Site Review|CONTOSO\\jane|Completed|||" },
                 Rows("ReportSiteWorkflows", "Web_URL", "Workflow_Name", "Initiator", "Workflow_Status", "Task_Title", "Task_Assigned_To", "Task_Status"));
             Assert.Equal(new[] { "Intranet|http://intranet|Site Review|1|1" }, Rows("ReportSiteCollectionWorkflowTemplates", "Web_Application", "Site_URL", "Workflow_Template_Name", "Associations", "In_Progress"));
+            // The web's last item change is its workflow's task, modified when the workflow last ran (a job of its own: other tests run Site Summary too).
+            AgentJobTests.Run("<AgentMessage><Job Name='Get-UsageReports' /><ReportName>Site Summary</ReportName><JobId>43</JobId><ReportScope>1</ReportScope><Url>http://intranet/hr</Url><User>1</User><ConString>" + ClientKey(connectionString) + "</ConString></AgentMessage>");
+            Assert.Equal(new[] { "06/05/2026 10:30:00" }, Query("SELECT last_Item_Modified_Date FROM ReportSiteSummary WHERE jobID = 43"));
         }
 
         [Fact]
@@ -242,7 +245,7 @@ namespace SPInsight.Tests.Part005
 
             // The times and changes, alerts, list workflows, versions and page layouts of a dated web.
             SPFarm.Local = FarmLoader.Load(XDocument.Parse(farm.Replace("<Server Name='SP01' Role='SingleServerFarm' />", "<Server Name='SP01' Role='SingleServerFarm' /><FeatureDefinition Id='f6924d36-2fa8-4f0b-b16d-06b7250180fa' Name='PublishingSite' Scope='Site' />")
-                .Replace("Owner='CONTOSO\\spadmin'>", "Owner='CONTOSO\\spadmin' Created='2026-04-01T09:00:00'><List Title='Tasks' Template='GenericList'><Item Title='Order chairs' Created='2026-06-03T09:00:00'><Change Kind='Delete' Time='2026-06-16T09:00:00' By='CONTOSO\\jane' /></Item></List>")
+                .Replace("Owner='CONTOSO\\spadmin'>", "Owner='CONTOSO\\spadmin' Created='2026-04-01T09:00:00'><List Title='Tasks' Template='GenericList'><Item Title='Order chairs' Created='2026-05-03T09:00:00' Editor='CONTOSO\\john'><Change Kind='Update' Time='2026-05-20T09:00:00' /><Change Kind='Delete' Time='2026-06-16T09:00:00' By='CONTOSO\\jane' /></Item></List>")
                 .Replace("<Web Url='hr' Title='Human Resources' Template='STS#0' />", "<List Title='Master Page Gallery' Template='MasterPageCatalog' Url='_catalogs/masterpage'><File Name='ArticleLeft.aspx' Size='3072' /></List>" +
                 "<Web Url='hr' Title='Human Resources' Template='STS#0' Created='2026-05-01T09:00:00'><List Title='Policies' Template='DocumentLibrary' Created='2026-05-02T09:00:00'><Field Name='Department' ShowInVersionHistory='true' />" +
                 "<File Name='leave.docx' Size='4096' Department='HR' Created='2026-05-03T09:00:00' Modified='2026-06-10T09:00:00'><Version Department='Admin' Modified='2026-05-03T09:00:00' /></File><File Name='rules.docx' Size='512' Created='2026-06-05T09:00:00' /><File Name='forms.docx' Size='512' Created='2026-03-02T09:00:00' />" +
@@ -282,7 +285,7 @@ namespace SPInsight.Tests.Part005
             Assert.Equal(new[] { "leave.docx|2|HR", "leave.docx|1|Admin", "rules.docx|1|", "forms.docx|1|", "memo.docx|1|" }, Rows("ReportVersionHistory", "Item_URL", "Version_ID", "Changed_Value").Select(r => r.Substring(9)));
             Assert.Equal(new[] { "leave.docx|06/10/2026 09:00:00" }, Rows("ReportLastModifiedItems", "item_Name", "modified_Date"));
             Assert.Equal(new[] { "rules.docx|06/05/2026 09:00:00", "memo.docx|06/08/2026 09:00:00" }, Rows("ReportNewlyAddedItems", "item_Name", "created_Date"));
-            Assert.Equal(new[] { "http://intranet/hr/Archive/old.docx|old.docx|06/15/2026 09:00:00|CONTOSO\\jane", "http://intranet/Lists/Tasks/Order chairs|Order chairs|06/16/2026 09:00:00|CONTOSO\\jane" }, Rows("ReportLastDeletedItems", "Item_URL", "Item_Name", "Deleted_Date", "Deleted_By_UserName"));
+            Assert.Equal(new[] { "http://intranet/hr/Archive/old.docx|old.docx|06/15/2026 09:00:00|CONTOSO\\jane|", "http://intranet/Lists/Tasks/Order chairs|Order chairs|06/16/2026 09:00:00|CONTOSO\\jane|CONTOSO\\john" }, Rows("ReportLastDeletedItems", "Item_URL", "Item_Name", "Deleted_Date", "Deleted_By_UserName", "Last_Modified_By_UserName"));
         }
 
         [Fact]

@@ -137,15 +137,17 @@ Namespace Part013
         Public Sub QuotasAndThrottlingStoreTheTemplatesAndSettingsTheFarmFileNames()
             SPFarm.Local = FarmLoader.Load(Xml.Linq.XDocument.Parse(
                 "<Farm><QuotaTemplate Name='Team 500 MB' StorageMaximumLevel='524288000' /><QuotaTemplate Name='Team 2 GB' StorageMaximumLevel='2147483648' />" &
-                "<WebApplication Name='Portal' Url='http://portal' MaxItemsPerThrottledOperation='10000'>" &
+                "<WebApplication Name='Portal' Url='http://portal' MaxItemsPerThrottledOperation='10000' DefaultQuotaTemplate='Team 2 GB'>" &
                 "<Site Url='/' Title='Home' Owner='CORP\admin' QuotaTemplate='Team 2 GB' /><Site Url='/sites/hr' Title='HR' Owner='CORP\admin' QuotaTemplate='Team 500 MB' />" &
                 "</WebApplication></Farm>"))
 
             Run("Get-PolicyReports", "Site Collection Quotas and Locks", 1, "http://portal")
             Run("Get-PolicyReports", "Resource Throttling Settings", 1, "http://portal")
+            Run("Get-ConfigurationReports", "Web Application General Settings", 1, "http://portal")
 
             Assert.Equal({"http://portal|Team 2 GB|2048", "http://portal/sites/hr|Team 500 MB|500"}, _db.Rows("ReportSiteCollectionQuotasAndLocks", "42", "SiteURL", "QuotaTemplate", "StorageMaximumLevelinMB"))
             Assert.Equal({"Portal|10000"}, _db.Rows("ReportResourceThrottlingSettings", "42", "WebApplication", "ListViewThreshold"))
+            Assert.Equal({"Portal|Team 2 GB"}, _db.Rows("ReportWebApplicationGeneralSettings", "42", "Web_Application", "Default_Quota_Template"))
         End Sub
 
         <Fact>
