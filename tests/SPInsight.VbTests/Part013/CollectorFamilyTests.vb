@@ -170,6 +170,7 @@ Namespace Part013
                 "2026-11-02 10:00:00 10.0.0.1 GET /team/Lists/Issues/AllItems.aspx - 80 CORP\bob 10.0.0.6",
                 "2026-11-03 11:00:00 10.0.0.1 GET /team/Lists/Issues/DispForm.aspx ID=1 80 CORP\ann 10.0.0.5",
                 "2026-11-03 12:00:00 10.0.0.1 GET /team/Lists/Issues/DispForm.aspx ID=1 80 CORP\bob 10.0.0.6",
+                "2026-11-04 09:00:00 10.0.0.1 GET /sites/hr/default.aspx - 80 CORP\ann 10.0.0.5",
                 "2026-12-01 09:00:00 10.0.0.1 GET /team/Shared%20Documents/Forms/AllItems.aspx - 80 CORP\cat 10.0.0.7"})
             Using site As New SPSite("http://portal/team")
                 site.OpenWeb().Lists.Add("Documents", "", "Shared Documents", SPListTemplateType.DocumentLibrary)
@@ -216,6 +217,12 @@ Namespace Part013
                     AgentRequest.OnOwnThread(Sub() Call New Pelvera.SPInsight.Common.CommonFunctions().ProcessIISLog(prop, 42, "", ""))
                     AgentRequest.ProcessRequest(AgentRequest.NewManager("Get-UsageReports", "List Hits", 1, "http://portal/team/Shared Documents", db.ConnectionString))
                     Assert.Equal({"http://portal/team/Shared Documents|Documents|1|1"}, db.Rows("ReportListHits", "42", "List_URL", "List_Name", "Total_Hits", "Last_Accessed_Date_Hits"))
+
+                    ' User Visits on the whole web application (scope 2): the other site collection's visit too.
+                    prop = New Pelvera.SPInsight.Core.Models.ReportProperties("User Visits", "http://portal/team", 1, "CORP\admin") With {.Scope = 2, .DateRange = "Custom Date", .StartDate = #10/1/2026#, .EndDate = #11/30/2026#}
+                    AgentRequest.OnOwnThread(Sub() Call New Pelvera.SPInsight.Common.CommonFunctions().ProcessIISLog(prop, 42, "", ""))
+                    AgentRequest.ProcessRequest(AgentRequest.NewManager("Get-AuditReports", "User Visits", 2, "http://portal/team", db.ConnectionString, "<ReportADUsers>CORP\ann</ReportADUsers><ReportADScope>ADSiteSearchScope</ReportADScope>"))
+                    Assert.Contains("http://portal/sites/hr|CORP\ann|" & New Date(2026, 11, 4).ToString(), db.Rows("ReportUserActivities", "42", "Url", "UserName", "VisitedOn"))
                 Finally
                     For i As Integer = 0 To files.Length - 1
                         If saved(i) Is Nothing Then File.Delete(files(i)) Else File.WriteAllText(files(i), saved(i))

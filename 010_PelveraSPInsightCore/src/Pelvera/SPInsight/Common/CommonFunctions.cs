@@ -53,7 +53,8 @@ namespace Pelvera.SPInsight.Common
         }
 
         /// <summary>
-        /// Stores the IIS log entries of the report's period whose page lies under the report URL,
+        /// Stores the IIS log entries of the report's period whose page lies under the report URL
+        /// (anywhere, for User Visits on the web application),
         /// and their totals per page and user.
         /// The log folders are reached with the rights of this process.
         /// </summary>
@@ -114,7 +115,8 @@ namespace Pelvera.SPInsight.Common
 
         /// <summary>
         /// Reads the W3C extended log files (#Fields header) of every folder in the IIS settings
-        /// and keeps the entries dated within the report period whose page lies under its URL.
+        /// and keeps the entries dated within the report period whose page lies under its URL
+        /// (anywhere, for User Visits on the web application).
         /// </summary>
         internal static List<ReportIISLogEntries> ReadIISLogEntries(ReportProperties reportProperties, int jobId)
         {
@@ -131,7 +133,8 @@ namespace Pelvera.SPInsight.Common
                 until = DateTime.Now.Date;
                 from = until.AddDays(1 - Math.Max(1, reportProperties.Days));
             }
-            string path = GetPath(reportProperties.Url);
+            // User Visits on the web application (scope 2) walks every site collection of it, so keeps every page.
+            string path = reportProperties.Name == "User Visits" && reportProperties.Scope == 2 ? "" : GetPath(reportProperties.Url);
             foreach (IISSettings.IISSettingsClass folder in settings.IISLogList)
             {
                 if (string.IsNullOrEmpty(folder.IISPath) || !Directory.Exists(folder.IISPath))
