@@ -562,6 +562,8 @@ namespace Pelvera.SPInsight.Pages
                     else if (taskSettings.ReportInfo.reportScope == 2)
                     {
                         radioButtonScopeSite.IsChecked = true;
+                        if (selectedReportName == "User Visits" || selectedReportName == "Effective Permissions of Users" || selectedReportName == "Inaccessible Objects")
+                            radioButtonDomainScopeConnectedWebApplication.IsChecked = true;
                     }
                     else if (taskSettings.ReportInfo.reportScope == 3)
                     {
