@@ -325,16 +325,18 @@ namespace Pelvera.SharePoint.Remoting
         {
             string name = userName ?? "";
             string login = user.GetAttribute("LoginName");
+            // A claims login name ends with the Windows account: i:0#.w|DOMAIN\user. A stored
+            // profile's credential names the account after the domain alone (user).
+            string account = login.Substring(login.LastIndexOf('|') + 1);
+            bool accountName = string.Equals(account.Substring(account.LastIndexOf('\\') + 1), name, StringComparison.OrdinalIgnoreCase);
             switch (queryType)
             {
                 case UserIDQueryType.UserName:
                     return string.Equals(user.GetAttribute("Name"), name, StringComparison.OrdinalIgnoreCase);
                 case UserIDQueryType.NetbiosDomainAndUsername:
-                    // A claims login name ends with the Windows account: i:0#.w|DOMAIN\user.
-                    string account = login.Substring(login.LastIndexOf('|') + 1);
-                    return string.Equals(account, name, StringComparison.OrdinalIgnoreCase) || string.Equals(login, name, StringComparison.OrdinalIgnoreCase);
+                    return string.Equals(account, name, StringComparison.OrdinalIgnoreCase) || string.Equals(login, name, StringComparison.OrdinalIgnoreCase) || accountName;
                 default:
-                    return string.Equals(login, name, StringComparison.OrdinalIgnoreCase);
+                    return string.Equals(login, name, StringComparison.OrdinalIgnoreCase) || accountName;
             }
         }
 
