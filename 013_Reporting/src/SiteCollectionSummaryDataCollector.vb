@@ -117,7 +117,7 @@ Public Class SiteCollectionSummaryDataCollector
                 End If
                 sRow("number_Of_Sub_Webs") = iTotalSubWeb
                 sRow("number_Of_Users") = site.OpenWeb().Users.Count
-                sRow("number_Of_Groups") = site.OpenWeb().RoleDefinitions.Count
+                sRow("number_Of_Groups") = site.OpenWeb().SiteGroups.Count
                 sRow("number_Of_Alerts") = site.OpenWeb().Alerts.Count
                 sRow("JobID") = _reportManager.JobID
 

@@ -29,7 +29,7 @@ Namespace Part004
             "    <List Title='Docs' Template='DocumentLibrary'><File Name='plan.docx' Size='2048' /></List>" &
             "    <Web Url='team' Title='Team'><List Title='Tasks' Template='Tasks'><Item Title='Review' /></List></Web>" &
             "  </Site>" &
-            "  <Site Url='/sites/hr' Title='HR' Owner='CORP\admin'><List Title='Forms' Template='DocumentLibrary' /></Site>" &
+            "  <Site Url='/sites/hr' Title='HR' Owner='CORP\admin' QuotaMaximum='5368709120'><WebTemplate Name='PROJECTROOM#0' Title='Project Room' Id='10001' /><List Title='Forms' Template='DocumentLibrary' /></Site>" &
             "</WebApplication>" &
             "<WebApplication Name='MySites' Url='http://my'><Site Url='/' Title='My' Owner='CORP\admin' /></WebApplication>" &
             "</Farm>"
@@ -73,6 +73,10 @@ Namespace Part004
                     Assert.Contains("Tasks", lists)
                     Assert.Contains("Forms", lists)
                     Assert.Contains("plan.docx", context.ListItemMetaDatas.Where(Function(m) m.lists.JobId = jobId AndAlso m.lists.Title = "Docs").Select(Function(m) m.ItemName).ToList())
+                    ' A site collection with a 5 GB quota keeps its quota and its web templates.
+                    Dim hr As SiteCollection = context.SiteCollections.Single(Function(s) s.JobId = jobId AndAlso s.url = "http://portal/sites/hr")
+                    Assert.Equal(5368709120L, hr.StorageMaximumLevel)
+                    Assert.Contains("Project Room", hr.CustomWebTemplates.Select(Function(t) t.Title))
                 End Using
             End Using
         End Sub

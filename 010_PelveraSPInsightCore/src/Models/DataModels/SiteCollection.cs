@@ -90,9 +90,9 @@ namespace Pelvera.SPInsight.Core.Models.DataModels
         /// explicit zero limit.
         /// </summary>
         public Int32 quotaId { get; set; }
-        public Int32 StorageMaximumLevel { get; set; }
+        public Int64 StorageMaximumLevel { get; set; }
         public string InvitedUserMaximumLevel { get; set; }
-        public Int32 StorageLevelWarning { get; set; }
+        public Int64 StorageLevelWarning { get; set; }
         public Int32 UserCodeMaximumLevel { get; set; }
         public Int32 UserCodeWarningLevel { get; set; }
 

@@ -167,10 +167,10 @@ namespace Pelvera.SPInsight.Core.Models.ViewModels
         public string SourceSiteId { get; set; }
 
         [DisplayName("Storage maximum level")]
-        public int StorageMaximumLevel { get; set; }
+        public long StorageMaximumLevel { get; set; }
 
         [DisplayName("Storage level warning")]
-        public int StorageLevelWarning { get; set; }
+        public long StorageLevelWarning { get; set; }
 
         [DisplayName("Syndication enabled")]
         public bool SyndicationEnabled { get; set; }

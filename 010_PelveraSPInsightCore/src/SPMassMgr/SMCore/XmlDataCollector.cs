@@ -332,13 +332,13 @@ namespace DCy4H
                 siteCollection.WebapplicationName = navigator.GetValue(nodepath + "WebapplicationName");
                 siteCollection.WriteLocked = navigator.GetValue(nodepath + "WriteLocked");
                 siteCollection.Zone = navigator.GetValue(nodepath + "Zone");
-                // The Quota values are nested under a Quota child element. Each Int32 conversion
+                // The Quota values are nested under a Quota child element. Each conversion
                 // throws on non-numeric text, and because the template and solution collections
                 // come after these values, such a failure also drops those collections.
                 siteCollection.quotaId = Convert.ToInt32(navigator.GetValue(nodepath + "Quota/quotaId"));
                 siteCollection.InvitedUserMaximumLevel = navigator.GetValue(nodepath + "Quota/InvitedUserMaximumLevel");
-                siteCollection.StorageMaximumLevel = Convert.ToInt32(navigator.GetValue(nodepath + "Quota/StorageMaximumLevel"));
-                siteCollection.StorageLevelWarning = Convert.ToInt32(navigator.GetValue(nodepath + "Quota/StorageLevelWarning"));
+                siteCollection.StorageMaximumLevel = Convert.ToInt64(navigator.GetValue(nodepath + "Quota/StorageMaximumLevel"));
+                siteCollection.StorageLevelWarning = Convert.ToInt64(navigator.GetValue(nodepath + "Quota/StorageLevelWarning"));
                 siteCollection.UserCodeMaximumLevel = Convert.ToInt32(navigator.GetValue(nodepath + "Quota/UserCodeMaximumLevel"));
                 siteCollection.UserCodeWarningLevel = Convert.ToInt32(navigator.GetValue(nodepath + "Quota/UserCodeWarningLevel"));
                 // The template and solution collections are read last and are reached only if
