@@ -101,7 +101,7 @@ namespace Microsoft.SharePoint.Administration
             Command(connection, "INSERT INTO RecycleBin (DocId, Title, DeleteUserId, AuthorId) VALUES (@p0, @p1, @p2, @p3)", item.DocId, item.ItemType == SPRecycleBinItemType.File ? item.LeafName : item.Title,
                 item.DeletedBy == null ? 0 : item.DeletedBy.ID, item.Author == null ? 0 : item.Author.ID).ExecuteNonQuery();
             // Its last update (event 8194), by the item's last editor.
-            SPChange update = site.Store.ChangeLog.OfType<SPChangeItem>().LastOrDefault(c => c.UniqueId == item.DocId && c.ChangeType == SPChangeType.Update);
+            SPChange update = site.Store.ChangeLog.OfType<SPChangeItem>().Where(c => c.UniqueId == item.DocId && c.ChangeType == SPChangeType.Update).OrderBy(c => c.Time).LastOrDefault();
             if (update != null)
                 Command(connection, "INSERT INTO EventCache (DocId, EventType, EventTime, ModifiedBy) VALUES (@p0, @p1, @p2, @p3)", item.DocId, 8194, update.Time.ToUniversalTime(), item.EditorName).ExecuteNonQuery();
         }

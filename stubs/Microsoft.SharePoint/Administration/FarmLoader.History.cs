@@ -1,7 +1,7 @@
 // Stand-in for SharePoint's server object model: the part of the farm file loader (FarmLoader.cs)
 // that reads times and changes, alerts, list workflows (with their Author) and file versions. Times in the farm file
-// are UTC; a Site's Created dates its root web (and the User Information List's items). See
-// farm.example.xml beside this project for the format.
+// are UTC; a Site's Created dates its root web (and the User Information List's items), a Site's or Web's Created the
+// task and history lists made for its workflow associations. See farm.example.xml beside this project for the format.
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -57,6 +57,15 @@ namespace Microsoft.SharePoint.Administration
             if (T(l, "Created") != null) { list.Created = T(l, "Created").Value; Stamp(list.ParentWeb, list.Created, c => c is SPChangeList && ((SPChangeList)c).Id == list.ID && c.ChangeType == SPChangeType.Add); }
             foreach (XElement c in l.Elements("Change")) { list.ParentWeb.Site.RecordChange(new SPChangeList(En(c, "Kind", SPChangeType.Update), list.ID, list.ParentWeb.ID)); Stamp(list.ParentWeb, T(c, "Time")); }
             foreach (XElement a in l.Elements("WorkflowAssociation")) LoadListWorkflow(list, a);
+        }
+
+        /// <summary>A list that the farm file does not declare, made for a workflow association: created when its
+        /// web was (the Created of the Web or Site element w).</summary>
+        static SPList MadeList(SPWeb web, XElement w, string title, SPListTemplateType type)
+        {
+            SPList list = web.Lists.Add(title, "", "Lists/" + title.Replace(" ", ""), type);
+            if (T(w, "Created") != null) { list.Created = T(w, "Created").Value; Stamp(web, list.Created, c => c is SPChangeList && ((SPChangeList)c).Id == list.ID && c.ChangeType == SPChangeType.Add); }
+            return list;
         }
 
         /// <summary>An item's or file's Created (its Add change) and Modified (an Update change) times,
@@ -136,15 +145,15 @@ namespace Microsoft.SharePoint.Administration
             string templateName = A(a, "Template", A(a, "Name"));
             SPWorkflowTemplate template = web.WorkflowTemplates.GetTemplateByName(templateName, CultureInfo.InvariantCulture)
                 ?? web.WorkflowTemplates.Add(new SPWorkflowTemplate(Guid.NewGuid(), templateName));
-            SPList tasks = A(a, "TaskList") == null ? null : web.Lists.TryGetList(A(a, "TaskList")) ?? web.Lists.Add(A(a, "TaskList"), "", "Lists/" + A(a, "TaskList").Replace(" ", ""), SPListTemplateType.Tasks);
-            SPList history = A(a, "HistoryList") == null ? null : web.Lists.TryGetList(A(a, "HistoryList")) ?? web.Lists.Add(A(a, "HistoryList"), "", "Lists/" + A(a, "HistoryList").Replace(" ", ""), SPListTemplateType.WorkflowHistory);
+            SPList tasks = A(a, "TaskList") == null ? null : web.Lists.TryGetList(A(a, "TaskList")) ?? MadeList(web, a.Parent.Parent, A(a, "TaskList"), SPListTemplateType.Tasks);
+            SPList history = A(a, "HistoryList") == null ? null : web.Lists.TryGetList(A(a, "HistoryList")) ?? MadeList(web, a.Parent.Parent, A(a, "HistoryList"), SPListTemplateType.WorkflowHistory);
             SPWorkflowAssociation association = SPWorkflowAssociation.CreateListAssociation(template, A(a, "Name"), tasks, history);
             association.ParentList = list; association.ParentWeb = web;
             association.Description = A(a, "Description", "");
             association.AllowManual = B(a, "AllowManual"); association.AutoStartCreate = B(a, "AutoStartCreate"); association.AutoStartChange = B(a, "AutoStartChange");
             association.Created = T(a, "Created") ?? association.Created; association.Modified = T(a, "Modified") ?? association.Created;
-            // Its author (a login; default the owner) associated it on the web, so is one of the web's users.
-            association.Author = web.Users.Add((A(a, "Author") == null ? web.Site.Owner : web.EnsureUser(A(a, "Author"))).LoginName, "", "", "").ID;
+            // Its author (a login; default the owner) is a user of the site collection; it joins no web's users (the farm file lists those).
+            association.Author = (A(a, "Author") == null ? web.Site.Owner : web.EnsureUser(A(a, "Author"))).ID;
             list.WorkflowAssociations.Add(association);
             string column = list.Fields.Add(A(a, "Name"), SPFieldType.WorkflowStatus, false);
             foreach (XElement w in a.Elements("Workflow"))

@@ -10,6 +10,7 @@
 // self-service site creation, site use confirmation and deletion and SharePoint Designer settings, DefaultQuotaTemplate
 // and DefaultTimeZone, a site's SharePoint Designer settings and QuotaTemplate, a web's Locale and TimeZone; an Item's
 // or File's Author and Editor. A web workflow's Task is dated by its Created and Modified, else by its workflow's Started and LastRun.
+// A Folder is dated as an Item is; a Site's LastSecurityModifiedDate is its last security change, else its Created.
 using System;
 using System.Configuration;
 using System.Globalization;
@@ -186,6 +187,7 @@ namespace Microsoft.SharePoint.Administration
             if (A(s, "QuotaMaximum") != null) site.Quota.StorageMaximumLevel = long.Parse(A(s, "QuotaMaximum"));
             site.TrimAuditLog = B(s, "TrimAuditLog");
             site.AuditLogTrimmingRetention = int.Parse(A(s, "AuditLogTrimmingRetention", "0"));
+            if (T(s, "LastSecurityModifiedDate") != null) site.LastSecurityModifiedDate = T(s, "LastSecurityModifiedDate").Value;
             site.AllowDesigner = V(s, "AllowDesigner", site.AllowDesigner);
             site.AllowRevertFromTemplate = V(s, "AllowRevertFromTemplate", site.AllowRevertFromTemplate);
             site.AllowMasterPageEditing = V(s, "AllowMasterPageEditing", site.AllowMasterPageEditing);
@@ -324,7 +326,12 @@ namespace Microsoft.SharePoint.Administration
             foreach (XElement f in l.Elements("Field")) list.Fields[A(f, "Name")].ShowInVersionHistory = B(f, "ShowInVersionHistory");
             foreach (XElement x in l.Elements())
             {
-                if (x.Name == "Folder") list.RootFolder.SubFolders.Add(A(x, "Name"));
+                if (x.Name == "Folder")
+                {
+                    SPListItem item = list.RootFolder.SubFolders.Add(A(x, "Name")).Item;
+                    SetValues(item, x);
+                    LoadItemTimes(item, x);
+                }
                 else if (x.Name == "Item")
                 {
                     SPListItem item = list.Items.Add();
@@ -382,7 +389,7 @@ namespace Microsoft.SharePoint.Administration
             SPWorkflowTemplate template = web.WorkflowTemplates.GetTemplateByName(templateName, CultureInfo.InvariantCulture)
                 ?? web.WorkflowTemplates.Add(new SPWorkflowTemplate(Guid.NewGuid(), templateName));
             string taskListTitle = A(a, "TaskList", "Workflow Tasks");
-            SPList tasks = web.Lists.TryGetList(taskListTitle) ?? web.Lists.Add(taskListTitle, "", "Lists/" + taskListTitle.Replace(" ", ""), SPListTemplateType.Tasks);
+            SPList tasks = web.Lists.TryGetList(taskListTitle) ?? MadeList(web, a.Parent, taskListTitle, SPListTemplateType.Tasks);
             for (int i = 0; i < TaskFields.Length; i++)
                 if (!tasks.Fields.ContainsField(TaskFields[i])) tasks.Fields.Add(TaskFields[i], TaskFieldTypes[i], false);
             SPWorkflowAssociation association = SPWorkflowAssociation.CreateWebAssociation(template, A(a, "Name"), tasks, null);

@@ -293,7 +293,8 @@ namespace Microsoft.SharePoint
         public double AverageResourceUsage { get; set; }
         public double CurrentResourceUsage { get; set; }
         public DateTime LastContentModifiedDate { get { return RootWeb.DescendantsAndSelf().Max(w => w.LastItemModifiedDate); } }
-        public DateTime LastSecurityModifiedDate { get; set; } = DateTime.Now;
+        public DateTime LastSecurityModifiedDate { get { return S.lastSecurityModifiedDate ?? Created; } set { S.lastSecurityModifiedDate = value; } }
+        DateTime? lastSecurityModifiedDate;
         public bool BrowserDocumentsEnabled { get; set; } = true;
         public DateTime CertificationDate { get; set; }
         public int CompatibilityLevel { get; set; } = 15;

@@ -140,6 +140,21 @@ namespace SPInsight.Tests.Part005
         }
 
         [Fact]
+        public void SiteCollectionSummary_and_SiteSummary_follow_the_farm_files_security_change_users_and_folders()
+        {
+            // Jane is the root web's one user (a list workflow's author, by default the owner, adds none); hr's last change is its folder's.
+            SPFarm.Local = FarmLoader.Load(XDocument.Parse(farm.Replace("Owner='CONTOSO\\spadmin'>", "Owner='CONTOSO\\spadmin' LastSecurityModifiedDate='2026-05-15T09:00:00'><Permission Login='CONTOSO\\jane' Role='Read' />")
+                .Replace("<File Name='Budget.xlsx' Size='8192' />", "<File Name='Budget.xlsx' Size='8192' /><WorkflowAssociation Name='Approval' />")
+                .Replace("<Web Url='hr' Title='Human Resources' Template='STS#0' />", "<Web Url='hr' Title='Human Resources' Template='STS#0'><List Title='Minutes' Template='DocumentLibrary'><Folder Name='June' Created='2026-06-01T09:00:00' Modified='2026-06-02T09:00:00' /></List></Web>")));
+            AgentJobTests.Run("<AgentMessage><Job Name='Get-UsageReports' /><ReportName>Site Collection Summary</ReportName><JobId>44</JobId><ReportScope>1</ReportScope><Url>http://intranet</Url><User>1</User><ConString>" + ClientKey(connectionString) + "</ConString></AgentMessage>");
+            AgentJobTests.Run("<AgentMessage><Job Name='Get-UsageReports' /><ReportName>Site Summary</ReportName><JobId>44</JobId><ReportScope>1</ReportScope><Url>http://intranet/hr</Url><User>1</User><ConString>" + ClientKey(connectionString) + "</ConString></AgentMessage>");
+
+            Assert.Equal(new[] { "05/15/2026 09:00:00" }, Query("SELECT last_Security_Modified_Date FROM ReportSiteCollectionSummary WHERE jobId = 44"));
+            Assert.Equal(new[] { "1" }, Query("SELECT number_Of_Users FROM ReportSiteCollectionSummary WHERE jobId = 44"));
+            Assert.Equal(new[] { "06/02/2026 09:00:00" }, Query("SELECT last_Item_Modified_Date FROM ReportSiteSummary WHERE jobID = 44"));
+        }
+
+        [Fact]
         public void AuditReport_stores_the_features_activated_on_the_farm()
         {
             SPFarm.Local = FarmLoader.Load(XDocument.Parse(farm.Replace("<CentralAdministration ", "<FeatureDefinition Id='893627d9-b5ef-482d-a3bf-2a605175ac36' Name='OfficeWebApps' Scope='WebApplication' /><CentralAdministration ")
