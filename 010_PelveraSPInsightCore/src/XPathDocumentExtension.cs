@@ -10,14 +10,9 @@ namespace Pelvera.SPInsight.Core
     public static class XPathDocumentExtension
     {
         public delegate void XPathNavigatorCallback(XPathNavigator navigator);
-        /// <summary>
-        /// This value is static and shared by every call, so a lookup that finds nothing returns
-        /// whatever the last successful lookup read, even when that was another element.
-        /// </summary>
-        private static string defaultValue = string.Empty;
 
         /// <summary>
-        /// Returns the value of the node selected by the given expression, or the last value read when none is found.
+        /// Returns the value of the node selected by the given expression, or an empty string when none is found.
         /// </summary>
         /// <param name="navigator">Navigator to select from.</param>
         /// <param name="elementName">XPath expression of the node.</param>
@@ -25,8 +20,8 @@ namespace Pelvera.SPInsight.Core
         public static string GetValue(this XPathNavigator navigator, string elementName)
         {
             // When SelectSingleNode finds no node it returns null, and reading Value on null
-            // throws. The catch logs the error and the method falls through to return the previous
-            // value.
+            // throws. The catch logs the error and the method returns the empty default.
+            string defaultValue = string.Empty;
             try
             {
                 string temp = navigator.SelectSingleNode(elementName).Value;

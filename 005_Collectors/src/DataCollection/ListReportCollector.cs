@@ -1209,12 +1209,12 @@ namespace DataCollection {
 
                     try {
                         currentSPWorkflow = wfobj;
-                        MessageWriter.WriteStartElement("Workflow");
+                        MessageWriter.WriteStartElement("WorkflowAssociation");
                         XmlWriterExtensions.WriteElement<bool>(MessageWriter, "AllowAsyncManualStart", wfobj.AllowAsyncManualStart);
-                        XmlWriterExtensions.WriteElement<bool>(MessageWriter, "AllowManualStart", wfobj.AllowManual);
+                        XmlWriterExtensions.WriteElement<bool>(MessageWriter, "AllowManual", wfobj.AllowManual);
                         // The author is looked up among the web's users; GetByID can throw for an
-                        // unknown ID. If it does, the Workflow element ends early but is still
-                        // closed in finally.
+                        // unknown ID. If it does, the WorkflowAssociation element ends early but is
+                        // still closed in finally.
                         SPUser SpUser = web.Users.GetByID(wfobj.Author);
                         if (SpUser != null) {
                             XmlWriterExtensions.WriteElement<string>(MessageWriter, "Author", SpUser.LoginName);
@@ -1223,7 +1223,7 @@ namespace DataCollection {
                         XmlWriterExtensions.WriteElement<bool>(MessageWriter, "AutoStartOnItemChange", wfobj.AutoStartChange);
 
                         XmlWriterExtensions.WriteElement<bool>(MessageWriter, "AutoStartOnItemCreate", wfobj.AutoStartCreate);
-                        XmlWriterExtensions.WriteElement<string>(MessageWriter, "WorkflowTemplate", wfobj.BaseTemplate.Name);
+                        XmlWriterExtensions.WriteElement<string>(MessageWriter, "BaseTemplate", wfobj.BaseTemplate.Name);
 
                         XmlWriterExtensions.WriteElement<string>(MessageWriter, "Description", wfobj.Description);
 
@@ -1232,7 +1232,7 @@ namespace DataCollection {
                         XmlWriterExtensions.WriteElement<DateTime>(MessageWriter, "Created", wfobj.Created);
                         XmlWriterExtensions.WriteElement<bool>(MessageWriter, "Enabled", wfobj.Enabled);
 
-                        XmlWriterExtensions.WriteElement<bool>(MessageWriter, "IsGloballyEnabled", wfobj.GloballyEnabled);
+                        XmlWriterExtensions.WriteElement<bool>(MessageWriter, "GloballyEnabled", wfobj.GloballyEnabled);
                         XmlWriterExtensions.WriteElement<Guid>(MessageWriter, "Id", wfobj.Id);
 
                         XmlWriterExtensions.WriteElement<string>(MessageWriter, "InstantiationUrl", wfobj.InstantiationUrl);
@@ -1241,11 +1241,11 @@ namespace DataCollection {
                         XmlWriterExtensions.WriteElement<bool>(MessageWriter, "MarkedForDelete", wfobj.MarkedForDelete);
                         XmlWriterExtensions.WriteElement<DateTime>(MessageWriter, "Modified", wfobj.Modified);
 
-                        XmlWriterExtensions.WriteElement<string>(MessageWriter, "WorkFlowName", wfobj.Name);
+                        XmlWriterExtensions.WriteElement<string>(MessageWriter, "Name", wfobj.Name);
                         XmlWriterExtensions.WriteElement<string>(MessageWriter, "HistoryList", wfobj.HistoryListTitle);
-                        XmlWriterExtensions.WriteElement<string>(MessageWriter, "TaskList", wfobj.TaskListTitle);
+                        XmlWriterExtensions.WriteElement<string>(MessageWriter, "TaskListTitle", wfobj.TaskListTitle);
 
-                        XmlWriterExtensions.WriteElement<string>(MessageWriter, "Permissions", wfobj.PermissionsManual.ToString());
+                        XmlWriterExtensions.WriteElement<string>(MessageWriter, "PermissionsRequiredForStartWorkflow", wfobj.PermissionsManual.ToString());
 
                     }
                     catch (System.Exception ex) {

@@ -26,7 +26,7 @@ Namespace Part004
             "<CentralAdministration Url='http://ca:2013'><Site Url='/' Title='Central Administration' Owner='CORP\admin' /></CentralAdministration>" &
             "<WebApplication Name='Portal' Url='http://portal'><ContentDatabase Name='WSS_Content' Server='SQL01' />" &
             "  <Site Url='/' Title='Home' Owner='CORP\admin'><User Login='CORP\ann' Name='Ann' />" &
-            "    <List Title='Docs' Template='DocumentLibrary'><File Name='plan.docx' Size='2048' /></List>" &
+            "    <List Title='Docs' Template='DocumentLibrary'><File Name='plan.docx' Size='2048' /><WorkflowAssociation Name='Approval' Author='CORP\ann' /></List>" &
             "    <Web Url='team' Title='Team'><List Title='Tasks' Template='Tasks'><Item Title='Review' /></List></Web>" &
             "  </Site>" &
             "  <Site Url='/sites/hr' Title='HR' Owner='CORP\admin'><List Title='Forms' Template='DocumentLibrary' /></Site>" &
@@ -73,6 +73,11 @@ Namespace Part004
                     Assert.Contains("Tasks", lists)
                     Assert.Contains("Forms", lists)
                     Assert.Contains("plan.docx", context.ListItemMetaDatas.Where(Function(m) m.lists.JobId = jobId AndAlso m.lists.Title = "Docs").Select(Function(m) m.ItemName).ToList())
+                    Dim association As WorkflowAssociation = context.WorkflowAssociations.Single(Function(w) w.List.JobId = jobId AndAlso w.List.Title = "Docs")
+                    Assert.Equal("Approval", association.Name)
+                    Assert.Equal("CORP\ann", association.Author)
+                    ' The agent sends no StatusUrl: stored empty, not as the value read before it
+                    Assert.Equal("", association.StatusUrl)
                 End Using
             End Using
         End Sub
