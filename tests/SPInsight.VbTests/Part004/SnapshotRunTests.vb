@@ -26,7 +26,7 @@ Namespace Part004
             "<CentralAdministration Url='http://ca:2013'><Site Url='/' Title='Central Administration' Owner='CORP\admin' /></CentralAdministration>" &
             "<WebApplication Name='Portal' Url='http://portal'><ContentDatabase Name='WSS_Content' Server='SQL01' />" &
             "  <Site Url='/' Title='Home' Owner='CORP\admin'><User Login='CORP\ann' Name='Ann' />" &
-            "    <List Title='Docs' Template='DocumentLibrary'><File Name='plan.docx' Size='2048' /></List>" &
+            "    <List Title='Docs' Template='DocumentLibrary'><File Name='plan.docx' Size='2048' /><WorkflowAssociation Name='Approval' Author='CORP\ann' /></List>" &
             "    <Web Url='team' Title='Team'><List Title='Tasks' Template='Tasks'><Item Title='Review' /></List></Web>" &
             "  </Site>" &
             "  <Site Url='/sites/hr' Title='HR' Owner='CORP\admin' QuotaMaximum='5368709120'><WebTemplate Name='PROJECTROOM#0' Title='Project Room' Id='10001' /><List Title='Forms' Template='DocumentLibrary' /></Site>" &
@@ -77,6 +77,11 @@ Namespace Part004
                     Dim hr As SiteCollection = context.SiteCollections.Single(Function(s) s.JobId = jobId AndAlso s.url = "http://portal/sites/hr")
                     Assert.Equal(5368709120L, hr.StorageMaximumLevel)
                     Assert.Contains("Project Room", hr.CustomWebTemplates.Select(Function(t) t.Title))
+                    Dim association As WorkflowAssociation = context.WorkflowAssociations.Single(Function(w) w.List.JobId = jobId AndAlso w.List.Title = "Docs")
+                    Assert.Equal("Approval", association.Name)
+                    Assert.Equal("CORP\ann", association.Author)
+                    ' The agent sends no StatusUrl: stored empty, not as the value read before it
+                    Assert.Equal("", association.StatusUrl)
                 End Using
             End Using
         End Sub
