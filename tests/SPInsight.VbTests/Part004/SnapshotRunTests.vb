@@ -25,7 +25,7 @@ Namespace Part004
             "<Farm Name='RunnerFarm'><Server Name='SP01' Role='SingleServerFarm' />" &
             "<CentralAdministration Url='http://ca:2013'><Site Url='/' Title='Central Administration' Owner='CORP\admin' /></CentralAdministration>" &
             "<WebApplication Name='Portal' Url='http://portal'><ContentDatabase Name='WSS_Content' Server='SQL01' />" &
-            "  <Site Url='/' Title='Home' Owner='CORP\admin'><User Login='CORP\ann' Name='Ann' />" &
+            "  <Site Url='/' Title='Home' Owner='CORP\admin'><User Login='CORP\ann' Name='Ann' /><Permission Login='CORP\ann' Role='Read' />" &
             "    <List Title='Docs' Template='DocumentLibrary'><File Name='plan.docx' Size='2048' /><WorkflowAssociation Name='Approval' Author='CORP\ann' /></List>" &
             "    <Web Url='team' Title='Team'><List Title='Tasks' Template='Tasks'><Item Title='Review' /></List></Web>" &
             "  </Site>" &
