@@ -526,7 +526,6 @@ namespace SqlServerStandIn
             conn.CreateFunction("isnumeric", (object v) => v is long || v is double || (v is string s && double.TryParse(s, NumberStyles.Any, CultureInfo.InvariantCulture, out _)) ? 1L : 0L);
             conn.CreateFunction("object_id", (object n) => ObjectId(Convert.ToString(n)));
             conn.CreateFunction("object_id", (object n, object t) => ObjectId(Convert.ToString(n)));
-            conn.CreateFunction("col_name", (object t, object c) => ColumnName(t, c));
             conn.CreateFunction("tsql_convert", (object type, object v, object style) => Functions.Convert(Convert.ToString(type), v, style));
             conn.CreateFunction("dateadd", (object part, object n, object d) => Functions.DateAdd(Convert.ToString(part), n, d));
             conn.CreateFunction("datediff", (object part, object a, object b) => Functions.DateDiff(Convert.ToString(part), a, b));
@@ -545,14 +544,6 @@ namespace SqlServerStandIn
             string obj = TSql.ObjectName(name);
             var rows = RunSqliteQuiet("SELECT rootpage FROM main.sqlite_master WHERE type IN ('table','view') AND name = @n COLLATE NOCASE",
                 new Dictionary<string, object> { ["@n"] = obj });
-            return rows.Count > 0 ? rows[0][0] : null;
-        }
-
-        // A column's name by its table's object_id and column_id, numbered as sys.columns numbers them.
-        object ColumnName(object table, object column)
-        {
-            var rows = RunSqliteQuiet("SELECT p.name FROM main.sqlite_master m JOIN pragma_table_info(m.name, 'main') p WHERE m.type = 'table' AND m.rootpage = @t AND p.cid + 1 = @c",
-                new Dictionary<string, object> { ["@t"] = table, ["@c"] = column });
             return rows.Count > 0 ? rows[0][0] : null;
         }
 

@@ -126,7 +126,7 @@ namespace SPInsight.Tests.Part005
         public void ConfigurationReport_stores_the_workflows_running_on_each_web()
         {
             SPFarm.Local = FarmLoader.Load(XDocument.Parse(farm.Replace("<Web Url='hr' Title='Human Resources' Template='STS#0' />", "<Web Url='hr' Title='Human Resources' Template='STS#0'>" +
-                "<WorkflowAssociation Name='Site Review'><Workflow Initiator='CONTOSO\\jane' Started='2026-06-04T09:00:00' LastRun='2026-06-05T10:30:00'><Task Title='Review the site' AssignedTo='CONTOSO\\jane' DueDate='2026-06-12T17:00:00' Status='Not Started' /></Workflow><Workflow Initiator='CONTOSO\\jane' State='Completed' /></WorkflowAssociation></Web>")));
+                "<WorkflowAssociation Name='Site Review'><Workflow Initiator='CONTOSO\\jane' Started='2026-06-04T09:00:00' LastRun='2026-06-05T10:30:00'><Task Title='Review the site' AssignedTo='CONTOSO\\jane' DueDate='2026-06-12T17:00:00' Status='Not Started' /></Workflow><Workflow Initiator='CONTOSO\\jane' State='Completed' /></WorkflowAssociation><List Title='Minutes' Template='DocumentLibrary'><Folder Name='June' Created='2026-06-01T09:00:00' Modified='2026-06-02T09:00:00' /></List></Web>")));
 
             RunReport("Get-ConfigurationReports", "Site Workflows", 2, "http://intranet");
             RunReport("Get-ConfigurationReports", "Site Collection Workflow Templates", 1, "http://intranet");
@@ -134,24 +134,22 @@ namespace SPInsight.Tests.Part005
             Assert.Equal(new[] { "http://intranet/hr|Site Review|CONTOSO\\jane|Running|Review the site|CONTOSO\\jane|Not Started", "http://intranet/hr|Site Review|CONTOSO\\jane|Completed|||" },
                 Rows("ReportSiteWorkflows", "Web_URL", "Workflow_Name", "Initiator", "Workflow_Status", "Task_Title", "Task_Assigned_To", "Task_Status"));
             Assert.Equal(new[] { "Intranet|http://intranet|Site Review|1|1" }, Rows("ReportSiteCollectionWorkflowTemplates", "Web_Application", "Site_URL", "Workflow_Template_Name", "Associations", "In_Progress"));
-            // The web's last item change is its workflow's task, modified when the workflow last ran (a job of its own: other tests run Site Summary too).
+            // The web's last item change is its workflow's task, modified when the workflow last ran, after its folder (a job of its own).
             AgentJobTests.Run("<AgentMessage><Job Name='Get-UsageReports' /><ReportName>Site Summary</ReportName><JobId>43</JobId><ReportScope>1</ReportScope><Url>http://intranet/hr</Url><User>1</User><ConString>" + ClientKey(connectionString) + "</ConString></AgentMessage>");
             Assert.Equal(new[] { "06/05/2026 10:30:00" }, Query("SELECT last_Item_Modified_Date FROM ReportSiteSummary WHERE jobID = 43"));
         }
 
         [Fact]
-        public void SiteCollectionSummary_and_SiteSummary_follow_the_farm_files_security_change_users_and_folders()
+        public void SiteCollectionSummary_follows_the_farm_files_security_change_users_and_groups()
         {
-            // Jane is the root web's one user (a list workflow's author, by default the owner, adds none); hr's last change is its folder's.
+            // Jane is the root web's one user (a list workflow's author, by default the owner, adds none); Intranet Members its one group.
             SPFarm.Local = FarmLoader.Load(XDocument.Parse(farm.Replace("Owner='CONTOSO\\spadmin'>", "Owner='CONTOSO\\spadmin' LastSecurityModifiedDate='2026-05-15T09:00:00'><Permission Login='CONTOSO\\jane' Role='Read' />")
-                .Replace("<File Name='Budget.xlsx' Size='8192' />", "<File Name='Budget.xlsx' Size='8192' /><WorkflowAssociation Name='Approval' />")
-                .Replace("<Web Url='hr' Title='Human Resources' Template='STS#0' />", "<Web Url='hr' Title='Human Resources' Template='STS#0'><List Title='Minutes' Template='DocumentLibrary'><Folder Name='June' Created='2026-06-01T09:00:00' Modified='2026-06-02T09:00:00' /></List></Web>")));
+                .Replace("<File Name='Budget.xlsx' Size='8192' />", "<File Name='Budget.xlsx' Size='8192' /><WorkflowAssociation Name='Approval' />")));
             AgentJobTests.Run("<AgentMessage><Job Name='Get-UsageReports' /><ReportName>Site Collection Summary</ReportName><JobId>44</JobId><ReportScope>1</ReportScope><Url>http://intranet</Url><User>1</User><ConString>" + ClientKey(connectionString) + "</ConString></AgentMessage>");
-            AgentJobTests.Run("<AgentMessage><Job Name='Get-UsageReports' /><ReportName>Site Summary</ReportName><JobId>44</JobId><ReportScope>1</ReportScope><Url>http://intranet/hr</Url><User>1</User><ConString>" + ClientKey(connectionString) + "</ConString></AgentMessage>");
 
             Assert.Equal(new[] { "05/15/2026 09:00:00" }, Query("SELECT last_Security_Modified_Date FROM ReportSiteCollectionSummary WHERE jobId = 44"));
             Assert.Equal(new[] { "1" }, Query("SELECT number_Of_Users FROM ReportSiteCollectionSummary WHERE jobId = 44"));
-            Assert.Equal(new[] { "06/02/2026 09:00:00" }, Query("SELECT last_Item_Modified_Date FROM ReportSiteSummary WHERE jobID = 44"));
+            Assert.Equal(new[] { "1" }, Query("SELECT number_Of_Groups FROM ReportSiteCollectionSummary WHERE jobId = 44"));
         }
 
         [Fact]

@@ -91,10 +91,6 @@ Namespace Part013
             Run("Get-SecurityReports", "Effective Permissions of Lists", 1, "http://portal/team/sub/Lists/Notes", "<ReportADUsers>All users/groups in the site collection</ReportADUsers>")
 
             Assert.Equal("http://portal/team/sub|Sub|Notes|CORP\bob", _db.Rows("ReportEffectivePermissionsOfLists", "42", "Web_URL", "Web_Title", "List_Name", "User_Or_Group").Last())
-
-            ' Site Collection Summary counts the groups of each site collection: Team Members on the root one.
-            Run("Get-UsageReports", "Site Collection Summary", 1, "http://portal")
-            Assert.Equal({"http://portal|1", "http://portal/sites/hr|0"}, _db.Rows("ReportSiteCollectionSummary", "42", "site_Url", "number_Of_Groups"))
         End Sub
 
         <Fact>
