@@ -27,7 +27,7 @@ Namespace Part004
             "<WebApplication Name='Portal' Url='http://portal'><ContentDatabase Name='WSS_Content' Server='SQL01' />" &
             "  <Site Url='/' Title='Home' Owner='CORP\admin'><User Login='CORP\ann' Name='Ann' /><Permission Login='CORP\ann' Role='Read' />" &
             "    <List Title='Docs' Template='DocumentLibrary'><File Name='plan.docx' Size='2048' /><WorkflowAssociation Name='Approval' Author='CORP\ann' /></List>" &
-            "    <Web Url='team' Title='Team'><List Title='Tasks' Template='Tasks'><Item Title='Review' /></List></Web>" &
+            "    <Web Url='team' Title='Team'><List Title='Tasks' Template='Tasks'><Item Title='Review' /><WorkflowAssociation Name='Triage' Author='CORP\admin' /></List></Web>" &
             "  </Site>" &
             "  <Site Url='/sites/hr' Title='HR' Owner='CORP\admin' QuotaMaximum='5368709120'><WebTemplate Name='PROJECTROOM#0' Title='Project Room' Id='10001' /><List Title='Forms' Template='DocumentLibrary' /></Site>" &
             "</WebApplication>" &
@@ -82,6 +82,10 @@ Namespace Part004
                     Assert.Equal("CORP\ann", association.Author)
                     ' The agent sends no StatusUrl: stored empty, not as the value read before it
                     Assert.Equal("", association.StatusUrl)
+                    ' One by the site collection's administrator, who has no permissions on the web, keeps its name and author
+                    Dim triage As WorkflowAssociation = context.WorkflowAssociations.Single(Function(w) w.List.JobId = jobId AndAlso w.List.Title = "Tasks")
+                    Assert.Equal("Triage", triage.Name)
+                    Assert.Equal("CORP\admin", triage.Author)
                 End Using
             End Using
         End Sub
