@@ -65,8 +65,9 @@ namespace Pelvera.SPInsight.Pages
         }
 
         /// <summary>
-        /// Clears the tree and the settings, then connects to the site at url (with the task's
-        /// source credentials) and adds it as the root with its webs and lists.
+        /// Clears the tree and the settings, then connects to the site at url (with the profile
+        /// connected on the connect page, which the task's source keeps; with none, the task's
+        /// own) and adds it as the root with its webs and lists.
         /// </summary>
         private void LoadSite(string url)
         {
@@ -74,17 +75,20 @@ namespace Pelvera.SPInsight.Pages
             tvSiteNAvigator.Items.Clear();
             retrieverSettingsparent.Children.Clear();
             txtStatus.Text = "Connecting to " + url + " ...";
-            if (requestManager == null)
+            Home home = Application.Current.MainWindow as Home;
+            if (home != null && home.homeviewmodel != null)
             {
-                requestManager = new HttpRequestManager(ProfileManagerBase.GetNetworkCredential(takeSnapShot.m_TaskSettings.SourceSite.DomainUserName), RequestParityProvider.GetRequestParity(), SPAuthenticationMode.Default);
+                takeSnapShot.m_TaskSettings.SourceSite.DomainUserName = home.homeviewmodel.connectAgent.domainUserName;
             }
+            requestManager = new HttpRequestManager(ProfileManagerBase.GetNetworkCredential(takeSnapShot.m_TaskSettings.SourceSite.DomainUserName), RequestParityProvider.GetRequestParity(), SPAuthenticationMode.Default);
             CancellationToken token = cancellation.Token;
             Task.Factory.StartNew(() => LoadWeb(url, null, token));
         }
 
         /// <summary>
         /// Connects to the web at url and adds its sub-webs and lists under parent; with no parent
-        /// the web itself becomes the root (a Site node).
+        /// the web itself becomes the root (a Site node), and the task's source takes the id of
+        /// its profile's user on that site, which the runner sends the agent.
         /// </summary>
         private void LoadWeb(string url, TreeViewItem parent, CancellationToken token)
         {
@@ -100,6 +104,7 @@ namespace Pelvera.SPInsight.Pages
                 TreeViewItem node = parent;
                 if (parent == null)
                 {
+                    takeSnapShot.m_TaskSettings.SourceSite.UserId = web.QueryUserID(takeSnapShot.m_TaskSettings.SourceSite.DomainUserName, UserIDQueryType.NetbiosDomainAndUsername, ref message);
                     CreateTreeNode(new NodeDetails(web.Title, web.Url, ((int)NodeType.Site).ToString(), web.Url, web.Url, web.ID.ToString()), true, ref node, true);
                 }
                 if (token.IsCancellationRequested)
