@@ -75,12 +75,13 @@ namespace Pelvera.SPInsight.Pages
             tvSiteNAvigator.Items.Clear();
             retrieverSettingsparent.Children.Clear();
             txtStatus.Text = "Connecting to " + url + " ...";
-            Home home = Application.Current.MainWindow as Home;
-            if (home != null && home.homeviewmodel != null)
+            if (requestManager == null)
             {
-                takeSnapShot.m_TaskSettings.SourceSite.DomainUserName = home.homeviewmodel.connectAgent.domainUserName;
+                Home home = Application.Current.MainWindow as Home;
+                if (home != null && home.homeviewmodel != null)
+                    takeSnapShot.m_TaskSettings.SourceSite.DomainUserName = home.homeviewmodel.connectAgent.domainUserName;
+                requestManager = new HttpRequestManager(ProfileManagerBase.GetNetworkCredential(takeSnapShot.m_TaskSettings.SourceSite.DomainUserName), RequestParityProvider.GetRequestParity(), SPAuthenticationMode.Default);
             }
-            requestManager = new HttpRequestManager(ProfileManagerBase.GetNetworkCredential(takeSnapShot.m_TaskSettings.SourceSite.DomainUserName), RequestParityProvider.GetRequestParity(), SPAuthenticationMode.Default);
             CancellationToken token = cancellation.Token;
             Task.Factory.StartNew(() => LoadWeb(url, null, token));
         }

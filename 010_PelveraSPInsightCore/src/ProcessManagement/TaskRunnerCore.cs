@@ -288,7 +288,7 @@ namespace Pelvera.SPInsight.Core.ProcessManagement
                             jobElement.Attribute("Name").Value = "Get-List";
                             jobTypeElement.Value = "SnapShot-List";
                             reportNameElement.Value = "blank";
-                            jobElement.SetAttributeValue("isSource", "");
+                            jobElement.SetAttributeValue("isSource", false);
                             jobElement.SetAttributeValue("SiteURL", this.taskSettings.SourceSite.URL);
                             jobElement.SetAttributeValue("WebId", this.taskSettings.SourceSite.WebId);
                             jobElement.SetAttributeValue("UserId", this.taskSettings.SourceSite.UserId);
