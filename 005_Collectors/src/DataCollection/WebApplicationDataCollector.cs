@@ -354,7 +354,7 @@ namespace DataCollection
         {
             bool success = false;
             /* Get the web application for which we need to collect data for*/
-            this.currentWebApplication = SPWebService.ContentService.WebApplications[this.arguments.HashCodeOrUrlOrName];
+            this.currentWebApplication = SPWebService.ContentService.WebApplications[this.arguments.HashCodeOrUrlOrName] ?? SPWebService.AdministrationService.WebApplications[this.arguments.HashCodeOrUrlOrName];
             try
             {
                 // Each section advances the bar by a fifth of the total: TotalSections / 5 /

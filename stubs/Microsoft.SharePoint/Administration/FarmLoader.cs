@@ -93,9 +93,9 @@ namespace Microsoft.SharePoint.Administration
                 if (ca != null)
                 {
                     var admin = new SPAdministrationWebApplication(A(ca, "Name", "SharePoint Central Administration v4"), A(ca, "Url"));
+                    farm.AdministrationWebApplication = admin;
                     admin.WebService = farm.AdministrationService;
                     admin.Parent = admin.WebService;
-                    farm.AdministrationWebApplication = admin;
                     LoadWebApplication(admin, ca);
                 }
                 foreach (XElement w in root.Elements("WebApplication"))

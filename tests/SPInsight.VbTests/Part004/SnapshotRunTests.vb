@@ -67,6 +67,8 @@ Namespace Part004
                     Dim applications As List(Of String) = context.WebApplications.Where(Function(w) w.JobId = jobId).Select(Function(w) w.Title).ToList()
                     Assert.Contains("Portal", applications)
                     Assert.Contains("MySites", applications)
+                    Assert.Contains("Central Administration", applications)
+                    Assert.Equal("2013", context.WebApplications.Single(Function(w) w.JobId = jobId AndAlso w.Title = "Central Administration").PortNumber)
                     Assert.Equal(3, context.SiteCollections.Where(Function(s) s.JobId = jobId AndAlso Not s.url.StartsWith("http://ca")).Count())
                     Assert.Contains("http://portal/team", context.Webs.Where(Function(w) w.JobId = jobId).Select(Function(w) w.Url).ToList())
                     Dim lists As List(Of String) = context.Lists.Where(Function(l) l.JobId = jobId).Select(Function(l) l.Title).ToList()
