@@ -38,27 +38,9 @@ Namespace Part004
         Public Sub SnapshotOfTheFarmIsImportedAndTheJobCompletes()
             Using run As New RunnerRun("Part004 Run ", "SPInsight004_", FarmXml, "localhost")
                 Dim settings As TaskSettings = TaskSettings.CreateInstance("", "T101")
-                settings.TaskName = run.TaskName
-                settings.SourceTaskName = run.TaskName
                 settings.SourceSite.Scope = 0
                 settings.SourceSite.URL = "http://portal"
-                settings.SourceAgent.AgentName = "localhost"
-                settings.SourceAgent.AgentPortNumber = run.Port.ToString()
-                settings.TaskType = "T101"
-                settings.InventoryCustomization.Settings = "Full"
-                settings.Save()
-
-                run.StartTask()
-
-                ' The window's TaskStart, which its Load calls once the hub is connected; the window's
-                ' thread keeps pumping messages while the worker runs and the answers come in
-                Dim job As Job
-                Using taskForm As System.Windows.Forms.Form = New Pelvera.SPInsight.MainForm()
-                    Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
-                    taskForm.GetType().GetMethod("TaskStart", flags).Invoke(taskForm, Nothing)
-                    Dim worker As Thread = CType(taskForm.GetType().GetField("m_TaskRunnerThread", flags).GetValue(taskForm), Thread)
-                    job = run.WaitForJob(180, Function(j) Not worker.IsAlive AndAlso j.Status = TaskStatus.Completed)
-                End Using
+                Dim job As Job = Snapshot(run, settings)
 
                 Assert.Equal("Completed", job.JobStatus)
                 Assert.Equal(TaskStatus.Completed, job.Status)
@@ -91,6 +73,50 @@ Namespace Part004
                 End Using
             End Using
         End Sub
+
+        <Fact>
+        Public Sub SnapshotOfAListTakenWithTheWizardIsImported()
+            Using run As New RunnerRun("Part004 List ", "SPInsight004L_", FarmXml, "localhost")
+                ' The list as the wizard's content step saves it: its web, its id and the connected user's id on the site
+                Dim settings As TaskSettings = TaskSettings.CreateInstance("", "T101")
+                Using site As New Microsoft.SharePoint.SPSite("http://portal/team")
+                    settings.SourceSite.WebId = site.OpenWeb().ID.ToString()
+                    settings.SourceSite.ListId = site.OpenWeb().Lists("Tasks").ID.ToString()
+                    settings.SourceSite.UserId = site.RootWeb.AllUsers("CORP\ann").ID.ToString()
+                End Using
+                settings.SourceSite.Scope = 3
+                settings.SourceSite.URL = "http://portal/team/Lists/Tasks"
+                Dim job As Job = Snapshot(run, settings)
+
+                Assert.Equal("Completed", job.JobStatus)
+                Using context As New SharePointContext(run.ConnectionString)
+                    Assert.Equal({"Tasks"}, context.Lists.Where(Function(l) l.JobId = run.JobId).Select(Function(l) l.Title).ToArray())
+                    Assert.Equal(1, context.ListItemMetaDatas.Where(Function(m) m.lists.JobId = run.JobId).Count())
+                End Using
+            End Using
+        End Sub
+
+        ''' <summary>Saves the T101 task for the run's agent and runs it as the runner does, until the job completes.</summary>
+        Private Shared Function Snapshot(run As RunnerRun, settings As TaskSettings) As Job
+            settings.TaskName = run.TaskName
+            settings.SourceTaskName = run.TaskName
+            settings.SourceAgent.AgentName = "localhost"
+            settings.SourceAgent.AgentPortNumber = run.Port.ToString()
+            settings.TaskType = "T101"
+            settings.InventoryCustomization.Settings = "Full"
+            settings.Save()
+
+            run.StartTask()
+
+            ' The window's TaskStart, which its Load calls once the hub is connected; the window's
+            ' thread keeps pumping messages while the worker runs and the answers come in
+            Using taskForm As System.Windows.Forms.Form = New Pelvera.SPInsight.MainForm()
+                Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+                taskForm.GetType().GetMethod("TaskStart", flags).Invoke(taskForm, Nothing)
+                Dim worker As Thread = CType(taskForm.GetType().GetField("m_TaskRunnerThread", flags).GetValue(taskForm), Thread)
+                Return run.WaitForJob(180, Function(j) Not worker.IsAlive AndAlso j.Status = TaskStatus.Completed)
+            End Using
+        End Function
 
     End Class
 
