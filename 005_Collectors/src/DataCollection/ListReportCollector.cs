@@ -1212,9 +1212,9 @@ namespace DataCollection {
                         MessageWriter.WriteStartElement("WorkflowAssociation");
                         XmlWriterExtensions.WriteElement<bool>(MessageWriter, "AllowAsyncManualStart", wfobj.AllowAsyncManualStart);
                         XmlWriterExtensions.WriteElement<bool>(MessageWriter, "AllowManual", wfobj.AllowManual);
-                        // The author is looked up among the site collection's users; GetByID can throw for an
-                        // unknown ID. If it does, the WorkflowAssociation element ends early but is
-                        // still closed in finally.
+                        // The author is looked up among the site collection's users; GetByID can
+                        // throw for an unknown ID. If it does, the WorkflowAssociation element
+                        // ends early but is still closed in finally.
                         SPUser SpUser = web.AllUsers.GetByID(wfobj.Author);
                         if (SpUser != null) {
                             XmlWriterExtensions.WriteElement<string>(MessageWriter, "Author", SpUser.LoginName);

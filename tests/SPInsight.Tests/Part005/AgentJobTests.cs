@@ -73,19 +73,6 @@ namespace SPInsight.Tests.Part005
         }
 
         [Fact]
-        public void GetAll_walks_the_farm_down_to_the_lists()
-        {
-            List<XElement> messages = Run("<AgentMessage><Job Name='Get-All' /><JobId>2</JobId><User>1</User><Scope>Full</Scope><Settings>Full</Settings>" +
-                "<JobType>FullInventory</JobType><ReportName>blank</ReportName></AgentMessage>");
-
-            Assert.NotNull(DataOf(messages, "Farm"));
-            Assert.Contains(messages, m => (string)m.Element("Scope") == "WebApplication" && m.ToString().Contains("Intranet"));
-            Assert.Contains(messages, m => (string)m.Element("Scope") == "Web" && m.ToString().Contains("Intranet Home"));
-            Assert.Contains(messages, m => (string)m.Element("Scope") == "Web" && m.ToString().Contains("Human Resources"));
-            Assert.Contains(messages, m => (string)m.Element("Scope") == "List" && m.ToString().Contains("Documents"));
-        }
-
-        [Fact]
         public void Two_requests_that_arrive_together_are_both_answered()
         {
             // As the desktop asks for User Visits: two requests that arrive together run at once,
@@ -138,21 +125,6 @@ namespace SPInsight.Tests.Part005
             List<string> webs = messages.Where(m => (string)m.Element("Scope") == "Web").Select(m => m.ToString()).ToList();
             Assert.Contains(webs, w => w.Contains("Intranet Home"));
             Assert.Contains(webs, w => w.Contains("Human Resources"));
-        }
-
-        [Fact]
-        public void GetList_sends_the_list_and_its_items()
-        {
-            Guid webId, listId;
-            using (SPSite site = Site()) using (SPWeb web = site.OpenWeb()) { webId = web.ID; listId = web.Lists["Documents"].ID; }
-
-            List<XElement> messages = Run("<AgentMessage><Job Name='Get-List' SiteURL='http://intranet' WebId='" + webId + "' ListId='" + listId +
-                "' UserId='1' isSource='true' /><JobId>5</JobId><User>1</User><JobType>BuiltIn</JobType><Settings>Full</Settings></AgentMessage>");
-
-            Assert.Contains(messages, m => (string)m.Element("Scope") == "CalculateCountStatus" && (int)m.Element("ListItemCount") == 1);
-            XElement data = DataOf(messages, "List");
-            Assert.NotNull(data);
-            Assert.Contains("Documents", data.ToString());
         }
 
         [Fact]

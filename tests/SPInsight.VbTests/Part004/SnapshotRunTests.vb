@@ -99,7 +99,6 @@ Namespace Part004
         ''' <summary>Saves the T101 task for the run's agent and runs it as the runner does, until the job completes.</summary>
         Private Shared Function Snapshot(run As RunnerRun, settings As TaskSettings) As Job
             settings.TaskName = run.TaskName
-            settings.SourceTaskName = run.TaskName
             settings.SourceAgent.AgentName = "localhost"
             settings.SourceAgent.AgentPortNumber = run.Port.ToString()
             settings.TaskType = "T101"

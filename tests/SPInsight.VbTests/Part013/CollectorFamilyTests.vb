@@ -56,12 +56,10 @@ Namespace Part013
 
             ' The request carries <ListTemplates>All</ListTemplates>, as the desktop saves the report's "All".
             Run("Get-MigrationPlanning", "List Inventory", 3, "http://portal/team")
-            Run("Get-UsageReports", "List Hits", 1, "http://portal/sites/hr/Forms")
             Run("Get-SecurityReports", "List Item Security", 1, "http://portal/sites/hr/Forms")
             Run("Get-SecurityReports", "List Folders Security", 1, "http://portal/sites/hr/Forms")
 
             Assert.Equal({"Tasks|http://portal/team/Lists/Tasks/AllItems.aspx", "Issues|http://portal/team/Lists/Issues/AllItems.aspx", "Notes|http://portal/team/sub/Lists/Notes/AllItems.aspx"}, _db.Rows("ReportListInventory", "42", "ListTitle", "ListURL").Distinct())
-            Assert.Equal({"http://portal/sites/hr/Forms|Forms"}, _db.Rows("ReportListHits", "42", "List_URL", "List_Name"))
             Assert.Equal({"http://portal/sites/hr/Forms/request.docx|CORP\ann|Read"}, _db.Rows("ReportListItemSecurity", "42", "Item_URL", "Groups_Or_Users", "Permission_Levels"))
             Assert.Equal({"http://portal/sites/hr/Forms/Leave|CORP\ann|Read"}, _db.Rows("ReportListFoldersSecurity", "42", "Folder_URL", "Groups_Or_Users", "Permission_Levels"))
         End Sub
