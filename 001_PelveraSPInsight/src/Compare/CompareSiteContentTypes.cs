@@ -99,7 +99,7 @@ namespace Pelvera.SPInsight.Compare
                                         // The names from every copy of the site are pooled, so a
                                         // content type present on any job's site is compared, even
                                         // if the primary lacks it.
-                                        foreach (Web item in site2)
+                                        foreach (Web item in site2.Where(w => w.WebContentTypes != null))
                                         {
                                             if (m_tracker._agentType == AgentType.DifferentAgent)
                                             {
@@ -131,7 +131,7 @@ namespace Pelvera.SPInsight.Compare
                                             var csr = new CompareSourceSiteContentType();
                                             SiteContentType digginInInheritance = new SiteContentType();
                                             #region Child Web
-                                            foreach (Web child in site2)
+                                            foreach (Web child in site2.OrderBy(w => w.JobId != primaryJobID))
                                             {
                                                 #region Service
                                                 // Each child site is again paired only with tree
@@ -153,11 +153,11 @@ namespace Pelvera.SPInsight.Compare
                                                         int getId = 0;
                                                         if (m_tracker._agentType == AgentType.DifferentAgent)
                                                         {
-                                                            digginInInheritance = web[index].WebContentTypes.Where(item => item.Name == Name).FirstOrDefault();
+                                                            digginInInheritance = web[index].WebContentTypes?.Where(item => item.Name == Name).FirstOrDefault();
                                                         }
                                                         else
                                                         {
-                                                            digginInInheritance = web[index].WebContentTypes.Where(item => item.Id.ToString() == Name).FirstOrDefault();
+                                                            digginInInheritance = web[index].WebContentTypes?.Where(item => item.Id.ToString() == Name).FirstOrDefault();
                                                         }
 
                                                         if (m_tracker._agentType == AgentType.DifferentAgent)
@@ -165,11 +165,11 @@ namespace Pelvera.SPInsight.Compare
                                                             // getId is -1 when the primary site lacks this
                                                             // content type, and no source row is then saved for
                                                             // the name.
-                                                            getId = web[index].WebContentTypes.FindIndex(m => m.Name == Name);
+                                                            getId = web[index].WebContentTypes?.FindIndex(m => m.Name == Name) ?? -1;
                                                         }
                                                         else
                                                         {
-                                                            getId = web[index].WebContentTypes.FindIndex(m => m.Id.ToString() == Name);
+                                                            getId = web[index].WebContentTypes?.FindIndex(m => m.Id.ToString() == Name) ?? -1;
                                                         }
                                                         if (!getId.Equals(-1))
                                                         {
@@ -203,21 +203,21 @@ namespace Pelvera.SPInsight.Compare
                                                     {
                                                         if (m_tracker._agentType == AgentType.DifferentAgent)
                                                         {
-                                                            childsite = child.WebContentTypes.Where(item => item.Name == Name).FirstOrDefault();
+                                                            childsite = child.WebContentTypes?.Where(item => item.Name == Name).FirstOrDefault();
                                                         }
                                                         else
                                                         {
-                                                            childsite = child.WebContentTypes.Where(item => item.Id.ToString() == Name).FirstOrDefault();
+                                                            childsite = child.WebContentTypes?.Where(item => item.Id.ToString() == Name).FirstOrDefault();
                                                         }
                                                         if (m_tracker._agentType == AgentType.DifferentAgent)
                                                         {
                                                             // These results are discarded. Only childsite is
                                                             // used afterwards.
-                                                            child.WebContentTypes.FindIndex(m => m.Name == Name);
+                                                            child.WebContentTypes?.FindIndex(m => m.Name == Name);
                                                         }
                                                         else
                                                         {
-                                                            child.WebContentTypes.FindIndex(m => m.Id.ToString() == Name);
+                                                            child.WebContentTypes?.FindIndex(m => m.Id.ToString() == Name);
                                                         }
                                                         // Differences are computed only when the primary web
                                                         // exists and the primary record for this name was
