@@ -47,9 +47,10 @@ namespace Pelvera.SPInsight.Compare
                 // selected primary job.
                 int primaryJobID = trackerBase.tree.PrimaryTree.TreeRadioItems.First(m => m.IsPrimary).JobId;
 
-                // The context comes from the secondary site, so workflow XML below is read through
-                // the secondary connection even for the primary workflow.
+                // The context comes from the secondary site; the primary workflow XML below is read
+                // through a primary site context.
                 SharePointContext context = ContextProvider.GetContext(trackerBase.tree.SecondaryTree.SiteUrl);
+                SharePointContext primaryContext = ContextProvider.GetContext(trackerBase.tree.PrimaryTree.SiteUrl);
 
                 Func<Web, string> query = item => item.ServerRelativeUrl;
                 Func<Web, string> query1 = item => item.ID;
@@ -68,14 +69,12 @@ namespace Pelvera.SPInsight.Compare
                 {
                     //Get primary webs by id
                     IEnumerable<Workflow> primaryWorkflows = null;
-                    // The web is looked up by ID while the loop value comes from
-                    // ServerRelativeUrl, so this lookup only finds a web when the two values are
-                    // equal; otherwise primaryWorkflows is null.
-                    primaryWorkflows = primaryWebs.FirstOrDefault(item => item.ID == id && item.JobId == primaryJobID)?.Workflows;
+                    // The web is looked up by the same ServerRelativeUrl key used for pairing.
+                    primaryWorkflows = primaryWebs.FirstOrDefault(item => query(item) == id && item.JobId == primaryJobID)?.Workflows;
 
                  // Workflows are paired by WorkflowName, so a renamed workflow does not pair with
                  // its earlier name.
-                 var intersections = trackerBase.Intersection(primaryWorkflows, secondaryWebs.FirstOrDefault(item => item.ID == id)?.Workflows, item => item.WorkflowName);
+                 var intersections = trackerBase.Intersection(primaryWorkflows, secondaryWebs.FirstOrDefault(item => query(item) == id)?.Workflows, item => item.WorkflowName);
                
                      foreach (var item in intersections)
                     {
@@ -83,7 +82,7 @@ namespace Pelvera.SPInsight.Compare
                         SourceSiteWorkflow primaryValue = null;
                         // The lookup is repeated here to get the single workflow whose name
                         // matches the current pair.
-                        primaryValue = SchemaComparison.CreateSourceSiteWorkflow(primaryWebs.FirstOrDefault(w => w.ID == id && w.JobId == primaryJobID)?.Workflows.FirstOrDefault(m => m.WorkflowName == item));
+                        primaryValue = SchemaComparison.CreateSourceSiteWorkflow(primaryWebs.FirstOrDefault(w => query(w) == id && w.JobId == primaryJobID)?.Workflows.FirstOrDefault(m => m.WorkflowName == item));
 
 
                         // Filter information is built once from the current secondary node's job
@@ -101,7 +100,7 @@ namespace Pelvera.SPInsight.Compare
                         {
                             // The workflow XML is wrapped in a Blob element so it can be matched
                             // against the cached source and target blobs.
-                            var blob = @"<Blob>" + await SchemaComparison.GetWorkflowXmlAsync(context, webTreeNodeInformations.FirstOrDefault(m => m.IsPrimary)?.JobId, primaryValue.NewGUID) + @"</Blob>";
+                            var blob = @"<Blob>" + await SchemaComparison.GetWorkflowXmlAsync(primaryContext, primaryJobID, primaryValue.NewGUID) + @"</Blob>";
                             var inSourceBlobs = await trackerBase.SourceBlobs.TruncatableContains(true,
                                 trackerBase.BlobLocation, blob);
                             var inTargetBlobs = await trackerBase.TargetBlobs.TruncatableContains(true,
