@@ -97,7 +97,7 @@ namespace Pelvera.SPInsight.Compare
                                                 // site. A workflow present in only one job is
                                                 // therefore still considered, and lookups below may
                                                 // find nothing.
-                                                foreach (Web siteWeb in currentSiteWebs)
+                                                foreach (Web siteWeb in currentSiteWebs.Where(w => w.Workflows != null))
                                                     XWorkflows.AddRange(siteWeb.Workflows.Select(item => item.WorkflowName).ToList());
                                             }
                                             HashSet<string> siteWorkflows = new HashSet<string>(XWorkflows);
@@ -168,8 +168,8 @@ namespace Pelvera.SPInsight.Compare
                                                                 // SPSiteWorkflowName differs from the source's
                                                                 // WorkflowName yields null, and no target row is
                                                                 // written.
-                                                                otherWorkflow = otherWeb.Workflows.Where(m => m.WorkflowName == siteWorkflow).FirstOrDefault();
-                                                                int otherwfindex = otherWeb.Workflows.FindIndex(m => m.WorkflowName == siteWorkflow);
+                                                                otherWorkflow = otherWeb.Workflows?.Where(m => m.WorkflowName == siteWorkflow).FirstOrDefault();
+                                                                int otherwfindex = otherWeb.Workflows?.FindIndex(m => m.WorkflowName == siteWorkflow) ?? -1;
 
                                                                 // Differences are only computed when a source
                                                                 // workflow exists. Otherwise details.differences
