@@ -106,7 +106,7 @@ namespace Pelvera.SPInsight.Compare
                                         // fields {B,C}, the keys are A, B and C.
                                         if (siteWeb.WebFields != null)
                                         {
-                                            foreach (Web item in distictWeb)
+                                            foreach (Web item in distictWeb.Where(w => w.WebFields != null))
                                             {
                                                 if (sourceParameter._agentType == AgentType.DifferentAgent)
                                                 {
@@ -133,12 +133,10 @@ namespace Pelvera.SPInsight.Compare
 
                                                 SiteColumn primarySCol = new SiteColumn();
 
-                                                // The order of copies follows fetchInformation.
-                                                // primarySCol is filled only when the primary copy
-                                                // is visited, so copies visited before it are
-                                                // compared against the blank SiteColumn created
-                                                // above.
-                                                foreach (Web targetWeb in distictWeb)
+                                                // The primary job's copy is visited first, so
+                                                // primarySCol is filled before the other copies
+                                                // are compared against it.
+                                                foreach (Web targetWeb in distictWeb.OrderBy(w => w.JobId == primaryJobID ? 0 : 1))
                                                 {
                                                     foreach (SPTreeNodeInformation node in sourceParameter.nodeInfoList)
                                                     {
@@ -150,21 +148,21 @@ namespace Pelvera.SPInsight.Compare
                                                                 {
                                                                     // This is null when the column exists only on
                                                                     // non-primary jobs.
-                                                                    primarySCol = lstWeb[index].WebFields.Where(item => item.Name == siteColumn).FirstOrDefault();
+                                                                    primarySCol = lstWeb[index].WebFields?.Where(item => item.Name == siteColumn).FirstOrDefault();
                                                                 }
                                                                 else
                                                                 {
-                                                                    primarySCol = lstWeb[index].WebFields.Where(item => item.Id.ToString() == siteColumn).FirstOrDefault();
+                                                                    primarySCol = lstWeb[index].WebFields?.Where(item => item.Id.ToString() == siteColumn).FirstOrDefault();
                                                                 }
 
                                                                 Int32 rowIndex;
                                                                 if (sourceParameter._agentType == AgentType.DifferentAgent)
                                                                 {
-                                                                    rowIndex = lstWeb[index].WebFields.FindIndex(item => item.Name == siteColumn);
+                                                                    rowIndex = lstWeb[index].WebFields?.FindIndex(item => item.Name == siteColumn) ?? -1;
                                                                 }
                                                                 else
                                                                 {
-                                                                    rowIndex = lstWeb[index].WebFields.FindIndex(item => item.Id.ToString() == siteColumn);
+                                                                    rowIndex = lstWeb[index].WebFields?.FindIndex(item => item.Id.ToString() == siteColumn) ?? -1;
                                                                 }
                                                                 // When rowIndex is -1 the column is missing on the
                                                                 // primary site, and no source row is created for it.
@@ -201,11 +199,11 @@ namespace Pelvera.SPInsight.Compare
                                                             {
                                                                 if (sourceParameter._agentType == AgentType.DifferentAgent)
                                                                 {
-                                                                    SCol = targetWeb.WebFields.Where(item => item.Name == siteColumn).FirstOrDefault();
+                                                                    SCol = targetWeb.WebFields?.Where(item => item.Name == siteColumn).FirstOrDefault();
                                                                 }
                                                                 else
                                                                 {
-                                                                    SCol = targetWeb.WebFields.Where(item => item.Id.ToString() == siteColumn).FirstOrDefault();
+                                                                    SCol = targetWeb.WebFields?.Where(item => item.Id.ToString() == siteColumn).FirstOrDefault();
                                                                 }
 
                                                                 // When the primary has no such column, differences
