@@ -25,6 +25,11 @@ namespace Pelvera.SPInsight.Compare
             {
                 try
                 {
+                    if (tracker._treeGridView.InvokeRequired)
+                    {
+                        await (Task)tracker._treeGridView.Invoke(new Func<Task>(() => Track(tracker)));
+                        return;
+                    }
 
                     // The grid is emptied first so that running the tracker again rebuilds the
                     // view rather than appending a second copy of every site.
@@ -326,9 +331,9 @@ namespace Pelvera.SPInsight.Compare
                                                     // matching, so one row collects each job's entry for
                                                     // that column.
                                                     if (tracker._agentType == AgentType.DifferentAgent)
-                                                        sortedSiteColumns = siteColumnInformation.Where(siteColumnCompare => string.Compare(siteColumn, siteColumnCompare.SiteColumnName, StringComparison.CurrentCultureIgnoreCase) == 0).ToList();
+                                                        sortedSiteColumns = siteColumnInformation.Where(siteColumnCompare => string.Compare(siteColumn, siteColumnCompare.SiteColumnName, StringComparison.CurrentCultureIgnoreCase) == 0 && string.Compare(site, siteColumnCompare.ServerRelativeUrl, StringComparison.CurrentCultureIgnoreCase) == 0).ToList();
                                                     else
-                                                        sortedSiteColumns = siteColumnInformation.Where(siteColumnCompare => string.Compare(siteColumn, siteColumnCompare.SiteColumnId, StringComparison.CurrentCultureIgnoreCase) == 0).ToList();
+                                                        sortedSiteColumns = siteColumnInformation.Where(siteColumnCompare => string.Compare(siteColumn, siteColumnCompare.SiteColumnId, StringComparison.CurrentCultureIgnoreCase) == 0 && string.Compare(site, siteColumnCompare.SiteId, StringComparison.CurrentCultureIgnoreCase) == 0).ToList();
 
                                                     // A row is added only when some entry matches the
                                                     // key, so no empty column rows are created.
@@ -462,7 +467,7 @@ namespace Pelvera.SPInsight.Compare
                 }
                 catch (Exception)
                 {
-
+                    throw;
                 }
             }
 
