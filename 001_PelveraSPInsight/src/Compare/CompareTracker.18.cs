@@ -204,12 +204,13 @@ namespace Pelvera.SPInsight.Compare {
                                         siteNode.Image = this.fqx._imageList.Images["site"];
                                         var cell = siteNode.Cells[i];
                                         cell.Value = text;
-                                        // The content type set below is built from the whole
-                                        // result list, not only from this web's content types. It
-                                        // is the same for every web of every site.
+                                        // The content type set below is built from the rows of
+                                        // this site in the result list, not only from this web's
+                                        // content types.
                                         if (web.WebContentTypes != null) {
                                             List<string> __contentypeyitems = new List<string>();
-                                            foreach (CompareSiteContentTypeViewModel _cititem in _Resultitems) {
+                                            List<CompareSiteContentTypeViewModel> _siteResultitems = _Resultitems.Where(s => (this.fqx._agentType == AgentType.DifferentAgent ? s.ServerRelativeUrl : s.SiteId) == site).ToList();
+                                            foreach (CompareSiteContentTypeViewModel _cititem in _siteResultitems) {
                                                 if (this.fqx._agentType == AgentType.DifferentAgent)
                                                     __contentypeyitems.Add(_cititem.SiteContentTypeName);
                                                 else
@@ -220,9 +221,9 @@ namespace Pelvera.SPInsight.Compare {
                                                 TreeGridNode siteContentTyperow = null;
                                                 List<CompareSiteContentTypeViewModel> _siteContentTypeitems = new List<CompareSiteContentTypeViewModel>();
                                                 if (this.fqx._agentType == AgentType.DifferentAgent)
-                                                    _siteContentTypeitems = _Resultitems.Where(s => s.SiteContentTypeName == siteContentType).ToList();
+                                                    _siteContentTypeitems = _siteResultitems.Where(s => s.SiteContentTypeName == siteContentType).ToList();
                                                 else
-                                                    _siteContentTypeitems = _Resultitems.Where(s => s.SiteContentTypeId == siteContentType).ToList();
+                                                    _siteContentTypeitems = _siteResultitems.Where(s => s.SiteContentTypeId == siteContentType).ToList();
                                                 // Child rows are added only for the first web of the
                                                 // site. Later webs of the same site would otherwise
                                                 // add the same content type rows again. The inner
