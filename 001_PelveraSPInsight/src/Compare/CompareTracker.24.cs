@@ -112,13 +112,11 @@ namespace Pelvera.SPInsight.Compare
                                         if (itemWeb.JobId == sessioninfo.JobId)
                                         {
                                             List<string> differentListTemplate = new List<string>();
-                                            // This only checks the current node's ListTemplate.
-                                            // The loop below reads ListTemplate on every node for
-                                            // the site, so any other node with a null list would
-                                            // throw here.
+                                            // Nodes of the site with a null ListTemplate add no
+                                            // names.
                                             if (itemWeb.ListTemplate != null)
                                             {
-                                                foreach (Web item in secondarySiteTempatedetails)
+                                                foreach (Web item in secondarySiteTempatedetails.Where(w => w.ListTemplate != null))
                                                 {
                                                     // The names from every job's copy of the site are
                                                     // merged into one set. A template that exists on
@@ -138,7 +136,7 @@ namespace Pelvera.SPInsight.Compare
                                                     // one row.
                                                     CompareSourceListTemplate listTemplateSourceRow = new CompareSourceListTemplate();
                                                     AllListTemplate listTemplate1 = new AllListTemplate();
-                                                    foreach (Web templateWeb in secondarySiteTempatedetails)
+                                                    foreach (Web templateWeb in secondarySiteTempatedetails.OrderByDescending(w => w.JobId == primaryJobID))
                                                     {
                                                         foreach (var templateSessionInfo in parentFrm.nodeInfoList)
                                                         {
@@ -154,8 +152,8 @@ namespace Pelvera.SPInsight.Compare
                                                                     if (!index.Equals(-1))
                                                                     {
                                                                         int rowIndex = 0;
-                                                                        listTemplate1 = spWeb[index].ListTemplate.Where(item => item.Name == listTemplate).FirstOrDefault();
-                                                                        rowIndex = spWeb[index].ListTemplate.FindIndex(m => m.Name == listTemplate);
+                                                                        listTemplate1 = spWeb[index].ListTemplate?.Where(item => item.Name == listTemplate).FirstOrDefault();
+                                                                        rowIndex = spWeb[index].ListTemplate?.FindIndex(m => m.Name == listTemplate) ?? -1;
                                                                         if (!rowIndex.Equals(-1))
                                                                         {
                                                                             listTemplateSourceRow.Url = listTemplate1.Web.Url;
@@ -183,19 +181,17 @@ namespace Pelvera.SPInsight.Compare
 
                                                                 // Every non-primary job is compared with the
                                                                 // reference template loaded from spWeb.
-                                                                // listTemplate1 is only up to date if the primary
-                                                                // node came earlier in secondarySiteTempatedetails.
+                                                                // listTemplate1 is set first, as the primary node is
+                                                                // visited before the other nodes.
                                                                 if (!templateSessionInfo.IsPrimary)
                                                                 {
                                                                     // This is null when the target site lacks the
                                                                     // template. That case skips the target row entirely,
                                                                     // so a template missing on the target is not
                                                                     // recorded.
-                                                                    listTemplate2 = templateWeb.ListTemplate.Where(item => item.Name == listTemplate).FirstOrDefault();
-                                                                    // listTemplate1 can still be the empty placeholder
-                                                                    // from line 111 when the primary node came later in
-                                                                    // the list. In that case the difference is taken
-                                                                    // against an empty template.
+                                                                    listTemplate2 = templateWeb.ListTemplate?.Where(item => item.Name == listTemplate).FirstOrDefault();
+                                                                    // listTemplate1 already holds the primary's template
+                                                                    // here, as the primary node is visited first.
                                                                     if (!index.Equals(-1) && listTemplate1 != null)
                                                                     {
                                                                         AllListTemplateViewModel v1 = new AllListTemplateViewModel(listTemplate1);
