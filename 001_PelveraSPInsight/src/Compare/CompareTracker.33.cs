@@ -260,12 +260,20 @@ namespace Pelvera.SPInsight.Compare
                                 }
                             }
 
-                            w.CompareSourceWeb.SourcePermissionLevels.Where(item => item.Name == permissionLevelInSource.Name || item.Id.ToString() == permissionLevelInSource.Name).FirstOrDefault().CompareType = Pelvera.SPInsight.Core.CompareType.Deleted;
+                            CompareSourcePermissionLevel deletedSourceLevel = permLevels.FirstOrDefault();
+                            if (deletedSourceLevel != null)
+                            {
+                                deletedSourceLevel.CompareType = Pelvera.SPInsight.Core.CompareType.Deleted;
+                            }
                         }
                         else
                         {
                             // The web has no linked target, so the level counts as deleted.
-                            w.CompareSourceWeb.SourcePermissionLevels.Where(item => item.Name == permissionLevelInSource.Name || item.Id.ToString() == permissionLevelInSource.Name).FirstOrDefault().CompareType = Pelvera.SPInsight.Core.CompareType.Deleted;
+                            CompareSourcePermissionLevel unlinkedSourceLevel = w.CompareSourceWeb.SourcePermissionLevels.Where(item => item.Name == permissionLevelInSource.Name || item.Id.ToString() == permissionLevelInSource.Name).FirstOrDefault();
+                            if (unlinkedSourceLevel != null)
+                            {
+                                unlinkedSourceLevel.CompareType = Pelvera.SPInsight.Core.CompareType.Deleted;
+                            }
 
                             IEnumerable<CompareSourcePermissionLevel> permis;
                             permis = w.CompareSourceWeb.SourcePermissionLevels.Where(item => item.Name == permissionLevelInSource.Name || item.Id.ToString() == permissionLevelInSource.Name);
