@@ -348,7 +348,14 @@ namespace Pelvera.SPInsight.Compare
                     {
                         // Commits anything still pending, including the clearing of old results if
                         // the loop failed before its first save.
-                        context.SaveChanges();
+                        try
+                        {
+                            context.SaveChanges();
+                        }
+                        catch (Exception saveExe)
+                        {
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("TrackBase", "Load(Web)", saveExe);
+                        }
 
                         // Marks the lists step as finished, whether or not the comparison
                         // succeeded.
