@@ -333,12 +333,14 @@ namespace Pelvera.SPInsight.Compare
                                                 // entry whose ID equals this row's Url, as the site
                                                 // URL, a slash, then the root folder. If no entry
                                                 // matches, FirstOrDefault returns null and the
-                                                // tooltip assignment throws, which is logged by the
-                                                // outer catch.
+                                                // tooltip is left unset.
                                                 var listUrl = Enumerable.Select(Enumerable.Where(this.tracker.compareDataModelList, (Pelvera.SPInsight.Core.Models.DataModels.List m) => m.ID == compareList5.Url), (Pelvera.SPInsight.Core.Models.DataModels.List m) => new { Url = m.SiteUrl + "/" + m.RootFolder }).FirstOrDefault();
                                                 DataGridViewCell cell = listNode.Cells[num];
                                                 cell.Value = url;
-                                                cell.ToolTipText = listUrl.Url;
+                                                if (listUrl != null)
+                                                {
+                                                    cell.ToolTipText = listUrl.Url;
+                                                }
                                                 if (compareList5.Flag == "Different")
                                                 {
                                                     // A single Different row turns the whole node red,
