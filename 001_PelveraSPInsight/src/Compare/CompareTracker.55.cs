@@ -345,11 +345,11 @@ namespace Pelvera.SPInsight.Compare
                                                             // When Scope is 3 the parent web URL is ignored, so
                                                             // workflows with the same name on lists in different
                                                             // webs are merged into one row.
-                                                            lstWorkflowRow = lstWorkflowModel.Where(q => q.WorkflowAssociationName == listUserCustomAction).ToList();
+                                                            lstWorkflowRow = lstWorkflowModel.Where(q => q.ListName == list.Title && q.WorkflowAssociationName == listUserCustomAction).ToList();
                                                         }
                                                         else
                                                         {
-                                                            lstWorkflowRow = lstWorkflowModel.Where(q => q.ParentWebUrl == list.ParentWebUrl && q.WorkflowAssociationName == listUserCustomAction).ToList();
+                                                            lstWorkflowRow = lstWorkflowModel.Where(q => q.ParentWebUrl == list.ParentWebUrl && q.ListName == list.Title && q.WorkflowAssociationName == listUserCustomAction).ToList();
                                                         }
                                                     }
                                                     else
