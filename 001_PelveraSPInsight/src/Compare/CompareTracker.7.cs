@@ -192,21 +192,11 @@ namespace Pelvera.SPInsight.Compare
                             }
                             siteCollectionNode = null;
 
-                            if (_compareTracker._treeGridView.InvokeRequired)
+                            // Node creation, cell values and Tag are applied on the grid's
+                            // owning thread.
+                            Action fillRow = () =>
                             {
-                                // Marshals node creation onto the WPF dispatcher when the grid is
-                                // touched off its owning thread; the await ensures
-                                // siteCollectionNode is set before the cells below are filled.
-                                await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() =>
-                                {
-                                    siteCollectionNode = _compareTracker._treeGridView.Nodes.Add("");
-                                }));
-                            }
-
-                            else
-                            {
-                                siteCollectionNode = _compareTracker._treeGridView.Nodes.Add("");
-                            }
+                            siteCollectionNode = _compareTracker._treeGridView.Nodes.Add("");
                             foreach (CompareSiteCollectionViewModel model in newmodels)
                             {
                                 // Column index follows the order of _jobNodes, so the first job
@@ -261,6 +251,15 @@ namespace Pelvera.SPInsight.Compare
                             _compareItem = _compareItem.OrderBy(m => m.JobId).ToList();
                             // Tag holds the per-job comparison details used for this row.
                             siteCollectionNode.Tag = _compareItem;
+                            };
+                            if (_compareTracker._treeGridView.InvokeRequired)
+                            {
+                                _compareTracker._treeGridView.Invoke(fillRow);
+                            }
+                            else
+                            {
+                                fillRow();
+                            }
                         }
                     }
                 }
