@@ -23,6 +23,11 @@ namespace Pelvera.SPInsight.Compare
             {
                 try
                 {
+                    if (tracker._treeGridView.InvokeRequired)
+                    {
+                        await (Task)tracker._treeGridView.Invoke(new Func<Task>(() => Load(parentWeb)));
+                        return;
+                    }
                     CompareSiteFeatureComparer siteFeatureComparer = new CompareSiteFeatureComparer();
                     // Old nodes are cleared before loading so a repeated load does not stack rows
                     // from an earlier run.
@@ -40,7 +45,7 @@ namespace Pelvera.SPInsight.Compare
                                                                                       select source).Distinct();
 
                         IQueryable<CompareTargetSiteFeature> siteFeaturesMatched = (from targetSiteFeature in context.TargetSiteFeatures
-                                                                                    where !(from sourceSiteFeature in context.SourceSiteFeatures
+                                                                                    where (from sourceSiteFeature in context.SourceSiteFeatures
                                                                                             select sourceSiteFeature.uniqueId)
                                                                                            .Contains(targetSiteFeature.SourceSiteFeature.uniqueId)
                                                                                     select targetSiteFeature).Distinct();
@@ -278,11 +283,13 @@ namespace Pelvera.SPInsight.Compare
                                             {
                                                 if (tracker._agentType == AgentType.DifferentAgent)
                                                 {
-                                                    featuresName.Add(siteFeature.SiteFeatureName);
+                                                    if (siteFeature.ServerRelativeUrl == site)
+                                                        featuresName.Add(siteFeature.SiteFeatureName);
                                                 }
                                                 else
                                                 {
-                                                    featuresName.Add(siteFeature.SiteFeatureId);
+                                                    if (siteFeature.SiteId == site)
+                                                        featuresName.Add(siteFeature.SiteFeatureId);
                                                 }
                                             }
 
@@ -305,13 +312,13 @@ namespace Pelvera.SPInsight.Compare
                                                     if (tracker._agentType == AgentType.DifferentAgent)
                                                     {
                                                         tempsiteFeatures = (from lists in siteFeatures
-                                                                            where lists.SiteFeatureName == feature
+                                                                            where lists.SiteFeatureName == feature && lists.ServerRelativeUrl == site
                                                                             select lists).ToList();
                                                     }
                                                     else
                                                     {
                                                         tempsiteFeatures = (from lists in siteFeatures
-                                                                            where lists.SiteFeatureId == feature
+                                                                            where lists.SiteFeatureId == feature && lists.SiteId == site
                                                                             select lists).ToList();
                                                     }
 
