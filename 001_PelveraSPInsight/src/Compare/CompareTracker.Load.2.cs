@@ -50,12 +50,14 @@ namespace Pelvera.SPInsight.Compare
                     // Has one slot per display name, or null for a name first seen on the child
                     // web side. A single null makes the later uniqueness pass skip its body.
                     List<string> primaryFeatures = new List<string>();
-                    // Holds every display name seen on either side across all child webs, and
-                    // never clears between iterations.
+                    // Holds every display name seen on either side for the current child web, and
+                    // clears at the start of each iteration.
                     HashSet<string> allPrimayFeatures = new HashSet<string>();
 
                     foreach (Web web in spContext.ChildWebs)
                     {
+                        primaryFeatures.Clear();
+                        allPrimayFeatures.Clear();
                         int primaryJobID = web.JobId;
                         // Matches by JobId, so every child web sharing a job adds the same primary
                         // web to primaryWebsList again.
@@ -80,8 +82,9 @@ namespace Pelvera.SPInsight.Compare
                             }
                         }
 
-                        // Assumes web.SiteFeatures is non-null. A null collection throws here,
-                        // unlike the guarded primary side above.
+                        // Skipped when web.SiteFeatures is null, as on the guarded primary side
+                        // above.
+                        if (web.SiteFeatures != null)
                         foreach (var feature in web.SiteFeatures)
                         {
                             // Adds a null to primaryFeatures only when the name was seen on
@@ -194,16 +197,15 @@ namespace Pelvera.SPInsight.Compare
                         var usefulOne = allPrimayFeatures.AsQueryable().GroupBy(item => item).Where(grp => grp.Count() == 1).Select(grp => grp.Key);
                         foreach (var featureInfo in usefulOne)
                         {
-                            // The whole pass is skipped as soon as any name was seen only on a
-                            // child web. Since primaryFeatures persists across iterations, one
-                            // such name disables this pass for every later web as well.
+                            // The whole pass is skipped as soon as any name was seen only on the
+                            // current child web.
                             if (primaryFeatures.Contains(null) == false)
                             {
                                 string Name = featureInfo;
                                 SiteFeature siteFeatureInitle;
                                 string feat1 = null;
                                 string feat2 = null;
-                                siteFeatureInitle = web.SiteFeatures.FirstOrDefault((item) => item.DisplayName == Name);
+                                siteFeatureInitle = web.SiteFeatures?.FirstOrDefault((item) => item.DisplayName == Name);
                                 if (siteFeatureInitle != null)
                                     feat1 = tracker.GetFeatureName(spContext, siteFeatureInitle.DisplayName, new Guid(siteFeatureInitle.Id.ToString()), false);
                                 foreach (Web pWeb in spContext.Webs)
