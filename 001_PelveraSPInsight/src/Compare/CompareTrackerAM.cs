@@ -256,7 +256,7 @@ namespace Pelvera.SPInsight.Compare
                                                         targetListView.ListId = instanceList.ID;
                                                         targetListView.ListName = instanceList.Title;
                                                         targetListView.ListUrl = importedListWebUrl;
-                                                        targetListView.ListUniqueId = targetViewA.uniqueId;
+                                                        targetListView.ListUniqueId = instanceList.uniqueId;
                                                         targetListView.ListViewId = targetViewA.ID;
                                                         targetListView.ListViewUniqueId = targetViewA.uniqueId;
                                                         targetListView.ListViewUrl = targetViewA.Url.Substring(targetViewA.Url.IndexOf('/', 1));
@@ -266,7 +266,7 @@ namespace Pelvera.SPInsight.Compare
                                                         // A target row is linked to the source row only when
                                                         // a source view was found and the target view has a
                                                         // nonzero uniqueId.
-                                                        if ((spsViewA != null) && (targetViewA.uniqueId != 0))
+                                                        if (!index.Equals(-1) && (spsViewA != null) && (targetViewA.uniqueId != 0))
                                                         {
                                                             targetListView.SourceListView = sourceListView;
                                                         }
