@@ -254,7 +254,7 @@ namespace Pelvera.SPInsight.Compare
                                         if (web.WebGroups != null)
                                         {
                                             List<string> nodeList = new List<string>();
-                                            foreach (var siteNodee in siteGroupRows)
+                                            foreach (var siteNodee in siteGroupRows.Where(m => (owner._agentType == AgentType.DifferentAgent ? m.ServerRelativeUrl : m.SiteId) == site))
                                             {
                                                 // Groups are keyed by name for DifferentAgent and by
                                                 // SiteGroupId otherwise, the same choice used when
@@ -265,10 +265,8 @@ namespace Pelvera.SPInsight.Compare
 
                                             }
 
-                                            // Keys are taken from every row, not only this site's
-                                            // rows. Each site node can therefore get a row for a
-                                            // group that belongs to another site, as long as a row
-                                            // with that key exists.
+                                            // Keys are taken only from this site's rows, so each
+                                            // site node gets rows only for its own groups.
                                             HashSet<string> newSiteNodeLists = new HashSet<string>(nodeList);
 
                                             foreach (var column in newSiteNodeLists)
@@ -289,11 +287,11 @@ namespace Pelvera.SPInsight.Compare
                                                 if (owner._agentType == AgentType.DifferentAgent)
                                                 {
 
-                                                    userMembershipFlag = siteGroupRows.Where(m => m.SiteGroupName == column.ToString()).ToList();
+                                                    userMembershipFlag = siteGroupRows.Where(m => m.SiteGroupName == column.ToString() && m.ServerRelativeUrl == site).ToList();
                                                 }
                                                 else
                                                 {
-                                                    userMembershipFlag = siteGroupRows.Where(m => m.SiteGroupId == column.ToString()).ToList();
+                                                    userMembershipFlag = siteGroupRows.Where(m => m.SiteGroupId == column.ToString() && m.SiteId == site).ToList();
                                                 }
 
                                                 if (userMembershipFlag.Count > 0)
