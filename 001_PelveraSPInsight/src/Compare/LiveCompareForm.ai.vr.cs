@@ -30,6 +30,11 @@ namespace Pelvera.SPInsight.Compare
             {
                 try
                 {
+                    if (this.fxb._treeGridView.InvokeRequired)
+                    {
+                        this.fxb._treeGridView.BeginInvoke(new Action(this.ShowListContentTypeData));
+                        return;
+                    }
                     // Clears the grid first so that calling this again replaces the rows instead
                     // of adding a second copy of them.
                     this.fxb._treeGridView.Nodes.Clear();
