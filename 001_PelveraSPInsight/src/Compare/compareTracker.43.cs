@@ -145,10 +145,9 @@ namespace Pelvera.SPInsight.Compare
                                             // Keys are gathered from every list in the group, not
                                             // just the current one, so a receiver present only on
                                             // a target list still gets a key and can yield a
-                                            // target row. This assumes every list in the group has
-                                            // a non-null ListEventReceivers, even though only the
-                                            // current list is checked.
-                                            foreach (List item in sourceListEventReceievers)
+                                            // target row. Lists in the group without a receiver
+                                            // collection are skipped.
+                                            foreach (List item in sourceListEventReceievers.Where(l => l.ListEventReceivers != null))
                                             {
                                                 if (IntoBase._agentType == AgentType.DifferentAgent)
                                                 {
@@ -172,8 +171,8 @@ namespace Pelvera.SPInsight.Compare
                                                 continue;
                                             }
                                             CompareSourceListEventReciever sourceListEventReceiver = new CompareSourceListEventReciever();
-                                            EventReceiver listEventReceiver = new EventReceiver();
-                                            foreach (List targetList in sourceListEventReceievers)
+                                            EventReceiver listEventReceiver = null;
+                                            foreach (List targetList in sourceListEventReceievers.Where(l => l.ListEventReceivers != null).OrderByDescending(l => l.JobId == primaryJobID))
                                             {
                                                 foreach (SPTreeNodeInformation node in IntoBase.nodeInfoList)
                                                 {
@@ -183,10 +182,9 @@ namespace Pelvera.SPInsight.Compare
                                                     }
                                                     // The source row is filled and saved only when the
                                                     // primary job is reached and holds a matching list.
-                                                    // Because listEventReceiver is reassigned here, a
-                                                    // target processed before the primary list in the
-                                                    // same group is compared against an empty
-                                                    // EventReceiver instead of the primary one.
+                                                    // Lists of the primary job are visited first, so
+                                                    // listEventReceiver is set here before any target
+                                                    // in the same group is compared.
                                                     if (node.IsPrimary && !pos.Equals(-1))
                                                     {
                                                         int targetPosition = 0;
@@ -287,7 +285,7 @@ namespace Pelvera.SPInsight.Compare
                                                     targetListEventReceiver.ListId = targetList.ID;
                                                     targetListEventReceiver.ListName = targetList.Title;
                                                     targetListEventReceiver.ListUrl = targetUrl;
-                                                    targetListEventReceiver.ListUniqueId = targetEventReceiver.uniqueId;
+                                                    targetListEventReceiver.ListUniqueId = targetList.uniqueId;
                                                     targetListEventReceiver.ListEventRecieverId = targetEventReceiver.Id;
                                                     targetListEventReceiver.ListEventRecieverUniqueId = targetEventReceiver.uniqueId;
                                                     targetListEventReceiver.ListEventRecieverName = targetEventReceiver.Name;
