@@ -650,8 +650,10 @@ namespace Pelvera.SPInsight.Core
                             excelDbTaskAccountSqlCon.Close();
                         }
                     }
-                    catch (Exception)
+                    catch (Exception ex)
                     {
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog(logSource, "ExporttoLocal", ex.Message);
+                        return;
                     }
 
                     // Mail is skipped only when the progress dialog was cancelled.
