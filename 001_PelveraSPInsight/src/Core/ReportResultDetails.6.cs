@@ -44,10 +44,10 @@ namespace Pelvera.SPInsight.Core
         {
             try
             {
-                // Runs the backup off the UI thread; any exception it throws is swallowed here.
+                // Runs the backup off the UI thread; any exception it throws is passed on to the caller.
                 await Task.Run(() => CreateBackUp());
             }
-            catch (Exception ex) { }
+            catch (Exception ex) { throw; }
         }
         #endregion
     }
