@@ -101,10 +101,13 @@ namespace Pelvera.SPInsight.Dialogs
             Home home = null;
             bool isProvisioned = false;
 
-            // Forcing index 1 (Production) here means selectedIndex, read below, is not 0, so the
-            // background block at the "selectedIndex != 0" check runs. ValidateDetails applies the
-            // same replacement of the placeholder.
-            this.cmbFarmType.SelectedIndex = 1;
+            // Replacing the placeholder with index 1 (Production) here means selectedIndex, read
+            // below, is not 0, so the background block at the "selectedIndex != 0" check runs.
+            // ValidateDetails applies the same replacement of the placeholder.
+            if (this.cmbFarmType.SelectedIndex == 0)
+            {
+                this.cmbFarmType.SelectedIndex = 1;
+            }
             this.progressBar.Visibility = Visibility.Visible;
             this.txtMessage.Visibility = Visibility.Hidden;
 
@@ -185,9 +188,19 @@ namespace Pelvera.SPInsight.Dialogs
                         }));
 
                         // This is the gate for the whole registration. When it returns false,
-                        // nothing is provisioned and no message is shown; only the cursor reset at
-                        // the end runs. viewAgent is set only by the SelectAgent constructor.
-                        bool requiredPasswordForSql = await this.viewAgent.CheckPasswordForSqlWithSettingsLoad();
+                        // nothing is provisioned and no message is shown; the progress bar is
+                        // hidden and OK is re-enabled. viewAgent is set only by the SelectAgent
+                        // constructor, and without it the check is skipped.
+                        bool requiredPasswordForSql = this.viewAgent == null || await this.viewAgent.CheckPasswordForSqlWithSettingsLoad();
+
+                        if (!requiredPasswordForSql)
+                        {
+                            await this.Dispatcher.BeginInvoke(new Action(() =>
+                            {
+                                this.progressBar.Visibility = Visibility.Hidden;
+                                this.btnOk.IsEnabled = true;
+                            }));
+                        }
 
                         if (requiredPasswordForSql)
                         {
@@ -225,7 +238,7 @@ namespace Pelvera.SPInsight.Dialogs
                             {
                                 // The proxy is probed first, so nothing is provisioned or added to
                                 // the home collection when the service does not answer. In this
-                                // branch no message is shown for an unreachable service.
+                                // branch an unreachable service shows the service message.
                                 bool isAgentAvailable = b.CreateProxy(agentName, agentPortNumber).IsAgentAvailable();
                                 if (isAgentAvailable)
                                 {
@@ -289,6 +302,16 @@ namespace Pelvera.SPInsight.Dialogs
                                             this.Close();
                                         }));
                                     }
+                                }
+                                else
+                                {
+                                    await this.Dispatcher.BeginInvoke(new System.Action(() =>
+                                    {
+                                        this.txtMessage.Visibility = Visibility.Visible;
+                                        this.txtMessage.Text = "Dockit SharePoint Manager Service is not installed or configured properly in the target SharePoint Server.";
+                                        this.progressBar.Visibility = Visibility.Hidden;
+                                        this.btnOk.IsEnabled = true;
+                                    }));
                                 }
                             }
                             else
@@ -684,13 +707,14 @@ namespace Pelvera.SPInsight.Dialogs
         }
 
         /// <summary>
-        /// Enter from the farm type combo or the password box starts the same handler without
-        /// disabling OK first.
+        /// Enter from the farm type combo or the password box starts the same handler after
+        /// disabling OK first, and is ignored while OK is disabled.
         /// </summary>
         private async void comboBox_KeyDown(object sender, KeyEventArgs e)
         {
-            if (e.Key == Key.Return)
+            if (e.Key == Key.Return && this.btnOk.IsEnabled)
             {
+                this.btnOk.IsEnabled = false;
                 await this.btnOk_Click();
             }
         }
@@ -732,8 +756,9 @@ namespace Pelvera.SPInsight.Dialogs
         {
             try
             {
-                if (e.Key == Key.Return)
+                if (e.Key == Key.Return && this.btnOk.IsEnabled)
                 {
+                    this.btnOk.IsEnabled = false;
                     await this.btnOk_Click();
                 }
             }
