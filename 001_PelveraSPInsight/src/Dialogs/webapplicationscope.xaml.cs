@@ -200,10 +200,13 @@ namespace Pelvera.SPInsight.Dialogs
                             }
                             if (connectedWeb != null)
                             {
+                                SPVersion version = connectedWeb.Version;
+                                connectedWeb.QueryUserID(networkCredential.UserName, UserIDQueryType.LoginName, ref lastErrorMessage);
                                 // On success the current ViewReport page is reset to a fresh "new
                                 // report" state showing progress, then the dialog closes. This
-                                // runs before the version check, so the dialog closes even when
-                                // the method then returns false.
+                                // runs only when the version check passes, so the dialog stays
+                                // open when the method returns false.
+                                if (version.Major != 12)
                                 await this.Dispatcher.BeginInvoke(new Action(() =>
                                 {
                                     if (this.sharepointobj.SPIM.contentFrame.Content is ViewReport)
@@ -237,9 +240,6 @@ namespace Pelvera.SPInsight.Dialogs
                                     this.Close();
 
                                 }));
-
-                                SPVersion version = connectedWeb.Version;
-                                connectedWeb.QueryUserID(networkCredential.UserName, UserIDQueryType.LoginName, ref lastErrorMessage);
                                 // A server whose major version is 12 connects but is still
                                 // reported as not valid.
                                 if (version.Major != 12)
