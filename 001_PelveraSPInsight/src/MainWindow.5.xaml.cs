@@ -20,7 +20,7 @@ namespace Pelvera.SPInsight
         /// <summary>
         /// Builds one row per subfolder of the tasks folder. Each subfolder name is taken as a task
         /// name, and snapshot settings are tried before live-compare settings. Any exception ends
-        /// the load silently, so the grid keeps its loader state.
+        /// the load and the grid is shown without the new list.
         /// </summary>
         internal async Task LoadTaskList()
         {
@@ -188,13 +188,14 @@ namespace Pelvera.SPInsight
             }
             catch(Exception)
             {
+                Application.Current.Dispatcher.BeginInvoke(new Action(StopSearchDisplay));
             }
         }
 
         /// <summary>
         /// Builds one row per task history record, using the task's current settings to choose its
         /// group and icon, then reloads the task grid. A record whose task settings no longer load
-        /// fails at the settings lookup.
+        /// is skipped.
         /// </summary>
         internal async Task LoadAllSnapshot()
         {
@@ -216,7 +217,7 @@ namespace Pelvera.SPInsight
             taskTable = taskManagerBase.TaskHistoryTable;
 
             // The row count is read from the history table before any rows are enumerated.
-            int count = taskTable.Rows.Count;
+            int count = taskTable != null ? taskTable.Rows.Count : 0;
             
             if (taskTable != null)
             {
@@ -289,6 +290,11 @@ namespace Pelvera.SPInsight
                         {
                             using (var liveCompareSettings = LiveCompareSettings.CreateInstance(taskName, taskType))
                             {
+                                if (liveCompareSettings == null)
+                                {
+                                    continue;
+                                }
+
                                 // History rows for live-compare tasks are grouped by scope name
                                 // only, using the first SiteDetails entry.
                                 var so = (SharepointObject)liveCompareSettings.SiteDetails[0].SourceSite.Scope;
