@@ -24,7 +24,7 @@ namespace Pelvera.SPInsight
             await this.Dispatcher.BeginInvoke(
             new Action(delegate () {
                 // If several tabs carry the ConnectAgent tag, the last one wins. If none does,
-                // theTabItem stays null and reading its Content throws.
+                // theTabItem stays null and agentConnect is set to null.
                 foreach (System.Windows.Controls.TabItem tabItem in gne.Items)
                 {
                     if (tabItem.Tag != null)
@@ -37,7 +37,7 @@ namespace Pelvera.SPInsight
                 }
 
                 // Cast the content of the tab item as instance of the "AgentConnect" user control.
-                agentConnect = theTabItem.Content as Pelvera.SPInsight.UserControls.AgentConnect;
+                agentConnect = theTabItem != null ? theTabItem.Content as Pelvera.SPInsight.UserControls.AgentConnect : null;
             }));
 
             if (agentConnect != null)
@@ -137,10 +137,10 @@ namespace Pelvera.SPInsight
                             string connectionString = dbString.GetConnectionString();
                             using (Pelvera.SPInsight.Core.Models.DataModels.SharePointContext dbContext = new Pelvera.SPInsight.Core.Models.DataModels.SharePointContext(connectionString))
                             {
-                                // FirstOrDefault yields 0 when no agent matches the selected
-                                // server and port, so Find returns null and the next line throws
-                                // into the catch below.
-                                Pelvera.SPInsight.Core.Models.DataModels.ProvisionFarm farm = dbContext.ProvisionFarms.Find(dbContext.ProvisionAgents.Where(m => m.ServerName == provisionAgent.ServerName && m.Port == provisionAgent.Port).Select(m => m.Id).FirstOrDefault());
+                                // FirstOrDefault yields null when no farm has an agent matching the
+                                // selected server and port, and the next line throws into the
+                                // catch below.
+                                Pelvera.SPInsight.Core.Models.DataModels.ProvisionFarm farm = dbContext.ProvisionFarms.FirstOrDefault(f => f.ProvisionAgents.Any(m => m.ServerName == provisionAgent.ServerName && m.Port == provisionAgent.Port));
 
                                 // Rows go in this order, web applications, then agents, then the
                                 // farm, each saved on its own. This keeps dependent rows from
