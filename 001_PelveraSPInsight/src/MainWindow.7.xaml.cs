@@ -78,9 +78,8 @@ namespace Pelvera.SPInsight
                             AgentItem = tabItem;
                         }
                     }
-                    // If no tab matches, AgentItem is null and the exception is swallowed by the
-                    // catch below.
-                    agentConnect = AgentItem.Content as AgentConnect;
+                    // If no tab matches, AgentItem is null and agentConnect is left null.
+                    agentConnect = AgentItem != null ? AgentItem.Content as AgentConnect : null;
                 }));
                 // Runs after the dispatcher call completes, so agentConnect is already assigned
                 // from the UI thread.
