@@ -383,9 +383,15 @@ namespace Pelvera.SPInsight
                     mainWindow.Show();
                 }
             }
-            catch(Exception) 
+            catch(Exception ex) 
             { 
-
+                if (ErrorLog.ActiveErrorLogWriter != null)
+                {
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("App", "HandleApplicationStartUpEvent", ex.Message);
+                }
+                System.Windows.Forms.MessageBox.Show(Product.ShortName + " is unable to proceed.\n\n" + ex.Message, Product.ShortName,
+                    System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error);
+                Shutdown();
             }
 
         }
