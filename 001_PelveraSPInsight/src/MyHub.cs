@@ -90,6 +90,10 @@ namespace Pelvera.SPInsight
         /// matches it against the running-task list to find the entry to remove.
         /// </summary>
         private int reportJobId;
+
+        private static RoutedEventHandler compareEndHandler;
+
+        private static RoutedEventHandler reportStopHandler;
         #region Live Compare
         /// <summary>
         /// Loads a compare task's saved settings from the latest history folder, "&lt;history
@@ -288,7 +292,12 @@ namespace Pelvera.SPInsight
                         {
                             isLiveCompareCancelled = false;
                             _home.AdminControl.CompareRunner.TaskEndButton.Tag = TaskName + "," + TaskType;
-                            _home.AdminControl.CompareRunner.TaskEndButton.Click += this.endTaskButton_Click;
+                            if (compareEndHandler != null)
+                            {
+                                _home.AdminControl.CompareRunner.TaskEndButton.Click -= compareEndHandler;
+                            }
+                            compareEndHandler = this.endTaskButton_Click;
+                            _home.AdminControl.CompareRunner.TaskEndButton.Click += compareEndHandler;
                         }
                         // Each progress message describes one side. _isSource selects the Source
                         // fields, and anything else updates the Target fields. The other side
@@ -846,7 +855,7 @@ namespace Pelvera.SPInsight
                 Button button = sender as Button;
                 Home _home = (Home)Application.Current.MainWindow;
 
-                if (_home.CloseAction("Are you sure that you want to end the task?") == MessageBoxResult.No)
+                if (_home.CloseAction("Are you sure that you want to end the task?") != MessageBoxResult.Yes)
                 {
                     return;
                 }
@@ -1524,9 +1533,9 @@ namespace Pelvera.SPInsight
 
                         DBConnectionString connectionString = new DBConnectionString();
                         SharePointContext data = new SharePointContext(connectionString.GetConnectionString());
-                        // The job is matched by name only, so with several jobs of one name the
-                        // first row returned is updated.
-                        Job _job = data.Jobs.Where(m => m.JobName == runningTask.TaskName).FirstOrDefault();
+                        // The job is matched by name, and with several jobs of one name the
+                        // newest row is updated.
+                        Job _job = data.Jobs.Where(m => m.JobName == runningTask.TaskName).OrderByDescending(m => m.uniqueId).FirstOrDefault();
                         _job.JobStatus = "Completed";
                         await data.SaveChangesAsync();
                     }
@@ -1625,9 +1634,14 @@ namespace Pelvera.SPInsight
                          {
                              viewReport.reportResult.ReportStartTest.Visibility = Visibility.Collapsed;
                              viewReport.reportResult.ReportStatusPanel.Visibility = Visibility.Collapsed;
-                             // The Stop handler is added on every progress message for the
-                             // matching report, with no gate.
-                             viewReport.reportResult.StopButton.Click += new RoutedEventHandler(btCancel_Click);
+                             // The Stop handler is replaced on every progress message for the
+                             // matching report, so only the latest one stays attached.
+                             if (reportStopHandler != null)
+                             {
+                                 viewReport.reportResult.StopButton.Click -= reportStopHandler;
+                             }
+                             reportStopHandler = new RoutedEventHandler(btCancel_Click);
+                             viewReport.reportResult.StopButton.Click += reportStopHandler;
                              viewReport.reportResult.FilterNavigatorButton.Visibility = Visibility.Collapsed;
                              viewReport.reportResult.ReloadButton.Visibility = Visibility.Collapsed;
                              viewReport.reportResult.PauseButton.Visibility = Visibility.Collapsed;
@@ -1698,11 +1712,9 @@ namespace Pelvera.SPInsight
                                  if (isTaskRefreshNeeded)
                                  {
                                      isTaskRefreshNeeded = false;
-                                     // RefreshTaskNotification touches Home's collections and is
-                                     // called here from the worker thread. It may throw a
-                                     // cross-thread exception, and any error lands in the inner
-                                     // catch and is logged.
-                                     RefreshTaskNotification();
+                                     // RefreshTaskNotification touches Home's collections, so it
+                                     // is run on the UI thread through the dispatcher.
+                                     await Application.Current.Dispatcher.BeginInvoke(new Action(RefreshTaskNotification));
                                  }
                                  settings = TaskSettings.CreateInstance(TaskName, TaskType);
                                  if (settings != null)
