@@ -30,8 +30,12 @@ namespace Pelvera.SPInsight.Pages
                 foreach (SearchResult rs in nameColl)
                 {
                     chkName = new CheckName();
-                    // A result lacking a cn or mail value throws here; the catch then skips
-                    // binding, so the list shows no one at all.
+                    // A result lacking a cn or mail value is skipped, so the others still bind.
+                    if (!rs.Properties.Contains("cn") || rs.Properties["cn"].Count == 0 ||
+                        !rs.Properties.Contains("mail") || rs.Properties["mail"].Count == 0)
+                    {
+                        continue;
+                    }
                     chkName.DisplayName = rs.Properties["cn"][0].ToString();
                     chkName.mailId = rs.Properties["mail"][0].ToString();
                     chkNames.Add(chkName);
