@@ -161,6 +161,14 @@ namespace Pelvera.SPInsight.Pages
                 {
                     Pelvera.Windows.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("CompareHistoryPage", "LoadAllSnapshot", ex.Message);
                 }
+                finally
+                {
+                    await Dispatcher.BeginInvoke((Action)(() =>
+                    {
+                        gridMain.Visibility = System.Windows.Visibility.Visible;
+                        WaitControl.Visibility = System.Windows.Visibility.Collapsed;
+                    }));
+                }
             });
         }
         /// <summary>
@@ -272,9 +280,10 @@ namespace Pelvera.SPInsight.Pages
                 CompareHistoryCollectionModel shortTaskReport = HistoryListView.SelectedItem as CompareHistoryCollectionModel;
                 messageText = "Are you sure you want to remove the report history '" + shortTaskReport.ReportName + "' ?";
             }
-            // Any result other than No goes ahead with the delete, including None when the dialog
-            // closes without a choice.
-            if (CloseAction(messageText) != MessageBoxResult.No)
+            // Any result other than No or None goes ahead with the delete. None means the dialog
+            // closed without a choice.
+            MessageBoxResult confirmResult = CloseAction(messageText);
+            if (confirmResult != MessageBoxResult.No && confirmResult != MessageBoxResult.None)
             {
                 int ItemsCount = 0;
                 Task.Run(async () =>
