@@ -125,6 +125,9 @@ namespace Pelvera.SPInsight.Pages
 
         private void ConnectFrame_Navigated(object sender, NavigationEventArgs e)
         {
+            // The menu index is only brought in step with the frame here, so its handler, which
+            // opens a fresh panel and navigates again, is detached meanwhile.
+            ConnectList.SelectionChanged -= ConnectList_SelectionChanged;
             try
             {
                 // Connect drill down
@@ -168,6 +171,10 @@ namespace Pelvera.SPInsight.Pages
             catch (Exception ex)
             {
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("Connect", "ConnectFrame_Navigated", ex.Message);
+            }
+            finally
+            {
+                ConnectList.SelectionChanged += ConnectList_SelectionChanged;
             }
         }
 	}
