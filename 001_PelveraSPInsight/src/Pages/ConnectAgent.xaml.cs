@@ -180,6 +180,8 @@ namespace Pelvera.SPInsight.Pages
                 // Each click gets a fresh cancellation source, so a cancel from an earlier attempt
                 // does not block this one.
                 Cts = new System.Threading.CancellationTokenSource();
+                if (selectSiteCollection != null) { selectSiteCollection.Cts = Cts; }
+                if (welcome != null) { welcome.Cts = Cts; }
                 if (PrerequisiteCheck())
                 {
                     if (Cts.IsCancellationRequested)
@@ -1279,6 +1281,8 @@ namespace Pelvera.SPInsight.Pages
             set { SPConnectionForm.SelectedIndex = ((int)value); }
         }
 
+        private System.Net.ICredentials _credentials;
+
         public System.Net.ICredentials Credentials
         {
             get
@@ -1320,7 +1324,8 @@ namespace Pelvera.SPInsight.Pages
             }
             set
             {
-                Credentials = value;
+                // The setter keeps the value in a backing field.
+                _credentials = value;
             }
         }
 
