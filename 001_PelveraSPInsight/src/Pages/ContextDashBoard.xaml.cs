@@ -120,6 +120,8 @@ namespace Pelvera.SPInsight.Pages
                             ErrorLog.ActiveErrorLogWriter.WriteToLog("ContextDashBoard", "GetLineChartData", exception.Message);
                         }
                     }
+                    reader.Close();
+                    connection.Close();
                     // The bar chart is only shown after every row has been added. Until then the
                     // loading panel stays up.
                     await Application.Current.Dispatcher.BeginInvoke(new Action(() =>
@@ -220,6 +222,7 @@ namespace Pelvera.SPInsight.Pages
                             dashBoardViewModel.PieChartForPageHits.Add(new ColumnChartNotification { Name = (string)row[0], Size = Convert.ToInt32(row[1]) });
                         }
                     }
+                    connection.Close();
                     await Application.Current.Dispatcher.BeginInvoke(new Action(() =>
                            {
                                dashBoardViewModel.ChartTitleForPageHits = "Page Hits";
@@ -287,6 +290,7 @@ namespace Pelvera.SPInsight.Pages
                             dashBoardViewModel.ChartSubTitleForWebApplication = "Size of " + url;
                         }
                     }
+                    connection.Close();
                     // The chart replaces the loading panel only when at least one slice was added.
                     // With an empty table, "Loading..." stays visible.
                     if (dashBoardViewModel.PieChartForWebApplication.Count > 0)
@@ -369,6 +373,7 @@ namespace Pelvera.SPInsight.Pages
                             break;
                         }
                     }
+                    connection.Close();
                     // The titles are set even when no row was read. In that case the chart itself
                     // stays hidden behind the loading panel.
                     dashBoardViewModel.ChartTitleForQuota = "Site Collection Quota";
@@ -454,6 +459,8 @@ namespace Pelvera.SPInsight.Pages
 
 
                 }
+                reader.Close();
+                connection.Close();
             }
             catch (Exception ex)
             {
