@@ -105,9 +105,17 @@ namespace Pelvera.SPInsight.Pages
                     // The credential is stored as a profile keyed by user name; the settings file
                     // keeps only the user name.
                     AddProfile(tbUserName.Text, pwdbx.Password);
-                    // Adds a new entry without removing an older one for the same agent; Load and
-                    // LoadDetails read the first match by agent name.
-                    _directorySettings.ADSettingsInfoList.Add(directorySettingsClass);
+                    // Replaces, in place, the entry that Load and LoadDetails read, the first
+                    // match by agent name; other directory servers of the agent stay.
+                    int oldIndex = _directorySettings.ADSettingsInfoList.FindIndex(m => m.AgentName == agent.AgentName);
+                    if (oldIndex >= 0)
+                    {
+                        _directorySettings.ADSettingsInfoList[oldIndex] = directorySettingsClass;
+                    }
+                    else
+                    {
+                        _directorySettings.ADSettingsInfoList.Add(directorySettingsClass);
+                    }
                     _directorySettings.Save();
                 }
                 // Runs even when validation failed, so the view is refreshed from the stored
@@ -274,7 +282,7 @@ namespace Pelvera.SPInsight.Pages
                             rdcurrentuser.IsChecked = false;
                             string specificUserName = ADSetting.userName;
                             // The password box is filled from the stored profile; without one it
-                            // holds a placeholder text.
+                            // is left empty.
                             if (_cf.IsProfileExists(specificUserName))
                             {
                                 NetworkCredential networkCrendail = (NetworkCredential)_cf.GetNetworkCredential(specificUserName);
@@ -282,7 +290,7 @@ namespace Pelvera.SPInsight.Pages
                             }
                             else
                             {
-                                pwdbx.Password = "Stored Credential";
+                                pwdbx.Password = "";
                             }
                             tbUserName.Text = specificUserName;
                         }
