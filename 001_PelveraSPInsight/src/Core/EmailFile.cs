@@ -621,6 +621,7 @@ namespace Pelvera.SPInsight.Core
 
 
                             excelDbTaskAccountSqlCmd.CommandText = filteredQuery;
+                            excelDbTaskAccountSqlCmd.Parameters.AddWithValue("@jobId", view.jobId);
 
 
                             Excelreader = excelDbTaskAccountSqlCmd.ExecuteReader();

@@ -119,8 +119,8 @@ namespace Pelvera.SPInsight.Pages
                 }
                 else if (FilterRadioButton.IsChecked == true)
                 {
-                    // IsFilterApplied is set before any SQL runs, so it stays true even if a later
-                    // step fails and is only logged.
+                    // IsFilterApplied is set before any SQL runs and is reset if a later step
+                    // fails.
                     _viewResult.IsFilterApplied = true;
                     DBConnectionString dBConnectionString = new DBConnectionString();
                     SqlConnection sqlConnection = new SqlConnection(dBConnectionString.GetConnectionString());
@@ -193,32 +193,32 @@ namespace Pelvera.SPInsight.Pages
                         if (reportname == "Disabled Users in AD")
                         {
                             // For the joined reports, FilterQuery is a full join of the user table
-                            // with its detail table, with the filter applied and no jobId
-                            // condition.
+                            // with its detail table, with the filter and the jobId condition
+                            // applied; its runners pass the job id as @jobId.
                             _viewResult.FilterQuery = "Select u.[Login_Name], u.[Display_Name], u.[Email], u.[Job_Title], s.[URL], s.[Title], s.[Type], " +
                                             "s.[Permission_Inherited_From], s.[Permission_Levels] from ReportDisabledUsersInAD u full join ReportDisabledSiteDetails s on " +
-                                            "u.[Login_Name]= s.[Login_Name] " + query + "";
+                                            "u.[Login_Name]= s.[Login_Name] " + query + "and u.jobId = @jobId";
                         }
                         else if (reportname == "Taxonomy Terms Utilization")
                         {
                             _viewResult.FilterQuery = "Select u.[Term], u.[Term_Path], u.[Term_Set], u.[Group], u.[Term_Store], s.[URL], s.[Title], s.[List_URL], s.[Content_Type], s.[Column_Name] " +
-                                            "from ReportTaxonomyTermsUtilization u full join ReportTaxonomyTermsDetails s on u.[Term_ID]=s.[Term_ID] " + query + "";
+                                            "from ReportTaxonomyTermsUtilization u full join ReportTaxonomyTermsDetails s on u.[Term_ID]=s.[Term_ID] " + query + "and u.jobId = @jobId";
                         }
                         else if (reportname == "Content Type Utilization")
                         {
                             _viewResult.FilterQuery = "Select u.[Content_Type], u.[Parent_Name], u.[Group_Name], s.[URL], s.[Title], s.[List_Item_Usage_Count], s.[Total_List_Items_Count], s.[List_Items_Share] " +
-                                            "from ReportContentTypeUtilization u full join ReportSiteContentDetails s on u.[Content_Type_ID]= s.[Content_Type_ID] " + query + "";
+                                            "from ReportContentTypeUtilization u full join ReportSiteContentDetails s on u.[Content_Type_ID]= s.[Content_Type_ID] " + query + "and u.jobId = @jobId";
                         }
                         else if (reportname == "Limited Access Permissions")
                         {
                             _viewResult.FilterQuery = "Select u.[Login_Name], u.[Display_Name], u.[Account_Type], u.[Email], u.[Job_Title], s.[URL], s.[Title], s.[Type], s.[Permission_Levels] from " +
-                                            "ReportLimitedAccessPermissions u full join ReportLimitedSiteDetails s on u.[Login_Name]= s.[Login_Name] " + query + "";
+                                            "ReportLimitedAccessPermissions u full join ReportLimitedSiteDetails s on u.[Login_Name]= s.[Login_Name] " + query + "and u.jobId = @jobId";
                         }
                         else if (reportname == "Deleted Users in AD")
                         {
                             _viewResult.FilterQuery = "Select u.[Login_Name], u.[Display_Name], u.[Email], u.[Job_Title], s.[URL], s.[Title], s.[Type], " +
                                             "s.[Permission_Inherited_From], s.[Permission_Levels] from ReportDeletedUsersInAD u full join " +
-                                            "ReportDeletedSiteDetails s on u.[Login_Name]= s.[Login_Name] " + query + "";
+                                            "ReportDeletedSiteDetails s on u.[Login_Name]= s.[Login_Name] " + query + "and u.jobId = @jobId";
                         }
                         else
                         {
@@ -261,10 +261,12 @@ namespace Pelvera.SPInsight.Pages
                     catch (Exception ex)
                     {
                         ErrorLog.ActiveErrorLogWriter.WriteToLog("FilterOptions", "FilterOk_Click", ex.Message);
+                        _viewResult.IsFilterApplied = false;
+                        return;
                     }
                 }
-                // The window closes after both modes, including when the inner steps failed and
-                // were only logged.
+                // The window closes after both modes once the steps above have completed; a
+                // failed filter leaves it open.
                 _viewResult.dnm = true;
                 filterWindow.DialogResult = true;
                 filterWindow.Close();
@@ -386,17 +388,16 @@ namespace Pelvera.SPInsight.Pages
                             {
                                 if (operatorselect == "%")
                                 {
-                                    // Unlike the first row, extra-row column names are not
-                                    // bracketed or aliased here.
-                                    result = result + " " + ct + columnField + " like '" + filter + "%' ";
+                                    // Without the join alias, the column name is only bracketed.
+                                    result = result + " " + ct + "[" + columnField + "] like '" + filter + "%' ";
                                 }
                                 else if (operatorselect == "%%")
                                 {
-                                    result = result + ct + " " + columnField + " like '%" + filter + "%' ";
+                                    result = result + ct + " [" + columnField + "] like '%" + filter + "%' ";
                                 }
                                 else
                                 {
-                                    result = result + ct + " " + columnField + " " + operatorselect + " '" + filter + "' ";
+                                    result = result + ct + " [" + columnField + "] " + operatorselect + " '" + filter + "' ";
                                 }
                             }
                         }

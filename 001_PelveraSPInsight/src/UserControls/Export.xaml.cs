@@ -423,6 +423,7 @@ namespace Pelvera.SPInsight.UserControls
                                 cmd = new SqlCommand();
                                 cmd.Connection = con1;
                                 cmd.CommandText = cmd1;
+                                cmd.Parameters.AddWithValue("@jobId", viewType.jobId);
 
                                 // The reader stays open while CreateWorksheetWithSql consumes it,
                                 // and it is closed only after that call.

@@ -676,6 +676,7 @@ namespace Pelvera.SPInsight.UserControls
                             command = new SqlCommand();
                             command.Connection = con;
                             command.CommandText = query;
+                            command.Parameters.AddWithValue("@jobId", _viewResult.jobId);
                             reader = command.ExecuteReader();
                             XlsxExporter xlexporter = new XlsxExporter();
                             xlexporter.excelFileName = exportFilePath;
