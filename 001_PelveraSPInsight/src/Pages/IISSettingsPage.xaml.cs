@@ -147,8 +147,6 @@ namespace Pelvera.SPInsight.Pages
                         _iisSettings.IISLogList.Add(iisSettingNew);
                     }
                 }
-                // Entries are appended to IISLogList as loaded in Load(), so rows that were
-                // already there are added again.
                 _iisSettings.Save();
                 servername_text.Text = "";
                 logpath_text.Text = "";
@@ -197,13 +195,13 @@ namespace Pelvera.SPInsight.Pages
                 if (_iisSettings != null)
                 {
                     listview_IIS.ItemsSource = null;
+                    _iisSettingList.Clear();
                     foreach (var IISSetting in _iisSettings.IISLogList)
                     {
                         IISSettingInfo iisSetNew = new IISSettingInfo();
                         iisSetNew.frontEndServer = IISSetting.FrontEndServer;
                         iisSetNew.IISPath = IISSetting.IISPath;
-                        // Appends to the existing list, so each Loaded event adds the stored
-                        // entries again.
+                        // The list is rebuilt from the stored entries on each Loaded event.
                         _iisSettingList.Add(iisSetNew);
                     }
                     listview_IIS.ItemsSource = _iisSettingList;
