@@ -75,9 +75,8 @@ namespace Pelvera.SPInsight.Pages
                 // CreateInstance(false) can return null; the removal is then skipped after the
                 // prompt, and nothing is saved.
                 IISSettings iisSetting = IISSettings.CreateInstance(false);
-                // Any result other than No counts as consent, so closing the prompt some other way
-                // also removes the entry.
-                if (commonSettings.CloseAction("Are you sure that you want to remove IIS Setting '" + provisionAgent.frontEndServer + "'?") != MessageBoxResult.No && iisSetting != null)
+                // Only Yes counts as consent; closing the prompt some other way keeps the entry.
+                if (commonSettings.CloseAction("Are you sure that you want to remove IIS Setting '" + provisionAgent.frontEndServer + "'?") == MessageBoxResult.Yes && iisSetting != null)
                 {
                     // An entry is matched on both front-end server and path, so the same server
                     // can keep other folders.
@@ -85,11 +84,11 @@ namespace Pelvera.SPInsight.Pages
                     if (result != null)
                     {
                         iisSetting.IISLogList.Remove(result);
-                        // The 25-point progress share is taken back only when the last entry goes,
-                        // mirroring the add path, which grants it once through IsProgressAdded.
-                        if (iisSetting.IISLogList.Count < 1)
+                        // The 25-point progress share is taken back only when this agent's last entry
+                        // goes, mirroring the add path, which grants it with the agent's first entry.
+                        if (!iisSetting.IISLogList.Any(m => string.Equals(m.AgentName, this.provisionAgentModel.AgentName, StringComparison.OrdinalIgnoreCase)))
                         {
-                            iisSetting.IsProgressAdded = false;
+                            iisSetting.IsProgressAdded = iisSetting.IISLogList.Count > 0;
 
                             var model = this.provisionAgentModel;
                             model.SettingsProgress = model.SettingsProgress - 25;
@@ -323,9 +322,9 @@ namespace Pelvera.SPInsight.Pages
                     if (iisSetting != null)
                     {
                         AgentViewModel model = this.provisionAgentModel;
-                        // IsProgressAdded keeps the 25 points from being added more than once,
-                        // however many entries are added.
-                        if (!iisSetting.IsProgressAdded)
+                        // The 25 points are added only with this agent's first entry, however many
+                        // entries are added.
+                        if (!iisSetting.IISLogList.Any(m => string.Equals(m.AgentName, model.AgentName, StringComparison.OrdinalIgnoreCase)))
                         {
                             iisSetting.IsProgressAdded = true;
                             model.SettingsProgress = model.SettingsProgress + 25;
