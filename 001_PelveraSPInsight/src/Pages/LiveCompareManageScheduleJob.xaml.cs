@@ -130,6 +130,8 @@ namespace Pelvera.SPInsight.Pages
 
 		internal LiveCompareSettings liveCompareSettings;
 
+		private volatile int historyLoadGeneration;
+
 		internal Grid layoutRoot;
 
 		internal Grid scheduledJobsGrid;
@@ -286,6 +288,9 @@ namespace Pelvera.SPInsight.Pages
 						{
 							compareScheduledListView.ItemsSource = scheduleList;
 							compareScheduledListView.Items.Refresh();
+							compareScheduledListView.Visibility = Visibility.Visible;
+							loadingGrid.Visibility = Visibility.Collapsed;
+							noRecordsGrid.Visibility = Visibility.Visible;
 						}), new object[0]);
 					}
 					await Application.Current.Dispatcher.BeginInvoke(new Action(LoadSelectedHistory), new object[0]);
@@ -399,7 +404,7 @@ namespace Pelvera.SPInsight.Pages
 					scheduleItem = compareScheduledListView.SelectedItem as ScheduleListItem;
 					empty = string.Concat("Are you sure you want to remove the scheduled report '" + scheduleItem.ReportName + "' ?");
 				}
-				MessageBoxResult messageBoxResult = ((CloseAction(empty) == MessageBoxResult.No) ? MessageBoxResult.No : MessageBoxResult.Yes);
+				MessageBoxResult messageBoxResult = ((CloseAction(empty) == MessageBoxResult.Yes) ? MessageBoxResult.Yes : MessageBoxResult.No);
 				if (messageBoxResult != MessageBoxResult.No && selectedList != null && selectedList.Count > 0)
 				{
 					foreach (object item in selectedList)
@@ -600,7 +605,7 @@ namespace Pelvera.SPInsight.Pages
 			try
 			{
 				CompareHistoryCollectionModel dataModel = historyListView.SelectedItem as CompareHistoryCollectionModel;
-				if (dataModel.StartTime != "No scheduled reports found")
+				if (dataModel.StartTime != "No report history found")
 				{
 					CompareHistoryCollectionModel cmModel = historyListView.SelectedItem as CompareHistoryCollectionModel;
 					liveCompare.viewResult = new CompareViewResult(liveCompare, cmModel.TaskName, cmModel.TaskType, cmModel.JobId);
@@ -732,6 +737,7 @@ namespace Pelvera.SPInsight.Pages
 		public void LoadHistoryDetails(string selectedTaskName)
 		{
 			CompareHistoryViewModel historyViewModel = DataContext as CompareHistoryViewModel;
+			int generation = ++historyLoadGeneration;
 			Task.Run(async delegate
 			{
 				if (historyViewModel == null)
@@ -740,7 +746,8 @@ namespace Pelvera.SPInsight.Pages
 				}
 				lock (historyViewModel.syncLock)
 				{
-					historyViewModel.CompareHistoryCollectionModel.Clear();
+					if (generation == historyLoadGeneration)
+						historyViewModel.CompareHistoryCollectionModel.Clear();
 				}
 				try
 				{
@@ -748,6 +755,7 @@ namespace Pelvera.SPInsight.Pages
 					DataTable dt = taskManager.TaskHistoryTable;
 					dt.DefaultView.Sort = "StartTime desc";
 					dt = dt.DefaultView.ToTable();
+					List<CompareHistoryCollectionModel> models = new List<CompareHistoryCollectionModel>();
 					if (selectedTaskName != "" && selectedTaskName != null)
 					{
 						string filter = $"TaskName='{selectedTaskName.Replace("'", "''")}'";
@@ -792,17 +800,29 @@ namespace Pelvera.SPInsight.Pages
 										{
 											model.ViewReport = settings.ScheduleInfo.exportPath + "\\" + settings.ScheduleInfo.exportFileName;
 										}
-										historyViewModel.CompareHistoryCollectionModel.Add(model);
+										models.Add(model);
 									}
 								}
 							}
 						}
 					}
-					if (historyViewModel.CompareHistoryCollectionModel.Count == 0)
+					lock (historyViewModel.syncLock)
 					{
-						CompareHistoryCollectionModel model2 = new CompareHistoryCollectionModel();
-						model2.StartTime = "No report history found";
-						historyViewModel.CompareHistoryCollectionModel.Add(model2);
+						if (generation != historyLoadGeneration)
+						{
+							return;
+						}
+						historyViewModel.CompareHistoryCollectionModel.Clear();
+						foreach (CompareHistoryCollectionModel item in models)
+						{
+							historyViewModel.CompareHistoryCollectionModel.Add(item);
+						}
+						if (historyViewModel.CompareHistoryCollectionModel.Count == 0)
+						{
+							CompareHistoryCollectionModel model2 = new CompareHistoryCollectionModel();
+							model2.StartTime = "No report history found";
+							historyViewModel.CompareHistoryCollectionModel.Add(model2);
+						}
 					}
 					await Dispatcher.BeginInvoke(new Action(delegate
 					{
