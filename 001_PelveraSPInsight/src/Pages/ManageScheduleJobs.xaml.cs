@@ -57,6 +57,7 @@ namespace Pelvera.SPInsight.Pages
         }
 
         internal ConnectAgent connectAgent;
+        private volatile int historyLoadGeneration;
 
         /// <summary>
         /// The agent supplies the site URL and domain user that decide which jobs this page shows.
@@ -439,7 +440,7 @@ namespace Pelvera.SPInsight.Pages
             {
                 // The selected items are captured before the confirmation dialog, because the
                 // background delete loop reads this list.
-                IList taskProperties = ScheduledListView.SelectedItems;
+                IList taskProperties = ScheduledListView.SelectedItems.Cast<object>().ToList();
                 string msg = "";
                 if (taskProperties.Count == 0)
                     return;
@@ -452,13 +453,12 @@ namespace Pelvera.SPInsight.Pages
                     ScheduleTask selectedTask = ScheduledListView.SelectedItem as ScheduleTask;
                     msg = "Are you sure you want to remove the scheduled report '" + selectedTask.ReportName + "' ?";
                 }
-                // Anything other than an explicit No counts as confirmation, including a dialog
-                // closed without a choice (None).
-                if (CloseAction(msg) != System.Windows.MessageBoxResult.No)
+                // Only an explicit Yes counts as confirmation; a dialog closed without a choice
+                // (None) deletes nothing.
+                if (CloseAction(msg) == System.Windows.MessageBoxResult.Yes)
                 {
-                    // Deletion runs off the UI thread, but it still enumerates the SelectedItems
-                    // collection that belongs to the list view. The list is reloaded only after
-                    // all deletes have been attempted.
+                    // Deletion runs off the UI thread and enumerates the copy of the selection
+                    // taken above. The list is reloaded only after all deletes have been attempted.
                     Task.Run(async () =>
                     {
                         if (taskProperties != null && taskProperties.Count > 0)
@@ -695,18 +695,21 @@ namespace Pelvera.SPInsight.Pages
         {
             var Home = Application.Current.MainWindow;
             ScheduleHistoryViewModel historyViewModel = this.DataContext as ScheduleHistoryViewModel;
+            int generation = ++historyLoadGeneration;
             Task.Run(async () =>
             {
                 if (historyViewModel == null)
                     return;
-                // The clear is locked on syncRoot, but the Adds below are not locked and are not
-                // marshalled to the UI thread. The collection itself is owned by the view model.
+                // The clear, the adds and the placeholder are all done under syncRoot, and only by
+                // the most recent load. The collection itself is owned by the view model.
                 lock (historyViewModel.syncRoot)
                 {
-                    historyViewModel.HistoryCollectionModel.Clear();
+                    if (generation == historyLoadGeneration)
+                        historyViewModel.HistoryCollectionModel.Clear();
                 }
                 try
                 {
+                    List<HistoryCollectionModel> loaded = new List<HistoryCollectionModel>();
                     TaskManagerBase task = new TaskManagerBase();
                     DataTable dt = task.TaskHistoryTable;
                     DataView view = dt.DefaultView;
@@ -789,7 +792,7 @@ namespace Pelvera.SPInsight.Pages
                                             // exists; the link is that path plus the file name.
                                             if (tasks.ScheduleInfo.exportPath != "")
                                                 model.ViewReport = tasks.ScheduleInfo.exportPath + @"\" + tasks.ScheduleInfo.exportFileName;
-                                            historyViewModel.HistoryCollectionModel.Add(model);
+                                            loaded.Add(model);
 
                                         }
 
@@ -798,11 +801,20 @@ namespace Pelvera.SPInsight.Pages
                             }
                         }
                     }
-                    if (historyViewModel.HistoryCollectionModel.Count == 0)
+                    lock (historyViewModel.syncRoot)
                     {
-                        HistoryCollectionModel model = new HistoryCollectionModel();
-                        model.StartTime = "No report history found";
-                        historyViewModel.HistoryCollectionModel.Add(model);
+                        if (generation == historyLoadGeneration)
+                        {
+                            historyViewModel.HistoryCollectionModel.Clear();
+                            foreach (HistoryCollectionModel item in loaded)
+                                historyViewModel.HistoryCollectionModel.Add(item);
+                            if (historyViewModel.HistoryCollectionModel.Count == 0)
+                            {
+                                HistoryCollectionModel model = new HistoryCollectionModel();
+                                model.StartTime = "No report history found";
+                                historyViewModel.HistoryCollectionModel.Add(model);
+                            }
+                        }
                     }
 
                     await this.Dispatcher.BeginInvoke(new Action(() =>
@@ -991,7 +1003,7 @@ namespace Pelvera.SPInsight.Pages
             try
             {
                 HistoryCollectionModel selectedItem = HistorylistView.SelectedItem as HistoryCollectionModel;
-                if (selectedItem != null)
+                if (selectedItem != null && e.Key == Key.Return)
                     HistoryViewResult(selectedItem);
             }
             catch (Exception ex)
