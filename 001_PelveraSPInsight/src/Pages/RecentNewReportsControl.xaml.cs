@@ -316,9 +316,8 @@ namespace Pelvera.SPInsight.Pages
                         // report properties are read from it at the time of the click.
                         ReportProperties properties = new ReportProperties(model.TaskName, Agent.txtAgentName.Text, Agent.AgentPort, Agent.UserName);
                         home.breadCrumb.breadCrumbName.Text = model.TaskName;
-                        // The view is always opened as ReportType.Audit, whatever category this
-                        // page was built for.
-                        _ViewReport = new ViewReport(properties, Task, ReportType.Audit);
+                        // The view is opened with the category this page was built for.
+                        _ViewReport = new ViewReport(properties, Task, Type);
                         home.breadCrumb.viewReportFrame.Navigate(_ViewReport);
                     }
                     catch (Exception ex)
