@@ -150,9 +150,8 @@ namespace Pelvera.SPInsight.Pages
                                         url = HttpUtility.UrlDecode(url);
                                         empty = string.Empty;
                                         // This runs on a pool thread. A failed connection is
-                                        // reported from here and the spinner is left in place,
-                                        // because the restore step below runs only after a
-                                        // successful connect.
+                                        // reported from here, and the restore step below runs
+                                        // whether or not the connect succeeded.
                                         web = requestManager.Connect(url, ref empty, null);
                                     }
                                     catch (Exception ex4)
@@ -161,12 +160,14 @@ namespace Pelvera.SPInsight.Pages
                                         MessageBox.Show(ex4.Message, "Dockit SharePoint Manager");
                                     }
 
-                                    if (isSiteConnected)
                                     {
                                         // EnumerateWeb fills the node's children as inventory
                                         // arrives and returns nothing that is used here. The
                                         // header is restored only after it returns.
-                                        EnumerateWeb(web, IsSubSite: true, ref token, item);
+                                        if (isSiteConnected)
+                                        {
+                                            EnumerateWeb(web, IsSubSite: true, ref token, item);
+                                        }
                                         Dispatcher dispatcher = Dispatcher;
                                         Action action4 = action3 ?? (Action)delegate
                                         {
@@ -211,9 +212,9 @@ namespace Pelvera.SPInsight.Pages
                     }
                 }
 
-                // This is only true for a non-"SourceView" tree, and such a tree never starts a
-                // load. So on the refresh path results are never attached through AddNodes.
-                if (loadSubWeb != null && !tree.Name.Contains("SourceView"))
+                // This is only true when a load was started for a non-site node, and its results
+                // are then attached through AddNodes.
+                if (loadSubWeb != null)
                 {
                     item.Items.Clear();
                     Task<Dictionary<int, NodeDetails>> task = loadSubWeb;
@@ -593,9 +594,11 @@ namespace Pelvera.SPInsight.Pages
                                         MessageBox.Show(ex4.Message, "Dockit SharePoint Manager");
                                     }
 
-                                    if (isSiteConnected)
                                     {
-                                        EnumerateWeb(web, IsSubSite: true, ref token, item);
+                                        if (isSiteConnected)
+                                        {
+                                            EnumerateWeb(web, IsSubSite: true, ref token, item);
+                                        }
                                         Dispatcher dispatcher = Dispatcher;
                                         Action action4 = action3 ?? (Action)delegate
                                         {
@@ -780,6 +783,7 @@ namespace Pelvera.SPInsight.Pages
                 }
                 catch (Exception)
                 {
+                    throw;
                 }
             }
             catch (Exception ex)
