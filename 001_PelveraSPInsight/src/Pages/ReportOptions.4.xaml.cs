@@ -497,8 +497,11 @@ namespace Pelvera.SPInsight.Pages
                 }
                 else
                 {
-                    headerPanel.Children[4].Visibility = System.Windows.Visibility.Hidden;
-                    headerPanel.Children[3].Visibility = System.Windows.Visibility.Visible;
+                    if (headerPanel != null)
+                    {
+                        headerPanel.Children[4].Visibility = System.Windows.Visibility.Hidden;
+                        headerPanel.Children[3].Visibility = System.Windows.Visibility.Visible;
+                    }
                     // A single child whose header is not a StackPanel is the placeholder added by
                     // CreateTreeNode.
                     if (selectedItem != null && selectedItem.HasItems && selectedItem.Items.Count == 1)
