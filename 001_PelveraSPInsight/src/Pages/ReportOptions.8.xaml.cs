@@ -36,7 +36,7 @@ namespace Pelvera.SPInsight.Pages
         /// <summary>
         /// Checks that the entered address fits the chosen report scope and returns false, with a
         /// message shown, when it does not. Any exception not caught below is logged and the method
-        /// returns the last value of result.
+        /// returns false.
         /// </summary>
         private async Task<bool> IsValidURL()
         {
@@ -268,6 +268,7 @@ namespace Pelvera.SPInsight.Pages
             }
             catch (Exception ex)
             {
+                result = false;
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportOptions", "IsValidURL", ex.Message);
             }
 
