@@ -36,7 +36,7 @@ namespace Pelvera.SPInsight.Pages
             {
                 cyu.SelectedDateFormat = DatePickerFormat.Short;
                 DwktD.SelectedDateFormat = DatePickerFormat.Short;
-                task.Read();
+                if (task != null) task.Read();
                 // Each key is the same as its value. The save path builds the month string from
                 // item.Key. "Select All" is an ordinary entry here, so its key is also written out
                 // if it is selected.
