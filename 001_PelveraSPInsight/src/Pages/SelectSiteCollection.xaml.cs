@@ -67,6 +67,7 @@ namespace Pelvera.SPInsight.Pages
         internal Popup SwitchPopUp { get; set; }
         internal WelcomePage welcomePage;
         internal List<ConnectedUser> links = new List<ConnectedUser>();
+        int loadVersion;
         /// <summary>Cancels the connection the ConnectAgent of this page runs (set by ConnectAgent).</summary>
         internal System.Threading.CancellationTokenSource Cts;
         /// <summary>The sign-in dialog NavigateToDashBoard opens; ConnectAgent closes it once connecting starts.</summary>
@@ -413,13 +414,19 @@ namespace Pelvera.SPInsight.Pages
             var viewModel = DataContext as MainViewModel;
             if (viewModel == null) return;
 
-            // The load runs off the UI thread; only the clear is taken under
-            // viewModel._lockLoadSites, so the adds further down run outside that lock.
+            // The load runs off the UI thread; the clear and the adds are taken under
+            // viewModel._lockLoadSites, and only the latest load changes the collection.
+            int version;
+            lock (viewModel._lockLoadSites)
+            {
+                version = ++loadVersion;
+            }
             Task.Run(async () =>
             {
                 lock (viewModel._lockLoadSites)
                 {
-                    viewModel.SiteCollectionModel.Clear();
+                    if (version == loadVersion)
+                        viewModel.SiteCollectionModel.Clear();
                 }
 
                 try
@@ -548,7 +555,11 @@ namespace Pelvera.SPInsight.Pages
                                     siteCollectionModel.Color = av.Color;
 
                                     siteCollectionModel.SiteCollectionUsedQuota = qno6.ToString();
-                                    viewModel.SiteCollectionModel.Add(siteCollectionModel);
+                                    lock (viewModel._lockLoadSites)
+                                    {
+                                        if (version == loadVersion)
+                                            viewModel.SiteCollectionModel.Add(siteCollectionModel);
+                                    }
                                 }
                                 catch (Exception ex)
                                 {
@@ -618,6 +629,10 @@ namespace Pelvera.SPInsight.Pages
                         catch (Exception ex)
                         {
                             ErrorLog.ActiveErrorLogWriter.WriteToLog("SelectSiteCollection", "siteListBox_MouseDoubleClick()", ex.Message);
+                            flag = false;
+                            gridRecentlyConnected.Visibility = Visibility.Visible;
+                            stackTitle.Visibility = Visibility.Visible;
+                            userDetails.Visibility = Visibility.Collapsed;
                         }
                     }
                 }
