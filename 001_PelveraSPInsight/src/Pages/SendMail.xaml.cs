@@ -328,6 +328,9 @@ namespace Pelvera.SPInsight.Pages
                     for (i = 0; i <= namelist.Length - 1; i++)
                     {
                         DisPlayTextNameEx = string.Empty;
+                        Is_Create_Dialog = false;
+                        CurrentName = null;
+                        CurrentEmailId = null;
                         // Names are trimmed for lookup but kept untrimmed for Replace and
                         // Contains, so " bob" is matched with its space.
                         if (IsValidMailAddress(namelist[i]) == false)
@@ -339,8 +342,8 @@ namespace Pelvera.SPInsight.Pages
                             CurrentName = namelist[i];
                             CurrentEmailId  = namelist[i];
                         }
-                        // Is_Create_Dialog is never reset inside the loop, so after one name has
-                        // no match, every later name takes this branch as well.
+                        // Is_Create_Dialog is reset for each name, so only a name with no match
+                        // takes this branch.
                         if (Is_Create_Dialog)
                         {
                             if (!AddressTextBox.Text.Contains(namelist[i]))
@@ -498,10 +501,11 @@ namespace Pelvera.SPInsight.Pages
                     {
                         foreach (SearchResult obj in objSearchResultCollection)
                         {
-                            // Takes the first value of cn and mail; an entry without mail throws
-                            // here and is only logged, leaving the previous CurrentName in place.
-                            this.CurrentName = obj.Properties["cn"][0].ToString();
+                            // Takes the first value of mail and cn; an entry without mail throws
+                            // here and is only logged, leaving CurrentName unset so the name stays
+                            // unresolved.
                             this.CurrentEmailId = obj.Properties["mail"][0].ToString();
+                            this.CurrentName = obj.Properties["cn"][0].ToString();
                             break;
                         }
                     }
