@@ -435,13 +435,12 @@ namespace Pelvera.SPInsight.Pages
                 // exist; a grid with two rows keeps both.
                 if (don.RowDefinitions.Count > 2)
                 {
-                    for (int i = 0; i < don.RowDefinitions.Count; i++)
+                    for (int i = don.RowDefinitions.Count - 1; i >= 0; i--)
                     {
                         if (i != 0)
                         {
-                            // Each RemoveAt shifts the later rows down one, so the loop skips
-                            // every other row and reads the count again on each pass. With four
-                            // rows, rows 1 and 3 of the original go and rows 0 and 2 stay.
+                            // The loop runs from the last row back, so each RemoveAt leaves the
+                            // rows still to visit in place. Every row except row 0 goes.
                             don.RowDefinitions.RemoveAt(i);
                         }
                      }
