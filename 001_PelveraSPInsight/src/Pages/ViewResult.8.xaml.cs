@@ -162,7 +162,7 @@ namespace Pelvera.SPInsight.Pages
                 // Visual tree access must run on the dispatcher thread, so the whole walk is
                 // posted there. Each child is walked depth first, and an element with no visual
                 // children ends the recursion.
-                await Dispatcher.BeginInvoke(new Action(async () =>
+                await await Dispatcher.InvokeAsync(new Func<Task>(async () =>
                 {
                     for (int i = 0; i < VisualTreeHelper.GetChildrenCount(obj); i++)
                     {
