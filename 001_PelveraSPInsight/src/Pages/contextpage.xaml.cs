@@ -657,7 +657,7 @@ namespace Pelvera.SPInsight.Pages
             try
             {
                 MenuItem item = userOptions.SelectedItem as MenuItem;
-                if (item.Name.ToString() == "Logout")
+                if (item.Name.ToString() == "Logout" || item.Name.ToString() == "SignOut")
                 {
                     if (_parentPage.breadCrumbList.Count >= 1)
                     {
