@@ -174,11 +174,11 @@ namespace Pelvera.SPInsight.UserControls
                     string activityFilePath = "";
 
                     // Each id in the comma separated JobId is matched in turn, and each matching
-                    // file is loaded into the same document. activityFilePath keeps its last match
-                    // across ids, so an id with no file of its own loads the previous id's file
-                    // again.
+                    // file is appended to the same document. activityFilePath is cleared for each
+                    // id, so an id with no file of its own adds nothing.
                     foreach (string jobId in jobIdSplits)
                     {
+                        activityFilePath = "";
                         foreach (string filePath in allfiles)
                         {
                             try
@@ -212,7 +212,7 @@ namespace Pelvera.SPInsight.UserControls
                         // loaded when no file name matched the job id.
                         if (File.Exists(activityFileName))
                         {
-                            TextRange range = new TextRange(ActivityLog.Document.ContentStart, ActivityLog.Document.ContentEnd);
+                            TextRange range = new TextRange(ActivityLog.Document.ContentEnd, ActivityLog.Document.ContentEnd);
                             FileStream fStream = new FileStream(activityFileName, FileMode.OpenOrCreate);
                             range.Load(fStream, DataFormats.Text);
                             fStream.Close();
