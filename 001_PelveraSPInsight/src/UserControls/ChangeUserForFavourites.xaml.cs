@@ -300,11 +300,22 @@ namespace Pelvera.SPInsight.UserControls
         private void ComboBox_SelectionChanged(object sender, SelectionChangedEventArgs e)
         {
 
-            // Choosing any listed profile puts a placeholder in the password box. The Tag marks
+            // Choosing a stored profile puts a placeholder in the password box. The Tag marks
             // that the stored password should be used instead of the text.
-            PasswordTextBox.Password = "Stored Credential";
-            PasswordTextBox.Tag = "STORED_PROFILE_PASSWORD";
+            string selected = ProfilesComboBox.SelectedItem as string;
+            if (selected != null && ProfileManagerBase.IsProfileExists(selected))
+            {
+                PasswordTextBox.Password = "Stored Credential";
+                PasswordTextBox.Tag = "STORED_PROFILE_PASSWORD";
+            }
+            else
+            {
+                PasswordTextBox.Password = "";
+                PasswordTextBox.Tag = "";
+            }
         }
+
+        private ICredentials _credentials;
 
         public ICredentials Credentials
         {
@@ -341,9 +352,8 @@ namespace Pelvera.SPInsight.UserControls
             }
             set
             {
-                // The setter assigns the property to itself, so any call recurses until the stack
-                // overflows.
-                Credentials = value;
+                // The setter keeps the value in a backing field.
+                _credentials = value;
             }
         }
 
