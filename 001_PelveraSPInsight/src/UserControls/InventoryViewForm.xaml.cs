@@ -124,7 +124,7 @@ namespace Pelvera.SPInsight.UserControls
                             Collection.Clear();
                             // _list holds rows for every setting loaded so far, so it is filtered
                             // again by this setting's job id to keep only its own lists.
-                            var data = _list.Where(list => list.JobId == setting.UniqueId);
+                            var data = _list.Where(list => list.JobId == setting.UniqueId).ToList();
                             if (data.Count() > 0)
                             {
                                 foreach (var result in data)
@@ -205,6 +205,7 @@ namespace Pelvera.SPInsight.UserControls
         {
             // The load runs off the UI thread so the busy indicator can be drawn. Every control
             // access inside goes back through the Dispatcher.
+            this.Loaded -= UserControl_Loaded;
             Task.Run(async () =>
         {
             try
@@ -228,6 +229,8 @@ namespace Pelvera.SPInsight.UserControls
                             db = new SharePointContext(connection.GetConnectionString());
                             inventoryTreeViewUserControl = new InventoryViewerTreeView(this);
                             treeViewGrid.Children.Insert(0, inventoryTreeViewUserControl);
+                            Collection = new ObservableCollection<TreeViewItemData>();
+                            inventoryTreeViewUserControl.treeView.ItemsSource = Collection;
                             // If the selected tab is not a SnapShotViewModel, currentUIMode is
                             // null and the next property access throws. The catch below then
                             // restores the view.
