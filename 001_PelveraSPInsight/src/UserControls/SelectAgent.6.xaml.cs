@@ -278,10 +278,10 @@ namespace Pelvera.SPInsight.UserControls
                         try
                         {
                             Binding server = new Binding();
-                            // Find is given the Id of the agent matching this name and port; when
-                            // none matches, FirstOrDefault yields 0, Find then returns null and
-                            // the next line throws, which the inner catch only logs.
-                            var mainForm = context.ProvisionFarms.Find(context.ProvisionAgents.Where(m => m.ServerName == provisionAgent.AgentName && m.Port == provisionAgent.Port).Select(m => m.Id).FirstOrDefault());
+                            // The farm owning an agent with this name and port is looked up; when
+                            // none matches, FirstOrDefault returns null and the next line throws,
+                            // which the inner catch only logs.
+                            var mainForm = context.ProvisionFarms.Where(f => f.ProvisionAgents.Any(m => m.ServerName == provisionAgent.AgentName && m.Port == provisionAgent.Port)).FirstOrDefault();
                             var webAppList = mainForm.ProvisionWebApplications.Where(m => m.Farm == mainForm);
                             foreach (var i in webAppList)
                             {
