@@ -56,9 +56,8 @@ namespace Pelvera.SPInsight.UserControls
                             string agentName = provisionAgent.AgentName;
                             string port = provisionAgent.Port;
                             var binding = new Binding();
-                            // A failure while building the proxy or calling it is caught below and
-                            // marks the agent "Not Connected"; a plain false result changes
-                            // neither the status text nor the brush.
+                            // A failure while building the proxy or calling it, or a false result,
+                            // is caught below and marks the agent "Not Connected".
                             var result = binding.CreateProxy(agentName, port).IsAgentAvailable();
                             if (result)
                             {
@@ -66,10 +65,13 @@ namespace Pelvera.SPInsight.UserControls
                                 // dispatcher, unlike the icon and brush below.
                                 provisionAgent.AgentStatus = "Connected";
                             }
+                            else
+                            {
+                                throw new InvalidOperationException("The agent is not available.");
+                            }
 
                             // The icon and brush are set on the UI thread, and the connected brush
-                            // is applied whenever no exception was thrown, even when the
-                            // availability check returned false.
+                            // is applied only when the availability check returned true.
                             await this.Dispatcher.BeginInvoke(new Action(() =>
                             {
                                 provisionAgent.AgentIconSource = "/DockitSPMgr;Component/Images/alliance_work_16_h.png";
@@ -142,9 +144,8 @@ namespace Pelvera.SPInsight.UserControls
                 if (instance != null)
                 {
                     MessageBoxResult dialogResult = this.CloseAction($"Are you sure you want to remove the App Database '{instance.SourceSQL.DatabaseName}' from SQL Server ?" + " You will not be able to use Dockit SharePoint Manager to run your reports.", 160);
-                    // Every result other than No, including a dialog that was closed without a
-                    // choice, goes ahead with the removal.
-                    if (dialogResult != MessageBoxResult.No)
+                    // Only Yes goes ahead with the removal; a dialog closed without a choice does not.
+                    if (dialogResult == MessageBoxResult.Yes)
                     {
                         this.removeAppDatabase.Visibility = Visibility.Collapsed;
 
@@ -227,7 +228,7 @@ namespace Pelvera.SPInsight.UserControls
                 // Unlike the other handlers, this reads the content directly with no dispatcher
                 // call and no null check; a null favourite throws here and is only logged.
                 favourite = item.Content as ContextInfo;
-                if (this.CloseAction($"Are you sure you want to remove the site collection '{favourite.webTitle}' from Favorites section?", 130) != MessageBoxResult.No)
+                if (this.CloseAction($"Are you sure you want to remove the site collection '{favourite.webTitle}' from Favorites section?", 130) == MessageBoxResult.Yes)
                 {
                     DBConnectionString dbConnection = new DBConnectionString();
                     string connectionString = dbConnection.GetConnectionString();
