@@ -283,11 +283,11 @@ namespace Pelvera.SPInsight.UserControls
                     if (_sqlserverSettings == null)
                         _sqlserverSettings = new ObservableCollection<SQLSettingsViewModel>();
                     // The list holds one entry per configured server. If it already has entries,
-                    // the entry with the configured server name is updated in place instead of
-                    // adding a duplicate.
+                    // the entry with the configured server name, or else the first entry, is
+                    // updated in place instead of adding a duplicate.
                     if (_sqlserverSettings.Count > 0)
                     {
-                        var y = _sqlserverSettings.Where(m => m.ServerName == Settings.SourceSQL.ServerName).FirstOrDefault();
+                        var y = _sqlserverSettings.Where(m => m.ServerName == Settings.SourceSQL.ServerName).FirstOrDefault() ?? _sqlserverSettings.First();
                         string authentication = Settings.SourceSQL.AuthenticationMode;
                         string servername = Settings.SourceSQL.ServerName;
                         string dataBaseName = Settings.SourceSQL.DatabaseName;
