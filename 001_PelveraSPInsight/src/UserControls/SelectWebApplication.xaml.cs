@@ -37,6 +37,7 @@ namespace Pelvera.SPInsight.UserControls
         internal AgentViewModel SelectedAgentModel;
         internal CollectionViewSource webApplicationViewSource = new CollectionViewSource();
         internal System.Windows.Controls.Primitives.Popup myPopup = new System.Windows.Controls.Primitives.Popup();
+        private int loadVersion;
         #endregion
         #region Constructor
         public SelectWebApplication()
@@ -131,6 +132,7 @@ namespace Pelvera.SPInsight.UserControls
         internal void CallWebApplications(AgentViewModel SelectedAgentModel)
         {
             WebApplicationViewModel webApplicationViewModel = null;
+            int version = ++loadVersion;
             // The task is not awaited; callers return at once and any failure is only logged.
             var task = Task.Run(async () =>
             {
@@ -144,10 +146,16 @@ namespace Pelvera.SPInsight.UserControls
                     {
                         // Clearing takes the view model's fid lock so it does not overlap other
                         // code that locks the same object while changing this collection.
-                        lock (webApplicationViewModel.fid)
+                        Dispatcher.Invoke(new System.Action(() =>
                         {
-                            webApplicationViewModel.WebApplicationModel.Clear();
-                        }
+                            if (version == loadVersion)
+                            {
+                                lock (webApplicationViewModel.fid)
+                                {
+                                    webApplicationViewModel.WebApplicationModel.Clear();
+                                }
+                            }
+                        }));
 
                         // With no agent, the list is left empty after the clear above rather than
                         // keeping the previous farm's rows.
@@ -181,7 +189,16 @@ namespace Pelvera.SPInsight.UserControls
                                         webApplicationModel.Color = SelectedAgentModel.Color;
                                         webApplicationModel.WebApplicationId = wa.Id;
                                         webApplicationModel.WebApplicationUniqueId = wa.UniqueId;
-                                        webApplicationViewModel.WebApplicationModel.Add(webApplicationModel);
+                                        Dispatcher.Invoke(new System.Action(() =>
+                                        {
+                                            if (version == loadVersion)
+                                            {
+                                                lock (webApplicationViewModel.fid)
+                                                {
+                                                    webApplicationViewModel.WebApplicationModel.Add(webApplicationModel);
+                                                }
+                                            }
+                                        }));
                                     }
                                     catch (Exception ex)
                                     {
