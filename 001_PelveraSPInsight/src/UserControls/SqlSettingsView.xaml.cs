@@ -318,6 +318,9 @@ namespace Pelvera.SPInsight.UserControls
                         authentication = authenticationMode.Content.ToString();
                     }));
 
+                    // Set once the rename is sent, so only a failed rename stops the save; a
+                    // failure to reach the previous database still lets new settings be saved.
+                    bool renaming = false;
                     try
                     {
                         // The database is renamed before the configuration is saved
@@ -336,6 +339,7 @@ namespace Pelvera.SPInsight.UserControls
                                     // after trimming, so "Sales " and "Sales" count as the same.
                                     if (previousDatabase.Trim() != dataBaseName.Trim())
                                     {
+                                        renaming = true;
                                         using (var sqlCon = new SqlConnection(connectionString))
                                         {
                                             await sqlCon.OpenAsync();
@@ -365,6 +369,16 @@ namespace Pelvera.SPInsight.UserControls
                     catch (Exception ex)
                     {
                         ErrorLog.ActiveErrorLogWriter.WriteToLog("SqlSettingsView", "SaveSQLSettings()", ex.Message);
+                        if (renaming)
+                        {
+                            this.Dispatcher.BeginInvoke(new Action(() =>
+                            {
+                                sqlSetMsgP.Visibility = Visibility.Visible;
+                                txtsqsetMsg.Text = ex.Message;
+                                progressPanel.Visibility = Visibility.Hidden;
+                            }));
+                            return;
+                        }
                     }
 
                     //Reload Configration to get updated previous DB name.
@@ -392,7 +406,7 @@ namespace Pelvera.SPInsight.UserControls
                     else
                     {
                         // Read directly from the PasswordBox, not trimmed like the other fields.
-                        originalPassword = btPassword.Password;
+                        originalPassword = this.Dispatcher.Invoke(() => btPassword.Password);
                     }
 
                     // Settings are only saved when a connection to master on the given server
@@ -1020,11 +1034,12 @@ namespace Pelvera.SPInsight.UserControls
         private void CloseSettingsWindow()
         {
             progressPanel.Visibility = Visibility.Hidden;
-            if (settingsWindow.sqlServerDetails != null)
+            if (settingsWindow != null && settingsWindow.sqlServerDetails != null)
             {
                 settingsWindow.sqlServerDetails.sqlServerDetailsExpander.IsExpanded = true;
             }
-            settingsWindow.Close();
+            if (settingsWindow != null)
+                settingsWindow.Close();
         }
     }
 }
