@@ -35,9 +35,9 @@ namespace  Pelvera.SPInsight.UserControls
                 // Works from the numeric value of the type, not its name. The case numbers below
                 // have gaps, such as 11, 25 and 27, so a type with one of those values shows
                 // nothing.
-                int listIndex = (int)list[0].Type;
                 try
                 {
+                    int listIndex = (int)list[0].Type;
                     switch (listIndex)
                     {
                         
@@ -884,12 +884,14 @@ namespace  Pelvera.SPInsight.UserControls
                                             // second are shown but never compared.
                                             if (list.Count > 1 && list[1] == compDetail && compDetail.differences != null)
                                             {
+                                                listItemValue1 = "";
+                                                listItemValue2 = "";
                                                 if (xmlNavigator.SelectSingleNode("//" + results[j]) != null)
                                                 {
                                                     // listItemValue1 and listItemValue2 are declared
-                                                    // outside the loops and never cleared. A column
-                                                    // missing from one XML therefore keeps the value
-                                                    // found for an earlier column.
+                                                    // outside the loops and cleared for each column.
+                                                    // A column missing from one XML therefore leaves
+                                                    // that value empty.
                                                     listItemValue1 = xmlNavigator.GetValue("//" + results[j]);
                                                 }
                                                 if (navigator.SelectSingleNode("//" + results[j]) != null)
