@@ -295,10 +295,10 @@ namespace Pelvera.SPInsight.UserControls
                     {
                         using (SharePointContext ctx = new SharePointContext(new DBConnectionString().GetConnectionString()))
                         {
-                            // Finds the farm by the Id of the first agent whose server name and
-                            // port both match; when none matches, FirstOrDefault yields the
-                            // default Id, Find returns null and nothing is deleted.
-                            ProvisionFarm mainForm = ctx.ProvisionFarms.Find(ctx.ProvisionAgents.Where(m => m.ServerName == provisionAgent.AgentName && m.Port == provisionAgent.Port).Select(m => m.Id).FirstOrDefault());
+                            // Finds the first farm that holds an agent whose server name and
+                            // port both match; when none matches, FirstOrDefault returns null
+                            // and nothing is deleted.
+                            ProvisionFarm mainForm = ctx.ProvisionFarms.Where(f => f.ProvisionAgents.Any(m => m.ServerName == provisionAgent.AgentName && m.Port == provisionAgent.Port)).FirstOrDefault();
 
                             if (mainForm != null)
                             {
