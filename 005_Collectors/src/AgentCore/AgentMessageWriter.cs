@@ -316,14 +316,16 @@ namespace AgentCore
             {
                 if (web != null)
                 {
-                    // The date is printed with the current culture and read back with the site's
-                    // locale, treated as UTC; when both cultures share a date order the value is
-                    // unchanged, and otherwise day and month can swap or the parse fails.
+                    // The date is printed and read back with the site's locale, treated as UTC;
+                    // if the parse fails the original value is kept.
                     CultureInfo culture = new CultureInfo(web.Locale.LCID, false);
-                    if (!DateTime.TryParse(value.ToString(), culture,
+                    DateTime parsed;
+                    if (!DateTime.TryParse(value.ToString(culture), culture,
                             System.Globalization.DateTimeStyles.AdjustToUniversal |
-                            System.Globalization.DateTimeStyles.AssumeUniversal, out value))
+                            System.Globalization.DateTimeStyles.AssumeUniversal, out parsed))
                         isDiffFromSite = true;
+                    else
+                        value = parsed;
                 }
                 // This attribute has to come before the value, because attributes cannot follow
                 // element content.
@@ -476,20 +478,19 @@ namespace AgentCore
             _messageWriter.WriteStartElement(name);
             try
             {
-                if (value != null && value.Count > 0)
-                {
-                    foreach (SPGroup group in value)
-                    {
-                        WriteSPGroup("Group", group);
-                    }
-                }
-                // Attributes come after the child groups here, so a non-empty collection with
-                // attributes throws, and the error is only logged.
+                // Attributes come before the child groups, since content closes the start tag.
                 if (attributes != null)
                 {
                     foreach (string key in attributes.Keys)
                     {
                         _messageWriter.WriteAttributeString(key, attributes[key]);
+                    }
+                }
+                if (value != null && value.Count > 0)
+                {
+                    foreach (SPGroup group in value)
+                    {
+                        WriteSPGroup("Group", group);
                     }
                 }
             }
