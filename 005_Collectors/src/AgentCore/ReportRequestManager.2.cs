@@ -492,16 +492,17 @@ namespace AgentCore
                                 ErrorLogHost.ErrorLogger.GetForExecution().Log("DataCollectorFactory", "CreateDataCollector", "Data Collection for List level is started.");
                                 messageObj.siteUrl = nav.SelectSingleNode("//Job/@SiteURL").Value;
                                 messageObj.jobType = nav.SelectSingleNode("//JobType").Value;
-                                if (nav.SelectSingleNode("//Job/@WebId").Value != null && nav.SelectSingleNode("//Job/@WebId").Value != "")
+                                if (nav.SelectSingleNode("//Job/@WebId") != null && nav.SelectSingleNode("//Job/@WebId").Value != "")
                                 {
                                     messageObj.webId = new Guid(nav.SelectSingleNode("//Job/@WebId").Value);
                                 }                           
-                                if (nav.SelectSingleNode("//Job/@ListId").Value != null && nav.SelectSingleNode("//Job/@ListId").Value != "")
+                                if (nav.SelectSingleNode("//Job/@ListId") != null && nav.SelectSingleNode("//Job/@ListId").Value != "")
                                 {
                                     messageObj.currentListId = new Guid(nav.SelectSingleNode("//Job/@ListId").Value);
                                 }
-                                messageObj.userId = nav.SelectSingleNode("//Job/@UserId").Value;                           
-                                if (nav.SelectSingleNode("//Job/@isSource").Value != null && nav.SelectSingleNode("//Job/@isSource").Value != "")
+                                if (nav.SelectSingleNode("//Job/@UserId") != null)
+                                    messageObj.userId = nav.SelectSingleNode("//Job/@UserId").Value;
+                                if (nav.SelectSingleNode("//Job/@isSource") != null && nav.SelectSingleNode("//Job/@isSource").Value != "")
                                     messageObj.isSource = Convert.ToBoolean(nav.SelectSingleNode("//Job/@isSource").Value);
 
                                 string listLogPath = Path.Combine(Global.LogFilePath, "ActivityLog");
