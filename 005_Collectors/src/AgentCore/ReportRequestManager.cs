@@ -115,8 +115,8 @@ namespace AgentCore
                         user = web.AllUsers.GetByID(Convert.ToInt32(userId));
                     }
                 }
-                SPSite currentSite = new SPSite(siteUrl, user.UserToken);
-                SPWeb currentWeb = currentSite.OpenWeb();
+                using (SPSite currentSite = new SPSite(siteUrl, user.UserToken))
+                using (SPWeb currentWeb = currentSite.OpenWeb())
                 if (taskName == "Get-List")
                 {
                     SPList list = currentWeb.Lists[currentListId];
@@ -143,6 +143,7 @@ namespace AgentCore
                     foreach (SPWeb subWeb in web.Webs)
                     {
                         GetSubWebsCount(subWeb);
+                        subWeb.Dispose();
                     }
                 }
 
