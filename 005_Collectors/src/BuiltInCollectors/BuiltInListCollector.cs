@@ -23,6 +23,7 @@ namespace BuiltInCollectors
         protected override bool OnCollect()
         {
             bool collectedInfo = false;
+            Microsoft.SharePoint.SPWeb web = null;
             try
             {
                 // Same third-per-step weighting as the site collector, reported in two steps.
@@ -40,7 +41,7 @@ namespace BuiltInCollectors
                 }
 
                 _spSite = new Microsoft.SharePoint.SPSite(options.SiteUrl, _spUser.UserToken);
-                Microsoft.SharePoint.SPWeb web = _spSite.OpenWeb();
+                web = _spSite.OpenWeb();
 
                 // Reassigned again before the loop; both set the root web id.
                 options.WebId = web.ID;
@@ -67,6 +68,8 @@ namespace BuiltInCollectors
             }
             finally
             {
+                if (web != null) web.Dispose();
+                if (_spSite != null) _spSite.Dispose();
                 //Note: Close the documentWriter to make sure partial data are not written onto the file
                 documentWriter.WriteStartElement("Data");
                 yVY51.XmlHelper.WriteElement<string>(documentWriter, "Scope", "Completed");
@@ -106,6 +109,7 @@ namespace BuiltInCollectors
                     {
                         collectedInfo = GetLists(spWeb.Webs);
                     }
+                    spWeb.Dispose();
                 }
             }
             catch (Exception exc)
