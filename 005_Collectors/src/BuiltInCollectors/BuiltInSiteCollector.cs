@@ -22,6 +22,7 @@ namespace BuiltInCollectors
         protected override bool OnCollect()
         {
             bool collectedInfo = false;
+            Microsoft.SharePoint.SPWeb web = null;
             try
             {
                 // Progress weight split in thirds; only two status updates are sent, so at most
@@ -48,7 +49,7 @@ namespace BuiltInCollectors
 
                 SendProcessStatus("Collecting Web Details...", "0", contributedWeightage.ToString(), options.JobId); contributedWeightage = contributedWeightage + perWebContribution;
 
-                Microsoft.SharePoint.SPWeb web = _spSite.OpenWeb();
+                web = _spSite.OpenWeb();
                 options.WebId = web.ID;
                 // For scope "Webs" the root web itself is skipped and only its subwebs are
                 // collected.
@@ -78,6 +79,15 @@ namespace BuiltInCollectors
 
                 // Rewinds the shared buffer so the consumer reads the XML from the start.
                 ActivityBuffer.MessageStream.Position = 0;
+
+                if (web != null)
+                {
+                    web.Dispose();
+                }
+                if (_spSite != null)
+                {
+                    _spSite.Dispose();
+                }
             }
 
             return collectedInfo;
@@ -95,14 +105,21 @@ namespace BuiltInCollectors
                 WebDataCollector webCollector;
                 foreach (Microsoft.SharePoint.SPWeb spWeb in spWebCollection)
                 {
-                    options.WebId = spWeb.ID;
-                    webCollector = new WebDataCollector(options);
-                    collectedInfo = webCollector.CollectData();
-
-                    if (spWeb.Webs.Count > 0)
+                    try
                     {
-                        // Result of the deepest subtree replaces the result of the current web.
-                        collectedInfo = GetWeb(spWeb.Webs);
+                        options.WebId = spWeb.ID;
+                        webCollector = new WebDataCollector(options);
+                        collectedInfo = webCollector.CollectData();
+
+                        if (spWeb.Webs.Count > 0)
+                        {
+                            // Result of the deepest subtree replaces the result of the current web.
+                            collectedInfo = GetWeb(spWeb.Webs);
+                        }
+                    }
+                    finally
+                    {
+                        spWeb.Dispose();
                     }
                 }
             }
