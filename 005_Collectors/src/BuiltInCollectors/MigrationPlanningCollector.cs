@@ -18,6 +18,7 @@ namespace BuiltInCollectors
 
         protected override bool OnCollect()
         {
+            bool completionSent = false;
             try
             {
                 string strReportName = Manager.ReportName;
@@ -50,15 +51,22 @@ namespace BuiltInCollectors
                         break;
                 }
 
-                // Inside the try, so an exception from a report skips the completion XML and is
-                // swallowed; OnCollect returns true either way.
+                // If a report throws, the exception is logged, the completion XML is still sent
+                // (once) and OnCollect returns false.
+                completionSent = true;
                 CreateXMLForClient();
             }
-            catch (Exception)
+            catch (Exception Exp)
             {
+                LogManager.GetLoggingService().OnExceptionLog("MigrationPlanningCollector", "OnCollect()", new string[] { Exp.Message });
+                if (!completionSent)
+                {
+                    CreateXMLForClient();
+                }
+                return false;
             }
 
-            // Always true, so callers cannot tell success from failure here.
+            // True only when every step above completed without an exception.
             return true;
         }
 
