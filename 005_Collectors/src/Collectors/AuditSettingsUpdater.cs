@@ -189,7 +189,7 @@ namespace Collectors
                 SPSite spSite = new SPSite(_manager.AuditUrls.FirstOrDefault());
                 SPAudit sPAudit = spSite.Audit;
                 string auditFlagsString = string.Empty;
-                double intFlags = Convert.ToDouble(sPAudit.AuditFlags);
+                double intFlags = Convert.ToDouble(unchecked((uint)sPAudit.AuditFlags));
                 auditFlagsString = GetAuditingFlagsString(intFlags);
                 PublishAuditSettings(spSite, auditFlagsString);
             }
