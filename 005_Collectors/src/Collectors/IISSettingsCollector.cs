@@ -105,10 +105,12 @@ namespace Collectors
                         string filename = mIS.objClientMessage.WriteToMSMQMessageToFile();
                         mIS.objClientMessage.Dispose();
 
-                        FileStream fs = new FileStream(filename, FileMode.Open);
-                        if (activityLogger != null)
+                        using (FileStream fs = new FileStream(filename, FileMode.Open))
                         {
-                            activityLogger.OnActivityLog(fs);
+                            if (activityLogger != null)
+                            {
+                                activityLogger.OnActivityLog(fs);
+                            }
                         }
                     }
                 }
