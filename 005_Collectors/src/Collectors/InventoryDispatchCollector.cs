@@ -16,6 +16,7 @@ namespace Collectors
 
         protected override bool OnCollect()
         {
+            bool completionSent = false;
             try
             {
                 string reportName = this.Manager.ReportName;
@@ -53,14 +54,28 @@ namespace Collectors
                         }
                         break;
                 }
-                // Runs after the switch, whether or not a report ran. Any exception from a report
-                // skips it.
+                // Runs after the switch, whether or not a report ran. If a report throws, it runs
+                // from the catch block instead.
+                completionSent = true;
                 CreateXMLForClient();
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                ErrorLogHost.ErrorLogger.GetInstance().WriteErrorLog("InventoryDispatchCollector", "OnCollect()", new string[] { ex.Message });
+                if (!completionSent)
+                {
+                    completionSent = true;
+                    try
+                    {
+                        CreateXMLForClient();
+                    }
+                    catch (Exception)
+                    {
+                    }
+                }
+                return false;
             }
-            // Always returns true; exceptions are swallowed.
+            // Returns true when collection completed; exceptions are logged and return false.
             return true;
         }
 
