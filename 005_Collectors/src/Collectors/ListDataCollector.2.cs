@@ -1013,7 +1013,7 @@ namespace Collectors
                         Infrastructure.XmlElementWriter.WriteElement<Guid>(this.xmlWriter, "ID", view.ID);
                         Infrastructure.XmlElementWriter.WriteElement<string>(this.xmlWriter, "Title", view.Title);
                     if (view.Aggregations != null)
-                        Infrastructure.XmlElementWriter.WriteElement<string>(this.xmlWriter, "ColumnsUsedInThisView", Enumerable.Count(view.Aggregations).ToString());
+                        Infrastructure.XmlElementWriter.WriteElement<string>(this.xmlWriter, "ColumnsUsedInThisView", CountMarkupElements(view.Aggregations).ToString());
                     else
                         Infrastructure.XmlElementWriter.WriteElement<string>(this.xmlWriter, "ColumnsUsedInThisView", string.Empty);
 
@@ -1023,7 +1023,7 @@ namespace Collectors
                     Infrastructure.XmlElementWriter.WriteElement<bool>(this.xmlWriter, "DefaultViewForContentType", view.DefaultViewForContentType);
                     Infrastructure.XmlElementWriter.WriteElement<bool>(this.xmlWriter, "IsViewModifiedInHTMLEditor", view.EditorModified);
                     if (view.Formats != null)
-                        Infrastructure.XmlElementWriter.WriteElement<string>(this.xmlWriter, "FormatsCount", Enumerable.Count(view.Formats).ToString());
+                        Infrastructure.XmlElementWriter.WriteElement<string>(this.xmlWriter, "FormatsCount", CountMarkupElements(view.Formats).ToString());
                     else
                         Infrastructure.XmlElementWriter.WriteElement<string>(this.xmlWriter, "FormatsCount", string.Empty);
                     Infrastructure.XmlElementWriter.WriteElement<bool>(this.xmlWriter, "Hidden", view.Hidden);
@@ -1083,6 +1083,25 @@ namespace Collectors
             return true;
         }
 
+        /// <summary>
+        /// Counts the top-level elements in a markup fragment.
+        /// </summary>
+        private static int CountMarkupElements(string markup)
+        {
+            XmlDocument doc = new XmlDocument();
+            doc.XmlResolver = null;
+            doc.LoadXml("<Root>" + markup + "</Root>");
+            int count = 0;
+            foreach (XmlNode node in doc.DocumentElement.ChildNodes)
+            {
+                if (node.NodeType == XmlNodeType.Element)
+                {
+                    count++;
+                }
+            }
+            return count;
+        }
+
         /// <param name="workflowAssociations">SharePoint Workflow Association Collections</param>
         private bool CollectWorkflowAssociations(SPWorkflowAssociationCollection workflowAssociations)
         {
@@ -1118,7 +1137,15 @@ namespace Collectors
                         Infrastructure.XmlElementWriter.WriteElement<bool>(this.xmlWriter, "AllowManualStart", workflowAssociation.AllowManual);
                         // The Author element is written only when the lookup returns a user, so it
                         // may be missing from some Workflow elements.
-                        SPUser spUser = spThisWeb.Users.GetByID(workflowAssociation.Author);
+                        SPUser spUser = null;
+                        try
+                        {
+                            spUser = spThisWeb.SiteUsers.GetByID(workflowAssociation.Author);
+                        }
+                        catch (SPException)
+                        {
+                            spUser = null;
+                        }
                         if (spUser != null)
                         {
                             Infrastructure.XmlElementWriter.WriteElement<string>(this.xmlWriter, "Author", spUser.LoginName);
