@@ -888,6 +888,22 @@ namespace Collectors
             return value.Replace("\\", "\\5c").Replace("*", "\\2a").Replace("(", "\\28").Replace(")", "\\29").Replace("\0", "\\00");
         }
 
+        private static int CountTopLevelElements(string markup)
+        {
+            int count = 0;
+            XmlReaderSettings settings = new XmlReaderSettings();
+            settings.ConformanceLevel = ConformanceLevel.Fragment;
+            using (XmlReader reader = XmlReader.Create(new System.IO.StringReader(markup), settings))
+            {
+                while (reader.Read())
+                {
+                    if (reader.NodeType == XmlNodeType.Element && reader.Depth == 0)
+                        count++;
+                }
+            }
+            return count;
+        }
+
         /// <summary>
         /// Writes one RoleDefinition element. IsForUser selects the User block, which needs spUser
         /// to be non-null, or the Group block, which accepts a null spUser and then writes an empty
@@ -1267,18 +1283,18 @@ namespace Collectors
                         this.XmlWriter2.WriteElement<string>("Title", view.Title);
                         // The counts of Aggregations, Formats and Joins are written as text, and
                         // null values are written as empty strings rather than 0.
-                        this.XmlWriter2.WriteElement<string>("ColumnsUsedInThisView", view.Aggregations == null ? string.Empty : view.Aggregations.Count().ToString());
+                        this.XmlWriter2.WriteElement<string>("ColumnsUsedInThisView", view.Aggregations == null ? string.Empty : CountTopLevelElements(view.Aggregations).ToString());
                         this.XmlWriter2.WriteElement<string>("BaseViewID", view.BaseViewID);
                         this.XmlWriter2.WriteElement<SPContentTypeId>("ContentTypeId", view.ContentTypeId);
                         this.XmlWriter2.WriteElement<bool>("DefaultView", view.DefaultView);
                         this.XmlWriter2.WriteElement<bool>("DefaultViewForContentType", view.DefaultViewForContentType);
                         this.XmlWriter2.WriteElement<bool>("IsViewModifiedInHTMLEditor", view.EditorModified);
-                        this.XmlWriter2.WriteElement<string>("FormatsCount", view.Formats == null ? string.Empty : view.Formats.Count().ToString());
+                        this.XmlWriter2.WriteElement<string>("FormatsCount", view.Formats == null ? string.Empty : CountTopLevelElements(view.Formats).ToString());
                         this.XmlWriter2.WriteElement<bool>("Hidden", view.Hidden);
                         this.XmlWriter2.WriteElement<string>("ImageUrl", view.ImageUrl);
                         this.XmlWriter2.WriteElement<bool>("IncludeRootFolder", view.IncludeRootFolder);
                         this.XmlWriter2.WriteElement<string>("InlineEditModeEnabled", view.InlineEdit);
-                        this.XmlWriter2.WriteElement<string>("JoinsCount", view.Joins == null ? string.Empty : view.Joins.Count().ToString());
+                        this.XmlWriter2.WriteElement<string>("JoinsCount", view.Joins == null ? string.Empty : CountTopLevelElements(view.Joins).ToString());
                         this.XmlWriter2.WriteElement<string>("DocumentLevelInView", view.Level.ToString());
                         this.XmlWriter2.WriteElement<string>("Method", view.Method);
                         this.XmlWriter2.WriteElement<bool>("MobileDefaultView", view.MobileDefaultView);
@@ -1367,9 +1383,16 @@ namespace Collectors
                         this.XmlWriter2.WriteStartElement("Workflow");
                         this.XmlWriter2.WriteElement<bool>("AllowAsyncManualStart", spWorkflowAssociation.AllowAsyncManualStart);
                         this.XmlWriter2.WriteElement<bool>("AllowManualStart", spWorkflowAssociation.AllowManual);
-                        // The author ID is resolved against the web's Users. The Author element is
-                        // written only when a user is returned.
-                        SPUser user = spWeb.Users.GetByID(spWorkflowAssociation.Author);
+                        // The author ID is resolved against the site collection's users. The Author
+                        // element is written only when a user is found.
+                        SPUser user = null;
+                        try
+                        {
+                            user = spWeb.SiteUsers.GetByID(spWorkflowAssociation.Author);
+                        }
+                        catch (SPException)
+                        {
+                        }
                         if (user != null)
                             this.XmlWriter2.WriteElement<string>("Author", user.LoginName);
                         this.XmlWriter2.WriteElement<int>("AutoCleanupDays", spWorkflowAssociation.AutoCleanupDays);
