@@ -80,6 +80,7 @@ namespace Collectors
                             SPListItemCollection ListItemCollection = List.GetItems(query);
                             foreach (SPListItem UserEditListItem in ListItemCollection)
                             {
+                                int openElements = 0;
                                 try
                                 {
                                     // Computed before this item's counter is incremented, so it
@@ -120,6 +121,7 @@ namespace Collectors
                                         }
                                     }
                                     XmlWriter2.WriteStartElement("ListItemMetaData");
+                                    openElements++;
                                     XmlWriterHelper.WriteElement(XmlWriter2, "jobId", this.Manager.CurrentJobId);
                                     XmlWriterHelper.WriteElement(XmlWriter2, "WebUrl", spWeb.Url);
                                     XmlWriterHelper.WriteElement(XmlWriter2, "WebTitle", spWeb.Title);
@@ -151,7 +153,9 @@ namespace Collectors
                                         XmlWriterHelper.WriteElement(XmlWriter2, "CheckSum", md5);
                                     }
                                     XmlWriter2.WriteStartElement("MetaDatas");
+                                    openElements++;
                                     XmlWriter2.WriteStartElement("MetaData");
+                                    openElements++;
 
                                     SPFieldCollection FieldCollection = UserEditListItem.Fields;
                                     // Every field in the item's collection is considered. Each one
@@ -171,6 +175,7 @@ namespace Collectors
                                     XmlWriter2.WriteEndElement();
                                     XmlWriter2.WriteEndElement();
                                     XmlWriter2.WriteEndElement();
+                                    openElements = 0;
 
                                     // The counters advance only when the whole item was written. A
                                     // failing item is logged and the loop moves on to the next
@@ -181,6 +186,10 @@ namespace Collectors
                                 catch (Exception e)
                                 {
                                     ErrorLogHost.ErrorLogger.GetInstance().WriteErrorLog("ListItemdataCollector", "OnCollect List Items Metadata", new string[] { e.Message });
+                                    while (openElements-- > 0)
+                                    {
+                                        XmlWriter2.WriteEndElement();
+                                    }
                                 }
                             }
                             // Taken after the page has been enumerated. It is null on the last
@@ -200,8 +209,8 @@ namespace Collectors
                         {
                             // A page-level failure is logged, and the loop tests the saved
                             // position again.
-                            WriteLog(new string[] { "ListItems", exx.Message, exx.StackTrace, exx.InnerException.ToString() });
-                            ErrorLogHost.ErrorLogger.GetInstance().WriteErrorLog("ListItemdataCollector", "OnCollect List Items Metadata", new string[] { exx.Message, exx.StackTrace, exx.InnerException.ToString() });
+                            WriteLog(new string[] { "ListItems", exx.Message, exx.StackTrace, Convert.ToString(exx.InnerException) });
+                            ErrorLogHost.ErrorLogger.GetInstance().WriteErrorLog("ListItemdataCollector", "OnCollect List Items Metadata", new string[] { exx.Message, exx.StackTrace, Convert.ToString(exx.InnerException) });
                         }
                     } while (query.ListItemCollectionPosition != null);
                 }
@@ -209,6 +218,17 @@ namespace Collectors
             catch (Exception ex)
             {
                 ErrorLogHost.ErrorLogger.GetInstance().WriteErrorLog("ListItemdataCollector", "OnCollect List Items Metadata", new string[] { ex.Message });
+            }
+            finally
+            {
+                if (spWeb != null)
+                {
+                    spWeb.Dispose();
+                }
+                if (spSite != null)
+                {
+                    spSite.Dispose();
+                }
             }
             // Returns true even when errors were logged; only evaluation expiry returns false.
             return true;
