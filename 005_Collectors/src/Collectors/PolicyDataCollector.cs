@@ -15,6 +15,7 @@ namespace Collectors
 
 		protected override bool OnCollect()
 		{
+			bool collected = false;
 			try
 			{
 				string reportName = base.Manager.ReportName;
@@ -45,12 +46,17 @@ namespace Collectors
 					new ReportScopeExecutor(base.Manager).Execute(new WebApplicationUseConfirmationAndDeletionDataCollector(base.Manager));
 					break;
 				}
+				collected = true;
 				this.SendCompletedMessage();
 			}
 			catch (Exception)
 			{
+				if (!collected)
+				{
+					this.SendCompletedMessage();
+				}
 			}
-			return true;
+			return collected;
 		}
 
 		private void SendCompletedMessage()
