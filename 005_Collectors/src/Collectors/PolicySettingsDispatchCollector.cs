@@ -83,14 +83,18 @@ namespace Collectors
                             executor.Execute(report1);
                         } break;
                 }
-                // Runs after the switch, whether or not a report ran. An exception thrown by a
-                // report skips it.
-                CreateXMLForClient();
             }
             catch (Exception ex)
             {
+                return false;
             }
-            // Always returns true; exceptions in this method are swallowed.
+            finally
+            {
+                // Runs after the switch, whether or not a report ran, including when a report
+                // throws.
+                CreateXMLForClient();
+            }
+            // Returns true when no report threw; otherwise false.
             return true;
         }
 
