@@ -407,6 +407,7 @@ namespace Collectors
             try
             {
                 foreach (SPWeb spWeb in subWebs)
+                using (spWeb)
                 {
                     writer.WriteStartElement("Web");
                     XmlWriterHelper.WriteElement<string>(writer, "Url", spWeb.Url);
