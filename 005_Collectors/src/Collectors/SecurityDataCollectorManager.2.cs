@@ -20,6 +20,7 @@ namespace Collectors
 
         protected override bool OnCollect()
         {
+            bool recordAttempted = false;
             try
             {
                 string s = Manager.ReportName;
@@ -119,14 +120,21 @@ namespace Collectors
                 }
                 // Runs even when the report name matched no case, so an unknown report still
                 // produces a record with scope, job and name but no AvailableDate.
+                recordAttempted = true;
                 CreateXmlForClient();
 
             }
-            catch (Exception)
+            catch (Exception exception)
             {
+                DiagnosticsHost.ErrorLogHost.GetInstance().WriteError("SecurityDataCollectorManager", "OnCollect()", new string[] { exception.Message });
+                if (!recordAttempted)
+                {
+                    CreateXmlForClient();
+                }
+                return false;
             }
-            // Always reports success: a failing collector or a failed record is swallowed here,
-            // and in that case no completion record is written at all.
+            // A failing collector is logged and reported as failure; the completion record is
+            // still written when the collector failed before it.
             return true;
         }
 
