@@ -34,14 +34,19 @@ namespace Collectors
 				{
 					this.SendProcessStatus(processMessage, "0", PercentageCompleted.ToString(), this.m_Manager.JobID);
 					PercentageCompleted += intForOnedata;
-					SPWeb RootWeb = mParentSite.OpenWeb();
+					using (SPWeb RootWeb = mParentSite.OpenWeb())
+					{
 					this.m_Manager.FetchedWebID = RootWeb.ID;
 					if (this.m_Manager.CollectionAction != "Webs")
 					{
 						WebDataCollector objWebs = new WebDataCollector(this.m_Manager);
 						result = objWebs.CollectData();
 					}
-					result = this.GetWeb(RootWeb.Webs);
+					if (RootWeb.Webs.Count > 0)
+					{
+						result = this.GetWeb(RootWeb.Webs);
+					}
+					}
 					this.SendProcessStatus("Collecting Web Details Completed...", "0", PercentageCompleted.ToString(), this.m_Manager.JobID);
 				}
 			}
@@ -74,6 +79,7 @@ namespace Collectors
 			try
 			{
 				foreach (SPWeb web in webCollection)
+				using (web)
 				{
 					this.m_Manager.FetchedWebID = web.ID;
 					WebDataCollector objWebs = new WebDataCollector(this.m_Manager);
