@@ -249,6 +249,7 @@ namespace Collectors
                 floatChild = (_manager.WebProgressShare / spWebs.Count);
 
                 foreach (SPWeb web in spWebs)
+                using (web)
                 {
                     single = single + floatChild;
 
@@ -293,9 +294,8 @@ namespace Collectors
         }
 
         /// <summary>
-        /// Walks the web tree depth first and collects every list. intListCount keeps counting
-        /// across webs, so the remaining count (lists minus intListCount) can go below zero on
-        /// later webs; because of the ulong conversion, that throws and ends the walk.
+        /// Walks the web tree depth first and collects every list. intListCount restarts for
+        /// each web, so the remaining count (lists minus intListCount) does not go below zero.
         /// </summary>
         private bool GetLists(SPWebCollection spWebs)
         {
@@ -304,8 +304,10 @@ namespace Collectors
             {
                 int intListCount = 0;
                 foreach (SPWeb web in spWebs)
+                using (web)
                 {
                     _manager.WebId = web.ID;
+                    intListCount = 0;
                     foreach (SPList spList in web.Lists)
                     {
                         if (_manager.JobType == "SiteCollection")
@@ -349,6 +351,7 @@ namespace Collectors
             try
             {
                 foreach (SPWeb web in spWebs)
+                using (web)
                 {
                     _manager.WebId = web.ID;
                     foreach (SPList spList in web.Lists)
