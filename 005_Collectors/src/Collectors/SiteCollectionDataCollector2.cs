@@ -137,8 +137,8 @@ namespace Collectors
         }
         /// <summary>
         /// Writes the general site-collection fields into the open SiteCollection element. It
-        /// returns true only when every field was written. It disposes the site it was given in
-        /// every case, including on failure. A null site writes nothing and returns false.
+        /// returns true only when every field was written. It leaves the site it was given open;
+        /// OnCollect disposes it. A null site writes nothing and returns false.
         /// </summary>
         private bool CollectSiteInformation(Microsoft.SharePoint.SPSite s)
         {
@@ -246,10 +246,6 @@ namespace Collectors
                 catch (Exception e)
                 {
                     ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().O5FiR("SiteCollectionDataCollector", "Collecting General information", new string[] { e.Message });
-                }
-                finally
-                {
-                    s.Dispose();
                 }
             }
             return collected;
