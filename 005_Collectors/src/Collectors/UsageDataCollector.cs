@@ -24,8 +24,7 @@ namespace Collectors
         #region RedefinedFunction For OperationBase
 
         /// <summary>
-        /// Always returns true, so the caller cannot tell a failed collection from a good one;
-        /// failures only reach the error log.
+        /// Returns false when the collection throws, after logging the error; otherwise true.
         /// </summary>
         protected override bool OnCollect()
         {
@@ -183,6 +182,7 @@ namespace Collectors
                 // The log names "UsageDataCollectorManager", not this class, so search the log by
                 // that name.
                 ErrorLogHost.ErrorLogger.Instance().LogError("UsageDataCollectorManager", "OnCollect()", ex.Message);
+                return (false);
             }
 
             return (true);
@@ -237,12 +237,16 @@ namespace Collectors
                     string filename = mProfile.objClientMessage.WriteToMSMQMessageToFile();
                     mProfile.objClientMessage.Dispose();
 
-                    // The stream opened here is not closed in this method. Whether it is released
-                    // depends on OnActivityLog.
+                    // When an activity logger is set, the stream opened here is handed to it and
+                    // not closed in this method; otherwise it is closed here.
                     FileStream fs = new FileStream(filename, FileMode.Open);
                     if (activityLogger != null)
                     {
                         activityLogger.OnActivityLog(fs);
+                    }
+                    else
+                    {
+                        fs.Dispose();
                     }
                 }
             }
