@@ -320,6 +320,7 @@ namespace Collectors
                                     foreach (SPSite sPSite in this.currentWebApplication.Sites)
                                     {
                                         this.CollectSitePages(dataServiceConnnection, sPSite.ID, sPSite.Url, sPSite.ServerRelativeUrl);
+                                        sPSite.Dispose();
                                     }
                                 }
                                 this.writer.WriteEndElement();
@@ -675,7 +676,7 @@ namespace Collectors
                     Infrastructure.XmlElementWriter.WriteElement<string>(this.writer, "IncomingEmailServerAddress", "");
                     Infrastructure.XmlElementWriter.WriteElement<bool>(this.writer, "InheritDataRetrievalSettings", webApplication.InheritDataRetrievalSettings);
                     Infrastructure.XmlElementWriter.WriteElement<bool>(this.writer, "IsAdministrationWebApplication", webApplication.IsAdministrationWebApplication);
-                    Infrastructure.XmlElementWriter.WriteElement<bool>(this.writer, "ListViewThresholdforAuditorsandAdministrators", webApplication.SelfServiceSiteCreationEnabled);
+                    Infrastructure.XmlElementWriter.WriteElement<uint>(this.writer, "ListViewThresholdforAuditorsandAdministrators", webApplication.MaxItemsPerThrottledOperationOverride);
                     Infrastructure.XmlElementWriter.WriteElement<string>(this.writer, "ListViewLookupThreshold", "");
                     Infrastructure.XmlElementWriter.WriteElement<string>(this.writer, "ListViewThreshold", "");
                     Infrastructure.XmlElementWriter.WriteElement<string>(this.writer, "MaximumUniquePermissionsPerList", "");
@@ -882,13 +883,13 @@ namespace Collectors
                     CultureInfo cultureInfo = new CultureInfo(this.GetServerLocaleId());
                     foreach (SPFeature sPFeature in features)
                     {
-                        // These lookups run before the per-feature try. If they throw, the outer
-                        // catch ends the whole loop instead of skipping only this feature.
-                        SPFeatureDefinition definition = sPFeature.Definition;
-                        SPFeatureDependencyCollection activationDependencies = definition.ActivationDependencies;
                         try
                         {
                             this.writer.WriteStartElement("Feature");
+                            // Read inside the per-feature try. A feature whose definition cannot be
+                            // loaded is logged and skipped, and the remaining features still run.
+                            SPFeatureDefinition definition = sPFeature.Definition;
+                            SPFeatureDependencyCollection activationDependencies = definition.ActivationDependencies;
                             Infrastructure.XmlElementWriter.WriteElement<bool>(this.writer, "ActivateOnDefault", definition.ActivateOnDefault);
                             Infrastructure.XmlElementWriter.WriteElement<string>(this.writer, "AlwaysForceInstall", definition.AlwaysForceInstall.ToString());
                             Infrastructure.XmlElementWriter.WriteElement<bool>(this.writer, "AutoActivateInCentralAdmin", definition.AutoActivateInCentralAdmin);
