@@ -205,10 +205,17 @@ namespace Collectors
                         foreach (SPContentDatabase databaseconnection in database)
                         {
                             var connectionString = databaseconnection.DatabaseConnectionString;
-                            // Each SPSite yielded here is not disposed by this loop.
+                            // Each SPSite yielded here is disposed once its pages are collected.
                             foreach (SPSite sitecollection in webapplication.Sites)
                             {
-                                CollectSitePage(connectionString, sitecollection.ID, sitecollection.Url, sitecollection.ServerRelativeUrl);
+                                try
+                                {
+                                    CollectSitePage(connectionString, sitecollection.ID, sitecollection.Url, sitecollection.ServerRelativeUrl);
+                                }
+                                finally
+                                {
+                                    sitecollection.Dispose();
+                                }
                             }
                         }
                         // Closes "SitePages". Any exception inside CollectSitePage is caught
@@ -595,7 +602,7 @@ namespace Collectors
                     XmlWriterHelper.WriteElement<string>(writer, "IncomingEmailServerAddress", webapplication.IncomingEmailServerAddress);
                     XmlWriterHelper.WriteElement<bool>(writer, "InheritDataRetrievalSettings", webapplication.InheritDataRetrievalSettings);
                     XmlWriterHelper.WriteElement<bool>(writer, "IsAdministrationWebApplication", webapplication.IsAdministrationWebApplication);
-                    XmlWriterHelper.WriteElement<bool>(writer, "ListViewThresholdforAuditorsandAdministrators", webapplication.SelfServiceSiteCreationEnabled);
+                    XmlWriterHelper.WriteElement<uint>(writer, "ListViewThresholdforAuditorsandAdministrators", webapplication.MaxItemsPerThrottledOperationOverride);
                     XmlWriterHelper.WriteElement<uint>(writer, "ListViewLookupThreshold", webapplication.MaxQueryLookupFields);
                     XmlWriterHelper.WriteElement<uint>(writer, "ListViewThreshold", webapplication.MaxItemsPerThrottledOperation);
                     XmlWriterHelper.WriteElement<uint>(writer, "MaximumUniquePermissionsPerList", webapplication.MaxUniquePermScopesPerList);
@@ -796,15 +803,15 @@ namespace Collectors
 
                     foreach (SPFeature f in features)
                     {
-                        // Read outside the per-feature try. A feature whose definition cannot be
-                        // loaded throws into the outer catch, which ends the whole feature list
-                        // instead of skipping one entry.
-                        SPFeatureDefinition definition = f.Definition;
-                        SPFeatureDependencyCollection dependencycollection = definition.ActivationDependencies;
                         
                         try
                         {
                             writer.WriteStartElement("Feature");
+
+                            // Read inside the per-feature try. A feature whose definition cannot be
+                            // loaded is logged and skipped, and the remaining features still run.
+                            SPFeatureDefinition definition = f.Definition;
+                            SPFeatureDependencyCollection dependencycollection = definition.ActivationDependencies;
 
                             XmlWriterHelper.WriteElement<bool>(writer, "ActivateOnDefault", definition.ActivateOnDefault);
                             XmlWriterHelper.WriteElement<string>(writer, "AlwaysForceInstall", definition.AlwaysForceInstall.ToString());
