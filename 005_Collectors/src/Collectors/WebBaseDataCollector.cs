@@ -246,6 +246,7 @@ namespace Collectors
                 // throwing.
                 double subsiteShare = this.subsiteProgressShare / (double)count;
                 foreach (SPWeb sPWeb in s)
+                using (sPWeb)
                 {
                     progress = progress + subsiteShare;
                     // WebId is set per web before WebDataCollector reads it.
