@@ -593,10 +593,10 @@ namespace Collectors
                 {
                     try
                     {
-                        // Tasks are fetched before the Workflow element opens. A failure here is
-                        // logged, and the finally still ends an element.
-                        SPWorkflowTaskCollection tasks = workflow.Tasks;
+                        // The Workflow element opens before tasks are fetched. A failure here is
+                        // logged, and the finally ends the Workflow element.
                         XmlWriter2.WriteStartElement("Workflow");
+                        SPWorkflowTaskCollection tasks = workflow.Tasks;
                         XmlWriterHelper.WriteElement<string>(XmlWriter2, "WorkflowName", workflow.ParentAssociation.Name);
                         XmlWriterHelper.WriteElement<string>(XmlWriter2, "Description", workflow.ParentAssociation.Description);
                         XmlWriterHelper.WriteElement<SPUser>(XmlWriter2, "Initiator", workflow.AuthorUser);
@@ -612,15 +612,13 @@ namespace Collectors
                             foreach (SPWorkflowTask task in tasks)
                             {
                                 XmlWriter2.WriteStartElement("WorkFlowTask");
-                                // Task fields are read by position, not by name. Calling ToString
-                                // on a null value at any of these positions throws, which stops
-                                // this workflow's task output and sends control to the
-                                // per-workflow catch.
-                                XmlWriterHelper.WriteElement<string>(XmlWriter2, "TaskTitle", task[1].ToString());
-                                XmlWriterHelper.WriteElement<string>(XmlWriter2, "TaskAssignedTo", task[7].ToString());
-                                XmlWriterHelper.WriteElement<string>(XmlWriter2, "DueDate", task[11].ToString());
-                                XmlWriterHelper.WriteElement<string>(XmlWriter2, "TaskStatus", task[5].ToString());
-                                XmlWriterHelper.WriteElement<string>(XmlWriter2, "Outcome", task[15].ToString());
+                                // Task fields are read by position, not by name. A null value at
+                                // any of these positions is written as an empty string.
+                                XmlWriterHelper.WriteElement<string>(XmlWriter2, "TaskTitle", Convert.ToString(task[1]));
+                                XmlWriterHelper.WriteElement<string>(XmlWriter2, "TaskAssignedTo", Convert.ToString(task[7]));
+                                XmlWriterHelper.WriteElement<string>(XmlWriter2, "DueDate", Convert.ToString(task[11]));
+                                XmlWriterHelper.WriteElement<string>(XmlWriter2, "TaskStatus", Convert.ToString(task[5]));
+                                XmlWriterHelper.WriteElement<string>(XmlWriter2, "Outcome", Convert.ToString(task[15]));
                                 XmlWriter2.WriteEndElement();
                             }
                             XmlWriter2.WriteEndElement();
@@ -1225,7 +1223,7 @@ namespace Collectors
                 }
                 XmlWriterHelper.WriteElement<string>(XmlWriter2, "ViewStyles", ViewStyles);
                 XmlWriterHelper.WriteElement<string>(XmlWriter2, "Webs", myweb.Webs.Count.ToString());
-                XmlWriterHelper.WriteElement<int>(XmlWriter2, "WebTemplate", myweb.WebTemplate.Count());
+                XmlWriterHelper.WriteElement<string>(XmlWriter2, "WebTemplate", myweb.WebTemplate);
                 XmlWriterHelper.WriteElement<int>(XmlWriter2, "WebTemplateId", myweb.WebTemplateId);
                 string WorkflowAssociations = string.Empty;
                 foreach (SPWorkflowAssociation workflow in myweb.WorkflowAssociations)
@@ -1593,11 +1591,11 @@ namespace Collectors
                     List<string> _activationDependencies;
                     foreach (SPFeature feature in features)
                     {
-                        Microsoft.SharePoint.Administration.SPFeatureDefinition definition = feature.Definition;
-                        SPFeatureDependencyCollection activationDependencies = definition.ActivationDependencies;
                         try
                         {
                             XmlWriter2.WriteStartElement("Feature");
+                            Microsoft.SharePoint.Administration.SPFeatureDefinition definition = feature.Definition;
+                            SPFeatureDependencyCollection activationDependencies = definition.ActivationDependencies;
                             XmlWriterHelper.WriteElement<bool>(XmlWriter2, "ActivateOnDefault", definition.ActivateOnDefault);
                             XmlWriterHelper.WriteElement<string>(XmlWriter2, "AlwaysForceInstall", definition.AlwaysForceInstall.ToString());
                             XmlWriterHelper.WriteElement<bool>(XmlWriter2, "AutoActivateInCentralAdmin", definition.AutoActivateInCentralAdmin);
