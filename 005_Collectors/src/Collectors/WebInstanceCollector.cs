@@ -145,6 +145,7 @@ namespace Collectors
             // Uses mProfile.Url, not WebApplicationUrl, so Url must point into the web
             // application.
             SPWebApplication webApp = SPWebApplication.Lookup(new Uri(mProfile.Url));
+            SPSite objRootSite = null;
             try
             {
                 string webname = webApp.Name;
@@ -159,11 +160,12 @@ namespace Collectors
                     {
                         ErrorLogHost.ErrorLogger.Instance().LogError("UsageDataCollectorManager", "GetWebApplicationSize", "web", ex.Message);
                     }
+                    objSite.Dispose();
                 }
                 // Bytes to MB, as a double, for example 5,242,880 bytes gives 5.0.
                 actualSize = actualSize / 1048576.0;
 
-                SPSite objRootSite = new SPSite(mProfile.Url);
+                objRootSite = new SPSite(mProfile.Url);
                 // Storage is a long, so this division drops the fraction: 5,767,168 bytes gives 5,
                 // not 5.5.
                 actualSizeInMB = objRootSite.Usage.Storage / 1048576;
@@ -239,6 +241,11 @@ namespace Collectors
             {
 
             }
+            finally
+            {
+                if (objRootSite != null)
+                    objRootSite.Dispose();
+            }
         }
 
         /// <summary>
@@ -247,9 +254,10 @@ namespace Collectors
         /// </summary>
         void GetSiteCollectionDetails(ReportRequestManager mProfile)
         {
+            SPSite objSite = null;
             try
             {
-                SPSite objSite = new SPSite(mProfile.Url);
+                objSite = new SPSite(mProfile.Url);
                 string siteCollName = "";
                 siteCollName = objSite.RootWeb.Title;
                 int subsitescount = objSite.AllWebs.Count;
@@ -278,6 +286,7 @@ namespace Collectors
                     {
                         ErrorLogHost.ErrorLogger.Instance().LogError("UsageDataCollectorManager", "GetSiteCollectionDetails", "web count", ex.Message);
                     }
+                    objTempWeb.Dispose();
                 }
 
                 try
@@ -308,6 +317,11 @@ namespace Collectors
             catch (Exception ex)
             {
                 ErrorLogHost.ErrorLogger.Instance().LogError("UsageDataCollectorManager", "GetSiteCollectionDetails", ex.Message);
+            }
+            finally
+            {
+                if (objSite != null)
+                    objSite.Dispose();
             }
         }
 
