@@ -57,6 +57,8 @@ namespace Collectors
                         continue;
                     }
                 }
+                web.Dispose();
+                site.Dispose();
                 cnn.Close();
 
 
