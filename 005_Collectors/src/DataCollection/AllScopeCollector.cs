@@ -246,13 +246,18 @@ namespace DataCollection {
             bool result = false;
             try {
                 foreach (SPWeb childWeb in WebCollOrg) {
-                    // webId must be set before the collector is built, because the collector reads
-                    // it from the shared manager.
-                    m_manager.webId = childWeb.ID;
-                    SiteReportCollector WebObjDataCollectChild = new SiteReportCollector(m_manager);
-                    result = WebObjDataCollectChild.CollectData();                    
-                    if (childWeb.Webs.Count > 0) {
-                        result = GetWeb(childWeb.Webs);
+                    try {
+                        // webId must be set before the collector is built, because the collector reads
+                        // it from the shared manager.
+                        m_manager.webId = childWeb.ID;
+                        SiteReportCollector WebObjDataCollectChild = new SiteReportCollector(m_manager);
+                        result = WebObjDataCollectChild.CollectData();                    
+                        if (childWeb.Webs.Count > 0) {
+                            result = GetWeb(childWeb.Webs);
+                        }
+                    }
+                    finally {
+                        childWeb.Dispose();
                     }
                 }
             }
@@ -271,13 +276,18 @@ namespace DataCollection {
             try {
                 foreach (SPWeb childWeb in WebCollection) {
                     m_manager.webId = childWeb.ID;
-                    foreach (SPList list in childWeb.Lists) {
-                        m_manager.listId = list.ID;
-                        ListReportCollector listObjDataCollector = new ListReportCollector(m_manager);
-                        result = listObjDataCollector.CollectData();
+                    try {
+                        foreach (SPList list in childWeb.Lists) {
+                            m_manager.listId = list.ID;
+                            ListReportCollector listObjDataCollector = new ListReportCollector(m_manager);
+                            result = listObjDataCollector.CollectData();
+                        }
+                        if (childWeb.Webs.Count > 0) {
+                            result = GetAllList(childWeb.Webs);
+                        }
                     }
-                    if (childWeb.Webs.Count > 0) {
-                        result = GetAllList(childWeb.Webs);
+                    finally {
+                        childWeb.Dispose();
                     }
                 }
             }
@@ -296,13 +306,18 @@ namespace DataCollection {
             try {
                 foreach (SPWeb childWeb in WebCollection) {
                     m_manager.webId = childWeb.ID;
-                    foreach (SPList list in childWeb.Lists) {
-                        m_manager.listId = list.ID;
-                        ListItemMetadataCollector listItemObjDataCollector = new ListItemMetadataCollector(m_manager);
-                        result = listItemObjDataCollector.CollectData();
+                    try {
+                        foreach (SPList list in childWeb.Lists) {
+                            m_manager.listId = list.ID;
+                            ListItemMetadataCollector listItemObjDataCollector = new ListItemMetadataCollector(m_manager);
+                            result = listItemObjDataCollector.CollectData();
+                        }
+                        if (childWeb.Webs.Count > 0) {
+                            result = GetAllListItems(childWeb.Webs);
+                        }
                     }
-                    if (childWeb.Webs.Count > 0) {
-                        result = GetAllListItems(childWeb.Webs);
+                    finally {
+                        childWeb.Dispose();
                     }
                 }
             }
