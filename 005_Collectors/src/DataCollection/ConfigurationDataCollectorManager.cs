@@ -26,6 +26,7 @@ namespace DataCollection
 
         protected override bool OnCollect()
         {
+            bool succeeded = true;
             try
             {
                 String category = this.Manager.ReportCategory;
@@ -155,14 +156,15 @@ namespace DataCollection
                     ICollectReport collectData14 = new SearchApplicationCrawledPropertiesDataCollector((IReportManager)this.Manager);
                     crawledPropertiesColl.Execute(collectData14);
                 }
-
-                this.CreateXMLForClient();
             }
             catch (Exception ex)
             {
                 ErrorLogHost.ErrorLogger.GetInstance().Trace("SecurityDataCollectorManager", "OnCollect()", new string[] { ex.Message });
+                succeeded = false;
             }
-            return true;
+            // The completion message is sent also when the report failed.
+            this.CreateXMLForClient();
+            return succeeded;
         }
         private void CreateXMLForClient()
         {
