@@ -422,6 +422,7 @@ namespace DataCollection
 					}
 					this.eb.VzurA++;
 					this.eb.xe2MS++;
+					web.Dispose();
 				}
 				// Sent once per collection, so a final "completed" update goes out at every level
 				// of the recursion.
