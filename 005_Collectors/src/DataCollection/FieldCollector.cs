@@ -40,8 +40,8 @@ namespace DataCollection
 		{
 			try
 			{
-				// A null field writes no start element, yet the finally block still writes an end
-				// element, which closes the caller's element or throws.
+				// A null field writes no start element, so the finally block writes no end
+				// element either.
 				if (field != null)
 				{
 					this.currentField = field;
@@ -120,7 +120,10 @@ namespace DataCollection
 			{
 				// Closes the element even after an error, so a partly written field still leaves
 				// the XML well formed.
-				writer.WriteEndElement();
+				if (field != null)
+				{
+					writer.WriteEndElement();
+				}
 			}
 		}
 	}
