@@ -27,6 +27,7 @@ namespace DataCollection
         /// </summary>
         protected override bool OnCollect()
         {
+            bool succeeded = true;
             try
             {
                 string reportName = Manager.ReportName;
@@ -55,17 +56,17 @@ namespace DataCollection
                         planning.Execute(insight);
                         break;
                 }
-                
-                // The completion message is written after the chosen report has been executed, so
-                // clients see Completed only once collection returns.
-                CreateXMLForClient();
             }
-            catch (Exception)
+            catch (Exception ex)
             {
-
+                ErrorLogHost.ErrorLogger.GetInstance().CreateLogFile("InventoryCollectorManager", "OnCollect()", new string[] { ex.Message });
+                succeeded = false;
             }
-            // Exceptions from report execution are swallowed, so this always reports success.
-            return true;
+            // The completion message is written after the chosen report has been executed, so
+            // clients see Completed only once collection returns, also when it failed.
+            CreateXMLForClient();
+            // Exceptions from report execution are logged and reported as failure.
+            return succeeded;
         }
 
         private void CreateXMLForClient()
