@@ -74,6 +74,7 @@ namespace DataCollection
                 {
                     do
                     {
+                        SPListItemCollection items = null;
                         try
                         {
 
@@ -91,10 +92,11 @@ namespace DataCollection
                             MessageWriter.WriteElement<string>("Scope", "ListItem");
                             MessageWriter.WriteStartElement("ListItemMetaDatas");
 
-                            SPListItemCollection items = _List.GetItems(query);
+                            items = _List.GetItems(query);
 
                             foreach (SPListItem item in items)
                             {
+                                int openElements = 0;
                                 try
                                 {
                                     // CollectedItems is a float, so 5 of 20 items gives 25; where no
@@ -136,6 +138,7 @@ namespace DataCollection
                                     }
 
                                     MessageWriter.WriteStartElement("ListItemMetaData");
+                                    openElements = 1;
                                     MessageWriter.WriteElement<string>("jobId", _SPDSCManager.JobId);
                                     MessageWriter.WriteElement<string>("WebUrl", _Web.Url);
                                     MessageWriter.WriteElement<string>("WebTitle", _Web.Title);
@@ -162,7 +165,9 @@ namespace DataCollection
                                         MessageWriter.WriteElement<string>("CheckSum", Checksum);
 
                                     MessageWriter.WriteStartElement("MetaDatas");
+                                    openElements = 2;
                                     MessageWriter.WriteStartElement("MetaData");
+                                    openElements = 3;
 
                                     // Fields whose value is null are omitted, and each field's
                                     // internal name becomes the element name.
@@ -176,6 +181,7 @@ namespace DataCollection
                                     MessageWriter.WriteEndElement();
                                     MessageWriter.WriteEndElement();
                                     MessageWriter.WriteEndElement();
+                                    openElements = 0;
 
                                     // Counters advance only after the item's element is fully
                                     // written; an item that throws is logged and not counted.
@@ -185,6 +191,8 @@ namespace DataCollection
                                 catch (Exception ex)
                                 {
                                     ErrorLogHost.ErrorLogger.GetInstance().CreateLogFile("ListItemdataCollector", "OnCollect List Items Metadata", new string[] { ex.Message });
+                                    while (openElements-- > 0)
+                                        MessageWriter.WriteEndElement();
                                 }
                             }
 
@@ -203,10 +211,12 @@ namespace DataCollection
                         }
                         catch (Exception ex)
                         {
-                            // A failed page is logged and paging continues with whatever position
-                            // the query already holds.
-                            LogStatus(new string[] { "ListItems", ex.Message, ex.StackTrace, ex.InnerException.ToString() });
-                            ErrorLogHost.ErrorLogger.GetInstance().CreateLogFile("ListItemdataCollector", "OnCollect List Items Metadata", new string[] { ex.Message, ex.StackTrace, ex.InnerException.ToString() });
+                            // A failed page is logged and paging continues from the page's next
+                            // position, or stops if the page was never fetched.
+                            LogStatus(new string[] { "ListItems", ex.Message, ex.StackTrace, Convert.ToString(ex.InnerException) });
+                            ErrorLogHost.ErrorLogger.GetInstance().CreateLogFile("ListItemdataCollector", "OnCollect List Items Metadata", new string[] { ex.Message, ex.StackTrace, Convert.ToString(ex.InnerException) });
+                            if (items == null) break;
+                            query.ListItemCollectionPosition = items.ListItemCollectionPosition;
                         }
                     }
                     while (query.ListItemCollectionPosition != null);
@@ -216,6 +226,13 @@ namespace DataCollection
             catch (Exception ex)
             {
                 ErrorLogHost.ErrorLogger.GetInstance().CreateLogFile("ListItemdataCollector", "OnCollect List Items Metadata", new string[] { ex.Message });
+            }
+            finally
+            {
+                if (_Web != null) _Web.Dispose();
+                if (_Site != null) _Site.Dispose();
+                _Web = null;
+                _Site = null;
             }
             // True is returned even when collection failed; failures surface only through the
             // logs.
