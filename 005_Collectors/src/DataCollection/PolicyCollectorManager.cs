@@ -26,6 +26,7 @@ namespace DataCollection
         /// </summary>
         protected override bool OnCollect()
         {
+            bool succeeded = true;
             try
             {
                 string reportName = Manager.ReportName;
@@ -75,17 +76,17 @@ namespace DataCollection
                         break;
 
                 }
-                
-                // The completion message is sent after the selected report finishes, and also when
-                // no case matched.
-                CreateXMLForClient();
             }
-            catch (Exception)
+            catch (Exception ex)
             {
-
+                ErrorLogHost.ErrorLogger.GetInstance().CreateLogFile("PolicyCollectorManager", "OnCollect()", new string[] { ex.Message });
+                succeeded = false;
             }
-            // Errors from report execution are swallowed, so the result is always true.
-            return true;
+            // The completion message is sent after the selected report finishes, also when
+            // no case matched or the report failed.
+            CreateXMLForClient();
+            // A failure in report execution is reported through the result.
+            return succeeded;
         }
 
         private void CreateXMLForClient()
