@@ -276,14 +276,15 @@ namespace DataCollection {
         /// </summary>
         private void GetAuditCollectionWebSinceDateTime(string WebURL, ref DateTime availableDate) {
             try {
-                SPSite ObjSite = new SPSite(WebURL);
-                SPWeb ObjWeb = ObjSite.OpenWeb();
+                using (SPSite ObjSite = new SPSite(WebURL))
+                using (SPWeb ObjWeb = ObjSite.OpenWeb()) {
                 // UserID must parse as an Int32 and match a user of the web. Otherwise the
                 // exception is caught below and the date stays unchanged.
                 SPUser ObjSPUser = ObjWeb.AllUsers.GetByID(Convert.ToInt32(reportManager.UserID));
                 // The site is reopened with that user's token, so the audit query runs with that
                 // user's permissions.
-                SPWeb ImpersonateWeb = new SPSite(ObjWeb.Url, ObjSPUser.UserToken).OpenWeb();
+                using (SPSite ImpersonateSite = new SPSite(ObjWeb.Url, ObjSPUser.UserToken))
+                using (SPWeb ImpersonateWeb = ImpersonateSite.OpenWeb()) {
                 SPAuditQuery ObjCollQuery = null;
                 SPAuditEntryCollection ObjCollEntries = null;
                 //Query for Audit Collection for Web Since the Audit Available Date
@@ -293,6 +294,8 @@ namespace DataCollection {
                 ObjCollEntries = ImpersonateWeb.Audit.GetEntries(ObjCollQuery);
                 if (ObjCollEntries.Count > 0) {
                     availableDate = ObjCollEntries[0].Occurred;
+                }
+                }
                 }
             }
             catch (Exception) {
@@ -306,9 +309,9 @@ namespace DataCollection {
         /// </summary>
         private void GetDataSourceAvailability(string WebURL, ref DateTime availableDate) {
             try {
-                SPSite ObjSite = new SPSite(WebURL);
-                SPWeb ObjWeb = ObjSite.OpenWeb();
-                availableDate = ObjWeb.Created;
+                using (SPSite ObjSite = new SPSite(WebURL))
+                using (SPWeb ObjWeb = ObjSite.OpenWeb())
+                    availableDate = ObjWeb.Created;
             }
             catch (Exception) {
 
