@@ -21,6 +21,7 @@ namespace DataCollection
 
         protected override bool OnCollect()
         {
+            bool succeeded = true;
             try
             {
                 switch (Manager.ReportType)
@@ -267,14 +268,15 @@ namespace DataCollection
                         break;
 
                 }
-
-                CreateXMLResponse();
             }
             catch (Exception ex)
             {
                 ErrorLogHost.ErrorLogger.GetInstance().LogMessage("UsageDataCollectorManager", "OnCollect()", ex.Message);
+                succeeded = false;
             }
-            return true;
+            // The response is written also when the report failed.
+            CreateXMLResponse();
+            return succeeded;
         }
 
         #endregion
