@@ -722,11 +722,11 @@ namespace DataCollection
                                 // The task values are read by position in the task item's fields.
                                 // Changing the field order of the task list would move the data
                                 // into the wrong elements.
-                                MessageWriter.WriteElement<string>("TaskTitle", tasks[1].ToString());
-                                MessageWriter.WriteElement<string>("TaskAssignedTo", tasks[7].ToString());
-                                MessageWriter.WriteElement<string>("DueDate", tasks[11].ToString());
-                                MessageWriter.WriteElement<string>("TaskStatus", tasks[5].ToString());
-                                MessageWriter.WriteElement<string>("Outcome", tasks[15].ToString());
+                                MessageWriter.WriteElement<string>("TaskTitle", Convert.ToString(tasks[1]));
+                                MessageWriter.WriteElement<string>("TaskAssignedTo", Convert.ToString(tasks[7]));
+                                MessageWriter.WriteElement<string>("DueDate", Convert.ToString(tasks[11]));
+                                MessageWriter.WriteElement<string>("TaskStatus", Convert.ToString(tasks[5]));
+                                MessageWriter.WriteElement<string>("Outcome", Convert.ToString(tasks[15]));
                                 MessageWriter.WriteEndElement();
                             }
                             MessageWriter.WriteEndElement();
