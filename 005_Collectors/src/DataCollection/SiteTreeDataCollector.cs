@@ -63,18 +63,24 @@ namespace DataCollection
                             _Manager.SiteUrl = siteCollection.Url;
                             _Manager.Progress = _Manager.Progress + incrvalueofsite;
 
-                            Microsoft.SharePoint.SPWeb rootWebSite = siteCollection.OpenWeb();
+                            using (Microsoft.SharePoint.SPWeb rootWebSite = siteCollection.OpenWeb())
+                            {
                             _Manager.WebId = rootWebSite.ID;
                             SiteReportCollector siteCollFetcher = new SiteReportCollector(_Manager);
                             result = siteCollFetcher.CollectData();
 
                             result = GetWeb(rootWebSite.Webs);
+                            }
 
                             
                         }
                         catch (Exception webEx)
                         {
                             ErrorLogHost.ErrorLogger.GetInstance().Trace("BuiltInSiteColumnDataCollector", "OnCollect", new string[] { webEx.Message });
+                        }
+                        finally
+                        {
+                            siteCollection.Dispose();
                         }
                     }
                 }
@@ -106,6 +112,8 @@ namespace DataCollection
             {
                 foreach (Microsoft.SharePoint.SPWeb subWebSite in webs)
                 {
+                    try
+                    {
                     _Manager.WebId = subWebSite.ID;
                     SiteReportCollector webFetcher = new SiteReportCollector(_Manager);
                     result = webFetcher.CollectData();
@@ -113,6 +121,11 @@ namespace DataCollection
                     if (subWebSite.Webs.Count > 0)
                     {
                         result = GetWeb(subWebSite.Webs);
+                    }
+                    }
+                    finally
+                    {
+                        subWebSite.Dispose();
                     }
 
                 }
