@@ -33,7 +33,8 @@ namespace DataCollection
                 myCon.Open();
                 SqlDataReader dr1 = sqlCmd.ExecuteReader();
                 // to fetch webApplications relevant site collection
-                SPWeb Web = new SPSite(m_Manager1.SiteUrl).OpenWeb();
+                SPSite Site = new SPSite(m_Manager1.SiteUrl);
+                SPWeb Web = Site.OpenWeb();
                 while (dr1.Read())
                 {
                     list.Add(dr1.GetString(0));
@@ -54,6 +55,8 @@ namespace DataCollection
                     }
                     catch (Exception ex) { }
                 }
+                Web.Dispose();
+                Site.Dispose();
                 myCon.Close();
                 try
                 {
