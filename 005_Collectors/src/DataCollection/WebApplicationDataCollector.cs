@@ -429,9 +429,16 @@ namespace DataCollection
                             string connectionString = contentDatabase.DatabaseConnectionString;
                             foreach (SPSite site in currentWebApplication.Sites)
                             {
-                                // The return value is ignored, so a failure while reading site
-                                // pages never changes the overall success flag.
-                                this.CollectData(connectionString, site.ID, site.Url, site.ServerRelativeUrl);
+                                try
+                                {
+                                    // The return value is ignored, so a failure while reading site
+                                    // pages never changes the overall success flag.
+                                    this.CollectData(connectionString, site.ID, site.Url, site.ServerRelativeUrl);
+                                }
+                                finally
+                                {
+                                    site.Dispose();
+                                }
                             }
                         }
                         MessageWriter.WriteEndElement();
@@ -813,7 +820,7 @@ namespace DataCollection
                     XmlWriterExtensions.WriteElement(MessageWriter, "IncomingEmailServerAddress", webApplication.IncomingEmailServerAddress);
                     XmlWriterExtensions.WriteElement(MessageWriter, "InheritDataRetrievalSettings", webApplication.InheritDataRetrievalSettings);
                     XmlWriterExtensions.WriteElement(MessageWriter, "IsAdministrationWebApplication", webApplication.IsAdministrationWebApplication);
-                    XmlWriterExtensions.WriteElement(MessageWriter, "ListViewThresholdforAuditorsandAdministrators", webApplication.SelfServiceSiteCreationEnabled);
+                    XmlWriterExtensions.WriteElement(MessageWriter, "ListViewThresholdforAuditorsandAdministrators", webApplication.MaxItemsPerThrottledOperationOverride);
                     XmlWriterExtensions.WriteElement(MessageWriter, "ListViewLookupThreshold", webApplication.MaxQueryLookupFields);
                     XmlWriterExtensions.WriteElement(MessageWriter, "ListViewThreshold", webApplication.MaxItemsPerThrottledOperation);
                     XmlWriterExtensions.WriteElement(MessageWriter, "MaximumUniquePermissionsPerList", webApplication.MaxUniquePermScopesPerList);
