@@ -240,6 +240,7 @@ namespace DataCollection
                 // The walk is depth-first: each web's report comes before its children's, and
                 // Settings.WebId is left pointing at the last web visited.
                 foreach (SPWeb objWeb in webColln)
+                using (objWeb)
                 {
                     dProgCount = dProgCount + dtotal;
                     Settings.WebId = objWeb.ID;
