@@ -132,6 +132,7 @@ namespace DataCollection
             double webApplicationSize = 0;
             double webSize = 0;
             SPWebApplication webApplication = SPWebApplication.Lookup(new Uri(request.Url));
+            SPSite pSite = null;
             try
             {
                 string webAppName = webApplication.Name;
@@ -145,12 +146,16 @@ namespace DataCollection
                     {
                         ErrorLogHost.ErrorLogger.GetInstance().LogMessage("UsageDataCollectorManager", "GetWebApplicationSize", "web", ex.Message);
                     }
+                    finally
+                    {
+                        pSiteCollection.Dispose();
+                    }
                 }
 
                 webApplicationSize = webApplicationSize / 1048576; //(1024*1024) to convert byte into MB
 
                 // to fetch webApplications relevant site collection
-                SPSite pSite = new SPSite(request.Url);
+                pSite = new SPSite(request.Url);
 
                 webSize = pSite.Usage.Storage / 1048576; // Converting bytes to MB by diving by 1048576 (1024*1024)
                 string tmpWebName = "";
@@ -220,16 +225,22 @@ namespace DataCollection
             catch (Exception ex)
             {
             }
+            finally
+            {
+                if (pSite != null)
+                    pSite.Dispose();
+            }
         }
 
         void GetSiteCollectionDetails(ReportRequestManager request)
         {
 
 
+            SPSite pSite = null;
             try
             {
                 // to fetch webApplications relevant site collection
-                SPSite pSite = new SPSite(request.Url);
+                pSite = new SPSite(request.Url);
                 string tmpWebName = "";
                 tmpWebName = pSite.RootWeb.Title;
                 int subSiteCount = pSite.AllWebs.Count;
@@ -257,6 +268,10 @@ namespace DataCollection
                     catch (Exception ex)
                     {
                         ErrorLogHost.ErrorLogger.GetInstance().LogMessage("UsageDataCollectorManager", "GetSiteCollectionDetails", "web count", ex.Message);
+                    }
+                    finally
+                    {
+                        subWeb.Dispose();
                     }
                 }
                 try
@@ -288,6 +303,11 @@ namespace DataCollection
             catch (Exception ex)
             {
                 ErrorLogHost.ErrorLogger.GetInstance().LogMessage("UsageDataCollectorManager", "GetSiteCollectionDetails", ex.Message);
+            }
+            finally
+            {
+                if (pSite != null)
+                    pSite.Dispose();
             }
         }
         #endregion
