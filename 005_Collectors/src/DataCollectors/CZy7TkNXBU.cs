@@ -30,12 +30,14 @@ namespace DataCollectors
 
         protected override bool OnCollect()
         {
-            SPWeb web;
+            SPWeb web = null;
+            SPSite site = null;
             int scope = 0;
             string absoluteUri = "";
             try
             {
-                web = new SPSite(_mgrsettings.FHnhGZ).OpenWeb();
+                site = new SPSite(_mgrsettings.FHnhGZ);
+                web = site.OpenWeb();
                 scope = _mgrsettings.eL8Ub;
                 string url = System.Web.HttpUtility.UrlDecode(_mgrsettings.FHnhGZ);
                 SPUrlZone urlZone = I2CDB.GetUrlZone(_mgrsettings.FHnhGZ);
@@ -63,6 +65,8 @@ namespace DataCollectors
                 MessageWriter.Flush();
                 MessageWriter.Close();
                 Streams.MessageStream.Position = 0;
+                if (web != null) web.Dispose();
+                if (site != null) site.Dispose();
             }
             return true;
         }
@@ -111,6 +115,7 @@ namespace DataCollectors
                 foreach (SPWeb web in oWeb.GetSubwebsForCurrentUser())
                 {
                     EnumerateLists(web);
+                    web.Dispose();
                 }
             }
             catch (Exception ex)
@@ -139,14 +144,16 @@ namespace DataCollectors
 
         protected override bool OnCollect()
         {
-            SPWeb web;
+            SPWeb web = null;
+            SPSite site = null;
             int scope = 0;
             string absoluteUri = "";
             string url;
             List<string> lstWebs = new List<string>();
             try
             {
-                web = new SPSite(_mgrsettings.FHnhGZ).OpenWeb();
+                site = new SPSite(_mgrsettings.FHnhGZ);
+                web = site.OpenWeb();
                 // Scopes 2 and 3 both list the opened web plus its direct subwebs; any other value
                 // lists only the opened web.
                 scope = Convert.ToInt16(_mgrsettings.eL8Ub);
@@ -202,6 +209,8 @@ namespace DataCollectors
                 MessageWriter.Flush();
                 MessageWriter.Close();
                 Streams.MessageStream.Position = 0;
+                if (web != null) web.Dispose();
+                if (site != null) site.Dispose();
             }
             return true;
         }
@@ -210,7 +219,9 @@ namespace DataCollectors
         {
             try
             {
-                SPWeb web = new SPSite(siteUrl).OpenWeb();
+                using (SPSite site = new SPSite(siteUrl))
+                using (SPWeb web = site.OpenWeb())
+                {
                 DateTime dtCreatedDate = web.Created;
                 DateTime dtLastModifiedDate = web.LastItemModifiedDate;
                 double Size = I2CDB.GetWebSize(web, wa);
@@ -222,6 +233,7 @@ namespace DataCollectors
                 XmlWriterExtensions.WriteElement(MessageWriter, "WebCreatedBy", web.Author.Name);
                 XmlWriterExtensions.WriteElement(MessageWriter, "WebCreatedDate", dtCreatedDate);
                 XmlWriterExtensions.WriteElement(MessageWriter, "WebLastModifiedDate", dtLastModifiedDate);
+                }
             }
             catch (Exception ex)
             {
@@ -238,6 +250,7 @@ namespace DataCollectors
                 foreach (SPWeb web in oWeb.GetSubwebsForCurrentUser())
                 {
                     Webs.Add(web.ServerRelativeUrl);
+                    web.Dispose();
                 }
                 return Webs;
             }
@@ -258,6 +271,7 @@ namespace DataCollectors
                 {
                     // Reopening each site by ID in the request's zone makes the written Url values
                     // use that zone's host names.
+                    using (site)
                     using (SPSite siteCollectionItem = new SPSite(site.ID, urlZone))
                     {
                         SPWebCollection oWebCollection = siteCollectionItem.AllWebs;
@@ -267,10 +281,13 @@ namespace DataCollectors
                         {
                             foreach (SPWeb web in oWebCollection)
                             {
-                                MessageWriter.WriteStartElement("AllWebUrl");
-                                XmlWriterExtensions.WriteElement(MessageWriter, "ServerRelativeUrl", web.ServerRelativeUrl);
-                                XmlWriterExtensions.WriteElement(MessageWriter, "Url", web.Url);
-                                MessageWriter.WriteEndElement();
+                                using (web)
+                                {
+                                    MessageWriter.WriteStartElement("AllWebUrl");
+                                    XmlWriterExtensions.WriteElement(MessageWriter, "ServerRelativeUrl", web.ServerRelativeUrl);
+                                    XmlWriterExtensions.WriteElement(MessageWriter, "Url", web.Url);
+                                    MessageWriter.WriteEndElement();
+                                }
                             }
                         }
                         catch (Exception ex)
