@@ -35,9 +35,12 @@ namespace DataCollectors
         /// </summary>
         protected override bool OnCollect()
         {
+            SPSite site = null;
+            SPWeb web = null;
             try
             {
-                SPWeb web = new SPSite(_mgrsettings.FHnhGZ).OpenWeb();
+                site = new SPSite(_mgrsettings.FHnhGZ);
+                web = site.OpenWeb();
                 // Scope 1 covers the lists of the opened web only; scope 2 also covers the subwebs
                 // the current user can see; any other value writes an empty Data element.
                 int scope = _mgrsettings.eL8Ub;
@@ -70,6 +73,10 @@ namespace DataCollectors
                 MessageWriter.Flush();
                 MessageWriter.Close();
                 Streams.MessageStream.Position = 0;
+                if (web != null)
+                    web.Dispose();
+                if (site != null)
+                    site.Dispose();
             }
             return true;
         }
@@ -101,6 +108,7 @@ namespace DataCollectors
                 foreach (SPWeb item in oWeb.GetSubwebsForCurrentUser())
                 {
                     EnumerateLists(item);
+                    item.Dispose();
                 }
             }
             catch (Exception ex)
@@ -240,23 +248,26 @@ namespace DataCollectors
         }
 
         /// <summary>
-        /// Each call writes a WebInfo element holding a ListInfo element; both are closed only when
-        /// the query and the loop succeed, so an exception here leaves them open in the XML.
+        /// Each call writes a WebInfo element holding a ListInfo element; both are closed when
+        /// the query and the loop succeed, and any left open by an exception are closed in the catch.
         /// </summary>
         private void GetListItemDetails(SPWeb oWeb, SPList oList, ref SPWorkflowStatus sWorkflowStatus, Hashtable htFields, [Optional] string stat)
         {
+            int openElements = 0;
             try
             {
                 SPQuery spQuery = new SPQuery();
                 string query = MakeListItemsFilterQuery(htFields, sWorkflowStatus);
                 spQuery.Query = query;
                 // RecursiveAll returns items inside folders as well as the folders themselves.
-                spQuery.ViewAttributes = "scope=\"recursiveall\"";
+                spQuery.ViewAttributes = "Scope=\"RecursiveAll\"";
                 SPListItemCollection listItems = oList.GetItems(spQuery);
                 MessageWriter.WriteStartElement("WebInfo");
+                openElements++;
                 XmlWriterExtensions.WriteElement(MessageWriter, "WebUrl", oWeb.Url);
                 XmlWriterExtensions.WriteElement(MessageWriter, "WebTitle", oWeb.Title);
                 MessageWriter.WriteStartElement("ListInfo");
+                openElements++;
                 XmlWriterExtensions.WriteElement(MessageWriter, "BaseTemplate", oList.BaseTemplate.ToString());
                 XmlWriterExtensions.WriteElement(MessageWriter, "Name", oList.Title);
                 foreach (SPListItem listItem in listItems)
@@ -268,6 +279,7 @@ namespace DataCollectors
                             foreach (SPWorkflowTask task in workflow.Tasks)
                             {
                                 MessageWriter.WriteStartElement("WorkflowInfo");
+                                openElements++;
                                 // Library items are named by Name, the file name; other lists use
                                 // Title for items and Name for folders, and other object types get
                                 // no ItemName element.
@@ -307,6 +319,7 @@ namespace DataCollectors
                                 XmlWriterExtensions.WriteElement(MessageWriter, "taskTitle", task[1].ToString());
                                 XmlWriterExtensions.WriteElement(MessageWriter, "taskStatus", task[5].ToString());
                                 MessageWriter.WriteEndElement();
+                                openElements--;
                             }
 
                         }
@@ -314,10 +327,13 @@ namespace DataCollectors
                 }
                 MessageWriter.WriteEndElement();
                 MessageWriter.WriteEndElement();
+                openElements = 0;
             }
             catch (Exception ex)
             {
                 ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().O5FiR("ListWorkflowStatusDataCollector", "WriteListWorkflowStatusInfoIntoDB", new string[] { ex.Message });
+                for (; openElements > 0; openElements--)
+                    MessageWriter.WriteEndElement();
             }
         }
 
