@@ -21,19 +21,21 @@ namespace DataCollectors
 
         protected override bool OnCollect()
         {
-            SPWeb web;
+            SPWeb web = null;
+            SPSite site = null;
             int scope = 0;
             try
             {
-                web = new SPSite(_mgrsettings.FHnhGZ).OpenWeb();
+                site = new SPSite(_mgrsettings.FHnhGZ);
+                web = site.OpenWeb();
                 scope = _mgrsettings.eL8Ub;
                 SPList curList = null;
                 foreach (SPList list1 in web.Lists)
                 {
-                    // Matches the web URL plus the list's server-relative root folder URL against
+                    // Matches the full URL of the list's root folder against
                     // the requested URL with any trailing slash removed; if no list matches,
                     // curList stays null and the exception is only logged.
-                    if (_mgrsettings.FHnhGZ.TrimEnd('/') == list1.RootFolder.ParentWeb.Url + list1.RootFolder.ServerRelativeUrl)
+                    if (_mgrsettings.FHnhGZ.TrimEnd('/') == new Uri(web.Url).GetLeftPart(UriPartial.Authority) + list1.RootFolder.ServerRelativeUrl)
                     {
                         string ListTitle = list1.Title;
                         string ListRelativeURL = list1.RootFolder.ServerRelativeUrl;
@@ -56,9 +58,8 @@ namespace DataCollectors
                     XmlWriterExtensions.WriteElement(MessageWriter, "ListItemName", listItem.Name);
                     XmlWriterExtensions.WriteElement(MessageWriter, "ListItemContentType", listItem.ContentType.Name);
                     // Converts the size in bytes to megabytes with three decimals; for example,
-                    // 1572864 bytes gives 1.5. Accessing listItem.File on an item without a file
-                    // throws, and that ends the whole loop.
-                    string sQueryRetlst = string.Concat(double.Parse(string.Format(Math.Round((Double.Parse(Convert.ToString(listItem.File.TotalLength)) / (1024.0 * 1024.0)), 3).ToString(), "#.000")));
+                    // 1572864 bytes gives 1.5. An item without a file gets an empty size.
+                    string sQueryRetlst = listItem.File == null ? string.Empty : string.Concat(double.Parse(string.Format(Math.Round((Double.Parse(Convert.ToString(listItem.File.TotalLength)) / (1024.0 * 1024.0)), 3).ToString(), "#.000")));
                     XmlWriterExtensions.WriteElement(MessageWriter, "ListItemSize", sQueryRetlst);
                     // The Author and Editor values are the raw field strings, which keep the
                     // lookup id prefix and are not just display names.
@@ -81,6 +82,10 @@ namespace DataCollectors
                 MessageWriter.Flush();
                 MessageWriter.Close();
                 Streams.MessageStream.Position = 0;
+                if (web != null)
+                    web.Dispose();
+                if (site != null)
+                    site.Dispose();
             }
             return true;
         }
