@@ -84,7 +84,7 @@ namespace Gengine
 				DirectoryInfo directoryInfo = new DirectoryInfo(folderPath);
 				DirectorySecurity accessControl = directoryInfo.GetAccessControl();
 				SecurityIdentifier securityIdentifier = new SecurityIdentifier(WellKnownSidType.WorldSid, null);
-				FileSystemAccessRule fileSystemAccessRule = new FileSystemAccessRule(securityIdentifier, FileSystemRights.FullControl, InheritanceFlags.ContainerInherit | InheritanceFlags.ObjectInherit, PropagationFlags.InheritOnly, AccessControlType.Allow);
+				FileSystemAccessRule fileSystemAccessRule = new FileSystemAccessRule(securityIdentifier, FileSystemRights.Modify, InheritanceFlags.ContainerInherit | InheritanceFlags.ObjectInherit, PropagationFlags.InheritOnly, AccessControlType.Allow);
 				accessControl.AddAccessRule(fileSystemAccessRule);
 				directoryInfo.SetAccessControl(accessControl);
 			}
