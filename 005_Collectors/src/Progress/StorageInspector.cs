@@ -139,6 +139,7 @@ namespace Progress
                     listSpwebId = string.Format("{0} WebId='{1}' OR ", listSpwebId, subWeb.ID.ToString());
                     listSpwebId.Trim();
                     listSpwebId = GetSubwebID(subWeb, listSpwebId);
+                    subWeb.Dispose();
                 }
             }
             return listSpwebId.Trim();
@@ -188,7 +189,7 @@ namespace Progress
             {
                 return true;
             }
-            string typed = list.GetType().ToString();
+            string typed = list.GetType().Name;
             if (String.Compare(typed, "SPDocumentLibrary") == 0 || String.Compare(typed, "SPPictureLibrary") == 0)
             {
                 return true;
@@ -280,8 +281,8 @@ namespace Progress
             foreach (SPFile file in folder.Files)
             {
                 bytes = bytes + file.TotalLength;
-                // Stops one short of Count, leaving out one entry of the version list.
-                for (int i = 0; i < file.Versions.Count - 1; i++)
+                // Adds the size of every entry of the version list.
+                for (int i = 0; i < file.Versions.Count; i++)
                 {
                     bytes = bytes + file.Versions[i].Size;
                 }
