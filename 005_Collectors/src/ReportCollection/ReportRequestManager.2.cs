@@ -496,16 +496,19 @@ namespace ReportCollection
                                     ErrorLogHost.ErrorLogger.GetInstance().LogError("DataCollectorFactory", "CreateDataCollector", "Data Collection for List level is started.");
                                     s._siteUrl = nav.SelectSingleNode("//Job/@SiteURL").Value;
                                     s._jobType = nav.SelectSingleNode("//JobType").Value;
-                                    if (nav.SelectSingleNode("//Job/@WebId").Value != null && nav.SelectSingleNode("//Job/@WebId").Value != "")
+                                    if (nav.SelectSingleNode("//Job/@WebId") != null && nav.SelectSingleNode("//Job/@WebId").Value != "")
                                     {
                                         s._webId = new Guid(nav.SelectSingleNode("//Job/@WebId").Value);
                                     }
-                                    if (nav.SelectSingleNode("//Job/@ListId").Value != null && nav.SelectSingleNode("//Job/@ListId").Value != "")
+                                    if (nav.SelectSingleNode("//Job/@ListId") != null && nav.SelectSingleNode("//Job/@ListId").Value != "")
                                     {
                                         s._listId = new Guid(nav.SelectSingleNode("//Job/@ListId").Value);
                                     }
-                                    s._userId = nav.SelectSingleNode("//Job/@UserId").Value;
-                                    if (nav.SelectSingleNode("//Job/@isSource").Value != null && nav.SelectSingleNode("//Job/@isSource").Value != "")
+                                    if (nav.SelectSingleNode("//Job/@UserId") != null)
+                                    {
+                                        s._userId = nav.SelectSingleNode("//Job/@UserId").Value;
+                                    }
+                                    if (nav.SelectSingleNode("//Job/@isSource") != null && nav.SelectSingleNode("//Job/@isSource").Value != "")
                                     {
                                         s._isSource = Convert.ToBoolean(nav.SelectSingleNode("//Job/@isSource").Value);
                                     }
