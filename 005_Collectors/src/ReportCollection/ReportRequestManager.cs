@@ -90,16 +90,18 @@ namespace ReportCollection
                     }
                 }
 
-                Microsoft.SharePoint.SPWeb curweb = new Microsoft.SharePoint.SPSite(_siteUrl, spUser.UserToken).OpenWeb();
-
-                if (taskName == "Get-List")
+                using (Microsoft.SharePoint.SPSite impSite = new Microsoft.SharePoint.SPSite(_siteUrl, spUser.UserToken))
+                using (Microsoft.SharePoint.SPWeb curweb = impSite.OpenWeb())
                 {
-                    Microsoft.SharePoint.SPList listTarget = curweb.Lists[_listId];
-                    GetListItemsCount(listTarget, curweb.Title);
-                    _siteCount = 0;
+                    if (taskName == "Get-List")
+                    {
+                        Microsoft.SharePoint.SPList listTarget = curweb.Lists[_listId];
+                        GetListItemsCount(listTarget, curweb.Title);
+                        _siteCount = 0;
+                    }
+                    else
+                        GetSubWebsCount(curweb);
                 }
-                else
-                    GetSubWebsCount(curweb);
             }
             catch (Exception e)
             {
@@ -116,7 +118,14 @@ namespace ReportCollection
                 {
                     foreach (Microsoft.SharePoint.SPWeb subWeb in web.Webs)
                     {
-                        GetSubWebsCount(subWeb);
+                        try
+                        {
+                            GetSubWebsCount(subWeb);
+                        }
+                        finally
+                        {
+                            subWeb.Dispose();
+                        }
                     }
                 }
             }
