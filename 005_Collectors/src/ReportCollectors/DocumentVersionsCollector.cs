@@ -20,12 +20,14 @@ namespace ReportCollectors
         {
             try
             {
-                SPWeb objWeb = new Microsoft.SharePoint.SPSite(this.options.TargetUrl).OpenWeb();
+                using (SPSite objSite = new Microsoft.SharePoint.SPSite(this.options.TargetUrl))
+                using (SPWeb objWeb = objSite.OpenWeb())
+                {
                 SPList listWstaledocs=null;
                 int staledaysbase = this.options.StaleBasis;
                 foreach (SPList list in objWeb.Lists)
                 {
-                    if (this.options.TargetUrl.TrimEnd(new char[] { '/' }) == list.RootFolder.ParentWeb.Url + list.RootFolder.ServerRelativeUrl)
+                    if (this.options.TargetUrl.TrimEnd(new char[] { '/' }) == objSite.MakeFullUrl(list.RootFolder.ServerRelativeUrl))
                     {
                         string listTitle = list.Title;
                         string listUrl = list.RootFolder.ServerRelativeUrl;
@@ -61,19 +63,18 @@ namespace ReportCollectors
                                 yVY51.XmlHelper.WriteElement<int>(documentWriter, "ListItemVersionCount", splFile.Versions.Count + 1);
                                 SPListItem spItem = splFile.Item;
                                 SPFileVersionCollection spVersions = splFile.Versions;
-                                // One detail per item version, but every row repeats the current
-                                // file's size, version, author and dates.
+                                // One detail per item version.
                                 foreach (SPListItemVersion spFileHist in spItem.Versions)
                                 {
-                                    // Same MB rounding as the stale reports, using the current
-                                    // total length.
-                                    string size = "" + double.Parse(String.Format(Math.Round(Convert.ToDouble(splFile.TotalLength) / 1048576, 3).ToString(), "#.000"));
+                                    // Same MB rounding as the stale reports, using the version's
+                                    // length.
+                                    string size = "" + double.Parse(String.Format(Math.Round(Convert.ToDouble(spFileHist.FileVersion != null ? spFileHist.FileVersion.Size : splFile.TotalLength) / 1048576, 3).ToString(), "#.000"));
                                         documentWriter.WriteStartElement("VersionDetail");
-                                        yVY51.XmlHelper.WriteElement<string>(documentWriter, "VersionID", splFile.MajorVersion + "." + splFile.MinorVersion);
+                                        yVY51.XmlHelper.WriteElement<string>(documentWriter, "VersionID", spFileHist.VersionLabel);
                                         yVY51.XmlHelper.WriteElement<string>(documentWriter, "VersionSize", size);
-                                        yVY51.XmlHelper.WriteElement<string>(documentWriter, "VersionAuthor", splFile.Author.LoginName);
-                                        yVY51.XmlHelper.WriteElement<DateTime>(documentWriter, "CreatedOn", splFile.TimeCreated);
-                                        yVY51.XmlHelper.WriteElement<DateTime>(documentWriter, "VersionLastModified", splFile.TimeLastModified);
+                                        yVY51.XmlHelper.WriteElement<string>(documentWriter, "VersionAuthor", spFileHist.CreatedBy.User.LoginName);
+                                        yVY51.XmlHelper.WriteElement<DateTime>(documentWriter, "CreatedOn", spFileHist.Created);
+                                        yVY51.XmlHelper.WriteElement<DateTime>(documentWriter, "VersionLastModified", spFileHist.Created);
                                         documentWriter.WriteEndElement();
                                     }
                                 documentWriter.WriteEndElement();
@@ -82,6 +83,7 @@ namespace ReportCollectors
                 }
                 documentWriter.WriteEndElement();
                 documentWriter.WriteEndElement();
+                }
             }
             catch (Exception exc)
             {
