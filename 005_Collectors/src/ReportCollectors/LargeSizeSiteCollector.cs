@@ -20,9 +20,12 @@ namespace ReportCollectors
 
         protected override bool OnCollect()
         {
+            SPSite objSite = null;
+            SPWeb objWeb = null;
             try
             {
-                SPWeb objWeb = new SPSite(SiteOptions.SiteURL).OpenWeb();
+                objSite = new SPSite(SiteOptions.SiteURL);
+                objWeb = objSite.OpenWeb();
                 // 1 reports only the given web; 2 reports it and its direct subwebs (one level,
                 // not recursive); any other value writes an empty Data element.
                 int flag = SiteOptions.ExecutionCriteria;
@@ -69,6 +72,8 @@ namespace ReportCollectors
                 writer.Flush();
                 writer.Close();
                 ActivityBuffer.MessageStream.Position = 0;
+                if (objWeb != null) objWeb.Dispose();
+                if (objSite != null) objSite.Dispose();
             }
             return true;
         }
@@ -83,7 +88,14 @@ namespace ReportCollectors
                 // Only immediate subwebs; deeper webs are not reported.
                 foreach (SPWeb web in objWeb.Webs)
                 {
-                    GetWebInfo(web, CurrentWebApp);
+                    try
+                    {
+                        GetWebInfo(web, CurrentWebApp);
+                    }
+                    finally
+                    {
+                        web.Dispose();
+                    }
                 }
 
             }
