@@ -17,9 +17,12 @@ namespace ReportCollectors
         /// </summary>
         protected override bool OnCollect()
         {
+            SPSite objSite = null;
+            SPWeb objWeb = null;
             try
             {
-                SPWeb objWeb = new Microsoft.SharePoint.SPSite(this.options.TargetUrl).OpenWeb();
+                objSite = new Microsoft.SharePoint.SPSite(this.options.TargetUrl);
+                objWeb = objSite.OpenWeb();
                 int staledaysbase = this.options.StaleBasis;
                 // Stays null if no list root matches TargetUrl; the later access then throws and
                 // is only logged.
@@ -28,7 +31,7 @@ namespace ReportCollectors
                 {
                     // TargetUrl must be the full list URL; only a trailing slash is tolerated,
                     // case and encoding must match exactly.
-                    if (this.options.TargetUrl.TrimEnd(new char[]{'/'}) == list.RootFolder.ParentWeb.Url + list.RootFolder.ServerRelativeUrl)
+                    if (this.options.TargetUrl.TrimEnd(new char[]{'/'}) == objSite.MakeFullUrl(list.RootFolder.ServerRelativeUrl))
                     {
                         string listTitle = list.Title;
                         string listUrl = list.RootFolder.ServerRelativeUrl;
@@ -46,8 +49,8 @@ namespace ReportCollectors
                 yVY51.XmlHelper.WriteElement<string>(documentWriter, "ListUrl", listWstaledocs.RootFolder.ServerRelativeUrl);
                 yVY51.XmlHelper.WriteElement<string>(documentWriter, "ListTitle", listWstaledocs.Title);
                 documentWriter.WriteStartElement("ListItemDetails");
-                // Items includes every item; an item without a file, such as a folder, throws on
-                // File and ends the report there.
+                // Items includes every item; an item without a file, such as a folder, gets an
+                // empty size.
                 foreach (SPListItem add in listWstaledocs.Items)
                 {
                     documentWriter.WriteStartElement("ListItemDetail");
@@ -56,7 +59,7 @@ namespace ReportCollectors
                     yVY51.XmlHelper.WriteElement<string>(documentWriter, "ListItemName", add.Name);
                     yVY51.XmlHelper.WriteElement<string>(documentWriter, "ListItemContentType", add.ContentType.Name);
                     // Size in MB to three decimals, e.g. 1,572,864 bytes gives "1.5".
-                    string size = "" + double.Parse(String.Format(Math.Round(Convert.ToDouble(add.File.TotalLength) / 1048576, 3).ToString(), "#.000"));
+                    string size = add.File == null ? string.Empty : "" + double.Parse(String.Format(Math.Round(Convert.ToDouble(add.File.TotalLength) / 1048576, 3).ToString(), "#.000"));
                     yVY51.XmlHelper.WriteElement<string>(documentWriter, "ListItemSize", size);
                     // Author and Editor are the raw field values, not just display names.
                     yVY51.XmlHelper.WriteElement<string>(documentWriter, "ListItemAuthor", add["Author"].ToString());
@@ -80,6 +83,8 @@ namespace ReportCollectors
                 documentWriter.Close();
 
                 ActivityBuffer.MessageStream.Position = 0;
+                if (objWeb != null) objWeb.Dispose();
+                if (objSite != null) objSite.Dispose();
             }
             // Always true; errors show only in the log file.
             return true;
