@@ -19,7 +19,9 @@ namespace ReportCollectors
         {
             try
             {
-                SPWeb objWeb = new Microsoft.SharePoint.SPSite(this.options.TargetUrl).OpenWeb();
+                using (Microsoft.SharePoint.SPSite objSite = new Microsoft.SharePoint.SPSite(this.options.TargetUrl))
+                using (SPWeb objWeb = objSite.OpenWeb())
+                {
                 // StaleBasis 1 reports the target web only, 2 also covers its subwebs; any other
                 // value writes an empty Data element.
                 int staledaysbase = this.options.StaleBasis;
@@ -48,6 +50,7 @@ namespace ReportCollectors
                         this.EnumerateSites(objWeb);
                     }
                 documentWriter.WriteEndElement();
+                }
             }
             catch (Exception exc)
             {
@@ -114,8 +117,10 @@ namespace ReportCollectors
                 // walked.
                 foreach (SPWeb childWeb in web.GetSubwebsForCurrentUser())
                 {
-                    SPWeb subWeb = childWeb;
-                    this.EnumerateLists(subWeb);
+                    using (SPWeb subWeb = childWeb)
+                    {
+                        this.EnumerateLists(subWeb);
+                    }
                 }
             }
             catch (Exception ex)
