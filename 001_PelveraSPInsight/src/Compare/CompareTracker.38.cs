@@ -244,9 +244,7 @@ namespace Pelvera.SPInsight.Compare
                                                          targetListcontenttype.ListId = listitem.ID;
                                                          targetListcontenttype.ListName = listitem.Title;
                                                          targetListcontenttype.ListUrl = listurl;
-                                                         // ListUniqueId takes the content type's uniqueId,
-                                                         // not the list's, unlike the source row.
-                                                         targetListcontenttype.ListUniqueId = defaulttargetcontenttype.uniqueId;
+                                                         targetListcontenttype.ListUniqueId = listitem.uniqueId;
                                                          targetListcontenttype.ListContentTypeId = defaulttargetcontenttype.Id;
                                                          targetListcontenttype.ListContentTypeUniqueId = defaulttargetcontenttype.uniqueId;
                                                          targetListcontenttype.ListContentTypeName = defaulttargetcontenttype.Name;
