@@ -304,7 +304,7 @@ namespace Pelvera.SPInsight.Compare
                                                     Compareusercustomactiondifferences.ListId = listitem.ID;
                                                     Compareusercustomactiondifferences.ListName = listitem.Title;
                                                     Compareusercustomactiondifferences.ListUrl = targetlisturl;
-                                                    Compareusercustomactiondifferences.ListUniqueId = targetusercustomactionname.uniqueId;
+                                                    Compareusercustomactiondifferences.ListUniqueId = listitem.uniqueId;
                                                     Compareusercustomactiondifferences.UserCustomActionId = targetusercustomactionname.Id;
                                                     Compareusercustomactiondifferences.UserCustomActionUniqueId = targetusercustomactionname.uniqueId;
                                                     Compareusercustomactiondifferences.UserCustomActionName = targetusercustomactionname.Title;
