@@ -303,7 +303,7 @@ namespace Pelvera.SPInsight.Compare
                                                         ctw.ListId = list.ID;
                                                         ctw.ListName = list.Title;
                                                         ctw.ListUrl = webTitle;
-                                                        ctw.ListUniqueId = wa1.uniqueId;
+                                                        ctw.ListUniqueId = list.uniqueId;
                                                         ctw.WorkflowAssociationId = wa1.Id;
                                                         ctw.WorkflowAssociationUniqueId = wa1.uniqueId;
                                                         ctw.WorkflowAssociationName = wa1.Name;
