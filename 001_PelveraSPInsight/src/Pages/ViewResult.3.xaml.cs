@@ -392,7 +392,7 @@ namespace Pelvera.SPInsight.Pages
                     // drops them here.
                     if (RootGrid.RowDefinitions.Count > 1)
                     {
-                        for (int index = 0; index < RootGrid.RowDefinitions.Count; index++)
+                        for (int index = RootGrid.RowDefinitions.Count - 1; index >= 0; index--)
                         {
                             if (index != 0)
                             {
