@@ -174,7 +174,7 @@ namespace Pelvera.SPInsight.Pages
                                     // index 0 are taken out here.
                                     if (grow.RowDefinitions.Count > 1)
                                     {
-                                        for (int i = 0; i < grow.RowDefinitions.Count; i++)
+                                        for (int i = grow.RowDefinitions.Count - 1; i >= 0; i--)
                                         {
                                             if (i == 0)
                                                 continue;
