@@ -224,12 +224,12 @@ namespace Pelvera.SPInsight.UserControls
 
                                 // Web applications, then agents, then the farm are removed, each
                                 // with its own SaveChanges. This way the child rows are gone
-                                // before their parent farm row is deleted. The farm is found by
-                                // the Id of the first agent whose server name and port match the
+                                // before their parent farm row is deleted. The farm is the first
+                                // one holding an agent whose server name and port match the
                                 // selected row.
-                                var result = dbContext.ProvisionFarms.Find(dbContext.ProvisionAgents.Where(m => m.ServerName == provisionAgent.ServerName && m.Port == provisionAgent.Port).Select(m => m.Id).FirstOrDefault());
+                                var result = dbContext.ProvisionFarms.Where(f => f.ProvisionAgents.Any(m => m.ServerName == provisionAgent.ServerName && m.Port == provisionAgent.Port)).FirstOrDefault();
 
-                                // If Find returns no farm, result is null here. The exception from
+                                // If no farm matches, result is null here. The exception from
                                 // this line lands in the catch below and is only logged.
                                 var pwAppsToRemove = result.ProvisionWebApplications;
                                 dbContext.ProvisionWebApplications.RemoveRange(pwAppsToRemove);
