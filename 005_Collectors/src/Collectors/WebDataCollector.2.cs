@@ -611,8 +611,8 @@ namespace Collectors
                 {
                     try
                     {
-                        SPWorkflowTaskCollection tasks = current.Tasks;
                         this.Writer.WriteStartElement("Workflow");
+                        SPWorkflowTaskCollection tasks = current.Tasks;
                         XmlElementWriter.WriteElement(this.Writer, "WorkflowName", current.ParentAssociation.Name);
                         XmlElementWriter.WriteElement(this.Writer, "Description", current.ParentAssociation.Description);
                         XmlElementWriter.WriteElement(this.Writer, "Initiator", current.AuthorUser);
@@ -629,11 +629,11 @@ namespace Collectors
                             {
                                 SPWorkflowTask sPWorkflowTask = (SPWorkflowTask)obj;
                                 this.Writer.WriteStartElement("WorkFlowTask");
-                                XmlElementWriter.WriteElement(this.Writer, "TaskTitle", sPWorkflowTask[1].ToString());
-                                XmlElementWriter.WriteElement(this.Writer, "TaskAssignedTo", sPWorkflowTask[7].ToString());
-                                XmlElementWriter.WriteElement(this.Writer, "DueDate", sPWorkflowTask[11].ToString());
-                                XmlElementWriter.WriteElement(this.Writer, "TaskStatus", sPWorkflowTask[5].ToString());
-                                XmlElementWriter.WriteElement(this.Writer, "Outcome", sPWorkflowTask[15].ToString());
+                                XmlElementWriter.WriteElement(this.Writer, "TaskTitle", Convert.ToString(sPWorkflowTask[1]));
+                                XmlElementWriter.WriteElement(this.Writer, "TaskAssignedTo", Convert.ToString(sPWorkflowTask[7]));
+                                XmlElementWriter.WriteElement(this.Writer, "DueDate", Convert.ToString(sPWorkflowTask[11]));
+                                XmlElementWriter.WriteElement(this.Writer, "TaskStatus", Convert.ToString(sPWorkflowTask[5]));
+                                XmlElementWriter.WriteElement(this.Writer, "Outcome", Convert.ToString(sPWorkflowTask[15]));
                                 this.Writer.WriteEndElement();
                             }
                             this.Writer.WriteEndElement();
@@ -1190,8 +1190,7 @@ namespace Collectors
                 }
                 XmlElementWriter.WriteElement(this.Writer, "ViewStyles", text3);
                 XmlElementWriter.WriteElement(this.Writer, "Webs", web.Webs.Count.ToString());
-                // Writes the number of characters in the template name, not the name itself.
-                XmlElementWriter.WriteElement(this.Writer, "WebTemplate", web.WebTemplate.Count<char>());
+                XmlElementWriter.WriteElement(this.Writer, "WebTemplate", web.WebTemplate);
                 XmlElementWriter.WriteElement(this.Writer, "WebTemplateId", web.WebTemplateId);
                 XmlElementWriter.WriteElement(this.Writer, "WorkflowAssociations", "");
                 XmlElementWriter.WriteElement(this.Writer, "Workflows", "");
@@ -1542,11 +1541,11 @@ namespace Collectors
                     CultureInfo cultureInfo = new CultureInfo(this.GetSharePointLocaleId());
                     foreach (SPFeature sPFeature in features)
                     {
-                        SPFeatureDefinition definition = sPFeature.Definition;
-                        SPFeatureDependencyCollection activationDependencies = definition.ActivationDependencies;
                         try
                         {
                             this.Writer.WriteStartElement("Feature");
+                            SPFeatureDefinition definition = sPFeature.Definition;
+                            SPFeatureDependencyCollection activationDependencies = definition.ActivationDependencies;
                             XmlElementWriter.WriteElement(this.Writer, "ActivateOnDefault", definition.ActivateOnDefault);
                             XmlElementWriter.WriteElement(this.Writer, "AlwaysForceInstall", definition.AlwaysForceInstall.ToString());
                             XmlElementWriter.WriteElement(this.Writer, "AutoActivateInCentralAdmin", definition.AutoActivateInCentralAdmin);
