@@ -213,8 +213,8 @@ namespace Collectors
 				try
 				{
 					while (enumerator.MoveNext())
+					using (SPWeb sPWeb = (SPWeb)enumerator.Current)
 					{
-						SPWeb sPWeb = (SPWeb)enumerator.Current;
 						num3 += num2;
 						if (this.fo.bm == "SiteCollection")
 						{
@@ -275,10 +275,11 @@ namespace Collectors
 				try
 				{
 					while (enumerator.MoveNext())
+					using (SPWeb sPWeb = (SPWeb)enumerator.Current)
 					{
-						SPWeb sPWeb = (SPWeb)enumerator.Current;
 						// fo.bc must name the owning web before its lists are collected.
 						this.fo.bc = sPWeb.ID;
+						num = 0;
 						IEnumerator enumerator2 = sPWeb.Lists.GetEnumerator();
 						try
 						{
@@ -301,8 +302,7 @@ namespace Collectors
 								this.fo.BiEElZ = sPList.ID;
 								ListDataCollector listCollector = new ListDataCollector(this.fo);
 								result = listCollector.CollectData();
-								// num is not reset per web, so after the first web the processed
-								// count runs on from the previous web's lists.
+								// num is reset per web, so it counts only this web's lists.
 								num++;
 							}
 						}
@@ -351,8 +351,8 @@ namespace Collectors
 				try
 				{
 					while (enumerator.MoveNext())
+					using (SPWeb sPWeb = (SPWeb)enumerator.Current)
 					{
-						SPWeb sPWeb = (SPWeb)enumerator.Current;
 						this.fo.bc = sPWeb.ID;
 						foreach (SPList sPList in sPWeb.Lists)
 						{
