@@ -281,6 +281,7 @@ namespace BuiltInCollectors
                 // for float is Infinity, but then the loop body never runs.
                 percentage = (float)(_dl.BasePercent) / spwebCollection.Count;
                 foreach (SPWeb web in spwebCollection)
+                using (web)
                 {
                     count = count + percentage;
                     if (_dl.Scope == "SiteCollection")
@@ -327,13 +328,15 @@ namespace BuiltInCollectors
             bool status = false;
             try
             {
-                // The index is not reset for each web, so after the first web the remaining count
-                // (Lists.Count - index) can go negative and wrap when cast to ulong.
+                // The index restarts for each web, so the remaining count (Lists.Count - index)
+                // does not go negative.
                 int index = 0;
 
                 foreach (SPWeb web in spwebCollection)
+                using (web)
                 {
                     _dl.WebId = web.ID;
+                    index = 0;
 
                     foreach (SPList list in web.Lists)
                     {
@@ -378,6 +381,7 @@ namespace BuiltInCollectors
             try
             {
                 foreach (SPWeb web in spwebCollection)
+                using (web)
                 {
                     _dl.WebId = web.ID;
 
