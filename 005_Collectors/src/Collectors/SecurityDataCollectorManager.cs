@@ -19,10 +19,11 @@ namespace Collectors
         #endregion
 
         /// <summary>
-        /// Always returns true; failures show only in the error log.
+        /// Returns false when the collector throws, after logging the error.
         /// </summary>
         protected override bool OnCollect()
         {
+            bool recordAttempted = false;
             try
             {
                 string reportName = Manager.ReportName;
@@ -83,13 +84,19 @@ namespace Collectors
 
                 }
 
-                // Reached only if the selected collector does not throw. Otherwise the error is
-                // logged and no completion message is written.
+                // If the selected collector throws, the error is logged and the completion
+                // message is written from the catch instead.
+                recordAttempted = true;
                 CreateXMLForClient();
             }
             catch (Exception exception)
             {
                 ErrorLogHost.ErrorLogger.GetInstance().WriteErrorLogFile("SecurityDataCollectorManager", "OnCollect()", new string[] { exception.Message }); 
+                if (!recordAttempted)
+                {
+                    CreateXMLForClient();
+                }
+                return false;
             }
             return true;
         }
