@@ -1084,6 +1084,22 @@ namespace DataCollection {
         }
 
         /// <summary>
+        /// Counts the top-level elements of a markup fragment such as a view's Aggregations.
+        /// </summary>
+        private static int CountTopLevelElements(string markup) {
+            int count = 0;
+            XmlReaderSettings settings = new XmlReaderSettings();
+            settings.ConformanceLevel = ConformanceLevel.Fragment;
+            using (XmlReader reader = XmlReader.Create(new StringReader(markup), settings)) {
+                while (reader.Read()) {
+                    if (reader.NodeType == XmlNodeType.Element && reader.Depth == 0)
+                        count++;
+                }
+            }
+            return count;
+        }
+
+        /// <summary>
         /// Writes Views and sends progress before each view when the type is "List". The remaining
         /// count is total minus views done, so 4 views report 4, 3, 2 and 1.
         /// </summary>
@@ -1119,18 +1135,18 @@ namespace DataCollection {
                         MessageWriter.WriteStartElement("View");
                         XmlWriterExtensions.WriteElement<System.Guid>(MessageWriter, "ID", view.ID);
                         XmlWriterExtensions.WriteElement<string>(MessageWriter, "Title", view.Title);
-                        XmlWriterExtensions.WriteElement<string>(MessageWriter, "ColumnsUsedInThisView", view.Aggregations == null ? string.Empty : view.Aggregations.Count().ToString());
+                        XmlWriterExtensions.WriteElement<string>(MessageWriter, "ColumnsUsedInThisView", view.Aggregations == null ? string.Empty : CountTopLevelElements(view.Aggregations).ToString());
                         XmlWriterExtensions.WriteElement<string>(MessageWriter, "BaseViewID", view.BaseViewID);
                         XmlWriterExtensions.WriteElement<SPContentTypeId>(MessageWriter, "ContentTypeId", view.ContentTypeId);
                         XmlWriterExtensions.WriteElement<bool>(MessageWriter, "DefaultView", view.DefaultView);
                         XmlWriterExtensions.WriteElement<bool>(MessageWriter, "DefaultViewForContentType", view.DefaultViewForContentType);
                         XmlWriterExtensions.WriteElement<bool>(MessageWriter, "IsViewModifiedInHTMLEditor", view.EditorModified);
-                        XmlWriterExtensions.WriteElement<string>(MessageWriter, "FormatsCount", view.Formats == null ? string.Empty : view.Formats.Count().ToString());
+                        XmlWriterExtensions.WriteElement<string>(MessageWriter, "FormatsCount", view.Formats == null ? string.Empty : CountTopLevelElements(view.Formats).ToString());
                         XmlWriterExtensions.WriteElement<bool>(MessageWriter, "Hidden", view.Hidden);
                         XmlWriterExtensions.WriteElement<string>(MessageWriter, "ImageUrl", view.ImageUrl);
                         XmlWriterExtensions.WriteElement<bool>(MessageWriter, "IncludeRootFolder", view.IncludeRootFolder);
                         XmlWriterExtensions.WriteElement<string>(MessageWriter, "InlineEditModeEnabled", view.InlineEdit);
-                        XmlWriterExtensions.WriteElement<string>(MessageWriter, "JoinsCount", view.Joins == null ? string.Empty : view.Joins.Count().ToString());
+                        XmlWriterExtensions.WriteElement<string>(MessageWriter, "JoinsCount", view.Joins == null ? string.Empty : CountTopLevelElements(view.Joins).ToString());
                         XmlWriterExtensions.WriteElement<string>(MessageWriter, "DocumentLevelInView", view.Level.ToString());
                         XmlWriterExtensions.WriteElement<string>(MessageWriter, "Method", view.Method);
                         XmlWriterExtensions.WriteElement<bool>(MessageWriter, "MobileDefaultView", view.MobileDefaultView);
