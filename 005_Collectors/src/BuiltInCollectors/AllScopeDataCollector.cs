@@ -299,6 +299,7 @@ namespace BuiltInCollectors
             try
             {
                 foreach (SPWeb subWeb in spwebCollection)
+                using (subWeb)
                 {
                     _dl.WebId = subWeb.ID;
                     WebDataCollector webCollector = new WebDataCollector(_dl);
@@ -327,6 +328,7 @@ namespace BuiltInCollectors
             try
             {
                 foreach (SPWeb subWeb in spwebCollection)
+                using (subWeb)
                 {
                     _dl.WebId = subWeb.ID;
 
@@ -360,6 +362,7 @@ namespace BuiltInCollectors
             try
             {
                 foreach (SPWeb subWeb in spwebCollection)
+                using (subWeb)
                 {
                     _dl.WebId = subWeb.ID;
 
