@@ -23,16 +23,19 @@ namespace DataCollectors
 
         protected override bool OnCollect()
         {
+            SPSite objSite = null;
+            SPWeb objWeb = null;
             try
             {
-                SPWeb objWeb = new SPSite(this.My_Request.Url).OpenWeb();
+                objSite = new SPSite(this.My_Request.Url);
+                objWeb = objSite.OpenWeb();
                 int thresholdValue = this.My_Request._thresholdValue;
                 string str = this.My_Request.Url;
                 SPList list = null;
                 
                 foreach (SPList list1 in objWeb.Lists)
                 {
-                    if (this.My_Request.Url.TrimEnd(new char[] { '/' }) == (list1.RootFolder.ParentWeb.Url + list1.RootFolder.ServerRelativeUrl))
+                    if (this.My_Request.Url.TrimEnd(new char[] { '/' }) == (new Uri(objWeb.Url).GetLeftPart(UriPartial.Authority) + list1.RootFolder.ServerRelativeUrl))
                     {
                         string title1 = list1.Title;
                         string serverRelativeUrl1 = list1.RootFolder.ServerRelativeUrl;
@@ -62,13 +65,14 @@ namespace DataCollectors
                         foreach (object obj2 in item.Versions)
                         {
                             SPListItemVersion item2 = (SPListItemVersion)obj2;
-                            string str3 = double.Parse(string.Format(Math.Round((Convert.ToDouble(file.TotalLength) / 1048576), 3).ToString(), "#.000")) + "";
+                            SPFileVersion version = versions.GetVersionFromLabel(item2.VersionLabel);
+                            string str3 = double.Parse(string.Format(Math.Round((Convert.ToDouble(version != null ? version.Size : file.TotalLength) / 1048576), 3).ToString(), "#.000")) + "";
                             MessageWriter.WriteStartElement("VersionDetail");
-                            XmlWriterExtensions.WriteElement<string>(MessageWriter, "VersionID", file.MajorVersion + "." + file.MinorVersion);
+                            XmlWriterExtensions.WriteElement<string>(MessageWriter, "VersionID", item2.VersionLabel);
                             XmlWriterExtensions.WriteElement<string>(MessageWriter, "VersionSize", str3);
-                            XmlWriterExtensions.WriteElement<string>(MessageWriter, "VersionAuthor", file.Author.LoginName);
-                            XmlWriterExtensions.WriteElement<DateTime>(MessageWriter, "CreatedOn", file.TimeCreated);
-                            XmlWriterExtensions.WriteElement<DateTime>(MessageWriter, "VersionLastModified", file.TimeLastModified);
+                            XmlWriterExtensions.WriteElement<string>(MessageWriter, "VersionAuthor", item2.CreatedBy.User.LoginName);
+                            XmlWriterExtensions.WriteElement<DateTime>(MessageWriter, "CreatedOn", item2.Created);
+                            XmlWriterExtensions.WriteElement<DateTime>(MessageWriter, "VersionLastModified", item2.Created);
                             MessageWriter.WriteEndElement();
                         }
                         MessageWriter.WriteEndElement();
@@ -87,6 +91,8 @@ namespace DataCollectors
                 MessageWriter.Flush();
                 MessageWriter.Close();
                 Streams.MessageStream.Position = 0L;
+                if (objWeb != null) objWeb.Dispose();
+                if (objSite != null) objSite.Dispose();
             }
             return true;
         }
