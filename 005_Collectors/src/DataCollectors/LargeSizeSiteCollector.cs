@@ -30,6 +30,7 @@ namespace DataCollectors
                 foreach (SPWeb web in objweb.Webs)
                 {
                     this.GetWebInfo(web, this._webApp);
+                    web.Dispose();
                 }
             }
             catch (Exception exception)
@@ -60,9 +61,12 @@ namespace DataCollectors
 
         protected override bool OnCollect()
         {
+            SPSite objsite = null;
+            SPWeb objweb = null;
             try
             {
-                SPWeb objweb = new SPSite(this.My_Request.Url).OpenWeb();
+                objsite = new SPSite(this.My_Request.Url);
+                objweb = objsite.OpenWeb();
                 int num = this.My_Request._thresholdValue;
                 string decode = HttpUtility.UrlDecode(this.My_Request.Url);
                 SPUrlZone urlZone = this._objSPFarmMgmt.GetUrlZone(this.My_Request.Url);
@@ -90,6 +94,8 @@ namespace DataCollectors
                 MessageWriter.Flush();
                 MessageWriter.Close();
                 Streams.MessageStream.Position = 0L;
+                if (objweb != null) objweb.Dispose();
+                if (objsite != null) objsite.Dispose();
             }
             return true;
         }
