@@ -16,10 +16,12 @@ namespace SharePointReports
 		#region Instance Methods
 		protected override bool OnCollect()
 		{
+			SPSite spSite = null;
+			SPWeb web = null;
 			try
 			{
-				SPSite spSite = new SPSite(this.m_Manager.ListUrl);
-				SPWeb web = spSite.OpenWeb();
+				spSite = new SPSite(this.m_Manager.ListUrl);
+				web = spSite.OpenWeb();
 				SPList list = null;
 				foreach (SPList list2 in web.Lists)
 				{
@@ -27,7 +29,7 @@ namespace SharePointReports
 					{
 						'/'
 					});
-					string text = list2.RootFolder.ParentWeb.Url + list2.RootFolder.ServerRelativeUrl;
+					string text = new Uri(web.Url).GetLeftPart(UriPartial.Authority) + list2.RootFolder.ServerRelativeUrl;
 					if (listUrl == text)
 					{
 						list = list2;
@@ -56,18 +58,15 @@ namespace SharePointReports
 							SPListItem objItem = objSPFile.Item;
 							foreach (object objItemVersion2 in objItem.Versions)
 							{
-								string _VersionSize = (double.Parse(string.Format(Math.Round(Convert.ToDouble(objSPFile.TotalLength) / 1048576.0, 3).ToString(), "#.000"))).ToString();
+								SPListItemVersion objVersion = (SPListItemVersion)objItemVersion2;
+								SPFileVersion objFileVersion = objSPFile.Versions.GetVersionFromLabel(objVersion.VersionLabel);
+								string _VersionSize = (double.Parse(string.Format(Math.Round(Convert.ToDouble(objFileVersion != null ? objFileVersion.Size : objSPFile.TotalLength) / 1048576.0, 3).ToString(), "#.000"))).ToString();
 								this.XmlWriter.WriteStartElement("VersionDetail");
-								XmlElementWriter.WriteElement<string>(this.XmlWriter, "VersionID", string.Concat(new object[]
-								{
-									objSPFile.MajorVersion,
-									".",
-									objSPFile.MinorVersion
-								}));
+								XmlElementWriter.WriteElement<string>(this.XmlWriter, "VersionID", objVersion.VersionLabel);
 								XmlElementWriter.WriteElement<string>(this.XmlWriter, "VersionSize", _VersionSize);
-								XmlElementWriter.WriteElement<string>(this.XmlWriter, "VersionAuthor", objSPFile.Author.LoginName);
-								XmlElementWriter.WriteElement<DateTime>(this.XmlWriter, "CreatedOn", objSPFile.TimeCreated);
-								XmlElementWriter.WriteElement<DateTime>(this.XmlWriter, "VersionLastModified", objSPFile.TimeLastModified);
+								XmlElementWriter.WriteElement<string>(this.XmlWriter, "VersionAuthor", objVersion.CreatedBy.User.LoginName);
+								XmlElementWriter.WriteElement<DateTime>(this.XmlWriter, "CreatedOn", objVersion.Created);
+								XmlElementWriter.WriteElement<DateTime>(this.XmlWriter, "VersionLastModified", objVersion.Created);
 								this.XmlWriter.WriteEndElement();
 							}
 							this.XmlWriter.WriteEndElement();
@@ -89,6 +88,8 @@ namespace SharePointReports
 				this.XmlWriter.Flush();
 				this.XmlWriter.Close();
 				this.message.MessageStream.Position = 0L;
+				if (web != null) web.Dispose();
+				if (spSite != null) spSite.Dispose();
 			}
 			return true;
 		}
