@@ -15,10 +15,12 @@ namespace SharePointReports
 		#region Instance Methods
 		protected override bool OnCollect()
 		{
+			SPSite spSite = null;
+			SPWeb web = null;
 			try
 			{
-				SPSite spSite = new SPSite(this.m_Manager.ListUrl);
-				SPWeb web = spSite.OpenWeb();
+				spSite = new SPSite(this.m_Manager.ListUrl);
+				web = spSite.OpenWeb();
 				SPList list = null;
 				foreach (SPList list2 in web.Lists)
 				{
@@ -26,7 +28,7 @@ namespace SharePointReports
 					{
 						'/'
 					});
-					string text = list2.RootFolder.ParentWeb.Url + list2.RootFolder.ServerRelativeUrl;
+					string text = new Uri(web.Url).GetLeftPart(UriPartial.Authority) + list2.RootFolder.ServerRelativeUrl;
 					if (listUrl == text)
 					{
 						list = list2;
@@ -47,7 +49,7 @@ namespace SharePointReports
 					XmlElementWriter.WriteElement<string>(this.XmlWriter, "ListItemUrl", item.Url);
 					XmlElementWriter.WriteElement<string>(this.XmlWriter, "ListItemName", item.Name);
 					XmlElementWriter.WriteElement<string>(this.XmlWriter, "ListItemContentType", item.ContentType.Name);
-					string _ListItemSize = (double.Parse(string.Format(Math.Round(Convert.ToDouble(item.File.TotalLength) / 1048576.0, 3).ToString(), "#.000"))).ToString();
+					string _ListItemSize = item.File == null ? string.Empty : (double.Parse(string.Format(Math.Round(Convert.ToDouble(item.File.TotalLength) / 1048576.0, 3).ToString(), "#.000"))).ToString();
 					XmlElementWriter.WriteElement<string>(this.XmlWriter, "ListItemSize", _ListItemSize);
 					XmlElementWriter.WriteElement<string>(this.XmlWriter, "ListItemAuthor", item["Author"].ToString());
 					XmlElementWriter.WriteElement<string>(this.XmlWriter, "ListItemEditor", item["Editor"].ToString());
@@ -69,6 +71,8 @@ namespace SharePointReports
 				this.XmlWriter.Flush();
 				this.XmlWriter.Close();
 				this.message.MessageStream.Position = 0L;
+				if (web != null) web.Dispose();
+				if (spSite != null) spSite.Dispose();
 			}
 			return true;
 		}
