@@ -142,6 +142,19 @@ namespace SPInsight.Tests.Part005
         }
 
         [Fact]
+        public void GetList_sends_the_list_when_the_optional_isSource_is_left_out()
+        {
+            Guid webId, listId;
+            using (SPSite site = Site()) using (SPWeb web = site.OpenWeb()) { webId = web.ID; listId = web.Lists["Documents"].ID; }
+
+            // As the task runner sends a list snapshot, less isSource, which the other jobs take as optional.
+            List<XElement> messages = Run("<AgentMessage><Job Name='Get-List' SiteURL='http://intranet' WebId='" + webId + "' UserId='1' ListId='" + listId +
+                "' /><JobId>15</JobId><ReportName>blank</ReportName><JobType>SnapShot-List</JobType><Scope>List</Scope><Settings>Full</Settings></AgentMessage>");
+
+            Assert.Contains(messages, m => (string)m.Element("Scope") == "List" && m.ToString().Contains("Documents"));
+        }
+
+        [Fact]
         public void GetWeb_sends_the_web_with_its_content_types()
         {
             Guid webId;
