@@ -155,6 +155,19 @@ namespace SPInsight.Tests.Part005
         }
 
         [Fact]
+        public void GetLists_sends_how_many_columns_each_view_aggregates()
+        {
+            using (SPSite site = Site()) using (SPWeb web = site.OpenWeb())
+                web.Lists["Documents"].Views.Add("Totals", null, "", 30, true, false).Aggregations = "<FieldRef Name='Title' Type='COUNT' /><FieldRef Name='FileLeafRef' Type='COUNT' />";
+
+            List<XElement> messages = Run("<AgentMessage><Header><JobId>15</JobId></Header><Body><Job Name='Get-Lists' SiteURL='http://intranet' /><Scope>SiteCollection</Scope>" +
+                "<JobType>BuiltIn</JobType><ReportName>GetList</ReportName><Exceptional>Lists</Exceptional><User>1</User><Settings>Lists,Views</Settings></Body></AgentMessage>");
+
+            XElement view = messages.Where(m => (string)m.Element("Scope") == "List").SelectMany(m => m.Descendants("View")).First(v => (string)v.Element("Title") == "Totals");
+            Assert.Equal("2", (string)view.Element("ColumnsUsedInThisView"));
+        }
+
+        [Fact]
         public void GetWeb_sends_the_web_with_its_content_types()
         {
             Guid webId;
