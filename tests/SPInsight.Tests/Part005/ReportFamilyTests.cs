@@ -317,6 +317,21 @@ namespace SPInsight.Tests.Part005
         }
 
         [Fact]
+        public void A_report_on_a_site_that_does_not_exist_still_ends_with_Completed()
+        {
+            // The report's site cannot be opened, so each family's report fails; the client is still told the job ended.
+            foreach (string[] report in new[] { new[] { "Get-UsageReports", "Web Pages" }, new[] { "Get-ConfigurationReports", "Site Settings" },
+                new[] { "Get-PolicyReports", "Blocked File Types" }, new[] { "Get-MigrationPlanning", "Site Inventory" } })
+            {
+                XElement completed = AgentJobTests.DataOf(AgentJobTests.Run("<AgentMessage><Job Name='" + report[0] + "' /><ReportName>" + report[1] + "</ReportName><JobId>45</JobId><ReportScope>1</ReportScope>" +
+                    "<Url>http://nosuch</Url><User>1</User><ConString>" + ClientKey(connectionString) + "</ConString></AgentMessage>"), "Completed");
+
+                Assert.True(completed != null, report[0]);
+                Assert.Equal(report[1], (string)completed.Element("ReportName"));
+            }
+        }
+
+        [Fact]
         public void WebInstanceID_sends_the_agent_account_and_stores_the_site_collection_figures()
         {
             // The agent's saved account: the settings file the console writes and the stored profile.
