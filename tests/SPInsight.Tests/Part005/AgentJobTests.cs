@@ -181,6 +181,26 @@ namespace SPInsight.Tests.Part005
         }
 
         [Fact]
+        public void GetWeb_sends_a_running_workflow_with_its_task_inside_it()
+        {
+            // A task not yet done: it has no due date and no outcome.
+            SPFarm.Local = FarmLoader.Load(XDocument.Parse(FarmXml.Replace("<Web Url='hr' Title='Human Resources' Template='STS#0' />", "<Web Url='hr' Title='Human Resources' Template='STS#0'>" +
+                "<WorkflowAssociation Name='Site Review'><Workflow Initiator='CONTOSO\\jane'><Task Title='Review the site' AssignedTo='CONTOSO\\jane' Status='Not Started' /></Workflow></WorkflowAssociation></Web>")));
+            Guid webId;
+            using (SPSite site = Site()) using (SPWeb web = site.OpenWeb("hr")) webId = web.ID;
+
+            XElement data = DataOf(Run("<AgentMessage><Job Name='Get-Web' /><SiteURL>http://intranet</SiteURL><WebId>" + webId +
+                "</WebId><JobId>7</JobId><User>1</User><Settings>Full</Settings></AgentMessage>"), "Web");
+
+            XElement workflow = data.Descendants("Workflow").Single();
+            Assert.Equal("Site Review", (string)workflow.Element("WorkflowName"));
+            Assert.Equal(new[] { "TaskTitle", "TaskAssignedTo", "DueDate", "TaskStatus", "Outcome" },
+                workflow.Element("WorkFlowTasks").Elements().Single().Elements().Select(e => e.Name.LocalName));
+            // What the web sends after its workflows stays outside them.
+            Assert.Equal("WorkFlowTasks", workflow.Elements().Last().Name.LocalName);
+        }
+
+        [Fact]
         public void GetSiteColumns_sends_every_web_of_every_web_application()
         {
             List<XElement> messages = Run("<AgentMessage><Job Name='Get-SiteColumns' /><JobId>11</JobId><User>1</User><JobType>BuiltIn</JobType>" +
