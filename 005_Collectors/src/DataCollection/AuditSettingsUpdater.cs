@@ -187,7 +187,7 @@ namespace DataCollection
                 SPSite chosenSite = new SPSite(_manager.SiteUrls.FirstOrDefault());
                 string auditFlag;
 
-                double audittype =Convert.ToDouble(chosenSite.Audit.AuditFlags);
+                double audittype =Convert.ToDouble(unchecked((uint)chosenSite.Audit.AuditFlags));
                 auditFlag = findFlag(audittype);
                 BindSPSiteAuditConfig(chosenSite, auditFlag);
             }
