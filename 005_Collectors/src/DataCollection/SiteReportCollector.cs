@@ -702,8 +702,8 @@ namespace DataCollection
                 {
                     try
                     {
-                        SPWorkflowTaskCollection taskCol = swc.Tasks;
                         MessageWriter.WriteStartElement("Workflow");
+                        SPWorkflowTaskCollection taskCol = swc.Tasks;
                         MessageWriter.WriteElement<string>("WorkflowName", swc.ParentAssociation.Name);
                         MessageWriter.WriteElement<string>("Description", swc.ParentAssociation.Description);
                         MessageWriter.WriteElement<SPUser>("Initiator", swc.AuthorUser);
@@ -1328,7 +1328,7 @@ namespace DataCollection
                 }
                 MessageWriter.WriteElement("ViewStyles", viewStyles);
                 MessageWriter.WriteElement("Webs", web.Webs.Count.ToString());
-                MessageWriter.WriteElement<int>("WebTemplate", web.WebTemplate.Count());
+                MessageWriter.WriteElement<string>("WebTemplate", web.WebTemplate);
                 MessageWriter.WriteElement("WebTemplateId", web.WebTemplateId);
 
                 string workflowAssociations = string.Empty;
@@ -1680,11 +1680,11 @@ namespace DataCollection
                     CultureInfo culture = new CultureInfo(GetLocaleId());
                     foreach (SPFeature feature in InfoFeatures)
                     {
-                        SPFeatureDefinition definition = feature.Definition;
-                        SPFeatureDependencyCollection colDependency = definition.ActivationDependencies;
                         try
                         {
                             MessageWriter.WriteStartElement("Feature");
+                            SPFeatureDefinition definition = feature.Definition;
+                            SPFeatureDependencyCollection colDependency = definition.ActivationDependencies;
                             MessageWriter.WriteElement<bool>("ActivateOnDefault", definition.ActivateOnDefault);
                             MessageWriter.WriteElement<string>("AlwaysForceInstall", definition.AlwaysForceInstall.ToString());
                             MessageWriter.WriteElement<bool>("AutoActivateInCentralAdmin", definition.AutoActivateInCentralAdmin);
