@@ -1021,16 +1021,11 @@ namespace DataCollection
 
                     foreach (SPFeature feat in features)
                     {
-
-                        // The definition and dependency reads happen outside the inner try. A
-                        // failure here is caught only by the outer handler, which abandons the
-                        // remaining features.
-                        SPFeatureDefinition featDef = feat.Definition;
-                        SPFeatureDependencyCollection featDep = featDef.ActivationDependencies;
-
                         try
                         {
                             MessageWriter.WriteStartElement("Feature");
+                            SPFeatureDefinition featDef = feat.Definition;
+                            SPFeatureDependencyCollection featDep = featDef.ActivationDependencies;
 
                             XmlWriterExtensions.WriteElement(MessageWriter, "ActivateOnDefault", featDef.ActivateOnDefault);
                             XmlWriterExtensions.WriteElement(MessageWriter, "AlwaysForceInstall", featDef.AlwaysForceInstall.ToString());
