@@ -84,8 +84,8 @@ namespace Pelvera.SPInsight.Pages
                 var mainWindow = System.Windows.Application.Current.MainWindow as MainWindow;
 
 
-                // Only an explicit No cancels the removal. Every other result goes ahead.
-                if (_commonSettings.CloseAction("Are you sure that you want to remove AD Setting '" + _provisionAgent.directoryServer + "'?") == MessageBoxResult.No)
+                // Only an explicit Yes goes ahead; a dialog closed without a choice cancels the removal.
+                if (_commonSettings.CloseAction("Are you sure that you want to remove AD Setting '" + _provisionAgent.directoryServer + "'?") != MessageBoxResult.Yes)
                 { }
                 else
                 {
