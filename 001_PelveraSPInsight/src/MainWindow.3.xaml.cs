@@ -177,9 +177,8 @@ namespace Pelvera.SPInsight
 
             try
             {
-                // Removal goes ahead on any answer except Cancel. It is skipped when nothing is
-                // selected.
-                if (CloseAction("Are you sure that you want to remove task?") != MessageBoxResult.Cancel)
+                // Removal goes ahead only on Yes. It is skipped when nothing is selected.
+                if (CloseAction("Are you sure that you want to remove task?") == MessageBoxResult.Yes)
                 {
                     if (gng.SelectedItems.Count > 0)
                     {

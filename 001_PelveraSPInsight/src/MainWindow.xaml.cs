@@ -167,8 +167,7 @@ namespace Pelvera.SPInsight
         /// <returns></returns>
         public MessageBoxResult CloseAction(string message)
         {
-            // Starts as None so a dialog that sets no result reads as "not cancelled" to callers
-            // that only test for Cancel.
+            // Starts as None, so a dialog that sets no result confirms nothing.
             MessageBoxResult result = MessageBoxResult.None;
             ConfirmClose dockitConfirm = new ConfirmClose();
             dockitConfirm.txtMessage.Text = message;
