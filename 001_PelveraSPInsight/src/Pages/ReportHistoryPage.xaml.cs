@@ -333,8 +333,8 @@ namespace Pelvera.SPInsight.Pages
             {
 
                 MessageBoxResult UserResult = CloseAction("Are you sure that you want to remove task instance?");
-                // Every result except No, including None, goes on to delete.
-                if (UserResult != MessageBoxResult.No)
+                // Only Yes goes on to delete; a dialog closed without a choice (None) deletes nothing.
+                if (UserResult == MessageBoxResult.Yes)
                 {
                     Task.Run(async () =>
                     {
