@@ -683,9 +683,8 @@ namespace Pelvera.SPInsight.UserControls
                 Button button = sender as Button;
                 ContentPresenter contentPresenter = button.TemplatedParent as ContentPresenter;
                 AgentViewModel provisionAgent = contentPresenter.Content as AgentViewModel;
-                // Any result other than No removes the server, including None when the dialog
-                // closes without a choice.
-                if (CloseAction("Are you sure that you want to remove SharePoint Server '" + provisionAgent.AgentName + "'?", 130) != MessageBoxResult.No)
+                // Only Yes removes the server; None, when the dialog closes without a choice, keeps it.
+                if (CloseAction("Are you sure that you want to remove SharePoint Server '" + provisionAgent.AgentName + "'?", 130) == MessageBoxResult.Yes)
                 {
                     RemoveProvisioningAgent(provisionAgent, true);
                 }
