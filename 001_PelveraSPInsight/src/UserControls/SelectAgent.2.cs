@@ -31,7 +31,7 @@ namespace Pelvera.SPInsight.UserControls
                 WebApplicationModel model = grdTemp.Content as WebApplicationModel;
                 // model is used for the message before the null check, so a null model throws here
                 // and ends up in the log instead of returning quietly.
-                if (CloseAction("Are you sure you want to remove the web application '" + model.Title + "' from Favorites section?", 160) == MessageBoxResult.No || model == null)
+                if (CloseAction("Are you sure you want to remove the web application '" + model.Title + "' from Favorites section?", 160) != MessageBoxResult.Yes || model == null)
                 {
                     return;
                 }
