@@ -102,12 +102,11 @@ namespace Pelvera.SPInsight.Compare
                                     if (web.JobId != treeNodeInformation.JobId)
                                         continue;
                                     List<string> groupColoumns = new List<string>();
-                                    // Only the current web's WebGroups is checked for null. Every
-                                    // web in websToCompare is then read, so the group keys are the
-                                    // union across all runs. For example, groups {A,B} in one run
-                                    // and {B,C} in another give the keys A, B and C.
+                                    // Webs whose WebGroups is null add no keys, so the group keys
+                                    // are the union across the other runs. For example, groups
+                                    // {A,B} in one run and {B,C} in another give the keys A, B and C.
                                     if (web.WebGroups != null)
-                                        foreach (Web a in websToCompare)
+                                        foreach (Web a in websToCompare.Where(w => w.WebGroups != null))
                                         {
                                             if (tracker._agentType == AgentType.DifferentAgent)
                                                 groupColoumns.AddRange(a.WebGroups.Select(item => item.Name).ToList());
@@ -126,7 +125,7 @@ namespace Pelvera.SPInsight.Compare
                                             continue;
                                         CompareSourceGroup compareSourceGroup = new CompareSourceGroup();
                                         Group groupObj1 = new Group();
-                                        foreach (Web webToCompare in websToCompare)
+                                        foreach (Web webToCompare in websToCompare.OrderBy(w => w.JobId != primaryJobID))
                                         {
                                             foreach (SPTreeNodeInformation spTreeNodeInformation1 in tracker.nodeInfoList)
                                             {
@@ -142,19 +141,19 @@ namespace Pelvera.SPInsight.Compare
                                                             // FirstOrDefault returns null when the primary web
                                                             // lacks this group. The FindIndex check below guards
                                                             // the property reads.
-                                                            groupObj1 = webs[ifWebIndex].WebGroups.Where(m => m.Name == siteColumn).FirstOrDefault();
+                                                            groupObj1 = webs[ifWebIndex].WebGroups?.Where(m => m.Name == siteColumn).FirstOrDefault();
                                                         }
                                                         else
                                                         {
-                                                            groupObj1 = webs[ifWebIndex].WebGroups.Where(m => m.ID.ToString() == siteColumn).FirstOrDefault();
+                                                            groupObj1 = webs[ifWebIndex].WebGroups?.Where(m => m.ID.ToString() == siteColumn).FirstOrDefault();
                                                         }
                                                         if (tracker._agentType == AgentType.DifferentAgent)
                                                         {
-                                                            noOfGroup = webs[ifWebIndex].WebGroups.FindIndex(m => m.Name == siteColumn);
+                                                            noOfGroup = webs[ifWebIndex].WebGroups?.FindIndex(m => m.Name == siteColumn) ?? -1;
                                                         }
                                                         else
                                                         {
-                                                            noOfGroup = webs[ifWebIndex].WebGroups.FindIndex(m => m.ID.ToString() == siteColumn);
+                                                            noOfGroup = webs[ifWebIndex].WebGroups?.FindIndex(m => m.ID.ToString() == siteColumn) ?? -1;
                                                         }
                                                         if (!noOfGroup.Equals(-1))
                                                         {
@@ -186,27 +185,25 @@ namespace Pelvera.SPInsight.Compare
                                                     {
                                                         if (tracker._agentType == AgentType.DifferentAgent)
                                                         {
-                                                            groupObj2 = webToCompare.WebGroups.Where(m => m.Name == siteColumn).FirstOrDefault();
+                                                            groupObj2 = webToCompare.WebGroups?.Where(m => m.Name == siteColumn).FirstOrDefault();
                                                         }
                                                         else
                                                         {
-                                                            groupObj2 = webToCompare.WebGroups.Where(m => m.ID.ToString() == siteColumn).FirstOrDefault();
+                                                            groupObj2 = webToCompare.WebGroups?.Where(m => m.ID.ToString() == siteColumn).FirstOrDefault();
                                                         }
                                                         int noOfGroup = 0;
                                                         if (tracker._agentType == AgentType.DifferentAgent)
                                                         {
-                                                            noOfGroup = webToCompare.WebGroups.FindIndex(m => m.Name == siteColumn);
+                                                            noOfGroup = webToCompare.WebGroups?.FindIndex(m => m.Name == siteColumn) ?? -1;
                                                         }
                                                         else
                                                         {
-                                                            noOfGroup = webToCompare.WebGroups.FindIndex(m => m.ID.ToString() == siteColumn);
+                                                            noOfGroup = webToCompare.WebGroups?.FindIndex(m => m.ID.ToString() == siteColumn) ?? -1;
                                                         }
 
-                                                        // groupObj1 keeps its value from the primary web
-                                                        // visited earlier in this loop. If the primary run
-                                                        // comes later in websToCompare, the Group created by
-                                                        // new is used instead. groupObj2 may be null when
-                                                        // the target run lacks the group.
+                                                        // groupObj1 keeps its value from the primary web,
+                                                        // which this loop visits first. groupObj2 may be
+                                                        // null when the target run lacks the group.
                                                         if (!ifWebIndex.Equals(-1) && groupObj1 != null)
                                                         {
                                                             GroupViewModel groupViewModel = new GroupViewModel(groupObj1);
