@@ -101,7 +101,7 @@ namespace Pelvera.SPInsight.Compare
                                             List<string> objectCollection1 = new List<string>();
                                             if (web2.WebUsers != null)
                                             {
-                                                foreach (Web item in secondaryCollection)
+                                                foreach (Web item in secondaryCollection.Where(w => w.WebUsers != null))
                                                 {
                                                     if (tracker._agentType == AgentType.DifferentAgent)
                                                         objectCollection1.AddRange(item.WebUsers.Select(item1 => item1.Name).ToList());
@@ -121,7 +121,7 @@ namespace Pelvera.SPInsight.Compare
                                                 {
                                                     CompareSourceUser sourceUser = new CompareSourceUser();
                                                     User user = new User();
-                                                    foreach (Web web3 in secondaryCollection)
+                                                    foreach (Web web3 in secondaryCollection.OrderBy(w => w.JobId != primaryJobID))
                                                     {
                                                         int index1 = 0;
                                                         foreach (SPTreeNodeInformation information1 in tracker.nodeInfoList)
@@ -135,13 +135,13 @@ namespace Pelvera.SPInsight.Compare
                                                                 {
                                                                     int id3 = 0;
                                                                     if (tracker._agentType == AgentType.DifferentAgent)
-                                                                        user = primaryCollection[id1].WebUsers.Where(m => m.Name == id2).FirstOrDefault();
+                                                                        user = primaryCollection[id1].WebUsers?.Where(m => m.Name == id2).FirstOrDefault();
                                                                     else
-                                                                        user = primaryCollection[id1].WebUsers.Where(m => m.ID == id2).FirstOrDefault();
+                                                                        user = primaryCollection[id1].WebUsers?.Where(m => m.ID == id2).FirstOrDefault();
                                                                     if (tracker._agentType == AgentType.DifferentAgent)
-                                                                        id3 = primaryCollection[id1].WebUsers.FindIndex(m => m.Name == id2);
+                                                                        id3 = primaryCollection[id1].WebUsers?.FindIndex(m => m.Name == id2) ?? -1;
                                                                     else
-                                                                        id3 = primaryCollection[id1].WebUsers.FindIndex(m => m.ID == id2);
+                                                                        id3 = primaryCollection[id1].WebUsers?.FindIndex(m => m.ID == id2) ?? -1;
                                                                     // When the primary job lacks the user, the source
                                                                     // record stays unsaved and its uniqueId stays 0,
                                                                     // which the target record check relies on.
@@ -168,13 +168,13 @@ namespace Pelvera.SPInsight.Compare
                                                                 if (!information1.IsPrimary)
                                                                 {
                                                                     if (tracker._agentType == AgentType.DifferentAgent)
-                                                                        user1 = web3.WebUsers.Where(m => m.Name == id2).FirstOrDefault();
+                                                                        user1 = web3.WebUsers?.Where(m => m.Name == id2).FirstOrDefault();
                                                                     else
-                                                                        user1 = web3.WebUsers.Where(m => m.ID == id2).FirstOrDefault();
+                                                                        user1 = web3.WebUsers?.Where(m => m.ID == id2).FirstOrDefault();
                                                                     if (tracker._agentType == AgentType.DifferentAgent)
-                                                                        web3.WebUsers.FindIndex(m => m.Name == id2);
+                                                                        web3.WebUsers?.FindIndex(m => m.Name == id2);
                                                                     else
-                                                                        web3.WebUsers.FindIndex(m => m.ID == id2);
+                                                                        web3.WebUsers?.FindIndex(m => m.ID == id2);
 
                                                                     // The difference is computed against the primary
                                                                     // user, so target records only carry a difference
