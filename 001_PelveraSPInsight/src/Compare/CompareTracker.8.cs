@@ -115,10 +115,9 @@ namespace Pelvera.SPInsight.Compare
                                     {
                                         // The feature keys are gathered from all copies and not
                                         // just this web, so a feature present only on a target is
-                                        // still visited. Its source lookup then yields null. This
-                                        // dereferences WebFeatures on every copy, including ones
-                                        // where it is null.
-                                        foreach (Web web1 in targetWebs)
+                                        // still visited. Its source lookup then yields null. Copies
+                                        // whose WebFeatures is null add no keys.
+                                        foreach (Web web1 in targetWebs.Where(w => w.WebFeatures != null))
                                         {
                                             if (tracker._agentType == AgentType.DifferentAgent)
                                             {
@@ -146,7 +145,7 @@ namespace Pelvera.SPInsight.Compare
 
                                         var sourceSiteFeatureEntry = new CompareSourceSiteFeature();
                                         SiteFeature siteFeature1 = new SiteFeature();
-                                        foreach (Web targetWeb in targetWebs)
+                                        foreach (Web targetWeb in targetWebs.OrderBy(w => w.JobId != newprimary1.primaryJobID))
                                         {
                                             foreach (SPTreeNodeInformation information in tracker.nodeInfoList)
                                             {
@@ -155,10 +154,8 @@ namespace Pelvera.SPInsight.Compare
 
                                                     // The source row is written only when the primary
                                                     // job's web is found in sourceWebs. siteFeature1 is
-                                                    // set here and reused for every non-primary target
-                                                    // that comes later in targetWebs order, so the
-                                                    // primary's copy must come before the targets for
-                                                    // the differences to be computed.
+                                                    // set here and reused for every non-primary target,
+                                                    // as the primary's copy is visited first.
                                                     if (information.IsPrimary && !j.Equals(-1))
                                                     {
                                                         int i = 0;
@@ -215,11 +212,11 @@ namespace Pelvera.SPInsight.Compare
                                                     {
                                                         if (tracker._agentType == AgentType.DifferentAgent)
                                                         {
-                                                            entity = targetWeb.WebFeatures.Where(item => item.DisplayName == siteFeature).FirstOrDefault();
+                                                            entity = targetWeb.WebFeatures?.Where(item => item.DisplayName == siteFeature).FirstOrDefault();
                                                         }
                                                         else
                                                         {
-                                                            entity = targetWeb.WebFeatures.Where(item => item.Id.ToString() == siteFeature).FirstOrDefault();
+                                                            entity = targetWeb.WebFeatures?.Where(item => item.Id.ToString() == siteFeature).FirstOrDefault();
                                                         }
 
                                                         if (tracker._agentType == AgentType.DifferentAgent)
@@ -229,14 +226,14 @@ namespace Pelvera.SPInsight.Compare
                                                             // null, which is a feature missing on this target.
                                                             // That exception aborts the rest of the run through
                                                             // the catch.
-                                                            targetWeb.WebFeatures.FindIndex
+                                                            targetWeb.WebFeatures?.FindIndex
                                                             (
                                                                (item) => item.DisplayName == entity.DisplayName
                                                             );
                                                         }
                                                         else
                                                         {
-                                                            targetWeb.WebFeatures.FindIndex
+                                                            targetWeb.WebFeatures?.FindIndex
                                                             (
                                                                (item) => item.Id == entity.Id
                                                             );
