@@ -93,7 +93,7 @@ namespace Pelvera.SPInsight.Compare
                                         // permission present only in a target still be visited.
                                         // Each web that inherits is resolved to its unique
                                         // ancestor within the same job.
-                                        foreach (var web in Webs)
+                                        foreach (var web in Webs.Where(w => w.SitePermissions != null))
                                         {
                                             // These lines assume SitePermissions has at least one
                                             // entry. An empty list throws here, which aborts the
@@ -130,14 +130,14 @@ namespace Pelvera.SPInsight.Compare
                                         }
                                         Pelvera.SPInsight.Core.Compare.DataModels.CompareSourceSitePermission insert = new Pelvera.SPInsight.Core.Compare.DataModels.CompareSourceSitePermission();
                                         Pelvera.SPInsight.Core.Models.DataModels.SitePermission sssw = new Pelvera.SPInsight.Core.Models.DataModels.SitePermission();
-                                        foreach (var targetWeb in Webs)
+                                        foreach (var targetWeb in Webs.OrderBy(w => w.JobId != primaryJobID))
                                         {
                                             // When the permissions are inherited, the effective
                                             // permissions are read from the web whose uniqueId
                                             // equals UniqueAncestor within the same job. Otherwise
                                             // the web's own permissions are used.
-                                            var typeTemp1 = targetWeb.SitePermissions.FirstOrDefault().Type;
-                                            var tempUniqueASncestorId1 = targetWeb.SitePermissions.FirstOrDefault().UniqueAncestor;
+                                            var typeTemp1 = targetWeb.SitePermissions?.FirstOrDefault().Type;
+                                            var tempUniqueASncestorId1 = targetWeb.SitePermissions?.FirstOrDefault().UniqueAncestor;
                                             var jobId = webID.JobId;
                                             Web primaryWeb;
                                             if (typeTemp1 == "Inherited")
@@ -164,8 +164,8 @@ namespace Pelvera.SPInsight.Compare
                                                 // then tests.
                                                 if (dataStatistics.IsPrimary && primaryWebIndex != -1)
                                                 {
-                                                    var type = webs[primaryWebIndex].SitePermissions.FirstOrDefault().Type;
-                                                    var uniqueAncetorweb = webs[primaryWebIndex].SitePermissions.FirstOrDefault().UniqueAncestor;
+                                                    var type = webs[primaryWebIndex].SitePermissions?.FirstOrDefault().Type;
+                                                    var uniqueAncetorweb = webs[primaryWebIndex].SitePermissions?.FirstOrDefault().UniqueAncestor;
                                                     var primaryjobId = webs[primaryWebIndex].JobId;
                                                     Web so;
                                                     if (type == "Inherited")
@@ -179,19 +179,19 @@ namespace Pelvera.SPInsight.Compare
                                                     Int32 permisionintegerIndex = 0;
                                                     if (ftu._agentType == AgentType.DifferentAgent)
                                                     {
-                                                        sssw = so.SitePermissions.Where(m => m.Name == identifer).FirstOrDefault();
+                                                        sssw = so.SitePermissions?.Where(m => m.Name == identifer).FirstOrDefault();
                                                     }
                                                     else
                                                     {
-                                                        sssw = so.SitePermissions.Where(m => m.Id.ToString() == identifer).FirstOrDefault();
+                                                        sssw = so.SitePermissions?.Where(m => m.Id.ToString() == identifer).FirstOrDefault();
                                                     }
                                                     if (ftu._agentType == AgentType.DifferentAgent)
                                                     {
-                                                        permisionintegerIndex = so.SitePermissions.FindIndex(m => m.Name == identifer);
+                                                        permisionintegerIndex = so.SitePermissions?.FindIndex(m => m.Name == identifer) ?? -1;
                                                     }
                                                     else
                                                     {
-                                                        permisionintegerIndex = so.SitePermissions.FindIndex(m => m.Id.ToString() == identifer);
+                                                        permisionintegerIndex = so.SitePermissions?.FindIndex(m => m.Id.ToString() == identifer) ?? -1;
                                                     }
                                                     // A source row is added only if the source actually
                                                     // has this permission. Otherwise sssw is null, and
@@ -223,11 +223,11 @@ namespace Pelvera.SPInsight.Compare
                                                 }
                                                 if (ftu._agentType == AgentType.DifferentAgent)
                                                 {
-                                                    targetPermission = primaryWeb.SitePermissions.Where(m => m.Name == identifer).FirstOrDefault();
+                                                    targetPermission = primaryWeb.SitePermissions?.Where(m => m.Name == identifer).FirstOrDefault();
                                                 }
                                                 else
                                                 {
-                                                    targetPermission = primaryWeb.SitePermissions.Where(m => m.Id.ToString() == identifer).FirstOrDefault();
+                                                    targetPermission = primaryWeb.SitePermissions?.Where(m => m.Id.ToString() == identifer).FirstOrDefault();
                                                 }
                                                 // Differences are computed only when a source web
                                                 // and a source permission exist. If they do not,
