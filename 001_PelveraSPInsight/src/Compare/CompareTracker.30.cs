@@ -94,7 +94,7 @@ namespace Pelvera.SPInsight.Compare
                                     // otherwise the set stays empty and this web adds no rows.
                                     if (item.WebUsers != null)
                                     {
-                                        foreach (Core.Models.DataModels.Web siteWeb in matchingWebs)
+                                        foreach (Core.Models.DataModels.Web siteWeb in matchingWebs.Where(w => w.SiteWebParts != null))
                                         {
                                             // The names are the union over all matching webs, so a
                                             // web part that exists only on a target site is still
@@ -115,8 +115,8 @@ namespace Pelvera.SPInsight.Compare
                                             continue;
                                         }
                                         CompareSourceWebPart compareSourceWebPart = new CompareSourceWebPart();
-                                        Core.Models.DataModels.WebPart webpart2 = new Core.Models.DataModels.WebPart();
-                                        foreach (Core.Models.DataModels.Web web2 in matchingWebs)
+                                        Core.Models.DataModels.WebPart webpart2 = null;
+                                        foreach (Core.Models.DataModels.Web web2 in matchingWebs.Where(w => w.SiteWebParts != null).OrderBy(w => w.JobId != primaryJobID))
                                         {
                                             foreach (SPTreeNodeInformation nodeInfo in this.fun.nodeInfoList.Where((SPTreeNodeInformation m) => m.JobId == web2.JobId))
                                             {
