@@ -117,16 +117,14 @@ namespace Pelvera.SPInsight.Compare
                                      if (additems.JobId != node.JobId)
                                          continue;
                                      List<string> contenttypenames = new List<string>();
-                                     // The check is on additems, but the inner loop reads
-                                     // ListContentTypes of every list in listdata, so a null
-                                     // collection on another list in the group throws and ends the
-                                     // load through the catch below.
+                                     // Lists in the group whose ListContentTypes is null add no
+                                     // names.
                                      if (additems.ListContentTypes != null)
                                      {
                                          // The names or ids are gathered from every list in the
                                          // group, not only additems, so a content type present in
                                          // any job's copy of the list gets a row.
-                                         foreach (var listproperty in listdata)
+                                         foreach (var listproperty in listdata.Where(l => l.ListContentTypes != null))
                                          {
                                              if (compareTracker._agentType == AgentType.DifferentAgent)
                                                  contenttypenames.AddRange(listproperty.ListContentTypes.Select(item => item.Name).ToList());
@@ -146,7 +144,7 @@ namespace Pelvera.SPInsight.Compare
                                              continue;
                                          CompareSourceListContentType srclstcttps = new CompareSourceListContentType();
                                          ListContentType defaultsrccontenttype = new ListContentType();
-                                         foreach (var listitem in listdata)
+                                         foreach (var listitem in listdata.OrderBy(l => l.JobId != primaryJobId))
                                          {
                                              foreach (var job in compareTracker.nodeInfoList)
                                              {
@@ -159,13 +157,13 @@ namespace Pelvera.SPInsight.Compare
                                                  {
                                                      int filteredidentifier = -1;
                                                      if (compareTracker._agentType == AgentType.DifferentAgent)
-                                                         defaultsrccontenttype= primaryJoblists[primaryidentifier].ListContentTypes.Where(item => item.Name == props).FirstOrDefault();
+                                                         defaultsrccontenttype= primaryJoblists[primaryidentifier].ListContentTypes?.Where(item => item.Name == props).FirstOrDefault();
                                                      else
-                                                         defaultsrccontenttype= primaryJoblists[primaryidentifier].ListContentTypes.Where(item => item.Id == props).FirstOrDefault();
+                                                         defaultsrccontenttype= primaryJoblists[primaryidentifier].ListContentTypes?.Where(item => item.Id == props).FirstOrDefault();
                                                      if (compareTracker._agentType == AgentType.DifferentAgent)
-                                                         filteredidentifier = primaryJoblists[primaryidentifier].ListContentTypes.FindIndex(item => item.Name == props);
+                                                         filteredidentifier = primaryJoblists[primaryidentifier].ListContentTypes?.FindIndex(item => item.Name == props) ?? -1;
                                                      else
-                                                         filteredidentifier = primaryJoblists[primaryidentifier].ListContentTypes.FindIndex(item => item.Id == props);
+                                                         filteredidentifier = primaryJoblists[primaryidentifier].ListContentTypes?.FindIndex(item => item.Id == props) ?? -1;
                                                      if (!filteredidentifier.Equals(-1))
                                                      {
                                                          // For a root web ("/") the url is the root folder
@@ -206,19 +204,17 @@ namespace Pelvera.SPInsight.Compare
                                                  if (!job.IsPrimary)
                                                  {
                                                      if (compareTracker._agentType == AgentType.DifferentAgent)
-                                                         defaulttargetcontenttype = listitem.ListContentTypes.Where(item => item.Name == props).FirstOrDefault();
+                                                         defaulttargetcontenttype = listitem.ListContentTypes?.Where(item => item.Name == props).FirstOrDefault();
                                                      else
-                                                         defaulttargetcontenttype = listitem.ListContentTypes.Where(item => item.Id == props).FirstOrDefault();
+                                                         defaulttargetcontenttype = listitem.ListContentTypes?.Where(item => item.Id == props).FirstOrDefault();
                                                      int iterator = 0;
                                                      if (compareTracker._agentType == AgentType.DifferentAgent)
-                                                         iterator = listitem.ListContentTypes.FindIndex(item => item.Name == props);
+                                                         iterator = listitem.ListContentTypes?.FindIndex(item => item.Name == props) ?? -1;
                                                      else
-                                                         iterator = listitem.ListContentTypes.FindIndex(item => item.Id == props);
+                                                         iterator = listitem.ListContentTypes?.FindIndex(item => item.Id == props) ?? -1;
                                                      // defaultsrccontenttype holds the content type found
-                                                     // while the primary list was visited in this pass
-                                                     // over listdata; if a target list comes before the
-                                                     // primary one in listdata, it is still the empty new
-                                                     // instance.
+                                                     // while the primary list was visited, first in this
+                                                     // pass over listdata.
                                                      if (!primaryidentifier.Equals(-1) && defaultsrccontenttype != null)
                                                      {
                                                          ContentTypeViewModel type_1 = new ContentTypeViewModel(defaultsrccontenttype);
