@@ -150,7 +150,7 @@ namespace Pelvera.SPInsight.Compare
                                                 // on only one site is therefore still visited. Keys
                                                 // are names with DifferentAgent and column IDs
                                                 // otherwise.
-                                                foreach (var _lst in _sourceList)
+                                                foreach (var _lst in _sourceList.Where(l => l.ListFields != null))
                                                 {
                                                     if (_jobInfo._agentType == AgentType.DifferentAgent)
                                                     {
@@ -185,7 +185,7 @@ namespace Pelvera.SPInsight.Compare
                                                 CompareSourceListColumn sourceTListColumnItem = new CompareSourceListColumn();
                                                 Pelvera.SPInsight.Core.Models.DataModels.ListColumn sourceTListColumn = new Pelvera.SPInsight.Core.Models.DataModels.ListColumn();
 
-                                                foreach (List _compareList in _sourceList)
+                                                foreach (List _compareList in _sourceList.OrderBy(l => l.JobId != primaryJobID))
                                                 {
                                                     foreach (SPTreeNodeInformation _node in _jobInfo.nodeInfoList)
                                                     {
@@ -204,22 +204,21 @@ namespace Pelvera.SPInsight.Compare
                                                             {
                                                                 // sourceTListColumn keeps this value for the later
                                                                 // iterations of the inner loop. Target rows compare
-                                                                // against it, so the primary list has to be met
-                                                                // before the targets in _sourceList for the
-                                                                // comparison to use the current column.
-                                                                sourceTListColumn = _tListaddProperty[_srcListIndex].ListFields.Where(item => item.Name == _fruit).FirstOrDefault();
+                                                                // against it, as the primary list is met before the
+                                                                // targets.
+                                                                sourceTListColumn = _tListaddProperty[_srcListIndex].ListFields?.Where(item => item.Name == _fruit).FirstOrDefault();
                                                             }
                                                             else
                                                             {
-                                                                sourceTListColumn = _tListaddProperty[_srcListIndex].ListFields.Where(item => item.Id == _fruit).FirstOrDefault();
+                                                                sourceTListColumn = _tListaddProperty[_srcListIndex].ListFields?.Where(item => item.Id == _fruit).FirstOrDefault();
                                                             }
                                                             if (_jobInfo._agentType == AgentType.DifferentAgent)
                                                             {
-                                                                _index = _tListaddProperty[_srcListIndex].ListFields.FindIndex(item => item.Name == _fruit);
+                                                                _index = _tListaddProperty[_srcListIndex].ListFields?.FindIndex(item => item.Name == _fruit) ?? -1;
                                                             }
                                                             else
                                                             {
-                                                                _index = _tListaddProperty[_srcListIndex].ListFields.FindIndex(item => item.Id == _fruit);
+                                                                _index = _tListaddProperty[_srcListIndex].ListFields?.FindIndex(item => item.Id == _fruit) ?? -1;
                                                             }
                                                             if (!_index.Equals(-1))
                                                             {
@@ -278,11 +277,11 @@ namespace Pelvera.SPInsight.Compare
                                                                 // The result is null when this site's list lacks the
                                                                 // column. No target row is then written for that
                                                                 // site.
-                                                                targetTListColumn = _compareList.ListFields.Where(item => item.Name == _fruit).FirstOrDefault();
+                                                                targetTListColumn = _compareList.ListFields?.Where(item => item.Name == _fruit).FirstOrDefault();
                                                             }
                                                             else
                                                             {
-                                                                targetTListColumn = _compareList.ListFields.Where(item => item.Id == _fruit).FirstOrDefault();
+                                                                targetTListColumn = _compareList.ListFields?.Where(item => item.Id == _fruit).FirstOrDefault();
                                                             }
 
                                                             // The comparison runs only when the primary list was
