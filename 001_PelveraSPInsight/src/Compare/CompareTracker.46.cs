@@ -146,7 +146,7 @@ namespace Pelvera.SPInsight.Compare
                                     // Form keys come from every copy of the list, not just the
                                     // current one, so a form found only on a target site still
                                     // gets a key.
-                                    foreach (Core.Models.DataModels.List formlist in listads)
+                                    foreach (Core.Models.DataModels.List formlist in listads.Where(l => l.ListForms != null))
                                     {
                                         if (_agent._agentType == AgentType.DifferentAgent)
                                         {
@@ -174,7 +174,7 @@ namespace Pelvera.SPInsight.Compare
                                     {
                                         CompareSourceListForm sourceListForm = new CompareSourceListForm();
                                         ListForm sourceformitem = new ListForm();
-                                        foreach (Core.Models.DataModels.List m in listads)
+                                        foreach (Core.Models.DataModels.List m in listads.OrderBy(l => l.JobId != primaryjobid))
                                         {
                                             int formindex = 0;
                                             foreach (SPTreeNodeInformation ak in _agent.nodeInfoList)
@@ -193,19 +193,19 @@ namespace Pelvera.SPInsight.Compare
                                                         // The form must sit at "/<node relative
                                                         // URL>/Forms/<key>.aspx". A form stored at any other
                                                         // URL gives null here.
-                                                        sourceformitem = selectedlists[listindex].ListForms.Where(item => item.Name == Name && item.Url == "/" + ak.RelativeUrl + "/Forms/" + Name + ".aspx").FirstOrDefault();
+                                                        sourceformitem = selectedlists[listindex].ListForms?.Where(item => item.Name == Name && item.Url == "/" + ak.RelativeUrl + "/Forms/" + Name + ".aspx").FirstOrDefault();
                                                     }
                                                     else
                                                     {
-                                                        sourceformitem = selectedlists[listindex].ListForms.Where(item => item.Name == Name && item.Url == "/" + ak.RelativeUrl + "/Forms/" + Name + ".aspx").FirstOrDefault();
+                                                        sourceformitem = selectedlists[listindex].ListForms?.Where(item => item.Name == Name && item.Url == "/" + ak.RelativeUrl + "/Forms/" + Name + ".aspx").FirstOrDefault();
                                                     }
                                                     if (_agent._agentType == AgentType.DifferentAgent)
                                                     {
-                                                        formindex = selectedlists[listindex].ListForms.FindIndex(form => (form.Name == Name && form.Url == "/" + ak.RelativeUrl + "/Forms/" + Name + ".aspx") || (form.Url == "/" + ak.RelativeUrl + "/Forms/" + Name + ".aspx"));
+                                                        formindex = selectedlists[listindex].ListForms?.FindIndex(form => (form.Name == Name && form.Url == "/" + ak.RelativeUrl + "/Forms/" + Name + ".aspx") || (form.Url == "/" + ak.RelativeUrl + "/Forms/" + Name + ".aspx")) ?? -1;
                                                     }
                                                     else
                                                     {
-                                                        formindex = selectedlists[listindex].ListForms.FindIndex(form => (form.Name == Name && form.Url == "/" + ak.RelativeUrl + "/Forms/" + Name + ".aspx") || (form.Url == "/" + ak.RelativeUrl + "/Forms/" + Name + ".aspx"));
+                                                        formindex = selectedlists[listindex].ListForms?.FindIndex(form => (form.Name == Name && form.Url == "/" + ak.RelativeUrl + "/Forms/" + Name + ".aspx") || (form.Url == "/" + ak.RelativeUrl + "/Forms/" + Name + ".aspx")) ?? -1;
                                                     }
                                                     // When no reference form is at the expected URL, no
                                                     // source row is stored and sourceListForm keeps its
@@ -249,11 +249,11 @@ namespace Pelvera.SPInsight.Compare
                                                 {
                                                     if (_agent._agentType == AgentType.DifferentAgent)
                                                     {
-                                                        targetformitem = m.ListForms.Where(item => item.Name == Name && item.Url == "/" + ak.RelativeUrl + "/Forms/" + Name + ".aspx").FirstOrDefault();
+                                                        targetformitem = m.ListForms?.Where(item => item.Name == Name && item.Url == "/" + ak.RelativeUrl + "/Forms/" + Name + ".aspx").FirstOrDefault();
                                                     }
                                                     else
                                                     {
-                                                        targetformitem = m.ListForms.Where(item => item.Name == Name && item.Url == "/" + ak.RelativeUrl + "/Forms/" + Name + ".aspx").FirstOrDefault();
+                                                        targetformitem = m.ListForms?.Where(item => item.Name == Name && item.Url == "/" + ak.RelativeUrl + "/Forms/" + Name + ".aspx").FirstOrDefault();
                                                     }
                                                     // Properties are compared only when the reference
                                                     // form exists. Otherwise profiledifferences stays an
