@@ -152,14 +152,12 @@ namespace Pelvera.SPInsight.Compare
                                         continue;
                                     }
                                     List<string> usercustomactions = new List<string>();
-                                    // This checks only the current list's actions. Every list in
-                                    // CompareLists is then read, so a null ListUserCustomActions
-                                    // on another job's list throws here.
+                                    // Lists whose ListUserCustomActions is null add no keys.
                                     if (jobListitems.ListUserCustomActions != null)
                                     {
                                         // Takes the union of action keys across all jobs, so an
                                         // action present in only one job is still visited.
-                                        foreach (List wst in CompareLists)
+                                        foreach (List wst in CompareLists.Where(l => l.ListUserCustomActions != null))
                                         {
                                             if (_compare._agentType == AgentType.DifferentAgent)
                                             {
@@ -185,7 +183,7 @@ namespace Pelvera.SPInsight.Compare
                                         {
                                             CompareSourceUserCustomAction Compareusercustomaction = new CompareSourceUserCustomAction();
                                             var Compareusercustomactionname = new UserCustomAction();
-                                            foreach (var listitem in CompareLists)
+                                            foreach (var listitem in CompareLists.OrderBy(l => l.JobId != primaryJobID))
                                             {
                                                 foreach (var treenode in _compare.nodeInfoList)
                                                 {
@@ -204,11 +202,11 @@ namespace Pelvera.SPInsight.Compare
                                                             // The result is null when the primary list lacks
                                                             // this action. The null is reused below to skip the
                                                             // difference check and the source link.
-                                                            Compareusercustomactionname = lstlists[listposition].ListUserCustomActions.Where(m => m.Title == usercustomactionitem).FirstOrDefault();
+                                                            Compareusercustomactionname = lstlists[listposition].ListUserCustomActions?.Where(m => m.Title == usercustomactionitem).FirstOrDefault();
                                                         }
                                                         else
                                                         {
-                                                            Compareusercustomactionname = lstlists[listposition].ListUserCustomActions.Where(m => m.Id == usercustomactionitem).FirstOrDefault();
+                                                            Compareusercustomactionname = lstlists[listposition].ListUserCustomActions?.Where(m => m.Id == usercustomactionitem).FirstOrDefault();
                                                         }
                                                         if (_compare._agentType == AgentType.DifferentAgent)
                                                         {
@@ -216,11 +214,11 @@ namespace Pelvera.SPInsight.Compare
                                                             // equals the web of the list driving the rows. An
                                                             // action recorded under another web gets no source
                                                             // row.
-                                                            listusercustomactionPosition = lstlists[listposition].ListUserCustomActions.FindIndex(m => m.Title == usercustomactionitem && m.List.ParentWebUrl == jobListitems.ParentWebUrl);
+                                                            listusercustomactionPosition = lstlists[listposition].ListUserCustomActions?.FindIndex(m => m.Title == usercustomactionitem && m.List.ParentWebUrl == jobListitems.ParentWebUrl) ?? -1;
                                                         }
                                                         else
                                                         {
-                                                            listusercustomactionPosition = lstlists[listposition].ListUserCustomActions.FindIndex(m => m.Id == usercustomactionitem && m.List.ParentWebUrl == jobListitems.ParentWebUrl);
+                                                            listusercustomactionPosition = lstlists[listposition].ListUserCustomActions?.FindIndex(m => m.Id == usercustomactionitem && m.List.ParentWebUrl == jobListitems.ParentWebUrl) ?? -1;
                                                         }
                                                         if (!listusercustomactionPosition.Equals(-1))
                                                         {
@@ -269,11 +267,11 @@ namespace Pelvera.SPInsight.Compare
                                                     }
                                                     if (_compare._agentType == AgentType.DifferentAgent)
                                                     {
-                                                        targetusercustomactionname = listitem.ListUserCustomActions.Where(m => m.Title == usercustomactionitem).FirstOrDefault();
+                                                        targetusercustomactionname = listitem.ListUserCustomActions?.Where(m => m.Title == usercustomactionitem).FirstOrDefault();
                                                     }
                                                     else
                                                     {
-                                                        targetusercustomactionname = listitem.ListUserCustomActions.Where(m => m.Id == usercustomactionitem).FirstOrDefault();
+                                                        targetusercustomactionname = listitem.ListUserCustomActions?.Where(m => m.Id == usercustomactionitem).FirstOrDefault();
                                                     }
                                                     // Differences are computed only when the primary
                                                     // list holds the action. The target side may be null
