@@ -164,13 +164,11 @@ namespace Pelvera.SPInsight.Compare
                                     // The association keys are gathered from every list in the
                                     // group, not just the current item. This way an association
                                     // that exists in only one snapshot is still compared. Under
-                                    // DifferentAgent the name is the key, otherwise the Id is. The
-                                    // null check covers only the current item. Another list in the
-                                    // group with a null ListWorkflowAssociations would throw, and
-                                    // the catch below would end the whole load.
+                                    // DifferentAgent the name is the key, otherwise the Id is.
+                                    // Lists with a null ListWorkflowAssociations add no keys.
                                     if (item.ListWorkflowAssociations != null)
                                     {
-                                        foreach (var workflowassociation in retListItems)
+                                        foreach (var workflowassociation in retListItems.Where(l => l.ListWorkflowAssociations != null))
                                         {
                                             if (!(context.Connection._agentType == AgentType.DifferentAgent))
                                                 workflowAssociationName.AddRange(workflowassociation.ListWorkflowAssociations.Select(item1 => item1.Id).ToList());
@@ -195,7 +193,7 @@ namespace Pelvera.SPInsight.Compare
                                         if (item != retListItems[0])
                                             continue;
 
-                                        foreach (var list in retListItems)
+                                        foreach (var list in retListItems.OrderBy(l => l.JobId != primaryJobID))
                                         {
                                             foreach (SPTreeNodeInformation node1 in context.Connection.nodeInfoList)
                                             {
@@ -210,14 +208,14 @@ namespace Pelvera.SPInsight.Compare
                                                     int index1 = 0;
 
                                                     if (!(context.Connection._agentType == AgentType.DifferentAgent))
-                                                        wa = listItems[index].ListWorkflowAssociations.Where(item1 => item1.Id == name).FirstOrDefault();
+                                                        wa = listItems[index].ListWorkflowAssociations?.Where(item1 => item1.Id == name).FirstOrDefault();
                                                     else
-                                                        wa = listItems[index].ListWorkflowAssociations.Where(item1 => item1.Name == name).FirstOrDefault();
+                                                        wa = listItems[index].ListWorkflowAssociations?.Where(item1 => item1.Name == name).FirstOrDefault();
 
                                                     if (!(context.Connection._agentType == AgentType.DifferentAgent))
-                                                        index1 = listItems[index].ListWorkflowAssociations.FindIndex(item1 => item1.Id == name);
+                                                        index1 = listItems[index].ListWorkflowAssociations?.FindIndex(item1 => item1.Id == name) ?? -1;
                                                     else
-                                                        index1 = listItems[index].ListWorkflowAssociations.FindIndex(item1 => item1.Name == name);
+                                                        index1 = listItems[index].ListWorkflowAssociations?.FindIndex(item1 => item1.Name == name) ?? -1;
 
                                                     if (!index1.Equals(-1))
                                                     {
@@ -266,15 +264,15 @@ namespace Pelvera.SPInsight.Compare
                                                 if (!node1.IsPrimary)
                                                 {
                                                     if (!(context.Connection._agentType == AgentType.DifferentAgent))
-                                                        wa1 = list.ListWorkflowAssociations.Where(item1 => item1.Id == name).FirstOrDefault();
+                                                        wa1 = list.ListWorkflowAssociations?.Where(item1 => item1.Id == name).FirstOrDefault();
                                                     else
-                                                        wa1 = list.ListWorkflowAssociations.Where(item1 => item1.Name == name).FirstOrDefault();
+                                                        wa1 = list.ListWorkflowAssociations?.Where(item1 => item1.Name == name).FirstOrDefault();
 
                                                     // wa is carried over from the primary branch of an
-                                                    // earlier pass. Its value is correct only when the
-                                                    // primary list comes before the non-primary ones in
-                                                    // retListItems. When wa is null, difference stays
-                                                    // empty and the target is flagged "Same".
+                                                    // earlier pass, as the primary list is visited
+                                                    // before the non-primary ones. When wa is null,
+                                                    // difference stays empty and the target is flagged
+                                                    // "Same".
                                                     if (index != -1 && wa != null)
                                                     {
                                                         var source = new Pelvera.SPInsight.Core.Models.ViewModels.WorkflowAssociationViewModel(wa);
