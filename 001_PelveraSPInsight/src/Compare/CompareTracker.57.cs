@@ -148,7 +148,7 @@ namespace Pelvera.SPInsight.Compare
                                         {
                                             // Gathers permission keys from all lists in the group,
                                             // across every job, into one union to compare against.
-                                            foreach (var propertyLstPermission in primaryListPermissions)
+                                            foreach (var propertyLstPermission in primaryListPermissions.Where(l => l.ListPermissions != null))
                                             {
                                                 Models.DataModels.List compareSourceList = new Models.DataModels.List();
                                                 // The first permission entry decides whether the
@@ -224,12 +224,12 @@ namespace Pelvera.SPInsight.Compare
 
                                             CompareSourceListPermission CompareSourceListPermission = new CompareSourceListPermission();
 
-                                            Models.DataModels.ListPermission listPermission = new Models.DataModels.ListPermission();
+                                            Models.DataModels.ListPermission listPermission = null;
 
                                             // Rebuilds the inherited copies made above, this time
                                             // also copying title, uniqueId, parent URL and image
                                             // URL so the saved rows are labelled.
-                                            foreach (var propertyLstPermission in primaryListPermissions)
+                                            foreach (var propertyLstPermission in primaryListPermissions.Where(l => l.ListPermissions != null).OrderBy(l => l.JobId != primaryJobID))
                                             {
                                                 Models.DataModels.List compareSourceList = new Models.DataModels.List();
                                                 int uniqueId = propertyLstPermission.ListPermissions.Select(m => m.uniqueId).FirstOrDefault();
