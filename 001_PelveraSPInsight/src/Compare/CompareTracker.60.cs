@@ -142,10 +142,10 @@ namespace Pelvera.SPInsight.Compare
                                     // Item keys are the union over all jobs' copies of the list,
                                     // so items that exist only on a target still get a target row.
                                     // The union is built only when the current copy has metadata,
-                                    // and it reads every copy's ListItemMetaDatas.
+                                    // and copies without ListItemMetaDatas add no keys.
                                     if (ListInfo.ListItemMetaDatas != null)
                                     {
-                                        foreach (var sourceList in lstSource)
+                                        foreach (var sourceList in lstSource.Where(l => l.ListItemMetaDatas != null))
                                         {
                                             if (m_referenceFetcher._agentType == AgentType.DifferentAgent)
                                             {
@@ -175,7 +175,7 @@ namespace Pelvera.SPInsight.Compare
                                         var SourceContentMetaData = new CompareSourceListCotentMetadata();
                                         ListContentMetaData listListItem = new ListContentMetaData();
 
-                                        foreach (var targetInfo in lstSource)
+                                        foreach (var targetInfo in lstSource.OrderBy(l => l.JobId != primaryJobID))
                                         {
                                             foreach (var treeNode in m_referenceFetcher.nodeInfoList)
                                             {
@@ -190,14 +190,14 @@ namespace Pelvera.SPInsight.Compare
                                                     int i = 0;
 
                                                     if (m_referenceFetcher._agentType == AgentType.DifferentAgent)
-                                                        listListItem = lstContentMetadataList[metaList].ListItemMetaDatas.Where(lst => lst.ItemName == name).FirstOrDefault();
+                                                        listListItem = lstContentMetadataList[metaList].ListItemMetaDatas?.Where(lst => lst.ItemName == name).FirstOrDefault();
                                                     else
-                                                        listListItem = lstContentMetadataList[metaList].ListItemMetaDatas.Where(lst => lst.Id == int.Parse(name)).FirstOrDefault();
+                                                        listListItem = lstContentMetadataList[metaList].ListItemMetaDatas?.Where(lst => lst.Id == int.Parse(name)).FirstOrDefault();
 
                                                     if (m_referenceFetcher._agentType == AgentType.DifferentAgent)
-                                                        i = lstContentMetadataList[metaList].ListItemMetaDatas.FindIndex(item => item.ItemName == name);
+                                                        i = lstContentMetadataList[metaList].ListItemMetaDatas?.FindIndex(item => item.ItemName == name) ?? -1;
                                                     else
-                                                        i = lstContentMetadataList[metaList].ListItemMetaDatas.FindIndex(item => item.Id == int.Parse(name));
+                                                        i = lstContentMetadataList[metaList].ListItemMetaDatas?.FindIndex(item => item.Id == int.Parse(name)) ?? -1;
 
                                                     // The item may be absent from the primary list, and
                                                     // then no source row is saved.
@@ -247,9 +247,9 @@ namespace Pelvera.SPInsight.Compare
                                                 if (!treeNode.IsPrimary)
                                                 {
                                                     if (m_referenceFetcher._agentType == AgentType.DifferentAgent)
-                                                        targetListItem = targetInfo.ListItemMetaDatas.Where(lst => lst.ItemName == name).FirstOrDefault();
+                                                        targetListItem = targetInfo.ListItemMetaDatas?.Where(lst => lst.ItemName == name).FirstOrDefault();
                                                     else
-                                                        targetListItem = targetInfo.ListItemMetaDatas.Where(lst => lst.Id == int.Parse(name)).FirstOrDefault();
+                                                        targetListItem = targetInfo.ListItemMetaDatas?.Where(lst => lst.Id == int.Parse(name)).FirstOrDefault();
 
                                                     // Differences are computed only when the primary
                                                     // side has both the list and the item. Otherwise the
