@@ -79,7 +79,7 @@ namespace Pelvera.SPInsight.Compare
                                     List<string> templateNames = new List<string>();
                                     if (siteWeb.SiteTemplates != null)
                                     {
-                                        foreach (var item in siteWebs)
+                                        foreach (var item in siteWebs.Where(w => w.SiteTemplates != null))
                                         {
                                             if (oTaskParameter.CompareAgentType == AgentType.DifferentAgent)
                                                 templateNames.AddRange(item.SiteTemplates.Select(m => m.Name).ToList());
@@ -98,7 +98,7 @@ namespace Pelvera.SPInsight.Compare
                                         CompareSourceSiteTemplate oCompareSourceSitetemplate = new CompareSourceSiteTemplate();
                                         AllSiteTemplate sourceTemplate = new AllSiteTemplate();
 
-                                        foreach (var site in siteWebs)
+                                        foreach (var site in siteWebs.OrderBy(w => w.JobId != primaryJobID))
                                         {
                                             foreach (var domain in oTaskParameter.ServerData)
                                             {
@@ -111,20 +111,20 @@ namespace Pelvera.SPInsight.Compare
                                                         switch (oTaskParameter.CompareAgentType)
                                                         {
                                                             case AgentType.DifferentAgent:
-                                                                sourceTemplate = mWebs[primaryIndex].SiteTemplates.Where(m => m.Name == name).FirstOrDefault();
+                                                                sourceTemplate = mWebs[primaryIndex].SiteTemplates?.Where(m => m.Name == name).FirstOrDefault();
                                                                 break;
                                                             default:
-                                                                sourceTemplate = mWebs[primaryIndex].SiteTemplates.Where(m => m.ID.ToString() == name).FirstOrDefault();
+                                                                sourceTemplate = mWebs[primaryIndex].SiteTemplates?.Where(m => m.ID.ToString() == name).FirstOrDefault();
                                                                 break;
                                                         }
 
                                                         switch (oTaskParameter.CompareAgentType)
                                                         {
                                                             case AgentType.DifferentAgent:
-                                                                foundIndex = mWebs[primaryIndex].SiteTemplates.FindIndex(m => m.Name == name);
+                                                                foundIndex = mWebs[primaryIndex].SiteTemplates?.FindIndex(m => m.Name == name) ?? -1;
                                                                 break;
                                                             default:
-                                                                foundIndex = mWebs[primaryIndex].SiteTemplates.FindIndex(m => m.ID.ToString() == name);
+                                                                foundIndex = mWebs[primaryIndex].SiteTemplates?.FindIndex(m => m.ID.ToString() == name) ?? -1;
                                                                 break;
                                                         }
 
@@ -159,10 +159,10 @@ namespace Pelvera.SPInsight.Compare
                                                         switch (oTaskParameter.CompareAgentType)
                                                         {
                                                             case AgentType.DifferentAgent:
-                                                                targetTemplate = site.SiteTemplates.Where(m => m.Name == name).FirstOrDefault();
+                                                                targetTemplate = site.SiteTemplates?.Where(m => m.Name == name).FirstOrDefault();
                                                                 break;
                                                             default:
-                                                                targetTemplate = site.SiteTemplates.Where(m => m.ID.ToString() == name).FirstOrDefault();
+                                                                targetTemplate = site.SiteTemplates?.Where(m => m.ID.ToString() == name).FirstOrDefault();
                                                                 break;
                                                         }
 
