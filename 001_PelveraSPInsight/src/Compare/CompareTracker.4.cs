@@ -86,17 +86,16 @@ namespace Pelvera.SPInsight.Compare
                                     if(_compareTracker._featureCompareMode == ListYPos.Top)
                                     {
                                         // The key set is built from every snapshot of this farm,
-                                        // so a feature present in any job gets a row. This loop
-                                        // assumes each snapshot has FeatureDefinitions, even
-                                        // though only the current farm was null-checked.
-                                        foreach(Farm farmItem in allfarms)
+                                        // so a feature present in any job gets a row. Snapshots
+                                        // without FeatureDefinitions add no keys.
+                                        foreach(Farm farmItem in allfarms.Where(w => w.FeatureDefinitions != null))
                                         {
                                             List_FD_Names.AddRange(farmItem.FeatureDefinitions.Select(item => item.Id.ToString()).ToList());
                                         }
                                     }
                                     else
                                     {
-                                        foreach (Farm farmItem in allfarms)
+                                        foreach (Farm farmItem in allfarms.Where(w => w.FeatureDefinitions != null))
                                         {
                                             List_FD_Names.AddRange(farmItem.FeatureDefinitions.Select(item => item.Name.ToString()).ToList());
                                         }
@@ -162,11 +161,11 @@ namespace Pelvera.SPInsight.Compare
 
                                                             if(_compareTracker._featureCompareMode == ListYPos.Top)
                                                             {
-                                                                a = farms[farmindex].FeatureDefinitions.FindIndex(item => item.Id.ToString() == item_FD_All_Names);
+                                                                a = farms[farmindex].FeatureDefinitions?.FindIndex(item => item.Id.ToString() == item_FD_All_Names) ?? -1;
                                                             }
                                                             else
                                                             {
-                                                                a = farms[farmindex].FeatureDefinitions.FindIndex(item => item.Name == item_FD_All_Names);
+                                                                a = farms[farmindex].FeatureDefinitions?.FindIndex(item => item.Name == item_FD_All_Names) ?? -1;
                                                             }
                                                             // The primary copy is the reference; GetDifference
                                                             // lists how this job's copy departs from it, and any
