@@ -98,7 +98,7 @@ namespace Pelvera.SPInsight.Compare
                             else
                                 compareSiteCollectionList.AddRange(this.trackerBase.SiteCollectionCollection.Where(item => item.Id.ToString() == site).ToList());
 
-                            foreach (var item in compareSiteCollectionList)
+                            foreach (var item in compareSiteCollectionList.OrderBy(w => w.JobId != primaryJobID))
                             {
                                 int rowIndex = 0;
                                 SiteCollection item1 = new SiteCollection();
