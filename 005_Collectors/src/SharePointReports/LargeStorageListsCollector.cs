@@ -39,10 +39,13 @@ namespace SharePointReports
         /// </summary>
         protected override bool OnCollect()
         {
+            SPSite site = null;
+            SPWeb rootWeb = null;
             try
             {
-                // Neither this SPSite nor this SPWeb is disposed in the shown code.
-                SPWeb rootWeb = new SPSite(ReportingManager.SiteUrl).OpenWeb();
+                // This SPSite and this SPWeb are disposed in the finally block.
+                site = new SPSite(ReportingManager.SiteUrl);
+                rootWeb = site.OpenWeb();
                 int selectChildWebs = ReportingManager.SiteScope;
 
                 // The URL is decoded before the lookup so escaped characters in it still match the
@@ -81,6 +84,9 @@ namespace SharePointReports
                 XmlMessageWriter.Close();
 
                 Message.MessageStream.Position = 0;
+
+                if (rootWeb != null) rootWeb.Dispose();
+                if (site != null) site.Dispose();
             }
 
             return true;
@@ -130,10 +136,17 @@ namespace SharePointReports
                 LSLsInCurrentWeb(web);
 
                 // Only subsites the current user can see are included, and only one level deep;
-                // the subsites returned are not disposed here.
+                // each subsite returned is disposed after it is listed.
                 foreach (SPWeb swb in web.GetSubwebsForCurrentUser())
                 {
-                    LSLsInCurrentWeb(swb);
+                    try
+                    {
+                        LSLsInCurrentWeb(swb);
+                    }
+                    finally
+                    {
+                        swb.Dispose();
+                    }
                 }
             }
             catch (Exception ex)
