@@ -427,9 +427,9 @@ namespace SPInsightConsole
                             statusLabel.Text = "service started";
                             sc1.Start();
                             statusLabel.Text = "Starting";
-                            // WaitForStatus has no timeout, so the UI thread blocks here until the
-                            // service reports Running.
-                            sc1.WaitForStatus(ServiceControllerStatus.Running);
+                            // WaitForStatus throws if the service does not report Running within
+                            // the timeout, so the UI thread is not blocked indefinitely.
+                            sc1.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(30));
 
                             sc1.Dispose();
 
@@ -530,9 +530,15 @@ namespace SPInsightConsole
                 {
                     sc1.Stop();
                 }
+                else if (sc1.Status != ServiceControllerStatus.Stopped)
+                {
+                    statusLabel.Text = sc1.Status.ToString();
+                    return;
+                }
                 statusLabel.Text = "service stopped";
-                // Stop is requested only when the service allows it. This wait has no timeout, so
-                // it blocks the UI thread until the service reports Stopped.
+                // Stop is requested only when the service allows it, and the wait runs only after
+                // a stop was sent or when the service is already stopped. This wait has no timeout,
+                // so it blocks the UI thread until the service reports Stopped.
                 sc1.WaitForStatus(ServiceControllerStatus.Stopped);
 
                 loadingImage.Visible = false;
