@@ -48,14 +48,14 @@ namespace Pelvera.SPInsight.Core.Communication
         /// <returns></returns>
         private async System.Threading.Tasks.Task RunTaskAsync(int taskId, int jobId, ScheduleDetails ScheduleInfo)
         {
-            // Only an existing task is run. The job id passed on is 0, so notifications written by
-            // that run record JobId "0".
+            // Only an existing task is run. The job id is passed on, so notifications written by
+            // that run record it.
             Models.Task _task = DataManager.GetTask(taskId);
 
             if (_task != null)
             {
                 BroadcastServiceCallback bServiceCallback = new BroadcastServiceCallback();
-                await bServiceCallback.runtaskAsync(taskId, _task.Name, 0);
+                await bServiceCallback.runtaskAsync(taskId, _task.Name, jobId);
             }
         }
 
@@ -172,6 +172,7 @@ namespace Pelvera.SPInsight.Core.Communication
                     // even when the try block fails before assigning them.
                     DateTime exportStartTime = default(DateTime);
                     DateTime exportEndTime = default(DateTime);
+                    bool exportFailed = false;
                     try
                     {
                         exportStartTime = DateTime.Now;
@@ -205,13 +206,14 @@ namespace Pelvera.SPInsight.Core.Communication
                     catch (Exception ex)
                     {
                         Windows.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog(nameof(BroadcastServiceCallback), nameof(runtask), new[] {"export" ,ex.Message});
+                        exportFailed = true;
                     }
                     finally
                     {
-                        // This runs in finally, so a notification row is written and the view
-                        // refreshed whether or not the export threw. If the export threw before
-                        // its end time was set, both times keep their default value or the end
-                        // stays at the default.
+                        // This runs in finally, so the view is refreshed whether or not the
+                        // export threw. The notification row is written only when the export
+                        // completed.
+                        if (!exportFailed)
                         using(SharePointContext ctx = new SharePointContext(connection.GetConnectionString()))
                         {
                             NotificationCenter _notify = new NotificationCenter();
@@ -688,8 +690,7 @@ namespace Pelvera.SPInsight.Core.Communication
                         #region In-Place Migration
 
                         // No export, email or publish option means an in-place migration.
-                        // Otherwise the export, email and publish steps run, but only when site
-                        // content nodes were collected.
+                        // Otherwise the export, email and publish steps run.
                         if ((bool)(_scheduleSettings.scheduleOption.isExport == false && _scheduleSettings.scheduleOption.isEmail == false && _scheduleSettings.scheduleOption.isPublish == false))
                         {
                             EntityInfo syncTaskDestination = _taskSettings.DestinationInfo;
@@ -756,9 +757,9 @@ namespace Pelvera.SPInsight.Core.Communication
                                             ctSettings.ContentTypeCollection = SPTreeNodeInformation.GetSPContentType(fieldTypes);
                                         }
 
-                                        // tables is filled only in the transfer pipeline branch,
-                                        // so for other task types this load is skipped.
-                                        if (tables.Count > 0)
+                                        // The data is loaded whenever the task settings hold
+                                        // nodes.
+                                        if (selectedSourceNodesNew.Count > 0)
                                         {
                                             dataTablesSource = await syncTask.LoadFromSharePoint(ctSettings, FieldUtility.GetFilterFieldsFromArray(sourceFields), syncTaskDestination.Url, syncTaskDestination.User, syncTaskDestination.Password, AgentLicenseType);
 
@@ -862,7 +863,7 @@ namespace Pelvera.SPInsight.Core.Communication
                             }
                         }
                         #endregion
-                        else if (tables.Count > 0)
+                        else
                         {
                             // The schedule details come from jobs whose uniqueId equals id, and
                             // the placeholders are filled in on each one before use.
