@@ -78,6 +78,9 @@ namespace Pelvera.SPInsight.Core.Communication
                 DateTime emailEndTime = DateTime.MinValue;
                 DateTime publishStartTime = DateTime.MinValue;
                 DateTime publishEndTime = DateTime.MinValue;
+                bool exportSucceeded = false;
+                bool emailSucceeded = false;
+                bool publishSucceeded = false;
 
                 if (this._jobData.ScheduleInfo != null)
                 {
@@ -133,6 +136,7 @@ namespace Pelvera.SPInsight.Core.Communication
                                 await _xlsxExport.CompareExcel();
                             }
                             exportEndTime = DateTime.Now;
+                            exportSucceeded = true;
                             #endregion
                         }
                         catch (Exception ex)
@@ -155,7 +159,7 @@ namespace Pelvera.SPInsight.Core.Communication
                                 // first.
                                 _notification.ReportUrl = this._jobData._liveCompareSettings.SiteDetails[0].SourceSite.URL + "," + 
                                     this._jobData._liveCompareSettings.SiteDetails[1].SourceSite.URL;
-                                _notification.ReportStatus = "Exported Successfully";
+                                _notification.ReportStatus = exportSucceeded ? "Exported Successfully" : "Export Failed";
                                 _notification.ReportAgentName = this._jobData._liveCompareSettings.SiteDetails[0].SourceAgent.AgentName;
                                 // The export path is rebuilt from the schedule here, so it matches
                                 // the path used by the export above.
@@ -163,7 +167,7 @@ namespace Pelvera.SPInsight.Core.Communication
                                 _notification.PublishPath = _jobData.ScheduleInfo.publishPath;
                                 _notification.NotificationType = "Export";
                                 _notification.Description = this._DBInfo.dataAccessUtility.GetReportType(this._jobData.TaskType);
-                                _notification.Remarks = "Report Successfully Exported";
+                                _notification.Remarks = exportSucceeded ? "Report Successfully Exported" : "Report Export Failed";
                                 _notification.JobId = this.TempJobId;
                                 _notification.StartTime = exportStartTime.ToString();
                                 _notification.EndTime = exportEndTime.ToString();
@@ -225,6 +229,7 @@ namespace Pelvera.SPInsight.Core.Communication
                                 await _emailFile.ExporttoLocalForLiveCompare(_treenodeInfo1, type, _strSMTPServerName,
                                     this._jobData.ScheduleInfo.toAddress, this._jobData.TaskName,this._jobData.ScheduleInfo.emailDescription,
                                         _strServerName,false);
+                                emailSucceeded = true;
                             }
                             emailEndTime = DateTime.Now;
                             #endregion
@@ -244,13 +249,13 @@ namespace Pelvera.SPInsight.Core.Communication
                                 _notification.ReportType = this._jobData.TaskType;
                                 _notification.ReportUrl = this._jobData._liveCompareSettings.SiteDetails[0].SourceSite.URL + "," +
                                     this._jobData._liveCompareSettings.SiteDetails[1].SourceSite.URL;
-                                _notification.ReportStatus = "Emailed Successfully";
+                                _notification.ReportStatus = emailSucceeded ? "Emailed Successfully" : "Email Failed";
                                 _notification.ReportAgentName = this._jobData._liveCompareSettings.SiteDetails[0].SourceAgent.AgentName;
                                 _notification.exportPath = _jobData.ScheduleInfo.exportPath + "\\" + _jobData.ScheduleInfo.exportFileName;
                                 _notification.PublishPath = _jobData.ScheduleInfo.publishPath;
                                 _notification.NotificationType = "Email";
                                 _notification.Description = this._DBInfo.dataAccessUtility.GetReportType(this._jobData.TaskType);
-                                _notification.Remarks = "Email Sent";
+                                _notification.Remarks = emailSucceeded ? "Email Sent" : "Email Not Sent";
                                 _notification.JobId = this.TempJobId;
                                 _notification.StartTime = emailStartTime.ToString();
                                 _notification.EndTime = emailEndTime.ToString();
@@ -321,6 +326,7 @@ namespace Pelvera.SPInsight.Core.Communication
                             // must dispose the exporter first.
                             _publish.LiveComparePublish(exportPath);
                             publishEndTime = DateTime.Now;
+                            publishSucceeded = true;
                             #endregion
                         }
                         catch (Exception ex)
@@ -338,7 +344,7 @@ namespace Pelvera.SPInsight.Core.Communication
                                 _notification.ReportType = this._jobData.TaskType;
                                 _notification.ReportUrl = this._jobData._liveCompareSettings.SiteDetails[0].SourceSite.URL + "," +
                                     this._jobData._liveCompareSettings.SiteDetails[1].SourceSite.URL;
-                                _notification.ReportStatus = "Published Successfully";
+                                _notification.ReportStatus = publishSucceeded ? "Published Successfully" : "Publish Failed";
                                 _notification.ReportAgentName = this._jobData._liveCompareSettings.SiteDetails[0].SourceAgent.AgentName;
                                 // The notification records the scheduled export path, not the
                                 // config-folder workbook that was actually published.
@@ -346,7 +352,7 @@ namespace Pelvera.SPInsight.Core.Communication
                                 _notification.PublishPath = _jobData.ScheduleInfo.publishPath;
                                 _notification.NotificationType = "Publish";
                                 _notification.Description = this._DBInfo.dataAccessUtility.GetReportType(this._jobData.TaskType);
-                                _notification.Remarks = "Successfully Published to the Document Library";
+                                _notification.Remarks = publishSucceeded ? "Successfully Published to the Document Library" : "Failed to Publish to the Document Library";
                                 _notification.JobId = this.TempJobId;
                                 _notification.StartTime = publishStartTime.ToString();
                                 _notification.EndTime = publishEndTime.ToString();
