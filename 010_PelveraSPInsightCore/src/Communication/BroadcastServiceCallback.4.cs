@@ -1252,9 +1252,8 @@ namespace Pelvera.SPInsight.Core.Communication
                                     prop.StartDate = DateTime.Now;
                                     prop.EndDate = DateTime.Now;
                                     // CommonFunctions is created lazily and reused for later
-                                    // messages. The REProvision case disposes it without setting
-                                    // it to null, so a later message can reach a disposed
-                                    // instance.
+                                    // messages. The REProvision case disposes it and clears the
+                                    // reference, so a later message creates a new instance.
                                     if (this.common == null)
                                         this.common = new CommonFunctions(BroadcastServiceCallback.MainContext);
                                     this.common.ProcessIISLog(prop, jobid, UserName, Password);
@@ -1464,7 +1463,10 @@ namespace Pelvera.SPInsight.Core.Communication
                                     // never used it.
                                     ProvisionEvent.Set();
                                     if (this.common != null)
+                                    {
                                         this.common.Dispose();
+                                        this.common = null;
+                                    }
                                 }
                                 break;
                             }
