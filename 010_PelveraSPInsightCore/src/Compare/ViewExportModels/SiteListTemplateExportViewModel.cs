@@ -13,7 +13,7 @@ namespace Pelvera.SPInsight.Core.Compare.ViewExportModels
         /// <summary>
         /// The header comes from this DisplayName and not from the property name.
         /// </summary>
-        [DisplayName("Site Column")]
+        [DisplayName("List Template")]
         public string ListTemplateName { get; set; }
 
         public SiteListTemplateExportViewModel()
