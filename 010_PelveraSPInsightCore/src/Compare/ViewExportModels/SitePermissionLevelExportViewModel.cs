@@ -13,7 +13,7 @@ namespace Pelvera.SPInsight.Core.Compare.ViewExportModels
         /// <summary>
         /// The header is taken from this DisplayName rather than the property name.
         /// </summary>
-        [DisplayName("Site Column")]
+        [DisplayName("Permission Level")]
         public string PermissionLevelName { get; set; }
 
         public SitePermissionLevelExportViewModel()
