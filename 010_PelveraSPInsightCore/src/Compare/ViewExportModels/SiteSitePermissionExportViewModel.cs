@@ -13,7 +13,7 @@ namespace Pelvera.SPInsight.Core.Compare.ViewExportModels
         /// <summary>
         /// This DisplayName sets the header text, not the property name.
         /// </summary>
-        [DisplayName("Site Column")]
+        [DisplayName("Site Permission")]
         public string SitePermissionName { get; set; }
 
         public SiteSitePermissionExportViewModel()
