@@ -13,7 +13,7 @@ namespace Pelvera.SPInsight.Core.Compare.ViewExportModels
         /// <summary>
         /// Whatever tool reads DisplayName shows this text as the header.
         /// </summary>
-        [DisplayName("Site Column")]
+        [DisplayName("Site Template")]
         public string SiteTemplateName { get; set; }
 
         public SiteTemplateExportViewModel()
