@@ -13,7 +13,7 @@ namespace Pelvera.SPInsight.Core.Compare.ViewExportModels
         /// <summary>
         /// This DisplayName, not the property name, is the header text.
         /// </summary>
-        [DisplayName("Site Column")]
+        [DisplayName("Site User")]
         public string SiteUserName { get; set; }
 
         public SiteUserExportViewExporModel()
