@@ -63,7 +63,7 @@ namespace Pelvera.SPInsight.Core.Compare.ViewModels
             // The hash uses only fields that Equals also compares, so rows that are equal always
             // get equal hashes. A null name contributes 0.
             int hashProductCode = product.ListEventRecieverName == null ? 0 : product.ListEventRecieverName.GetHashCode();
-            int hashParentWebUrl = product.ParentWebUrl.GetHashCode();
+            int hashParentWebUrl = product.ParentWebUrl == null ? 0 : product.ParentWebUrl.GetHashCode();
             int hashProductLoadDate = product.ListEventRecieverUniqueId.GetHashCode();
 
             // XOR mixes the three parts; for example 6 ^ 3 ^ 5 gives 0. Fields whose hashes cancel
