@@ -62,7 +62,7 @@ namespace Pelvera.SPInsight.Core.Compare.ViewModels
             // The hashed fields are all compared in Equals, keeping hashing consistent with
             // equality. A null type name hashes to 0.
             int hashProductCode = product.ListContentTypeName == null ? 0 : product.ListContentTypeName.GetHashCode();
-            int hashParentWebUrl = product.ParentWebUrl.GetHashCode();
+            int hashParentWebUrl = product.ParentWebUrl == null ? 0 : product.ParentWebUrl.GetHashCode();
             int hashProductLoadDate = product.ListContentTypeUniqueId.GetHashCode();
 
             // XOR combination: 7 ^ 2 ^ 5 gives 0, a collision that Equals sorts out.
