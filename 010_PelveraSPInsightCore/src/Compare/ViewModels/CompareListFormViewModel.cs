@@ -61,7 +61,7 @@ namespace Pelvera.SPInsight.Core.Compare.ViewModels
             // A null form URL contributes 0; all hashed fields are compared in Equals, so equal
             // rows hash alike.
             int hashProductCode = product.ListFormUrl == null ? 0 : product.ListFormUrl.GetHashCode();
-            int hashParentWebUrl = product.ParentWebUrl.GetHashCode();
+            int hashParentWebUrl = product.ParentWebUrl == null ? 0 : product.ParentWebUrl.GetHashCode();
             int hashProductLoadDate = product.ListFormUniqueId.GetHashCode();
 
             // XOR of the three parts: 3 ^ 3 ^ 8 gives 8, so the URL hashes cancel and only the
