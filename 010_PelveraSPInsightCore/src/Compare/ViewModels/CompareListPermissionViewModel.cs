@@ -62,7 +62,7 @@ namespace Pelvera.SPInsight.Core.Compare.ViewModels
             // Every hashed field is also compared, keeping the hash consistent with Equals. A null
             // permission name hashes to 0.
             int hashProductCode = product.ListPermissionName == null ? 0 : product.ListPermissionName.GetHashCode();
-            int hashParentWebUrl = product.ParentWebUrl.GetHashCode();
+            int hashParentWebUrl = product.ParentWebUrl == null ? 0 : product.ParentWebUrl.GetHashCode();
             int hashProductLoadDate = product.ListPermissionUniqueId.GetHashCode();
 
             // XOR combination: 10 ^ 6 ^ 12 gives 0, a collision that Equals resolves.
