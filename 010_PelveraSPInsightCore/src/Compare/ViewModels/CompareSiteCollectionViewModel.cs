@@ -83,8 +83,8 @@ namespace Pelvera.SPInsight.Core.Compare.ViewModels
             // A null row hashes to 0, consistent with two nulls being equal.
             if (Object.ReferenceEquals(product, null)) return 0;
 
-            // A null Url adds 0 instead of throwing.
-            int hashProductName = product.Url == null ? 0 : product.Url.GetHashCode();
+            // A null SiteCollectionId adds 0 instead of throwing.
+            int hashProductName = product.SiteCollectionId == null ? 0 : product.SiteCollectionId.GetHashCode();
 
             // ServerRelativeUrl is hashed without a null check, so it must be set.
             int hashProductCode = product.ServerRelativeUrl.GetHashCode();
