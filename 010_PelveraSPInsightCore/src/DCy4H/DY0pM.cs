@@ -47,7 +47,7 @@ namespace DCy4H
                 web.AppDatabaseName = nav.GetValue(xpath + "AppDatabaseName");
                 web.AppDatabaseServerReferenceId = nav.GetValue(xpath + "AppDatabaseServerReferenceId");
                 web.AppDatabaseTargetApplicationId = nav.GetValue(xpath + "AppDatabaseTargetApplicationId");
-                web.AppInstanceId = nav.GetValue(xpath + "AppDatabaseTargetApplicationId");
+                web.AppInstanceId = nav.GetValue(xpath + "AppInstanceId");
                 web.ASPXPageIndexed = nav.GetValue(xpath + "ASPXPageIndexed");
                 web.ASPXPageIndexMode = nav.GetValue(xpath + "ASPXPageIndexMode");
                 web.AssociatedGroups = nav.GetValue(xpath + "AssociatedGroups");
