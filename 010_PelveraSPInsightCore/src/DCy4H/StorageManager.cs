@@ -37,43 +37,44 @@ namespace DCy4H
                     // non-numeric text. With the outer catch, a bad JID leaves this list empty.
                     item.JobId = Convert.ToInt32(navigator.GetValue("//JID"));
                     item.Name = id;
-                    // The name is inserted between single quotes inside the predicate. Each lookup
+                    // The name is inserted as an XPath string literal inside the predicate. Each lookup
                     // selects the first Field whose Name child equals that text.
-                    item.InternalName = navigator.GetValue("//Field[Name='" + id + "']/InternalName");
-                    item.AllowDeletion = navigator.GetValue("//Field[Name='" + id + "']/AllowDeletion");
-                    item.CalloutMenu = navigator.GetValue("//Field[Name='" + id + "']/CalloutMenu");
-                    item.CalloutMenuAllowed = navigator.GetValue("//Field[Name='" + id + "']/CalloutMenuAllowed");
-                    item.CanBeDeleted = navigator.GetValue("//Field[Name='" + id + "']/CanBeDeleted");
-                    item.DisplayedInEditForm = navigator.GetValue("//Field[Name='" + id + "']/DisplayedInEditForm");
-                    item.IsHiddenThroughUserInterface = navigator.GetValue("//Field[Name='" + id + "']/IsHiddenThroughUserInterface");
-                    item.IsDefaultListField = navigator.GetValue("//Field[Name='" + id + "']/IsDefaultListField");
-                    item.DefaultValue = navigator.GetValue("//Field[Name='" + id + "']/DefaultValue");
-                    item.Description = navigator.GetValue("//Field[Name='" + id + "']/Description");
-                    item.DirectionOfReadingOrder = navigator.GetValue("//Field[Name='" + id + "']/DirectionOfReadingOrder");
-                    item.DisplaySize = navigator.GetValue("//Field[Name='" + id + "']/DisplaySize");
-                    item.EnforceUniqueValues = navigator.GetValue("//Field[Name='" + id + "']/EnforceUniqueValues");
-                    item.EntityPropertyName = navigator.GetValue("//Field[Name='" + id + "']/EntityPropertyName");
-                    item.FieldTypeDefinition = navigator.GetValue("//Field[Name='" + id + "']/FieldTypeDefinition");
-                    item.FieldValueType = navigator.GetValue("//Field[Name='" + id + "']/FieldValueType");
-                    item.Group = navigator.GetValue("//Field[Name='" + id + "']/Group");
-                    item.IsFilterable = navigator.GetValue("//Field[Name='" + id + "']/IsFilterable");
-                    item.FilterableNoRecurrence = navigator.GetValue("//Field[Name='" + id + "']/FilterableNoRecurrence");
-                    item.IsDerivedFromBaseType = navigator.GetValue("//Field[Name='" + id + "']/IsDerivedFromBaseType");
-                    item.Hidden = navigator.GetValue("//Field[Name='" + id + "']/Hidden");
-                    item.Id = navigator.GetValue("//Field[Name='" + id + "']/Id");
-                    item.IsIndexable = navigator.GetValue("//Field[Name='" + id + "']/IsIndexable");
-                    item.IsIndexed = navigator.GetValue("//Field[Name='" + id + "']/IsIndexed");
-                    item.ListItemMenu = navigator.GetValue("//Field[Name='" + id + "']/ListItemMenu");
-                    item.FieldCrawlBySearchEngine = navigator.GetValue("//Field[Name='" + id + "']/FieldCrawlBySearchEngine");
-                    item.ParentList = navigator.GetValue("//Field[Name='" + id + "']/ParentList");
-                    item.IsReadOnlyField = navigator.GetValue("//Field[Name='" + id + "']/IsReadOnlyField");
-                    item.IsFieldRequiredValue = navigator.GetValue("//Field[Name='" + id + "']/IsFieldRequiredValue");
-                    item.Scope = navigator.GetValue("//Field[Name='" + id + "']/Scope");
-                    item.Sortable = navigator.GetValue("//Field[Name='" + id + "']/Sortable");
-                    item.StaticName = navigator.GetValue("//Field[Name='" + id + "']/StaticName");
-                    item.Title = navigator.GetValue("//Field[Name='" + id + "']/Title");
-                    item.Type = navigator.GetValue("//Field[Name='" + id + "']/Type");
-                    item.Version = navigator.GetValue("//Field[Name='" + id + "']/Version");
+                    var idLiteral = XPathLiteral(id);
+                    item.InternalName = navigator.GetValue("//Field[Name=" + idLiteral + "]/InternalName");
+                    item.AllowDeletion = navigator.GetValue("//Field[Name=" + idLiteral + "]/AllowDeletion");
+                    item.CalloutMenu = navigator.GetValue("//Field[Name=" + idLiteral + "]/CalloutMenu");
+                    item.CalloutMenuAllowed = navigator.GetValue("//Field[Name=" + idLiteral + "]/CalloutMenuAllowed");
+                    item.CanBeDeleted = navigator.GetValue("//Field[Name=" + idLiteral + "]/CanBeDeleted");
+                    item.DisplayedInEditForm = navigator.GetValue("//Field[Name=" + idLiteral + "]/DisplayedInEditForm");
+                    item.IsHiddenThroughUserInterface = navigator.GetValue("//Field[Name=" + idLiteral + "]/IsHiddenThroughUserInterface");
+                    item.IsDefaultListField = navigator.GetValue("//Field[Name=" + idLiteral + "]/IsDefaultListField");
+                    item.DefaultValue = navigator.GetValue("//Field[Name=" + idLiteral + "]/DefaultValue");
+                    item.Description = navigator.GetValue("//Field[Name=" + idLiteral + "]/Description");
+                    item.DirectionOfReadingOrder = navigator.GetValue("//Field[Name=" + idLiteral + "]/DirectionOfReadingOrder");
+                    item.DisplaySize = navigator.GetValue("//Field[Name=" + idLiteral + "]/DisplaySize");
+                    item.EnforceUniqueValues = navigator.GetValue("//Field[Name=" + idLiteral + "]/EnforceUniqueValues");
+                    item.EntityPropertyName = navigator.GetValue("//Field[Name=" + idLiteral + "]/EntityPropertyName");
+                    item.FieldTypeDefinition = navigator.GetValue("//Field[Name=" + idLiteral + "]/FieldTypeDefinition");
+                    item.FieldValueType = navigator.GetValue("//Field[Name=" + idLiteral + "]/FieldValueType");
+                    item.Group = navigator.GetValue("//Field[Name=" + idLiteral + "]/Group");
+                    item.IsFilterable = navigator.GetValue("//Field[Name=" + idLiteral + "]/IsFilterable");
+                    item.FilterableNoRecurrence = navigator.GetValue("//Field[Name=" + idLiteral + "]/FilterableNoRecurrence");
+                    item.IsDerivedFromBaseType = navigator.GetValue("//Field[Name=" + idLiteral + "]/IsDerivedFromBaseType");
+                    item.Hidden = navigator.GetValue("//Field[Name=" + idLiteral + "]/Hidden");
+                    item.Id = navigator.GetValue("//Field[Name=" + idLiteral + "]/Id");
+                    item.IsIndexable = navigator.GetValue("//Field[Name=" + idLiteral + "]/IsIndexable");
+                    item.IsIndexed = navigator.GetValue("//Field[Name=" + idLiteral + "]/IsIndexed");
+                    item.ListItemMenu = navigator.GetValue("//Field[Name=" + idLiteral + "]/ListItemMenu");
+                    item.FieldCrawlBySearchEngine = navigator.GetValue("//Field[Name=" + idLiteral + "]/FieldCrawlBySearchEngine");
+                    item.ParentList = navigator.GetValue("//Field[Name=" + idLiteral + "]/ParentList");
+                    item.IsReadOnlyField = navigator.GetValue("//Field[Name=" + idLiteral + "]/IsReadOnlyField");
+                    item.IsFieldRequiredValue = navigator.GetValue("//Field[Name=" + idLiteral + "]/IsFieldRequiredValue");
+                    item.Scope = navigator.GetValue("//Field[Name=" + idLiteral + "]/Scope");
+                    item.Sortable = navigator.GetValue("//Field[Name=" + idLiteral + "]/Sortable");
+                    item.StaticName = navigator.GetValue("//Field[Name=" + idLiteral + "]/StaticName");
+                    item.Title = navigator.GetValue("//Field[Name=" + idLiteral + "]/Title");
+                    item.Type = navigator.GetValue("//Field[Name=" + idLiteral + "]/Type");
+                    item.Version = navigator.GetValue("//Field[Name=" + idLiteral + "]/Version");
                     SSiteColumn.Add(item);
                 }
             }
@@ -84,6 +85,12 @@ namespace DCy4H
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("StorageManager", "GetSiteColumn", ex.InnerException != null ? ex.InnerException.Message : ex.Message);
             }
             return SSiteColumn;
+        }
+        private static string XPathLiteral(string value)
+        {
+            if (!value.Contains("'")) return "'" + value + "'";
+            if (!value.Contains("\"")) return "\"" + value + "\"";
+            return "concat('" + value.Replace("'", "',\"'\",'") + "')";
         }
         /// <summary>
         /// Builds one SiteFeature per Feature/Id node. There is no per-item catch, so one failure
