@@ -183,8 +183,8 @@ namespace Pelvera.SPInsight.Core.Exporting
         private long StartIndex { get; set; }
 
         /// <summary>
-        /// Counts only data rows on the current sheet. Product, header and title rows are not
-        /// counted toward maxRowsPerSheet.
+        /// Counts every row on the current sheet toward maxRowsPerSheet, including product, header
+        /// and title rows.
         /// </summary>
         private long AddedRowIndex { get; set; }
 
@@ -1014,7 +1014,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     this.myDoc = SpreadsheetDocument.Open(this.InputFileName, true);
                     workbookPart = myDoc.WorkbookPart;
                     Items = workbookPart.WorksheetParts.Select(it => it).ToList();
-                    WorkbookStylesPart workbookStylesPart = myDoc.WorkbookPart.AddNewPart<WorkbookStylesPart>();
+                    WorkbookStylesPart workbookStylesPart = myDoc.WorkbookPart.WorkbookStylesPart ?? myDoc.WorkbookPart.AddNewPart<WorkbookStylesPart>();
 
                     workbookStylesPart.Stylesheet = CreateStylesheet();
                     workbookStylesPart.Stylesheet.Save();
@@ -1059,6 +1059,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     ProductCell = null;
                     productNameCell = null;
                     blankRow = null;
+                    AddedRowIndex += 2;
                 }
                 if (!IsHeaderWritten)
                 {
@@ -1120,6 +1121,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     // This empty row separates the report headers from the column titles.
                     ExcelReportwriter.WriteStartElement(row1);
                     ExcelReportwriter.WriteEndElement();
+                    AddedRowIndex += ReportHeaders.Count + 1;
 
                     row1 = null;
                 }
@@ -1156,6 +1158,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     row = null;
 
                     ExcelReportwriter.WriteEndElement();
+                    AddedRowIndex += 1;
 
                     // The error message goes in its own row directly under the titles. Data rows
                     // that follow are still written.
@@ -1172,6 +1175,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         ExcelReportwriter.WriteElement(errorCell);
 
                         ExcelReportwriter.WriteEndElement();
+                        AddedRowIndex += 1;
                     }
                 }
 
@@ -1190,9 +1194,9 @@ namespace Pelvera.SPInsight.Core.Exporting
                         CellValue = Convert.ToString(dataReader[Fieldname]);
 
                         // Values that would not parse as XML element content, such as text
-                        // containing '<' or a lone '&', are written through XmlConvert.EncodeName.
-                        // That replaces the characters with _xHHHH_ escapes, so "a<b" becomes
-                        // "a_x003C_b".
+                        // containing '<' or a lone '&', are written as inline text, which the
+                        // writer escapes. Only values holding characters that XML does not allow
+                        // go through XmlConvert.EncodeName, which gives _xHHHH_ escapes.
                         if (IsValidvalue(CellValue) == true)
                         {
                             // Text and dates become inline strings. A date is therefore stored as
@@ -1219,7 +1223,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         }
                         else
                         {
-                            refCell = InsertCell(XmlConvert.EncodeName(CellValue));
+                            refCell = InsertCell(CellValue.Any(c => !XmlConvert.IsXmlChar(c) && !char.IsSurrogate(c)) ? XmlConvert.EncodeName(CellValue) : CellValue);
                             ExcelReportwriter.WriteElement(refCell);
                         }
                         CellValue = "";
@@ -1242,7 +1246,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         // only a log line to show it.
                         if (this.StartIndex > 0 && this.Items.Count > this.StartIndex)
                         {
-                            this.AddedRowIndex = 0;
+                            this.AddedRowIndex = 2;
                             IsReportInitialized = false;
 
                             ExcelReportwriter.WriteEndElement();
