@@ -204,15 +204,15 @@ namespace Pelvera.SPInsight.Core.Exporting
         public void ExportReportsInteractivewithSQL(object CustomformatObject, string SQLQuery,String connectionString, string path, String errorMessage = "")
         {
 
+            SqlDataReader reader = null;
+            SqlConnection connection = new SqlConnection();
             try
             {
                 excel.StartReportProcessing(path);
                 // Stores the full text before any splitting, so with several queries this property
                 // keeps every query joined by '|'.
                 this.strSqlQuery = SQLQuery;
-                SqlDataReader reader = null;
                 SqlCommand command = new SqlCommand();
-                SqlConnection connection = new SqlConnection();
                 // One header list, reused for every query and cleared after each one so that
                 // columns never carry over into the next result.
                 dynamic dy = new List<string>();
@@ -278,8 +278,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                     command = null;
                     reader.Close();
                 }
-                // Reached only when every query succeeds. After an exception the connection is not
-                // closed here.
+                // Reached only when every query succeeds. After an exception the connection is
+                // closed in the finally block.
                 connection.Close();
                 Cursor.Current = Cursors.WaitCursor;
             }
@@ -289,6 +289,14 @@ namespace Pelvera.SPInsight.Core.Exporting
                 // Errors are logged and not rethrown, so the caller cannot tell that the export
                 // failed or was incomplete.
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportExport", "ExportReportsInteractivewithSQL", ex.Message);
+            }
+            finally
+            {
+                if (reader != null)
+                {
+                    reader.Close();
+                }
+                connection.Dispose();
             }
 
         }
