@@ -101,6 +101,13 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 farmModel = exporter.dockitDBContext.Farm.AsNoTracking().Where(s => s.TrackingSessionId == new Guid(summarydictionary["TrackingSessionId"])).ToList().Select(farm => new FarmViewModel(farm)).FirstOrDefault();
                             }
                             exporter.OnessFarmSummarySheet(xLWorkbook, farmModel);
+                            if (farmModel == null)
+                            {
+                                // No farm row matched the session, so the sections below are
+                                // written as their sessionless sheets from a local copy.
+                                summarydictionary = new Dictionary<string, string>(summarydictionary) { ["CompareSession"] = "False" };
+                                summarydictionary.Remove("TrackingSessionId");
+                            }
                         }
                         else
                         {
@@ -114,9 +121,9 @@ namespace Pelvera.SPInsight.Core.Exporting
                         cts.ThrowIfCancellationRequested();
 
 
-                        // Every later query filters on farmModel.trackingsession_guid, so a
-                        // session with no matching farm row leaves farmModel null and this throws
-                        // NullReferenceException. Without a session the result is null and no
+                        // Every later query filters on farmModel.trackingsession_guid; a session
+                        // with no matching farm row is handled as having no session above.
+                        // Without a session the result is null and no
                         // solution sheet is written at all, unlike the other sections, which fall
                         // back to a parameterless sheet.
                         var farmsolution = (summarydictionary["CompareSession"] == "True" || summarydictionary.ContainsKey("TrackingSessionId")) ? exporter.dockitDBContext.FarmSolution.AsNoTracking().Where(x => x.TrackingSession.trackingsession_guid == farmModel.trackingsession_guid).ToList().Select(farm => new SolutionViewModel(farm)).ToList() : null;
