@@ -661,8 +661,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                 // report a step. Farm solutions, web application features, site templates, site
                 // features, groups, content types, web parts, list content types, event receivers,
                 // forms and views leave the bar unchanged.
-                indicator.OverallProgressValue(10);
-                indicator.Action("Farms Added");
+                indicator?.OverallProgressValue(10);
+                indicator?.Action("Farms Added");
             }
             else
 
@@ -683,23 +683,23 @@ namespace Pelvera.SPInsight.Core.Exporting
                 // is not one of these numbers.
                 UpdateExcelDifferentSheet<FeatureDefinitionViewModel>("Feature Definitions",
                     featuredefinitions, 2, cts, indicator != null ? (Action<string>)(str => indicator.Action(str)) : null);
-                indicator.OverallProgressValue(20);
-                indicator.Action("Feature Definitions Added");
+                indicator?.OverallProgressValue(20);
+                indicator?.Action("Feature Definitions Added");
             }
 
 
             if (servers.Count() > 0)
             {
                 UpdateExcelDifferentSheet<ServerViewModel>("Servers", servers, 3, cts, indicator != null ? (Action<string>)(str => indicator.Action(str)) : null);
-                indicator.OverallProgressValue(30);
-                indicator.Action("Servers Added");
+                indicator?.OverallProgressValue(30);
+                indicator?.Action("Servers Added");
             }
 
             if (services.Count() > 0)
             {
                 UpdateExcelDifferentSheet<ServiceViewModel>("Services", services, 4, cts, indicator != null ? (Action<string>)(str => indicator.Action(str)) : null);
-                indicator.OverallProgressValue(40);
-                indicator.Action("Services Added");
+                indicator?.OverallProgressValue(40);
+                indicator?.Action("Services Added");
             }
 
 
@@ -712,14 +712,14 @@ namespace Pelvera.SPInsight.Core.Exporting
             if (webapplications.Count > 0)
             {
                 UpdateExcelDifferentSheet<WebApplicationViewModel>("Web Applications", webapplications, 6, cts, indicator != null ? (Action<string>)(str => indicator.Action(str)) : null);
-                indicator.OverallProgressValue(50);
-                indicator.Action("Web Applications Added");
+                indicator?.OverallProgressValue(50);
+                indicator?.Action("Web Applications Added");
             }
             if (contentdatabases.Count() > 0)
             {
                 UpdateExcelDifferentSheet<ContentDBViewModel>("Content DataBases", contentdatabases, 7, cts, indicator != null ? (Action<string>)(str => indicator.Action(str)) : null);
-                indicator.OverallProgressValue(55);
-                indicator.Action("Content DataBases Added");
+                indicator?.OverallProgressValue(55);
+                indicator?.Action("Content DataBases Added");
             }
 
             if (webapplicationfeatures.Count() > 0)
@@ -730,8 +730,8 @@ namespace Pelvera.SPInsight.Core.Exporting
             if (sitecollections.Count() > 0)
             {
                 UpdateExcelDifferentSheet<SiteCollectionViewModel>("Site Collections", sitecollections, 9, cts, indicator != null ? (Action<string>)(str => indicator.Action(str)) : null);
-                indicator.OverallProgressValue(60);
-                indicator.Action("Site Collections Added");
+                indicator?.OverallProgressValue(60);
+                indicator?.Action("Site Collections Added");
             }
 
             if (webtemplates.Count() > 0)
@@ -742,8 +742,8 @@ namespace Pelvera.SPInsight.Core.Exporting
             if (webs.Count() > 0)
             {
                 UpdateExcelDifferentSheet<WebViewModel>("Sites", webs, 11, cts, indicator != null ? (Action<string>)(str => indicator.Action(str)) : null);
-                indicator.OverallProgressValue(70);
-                indicator.Action("Sites Added");
+                indicator?.OverallProgressValue(70);
+                indicator?.Action("Sites Added");
             }
 
             if (sitefeatures.Count() > 0)
@@ -754,8 +754,8 @@ namespace Pelvera.SPInsight.Core.Exporting
             if (sitecolumns.Count() > 0)
             {
                 UpdateExcelDifferentSheet<FieldViewModel>("Site Columns", sitecolumns, 13, cts, indicator != null ? (Action<string>)(str => indicator.Action(str)) : null);
-                indicator.OverallProgressValue(80);
-                indicator.Action("Site Columns Added");
+                indicator?.OverallProgressValue(80);
+                indicator?.Action("Site Columns Added");
             }
 
             if (groups.Count() > 0)
@@ -789,8 +789,8 @@ namespace Pelvera.SPInsight.Core.Exporting
             if (listcolumns.Count() > 0)
             {
                 UpdateExcelDifferentSheet<FieldViewModel>("List Columns", listcolumns, 18, cts, indicator != null ? (Action<string>)(str => indicator.Action(str)) : null);
-                indicator.OverallProgressValue(90);
-                indicator.Action("List Columns Added");
+                indicator?.OverallProgressValue(90);
+                indicator?.Action("List Columns Added");
             }
 
             if (eventreceivers.Count() > 0)
@@ -814,8 +814,8 @@ namespace Pelvera.SPInsight.Core.Exporting
 
             // Reached only when every awaited step and sheet write has returned without throwing.
             // Completion is reported even if no category sheet was added.
-            indicator.OverallProgressValue(100);
-            indicator.Action("Export Completed");
+            indicator?.OverallProgressValue(100);
+            indicator?.Action("Export Completed");
         }
 
     }
