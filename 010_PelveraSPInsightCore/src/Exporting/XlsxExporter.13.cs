@@ -85,18 +85,24 @@ namespace Pelvera.SPInsight.Core.Exporting
                     exporter.CreateExcelDocument<FeatureDefinitionViewModel>("Summary", null, statisticsdictionary, summarydictionary,
                         exporter.indicator != null ? new Action<string>(statusText => exporter.indicator.Message(statusText)) : null,
                         cts, null);
-                    // The message callback checks for a null indicator, but these progress calls
-                    // do not, so a container export without an indicator throws here.
-                    exporter.indicator.Action("Summary Page Added");
-                    exporter.indicator.OverallProgressValue(100);
+                    // The message callback checks for a null indicator, and so do these progress
+                    // calls.
+                    if (exporter.indicator != null)
+                    {
+                        exporter.indicator.Action("Summary Page Added");
+                        exporter.indicator.OverallProgressValue(100);
+                    }
 
                     // The query is deferred, so this sheet enumerates it again after the Count
                     // above; the rows come from a second database read.
                     exporter.UpdateExcelDifferentSheet<FeatureDefinitionViewModel>("Feature Definitions", featureDefinitions, 2, cts,
                         exporter.indicator != null ? new Action<string>(statusText => exporter.indicator.Message(statusText)) : null,
                         null);
-                    exporter.indicator.Action("FeatureDefinitions Added");
-                    exporter.indicator.OverallProgressValue(100);
+                    if (exporter.indicator != null)
+                    {
+                        exporter.indicator.Action("FeatureDefinitions Added");
+                        exporter.indicator.OverallProgressValue(100);
+                    }
                     return;
                 }
 
@@ -113,8 +119,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                 await exporter.CreateSummaryPage("Summary", tableReader, null, summarydictionary, cts,
                     exporter.indicator != null ? new Action<string>(statusText => exporter.indicator.Message(statusText)) : null);
 
-                exporter.indicator.Action("FeatureDefinitions Added");
-                exporter.indicator.OverallProgressValue(100);
+                if (exporter.indicator != null)
+                {
+                    exporter.indicator.Action("FeatureDefinitions Added");
+                    exporter.indicator.OverallProgressValue(100);
+                }
             }
         }
     }
