@@ -45,15 +45,21 @@ namespace Pelvera.SPInsight.Core.Exporting
                 {
                     indicator.Message(statusText);
                 }) : null, cts);
-                indicator.Action("Summary Page Added");
-                indicator.OverallProgressValue(100);
+                if (indicator != null)
+                {
+                    indicator.Action("Summary Page Added");
+                    indicator.OverallProgressValue(100);
+                }
                 // The detail sheet is written at position 2, after the summary page.
                 UpdateExcelDifferentSheet<ServerViewModel>("Servers", listofservers, 2, cts, indicator != null ? (Action<string>)((statusText) =>
                 {
                     indicator.Message(statusText);
                 }) : null);
-                indicator.Action("Servers Added");
-                indicator.OverallProgressValue(100);
+                if (indicator != null)
+                {
+                    indicator.Action("Servers Added");
+                    indicator.OverallProgressValue(100);
+                }
                 return;
             }
 
@@ -72,8 +78,11 @@ namespace Pelvera.SPInsight.Core.Exporting
             {
                 indicator.Message(statusText);
             }) : null);
-            indicator.Action("Servers Added");
-            indicator.OverallProgressValue(100);
+            if (indicator != null)
+            {
+                indicator.Action("Servers Added");
+                indicator.OverallProgressValue(100);
+            }
         }
         #endregion
 
@@ -96,14 +105,20 @@ namespace Pelvera.SPInsight.Core.Exporting
                 {
                     indicator.Message(statusText);
                 }) : null, cts);
-                indicator.Action("Summary Page Added");
-                indicator.OverallProgressValue(100);
+                if (indicator != null)
+                {
+                    indicator.Action("Summary Page Added");
+                    indicator.OverallProgressValue(100);
+                }
                 UpdateExcelDifferentSheet<ServiceViewModel>("Services", listofserver, 2, cts, indicator != null ? (Action<string>)((statusText) =>
                 {
                     indicator.Message(statusText);
                 }) : null);
-                indicator.Action("Services Added");
-                indicator.OverallProgressValue(100);
+                if (indicator != null)
+                {
+                    indicator.Action("Services Added");
+                    indicator.OverallProgressValue(100);
+                }
             }
             else
             {
@@ -120,8 +135,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                 {
                     indicator.Message(statusText);
                 }) : null);
-                indicator.Action("Services Added");
-                indicator.OverallProgressValue(100);
+                if (indicator != null)
+                {
+                    indicator.Action("Services Added");
+                    indicator.OverallProgressValue(100);
+                }
             }
         }
         #endregion
