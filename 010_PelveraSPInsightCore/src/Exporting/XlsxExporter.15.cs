@@ -44,12 +44,12 @@ namespace Pelvera.SPInsight.Core.Exporting
                     // null Value makes Add throw.
                     exporter.statisticsdictionary.Add(exporter.sptreeNodedictionary.Where(m => m.Key == SPTreeNodeType.FarmSolution).FirstOrDefault().Value, farmsolutions.Count());
                     exporter.CreateExcelDocument<FarmSolution>("Summary", null, statisticsdictionary, summarydictionary, exporter.indicator != null ? reportProgress = statusText => exporter.indicator.Message(statusText) : null, cts);
-                    exporter.indicator.Action("Summary Page Added");
-                    exporter.indicator.OverallProgressValue(100);
+                    exporter.indicator?.Action("Summary Page Added");
+                    exporter.indicator?.OverallProgressValue(100);
                     // Farm solutions go on a separate sheet after the summary, passed as 2.
                     exporter.UpdateExcelDifferentSheet("Farm Solutions", farmsolutions, 2, cts, exporter.indicator != null ? excelprogress = statusText => exporter.indicator.Message(statusText) : null);
-                    exporter.indicator.Action("Services Added");
-                    exporter.indicator.OverallProgressValue(100);
+                    exporter.indicator?.Action("Services Added");
+                    exporter.indicator?.OverallProgressValue(100);
                 }
                 else
                 {
@@ -62,8 +62,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                     DataTable dtFarm = exporter.GenerateTransposedTable(farmsolutions.ToList());
                     var dtservievce = dtFarm.CreateDataReader();
                     await exporter.CreateSummaryPage("Farm Solutions", dtservievce, statisticsdictionary, summarydictionary, cts, exporter.indicator != null ? UpdateExcelProgress = statusText => exporter.indicator.Message(statusText) : null);
-                    exporter.indicator.Action("Farm Solutions Added");
-                    exporter.indicator.OverallProgressValue(100);
+                    exporter.indicator?.Action("Farm Solutions Added");
+                    exporter.indicator?.OverallProgressValue(100);
                 }
             }
         }
