@@ -164,10 +164,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                 catch (AggregateException athrwEx)
                 {
                     // Inner cancellations are swallowed when the token is not cancelled, and they
-                    // rethrow as cancellation when it is. Any other inner exception makes Handle
-                    // throw a new AggregateException. That exception leaves this method directly,
-                    // not through the general handler below, so the indicator is not finished and
-                    // it is not turned into DataExportError.
+                    // rethrow as cancellation when it is. Any other inner exception finishes the
+                    // indicator and is turned into DataExportError, as in the general handler below.
                     athrwEx.Handle(ex =>
                     {
                         if (ex is OperationCanceledException)
@@ -178,7 +176,16 @@ namespace Pelvera.SPInsight.Core.Exporting
                             }
                             return true;
                         }
-                        return false;
+                        _exporter.indicator.FinishProcess();
+                        if (ex is System.IO.IOException || ex is System.UnauthorizedAccessException)
+                        {
+                            throw (new DataExportError("Export failed and document might be locked. Close the generated document if exists and try again."));
+                        }
+                        else if (ex is System.OutOfMemoryException)
+                        {
+                            throw (new DataExportError("Export failed due to memory operations. Close the generated document if exists and try again."));
+                        }
+                        throw (new DataExportError("Export failed. Close the generated document if exists and try again."));
                     }
                                    );
                 }
