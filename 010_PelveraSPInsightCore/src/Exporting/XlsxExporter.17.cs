@@ -61,18 +61,24 @@ namespace Pelvera.SPInsight.Core.Exporting
 
 
 
-                        exporter.indicator.Action("Summary Page Added");
+                        if (exporter.indicator != null)
+                        {
+                            exporter.indicator.Action("Summary Page Added");
 
-                        exporter.indicator.OverallProgressValue(10);
+                            exporter.indicator.OverallProgressValue(10);
+                        }
 
                          // The detail rows go on the second sheet, after the summary page that was
                          // just created.
                          exporter.UpdateExcelDifferentSheet("Content DataBases", contentDbs, 2, cts,
                              (exporter.indicator != null) ? (statusText) => { exporter.indicator.Message(statusText); } : (Action<String>)null,null);
 
-                        exporter.indicator.OverallProgressValue(100);
-                        exporter.indicator.Action("Content DataBases Added");
-                        exporter.indicator.Action("Export Completed");
+                        if (exporter.indicator != null)
+                        {
+                            exporter.indicator.OverallProgressValue(100);
+                            exporter.indicator.Action("Content DataBases Added");
+                            exporter.indicator.Action("Export Completed");
+                        }
                     }
                     else
                     {
@@ -89,8 +95,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                         // reported in this branch.
                         await exporter.CreateSummaryPage("Content DataBases", reader, null, summarydictionary, cts,
                             (exporter.indicator != null) ? (statusText) => { exporter.indicator.Message(statusText); } : (Action<String>)null);
-                        exporter.indicator.Action("Content DataBases Added");
-                        exporter.indicator.OverallProgressValue(10);
+                        if (exporter.indicator != null)
+                        {
+                            exporter.indicator.Action("Content DataBases Added");
+                            exporter.indicator.OverallProgressValue(10);
+                        }
                     }                  
                     
                 }
@@ -130,17 +139,23 @@ namespace Pelvera.SPInsight.Core.Exporting
                         exporter.CreateExcelDocument<FeatureViewModel>("Summary", null, statisticsdictionary, summarydictionary,
                             (exporter.indicator != null) ? (statusText) => { exporter.indicator.Message(statusText); } : (Action<String>)null, cts);
 
-                        exporter.indicator.Action("Summary Page Added");
+                        if (exporter.indicator != null)
+                        {
+                            exporter.indicator.Action("Summary Page Added");
 
-                        exporter.indicator.OverallProgressValue(10);
+                            exporter.indicator.OverallProgressValue(10);
+                        }
 
                         // Sheet index 2 places the features after the summary page.
                         exporter.UpdateExcelDifferentSheet("Farm Features", WebAppFeatures, 2, cts,
                             (exporter.indicator != null) ? (statusText) => { exporter.indicator.Message(statusText); } : (Action<String>)null);
 
-                        exporter.indicator.OverallProgressValue(100);
-                        exporter.indicator.Action("Farm Features Added");
-                        exporter.indicator.Action("Export Completed");
+                        if (exporter.indicator != null)
+                        {
+                            exporter.indicator.OverallProgressValue(100);
+                            exporter.indicator.Action("Farm Features Added");
+                            exporter.indicator.Action("Export Completed");
+                        }
                     }
                     else
                     {
@@ -152,8 +167,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                         DataTableReader reader = view.CreateDataReader();
                         await exporter.CreateSummaryPage("Farm Features", reader, null, summarydictionary, cts,
                             (exporter.indicator != null) ? (statusText) => { exporter.indicator.Message(statusText); } : (Action<String>)null);
-                        exporter.indicator.Action("Farm Features Added");
-                        exporter.indicator.OverallProgressValue(10);    
+                        if (exporter.indicator != null)
+                        {
+                            exporter.indicator.Action("Farm Features Added");
+                            exporter.indicator.OverallProgressValue(10);
+                        }
 
                     }
                 }
