@@ -200,10 +200,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                     if (_selectedSPTypes.Any(m => m.Key == SPTreeNodeType.List))
                     {
                         // When List is selected and the target is a list or library, this adds
-                        // another set of list rows besides the block at the top.
+                        // list rows only when the block at the top added none.
                         IEnumerable<POCO.List> ListDatas = await spRemAC.GetLists(statusText => indicator.Message(statusText), spObjectType: this.spObjectType, spobjectId: this.spObject.ID, IncludeContent: false);
                         var ListModels = ListDatas.Select(list => new ViewModel.ListViewModel(list)).ToList();
-                        dsGenerator.ListModels.AddRange(ListModels);
+                        if (!dsGenerator.ListModels.Any())
+                            dsGenerator.ListModels.AddRange(ListModels);
                     }
 
                     // This check is separate from the loop above, so when both apply, parts from
