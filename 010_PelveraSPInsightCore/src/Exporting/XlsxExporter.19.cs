@@ -51,14 +51,14 @@ namespace Pelvera.SPInsight.Core.Exporting
                     this.statisticsdictionary.Add(sptreeNodedictionary.Where(m => m.Key == SPTreeNodeType.SiteCollectionWebTemplate).FirstOrDefault().Value, siteTemplateUsage.Count());
 
                     // The summary sheet has to exist before the detail sheet is added. The
-                    // callback is null when no indicator is set, yet the calls that follow use
-                    // indicator directly.
+                    // callback is null when no indicator is set, and the calls that follow skip
+                    // indicator when it is null.
                     CreateExcelDocument<WebApplicationViewModel>("Summary", null, statisticsdictionary, summarydictionary, indicator != null ? statusText => indicator.Message(statusText) : (Action<string>)null, cts, null);
-                    indicator.Action("Summary Page Added");
-                    indicator.OverallProgressValue(10);
+                    indicator?.Action("Summary Page Added");
+                    indicator?.OverallProgressValue(10);
                     UpdateExcelDifferentSheet("Site Templates", siteTemplateUsage, currentHeaderRowCount, cts, indicator != null ? statusText => indicator.Message(statusText) : (Action<string>)null, null);
-                    indicator.OverallProgressValue(100);
-                    indicator.Action("Site Templates Added");
+                    indicator?.OverallProgressValue(100);
+                    indicator?.Action("Site Templates Added");
                     // currentHeaderRowCount is local and the method returns right after, so this
                     // increment has no effect outside it.
                     currentHeaderRowCount++;
@@ -73,8 +73,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                 // On the non-container path, the transposed templates go straight onto the summary
                 // page and no separate detail sheet is written.
                 await CreateSummaryPage("Summary", transposeReader, statisticsdictionary, summarydictionary, cts, indicator != null ? statusText => indicator.Message(statusText) : (Action<string>)null);
-                indicator.Action("Site Templates Added");
-                indicator.OverallProgressValue(100);
+                indicator?.Action("Site Templates Added");
+                indicator?.OverallProgressValue(100);
                 currentHeaderRowCount++;
             }
         }
