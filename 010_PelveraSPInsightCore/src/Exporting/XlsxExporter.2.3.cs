@@ -55,20 +55,25 @@ namespace Pelvera.SPInsight.Core.Exporting
                     exporter.CreateExcelDocument<WorkflowAssociationViewModel>("Summary", null, statisticsdictionary, summarydictionary,
                         exporter.indicator != null ? (Action<string>)((statusText) => exporter.indicator.Message(statusText)) : null, cts);
 
-                    exporter.indicator.Action("Summary Page Added");
+                    if (exporter.indicator != null)
+                        exporter.indicator.Action("Summary Page Added");
                     //Export ListWorkflowAssociations
                     var objectType = 1;
 
-                    exporter.indicator.OverallProgressValue(10);
+                    if (exporter.indicator != null)
+                        exporter.indicator.OverallProgressValue(10);
 
                     exporter.UpdateExcelDifferentSheet("List Workflows", listWorkflowAssociations, objectType, cts,
                         exporter.indicator != null ? (Action<string>)((statusText) => exporter.indicator.Message(statusText)) : null);
 
 
-                    exporter.indicator.OverallProgressValue(100);
+                    if (exporter.indicator != null)
+                    {
+                        exporter.indicator.OverallProgressValue(100);
 
-                    exporter.indicator.Action("List Workflows Added");
-                    exporter.indicator.Action("Export Completed");
+                        exporter.indicator.Action("List Workflows Added");
+                        exporter.indicator.Action("Export Completed");
+                    }
                     return;
                 }
 
@@ -82,8 +87,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                 await exporter.CreateSummaryPage("List Workflows", dataReader, null, summarydictionary, cts,
                     exporter.indicator != null ? (Action<string>)((statusText) => exporter.indicator.Message(statusText)) : null);
 
-                exporter.indicator.Action("List Workflows Added");
-                exporter.indicator.OverallProgressValue(100);
+                if (exporter.indicator != null)
+                {
+                    exporter.indicator.Action("List Workflows Added");
+                    exporter.indicator.OverallProgressValue(100);
+                }
             }
 
 
@@ -121,16 +129,17 @@ namespace Pelvera.SPInsight.Core.Exporting
                         await exporter.CreateSummaryPage("List Workflows", dataReader1, null, exporter.summarydictionary, cts, (statusText) =>
                                   {
                                       // Kept inside the lambda so a missing indicator only drops
-                                      // messages, while the later Action calls still need it.
+                                      // messages, as the later Action calls do.
                                       if (exporter.indicator != null)
                                           exporter.indicator.Message(statusText);
                                   });
 
 
-                        // The indicator is used directly here, so a null indicator throws at this
-                        // point and the error ends up in the log.
-                        exporter.indicator.Action("List Workflows Added");
-                        exporter.indicator.OverallProgressValue(100);
+                        if (exporter.indicator != null)
+                        {
+                            exporter.indicator.Action("List Workflows Added");
+                            exporter.indicator.OverallProgressValue(100);
+                        }
                     }
                 }
                 catch (Exception e)
