@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.ComponentModel;
 using System.Data;
+using System.Globalization;
 using System.Linq;
 using System.Threading;
 using System.Reflection;
@@ -365,7 +366,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 // written when the sheet is closed. It starts at the header row i.
                                 autofilter = new AutoFilter()
                                 {
-                                    Reference = columnnames.First().ToString() + i + ":" + columnnames.Last().ToString() + "20"
+                                    Reference = columnnames.First().ToString() + i + ":" + columnnames.Last().ToString() + (ismaxvalue ? rowIndex + 1 : rowIndex)
                                 };
                                 // Cancellation returns without closing the writer or saving the
                                 // workbook, so the file left on disk is incomplete.
@@ -417,12 +418,12 @@ namespace Pelvera.SPInsight.Core.Exporting
                                         }
                                         number = 0;
                                         // Either successful parse sends the value to a numeric
-                                        // cell. The text written is always number.ToString(), so
-                                        // when only the long parse succeeds the written value is
-                                        // 0.
-                                        if (Double.TryParse(fulltext, out number) || long.TryParse(fulltext, out number1))
+                                        // cell. A whole number is written from the long, any other
+                                        // number from the double, both in invariant form.
+                                        bool isLong = long.TryParse(fulltext, out number1);
+                                        if (isLong || Double.TryParse(fulltext, out number))
                                         {
-                                            fulltext = number.ToString();
+                                            fulltext = isLong ? number1.ToString(CultureInfo.InvariantCulture) : number.ToString("R", CultureInfo.InvariantCulture);
                                             WriteNumericCell(columnnames[j] + rowIndex.ToString(), fulltext, ref writer, styleIndex: 0);
                                         }
                                         else
