@@ -456,8 +456,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 if (this.indicator != null)
                 {
                     // Reached only when no exception was thrown. On failure the catch block logs
-                    // the error and the method returns normally, so callers do not see the
-                    // exception and no completion message is sent.
+                    // the error and rethrows it to the caller, so no completion message is sent.
                     this.indicator.OverallProgressValue(100);
                     this.indicator.Action("Export Completed");
                 }
@@ -465,9 +464,10 @@ namespace Pelvera.SPInsight.Core.Exporting
             catch (Exception ex)
             {
                 // Any exception raised during the queries, the statistics or the sheet writing is
-                // logged here and swallowed. The workbook is left in whatever state the last
-                // successful sheet write produced.
+                // logged here and rethrown to the caller. The workbook is left in whatever state
+                // the last successful sheet write produced.
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("xlsxExporter", "SiteExport()", ex);
+                throw;
             }
         }
     }
