@@ -124,7 +124,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                         // Get List of Lists
                         lists.AddRange((from m in this.exporter.DatabaseContext.Lists.AsNoTracking()
-                                        select m).AsEnumerable().Where(m => m.JobId == this.exporter.jobId));
+                                        select m).AsEnumerable().Where(m => m.JobId == this.exporter.jobId && Convert.ToString(m.ParentWebId) == siteId));
                     }
 
                     List<ContentTypeViewModel> listContentTypes = new List<ContentTypeViewModel>();
@@ -135,9 +135,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                     List<UserCustomActionViewModel> customActions = new List<UserCustomActionViewModel>();
                     List<ListFormViewModel> listForms = new List<ListFormViewModel>();
 
-                    // This loop runs once per entry in lists, including repeated entries. For each
-                    // entry, it collects seven list-level item types keyed by the list ID and the
-                    // job.
+                    // This loop runs once per entry in lists. For each entry, it collects seven
+                    // list-level item types keyed by the list ID and the job.
                     for (int i = 0; i < lists.Count; i++)
                     {
 
@@ -212,9 +211,9 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                     // Dictionary.Add throws if a key is already present. Both dictionaries must
                     // therefore be empty when this method starts, so it can run only once per
-                    // exporter. If webs is empty, FirstOrDefault returns null and reading Url
-                    // throws here.
-                    this.exporter.summarydictionary.Add("Site URL", webs.FirstOrDefault().Url);
+                    // exporter. If webs is empty, FirstOrDefault returns null and the URL is left
+                    // empty.
+                    this.exporter.summarydictionary.Add("Site URL", webs.FirstOrDefault()?.Url ?? string.Empty);
                     // "Statistics" with a value of 0 is added first. In an ordinary Dictionary,
                     // entries added only once and never removed come back in insertion order.
                     // Adding it first lets it act as the header row of the statistics block.
@@ -544,7 +543,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                         // Get List of Lists
                         lists.AddRange((from m in this.exporter.DatabaseContext.Lists.AsNoTracking()
-                                        select m).AsEnumerable().Where(m => m.JobId == this.exporter.jobId));
+                                        select m).AsEnumerable().Where(m => m.JobId == this.exporter.jobId && Convert.ToString(m.ParentWebId) == siteId));
                     }
 
                     List<ContentTypeViewModel> listContentTypes = new List<ContentTypeViewModel>();
