@@ -39,11 +39,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                 var siteFeatureviewlist = sitecolumns.AsEnumerable().Select(sitefeature => new FeatureViewModel(sitefeature));
                 // This "Statistics" entry is added before the count entry so it comes first when
                 // the dictionary is read in insertion order.
-                this.statisticsdictionary.Add("Statistics", 0);
+                statisticsdictionary.Add("Statistics", 0);
                 // If the map has no SiteFeature entry, FirstOrDefault gives a pair with a null
                 // Value, and Dictionary.Add throws ArgumentNullException. Add also throws if the
                 // same key is already present, so each dictionary can hold one export only.
-                this.statisticsdictionary.Add(sptreeNodedictionary.Where(m => m.Key == SPTreeNodeType.SiteFeature).FirstOrDefault().Value, siteFeatureviewlist.Count());
+                statisticsdictionary.Add(sptreeNodedictionary.Where(m => m.Key == SPTreeNodeType.SiteFeature).FirstOrDefault().Value, siteFeatureviewlist.Count());
 
                 // The progress callback is null when there is no indicator, so sheet building
                 // never dereferences a missing indicator.
