@@ -54,11 +54,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                                                              select new FieldViewModel(s);
                     // Dictionary.Add throws on a duplicate key, so this dictionary must not
                     // already hold "Statistics" from an earlier export.
-                    this.statisticsdictionary.Add("Statistics", 0);
+                    statisticsdictionary.Add("Statistics", 0);
 
                     // If the tree node map has no SiteColumn entry, FirstOrDefault gives a pair
                     // with a null Value, and Add then throws ArgumentNullException.
-                    this.statisticsdictionary.Add(this.sptreeNodedictionary.Where(m => m.Key == SPTreeNodeType.SiteColumn).FirstOrDefault().Value, viewmodels.Count());
+                    statisticsdictionary.Add(this.sptreeNodedictionary.Where(m => m.Key == SPTreeNodeType.SiteColumn).FirstOrDefault().Value, viewmodels.Count());
                     // The summary sheet has to exist before the detail sheet is written as sheet
                     // 2.
                     CreateExcelDocument<FieldViewModel>("Summary", null, statisticsdictionary, summarydictionary, indicator != null ? new Action<string>(statusText => this.indicator.Message(statusText)) : null, cts);
