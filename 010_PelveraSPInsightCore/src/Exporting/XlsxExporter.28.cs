@@ -46,14 +46,20 @@ namespace Pelvera.SPInsight.Core.Exporting
                     // a null Value, and Add throws on the null key.
                     statisticsdictionary.Add(sptreeNodedictionary.Where(s => s.Key == SPTreeNodeType.WebPart).FirstOrDefault().Value, webpartslist.Count());
                     CreateExcelDocument<WebPartsViewModel>("Summary", null, statisticsdictionary, summarydictionary, indicator != null ? (statusText) => { indicator.Message(statusText); } : (Action<string>)null, cts);
-                    indicator.Action("Summary Page Added");
-                    indicator.OverallProgressValue(20);
+                    if (indicator != null)
+                    {
+                        indicator.Action("Summary Page Added");
+                        indicator.OverallProgressValue(20);
+                    }
                     // The web parts go on the second sheet, after the summary sheet written just
                     // above.
                     UpdateExcelDifferentSheet("WebParts", webpartslist, 2, cts, indicator != null ? (statusText) => { indicator.Message(statusText); } : (Action<string>)null);
-                    indicator.OverallProgressValue(100);
-                    indicator.Action("WebParts Added");
-                    indicator.Action("Export Completed");
+                    if (indicator != null)
+                    {
+                        indicator.OverallProgressValue(100);
+                        indicator.Action("WebParts Added");
+                        indicator.Action("Export Completed");
+                    }
                 }
                 else
                 {
@@ -135,12 +141,18 @@ namespace Pelvera.SPInsight.Core.Exporting
                     // This callback ignores the status text and always reports the same fixed
                     // message.
                     CreateExcelDocument<GroupViewModel>("Summary", null, statisticsdictionary, summarydictionary, indicator != null ? (statusText) => { indicator.Action("Summary Page Added"); } : (Action<string>)null, cts);
-                    indicator.Action("Summary Page Added");
-                    indicator.OverallProgressValue(10);
+                    if (indicator != null)
+                    {
+                        indicator.Action("Summary Page Added");
+                        indicator.OverallProgressValue(10);
+                    }
                     UpdateExcelDifferentSheet("Groups", groupslist, 2, cts, indicator != null ? (statusText) => { indicator.Action("Groups Added"); } : (Action<string>)null);
-                    indicator.OverallProgressValue(100);
-                    indicator.Action("Groups Added");
-                    indicator.Action("Export Completed");
+                    if (indicator != null)
+                    {
+                        indicator.OverallProgressValue(100);
+                        indicator.Action("Groups Added");
+                        indicator.Action("Export Completed");
+                    }
                 }
                 else
                 {
