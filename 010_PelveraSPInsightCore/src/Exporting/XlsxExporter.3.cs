@@ -223,8 +223,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                                                         {
                                                             // Re-formatting through double normalises the text,
                                                             // for example "007" becomes "7" and "1.50" becomes
-                                                            // "1.5", using the current culture.
-                                                            val = num.ToString();
+                                                            // "1.5", in invariant form.
+                                                            val = num.ToString(System.Globalization.CultureInfo.InvariantCulture);
                                                             // Style 13 marks a value that differs from the first
                                                             // item; every other value cell uses style 0.
                                                             CreateExcelNumericCells((colNames[cellColumn] + currRow), val, ref writer, 13);
@@ -242,7 +242,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                                         num = 0;
                                                         if (double.TryParse(val, out num) || long.TryParse(val, out lnumber))
                                                         {
-                                                            val = num.ToString();
+                                                            val = num.ToString(System.Globalization.CultureInfo.InvariantCulture);
                                                             CreateExcelNumericCells((colNames[cellColumn] + currRow), val, ref writer, 0);
 
                                                         }
@@ -259,7 +259,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                                     num = 0;
                                                     if (double.TryParse(val, out num) || long.TryParse(val, out lnumber))
                                                     {
-                                                        val = num.ToString();
+                                                        val = num.ToString(System.Globalization.CultureInfo.InvariantCulture);
                                                         CreateExcelNumericCells((colNames[cellColumn] + currRow), val, ref writer, 0);
 
                                                     }
@@ -475,7 +475,11 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                     //Check if the WorkSheet has an Hyperlink already, if not the create a new Hyperlink
                     if (hyperlink == null)
+                    {
                         hyperlink = new Hyperlinks();
+                        OpenXmlElement prior = (OpenXmlElement)origninalWorkSheet.Worksheet.GetFirstChild<MergeCells>() ?? (OpenXmlElement)origninalWorkSheet.Worksheet.GetFirstChild<AutoFilter>() ?? origninalWorkSheet.Worksheet.GetFirstChild<SheetData>();
+                        origninalWorkSheet.Worksheet.InsertAfter(hyperlink, prior);
+                    }
 
                     //Create a hyperlink for each stored reference
                     foreach (string val in hyperlinkReferences)
@@ -495,8 +499,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                     }
                 }
 
-                // A Hyperlinks element created here is never attached to the worksheet, so only
-                // links added to an existing element reach the file.
+                // A Hyperlinks element created here is attached to the worksheet, so its links
+                // reach the file along with links added to an existing element.
                 spreadSheet.WorkbookPart.Workbook.Save();
 
                 //Close the document handle
@@ -617,12 +621,9 @@ namespace Pelvera.SPInsight.Core.Exporting
                             #region Details header
                             val = worksheetName;
                             CreateExcelCells(ExcelColumnIndexToName(0) + 1, val, ref writer, 5);
-                            writer.WriteEndElement();
                             #endregion
 
-                            // A second element with the same row index follows the first, so both
-                            // header cells use row 1.
-                            writer.WriteStartElement(new Row() { RowIndex = 1 });
+                            // The back link shares row 1 with the title.
 
                             #region back to summary header
                             // The back-link text goes in B1 with style 3; the hyperlink below
@@ -720,7 +721,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                             // and the cell is written as 0.
                                             if (double.TryParse(val, out num) || Int64.TryParse(val, out lnumber))
                                             {
-                                                val = num.ToString();
+                                                val = num.ToString(System.Globalization.CultureInfo.InvariantCulture);
                                                 // Style 13 highlights a value differing from the
                                                 // first item.
                                                 CreateExcelNumericCells((colNames[r] + currRow), val, ref writer, 13);
@@ -738,7 +739,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                             num = 0;
                                             if (double.TryParse(val, out num) || Int64.TryParse(val, out lnumber))
                                             {
-                                                val = num.ToString();
+                                                val = num.ToString(System.Globalization.CultureInfo.InvariantCulture);
                                                 CreateExcelNumericCells((colNames[r] + currRow), val, ref writer, 0);
 
                                             }
@@ -755,7 +756,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                         num = 0;
                                         if (double.TryParse(val, out num) || Int64.TryParse(val, out lnumber))
                                         {
-                                            val = num.ToString();
+                                            val = num.ToString(System.Globalization.CultureInfo.InvariantCulture);
                                             CreateExcelNumericCells((colNames[r] + currRow), val, ref writer, 0);
 
                                         }
