@@ -144,7 +144,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             // part way through leaves "Compare List Content Types" stored, not "Ended".
             this.reportContext.SP.ReportStat.Status = "Compare List Content Types";
             this.reportContext.SP.SubmitChanges();
-            Action<String> onChanged = (statusText) => { this.indicator.Message(statusText); };
+            Action<String> onChanged = (statusText) => { if (this.indicator != null) { this.indicator.Message(statusText); } };
             // Only tree nodes of type ListContentType are compared, fetched in pages of the
             // configured PageSize; onChanged passes progress text to the indicator.
             var compareListContentTypes = this.reportContext.SP.GetCompareListContentTypes(cts, false, ActiveSPTreeNode.SelectedNodes.Where(m => m.Key == SPTreeNodeType.ListContentType).Select(k => k.Value), true, Properties.Settings.Default.PageSize, onChanged);
@@ -183,8 +183,8 @@ namespace Pelvera.SPInsight.Core.Exporting
             // has run.
             this.reportContext.Dispose();
             Action<String> xlsxgeneartestage = (statusText) => { this.indicator.Message(statusText); };
-            // The indicator is null-checked only inside this callback. The onChanged lambdas above
-            // call it without a check, so they throw if the indicator is null and a message is
+            // The indicator is null-checked inside this callback and in onChanged. The other lambdas
+            // above call it without a check, so they throw if the indicator is null and a message is
             // sent.
             document.AddDataTable(cts, compareDataTable, string.Format("{0} ({1})", "listContentTypes", "Compare"), () => { if (this.indicator != null) { this.indicator.StatusMessage(Resources.LabelStrings.GenerateWorkSheetMessageList); } }, true, null);
         }
