@@ -32,18 +32,18 @@ namespace Pelvera.SPInsight.Core.Exporting
                     // throw; adding the same key twice also throws.
                     this.bvm.statisticsdictionary.Add(this.bvm.sptreeNodedictionary.Where(XlsxExporter.ay.bvr).FirstOrDefault().Value, fields.Count());
 
-                    // The status callback is passed only when an indicator exists, but the lines
-                    // that follow call the indicator directly.
+                    // The status callback is passed only when an indicator exists, and the lines
+                    // that follow call the indicator only when it is set.
                     this.bvm.CreateExcelDocument<Pelvera.SPInsight.Core.Models.ViewModels.FieldViewModel>("Summary", null, statisticsdictionary, summarydictionary, this.bvm.indicator != null ? new System.Action<string>(this.bvs) : null, cts, null);
-                    this.bvm.indicator.Action("Summary Page Added");
+                    this.bvm.indicator?.Action("Summary Page Added");
                     // Progress is set to 10 after the summary and to 100 after the columns sheet.
-                    this.bvm.indicator.OverallProgressValue(10);
+                    this.bvm.indicator?.OverallProgressValue(10);
 
                     // The columns go on sheet 2, after the summary page written on sheet 1.
                     this.bvm.UpdateExcelDifferentSheet<Pelvera.SPInsight.Core.Models.ViewModels.FieldViewModel>("List Columns", fields, 2, cts, this.bvm.indicator != null ? new System.Action<string>(this.bvt) : null, null);
-                    this.bvm.indicator.OverallProgressValue(100);
-                    this.bvm.indicator.Action("List Columns Added");
-                    this.bvm.indicator.Action("Export Completed");
+                    this.bvm.indicator?.OverallProgressValue(100);
+                    this.bvm.indicator?.Action("List Columns Added");
+                    this.bvm.indicator?.Action("Export Completed");
                     return;
                 }
 
@@ -61,8 +61,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                 System.Data.DataTableReader reader = table.CreateDataReader();
 
                 await this.bvm.CreateSummaryPage("List Columns", reader, null, summarydictionary, cts, this.bvm.indicator != null ? new System.Action<string>(this.bvv) : null);
-                this.bvm.indicator.Action("List Columns Added");
-                this.bvm.indicator.OverallProgressValue(100);
+                this.bvm.indicator?.Action("List Columns Added");
+                this.bvm.indicator?.OverallProgressValue(100);
             }
 
             /// <summary>
