@@ -46,14 +46,14 @@ namespace Pelvera.SPInsight.Core.Exporting
                 // the database is read twice.
                 statisticsdictionary.Add(sptreeNodedictionary.Where(m => m.Key == SPTreeNodeType.EventReciever).FirstOrDefault().Value, eventrecieverviewmembers.Count());
                 CreateExcelDocument<EventReceiverViewModel>("Summary", null, statisticsdictionary, summarydictionary, indicator != null ? (Action<string>)(statusText => indicator.Message(statusText)) : null, cts, null);
-                indicator.Action("Summary Page Added");
+                indicator?.Action("Summary Page Added");
                 // Progress moves to 10 once the summary page exists and to 100 after the detail
                 // sheet, which is written as sheet index 2.
-                indicator.OverallProgressValue(10);
+                indicator?.OverallProgressValue(10);
                 UpdateExcelDifferentSheet("List Event Receivers", eventrecieverviewmembers, 2, cts, indicator != null ? (Action<string>)(statusText => indicator.Message(statusText)) : null, null);
-                indicator.OverallProgressValue(100);
-                indicator.Action("List Event Receivers Added");
-                indicator.Action("Export Completed");
+                indicator?.OverallProgressValue(100);
+                indicator?.Action("List Event Receivers Added");
+                indicator?.Action("Export Completed");
             }
             else
             {
@@ -71,8 +71,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                 await
                     CreateSummaryPage("List Forms", datatablereader, null, summarydictionary, cts,
                         indicator != null ? (Action<string>)(statusText => indicator.Message(statusText)) : null);
-                indicator.Action("List Event Receivers Added");
-                indicator.OverallProgressValue(100);
+                indicator?.Action("List Event Receivers Added");
+                indicator?.OverallProgressValue(100);
             }
 
         }
@@ -95,7 +95,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 for (int i = 0; i < cntCnt; i = i + 100)
                 {
                     indicator.Message($"Getting list items");
-                    var fIL = itemquery.Skip(i).Take(100).ToList();
+                    var fIL = itemquery.OrderBy(s => s.List.uniqueId).ThenBy(s => s.uniqueId).Skip(i).Take(100).ToList();
                     // Only the parent List of each form is kept here. Forms on the same list
                     // therefore add that list more than once.
                     frmListData.AddRange(fIL.Select(x => x.List));
@@ -117,7 +117,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     for (int i = 0; i < formItemcntCnt; i = i + 100)
                     {
                         indicator.Message($"Getting list form fields");
-                        var fIL = formItemQuery.Skip(i).Take(100).ToList();
+                        var fIL = formItemQuery.OrderBy(s => s.List.uniqueId).ThenBy(s => s.uniqueId).Skip(i).Take(100).ToList();
                         itemListData.AddRange(fIL);
                     }
                     foreach (var item in itemListData)
@@ -145,7 +145,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 for (int i = 0; i < formCnt; i = i + 100)
                 {
                     indicator.Message($"Getting list form fields");
-                    var fIL = formquery.Skip(i).Take(100).ToList();
+                    var fIL = formquery.OrderBy(s => s.List.uniqueId).ThenBy(s => s.uniqueId).Skip(i).Take(100).ToList();
                     fieldList.AddRange(fIL);
                 }
                 foreach (var item in fieldList)
