@@ -47,15 +47,15 @@ namespace Pelvera.SPInsight.Core.Exporting
                         // The summary sheet must exist before the detail sheet is added as sheet
                         // 2.
                         this.CreateExcelDocument<EventReceiverViewModel>("Summary", null, statisticsdictionary: statisticsdictionary, summarydictionary: summarydictionary, shownotification: indicator != null ? new Action<string>((statusText) => indicator.Message(statusText)) : null, cts: cts, exportEvent: null);
-                        indicator.Action("Summary Page Added");
+                        indicator?.Action("Summary Page Added");
                         // Progress jumps from 10 straight to 100; the detail sheet write reports
                         // only text messages, not percentages.
-                        indicator.OverallProgressValue(10);
+                        indicator?.OverallProgressValue(10);
 
 						 this.UpdateExcelDifferentSheet<EventReceiverViewModel>("List Event Recievers", items, 2, cts, indicator != null ? new Action<string>((statusText) => indicator.Message(statusText)) : null, exportEvent: null);
-                        indicator.OverallProgressValue(100);
-                        indicator.Action("List Event Recievers Added");
-                        indicator.Action("Export Completed");
+                        indicator?.OverallProgressValue(100);
+                        indicator?.Action("List Event Recievers Added");
+                        indicator?.Action("Export Completed");
                     }
                     else
                     {
@@ -149,13 +149,13 @@ namespace Pelvera.SPInsight.Core.Exporting
                     this.statisticsdictionary.Add(this.sptreeNodedictionary.Where(m => m.Key == SPTreeNodeType.ListView).FirstOrDefault().Value, listViewViewModel.Count());
 
                     this.CreateExcelDocument<ListViewViewModel>("Summary", null, statisticsdictionary: statisticsdictionary, summarydictionary: summarydictionary, shownotification: indicator != null ? new Action<string>((statusText) => indicator.Message(statusText)) : null, cts: cts, exportEvent: null);
-                    indicator.Action("Summary Page Added");
-                    indicator.OverallProgressValue(10);
+                    indicator?.Action("Summary Page Added");
+                    indicator?.OverallProgressValue(10);
 
                     this.UpdateExcelDifferentSheet<ListViewViewModel>("List Views", listViewViewModel, 2, cts, indicator != null ? new Action<string>((statusText) => indicator.Message(statusText)) : null, exportEvent: null);
-                    indicator.OverallProgressValue(100);
-                    indicator.Action("List Views Added");
-                    indicator.Action("Export Completed");
+                    indicator?.OverallProgressValue(100);
+                    indicator?.Action("List Views Added");
+                    indicator?.Action("Export Completed");
                 }
                 else
                 {
