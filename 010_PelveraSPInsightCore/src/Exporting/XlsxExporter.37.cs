@@ -129,10 +129,10 @@ namespace Pelvera.SPInsight.Core.Exporting
               context.ListViews.AsNoTracking().Where(
                   s => s.List.JobId == jobId && s.List.uniqueId == parentUniqueId)
                 .AsEnumerable().Select(s => new ListViewViewModel(s));
-                    // Both keys are added to the instance field, while CreateExcelDocument below
-                    // receives the parameter dictionary.
-                    this.statisticsdictionary.Add("Statistics", 0);
-                    this.statisticsdictionary.Add(
+                    // Both keys are added to the parameter dictionary that CreateExcelDocument
+                    // below receives.
+                    statisticsdictionary.Add("Statistics", 0);
+                    statisticsdictionary.Add(
                          sptreeNodedictionary.Where(
                          m => m.Key == SPTreeNodeType.ListView).FirstOrDefault().Value,
                         resulttArray.Count());
