@@ -168,17 +168,23 @@ namespace Pelvera.SPInsight.Core.Exporting
                         {
                             this.exporter.indicator.Action(@m);
                         } : null, cts);
-                        // Unlike the delegate passed above, these calls assume the indicator is
-                        // not null.
-                        this.exporter.indicator.Action("Summary Page Added");
-                        this.exporter.indicator.OverallProgressValue(10);
+                        // As with the delegate passed above, progress is reported only when an
+                        // indicator is present.
+                        if (this.exporter.indicator != null)
+                        {
+                            this.exporter.indicator.Action("Summary Page Added");
+                            this.exporter.indicator.OverallProgressValue(10);
+                        }
                         this.exporter.UpdateExcelDifferentSheet("List Workflow Association", wful, 2, cts, this.exporter.indicator != null ? (Action<string>)delegate(string @m)
                         {
                             this.exporter.indicator.Action(@m);
                         } : null);
-                        this.exporter.indicator.OverallProgressValue(100);
-                        this.exporter.indicator.Action("List User Customer Action Added");
-                        this.exporter.indicator.Action("Export Completed");
+                        if (this.exporter.indicator != null)
+                        {
+                            this.exporter.indicator.OverallProgressValue(100);
+                            this.exporter.indicator.Action("List User Customer Action Added");
+                            this.exporter.indicator.Action("Export Completed");
+                        }
                     }
                     else
                     {
@@ -199,8 +205,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                         {
                             this.exporter.indicator.Action(@m);
                         } : null);
-                        this.exporter.indicator.Action("List Workflow Association Added");
-                        this.exporter.indicator.OverallProgressValue(100);
+                        if (this.exporter.indicator != null)
+                        {
+                            this.exporter.indicator.Action("List Workflow Association Added");
+                            this.exporter.indicator.OverallProgressValue(100);
+                        }
                     }
                 }
             }
