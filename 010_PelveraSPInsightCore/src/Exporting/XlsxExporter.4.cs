@@ -9,6 +9,7 @@ using System.IO;
 using System.Threading;
 using System.ComponentModel;
 using System.Data;
+using System.Globalization;
 using System.Runtime.InteropServices;
 using System.Windows.Forms;
 using Pelvera.SPInsight.Core.Common;
@@ -56,8 +57,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                         OpenXmlWriter writer = OpenXmlWriter.Create(worksheetPart);
 
                         AutoFilter autoFilter = new AutoFilter();
-                        // The filter range is fixed to header row 4 through row 20 whatever the
-                        // row count; with three properties it is "A4:C20".
+                        // The filter range starts at header row 4; its last row is set once the
+                        // data rows have been written.
                         autoFilter.Reference = ColumnNames.First().ToString() + 4 + ":" + ColumnNames.Last().ToString() + "20";
                         writer.WriteStartElement(new Worksheet());
 
@@ -94,8 +95,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                         //Filling Rows
                         int rowNum = 4;
                         double doubleVal = 0.0;
-                        // longVal is only an out target; every number cell is written from
-                        // doubleVal, which holds whatever double.TryParse left in it.
+                        // longVal is not read; every number cell is written from
+                        // doubleVal.
                         long longVal = 0;
                         if (progress != null) progress("Exporting WorkSheet for " + worksheetName);
                         int excelDataCount = 0;
@@ -144,13 +145,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                                         cellValue = XmlConvert.DecodeName(cellValue);
                                     }
                                     doubleVal = 0;
-                                    // A value that fails double.TryParse but passes long.TryParse
-                                    // is written as a number cell from doubleVal rather than its
-                                    // own digits; the || stops long.TryParse running when the
-                                    // double parse succeeds.
-                                    if (double.TryParse(cellValue, out doubleVal) || long.TryParse(cellValue, out longVal))
+                                    // Only finite values without leading zeros become number
+                                    // cells, written with the invariant culture.
+                                    if (IsPlainNumber(cellValue, out doubleVal))
                                     {
-                                        cellValue = doubleVal.ToString();
+                                        cellValue = doubleVal.ToString("R", CultureInfo.InvariantCulture);
                                         cellValue = XmlConvert.DecodeName(cellValue);
                                         ConstructNumberCell(ColumnNames[colNum] + rowNum.ToString(), cellValue, ref writer, 0);//Styling https://msdn.microsoft.com/en-us/library/office/ff536043.aspx
                                     }
@@ -174,6 +173,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         // This closes SheetData; autoFilter and hyperlinks then follow it in that
                         // order inside the Worksheet element.
                         writer.WriteEndElement();
+                        autoFilter.Reference = ColumnNames.First().ToString() + 4 + ":" + ColumnNames.Last().ToString() + Math.Max(4, rowNum - 1);
                         writer.WriteStartElement(autoFilter);
                         writer.WriteEndElement();
                         writer.WriteElement(hls);
@@ -181,11 +181,12 @@ namespace Pelvera.SPInsight.Core.Exporting
                     }
                     catch (Exception)
                     {
+                        throw;
                     }
                     finally
                     {
-                        // Saving runs on success, cancellation and caught exceptions alike, since
-                        // the inner catch swallows every error before this point.
+                        // Saving runs on success, cancellation and caught exceptions alike; the
+                        // inner catch passes errors on to the outer catch after this point.
                         xlDoc.WorkbookPart.Workbook.Save();
                         xlDoc.Close();
                     }
@@ -193,9 +194,17 @@ namespace Pelvera.SPInsight.Core.Exporting
             }
             catch (Exception ex)
             {
-                // Only errors from opening the file or from the save and close reach this log.
+                // Errors from opening the file, writing the sheet, or the save and close reach this log.
                 Pelvera.Windows.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("XlsxExporter", "UpdateExcelDifferentSheet", ex.Message);
             }
+        }
+
+        private static bool IsPlainNumber(string text, out double value)
+        {
+            if (!double.TryParse(text, out value) || double.IsNaN(value) || double.IsInfinity(value))
+                return false;
+            string digits = text.Trim().TrimStart('-', '+');
+            return !(digits.Length > 1 && digits[0] == '0' && char.IsDigit(digits[1]));
         }
     }
 }
