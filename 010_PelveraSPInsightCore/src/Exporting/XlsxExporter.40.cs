@@ -122,8 +122,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                         // value lists have six entries and the others have five.
                         case SPTreeNodeType.Farm:
                             // FirstOrDefault returns null when no farm row has this jobId.
-                            // farmNode.Name then throws, nothing is exported, and the dialog stays
-                            // open.
+                            // farmNode.Name then throws, nothing is exported, and the catch below
+                            // closes the dialog.
                             var farmNode = sp.Farms.AsNoTracking().FirstOrDefault(m => m.JobId == jobId);
                             key.Add("URL");
                             key.Add("Farm Name");
@@ -802,9 +802,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                 }
                 catch (Exception ex)
                 {
-                    // This catch ends the export without running exportwithLogo or CloseDialog. A
-                    // failure inside the switch therefore leaves the progress dialog open.
+                    // This catch ends the export without running exportwithLogo. A failure inside
+                    // the switch still closes the progress dialog.
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("xlsxExporter", "ExportExcel", new object[] { "Switch", ex });
+                    if (indicator != null)
+                        indicator.CloseDialog();
                 }
             }
             catch (Exception ex)
@@ -812,6 +814,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                 // This catches setup failures, such as a missing job, a settings lookup or a
                 // repeated dictionary key. None of them reach the caller.
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("xlsxExporter", "ExportExcel", ex);
+                if (indicator != null)
+                    indicator.CloseDialog();
             }
         }
         #endregion
