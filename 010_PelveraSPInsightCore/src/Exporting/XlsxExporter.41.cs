@@ -29,8 +29,8 @@ namespace Pelvera.SPInsight.Core.Exporting
         /// <param name="dbConString">Database connection string</param>
         public async Task AuthenticateUserAsync(string dbConString = "")
         {
-            // Any exception escaping the steps below lands in the outer catch and is only logged.
-            // CloseDialog and exportwithLogo are then skipped, so the progress dialog stays open.
+            // Any exception escaping the steps below lands in the outer catch, which logs it,
+            // closes the progress dialog and passes it on to the caller. exportwithLogo is skipped.
             try
             {
                 // One source serves the whole run. The summary page and the section export get the
@@ -618,6 +618,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                 // This catch also receives a cancellation raised by an awaited export, so a
                 // cancelled run is logged the same way as a failure.
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("xlsxExporter", "CompareExcel", ex);
+                if (this.indicator != null)
+                {
+                    this.indicator.CloseDialog();
+                }
+                throw;
             }
         }
     }
