@@ -175,7 +175,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     // DecodeName turns _xHHHH_ escapes back into characters. For
                                     // example, "Site_x0020_Url" becomes "Site Url".
                                     value = XmlConvert.DecodeName(value);
-                                    CreateTextCell(columnStrings[columnIndex], value, ref writer, 1);
+                                    CreateTextCell(columnStrings[columnIndex] + rowIndex, value, ref writer, 1);
                                     headerCellTypeArray[columnIndex] = dataReader.GetDataTypeName(columnIndex).Contains("decimal") || dataReader.GetDataTypeName(columnIndex).Contains("int") || dataReader.GetDataTypeName(columnIndex).Contains("double") ? true : false;
                                 }
                                 rowIndex++;
