@@ -74,10 +74,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                     Results.Add(vm);
                 }
 
-                // Each distinct parent site URL becomes one block on each sheet. The first URL in
+                // Each distinct parent site URL becomes one block on each sheet. The first non-empty URL in
                 // this list is written through UpdateCompareDifferentSheet, and every later URL
                 // through UpdateCompareSameSheet, for both sheets.
                 var items = Results.Select(m => m.ParentWebUrl).Distinct().AsEnumerable().ToList();
+                var firstUrl = items.FirstOrDefault(x => !string.IsNullOrEmpty(x));
                 foreach (var u in items)
                 {
                     var item = new
@@ -137,7 +138,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                             {
                                 conditions.Add("Details");
                             }
-                            if (item.Url == items[0])
+                            if (item.Url == firstUrl)
                             {
                                 // Rows are sorted by ImageUrl. A row with no Title shows its
                                 // Difference text in both the Title and CompareDifferent columns,
@@ -165,6 +166,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 }
                 // The detail sheet takes the next id, which is also the value returned.
                 sheetId += 1;
+                bool detailsStarted = false;
                 foreach (var u in items)
                 {
                     var item = new
@@ -199,8 +201,9 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     Details = valuesCheck;
                                 }
                             }
-                            if (item.Url == items[0])
+                            if (!detailsStarted)
                             {
+                                detailsStarted = true;
                                 // Rows are sorted by id. A missing title, a missing mediaUrl or an
                                 // id of 0 is replaced with a "\"<url>\" is missing from
                                 // destination." note. The title note uses viewUrl, and the other
