@@ -73,6 +73,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             // Each distinct address produces one group of rows on each sheet. The list order is
             // the order in which sources, their targets, and then unmatched targets were added.
             List<string> serverRelativeUrl = compareDataSourceSitesvM.Select(x => x.ServerRelativeUrl).Distinct().ToList();
+            bool sitesSheetStarted = false;
             foreach (var serverRelUrl in serverRelativeUrl)
             {
                 CompareSiteFeatureViewModel compareSiteFeature = new CompareSiteFeatureViewModel();
@@ -94,7 +95,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                             var listNew = new List<CompareSiteViewModel>();
                             var itemToCopy = new CompareSiteViewModel();
                             listNew.Add(itemToCopy);
-                            listNew.Add(removeSource[0]);
+                            listNew.AddRange(removeSource);
                             removeSource = listNew;
                         }
                         // With one row there is nothing to compare against, so the address is
@@ -129,12 +130,13 @@ namespace Pelvera.SPInsight.Core.Exporting
                         {
                             result1.Add("Details");
                         }
-                        // The first address writes the header and opens the sheet through
+                        // The first address written opens the sheet and its header through
                         // UpdateCompareDifferentSheet. Later addresses are appended through
                         // UpdateCompareSameSheet, so this branch depends on the order of
                         // serverRelativeUrl.
-                        if (serverRelUrl == serverRelativeUrl[0])
+                        if (!sitesSheetStarted)
                         {
+                            sitesSheetStarted = true;
                             // Rows are ordered by site Id within the group, unless a placeholder
                             // was prepended above.
                             UpdateCompareDifferentSheet("Sites", sheetId, removeSource.OrderBy(m => m.Id).Select(x => new
@@ -168,6 +170,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             // The details sheet gets the next id. The caller receives this incremented id, so the
             // next exporter must not reuse it.
             sheetId++;
+            bool detailsSheetStarted = false;
 
             foreach (var serverRelUrl in serverRelativeUrl)
             {
@@ -196,11 +199,12 @@ namespace Pelvera.SPInsight.Core.Exporting
                         {
 
                             listNew.Add(itemToCopy);
-                            listNew.Add(data[0]);
+                            listNew.AddRange(data);
                             data = listNew;
                         }
-                        if (serverRelUrl == serverRelativeUrl[0])
+                        if (!detailsSheetStarted)
                         {
+                            detailsSheetStarted = true;
                             
                             UpdateCompareDifferentSheet("Site Details", sheetId, data.OrderBy(m => m.Id).Select(x => new WebViewModel
                             {
