@@ -127,8 +127,10 @@ namespace Pelvera.SPInsight.Core.Exporting
             var remainingSrcFeatureNames = _context.CompareData.AdiSiteFeatureCompare.FeatureOnlyList.Distinct().OrderBy(m => m);
             foreach (var featureName in remainingSrcFeatureNames)
             {
-                // Rows here come only from source features, so the target columns are always null.
-                var srcContentTypeResourceData = (sourceSiteFeatures.Where(m => m.SiteFeatureName == featureName)).ToList();
+                // Rows here come from source features plus target features at sites the source lacks.
+                var srcContentTypeResourceData = (sourceSiteFeatures.Where(m => m.SiteFeatureName == featureName))
+                    .Concat(targetSiteFeatures.Where(m => m.SiteFeatureName == featureName
+                        && sourceSiteFeatures.FindItemByUrlAndName(m.ServerRelativeUrl, m.SiteFeatureName) == null)).ToList();
 
                 var column = 0;
                 column = 0;
@@ -141,6 +143,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 srcContentTypeResourceData.ForEach(m =>
                 {
                     var foundSourceDatum = sourceSiteFeatures.FindItemByUrlAndName(m.ServerRelativeUrl, m.SiteFeatureName);
+                    var foundTargetDatum = targetSiteFeatures.FindItemByUrlAndName(m.ServerRelativeUrl, m.SiteFeatureName);
 
                     rowData.Add(
                         new SiteFeature
@@ -148,11 +151,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                             SiteFeatureName = m.SiteFeatureName,
                             Site = m.ServerRelativeUrl,
                             IsFeatureActive_source = foundSourceDatum?.IsFeatureActive ?? null,
-                            IsFeatureActive_target = null,
+                            IsFeatureActive_target = foundTargetDatum?.IsFeatureActive ?? null,
                             IsOnlyFeatureAvailable_source = foundSourceDatum?.IsOnlyFeatureAvailable ?? null,
-                            IsOnlyFeatureAvailable_target = null,
+                            IsOnlyFeatureAvailable_target = foundTargetDatum?.IsOnlyFeatureAvailable ?? null,
                             IsApproved_source = foundSourceDatum?.IsApproved ?? null,
-                            IsApproved_target = null,
+                            IsApproved_target = foundTargetDatum?.IsApproved ?? null,
                         });
                 });
 
