@@ -82,6 +82,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 }
 
                 var compareServerRelativeUrl = new List<string>();
+                var overviewStarted = false;
                 var ServerRelativeUrls = compareSiteFeatureViewModel.Select(m => m.ServerRelativeUrl).Distinct().ToList();
 
                 foreach (var ServerRelativeUrl in ServerRelativeUrls)
@@ -97,13 +98,13 @@ namespace Pelvera.SPInsight.Core.Exporting
                             {
                                 var name = new List<string>();
 
-                                // This lookup matches on the feature name across all URLs, not
-                                // just the current one. The details pass below also filters by
+                                // This lookup matches on the feature name within the current URL
+                                // only. The details pass below also filters by
                                 // URL.
-                                var compareSiteFeatureName1 = compareSiteFeatureViewModel.Where(c => c.SiteFeatureName == comparesiteFeatureName).Select(c => c.IsSource).Distinct().ToList();
+                                var compareSiteFeatureName1 = compareSiteFeatureViewModel.Where(c => c.SiteFeatureName == comparesiteFeatureName && c.ServerRelativeUrl == ServerRelativeUrl).Select(c => c.IsSource).Distinct().ToList();
 
-                                var comparesiteFeatureView1 = compareSiteFeatureViewModel.ToList().AsEnumerable().Where(c => c.SiteFeatureName == comparesiteFeatureName).Select(c => c.Flag).ToList();
-                                var comparesiteFeatureView2 = compareSiteFeatureViewModel.ToList().AsEnumerable().Where(c => c.SiteFeatureName == comparesiteFeatureName).ToList();
+                                var comparesiteFeatureView1 = compareSiteFeatureViewModel.ToList().AsEnumerable().Where(c => c.SiteFeatureName == comparesiteFeatureName && c.ServerRelativeUrl == ServerRelativeUrl).Select(c => c.Flag).ToList();
+                                var comparesiteFeatureView2 = compareSiteFeatureViewModel.ToList().AsEnumerable().Where(c => c.SiteFeatureName == comparesiteFeatureName && c.ServerRelativeUrl == ServerRelativeUrl).ToList();
 
                                 var compareSiteFeaturesViewModel = comparesiteFeatureView2.Select(c => new CompareTest
                                 {
@@ -160,13 +161,14 @@ namespace Pelvera.SPInsight.Core.Exporting
                                         name.Add("Details");
                                     }
 
-                                    // The first feature of the first URL goes through
+                                    // The first feature written goes through
                                     // UpdateCompareDifferentSheet, which starts the sheet. Every
                                     // later feature is added through UpdateCompareSameSheet onto
                                     // the same sheetId. Changing the order of the URLs or names
                                     // changes which row starts the sheet.
-                                    if (comparesiteFeatureName == compareServerRelativeUrl[0] && ServerRelativeUrl == ServerRelativeUrls[0])
+                                    if (!overviewStarted)
                                     {
+                                        overviewStarted = true;
                                         // The wrapper checks indicator again when each message
                                         // arrives, so progress reports stop without an error if
                                         // the indicator is cleared while the export runs. Passing
@@ -185,6 +187,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 }
                 // Moves to the next sheet so the details are not written over the overview.
                 sheetId++;
+                var detailsStarted = false;
                 // Comparing Site Feature Details
                 foreach (var ServerRelativeUrl in ServerRelativeUrls)
                 {
@@ -196,7 +199,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         {
                             if (comparesiteFeatureName != null && comparesiteFeatureName != "")
                             {
-                                // Unlike the overview pass, this filters by both name and URL, so
+                                // Like the overview pass, this filters by both name and URL, so
                                 // features with the same name on other sites do not affect the new
                                 // or existing check.
                                 var isNewColumnName = compareSiteFeatureViewModel.Where(c => c.SiteFeatureName == comparesiteFeatureName && c.ServerRelativeUrl == ServerRelativeUrl).Select(c => c.IsSource).Distinct().ToList();
@@ -223,8 +226,9 @@ namespace Pelvera.SPInsight.Core.Exporting
                                             siteFeaturesList = tempSiteFeature;
                                         }
                                     }
-                                    if (comparesiteFeatureName == compareServerRelativeUrl[0] && ServerRelativeUrl == ServerRelativeUrls[0])
+                                    if (!detailsStarted)
                                     {
+                                        detailsStarted = true;
                                         // Null names and file names become empty strings only for
                                         // the row that starts the sheet. Later rows pass these
                                         // values through unchanged.
