@@ -88,6 +88,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 List<string> SiteColumnName = new List<string>();
 
                 List<string> strServerRelativeUri = result.Select(m => m.ServerRelativeUrl).Distinct().ToList();
+                bool firstGroup = true;
 
                 foreach (var serverrelative in strServerRelativeUri)
                 {
@@ -102,14 +103,14 @@ namespace Pelvera.SPInsight.Core.Exporting
                             if (colName != null && colName != "")
                             {
                                 var Flags = new List<string>();
-                                // Matching is by SiteColumnName alone across all of result, not
-                                // within the current ServerRelativeUrl, so a column name shared by
-                                // several sites gathers rows from all of them on every pass.
-                                var itemListForFlag = result.Where(m => m.SiteColumnName == colName).Select(m => m.IsSource).Distinct().ToList();
+                                // Matching is by SiteColumnName within the current
+                                // ServerRelativeUrl, so a column name shared by several sites
+                                // gives each site a group of its own rows.
+                                var itemListForFlag = result.Where(m => m.SiteColumnName == colName && m.ServerRelativeUrl == serverrelative).Select(m => m.IsSource).Distinct().ToList();
 
-                                var rowsDataForFlag = result.ToList().Where(m => m.SiteColumnName == colName).Select(m => m.Url).AsEnumerable().ToList();
+                                var rowsDataForFlag = result.ToList().Where(m => m.SiteColumnName == colName && m.ServerRelativeUrl == serverrelative).Select(m => m.Url).AsEnumerable().ToList();
 
-                                var rowsData = result.ToList().Where(m => m.SiteColumnName == colName).AsEnumerable().ToList().Select(m => new SiteColumnCompareRow
+                                var rowsData = result.ToList().Where(m => m.SiteColumnName == colName && m.ServerRelativeUrl == serverrelative).AsEnumerable().ToList().Select(m => new SiteColumnCompareRow
                                 {
                                     Title = m.Title,
                                     FieldCount = m.ContentType,
@@ -174,14 +175,15 @@ namespace Pelvera.SPInsight.Core.Exporting
                                         Flags.Add("Details");
                                     }
 
-                                    // Only the very first column of the very first url goes
+                                    // Only the first group exported goes
                                     // through UpdateCompareDifferentSheet; every later group goes
                                     // through UpdateCompareSameSheet with 1 as its integer
                                     // argument. The order of strServerRelativeUri and
                                     // SiteColumnName therefore decides which group takes that
                                     // first call.
-                                    if (colName == SiteColumnName[0] && serverrelative == strServerRelativeUri[0])
+                                    if (firstGroup)
                                     {
+                                        firstGroup = false;
                                         this.UpdateCompareDifferentSheet("Site Columns", sheetId, rowsData, XlsxExporter.SheetType.Details, indicator != null ? (Action<string>)(filepath => this.indicator(msgSiteColumn, SPInfoType.SiteColumn.ToString())) : null, cts, Flags, true, null);
                                     }
                                     else
@@ -199,6 +201,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 // The detail sheet takes the next sheet id, and the incremented value is what this
                 // method returns to the caller.
                 sheetId++;
+                firstGroup = true;
 
                 foreach (var serverrelative in strServerRelativeUri)
                 {
@@ -209,9 +212,9 @@ namespace Pelvera.SPInsight.Core.Exporting
                         {
                             if (colName != null && colName != "")
                             {
-                                var itemList = result.Where(m => m.SiteColumnName == colName).Select(m => m.IsSource).Distinct().ToList();
+                                var itemList = result.Where(m => m.SiteColumnName == colName && m.ServerRelativeUrl == serverrelative).Select(m => m.IsSource).Distinct().ToList();
 
-                                var contentTypeUniqueId = result.Where(m => m.SiteColumnName == colName).Select(m => m.ContentType).Distinct().ToList();
+                                var contentTypeUniqueId = result.Where(m => m.SiteColumnName == colName && m.ServerRelativeUrl == serverrelative).Select(m => m.ContentType).Distinct().ToList();
                                 
                                 // Site columns are looked up by matching the distinct ContentType
                                 // values of this group against uniqueId, one query per column
@@ -245,8 +248,9 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     // The first group again goes through
                                     // UpdateCompareDifferentSheet, and later groups go through
                                     // UpdateCompareSameSheet with 3 as their integer argument.
-                                    if (colName == SiteColumnName[0] && serverrelative == strServerRelativeUri[0])
+                                    if (firstGroup)
                                     {
+                                        firstGroup = false;
                                         this.UpdateCompareDifferentSheet<FieldViewModel>("Site Columns Details", sheetId, siteColumns.Select(p => new FieldViewModel()
                                         {
                                             Title = p.Title,
