@@ -21,7 +21,7 @@ namespace Pelvera.SPInsight.Core.Exporting
         /// <summary>
         /// Writes two tabs, "Site Groups" and "Site Groups Details", one after the other, then
         /// links them. The sheetId passed in belongs to the first tab, and the returned value is
-        /// one past the second tab's id.
+        /// the second tab's id.
         /// </summary>
         public async Task<int> CompareHyperlinks(int sheetId, CancellationToken cts)
         {
@@ -97,6 +97,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                 // A site can appear in both source and target lists, so each distinct url is
                 // visited once. A null url is kept in this list but skipped in the loop.
                 serverRelativeUrls = views.Select(m => m.ServerRelativeUrl).Distinct().ToList();
+                bool groupsSheetCreated = false;
+                bool detailsSheetCreated = false;
                 foreach (var serverRelativeUrl in serverRelativeUrls)
                 {
                     if (serverRelativeUrl != null)
@@ -162,13 +164,14 @@ namespace Pelvera.SPInsight.Core.Exporting
                                         types.Add("Details");
                                     }
 
-                                    // Only the first group of the first url takes the Different
+                                    // Only the first group written takes the Different
                                     // path, which passes SheetType.Groups. Every later group goes
                                     // through UpdateCompareSameSheet and is added to the same
                                     // sheetId.
-                                    if (siteGroupName == siteGroupNames[0] && serverRelativeUrl == serverRelativeUrls[0])
+                                    if (!groupsSheetCreated)
                                     {
                                         UpdateCompareDifferentSheet("Site Groups", sheetId, rows, SheetType.Groups, indicator == null ? (Action<string>)null : UpdateTotalCount, cts, types, true, null);
+                                        groupsSheetCreated = true;
                                     }
                                     else
                                     {
@@ -219,12 +222,13 @@ namespace Pelvera.SPInsight.Core.Exporting
                                         groups = finalResult;
                                     }
 
-                                    // Here too, the first url and group take the Different path
+                                    // Here too, the first group written takes the Different path
                                     // and every later pair goes through the Same path on the same
                                     // sheetId.
-                                    if (siteGroupName == siteGroupNames[0] && serverRelativeUrl == serverRelativeUrls[0])
+                                    if (!detailsSheetCreated)
                                     {
                                         UpdateCompareDifferentSheet("Site Groups Details", sheetId, groups.Select(m => new GroupViewModel(m)), SheetType.Groups, indicator == null ? (Action<string>)null : UpdateTotalCount, cts, null, false, null);
+                                        detailsSheetCreated = true;
                                     }
                                     else
                                     {
