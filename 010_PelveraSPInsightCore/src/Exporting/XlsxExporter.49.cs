@@ -87,6 +87,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 // Each distinct server-relative URL becomes one group of rows. A null URL is
                 // skipped in both passes, so its rows never reach either sheet.
                 urls = compareSiteContentTypes.Select(x => x.ServerRelativeUrl).Distinct().ToList();
+                bool isFirstSummaryGroup = true;
                 foreach (var url in urls)
                 {
                     List<string> lastNames = new List<string>();
@@ -163,14 +164,15 @@ namespace Pelvera.SPInsight.Core.Exporting
                                         indicators.Add("Details");
                                     }
 
-                                    // The very first group, with the first URL and its first name,
-                                    // goes through UpdateCompareDifferentSheet with
+                                    // The first group written goes through
+                                    // UpdateCompareDifferentSheet with
                                     // SheetType.CompareBasic. Every later group is passed to
                                     // UpdateCompareSameSheet with the value 1 for the same sheet
-                                    // id, so the first-group check must keep matching the order of
-                                    // urls and lastNames.
-                                    if (name == lastNames[0] && url == urls[0])
+                                    // id, so the first-group flag is cleared once that group is
+                                    // written.
+                                    if (isFirstSummaryGroup)
                                     {
+                                        isFirstSummaryGroup = false;
                                         UpdateCompareDifferentSheet("Site Content Types", sheetId, lstRows, SheetType.CompareBasic, indicator != null ? SiteContentTypeSheetFinished : null, cts, indicators, true, null);
 
                                     }
