@@ -88,6 +88,8 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                 List<string> tSiteUrls = new List<string>();
                 List<string> tSiteUserName = new List<string>();
+                bool summarySheetCreated = false;
+                bool detailsSheetCreated = false;
 
                 // A null URL is kept in this distinct list but skipped in both loops below.
                 tSiteUrls = compareusers.Select(c => c.ServerRelativeUrl).Distinct().ToList();
@@ -150,13 +152,12 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     {
                                         HideFlagsComparLine.Add("Details");
                                     }
-                                    // Only the very first user of the first URL creates the sheet.
-                                    // Every later user is appended to it. The test compares
-                                    // values, so a later name that equals the first one also takes
-                                    // this branch.
-                                    if (name == tSiteUserName[0] && su == tSiteUrls[0])
+                                    // Only the first user written creates the sheet.
+                                    // Every later user is appended to it.
+                                    if (!summarySheetCreated)
                                     {
                                         this.UpdateCompareDifferentSheet<CompareUserExportModel>("Site Users", sheetId, compareUserRows, SheetType.ContentTypes, this.indicator != null ? (Action<string>)(val => this.indicator(this.sheetId)) : null, cts, HideFlagsComparLine, true);
+                                        summarySheetCreated = true;
                                     }
                                     else
                                     {
@@ -206,11 +207,12 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     targetUsers = newcontenttypes;
                                 }
 
-                                // The first user of the first URL creates the details sheet, and
+                                // The first user written creates the details sheet, and
                                 // later users are appended.
-                                if (name == tSiteUserName[0] && su1 == tSiteUrls[0])
+                                if (!detailsSheetCreated)
                                 {
                                     this.UpdateCompareDifferentSheet<Pelvera.SPInsight.Core.Models.ViewModels.UserViewModel>("Site Users Details", sheetId, targetUsers.Select(ReflectionHelper.MapContentTypeData), SheetType.ContentTypes, this.indicator != null ? (Action<string>)(val => this.indicator(this.sheetId)) : null, cts);
+                                    detailsSheetCreated = true;
                                 }
                                 else
                                 {
