@@ -92,12 +92,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                             if (sitetemplateName != null && sitetemplateName != string.Empty)
                             {
                                 var same = new List<string>();
-                                // These lookups match on template name across every URL, not just
-                                // url1, so rows from other sites with the same name are counted
-                                // too.
-                                var selectSiteTemplateName = compareSiteTemplate.Where(inner => inner.SiteTemplateName == sitetemplateName).Select(inner => inner.IsSource).Distinct().ToList();
-                                var compareSiteTemplates = compareSiteTemplate.ToList().Where(inner => inner.SiteTemplateName == sitetemplateName).AsEnumerable().Select(inner => inner.Difference).ToList();
-                                var compareSiteTemplates1 = compareSiteTemplate.ToList().Where(inner => inner.SiteTemplateName == sitetemplateName).AsEnumerable().ToList();
+                                // These lookups match on both template name and url1, so only
+                                // rows of this site are counted.
+                                var selectSiteTemplateName = compareSiteTemplate.Where(inner => inner.SiteTemplateName == sitetemplateName && inner.ServerRelativeUrl == url1).Select(inner => inner.IsSource).Distinct().ToList();
+                                var compareSiteTemplates = compareSiteTemplate.ToList().Where(inner => inner.SiteTemplateName == sitetemplateName && inner.ServerRelativeUrl == url1).AsEnumerable().Select(inner => inner.Difference).ToList();
+                                var compareSiteTemplates1 = compareSiteTemplate.ToList().Where(inner => inner.SiteTemplateName == sitetemplateName && inner.ServerRelativeUrl == url1).AsEnumerable().ToList();
                                 var compareSiteTemplateViewModel = compareSiteTemplates1.Select(inner => new AssetViewModel { TypeName = "Site Template", Site = inner.Url, URL = inner.ServerRelativeUrl, Name = inner.SiteTemplateName }).ToList();
                                 if (compareSiteTemplateViewModel.Count > 0)
                                 {
@@ -182,7 +181,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         {
                             if (siteTemplateName != string.Empty && siteTemplateName != null)
                             {
-                                // Unlike the summary loop, this lookup matches both name and URL,
+                                // As in the summary loop, this lookup matches both name and URL,
                                 // so details come only from rows of this site.
                                 var contentTypeUniqueId = compareSiteTemplate.Where(x => x.SiteTemplateName == siteTemplateName && x.ServerRelativeUrl == serverRelativeUrl).Select(x => x.SiteTemplateUniqueId).Distinct().ToList();
                                 // Details come from AllSiteTemplates matched by unique id. A pair
