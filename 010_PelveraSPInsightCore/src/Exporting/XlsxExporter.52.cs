@@ -81,6 +81,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     compareListTemplateViewModels.Add(compareList);
                 }
                 List<string> ListTemplateNameArray = new List<string>();
+                bool summaryCreated = false;
                 // The list can hold a null ServerRelativeUrl; that entry is skipped in both passes
                 // below.
                 var serverRelativeUrlArray = compareListTemplateViewModels.Select(m => m.ServerRelativeUrl).Distinct().ToList();
@@ -94,12 +95,12 @@ namespace Pelvera.SPInsight.Core.Exporting
                             if (ListTemplateName != null && ListTemplateName != "")
                             {
                                 var details = new List<string>();
-                                // The lookups here match on ListTemplateName only, not on
-                                // ServerRelativeUrl. Templates with the same name under different
-                                // URLs are therefore grouped together.
-                                List<bool> IsSourceArray = compareListTemplateViewModels.Where(m => m.ListTemplateName == ListTemplateName).Select(m => m.IsSource).Distinct().ToList();
-                                List<string> Owner = compareListTemplateViewModels.ToList().Where(m => m.ListTemplateName == ListTemplateName).AsEnumerable().Select(m => m.Url).ToList();
-                                var values = compareListTemplateViewModels.ToList().Where(m => m.ListTemplateName == ListTemplateName).AsEnumerable().Select(m => new CompareViewModel
+                                // The lookups here match on both ServerRelativeUrl and
+                                // ListTemplateName. Templates with the same name under different
+                                // URLs are therefore written as separate entries.
+                                List<bool> IsSourceArray = compareListTemplateViewModels.Where(m => m.ServerRelativeUrl == serverRelativeUrl && m.ListTemplateName == ListTemplateName).Select(m => m.IsSource).Distinct().ToList();
+                                List<string> Owner = compareListTemplateViewModels.ToList().Where(m => m.ServerRelativeUrl == serverRelativeUrl && m.ListTemplateName == ListTemplateName).AsEnumerable().Select(m => m.Url).ToList();
+                                var values = compareListTemplateViewModels.ToList().Where(m => m.ServerRelativeUrl == serverRelativeUrl && m.ListTemplateName == ListTemplateName).AsEnumerable().Select(m => new CompareViewModel
                                 {
                                     Url = m.ServerRelativeUrl,
                                     ListTemplateName = m.ListTemplateName,
@@ -153,11 +154,12 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     {
                                         details.Add("Details");
                                     }
-                                    // The first template of the first URL creates the sheet with
-                                    // its header; every later template is appended to the same
+                                    // The first template written creates the sheet with its
+                                    // header; every later template is appended to the same
                                     // sheet.
-                                    if (ListTemplateName == ListTemplateNameArray[0] && serverRelativeUrl == serverRelativeUrlArray[0])
+                                    if (!summaryCreated)
                                     {
+                                        summaryCreated = true;
                                         UpdateCompareDifferentSheet<CompareViewModel>("List Templates", sheetId, values, SheetType.ThreeValues, (indicator != null ? ((message) => { this.indicator(message); }) : (Action<string>)null), cts, details, true);
                                     }
                                     else
@@ -172,6 +174,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 // The detail sheet takes the next id after the summary sheet. This id is the value
                 // returned.
                 sheetId++;
+                bool detailCreated = false;
                 foreach (var serverRelativeUrl in serverRelativeUrlArray)
                 {
                     if (serverRelativeUrl != null)
@@ -181,8 +184,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                         {
                             if (ListTemplateName != null && ListTemplateName != "")
                             {
-                                var isSourceArray = compareListTemplateViewModels.Where(m => m.ListTemplateName == ListTemplateName).Select(m => m.IsSource).Distinct().ToList();
-                                // Unlike the summary pass, the ids here are filtered by both URL
+                                var isSourceArray = compareListTemplateViewModels.Where(m => m.ServerRelativeUrl == serverRelativeUrl && m.ListTemplateName == ListTemplateName).Select(m => m.IsSource).Distinct().ToList();
+                                // As in the summary pass, the ids here are filtered by both URL
                                 // and name, so only that URL's templates are pulled from
                                 // AllListTemplates.
                                 var ListTemplateUniqueId = compareListTemplateViewModels.Where(m => m.ServerRelativeUrl == serverRelativeUrl && m.ListTemplateName == ListTemplateName).Select(m => m.ListTemplateUniqueId).Distinct().ToList();
@@ -203,11 +206,12 @@ namespace Pelvera.SPInsight.Core.Exporting
                                         arrayList.Add(allListTemplates[0]);
                                         allListTemplates = arrayList;
                                     }
-                                    // The detail sheet is created only if the very first URL/name
-                                    // pair has matching rows. If that pair fetches nothing, every
-                                    // later pair is only appended through UpdateCompareSameSheet.
-                                    if (ListTemplateName == ListTemplateNameArray[0] && serverRelativeUrl == serverRelativeUrlArray[0])
+                                    // The detail sheet is created by the first URL/name pair that
+                                    // has matching rows. Every later pair is appended through
+                                    // UpdateCompareSameSheet.
+                                    if (!detailCreated)
                                     {
+                                        detailCreated = true;
                                         UpdateCompareDifferentSheet<AllListTemplateViewModel>("List Template Details", sheetId, allListTemplates.Select(m => ModelTypeConversion<AllListTemplate, AllListTemplateViewModel>(m)), SheetType.ThreeValues, (indicator != null ? ((message) => { this.indicator(message); }) : (Action<string>)null), cts, null, false, null);
                                     }
                                     else
