@@ -81,6 +81,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 List<string> serverRelativeUrls = new List<string>();
                 serverRelativeUrls = CompareDetails.Select(m => m.ServerRelativeUrl).Distinct().ToList();
                 List<string> sitePermissionNames = new List<string>();
+                bool summaryCreated = false;
                 foreach (var serverRelativeUrl in serverRelativeUrls)
                 {
                     // A null URL is skipped, so no group or sheet row is made for it.
@@ -144,12 +145,13 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     {
                                         SitePermissionCount.Add("Details");
                                     }
-                                    // The first name of the first URL goes through
+                                    // The first group written goes through
                                     // UpdateCompareDifferentSheet; every later group goes through
-                                    // UpdateCompareSameSheet. If that first name is null or empty
-                                    // it is skipped, and no call for that group is made.
-                                    if (sitePermissionName == sitePermissionNames[0] && serverRelativeUrl == serverRelativeUrls[0])
+                                    // UpdateCompareSameSheet. Names that are null or empty are
+                                    // skipped, and no call for them is made.
+                                    if (!summaryCreated)
                                     {
+                                        summaryCreated = true;
                                         UpdateCompareDifferentSheet("Site Permissions", sheetId, CompareData, SheetType.SitePermission, indicator == null ? null : IndicatorUpdation4, cts, SitePermissionCount, true);
                                     }
                                     else
@@ -164,6 +166,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 // The detail sheet takes the number after the summary sheet. This value, the
                 // detail sheet's number, is what the method returns.
                 sheetId = sheetId + 1;
+                bool detailsCreated = false;
                 foreach (var serverRelativeUrl in serverRelativeUrls)
                 {
                     if (serverRelativeUrl != null)
@@ -197,8 +200,9 @@ namespace Pelvera.SPInsight.Core.Exporting
                                         SitePermissions.Add(UserInfoList[0]);
                                         UserInfoList = SitePermissions;
                                     }
-                                    if (sitePermissionName == sitePermissionNames[0] && serverRelativeUrl == serverRelativeUrls[0])
+                                    if (!detailsCreated)
                                     {
+                                        detailsCreated = true;
                                         UpdateCompareDifferentSheet("Site Permissions Details", sheetId, UserInfoList.Select(m => new SitePermissionViewModel(m)), SheetType.SitePermission, indicator == null ? null : IndicatorUpdation6, cts, null, false);
                                     }
                                     else
