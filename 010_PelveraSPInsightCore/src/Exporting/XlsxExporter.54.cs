@@ -85,6 +85,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                 }
 
                 List<string> distinctPermissionLevelNames = new List<string>();
+                bool summaryLayoutCreated = false;
+                bool detailLayoutCreated = false;
                 // A null URL is kept in this list but skipped in both passes below, so its rows
                 // never reach either sheet.
                 List<string> distinctReportUrls = permissionLevels.Select(s => s.ServerRelativeUrl).Distinct().ToList();
@@ -167,12 +169,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     {
                                         informationMessages.Add("Details");
                                     }
-                                    // The very first name of the first URL creates the sheet
-                                    // layout; every later level is appended to that same sheet.
-                                    // The check relies on both distinct lists keeping the order in
-                                    // which the levels were gathered.
-                                    if (permissionLevelName == distinctPermissionLevelNames[0] && reportUrl == distinctReportUrls[0])
+                                    // The first level written creates the sheet layout; every
+                                    // later level is appended to that same sheet.
+                                    if (!summaryLayoutCreated)
                                     {
+                                        summaryLayoutCreated = true;
                                         this.UpdateCompareDifferentSheet<PermissionLevelCompareViewModel>("Site Permission Levels", sheetId, permissions, SheetType.LayoutSheet, this.indicator != null ? this.UpdateDifferentSourceIndicatorProperty : (Action<string>)null, cts, informationMessages, true);
                                     }
                                     else
@@ -224,8 +225,9 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     // As on the summary sheet, the first level creates the detail
                                     // sheet layout and later levels are appended, here with a
                                     // header row count of 3 instead of 1.
-                                    if (siteTemplateName == distinctPermissionLevelNames[0] && reportUrl == distinctReportUrls[0])
+                                    if (!detailLayoutCreated)
                                     {
+                                        detailLayoutCreated = true;
                                         this.UpdateCompareDifferentSheet<PermissionLevelViewModel>("Site Permission Level Details", sheetId, WebPermissions.Select(m => new PermissionLevelViewModel() { Permissions = m.basePermissions, Description = m.description, ID = m.id, UniqueId = m.uniqueId, Name = m.name, RoleType = m.roleType, Order = m.order, Hidden = m.hidden }), SheetType.LayoutSheet, this.indicator != null ? this.UpdateDifferentHeaderSourceIndicatorProperty : (Action<string>)null, cts, null, false);
                                     }
                                     else
