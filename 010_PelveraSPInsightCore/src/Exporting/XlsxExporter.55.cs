@@ -114,10 +114,10 @@ namespace Pelvera.SPInsight.Core.Exporting
                     }
 
                     // A null ListUrl is kept in this distinct list but skipped by both loops
-                    // below. parentListUrl[0] is still what decides which call writes the first
-                    // sheet row, so a null first entry means no row ever goes through
+                    // below. The first row that is actually written starts each sheet through
                     // UpdateCompareDifferentSheet.
                     List<string> parentListUrl = oListContentTypes.Select(m => m.ListUrl).Distinct().ToList();
+                    bool summarySheetStarted = false;
 
                     foreach (var url in parentListUrl)
                     {
@@ -131,8 +131,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                             {
                                 // Empty and null names are skipped, but they still count in
                                 // oListContentTypeDifferences. The first-row check further down
-                                // therefore fails for every name if the first entry is empty or
-                                // null.
+                                // only looks at names that are written.
                                 if (contentTypeName!="" && contentTypeName!=null)
                                 {
                                     contentTypeNames = new List<string>();
@@ -167,12 +166,10 @@ namespace Pelvera.SPInsight.Core.Exporting
                                             if (oListContentTypeDifValues[1] != null)
                                             {
                                                 int value = 0;
-                                                // Split always returns at least one element, even
-                                                // for "" (for example, "a,b" gives 2 and "" gives
-                                                // 1). This means any non-null Difference counts as
-                                                // "Different", and only a null Difference gives
-                                                // "Same".
-                                                string[] DifValues = oListContentTypeDifValues[1].Split(',');
+                                                // Empty entries are dropped (for example, "a,b"
+                                                // gives 2 and "" gives 0), so an empty Difference
+                                                // gives "Same", as a null Difference does.
+                                                string[] DifValues = oListContentTypeDifValues[1].Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries);
                                                 value = DifValues.ToArray().Count();
                                                 if (value > 0)
                                                 {
@@ -193,16 +190,17 @@ namespace Pelvera.SPInsight.Core.Exporting
                                             contentTypeNames.Add("Details");
                                         }
 
-                                        // The very first name of the very first list starts the
-                                        // sheet through UpdateCompareDifferentSheet. Every later
+                                        // The first name that is written starts the sheet
+                                        // through UpdateCompareDifferentSheet. Every later
                                         // name is added to it through UpdateCompareSameSheet. Both
                                         // calls use the same sheetId, so they write to one sheet.
-                                        if (contentTypeName == oListContentTypeDifferences[0] && url == parentListUrl[0])
+                                        if (!summarySheetStarted)
                                         {
                                             // The progress callback is only wrapped when indicator
                                             // is set. Otherwise null is passed so no message is
                                             // built.
                                             UpdateCompareDifferentSheet<string>("List Content Types", sheetId, oFinalValue, SheetType.Details, indicator != null ? p => indicator($"Exporting {p}") : (Action<string>)null, cts, contentTypeNames, true);
+                                            summarySheetStarted = true;
                                         }
                                         else
                                         {
@@ -216,6 +214,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     // The details sheet gets the next id. This happens whether or not any row was
                     // written above.
                     sheetId++;
+                    bool detailsSheetStarted = false;
 
                     foreach (var url in parentListUrl)
                     {
@@ -231,8 +230,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                             {
                                 if (contentTypeName != "" && contentTypeName != null)
                                 {
-                                    // These copies hold the name and url for the first-row
-                                    // comparison below.
+                                    // These copies hold the name and url of the current group.
                                     string clistContentTypeName = contentTypeName;
                                     var IsSameVal = oListContentTypes.Where(m => m.ListContentTypeName == contentTypeName && m.ListUrl == url).Select(m => m.IsSource).Distinct().ToList();
 
@@ -262,8 +260,9 @@ namespace Pelvera.SPInsight.Core.Exporting
                                             oListContentTypeDetails = oEmptyVal;
                                         }
 
-                                        if (clistContentTypeName == oListContentTypeDifferences[0] && listUrl == parentListUrl[0])
+                                        if (!detailsSheetStarted)
                                         {
+                                            detailsSheetStarted = true;
                                             // The first block starts the details sheet, in the
                                             // same way as the summary sheet. The properties are
                                             // copied into ContentTypeViewModel so that only these
