@@ -110,6 +110,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                 if (indicator != null)
                     indicator.CircularProgressAction(true);
 
+                bool summaryStarted = false;
+
 
 
                 foreach (string list_url in diff_ListUrl)
@@ -128,15 +130,13 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 if (columnName != "")
                                 {
                                     List<string> list_header = new List<string>();
-                                    // This matches on ListColumnName across every list, not just
-                                    // this URL. A single false value means the name was only found
-                                    // on target rows.
-                                    List<bool> is_source_list = (from m_data in data where m_data.ListColumnName == columnName select m_data.IsSource).Distinct().ToList();
+                                    // This matches on ListName and ListUrl. A single false value
+                                    // means the name was only found on target rows.
+                                    List<bool> is_source_list = (from m_data in data where m_data.ListName == columnName && m_data.ListUrl == list_url select m_data.IsSource).Distinct().ToList();
                                     List<CompareListColumnViewModel> _data = data.ToList();
-                                    // The flags come from all target rows in data, not only those
-                                    // for this list.
-                                    List<string> flag_list = (from m_data in _data where m_data.IsSource == false select m_data.Flag).ToList();
-                                    List<CompareListColumnViewModel> temp_data = (from m_data in _data where m_data.IsSource == false select m_data).AsEnumerable().ToList<CompareListColumnViewModel>();
+                                    // The flags come from the target rows for this list only.
+                                    List<string> flag_list = (from m_data in _data where m_data.IsSource == false && m_data.ListName == columnName && m_data.ListUrl == list_url select m_data.Flag).ToList();
+                                    List<CompareListColumnViewModel> temp_data = (from m_data in _data where m_data.IsSource == false && m_data.ListName == columnName && m_data.ListUrl == list_url select m_data).AsEnumerable().ToList<CompareListColumnViewModel>();
                                     // Each target row becomes a one-element group, so every
                                     // summary row holds exactly one column.
                                     List<List<CompareListColumnViewModel>> aggregated_data = temp_data.Select(i => new List<CompareListColumnViewModel> { i }).ToList();
@@ -179,12 +179,15 @@ namespace Pelvera.SPInsight.Core.Exporting
                                         else
                                             list_header.Add("Details");
 
-                                        // Only the first list name of the first URL goes through
+                                        // Only the first group written goes through
                                         // UpdateCompareDifferentSheet on the left side. Every
                                         // later group goes through UpdateCompareSameSheet on the
                                         // right side of the same sheet.
-                                        if (diff_ListColumns[0] == columnName && list_url == diff_ListUrl[0])
+                                        if (!summaryStarted)
+                                        {
+                                            summaryStarted = true;
                                             UpdateCompareDifferentSheet<List<CompareListColumnViewModel>>("List Columns", sheetId, aggregated_data, SheetType.Left, (indicator != null ? new Action<string>(UpdateCompareSheetName) : (Action<string>)null), cts, list_header, true, (Expression<Func<string, bool>>)null);
+                                        }
                                         else
                                             UpdateCompareSameSheet<List<CompareListColumnViewModel>>("List Columns", sheetId, aggregated_data, SheetType.Right, (indicator != null ? new Action<string>(UpdateCompareSameSheetName) : (Action<string>)null), cts, list_header, true, (Expression<Func<string, bool>>)null);
                                     }
@@ -196,6 +199,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                 // The details sheet uses the next sheet id, which is also the value returned.
                 sheetId++;
+                bool detailsStarted = false;
                 foreach (string list_url in diff_ListUrl)
                 {
                     if (list_url != null)
@@ -211,7 +215,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                             {
                                 if (columnName != "")
                                 {
-                                    // Unlike the summary pass, this filters on both ListName and
+                                    // As in the summary pass, this filters on both ListName and
                                     // ListUrl.
                                     List<bool> is_source_list = (from m_data in data where m_data.ListName == columnName && m_data.ListUrl == list_url select m_data.IsSource).Distinct().ToList();
                                     List<int> columnUniqueId = (from m_data in data where m_data.ListName == columnName && m_data.ListUrl == list_url select m_data.ListColumnUniqueId).Distinct().ToList();
@@ -241,12 +245,15 @@ namespace Pelvera.SPInsight.Core.Exporting
                                                 listColumns = new_aggregated_data;
                                             }
                                         }
-                                        // As on the summary sheet, the first name of the first URL
+                                        // As on the summary sheet, the first group written
                                         // starts the detail sheet through
                                         // UpdateCompareDifferentSheet, and the rest go to the
                                         // target side.
-                                        if (distinct_columns[0] == columnName && list_url == diff_ListUrl[0])
+                                        if (!detailsStarted)
+                                        {
+                                            detailsStarted = true;
                                             UpdateCompareDifferentSheet<FieldViewModel>("List Column Details", sheetId, listColumns.Select<ListColumn, FieldViewModel>((Func<ListColumn, FieldViewModel>)(m => new FieldViewModel(m))), SheetType.Detail, (indicator != null ? new Action<string>(UpdateCompareDetailSheetName) : (Action<string>)null), cts, (List<string>)null, false, (Expression<Func<string, bool>>)null);
+                                        }
                                         else
                                             UpdateCompareSameSheet<FieldViewModel>("List Column Details", sheetId, listColumns.Select<ListColumn, FieldViewModel>((Func<ListColumn, FieldViewModel>)(m => new FieldViewModel(m))), SheetType.Detail_Target, (indicator != null ? new Action<string>(UpdateCompareDetailTargetSheetName) : (Action<string>)null), cts, (List<string>)null, false, (Expression<Func<string, bool>>)null);
 
