@@ -101,6 +101,8 @@ namespace Pelvera.SPInsight.Core.Exporting
             // Distinct keeps the order of first appearance, so lists appear in the order their
             // first row was added. A null URL is kept here but skipped below.
             List<string> listUrls = set1.Select(m => m.ListUrl).Distinct().ToList();
+            bool listSheetStarted = false;
+            bool detailsSheetStarted = false;
 
             foreach (var listUrl in listUrls)
             {
@@ -175,13 +177,14 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 {
                                     status.Add("Details");
                                 }
-                                // Only the very first column of the first list URL starts the
+                                // Only the first group written starts the
                                 // sheet through UpdateCompareDifferentSheet. Every later group is
                                 // appended through UpdateCompareSameSheet, so the loop order fixes
                                 // the row order.
-                                if (columns[0] == column && listUrl == listUrls[0])
+                                if (!listSheetStarted)
                                 {
                                     UpdateCompareDifferentSheet("List Event Receivers", sheetId, data, SheetType.Sublist, indicator != null ? (k) => indicator("List Event Receivers", k) : (System.Action<string>)null, cts, status, true, null);
+                                    listSheetStarted = true;
                                 }
                                 else
                                 {
@@ -229,9 +232,10 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     newtargitems.Add(sourceitems[0]);
                                     sourceitems = newtargitems;
                                 }
-                                if (columns[0] == column && listUrl == listUrls[0])
+                                if (!detailsSheetStarted)
                                 {
                                     UpdateCompareDifferentSheet("List Event Receiver Details", sheetId, sourceitems.Select(s => new EventReceiverViewModel()), SheetType.Sublist, indicator != null ? (k) => indicator("List Event Receiver Details", k) : (System.Action<string>)null, cts, null, false, null);
+                                    detailsSheetStarted = true;
                                 }
                                 else
                                 {
