@@ -151,7 +151,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                 foreach (var form in targetFormDetails)
                 {
-                    if (commonFormDetails.Where(m => m.ListFormUrl == form.ListFormName && m.ListUrl == form.ListUrl).Any())
+                    if (commonFormDetails.Where(m => m.ListFormUrl.ToLower() == form.ListFormName.ToLower() && m.ListUrl == form.ListUrl).Any())
                         continue;
                     var spItemForm = spItemForms.Where(m => m.ListFormURL == form.ListFormName && m.ListURL == form.ListUrl).FirstOrDefault();
                     ListForm spItemProp = new ListForm();
@@ -198,11 +198,14 @@ namespace Pelvera.SPInsight.Core.Exporting
                         WorkbookStylesPart workbookStylesPart = workbookPart.AddNewPart<WorkbookStylesPart>("rId" + (sheetId + 3).ToString());
                         workbookStylesPart.Stylesheet = new Stylesheet();
                         workbookStylesPart.Stylesheet.Fonts = new Fonts(
+                                new Font(),
                                 new Font(
                                     new Bold()
                                 )
                             );
                         workbookStylesPart.Stylesheet.Fills = new Fills(
+                                new Fill(new PatternFill() { PatternType = PatternValues.None }),
+                                new Fill(new PatternFill() { PatternType = PatternValues.Gray125 }),
                                 new Fill(
                                     new PatternFill() { PatternType = PatternValues.Solid, ForegroundColor = new ForegroundColor { Rgb = new HexBinaryValue() { Value = "FFF0F0F0" } } })
                              );
@@ -246,10 +249,10 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                         exportActionHandle?.Invoke("Creating xlsx excel file \n Created sheet for " + pages.ListFormName);
                         await WriteSheetAsync(spreadSheetDocument, workbookPart, sheet.Id, sheet.Name, pages.ListFormName, pages.ListUrl, pages.OtherSiteFormName, exportRows, (int)exportOptions.DisplayChangedItemFormFieldsOnly, cts);
-                        sheetId++;
-                        sheet = new Sheet { Id = $"rId{sheetId}", SheetId = 0 };
                         exportActionHandle?.Invoke("Creating xlsx excel file \n Sort " + pages.ListFormName + " sheet out of order rows");
                         package.SortSheet(spreadSheetDocument, sheet.Name, new List<string> { "Total No. of changes", "Created", "Deleted", "Modified" });
+                        sheetId++;
+                        sheet = new Sheet { Id = $"rId{sheetId}", SheetId = 0 };
                     }
                 }
 
