@@ -165,7 +165,8 @@ namespace Pelvera.SPInsight.Core.Exporting
 
         /// <summary>
         /// Columns follow the order and DisplayName of the properties TypeDescriptor reports for T.
-        /// Each column is typed with the property's type. An empty list gives a table with columns
+        /// Each column is typed with the property's type, or its underlying type when that type is
+        /// nullable. An empty list gives a table with columns
         /// and no rows.
         /// </summary>
         public DataTable ConvertToDataTable<T>(List<T> data)
@@ -177,7 +178,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 for (int i = 0; i < properties.Count; i++)
                 {
                     PropertyDescriptor property = properties[i];
-                    table.Columns.Add(property.DisplayName, property.PropertyType);
+                    table.Columns.Add(property.DisplayName, Nullable.GetUnderlyingType(property.PropertyType) ?? property.PropertyType);
                 }
                 // One buffer is reused for every item. Rows.Add copies the values into the new
                 // row, so refilling the buffer does not change earlier rows.
