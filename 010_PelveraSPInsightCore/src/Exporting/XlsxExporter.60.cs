@@ -64,12 +64,12 @@ namespace Pelvera.SPInsight.Core.Exporting
                 // string. Such an element adds nothing to the counts, so it is tested first.
                 if (userCustomAction.Contains("UserCustomFieldParameterUserCustomFieldParameterUserCustomFieldParameterUserCustomFieldParameter"))
                 {
-                    // The row count comes from entries whose ListUrl matches, but rows are written
-                    // from the start of the source list.
-                    var userCustomActionLength = SourceUserCustomActionCommand.FindAll(m => m.ListUrl == compareUserCustomActionViewModel.ListUrl).Count;
+                    // The rows written are the entries whose ListUrl matches.
+                    var userCustomActionsInList = SourceUserCustomActionCommand.FindAll(m => m.ListUrl == compareUserCustomActionViewModel.ListUrl);
+                    var userCustomActionLength = userCustomActionsInList.Count;
                     for (int i = 0; i < userCustomActionLength; i++)
                     {
-                        WriteValueInSourceSheet(SourceUserCustomActionCommand[i]);
+                        WriteValueInSourceSheet(userCustomActionsInList[i]);
                     }
                 }
                 else if (valueContainsUserCustomAction >= 1 || valueContainsUserCustomFieldParameter >= 1)
@@ -77,27 +77,30 @@ namespace Pelvera.SPInsight.Core.Exporting
                     if (valueContainsUserCustomAction >= 1 && valueContainsUserCustomFieldParameter >= 1)
                     {
                         // For example, two "UserCustomAction" entries and one
-                        // "UserCustomFieldParameter" entry write the first three source entries.
-                        var userCustomActionLength = valueContainsUserCustomAction + valueContainsUserCustomFieldParameter;
+                        // "UserCustomFieldParameter" entry write up to the first three entries of this list.
+                        var userCustomActionsInList = SourceUserCustomActionCommand.FindAll(m => m.ListUrl == compareUserCustomActionViewModel.ListUrl);
+                        var userCustomActionLength = Math.Min(valueContainsUserCustomAction + valueContainsUserCustomFieldParameter, userCustomActionsInList.Count);
                         for (int i = 0; i < userCustomActionLength; i++)
                         {
-                            WriteValueInSourceSheet(SourceUserCustomActionCommand[i]);
+                            WriteValueInSourceSheet(userCustomActionsInList[i]);
                         }
                     }
                     else if (valueContainsUserCustomAction >= 2 && valueContainsUserCustomFieldParameter < 1)
                     {
-                        var userCustomActionLength = SourceUserCustomActionCommand.FindAll(m => m.ListUrl == compareUserCustomActionViewModel.ListUrl).Count;
+                        var userCustomActionsInList = SourceUserCustomActionCommand.FindAll(m => m.ListUrl == compareUserCustomActionViewModel.ListUrl);
+                        var userCustomActionLength = userCustomActionsInList.Count;
                         for (int i = 0; i < userCustomActionLength; i++)
                         {
-                            WriteValueInSourceSheet(SourceUserCustomActionCommand[i]);
+                            WriteValueInSourceSheet(userCustomActionsInList[i]);
                         }
                     }
                     else
                     {
-                        var userCustomActionLength = valueContainsUserCustomAction + valueContainsUserCustomFieldParameter;
+                        var userCustomActionsInList = SourceUserCustomActionCommand.FindAll(m => m.ListUrl == compareUserCustomActionViewModel.ListUrl);
+                        var userCustomActionLength = Math.Min(valueContainsUserCustomAction + valueContainsUserCustomFieldParameter, userCustomActionsInList.Count);
                         for (int i = 0; i < userCustomActionLength; i++)
                         {
-                            WriteValueInSourceSheet(SourceUserCustomActionCommand[i]);
+                            WriteValueInSourceSheet(userCustomActionsInList[i]);
                         }
                     }
                 }
@@ -119,7 +122,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
             // Heading, column headers and any rows of the top-level site section follow all list
             // blocks.
-            this.Stream.AppendValueInNewSheetExcel(sourceTopLevelSite.UserCustomActions[0].Title);
+            this.Stream.AppendValueInNewSheetExcel(sourceTopLevelSite.UserCustomActions.Length != 0 ? sourceTopLevelSite.UserCustomActions[0].Title : "");
             this.Stream.AppendBlankRow();
 
             this.Stream.AddCell("Top Level Site User Custom Action");
@@ -145,7 +148,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
             // Root web actions are fetched only after the top-level section has been written.
             var sourceWebUserCustomActions = await this.GetWebUserCustomActions(cts);
-            this.Stream.AppendValueInNewSheetExcel(sourceWebUserCustomActions.UserCustomActions[0].Title);
+            this.Stream.AppendValueInNewSheetExcel(sourceWebUserCustomActions.UserCustomActions.Length != 0 ? sourceWebUserCustomActions.UserCustomActions[0].Title : "");
             this.Stream.AppendBlankRow();
             this.Stream.AddCell("Root Web User Custom Action");
             this.Stream.AddCell("Title");
