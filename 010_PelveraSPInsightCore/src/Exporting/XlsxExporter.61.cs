@@ -100,6 +100,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             // Grouping is done by list URL first and then by action name, so the same action name
             // on two different lists produces two separate entries.
             listUrlList = compareUserCustomActionList.Select(m => m.ListUrl).Distinct().ToList();
+            var isFirstCompareGroup = true;
             foreach (var listUrl in listUrlList)
             {
                 if (listUrl != null)
@@ -153,11 +154,10 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 {
                                     if (differenceList[1] != null)
                                     {
-                                        // String.Split always returns at least one element, even
-                                        // on an empty string, so any non-null Difference counts as
-                                        // "Different". For example, "" gives 1, and
+                                        // Empty entries are dropped, so an empty Difference counts
+                                        // as "Same". For example, "" gives 0, and
                                         // "Title,Location" gives 2.
-                                        var differenceCount = differenceList[1].Split(',').ToArray().Count();
+                                        var differenceCount = differenceList[1].Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries).ToArray().Count();
                                         if (differenceCount > 0)
                                         {
                                             userCustomActionCompareLists.Add("Different");
@@ -179,12 +179,13 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     // and not compared.
                                     userCustomActionCompareLists.Add("Details");
                                 }
-                                // Only the first action of the first list URL goes through
+                                // Only the first group written goes through
                                 // UpdateCompareDifferentSheet. Every later group is appended with
                                 // UpdateCompareSameSheet, which points to the first call setting
                                 // up the sheet that the later calls add to.
-                                if (customActionList[0] == action && listUrl == listUrlList[0])
+                                if (isFirstCompareGroup)
                                 {
+                                    isFirstCompareGroup = false;
                                     UpdateCompareDifferentSheet("List User Custom Actions", sheetId, sheetData, SheetType.HeaderWithDetails, indicator != null ? new Action<string>(message => indicator.Report(new ProgressMessage() { Text = message })) : null, cts, userCustomActionCompareLists, true, null);
                                 }
                                 else
