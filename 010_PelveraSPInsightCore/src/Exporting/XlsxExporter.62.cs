@@ -98,6 +98,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     }
 
             var listViewUrl = new List<string>();
+            bool summarySheetCreated = false;
             var list1 = listViewViewModel.Select(a => a.ListUrl).Distinct().ToList();
             foreach (var list in list1)
             {
@@ -172,12 +173,13 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     }
 
 
-                                    // The first view of the first list goes through
+                                    // The first view written goes through
                                     // UpdateCompareDifferentSheet. Every later view goes through
                                     // UpdateCompareSameSheet onto the same sheetId. Reordering
                                     // list1 or listViewUrl changes which view does this.
-                                    if (listViewUrl[0] == listView && list == list1[0])
+                                    if (!summarySheetCreated)
                                     {
+                                        summarySheetCreated = true;
                                         UpdateCompareDifferentSheet("List Views", sheetId, gListViewViewModelData, SheetType.Comparison, (indicator == null ? (Action<string>)null : new Action<string>((string m) => indicator.ReportIndicatorAsync("Exporting List Views Comparison.."))), cts, flag, true);
                                     }
                                     else
@@ -196,6 +198,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             }
             // The details sheet takes the next id. That id is what the caller receives back.
             sheetId++;
+            bool detailsSheetCreated = false;
             foreach (var list in list1)
             {
 
@@ -229,11 +232,12 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     lvData = lvData1;
                                 }
 
-                                // Mirrors the summary pass. The first view of the first list calls
+                                // Mirrors the summary pass. The first view written calls
                                 // UpdateCompareDifferentSheet, and the rest append with
                                 // UpdateCompareSameSheet.
-                                if (listViewUrl[0] == listView && list == list1[0])
+                                if (!detailsSheetCreated)
                                 {
+                                    detailsSheetCreated = true;
                                     UpdateCompareDifferentSheet("List View Details", sheetId, lvData.Select(ListViewViewModel.Mapper.Map), SheetType.Comparison, (indicator == null ? (Action<string>)null : new Action<string>((string m) => indicator.ReportIndicatorAsync("Exporting List Views Comparison.."))), cts, null, false);
                                 }
                                 else
