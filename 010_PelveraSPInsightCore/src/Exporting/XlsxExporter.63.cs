@@ -115,6 +115,8 @@ namespace Pelvera.SPInsight.Core.Exporting
             }
 
             List<string> listOfWorkflow = new List<string>();
+            bool summarySheetCreated = false;
+            bool detailsSheetCreated = false;
             // Rows with a null ListUrl stay in this list but are skipped in both passes below.
             List<string> listUrl = dataSource.Select(m => m.ListUrl)
                                 .Distinct()
@@ -211,12 +213,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     Description.Add("Details");
                                 }
 
-                                // The first non-empty group of the first URL creates the sheet.
-                                // Every later group is appended to it. If listOfWorkflow[0] or
-                                // listUrl[0] is null or empty, no group meets this test, so no
-                                // call is made with the create flag.
-                                if (listOfWorkflow[0] == listWorkflow && url == listUrl[0])
+                                // The first group that is written creates the sheet.
+                                // Every later group is appended to it.
+                                if (!summarySheetCreated)
                                 {
+                                    summarySheetCreated = true;
                                     this.UpdateCompareDifferentSheet<k.ab>("List Workflows", sheetId, listOfWorkflowList, SheetType.CompareWorkflowAssociation, indicator != null ? (Action<string>)((processData) => { indicator(processData); }) : null, cts, Description, true);
                                 }
                                 else
@@ -288,10 +289,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     }
                                 }
 
-                                // The same first-group test as the summary pass decides which call
+                                // As in the summary pass, the first group that is written
                                 // creates the details sheet.
-                                if (listOfWorkflow[0] == listWorkflow && url == listUrl[0])
+                                if (!detailsSheetCreated)
                                 {
+                                    detailsSheetCreated = true;
                                     this.UpdateCompareDifferentSheet<WorkflowAssociationViewModel>("List Workflow Details", sheetId, listOfWorkflow1
                                         .Select(m => AsFlatViewModels(m)), SheetType.CompareWorkflowAssociation, indicator != null ? (Action<string>)((processData) => { indicator(processData); }) : null, cts, null, false);
                                 }
