@@ -117,8 +117,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                         var sList = new List<string>();
                         // Distinct source flags: a single false value means the group has only
                         // target entries.
-                        List<bool> sFlags = vm.Where(m => m.ListPermissionName == listPermission).Select(m => m.IsSource).Distinct().ToList();
-                        var difList = vm.ToList().Where(m => m.ListPermissionName == listPermission).AsEnumerable().Select(m => m.Difference).ToList();
+                        List<bool> sFlags = vm.Where(m => m.ListUrl == listurl && m.ListPermissionName == listPermission).Select(m => m.IsSource).Distinct().ToList();
+                        var difList = vm.ToList().Where(m => m.ListUrl == listurl && m.ListPermissionName == listPermission).AsEnumerable().Select(m => m.Difference).ToList();
                         List<CompareListPermissionViewModel> vw = vm.ToList().Where(m => m.ListPermissionName == listPermission && m.ListUrl == listurl).AsEnumerable().ToList();
                         List<CompareListPermissionRow> vy = vw.Select(m => ToCompareListPermissionRow(m)).ToList();
                         if (vy.Count > 0)
@@ -190,7 +190,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             {
                 if (listPermission != "" && listPermission != null)
                 { 
-                    // Unlike the summary pass, these flags are taken only from entries with the
+                    // As in the summary pass, these flags are taken only from entries with the
                     // same list address and rights name.
                     List<bool> sFlags = vm.Where(m => m.ListUrl == ul && m.ListPermissionName == listPermission).Select(m => m.IsSource).Distinct().ToList();
                     var listPermissions = vm.Where(m => m.ListUrl == ul && m.ListPermissionName == listPermission).Select(m => m.ListPermissionUniqueId).Distinct().ToList();
