@@ -45,15 +45,14 @@ namespace Pelvera.SPInsight.Core.Exporting
 
             try
             {
-                foreach (var listContentMetadataUniqueId in sourceContentMetadata.Select(m => m.ListContentMetadataUniqueId).ToList())
+                foreach (var listContentMetadataUniqueId in sourceContentMetadata.Select(m => m.ListContentMetadataUniqueId).Distinct().ToList())
                 {
-                    // Single() needs exactly one source metadata entry with this id. Zero or
-                    // several entries throw InvalidOperationException, which the catch below turns
-                    // into the end of the whole export.
-                    var currentSourceViewModel = sourceViewmodel.FirstOrDefault(m => m.ListContentMetadataName == listContentMetadataUniqueId && m.ListUrl == sourceContentMetadata.Where(n => n.ListContentMetadataUniqueId == listContentMetadataUniqueId).Select(o => o.SourceListUrl).Single());
+                    // The list URL may match any source metadata entry with this id. With no
+                    // matching entry the source view model is null.
+                    var currentSourceViewModel = sourceViewmodel.FirstOrDefault(m => m.ListContentMetadataName == listContentMetadataUniqueId && sourceContentMetadata.Where(n => n.ListContentMetadataUniqueId == listContentMetadataUniqueId).Select(o => o.SourceListUrl).Contains(m.ListUrl));
                     // The same rule applies on the target side. An id with no target metadata
-                    // entry throws here, even when the source list was found.
-                    var currentTargetViewModel = targetViewmodel.FirstOrDefault(m => m.ListContentMetadataName == listContentMetadataUniqueId && m.ListUrl == targetContentMetadata.Where(n => n.ListContentMetadataUniqueId == listContentMetadataUniqueId).Select(o => o.TargetListUrl).Single());
+                    // entry gives a null target view model, even when the source list was found.
+                    var currentTargetViewModel = targetViewmodel.FirstOrDefault(m => m.ListContentMetadataName == listContentMetadataUniqueId && targetContentMetadata.Where(n => n.ListContentMetadataUniqueId == listContentMetadataUniqueId).Select(o => o.TargetListUrl).Contains(m.ListUrl));
 
                     if (currentSourceViewModel != null)
                     {
