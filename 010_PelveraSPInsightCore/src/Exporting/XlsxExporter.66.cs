@@ -121,13 +121,15 @@ namespace Pelvera.SPInsight.Core.Exporting
             // Distinct keeps the order of first appearance. Groups are written in the order that
             // sources were loaded, followed by target-only lists.
             ListUrl = sourceListContentMetadataComparisonResults.Select(m => m.ListUrl).Distinct().ToList();
+            bool summarySheetCreated = false;
+            bool detailsSheetCreated = false;
 
             foreach (var url in ListUrl)
             {
                 // Rows without a list URL are not written to the difference sheet.
                 if (url != null && url != "")
                 {
-                    listContentMetadata = sourceListContentMetadataComparisonResults.Where(m => m.ListUrl.Equals(url)).Select(m => m.ListContentMetadataName).Distinct().ToList();
+                    listContentMetadata = sourceListContentMetadataComparisonResults.Where(m => string.Equals(m.ListUrl, url)).Select(m => m.ListContentMetadataName).Distinct().ToList();
                     foreach (var metaName in listContentMetadata)
                     {
                         // Rows without a metadata name are skipped on both sheets.
@@ -137,10 +139,10 @@ namespace Pelvera.SPInsight.Core.Exporting
                             // The distinct IsSource values for a group are {true}, {false} or
                             // {true, false}. The test that follows treats a group holding only
                             // false as targets with no matching source.
-                            List<bool> IsSource = sourceListContentMetadataComparisonResults.Where(m => m.ListUrl.Equals(url) && m.ListContentMetadataName.Equals(metaName)).Select(m => m.IsSource).Distinct().ToList();
-                            List<string> difference = sourceListContentMetadataComparisonResults.ToList().Where(m => m.ListUrl.Equals(url) && m.ListContentMetadataName.Equals(metaName)).AsEnumerable().Select(m => m.Difference).ToList();
+                            List<bool> IsSource = sourceListContentMetadataComparisonResults.Where(m => string.Equals(m.ListUrl, url) && string.Equals(m.ListContentMetadataName, metaName)).Select(m => m.IsSource).Distinct().ToList();
+                            List<string> difference = sourceListContentMetadataComparisonResults.ToList().Where(m => string.Equals(m.ListUrl, url) && string.Equals(m.ListContentMetadataName, metaName)).AsEnumerable().Select(m => m.Difference).ToList();
 
-                            List<CompareListContentMetadataViewModel> compareResult = sourceListContentMetadataComparisonResults.ToList().Where(m => m.ListUrl.Equals(url) && m.ListContentMetadataName.Equals(metaName)).AsEnumerable().ToList();
+                            List<CompareListContentMetadataViewModel> compareResult = sourceListContentMetadataComparisonResults.ToList().Where(m => string.Equals(m.ListUrl, url) && string.Equals(m.ListContentMetadataName, metaName)).AsEnumerable().ToList();
                             List<CompareListContentMetadataExportModel> compareRows = compareResult.Select(m => new CompareListContentMetadataExportModel()
                             {
                                 Id = m.Id,
@@ -215,13 +217,14 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     Message.Add("Details");
                                 }
                                 #region Create_Metadata_Sheet
-                                // Only the first metadata name of the first list URL goes through
+                                // Only the first group written goes through
                                 // UpdateCompareDifferentSheet with the sheet id. Every later group
                                 // is passed to UpdateCompareSameSheet. The order of ListUrl and
                                 // listContentMetadata therefore decides which group is written
                                 // first.
-                                if (listContentMetadata[0] == metaName && url == ListUrl[0])
+                                if (!summarySheetCreated)
                                 {
+                                    summarySheetCreated = true;
                                     // The progress callback is passed only when an indicator
                                     // exists; otherwise null is passed explicitly as an
                                     // Action<string>.
@@ -249,17 +252,17 @@ namespace Pelvera.SPInsight.Core.Exporting
                 if (url != null)
                 {
 
-                    listContentMetadata = sourceListContentMetadataComparisonResults.Where(m => m.ListUrl.Equals(url)).Select(m => m.ListContentMetadataName).Distinct().ToList();
+                    listContentMetadata = sourceListContentMetadataComparisonResults.Where(m => string.Equals(m.ListUrl, url)).Select(m => m.ListContentMetadataName).Distinct().ToList();
                     foreach (var metaName in listContentMetadata)
                     {
                         if (metaName != "" && metaName != null)
                         {
-                            List<bool> IsSource = sourceListContentMetadataComparisonResults.Where(m => m.ListUrl.Equals(url) && m.ListContentMetadataName.Equals(metaName)).Select(m => m.IsSource).Distinct().ToList();
+                            List<bool> IsSource = sourceListContentMetadataComparisonResults.Where(m => string.Equals(m.ListUrl, url) && string.Equals(m.ListContentMetadataName, metaName)).Select(m => m.IsSource).Distinct().ToList();
 
                             // The ListContentMetadataUniqueId values of every row in the group,
                             // source and targets together, select the item metadata rows shown for
                             // that group.
-                            List<int> listContentMetadataUniqueId = sourceListContentMetadataComparisonResults.Where(m => m.ListUrl.Equals(url) && m.ListContentMetadataName.Equals(metaName)).Select(m => m.ListContentMetadataUniqueId).Distinct().ToList();
+                            List<int> listContentMetadataUniqueId = sourceListContentMetadataComparisonResults.Where(m => string.Equals(m.ListUrl, url) && string.Equals(m.ListContentMetadataName, metaName)).Select(m => m.ListContentMetadataUniqueId).Distinct().ToList();
 
                             List<ListContentMetaData> listContentMetadatacompareResult;
                             // This query is issued once per URL and metadata name pair, so the
@@ -285,11 +288,10 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                                 #region Create_MetadataDetails_Sheet
                                 // Follows the same first-group rule as the difference sheet, but
-                                // for the details sheet. Here listContentMetadata has been
-                                // recomputed for the current URL, so [0] is that URL's first
-                                // metadata name.
-                                if (listContentMetadata[0] == metaName && url == ListUrl[0])
+                                // for the details sheet.
+                                if (!detailsSheetCreated)
                                 {
+                                    detailsSheetCreated = true;
                                     // The detail rows are projected straight into the view model.
                                     // JobItemErrorId is always null, and ContentRoutingOption,
                                     // TargetStatus, ContentMigrationType and ListImageUrl are
