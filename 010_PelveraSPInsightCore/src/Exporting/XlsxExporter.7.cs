@@ -59,7 +59,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         hyperlink.Location = "Services!A1";
                         Hyperlinks.Append(hyperlink);
                         /// Appending the Hyperlink to Worksheet Part.
-                        worksheetpart.Worksheet.Append(Hyperlinks);
+                        AppendHomeHyperlinks(worksheetpart.Worksheet, Hyperlinks);
                         // The workbook is saved before Close so the appended Hyperlinks element is
                         // written to the package.
                         document.WorkbookPart.Workbook.Save();
@@ -71,6 +71,28 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                 }
                 #endregion
+            }
+        }
+        private static void AppendHomeHyperlinks(Worksheet worksheet, Hyperlinks hyperlinks)
+        {
+            Hyperlinks existing = worksheet.GetFirstChild<Hyperlinks>();
+            if (existing != null)
+            {
+                foreach (Hyperlink link in hyperlinks.Elements<Hyperlink>())
+                {
+                    existing.Append((Hyperlink)link.CloneNode(true));
+                }
+                return;
+            }
+            string[] following = { "printOptions", "pageMargins", "pageSetup", "headerFooter", "rowBreaks", "colBreaks", "customProperties", "cellWatches", "ignoredErrors", "smartTags", "drawing", "legacyDrawing", "legacyDrawingHF", "drawingHF", "picture", "oleObjects", "controls", "webPublishItems", "tableParts", "extLst" };
+            OpenXmlElement next = worksheet.ChildElements.FirstOrDefault(e => following.Contains(e.LocalName));
+            if (next != null)
+            {
+                worksheet.InsertBefore(hyperlinks, next);
+            }
+            else
+            {
+                worksheet.Append(hyperlinks);
             }
         }
         /// <summary>
@@ -98,7 +120,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         hyperlink.Location = "'Farm Solutions'!A1";
                         Hyperlinks.Append(hyperlink);
                         /// Appending the Hyperlink to Worksheet Part.
-                        worksheetpart.Worksheet.Append(Hyperlinks);
+                        AppendHomeHyperlinks(worksheetpart.Worksheet, Hyperlinks);
                         document.WorkbookPart.Workbook.Save();
                         document.Close();
                     }
@@ -171,8 +193,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                             }
                         }
                         // All links for this call are gathered in one Hyperlinks element and
-                        // appended once.
-                        worksheetpart.Worksheet.Append(Hyperlinks);
+                        // added to the sheet once.
+                        AppendHomeHyperlinks(worksheetpart.Worksheet, Hyperlinks);
                         document.WorkbookPart.Workbook.Save();
                         document.Close();
                     }
@@ -207,7 +229,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         hyperlink.Location = "'Content Databases'!A1";
                         Hyperlinks.Append(hyperlink);
                         /// Appending the Hyperlink to Worksheet Part.
-                        worksheetpart.Worksheet.Append(Hyperlinks);
+                        AppendHomeHyperlinks(worksheetpart.Worksheet, Hyperlinks);
                         document.WorkbookPart.Workbook.Save();
                         document.Close();
                     }
@@ -242,7 +264,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         hyperlink.Location = "'Web Application Features'!A1";
                         Hyperlinks.Append(hyperlink);
                         /// Appending the Hyperlink to Worksheet Part.
-                        worksheetpart.Worksheet.Append(Hyperlinks);
+                        AppendHomeHyperlinks(worksheetpart.Worksheet, Hyperlinks);
                         document.WorkbookPart.Workbook.Save();
                         document.Close();
                     }
@@ -305,7 +327,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 i = i + 1;
                             }
                         }
-                        worksheetpart.Worksheet.Append(Hyperlinks);
+                        AppendHomeHyperlinks(worksheetpart.Worksheet, Hyperlinks);
                         document.WorkbookPart.Workbook.Save();
                         document.Close();
                     }
@@ -340,7 +362,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         hyperlink.Location = "'Site Templates'!A1";
                         Hyperlinks.Append(hyperlink);
                         /// Appending the Hyperlink to Worksheet Part.
-                        worksheetpart.Worksheet.Append(Hyperlinks);
+                        AppendHomeHyperlinks(worksheetpart.Worksheet, Hyperlinks);
                         document.WorkbookPart.Workbook.Save();
                         document.Close();
                     }
@@ -375,7 +397,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         hyperlink.Location = "'Site Features'!A1";
                         Hyperlinks.Append(hyperlink);
                         /// Appending the Hyperlink to Worksheet Part.
-                        worksheetpart.Worksheet.Append(Hyperlinks);
+                        AppendHomeHyperlinks(worksheetpart.Worksheet, Hyperlinks);
                         document.WorkbookPart.Workbook.Save();
                         document.Close();
                     }
@@ -410,7 +432,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         hyperlink.Location = "'Site Columns'!A1";
                         Hyperlinks.Append(hyperlink);
                         /// Appending the Hyperlink to Worksheet Part.
-                        worksheetpart.Worksheet.Append(Hyperlinks);
+                        AppendHomeHyperlinks(worksheetpart.Worksheet, Hyperlinks);
                         document.WorkbookPart.Workbook.Save();
                         document.Close();
                     }
@@ -445,7 +467,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         hyperlink.Location = "'Site Content Types'!A1";
                         Hyperlinks.Append(hyperlink);
                         /// Appending the Hyperlink to Worksheet Part.
-                        worksheetpart.Worksheet.Append(Hyperlinks);
+                        AppendHomeHyperlinks(worksheetpart.Worksheet, Hyperlinks);
                         document.WorkbookPart.Workbook.Save();
                         document.Close();
                     }
@@ -479,7 +501,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         hyperlink.Location = "Groups!A1";
                         Hyperlinks.Append(hyperlink);
                         /// Appending the Hyperlink to Worksheet Part.
-                        worksheetpart.Worksheet.Append(Hyperlinks);
+                        AppendHomeHyperlinks(worksheetpart.Worksheet, Hyperlinks);
                         document.WorkbookPart.Workbook.Save();
                         document.Close();
                     }
@@ -514,7 +536,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         hyperlink.Location = "'Web Parts'!A1";
                         Hyperlinks.Append(hyperlink);
                         /// Appending the Hyperlink to Worksheet Part.
-                        worksheetpart.Worksheet.Append(Hyperlinks);
+                        AppendHomeHyperlinks(worksheetpart.Worksheet, Hyperlinks);
                         document.WorkbookPart.Workbook.Save();
                         document.Close();
                     }
@@ -581,7 +603,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 i = i + 1;
                             }
                         }
-                        worksheetpart.Worksheet.Append(Hyperlinks);
+                        AppendHomeHyperlinks(worksheetpart.Worksheet, Hyperlinks);
                         document.WorkbookPart.Workbook.Save();
                         document.Close();
                     }
@@ -646,7 +668,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 i = i + 1;
                             }
                         }
-                        worksheetpart.Worksheet.Append(Hyperlinks);
+                        AppendHomeHyperlinks(worksheetpart.Worksheet, Hyperlinks);
                         document.WorkbookPart.Workbook.Save();
                         document.Close();
                     }
@@ -718,9 +740,9 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 i = i + 1;
                             }
                         }
-                        // The gathered links are appended as a single Hyperlinks element and then
+                        // The gathered links are added to the sheet's Hyperlinks element and then
                         // saved.
-                        worksheetpart.Worksheet.Append(Hyperlinks);
+                        AppendHomeHyperlinks(worksheetpart.Worksheet, Hyperlinks);
                         document.WorkbookPart.Workbook.Save();
                         document.Close();
                     }
