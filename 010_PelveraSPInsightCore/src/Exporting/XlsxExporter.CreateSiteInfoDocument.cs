@@ -32,18 +32,18 @@ namespace Pelvera.SPInsight.Core.Exporting
                         // fresh statistics dictionary for each export.
                         ayo.statisticsdictionary.Add("Statistics", 0);
                         ayo.statisticsdictionary.Add(ayo.sptreeNodedictionary.Where(s => s.Key == SPTreeNodeType.SiteCollection).FirstOrDefault().Value, linqQuery.Count());
-                        // Progress callbacks are passed only when an indicator exists, yet the
-                        // lines after this call the indicator without a null check.
+                        // Progress callbacks are passed only when an indicator exists, and the
+                        // lines after this likewise skip the indicator when it is absent.
                         ayo.CreateExcelDocument<FeatureViewModel>("Summary", null, statisticsdictionary, summarydictionary, ayo.indicator != null ? ayu : (Action<String>)null, cts);
-                        ayo.indicator.Action("Summary Page Added");
-                        ayo.indicator.OverallProgressValue(10);
+                        ayo.indicator?.Action("Summary Page Added");
+                        ayo.indicator?.OverallProgressValue(10);
 
                         // Detail rows go to a separate sheet; progress jumps from 10 straight to
                         // 100 once it finishes.
                         ayo.UpdateExcelDifferentSheet("Web Application Features", linqQuery, 2, cts, ayo.indicator != null ? ayv : (Action<String>)null);
-                        ayo.indicator.OverallProgressValue(100);
-                        ayo.indicator.Action("Web Application Features Added");
-                        ayo.indicator.Action("Export Completed");
+                        ayo.indicator?.OverallProgressValue(100);
+                        ayo.indicator?.Action("Web Application Features Added");
+                        ayo.indicator?.Action("Export Completed");
                     }
                     else
                     {
@@ -56,8 +56,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                         DataTable webApplicationFeaturesTable = ayo.GenerateTransposedTable<FeatureViewModel>(linqQuery.ToList(), null);
                         DataTableReader dataTableReader = webApplicationFeaturesTable.CreateDataReader();
                         await ayo.CreateSummaryPage("Web Application Features", dataTableReader, null, summarydictionary, cts, ayo.indicator != null ? ayx : (Action<String>)null);
-                        ayo.indicator.Action("Web Application Features Added");
-                        ayo.indicator.OverallProgressValue(100);
+                        ayo.indicator?.Action("Web Application Features Added");
+                        ayo.indicator?.OverallProgressValue(100);
                     }
                 }
             }
