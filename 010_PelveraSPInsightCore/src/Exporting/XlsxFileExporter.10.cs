@@ -170,12 +170,12 @@ namespace Pelvera.SPInsight.Core.Exporting
                             oxw.WriteStartElement(new Row { RowIndex = rowIndex });
                             for (int fieldIndex = 0; fieldIndex <= dataReader.FieldCount - 1; fieldIndex++)
                             {
-                                // Numeric columns are detected by a case-sensitive substring match
+                                // Numeric columns are detected by a case-insensitive substring match
                                 // on the reader's data type name.
-                                string colName = dataReader.GetDataTypeName(fieldIndex);
+                                string colName = dataReader.GetDataTypeName(fieldIndex).ToLowerInvariant();
                                 // Headers use style index 1 from CreateStylesheet. Data cells use
                                 // style index 0.
-                                WriteCell(cocolindices[fieldIndex], dataReader.GetName(fieldIndex), ref oxw, 1);
+                                WriteCell(cocolindices[fieldIndex] + rowIndex.ToString(), dataReader.GetName(fieldIndex), ref oxw, 1);
                                 coIsNumeric[fieldIndex] = colName.Contains("decimal") ||
                                     colName.Contains("int") || colName.Contains("double");
                             }
@@ -207,16 +207,15 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     // formatting, so "12.50" is stored as "12.5".
                                     if (double.TryParse(cellValue, out tmpdouble) || long.TryParse(cellValue, out templong))
                                     {
-                                        cellValue = tmpdouble.ToString();
+                                        cellValue = tmpdouble.ToString(System.Globalization.CultureInfo.InvariantCulture);
                                         WriteNumericCell(cocolindices[i] + rowIndex.ToString(), cellValue, ref oxw, 0); // right aligment
                                     }
-
-                                    if (DateTime.TryParse(cellValue, out tmpdatetime))
+                                    else if (DateTime.TryParse(cellValue, out tmpdatetime))
                                     {
                                         cellValue = tmpdatetime.ToString();
                                         WriteDateTimeCell(cocolindices[i] + rowIndex.ToString(), cellValue, ref oxw, 0);
                                     }
-                                    if (bool.TryParse(cellValue, out tmpbool))
+                                    else if (bool.TryParse(cellValue, out tmpbool))
                                     {
                                         cellValue = tmpbool.ToString();
                                         WriteBoolCell(cocolindices[i] + rowIndex.ToString(), cellValue, ref oxw, 0);
@@ -243,6 +242,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 }
                 catch (Exception)
                 {
+                    throw;
                 }
             }
         }
