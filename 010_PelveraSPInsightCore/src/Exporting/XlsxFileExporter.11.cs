@@ -10,6 +10,7 @@ namespace Pelvera.SPInsight.Core.Exporting
     using Pelvera.SPInsight.Core.Models;
     using Pelvera.SPInsight.Core.Models.DataModels;
     using System.Data;
+    using System.Globalization;
     using System.Threading;
     using System.Threading.Tasks;
     using System.Security.Cryptography;
@@ -84,7 +85,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     Cell headercell = new Cell()
                     {
 
-                        CellValue = new CellValue(cellValue),
+                        InlineString = new InlineString(new Text(cellValue)),
                         CellReference = "C1",
                         DataType = CellValues.InlineString,
                         StyleIndex = 5
@@ -104,7 +105,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         {
                             DataType = CellValues.InlineString,
                             CellReference = colAlpha[0] + writeRow,
-                            CellValue = new CellValue(cellValue),
+                            InlineString = new InlineString(new Text(cellValue)),
                             StyleIndex = 1
                         };
                         row.AppendChild(cell);
@@ -121,7 +122,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 // example, "42" is written as the number 42.
                                 if ((double.TryParse(cellValue, out dbl) == true) || (long.TryParse(cellValue, out lng) == true))
                                 {
-                                    cellValue = dbl.ToString();
+                                    cellValue = dbl.ToString(CultureInfo.InvariantCulture);
                                     Cell c = new Cell()
                                     {
                                         DataType = CellValues.Number,
@@ -136,7 +137,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     {
                                         DataType = CellValues.InlineString,
                                         CellReference = colAlpha[iCol] + writeRow,
-                                        CellValue = new CellValue(cellValue)
+                                        InlineString = new InlineString(new Text(cellValue))
                                     };
                                     row.AppendChild(c);
                                 }
@@ -148,7 +149,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 if (writeRow != 4) { 
                                 if ((double.TryParse(cellValue, out dbl) == true) || (long.TryParse(cellValue, out lng) == true))
                                 {
-                                    cellValue = dbl.ToString();
+                                    cellValue = dbl.ToString(CultureInfo.InvariantCulture);
                                     Cell c = new Cell()
                                     {
                                         DataType = CellValues.Number,
@@ -164,7 +165,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     {
                                         DataType = CellValues.InlineString,
                                         CellReference = colAlpha[iCol] + writeRow,
-                                        CellValue = new CellValue(cellValue),
+                                        InlineString = new InlineString(new Text(cellValue)),
                                         StyleIndex = 4
                                     };
                                     row.AppendChild(c);
@@ -175,7 +176,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 {
                                     if ((double.TryParse(cellValue, out dbl) == true) || (long.TryParse(cellValue, out lng) == true))
                                     {
-                                        cellValue = dbl.ToString();
+                                        cellValue = dbl.ToString(CultureInfo.InvariantCulture);
                                         Cell c = new Cell()
                                         {
                                             DataType = CellValues.Number,
@@ -191,7 +192,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                         {
                                             DataType = CellValues.InlineString,
                                             CellReference = colAlpha[iCol] + writeRow,
-                                            CellValue = new CellValue(cellValue),
+                                            InlineString = new InlineString(new Text(cellValue)),
                                             StyleIndex = 6
                                         };
                                         row.AppendChild(c);
@@ -221,7 +222,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 }
                 catch (Exception)
                 {
-
+                    throw;
                 }
                 finally
                 {
