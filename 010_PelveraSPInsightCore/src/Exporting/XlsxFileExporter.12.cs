@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using System.Globalization;
 using DocumentFormat.OpenXml.Packaging;
 using DocumentFormat.OpenXml.Spreadsheet;
 using System.Data;
@@ -15,7 +16,7 @@ namespace Pelvera.SPInsight.Core.Exporting
     {
         /// <summary>
         /// Writes the workbook to excelFileName. Scope 0 writes the reader's rows and then a
-        /// statistics table starting at row 20; any other scope writes only the statistics table
+        /// statistics table starting at row 20 or below the data; any other scope writes only the statistics table
         /// starting at row 3. Scope values outside 0, 1 and 2 produce an empty statistics table.
         /// </summary>
         public async Task CreateExcelDocumentAsync(SqlDataReader dataReader, int scope, string jobId)
@@ -114,10 +115,9 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     // taken only through the double parse.
                                     if (double.TryParse(cellText, out pdblDouble) || long.TryParse(cellText, out number))
                                     {
-                                        // double.ToString uses the current culture, so the decimal
-                                        // separator can differ from the '.' that a Number cell
-                                        // expects in the file.
-                                        cellText = pdblDouble.ToString();
+                                        // The invariant culture gives the '.' decimal separator
+                                        // that a Number cell expects in the file.
+                                        cellText = pdblDouble.ToString(CultureInfo.InvariantCulture);
                                         Cell col = new Cell()
                                         { CellValue = new CellValue(cellText), CellReference = FilterOutGivenData(i) + countRows, DataType = CellValues.Number };
                                         row.AppendChild<Cell>(col);
@@ -131,7 +131,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 }
                                 else if (double.TryParse(cellText, out pdblDouble) || long.TryParse(cellText, out number))
                                 {
-                                    cellText = pdblDouble.ToString();
+                                    cellText = pdblDouble.ToString(CultureInfo.InvariantCulture);
                                     Cell col = new Cell()
                                     { CellValue = new CellValue(cellText), CellReference = FilterOutGivenData(i) + countRows, DataType = CellValues.Number, StyleIndex = 2 };
                                     row.AppendChild<Cell>(col);
@@ -148,10 +148,9 @@ namespace Pelvera.SPInsight.Core.Exporting
                         }
                     }
 
-                    // Moves the statistics table to row 20 whatever number of rows was written.
-                    // Once the header and 16 or more data rows reach row 20, the table reuses row
-                    // indexes already in the sheet.
-                    countRows = 20;
+                    // Moves the statistics table to row 20, or to the first free row when the
+                    // data rows already reach row 20.
+                    countRows = Math.Max(countRows, 20);
                 }
                 else
                 {
@@ -469,6 +468,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             catch (Exception)
             {
                 spreadsheet.Close();
+                throw;
             }
             finally
             {
