@@ -29,8 +29,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             using (var spreadSheetDocument = SpreadsheetDocument.Create(this.excelFileName, SpreadsheetDocumentType.Workbook))
             {
                 // Any exception from here on is caught below. The document is closed and the
-                // exception is not rethrown, so the caller gets no error, only the progress
-                // messages sent so far.
+                // exception is rethrown to the caller.
                 try
                 {
                     progress("Created Excel Document....Done\n");
@@ -1171,7 +1170,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                         excelWorkSheetdata.AppendChild(row1Data);
                         // Index 3 is the column that receives the hierarchy labels, the same
-                        // column as the D15 heading.
+                        // column as the D15 heading, unless the reader's own columns reach it.
                         int tilesCount = 3;
                         tableNameFromTree = "";
                         // Each label is paired with one of the first data rows. The trailing ""
@@ -1235,7 +1234,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     cellData = dataReader.GetValue(i).ToString();
                                     number = 0.0;
                                     // Column "B" is handled apart so that each labelled row gets
-                                    // its hierarchy label straight after its B cell. The tile flag
+                                    // its hierarchy label after its last cell. The tile flag
                                     // carries that fact to the check further down.
                                     if (this.GetColumnName(i) == "B")
                                     {
@@ -1305,7 +1304,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     // of tiles, and only when the row has a column "B". i1
                                     // advances once per labelled row, so it stays within the six
                                     // entries.
-                                    if (counter <= 21 && tile)
+                                    if (counter <= 21 && tile && i == fieldCount - 1)
                                     {
                                         tableNameFromTree = tiles[i1].ToString();
                                         Cell cell1 = new Cell()
@@ -1313,7 +1312,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                             CellValue = new CellValue(tableNameFromTree),
 
 
-                                            CellReference = this.GetColumnName(tilesCount) + counter,
+                                            CellReference = this.GetColumnName(Math.Max(tilesCount, fieldCount)) + counter,
                                             DataType = CellValues.String,
                                             StyleIndex = 9
                                         };
@@ -1334,8 +1333,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                             }
                         }
 
-                        //Scope starting at 32nd row
-                        counter = 32;
+                        //Scope starting at 32nd row, or after the table when it runs past that
+                        counter = Math.Max(32, counter + 1);
                     }
 
                     //Creating table count in Summary Page
@@ -1545,8 +1544,9 @@ namespace Pelvera.SPInsight.Core.Exporting
                 }
                 catch (Exception)
                 {
-                    // The exception is swallowed once the document is closed.
+                    // The exception is rethrown once the document is closed.
                     spreadSheetDocument.Close();
+                    throw;
                 }
             }
         }
