@@ -62,7 +62,7 @@ namespace Pelvera.SPInsight.Core.Compare.ViewModels
             // Hashes a subset of the compared fields, so equal rows always hash alike; a null
             // column name contributes 0.
             int hashProductCode = product.ListColumnName == null ? 0 : product.ListColumnName.GetHashCode();
-            int hashParentWebUrl = product.ParentWebUrl.GetHashCode();
+            int hashParentWebUrl = product.ParentWebUrl == null ? 0 : product.ParentWebUrl.GetHashCode();
             int hashProductLoadDate = product.ListColumnUniqueId.GetHashCode();
 
             // XOR combination: 9 ^ 9 ^ 0 gives 0, showing that collisions are possible and
