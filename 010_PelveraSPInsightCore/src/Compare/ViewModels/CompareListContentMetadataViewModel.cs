@@ -64,7 +64,7 @@ namespace Pelvera.SPInsight.Core.Compare.ViewModels
             // Only fields also checked in Equals feed the hash, so equal rows share a hash. A null
             // metadata name contributes 0.
             int hashProductCode = product.ListContentMetadataName == null ? 0 : product.ListContentMetadataName.GetHashCode();
-            int hashParentWebUrl = product.ParentWebUrl.GetHashCode();
+            int hashParentWebUrl = product.ParentWebUrl == null ? 0 : product.ParentWebUrl.GetHashCode();
             int hashProductLoadDate = product.ListContentMetadataUniqueId.GetHashCode();
 
             // XOR of name, parent web and unique id hashes; 5 ^ 1 ^ 4 gives 0, so equal hashes do
