@@ -40,8 +40,8 @@ namespace Pelvera.SPInsight.Core.Compare.ViewModels
             // A null Title adds 0 instead of throwing.
             int hashProductName = product.Title == null ? 0 : product.Title.GetHashCode();
 
-            // ParentWebUrl has no null guard, so every row hashed here must carry one.
-            int hashProductCode = product.ParentWebUrl.GetHashCode();
+            // A null ParentWebUrl adds 0 instead of throwing.
+            int hashProductCode = product.ParentWebUrl == null ? 0 : product.ParentWebUrl.GetHashCode();
 
             // XOR ignores order, so swapping the two hashes gives the same result. For example, 5
             // ^ 3 = 6 and 3 ^ 5 = 6.
