@@ -117,8 +117,8 @@ namespace Pelvera.SPInsight.Core.Compare.ViewModels
             // A null ListViewUrl adds 0 instead of throwing.
             int hashProductName = product.ListViewUrl == null ? 0 : product.ListViewUrl.GetHashCode();
 
-            // ParentWebUrl has no null guard and must be set before hashing.
-            int hashProductCode = product.ParentWebUrl.GetHashCode();
+            // A null ParentWebUrl adds 0 instead of throwing.
+            int hashProductCode = product.ParentWebUrl == null ? 0 : product.ParentWebUrl.GetHashCode();
 
             int hashProductCode1 = product.ListViewUniqueId.GetHashCode();
 
