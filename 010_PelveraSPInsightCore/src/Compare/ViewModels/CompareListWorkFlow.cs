@@ -113,8 +113,8 @@ namespace Pelvera.SPInsight.Core.Compare.ViewModels
             // A null association name adds 0.
             int hashProductName = product.WorkflowAssociationName == null ? 0 : product.WorkflowAssociationName.GetHashCode();
 
-            // ParentWebUrl is hashed without a null check, so it must be set.
-            int hashProductCode = product.ParentWebUrl.GetHashCode();
+            // A null ParentWebUrl adds 0.
+            int hashProductCode = product.ParentWebUrl == null ? 0 : product.ParentWebUrl.GetHashCode();
 
             int hashProductCode1 = product.WorkflowAssociationUniqueId.GetHashCode();
 
