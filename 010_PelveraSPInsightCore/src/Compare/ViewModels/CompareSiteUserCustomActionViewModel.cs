@@ -113,8 +113,8 @@ namespace Pelvera.SPInsight.Core.Compare.ViewModels
             // A null UserCustomActionName adds 0.
             int hashProductName = product.UserCustomActionName == null ? 0 : product.UserCustomActionName.GetHashCode();
 
-            // ParentWebUrl has no null guard, so every hashed row needs one.
-            int hashProductCode = product.ParentWebUrl.GetHashCode();
+            // A null ParentWebUrl adds 0.
+            int hashProductCode = product.ParentWebUrl == null ? 0 : product.ParentWebUrl.GetHashCode();
 
             int hashProductCode1 = product.UserCustomActionUniqueId.GetHashCode();
 
