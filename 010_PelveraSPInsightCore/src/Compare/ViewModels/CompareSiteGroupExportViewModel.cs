@@ -15,7 +15,7 @@ namespace Pelvera.SPInsight.Core.Compare.ViewModels
         /// <summary>
         /// Gets or sets Site GroupName
         /// </summary>
-        [DisplayName("Site Column")]
+        [DisplayName("Site Group")]
         public string SiteGroupName { get; set; }
 
 
