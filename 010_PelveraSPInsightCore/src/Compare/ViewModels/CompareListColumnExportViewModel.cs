@@ -17,7 +17,7 @@ namespace Pelvera.SPInsight.Core.Compare.ViewModels
         /// <summary>
         /// List column name.
         /// </summary>
-        [DisplayName("Content Type")]
+        [DisplayName("List Column Name")]
         public string ColumnName { get; set; }
         #endregion Properties
         #region Constructors
