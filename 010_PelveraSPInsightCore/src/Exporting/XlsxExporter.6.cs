@@ -436,7 +436,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 j++;
                             }
                         }
-                        worksheetPart.Worksheet.Append(objWSHyperlinks);
+                        AppendHomeHyperlinks(worksheetPart.Worksheet, objWSHyperlinks);
                         workbook.WorkbookPart.Workbook.Save();
                         workbook.Close();
                     }
@@ -467,7 +467,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         objHyperlink.Reference = "B" + "11";
                         objHyperlink.Location = "'Feature Definitions'" + "!A1";
                         objWSHyperlinks.Append(objHyperlink);
-                        worksheetPart.Worksheet.Append(objWSHyperlinks);
+                        AppendHomeHyperlinks(worksheetPart.Worksheet, objWSHyperlinks);
                         workbook.WorkbookPart.Workbook.Save();
                         workbook.Close();
                     }
@@ -498,7 +498,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         objHyperlink.Reference = "B" + "11";
                         objHyperlink.Location = "Servers" + "!A1";
                         objWSHyperlinks.Append(objHyperlink);
-                        worksheetPart.Worksheet.Append(objWSHyperlinks);
+                        AppendHomeHyperlinks(worksheetPart.Worksheet, objWSHyperlinks);
                         workbook.WorkbookPart.Workbook.Save();
                         workbook.Close();
                     }
