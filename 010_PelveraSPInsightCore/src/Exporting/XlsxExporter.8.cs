@@ -43,7 +43,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                             Location = "'List Content Types'!A1"
                         });
 
-                        worksheetPart.Worksheet.Append(hyperlinks);
+                        AppendHomeHyperlinks(worksheetPart.Worksheet, hyperlinks);
 
                         // Save the worksheet           
                         document.WorkbookPart.Workbook.Save();
@@ -76,7 +76,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                             Location = "'List Columns'!A1"
                         });
 
-                        worksheetPart.Worksheet.Append(hyperlinks);
+                        AppendHomeHyperlinks(worksheetPart.Worksheet, hyperlinks);
 
                         // Save the worksheet           
                         document.WorkbookPart.Workbook.Save();
@@ -109,7 +109,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                             Location = "'List Views'!A1"
                         });
 
-                        worksheetPart.Worksheet.Append(hyperlinks);
+                        AppendHomeHyperlinks(worksheetPart.Worksheet, hyperlinks);
 
                         // Save the worksheet           
                         document.WorkbookPart.Workbook.Save();
@@ -142,7 +142,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                             Location = "'List Workflow Association'!A1"
                         });
 
-                        worksheetPart.Worksheet.Append(hyperlinks);
+                        AppendHomeHyperlinks(worksheetPart.Worksheet, hyperlinks);
 
                         // Save the worksheet           
                         document.WorkbookPart.Workbook.Save();
@@ -175,7 +175,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                             Location = "'List User Customer Action'!A1"
                         });
 
-                        worksheetPart.Worksheet.Append(hyperlinks);
+                        AppendHomeHyperlinks(worksheetPart.Worksheet, hyperlinks);
 
                         // Save the worksheet           
                         document.WorkbookPart.Workbook.Save();
@@ -208,7 +208,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                             Location = "'List Forms'!A1"
                         });
 
-                        worksheetPart.Worksheet.Append(hyperlinks);
+                        AppendHomeHyperlinks(worksheetPart.Worksheet, hyperlinks);
 
                         // Save the worksheet           
                         document.WorkbookPart.Workbook.Save();
@@ -242,7 +242,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                             Location = "'List Event Recievers'!A1"
                         });
 
-                        worksheetPart.Worksheet.Append(hyperlinks);
+                        AppendHomeHyperlinks(worksheetPart.Worksheet, hyperlinks);
 
                         // Save the worksheet           
                         document.WorkbookPart.Workbook.Save();
