@@ -191,9 +191,9 @@ namespace Pelvera.SPInsight.Core.Exporting
 
         /// <summary>
         /// Makes one column per property of T, named by DisplayName (the DisplayNameAttribute text,
-        /// otherwise the property name) and typed by the property's type. DataColumn rejects a
-        /// Nullable&lt;&gt; property type, and a null list throws in the loop. In either case the
-        /// catch logs it and returns what was built so far.
+        /// otherwise the property name) and typed by the property's type, or its underlying type
+        /// when that type is nullable. A null list throws in the loop; the catch logs it and
+        /// returns what was built so far.
         /// </summary>
         public DataTable ConvertToDataTable<T>(List<T> data)
         {
@@ -205,7 +205,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 for (int i = 0; i < properties.Count; i++)
                 {
                     PropertyDescriptor property = properties[i];
-                    dataTable.Columns.Add(property.DisplayName, property.PropertyType);
+                    dataTable.Columns.Add(property.DisplayName, Nullable.GetUnderlyingType(property.PropertyType) ?? property.PropertyType);
                 }
 
                 // One array is reused for every item because Rows.Add copies the values into the
