@@ -526,7 +526,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                             // text.
                             if (double.TryParse(cellValue, out number) || long.TryParse(cellValue, out longint))
                             {
-                                cellValue = number.ToString();
+                                cellValue = number.ToString(System.Globalization.CultureInfo.InvariantCulture);
                                 InsertNumberCell(columnLetters[i] + rowCount.ToString(), cellValue, ref writer, 0);
                             }
                             else
@@ -723,7 +723,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     // Anything else is written as text.
                                     if (double.TryParse(cellValue, out double number2))
                                     {
-                                        cellValue = number2.ToString();
+                                        cellValue = number2.ToString(System.Globalization.CultureInfo.InvariantCulture);
                                         InsertNumberCell(GetExcelAlphaString(1) + rowCount.ToString(), cellValue, ref writer, 0);
                                     }
                                     else
@@ -766,7 +766,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     number = 0;
                                     if (double.TryParse(cellValue, out number) || long.TryParse(cellValue, out longint))
                                     {
-                                        cellValue = number.ToString();
+                                        cellValue = number.ToString(System.Globalization.CultureInfo.InvariantCulture);
                                         InsertNumberCell(columnLetters[i] + rowCount.ToString(), cellValue, ref writer, 0);
                                     }
                                     else
@@ -812,10 +812,10 @@ namespace Pelvera.SPInsight.Core.Exporting
                             }
                         }
                     }
-                    // The filter spans from the header row to row 20. If the reader had no rows,
-                    // the column letters array is empty and First() throws. That exception is
-                    // swallowed by the catch below, leaving the document unsaved.
-                    filter = new AutoFilter() { Reference = columnLetters.First().ToString() + startrowCount + ":" + columnLetters.Last().ToString() + "20" };
+                    // The filter spans from the header row to the last row written. If the reader
+                    // had no rows, the column letters array is empty and First() throws. That
+                    // exception is swallowed by the catch below, leaving the document unsaved.
+                    filter = new AutoFilter() { Reference = columnLetters.First().ToString() + startrowCount + ":" + columnLetters.Last().ToString() + Math.Max(startrowCount, rowCount - 1) };
                     #endregion
 
                     writer.WriteEndElement();
