@@ -1241,7 +1241,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                         tile = true;
                                         if (double.TryParse(cellData, out number) || Int64.TryParse(cellData, out numbers))
                                         {
-                                            cellData = number.ToString();
+                                            cellData = number.ToString(System.Globalization.CultureInfo.InvariantCulture);
                                             Cell cell = new Cell()
                                             {
                                                 CellValue = new CellValue(cellData),
@@ -1271,7 +1271,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     }
                                     else if (double.TryParse(cellData, out number) || Int64.TryParse(cellData, out numbers))
                                     {
-                                        cellData = number.ToString();
+                                        cellData = number.ToString(System.Globalization.CultureInfo.InvariantCulture);
                                         Cell cell = new Cell()
                                         {
                                             CellValue = new CellValue(cellData),
