@@ -101,7 +101,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                         // normalised through double.ToString. Text that parses as
                                         // a long but not as a double is written from numbers,
                                         // which is still 0.
-                                        temp = numbers.ToString();
+                                        temp = numbers.ToString(System.Globalization.CultureInfo.InvariantCulture);
                                         InsertCellInWorksheet((re[j] + counter1.ToString()), temp, ref oxw1, 0);
                                     }
                                     else
@@ -219,7 +219,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 // "3" or "1E3".
                                 if ((double.TryParse(temp, out numbers)) || (long.TryParse(temp, out lngNumbers)))
                                 {
-                                    temp = numbers.ToString();
+                                    temp = numbers.ToString(System.Globalization.CultureInfo.InvariantCulture);
                                     InsertCellInWorksheet((re[j] + counter1.ToString()), temp, ref oxw1, 0);
                                 }
                                 else
@@ -361,7 +361,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 // WriteCell as text.
                                 if ((double.TryParse(tempData, out numbers)) || (long.TryParse(tempData, out lngNumbers)))
                                 {
-                                    tempData = numbers.ToString();
+                                    tempData = numbers.ToString(System.Globalization.CultureInfo.InvariantCulture);
                                     InsertCellInWorksheet((re[j] + counter1.ToString()), tempData, ref oxw1, 0);
                                 }
                                 else
