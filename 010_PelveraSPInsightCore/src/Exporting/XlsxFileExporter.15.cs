@@ -322,7 +322,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         }
                         Worksheet worksheet = worksheetPart.Worksheet;
                         // The filter starts at the header row num and runs from the first to the
-                        // last query column. Its end row is fixed at 20.
+                        // last query column. Its end row is set once the rows are written.
                         AutoFilter item = new AutoFilter
                         {
                             Reference = array.First<string>().ToString() + num + ":" + array.Last<string>().ToString() + "20"
@@ -360,10 +360,6 @@ namespace Pelvera.SPInsight.Core.Exporting
                         {
                             hyperlinks
                         });
-                        Row titleRow = new Row
-                        {
-                            RowIndex = 1u
-                        };
                         text = worksheetName;
                         Cell cell2 = new Cell();
                         cell2.CellValue = new CellValue(text);
@@ -371,8 +367,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                         cell2.DataType = CellValues.String;
                         cell2.StyleIndex = 5u;
                         Cell titleCell = cell2;
-                        titleRow.AppendChild<Cell>(titleCell);
-                        sheetData.AppendChild<Row>(titleRow);
+                        // The title goes before the back link in the same row 1.
+                        backLinkRow.PrependChild<Cell>(titleCell);
                         // The summary values are put into the dictionary in label order. The loop
                         // below writes them out in the order they were added.
                         for (int j = 0; j < list.Count; j++)
@@ -502,7 +498,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                             // The number is written from the value that was parsed
                                             // rather than the raw text. For example, "0042" is
                                             // stored as 42.
-                                            text = num3.ToString();
+                                            text = num3.ToString(System.Globalization.CultureInfo.InvariantCulture);
                                             Cell numberCell = new Cell();
                                             numberCell.CellValue = new CellValue(text);
                                             numberCell.CellReference = array[num6] + num2;
@@ -513,7 +509,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     }
                                     else if (double.TryParse(text, out num3) || long.TryParse(text, out num4))
                                     {
-                                        text = num3.ToString();
+                                        text = num3.ToString(System.Globalization.CultureInfo.InvariantCulture);
                                         Cell numberCell = new Cell();
                                         numberCell.CellValue = new CellValue(text);
                                         numberCell.CellReference = array[num6] + num2;
@@ -541,6 +537,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 progress("Adding  Data from sqlserver to sheet...Done\n");
                             }
                         }
+                        item.Reference = array.First<string>().ToString() + num + ":" + array.Last<string>().ToString() + Math.Max(num, num2 - 1);
                         // This message is sent after the last row has been read and before the
                         // workbook is saved.
                         if (progress != null)
