@@ -1,7 +1,9 @@
 using System;
 using System.Data;
+using System.Globalization;
 using System.IO;
 using System.Linq;
+using System.Threading;
 using DocumentFormat.OpenXml.Packaging;
 using DocumentFormat.OpenXml.Spreadsheet;
 using Pelvera.SPInsight.Core.Exporting;
@@ -40,6 +42,39 @@ namespace SPInsight.Tests.Part010
             }
             finally
             {
+                File.Delete(file);
+            }
+        }
+
+        private class Library
+        {
+            public string Title { get; set; }
+            public string SizeMB { get; set; }
+        }
+
+        [Fact]
+        public void ADetailSheetFiltersEveryRowAndWritesNumbersInvariant()
+        {
+            string file = Path.Combine(Path.GetTempPath(), "detail010_" + Guid.NewGuid().ToString("N") + ".xlsx");
+            CultureInfo culture = Thread.CurrentThread.CurrentCulture;
+            try
+            {
+                Thread.CurrentThread.CurrentCulture = new CultureInfo("de-DE");
+                XlsxExporter exporter = new XlsxExporter { excelFileName = file };
+                exporter.CreateExcelDocument<Library>("Summary", null);
+                exporter.UpdateExcelDifferentSheet("Libraries", Enumerable.Range(1, 20).Select(i => new Library { Title = "Library " + i, SizeMB = (i + 0.5).ToString() }), 2, CancellationToken.None, null);
+
+                using (SpreadsheetDocument document = SpreadsheetDocument.Open(file, false))
+                {
+                    Sheet sheet = document.WorkbookPart.Workbook.Descendants<Sheet>().Single(s => s.Name == "Libraries");
+                    Worksheet worksheet = ((WorksheetPart)document.WorkbookPart.GetPartById(sheet.Id)).Worksheet;
+                    Assert.Equal("A4:B24", worksheet.GetFirstChild<AutoFilter>().Reference.Value);
+                    Assert.Equal("1.5", worksheet.Descendants<Cell>().Single(c => c.CellReference == "B5").CellValue.Text);
+                }
+            }
+            finally
+            {
+                Thread.CurrentThread.CurrentCulture = culture;
                 File.Delete(file);
             }
         }
