@@ -290,10 +290,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                     // statistics and summary dictionaries, so they must be complete before this
                     // call. Sheets appended later are numbered from 2.
                     this.exporter.CreateExcelDocument<WebViewModel>("Summary", null, this.exporter.statisticsdictionary, this.exporter.summarydictionary, (m) => { this.exporter.indicator?.Action(m); }, cts);
-                    // indicator is dereferenced directly here, while the callbacks use ?. on it.
-                    // An indicator must therefore be set before this point.
-                    this.exporter.indicator.Action("Summary Page Added");
-                    this.exporter.indicator.OverallProgressValue(10);
+                    this.exporter.indicator?.Action("Summary Page Added");
+                    this.exporter.indicator?.OverallProgressValue(10);
 
                     // The Sites sheet is always written in this branch, even when there is only
                     // one web. Each Select enumeration re-runs the deferred webs query.
@@ -303,8 +301,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                         return vm;
                     }), appendSheetIndex, cts, (m) => { this.exporter.indicator?.Action(m); });
 
-                    this.exporter.indicator.Action("Sites Added");
-                    this.exporter.indicator.OverallProgressValue(20);
+                    this.exporter.indicator?.Action("Sites Added");
+                    this.exporter.indicator?.OverallProgressValue(20);
                     // appendSheetIndex grows by one only after a sheet is actually written. Sheets
                     // stay numbered without gaps, and their order follows the order of these
                     // blocks.
@@ -318,15 +316,15 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                         this.exporter.UpdateExcelDifferentSheet("Site Features", siteFeatures, appendSheetIndex, cts, (m) => { this.exporter.indicator?.Action(m); });
                         appendSheetIndex++;
-                        this.exporter.indicator.OverallProgressValue(50);
-                        this.exporter.indicator.Action("Site Features Added");
+                        this.exporter.indicator?.OverallProgressValue(50);
+                        this.exporter.indicator?.Action("Site Features Added");
                     }
                     if (siteColumns.Count > 0)
                     {
                         this.exporter.UpdateExcelDifferentSheet("Site Columns", siteColumns, appendSheetIndex, cts, (m) => { this.exporter.indicator?.Action(m); });
                         appendSheetIndex++;
-                        this.exporter.indicator.OverallProgressValue(55);
-                        this.exporter.indicator.Action("Site Columns Added");
+                        this.exporter.indicator?.OverallProgressValue(55);
+                        this.exporter.indicator?.Action("Site Columns Added");
                     }
                     if (siteGropus.Count > 0)
                     {
@@ -335,8 +333,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                     }
                     // This progress update and its message run even when no Groups sheet was
                     // written. The same holds after the Web Parts block.
-                    this.exporter.indicator.OverallProgressValue(60);
-                    this.exporter.indicator.Action("Groups Added");
+                    this.exporter.indicator?.OverallProgressValue(60);
+                    this.exporter.indicator?.Action("Groups Added");
                     if (siteContentTypes.Count > 0)
                     {
                         this.exporter.UpdateExcelDifferentSheet("Site Content Types", siteContentTypes, appendSheetIndex, cts, (m) => { this.exporter.indicator?.Action(m); });
@@ -347,10 +345,10 @@ namespace Pelvera.SPInsight.Core.Exporting
                         this.exporter.UpdateExcelDifferentSheet("Web Parts", siteWebParts, appendSheetIndex, cts, (m) => { this.exporter.indicator?.Action(m); });
                         appendSheetIndex++;
                     }
-                    this.exporter.indicator.OverallProgressValue(70);
+                    this.exporter.indicator?.OverallProgressValue(70);
                     // This message is sent after both the Site Content Types and the Web Parts
                     // blocks, whichever of them produced a sheet.
-                    this.exporter.indicator.Action("Site Content Types Added");
+                    this.exporter.indicator?.Action("Site Content Types Added");
 
                     if (lists.Count > 0)
                     {
@@ -391,23 +389,23 @@ namespace Pelvera.SPInsight.Core.Exporting
                                   Title = l.Title
                               }), appendSheetIndex, cts, (m) => { this.exporter.indicator?.Action(m); });
                         appendSheetIndex++;
-                        this.exporter.indicator.OverallProgressValue(75);
-                        this.exporter.indicator.Action("Lists Added");
+                        this.exporter.indicator?.OverallProgressValue(75);
+                        this.exporter.indicator?.Action("Lists Added");
 
                     }
                     if (listContentTypes.Count > 0)
                     {
                         this.exporter.UpdateExcelDifferentSheet("List Content Types", listContentTypes, appendSheetIndex, cts, (m) => { this.exporter.indicator?.Action(m); });
                         appendSheetIndex++;
-                        this.exporter.indicator.OverallProgressValue(80);
-                        this.exporter.indicator.Action("Lists Content Types Added");
+                        this.exporter.indicator?.OverallProgressValue(80);
+                        this.exporter.indicator?.Action("Lists Content Types Added");
                     }
                     if (listColumns.Count > 0)
                     {
                         this.exporter.UpdateExcelDifferentSheet("List Columns", listColumns, appendSheetIndex, cts, (m) => { this.exporter.indicator?.Action(m); });
                         appendSheetIndex++;
-                        this.exporter.indicator.OverallProgressValue(85);
-                        this.exporter.indicator.Action("Lists Columns Added");
+                        this.exporter.indicator?.OverallProgressValue(85);
+                        this.exporter.indicator?.Action("Lists Columns Added");
                     }
                     // Event receivers, views, workflows and custom actions write their sheets
                     // without any progress update. The bar stays at the last value reached before
@@ -438,15 +436,15 @@ namespace Pelvera.SPInsight.Core.Exporting
                     {
                         this.exporter.UpdateExcelDifferentSheet("List Forms", listForms, appendSheetIndex, cts, (m) => { this.exporter.indicator?.Action(m); });
                         appendSheetIndex++;
-                        this.exporter.indicator.OverallProgressValue(95);
-                        this.exporter.indicator.Action("Lists Forms Added");
+                        this.exporter.indicator?.OverallProgressValue(95);
+                        this.exporter.indicator?.Action("Lists Forms Added");
                     }
 
 
                     // This completion is reported in every case, even when only the summary and
                     // Sites sheets were written.
-                    this.exporter.indicator.OverallProgressValue(100);
-                    this.exporter.indicator.Action("Export Completed");
+                    this.exporter.indicator?.OverallProgressValue(100);
+                    this.exporter.indicator?.Action("Export Completed");
 
                 }
                 else
@@ -706,14 +704,14 @@ namespace Pelvera.SPInsight.Core.Exporting
                         // The summary path reports "Sites Added" at 10, while the multi-web path
                         // reaches 20 after its Sites sheet. Later steps then set fixed values from
                         // 50 upward.
-                        this.exporter.indicator.Action("Sites Added");
-                        this.exporter.indicator.OverallProgressValue(10);
+                        this.exporter.indicator?.Action("Sites Added");
+                        this.exporter.indicator?.OverallProgressValue(10);
                     }
                     else
                     {
                         this.exporter.CreateExcelDocument<WebViewModel>("Summary", null, this.exporter.statisticsdictionary, this.exporter.summarydictionary, (m) => { this.exporter.indicator?.Action(m); }, cts);
-                        this.exporter.indicator.Action("Summary Page Added");
-                        this.exporter.indicator.OverallProgressValue(10);
+                        this.exporter.indicator?.Action("Summary Page Added");
+                        this.exporter.indicator?.OverallProgressValue(10);
 
                         this.exporter.UpdateExcelDifferentSheet("Sites", webs.Select(web => {
                             var vm = new WebViewModel();
@@ -721,8 +719,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                             return vm;
                         }), SheetIndex, cts, (m) => { this.exporter.indicator?.Action(m); });
 
-                        this.exporter.indicator.Action("Sites Added");
-                        this.exporter.indicator.OverallProgressValue(20);
+                        this.exporter.indicator?.Action("Sites Added");
+                        this.exporter.indicator?.OverallProgressValue(20);
                         // SheetIndex moves on only when a Sites sheet was written. With a single
                         // web, the next sheet takes index 2.
                         SheetIndex++;
@@ -732,15 +730,15 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                         this.exporter.UpdateExcelDifferentSheet("Site Features", siteFeatures, SheetIndex, cts, (m) => { this.exporter.indicator?.Action(m); });
                         SheetIndex++;
-                        this.exporter.indicator.OverallProgressValue(50);
-                        this.exporter.indicator.Action("Site Features Added");
+                        this.exporter.indicator?.OverallProgressValue(50);
+                        this.exporter.indicator?.Action("Site Features Added");
                     }
                     if (siteColumns.Count > 0)
                     {
                         this.exporter.UpdateExcelDifferentSheet("Site Columns", siteColumns, SheetIndex, cts, (m) => { this.exporter.indicator?.Action(m); });
                         SheetIndex++;
-                        this.exporter.indicator.OverallProgressValue(55);
-                        this.exporter.indicator.Action("Site Columns Added");
+                        this.exporter.indicator?.OverallProgressValue(55);
+                        this.exporter.indicator?.Action("Site Columns Added");
                     }
                     if (siteGropus.Count > 0)
                     {
@@ -749,8 +747,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                     }
                     // This runs whether or not a Groups sheet was written, just as in container
                     // mode.
-                    this.exporter.indicator.OverallProgressValue(60);
-                    this.exporter.indicator.Action("Groups Added");
+                    this.exporter.indicator?.OverallProgressValue(60);
+                    this.exporter.indicator?.Action("Groups Added");
                     if (siteContentTypes.Count > 0)
                     {
                         this.exporter.UpdateExcelDifferentSheet("Site Content Types", siteContentTypes, SheetIndex, cts, (m) => { this.exporter.indicator?.Action(m); });
@@ -761,8 +759,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                         this.exporter.UpdateExcelDifferentSheet("Web Parts", siteWebParts, SheetIndex, cts, (m) => { this.exporter.indicator?.Action(m); });
                         SheetIndex++;
                     }
-                    this.exporter.indicator.OverallProgressValue(70);
-                    this.exporter.indicator.Action("Site Content Types Added");
+                    this.exporter.indicator?.OverallProgressValue(70);
+                    this.exporter.indicator?.Action("Site Content Types Added");
                     if (lists.Count > 0)
                     {
                         // This is the same field-by-field copy into ListViewModel as in container
@@ -802,22 +800,22 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 Title = l.Title
                             }), SheetIndex, cts, (m) => { this.exporter.indicator?.Action(m); });
                         SheetIndex++;
-                        this.exporter.indicator.OverallProgressValue(75);
-                        this.exporter.indicator.Action("Lists Added");
+                        this.exporter.indicator?.OverallProgressValue(75);
+                        this.exporter.indicator?.Action("Lists Added");
                     }
                     if (listContentTypes.Count > 0)
                     {
                         this.exporter.UpdateExcelDifferentSheet("List Content Types", listContentTypes, SheetIndex, cts, (m) => { this.exporter.indicator?.Action(m); });
                         SheetIndex++;
-                        this.exporter.indicator.OverallProgressValue(80);
-                        this.exporter.indicator.Action("Lists Content Types Added");
+                        this.exporter.indicator?.OverallProgressValue(80);
+                        this.exporter.indicator?.Action("Lists Content Types Added");
                     }
                     if (listColumns.Count > 0)
                     {
                         this.exporter.UpdateExcelDifferentSheet("List Columns", listColumns, SheetIndex, cts, (m) => { this.exporter.indicator?.Action(m); });
                         SheetIndex++;
-                        this.exporter.indicator.OverallProgressValue(85);
-                        this.exporter.indicator.Action("Lists Columns Added");
+                        this.exporter.indicator?.OverallProgressValue(85);
+                        this.exporter.indicator?.Action("Lists Columns Added");
                     }
                     if (listEventRecievers.Count > 0)
                     {
@@ -843,13 +841,13 @@ namespace Pelvera.SPInsight.Core.Exporting
                     {
                         this.exporter.UpdateExcelDifferentSheet("List Forms", listForms, SheetIndex, cts, (m) => { this.exporter.indicator?.Action(m); });
                         SheetIndex++;
-                        this.exporter.indicator.OverallProgressValue(95);
-                        this.exporter.indicator.Action("Lists Forms Added");
+                        this.exporter.indicator?.OverallProgressValue(95);
+                        this.exporter.indicator?.Action("Lists Forms Added");
                     }
                     // Completion is reported once all sheets that had data have been written. A
                     // cancellation seen by the sheet writers does not stop this report.
-                    this.exporter.indicator.OverallProgressValue(100);
-                    this.exporter.indicator.Action("Export Completed");
+                    this.exporter.indicator?.OverallProgressValue(100);
+                    this.exporter.indicator?.Action("Export Completed");
                 }
             }
         }
