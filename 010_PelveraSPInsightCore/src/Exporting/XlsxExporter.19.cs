@@ -90,8 +90,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                         return;
                     }
                     int currentHeaderRowCount = 2;
-                    indicator.Action("Export Started");
-                    indicator.OverallProgressValue(20);
+                    indicator?.Action("Export Started");
+                    indicator?.OverallProgressValue(20);
                     // Each compare export opens its own SharePointContext and disposes it when the
                     // block ends. Cancellation is checked only once, before any work starts, so a
                     // cancel after this point is left to the called export.
@@ -99,8 +99,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                     // hyperlinkReferences is cleared after every export so that links from one
                     // sheet never carry over into the next export on this instance.
                     hyperlinkReferences.Clear();
-                    indicator.Action("Site Templates Added");
-                    indicator.OverallProgressValue(70);
+                    indicator?.Action("Site Templates Added");
+                    indicator?.OverallProgressValue(70);
                 }
             }
             catch (Exception ex)
@@ -123,12 +123,12 @@ namespace Pelvera.SPInsight.Core.Exporting
                         return;
                     }
                     int currentHeaderRowCount = 2;
-                    indicator.Action("Export Started");
-                    indicator.OverallProgressValue(20);
+                    indicator?.Action("Export Started");
+                    indicator?.OverallProgressValue(20);
                     await ExportListTemplates(cts, currentHeaderRowCount);
                     hyperlinkReferences.Clear();
-                    indicator.Action("List Templates Added");
-                    indicator.OverallProgressValue(70);
+                    indicator?.Action("List Templates Added");
+                    indicator?.OverallProgressValue(70);
                 }
             }
             catch (Exception ex)
@@ -147,15 +147,15 @@ namespace Pelvera.SPInsight.Core.Exporting
                     {
                         return;
                     }
-                    indicator.Action("Export Started");
-                    indicator.OverallProgressValue(20);
+                    indicator?.Action("Export Started");
+                    indicator?.OverallProgressValue(20);
                     // Row 2 is the starting header row passed to each export; all four compare
                     // methods use this same value.
                     int currentHeaderRowCount = 2;
                     await ExportSiteUsers(cts, currentHeaderRowCount);
                     hyperlinkReferences.Clear();
-                    indicator.Action("Site Users Added");
-                    indicator.OverallProgressValue(70);
+                    indicator?.Action("Site Users Added");
+                    indicator?.OverallProgressValue(70);
                 }
             }
             catch (Exception ex)
@@ -178,12 +178,12 @@ namespace Pelvera.SPInsight.Core.Exporting
                         return;
                     }
                     int currentHeaderRowCount = 2;
-                    indicator.Action("Export Started");
-                    indicator.OverallProgressValue(20);
+                    indicator?.Action("Export Started");
+                    indicator?.OverallProgressValue(20);
                     await ExportSitePermissions(cts, currentHeaderRowCount);
                     hyperlinkReferences.Clear();
-                    indicator.Action("Site Templates Added");
-                    indicator.OverallProgressValue(70);
+                    indicator?.Action("Site Templates Added");
+                    indicator?.OverallProgressValue(70);
                 }
             }
             catch (Exception ex)
