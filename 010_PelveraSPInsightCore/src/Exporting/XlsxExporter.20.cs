@@ -36,17 +36,17 @@ namespace Pelvera.SPInsight.Core.Exporting
                     // export is left to the called method to honour.
                     if (!cts.IsCancellationRequested)
                     {
-                        indicator.Action("Export Started");
+                        indicator?.Action("Export Started");
                         // Progress values are fixed milestones: 20 before the export and 70 after,
                         // so this method never reports completion.
-                        indicator.OverallProgressValue(20);
+                        indicator?.OverallProgressValue(20);
                         await ExportSitePermissions(cts, 2);
                         // Clear the hyperlink references once this sheet is written, so links
                         // collected here never carry over into the next export run by this
                         // exporter.
                         hyperlinkReferences.Clear();
-                        indicator.Action("Site Permissions Added");
-                        indicator.OverallProgressValue(70);
+                        indicator?.Action("Site Permissions Added");
+                        indicator?.OverallProgressValue(70);
                     }
 
 
@@ -78,12 +78,12 @@ namespace Pelvera.SPInsight.Core.Exporting
                     if (!cts.IsCancellationRequested)
                     {
 
-                        indicator.Action("Export Started");
-                        indicator.OverallProgressValue(20);
+                        indicator?.Action("Export Started");
+                        indicator?.OverallProgressValue(20);
                         await ExportSitePermissionLevels(cts, 2);
                         hyperlinkReferences.Clear();
-                        indicator.Action("Site Permissions Levels Added");
-                        indicator.OverallProgressValue(70);
+                        indicator?.Action("Site Permissions Levels Added");
+                        indicator?.OverallProgressValue(70);
 
                     }
                 }
@@ -113,14 +113,14 @@ namespace Pelvera.SPInsight.Core.Exporting
                         // a site with no webs, and that exception is logged below rather than
                         // raised.
                         var totalLists = context.Site.Webs.First().Lists.Count();
-                        indicator.Action("Export Started");
-                        indicator.OverallProgressValue(20);
+                        indicator?.Action("Export Started");
+                        indicator?.OverallProgressValue(20);
                         await ExportSite(cts, totalLists);
                         hyperlinkReferences.Clear();
-                        indicator.Action("Export Completed");
+                        indicator?.Action("Export Completed");
                         // Only the full site export reports 100, because it is the last step of
                         // the run.
-                        indicator.OverallProgressValue(100);
+                        indicator?.OverallProgressValue(100);
                     }
                 }
             }
