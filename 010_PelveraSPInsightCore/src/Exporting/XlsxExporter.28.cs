@@ -71,8 +71,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                     DataTable webpartstable = GenerateTransposedTable(webpartslist.ToList());
                     DataTableReader dataReader = webpartstable.CreateDataReader();
                     await CreateSummaryPage("Webparts", dataReader, null, summarydictionary, cts, indicator != null ? (statusText) => { indicator.Message(statusText); } : (Action<string>)null);
-                    indicator.Action("WebParts Added");
-                    indicator.OverallProgressValue(100);
+                    if (indicator != null)
+                    {
+                        indicator.Action("WebParts Added");
+                        indicator.OverallProgressValue(100);
+                    }
                 }
             }
             catch (Exception ex)
@@ -163,8 +166,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                     DataTable listcolumngrouptable = GenerateTransposedTable(groupslist.ToList());
                     DataTableReader dataReader = listcolumngrouptable.CreateDataReader();
                     await CreateSummaryPage("Groups", dataReader, null, summarydictionary, cts, indicator != null ? (statusText) => { indicator.Message(statusText); } : (Action<string>)null);
-                    indicator.Action("Groups Added");
-                    indicator.OverallProgressValue(100);
+                    if (indicator != null)
+                    {
+                        indicator.Action("Groups Added");
+                        indicator.OverallProgressValue(100);
+                    }
                 }
             }
             catch (Exception ex)
