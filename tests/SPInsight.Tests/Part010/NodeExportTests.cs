@@ -1,6 +1,7 @@
 using System;
 using System.IO;
 using System.Linq;
+using System.Threading;
 using DocumentFormat.OpenXml.Packaging;
 using DocumentFormat.OpenXml.Spreadsheet;
 using Pelvera.SPInsight.Core;
@@ -47,6 +48,44 @@ namespace SPInsight.Tests.Part010
                     Assert.Equal(2, rows.Length);
                     Assert.Equal("Tasks", rows[1].Elements<Cell>().ElementAt(Array.IndexOf(headers, "Title")).CellValue.Text);
                     Assert.Equal(jobId.ToString(), rows[1].Elements<Cell>().ElementAt(Array.IndexOf(headers, "JobId")).CellValue.Text);
+                }
+            }
+            finally
+            {
+                File.Delete(file);
+            }
+        }
+
+        [Fact]
+        public void AServiceExportWithoutAProgressIndicatorWritesTheServicesSheet()
+        {
+            string connectionString = "Data Source=127.0.0.1,14330;Initial Catalog=SPInsight010Service_" + Guid.NewGuid().ToString("N").Substring(0, 8) + ";User ID=sa;Password=StandIn#1";
+            string file = Path.Combine(Path.GetTempPath(), "service010_" + Guid.NewGuid().ToString("N") + ".xlsx");
+            int jobId;
+            using (SharePointContext context = new SharePointContext(connectionString))
+            {
+                Job job = new Job { JobName = "Inventory", JobType = "T101", JobStatus = "Completed", TaskName = "Inventory", JobStarted = DateTime.Now };
+                context.Jobs.Add(job);
+                context.SaveChanges();
+                jobId = job.uniqueId;
+                Farm farm = new Farm { JobId = jobId, Name = "Farm", Id = Guid.NewGuid() };
+                context.Farms.Add(farm);
+                context.Services.Add(new Service { Farm = farm, Name = "SearchService", Id = Guid.NewGuid() });
+                context.SaveChanges();
+            }
+            try
+            {
+                using (XlsxExporter exporter = new XlsxExporter(null, connectionString, file, jobId, SPTreeNodeType.Service, ExportType.TreeNode, null, 0, true, Product.EvalType))
+                {
+                    exporter.sptreeNodedictionary.Add(SPTreeNodeType.Service, "Services");
+                    exporter.ServiceExport(exporter.statisticsdictionary, exporter.summarydictionary, CancellationToken.None).Wait();
+                }
+
+                using (SpreadsheetDocument document = SpreadsheetDocument.Open(file, false))
+                {
+                    Sheet services = document.WorkbookPart.Workbook.Descendants<Sheet>().Single(s => s.Name == "Services");
+                    Worksheet worksheet = ((WorksheetPart)document.WorkbookPart.GetPartById(services.Id)).Worksheet;
+                    Assert.Contains("SearchService", worksheet.Descendants<Cell>().Select(c => c.CellValue == null ? null : c.CellValue.Text));
                 }
             }
             finally
