@@ -78,5 +78,31 @@ namespace SPInsight.Tests.Part010
                 File.Delete(file);
             }
         }
+
+        [Fact]
+        public void SummaryPageHeaderCellsCarryTheirRowNumber()
+        {
+            DataTable rows = new DataTable();
+            rows.Columns.Add("Title", typeof(string));
+            rows.Columns.Add("Items", typeof(int));
+            rows.Rows.Add("Documents", 12);
+            string file = Path.Combine(Path.GetTempPath(), "summary010_" + Guid.NewGuid().ToString("N") + ".xlsx");
+            try
+            {
+                XlsxExporter exporter = new XlsxExporter { excelFileName = file };
+                exporter.CreateSummaryPage("Summary", rows.CreateDataReader(), null, null, null).Wait();
+
+                using (SpreadsheetDocument document = SpreadsheetDocument.Open(file, false))
+                {
+                    Row header = document.WorkbookPart.WorksheetParts.Single().Worksheet.Descendants<Row>().Single(r => r.RowIndex.Value == 5);
+                    Assert.Equal(new[] { "A5", "B5" }, header.Elements<Cell>().Select(c => c.CellReference.Value));
+                    Assert.Equal(new[] { "Title", "Items" }, header.Elements<Cell>().Select(c => c.CellValue.Text));
+                }
+            }
+            finally
+            {
+                File.Delete(file);
+            }
+        }
     }
 }
