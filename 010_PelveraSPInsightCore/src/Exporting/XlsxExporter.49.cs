@@ -101,14 +101,12 @@ namespace Pelvera.SPInsight.Core.Exporting
                             List<string> Flags = new List<string>();
                             if (name != null && name != "")
                             {
-                                // This is computed across every URL for the name, not just the
-                                // current one. A name that differs on any site therefore never
-                                // gets the collapse below.
-                                IsDifferentFlag = compareSiteContentTypes.Where(x => x.SiteContentTypeName == name).Select(x => x.IsDifferent).Distinct().ToList();
-                                // Flags are also gathered across all URLs, in list order: source
-                                // rows first, then their targets, then unmatched targets.
-                                Flags = compareSiteContentTypes.ToList().Where(x => x.SiteContentTypeName == name).AsEnumerable().Select(x => x.Flag).ToList();
-                                // Unlike the flag lists above, the rows written are limited to the
+                                // This is computed for the current URL and name only.
+                                IsDifferentFlag = compareSiteContentTypes.Where(x => x.SiteContentTypeName == name && x.ServerRelativeUrl == url).Select(x => x.IsDifferent).Distinct().ToList();
+                                // Flags are also gathered for the current URL, in list order:
+                                // source rows first, then their targets, then unmatched targets.
+                                Flags = compareSiteContentTypes.ToList().Where(x => x.SiteContentTypeName == name && x.ServerRelativeUrl == url).AsEnumerable().Select(x => x.Flag).ToList();
+                                // Like the flag lists above, the rows written are limited to the
                                 // current URL and name.
                                 List<SheetRows> lstRows = compareSiteContentTypes.ToList().Where(x => x.SiteContentTypeName == name && x.ServerRelativeUrl == url).AsEnumerable().ToList().Select(x => new SheetRows
                                 {
@@ -188,6 +186,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 // The details pass writes to the next sheet id. This must happen before the second
                 // loop and before the value is returned.
                 sheetId++;
+                bool isFirstDetailsGroup = true;
                 // The details pass walks the same URL and name order as the summary pass, so
                 // groups line up between the two sheets for CompareHyperlinks.
                 foreach (var url in urls)
@@ -205,7 +204,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 if (name != "")
                                 {
 
-                                    IsDifferentFlag = compareSiteContentTypes.Where(x => x.SiteContentTypeName == name).Select(x => x.IsDifferent).Distinct().ToList();
+                                    IsDifferentFlag = compareSiteContentTypes.Where(x => x.SiteContentTypeName == name && x.ServerRelativeUrl == url).Select(x => x.IsDifferent).Distinct().ToList();
                                     List<int> contentTypeUniqueId = new List<int>();
                                     // Unique ids are taken only from rows for this URL and name.
                                     // They select the stored SiteContentType records whose details
@@ -230,11 +229,12 @@ namespace Pelvera.SPInsight.Core.Exporting
                                             contentTypes = lstTemp;
 
                                         }
-                                        // As in the summary pass, the first group goes to
-                                        // UpdateCompareDifferentSheet and later groups go to
+                                        // As in the summary pass, the first group written goes
+                                        // to UpdateCompareDifferentSheet and later groups go to
                                         // UpdateCompareSameSheet, here with the value 3.
-                                        if (name == lastNames[0] && url == urls[0])
+                                        if (isFirstDetailsGroup)
                                         {
+                                            isFirstDetailsGroup = false;
                                             UpdateCompareDifferentSheet("Site Content Types Details", sheetId, contentTypes.Select(m => new ContentTypeViewModel(m)), SheetType.CompareBasic, indicator != null ? SiteContentTypeFinished : null, cts, null, false, null);
                                         }
                                         else
