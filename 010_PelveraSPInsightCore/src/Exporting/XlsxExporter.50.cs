@@ -103,13 +103,12 @@ namespace Pelvera.SPInsight.Core.Exporting
                             if (name != "" && name != null)
                             {
                                 List<string> HideFlagsComparLine = new List<string>();
-                                // Rows are gathered by UserName across every site, not only the
-                                // site in su. The same name under two URLs is written once for
-                                // each URL. This list is never empty, because name was taken from
-                                // compareusers.
-                                List<bool> UniqueFlagValues = compareusers.Where(c => c.UserName == name).Select(c => c.IsUnique).Distinct().ToList();
-                                List<string> FlagValues = compareusers.Where(c => c.UserName == name && c.IsSource == false).AsEnumerable().Select(c => c.FlagDesc).ToList();
-                                List<CompareUserExportModel> compareUserRows = compareusers.Where(c => c.UserName == name && c.IsSource == false).AsEnumerable().Select(c => ReflectionHelper.MapContentTypeData(c)).ToList();
+                                // Rows are gathered by UserName for the site in su only. This
+                                // list is never empty, because name was taken from compareusers
+                                // for su.
+                                List<bool> UniqueFlagValues = compareusers.Where(c => c.ServerRelativeUrl == su && c.UserName == name).Select(c => c.IsUnique).Distinct().ToList();
+                                List<string> FlagValues = compareusers.Where(c => c.ServerRelativeUrl == su && c.UserName == name && c.IsSource == false).AsEnumerable().Select(c => c.FlagDesc).ToList();
+                                List<CompareUserExportModel> compareUserRows = compareusers.Where(c => c.ServerRelativeUrl == su && c.UserName == name && c.IsSource == false).AsEnumerable().Select(c => ReflectionHelper.MapContentTypeData(c)).ToList();
 
                                 if (compareUserRows.Count > 0)
                                 {
@@ -184,11 +183,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                     {
                         if (name != "" && name != null)
                         {
-                            List<bool> UniqueFlagValues = compareusers.Where(c => c.UserName == name).Select(c => c.IsUnique).Distinct().ToList();
+                            List<bool> UniqueFlagValues = compareusers.Where(c => c.ServerRelativeUrl == su1 && c.UserName == name).Select(c => c.IsUnique).Distinct().ToList();
 
                             // The target users' UserId values are matched against uniqueId in the
                             // Users table below.
-                            List<int> contentTypesId = compareusers.Where(c => c.UserName == name && c.IsSource == false).Select(c => c.UserId).Distinct().ToList();
+                            List<int> contentTypesId = compareusers.Where(c => c.ServerRelativeUrl == su1 && c.UserName == name && c.IsSource == false).Select(c => c.UserId).Distinct().ToList();
 
                             // This runs one database query for each name in each URL.
                             var targetUsers = await dbContext.Users.AsNoTracking().Where(m => contentTypesId.Contains(m.uniqueId)).ToListAsync();
