@@ -80,6 +80,8 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                 var templateName = new List<string>();
                 var urlList = compareSiteTemplate.Select(x => x.ServerRelativeUrl).Distinct().ToList();
+                bool summaryCreated = false;
+                bool detailsCreated = false;
                 foreach (var url1 in urlList)
                 {
                     // Rows without a server relative URL are left out of both sheets.
@@ -151,11 +153,12 @@ namespace Pelvera.SPInsight.Core.Exporting
                                         same.Add("Details");
                                     }
 
-                                    // Only the first template name of the first URL goes through
+                                    // Only the first template written goes through
                                     // UpdateCompareDifferentSheet. Every later pair goes through
                                     // UpdateCompareSameSheet on the same sheet id.
-                                    if (sitetemplateName == templateName[0] && url1 == urlList[0])
+                                    if (!summaryCreated)
                                     {
+                                        summaryCreated = true;
                                         this.UpdateCompareDifferentSheet("Site Templates", sheetId, compareSiteTemplateViewModel, XlsxExporter.SheetType.CompareDifferent, this.indicator != null ? this.SiteTemplateDifferentProgress : (Action<string>)null, cts, same, true);
                                     }
                                     else
@@ -209,8 +212,9 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                                     // Same first-pair rule as the summary loop, now with the
                                     // details sheet id and the value 3 instead of 1.
-                                    if (siteTemplateName == templateName[0] && serverRelativeUrl == urlList[0])
+                                    if (!detailsCreated)
                                     {
+                                        detailsCreated = true;
                                         this.UpdateCompareDifferentSheet("Site Template Details", sheetId, contentTypeIds.Select(x => x.ToAllSiteTemplateViewModel()), XlsxExporter.SheetType.CompareDifferent, this.indicator != null ? this.SiteTemplateDetailsDifferentProgress : (Action<string>)null, cts, null, false);
                                     }
                                     else
