@@ -117,11 +117,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                         if (column != null && column != "")
                         {
                             List<string> status = new List<string>();
-                            // This looks across all of set1 for the column name, not only rows of
-                            // the current list URL.
-                            var column1 = set1.Where(m => m.ColumnName == column).Select(m => m.IsSource).Distinct().ToList();
-                            var differences = set1.ToList().Where(m => m.ColumnName == column).AsEnumerable().Select(m => m.Difference).ToList();
-                            var data = set1.ToList().Where(m => m.ColumnName == column).AsEnumerable().Select(m => new
+                            // This looks at the rows of the current list URL with the column
+                            // name.
+                            var column1 = set1.Where(m => m.ListUrl == listUrl && m.ColumnName == column).Select(m => m.IsSource).Distinct().ToList();
+                            var differences = set1.ToList().Where(m => m.ListUrl == listUrl && m.ColumnName == column).AsEnumerable().Select(m => m.Difference).ToList();
+                            var data = set1.ToList().Where(m => m.ListUrl == listUrl && m.ColumnName == column).AsEnumerable().Select(m => new
                             {
                                 Column = m.ColumnName,
                                 Column1 = m.Column1,
@@ -212,8 +212,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                     {
                         if (column != null && column != "")
                         {
-                            var column1 = set1.Where(m => m.ColumnName == column).Select(m => m.IsSource).Distinct().ToList();
-                            var eventRecieverIds = set1.Where(m => m.ColumnName == column).Select(m => m.ListEventRecieverUniqueId).Distinct().ToList();
+                            var column1 = set1.Where(m => m.ListUrl == listUrl && m.ColumnName == column).Select(m => m.IsSource).Distinct().ToList();
+                            var eventRecieverIds = set1.Where(m => m.ListUrl == listUrl && m.ColumnName == column).Select(m => m.ListEventRecieverUniqueId).Distinct().ToList();
                             // This runs one database query per column group. The summary sheet is
                             // built entirely from set1 in memory.
                             var sourceitems = await dbContext.EventReceivers.AsNoTracking().Where(m => eventRecieverIds.Contains(m.uniqueId)).ToListAsync();
