@@ -112,6 +112,8 @@ namespace Pelvera.SPInsight.Core.Exporting
             // Forms are grouped first by list URL and then by form URL. Each distinct (list URL,
             // form URL) pair gives one block of rows.
             var listFormUrls = TotalCompareListForms.Select(m => m.ListUrl).Distinct().ToList();
+            bool summarySheetCreated = false;
+            bool detailsSheetCreated = false;
             foreach (string listFormUrl in listFormUrls)
             {
                 // Null list URLs are skipped, while empty strings still pass this check.
@@ -181,10 +183,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     // summary shows "Details" instead of a same/different verdict.
                                     status.Add("Details");
                                 }
-                                // The first form of the first list URL creates the sheet with its
-                                // header. Every later form is appended to that existing sheet.
-                                if (ListUrl_list[0] == url && listFormUrl == listFormUrls[0])
+                                // The first form written creates the sheet with its header.
+                                // Every later form is appended to that existing sheet.
+                                if (!summarySheetCreated)
                                 {
+                                    summarySheetCreated = true;
                                     UpdateCompareDifferentSheet("List Forms", sheetId, sortedListFormViewModels,
                                                     SheetType.Compare_Header_Formatting_Center, indicator == null ? (Action<string>)null : x =>
                                                     {
@@ -260,8 +263,9 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 }
                                 // The first pair again creates the detail sheet, and later pairs
                                 // are appended to it.
-                                if ((listFormUrl_list[0] == columnName && ListUrl == listFormUrls[0]))
+                                if (!detailsSheetCreated)
                                 {
+                                    detailsSheetCreated = true;
                                     UpdateCompareDifferentSheet("List Form Details", sheetId,
                                         LisFormDetails.Select(list_form => new ListFormViewModel()),
                                         SheetType.Compare_Header_Formatting_Center, indicator == null ? (Action<string>)null : x =>
