@@ -106,8 +106,10 @@ namespace Pelvera.SPInsight.Core.Exporting
                 }
                 else
                 {
-                    // With neither marker present, only the first source entry is written.
-                    WriteValueInSourceSheet(SourceUserCustomActionCommand[0]);
+                    // With neither marker present, only the first entry of this list is written.
+                    var userCustomActionsInList = SourceUserCustomActionCommand.FindAll(m => m.ListUrl == compareUserCustomActionViewModel.ListUrl);
+                    if (userCustomActionsInList.Count != 0)
+                        WriteValueInSourceSheet(userCustomActionsInList[0]);
                 }
                 this.Stream.AppendBlankRow();
 
