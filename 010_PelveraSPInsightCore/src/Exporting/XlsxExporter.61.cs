@@ -113,9 +113,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                         if (action != "" && action != null)
                         {
                             var userCustomActionCompareLists = new List<string>();
-                            // This query filters only by action name and not by list URL, so it
-                            // spans every list that has an action with this name.
-                            var isnewUserCustomAction = compareUserCustomActionList.Where(m => m.UserCustomActionName == action).Select(m => m.IsNewUserCustomAction).Distinct().ToList();
+                            // This query filters by action name and list URL.
+                            var isnewUserCustomAction = compareUserCustomActionList.Where(m => m.UserCustomActionName == action && m.ListUrl == listUrl).Select(m => m.IsNewUserCustomAction).Distinct().ToList();
                             var differenceList = compareUserCustomActionList.ToList().Where(m => m.UserCustomActionName == action && m.ListUrl == listUrl).AsEnumerable().Select(m => m.Difference).ToList();
                             // Only the source row, and any target row flagged New, goes to the
                             // compare sheet. Matched target rows supply only their Difference
@@ -204,6 +203,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             #endregion
 
             #region Details Sheet
+            var isFirstDetailsGroup = true;
             // Walks the same URL and name groups in the same order as the compare pass, so that
             // the detail blocks line up with the compare rows that CompareHyperlinks connects.
             foreach (var listUrl in listUrlList)
@@ -217,7 +217,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     {
                         if (action != "" && action != null)
                         {
-                            var isnewUserCustomAction = compareUserCustomActionList.Where(m => m.UserCustomActionName == action).Select(m => m.IsNewUserCustomAction).Distinct().ToList();
+                            var isnewUserCustomAction = compareUserCustomActionList.Where(m => m.UserCustomActionName == action && m.ListUrl == listUrl).Select(m => m.IsNewUserCustomAction).Distinct().ToList();
                             // Details are fetched by unique id, covering both the source and the
                             // target copies of this action on this list.
                             var listUserCustomActionUniqueIds = compareUserCustomActionList.Where(m => m.ListUrl == listUrl && m.UserCustomActionName == action).Select(m => m.UserCustomActionUniqueId).ToList().Distinct().ToList();
@@ -237,11 +237,12 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     tempListUserCustomAction.Add(getlistUserCustomActionBasedOnlistUrl[0]);
                                     getlistUserCustomActionBasedOnlistUrl = tempListUserCustomAction;
                                 }
-                                // The first group starts the details sheet and later groups append
-                                // to it. The 3 passed in the else branch differs from the 1 used
-                                // on the compare sheet.
-                                if (customActionList[0] == action && listUrl == listUrlList[0])
+                                // The first group written starts the details sheet and later
+                                // groups append to it. The 3 passed in the else branch differs
+                                // from the 1 used on the compare sheet.
+                                if (isFirstDetailsGroup)
                                 {
+                                    isFirstDetailsGroup = false;
                                     UpdateCompareDifferentSheet("List User Custom Action Details", sheetId, getlistUserCustomActionBasedOnlistUrl.Select(m => new UserCustomActionViewModel()
                                     {
                                         Name = m.name,
