@@ -145,16 +145,14 @@ namespace Pelvera.SPInsight.Core.Exporting
                         {
                             #region Main List Workflow
                             List<string> Description = new List<string>();
-                            // This filter matches on ListWorkflow alone, across every list URL. If
-                            // two lists share a ListWorkflow value, their IsExist values are
-                            // pooled here.
-                            List<bool> WorkFlowFlag = dataSource.Where(m => m.ListWorkflow == listWorkflow).Select(m => m.IsExist).Distinct().ToList();
+                            // This filter matches on ListWorkflow and the current list URL.
+                            List<bool> WorkFlowFlag = dataSource.Where(m => m.ListWorkflow == listWorkflow && m.ListUrl == url).Select(m => m.IsExist).Distinct().ToList();
                             List<CompareWorkflowAssociationViewModel> viewModels = dataSource.ToList();
 
-                            // Also filtered on ListWorkflow alone. Its order follows dataSource,
-                            // so index 0 is the source row and index 1 is the first target when
-                            // both exist.
-                            List<string> fillText = viewModels.Where(m => m.ListWorkflow == listWorkflow)
+                            // Also filtered on ListWorkflow and list URL. Its order follows
+                            // dataSource, so index 0 is the source row and index 1 is the first
+                            // target when both exist.
+                            List<string> fillText = viewModels.Where(m => m.ListWorkflow == listWorkflow && m.ListUrl == url)
                                                       .Select(m => m.Difference)
                                                       .ToList();
 
@@ -170,7 +168,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                                           }).ToList();
 
                             // The Count > 0 check guarantees that WorkFlowFlag has at least one
-                            // element, because the filter here is narrower than the one that built
+                            // element, because the filter here is the same as the one that built
                             // WorkFlowFlag. This makes WorkFlowFlag[0] safe below.
                             if (listOfWorkflowList.Count > 0)
                             {
@@ -259,7 +257,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         if (listWorkflow != null && listWorkflow != "")
                         {
                             #region Secondary Details
-                            List<bool> WorkFlowFlag = dataSource.Where(m => m.ListWorkflow == listWorkflow).Select(m => m.IsExist).Distinct().ToList();
+                            List<bool> WorkFlowFlag = dataSource.Where(m => m.ListWorkflow == listWorkflow && m.ListUrl == url).Select(m => m.IsExist).Distinct().ToList();
                             // Only the rows for this list URL are used to look up full
                             // WorkflowAssociation records.
                             List<int> listWorkflowsUniqueId = dataSource
