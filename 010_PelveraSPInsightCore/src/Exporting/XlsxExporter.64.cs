@@ -101,6 +101,8 @@ namespace Pelvera.SPInsight.Core.Exporting
         // One summary block is written for each list address, in the order the addresses first
         // appear in vm.
         List<string> urls = vm.Select(m => m.ListUrl).Distinct().ToList();
+        bool summarySheetCreated = false;
+        bool detailsSheetCreated = false;
 
         foreach (var listurl in urls)
         {
@@ -160,11 +162,12 @@ namespace Pelvera.SPInsight.Core.Exporting
                             {
                                 sList.Add("Details");
                             }
-                            // Only the first rights name of the first list address goes through
+                            // Only the first block written goes through
                             // UpdateCompareDifferentSheet; every later block goes through
                             // UpdateCompareSameSheet on the same sheet id.
-                            if (ds[0] == listPermission && urls[0] == listurl)
+                            if (!summarySheetCreated)
                             {
+                                summarySheetCreated = true;
                                 UpdateCompareDifferentSheet("List Permissions", sheetId, vy, SheetType.CompareListPermissions, indicator == null ? (Action<string>)null : (message) => indicator.Report(message), cts, sList, true);
                             }
                             else {
@@ -212,8 +215,9 @@ namespace Pelvera.SPInsight.Core.Exporting
                             lst.Add(listPermissionModels.ToList()[0]);
                             listPermissionModels = lst;
                         }
-                        if (ds[0] == listPermission && urls[0] == ul)
+                        if (!detailsSheetCreated)
                         {
+                            detailsSheetCreated = true;
                             // Empty ViewListItems, ViewItems and EditItems values are written as
                             // "False".
                             UpdateCompareDifferentSheet("List Permission Details", sheetId, listPermissionModels.Select(m => new ListPermissionViewModel()
