@@ -99,14 +99,13 @@ namespace Pelvera.SPInsight.Core.Exporting
                             List<CompareListViewModel> valuesCheck = new List<CompareListViewModel>();
                             CompareListViewModel vm = new CompareListViewModel();
                             // When a site has only target entries, an empty view model is put
-                            // first to fill the source position. Only the first target entry is
-                            // kept after it, so such a site always shows exactly two rows.
+                            // first to fill the source position, followed by every target entry.
                             if(IsSourceCheck.Count <=1)
                             {
                                 if(IsSourceCheck[0] == false)
                                 {
                                     valuesCheck.Add(vm);
-                                    valuesCheck.Add(values[0]);
+                                    valuesCheck.AddRange(values);
                                     values = valuesCheck;
                                 }
                             }
@@ -191,13 +190,13 @@ namespace Pelvera.SPInsight.Core.Exporting
                             List<List> valuesCheck = new List<List>();
                             List vm = new List();
                             // This mirrors the target-only handling on the summary sheet. An empty
-                            // List is put first, and only the first matched row follows it.
+                            // List is put first, and every matched row follows it.
                             if (IsSourceCheck.Count <= 1)
                             {
                                 if (IsSourceCheck[0] == false)
                                 {
                                     valuesCheck.Add(vm);
-                                    valuesCheck.Add(Details[0]);
+                                    valuesCheck.AddRange(Details);
                                     Details = valuesCheck;
                                 }
                             }
