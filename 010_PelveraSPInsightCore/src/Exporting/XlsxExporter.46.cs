@@ -127,7 +127,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                         if (!compareSiteFeatureName1[0] == true)
                                         {
                                             tempCompareSiteFeaturesViewModel.Add(isNew);
-                                            tempCompareSiteFeaturesViewModel.Add(compareSiteFeaturesViewModel[0]);
+                                            tempCompareSiteFeaturesViewModel.AddRange(compareSiteFeaturesViewModel);
                                             compareSiteFeaturesViewModel = tempCompareSiteFeaturesViewModel;
                                         }
                                     }
@@ -217,12 +217,12 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     {
                                         // This is the same rule as in the overview pass: when only
                                         // target rows exist, an empty SiteFeature fills the source
-                                        // slot. The empty entry and the target row are then
-                                        // written as a pair.
+                                        // slot. The empty entry is then written before the target
+                                        // rows.
                                         if (!isNewColumnName[0] == true)
                                         {
                                             tempSiteFeature.Add(isNewColumn);
-                                            tempSiteFeature.Add(siteFeaturesList[0]);
+                                            tempSiteFeature.AddRange(siteFeaturesList);
                                             siteFeaturesList = tempSiteFeature;
                                         }
                                     }
