@@ -131,13 +131,13 @@ namespace Pelvera.SPInsight.Core.Exporting
                                         // When every row for this column name comes from targets
                                         // only (a single distinct IsSource value of false), an
                                         // empty row is put first so the source side shows as
-                                        // blank, and only the first target row is kept after it. A
+                                        // blank, and the target rows follow it. A
                                         // list with one or more rows always has at least one
                                         // IsSource value here, so index 0 is present.
                                         if (false == (itemListForFlag[0]))
                                         {
                                             tempRowsData.Add(emptyRow);
-                                            tempRowsData.Add(rowsData[0]);
+                                            tempRowsData.AddRange(rowsData);
 
                                             rowsData = tempRowsData;
                                         }
@@ -232,12 +232,12 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     if (itemList.Count <= 1)
                                     {
                                         // Same target-only rule as on the summary sheet: an empty
-                                        // SiteColumn goes first and only the first match is kept,
-                                        // so the detail rows line up with the summary rows.
+                                        // SiteColumn goes first and every match follows it, so the
+                                        // detail rows line up with the summary rows.
                                         if (false == (itemList[0]))
                                         {
                                             tempRowsData.Add(emptyRow);
-                                            tempRowsData.Add(siteColumns[0]);
+                                            tempRowsData.AddRange(siteColumns);
 
                                             siteColumns = tempRowsData;
                                         }
