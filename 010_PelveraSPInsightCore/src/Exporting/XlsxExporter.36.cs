@@ -69,8 +69,8 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                         await this.CreateSummaryPage("List Event Recievers", dataReader, statisticsDict: null, summaryDict: summarydictionary, cts: cts, shownotification: indicator != null ? new Action<string>((statusText) => indicator.Message(statusText)) : null);
 
-                        indicator.Action("List Event Recievers Added");
-                        indicator.OverallProgressValue(100);
+                        indicator?.Action("List Event Recievers Added");
+                        indicator?.OverallProgressValue(100);
 
                     }
 
@@ -167,8 +167,8 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                     await this.CreateSummaryPage("List Views", dataReader, statisticsDict: null, summaryDict: summarydictionary, cts: cts, shownotification: indicator != null ? new Action<string>((statusText) => indicator.Message(statusText)) : null);
 
-                    indicator.Action("List Views Added");
-                    indicator.OverallProgressValue(100);
+                    indicator?.Action("List Views Added");
+                    indicator?.OverallProgressValue(100);
 
 
                 }
