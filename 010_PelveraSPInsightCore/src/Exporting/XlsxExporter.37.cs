@@ -137,19 +137,19 @@ namespace Pelvera.SPInsight.Core.Exporting
                          m => m.Key == SPTreeNodeType.ListView).FirstOrDefault().Value,
                         resulttArray.Count());
 
-                    // The status callback is passed only when an indicator exists. The
-                    // indicator.Action calls that follow are not guarded the same way.
+                    // The status callback is passed only when an indicator exists, and the
+                    // indicator calls that follow are guarded the same way.
                     CreateExcelDocument<ListViewViewModel>("Summary", null, statisticsdictionary, summarydictionary, indicator != null ? (Action<string>)((statusText) => indicator.Message(statusText)) : null, cts, null);
-                    indicator.Action("Summary Page Added");
+                    indicator?.Action("Summary Page Added");
                     // Progress reaches 10 after the summary sheet here, compared with 12 for user
                     // custom actions.
-                    indicator.OverallProgressValue(10);
+                    indicator?.OverallProgressValue(10);
                     UpdateExcelDifferentSheet("List Views", resulttArray,
                2, cts, indicator != null ? (Action<string>)((statusText) => indicator.Message(statusText)) : null, null);
-                    indicator.OverallProgressValue(100);
-                    indicator.Action("List Views Added");
+                    indicator?.OverallProgressValue(100);
+                    indicator?.Action("List Views Added");
                     // Only the container branch reports "Export Completed".
-                    indicator.Action("Export Completed");
+                    indicator?.Action("Export Completed");
                 }
                 else
                 {
@@ -161,8 +161,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                    GenerateTransposedTable<ListViewViewModel>(resulttArray.ToList(), null);
                     DataTableReader treader = resultTable.CreateDataReader();
                     await CreateSummaryPage("List Views", treader, null, summarydictionary, cts, indicator != null ? (Action<string>)((statusText) => indicator.Message(statusText)) : null);
-                    indicator.Action("List Views Added");
-                    indicator.OverallProgressValue(100);
+                    indicator?.Action("List Views Added");
+                    indicator?.OverallProgressValue(100);
                 }
             }
         }
