@@ -57,14 +57,14 @@ namespace Pelvera.SPInsight.Core.Exporting
                // the detail sheet to that same document.
                exporter.CreateExcelDocument<ContentTypeViewModel>("Summary", null, statisticsdictionary, summarydictionary,
                exporter.indicator != null ? x => exporter.indicator.Message(x) : (Action<string>)null, cts);
-               exporter.indicator.Action("Summary Page Added");
-               exporter.indicator.OverallProgressValue(10);
+               exporter.indicator?.Action("Summary Page Added");
+               exporter.indicator?.OverallProgressValue(10);
                // The detail sheet's work is treated as the span from 10 to 100 of overall
                // progress, after the summary step reported 10.
                exporter.UpdateExcelDifferentSheet<ContentTypeViewModel>("List Content Types", files, 2, cts, exporter.indicator != null ? x => exporter.indicator.Message(x) : (Action<string>)null);
-               exporter.indicator.OverallProgressValue(100);
-               exporter.indicator.Action("List Content Types Added");
-               exporter.indicator.Action("Export Completed");
+               exporter.indicator?.OverallProgressValue(100);
+               exporter.indicator?.Action("List Content Types Added");
+               exporter.indicator?.Action("Export Completed");
             }
             else
             {
@@ -80,8 +80,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                DataTable transposedListContentTypes = exporter.GenerateTransposedTable<ContentTypeViewModel>(ListContentTypes.ToList());
                DataTableReader transposedListContentTypesReader = transposedListContentTypes.CreateDataReader();
                await exporter.CreateSummaryPage("List Content Types", transposedListContentTypesReader, null, summarydictionary, cts, exporter.indicator != null ? x => exporter.indicator.Message(x) : (Action<string>)null);
-               exporter.indicator.Action("List Content Types Added");
-               exporter.indicator.OverallProgressValue(100);
+               exporter.indicator?.Action("List Content Types Added");
+               exporter.indicator?.OverallProgressValue(100);
             }
          }
          #endregion
@@ -153,14 +153,14 @@ namespace Pelvera.SPInsight.Core.Exporting
                   statisticsdictionary.Add(exporter.sptreeNodedictionary.Where(m => m.Key == SPTreeNodeType.ListColumn).FirstOrDefault().Value, exporter.SummaryPageCount(listColumns.AsEnumerable()));
 
                   exporter.CreateExcelDocument<FieldViewModel>("Summary", null, statisticsdictionary, summarydictionary, exporter.indicator != null ? x => exporter.indicator.Message(x) : (Action<string>)null, cts);
-                  exporter.indicator.Action("Summary Page Added");
-                  exporter.indicator.OverallProgressValue(10);
+                  exporter.indicator?.Action("Summary Page Added");
+                  exporter.indicator?.OverallProgressValue(10);
                   // Root-level columns pass NotPartOfTotalCount, whereas a specific parent list
                   // passes 2.
                   exporter.UpdateExcelDifferentSheet<FieldViewModel>("List Columns", listColumns, exporter.NotPartOfTotalCount, cts, exporter.indicator != null ? x => exporter.indicator.Message(x) : (Action<string>)null);
-                  exporter.indicator.OverallProgressValue(100);
-                  exporter.indicator.Action("List Columns Added");
-                  exporter.indicator.Action("Export Completed");
+                  exporter.indicator?.OverallProgressValue(100);
+                  exporter.indicator?.Action("List Columns Added");
+                  exporter.indicator?.Action("Export Completed");
                }
                else
                {
@@ -179,12 +179,12 @@ namespace Pelvera.SPInsight.Core.Exporting
                   statisticsdictionary.Add("Statistics", 0);
                   statisticsdictionary.Add(exporter.sptreeNodedictionary.Where(m => m.Key == SPTreeNodeType.ListColumn).FirstOrDefault().Value, exporter.SummaryPageCount(listColumns.AsEnumerable()));
                   exporter.CreateExcelDocument<FieldViewModel>("Summary", null, statisticsdictionary, summarydictionary, exporter.indicator != null ? x => exporter.indicator.Message(x) : (Action<string>)null, cts);
-                  exporter.indicator.Action("Summary Page Added");
-                  exporter.indicator.OverallProgressValue(10);
+                  exporter.indicator?.Action("Summary Page Added");
+                  exporter.indicator?.OverallProgressValue(10);
                   exporter.UpdateExcelDifferentSheet<FieldViewModel>("List Columns", listColumns, 2, cts, exporter.indicator != null ? x => exporter.indicator.Message(x) : (Action<string>)null);
-                  exporter.indicator.OverallProgressValue(100);
-                  exporter.indicator.Action("List Columns Added");
-                  exporter.indicator.Action("Export Completed");
+                  exporter.indicator?.OverallProgressValue(100);
+                  exporter.indicator?.Action("List Columns Added");
+                  exporter.indicator?.Action("Export Completed");
                }
             }
             else
@@ -196,8 +196,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                DataTable transposedListColumns = exporter.GenerateTransposedTable<FieldViewModel>(ListColumns.ToList());
                DataTableReader listColumnsReader = transposedListColumns.CreateDataReader();
                await exporter.CreateSummaryPage("List Column", listColumnsReader, null, summarydictionary, cts, exporter.indicator != null ? x => exporter.indicator.Message(x) : (Action<string>)null);
-               exporter.indicator.Action("List Column Added");
-               exporter.indicator.OverallProgressValue(100);
+               exporter.indicator?.Action("List Column Added");
+               exporter.indicator?.OverallProgressValue(100);
             }
 
          }
@@ -248,7 +248,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         exporter.statisticsdictionary.Add("Statistics", 0);
                         exporter.statisticsdictionary.Add(exporter.sptreeNodedictionary.Where(m => m.Key == SPTreeNodeType.ListColumn).FirstOrDefault().Value, exporter.SummaryPageCount(listColumns.AsEnumerable()));
                         exporter.UpdateExcelDifferentSheet<FieldViewModel>("List Columns", listColumns, 2, cts, exporter.indicator != null ? x => exporter.indicator.Message(x) : (Action<string>)null);
-                        exporter.indicator.Action("Export Completed");
+                        exporter.indicator?.Action("Export Completed");
                      }
                   }
                   else
@@ -262,7 +262,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                      DataTable transposedListColumns = exporter.GenerateTransposedTable<FieldViewModel>(ListColumns.ToList());
                      DataTableReader listColumnsReader = transposedListColumns.CreateDataReader();
 
-                     exporter.indicator.Action("Export Completed");
+                     exporter.indicator?.Action("Export Completed");
                   }
                }
             }
