@@ -53,27 +53,27 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                     exporter.statisticsdictionary.Add("Statistics",0);
                     // Dictionary.Add throws on a duplicate key, so this runs only once per
-                    // exporter instance. If no UserCustomAction node is mapped, FirstOrDefault
+                    // statistics dictionary. If no UserCustomAction node is mapped, FirstOrDefault
                     // gives a null key and Add throws.
                     exporter.statisticsdictionary.Add(exporter.sptreeNodedictionary.Where(m => m.Key == SPTreeNodeType.UserCustomAction).FirstOrDefault().Value, listUserCustomActions.Count());
 
                     exporter.CreateExcelDocument<UserCustomActionViewModel>("Summary", null, statisticsdictionary, summarydictionary,
                         exporter.indicator != null ? (Action<string>)((statusText) => exporter.indicator.Message(statusText)) : null, cts);
 
-                    // The indicator is used here without a null check, even though the callbacks
-                    // above allow for it being null.
-                    exporter.indicator.Action("Summary Page Added");
+                    // The indicator is used here only when set, as the callbacks above allow for it
+                    // being null.
+                    exporter.indicator?.Action("Summary Page Added");
                     //Export ListUserCustomActions
-                    exporter.indicator.OverallProgressValue(10);
+                    exporter.indicator?.OverallProgressValue(10);
 
                     // The 2 passed here is the object type, the same value CreateSummaryPage uses
                     // for user custom actions.
                     exporter.UpdateExcelDifferentSheet("List User Customer Action", listUserCustomActions, 2, cts,
                         exporter.indicator != null ? (Action<string>)((statusText) => exporter.indicator.Message(statusText)) : null);
 
-                    exporter.indicator.OverallProgressValue(100);
-                    exporter.indicator.Action("List User Customer Action Added");
-                    exporter.indicator.Action("Export Completed");
+                    exporter.indicator?.OverallProgressValue(100);
+                    exporter.indicator?.Action("List User Customer Action Added");
+                    exporter.indicator?.Action("Export Completed");
                     return;
                 }
 
@@ -86,8 +86,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                 await exporter.CreateSummaryPage("List User Customer Action", dataReader, null, summarydictionary, cts,
                     exporter.indicator != null ? (Action<string>)((statusText) => exporter.indicator.Message(statusText)) : null);
 
-                exporter.indicator.Action("List User Customer Action Added");
-                exporter.indicator.OverallProgressValue(100);
+                exporter.indicator?.Action("List User Customer Action Added");
+                exporter.indicator?.OverallProgressValue(100);
             }
 
             /// <summary>
