@@ -58,6 +58,7 @@ namespace DataCollectors
                 foreach (SPWeb web in objweb.GetSubwebsForCurrentUser())
                 {
                     this.EnumerateLists(web);
+                    web.Dispose();
                 }
             }
             catch (Exception exception)
@@ -68,9 +69,12 @@ namespace DataCollectors
 
         protected override bool OnCollect()
         {
+            SPSite objsite = null;
+            SPWeb objweb = null;
             try
             {
-                SPWeb objweb = new SPSite(this.My_Request.Url).OpenWeb();
+                objsite = new SPSite(this.My_Request.Url);
+                objweb = objsite.OpenWeb();
                 int num = this.My_Request._thresholdValue;
                 string decode = HttpUtility.UrlDecode(this.My_Request.Url);
                 SPUrlZone urlZone = this._objSPFarmMgmt.GetUrlZone(this.My_Request.Url);
@@ -99,6 +103,8 @@ namespace DataCollectors
                 MessageWriter.Flush();
                 MessageWriter.Close();
                 Streams.MessageStream.Position = 0L;
+                if (objweb != null) objweb.Dispose();
+                if (objsite != null) objsite.Dispose();
             }
             return true;
         }
