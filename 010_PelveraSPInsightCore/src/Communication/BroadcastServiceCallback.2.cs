@@ -268,6 +268,7 @@ namespace Pelvera.SPInsight.Core.Communication
                 {
                     DateTime emailStartTime = default(DateTime);
                     DateTime emailEndTime = default(DateTime);
+                    bool emailSent = false;
                     try
                     {
                         string fileName = "";
@@ -287,6 +288,7 @@ namespace Pelvera.SPInsight.Core.Communication
                             // The email step passes jobId here, while the notifications below
                             // store id.
                             email.ExporttoLocal(reportName, jobId, ExportFilePath, ScheduleInfo.toAddress, reportName, ScheduleInfo.emailDescription, fileName, false, false, "");
+                            emailSent = true;
                         }
 
                         emailEndTime = DateTime.Now;
@@ -297,8 +299,9 @@ namespace Pelvera.SPInsight.Core.Communication
                     }
                     finally
                     {
-                        // Like the export step, the email notification is written in finally, so
-                        // it is saved on both success and failure of the send.
+                        // Like the export step, the email notification is written in finally, and
+                        // only when the email was sent.
+                        if (emailSent)
                         using (SharePointContext ctx = new SharePointContext(connection.GetConnectionString()))
                         {
 
@@ -350,6 +353,7 @@ namespace Pelvera.SPInsight.Core.Communication
                 {
                     DateTime publishStartTime = default(DateTime);
                     DateTime publishEndTime = default(DateTime);
+                    bool publishFailed = false;
 
                     try
                     {
@@ -360,12 +364,14 @@ namespace Pelvera.SPInsight.Core.Communication
                     catch (Exception ex)
                     {
                         Windows.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog(nameof(BroadcastServiceCallback), nameof(runtask), new[] { "publish" ,ex.Message });
+                        publishFailed = true;
                     }
                     finally
                     {
 
-                        // Like the other steps, the publish notification is written in finally and
-                        // is saved whether or not PublishReport threw.
+                        // Like the other steps, the publish notification is written in finally, and
+                        // only when PublishReport did not throw.
+                        if (!publishFailed)
                         using (SharePointContext ctx = new SharePointContext(connection.GetConnectionString()))
                         {
                             NotificationCenter _notify = new NotificationCenter();
@@ -884,6 +890,7 @@ namespace Pelvera.SPInsight.Core.Communication
                                     // and the span read DateTime.Now separately, so they can
                                     // differ slightly.
                                     DateTime dtexport = DateTime.Now;
+                                    bool exportFailed = false;
                                     try
                                     {
                                         ExportForSchedule export = new ExportForSchedule(reportName, id, ScheduleInfo.exportPath + "\\" + ScheduleInfo.exportFileName, TaskName);
@@ -908,9 +915,11 @@ namespace Pelvera.SPInsight.Core.Communication
                                     catch (Exception ex)
                                     {
                                         Windows.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog(nameof(BroadcastServiceCallback), nameof(runtaskAsync), new[] { "export", ex.Message });
+                                        exportFailed = true;
                                     }
                                     finally
                                     {
+                                        if (!exportFailed)
                                         using (SharePointContext ctx = new SharePointContext(connection.GetConnectionString()))
                                         {
 
@@ -960,6 +969,7 @@ namespace Pelvera.SPInsight.Core.Communication
                                 if (ScheduleInfo.isEmail)
                                 {
                                     DateTime dtemail = DateTime.Now;
+                                    bool emailSent = false;
                                     try
                                     {
                                         string fileName = "";
@@ -971,6 +981,7 @@ namespace Pelvera.SPInsight.Core.Communication
                                         if (email.GetSMTPServerSettingsFromXML(ref fileName, ref ExportFilePath))
                                         {
                                             email.ExporttoLocal(reportName, id, ExportFilePath, ScheduleInfo.toAddress, reportName, ScheduleInfo.emailDescription, fileName, false, false, "");
+                                            emailSent = true;
                                         }
                                     }
                                     catch (Exception ex)
@@ -979,6 +990,7 @@ namespace Pelvera.SPInsight.Core.Communication
                                     }
                                     finally
                                     {
+                                        if (emailSent)
                                         using (SharePointContext ctx = new SharePointContext(connection.GetConnectionString()))
                                         {
                                             NotificationCenter _notify = new NotificationCenter();
@@ -1029,6 +1041,7 @@ namespace Pelvera.SPInsight.Core.Communication
                                 if (ScheduleInfo.isPublish)
                                 {
                                     DateTime dtpublish = DateTime.Now;
+                                    bool publishFailed = false;
 
                                     try
                                     {
@@ -1037,10 +1050,12 @@ namespace Pelvera.SPInsight.Core.Communication
                                     catch (Exception ex)
                                     {
                                         Windows.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog(nameof(BroadcastServiceCallback), nameof(runtaskAsync), new[] { "publish", ex.Message });
+                                        publishFailed = true;
                                     }
                                     finally
                                     {
 
+                                        if (!publishFailed)
                                         using (SharePointContext ctx = new SharePointContext(connection.GetConnectionString()))
                                         {
 
