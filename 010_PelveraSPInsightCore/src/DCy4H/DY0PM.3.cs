@@ -213,44 +213,44 @@ namespace DCy4H
                     // first field, so the method then returns an empty list.
                     listcolumns.JobId = Convert.ToInt32(navigator.GetValue("//JID"));
 
-                    // As above, the navigator's string value, the field name, is spliced into the
-                    // predicate.
-                    listcolumns.InternalName = navigator.GetValue("//Field[Name='" + fieldnames + "']/InternalName");
-                    listcolumns.AllowDeletion = navigator.GetValue("//Field[Name='" + fieldnames + "']/AllowDeletion");
-                    listcolumns.CalloutMenu = navigator.GetValue("//Field[Name='" + fieldnames + "']/CalloutMenu");
-                    listcolumns.CalloutMenuAllowed = navigator.GetValue("//Field[Name='" + fieldnames + "']/CalloutMenuAllowed");
-                    listcolumns.CanBeDeleted = navigator.GetValue("//Field[Name='" + fieldnames + "']/CanBeDeleted");
-                    listcolumns.DisplayedInEditForm = navigator.GetValue("//Field[Name='" + fieldnames + "']/DisplayedInEditForm");
-                    listcolumns.IsHiddenThroughUserInterface = navigator.GetValue("//Field[Name='" + fieldnames + "']/IsHiddenThroughUserInterface");
-                    listcolumns.IsDefaultListField = navigator.GetValue("//Field[Name='" + fieldnames + "']/IsDefaultListField");
-                    listcolumns.DefaultValue = navigator.GetValue("//Field[Name='" + fieldnames + "']/DefaultValue");
-                    listcolumns.Description = navigator.GetValue("//Field[Name='" + fieldnames + "']/Description");
-                    listcolumns.DirectionOfReadingOrder = navigator.GetValue("//Field[Name='" + fieldnames + "']/DirectionOfReadingOrder");
-                    listcolumns.DisplaySize = navigator.GetValue("//Field[Name='" + fieldnames + "']/DisplaySize");
-                    listcolumns.EnforceUniqueValues = navigator.GetValue("//Field[Name='" + fieldnames + "']/EnforceUniqueValues");
-                    listcolumns.EntityPropertyName = navigator.GetValue("//Field[Name='" + fieldnames + "']/EntityPropertyName");
-                    listcolumns.FieldTypeDefinition = navigator.GetValue("//Field[Name='" + fieldnames + "']/FieldTypeDefinition");
-                    listcolumns.FieldValueType = navigator.GetValue("//Field[Name='" + fieldnames + "']/FieldValueType");
-                    listcolumns.IsFilterable = navigator.GetValue("//Field[Name='" + fieldnames + "']/IsFilterable");
-                    listcolumns.FilterableNoRecurrence = navigator.GetValue("//Field[Name='" + fieldnames + "']/FilterableNoRecurrence");
-                    listcolumns.Group = navigator.GetValue("//Field[Name='" + fieldnames + "']/Group");
-                    listcolumns.IsDerivedFromBaseType = navigator.GetValue("//Field[Name='" + fieldnames + "']/IsDerivedFromBaseType");
-                    listcolumns.Hidden = navigator.GetValue("//Field[Name='" + fieldnames + "']/Hidden");
+                    // As above, the field name goes into the predicate as an XPath string literal.
+                    var nameLiteral = XPathLiteral(fieldnames.Value);
+                    listcolumns.InternalName = navigator.GetValue("//Field[Name=" + nameLiteral + "]/InternalName");
+                    listcolumns.AllowDeletion = navigator.GetValue("//Field[Name=" + nameLiteral + "]/AllowDeletion");
+                    listcolumns.CalloutMenu = navigator.GetValue("//Field[Name=" + nameLiteral + "]/CalloutMenu");
+                    listcolumns.CalloutMenuAllowed = navigator.GetValue("//Field[Name=" + nameLiteral + "]/CalloutMenuAllowed");
+                    listcolumns.CanBeDeleted = navigator.GetValue("//Field[Name=" + nameLiteral + "]/CanBeDeleted");
+                    listcolumns.DisplayedInEditForm = navigator.GetValue("//Field[Name=" + nameLiteral + "]/DisplayedInEditForm");
+                    listcolumns.IsHiddenThroughUserInterface = navigator.GetValue("//Field[Name=" + nameLiteral + "]/IsHiddenThroughUserInterface");
+                    listcolumns.IsDefaultListField = navigator.GetValue("//Field[Name=" + nameLiteral + "]/IsDefaultListField");
+                    listcolumns.DefaultValue = navigator.GetValue("//Field[Name=" + nameLiteral + "]/DefaultValue");
+                    listcolumns.Description = navigator.GetValue("//Field[Name=" + nameLiteral + "]/Description");
+                    listcolumns.DirectionOfReadingOrder = navigator.GetValue("//Field[Name=" + nameLiteral + "]/DirectionOfReadingOrder");
+                    listcolumns.DisplaySize = navigator.GetValue("//Field[Name=" + nameLiteral + "]/DisplaySize");
+                    listcolumns.EnforceUniqueValues = navigator.GetValue("//Field[Name=" + nameLiteral + "]/EnforceUniqueValues");
+                    listcolumns.EntityPropertyName = navigator.GetValue("//Field[Name=" + nameLiteral + "]/EntityPropertyName");
+                    listcolumns.FieldTypeDefinition = navigator.GetValue("//Field[Name=" + nameLiteral + "]/FieldTypeDefinition");
+                    listcolumns.FieldValueType = navigator.GetValue("//Field[Name=" + nameLiteral + "]/FieldValueType");
+                    listcolumns.IsFilterable = navigator.GetValue("//Field[Name=" + nameLiteral + "]/IsFilterable");
+                    listcolumns.FilterableNoRecurrence = navigator.GetValue("//Field[Name=" + nameLiteral + "]/FilterableNoRecurrence");
+                    listcolumns.Group = navigator.GetValue("//Field[Name=" + nameLiteral + "]/Group");
+                    listcolumns.IsDerivedFromBaseType = navigator.GetValue("//Field[Name=" + nameLiteral + "]/IsDerivedFromBaseType");
+                    listcolumns.Hidden = navigator.GetValue("//Field[Name=" + nameLiteral + "]/Hidden");
                     // The field's Id is read as a plain child value and never used as a key.
-                    listcolumns.Id = navigator.GetValue("//Field[Name='" + fieldnames + "']/Id");
-                    listcolumns.IsIndexable = navigator.GetValue("//Field[Name='" + fieldnames + "']/IsIndexable");
-                    listcolumns.IsIndexed = navigator.GetValue("//Field[Name='" + fieldnames + "']/IsIndexed");
-                    listcolumns.ListItemMenu = navigator.GetValue("//Field[Name='" + fieldnames + "']/ListItemMenu");
-                    listcolumns.FieldCrawlBySearchEngine = navigator.GetValue("//Field[Name='" + fieldnames + "']/FieldCrawlBySearchEngine");
-                    listcolumns.ParentList = navigator.GetValue("//Field[Name='" + fieldnames + "']/ParentList");
-                    listcolumns.IsReadOnlyField = navigator.GetValue("//Field[Name='" + fieldnames + "']/IsReadOnlyField");
-                    listcolumns.IsFieldRequiredValue = navigator.GetValue("//Field[Name='" + fieldnames + "']/IsFieldRequiredValue");
-                    listcolumns.Scope = navigator.GetValue("//Field[Name='" + fieldnames + "']/Scope");
-                    listcolumns.Sortable = navigator.GetValue("//Field[Name='" + fieldnames + "']/Sortable");
-                    listcolumns.StaticName = navigator.GetValue("//Field[Name='" + fieldnames + "']/StaticName");
-                    listcolumns.Title = navigator.GetValue("//Field[Name='" + fieldnames + "']/Title");
-                    listcolumns.Type = navigator.GetValue("//Field[Name='" + fieldnames + "']/Type");
-                    listcolumns.Version = navigator.GetValue("//Field[Name='" + fieldnames + "']/Version");
+                    listcolumns.Id = navigator.GetValue("//Field[Name=" + nameLiteral + "]/Id");
+                    listcolumns.IsIndexable = navigator.GetValue("//Field[Name=" + nameLiteral + "]/IsIndexable");
+                    listcolumns.IsIndexed = navigator.GetValue("//Field[Name=" + nameLiteral + "]/IsIndexed");
+                    listcolumns.ListItemMenu = navigator.GetValue("//Field[Name=" + nameLiteral + "]/ListItemMenu");
+                    listcolumns.FieldCrawlBySearchEngine = navigator.GetValue("//Field[Name=" + nameLiteral + "]/FieldCrawlBySearchEngine");
+                    listcolumns.ParentList = navigator.GetValue("//Field[Name=" + nameLiteral + "]/ParentList");
+                    listcolumns.IsReadOnlyField = navigator.GetValue("//Field[Name=" + nameLiteral + "]/IsReadOnlyField");
+                    listcolumns.IsFieldRequiredValue = navigator.GetValue("//Field[Name=" + nameLiteral + "]/IsFieldRequiredValue");
+                    listcolumns.Scope = navigator.GetValue("//Field[Name=" + nameLiteral + "]/Scope");
+                    listcolumns.Sortable = navigator.GetValue("//Field[Name=" + nameLiteral + "]/Sortable");
+                    listcolumns.StaticName = navigator.GetValue("//Field[Name=" + nameLiteral + "]/StaticName");
+                    listcolumns.Title = navigator.GetValue("//Field[Name=" + nameLiteral + "]/Title");
+                    listcolumns.Type = navigator.GetValue("//Field[Name=" + nameLiteral + "]/Type");
+                    listcolumns.Version = navigator.GetValue("//Field[Name=" + nameLiteral + "]/Version");
                     lstFlds.Add(listcolumns);
                 }
             }
