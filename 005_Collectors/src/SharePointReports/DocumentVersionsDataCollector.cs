@@ -30,7 +30,7 @@ namespace SharePointReports
 						'/'
 					});
 					string text = new Uri(web.Url).GetLeftPart(UriPartial.Authority) + list2.RootFolder.ServerRelativeUrl;
-					if (listUrl == text)
+					if (string.Equals(listUrl, text, StringComparison.OrdinalIgnoreCase))
 					{
 						list = list2;
 						break;
