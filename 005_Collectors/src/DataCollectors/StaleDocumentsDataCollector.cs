@@ -35,7 +35,7 @@ namespace DataCollectors
                     // Matches the full URL of the list's root folder against
                     // the requested URL with any trailing slash removed; if no list matches,
                     // curList stays null and the exception is only logged.
-                    if (_mgrsettings.FHnhGZ.TrimEnd('/') == new Uri(web.Url).GetLeftPart(UriPartial.Authority) + list1.RootFolder.ServerRelativeUrl)
+                    if (string.Equals(_mgrsettings.FHnhGZ.TrimEnd('/'), new Uri(web.Url).GetLeftPart(UriPartial.Authority) + list1.RootFolder.ServerRelativeUrl, StringComparison.OrdinalIgnoreCase))
                     {
                         string ListTitle = list1.Title;
                         string ListRelativeURL = list1.RootFolder.ServerRelativeUrl;
