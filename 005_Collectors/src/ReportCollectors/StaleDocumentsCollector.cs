@@ -29,9 +29,9 @@ namespace ReportCollectors
                 SPList listWstaledocs = null;
                 foreach (SPList list in objWeb.Lists)
                 {
-                    // TargetUrl must be the full list URL; only a trailing slash is tolerated,
-                    // case and encoding must match exactly.
-                    if (this.options.TargetUrl.TrimEnd(new char[]{'/'}) == objSite.MakeFullUrl(list.RootFolder.ServerRelativeUrl))
+                    // TargetUrl must be the full list URL; a trailing slash and differing case are
+                    // tolerated, encoding must match exactly.
+                    if (string.Equals(this.options.TargetUrl.TrimEnd(new char[]{'/'}), objSite.MakeFullUrl(list.RootFolder.ServerRelativeUrl), StringComparison.OrdinalIgnoreCase))
                     {
                         string listTitle = list.Title;
                         string listUrl = list.RootFolder.ServerRelativeUrl;
