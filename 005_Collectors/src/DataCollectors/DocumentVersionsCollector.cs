@@ -35,7 +35,7 @@ namespace DataCollectors
                 
                 foreach (SPList list1 in objWeb.Lists)
                 {
-                    if (this.My_Request.Url.TrimEnd(new char[] { '/' }) == (new Uri(objWeb.Url).GetLeftPart(UriPartial.Authority) + list1.RootFolder.ServerRelativeUrl))
+                    if (string.Equals(this.My_Request.Url.TrimEnd(new char[] { '/' }), new Uri(objWeb.Url).GetLeftPart(UriPartial.Authority) + list1.RootFolder.ServerRelativeUrl, StringComparison.OrdinalIgnoreCase))
                     {
                         string title1 = list1.Title;
                         string serverRelativeUrl1 = list1.RootFolder.ServerRelativeUrl;
