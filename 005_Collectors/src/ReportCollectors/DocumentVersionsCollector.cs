@@ -27,7 +27,7 @@ namespace ReportCollectors
                 int staledaysbase = this.options.StaleBasis;
                 foreach (SPList list in objWeb.Lists)
                 {
-                    if (this.options.TargetUrl.TrimEnd(new char[] { '/' }) == objSite.MakeFullUrl(list.RootFolder.ServerRelativeUrl))
+                    if (string.Equals(this.options.TargetUrl.TrimEnd(new char[] { '/' }), objSite.MakeFullUrl(list.RootFolder.ServerRelativeUrl), StringComparison.OrdinalIgnoreCase))
                     {
                         string listTitle = list.Title;
                         string listUrl = list.RootFolder.ServerRelativeUrl;
