@@ -32,5 +32,19 @@ namespace SPInsight.Tests.Part010
             Assert.Equal("SharePoint 2013", farm.GetCompatibility());
             Assert.Equal("WFE1", farm.Servers.Single().Name);
         }
+
+        [Fact]
+        public void WebMessageKeepsTheDetailsOfAColumnWhoseNameHoldsAnApostrophe()
+        {
+            const string webMessage =
+                "<Data><Scope>Web</Scope><JID>7</JID><Web><JobId>7</JobId><Site>6f1d2b6e-3c1a-4c9e-9a53-0c7f2a9c1d11</Site>" +
+                "<Fields><Field><Name>Owner's Name</Name><InternalName>OwnerName</InternalName></Field>" +
+                "<Field><Name>Status</Name><InternalName>Status</InternalName></Field></Fields></Web></Data>";
+            DCy4H.DY0pM collector = new DCy4H.DY0pM();
+
+            Pelvera.SPInsight.Core.Models.DataModels.Web web = collector.AddWebtoDataBase(new XPathDocument(new StringReader(webMessage)));
+
+            Assert.Equal(new[] { "OwnerName", "Status" }, web.WebFields.Select(f => f.InternalName).ToArray());
+        }
     }
 }
