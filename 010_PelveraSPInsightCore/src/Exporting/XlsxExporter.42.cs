@@ -135,7 +135,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                             // so Excel can sum and sort it. Anything else stays text.
                             if (Double.TryParse(value, out d))
                             {
-                                value = d.ToString();
+                                value = d.ToString(System.Globalization.CultureInfo.InvariantCulture);
                                 CreateNumericCell(GetColumnName(1) + rowIndex, value, ref writer, 0);
                             }
                             else
@@ -211,7 +211,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                                     if (Double.TryParse(value, out d) || Int64.TryParse(value, out l))
                                     {
-                                        value = d.ToString();
+                                        value = d.ToString(System.Globalization.CultureInfo.InvariantCulture);
                                         CreateNumericCell(columnStrings[columnIndex] + rowIndex, value, ref writer, styleIndex);
                                     }
                                     else
@@ -274,7 +274,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 CreateTextCell(GetColumnName(0) + rowIndex, key, ref writer, 11);
                                 if (Double.TryParse(value, out d))
                                 {
-                                    value = d.ToString();
+                                    value = d.ToString(System.Globalization.CultureInfo.InvariantCulture);
                                     CreateNumericCell(GetColumnName(1) + rowIndex, value, ref writer, 7);
                                 }
                                 else
@@ -287,7 +287,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 CreateTextCell(GetColumnName(0) + rowIndex, key, ref writer, 8);
                                 if (Double.TryParse(value, out d))
                                 {
-                                    value = d.ToString();
+                                    value = d.ToString(System.Globalization.CultureInfo.InvariantCulture);
                                     CreateNumericCell(GetColumnName(1) + rowIndex, value, ref writer, 12);
                                 }
                                 else
