@@ -71,9 +71,9 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 oxw1.WriteStartElement(new Row() { RowIndex = counter1 });
                                 for (int i = 0; i <= sqlReader.FieldCount - 1; i++)
                                 {
-                                    // Header cells take a column letter only, with no row number,
-                                    // and use style index 1.
-                                    WriteCell(re[i], sqlReader.GetName(i), ref oxw1, 1);
+                                    // Header cells take the column letter and row number, and use
+                                    // style index 1.
+                                    WriteCell(re[i] + counter1, sqlReader.GetName(i), ref oxw1, 1);
                                 }
 
                                 counter1 = counter1 + 1;
@@ -198,7 +198,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                             oxw1.WriteStartElement(new Row() { RowIndex = counter1 });
                             for (int i = 0; i <= dataReader.FieldCount - 1; i++)
                             {
-                                WriteCell(re[i], dataReader.GetName(i), ref oxw1, 1);
+                                WriteCell(re[i] + counter1, dataReader.GetName(i), ref oxw1, 1);
                             }
 
                             counter1 = counter1 + 1;
@@ -334,7 +334,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                             oxw1.WriteStartElement(new Row() { RowIndex = counter1 });
                             for (int i = 0; i <= dataReader.FieldCount - 1; i++)
                             {
-                                WriteCell(re[i], dataReader.GetName(i), ref oxw1, 1);
+                                WriteCell(re[i] + counter1, dataReader.GetName(i), ref oxw1, 1);
                             }
 
                             counter1 = counter1 + 1;
