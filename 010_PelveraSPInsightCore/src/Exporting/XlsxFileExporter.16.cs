@@ -16,11 +16,19 @@ namespace Pelvera.SPInsight.Core.Exporting
         {
             SqlConnection connection = new SqlConnection(this.connectionString);
             SqlCommand command = new SqlCommand(query, connection);
-            await connection.OpenAsync();
-            command.CommandType = CommandType.Text;
-            // The command is built before the connection opens and its type is set after, which
-            // works because nothing runs until ExecuteReaderAsync.
-            return await command.ExecuteReaderAsync(CommandBehavior.CloseConnection);
+            try
+            {
+                await connection.OpenAsync();
+                command.CommandType = CommandType.Text;
+                // The command is built before the connection opens and its type is set after, which
+                // works because nothing runs until ExecuteReaderAsync.
+                return await command.ExecuteReaderAsync(CommandBehavior.CloseConnection);
+            }
+            catch
+            {
+                connection.Dispose();
+                throw;
+            }
         }
     }
 }
