@@ -31,7 +31,7 @@ namespace Pelvera.SPInsight.Core.Exporting
         {
             var sqlcon = new SqlConnection(connectionString);
             await sqlcon.OpenAsync();          
-            var reader = await new SqlCommand(query, sqlcon).ExecuteReaderAsync();
+            var reader = await new SqlCommand(query, sqlcon).ExecuteReaderAsync(CommandBehavior.CloseConnection);
             return reader;
         }
      
