@@ -55,9 +55,9 @@ namespace Pelvera.SPInsight.Core.Exporting
 
 
                         // The first worksheet part of the package is taken as the summary sheet.
-                        // It is expected to already hold a Hyperlinks element.
+                        // Its Hyperlinks element is created if it is missing.
                         WorksheetPart worksheetPart = document.WorkbookPart.WorksheetParts.First();
-                        var hyperlinks = worksheetPart.Worksheet.GetFirstChild<Hyperlinks>();
+                        var hyperlinks = worksheetPart.Worksheet.GetFirstChild<Hyperlinks>() ?? new Hyperlinks();
 
 
                         // The B column links start at row 33 and take one row each, in this exact
@@ -154,14 +154,15 @@ namespace Pelvera.SPInsight.Core.Exporting
 
 
 
-                        worksheetPart.Worksheet.Append(hyperlinks);
+                        if (hyperlinks.Parent == null)
+                            worksheetPart.Worksheet.Append(hyperlinks);
                         document.WorkbookPart.Workbook.Save();
                         document.Close();
                     }
                 }
                 catch (Exception)
                 {
-
+                    throw;
                 }
             }
         }
