@@ -32,7 +32,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         WorksheetPart worksheetPart1 = spreadsheetDocument.WorkbookPart.WorksheetParts.First();
 
                         //Get the hyperlink element
-                        Hyperlinks hyperlinks1 = worksheetPart1.Worksheet.GetFirstChild<Hyperlinks>();
+                        Hyperlinks hyperlinks1 = worksheetPart1.Worksheet.GetFirstChild<Hyperlinks>() ?? new Hyperlinks();
 
                         // The link goes in cell B4 of the first sheet. Location is an internal
                         // jump in the form 'Sheet'!Cell. The sheet name is quoted because it
@@ -40,11 +40,12 @@ namespace Pelvera.SPInsight.Core.Exporting
                         // will have no target.
                         Hyperlink hyperlink1 = new Hyperlink() { Reference = "B4", Location = "'Feature Definitions'!A1" };
 
-                        // GetFirstChild returns null when the sheet has no Hyperlinks element. The
-                        // call then throws, the empty catch swallows it, and no link is added.
+                        // GetFirstChild returns null when the sheet has no Hyperlinks element. A
+                        // new element is then created and added to the sheet below.
                         hyperlinks1.Append(hyperlink1);
 
-                        worksheetPart1.Worksheet.Append(hyperlinks1);
+                        if (hyperlinks1.Parent == null)
+                            worksheetPart1.Worksheet.Append(hyperlinks1);
 
                         // Every change is made before this save, so an exception thrown earlier
                         // leaves the file on disk as it was.
@@ -79,7 +80,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         WorksheetPart worksheetPart1 = spreadsheetDocument.WorkbookPart.WorksheetParts.First();
 
                         //Get the hyperlink element
-                        Hyperlinks hyperlinks1 = worksheetPart1.Worksheet.GetFirstChild<Hyperlinks>();
+                        Hyperlinks hyperlinks1 = worksheetPart1.Worksheet.GetFirstChild<Hyperlinks>() ?? new Hyperlinks();
 
                         // This is the same B4 link as the other methods, but it points to the
                         // Servers sheet. The name has no spaces, so it needs no quotes.
@@ -89,7 +90,8 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                         // This uses the same sequence as the Feature Definitions link. Only the
                         // target sheet differs between these methods.
-                        worksheetPart1.Worksheet.Append(hyperlinks1);
+                        if (hyperlinks1.Parent == null)
+                            worksheetPart1.Worksheet.Append(hyperlinks1);
                         spreadsheetDocument.WorkbookPart.Workbook.Save();
 
                         spreadsheetDocument.Close();
@@ -119,7 +121,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         WorksheetPart worksheetPart1 = spreadsheetDocument.WorkbookPart.WorksheetParts.First();
 
                         //Get the hyperlink element
-                        Hyperlinks hyperlinks1 = worksheetPart1.Worksheet.GetFirstChild<Hyperlinks>();
+                        Hyperlinks hyperlinks1 = worksheetPart1.Worksheet.GetFirstChild<Hyperlinks>() ?? new Hyperlinks();
 
                         // The target is the Services sheet, which needs no quotes. Any other link
                         // already in B4 stays in the Hyperlinks collection alongside this one.
@@ -127,7 +129,8 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                         hyperlinks1.Append(hyperlink1);
 
-                        worksheetPart1.Worksheet.Append(hyperlinks1);
+                        if (hyperlinks1.Parent == null)
+                            worksheetPart1.Worksheet.Append(hyperlinks1);
 
                         spreadsheetDocument.WorkbookPart.Workbook.Save();
 
@@ -158,7 +161,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         WorksheetPart worksheetPart1 = spreadsheetDocument.WorkbookPart.WorksheetParts.First();
 
                         //Get the hyperlink element
-                        Hyperlinks hyperlinks1 = worksheetPart1.Worksheet.GetFirstChild<Hyperlinks>();
+                        Hyperlinks hyperlinks1 = worksheetPart1.Worksheet.GetFirstChild<Hyperlinks>() ?? new Hyperlinks();
 
                         // The quotes around Farm Solutions are needed because the sheet name
                         // contains a space.
@@ -166,7 +169,8 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                         hyperlinks1.Append(hyperlink1);
 
-                        worksheetPart1.Worksheet.Append(hyperlinks1);
+                        if (hyperlinks1.Parent == null)
+                            worksheetPart1.Worksheet.Append(hyperlinks1);
 
                         spreadsheetDocument.WorkbookPart.Workbook.Save();
 
