@@ -69,9 +69,9 @@ namespace Pelvera.SPInsight.Core.Exporting
                         }
                         // Create hyperlink
                         var wsp = document.WorkbookPart.WorksheetParts.First();
-                        // New links are added to the existing Hyperlinks element of the first
-                        // worksheet, which is taken to be the summary sheet.
-                        var hyperlinks = wsp.Worksheet.GetFirstChild<Hyperlinks>();
+                        // New links are added to the Hyperlinks element of the first worksheet,
+                        // which is taken to be the summary sheet; it is created if it is missing.
+                        var hyperlinks = wsp.Worksheet.GetFirstChild<Hyperlinks>() ?? new Hyperlinks();
                         // Summary links start at row 4, and each link takes the next row in this
                         // fixed order, so the order here must match the row order of the summary
                         // sheet.
@@ -295,7 +295,10 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                         #region
                         // Append the hyperlinks to the worksheet.
-                        wsp.Worksheet.Append(hyperlinks);
+                        if (hyperlinks.Parent == null)
+                        {
+                            wsp.Worksheet.Append(hyperlinks);
+                        }
 
 
 
@@ -311,6 +314,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 }
                 catch (Exception)
                 {
+                    throw;
                 }
             }
         }
