@@ -46,6 +46,16 @@ namespace Pelvera.SPInsight.Core.Exporting
                         // Hyperlinks is the worksheet's container element for hyperlink entries;
                         // each Hyperlink pairs a cell reference with its jump target.
                         Hyperlinks hyperlinks = Worksheet1Part.Worksheet.GetFirstChild<Hyperlinks>();
+                        if (hyperlinks == null)
+                        {
+                            hyperlinks = new Hyperlinks();
+                            OpenXmlElement next = (OpenXmlElement)Worksheet1Part.Worksheet.GetFirstChild<PrintOptions>()
+                                ?? Worksheet1Part.Worksheet.GetFirstChild<PageMargins>();
+                            if (next != null)
+                                Worksheet1Part.Worksheet.InsertBefore(hyperlinks, next);
+                            else
+                                Worksheet1Part.Worksheet.Append(hyperlinks);
+                        }
 
                         Hyperlink Link = new Hyperlink();
                         // B4 is the summary cell on the first sheet that the link is attached to.
@@ -57,8 +67,6 @@ namespace Pelvera.SPInsight.Core.Exporting
                         Link.Location = "'Content Databases'!A1";
 
                         hyperlinks.Append(Link);
-
-                        Worksheet1Part.Worksheet.Append(hyperlinks);
 
                         // The change must be saved before the document is closed, or the appended
                         // link is not written back to the file.
