@@ -70,9 +70,9 @@ namespace Pelvera.SPInsight.Core.Exporting
 
 
                         // The first worksheet part is taken to be the summary sheet, and its
-                        // existing Hyperlinks element receives every link.
+                        // Hyperlinks element, created if it is missing, receives every link.
                         WorksheetPart worksheetPart = document.WorkbookPart.WorksheetParts.First();
-                        Hyperlinks hyperLinks = worksheetPart.Worksheet.GetFirstChild<Hyperlinks>();
+                        Hyperlinks hyperLinks = worksheetPart.Worksheet.GetFirstChild<Hyperlinks>() ?? new Hyperlinks();
                         // Column B links start at row 14, and each added link moves to the next
                         // row. A skipped optional link takes no row, so later links move up. With
                         // every optional sheet present, Site Solutions is at B17 and Sites at B18.
@@ -276,8 +276,9 @@ namespace Pelvera.SPInsight.Core.Exporting
                         value++;
 
                         // Once every link has been added, the Hyperlinks element is appended to
-                        // the worksheet, and then the workbook is saved.
-                        worksheetPart.Worksheet.Append(hyperLinks);
+                        // the worksheet if it is not already there, and then the workbook is saved.
+                        if (hyperLinks.Parent == null)
+                            worksheetPart.Worksheet.Append(hyperLinks);
                         document.WorkbookPart.Workbook.Save();
                         document.Close();
                     }
