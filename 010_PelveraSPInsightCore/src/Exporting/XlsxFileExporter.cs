@@ -110,9 +110,9 @@ namespace Pelvera.SPInsight.Core.Exporting
             }
             else if (exportType == ExportType.ScopeExport || exportType == ExportType.JCompareExport)
             {
-                // CreateExcel gets 0 as its tree-node argument, and the scope query uses that
-                // value as its InventoryScopeId filter.
-                await CreateExcel(dataReader, jobId, 0, token, progress);
+                // CreateExcel gets the configured scope as its tree-node argument, and the scope
+                // query uses that value as its InventoryScopeId filter.
+                await CreateExcel(dataReader, jobId, scope, token, progress);
             }
             else if (exportType == ExportType.ScheduleReport)
             {
@@ -761,13 +761,16 @@ namespace Pelvera.SPInsight.Core.Exporting
                 if (this.exportType == ExportType.ScopeExport)
                 {
                     index = 2;
+                    var scopeWorksheetPart = workbookPart.AddNewPart<WorksheetPart>();
+                    scopeWorksheetPart.Worksheet = new Worksheet(new SheetData());
+                    var scopeWorksheetId = workbookPart.GetIdOfPart(scopeWorksheetPart);
                     if (this.nodeHasChildren == true || this.nodeHasChildren == false)
                     {
-                        sheet = new Sheet() { Id = worksheetId, SheetId = 2, Name = "Scope Export" };
+                        sheet = new Sheet() { Id = scopeWorksheetId, SheetId = 2, Name = "Scope Export" };
                     }
                     else
                     {
-                        sheet = new Sheet() { Id = worksheetId, SheetId = 2, Name = "Node Export" };
+                        sheet = new Sheet() { Id = scopeWorksheetId, SheetId = 2, Name = "Node Export" };
                     }
 
                     spreadsheet.WorkbookPart.Workbook.GetFirstChild<Sheets>().Append(sheet);
@@ -852,6 +855,9 @@ namespace Pelvera.SPInsight.Core.Exporting
                     writer.WriteEndElement();
                 }
 
+                spreadsheet.WorkbookPart.Workbook.Save();
+                spreadsheet.Close();
+
                 string query = string.Empty;
 
                 switch (this.exportType)
@@ -907,9 +913,6 @@ namespace Pelvera.SPInsight.Core.Exporting
                     default:
                         break;
                 }
-
-                spreadsheet.WorkbookPart.Workbook.Save();
-                spreadsheet.Close();
             }
         }
 
@@ -921,15 +924,19 @@ namespace Pelvera.SPInsight.Core.Exporting
         /// </summary>
         public async Task UpdateWorksheet(string worksheetName, string query, int SheetId, [Optional]CancellationToken token, [Optional]Action<string> progress)
         {
+            if (query == null)
+            {
+                return;
+            }
             using (var connection = new System.Data.SqlClient.SqlConnection(connectionString))
             {
                 connection.Open();
 
                 using (var cmd = connection.CreateCommand())
                 {
-                    // The query runs before the workbook is opened. A SQL error, or a null or
-                    // empty query (InvalidOperationException from ExecuteReaderAsync), therefore
-                    // leaves the file untouched.
+                    // The query runs before the workbook is opened. A SQL error, or an empty
+                    // query (InvalidOperationException from ExecuteReaderAsync), therefore
+                    // leaves the file untouched; a null query returns before the connection opens.
                     cmd.CommandText = query;
                     using (var dataReader = await cmd.ExecuteReaderAsync())
                     {
