@@ -269,8 +269,11 @@ namespace Pelvera.SPInsight.Core.Models
                     {
                         subFile.Delete();
                     }
-                    // The stream opened here is never closed in this method.
-                    subFile.SaveBinary(File.OpenRead(localPath), "SPInsight published");
+                    // The stream opened here is closed once the save returns.
+                    using (FileStream localStream = File.OpenRead(localPath))
+                    {
+                        subFile.SaveBinary(localStream, "SPInsight published");
+                    }
                     result = true;
                 }
             }
