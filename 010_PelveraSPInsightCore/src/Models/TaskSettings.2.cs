@@ -26,6 +26,7 @@ namespace Pelvera.SPInsight.Core.Models
             base(string.Empty, string.Empty)
         {
             _taskSettingsPath = taskSettingsPath;
+            TaskSettingsPath = taskSettingsPath;
         }
 
         public TaskSettings()
