@@ -190,6 +190,13 @@ namespace Pelvera.SPInsight.Core.Models.ViewModels
                         siteTempaltePropertyDifferences.Add("New page");
                     }
                 }
+                if (AllListTemplateViewModel.listTemplatesSelectedProperties.Contains("OnQuickLaunch"))
+                {
+                    if (templateSource.OnQuickLaunch != templateDestination.OnQuickLaunch)
+                    {
+                        siteTempaltePropertyDifferences.Add("OnQuick Launch");
+                    }
+                }
                 if (AllListTemplateViewModel.listTemplatesSelectedProperties.Contains("Type"))
                 {
                     if (templateSource.Type != templateDestination.Type)
