@@ -597,8 +597,12 @@ namespace Pelvera.SPInsight.Core.Models.ViewModels
             {
                 difference.Add("Event receivers");
             }
-            // The checks go from EventReceivers directly to FieldLinksCount, so the result never
-            // contains "Feature ID".
+            // The checks go from EventReceivers to FeatureId and then to FieldLinksCount, so the
+            // result can contain "Feature ID".
+            if (ContentTypeOrigin.FeatureId != ContentTypeDestination.FeatureId)
+            {
+                difference.Add("Feature ID");
+            }
             if (ContentTypeOrigin.FieldLinksCount != ContentTypeDestination.FieldLinksCount)
             {
                 difference.Add("Field links count");
