@@ -117,8 +117,11 @@ namespace Pelvera.SPInsight.Core.Models.ViewModels
                 diff.Add("Needs upgrade");
             }
 
-            // InstancesCount is not compared, so a change only in the number of instances produces
-            // an empty list.
+            if(serviceOrigin.InstancesCount != serviceDestination.InstancesCount)
+            {
+                diff.Add("Instances count");
+            }
+
             if(serviceOrigin.Required != serviceDestination.Required)
             {
                 diff.Add("Required");
