@@ -77,11 +77,9 @@ namespace Pelvera.DockitSPMgr.Core.OnlineModule
                     oxw.WriteStartElement(new SheetData());
                     string cellValue = "";
                     double d;
-                    // ColumnAlphabets is sized by the number of dictionary entries, but the "Info"
-                    // title uses index 2. The dictionary therefore needs at least three entries.
-                    // With fewer, the index throws, the error is logged, and the sheet is not
-                    // finished.
-                    int columnCount = dictionary.Count;
+                    // ColumnAlphabets is sized by the number of dictionary entries, but never
+                    // below three, because the "Info" title uses index 2.
+                    int columnCount = Math.Max(dictionary.Count, 3);
                     string[] ColumnAlphabets = new string[columnCount];
                     for (int j = 0; j < columnCount; j++)
                     {
@@ -96,7 +94,7 @@ namespace Pelvera.DockitSPMgr.Core.OnlineModule
 
                     cellValue = "Info";
                     // Style 4 is the 16 pt bold font with no fill and no border.
-                    CreateTextCell(ColumnAlphabets[2], cellValue, ref oxw, 4);
+                    CreateTextCell(ColumnAlphabets[2] + "3", cellValue, ref oxw, 4);
 
                     oxw.WriteEndElement();
                     // Each label and value pair takes one row, starting at row 5. With three
@@ -115,11 +113,11 @@ namespace Pelvera.DockitSPMgr.Core.OnlineModule
                         CreateTextCell(ColumnAlphabets[0] + i.ToString(), cellValue, ref oxw, 2);
                         // double.TryParse uses the current culture, so whether a value like "1,5"
                         // counts as a number depends on the machine's regional settings. Parsed
-                        // values are written again with d.ToString(), which also uses the current
-                        // culture.
+                        // values are written again with the invariant culture, as the file format
+                        // requires.
                         if (double.TryParse(value, out d))
                         {
-                            value = d.ToString();
+                            value = d.ToString(System.Globalization.CultureInfo.InvariantCulture);
                             // Style 3 uses fill 3 (rowColor) with right and bottom borders. Values
                             // always go in column B, whether they are stored as numbers or as
                             // text.
@@ -239,11 +237,31 @@ namespace Pelvera.DockitSPMgr.Core.OnlineModule
                 {
 
                     WorksheetPart worksheetPart1 = GetWorkSheetPart(spreadSheetDocument.WorkbookPart, worksheetName);
+                    // Rows already in the sheet, which WriteInfoDeatils wrote, are read before the
+                    // writer replaces the part content, and are written back first.
+                    List<Row> existingRows = new List<Row>();
+                    using (OpenXmlReader oxr = OpenXmlReader.Create(worksheetPart1))
+                    {
+                        oxr.Read();
+                        while (!oxr.EOF)
+                        {
+                            if (oxr.ElementType == typeof(Row) && oxr.IsStartElement)
+                            {
+                                existingRows.Add((Row)oxr.LoadCurrentElement());
+                            }
+                            else
+                            {
+                                oxr.Read();
+                            }
+                        }
+                    }
                     OpenXmlWriter oxw = OpenXmlWriter.Create(worksheetPart1);
-                    oxw.WriteStartElement(worksheetPart1.Worksheet);
-                    // The sheet must already contain a SheetData element, which WriteInfoDeatils
-                    // creates.
-                    oxw.WriteStartElement(worksheetPart1.Worksheet.GetFirstChild<SheetData>());
+                    oxw.WriteStartElement(new Worksheet());
+                    oxw.WriteStartElement(new SheetData());
+                    foreach (Row existingRow in existingRows)
+                    {
+                        oxw.WriteElement(existingRow);
+                    }
 
                     string cellValue = "";
 
@@ -270,7 +288,7 @@ namespace Pelvera.DockitSPMgr.Core.OnlineModule
                                 string str_datatype = dataReader.GetDataTypeName(j);
                                 // Header cells use style 1: bold font, fill 2 (headerColor) and a
                                 // thin border on every side.
-                                CreateTextCell(ColumnAlphabets[j], dataReader.GetName(j), ref oxw, 1);
+                                CreateTextCell(ColumnAlphabets[j] + rowcount.ToString(), dataReader.GetName(j), ref oxw, 1);
                                 cellType[j] = (((dataReader.GetDataTypeName(j).Contains("decimal")) || (dataReader.GetDataTypeName(j).Contains("int")) || (dataReader.GetDataTypeName(j).Contains("double"))));
 
                             }
@@ -314,7 +332,7 @@ namespace Pelvera.DockitSPMgr.Core.OnlineModule
                                     // The number written always comes from the double parse.
                                     // Values with more than about 15 significant digits therefore
                                     // lose precision.
-                                    cellValue = number.ToString();
+                                    cellValue = number.ToString(System.Globalization.CultureInfo.InvariantCulture);
                                     CreateNumericCell(ColumnAlphabets[i] + rowcount.ToString(), cellValue, ref oxw, styleind);
                                 }
                                 else
@@ -387,7 +405,7 @@ namespace Pelvera.DockitSPMgr.Core.OnlineModule
                             oxw.WriteStartElement(new Row() { RowIndex = ((uint)(rowcount)) });
                             for (int j = 0; j <= dataReader.FieldCount - 1; j++)
                             {
-                                CreateTextCell(ColumnAlphabets[j], dataReader.GetName(j), ref oxw, 1);
+                                CreateTextCell(ColumnAlphabets[j] + rowcount.ToString(), dataReader.GetName(j), ref oxw, 1);
                             }
                             rowcount = rowcount + 1;
                             oxw.WriteEndElement();
