@@ -500,8 +500,8 @@ namespace Pelvera.SPInsight.Core.ProcessManagement
                 Convert.ToInt32(jobId);
                 string taskType = this.taskSettings.TaskType;
                 // Reports completion, then waits until only one thread of this process is in the
-                // Running state before exiting. The loop has no sleep and no exit of its own, so
-                // this method does not return on this path.
+                // Running state before exiting. The loop has no sleep and ends once Exit has been
+                // called.
                 if (taskType == "T111")
                 {
                     this.TaskRunnerEventSource.OnUpdatingTaskHistory("Completed", null);
@@ -521,6 +521,7 @@ namespace Pelvera.SPInsight.Core.ProcessManagement
                         if (runningThreads == 1)
                         {
                             Application.Exit();
+                            break;
                         }
                     }
                 }
@@ -672,10 +673,8 @@ namespace Pelvera.SPInsight.Core.ProcessManagement
                                 {
                                     foreach (ListItem typedItem in items)
                                     {
-                                        // Any item with a null type throws here. The catch logs
-                                        // the error and skips that type name, so its count is not
-                                        // added and those items also land in Others.
-                                        if (typedItem["File_x0020_Type"].ToString() == typeName)
+                                        // Items with a null type do not match and land in Others.
+                                        if ((typedItem["File_x0020_Type"] != null) && (typedItem["File_x0020_Type"].ToString() == typeName))
                                         {
                                             typeCount++;
                                         }
@@ -767,7 +766,7 @@ namespace Pelvera.SPInsight.Core.ProcessManagement
                                 // file type. Other lists record just the URL.
                                 if (this.CanGetVersion(targetList))
                                 {
-                                    itemUrl = web.Url + "/" + listItem["FileRef"].ToString();
+                                    itemUrl = new Uri(web.Url).GetLeftPart(UriPartial.Authority) + listItem["FileRef"].ToString();
                                     if (listItem.File.Exists)
                                     {
                                         double fileLength = Convert.ToDouble(listItem.File.Length);
@@ -775,16 +774,15 @@ namespace Pelvera.SPInsight.Core.ProcessManagement
                                         // 1,572,864 bytes becomes 1.5.
                                         fileSizeInMB = Math.Round((double)(fileLength / 1048576.0), 3).ToString();
                                     }
-                                    // The ToString call throws when File_x0020_Type is null. The
-                                    // per-item catch then skips the whole item.
-                                    if (!string.IsNullOrEmpty(listItem["File_x0020_Type"].ToString()))
+                                    // A null File_x0020_Type leaves fileType empty.
+                                    if ((listItem["File_x0020_Type"] != null) && !string.IsNullOrEmpty(listItem["File_x0020_Type"].ToString()))
                                     {
                                         fileType = listItem["File_x0020_Type"].ToString();
                                     }
                                 }
                                 else
                                 {
-                                    itemUrl = web.Url + "/" + listItem["FileRef"].ToString();
+                                    itemUrl = new Uri(web.Url).GetLeftPart(UriPartial.Authority) + listItem["FileRef"].ToString();
                                 }
                                 using (SharePointContext dbContext = new SharePointContext(this.dbConnectionString.GetConnectionString()))
                                 {
