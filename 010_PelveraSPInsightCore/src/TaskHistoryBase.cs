@@ -24,6 +24,7 @@ namespace Pelvera.SPInsight.Core
         private string _strTaskHistoryFilePath;
         private DataSet _dataSetTaskHistory;
         private DataTable _dataTableTaskHistory;
+        private bool _historyLoadFailed;
         /// <summary>
         /// Public field next to the InventoryTime property; XmlSerializer writes both public fields
         /// and properties, so the value may appear twice in serialized output.
@@ -241,6 +242,7 @@ namespace Pelvera.SPInsight.Core
         {
 
             //Create a dataset with having a datatable for task history file.
+            _historyLoadFailed = false;
             _dataSetTaskHistory = new DataSet("TaskHistory");
             _dataTableTaskHistory = new DataTable("TaskHistory");
             // Every column maps to an XML attribute, so each run is stored as one element whose
@@ -346,6 +348,7 @@ namespace Pelvera.SPInsight.Core
                 }
                 catch (Exception ex)
                 {
+                    _historyLoadFailed = true;
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("TaskHistoryBase",
                         "PrepareTaskHistory",
                         "Load existing file", ex.Message);
@@ -362,6 +365,13 @@ namespace Pelvera.SPInsight.Core
             // and writes nothing.
             if (_dataSetTaskHistory != null)
             {
+                if (_historyLoadFailed)
+                {
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("TaskHistoryBase",
+                        "SaveHistory",
+                        "Existing history file was not loaded; it is left unchanged.");
+                    return;
+                }
                 _dataSetTaskHistory.AcceptChanges();
 
                 // Creates the task folder, while the write itself goes to the path given at
