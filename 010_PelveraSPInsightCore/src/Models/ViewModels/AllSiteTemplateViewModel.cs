@@ -140,6 +140,13 @@ namespace Pelvera.SPInsight.Core.Models.ViewModels
                         siteTempaltePropertyDifferences.Add("Display category");
                     }
                 }
+                if (AllSiteTemplateViewModel.siteTemplatesSelectedProperties.Contains("ID"))
+                {
+                    if (templateSource.ID != templateDestination.ID)
+                    {
+                        siteTempaltePropertyDifferences.Add("ID");
+                    }
+                }
                 if (AllSiteTemplateViewModel.siteTemplatesSelectedProperties.Contains("ImageUrl"))
                 {
                     if (templateSource.ImageUrl != templateDestination.ImageUrl)
