@@ -54,8 +54,6 @@ namespace Pelvera.SPInsight.Core.Models.ViewModels
                 {
                     difference.Add("Edit page");
                 }
-                // FeatureID and ImageUrl are compared here, but GetLiveDifference does not compare
-                // them.
                 if (ListtemplateViewModel.listTemplatesSelectedProperties.Contains("FeatureID") && templateSource.FeatureID != templateDestination.FeatureID)
                 {
                     difference.Add("Feature ID");
@@ -64,6 +62,7 @@ namespace Pelvera.SPInsight.Core.Models.ViewModels
                 {
                     difference.Add("Hidden");
                 }
+                // ImageUrl is compared here, but GetLiveDifference does not compare it.
                 if (ListtemplateViewModel.listTemplatesSelectedProperties.Contains("ImageUrl") && templateSource.ImageUrl != templateDestination.ImageUrl)
                 {
                     difference.Add("Image URL");
@@ -189,6 +188,10 @@ namespace Pelvera.SPInsight.Core.Models.ViewModels
             if (templateSource.EditPage != templateDestination.EditPage)
             {
                 difference.Add("Edit page");
+            }
+            if (templateSource.FeatureID != templateDestination.FeatureID)
+            {
+                difference.Add("Feature ID");
             }
 
             if (templateSource.Hidden != templateDestination.Hidden)
