@@ -133,9 +133,9 @@ namespace Pelvera.SPInsight.Core.Exporting
                     progress?.Invoke($"{worksheetName}Document Saved...Done\n");
 
                 }
-                catch (Exception)
+                catch (Exception ex)
                 {
-                    
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("xlsxExporter", "CreateWorksheet", ex);
                 }
                 
             }
@@ -250,8 +250,9 @@ namespace Pelvera.SPInsight.Core.Exporting
                     //Document saved
                     progress?.Invoke($"{worksheetName}Document Saved...Done\n");
                 }
-                catch (Exception)
+                catch (Exception ex)
                 {
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("xlsxExporter", "CreateWorksheet", ex);
                 }
 
 
