@@ -135,8 +135,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                     using (SqlDataReader sqlDataReader = await SqlReader(query))
                     {
                         // num is the row number where the query's header row goes. The switch
-                        // below sets it for each known sheet name. If the name is not matched, num
-                        // stays at 12.
+                        // below sets it for each known sheet name. If the name is not matched, the
+                        // default case sets it for a sheet with no summary labels.
                         int num = 12;
                         int num2 = num;
                         int fieldCount = sqlDataReader.FieldCount;
@@ -318,6 +318,9 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 list.Add("Total List Forms");
                                 list2.Add(listFormCount);
                                 num = 7;
+                                break;
+                            default:
+                                num = 4 + list.Count + 2;
                                 break;
                         }
                         Worksheet worksheet = worksheetPart.Worksheet;
@@ -554,6 +557,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 }
                 catch (Exception)
                 {
+                    throw;
                 }
             }
         }
