@@ -96,7 +96,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     {
                         WorksheetPart Worksheet1Part = spreadSheet.WorkbookPart.WorksheetParts.First();
 
-                        Hyperlinks hyperlinks = Worksheet1Part.Worksheet.GetFirstChild<Hyperlinks>();
+                        Hyperlinks hyperlinks = Worksheet1Part.Worksheet.GetFirstChild<Hyperlinks>() ?? new Hyperlinks();
 
                         Hyperlink Link = new Hyperlink();
                         Link.Reference = "B4";
@@ -104,7 +104,8 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                         hyperlinks.Append(Link);
 
-                        Worksheet1Part.Worksheet.Append(hyperlinks);
+                        if (hyperlinks.Parent == null)
+                            Worksheet1Part.Worksheet.Append(hyperlinks);
 
                         spreadSheet.WorkbookPart.Workbook.Save();
                         
@@ -130,7 +131,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     {
                         WorksheetPart Worksheet1Part = spreadSheet.WorkbookPart.WorksheetParts.First();
 
-                        Hyperlinks hyperlinks = Worksheet1Part.Worksheet.GetFirstChild<Hyperlinks>();
+                        Hyperlinks hyperlinks = Worksheet1Part.Worksheet.GetFirstChild<Hyperlinks>() ?? new Hyperlinks();
 
                         Hyperlink Link = new Hyperlink();
                         Link.Reference = "B4";
@@ -138,7 +139,8 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                         hyperlinks.Append(Link);
 
-                        Worksheet1Part.Worksheet.Append(hyperlinks);
+                        if (hyperlinks.Parent == null)
+                            Worksheet1Part.Worksheet.Append(hyperlinks);
 
                         spreadSheet.WorkbookPart.Workbook.Save();
                         
@@ -164,7 +166,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     {
                         WorksheetPart Worksheet1Part = spreadSheet.WorkbookPart.WorksheetParts.First();
 
-                        Hyperlinks hyperlinks = Worksheet1Part.Worksheet.GetFirstChild<Hyperlinks>();
+                        Hyperlinks hyperlinks = Worksheet1Part.Worksheet.GetFirstChild<Hyperlinks>() ?? new Hyperlinks();
 
                         Hyperlink Link = new Hyperlink();
                         Link.Reference = "B4";
@@ -172,7 +174,8 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                         hyperlinks.Append(Link);
 
-                        Worksheet1Part.Worksheet.Append(hyperlinks);
+                        if (hyperlinks.Parent == null)
+                            Worksheet1Part.Worksheet.Append(hyperlinks);
 
                         spreadSheet.WorkbookPart.Workbook.Save();
                        
@@ -198,7 +201,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     {
                         WorksheetPart Worksheet1Part = spreadSheet.WorkbookPart.WorksheetParts.First();
 
-                        Hyperlinks hyperlinks = Worksheet1Part.Worksheet.GetFirstChild<Hyperlinks>();
+                        Hyperlinks hyperlinks = Worksheet1Part.Worksheet.GetFirstChild<Hyperlinks>() ?? new Hyperlinks();
 
                         Hyperlink Link = new Hyperlink();
                         Link.Reference = "B4";
@@ -206,7 +209,8 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                         hyperlinks.Append(Link);
 
-                        Worksheet1Part.Worksheet.Append(hyperlinks);
+                        if (hyperlinks.Parent == null)
+                            Worksheet1Part.Worksheet.Append(hyperlinks);
 
                         spreadSheet.WorkbookPart.Workbook.Save();
                         
