@@ -60,9 +60,9 @@ namespace Pelvera.SPInsight.Core.Exporting
                             // receives the links.
                             WorksheetPart wsPart = ssDoc.WorkbookPart.WorksheetParts.First();
                             {
-                                // New links are added to the hyperlinks element already on the
-                                // summary sheet. The sheet must hold one before this runs.
-                                Hyperlinks worksheetHyperlinks = wsPart.Worksheet.GetFirstChild<Hyperlinks>();
+                                // New links are added to the hyperlinks element on the summary
+                                // sheet, which is created if the sheet holds none.
+                                Hyperlinks worksheetHyperlinks = wsPart.Worksheet.GetFirstChild<Hyperlinks>() ?? new Hyperlinks();
                                 // Row 4 is the first linked row. Each link that is written moves
                                 // the next one down a row, so a skipped link shifts every later
                                 // one up.
@@ -160,7 +160,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 }
                                 // The changes are saved and the document is closed here. The using
                                 // block then disposes the document as well.
-                                wsPart.Worksheet.Append(worksheetHyperlinks);
+                                if (worksheetHyperlinks.Parent == null)
+                                    wsPart.Worksheet.Append(worksheetHyperlinks);
                                 ssDoc.WorkbookPart.Workbook.Save();
                                 ssDoc.Close();
                             }
@@ -187,15 +188,16 @@ namespace Pelvera.SPInsight.Core.Exporting
                     if (!cancellationToken.IsCancellationRequested)
                     {
                         WorksheetPart wsPart = ssDoc.WorkbookPart.WorksheetParts.First();
-                        // Uses the summary sheet's existing hyperlinks element. The single link
-                        // always goes to B4, because this report has only one detail sheet to
-                        // point to.
-                        Hyperlinks worksheetHyperlinks = wsPart.Worksheet.GetFirstChild<Hyperlinks>();
+                        // Uses the summary sheet's hyperlinks element, created if missing. The
+                        // single link always goes to B4, because this report has only one detail
+                        // sheet to point to.
+                        Hyperlinks worksheetHyperlinks = wsPart.Worksheet.GetFirstChild<Hyperlinks>() ?? new Hyperlinks();
                         Hyperlink hyperlink = new Hyperlink();
                         hyperlink.Reference = "B4";
                         hyperlink.Location = "'Site Features'!A1";
                         worksheetHyperlinks.Append(hyperlink);
-                        wsPart.Worksheet.Append(worksheetHyperlinks);
+                        if (worksheetHyperlinks.Parent == null)
+                            wsPart.Worksheet.Append(worksheetHyperlinks);
                         ssDoc.WorkbookPart.Workbook.Save();
                         ssDoc.Close();
                     }
@@ -219,13 +221,14 @@ namespace Pelvera.SPInsight.Core.Exporting
                     if (!cancellationToken.IsCancellationRequested)
                     {
                         WorksheetPart wsPart = ssDoc.WorkbookPart.WorksheetParts.First();
-                        Hyperlinks worksheetHyperlinks = wsPart.Worksheet.GetFirstChild<Hyperlinks>();
+                        Hyperlinks worksheetHyperlinks = wsPart.Worksheet.GetFirstChild<Hyperlinks>() ?? new Hyperlinks();
                         Hyperlink hyperlink = new Hyperlink();
                         // Always B4, because the summary has a single row to link in this report.
                         hyperlink.Reference = "B4";
                         hyperlink.Location = "'Site Columns'!A1";
                         worksheetHyperlinks.Append(hyperlink);
-                        wsPart.Worksheet.Append(worksheetHyperlinks);
+                        if (worksheetHyperlinks.Parent == null)
+                            wsPart.Worksheet.Append(worksheetHyperlinks);
                         ssDoc.WorkbookPart.Workbook.Save();
                         ssDoc.Close();
                     }
@@ -249,13 +252,14 @@ namespace Pelvera.SPInsight.Core.Exporting
                     if (!cancellationToken.IsCancellationRequested)
                     {
                         WorksheetPart wsPart = ssDoc.WorkbookPart.WorksheetParts.First();
-                        Hyperlinks worksheetHyperlinks = wsPart.Worksheet.GetFirstChild<Hyperlinks>();
+                        Hyperlinks worksheetHyperlinks = wsPart.Worksheet.GetFirstChild<Hyperlinks>() ?? new Hyperlinks();
                         Hyperlink hyperlink = new Hyperlink();
                         hyperlink.Reference = "B4";
                         // Groups has no spaces in its name, so the location needs no quotes.
                         hyperlink.Location = "Groups!A1";
                         worksheetHyperlinks.Append(hyperlink);
-                        wsPart.Worksheet.Append(worksheetHyperlinks);
+                        if (worksheetHyperlinks.Parent == null)
+                            wsPart.Worksheet.Append(worksheetHyperlinks);
                         ssDoc.WorkbookPart.Workbook.Save();
                         ssDoc.Close();
                     }
@@ -279,13 +283,14 @@ namespace Pelvera.SPInsight.Core.Exporting
                     if (!cancellationToken.IsCancellationRequested)
                     {
                         WorksheetPart wsPart = ssDoc.WorkbookPart.WorksheetParts.First();
-                        Hyperlinks worksheetHyperlinks = wsPart.Worksheet.GetFirstChild<Hyperlinks>();
+                        Hyperlinks worksheetHyperlinks = wsPart.Worksheet.GetFirstChild<Hyperlinks>() ?? new Hyperlinks();
                         Hyperlink hyperlink = new Hyperlink();
                         hyperlink.Reference = "B4";
                         // The quotes are required because the sheet name contains spaces.
                         hyperlink.Location = "'Site Content Types'!A1";
                         worksheetHyperlinks.Append(hyperlink);
-                        wsPart.Worksheet.Append(worksheetHyperlinks);
+                        if (worksheetHyperlinks.Parent == null)
+                            wsPart.Worksheet.Append(worksheetHyperlinks);
                         ssDoc.WorkbookPart.Workbook.Save();
                         ssDoc.Close();
                     }
@@ -332,7 +337,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         {
                             WorksheetPart wsPart = ssDoc.WorkbookPart.WorksheetParts.First();
                             {
-                                Hyperlinks worksheetHyperlinks = wsPart.Worksheet.GetFirstChild<Hyperlinks>();
+                                Hyperlinks worksheetHyperlinks = wsPart.Worksheet.GetFirstChild<Hyperlinks>() ?? new Hyperlinks();
                                 // The three fixed links take B4 to B6. Optional links follow from
                                 // B7 in the order below, each one only when its count is above 0.
                                 int reference = 4;
@@ -395,7 +400,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 }
                                 // Saves the workbook once, after all the links for this report
                                 // have been added.
-                                wsPart.Worksheet.Append(worksheetHyperlinks);
+                                if (worksheetHyperlinks.Parent == null)
+                                    wsPart.Worksheet.Append(worksheetHyperlinks);
                                 ssDoc.WorkbookPart.Workbook.Save();
                                 ssDoc.Close();
                             }
@@ -422,13 +428,14 @@ namespace Pelvera.SPInsight.Core.Exporting
                     if (!cancellationToken.IsCancellationRequested)
                     {
                         WorksheetPart wsPart = ssDoc.WorkbookPart.WorksheetParts.First();
-                        Hyperlinks worksheetHyperlinks = wsPart.Worksheet.GetFirstChild<Hyperlinks>();
+                        Hyperlinks worksheetHyperlinks = wsPart.Worksheet.GetFirstChild<Hyperlinks>() ?? new Hyperlinks();
                         Hyperlink hyperlink = new Hyperlink();
                         // Always B4, because this report's summary has a single linked row.
                         hyperlink.Reference = "B4";
                         hyperlink.Location = "'List Content Types'!A1";
                         worksheetHyperlinks.Append(hyperlink);
-                        wsPart.Worksheet.Append(worksheetHyperlinks);
+                        if (worksheetHyperlinks.Parent == null)
+                            wsPart.Worksheet.Append(worksheetHyperlinks);
                         ssDoc.WorkbookPart.Workbook.Save();
                         ssDoc.Close();
                     }
