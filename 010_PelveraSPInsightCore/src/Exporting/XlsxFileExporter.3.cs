@@ -30,9 +30,17 @@ namespace Pelvera.SPInsight.Core.Exporting
         public async Task<SqlDataReader> SqlReader(string query)
         {
             var sqlcon = new SqlConnection(connectionString);
-            await sqlcon.OpenAsync();          
-            var reader = await new SqlCommand(query, sqlcon).ExecuteReaderAsync(CommandBehavior.CloseConnection);
-            return reader;
+            try
+            {
+                await sqlcon.OpenAsync();
+                var reader = await new SqlCommand(query, sqlcon).ExecuteReaderAsync(CommandBehavior.CloseConnection);
+                return reader;
+            }
+            catch
+            {
+                sqlcon.Dispose();
+                throw;
+            }
         }
      
         
