@@ -431,7 +431,7 @@ namespace Pelvera.DockitSPMgr.Core.OnlineModule
                                 if ((double.TryParse(cellValue, out number)) || Int64.TryParse(cellValue, out x))
                                 {
 
-                                    cellValue = number.ToString();
+                                    cellValue = number.ToString(System.Globalization.CultureInfo.InvariantCulture);
                                     CreateNumericCell(ColumnAlphabets[i] + rowcount.ToString(), cellValue, ref oxw, 0);
                                 }
                                 else
