@@ -1057,7 +1057,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                             }
                             else if (double.TryParse(cellVal, out number) || Int64.TryParse(cellData, out numbers))
                             {
-                                cellVal = number.ToString();
+                                cellVal = number.ToString(System.Globalization.CultureInfo.InvariantCulture);
                                 Cell cell = new Cell()
                                 {
                                     CellValue = new CellValue(cellData),
