@@ -293,7 +293,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 // spreadsheet can sort and sum them. Any other value stays text.
                                 if (Double.TryParse(value, out number))
                                 {
-                                    value = number.ToString();
+                                    value = number.ToString(CultureInfo.InvariantCulture);
                                     WriteNumericCell((GetCharFromNumber(1) + rowIndex.ToString()), value, ref writer, 0);
                                 }
                                 else
