@@ -902,13 +902,16 @@ namespace Pelvera.SPInsight.UserControls
                     }));
                     // Webs with major version 12 use the SaveBinary overload that takes two extra
                     // flags. All other versions use the two-argument form.
-                    if (webVersion == 12)
+                    using (FileStream localStream = File.OpenRead(path))
                     {
-                        file.SaveBinary(File.OpenRead(path), "SPInsight published", false, true);
-                    }
-                    else
-                    {
-                        file.SaveBinary(File.OpenRead(path), "SPInsight published");
+                        if (webVersion == 12)
+                        {
+                            file.SaveBinary(localStream, "SPInsight published", false, true);
+                        }
+                        else
+                        {
+                            file.SaveBinary(localStream, "SPInsight published");
+                        }
                     }
 
                     await Dispatcher.BeginInvoke(new Action(delegate
