@@ -1,3 +1,4 @@
+Imports Launcher
 Imports Pelvera.SPInsight.Core
 Imports Pelvera.SPInsight.Core.Models
 
@@ -52,6 +53,28 @@ Namespace Part004
 
             Assert.Contains(taskName & vbTab & "ann@contoso.com" & vbTab & "Prompt:False" & vbTab & "end", log)
             Assert.DoesNotContain("Evaluation has expired.", log)
+        End Sub
+
+        <Fact>
+        Public Sub AnUpdateLeavesAHistoryFileThatDoesNotLoad()
+            Using run As New RunnerRun("Part004 History ", "SPInsight004H_", "<Farm Name='HistoryFarm' />", "127.0.0.1")
+                Dim settings As TaskSettings = TaskSettings.CreateInstance("", "T107")
+                settings.TaskName = run.TaskName
+                settings.SourceTaskName = run.TaskName
+                settings.TaskType = "T107"
+                Assert.True(settings.Save())
+                run.StartTask()
+
+                ' The run's history as a reader meets it while another update still writes it: the
+                ' run's row is there, the closing </TaskHistory> (UTF-16, 28 bytes) not yet
+                Dim file As String = System.IO.Path.Combine(TaskStarter.TaskHistoryPath, "TaskHistory.xml")
+                Dim written As Byte() = System.IO.File.ReadAllBytes(file)
+                Dim stored As Byte() = written.Take(written.Length - 28).ToArray()
+                System.IO.File.WriteAllBytes(file, stored)
+                TaskStarter.UpdateTaskHistory("Completed", True)
+
+                Assert.Equal(stored, System.IO.File.ReadAllBytes(file))
+            End Using
         End Sub
 
     End Class
