@@ -315,11 +315,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                             i = (int)rowIndex;
                             foreach (T item in enumerable)
                             {
-                                // When the row index passes JYTF5Z, the current sheet is finished
+                                // When the row index passes MaxRowsPerSheet, the current sheet is finished
                                 // and the items continue on a new sheet. The new sheet's name is
                                 // the base name with the counter appended, and its header row is
                                 // written again because ismaxvalue is reset to true.
-                                if (rowIndex > JYTF5Z)
+                                if (rowIndex > MaxRowsPerSheet)
                                 {
                                     // Closes SheetData. The autofilter of the sheet being finished
                                     // must follow it, before the writer for that sheet is closed.

@@ -37,7 +37,7 @@ namespace Pelvera.SPInsight.Core.Exporting
         internal CancellationTokenSource cts = new CancellationTokenSource();
 
         /// <summary>The data rows a sheet takes before the export goes on in a new sheet (Excel holds 1,048,576 rows).</summary>
-        internal const int JYTF5Z = 1000000;
+        internal const int MaxRowsPerSheet = 1000000;
 
         private SharePointContext sharePointContext;
 

@@ -454,7 +454,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     // and a new worksheet part is started. The SheetData element is closed first
                     // and the AutoFilter is written after it, because the schema places autoFilter
                     // after sheetData.
-                    if (rowCount > JYTF5Z)
+                    if (rowCount > MaxRowsPerSheet)
                     {
                         writer.WriteEndElement();
                         if (filter != null)
