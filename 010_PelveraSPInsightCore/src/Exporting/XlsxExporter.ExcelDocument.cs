@@ -221,7 +221,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         Sheet sheet = new Sheet()
                         {
                             Id = spreadsheetDocument.WorkbookPart.GetIdOfPart(worksheetPart),
-                            SheetId = ox,
+                            SheetId = currentSheetId,
                             Name = worksheetName
                         };
                         sheets.Append(sheet);
@@ -330,15 +330,15 @@ namespace Pelvera.SPInsight.Core.Exporting
                                         writer.WriteEndElement();
                                     }
                                     writer.Close();
-                                    this.ox++;
+                                    this.currentSheetId++;
                                     worksheetPart = workbookPart.AddNewPart<WorksheetPart>();
                                     Sheets sheets1 = spreadsheetDocument.WorkbookPart.Workbook.GetFirstChild<Sheets>();
 
                                     Sheet sheet1 = new Sheet()
                                     {
                                         Id = spreadsheetDocument.WorkbookPart.GetIdOfPart(worksheetPart),
-                                        SheetId = this.ox,
-                                        Name = worksheetName + this.ox
+                                        SheetId = this.currentSheetId,
+                                        Name = worksheetName + this.currentSheetId
                                     };
                                     sheets1.Append(sheet1);
                                     writer = OpenXmlWriter.Create(worksheetPart);

@@ -33,7 +33,7 @@ namespace Pelvera.SPInsight.Core.Exporting
         internal string headerColor;
         internal string rowColor;
         internal uint sheetId = 1;
-        internal uint ox = 1;
+        internal uint currentSheetId = 1;
         internal CancellationTokenSource cts = new CancellationTokenSource();
 
         /// <summary>The data rows a sheet takes before the export goes on in a new sheet (Excel holds 1,048,576 rows).</summary>
