@@ -53,10 +53,8 @@ namespace Pelvera.SPInsight.Core.Exporting
         /// in, and j is an index into the stylesheet's cell formats, so it must refer to a format
         /// that exists.
         /// </summary>
-        static void WriteStringCell(string cr, string value, ref OpenXmlWriter bc, int j)
+        static void WriteStringCell(string cr, string value, ref OpenXmlWriter writer, int j)
         {
-            OpenXmlWriter writer = bc;
-
             Cell rcell = new DocumentFormat.OpenXml.Spreadsheet.Cell();
             rcell.CellValue = new CellValue(value);
             rcell.CellReference = cr;
@@ -64,10 +62,8 @@ namespace Pelvera.SPInsight.Core.Exporting
             rcell.StyleIndex = (uint)j;
             writer.WriteElement(rcell);
         }
-        static void WriteNumberCell(string cr, string value, ref OpenXmlWriter bc, int j)
+        static void WriteNumberCell(string cr, string value, ref OpenXmlWriter writer, int j)
         {
-            OpenXmlWriter writer = bc;
-
             Cell rcell = new DocumentFormat.OpenXml.Spreadsheet.Cell();
             rcell.CellValue = new CellValue(value);
             rcell.CellReference = cr;
@@ -76,10 +72,8 @@ namespace Pelvera.SPInsight.Core.Exporting
             writer.WriteElement(rcell);
 
         }
-        static void WriteDateCell(string cr, string value, ref OpenXmlWriter bc, int j)
+        static void WriteDateCell(string cr, string value, ref OpenXmlWriter writer, int j)
         {
-            OpenXmlWriter writer = bc;
-
             Cell rcell = new DocumentFormat.OpenXml.Spreadsheet.Cell();
             rcell.CellValue = new CellValue(value);
             rcell.CellReference = cr;
@@ -87,10 +81,8 @@ namespace Pelvera.SPInsight.Core.Exporting
             rcell.StyleIndex = (uint)j;
             writer.WriteElement(rcell);
         }
-        static void WriteBooleanCell(string cr, string value, ref OpenXmlWriter bc, int j)
+        static void WriteBooleanCell(string cr, string value, ref OpenXmlWriter writer, int j)
         {
-            OpenXmlWriter writer = bc;
-
             Cell rcell = new DocumentFormat.OpenXml.Spreadsheet.Cell();
             rcell.CellValue = new CellValue(value);
             rcell.CellReference = cr;
