@@ -98,7 +98,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     List<String> keyList = new List<string>();
 
                     //Write Summary Heading
-                    writer.WriteStartElement(new Row() { RowIndex = (UInt32Value)(uint)(rowIndex) });
+                    writer.WriteStartElement(new Row() { RowIndex = (uint)(rowIndex) });
                     // Only this heading text depends on LicenseType. The actual row cap is decided
                     // by the Product checks inside the read loop.
                     if (LicenseType == EvalTypeEnum.Eval)
@@ -125,7 +125,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     {
                         foreach (var record in summarydictionary)
                         {
-                            writer.WriteStartElement(new Row() { RowIndex = (UInt32Value)(uint)(rowIndex) });
+                            writer.WriteStartElement(new Row() { RowIndex = (uint)(rowIndex) });
                             string value = "";
                             summaryData = record.Key.ToString();
                             value = record.Value.ToString();
@@ -168,7 +168,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                             // rows.
                             if (isHeading == true)
                             {
-                                writer.WriteStartElement(new Row() { RowIndex = (UInt32Value)(uint)(rowIndex) });
+                                writer.WriteStartElement(new Row() { RowIndex = (uint)(rowIndex) });
                                 for (int columnIndex = 0; columnIndex <= dataReader.FieldCount - 1; columnIndex++)
                                 {
                                     String value = dataReader.GetName(columnIndex);
@@ -189,7 +189,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                             if (rowIndex > 0)
                             {
-                                writer.WriteStartElement(new Row() { RowIndex = (UInt32Value)(uint)(rowIndex) });
+                                writer.WriteStartElement(new Row() { RowIndex = (uint)(rowIndex) });
                                 for (int columnIndex = 0; columnIndex < maxColumn; columnIndex++)
                                 {
                                     String value = dataReader.GetValue(columnIndex).ToString();
@@ -257,7 +257,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     {
                         foreach (var record in statisticsdictionary)
                         {
-                            writer.WriteStartElement(new Row() { RowIndex = (UInt32Value)(uint)(rowIndex) });
+                            writer.WriteStartElement(new Row() { RowIndex = (uint)(rowIndex) });
                             string key = "";
                             string value = "";
                             key = record.Key.ToString();

@@ -582,7 +582,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                             Sheet sheet = new Sheet()
                             {
                                 Id = doc.WorkbookPart.GetIdOfPart(newWorkSheet),
-                                SheetId = (UInt32Value)((uint)sheetId),
+                                SheetId = (uint)sheetId,
                                 Name = worksheetName
                             };
 

@@ -1197,7 +1197,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 {
                                     writer.WriteStartElement(new MergeCells()
                                     {
-                                        Count = (UInt32Value)(uint)hyperlinkReferences.Count
+                                        Count = (uint)hyperlinkReferences.Count
                                     });
                                     hyperlinkReferences.ForEach(item => writer.WriteElement(new MergeCell()
                                     {
