@@ -19,45 +19,45 @@ namespace Pelvera.SPInsight.Core.Exporting
                 // writing anything.
                 if (!cts.IsCancellationRequested)
                 {
-                    if (ayo.IsContainer)
+                    if (exporter.IsContainer)
                     {
                         // The query stays deferred, so Count() below and the detail sheet each run
                         // it against the database again.
-                        var linqQuery = ayo.ot.WebApplicationFeatures.AsNoTracking()
-                        .Where(s => s.WebApplication.JobId == ayo.jobId && s.WebApplication.uniqueId == ayo.uniqueId)
+                        var linqQuery = exporter.ot.WebApplicationFeatures.AsNoTracking()
+                        .Where(s => s.WebApplication.JobId == exporter.jobId && s.WebApplication.uniqueId == exporter.uniqueId)
                         .AsEnumerable()
                         .Select(siteFeature => new FeatureViewModel(siteFeature));
 
                         // Add throws if these keys are already present, so this branch assumes a
                         // fresh statistics dictionary for each export.
-                        ayo.statisticsdictionary.Add("Statistics", 0);
-                        ayo.statisticsdictionary.Add(ayo.sptreeNodedictionary.Where(s => s.Key == SPTreeNodeType.SiteCollection).FirstOrDefault().Value, linqQuery.Count());
+                        exporter.statisticsdictionary.Add("Statistics", 0);
+                        exporter.statisticsdictionary.Add(exporter.sptreeNodedictionary.Where(s => s.Key == SPTreeNodeType.SiteCollection).FirstOrDefault().Value, linqQuery.Count());
                         // Progress callbacks are passed only when an indicator exists, and the
                         // lines after this likewise skip the indicator when it is absent.
-                        ayo.CreateExcelDocument<FeatureViewModel>("Summary", null, statisticsdictionary, summarydictionary, ayo.indicator != null ? ayu : (Action<String>)null, cts);
-                        ayo.indicator?.Action("Summary Page Added");
-                        ayo.indicator?.OverallProgressValue(10);
+                        exporter.CreateExcelDocument<FeatureViewModel>("Summary", null, statisticsdictionary, summarydictionary, exporter.indicator != null ? ayu : (Action<String>)null, cts);
+                        exporter.indicator?.Action("Summary Page Added");
+                        exporter.indicator?.OverallProgressValue(10);
 
                         // Detail rows go to a separate sheet; progress jumps from 10 straight to
                         // 100 once it finishes.
-                        ayo.UpdateExcelDifferentSheet("Web Application Features", linqQuery, 2, cts, ayo.indicator != null ? ayv : (Action<String>)null);
-                        ayo.indicator?.OverallProgressValue(100);
-                        ayo.indicator?.Action("Web Application Features Added");
-                        ayo.indicator?.Action("Export Completed");
+                        exporter.UpdateExcelDifferentSheet("Web Application Features", linqQuery, 2, cts, exporter.indicator != null ? ayv : (Action<String>)null);
+                        exporter.indicator?.OverallProgressValue(100);
+                        exporter.indicator?.Action("Web Application Features Added");
+                        exporter.indicator?.Action("Export Completed");
                     }
                     else
                     {
-                        var linqQuery = ayo.ot.WebApplicationFeatures.AsNoTracking()
-                        .Where(s => s.WebApplication.JobId == ayo.jobId && s.uniqueId == ayo.uniqueId)
+                        var linqQuery = exporter.ot.WebApplicationFeatures.AsNoTracking()
+                        .Where(s => s.WebApplication.JobId == exporter.jobId && s.uniqueId == exporter.uniqueId)
                         .AsEnumerable()
                         .Select(siteFeature => new FeatureViewModel(siteFeature));
                         // ToList materialises every feature so the table can be transposed in
                         // memory.
-                        DataTable webApplicationFeaturesTable = ayo.GenerateTransposedTable<FeatureViewModel>(linqQuery.ToList(), null);
+                        DataTable webApplicationFeaturesTable = exporter.GenerateTransposedTable<FeatureViewModel>(linqQuery.ToList(), null);
                         DataTableReader dataTableReader = webApplicationFeaturesTable.CreateDataReader();
-                        await ayo.CreateSummaryPage("Web Application Features", dataTableReader, null, summarydictionary, cts, ayo.indicator != null ? ayx : (Action<String>)null);
-                        ayo.indicator?.Action("Web Application Features Added");
-                        ayo.indicator?.OverallProgressValue(100);
+                        await exporter.CreateSummaryPage("Web Application Features", dataTableReader, null, summarydictionary, cts, exporter.indicator != null ? ayx : (Action<String>)null);
+                        exporter.indicator?.Action("Web Application Features Added");
+                        exporter.indicator?.OverallProgressValue(100);
                     }
                 }
             }

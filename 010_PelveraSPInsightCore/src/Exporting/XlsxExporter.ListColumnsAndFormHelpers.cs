@@ -15,54 +15,54 @@ namespace Pelvera.SPInsight.Core.Exporting
                     return;
                 }
 
-                if (this.bvm.IsContainer)
+                if (this.exporter.IsContainer)
                 {
                     // Container branch: every column of the parent list in this job is exported,
                     // not one column.
-                    System.Collections.Generic.IEnumerable<Pelvera.SPInsight.Core.Models.ViewModels.FieldViewModel> fields = this.bvm.ot.ListColumns.AsNoTracking()
-                        .Where(s => s.List.JobId == this.bvm.jobId && s.List.uniqueId == this.bvm.parentUniqueId)
+                    System.Collections.Generic.IEnumerable<Pelvera.SPInsight.Core.Models.ViewModels.FieldViewModel> fields = this.exporter.ot.ListColumns.AsNoTracking()
+                        .Where(s => s.List.JobId == this.exporter.jobId && s.List.uniqueId == this.exporter.parentUniqueId)
                         .AsEnumerable()
                         .Select<Pelvera.SPInsight.Core.Models.DataModels.ListColumn, Pelvera.SPInsight.Core.Models.ViewModels.FieldViewModel>(XlsxExporter.ay.bvq);
 
                     // The "Statistics" entry is added before the per-node count, so it comes first
                     // when the summary page reads the dictionary.
-                    this.bvm.statisticsdictionary.Add("Statistics", 0);
+                    this.exporter.statisticsdictionary.Add("Statistics", 0);
                     // FirstOrDefault on a KeyValuePair sequence yields a default pair rather than
                     // null when nothing matches, so the key would then be null and Add would
                     // throw; adding the same key twice also throws.
-                    this.bvm.statisticsdictionary.Add(this.bvm.sptreeNodedictionary.Where(XlsxExporter.ay.bvr).FirstOrDefault().Value, fields.Count());
+                    this.exporter.statisticsdictionary.Add(this.exporter.sptreeNodedictionary.Where(XlsxExporter.ay.bvr).FirstOrDefault().Value, fields.Count());
 
                     // The status callback is passed only when an indicator exists, and the lines
                     // that follow call the indicator only when it is set.
-                    this.bvm.CreateExcelDocument<Pelvera.SPInsight.Core.Models.ViewModels.FieldViewModel>("Summary", null, statisticsdictionary, summarydictionary, this.bvm.indicator != null ? new System.Action<string>(this.bvs) : null, cts, null);
-                    this.bvm.indicator?.Action("Summary Page Added");
+                    this.exporter.CreateExcelDocument<Pelvera.SPInsight.Core.Models.ViewModels.FieldViewModel>("Summary", null, statisticsdictionary, summarydictionary, this.exporter.indicator != null ? new System.Action<string>(this.bvs) : null, cts, null);
+                    this.exporter.indicator?.Action("Summary Page Added");
                     // Progress is set to 10 after the summary and to 100 after the columns sheet.
-                    this.bvm.indicator?.OverallProgressValue(10);
+                    this.exporter.indicator?.OverallProgressValue(10);
 
                     // The columns go on sheet 2, after the summary page written on sheet 1.
-                    this.bvm.UpdateExcelDifferentSheet<Pelvera.SPInsight.Core.Models.ViewModels.FieldViewModel>("List Columns", fields, 2, cts, this.bvm.indicator != null ? new System.Action<string>(this.bvt) : null, null);
-                    this.bvm.indicator?.OverallProgressValue(100);
-                    this.bvm.indicator?.Action("List Columns Added");
-                    this.bvm.indicator?.Action("Export Completed");
+                    this.exporter.UpdateExcelDifferentSheet<Pelvera.SPInsight.Core.Models.ViewModels.FieldViewModel>("List Columns", fields, 2, cts, this.exporter.indicator != null ? new System.Action<string>(this.bvt) : null, null);
+                    this.exporter.indicator?.OverallProgressValue(100);
+                    this.exporter.indicator?.Action("List Columns Added");
+                    this.exporter.indicator?.Action("Export Completed");
                     return;
                 }
 
                 // Query stays untracked and is materialised with AsEnumerable before Select, so
                 // the mapping runs in memory rather than being translated to SQL.
-                System.Collections.Generic.IEnumerable<Pelvera.SPInsight.Core.Models.ViewModels.FieldViewModel> columns = this.bvm.ot.ListColumns.AsNoTracking()
-                    .Where(s => s.List.JobId == this.bvm.jobId && s.List.uniqueId == this.bvm.parentUniqueId && s.uniqueId == this.bvm.uniqueId)
+                System.Collections.Generic.IEnumerable<Pelvera.SPInsight.Core.Models.ViewModels.FieldViewModel> columns = this.exporter.ot.ListColumns.AsNoTracking()
+                    .Where(s => s.List.JobId == this.exporter.jobId && s.List.uniqueId == this.exporter.parentUniqueId && s.uniqueId == this.exporter.uniqueId)
                     .AsEnumerable()
                     .Select<Pelvera.SPInsight.Core.Models.DataModels.ListColumn, Pelvera.SPInsight.Core.Models.ViewModels.FieldViewModel>(XlsxExporter.ay.bvu);
 
                 // The non-container branch filters on the column's own uniqueId, so the table is
                 // the transposed view of at most one column; an empty match gives a table with no
                 // data rows.
-                System.Data.DataTable table = this.bvm.GenerateTransposedTable<Pelvera.SPInsight.Core.Models.ViewModels.FieldViewModel>(columns.ToList(), null);
+                System.Data.DataTable table = this.exporter.GenerateTransposedTable<Pelvera.SPInsight.Core.Models.ViewModels.FieldViewModel>(columns.ToList(), null);
                 System.Data.DataTableReader reader = table.CreateDataReader();
 
-                await this.bvm.CreateSummaryPage("List Columns", reader, null, summarydictionary, cts, this.bvm.indicator != null ? new System.Action<string>(this.bvv) : null);
-                this.bvm.indicator?.Action("List Columns Added");
-                this.bvm.indicator?.OverallProgressValue(100);
+                await this.exporter.CreateSummaryPage("List Columns", reader, null, summarydictionary, cts, this.exporter.indicator != null ? new System.Action<string>(this.bvv) : null);
+                this.exporter.indicator?.Action("List Columns Added");
+                this.exporter.indicator?.OverallProgressValue(100);
             }
 
             /// <summary>
@@ -73,7 +73,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             {
                 try
                 {
-                    using (Pelvera.SPInsight.Core.Models.DataModels.SharePointContext context = new Pelvera.SPInsight.Core.Models.DataModels.SharePointContext(this.bvm.connectionString))
+                    using (Pelvera.SPInsight.Core.Models.DataModels.SharePointContext context = new Pelvera.SPInsight.Core.Models.DataModels.SharePointContext(this.exporter.connectionString))
                     {
                         if (cts.IsCancellationRequested)
                         {
@@ -82,7 +82,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         // Export type 2 is the value this comparison path passes to
                         // ExportListColumns.
                         int exportType = 2;
-                        await this.bvm.ExportListColumns(cts, exportType);
+                        await this.exporter.ExportListColumns(cts, exportType);
                     }
                 }
                 catch (System.Exception ex)
@@ -94,7 +94,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
         private partial class az
         {
-            private XlsxExporter bvw;
+            private XlsxExporter exporter;
 
             private static System.Func<Pelvera.SPInsight.Core.Models.DataModels.ListForm, Pelvera.SPInsight.Core.Models.ViewModels.ListFormViewModel> bvx;
 
@@ -104,7 +104,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
             public az(XlsxExporter exporter)
             {
-                this.bvw = exporter;
+                this.exporter = exporter;
             }
 
             private static Pelvera.SPInsight.Core.Models.ViewModels.ListFormViewModel bwa(Pelvera.SPInsight.Core.Models.DataModels.ListForm listform)
@@ -123,12 +123,12 @@ namespace Pelvera.SPInsight.Core.Exporting
             /// </summary>
             private void bwc(string statusText)
             {
-                this.bvw.indicator.Message(statusText);
+                this.exporter.indicator.Message(statusText);
             }
 
             private void bwd(string statusText)
             {
-                this.bvw.indicator.Message(statusText);
+                this.exporter.indicator.Message(statusText);
             }
 
             private static Pelvera.SPInsight.Core.Models.ViewModels.ListFormViewModel bwe(Pelvera.SPInsight.Core.Models.DataModels.ListForm listform)
@@ -138,7 +138,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
             private void bwf(string statusText)
             {
-                this.bvw.indicator.Message(statusText);
+                this.exporter.indicator.Message(statusText);
             }
         }
     }

@@ -37,67 +37,67 @@ namespace Pelvera.SPInsight.Core.Exporting
                 // Container nodes export every site content type of the parent web as one detail
                 // sheet; other nodes export only the one selected content type as a transposed
                 // summary.
-                if (bro.IsContainer)
+                if (exporter.IsContainer)
                 {
                     // AsNoTracking keeps the entities out of the change tracker because they are
                     // only read. AsEnumerable moves the projection to memory, since the view model
                     // mapping cannot be turned into SQL.
-                    IEnumerable<ContentTypeViewModel> contentTypes = bro.ot.SiteContentTypes.AsNoTracking()
-                        .Where(s => s.Web.JobId == bro.jobId && s.Web.uniqueId == bro.parentUniqueId)
+                    IEnumerable<ContentTypeViewModel> contentTypes = exporter.ot.SiteContentTypes.AsNoTracking()
+                        .Where(s => s.Web.JobId == exporter.jobId && s.Web.uniqueId == exporter.parentUniqueId)
                         .AsEnumerable()
                         .Select(brs);
 
                     // Dictionary.Add throws if "Statistics" or the node title is already a key, so
                     // this branch expects a fresh statistics dictionary on each call.
-                    bro.statisticsdictionary.Add("Statistics", 0);
+                    exporter.statisticsdictionary.Add("Statistics", 0);
                     // Count() enumerates the deferred query once here, and the sheet writer below
                     // enumerates it again. If no tree node matches, FirstOrDefault yields a
                     // default pair whose Value is null, and Add throws on a null key.
-                    bro.statisticsdictionary.Add(bro.sptreeNodedictionary.Where(brt).FirstOrDefault().Value, contentTypes.Count());
+                    exporter.statisticsdictionary.Add(exporter.sptreeNodedictionary.Where(brt).FirstOrDefault().Value, contentTypes.Count());
 
                     // The summary page is written before the detail sheet, which goes at index 2.
                     // The progress callback is passed only when an indicator exists, so callbacks
                     // never touch a null indicator.
-                    bro.CreateExcelDocument<ContentTypeViewModel>("Summary", null, statisticsdictionary, summarydictionary, bro.indicator != null ? new Action<string>(bru) : null, cts, null);
-                    if (bro.indicator != null)
+                    exporter.CreateExcelDocument<ContentTypeViewModel>("Summary", null, statisticsdictionary, summarydictionary, exporter.indicator != null ? new Action<string>(bru) : null, cts, null);
+                    if (exporter.indicator != null)
                     {
-                        bro.indicator.Action("Summary Page Added");
-                        bro.indicator.OverallProgressValue(10);
+                        exporter.indicator.Action("Summary Page Added");
+                        exporter.indicator.OverallProgressValue(10);
                     }
 
                     // Sheet index 2 follows the summary page written just above.
-                    bro.UpdateExcelDifferentSheet<ContentTypeViewModel>("Site Content Types", contentTypes, 2, cts, bro.indicator != null ? new Action<string>(brv) : null, null);
-                    if (bro.indicator != null)
+                    exporter.UpdateExcelDifferentSheet<ContentTypeViewModel>("Site Content Types", contentTypes, 2, cts, exporter.indicator != null ? new Action<string>(brv) : null, null);
+                    if (exporter.indicator != null)
                     {
-                        bro.indicator.OverallProgressValue(100);
-                        bro.indicator.Action("Site Content Types Added");
-                        bro.indicator.Action("Export Completed");
+                        exporter.indicator.OverallProgressValue(100);
+                        exporter.indicator.Action("Site Content Types Added");
+                        exporter.indicator.Action("Export Completed");
                     }
                     return;
                 }
 
                 // The extra uniqueId filter narrows the result to the single selected content
                 // type, so the transposed table normally holds one item.
-                IEnumerable<ContentTypeViewModel> siteContentTypes = bro.ot.SiteContentTypes.AsNoTracking()
-                    .Where(s => s.Web.JobId == bro.jobId && s.Web.uniqueId == bro.parentUniqueId && s.uniqueId == bro.uniqueId)
+                IEnumerable<ContentTypeViewModel> siteContentTypes = exporter.ot.SiteContentTypes.AsNoTracking()
+                    .Where(s => s.Web.JobId == exporter.jobId && s.Web.uniqueId == exporter.parentUniqueId && s.uniqueId == exporter.uniqueId)
                     .AsEnumerable()
                     .Select(brw);
 
                 // This adds the same "Statistics" key as the container branch, under the same rule
                 // of no duplicates.
-                bro.statisticsdictionary.Add("Statistics", 0);
+                exporter.statisticsdictionary.Add("Statistics", 0);
                 // The rows are materialised with ToList before transposing, so the query runs once
                 // here.
-                DataTable table = bro.GenerateTransposedTable<ContentTypeViewModel>(siteContentTypes.ToList(), null);
+                DataTable table = exporter.GenerateTransposedTable<ContentTypeViewModel>(siteContentTypes.ToList(), null);
                 DataTableReader reader = table.CreateDataReader();
 
                 // The transposed data feeds the summary page itself, so no separate detail sheet
                 // is written on this path.
-                await bro.CreateSummaryPage("Site Content Types", reader, null, summarydictionary, cts, bro.indicator != null ? new Action<string>(brx) : null);
-                if (bro.indicator != null)
+                await exporter.CreateSummaryPage("Site Content Types", reader, null, summarydictionary, cts, exporter.indicator != null ? new Action<string>(brx) : null);
+                if (exporter.indicator != null)
                 {
-                    bro.indicator.Action("Site Content Types Added");
-                    bro.indicator.OverallProgressValue(100);
+                    exporter.indicator.Action("Site Content Types Added");
+                    exporter.indicator.OverallProgressValue(100);
                 }
             }
 
@@ -111,7 +111,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 // callers cannot tell a failed compare export from a successful one.
                 try
                 {
-                    using (SharePointContext context = new SharePointContext(bro.connectionString))
+                    using (SharePointContext context = new SharePointContext(exporter.connectionString))
                     {
                         // Cancellation is checked only once, after the context has been created. A
                         // cancellation that arrives later is left to ExportSiteContentTypes.
@@ -123,20 +123,20 @@ namespace Pelvera.SPInsight.Core.Exporting
                         // Index 2 leaves room for a sheet written before it, as in ListExport,
                         // where the summary comes first.
                         int sheetIndex = 2;
-                        if (bro.indicator != null)
+                        if (exporter.indicator != null)
                         {
-                            bro.indicator.Action("Export Started");
-                            bro.indicator.OverallProgressValue(20);
+                            exporter.indicator.Action("Export Started");
+                            exporter.indicator.OverallProgressValue(20);
                         }
 
-                        await bro.ExportSiteContentTypes(cts, sheetIndex);
+                        await exporter.ExportSiteContentTypes(cts, sheetIndex);
                         // Hyperlink references gathered for this sheet are cleared so that a later
                         // export does not link to stale targets.
-                        bro.hyperlinkReferences.Clear();
-                        if (bro.indicator != null)
+                        exporter.hyperlinkReferences.Clear();
+                        if (exporter.indicator != null)
                         {
-                            bro.indicator.Action("Site Content Types Added");
-                            bro.indicator.OverallProgressValue(70);
+                            exporter.indicator.Action("Site Content Types Added");
+                            exporter.indicator.OverallProgressValue(70);
                         }
                     }
                 }

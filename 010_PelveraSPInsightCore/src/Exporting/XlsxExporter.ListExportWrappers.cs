@@ -20,11 +20,11 @@ namespace Pelvera.SPInsight.Core.Exporting
             /// This is the owning exporter. Its indicator, context and dictionaries are reached
             /// through this field.
             /// </summary>
-            private XlsxExporter bry;
+            private XlsxExporter exporter;
 
             public ax(XlsxExporter exporter)
             {
-                bry = exporter;
+                this.exporter = exporter;
             }
 
             /// <summary>
@@ -222,7 +222,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             {
                 // This has no null check, so it may only be used as a callback when an indicator
                 // exists, as the callers ensure by passing null otherwise.
-                bry.indicator.Message(statusText);
+                exporter.indicator.Message(statusText);
             }
 
             /// <summary>
