@@ -104,15 +104,15 @@ namespace Pelvera.SPInsight.Core.Communication
                             int jobidexp = 0;
                             foreach (string s in jobids)
                             {
-                                SPTreeNodeInformation tvn = new SPTreeNodeInformation();
+                                SPTreeNodeInformation nodeInfo = new SPTreeNodeInformation();
                                 // Only the first id in the list is flagged as primary.
                                 if (jobidexp == 0)
                                 {
-                                    tvn.IsPrimary = true;
+                                    nodeInfo.IsPrimary = true;
                                 }
-                                tvn.JobId = System.Convert.ToInt32(s);
-                                tvn.Scope = this._jobData._liveCompareSettings.SiteDetails[jobidexp].SourceSite.Scope;
-                                _treenodeInfo1.Add(tvn);
+                                nodeInfo.JobId = System.Convert.ToInt32(s);
+                                nodeInfo.Scope = this._jobData._liveCompareSettings.SiteDetails[jobidexp].SourceSite.Scope;
+                                _treenodeInfo1.Add(nodeInfo);
                                 jobidexp++;
                             }
 
@@ -200,14 +200,14 @@ namespace Pelvera.SPInsight.Core.Communication
                             int jobidexp = 0;
                             foreach (string s in jobids)
                             {
-                                SPTreeNodeInformation tvn = new SPTreeNodeInformation();
+                                SPTreeNodeInformation nodeInfo = new SPTreeNodeInformation();
                                 if (jobidexp == 0)
                                 {
-                                    tvn.IsPrimary = true;
+                                    nodeInfo.IsPrimary = true;
                                 }
-                                tvn.JobId = System.Convert.ToInt32(s);
-                                tvn.Scope = this._jobData._liveCompareSettings.SiteDetails[jobidexp].SourceSite.Scope;
-                                _treenodeInfo1.Add(tvn);
+                                nodeInfo.JobId = System.Convert.ToInt32(s);
+                                nodeInfo.Scope = this._jobData._liveCompareSettings.SiteDetails[jobidexp].SourceSite.Scope;
+                                _treenodeInfo1.Add(nodeInfo);
                                 jobidexp++;
                             }
 
@@ -287,14 +287,14 @@ namespace Pelvera.SPInsight.Core.Communication
                             int jobidexp = 0;
                             foreach (string s in jobids)
                             {
-                                SPTreeNodeInformation tvn = new SPTreeNodeInformation();
+                                SPTreeNodeInformation nodeInfo = new SPTreeNodeInformation();
                                 if (jobidexp == 0)
                                 {
-                                    tvn.IsPrimary = true;
+                                    nodeInfo.IsPrimary = true;
                                 }
-                                tvn.JobId = System.Convert.ToInt32(s);
-                                tvn.Scope = this._jobData._liveCompareSettings.SiteDetails[jobidexp].SourceSite.Scope;
-                                _treenodeInfo1.Add(tvn);
+                                nodeInfo.JobId = System.Convert.ToInt32(s);
+                                nodeInfo.Scope = this._jobData._liveCompareSettings.SiteDetails[jobidexp].SourceSite.Scope;
+                                _treenodeInfo1.Add(nodeInfo);
                                 jobidexp++;
                             }
 
