@@ -219,7 +219,7 @@ namespace Collectors
             {
                 WriteDataCollectionException(new string[]{"Web",
 		ex.Message});
-                ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "OnCollect", new string[]{
+                ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "OnCollect", new string[]{
 		ex.Message});
             }
             finally
@@ -267,7 +267,7 @@ namespace Collectors
             {
                 WriteDataCollectionException(new string[] { "SubSites",
                 ex.Message});
-                ErrorLogger.GetLogManager().O5FiR("SiteCollectionBaseDataCollector", "GetWeb", new[]{
+                ErrorLogger.GetLogManager().WriteEntry("SiteCollectionBaseDataCollector", "GetWeb", new[]{
                 ex.Message});
             }
             return result;
@@ -315,7 +315,7 @@ namespace Collectors
                 WriteDataCollectionException(new string[]{
 		"SitePermission",
 		ex.Message});
-                ErrorLogger.GetLogManager().O5FiR("WebdataCollector", "OnCollect Site Permission", new string[]{
+                ErrorLogger.GetLogManager().WriteEntry("WebdataCollector", "OnCollect Site Permission", new string[]{
 		ex.Message});
             }
             finally
@@ -515,7 +515,7 @@ namespace Collectors
             }
             catch (Exception ex)
             {
-                ErrorLogger.GetLogManager().O5FiR("WebdataCollector", "OnCollect Site Permission", new string[]{
+                ErrorLogger.GetLogManager().WriteEntry("WebdataCollector", "OnCollect Site Permission", new string[]{
 		ex.Message});
             }
             finally
@@ -562,7 +562,7 @@ namespace Collectors
                     {
                         WriteDataCollectionException(new string[] { "Users",
                         ex.Message});
-                        ErrorLogger.GetLogManager().O5FiR("SiteCollectionDataCollector", "Collecting CustomWebTemplates", new []{
+                        ErrorLogger.GetLogManager().WriteEntry("SiteCollectionDataCollector", "Collecting CustomWebTemplates", new []{
                         ex.Message});
 
                     }
@@ -575,7 +575,7 @@ namespace Collectors
             }
             catch (Exception ex)
             {
-                ErrorLogger.GetLogManager().O5FiR("SiteCollectionDataCollector", "Enumerating CustomWebTemplates", new string[] { ex.Message });
+                ErrorLogger.GetLogManager().WriteEntry("SiteCollectionDataCollector", "Enumerating CustomWebTemplates", new string[] { ex.Message });
             }
             finally
             {
@@ -627,7 +627,7 @@ namespace Collectors
                     }
                     catch (Exception ex)
                     {
-                        ErrorLogger.GetLogManager().O5FiR("SiteCollectionDataCollector", "Collecting CustomWebTemplates", new string[] { ex.Message });
+                        ErrorLogger.GetLogManager().WriteEntry("SiteCollectionDataCollector", "Collecting CustomWebTemplates", new string[] { ex.Message });
                     }
                     finally
                     {
@@ -640,7 +640,7 @@ namespace Collectors
             {
                 WriteDataCollectionException(new string[] { "SiteWorkflows",
                 ex.Message});
-                ErrorLogger.GetLogManager().O5FiR("SiteCollectionDataCollector", "Enumerating CustomWebTemplates", new string[] { ex.Message });
+                ErrorLogger.GetLogManager().WriteEntry("SiteCollectionDataCollector", "Enumerating CustomWebTemplates", new string[] { ex.Message });
             }
             finally
             {
@@ -690,7 +690,7 @@ namespace Collectors
                         WriteDataCollectionException(new string[]{
             "WebTemplates",
             ex.Message});
-                        ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "Collecting WebTemplates", new string[]{
+                        ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "Collecting WebTemplates", new string[]{
                         ex.Message});
                     }
                     finally
@@ -701,7 +701,7 @@ namespace Collectors
             }
             catch (Exception ex)
             {
-                ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "Enumerating WebTemplates", new string[]{
+                ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "Enumerating WebTemplates", new string[]{
                         ex.Message});
 
             }
@@ -808,7 +808,7 @@ namespace Collectors
                 WriteDataCollectionException(new string[]{
 		"WebParts",
 		ex.Message});
-                ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "WebParts", new string[]{
+                ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "WebParts", new string[]{
 		ex.Message});
             }
             finally
@@ -1251,7 +1251,7 @@ namespace Collectors
                 WriteDataCollectionException(new string[]{
 		"Web",
 		ex.Message});
-                ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "Collecting General data", new string[]{
+                ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "Collecting General data", new string[]{
 		ex.Message});
             }
             return true;
@@ -1272,7 +1272,7 @@ namespace Collectors
                 WriteDataCollectionException(new string[]{
                         "WebFields",
                         ex.Message});
-                ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "SiteColumns", new string[]{
+                ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "SiteColumns", new string[]{
                         ex.Message});
             }
         }
@@ -1354,7 +1354,7 @@ namespace Collectors
                         WriteDataCollectionException(new string[]{
 		"ContentTypes",
 		ex.Message});
-                        ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "Collecting ContentType data", new string[]{
+                        ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "Collecting ContentType data", new string[]{
 		ex.Message});
                     }
                     finally
@@ -1365,7 +1365,7 @@ namespace Collectors
             }
             catch (Exception ex)
             {
-                ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "Enumarating ContentType data", new string[]{
+                ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "Enumarating ContentType data", new string[]{
 		ex.Message});
             }
             finally
@@ -1398,7 +1398,7 @@ namespace Collectors
                         WriteDataCollectionException(new string[]{
 		"PermissionLevels",
 		ex.Message});
-                        ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "Collecting permission levels", new string[]{
+                        ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "Collecting permission levels", new string[]{
 		ex.Message});
                     }
                     finally
@@ -1409,7 +1409,7 @@ namespace Collectors
             }
             catch (Exception ex)
             {
-                ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "Enumerating permission levels", new string[]{
+                ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "Enumerating permission levels", new string[]{
 		ex.Message});
             }
             finally
@@ -1454,7 +1454,7 @@ namespace Collectors
                         WriteDataCollectionException(new string[]{
 		"WebListTemplates",
 		ex.Message});
-                        ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "Collecting CustomListTemplates ", new string[]{
+                        ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "Collecting CustomListTemplates ", new string[]{
 		ex.Message});
                     }
                     finally
@@ -1491,7 +1491,7 @@ namespace Collectors
                         WriteDataCollectionException(new string[]{
 		"WebListTemplates",
 		ex.Message});
-                        ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "Collecting CustomListTemplates ", new string[]{
+                        ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "Collecting CustomListTemplates ", new string[]{
 		ex.Message});
                     }
                     finally
@@ -1503,7 +1503,7 @@ namespace Collectors
             }
             catch (Exception ex)
             {
-                ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "Enumerating CustomListTemplates ", new string[]{
+                ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "Enumerating CustomListTemplates ", new string[]{
 		ex.Message});
             }
             finally
@@ -1563,7 +1563,7 @@ namespace Collectors
             }
             catch (Exception ex)
             {
-                ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "Collecting SitePermission", new string[]{
+                ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "Collecting SitePermission", new string[]{
 		ex.Message});
             }
             finally
@@ -1622,7 +1622,7 @@ namespace Collectors
                         }
                         catch (Exception ex)
                         {
-                            ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "Collecting Features data", new string[]{
+                            ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "Collecting Features data", new string[]{
 					ex.Message});
                         }
                         finally
@@ -1636,7 +1636,7 @@ namespace Collectors
                     WriteDataCollectionException(new string[]{
 		"WebFeatures",
 		ex.Message});
-                    ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "Enumarating Features", new string[]{
+                    ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "Enumarating Features", new string[]{
 		ex.Message});
                 }
                 finally
@@ -1661,7 +1661,7 @@ namespace Collectors
             catch (Exception Exp)
             {
                 lcid = CultureInfo.CurrentUICulture.LCID;
-                ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "GetSharePointLocaleID", new string[]{
+                ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "GetSharePointLocaleID", new string[]{
 		Exp.Message});
             }
             return lcid;
@@ -1680,7 +1680,7 @@ namespace Collectors
             }
             catch (Exception Exp)
             {
-                ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "GetSharePointLocaleID", new string[]{
+                ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "GetSharePointLocaleID", new string[]{
         Exp.Message});
             }
             return Convert.ToUInt32(lcid);
@@ -1715,7 +1715,7 @@ namespace Collectors
                         doc.LoadXml(user.Xml);
                         if (doc == null)
                         {
-                            ErrorLogger.GetLogManager().O5FiR("SiteReportCategory", "WriteSitePermissionsInfoIntoDB()", new string[0]);
+                            ErrorLogger.GetLogManager().WriteEntry("SiteReportCategory", "WriteSitePermissionsInfoIntoDB()", new string[0]);
                         }
                         else
                         {
@@ -1741,7 +1741,7 @@ namespace Collectors
             }
             catch (Exception ex)
             {
-                ErrorLogger.GetLogManager().O5FiR("SiteReportCategory", "GetAccountType()", new string[]{
+                ErrorLogger.GetLogManager().WriteEntry("SiteReportCategory", "GetAccountType()", new string[]{
 		ex.Message + " - " + user.Name});
             }
             return accountType;
@@ -1766,7 +1766,7 @@ namespace Collectors
             }
             catch (Exception ex)
             {
-                ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "GetServerSettingsFromXML()", new string[]{
+                ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "GetServerSettingsFromXML()", new string[]{
 		ex.Message});
             }
             return isReadingSuccess;
@@ -1802,7 +1802,7 @@ namespace Collectors
                 }
                 catch (Exception ex)
                 {
-                    ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "GetADGroupMembers()", new[]{"Error in retrieving naming context", ex.Message, GCPath});
+                    ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "GetADGroupMembers()", new[]{"Error in retrieving naming context", ex.Message, GCPath});
                 }
                 GCPath = "GC://" + GCName;
                 if (!string.IsNullOrEmpty(nCName))
@@ -1861,7 +1861,7 @@ namespace Collectors
                                                     }
                                                     catch (Exception anyex)
                                                     {
-                                                        ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "GetADGroupMembers()", new[]{"Error in finding name of SID", anyex.Message, adspath});
+                                                        ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "GetADGroupMembers()", new[]{"Error in finding name of SID", anyex.Message, adspath});
                                                     }
                                                     aType = null;
                                                     NTUserName = null;
@@ -1870,12 +1870,12 @@ namespace Collectors
                                                 }
                                                 catch (Exception exNative)
                                                 {
-                                                    ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "GetADGroupMembers()", new[]{"Error in find of Native Path  to retrieve member properties", exNative.Message, GCPath});
+                                                    ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "GetADGroupMembers()", new[]{"Error in find of Native Path  to retrieve member properties", exNative.Message, GCPath});
                                                 }
                                             }
                                             catch (Exception ex)
                                             {
-                                                ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "GetADGroupMembers()", new[]{"Error in find of ads path to retrieve member properties", ex.Message, GCPath});
+                                                ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "GetADGroupMembers()", new[]{"Error in find of ads path to retrieve member properties", ex.Message, GCPath});
                                             }
                                             // The member is added even when the bind or lookup
                                             // failed. adspath then holds whatever was reached
@@ -1885,13 +1885,13 @@ namespace Collectors
                                     }
                                     else
                                     {
-                                        ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "GetADGroupMembers()", new[]{"No members found for the given group", groupName});
+                                        ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "GetADGroupMembers()", new[]{"No members found for the given group", groupName});
                                     }
                                 }
                             }
                             else
                             {
-                                ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "GetADGroupMembers()", new[]{"No matching group found, since search result is zero", groupName});
+                                ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "GetADGroupMembers()", new[]{"No matching group found, since search result is zero", groupName});
                             }
                             // The search results are released here so the directory handles do not
                             // wait for finalization.
@@ -1900,24 +1900,24 @@ namespace Collectors
                         }
                         catch (Exception ex)
                         {
-                            ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "GetADGroupMembers()", new[]{"Error in find of ads path to retrieve properties", ex.Message, GCPath});
+                            ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "GetADGroupMembers()", new[]{"Error in find of ads path to retrieve properties", ex.Message, GCPath});
                         }
                     }
                     catch (Exception ex)
                     {
-                        ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "GetADGroupMembers()", new[]{"Error in search of ads path to retrieve properties", ex.Message, GCPath});
+                        ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "GetADGroupMembers()", new[]{"Error in search of ads path to retrieve properties", ex.Message, GCPath});
                     }
                     directorySearch = null;
                 }
                 catch (Exception ex)
                 {
-                    ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "GetADGroupMembers()", new[]{"Error in binding to ads path to retrieve properties", ex.Message, GCPath});
+                    ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "GetADGroupMembers()", new[]{"Error in binding to ads path to retrieve properties", ex.Message, GCPath});
                 }
                 rootDSE = null;
             }
             catch (Exception ex)
             {
-                ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "GetADGroupMembers()", new[]{"Error in binding to ads path to retrieve naming context", ex.Message, GCPath});
+                ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "GetADGroupMembers()", new[]{"Error in binding to ads path to retrieve naming context", ex.Message, GCPath});
             }
             rootDSE = null;
         }
@@ -1991,7 +1991,7 @@ namespace Collectors
             }
             catch (Exception)
             {
-                ErrorLogger.GetLogManager().O5FiR("WebDataCollector", "GetUserNameinADORNTFormat()", new string[0]);
+                ErrorLogger.GetLogManager().WriteEntry("WebDataCollector", "GetUserNameinADORNTFormat()", new string[0]);
             }
             return retVal;
         }

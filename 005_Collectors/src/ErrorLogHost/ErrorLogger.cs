@@ -42,23 +42,23 @@ namespace ErrorLogHost
         internal static ErrorLogger GetManager() { return instance; }
         internal static ErrorLogger GetLoggerInstance() { return instance; }
 
-        internal void O5FiR(string moduleName, string methodName, params string[] messages) { ErrorLog.ActiveErrorLogWriter.WriteToLog(moduleName, methodName, messages); }
-        internal void Log(string moduleName, string methodName, params string[] messages) { O5FiR(moduleName, methodName, messages); }
-        internal void LogError(string moduleName, string methodName, params string[] messages) { O5FiR(moduleName, methodName, messages); }
-        internal void LogMessage(string moduleName, string methodName, params string[] messages) { O5FiR(moduleName, methodName, messages); }
-        internal void LogException(string moduleName, string methodName, params string[] messages) { O5FiR(moduleName, methodName, messages); }
-        internal void LogMessageEvent(string moduleName, string methodName, params string[] messages) { O5FiR(moduleName, methodName, messages); }
-        internal void WriteError(string moduleName, string methodName, params string[] messages) { O5FiR(moduleName, methodName, messages); }
-        internal void Error(string moduleName, string methodName, params string[] messages) { O5FiR(moduleName, methodName, messages); }
-        internal void WriteErrorLogFile(string moduleName, string methodName, params string[] messages) { O5FiR(moduleName, methodName, messages); }
-        internal void WriteErrorLog(string moduleName, string methodName, params string[] messages) { O5FiR(moduleName, methodName, messages); }
-        internal void TraceException(string moduleName, string methodName, params string[] messages) { O5FiR(moduleName, methodName, messages); }
-        internal void WriteTraceLog(string moduleName, string methodName, params string[] messages) { O5FiR(moduleName, methodName, messages); }
-        internal void Trace(string moduleName, string methodName, params string[] messages) { O5FiR(moduleName, methodName, messages); }
-        internal void SendError(string moduleName, string methodName, params string[] messages) { O5FiR(moduleName, methodName, messages); }
-        internal void CreateLogFile(string moduleName, string methodName, params string[] messages) { O5FiR(moduleName, methodName, messages); }
-        internal void WriteLog(string moduleName, string methodName, params string[] messages) { O5FiR(moduleName, methodName, messages); }
-        internal void OnWriteLog(string moduleName, string methodName, params string[] messages) { O5FiR(moduleName, methodName, messages); }
+        internal void WriteEntry(string moduleName, string methodName, params string[] messages) { ErrorLog.ActiveErrorLogWriter.WriteToLog(moduleName, methodName, messages); }
+        internal void Log(string moduleName, string methodName, params string[] messages) { WriteEntry(moduleName, methodName, messages); }
+        internal void LogError(string moduleName, string methodName, params string[] messages) { WriteEntry(moduleName, methodName, messages); }
+        internal void LogMessage(string moduleName, string methodName, params string[] messages) { WriteEntry(moduleName, methodName, messages); }
+        internal void LogException(string moduleName, string methodName, params string[] messages) { WriteEntry(moduleName, methodName, messages); }
+        internal void LogMessageEvent(string moduleName, string methodName, params string[] messages) { WriteEntry(moduleName, methodName, messages); }
+        internal void WriteError(string moduleName, string methodName, params string[] messages) { WriteEntry(moduleName, methodName, messages); }
+        internal void Error(string moduleName, string methodName, params string[] messages) { WriteEntry(moduleName, methodName, messages); }
+        internal void WriteErrorLogFile(string moduleName, string methodName, params string[] messages) { WriteEntry(moduleName, methodName, messages); }
+        internal void WriteErrorLog(string moduleName, string methodName, params string[] messages) { WriteEntry(moduleName, methodName, messages); }
+        internal void TraceException(string moduleName, string methodName, params string[] messages) { WriteEntry(moduleName, methodName, messages); }
+        internal void WriteTraceLog(string moduleName, string methodName, params string[] messages) { WriteEntry(moduleName, methodName, messages); }
+        internal void Trace(string moduleName, string methodName, params string[] messages) { WriteEntry(moduleName, methodName, messages); }
+        internal void SendError(string moduleName, string methodName, params string[] messages) { WriteEntry(moduleName, methodName, messages); }
+        internal void CreateLogFile(string moduleName, string methodName, params string[] messages) { WriteEntry(moduleName, methodName, messages); }
+        internal void WriteLog(string moduleName, string methodName, params string[] messages) { WriteEntry(moduleName, methodName, messages); }
+        internal void OnWriteLog(string moduleName, string methodName, params string[] messages) { WriteEntry(moduleName, methodName, messages); }
     }
 
     /// <summary>
@@ -93,7 +93,7 @@ namespace ErrorLogHost
 
         public void Dispose() { writer.Dispose(); }
 
-        internal void O5FiR(string moduleName, string methodName, params string[] messages) { writer.WriteLine(moduleName, methodName, messages); }
+        internal void WriteEntry(string moduleName, string methodName, params string[] messages) { writer.WriteLine(moduleName, methodName, messages); }
 
         internal string FileName() { return ErrorLogFile; }
 
