@@ -133,7 +133,7 @@ namespace Collectors
 			}
 			catch (Exception ex)
 			{
-				ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("SiteCollectionBaseDataCollector", "OnCollect", new string[]
+				ErrorLogger.Current().WriteEntry("SiteCollectionBaseDataCollector", "OnCollect", new string[]
 				{
 					ex.Message
 				});
@@ -254,7 +254,7 @@ namespace Collectors
 			}
 			catch (Exception ex)
 			{
-				ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("SiteCollectionBaseDataCollector", "GetWeb", new string[]
+				ErrorLogger.Current().WriteEntry("SiteCollectionBaseDataCollector", "GetWeb", new string[]
 				{
 					ex.Message
 				});
@@ -331,7 +331,7 @@ namespace Collectors
 			}
 			catch (Exception ex)
 			{
-				ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("SiteCollectionBaseDataCollector", "GetLists", new string[]
+				ErrorLogger.Current().WriteEntry("SiteCollectionBaseDataCollector", "GetLists", new string[]
 				{
 					ex.Message
 				});
@@ -394,7 +394,7 @@ namespace Collectors
 			catch (Exception ex)
 			{
 				// This logs under a different collector name than the rest of the class.
-				ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("AllScopeDataDataCollector", "GetListItems", new string[]
+				ErrorLogger.Current().WriteEntry("AllScopeDataDataCollector", "GetListItems", new string[]
 				{
 					ex.Message
 				});

@@ -115,7 +115,7 @@ namespace Collectors
             {
                 // Any failure that escapes the section methods stops all the sections after it.
                 // The failure is only logged, and the method still returns true.
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("SiteCollectionDataCollector", "Collecting SiteCollection data", new string[] { e.Message });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("SiteCollectionDataCollector", "Collecting SiteCollection data", new string[] { e.Message });
             }
             finally
             {
@@ -245,7 +245,7 @@ namespace Collectors
                 }
                 catch (Exception e)
                 {
-                    ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("SiteCollectionDataCollector", "Collecting General information", new string[] { e.Message });
+                    ErrorLogHost.ErrorLogger.Current().WriteEntry("SiteCollectionDataCollector", "Collecting General information", new string[] { e.Message });
                 }
             }
             return collected;
@@ -286,7 +286,7 @@ namespace Collectors
                     }
                     catch (Exception e)
                     {
-                        ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("SiteCollectionDataCollector", "Collecting ListTemplates ", new string[] { e.Message });
+                        ErrorLogHost.ErrorLogger.Current().WriteEntry("SiteCollectionDataCollector", "Collecting ListTemplates ", new string[] { e.Message });
                     }
                     finally
                     {
@@ -296,7 +296,7 @@ namespace Collectors
             }
             catch (Exception e)
             {
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("SiteCollectionDataCollector", "Enumerating CustomListTemplates ", new string[] { e.Message });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("SiteCollectionDataCollector", "Enumerating CustomListTemplates ", new string[] { e.Message });
             }
             finally
             {
@@ -345,7 +345,7 @@ namespace Collectors
                     }
                     catch (Exception e)
                     {
-                        ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("SiteCollectionDataCollector", "Collecting WebTemplates", new string[] { e.Message });
+                        ErrorLogHost.ErrorLogger.Current().WriteEntry("SiteCollectionDataCollector", "Collecting WebTemplates", new string[] { e.Message });
                     }
                     finally
                     {
@@ -355,7 +355,7 @@ namespace Collectors
             }
             catch (Exception e)
             {
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("SiteCollectionDataCollector", "Enumerating WebTemplates", new string[] { e.Message });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("SiteCollectionDataCollector", "Enumerating WebTemplates", new string[] { e.Message });
             }
             finally
             {                
@@ -402,7 +402,7 @@ namespace Collectors
                     }
                     catch (Exception e)
                     {
-                        ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("SiteCollectionDataCollector", "Collecting SolutionCollection data", new string[] { e.Message });
+                        ErrorLogHost.ErrorLogger.Current().WriteEntry("SiteCollectionDataCollector", "Collecting SolutionCollection data", new string[] { e.Message });
                     }
                     finally
                     {
@@ -412,7 +412,7 @@ namespace Collectors
             }
             catch (Exception e)
             {
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("SiteCollectionDataCollector", "Enumerating SolutionCollection", new string[] { e.Message });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("SiteCollectionDataCollector", "Enumerating SolutionCollection", new string[] { e.Message });
             }
             finally
             {
@@ -439,7 +439,7 @@ namespace Collectors
             }
             catch (Exception e)
             {
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("SiteCollectionDataCollector", "Collecting Quota data", new string[] { e.Message });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("SiteCollectionDataCollector", "Collecting Quota data", new string[] { e.Message });
             }
             finally
             {
@@ -463,7 +463,7 @@ namespace Collectors
             catch (Exception exception)
             {
 
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("SiteCollectionDataCollector", "GetSharePointLocaleID", new string[] { exception.Message });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("SiteCollectionDataCollector", "GetSharePointLocaleID", new string[] { exception.Message });
             }
             return Convert.ToUInt32(num);
         }

@@ -139,7 +139,7 @@ namespace DataCollection
 			}
 			catch (Exception exception)
 			{
-				ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("RequestManager", "initializeReportStatusWriter", new string[]
+				ErrorLogHost.ErrorLogger.Current().WriteEntry("RequestManager", "initializeReportStatusWriter", new string[]
 				{
 					"ds",
 					exception.Message
@@ -176,7 +176,7 @@ namespace DataCollection
 			}
 			catch (Exception exception)
 			{
-				ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("DataCollectorBase", this.CollectorName, new string[]
+				ErrorLogHost.ErrorLogger.Current().WriteEntry("DataCollectorBase", this.CollectorName, new string[]
 				{
 					"EndCollect",
 					exception.Message
@@ -219,7 +219,7 @@ namespace DataCollection
 				}
 				catch (Exception exception)
 				{
-					ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("DataCollectorBase", "SendProcessStatus", new string[]
+					ErrorLogHost.ErrorLogger.Current().WriteEntry("DataCollectorBase", "SendProcessStatus", new string[]
 					{
 						exception.Message
 					});
@@ -266,7 +266,7 @@ namespace DataCollection
 				}
 				catch (Exception exception)
 				{
-					ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("DataCollectorBase", "SendProgressStatus", new string[]
+					ErrorLogHost.ErrorLogger.Current().WriteEntry("DataCollectorBase", "SendProgressStatus", new string[]
 					{
 						exception.Message
 					});
@@ -314,7 +314,7 @@ namespace DataCollection
 				catch (Exception exception)
 				{
 					// This overload alone also logs the stack trace and the inner exception.
-					ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("DataCollectorBase", "SendProcessStatus", new string[]
+					ErrorLogHost.ErrorLogger.Current().WriteEntry("DataCollectorBase", "SendProcessStatus", new string[]
 					{
 						exception.Message,
 						exception.StackTrace,
@@ -352,7 +352,7 @@ namespace DataCollection
 				}
 				catch (Exception exception)
 				{
-					ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("DataCollectorBase", "SendProcessStatus", new string[]
+					ErrorLogHost.ErrorLogger.Current().WriteEntry("DataCollectorBase", "SendProcessStatus", new string[]
 					{
 						exception.Message
 					});
@@ -441,7 +441,7 @@ namespace DataCollection
 			}
 			catch (Exception exception)
 			{
-				ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("WebBaseDataCollector", "GetWeb", new string[]
+				ErrorLogHost.ErrorLogger.Current().WriteEntry("WebBaseDataCollector", "GetWeb", new string[]
 				{
 					exception.Message
 				});
@@ -506,7 +506,7 @@ namespace DataCollection
 			}
 			catch (Exception exception)
 			{
-				ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("WebBaseDataCollector", "GetListDetails", new string[]
+				ErrorLogHost.ErrorLogger.Current().WriteEntry("WebBaseDataCollector", "GetListDetails", new string[]
 				{
 					exception.Message
 				});

@@ -111,7 +111,7 @@ namespace DataCollection
 			}
 			catch (Exception exception)
 			{
-				ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("FieldCollector", "GetFieldData", new string[]
+				ErrorLogHost.ErrorLogger.Current().WriteEntry("FieldCollector", "GetFieldData", new string[]
 				{
 					exception.Message
 				});

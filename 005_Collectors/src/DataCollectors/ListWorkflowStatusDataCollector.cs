@@ -64,7 +64,7 @@ namespace DataCollectors
             }
             catch (Exception ex)
             {
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("ListWorkflowStatusDataCollector", "OnCollect", new string[] { ex.Message });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("ListWorkflowStatusDataCollector", "OnCollect", new string[] { ex.Message });
             }
             finally
             {
@@ -94,7 +94,7 @@ namespace DataCollectors
             }
             catch (Exception ex)
             {
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("ListWorkflowStatusDataCollector", "EnumerateLists", new string[] { oWeb.Url, ex.Message });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("ListWorkflowStatusDataCollector", "EnumerateLists", new string[] { oWeb.Url, ex.Message });
             }
         }
 
@@ -113,7 +113,7 @@ namespace DataCollectors
             }
             catch (Exception ex)
             {
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("ListWorkflowStatusDataCollector", "EnumerateSites", new string[] { oWeb.Url, ex.Message });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("ListWorkflowStatusDataCollector", "EnumerateSites", new string[] { oWeb.Url, ex.Message });
             }
         }
 
@@ -171,7 +171,7 @@ namespace DataCollectors
             }
             catch (Exception ex)
             {
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("ListWorkflowStatusDataCollector", "GetListWorkflowStatus", new string[] { oList.Title, ex.Message });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("ListWorkflowStatusDataCollector", "GetListWorkflowStatus", new string[] { oList.Title, ex.Message });
             }
         }
 
@@ -195,7 +195,7 @@ namespace DataCollectors
             }
             catch (Exception ex)
             {
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("ListWorkflowStatusDataCollector", "GetListWorkflowStatus", new string[] { oList.Title, ex.Message });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("ListWorkflowStatusDataCollector", "GetListWorkflowStatus", new string[] { oList.Title, ex.Message });
             }
         }
 
@@ -331,7 +331,7 @@ namespace DataCollectors
             }
             catch (Exception ex)
             {
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("ListWorkflowStatusDataCollector", "WriteListWorkflowStatusInfoIntoDB", new string[] { ex.Message });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("ListWorkflowStatusDataCollector", "WriteListWorkflowStatusInfoIntoDB", new string[] { ex.Message });
                 for (; openElements > 0; openElements--)
                     MessageWriter.WriteEndElement();
             }
@@ -383,7 +383,7 @@ namespace DataCollectors
             }
             catch (Exception ex)
             {
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("ListWorkflowStatusDataCollector", "MakeListItemsFilterQuery", new string[] { ex.Message });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("ListWorkflowStatusDataCollector", "MakeListItemsFilterQuery", new string[] { ex.Message });
             }
             finally
             {
@@ -443,7 +443,7 @@ namespace DataCollectors
             }
             catch (Exception ex)
             {
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("ListWorkflowStatusDataCollector", "MakeCAMLQuery", new string[] { ex.Message });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("ListWorkflowStatusDataCollector", "MakeCAMLQuery", new string[] { ex.Message });
             }
         }
 
@@ -484,7 +484,7 @@ namespace DataCollectors
             }
             catch (Exception ex)
             {
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("ListWorkflowStatusDataCollector", "MakeCAMLByRecursive", new string[] { ex.Message });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("ListWorkflowStatusDataCollector", "MakeCAMLByRecursive", new string[] { ex.Message });
             }
         }
 

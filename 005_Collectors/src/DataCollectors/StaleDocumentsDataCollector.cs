@@ -73,7 +73,7 @@ namespace DataCollectors
             }
             catch (Exception ex)
             {
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("StaleDocumentsDataCollector", "OnCollect", new string[] { ex.Message });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("StaleDocumentsDataCollector", "OnCollect", new string[] { ex.Message });
             }
             finally
             {

@@ -58,7 +58,7 @@ namespace DataCollectors
             }
             catch (Exception ex)
             {
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("StaleListsDataCollector", "OnCollect", new string[] { ex.Message });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("StaleListsDataCollector", "OnCollect", new string[] { ex.Message });
             }
             finally
             {
@@ -99,7 +99,7 @@ namespace DataCollectors
             }
             catch (Exception ex)
             {
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("StaleListsDataCollector", "EnumerateLists", new string[] { oWeb.Url, ex.Message });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("StaleListsDataCollector", "EnumerateLists", new string[] { oWeb.Url, ex.Message });
             }
         }
 
@@ -120,7 +120,7 @@ namespace DataCollectors
             }
             catch (Exception ex)
             {
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("StaleListsDataCollector", "EnumerateSites", new string[] { oWeb.Url, ex.Message });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("StaleListsDataCollector", "EnumerateSites", new string[] { oWeb.Url, ex.Message });
             }
         }
     }
@@ -202,7 +202,7 @@ namespace DataCollectors
             }
             catch (Exception ex)
             {
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("StaleSitesDataCollector", "OnCollect", new string[] { ex.Message });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("StaleSitesDataCollector", "OnCollect", new string[] { ex.Message });
             }
             finally
             {
@@ -237,7 +237,7 @@ namespace DataCollectors
             }
             catch (Exception ex)
             {
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("StaleSitesDataCollector", "GetWebInfo", new string[] { siteUrl, ex.Message });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("StaleSitesDataCollector", "GetWebInfo", new string[] { siteUrl, ex.Message });
             }
         }
 
@@ -256,7 +256,7 @@ namespace DataCollectors
             }
             catch (Exception ex)
             {
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("StaleSitesDataCollector", "EnumerateSubSites", new string[] { ex.Message });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("StaleSitesDataCollector", "EnumerateSubSites", new string[] { ex.Message });
             }
             return Webs;
         }
@@ -292,14 +292,14 @@ namespace DataCollectors
                         }
                         catch (Exception ex)
                         {
-                            ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("StaleSitesDataCollector", "GetAllSitesRelativeUrl", new string[] { "enum web", ex.Message });
+                            ErrorLogHost.ErrorLogger.Current().WriteEntry("StaleSitesDataCollector", "GetAllSitesRelativeUrl", new string[] { "enum web", ex.Message });
                         }
                     }
                 }
             }
             catch (Exception ex)
             {
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("StaleSitesDataCollector", "GetAllSitesRelativeUrl", new string[] { wa.Name, ex.Message });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("StaleSitesDataCollector", "GetAllSitesRelativeUrl", new string[] { wa.Name, ex.Message });
             }
         }
     }

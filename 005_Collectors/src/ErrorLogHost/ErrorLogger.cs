@@ -30,7 +30,7 @@ namespace ErrorLogHost
             writer.ErrorLogPath = path;
         }
 
-        internal static ErrorLogger __n11f437edcd80159c3002a383() { return instance; }
+        internal static ErrorLogger Current() { return instance; }
         internal static ErrorLogger GetInstance() { return instance; }
         internal static ErrorLogger GetLogger() { return instance; }
         internal static ErrorLogger getLogger() { return instance; }

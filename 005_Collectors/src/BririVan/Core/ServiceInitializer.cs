@@ -29,7 +29,7 @@ namespace BririVan.Core
                     if (EnsurePortSettings())
                     {
                         fq = new AgentCore.ReportRequestManager();
-                        ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("ServiceInitializer", "Start", new string[] { "Agent service is ready" });
+                        ErrorLogHost.ErrorLogger.Current().WriteEntry("ServiceInitializer", "Start", new string[] { "Agent service is ready" });
                         return true;
                     }
                 }
@@ -65,11 +65,11 @@ namespace BririVan.Core
             {
                 // Null here means this machine cannot reach the SharePoint farm's content service.
                 flag = SPWebService.ContentService != null;
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("ServiceInitializer", "EnsureDependenciesAvailability", new string[] { flag ? "Content service mounted" : "No content service available" });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("ServiceInitializer", "EnsureDependenciesAvailability", new string[] { flag ? "Content service mounted" : "No content service available" });
             }
             catch (Exception ex)
             {
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("ServiceInitializer", "EnsureDependenciesAvailability", new string[] { "Content service mounted failed", ex.Message });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("ServiceInitializer", "EnsureDependenciesAvailability", new string[] { "Content service mounted failed", ex.Message });
             }
             return flag;
         }
@@ -104,16 +104,16 @@ namespace BririVan.Core
             }
             catch (Exception ex)
             {
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("ServiceInitializer", "EnsureDependenciesAvailability", new string[] { "Content service mounted failed", ex.Message });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("ServiceInitializer", "EnsureDependenciesAvailability", new string[] { "Content service mounted failed", ex.Message });
                 return _settings;
             }
         }
         private static bool EnsurePortSettings()
         {
             bool flag = false;
-            ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("ServiceInitializer", "EnsurePortSettings", new string[] { portNumber.ToString() });
+            ErrorLogHost.ErrorLogger.Current().WriteEntry("ServiceInitializer", "EnsurePortSettings", new string[] { portNumber.ToString() });
             AgentSettings settings = LoadAgentSettings();
-            ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("ServiceInitializer", "EnsurePortSettings", new string[] { settings != null ? settings.PortNumber.ToString() : "" });
+            ErrorLogHost.ErrorLogger.Current().WriteEntry("ServiceInitializer", "EnsurePortSettings", new string[] { settings != null ? settings.PortNumber.ToString() : "" });
             // With no settings the endpoint falls back to the default port 8733.
             if (settings != null)
             {
@@ -125,17 +125,17 @@ namespace BririVan.Core
             }
             try
             {
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("ServiceInitializer", "ActivateBroadCastService", new string[] { "Activating service", serviceUri.AbsoluteUri });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("ServiceInitializer", "ActivateBroadCastService", new string[] { "Activating service", serviceUri.AbsoluteUri });
                 // The host is not kept anywhere, so it is never closed here. Opening it fails if
                 // the port is already in use.
                 System.ServiceModel.ServiceHost host = new System.ServiceModel.ServiceHost(typeof(BroadcastService), serviceUri);
                 host.Open();
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("ServiceInitializer", "ActivateBroadCastService", new string[] { "Agent service is now ready" });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("ServiceInitializer", "ActivateBroadCastService", new string[] { "Agent service is now ready" });
                 flag = true;
             }
             catch (Exception ex)
             {
-                ErrorLogHost.ErrorLogger.__n11f437edcd80159c3002a383().WriteEntry("ServiceInitializer", "ActivateBroadCastService", new string[] { "Agent service failed to load", serviceUri.AbsoluteUri, ex.Message });
+                ErrorLogHost.ErrorLogger.Current().WriteEntry("ServiceInitializer", "ActivateBroadCastService", new string[] { "Agent service failed to load", serviceUri.AbsoluteUri, ex.Message });
             }
             return flag;
         }
