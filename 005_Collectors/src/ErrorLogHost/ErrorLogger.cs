@@ -17,7 +17,7 @@ namespace ErrorLogHost
         /// Opens the service log in the given folder, named after the product, with the given
         /// header lines.
         /// </summary>
-        internal static void __n480cb5e2d5e8f0730ece031c(string path, string name, IDictionary<string, string> logHeaders)
+        internal static void OpenServiceLog(string path, string name, IDictionary<string, string> logHeaders)
         {
             IErrorLogWriter writer = ErrorLog.CreateErrorLogWriter(LogFileType.Txt);
             writer.ProductName = name;

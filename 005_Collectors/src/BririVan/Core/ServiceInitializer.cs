@@ -50,7 +50,7 @@ namespace BririVan.Core
                 // The folder is created before the logger starts, because the logger writes into
                 // it.
                 Directory.CreateDirectory(product.LogFilePath);
-                ErrorLogHost.ErrorLogger.__n480cb5e2d5e8f0730ece031c(product.LogFilePath, product.ShortName, dictionary);
+                ErrorLogHost.ErrorLogger.OpenServiceLog(product.LogFilePath, product.ShortName, dictionary);
                 flag = true;
             }
             catch
