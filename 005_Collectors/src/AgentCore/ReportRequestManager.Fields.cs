@@ -101,11 +101,11 @@ namespace AgentCore
         internal ulong currentListItemCount;
 
         /// <summary>Progress of the running collection: objects done overall, webs, lists and items done, and the percentage.</summary>
-        internal ulong VzurA;
-        internal ulong xe2MS;
-        internal ulong xWpNE;
-        internal ulong iq;
-        internal double TaLl;
+        internal ulong processedCount;
+        internal ulong websProcessed;
+        internal ulong listsProcessed;
+        internal ulong listItemsProcessed;
+        internal double progressPercent;
 
         internal Pelvera.SPInsight.Core.Communication.IBroadcastServiceCallback hq { get { return _callBack; } }
         internal FolderWatcher hr { get { return folderWatcher; } }
@@ -176,10 +176,10 @@ namespace AgentCore
         internal float FarmCount { get { return initializationreportProgress; } }
         internal float TotalSections { get { return initializationreportProgress; } }
         internal float Progress { get { return initializationreportProgress; } set { initializationreportProgress = value; } }
-        internal ulong ProcessedWebCount { get { return xe2MS; } }
-        internal ulong ProcessedListCount { get { return xWpNE; } }
-        internal ulong Items { get { return iq; } set { iq = value; } }
-        internal float CollectedItems { get { return iq; } set { iq = (ulong)value; } }
+        internal ulong ProcessedWebCount { get { return websProcessed; } }
+        internal ulong ProcessedListCount { get { return listsProcessed; } }
+        internal ulong Items { get { return listItemsProcessed; } set { listItemsProcessed = value; } }
+        internal float CollectedItems { get { return listItemsProcessed; } set { listItemsProcessed = (ulong)value; } }
 
         internal List<string> Scope { get { return Settings; } }
         internal List<string> Fullscan { get { return Settings; } }
@@ -191,15 +191,15 @@ namespace AgentCore
         internal string MgrUserId { get { return userId; } }
         internal Guid WebId { get { return webId; } set { webId = value; } }
         internal Guid ListId { get { return currentListId; } set { currentListId = value; } }
-        internal ulong ProcessedCount { get { return VzurA; } set { VzurA = value; } }
-        internal double ProgressPercent { get { return TaLl; } set { TaLl = value; } }
+        internal ulong ProcessedCount { get { return processedCount; } set { processedCount = value; } }
+        internal double ProgressPercent { get { return progressPercent; } set { progressPercent = value; } }
         internal float ProgressStep;
-        internal ulong websScannedCount { get { return xe2MS; } set { xe2MS = value; } }
-        internal ulong WebsProcessed { get { return xe2MS; } set { xe2MS = value; } }
-        internal ulong ListsScannedCount { get { return xWpNE; } set { xWpNE = value; } }
-        internal ulong ListsProcessed { get { return xWpNE; } set { xWpNE = value; } }
-        internal ulong ListItemsScannedCount { get { return iq; } set { iq = value; } }
-        internal ulong ListItemsProcessed { get { return iq; } set { iq = value; } }
+        internal ulong websScannedCount { get { return websProcessed; } set { websProcessed = value; } }
+        internal ulong WebsProcessed { get { return websProcessed; } set { websProcessed = value; } }
+        internal ulong ListsScannedCount { get { return listsProcessed; } set { listsProcessed = value; } }
+        internal ulong ListsProcessed { get { return listsProcessed; } set { listsProcessed = value; } }
+        internal ulong ListItemsScannedCount { get { return listItemsProcessed; } set { listItemsProcessed = value; } }
+        internal ulong ListItemsProcessed { get { return listItemsProcessed; } set { listItemsProcessed = value; } }
         internal ErrorLogHost.LogWriter xopStream { get { return sourceWriter; } }
         internal ErrorLogHost.LogWriter xomStream { get { return targetWriter; } }
         internal ErrorLogHost.LogWriter ManualJobLog { get { return sourceWriter; } }
@@ -229,10 +229,10 @@ namespace AgentCore
         internal ErrorLogHost.LogWriter XmlReportWriter { get { return sourceWriter; } }
         internal ErrorLogHost.LogWriter TextReportWriter { get { return targetWriter; } }
         internal string JobTemplate { get { return jobType; } }
-        internal ulong ProcessedListItemsCount { get { return iq; } set { iq = value; } }
-        internal ulong ProcessedListsCount { get { return xWpNE; } set { xWpNE = value; } }
-        internal double RowCount { get { return VzurA; } set { VzurA = (ulong)value; } }
-        internal double SiteProgressCount { get { return TaLl; } set { TaLl = value; } }
+        internal ulong ProcessedListItemsCount { get { return listItemsProcessed; } set { listItemsProcessed = value; } }
+        internal ulong ProcessedListsCount { get { return listsProcessed; } set { listsProcessed = value; } }
+        internal double RowCount { get { return processedCount; } set { processedCount = (ulong)value; } }
+        internal double SiteProgressCount { get { return progressPercent; } set { progressPercent = value; } }
         internal string DirectoryServerConnectOption { get { return directoryServerName; } }
         internal bool NonroleBasedpermissionsOnly;
         internal string ReportTitle { get { return reportName; } }

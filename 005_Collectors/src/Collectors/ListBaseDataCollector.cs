@@ -33,14 +33,14 @@ if ((ec.ba.Contains("Full") == true) ||
 {
 P2jyuZ = System.DateTime.Now.ToString("MM/dd/yy hh:mm:ss");
 // Progress percentage; with 3 of 12 done this gives 25.
-ec.TaLl = ec.VzurA / TotalCount * 100d;
+ec.progressPercent = ec.processedCount / TotalCount * 100d;
 using (d.ProgressStatus2 progressStatus = new d.ProgressStatus2())
 {
 progressStatus.SiteStatus = "Collecting  List details...";
-progressStatus.WebsProcessed = ec.xe2MS;
-progressStatus.WebsRemaining = TotalWebCount - ec.xe2MS;
-progressStatus.ListsProcessed = ec.xWpNE;
-progressStatus.ListsRemaining = TotalListCount - ec.xWpNE;
+progressStatus.WebsProcessed = ec.websProcessed;
+progressStatus.WebsRemaining = TotalWebCount - ec.websProcessed;
+progressStatus.ListsProcessed = ec.listsProcessed;
+progressStatus.ListsRemaining = TotalListCount - ec.listsProcessed;
 progressStatus.ListItemsProcessed = ec.bw;
 progressStatus.ListItemsRemaining = TotalListItemsCount - ec.bw;
 this.SendProgressStatus(progressStatus);
@@ -58,17 +58,17 @@ res = bc1.CollectData();
 }
 // Both counters advance once per list, after collection, so the closing progress report counts
 // this list as processed.
-ec.VzurA++;
-ec.xWpNE++;
+ec.processedCount++;
+ec.listsProcessed++;
 P2jyuZ = System.DateTime.Now.ToString("MM/dd/yy hh:mm:ss");
-ec.TaLl = ec.VzurA / TotalCount * 100d;
+ec.progressPercent = ec.processedCount / TotalCount * 100d;
 using (d.ProgressStatus2 progressStatus = new d.ProgressStatus2())
 {
 progressStatus.SiteStatus = "Collecting  List Completed...";
-progressStatus.WebsProcessed = ec.xe2MS;
-progressStatus.WebsRemaining = TotalWebCount - ec.xe2MS;
-progressStatus.ListsProcessed = ec.xWpNE;
-progressStatus.ListsRemaining = TotalListCount - ec.xWpNE;
+progressStatus.WebsProcessed = ec.websProcessed;
+progressStatus.WebsRemaining = TotalWebCount - ec.websProcessed;
+progressStatus.ListsProcessed = ec.listsProcessed;
+progressStatus.ListsRemaining = TotalListCount - ec.listsProcessed;
 progressStatus.ListItemsProcessed = ec.bw;
 progressStatus.ListItemsRemaining = TotalListItemsCount - ec.bw;
 this.SendProgressStatus(progressStatus);

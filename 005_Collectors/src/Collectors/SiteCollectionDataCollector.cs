@@ -56,18 +56,18 @@ namespace Collectors
 				if (this.fo.ba.Contains("Full") || this.fo.ba.Contains("Sites"))
 				{
 					this.collectionStartTime = DateTime.Now.ToString("MM/dd/yy hh:mm:ss");
-					// Progress percent is VzurA over TotalCount, times 100. It is recomputed
+					// Progress percent is processedCount over TotalCount, times 100. It is recomputed
 					// before each report so the figure reflects the counters at that moment.
-					this.fo.TaLl = this.fo.VzurA / this.TotalCount * 100.0;
+					this.fo.progressPercent = this.fo.processedCount / this.TotalCount * 100.0;
 					// The web's ID is stored in fo.bc before WebDataCollector is built from fo.
 					this.fo.bc = this.web.ID;
 					using (ProgressStatus2 progress = new ProgressStatus2())
 					{
 						progress.SiteStatus = "Collecting " + this.web.Url + " ...";
-						progress.WebsProcessed = this.fo.xe2MS;
-						progress.WebsRemaining = (int)(this.TotalWebCount - this.fo.xe2MS);
-						progress.ListsProcessed = this.fo.xWpNE;
-						progress.ListsRemaining = (int)(this.TotalListCount - this.fo.xWpNE);
+						progress.WebsProcessed = this.fo.websProcessed;
+						progress.WebsRemaining = (int)(this.TotalWebCount - this.fo.websProcessed);
+						progress.ListsProcessed = this.fo.listsProcessed;
+						progress.ListsRemaining = (int)(this.TotalListCount - this.fo.listsProcessed);
 						progress.ListItemsProcessed = this.fo.bw;
 						progress.ListItemsRemaining = (int)(this.TotalListItemsCount - this.fo.bw);
 						this.SendProgressStatus(progress);
@@ -78,14 +78,14 @@ namespace Collectors
 					{
 						foreach (SPList sPList in this.web.Lists)
 						{
-							this.fo.TaLl = this.fo.VzurA / this.TotalCount * 100.0;
+							this.fo.progressPercent = this.fo.processedCount / this.TotalCount * 100.0;
 							using (ProgressStatus2 listProgress = new ProgressStatus2())
 							{
 								listProgress.SiteStatus = "Collecting " + sPList.Title + " from " + this.web.Url;
-								listProgress.WebsProcessed = this.fo.xe2MS;
-								listProgress.WebsRemaining = (int)(this.TotalWebCount - this.fo.xe2MS);
-								listProgress.ListsProcessed = this.fo.xWpNE;
-								listProgress.ListsRemaining = (int)(this.TotalListCount - this.fo.xWpNE);
+								listProgress.WebsProcessed = this.fo.websProcessed;
+								listProgress.WebsRemaining = (int)(this.TotalWebCount - this.fo.websProcessed);
+								listProgress.ListsProcessed = this.fo.listsProcessed;
+								listProgress.ListsRemaining = (int)(this.TotalListCount - this.fo.listsProcessed);
 								listProgress.ListItemsProcessed = this.fo.bw;
 								listProgress.ListItemsRemaining = (int)(this.TotalListItemsCount - this.fo.bw);
 								this.SendProgressStatus(listProgress);
@@ -104,22 +104,22 @@ namespace Collectors
 									result = itemCollector.CollectData();
 								}
 							}
-							// A list advances both the list count and VzurA by one.
-							this.fo.xWpNE++;
-							this.fo.VzurA += 1L;
+							// A list advances both the list count and processedCount by one.
+							this.fo.listsProcessed++;
+							this.fo.processedCount += 1L;
 						}
-						// The web adds one more to VzurA after its lists, so a web with 4 lists
+						// The web adds one more to processedCount after its lists, so a web with 4 lists
 						// adds 5 in all.
-						this.fo.VzurA += 1L;
-						this.fo.xe2MS++;
-						this.fo.TaLl = this.fo.VzurA / this.TotalCount * 100.0;
+						this.fo.processedCount += 1L;
+						this.fo.websProcessed++;
+						this.fo.progressPercent = this.fo.processedCount / this.TotalCount * 100.0;
 						using (ProgressStatus2 webProgress = new ProgressStatus2())
 						{
 							webProgress.SiteStatus = "Collecting " + this.web.Url + " ...";
-							webProgress.WebsProcessed = this.fo.xe2MS;
-							webProgress.WebsRemaining = (int)(this.TotalWebCount - this.fo.xe2MS);
-							webProgress.ListsProcessed = this.fo.xWpNE;
-							webProgress.ListsRemaining = (int)(this.TotalListCount - this.fo.xWpNE);
+							webProgress.WebsProcessed = this.fo.websProcessed;
+							webProgress.WebsRemaining = (int)(this.TotalWebCount - this.fo.websProcessed);
+							webProgress.ListsProcessed = this.fo.listsProcessed;
+							webProgress.ListsRemaining = (int)(this.TotalListCount - this.fo.listsProcessed);
 							webProgress.ListItemsProcessed = this.fo.bw;
 							webProgress.ListItemsRemaining = (int)(this.TotalListItemsCount - this.fo.bw);
 							this.SendProgressStatus(webProgress);
@@ -207,7 +207,7 @@ namespace Collectors
 				float num2 = this.fo.bf;
 				float num3 = 0f;
 				// The share fo.bf is split evenly across the webs at this level. For example, with
-				// bf = 60 and 4 webs each step adds 15, so the third web reports TaLl + 45.
+				// bf = 60 and 4 webs each step adds 15, so the third web reports progressPercent + 45.
 				num2 = this.fo.bf / (float)s.Count;
 				IEnumerator enumerator = s.GetEnumerator();
 				try
@@ -222,12 +222,12 @@ namespace Collectors
 							{
 								// Remaining is Count minus num, where num counts only the webs
 								// already collected at this level.
-								this.processStatus = new ProgressStatus(this.fo.br, this.fo.bd, "Collecting " + sPWeb.Url + " from " + this.fo.bd, (ulong)s.Count, (ulong)((long)num), (ulong)(s.Count - (long)num), DateTime.Now.ToString("MM/dd/yy hh:mm:ss"), Convert.ToInt32(this.fo.TaLl + num3), Convert.ToInt32(this.fo.bb), " Web");
+								this.processStatus = new ProgressStatus(this.fo.br, this.fo.bd, "Collecting " + sPWeb.Url + " from " + this.fo.bd, (ulong)s.Count, (ulong)((long)num), (ulong)(s.Count - (long)num), DateTime.Now.ToString("MM/dd/yy hh:mm:ss"), Convert.ToInt32(this.fo.progressPercent + num3), Convert.ToInt32(this.fo.bb), " Web");
 								this.SendProcessStatus(this.processStatus);
 							}
 							else
 							{
-								this.processStatus = new ProgressStatus(this.fo.br, this.fo.bd, "Collecting  " + sPWeb.Url + " from " + this.fo.bd, (ulong)s.Count, (ulong)((long)num), (ulong)(s.Count - (long)num), DateTime.Now.ToString("MM/dd/yy hh:mm:ss"), Convert.ToInt32(this.fo.TaLl + num3), Convert.ToInt32(this.fo.bb), " Web");
+								this.processStatus = new ProgressStatus(this.fo.br, this.fo.bd, "Collecting  " + sPWeb.Url + " from " + this.fo.bd, (ulong)s.Count, (ulong)((long)num), (ulong)(s.Count - (long)num), DateTime.Now.ToString("MM/dd/yy hh:mm:ss"), Convert.ToInt32(this.fo.progressPercent + num3), Convert.ToInt32(this.fo.bb), " Web");
 								this.SendProcessStatus(this.processStatus);
 							}
 						}
@@ -290,12 +290,12 @@ namespace Collectors
 								{
 									if (this.fo.br)
 									{
-										this.processStatus = new ProgressStatus(this.fo.br, this.fo.bd, "Collecting " + sPList.Title + " from " + sPWeb.Url, (ulong)sPWeb.Lists.Count, (ulong)((long)num), (ulong)(sPWeb.Lists.Count - (long)num), DateTime.Now.ToString("MM/dd/yy hh:mm:ss"), Convert.ToInt32(this.fo.TaLl), Convert.ToInt32(this.fo.bb), " List");
+										this.processStatus = new ProgressStatus(this.fo.br, this.fo.bd, "Collecting " + sPList.Title + " from " + sPWeb.Url, (ulong)sPWeb.Lists.Count, (ulong)((long)num), (ulong)(sPWeb.Lists.Count - (long)num), DateTime.Now.ToString("MM/dd/yy hh:mm:ss"), Convert.ToInt32(this.fo.progressPercent), Convert.ToInt32(this.fo.bb), " List");
 										this.SendProcessStatus(this.processStatus);
 									}
 									else
 									{
-										this.processStatus = new ProgressStatus(this.fo.br, this.fo.bd, "Collecting " + sPList.Title + " from " + sPWeb.Url, (ulong)sPWeb.Lists.Count, (ulong)((long)num), (ulong)(sPWeb.Lists.Count - (long)num), DateTime.Now.ToString("MM/dd/yy hh:mm:ss"), Convert.ToInt32(this.fo.TaLl), Convert.ToInt32(this.fo.bb), " List");
+										this.processStatus = new ProgressStatus(this.fo.br, this.fo.bd, "Collecting " + sPList.Title + " from " + sPWeb.Url, (ulong)sPWeb.Lists.Count, (ulong)((long)num), (ulong)(sPWeb.Lists.Count - (long)num), DateTime.Now.ToString("MM/dd/yy hh:mm:ss"), Convert.ToInt32(this.fo.progressPercent), Convert.ToInt32(this.fo.bb), " List");
 										this.SendProcessStatus(this.processStatus);
 									}
 								}
@@ -362,12 +362,12 @@ namespace Collectors
 								{
 									if (this.fo.br)
 									{
-										this.processStatus = new ProgressStatus(this.fo.br, this.fo.bd, "Collecting List Content Metadata from " + sPList.Title, 0uL, 0uL, 0uL, DateTime.Now.ToString("MM/dd/yy hh:mm:ss"), Convert.ToInt32(this.fo.TaLl), Convert.ToInt32(this.fo.bb), " List Content Metadata");
+										this.processStatus = new ProgressStatus(this.fo.br, this.fo.bd, "Collecting List Content Metadata from " + sPList.Title, 0uL, 0uL, 0uL, DateTime.Now.ToString("MM/dd/yy hh:mm:ss"), Convert.ToInt32(this.fo.progressPercent), Convert.ToInt32(this.fo.bb), " List Content Metadata");
 										this.SendProcessStatus(this.processStatus);
 									}
 									else
 									{
-										this.processStatus = new ProgressStatus(this.fo.br, this.fo.bd, "Collecting List Content Metadata from " + sPList.Title, 0uL, 0uL, 0uL, DateTime.Now.ToString("MM/dd/yy hh:mm:ss"), Convert.ToInt32(this.fo.TaLl), Convert.ToInt32(this.fo.bb), " List Content Metadata");
+										this.processStatus = new ProgressStatus(this.fo.br, this.fo.bd, "Collecting List Content Metadata from " + sPList.Title, 0uL, 0uL, 0uL, DateTime.Now.ToString("MM/dd/yy hh:mm:ss"), Convert.ToInt32(this.fo.progressPercent), Convert.ToInt32(this.fo.bb), " List Content Metadata");
 										this.SendProcessStatus(this.processStatus);
 									}
 								}

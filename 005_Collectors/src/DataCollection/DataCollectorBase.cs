@@ -256,7 +256,7 @@ namespace DataCollection
 					XmlWriterExtensions.WriteElement<ulong>(this.StatusWriter, "ListItemsRemaining", progressModel.ListItemsRemaining);
 					XmlWriterExtensions.WriteElement<string>(this.StatusWriter, "StartTime", this.StartTime);
 					// The double percentage is cut down to a whole number: 42.9 is sent as 42.
-					XmlWriterExtensions.WriteElement<ulong>(this.StatusWriter, "ProgressValue", (ulong)this.eb.TaLl);
+					XmlWriterExtensions.WriteElement<ulong>(this.StatusWriter, "ProgressValue", (ulong)this.eb.progressPercent);
 					XmlWriterExtensions.WriteElement<string>(this.StatusWriter, "JobId", this.eb.ht);
 					this.StatusWriter.WriteEndElement();
 					this.StatusWriter.Flush();
@@ -388,18 +388,18 @@ namespace DataCollection
 				{
 					// Processed over total, as a percent: 30 of 120 gives 25.0. A total of 0 gives
 					// NaN or infinity, not an exception.
-					this.eb.TaLl = (double)this.eb.VzurA / (double)this.TotalCount * (double)100;
+					this.eb.progressPercent = (double)this.eb.processedCount / (double)this.TotalCount * (double)100;
 					using (Progress.SiteProgress progressVar = new Progress.SiteProgress())
 					{
 						progressVar.SiteStatus = string.Concat("Collecting ", web.Url);
-						progressVar.WebsProcessed = this.eb.xe2MS;
+						progressVar.WebsProcessed = this.eb.websProcessed;
 						// Unsigned subtraction: if more were processed than counted, this wraps to
 						// a very large number instead of going negative.
-						progressVar.WebsRemaining = this.TotalWebCount - this.eb.xe2MS;
-						progressVar.ListsProcessed = this.eb.xWpNE;
-						progressVar.ListsRemaining = this.TotalListCount - this.eb.xWpNE;
-						progressVar.ListItemsProcessed = this.eb.iq;
-						progressVar.ListItemsRemaining = this.TotalListItemsCount - this.eb.iq;
+						progressVar.WebsRemaining = this.TotalWebCount - this.eb.websProcessed;
+						progressVar.ListsProcessed = this.eb.listsProcessed;
+						progressVar.ListsRemaining = this.TotalListCount - this.eb.listsProcessed;
+						progressVar.ListItemsProcessed = this.eb.listItemsProcessed;
+						progressVar.ListItemsRemaining = this.TotalListItemsCount - this.eb.listItemsProcessed;
 						this.SendProgressStatus(progressVar);
 					}
 					// The site collector reads the current web from the manager, so the id must be
@@ -420,22 +420,22 @@ namespace DataCollection
 					{
 						flag = this.GetSubsiteDetails(web.Webs);
 					}
-					this.eb.VzurA++;
-					this.eb.xe2MS++;
+					this.eb.processedCount++;
+					this.eb.websProcessed++;
 					web.Dispose();
 				}
 				// Sent once per collection, so a final "completed" update goes out at every level
 				// of the recursion.
-				this.eb.TaLl = (double)this.eb.VzurA / (double)this.TotalCount * (double)100;
+				this.eb.progressPercent = (double)this.eb.processedCount / (double)this.TotalCount * (double)100;
 				using (Progress.SiteProgress progressVar1 = new Progress.SiteProgress())
 				{
 					progressVar1.SiteStatus = "Collecting web details completed ";
-					progressVar1.WebsProcessed = this.eb.xe2MS;
-					progressVar1.WebsRemaining = this.TotalWebCount - this.eb.xe2MS;
-					progressVar1.ListsProcessed = this.eb.xWpNE;
-					progressVar1.ListsRemaining = this.TotalListCount - this.eb.xWpNE;
-					progressVar1.ListItemsProcessed = this.eb.iq;
-					progressVar1.ListItemsRemaining = this.TotalListItemsCount - this.eb.iq;
+					progressVar1.WebsProcessed = this.eb.websProcessed;
+					progressVar1.WebsRemaining = this.TotalWebCount - this.eb.websProcessed;
+					progressVar1.ListsProcessed = this.eb.listsProcessed;
+					progressVar1.ListsRemaining = this.TotalListCount - this.eb.listsProcessed;
+					progressVar1.ListItemsProcessed = this.eb.listItemsProcessed;
+					progressVar1.ListItemsRemaining = this.TotalListItemsCount - this.eb.listItemsProcessed;
 					this.SendProgressStatus(progressVar1);
 				}
 			}
@@ -461,16 +461,16 @@ namespace DataCollection
 			{
 				foreach (Microsoft.SharePoint.SPList list in listCollection)
 				{
-					this.eb.TaLl = (double)this.eb.VzurA / (double)this.TotalCount * (double)100;
+					this.eb.progressPercent = (double)this.eb.processedCount / (double)this.TotalCount * (double)100;
 					using (Progress.SiteProgress progressVar = new Progress.SiteProgress())
 					{
 						progressVar.SiteStatus = string.Concat("Collecting ", list.Title, " from ", Url);
-						progressVar.WebsProcessed = this.eb.xe2MS;
-						progressVar.WebsRemaining = this.TotalWebCount - this.eb.xe2MS;
-						progressVar.ListsProcessed = this.eb.xWpNE;
-						progressVar.ListsRemaining = this.TotalListCount - this.eb.xWpNE;
-						progressVar.ListItemsProcessed = this.eb.iq;
-						progressVar.ListItemsRemaining = this.TotalListItemsCount - this.eb.iq;
+						progressVar.WebsProcessed = this.eb.websProcessed;
+						progressVar.WebsRemaining = this.TotalWebCount - this.eb.websProcessed;
+						progressVar.ListsProcessed = this.eb.listsProcessed;
+						progressVar.ListsRemaining = this.TotalListCount - this.eb.listsProcessed;
+						progressVar.ListItemsProcessed = this.eb.listItemsProcessed;
+						progressVar.ListItemsRemaining = this.TotalListItemsCount - this.eb.listItemsProcessed;
 						this.SendProgressStatus(progressVar);
 					}
 					// The list and item collectors read the current list from the manager, so the
@@ -488,19 +488,19 @@ namespace DataCollection
 					}
 					// The overall counter rises per list as it does per web; list items do not add
 					// to it here.
-					this.eb.VzurA++;
-					this.eb.xWpNE++;
+					this.eb.processedCount++;
+					this.eb.listsProcessed++;
 				}
-				this.eb.TaLl = (double)this.eb.VzurA / (double)this.TotalCount * (double)100;
+				this.eb.progressPercent = (double)this.eb.processedCount / (double)this.TotalCount * (double)100;
 				using (Progress.SiteProgress progressVar1 = new Progress.SiteProgress())
 				{
 					progressVar1.SiteStatus = "Collecting  Lists Completed ";
-					progressVar1.WebsProcessed = this.eb.xe2MS;
-					progressVar1.WebsRemaining = this.TotalWebCount - this.eb.xe2MS;
-					progressVar1.ListsProcessed = this.eb.xWpNE;
-					progressVar1.ListsRemaining = this.TotalListCount - this.eb.xWpNE;
-					progressVar1.ListItemsProcessed = this.eb.iq;
-					progressVar1.ListItemsRemaining = this.TotalListItemsCount - this.eb.iq;
+					progressVar1.WebsProcessed = this.eb.websProcessed;
+					progressVar1.WebsRemaining = this.TotalWebCount - this.eb.websProcessed;
+					progressVar1.ListsProcessed = this.eb.listsProcessed;
+					progressVar1.ListsRemaining = this.TotalListCount - this.eb.listsProcessed;
+					progressVar1.ListItemsProcessed = this.eb.listItemsProcessed;
+					progressVar1.ListItemsRemaining = this.TotalListItemsCount - this.eb.listItemsProcessed;
 					this.SendProgressStatus(progressVar1);
 				}
 			}
