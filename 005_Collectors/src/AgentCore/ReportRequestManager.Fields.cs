@@ -107,22 +107,22 @@ namespace AgentCore
         internal ulong listItemsProcessed;
         internal double progressPercent;
 
-        internal Pelvera.SPInsight.Core.Communication.IBroadcastServiceCallback hq { get { return _callBack; } }
-        internal FolderWatcher hr { get { return folderWatcher; } }
-        internal List<string> hs { get { return Settings; } }
-        internal string ht { get { return strJobId; } }
-        internal Guid hu { get { return webId; } set { webId = value; } }
-        internal string hv { get { return siteUrl; } }
-        internal string ie { get { return jobType; } }
-        internal bool ik { get { return isSource; } }
-        internal ErrorLogHost.LogWriter xH9qy { get { return sourceWriter; } }
-        internal ErrorLogHost.LogWriter il { get { return targetWriter; } }
-        internal ulong ip { get { return currentSiteCount; } }
-        internal ulong It75lZ { get { return currentListCount; } }
-        internal ulong io { get { return currentListItemCount; } }
-        internal Guid BiEElZ { get { return currentListId; } set { currentListId = value; } }
-        internal string FHnhGZ { get { return reportUrl; } }
-        internal int eL8Ub { get { return reportScope; } }
+        internal Pelvera.SPInsight.Core.Communication.IBroadcastServiceCallback CallbackChannel { get { return _callBack; } }
+        internal FolderWatcher Watcher { get { return folderWatcher; } }
+        internal List<string> RequestSettings { get { return Settings; } }
+        internal string RequestJobId { get { return strJobId; } }
+        internal Guid ActiveWebId { get { return webId; } set { webId = value; } }
+        internal string RequestSiteUrl { get { return siteUrl; } }
+        internal string RequestJobType { get { return jobType; } }
+        internal bool IsSource { get { return isSource; } }
+        internal ErrorLogHost.LogWriter SourceWriter { get { return sourceWriter; } }
+        internal ErrorLogHost.LogWriter TargetWriter { get { return targetWriter; } }
+        internal ulong CurrentSiteCount { get { return currentSiteCount; } }
+        internal ulong CurrentListCount { get { return currentListCount; } }
+        internal ulong CurrentListItemCount { get { return currentListItemCount; } }
+        internal Guid CurrentListId { get { return currentListId; } set { currentListId = value; } }
+        internal string ReportUrl { get { return reportUrl; } }
+        internal int ReportScope { get { return reportScope; } }
 
         internal string SiteUrl { get { return siteUrl; } set { siteUrl = value; } }
         internal string ReportType { get { return reportName; } }
@@ -168,7 +168,7 @@ namespace AgentCore
         internal bool IsDiscovery { get { return isSource; } }
         internal string type;
         internal string ADGroupServer { get { return directoryServerName; } }
-        internal string ig { get { return reportName; } }
+        internal string RequestReportName { get { return reportName; } }
         internal bool GetVisitedDateColumnDetails { get { return isLastVisitedDateNeeded; } }
         internal List<string> ScopeTypesToAudit { get { return Settings; } }
         internal List<string> enabledNodes { get { return Settings; } }

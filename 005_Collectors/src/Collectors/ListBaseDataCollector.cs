@@ -103,8 +103,8 @@ string xmlLoggerFileName = "";
 // file can then be opened.
 if (ec.br == true)
 {
-xmlLoggerFileName = ec.xH9qy.H7tfxZ();
-((IDisposable)ec.xH9qy).Dispose();
+xmlLoggerFileName = ec.SourceWriter.H7tfxZ();
+((IDisposable)ec.SourceWriter).Dispose();
 }
 else
 {
@@ -135,7 +135,7 @@ foreach (SPWeb obj in webs)
 ec.bc = obj.ID;
 foreach (SPList obj1 in obj.Lists)
 {
-ec.BiEElZ = obj1.ID;
+ec.CurrentListId = obj1.ID;
 ListItemMetaDataCollector bc = new ListItemMetaDataCollector(ec);
 res = bc.CollectData();
 }
@@ -160,7 +160,7 @@ foreach (SPWeb obj in webs)
 ec.bc = obj.ID;
 foreach (SPList obj1 in obj.Lists)
 {
-ec.BiEElZ = obj1.ID;
+ec.CurrentListId = obj1.ID;
 ListDataCollector bilr = new ListDataCollector(ec);
 res = bilr.CollectData();
 }

@@ -92,7 +92,7 @@ namespace Collectors
 							}
 							// Each collector is built from fo, so the list ID must be set before
 							// the collector is created.
-							this.fo.BiEElZ = sPList.ID;
+							this.fo.CurrentListId = sPList.ID;
 							ListDataCollector listCollector = new ListDataCollector(this.fo);
 							result = listCollector.CollectData();
 							if (this.fo.ba.Contains("Full") || this.fo.ba.Contains("List Content With Metadata"))
@@ -160,15 +160,15 @@ namespace Collectors
 				try
 				{
 					// The activity log is passed on only in these two modes. fo.br chooses whether
-					// it comes from xH9qy or bs.
+					// it comes from SourceWriter or bs.
 					if (this.fo.bm == "SiteCollection" || this.fo.bm == "SnapShot-Web")
 					{
 						if (this.fo.br)
 						{
-							if (this.fo.xH9qy != null)
+							if (this.fo.SourceWriter != null)
 							{
-								string logFilePath = this.fo.xH9qy.H7tfxZ();
-								((IDisposable)this.fo.xH9qy).Dispose();
+								string logFilePath = this.fo.SourceWriter.H7tfxZ();
+								((IDisposable)this.fo.SourceWriter).Dispose();
 								FileStream dataStream = new FileStream(logFilePath, FileMode.Open);
 								if (this.db != null)
 								{
@@ -299,7 +299,7 @@ namespace Collectors
 										this.SendProcessStatus(this.processStatus);
 									}
 								}
-								this.fo.BiEElZ = sPList.ID;
+								this.fo.CurrentListId = sPList.ID;
 								ListDataCollector listCollector = new ListDataCollector(this.fo);
 								result = listCollector.CollectData();
 								// num is reset per web, so it counts only this web's lists.
@@ -371,7 +371,7 @@ namespace Collectors
 										this.SendProcessStatus(this.processStatus);
 									}
 								}
-								this.fo.BiEElZ = sPList.ID;
+								this.fo.CurrentListId = sPList.ID;
 								ListItemMetaDataCollector itemCollector = new ListItemMetaDataCollector(this.fo);
 								result = itemCollector.CollectData();
 							}

@@ -35,7 +35,7 @@ namespace DataCollection
 		{
 			get
 			{
-				return this.eb.ip;
+				return this.eb.CurrentSiteCount;
 			}
 		}
 
@@ -43,7 +43,7 @@ namespace DataCollection
 		{
 			get
 			{
-				return this.eb.It75lZ;
+				return this.eb.CurrentListCount;
 			}
 		}
 
@@ -51,7 +51,7 @@ namespace DataCollection
 		{
 			get
 			{
-				return this.eb.io;
+				return this.eb.CurrentListItemCount;
 			}
 		}
 
@@ -63,7 +63,7 @@ namespace DataCollection
 		{
 			get
 			{
-				return (this.eb.ip + this.eb.It75lZ) + this.eb.io;
+				return (this.eb.CurrentSiteCount + this.eb.CurrentListCount) + this.eb.CurrentListItemCount;
 			}
 		}
 
@@ -72,19 +72,19 @@ namespace DataCollection
 			this.CollectorName = collectorName;
 			// The callback is null when no client is connected; EndCollect and the Send methods
 			// branch on that.
-			this.BroadcastCallback = manager.hq;
+			this.BroadcastCallback = manager.CallbackChannel;
 			this.Document = manager._document;
 			this.Streams = this.CreateStreams();
 			this.MessageWriter = this.CreateMessageWriter(this.Streams);
 			// This writer is replaced by every Send method, so it only lives until the first
 			// status is sent.
 			this.StatusWriter = XmlWriter.Create(this.Streams.ProcessStatusStream, this.WriterSettings);
-			this.ResultSink = manager.hr;
+			this.ResultSink = manager.Watcher;
 			// A job id of empty or "NA" leaves JobId at 0. Any other non-numeric text makes
 			// Convert.ToInt32 throw, and the constructor fails.
-			if (manager.ht != "" && manager.ht != "NA")
+			if (manager.RequestJobId != "" && manager.RequestJobId != "NA")
 			{
-				this.JobId = Convert.ToInt32(manager.ht);
+				this.JobId = Convert.ToInt32(manager.RequestJobId);
 			}
 			// The manager is stored last, so the totals and the Manager property cannot be used by
 			// code run earlier in the constructor.
@@ -242,8 +242,8 @@ namespace DataCollection
 					this.StatusWriter = XmlWriter.Create(this.Streams.ProcessStatusStream, xmlWriterSetting);
 					this.StatusWriter.WriteStartElement("Data");
 					XmlWriterExtensions.WriteElement<string>(this.StatusWriter, "Scope", "Status");
-					XmlWriterExtensions.WriteElement<bool>(this.StatusWriter, "IsSource", this.eb.ik);
-					XmlWriterExtensions.WriteElement<string>(this.StatusWriter, "SiteUrl", this.eb.hv);
+					XmlWriterExtensions.WriteElement<bool>(this.StatusWriter, "IsSource", this.eb.IsSource);
+					XmlWriterExtensions.WriteElement<string>(this.StatusWriter, "SiteUrl", this.eb.RequestSiteUrl);
 					XmlWriterExtensions.WriteElement<string>(this.StatusWriter, "SiteStatus", progressModel.SiteStatus);
 					XmlWriterExtensions.WriteElement<ulong>(this.StatusWriter, "WebsToProcess", this.TotalWebCount);
 					XmlWriterExtensions.WriteElement<ulong>(this.StatusWriter, "WebsProcessed", progressModel.WebsProcessed);
@@ -257,7 +257,7 @@ namespace DataCollection
 					XmlWriterExtensions.WriteElement<string>(this.StatusWriter, "StartTime", this.StartTime);
 					// The double percentage is cut down to a whole number: 42.9 is sent as 42.
 					XmlWriterExtensions.WriteElement<ulong>(this.StatusWriter, "ProgressValue", (ulong)this.eb.progressPercent);
-					XmlWriterExtensions.WriteElement<string>(this.StatusWriter, "JobId", this.eb.ht);
+					XmlWriterExtensions.WriteElement<string>(this.StatusWriter, "JobId", this.eb.RequestJobId);
 					this.StatusWriter.WriteEndElement();
 					this.StatusWriter.Flush();
 					this.StatusWriter.Close();
@@ -292,7 +292,7 @@ namespace DataCollection
 					this.StatusWriter = XmlWriter.Create(this.Streams.ProcessStatusStream, xmlWriterSetting);
 					this.StatusWriter.WriteStartElement("Data");
 					XmlWriterExtensions.WriteElement<string>(this.StatusWriter, "Scope", "Status");
-					if (this.eb.ie == "LiveCompare")
+					if (this.eb.RequestJobType == "LiveCompare")
 					{
 						XmlWriterExtensions.WriteElement<bool>(this.StatusWriter, "IsSource", sourceModel.IsSource);
 					}
@@ -365,12 +365,12 @@ namespace DataCollection
 		/// </summary>
 		protected void LogStatus(params string[] messages)
 		{
-			if (this.eb.ik)
+			if (this.eb.IsSource)
 			{
-				this.eb.xH9qy.WriteEntry(this.JobId.ToString(), this.eb.hv, messages);
+				this.eb.SourceWriter.WriteEntry(this.JobId.ToString(), this.eb.RequestSiteUrl, messages);
 				return;
 			}
-			this.eb.il.WriteEntry(this.JobId.ToString(), this.eb.hv, messages);
+			this.eb.TargetWriter.WriteEntry(this.JobId.ToString(), this.eb.RequestSiteUrl, messages);
 		}
 
 		/// <summary>
@@ -404,10 +404,10 @@ namespace DataCollection
 					}
 					// The site collector reads the current web from the manager, so the id must be
 					// set before the collector is built.
-					this.eb.hu = web.ID;
+					this.eb.ActiveWebId = web.ID;
 					SiteReportCollector siteCollector = new SiteReportCollector(this.eb);
 					flag = siteCollector.CollectData();
-					if (this.eb.hs.Contains("Full") || this.eb.hs.Contains("Lists and Libraries"))
+					if (this.eb.RequestSettings.Contains("Full") || this.eb.RequestSettings.Contains("Lists and Libraries"))
 					{
 						if (web.Lists.Count > 0)
 						{
@@ -475,10 +475,10 @@ namespace DataCollection
 					}
 					// The list and item collectors read the current list from the manager, so the
 					// id is set first.
-					this.eb.BiEElZ = list.ID;
+					this.eb.CurrentListId = list.ID;
 					ListReportCollector listCollector = new ListReportCollector(this.eb);
 					flag = listCollector.CollectData();
-					if (this.eb.hs.Contains("Full") || this.eb.hs.Contains("List Content With Metadata"))
+					if (this.eb.RequestSettings.Contains("Full") || this.eb.RequestSettings.Contains("List Content With Metadata"))
 					{
 						if (list.ItemCount > 0)
 						{

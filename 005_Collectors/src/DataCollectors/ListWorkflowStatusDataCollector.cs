@@ -39,19 +39,19 @@ namespace DataCollectors
             SPWeb web = null;
             try
             {
-                site = new SPSite(_mgrsettings.FHnhGZ);
+                site = new SPSite(_mgrsettings.ReportUrl);
                 web = site.OpenWeb();
                 // Scope 1 covers the lists of the opened web only; scope 2 also covers the subwebs
                 // the current user can see; any other value writes an empty Data element.
-                int scope = _mgrsettings.eL8Ub;
-                string url = System.Web.HttpUtility.UrlDecode(_mgrsettings.FHnhGZ);
+                int scope = _mgrsettings.ReportScope;
+                string url = System.Web.HttpUtility.UrlDecode(_mgrsettings.ReportUrl);
                 // The zone and response URI are computed here but absoluteUri is not used later in
                 // this method.
-                SPUrlZone urlZone = I2CDB.GetUrlZone(_mgrsettings.FHnhGZ);
+                SPUrlZone urlZone = I2CDB.GetUrlZone(_mgrsettings.ReportUrl);
                 string absoluteUri = SPWebApplication.Lookup(new Uri(url)).GetResponseUri(urlZone).OriginalString;
                 MessageWriter.WriteStartElement("Data");
                 XmlWriterExtensions.WriteElement(MessageWriter, "Scope", "List Workflow Status");
-                XmlWriterExtensions.WriteElement(MessageWriter, "ReportName", _mgrsettings.ig);
+                XmlWriterExtensions.WriteElement(MessageWriter, "ReportName", _mgrsettings.RequestReportName);
                 if (scope == 1)
                 {
                     EnumerateLists(web);

@@ -26,16 +26,16 @@ namespace DataCollectors
             int scope = 0;
             try
             {
-                site = new SPSite(_mgrsettings.FHnhGZ);
+                site = new SPSite(_mgrsettings.ReportUrl);
                 web = site.OpenWeb();
-                scope = _mgrsettings.eL8Ub;
+                scope = _mgrsettings.ReportScope;
                 SPList curList = null;
                 foreach (SPList list1 in web.Lists)
                 {
                     // Matches the full URL of the list's root folder against
                     // the requested URL with any trailing slash removed; if no list matches,
                     // curList stays null and the exception is only logged.
-                    if (string.Equals(_mgrsettings.FHnhGZ.TrimEnd('/'), new Uri(web.Url).GetLeftPart(UriPartial.Authority) + list1.RootFolder.ServerRelativeUrl, StringComparison.OrdinalIgnoreCase))
+                    if (string.Equals(_mgrsettings.ReportUrl.TrimEnd('/'), new Uri(web.Url).GetLeftPart(UriPartial.Authority) + list1.RootFolder.ServerRelativeUrl, StringComparison.OrdinalIgnoreCase))
                     {
                         string ListTitle = list1.Title;
                         string ListRelativeURL = list1.RootFolder.ServerRelativeUrl;
@@ -45,7 +45,7 @@ namespace DataCollectors
                 }
                 MessageWriter.WriteStartElement("Data");
                 XmlWriterExtensions.WriteElement(MessageWriter, "Scope", "Stale Documents");
-                XmlWriterExtensions.WriteElement(MessageWriter, "ReportName", _mgrsettings.ig);
+                XmlWriterExtensions.WriteElement(MessageWriter, "ReportName", _mgrsettings.RequestReportName);
                 XmlWriterExtensions.WriteElement(MessageWriter, "WebUrl", web.Url);
                 XmlWriterExtensions.WriteElement(MessageWriter, "WebTitle", web.Title);
                 XmlWriterExtensions.WriteElement(MessageWriter, "ListUrl", curList.RootFolder.ServerRelativeUrl);

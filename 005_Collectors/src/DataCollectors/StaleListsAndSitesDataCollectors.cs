@@ -36,16 +36,16 @@ namespace DataCollectors
             string absoluteUri = "";
             try
             {
-                site = new SPSite(_mgrsettings.FHnhGZ);
+                site = new SPSite(_mgrsettings.ReportUrl);
                 web = site.OpenWeb();
-                scope = _mgrsettings.eL8Ub;
-                string url = System.Web.HttpUtility.UrlDecode(_mgrsettings.FHnhGZ);
-                SPUrlZone urlZone = I2CDB.GetUrlZone(_mgrsettings.FHnhGZ);
+                scope = _mgrsettings.ReportScope;
+                string url = System.Web.HttpUtility.UrlDecode(_mgrsettings.ReportUrl);
+                SPUrlZone urlZone = I2CDB.GetUrlZone(_mgrsettings.ReportUrl);
                 // absoluteUri is computed but not used in this collector.
                 absoluteUri = SPWebApplication.Lookup(new Uri(url)).GetResponseUri(urlZone).OriginalString;
                 MessageWriter.WriteStartElement("Data");
                 XmlWriterExtensions.WriteElement(MessageWriter, "Scope", "Stale Lists");
-                XmlWriterExtensions.WriteElement(MessageWriter, "ReportName", _mgrsettings.ig);
+                XmlWriterExtensions.WriteElement(MessageWriter, "ReportName", _mgrsettings.RequestReportName);
                 if (scope == 1)
                 {
                     EnumerateLists(web);
@@ -152,13 +152,13 @@ namespace DataCollectors
             List<string> lstWebs = new List<string>();
             try
             {
-                site = new SPSite(_mgrsettings.FHnhGZ);
+                site = new SPSite(_mgrsettings.ReportUrl);
                 web = site.OpenWeb();
                 // Scopes 2 and 3 both list the opened web plus its direct subwebs; any other value
                 // lists only the opened web.
-                scope = Convert.ToInt16(_mgrsettings.eL8Ub);
-                url = System.Web.HttpUtility.UrlDecode(_mgrsettings.FHnhGZ);
-                SPUrlZone urlZone = I2CDB.GetUrlZone(_mgrsettings.FHnhGZ);
+                scope = Convert.ToInt16(_mgrsettings.ReportScope);
+                url = System.Web.HttpUtility.UrlDecode(_mgrsettings.ReportUrl);
+                SPUrlZone urlZone = I2CDB.GetUrlZone(_mgrsettings.ReportUrl);
                 SPWebApplication wa = SPWebApplication.Lookup(new Uri(url));
                 absoluteUri = wa.GetResponseUri(urlZone).OriginalString;
                 if (scope == 2)
@@ -177,7 +177,7 @@ namespace DataCollectors
                 }
                 MessageWriter.WriteStartElement("Data");
                 XmlWriterExtensions.WriteElement(MessageWriter, "Scope", "Stale Sites");
-                XmlWriterExtensions.WriteElement(MessageWriter, "ReportName", _mgrsettings.ig);
+                XmlWriterExtensions.WriteElement(MessageWriter, "ReportName", _mgrsettings.RequestReportName);
                 XmlWriterExtensions.WriteElement(MessageWriter, "WebUrl", web.Url);
                 XmlWriterExtensions.WriteElement(MessageWriter, "WebTitle", web.Title);
                 MessageWriter.WriteStartElement("AllWebUrls");
@@ -266,7 +266,7 @@ namespace DataCollectors
             try
             {
                 SPSiteCollection siteCollection = wa.Sites;
-                SPUrlZone urlZone = I2CDB.GetUrlZone(_mgrsettings.FHnhGZ);
+                SPUrlZone urlZone = I2CDB.GetUrlZone(_mgrsettings.ReportUrl);
                 foreach (SPSite site in siteCollection)
                 {
                     // Reopening each site by ID in the request's zone makes the written Url values
