@@ -18,13 +18,13 @@ namespace DataCollectors
     /// </summary>
     internal class ListWorkflowStatusDataCollector : DataCollectorBase
     {
-        StorageInspector I2CDB;
+        StorageInspector storageInspector;
         private ReportRequestManager _mgrsettings;
 
         internal ListWorkflowStatusDataCollector(ReportRequestManager oz)
             : base("ListWorkflowStatus", oz)
         {
-            I2CDB = new StorageInspector();
+            storageInspector = new StorageInspector();
             _mgrsettings = oz;
         }
 
@@ -47,7 +47,7 @@ namespace DataCollectors
                 string url = System.Web.HttpUtility.UrlDecode(_mgrsettings.ReportUrl);
                 // The zone and response URI are computed here but absoluteUri is not used later in
                 // this method.
-                SPUrlZone urlZone = I2CDB.GetUrlZone(_mgrsettings.ReportUrl);
+                SPUrlZone urlZone = storageInspector.GetUrlZone(_mgrsettings.ReportUrl);
                 string absoluteUri = SPWebApplication.Lookup(new Uri(url)).GetResponseUri(urlZone).OriginalString;
                 MessageWriter.WriteStartElement("Data");
                 XmlWriterExtensions.WriteElement(MessageWriter, "Scope", "List Workflow Status");
@@ -283,7 +283,7 @@ namespace DataCollectors
                                 // Library items are named by Name, the file name; other lists use
                                 // Title for items and Name for folders, and other object types get
                                 // no ItemName element.
-                                if (I2CDB.IsLibrary(oList))
+                                if (storageInspector.IsLibrary(oList))
                                 {
                                     XmlWriterExtensions.WriteElement(MessageWriter, "ItemUrl", listItem.Url);
                                     XmlWriterExtensions.WriteElement(MessageWriter, "ItemName", listItem.Name);

@@ -16,7 +16,7 @@ namespace DataCollectors
     /// </summary>
     internal class StaleListsDataCollector : DataCollectorBase
     {
-        StorageInspector I2CDB;
+        StorageInspector storageInspector;
         private ReportRequestManager _mgrsettings;
 
         /// <summary>
@@ -24,7 +24,7 @@ namespace DataCollectors
         /// </summary>
         internal StaleListsDataCollector(ReportRequestManager oz) : base("StaleSites", oz)
         {
-            I2CDB = new StorageInspector();
+            storageInspector = new StorageInspector();
             _mgrsettings = oz;
         }
 
@@ -40,7 +40,7 @@ namespace DataCollectors
                 web = site.OpenWeb();
                 scope = _mgrsettings.ReportScope;
                 string url = System.Web.HttpUtility.UrlDecode(_mgrsettings.ReportUrl);
-                SPUrlZone urlZone = I2CDB.GetUrlZone(_mgrsettings.ReportUrl);
+                SPUrlZone urlZone = storageInspector.GetUrlZone(_mgrsettings.ReportUrl);
                 // absoluteUri is computed but not used in this collector.
                 absoluteUri = SPWebApplication.Lookup(new Uri(url)).GetResponseUri(urlZone).OriginalString;
                 MessageWriter.WriteStartElement("Data");
@@ -88,7 +88,7 @@ namespace DataCollectors
                     XmlWriterExtensions.WriteElement(MessageWriter, "Name", list.Title);
                     // A failure on any list is caught for the whole web and leaves that web's
                     // ListInfo and WebInfo elements unclosed.
-                    size = I2CDB.GetListStorage(oWeb, list);
+                    size = storageInspector.GetListStorage(oWeb, list);
                     size = double.Parse(string.Format(Math.Round((size / (1024 * 1024.0)), 3).ToString(), "#.000"));
                     XmlWriterExtensions.WriteElement(MessageWriter, "Size", size);
                     XmlWriterExtensions.WriteElement(MessageWriter, "CreatedBy", list.Author.Name);
@@ -133,12 +133,12 @@ namespace DataCollectors
     /// </summary>
     internal class StaleSitesDataCollector : DataCollectorBase
     {
-        StorageInspector I2CDB;
+        StorageInspector storageInspector;
         private ReportRequestManager _mgrsettings;
 
         internal StaleSitesDataCollector(ReportRequestManager oz) : base("StaleSites", oz)
         {
-            I2CDB = new StorageInspector();
+            storageInspector = new StorageInspector();
             _mgrsettings = oz;
         }
 
@@ -158,7 +158,7 @@ namespace DataCollectors
                 // lists only the opened web.
                 scope = Convert.ToInt16(_mgrsettings.ReportScope);
                 url = System.Web.HttpUtility.UrlDecode(_mgrsettings.ReportUrl);
-                SPUrlZone urlZone = I2CDB.GetUrlZone(_mgrsettings.ReportUrl);
+                SPUrlZone urlZone = storageInspector.GetUrlZone(_mgrsettings.ReportUrl);
                 SPWebApplication wa = SPWebApplication.Lookup(new Uri(url));
                 absoluteUri = wa.GetResponseUri(urlZone).OriginalString;
                 if (scope == 2)
@@ -224,7 +224,7 @@ namespace DataCollectors
                 {
                 DateTime dtCreatedDate = web.Created;
                 DateTime dtLastModifiedDate = web.LastItemModifiedDate;
-                double Size = I2CDB.GetWebSize(web, wa);
+                double Size = storageInspector.GetWebSize(web, wa);
                 // Bytes to megabytes, rounded to three decimals; for example, 5242880 bytes gives
                 // 5.
                 Size = Math.Round(Size / (1024.0 * 1024.0), 3);
@@ -266,7 +266,7 @@ namespace DataCollectors
             try
             {
                 SPSiteCollection siteCollection = wa.Sites;
-                SPUrlZone urlZone = I2CDB.GetUrlZone(_mgrsettings.ReportUrl);
+                SPUrlZone urlZone = storageInspector.GetUrlZone(_mgrsettings.ReportUrl);
                 foreach (SPSite site in siteCollection)
                 {
                     // Reopening each site by ID in the request's zone makes the written Url values
