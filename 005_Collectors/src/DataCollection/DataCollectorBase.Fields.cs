@@ -5,7 +5,7 @@ namespace DataCollection
 	internal abstract partial class DataCollectorBase
 	{
 		/// <summary>The request manager of the job this collector runs for.</summary>
-		private ReportRequestManager eb;
+		private ReportRequestManager manager;
 
 		/// <summary>The SharePoint object whose element is being written.</summary>
 		protected object CurrentObject;

@@ -35,7 +35,7 @@ namespace DataCollection
 		{
 			get
 			{
-				return this.eb.CurrentSiteCount;
+				return this.manager.CurrentSiteCount;
 			}
 		}
 
@@ -43,7 +43,7 @@ namespace DataCollection
 		{
 			get
 			{
-				return this.eb.CurrentListCount;
+				return this.manager.CurrentListCount;
 			}
 		}
 
@@ -51,7 +51,7 @@ namespace DataCollection
 		{
 			get
 			{
-				return this.eb.CurrentListItemCount;
+				return this.manager.CurrentListItemCount;
 			}
 		}
 
@@ -63,7 +63,7 @@ namespace DataCollection
 		{
 			get
 			{
-				return (this.eb.CurrentSiteCount + this.eb.CurrentListCount) + this.eb.CurrentListItemCount;
+				return (this.manager.CurrentSiteCount + this.manager.CurrentListCount) + this.manager.CurrentListItemCount;
 			}
 		}
 
@@ -88,7 +88,7 @@ namespace DataCollection
 			}
 			// The manager is stored last, so the totals and the Manager property cannot be used by
 			// code run earlier in the constructor.
-			this.eb = manager;
+			this.manager = manager;
 		}
 
 		protected abstract bool OnCollect();
@@ -97,7 +97,7 @@ namespace DataCollection
 		{
 			get
 			{
-				return this.eb;
+				return this.manager;
 			}
 		}
 
@@ -242,8 +242,8 @@ namespace DataCollection
 					this.StatusWriter = XmlWriter.Create(this.Streams.ProcessStatusStream, xmlWriterSetting);
 					this.StatusWriter.WriteStartElement("Data");
 					XmlWriterExtensions.WriteElement<string>(this.StatusWriter, "Scope", "Status");
-					XmlWriterExtensions.WriteElement<bool>(this.StatusWriter, "IsSource", this.eb.IsSource);
-					XmlWriterExtensions.WriteElement<string>(this.StatusWriter, "SiteUrl", this.eb.RequestSiteUrl);
+					XmlWriterExtensions.WriteElement<bool>(this.StatusWriter, "IsSource", this.manager.IsSource);
+					XmlWriterExtensions.WriteElement<string>(this.StatusWriter, "SiteUrl", this.manager.RequestSiteUrl);
 					XmlWriterExtensions.WriteElement<string>(this.StatusWriter, "SiteStatus", progressModel.SiteStatus);
 					XmlWriterExtensions.WriteElement<ulong>(this.StatusWriter, "WebsToProcess", this.TotalWebCount);
 					XmlWriterExtensions.WriteElement<ulong>(this.StatusWriter, "WebsProcessed", progressModel.WebsProcessed);
@@ -256,8 +256,8 @@ namespace DataCollection
 					XmlWriterExtensions.WriteElement<ulong>(this.StatusWriter, "ListItemsRemaining", progressModel.ListItemsRemaining);
 					XmlWriterExtensions.WriteElement<string>(this.StatusWriter, "StartTime", this.StartTime);
 					// The double percentage is cut down to a whole number: 42.9 is sent as 42.
-					XmlWriterExtensions.WriteElement<ulong>(this.StatusWriter, "ProgressValue", (ulong)this.eb.progressPercent);
-					XmlWriterExtensions.WriteElement<string>(this.StatusWriter, "JobId", this.eb.RequestJobId);
+					XmlWriterExtensions.WriteElement<ulong>(this.StatusWriter, "ProgressValue", (ulong)this.manager.progressPercent);
+					XmlWriterExtensions.WriteElement<string>(this.StatusWriter, "JobId", this.manager.RequestJobId);
 					this.StatusWriter.WriteEndElement();
 					this.StatusWriter.Flush();
 					this.StatusWriter.Close();
@@ -292,7 +292,7 @@ namespace DataCollection
 					this.StatusWriter = XmlWriter.Create(this.Streams.ProcessStatusStream, xmlWriterSetting);
 					this.StatusWriter.WriteStartElement("Data");
 					XmlWriterExtensions.WriteElement<string>(this.StatusWriter, "Scope", "Status");
-					if (this.eb.RequestJobType == "LiveCompare")
+					if (this.manager.RequestJobType == "LiveCompare")
 					{
 						XmlWriterExtensions.WriteElement<bool>(this.StatusWriter, "IsSource", sourceModel.IsSource);
 					}
@@ -365,12 +365,12 @@ namespace DataCollection
 		/// </summary>
 		protected void LogStatus(params string[] messages)
 		{
-			if (this.eb.IsSource)
+			if (this.manager.IsSource)
 			{
-				this.eb.SourceWriter.WriteEntry(this.JobId.ToString(), this.eb.RequestSiteUrl, messages);
+				this.manager.SourceWriter.WriteEntry(this.JobId.ToString(), this.manager.RequestSiteUrl, messages);
 				return;
 			}
-			this.eb.TargetWriter.WriteEntry(this.JobId.ToString(), this.eb.RequestSiteUrl, messages);
+			this.manager.TargetWriter.WriteEntry(this.JobId.ToString(), this.manager.RequestSiteUrl, messages);
 		}
 
 		/// <summary>
@@ -388,26 +388,26 @@ namespace DataCollection
 				{
 					// Processed over total, as a percent: 30 of 120 gives 25.0. A total of 0 gives
 					// NaN or infinity, not an exception.
-					this.eb.progressPercent = (double)this.eb.processedCount / (double)this.TotalCount * (double)100;
+					this.manager.progressPercent = (double)this.manager.processedCount / (double)this.TotalCount * (double)100;
 					using (Progress.SiteProgress progressVar = new Progress.SiteProgress())
 					{
 						progressVar.SiteStatus = string.Concat("Collecting ", web.Url);
-						progressVar.WebsProcessed = this.eb.websProcessed;
+						progressVar.WebsProcessed = this.manager.websProcessed;
 						// Unsigned subtraction: if more were processed than counted, this wraps to
 						// a very large number instead of going negative.
-						progressVar.WebsRemaining = this.TotalWebCount - this.eb.websProcessed;
-						progressVar.ListsProcessed = this.eb.listsProcessed;
-						progressVar.ListsRemaining = this.TotalListCount - this.eb.listsProcessed;
-						progressVar.ListItemsProcessed = this.eb.listItemsProcessed;
-						progressVar.ListItemsRemaining = this.TotalListItemsCount - this.eb.listItemsProcessed;
+						progressVar.WebsRemaining = this.TotalWebCount - this.manager.websProcessed;
+						progressVar.ListsProcessed = this.manager.listsProcessed;
+						progressVar.ListsRemaining = this.TotalListCount - this.manager.listsProcessed;
+						progressVar.ListItemsProcessed = this.manager.listItemsProcessed;
+						progressVar.ListItemsRemaining = this.TotalListItemsCount - this.manager.listItemsProcessed;
 						this.SendProgressStatus(progressVar);
 					}
 					// The site collector reads the current web from the manager, so the id must be
 					// set before the collector is built.
-					this.eb.ActiveWebId = web.ID;
-					SiteReportCollector siteCollector = new SiteReportCollector(this.eb);
+					this.manager.ActiveWebId = web.ID;
+					SiteReportCollector siteCollector = new SiteReportCollector(this.manager);
 					flag = siteCollector.CollectData();
-					if (this.eb.RequestSettings.Contains("Full") || this.eb.RequestSettings.Contains("Lists and Libraries"))
+					if (this.manager.RequestSettings.Contains("Full") || this.manager.RequestSettings.Contains("Lists and Libraries"))
 					{
 						if (web.Lists.Count > 0)
 						{
@@ -420,22 +420,22 @@ namespace DataCollection
 					{
 						flag = this.GetSubsiteDetails(web.Webs);
 					}
-					this.eb.processedCount++;
-					this.eb.websProcessed++;
+					this.manager.processedCount++;
+					this.manager.websProcessed++;
 					web.Dispose();
 				}
 				// Sent once per collection, so a final "completed" update goes out at every level
 				// of the recursion.
-				this.eb.progressPercent = (double)this.eb.processedCount / (double)this.TotalCount * (double)100;
+				this.manager.progressPercent = (double)this.manager.processedCount / (double)this.TotalCount * (double)100;
 				using (Progress.SiteProgress progressVar1 = new Progress.SiteProgress())
 				{
 					progressVar1.SiteStatus = "Collecting web details completed ";
-					progressVar1.WebsProcessed = this.eb.websProcessed;
-					progressVar1.WebsRemaining = this.TotalWebCount - this.eb.websProcessed;
-					progressVar1.ListsProcessed = this.eb.listsProcessed;
-					progressVar1.ListsRemaining = this.TotalListCount - this.eb.listsProcessed;
-					progressVar1.ListItemsProcessed = this.eb.listItemsProcessed;
-					progressVar1.ListItemsRemaining = this.TotalListItemsCount - this.eb.listItemsProcessed;
+					progressVar1.WebsProcessed = this.manager.websProcessed;
+					progressVar1.WebsRemaining = this.TotalWebCount - this.manager.websProcessed;
+					progressVar1.ListsProcessed = this.manager.listsProcessed;
+					progressVar1.ListsRemaining = this.TotalListCount - this.manager.listsProcessed;
+					progressVar1.ListItemsProcessed = this.manager.listItemsProcessed;
+					progressVar1.ListItemsRemaining = this.TotalListItemsCount - this.manager.listItemsProcessed;
 					this.SendProgressStatus(progressVar1);
 				}
 			}
@@ -461,46 +461,46 @@ namespace DataCollection
 			{
 				foreach (Microsoft.SharePoint.SPList list in listCollection)
 				{
-					this.eb.progressPercent = (double)this.eb.processedCount / (double)this.TotalCount * (double)100;
+					this.manager.progressPercent = (double)this.manager.processedCount / (double)this.TotalCount * (double)100;
 					using (Progress.SiteProgress progressVar = new Progress.SiteProgress())
 					{
 						progressVar.SiteStatus = string.Concat("Collecting ", list.Title, " from ", Url);
-						progressVar.WebsProcessed = this.eb.websProcessed;
-						progressVar.WebsRemaining = this.TotalWebCount - this.eb.websProcessed;
-						progressVar.ListsProcessed = this.eb.listsProcessed;
-						progressVar.ListsRemaining = this.TotalListCount - this.eb.listsProcessed;
-						progressVar.ListItemsProcessed = this.eb.listItemsProcessed;
-						progressVar.ListItemsRemaining = this.TotalListItemsCount - this.eb.listItemsProcessed;
+						progressVar.WebsProcessed = this.manager.websProcessed;
+						progressVar.WebsRemaining = this.TotalWebCount - this.manager.websProcessed;
+						progressVar.ListsProcessed = this.manager.listsProcessed;
+						progressVar.ListsRemaining = this.TotalListCount - this.manager.listsProcessed;
+						progressVar.ListItemsProcessed = this.manager.listItemsProcessed;
+						progressVar.ListItemsRemaining = this.TotalListItemsCount - this.manager.listItemsProcessed;
 						this.SendProgressStatus(progressVar);
 					}
 					// The list and item collectors read the current list from the manager, so the
 					// id is set first.
-					this.eb.CurrentListId = list.ID;
-					ListReportCollector listCollector = new ListReportCollector(this.eb);
+					this.manager.CurrentListId = list.ID;
+					ListReportCollector listCollector = new ListReportCollector(this.manager);
 					flag = listCollector.CollectData();
-					if (this.eb.RequestSettings.Contains("Full") || this.eb.RequestSettings.Contains("List Content With Metadata"))
+					if (this.manager.RequestSettings.Contains("Full") || this.manager.RequestSettings.Contains("List Content With Metadata"))
 					{
 						if (list.ItemCount > 0)
 						{
-							ListItemMetadataCollector itemCollector = new ListItemMetadataCollector(this.eb);
+							ListItemMetadataCollector itemCollector = new ListItemMetadataCollector(this.manager);
 							flag = itemCollector.CollectData();
 						}
 					}
 					// The overall counter rises per list as it does per web; list items do not add
 					// to it here.
-					this.eb.processedCount++;
-					this.eb.listsProcessed++;
+					this.manager.processedCount++;
+					this.manager.listsProcessed++;
 				}
-				this.eb.progressPercent = (double)this.eb.processedCount / (double)this.TotalCount * (double)100;
+				this.manager.progressPercent = (double)this.manager.processedCount / (double)this.TotalCount * (double)100;
 				using (Progress.SiteProgress progressVar1 = new Progress.SiteProgress())
 				{
 					progressVar1.SiteStatus = "Collecting  Lists Completed ";
-					progressVar1.WebsProcessed = this.eb.websProcessed;
-					progressVar1.WebsRemaining = this.TotalWebCount - this.eb.websProcessed;
-					progressVar1.ListsProcessed = this.eb.listsProcessed;
-					progressVar1.ListsRemaining = this.TotalListCount - this.eb.listsProcessed;
-					progressVar1.ListItemsProcessed = this.eb.listItemsProcessed;
-					progressVar1.ListItemsRemaining = this.TotalListItemsCount - this.eb.listItemsProcessed;
+					progressVar1.WebsProcessed = this.manager.websProcessed;
+					progressVar1.WebsRemaining = this.TotalWebCount - this.manager.websProcessed;
+					progressVar1.ListsProcessed = this.manager.listsProcessed;
+					progressVar1.ListsRemaining = this.TotalListCount - this.manager.listsProcessed;
+					progressVar1.ListItemsProcessed = this.manager.listItemsProcessed;
+					progressVar1.ListItemsRemaining = this.TotalListItemsCount - this.manager.listItemsProcessed;
 					this.SendProgressStatus(progressVar1);
 				}
 			}
