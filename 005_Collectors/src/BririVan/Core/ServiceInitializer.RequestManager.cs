@@ -6,6 +6,6 @@ namespace BririVan.Core
         /// The request manager of the running service; its folder watcher answers the requests
         /// dropped into the trigger folder.
         /// </summary>
-        private static AgentCore.ReportRequestManager fq;
+        private static AgentCore.ReportRequestManager requestManager;
     }
 }

@@ -28,7 +28,7 @@ namespace BririVan.Core
                 {
                     if (EnsurePortSettings())
                     {
-                        fq = new AgentCore.ReportRequestManager();
+                        requestManager = new AgentCore.ReportRequestManager();
                         ErrorLogHost.ErrorLogger.Current().WriteEntry("ServiceInitializer", "Start", new string[] { "Agent service is ready" });
                         return true;
                     }
@@ -145,7 +145,7 @@ namespace BririVan.Core
         static ServiceInitializer()
         {
             product = new ProductDetails();
-            fq = null;
+            requestManager = null;
             serviceUri = null;
         }
     }
