@@ -1689,7 +1689,7 @@ namespace Collectors
         /// <summary>
         /// Returns "AD group" for domain groups and "User" for all other accounts. For a domain
         /// group it also fills memberCollection with the group's directory members, but only when
-        /// TG2ovZ is not empty.
+        /// GlobalCatalogName is not empty.
         /// </summary>
         private string GetAccountType(SPUser user, List<string> memberCollection)
         {
@@ -1707,7 +1707,7 @@ namespace Collectors
                     // process's own security context.
                     string password = "";
 
-                    GCName = dauUI.TG2ovZ;
+                    GCName = dauUI.GlobalCatalogName;
                     if (!string.IsNullOrEmpty(GCName))
                     {
                         string sid = null;
