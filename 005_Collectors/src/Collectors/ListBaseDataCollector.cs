@@ -103,12 +103,12 @@ string xmlLoggerFileName = "";
 // file can then be opened.
 if (ec.br == true)
 {
-xmlLoggerFileName = ec.SourceWriter.H7tfxZ();
+xmlLoggerFileName = ec.SourceWriter.GetLogFilePath();
 ((IDisposable)ec.SourceWriter).Dispose();
 }
 else
 {
-xmlLoggerFileName = ec.bs.H7tfxZ();
+xmlLoggerFileName = ec.bs.GetLogFilePath();
 ((IDisposable)ec.bs).Dispose();
 }
 System.IO.FileStream fileStream = new System.IO.FileStream(xmlLoggerFileName, System.IO.FileMode.Open);

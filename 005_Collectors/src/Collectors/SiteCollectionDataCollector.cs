@@ -167,7 +167,7 @@ namespace Collectors
 						{
 							if (this.fo.SourceWriter != null)
 							{
-								string logFilePath = this.fo.SourceWriter.H7tfxZ();
+								string logFilePath = this.fo.SourceWriter.GetLogFilePath();
 								((IDisposable)this.fo.SourceWriter).Dispose();
 								FileStream dataStream = new FileStream(logFilePath, FileMode.Open);
 								if (this.db != null)
@@ -178,7 +178,7 @@ namespace Collectors
 						}
 						else if (this.fo.bs != null)
 						{
-							string logFilePath2 = this.fo.bs.H7tfxZ();
+							string logFilePath2 = this.fo.bs.GetLogFilePath();
 							((IDisposable)this.fo.bs).Dispose();
 							FileStream dataStream2 = new FileStream(logFilePath2, FileMode.Open);
 							if (this.db != null)
