@@ -25,7 +25,7 @@ namespace BririVan.Core
 		{
 			get
 			{
-				return this.fe;
+				return this.productFolder;
 			}
 		}
 
@@ -33,7 +33,7 @@ namespace BririVan.Core
 		{
 			get
 			{
-				return this.fd;
+				return this.logFolder;
 			}
 		}
 
@@ -41,18 +41,18 @@ namespace BririVan.Core
 		{
 			get
 			{
-				return this.ff;
+				return this.version;
 			}
 		}
 
 		/// <summary>
 		/// The log folder is a subfolder of the product folder under the public documents folder.
 		/// </summary>
-		private string fd = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments), System.Windows.Forms.Application.ProductName, "Log");
+		private string logFolder = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments), System.Windows.Forms.Application.ProductName, "Log");
 
-		private string fe = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments), System.Windows.Forms.Application.ProductName);
+		private string productFolder = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments), System.Windows.Forms.Application.ProductName);
 
-		private string ff = System.Windows.Forms.Application.ProductVersion;
+		private string version = System.Windows.Forms.Application.ProductVersion;
 
 		public ProductDetails()
 		{
