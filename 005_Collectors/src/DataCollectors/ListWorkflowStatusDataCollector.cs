@@ -21,11 +21,11 @@ namespace DataCollectors
         StorageInspector storageInspector;
         private ReportRequestManager _mgrsettings;
 
-        internal ListWorkflowStatusDataCollector(ReportRequestManager oz)
-            : base("ListWorkflowStatus", oz)
+        internal ListWorkflowStatusDataCollector(ReportRequestManager manager)
+            : base("ListWorkflowStatus", manager)
         {
             storageInspector = new StorageInspector();
-            _mgrsettings = oz;
+            _mgrsettings = manager;
         }
 
         /// <summary>

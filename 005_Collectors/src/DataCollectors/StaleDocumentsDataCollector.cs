@@ -14,9 +14,9 @@ namespace DataCollectors
     {
         private ReportRequestManager _mgrsettings;
 
-        internal StaleDocumentsDataCollector(ReportRequestManager oz) : base("StaleDocuments", oz)
+        internal StaleDocumentsDataCollector(ReportRequestManager manager) : base("StaleDocuments", manager)
         {
-            _mgrsettings = oz;
+            _mgrsettings = manager;
         }
 
         protected override bool OnCollect()

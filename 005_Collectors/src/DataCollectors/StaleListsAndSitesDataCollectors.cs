@@ -22,10 +22,10 @@ namespace DataCollectors
         /// <summary>
         /// The base name passed here is "StaleSites", the same name StaleSitesDataCollector uses.
         /// </summary>
-        internal StaleListsDataCollector(ReportRequestManager oz) : base("StaleSites", oz)
+        internal StaleListsDataCollector(ReportRequestManager manager) : base("StaleSites", manager)
         {
             storageInspector = new StorageInspector();
-            _mgrsettings = oz;
+            _mgrsettings = manager;
         }
 
         protected override bool OnCollect()
@@ -136,10 +136,10 @@ namespace DataCollectors
         StorageInspector storageInspector;
         private ReportRequestManager _mgrsettings;
 
-        internal StaleSitesDataCollector(ReportRequestManager oz) : base("StaleSites", oz)
+        internal StaleSitesDataCollector(ReportRequestManager manager) : base("StaleSites", manager)
         {
             storageInspector = new StorageInspector();
-            _mgrsettings = oz;
+            _mgrsettings = manager;
         }
 
         protected override bool OnCollect()
