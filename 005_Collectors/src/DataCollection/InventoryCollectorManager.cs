@@ -97,7 +97,7 @@ namespace DataCollection
                     // The activity log is saved to CSV and disposed before reopening the saved
                     // file, so the file is read after the log has finished writing it.
                     string path = SPDSCManager.LogCSVFile.SaveActLogAsCsv();
-                    ((IDisposable)SPDSCManager.LogCSVFile).Dispose();
+                    SPDSCManager.LogCSVFile.Dispose();
                     // The opened stream is handed to the callback, which receives it still open.
                     FileStream file = new FileStream(path, FileMode.Open);
 

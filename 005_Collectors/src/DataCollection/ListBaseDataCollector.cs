@@ -116,12 +116,12 @@ namespace DataCollection
                             // The save path is read before the writer is disposed, and disposing
                             // releases the file so it can be opened below.
                             filePath = reportingSetting.XmlReportWriter.StreamSavePath();
-                            ((IDisposable)reportingSetting.XmlReportWriter).Dispose();
+                            reportingSetting.XmlReportWriter.Dispose();
                         }
                         else
                         {
                             filePath = reportingSetting.TextReportWriter.StreamSavePath();
-                            ((IDisposable)reportingSetting.TextReportWriter).Dispose();
+                            reportingSetting.TextReportWriter.Dispose();
                         }
                         // The open file stream is passed to the callback. Nothing here closes it.
                         System.IO.FileStream log = new System.IO.FileStream(filePath, System.IO.FileMode.Open);

@@ -119,7 +119,7 @@ namespace DataCollection
                     // The CSV must be saved and the log disposed before the file is reopened, so
                     // the saved file is complete when opened.
                     string path = SPDSCManager.LogCSVFile.SaveActLogAsCsv();
-                    ((IDisposable)SPDSCManager.LogCSVFile).Dispose();
+                    SPDSCManager.LogCSVFile.Dispose();
                     // The stream is opened for the callback and left open for it to read.
                     System.IO.FileStream file = new System.IO.FileStream(path, System.IO.FileMode.Open);
 

@@ -260,7 +260,7 @@ namespace DataCollection {
                     // The path is read before the file stream is disposed, because the stream
                     // cannot be used after disposal.
                     string sFilePath = reportManager.fileStream.GetFilePath();
-                    ((IDisposable)reportManager.fileStream).Dispose();
+                    reportManager.fileStream.Dispose();
                     // The report file is reopened only after the writer is disposed, so its handle
                     // is released first. FileMode.Open throws if the file no longer exists.
                     FileStream fileStream = new FileStream(sFilePath, FileMode.Open);
