@@ -625,7 +625,7 @@ namespace SPInsightConsole
             this.SizeGripStyle = System.Windows.Forms.SizeGripStyle.Hide;
             this.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen;
             this.Text = "Dockit SharePoint Manager Service Console";
-            this.Load += new System.EventHandler(this.Form1_Load);
+            this.Load += new System.EventHandler(this.AgentConsole_Load);
             this.MainPanel.ResumeLayout(false);
             this.IconContentPanel.ResumeLayout(false);
             this.TopPanel.ResumeLayout(false);

@@ -316,7 +316,7 @@ namespace SPInsightConsole
             }
             return isSuccess;
         }
-        private void Form1_Load(object sender, EventArgs e)
+        private void AgentConsole_Load(object sender, EventArgs e)
         {
             try
             {
