@@ -592,7 +592,7 @@ namespace SPInsightConsole
             // refreshTimer
             // 
             this.refreshTimer.Interval = 1000;
-            this.refreshTimer.Tick += new System.EventHandler(this.timer1_Tick);
+            this.refreshTimer.Tick += new System.EventHandler(this.refreshTimer_Tick);
             // 
             // statusStrip1
             // 

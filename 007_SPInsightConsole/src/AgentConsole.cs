@@ -629,7 +629,7 @@ namespace SPInsightConsole
             startButton.Enabled = true;
         }
 
-        private void timer1_Tick(object sender, EventArgs e)
+        private void refreshTimer_Tick(object sender, EventArgs e)
         {
             try
             {
