@@ -354,8 +354,8 @@ namespace SPInsightConsole
             this.portNumberTextBox.Size = new System.Drawing.Size(250, 20);
             this.portNumberTextBox.TabIndex = 63;
             this.portNumberTextBox.Visible = false;
-            this.portNumberTextBox.TextChanged += new System.EventHandler(this.textBox1_TextChanged);
-            this.portNumberTextBox.Leave += new System.EventHandler(this.textBox1_Leave);
+            this.portNumberTextBox.TextChanged += new System.EventHandler(this.portNumberTextBox_TextChanged);
+            this.portNumberTextBox.Leave += new System.EventHandler(this.portNumberTextBox_Leave);
             // 
             // ApplicationData
             // 

@@ -618,13 +618,13 @@ namespace SPInsightConsole
         /// Start stays disabled while the port is being edited and is re-enabled when focus leaves
         /// the box.
         /// </summary>
-        private void textBox1_TextChanged(object sender, EventArgs e)
+        private void portNumberTextBox_TextChanged(object sender, EventArgs e)
         {
             startButton.Enabled = false;
         }
 
 
-        private void textBox1_Leave(object sender, EventArgs e)
+        private void portNumberTextBox_Leave(object sender, EventArgs e)
         {
             startButton.Enabled = true;
         }
