@@ -346,7 +346,7 @@ namespace SPInsightConsole
         /// <summary>
         /// Stops the services
         /// </summary>
-        private void StopServices()
+        private void ChangeServiceAccount()
         {
             try
             {
