@@ -520,7 +520,7 @@ namespace SPInsightConsole
         /// <summary>
         /// Stops the services
         /// </summary>
-        private void StopServices1()
+        private void StopServices()
         {
             try
             {
@@ -560,7 +560,7 @@ namespace SPInsightConsole
         {
             try
             {
-                StopServices1();
+                StopServices();
             }
             catch (Exception ex)
             {
@@ -578,7 +578,7 @@ namespace SPInsightConsole
         {
             try
             {
-                StopServices1();
+                StopServices();
             }
             catch (Exception ex)
             {
@@ -604,7 +604,7 @@ namespace SPInsightConsole
         {
             try
             {
-                StopServices1();
+                StopServices();
             }
             catch (Exception ex)
             {
