@@ -344,7 +344,7 @@ namespace SPInsightConsole
         }
 
         /// <summary>
-        /// Stops the services
+        /// Changes the service's logon account to the typed user name and password
         /// </summary>
         private void ChangeServiceAccount()
         {
