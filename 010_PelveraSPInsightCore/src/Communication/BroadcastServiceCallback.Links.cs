@@ -15,7 +15,7 @@ namespace Pelvera.SPInsight.Core.Communication
         static BroadcastServiceCallback()
         {
             // The importer registers itself through the IDataCollector constructor.
-            new DCy4H.DY0pM();
+            new DCy4H.XmlDataCollector();
         }
 
         internal static TaskRunnerCore MainContext

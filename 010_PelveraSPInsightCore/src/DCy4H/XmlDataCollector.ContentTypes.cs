@@ -8,7 +8,7 @@ namespace DCy4H
     using Pelvera.SPInsight.Core.Models.DataModels;
     using Pelvera.Windows.Application.Logging;
 
-    internal partial class DY0pM : IDataCollector
+    internal partial class XmlDataCollector : IDataCollector
     {
         /// <summary>
         /// This method collects Site Content Type details of site.

@@ -8,7 +8,7 @@ namespace DCy4H
 	using Pelvera.SPInsight.Core.Models.DataModels;
 	using ErrorLog = Pelvera.Windows.Application.Logging.ErrorLog;
 
-	internal partial class DY0pM : IDataCollector
+	internal partial class XmlDataCollector : IDataCollector
 	{
         /// <summary>
         /// Builds one SiteColumn per Field/Name node. Each property is then looked up by a

@@ -12,7 +12,7 @@ using Pelvera.Windows.Application.Logging;
 
 namespace DCy4H
 {
-    partial class DY0pM:IDataCollector
+    partial class XmlDataCollector:IDataCollector
     {
         #region Esxisting
         /// <summary>

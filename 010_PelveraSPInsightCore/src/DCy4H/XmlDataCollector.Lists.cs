@@ -8,7 +8,7 @@ using List = Pelvera.SPInsight.Core.Models.DataModels.List;
 
 namespace DCy4H
 {
-    internal partial class DY0pM : IDataCollector
+    internal partial class XmlDataCollector : IDataCollector
     {
         /// <summary>
         /// Builds one List record from a saved XML snapshot. It never returns null. If any step

@@ -10,7 +10,7 @@ namespace DCy4H
     using Pelvera.SPInsight.Core.Models.DataModels;
     using Pelvera.Windows.Application.Logging;
     
-    internal partial class DY0pM : IDataCollector
+    internal partial class XmlDataCollector : IDataCollector
     {
         /// <summary>
         /// Builds one Server per Server/Id element anywhere in the document. Three flags are parsed

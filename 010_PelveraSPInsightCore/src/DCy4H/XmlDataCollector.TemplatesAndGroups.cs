@@ -8,7 +8,7 @@ using System.Xml.XPath;
 
 namespace DCy4H
 {
-    partial class DY0pM : Pelvera.SPInsight.Core.IDataCollector
+    partial class XmlDataCollector : Pelvera.SPInsight.Core.IDataCollector
     {
         #region Private Methods
 

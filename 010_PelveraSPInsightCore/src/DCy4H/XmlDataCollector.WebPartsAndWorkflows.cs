@@ -9,7 +9,7 @@ namespace DCy4H
     using Pelvera.Windows.Application.Logging;
 
 
-    internal partial class DY0pM : IDataCollector
+    internal partial class XmlDataCollector : IDataCollector
     {
         public List<ListWebPart> GetListWebPart(XPathNavigator navigator)
         {

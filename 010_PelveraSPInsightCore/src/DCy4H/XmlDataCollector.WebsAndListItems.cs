@@ -8,7 +8,7 @@ using Pelvera.SPInsight.Core;
 using Pelvera.Windows.Application.Logging;
 namespace DCy4H
 {
-    internal partial class DY0pM : IDataCollector
+    internal partial class XmlDataCollector : IDataCollector
     {
        
         public Web AddWebtoDataBase(XPathDocument document)

@@ -9,13 +9,13 @@ using System.Xml.XPath;
 
 namespace DCy4H
 {
-    internal partial class DY0pM : IDataCollector
+    internal partial class XmlDataCollector : IDataCollector
     {
         /// <summary>
         /// The object built here is not stored, so whatever this line does must come from the
         /// BroadcastServiceCallback constructor itself.
         /// </summary>
-        internal DY0pM()
+        internal XmlDataCollector()
         {
             new BroadcastServiceCallback(this);
         }

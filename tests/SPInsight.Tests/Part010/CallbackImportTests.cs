@@ -21,7 +21,7 @@ namespace SPInsight.Tests.Part010
         [Fact]
         public void FarmMessageBecomesTheFarmRecordWithItsServers()
         {
-            DCy4H.DY0pM collector = new DCy4H.DY0pM();
+            DCy4H.XmlDataCollector collector = new DCy4H.XmlDataCollector();
             XPathDocument document = new XPathDocument(new StringReader(FarmMessage));
 
             Pelvera.SPInsight.Core.Models.DataModels.Farm farm = collector.AddFarmtoDataBase(document);
@@ -40,7 +40,7 @@ namespace SPInsight.Tests.Part010
                 "<Data><Scope>Web</Scope><JID>7</JID><Web><JobId>7</JobId><Site>6f1d2b6e-3c1a-4c9e-9a53-0c7f2a9c1d11</Site>" +
                 "<Fields><Field><Name>Owner's Name</Name><InternalName>OwnerName</InternalName></Field>" +
                 "<Field><Name>Status</Name><InternalName>Status</InternalName></Field></Fields></Web></Data>";
-            DCy4H.DY0pM collector = new DCy4H.DY0pM();
+            DCy4H.XmlDataCollector collector = new DCy4H.XmlDataCollector();
 
             Pelvera.SPInsight.Core.Models.DataModels.Web web = collector.AddWebtoDataBase(new XPathDocument(new StringReader(webMessage)));
 
