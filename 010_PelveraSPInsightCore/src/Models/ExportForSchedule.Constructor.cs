@@ -26,9 +26,9 @@ namespace Pelvera.SPInsight.Core.Models
           {
               // Arguments are stored as given, without checks; null or empty values pass through
               // unchanged.
-              this.bzz = reportName;
-              this.nyeizZ = jobid;
-              this.caa = filePath;
+              this.reportName = reportName;
+              this.jobId = jobid;
+              this.exportFilePath = filePath;
               this._taskName = taskName;
           }
     }

@@ -54,7 +54,7 @@ namespace Pelvera.SPInsight.Core.Models
                     Headers.Add("Report Name:", settings.ReportInfo.reportName);
                     // These report names carry an AD scope in addition to the text scope. The list
                     // of names here must match the spellings used in reportName.
-                    if(bzz == "Deleted Users in AD" || bzz == "Disabled Users in AD" || bzz == "User Visits" || bzz == "Effective Permissions of Users" || bzz == "Inaccessible Objects")
+                    if(reportName == "Deleted Users in AD" || reportName == "Disabled Users in AD" || reportName == "User Visits" || reportName == "Effective Permissions of Users" || reportName == "Inaccessible Objects")
                     {
                         string scope = "";
                         // Only the first matching scope kind is taken, in the order site, list,
@@ -94,7 +94,7 @@ namespace Pelvera.SPInsight.Core.Models
                         // The table name is joined into the SQL text because a table name cannot
                         // be sent as a parameter. Only the job id is bound as a parameter.
                         SqlCommand count = new SqlCommand("select count(*) from " + filePath + " where jobId = @jobId", reportDBConnection);
-                        count.Parameters.AddWithValue("@jobId", nyeizZ);
+                        count.Parameters.AddWithValue("@jobId", jobId);
                         // count(*) returns a SQL int, so the unboxing cast to int matches the type
                         // ExecuteScalar returns.
                         int tot = (int)count.ExecuteScalar();
@@ -124,7 +124,7 @@ namespace Pelvera.SPInsight.Core.Models
                         }
                     }
                     // Only the account-based reports list the user accounts they were run for.
-                    if (bzz == "User Visits" || bzz == "Effective Permissions of Users" || bzz == "Inaccessible Objects")
+                    if (reportName == "User Visits" || reportName == "Effective Permissions of Users" || reportName == "Inaccessible Objects")
                     {
                         Headers.Add("Accounts:", settings.ReportInfo.reportADUserNames);
                     }
@@ -138,7 +138,7 @@ namespace Pelvera.SPInsight.Core.Models
         }
         /// <summary>
         /// Runs Query against the report database and writes its rows to a worksheet in the file
-        /// caa, with the summary headers placed above the rows. Any failure is swallowed, and no
+        /// exportFilePath, with the summary headers placed above the rows. Any failure is swallowed, and no
         /// file is guaranteed to be written.
         /// </summary>
         private void ExportQueryToExcel(string Query)
@@ -157,10 +157,10 @@ namespace Pelvera.SPInsight.Core.Models
                 disablecommand.CommandText = Query;
                 reader = disablecommand.ExecuteReader();
                 XlsxExporter exporter = new XlsxExporter();
-                exporter.excelFileName = caa;
+                exporter.excelFileName = exportFilePath;
                 // The headers are built while the reader is still open, so GetReportExportHeaders
                 // opens its own connection rather than reusing this one.
-                exporter.CreateWorksheetWithSql(bzz, reader, GetReportExportHeaders());
+                exporter.CreateWorksheetWithSql(reportName, reader, GetReportExportHeaders());
                 reader.Close();
                 reportDBConnection.Close();
             }

@@ -17,11 +17,11 @@ namespace Pelvera.SPInsight.Core.Models
     public partial class ExportForSchedule
     {
         /// <summary>The report name.</summary>
-        private string bzz;
+        private string reportName;
         /// <summary>The job whose rows are exported.</summary>
-        private int nyeizZ;
+        private int jobId;
         /// <summary>The .xlsx file written.</summary>
-        private string caa;
+        private string exportFilePath;
 
         internal EvalTypeEnum cac
         {
@@ -43,14 +43,14 @@ namespace Pelvera.SPInsight.Core.Models
         /// </summary>
         public void LoadReportDetails(bool isManualRun)
         {
-            string modelName = "Report" + Regex.Replace(bzz ?? "", "[^A-Za-z0-9]", "");
+            string modelName = "Report" + Regex.Replace(reportName ?? "", "[^A-Za-z0-9]", "");
             Type model = typeof(SharePointContext).GetProperties()
                 .Where(p => p.PropertyType.IsGenericType && p.PropertyType.GetGenericTypeDefinition() == typeof(DbSet<>))
                 .Select(p => p.PropertyType.GetGenericArguments()[0])
                 .FirstOrDefault(t => string.Equals(t.Name, modelName, StringComparison.OrdinalIgnoreCase));
             if (model == null)
             {
-                ErrorLog.ActiveErrorLogWriter.WriteToLog("ExportForSchedule", "LoadReportDetails", "No report table for " + bzz, new ArgumentException(bzz));
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ExportForSchedule", "LoadReportDetails", "No report table for " + reportName, new ArgumentException(reportName));
                 return;
             }
             // GetReportExportHeaders counts the records of this table.
@@ -62,17 +62,17 @@ namespace Pelvera.SPInsight.Core.Models
                 {
                     reportDBConnection.Open();
                     SqlCommand command = new SqlCommand("select * from [" + model.Name + "] where jobId = @jobId", reportDBConnection);
-                    command.Parameters.AddWithValue("@jobId", nyeizZ);
+                    command.Parameters.AddWithValue("@jobId", jobId);
                     using (SqlDataReader reader = command.ExecuteReader())
                     {
-                        exporter = new XlsxExporter { excelFileName = caa, AgentLicenseType = vEvalTypeEnum };
-                        exporter.CreateWorksheetWithSql(bzz, reader, GetReportExportHeaders());
+                        exporter = new XlsxExporter { excelFileName = exportFilePath, AgentLicenseType = vEvalTypeEnum };
+                        exporter.CreateWorksheetWithSql(reportName, reader, GetReportExportHeaders());
                     }
                 }
             }
             catch (Exception ex)
             {
-                ErrorLog.ActiveErrorLogWriter.WriteToLog("ExportForSchedule", "LoadReportDetails", bzz, ex);
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ExportForSchedule", "LoadReportDetails", reportName, ex);
             }
         }
     }
