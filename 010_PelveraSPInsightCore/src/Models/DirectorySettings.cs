@@ -67,7 +67,7 @@ namespace Pelvera.SPInsight.Core.Models
         {
             if (!IsFirst)
             {
-                DirectorySettings directorySettings = (DirectorySettings)XmlSerializationManager<DirectorySettings>.Deserialize(TaskBase.GetDirectoryInfo());
+                DirectorySettings directorySettings = XmlSerializationManager<DirectorySettings>.Deserialize(TaskBase.GetDirectoryInfo());
 
                 return directorySettings;
             }
