@@ -65,7 +65,7 @@ namespace Pelvera.DockitSPMgr.Core.OnlineModule
                     WorksheetPart worksheetPart = workbookPart.AddNewPart<WorksheetPart>();
 
                     Sheets sheets = spreadSheetDocument.WorkbookPart.Workbook.AppendChild<Sheets>(new Sheets());
-                    Sheet sheet = new Sheet() { Id = spreadSheetDocument.WorkbookPart.GetIdOfPart(worksheetPart), SheetId = (uint)(1), Name = worksheetName };
+                    Sheet sheet = new Sheet() { Id = spreadSheetDocument.WorkbookPart.GetIdOfPart(worksheetPart), SheetId = 1, Name = worksheetName };
                     sheets.Append(sheet);
                     // The stylesheet is built from headerColor and rowColor as they are at this
                     // moment. Setting those fields after this call has no effect on the file.
@@ -282,7 +282,7 @@ namespace Pelvera.DockitSPMgr.Core.OnlineModule
                     {
                         if (rowcount == 14)
                         {
-                            oxw.WriteStartElement(new Row() { RowIndex = ((uint)rowcount) });
+                            oxw.WriteStartElement(new Row() { RowIndex = rowcount });
                             for (int j = 0; j <= dataReader.FieldCount - 1; j++)
                             {
                                 string str_datatype = dataReader.GetDataTypeName(j);
@@ -303,7 +303,7 @@ namespace Pelvera.DockitSPMgr.Core.OnlineModule
                         // record lands in row 15 of the same loop pass and is not skipped.
                         if (rowcount > 14)
                         {
-                            oxw.WriteStartElement(new Row() { RowIndex = ((uint)rowcount) });
+                            oxw.WriteStartElement(new Row() { RowIndex = rowcount });
                             for (int i = 0; i < columnCount; i++)
                             {
                                 cellValue = dataReader.GetValue(i).ToString();
@@ -402,7 +402,7 @@ namespace Pelvera.DockitSPMgr.Core.OnlineModule
                     {
                         if (rowcount == 4)
                         {
-                            oxw.WriteStartElement(new Row() { RowIndex = ((uint)(rowcount)) });
+                            oxw.WriteStartElement(new Row() { RowIndex = rowcount });
                             for (int j = 0; j <= dataReader.FieldCount - 1; j++)
                             {
                                 CreateTextCell(ColumnAlphabets[j] + rowcount.ToString(), dataReader.GetName(j), ref oxw, 1);
@@ -420,7 +420,7 @@ namespace Pelvera.DockitSPMgr.Core.OnlineModule
                         // row 5 and is not skipped.
                         if (rowcount >= 5)
                         {
-                            oxw.WriteStartElement(new Row() { RowIndex = ((uint)rowcount) });
+                            oxw.WriteStartElement(new Row() { RowIndex = rowcount });
                             for (int i = 0; i < columnCount; i++)
                             {
                                 cellValue = dataReader.GetValue(i).ToString();
