@@ -92,16 +92,16 @@ namespace Pelvera.SPInsight.Core.Models
                         myCommand.Connection = myConnection;
                         myCommand.CommandText = Querystr;
                         dr = myCommand.ExecuteReader();
-                        Exporting.XlsxExporter Xlsxreader = new Exporting.XlsxExporter();
-                        Xlsxreader.AgentLicenseType = agentLicenseType;
-                        Xlsxreader.excelFileName = exportFilePath;
+                        Exporting.XlsxExporter xlsxExporter = new Exporting.XlsxExporter();
+                        xlsxExporter.AgentLicenseType = agentLicenseType;
+                        xlsxExporter.excelFileName = exportFilePath;
                         // Here ExportForSchedule is only used to supply the column headers. The
                         // worksheet itself is written from the reader.
                         ExportForSchedule ExportSchedule = new ExportForSchedule(this._reportName, this._jobId, exportFilePath, _taskName)
                         {
                             publishAgentLicenseType = agentLicenseType
                         };
-                        Xlsxreader.CreateWorksheetWithSql(this._reportName, dr, ExportSchedule.GetReportExportHeaders());
+                        xlsxExporter.CreateWorksheetWithSql(this._reportName, dr, ExportSchedule.GetReportExportHeaders());
                         dr.Close();
                         myConnection.Close();
                     }
