@@ -2,7 +2,7 @@ namespace Pelvera.SPInsight
 {
     /// <summary>
     /// The named elements of the main window that the generated connection code in
-    /// MainWindow.4 assigns and the other pieces use (the window's XAML is not in the repository).
+    /// MainWindow.Connect assigns and the other pieces use (the window's XAML is not in the repository).
     /// </summary>
     public partial class MainWindow
     {

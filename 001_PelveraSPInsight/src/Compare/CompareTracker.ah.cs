@@ -6,7 +6,8 @@ namespace Pelvera.SPInsight.Compare
     {
         /// <summary>
         /// The permission-level tracker's link to its owner, apart from its Load/TrackChanges piece
-        /// (CompareTracker.33.cs) so that TrackSitePermissionLevels (CompareTracker.34.cs) builds
+        /// (CompareTracker.OtherVersion.PermissionLevels.cs) so that TrackSitePermissionLevels
+        /// (CompareTracker.PermissionLevels.Show.cs) builds
         /// without it.
         /// </summary>
         internal partial class ah : ITracker, IDisposable

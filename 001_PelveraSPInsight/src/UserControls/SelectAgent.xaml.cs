@@ -535,7 +535,7 @@ namespace Pelvera.SPInsight.UserControls
             }
         }
 
-#if OTHER_VERSION_AGENT_MODEL // another version's agent model (a string SettingsProgress, AgentSettings.LoadAll, ColorsList, ProvisionAgent.agentName/agentStatus/farmId/type, ITaskRunner.RequestAgentLoad); the built overload is SelectAgent.5's
+#if OTHER_VERSION_AGENT_MODEL // another version's agent model (a string SettingsProgress, AgentSettings.LoadAll, ColorsList, ProvisionAgent.agentName/agentStatus/farmId/type, ITaskRunner.RequestAgentLoad); the built overload is SelectAgent.ConnectedAgents'
         /// <summary>
         /// The parameters are optional and default to false.
         /// </summary>
