@@ -14,7 +14,7 @@ Public Class WebApplicationFeaturesDataCollector
     Dim _SiteFeatures1Tble As New DataTable
     Dim _SiteFeatures1DataAdptr As New SqlDataAdapter
     Dim _SiteFeatures1Grid As SqlConnection
-    Dim I2CDB As CommonFunctions = New CommonFunctions
+    Dim objCommonFunctions As CommonFunctions = New CommonFunctions
     Dim ItemProcessed As Integer = 0
 
     Public Sub New(ByVal manager As IReportManager)
@@ -112,7 +112,7 @@ Public Class WebApplicationFeaturesDataCollector
         urlzone = CommonFunctions.FindUrlZone(_reportManager.Url)
         Try
             If webApp.IsAdministrationWebApplication = True Then
-                strLocalUrl = I2CDB.GetCentralAdminName(webApp.GetResponseUri(urlzone).ToString())
+                strLocalUrl = objCommonFunctions.GetCentralAdminName(webApp.GetResponseUri(urlzone).ToString())
             Else
 
                 strLocalUrl = webApp.Name
@@ -282,7 +282,7 @@ Public Class WebApplicationUserPermissionsDataCollector
     Dim _WebAppUserPrmsnTble As New DataTable
     Dim _WebAppUserPrmsnDtaAdptr As New SqlDataAdapter
     Dim _WebAppUserPrmsnGrid As SqlConnection
-    Dim I2CDB As CommonFunctions = New CommonFunctions
+    Dim objCommonFunctions As CommonFunctions = New CommonFunctions
     Dim ItemProcessed As Integer = 0
 
     Public Sub New(ByVal manager As IReportManager)
@@ -373,7 +373,7 @@ Public Class WebApplicationUserPermissionsDataCollector
                 ' Central Administration is named from its response URI rather than by its
                 ' Name property.
                 If webApp.IsAdministrationWebApplication = True Then
-                    newRow("Web_Application") = I2CDB.GetCentralAdminName(webApp.GetResponseUri(urlzone).ToString())
+                    newRow("Web_Application") = objCommonFunctions.GetCentralAdminName(webApp.GetResponseUri(urlzone).ToString())
                 Else
                     newRow("Web_Application") = webApp.Name
 
@@ -407,7 +407,7 @@ Public Class WebPartPagesSecurityDataCollector
     Dim _WebPartPgSecurityTble As New DataTable
     Dim _WebPartPgSecurityDtaAdptr As New SqlDataAdapter
     Dim _WebPartPgSecurityGrid As SqlConnection
-    Dim I2CDB As CommonFunctions = New CommonFunctions
+    Dim objCommonFunctions As CommonFunctions = New CommonFunctions
     Dim ItemProcessed As Integer = 0
 
     Public Sub New(ByVal manager As IReportManager)
@@ -484,7 +484,7 @@ Public Class WebPartPagesSecurityDataCollector
                 newRow = _WebPartPgSecurityTble.NewRow
                 If webAppln.IsAdministrationWebApplication = True Then
 
-                    newRow("Web_Application") = I2CDB.GetCentralAdminName(webAppln.GetResponseUri(urlzone).ToString())
+                    newRow("Web_Application") = objCommonFunctions.GetCentralAdminName(webAppln.GetResponseUri(urlzone).ToString())
                 Else
                     newRow("Web_Application") = webAppln.Name
 

@@ -15,7 +15,7 @@ Public Class AlternateAccessMappingsDataCollector
     Private dtReportAlternateAccessMappingsInfo As New DataTable()
     Private dataAdapter As New SqlDataAdapter()
     Private _connection As SqlConnection
-    Private I2CDB As New CommonFunctions()
+    Private objCommonFunctions As New CommonFunctions()
 
     Public Sub New(ByVal manager As IReportManager)
         _reportManager = manager
@@ -65,7 +65,7 @@ Public Class AlternateAccessMappingsDataCollector
                                 ' zone of the report URL, not from wa.Name.
                                 If wa.IsAdministrationWebApplication = True Then
                                     Dim zone As SPUrlZone = CommonFunctions.FindUrlZone(_reportManager.Url)
-                                    dr("Web_Application") = I2CDB.GetCentralAdminName(wa.GetResponseUri(zone).ToString())
+                                    dr("Web_Application") = objCommonFunctions.GetCentralAdminName(wa.GetResponseUri(zone).ToString())
                                 Else
                                     dr("Web_Application") = wa.Name
                                 End If

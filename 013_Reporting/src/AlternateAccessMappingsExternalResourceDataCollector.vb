@@ -15,7 +15,7 @@ Public Class AlternateAccessMappingsExternalResourceDataCollector
     Private dtReportAlternateAccessMappingsExternalResourceInfo As New DataTable()
     Private dataAdapter As New SqlDataAdapter()
     Private _connection As SqlConnection
-    Private I2CDB As New CommonFunctions()
+    Private objCommonFunctions As New CommonFunctions()
 
     Public Sub New(ByVal manager As IReportManager)
         _reportManager = manager

@@ -17,13 +17,13 @@ Public Class AuditCheckedInItemsDataCollector
     Private dt As System.Data.DataTable = New Data.DataTable
     Private sqlDa As SqlDataAdapter = New SqlDataAdapter
     Private sqlConnection As SqlConnection
-    Private I2CDB As CommonFunctions = Nothing
+    Private objCommonFunctions As CommonFunctions = Nothing
 
     Public Sub New(ByVal manager As IReportManager)
         _Manager = manager
         _Manager.Category = "List"
         sqlConnection = New SqlConnection(_Manager.ConnectionString)
-        I2CDB = New CommonFunctions(manager)
+        objCommonFunctions = New CommonFunctions(manager)
         dt = New System.Data.DataTable
         ' The command builder derives the INSERT from this SELECT. Fill gives dt the table's
         ' columns, and the rows it loads stay unchanged, so Update sends only rows added later.
@@ -55,7 +55,7 @@ Public Class AuditCheckedInItemsDataCollector
         Try
             ' Nothing is returned when the job is cancelled or building the query fails.
             If _Manager.IsCancelRequested(_Manager.JobID) Then Return Nothing
-            I2CDB.FindStartAndEndDate(_Manager, startTime, endTime)
+            objCommonFunctions.FindStartAndEndDate(_Manager, startTime, endTime)
 
             '-- Configure Audit Query.
             auditQuery = New SPAuditQuery(web.Site)
@@ -102,7 +102,7 @@ Public Class AuditCheckedInItemsDataCollector
                 Dim itemGuid As Guid = auditEntry.ItemId
                 Dim itemName As String = ""
                 Dim itemTable As Data.DataTable = Nothing
-                itemTable = I2CDB.getItemName(web, list)
+                itemTable = objCommonFunctions.getItemName(web, list)
                 dr("Occurred") = web.RegionalSettings.TimeZone.UTCToLocalTime(auditEntry.Occurred)
                 dr("Performed_By") = CommonFunctions.GetUserByID(usercol, auditEntry.UserId)
                 dr("Item_URL") = web.Url + "/" + auditEntry.DocLocation

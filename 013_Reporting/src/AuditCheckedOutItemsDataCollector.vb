@@ -20,7 +20,7 @@ Public Class AuditCheckedOutItemsDataCollector
     Private dtAuditCheckedOutItems As DataTable = New DataTable
     Private dataAdapter As SqlDataAdapter = New SqlDataAdapter
     Private sqlConnection As SqlConnection
-    Dim I2CDB As CommonFunctions = Nothing
+    Dim objCommonFunctions As CommonFunctions = Nothing
 #End Region ' Members
 
 #Region "Constructors"
@@ -29,7 +29,7 @@ Public Class AuditCheckedOutItemsDataCollector
         bl = manager
         bl.Category = "List"
         sqlConnection = New SqlConnection(bl.ConnectionString)
-        I2CDB = New CommonFunctions(manager)
+        objCommonFunctions = New CommonFunctions(manager)
         dtAuditCheckedOutItems = New DataTable
         ' The adapter's SELECT gives the table's columns so SqlCommandBuilder can generate the
         ' INSERT. Every column name set on a row below must exist in
@@ -74,7 +74,7 @@ Public Class AuditCheckedOutItemsDataCollector
         Try
             If bl.IsCancelRequested(bl.JobID) Then Return query
             ' Step 1: Find the start and end dates
-            I2CDB.FindStartAndEndDate(bl, startDate, endDate)
+            objCommonFunctions.FindStartAndEndDate(bl, startDate, endDate)
 
             ' Step 2: Create an AuditQuery object
             query = New SPAuditQuery(web.Site)
@@ -118,7 +118,7 @@ Public Class AuditCheckedOutItemsDataCollector
                 ' dt1 is reloaded for every entry. It serves the fallback name lookups by
                 ' Occurred text and by GUID below, which read its Occurred, GUID and ItemName
                 ' columns.
-                dt1 = I2CDB.getItemName(web, list)
+                dt1 = objCommonFunctions.getItemName(web, list)
                 rowCheckOutItems("Occurred") = web.RegionalSettings.TimeZone.UTCToLocalTime(auditEntry.Occurred)
                 rowCheckOutItems("Performed_By") = CommonFunctions.GetUserByID(users, auditEntry.UserId)
                 rowCheckOutItems("Item_URL") = String.Concat(web.Url, "/", auditEntry.DocLocation)

@@ -20,7 +20,7 @@ Public Class AuditCopiedItemsDataCollector
     Private dtAuditCopiedItems As DataTable = New DataTable
     Private dataAdapter As SqlDataAdapter = New SqlDataAdapter
     Private sqlConnection As SqlConnection
-    Dim I2CDB As CommonFunctions = Nothing
+    Dim objCommonFunctions As CommonFunctions = Nothing
 #End Region ' Members
 
 #Region "Constructors"
@@ -29,7 +29,7 @@ Public Class AuditCopiedItemsDataCollector
         bl = manager
         bl.Category = "List"
         sqlConnection = New SqlConnection(bl.ConnectionString)
-        I2CDB = New CommonFunctions(manager)
+        objCommonFunctions = New CommonFunctions(manager)
         dtAuditCopiedItems = New DataTable
         ' The SELECT supplies the column schema for the generated INSERT. Row column names
         ' below must match ReportAuditCopiedItems.
@@ -67,7 +67,7 @@ Public Class AuditCopiedItemsDataCollector
         Try
             If bl.IsCancelRequested(bl.JobID) Then Return query
             ' Step 1: Find the start and end dates
-            I2CDB.FindStartAndEndDate(bl, startDate, endDate)
+            objCommonFunctions.FindStartAndEndDate(bl, startDate, endDate)
 
             ' Step 2: Create an AuditQuery object
             query = New SPAuditQuery(web.Site)

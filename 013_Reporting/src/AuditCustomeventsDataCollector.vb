@@ -21,7 +21,7 @@ Public Class AuditCustomEventsDataCollector
     Private dtAuditCustomEvents As DataTable = New DataTable
     Private dataAdapter As SqlDataAdapter = New SqlDataAdapter
     Private sqlConnection As SqlConnection
-    Dim I2CDB As CommonFunctions = New CommonFunctions
+    Dim objCommonFunctions As CommonFunctions = New CommonFunctions
 #End Region ' Members
 
 #Region "Constructors"
@@ -71,7 +71,7 @@ Public Class AuditCustomEventsDataCollector
         Try
             If bl.IsCancelRequested(bl.JobID) Then Return query
             ' Step 1: Find the start and end dates
-            I2CDB.FindStartAndEndDate(bl, startDate, endDate)
+            objCommonFunctions.FindStartAndEndDate(bl, startDate, endDate)
 
             ' Step 2: Create an AuditQuery object
             query = New SPAuditQuery(web.Site)

@@ -19,7 +19,7 @@ Public Class AuditDeletedListsDataCollector
     Dim dtDeletedList As DataTable = New DataTable
     Dim dataAdapter As SqlDataAdapter = New SqlDataAdapter
     Dim sqlConnection As SqlConnection
-    Dim I2CDB As CommonFunctions = New CommonFunctions
+    Dim objCommonFunctions As CommonFunctions = New CommonFunctions
 #End Region ' Members
 
 #Region "Constructors"
@@ -69,7 +69,7 @@ Public Class AuditDeletedListsDataCollector
         Try
             If bl.IsCancelRequested(bl.JobID) Then Return query
             ' Step 1: Find the start and end dates
-            I2CDB.FindStartAndEndDate(bl, startDate, endDate)
+            objCommonFunctions.FindStartAndEndDate(bl, startDate, endDate)
             ' Step 2: Create an AuditQuery object
             query = New SPAuditQuery(web.Site)
 

@@ -13,7 +13,7 @@ Public Class AuditDeletedSitesDataCollector
     Dim objAuditDeletedSites As New DataTable
     Dim objAuditDeletedSitesDA As New SqlClient.SqlDataAdapter
     Dim sqlConn As SqlClient.SqlConnection
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
     Public Sub New(ByVal manager As IReportManager)
         Me.manager = manager
         manager.Category = "Site"
@@ -48,7 +48,7 @@ Public Class AuditDeletedSitesDataCollector
         Dim startDate, endDate As Date
         Try
             If manager.IsCancelRequested(manager.JobID) Then Return spQuery
-            I2CDB.FindStartAndEndDate(manager, startDate, endDate)
+            objCommonFunctions.FindStartAndEndDate(manager, startDate, endDate)
             spQuery = New Microsoft.SharePoint.SPAuditQuery(web.Site)
             If spQuery IsNot Nothing Then
                 spQuery.AddEventRestriction(auditEvent)

@@ -14,7 +14,7 @@ Public Class AuditGroupMemberChangesDataCollector
     Dim objAuditGroupMemberChanges As New DataTable
     Dim objAuditGroupMemberChangesDA As New SqlClient.SqlDataAdapter
     Dim sqlConn As SqlClient.SqlConnection
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
     Public Sub New(ByVal manager As IReportManager)
         Me.manager = manager
         manager.Category = "Site"
@@ -45,7 +45,7 @@ Public Class AuditGroupMemberChangesDataCollector
         Dim startDate, endDate As Date
         Try
             If manager.IsCancelRequested(manager.JobID) Then Return spQuery
-            I2CDB.FindStartAndEndDate(manager, startDate, endDate)
+            objCommonFunctions.FindStartAndEndDate(manager, startDate, endDate)
             spQuery = New Microsoft.SharePoint.SPAuditQuery(web.Site)
             If spQuery IsNot Nothing Then
                 spQuery.AddEventRestriction(auditEvent)

@@ -13,7 +13,7 @@ Public Class AuditItemActionsDataCollector
     Dim objAuditItemActions As New DataTable
     Dim objAuditItemActionsDA As New SqlClient.SqlDataAdapter
     Dim sqlConn As SqlClient.SqlConnection
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
     ''' <summary>
     ''' This field carries the current pass from CollectReportData into GetReportAuditQuery and
     ''' ProcessAuditItem. It selects the Action text and which lookup table is rebuilt.
@@ -64,7 +64,7 @@ Public Class AuditItemActionsDataCollector
         Dim startDate, endDate As Date
         Try
             If manager.IsCancelRequested(manager.JobID) Then Return spQuery
-            I2CDB.FindStartAndEndDate(manager, startDate, endDate)
+            objCommonFunctions.FindStartAndEndDate(manager, startDate, endDate)
             spQuery = New Microsoft.SharePoint.SPAuditQuery(web.Site)
             If spQuery IsNot Nothing Then
                 spQuery.AddEventRestriction(auditEvent)
@@ -77,7 +77,7 @@ Public Class AuditItemActionsDataCollector
                 itemNameList = getItemName1(web, list)
             End If
             If auditReportName <> "Audit Created Items" Then
-                itemNameDT = I2CDB.getItemName(web, list)
+                itemNameDT = objCommonFunctions.getItemName(web, list)
             End If
         Catch ex As Exception
             manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})

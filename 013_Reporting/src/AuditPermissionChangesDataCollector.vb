@@ -19,7 +19,7 @@ Public Class AuditPermissionChangesDataCollector : Inherits AuditReportsExecutor
     Private AuditPermissionChangesAdapter As New SqlClient.SqlDataAdapter
     Dim SqlConnection As SqlConnection
 
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
 #End Region
 #Region "Constructor"
     Public Sub New(manager As IReportManager)
@@ -63,7 +63,7 @@ Public Class AuditPermissionChangesDataCollector : Inherits AuditReportsExecutor
             Dim StartDate As DateTime
             Dim EndDate As DateTime
             ' StartDate and EndDate are filled by reference here.
-            I2CDB.FindStartAndEndDate(ReportManager, StartDate, EndDate)
+            objCommonFunctions.FindStartAndEndDate(ReportManager, StartDate, EndDate)
             ' The query covers the whole site collection of web; the list argument is not used
             ' to narrow it.
             AuditQuery = New Microsoft.SharePoint.SPAuditQuery(web.Site)

@@ -17,7 +17,7 @@ Public Class AuditPermissionLevelChangesDataCollector
     Dim _dt As New DataTable()
     Dim _da As New SqlDataAdapter()
     Dim _connection As SqlConnection
-    Dim I2CDB As New CommonFunctions()
+    Dim objCommonFunctions As New CommonFunctions()
     ''' <summary>
     ''' constructor
     ''' </summary>
@@ -69,7 +69,7 @@ Public Class AuditPermissionLevelChangesDataCollector
             If _reportManager.IsCancelRequested(_reportManager.JobID) Then
                 Return query
             End If
-            I2CDB.FindStartAndEndDate(_reportManager, AuditStartTime, AuditEndTime)
+            objCommonFunctions.FindStartAndEndDate(_reportManager, AuditStartTime, AuditEndTime)
             query = New SPAuditQuery(web.Site)
             If query IsNot Nothing Then
                 ' Each AddEventRestriction adds one more event type to match, so the query covers

@@ -18,7 +18,7 @@ Public Class AuditProfileChangedDataCollector
     Dim _dt As New DataTable()
     Dim _da As New SqlDataAdapter()
     Dim _connection As SqlConnection
-    Dim I2CDB As New CommonFunctions()
+    Dim objCommonFunctions As New CommonFunctions()
     ''' <summary>
     ''' constructor
     ''' </summary>
@@ -59,7 +59,7 @@ Public Class AuditProfileChangedDataCollector
             If _reportManager.IsCancelRequested(_reportManager.JobID) Then
                 Return query
             End If
-            I2CDB.FindStartAndEndDate(_reportManager, AuditStartTime, AuditEndTime)
+            objCommonFunctions.FindStartAndEndDate(_reportManager, AuditStartTime, AuditEndTime)
             query = New SPAuditQuery(web.Site)
             If query IsNot Nothing Then
                 query.AddEventRestriction(auditEvent)

@@ -18,7 +18,7 @@ Public Class AuditRenamedItemsDataCollector
     Dim _dt As New DataTable()
     Dim _da As New SqlDataAdapter()
     Dim _connection As SqlConnection
-    Dim I2CDB As New CommonFunctions()
+    Dim objCommonFunctions As New CommonFunctions()
     ''' <summary>
     ''' constructor
     ''' </summary>
@@ -55,7 +55,7 @@ Public Class AuditRenamedItemsDataCollector
             If _reportManager.IsCancelRequested(_reportManager.JobID) Then
                 Return query
             End If
-            I2CDB.FindStartAndEndDate(_reportManager, AuditStartTime, AuditEndTime)
+            objCommonFunctions.FindStartAndEndDate(_reportManager, AuditStartTime, AuditEndTime)
             query = New SPAuditQuery(web.Site)
             If query IsNot Nothing Then
                 query.AddEventRestriction(auditEvent)

@@ -14,7 +14,7 @@ Public Class AuditLogTrimmingDataCollector
     Private _table As New DataTable
     Private _dataAdapter As New SqlClient.SqlDataAdapter
     Private connection As SqlClient.SqlConnection
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
     Public Sub New(ByVal manager As IReportManager)
         MyBase.New()
         Me.manager = manager
@@ -52,7 +52,7 @@ Public Class AuditLogTrimmingDataCollector
         Try
             ' Returns Nothing when the job is cancelled or the query cannot be built.
             If manager.IsCancelRequested(manager.JobID) Then Return query
-            I2CDB.FindStartAndEndDate(manager, startDate, endDate)
+            objCommonFunctions.FindStartAndEndDate(manager, startDate, endDate)
             query = New SPAuditQuery(web.Site)
 
             If query IsNot Nothing Then
@@ -145,7 +145,7 @@ Public Class AuditPageVisitsDataCollector
     Private _table As New DataTable
     Private _dataAdapter As New SqlClient.SqlDataAdapter
     Private connection As SqlClient.SqlConnection
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
     Public Sub New(ByVal manager As IReportManager)
         MyBase.New()
         Me.manager = manager
@@ -182,7 +182,7 @@ Public Class AuditPageVisitsDataCollector
         Dim query As SPAuditQuery = Nothing
         Try
             If manager.IsCancelRequested(manager.JobID) Then Return query
-            I2CDB.FindStartAndEndDate(manager, startDate, endDate)
+            objCommonFunctions.FindStartAndEndDate(manager, startDate, endDate)
             query = New SPAuditQuery(web.Site)
 
             If query IsNot Nothing Then

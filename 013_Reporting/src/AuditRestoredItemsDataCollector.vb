@@ -18,7 +18,7 @@ Public Class AuditRestoredItemsDataCollector
     Private resultDataTable As DataTable = New DataTable
     Private DataAdapt As SqlDataAdapter = New SqlDataAdapter()
     Private connection As SqlConnection
-    Private I2CDB As CommonFunctions = New CommonFunctions
+    Private objCommonFunctions As CommonFunctions = New CommonFunctions
     Private dt As DataTable
 #End Region
 
@@ -69,7 +69,7 @@ Public Class AuditRestoredItemsDataCollector
                 Return query
             End If
 
-            I2CDB.FindStartAndEndDate(_reportManager, starts, ends)
+            objCommonFunctions.FindStartAndEndDate(_reportManager, starts, ends)
 
             query = New Microsoft.SharePoint.SPAuditQuery(web.Site)
 
@@ -81,7 +81,7 @@ Public Class AuditRestoredItemsDataCollector
             End If
             ' dt is reloaded for each list. Its Occurred and GUID columns are the keys for the
             ' name fallbacks in ProcessAuditItem.
-            dt = I2CDB.getItemName(web, list)
+            dt = objCommonFunctions.getItemName(web, list)
         Catch ex As Exception
             _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
             ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditRestoredItemsDataCollector", "GetReportAuditQuery()", New String() {web.Url, ex.Message})

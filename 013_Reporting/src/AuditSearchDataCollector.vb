@@ -18,7 +18,7 @@ Public Class AuditSearchDataCollector
     Private resultDataTable As DataTable = New DataTable
     Private DataAdapt As SqlDataAdapter = New SqlDataAdapter()
     Private connection As SqlConnection
-    Private I2CDB As CommonFunctions = New CommonFunctions
+    Private objCommonFunctions As CommonFunctions = New CommonFunctions
 #End Region
 
     Public Sub New(ByVal manager As IReportManager)
@@ -67,7 +67,7 @@ Public Class AuditSearchDataCollector
                 Return query
             End If
 
-            I2CDB.FindStartAndEndDate(_reportManager, starts, ends)
+            objCommonFunctions.FindStartAndEndDate(_reportManager, starts, ends)
 
             query = New Microsoft.SharePoint.SPAuditQuery(web.Site)
 

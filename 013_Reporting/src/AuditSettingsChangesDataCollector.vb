@@ -16,7 +16,7 @@ Public Class AuditSettingsChangesDataCollector
     Private _dtAudit As New DataTable
     Private _adpt As New SqlDataAdapter
     Private _SqlCon As SqlConnection
-    Private I2CDB As New CommonFunctions
+    Private objCommonFunctions As New CommonFunctions
     Private _settingsTable As New DataTable
 
     Private auditObj As SPAudit = Nothing
@@ -73,7 +73,7 @@ Public Class AuditSettingsChangesDataCollector
             If _manager.IsCancelRequested(_manager.JobID) Then Return auditq
             Dim st_date As Date
             Dim end_date As Date
-            I2CDB.FindStartAndEndDate(_manager, st_date, end_date)
+            objCommonFunctions.FindStartAndEndDate(_manager, st_date, end_date)
             auditq = New SPAuditQuery(web.Site)
             If Not auditq Is Nothing Then
                 auditq.AddEventRestriction(auditEvent)

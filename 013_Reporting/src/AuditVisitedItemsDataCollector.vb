@@ -17,7 +17,7 @@ Public Class AuditVisitedItemsDataCollector
     Private _dtAudit As New DataTable
     Private _adpt As New SqlDataAdapter
     Private _SqlCon As SqlConnection
-    Private I2CDB As New CommonFunctions
+    Private objCommonFunctions As New CommonFunctions
     Private ListItemNameTable As DataTable = Nothing
 
 
@@ -53,7 +53,7 @@ Public Class AuditVisitedItemsDataCollector
             If _manager.IsCancelRequested(_manager.JobID) Then Return auditq
             Dim st_date As Date
             Dim end_date As Date
-            I2CDB.FindStartAndEndDate(_manager, st_date, end_date)
+            objCommonFunctions.FindStartAndEndDate(_manager, st_date, end_date)
             auditq = New SPAuditQuery(web.Site)
             If Not auditq Is Nothing Then
                 auditq.AddEventRestriction(auditEvent)
@@ -61,7 +61,7 @@ Public Class AuditVisitedItemsDataCollector
                 auditq.SetRangeStart(st_date)
                 auditq.SetRangeEnd(end_date)
             End If
-            ListItemNameTable = I2CDB.getItemName(web, list)
+            ListItemNameTable = objCommonFunctions.getItemName(web, list)
         Catch ex As Exception
             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
             ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditVisitedItemsDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
@@ -229,7 +229,7 @@ Public Class AuditVisitedItemsDataCollector
                 If Not strxmlUser Is Nothing Then
                     sid = strxmlUser.FirstChild.Attributes.GetNamedItem("Sid").Value.ToString()
                     If Not sid = "" Then
-                        I2CDB.GetADUserProperties(sADServerName, sFullName, sDisplayName, siteUserObj.Name, sid, fullName, displayName, designation, companyName, False)
+                        objCommonFunctions.GetADUserProperties(sADServerName, sFullName, sDisplayName, siteUserObj.Name, sid, fullName, displayName, designation, companyName, False)
                     End If
                 End If
                 strxmlUser = Nothing

@@ -21,7 +21,7 @@ Public Class AuthenticationProvidersDataCollector
 
     Private _ReportingDBCon As SqlConnection
 
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
     ''' <summary>
     ''' Constructor
     ''' </summary>
@@ -97,7 +97,7 @@ Public Class AuthenticationProvidersDataCollector
                                 ' Central Administration is named from its response URI for
                                 ' the zone that matches the report URL, not from its Name.
                                 Dim uriZone As SPUrlZone = CommonFunctions.FindUrlZone(reportManager.Url)
-                                newRow.Item("Web_Application") = I2CDB.GetCentralAdminName(oWebApplication.GetResponseUri(uriZone).ToString())
+                                newRow.Item("Web_Application") = objCommonFunctions.GetCentralAdminName(oWebApplication.GetResponseUri(uriZone).ToString())
                             Else
                                 newRow.Item("Web_Application") = oWebApplication.Name
                             End If

@@ -43,7 +43,7 @@ Public Class BlockedFileTypesDataCollector
        ''' Reference to CommonFunctions
        ''' </summary>
        ''' <remarks></remarks>
-       Private I2CDB As CommonFunctions = New CommonFunctions()
+       Private objCommonFunctions As CommonFunctions = New CommonFunctions()
 #End Region
 
 #Region "Constructor"
@@ -114,7 +114,7 @@ Public Class BlockedFileTypesDataCollector
                ' Central Administration is named from its response URI; every other web
                ' application uses its own Name.
                If webApplication.IsAdministrationWebApplication Then
-                   strWebAppName = I2CDB.GetCentralAdminName(webApplication.GetResponseUri(oUrlZone).ToString())
+                   strWebAppName = objCommonFunctions.GetCentralAdminName(webApplication.GetResponseUri(oUrlZone).ToString())
                Else
                    strWebAppName = webApplication.Name
                End If

@@ -8,7 +8,7 @@ Public Class CheckedOutDocumentsLibraryOnlyDataCollector
     Private _datatable As New DataTable()
     Private adp As New SqlClient.SqlDataAdapter
     Private con As SqlClient.SqlConnection
-    Private I2CDB As CommonFunctions = New CommonFunctions()
+    Private objCommonFunctions As CommonFunctions = New CommonFunctions()
     Public Sub New(ByVal manager As IReportManager)
         _report = manager
         _report.Category = "List"

@@ -15,7 +15,7 @@ Public Class DataRetrievalSettings
     Private dtReportDataRetrievalServicesInfo As New DataTable()
     Private dataAdapter As New SqlDataAdapter()
     Private _connection As SqlConnection
-    Private I2CDB As New CommonFunctions()
+    Private objCommonFunctions As New CommonFunctions()
     ''' <summary>
     ''' This counter is never reset, so a second call to CollectReportData continues numbering from
     ''' the previous count.
@@ -111,7 +111,7 @@ Public Class DataRetrievalSettings
                 If _reportManager.IsCancelRequested(_reportManager.JobID) Then Return
 
                 If WA.IsAdministrationWebApplication = True Then
-                    dr("Web_Application") = I2CDB.GetCentralAdminName(WA.GetResponseUri(zone).ToString())
+                    dr("Web_Application") = objCommonFunctions.GetCentralAdminName(WA.GetResponseUri(zone).ToString())
                 Else
                     dr("Web_Application") = WA.Name
                 End If

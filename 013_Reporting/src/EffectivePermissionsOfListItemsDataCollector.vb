@@ -20,7 +20,7 @@ Public Class EffectivePermissionsOfListItemsDataCollector
     Private dtListEffectivePermissions As New DataTable()
     Private SQLAdploy As New SqlDataAdapter
     Private _sqlconn As SqlClient.SqlConnection
-    Private I2CDB As New CommonFunctions
+    Private objCommonFunctions As New CommonFunctions
     Public Sub New(ByVal manager As IReportManager)
         _reportMgr = manager
         _reportMgr.Category = "List"
@@ -141,8 +141,8 @@ Public Class EffectivePermissionsOfListItemsDataCollector
                         End If
                         ' When the naming context check fails, only the group login itself is
                         ' written.
-                        If I2CDB.IsDirectoryServiceNamingContextValid(adSERVERName, username, password, "CallWriteListEffectivePermissionsInfoIntoDBForSpecifieduser") = True Then
-                            I2CDB.GetADGroupMembersTraversal(adSERVERName, username, password, User, "", Usernames, False, Nothing, False)
+                        If objCommonFunctions.IsDirectoryServiceNamingContextValid(adSERVERName, username, password, "CallWriteListEffectivePermissionsInfoIntoDBForSpecifieduser") = True Then
+                            objCommonFunctions.GetADGroupMembersTraversal(adSERVERName, username, password, User, "", Usernames, False, Nothing, False)
 
                         End If
                         For Each Str As String In Usernames

@@ -15,7 +15,7 @@ Public Class EffectivePermissionsOfListsDataCollector
     Private dt As New DataTable()
     Private da As New SqlClient.SqlDataAdapter
     Private conn As SqlClient.SqlConnection
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
     Private cSiteUsers As SPList = Nothing
     Private debugValue As String = ""
 
@@ -175,8 +175,8 @@ Public Class EffectivePermissionsOfListsDataCollector
                             list.Add(prm)
 
                         End If
-                        If I2CDB.IsDirectoryServiceNamingContextValid(con, user, pass, "CallWriteListEffectivePermissionsInfoIntoDBForSpecifieduser") Then
-                            I2CDB.GetADGroupMembersTraversal(con, user, pass, prm, "", list, False, Nothing, False)
+                        If objCommonFunctions.IsDirectoryServiceNamingContextValid(con, user, pass, "CallWriteListEffectivePermissionsInfoIntoDBForSpecifieduser") Then
+                            objCommonFunctions.GetADGroupMembersTraversal(con, user, pass, prm, "", list, False, Nothing, False)
                         End If
 
                         For Each perm As String In list

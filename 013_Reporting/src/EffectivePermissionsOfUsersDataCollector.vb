@@ -18,7 +18,7 @@ Public Class EffectivePermissionsOfUsersDataCollector
     Private dt_EffectivePermissionsOfUsers As New DataTable
     Private da_EffectivePermissionsOfUsers As New SqlClient.SqlDataAdapter
     Private objConn As SqlClient.SqlConnection
-    Private I2CDB As New CommonFunctions
+    Private objCommonFunctions As New CommonFunctions
     Private adUsers As String = ""
     Dim m_SPListsUsers As SPList = Nothing
     Private currentSiteCount As Integer = 0
@@ -1314,10 +1314,10 @@ Public Class EffectivePermissionsOfUsersDataCollector
                         Try
                             ' The traversal runs only when this check returns True. Otherwise only
                             ' the group's own login is reported.
-                            If I2CDB.IsDirectoryServiceNamingContextValid(HostName, samAccountName, distinguishedName, "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser") Then
+                            If objCommonFunctions.IsDirectoryServiceNamingContextValid(HostName, samAccountName, distinguishedName, "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser") Then
                                 ' genericNodeList is passed in and enumerated afterwards, so every
                                 ' entry left in it is written as a user.
-                                I2CDB.GetADGroupMembersTraversal(HostName, samAccountName, distinguishedName, sField, "", genericNodeList, False, Nothing, False)
+                                objCommonFunctions.GetADGroupMembersTraversal(HostName, samAccountName, distinguishedName, sField, "", genericNodeList, False, Nothing, False)
                             End If
 
                         Catch ex As Exception
@@ -1404,8 +1404,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                         End If
                         If Not genericNodeList.Contains(sField) Then genericNodeList.Add(sField)
 
-                        If I2CDB.IsDirectoryServiceNamingContextValid(HostName, samAccountName, distinguishedName, "CallWriteListEffectivePermissionsInfoIntoDBForSpecifieduser") Then
-                            I2CDB.GetADGroupMembersTraversal(HostName, samAccountName, distinguishedName, sField, "", genericNodeList, False, Nothing, False)
+                        If objCommonFunctions.IsDirectoryServiceNamingContextValid(HostName, samAccountName, distinguishedName, "CallWriteListEffectivePermissionsInfoIntoDBForSpecifieduser") Then
+                            objCommonFunctions.GetADGroupMembersTraversal(HostName, samAccountName, distinguishedName, sField, "", genericNodeList, False, Nothing, False)
                         End If
                         'Enumerate through the generic collection
                         Dim item As String
@@ -1476,8 +1476,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                         'Adding the user to the generic list
                         If Not genericNodeList.Contains(sField) Then genericNodeList.Add(sField)
 
-                        If I2CDB.IsDirectoryServiceNamingContextValid(domainName, samAccountName, distinguishedName, "CallWriteListEffectivePermissionsInfoIntoDBForSpecifieduser") Then
-                            I2CDB.GetADGroupMembersTraversal(domainName, samAccountName, distinguishedName, sField, "", genericNodeList, False, Nothing, False)
+                        If objCommonFunctions.IsDirectoryServiceNamingContextValid(domainName, samAccountName, distinguishedName, "CallWriteListEffectivePermissionsInfoIntoDBForSpecifieduser") Then
+                            objCommonFunctions.GetADGroupMembersTraversal(domainName, samAccountName, distinguishedName, sField, "", genericNodeList, False, Nothing, False)
                         End If
                         'Enumerate through the generic collection
                         Dim item As String

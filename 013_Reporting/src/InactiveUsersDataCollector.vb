@@ -31,7 +31,7 @@ Public Class InactiveUsersDataCollector
     Dim sda As New SqlDataAdapter
     Dim con As SqlConnection
     Public ListOfUrlToCalculateData As New List(Of String)
-    Private I2CDB As New CommonFunctions
+    Private objCommonFunctions As New CommonFunctions
     Dim UsersVisitedSiteList As New List(Of String)
     Dim siteCount As Integer = 0
 

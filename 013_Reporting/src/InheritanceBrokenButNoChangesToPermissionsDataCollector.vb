@@ -18,7 +18,7 @@ Public Class InheritanceBrokenButNoChangesToPermissionsDataCollector
     Dim WSDT As DataTable = New DataTable
     Dim WSAdapter As SqlDataAdapter = New SqlDataAdapter
     Dim SqlConn As SqlConnection
-    Dim I2CDB As CommonFunctions = New CommonFunctions
+    Dim objCommonFunctions As CommonFunctions = New CommonFunctions
     Public Sub New(ByVal manager As IReportManager)
         _reportManager = manager
         _reportManager.Category = "List"

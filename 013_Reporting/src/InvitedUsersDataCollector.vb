@@ -12,7 +12,7 @@ Public Class InvitedUsersDataCollector
     Private manager As IReportManager
     Private objInvitedUsersDatatable As New DataTable
     Private obj_ReportInvitedUsersDataAdapter As New SqlDataAdapter
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
     Public Sub New(manager As IReportManager)
         Me.manager = manager
         ' Marks this collector's output as site-level for the manager.
@@ -88,7 +88,7 @@ Public Class InvitedUsersDataCollector
                         For Each su As SPUser In SPUsers
                             If manager.IsCancelRequested(manager.JobID) Then Return
                             Dim AccountDomainName As New List(Of String)
-                            UserAccountType = I2CDB.GetAccountType(su, manager.ADServerName, AccountDomainName)
+                            UserAccountType = objCommonFunctions.GetAccountType(su, manager.ADServerName, AccountDomainName)
                             UserLoginName = su.LoginName
                             ' Which branch runs depends on whether GetAccountType put any
                             ' entries into AccountDomainName.

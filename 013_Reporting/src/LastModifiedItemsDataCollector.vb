@@ -12,7 +12,7 @@ Public Class LastModifiedItemsDataCollector
     Dim dtLastModified As New DataTable
     Dim daLastModified As New SqlClient.SqlDataAdapter
     Dim connLastModified As SqlClient.SqlConnection
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
 
     Dim strSiteColumns As String = "All"
 
@@ -68,7 +68,7 @@ Public Class LastModifiedItemsDataCollector
                     changeCol = list.GetChanges(queryObj)
                 End If
                 If Not changeCol Is Nothing Then
-                    Dim dtFirstChangeTime As Date = I2CDB.GetFirstChangeTime(changeCol)
+                    Dim dtFirstChangeTime As Date = objCommonFunctions.GetFirstChangeTime(changeCol)
                     ' Keeps the earliest first-change time seen across calls. MinValue means no
                     ' change and is ignored on both sides.
                     If _manager.DataAvailableSince = Date.MinValue And dtFirstChangeTime <> Date.MinValue Then
@@ -99,7 +99,7 @@ Public Class LastModifiedItemsDataCollector
             Dim dtLastCollectionDoneSP As DateTime
             Dim dtLastCollectionDone As DateTime
             Dim days As Integer = _manager.Days
-            I2CDB.GetLastRunTimeOfChangeLogJob(web.Url, dtLastCollectionDone, bfullchangeLogRecollect, True, dtLastCollectionDoneSP)
+            objCommonFunctions.GetLastRunTimeOfChangeLogJob(web.Url, dtLastCollectionDone, bfullchangeLogRecollect, True, dtLastCollectionDoneSP)
             Dim lastCollectionDoneDiffLocalServerTime As Integer = 0
             Dim lastFullRecollectDate As DateTime
             Dim dateRange As String = _manager.DateRange
@@ -113,7 +113,7 @@ Public Class LastModifiedItemsDataCollector
             lastFullRecollectDate = Now.Date.AddDays(-lastCollectionDoneDiffLocalServerTime)
             lastFullRecollectDate = lastFullRecollectDate.Add(dtLastCollectionDone.TimeOfDay)
             '---Check First Change Date of DB
-            firstChangeDateOfDB = I2CDB.GetFirstDateOfChangeLog(web)
+            firstChangeDateOfDB = objCommonFunctions.GetFirstDateOfChangeLog(web)
             ' With no change-log date in the database there is nothing to collect.
             If firstChangeDateOfDB = Date.MinValue Then
                 Return False
@@ -312,7 +312,7 @@ Public Class LastModifiedItemsDataCollector
                         If Not spList Is Nothing Then
                             Dim strtype As Boolean = True
                             If _manager.Scope <> 3 AndAlso strSiteColumns <> "All" Then
-                                strtype = I2CDB.CheckListTemplate(web, spList, strSiteColumns)
+                                strtype = objCommonFunctions.CheckListTemplate(web, spList, strSiteColumns)
                             End If
                             If strtype = True Then
                                 Dim spReportItem As SPListItem = Nothing
@@ -330,7 +330,7 @@ Public Class LastModifiedItemsDataCollector
                                     reportRow.Item("JobID") = _manager.JobID
 
                                     itemUrl = spReportItem.Url
-                                    If I2CDB.IsLibrary(spList) Then
+                                    If objCommonFunctions.IsLibrary(spList) Then
                                         itemName = spReportItem.Name
                                     Else
                                         If spReportItem.FileSystemObjectType = SPFileSystemObjectType.File Then

@@ -16,7 +16,7 @@ Public Class LimitedAccessPermissionsDataCollector
     Private DAlimitedAccess As New SqlDataAdapter
     Private conLimitedAccess As SqlConnection
 
-    Private I2CDB As New CommonFunctions
+    Private objCommonFunctions As New CommonFunctions
     Private htGroupIDs As New Dictionary(Of String, Integer)
     Private g_IL As String = ""
 

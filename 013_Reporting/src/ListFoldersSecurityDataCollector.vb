@@ -14,7 +14,7 @@ Public Class ListFoldersSecurityDataCollector
     Private conFoldersBreakRoleInheritance As SqlConnection
 
 
-    Private I2CDB As New CommonFunctions
+    Private objCommonFunctions As New CommonFunctions
     ''' <summary>
     ''' Fill gives dtFoldersBreakRoleInheritance its column schema. The command builder needs the
     ''' select to generate the insert command.

@@ -14,7 +14,7 @@ Public Class ListGeneralSettingsDataCollector
     Private dtReportListGeneralSettings As New DataTable()
     Private dataAdapter As New SqlDataAdapter()
     Private _connection As SqlConnection
-    Private I2CDB As New CommonFunctions()
+    Private objCommonFunctions As New CommonFunctions()
     Private qlist As SPList = Nothing
 
     Public Sub New(ByVal manager As IReportManager)

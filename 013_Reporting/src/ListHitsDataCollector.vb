@@ -17,7 +17,7 @@ Public Class ListHitsDataCollector
     Dim _adapter As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter()
     Dim _con As SqlConnection
     Public ListOfUrlToCalculateData As New List(Of String)
-    Dim I2CDB As CommonFunctions = New CommonFunctions()
+    Dim objCommonFunctions As CommonFunctions = New CommonFunctions()
     Dim _updateNoOfWebProcessed As Integer = 0
     Dim _updateNoOfListProcessed As Integer = 0
     ''' <summary>

@@ -32,7 +32,7 @@ Public Class ListHitsMonthlyUsageDataCollector
     Implements ICollectReport
     Private manager As IReportManager
     Public ListOfUrlToCalculateData As New List(Of String)()
-    Private I2CDB As New CommonFunctions()
+    Private objCommonFunctions As New CommonFunctions()
     Private connection As SqlConnection
     Private columnList As New List(Of String)
     Dim listNameCount As Integer = 0
@@ -383,7 +383,7 @@ Public Class ListHitsMonthlyUsageDataCollector
                 ' Columns added later with "default 0 null" hold NULL in rows written before
                 ' they existed, since the ALTER has no WITH VALUES. The remaining columns go
                 ' to this helper.
-                I2CDB.UpdateTableNullValuesToZero(connection1, listOfColumn, "ReportListHitsMonthlyUsage" & manager.JobID & "")
+                objCommonFunctions.UpdateTableNullValuesToZero(connection1, listOfColumn, "ReportListHitsMonthlyUsage" & manager.JobID & "")
 
                 ' The staging table is dropped only after every scope has been processed. A
                 ' cancellation that exits earlier leaves it in place.
@@ -475,7 +475,7 @@ Public Class ListHitsMonthlyUsageDataCollector
                                     ' SelectMonthName followed by the four-digit year.
                                     month = reader.GetDateTime(2).ToString("MM")
                                     year = reader.GetDateTime(2).ToString("yyyy")
-                                    monthName = I2CDB.SelectMonthName(month)
+                                    monthName = objCommonFunctions.SelectMonthName(month)
                                     If Not webListInfo.Columns.Contains(monthName & year) Then
                                         webListInfo.Columns.Add(monthName & year, Type.GetType("System.Int32"))
                                         webListInfo.Columns(monthName & year).DefaultValue = 0
@@ -489,7 +489,7 @@ Public Class ListHitsMonthlyUsageDataCollector
                                     Dim hits As Integer = reader.GetInt32(3)
                                     month = reader.GetDateTime(2).ToString("MM")
                                     year = reader.GetDateTime(2).ToString("yyyy")
-                                    monthName = I2CDB.SelectMonthName(month)
+                                    monthName = objCommonFunctions.SelectMonthName(month)
                                     If webListInfo.Columns.Contains(monthName & year) Then
                                         row.BeginEdit()
                                         row("totalHits") = row("totalHits") + hits
@@ -533,7 +533,7 @@ Public Class ListHitsMonthlyUsageDataCollector
                 getListQry = getListQry.Remove(getListQry.LastIndexOf(","))
                 getListQry += ") "
                 ' The table is created only if it is missing.
-                If I2CDB.DoesTableExistsInDatabase(connection1, "ReportListHitsMonthlyUsage" & manager.JobID & "", "") = False Then
+                If objCommonFunctions.DoesTableExistsInDatabase(connection1, "ReportListHitsMonthlyUsage" & manager.JobID & "", "") = False Then
                     Using com As New SqlCommand("Create table ReportListHitsMonthlyUsage" & manager.JobID & "( " & getListQry & "", connection1)
                         com.ExecuteNonQuery()
                     End Using

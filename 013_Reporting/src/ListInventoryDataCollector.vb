@@ -16,7 +16,7 @@ Public Class ListInventoryDataCollector
     Private adapter As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter()
     'Connection for SqlConnection
     Private objConn As SqlClient.SqlConnection
-    Private I2CDB As New CommonFunctions
+    Private objCommonFunctions As New CommonFunctions
 
 #Region "Constructor"
     Public Sub New(ByVal manager As IReportManager)

@@ -14,7 +14,7 @@ Public Class ListItemInventoryDataCollector
 	Private _dtListItemInventory As New DataTable()
 	Private _daListItemInventory As New SqlDataAdapter()
 	Private _conn As SqlConnection
-	Private I2CDB As New CommonFunctions()
+	Private objCommonFunctions As New CommonFunctions()
 	Dim itemCount As Integer = 0
 	Dim rowCount As Integer = 0
        ''' <summary>
@@ -71,7 +71,7 @@ Public Class ListItemInventoryDataCollector
 						Dim listItemTitle As String = ""
 						Dim fileSize As String = ""
 						Dim fileType As String = ""
-						If I2CDB.IsLibrary(SPList) Then
+						If objCommonFunctions.IsLibrary(SPList) Then
 							DocURL = SPWeb.Url & "/" & SPListItem.File.Url
 							listItemTitle = SPListItem.Name
 							If SPListItem.File.Exists Then
@@ -141,7 +141,7 @@ Public Class ListItemInventoryDataCollector
 										dataRow("FileDirectory") = SPListItem("FileDirRef").ToString()
 										dataRow("FileType") = fileType
 										dataRow("Version") = SPListItem("_UIVersionString").ToString()
-										If I2CDB.IsLibrary(SPList) Then
+										If objCommonFunctions.IsLibrary(SPList) Then
 											dataRow("FileSizeinMB") = fileSize
 
 										End If

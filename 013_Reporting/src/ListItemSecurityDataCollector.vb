@@ -15,7 +15,7 @@ Public Class ListItemSecurityDataCollector
     Dim _dt As New DataTable
     Dim _sqlAdapter As New SqlDataAdapter
     Dim _sqlConnection As SqlConnection
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
     Public Sub New(manager As IReportManager)
         Me._manager = manager
         Me._manager.Category = "List"
@@ -73,7 +73,7 @@ Public Class ListItemSecurityDataCollector
                     row("JobID") = Me._manager.JobID
                     ' Library items take their URL from the file path. Other lists build it from
                     ' the root folder plus the item Title, so that URL depends on Title.
-                    If I2CDB.IsLibrary(list) Then
+                    If objCommonFunctions.IsLibrary(list) Then
                         listItemWebURL = New Uri(webURL).GetLeftPart(UriPartial.Authority) & listItem.File.ServerRelativeUrl
                         row("Item_URL") = listItemWebURL
                         row("Item_Name") = listItem.Name

@@ -17,7 +17,7 @@ Public Class ListItemsWithEmptyPermissionDataCollector
     Dim _sqlAdapter As New SqlDataAdapter
     Dim _sqlConnection As SqlConnection
     ' Common Objects
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
 
     Public Sub New(manager As IReportManager)
         Me._manager = manager
@@ -74,7 +74,7 @@ Public Class ListItemsWithEmptyPermissionDataCollector
                                 currentListItem = currentListItem + 1
                                 ' An item is reported when it has no assignments at all or when
                                 ' the shared helper finds limited-access roles in them.
-                                If listitem.RoleAssignments.Count = 0 OrElse I2CDB.DoesSPHasLimitedAccessRoles(listitem.RoleAssignments) Then
+                                If listitem.RoleAssignments.Count = 0 OrElse objCommonFunctions.DoesSPHasLimitedAccessRoles(listitem.RoleAssignments) Then
                                     Dim row As DataRow = Me._dt.NewRow
                                     ' Columns are addressed by position, so they follow the column
                                     ' order of ReportListItemsWithEmptyPermission. Reordering the

@@ -18,7 +18,7 @@ Public Class ListItemsWithUniquePermissionsDataCollector
     Dim _sqlAdapter As New SqlDataAdapter
     Dim _sqlConnection As SqlConnection
     ' Common Objects
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
     Public Sub New(manager As IReportManager)
         Me._manager = manager
         Me._manager.Category = "List"

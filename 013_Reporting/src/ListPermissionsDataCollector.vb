@@ -13,7 +13,7 @@ Public Class ListPermissionsDataCollector
     Private _dtListRoleAssignments As New DataTable
     Private _adapterListRoleAssignments As New SqlDataAdapter
     Private _sqlconnection As SqlConnection
-    Private I2CDB As New CommonFunctions
+    Private objCommonFunctions As New CommonFunctions
 #End Region
 #Region "Constructor"
     Public Sub New(ByVal manager As IReportManager)
@@ -147,7 +147,7 @@ Public Class ListPermissionsDataCollector
                                             ' System Account is never passed to the directory
                                             ' lookup, so its Display_Name is its SharePoint name.
                                             If RoleAssignments.Member.Name.ToString <> "System Account" Then
-                                                I2CDB.GetADUserDetails(spUser, _manager.ADServerName, username, fullName, designation, company, isADUser)
+                                                objCommonFunctions.GetADUserDetails(spUser, _manager.ADServerName, username, fullName, designation, company, isADUser)
 
                                             End If
                                             ' An empty username means the lookup gave no details,

@@ -13,7 +13,7 @@ Public Class ListTemplatesDataCollector
     Private dtSiteListTemplateReportInfo As New DataTable()
     Private dataAdapter As New SqlClient.SqlDataAdapter()
     Private _connection As SqlClient.SqlConnection
-    Private I2CDB As New CommonFunctions()
+    Private objCommonFunctions As New CommonFunctions()
 
     Public Sub New(ByVal manager As IReportManager)
         _reportManager = manager

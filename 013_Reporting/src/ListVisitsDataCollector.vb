@@ -14,7 +14,7 @@ Public Class ListVisitsDataCollector
     Private listVisitsAdapter As SqlDataAdapter = New SqlDataAdapter
 
     Private _connection As SqlConnection
-    Dim I2CDB As CommonFunctions = New CommonFunctions
+    Dim objCommonFunctions As CommonFunctions = New CommonFunctions
     Private _web As SPWeb
     ''' <summary>
     ''' Cached item URLs, keyed by item ID or by decoded page path.
@@ -547,7 +547,7 @@ Public Class ListVisitsDataCollector
                         If siteWeb IsNot Nothing Then
                             listItem = siteWeb.GetListItem(iisLogURL)
                             If listItem IsNot Nothing Then
-                                If I2CDB.IsLibrary(listItem.ParentList) Then
+                                If objCommonFunctions.IsLibrary(listItem.ParentList) Then
                                     listItemTitle = SPEncode.HtmlEncode(listItem.Name)
                                 Else
                                     If listItem.FileSystemObjectType = SPFileSystemObjectType.File Then
@@ -616,7 +616,7 @@ Public Class ListVisitsDataCollector
                     End Try
 
                     If listItem IsNot Nothing AndAlso flag = False Then
-                        If I2CDB.IsLibrary(listItem.ParentList) Then
+                        If objCommonFunctions.IsLibrary(listItem.ParentList) Then
                             listItemTitle = SPEncode.HtmlEncode(listItem.Name)
                         Else
                             If listItem.FileSystemObjectType = SPFileSystemObjectType.File Then
@@ -696,10 +696,10 @@ Public Class ListVisitsDataCollector
             Err.Clear()
             SQL = "UPDATE ListVisits SET [VisitCount] = null"
             Err.Clear()
-            I2CDB.ExecuteQuery(SQL, cntn, "")
+            objCommonFunctions.ExecuteQuery(SQL, cntn, "")
             SQL = "UPDATE ListVisits SET [TotalVisitCount] = null"
             Err.Clear()
-            I2CDB.ExecuteQuery(SQL, cntn, "")
+            objCommonFunctions.ExecuteQuery(SQL, cntn, "")
 
             SQL = ""
             Dim SQLstring As String = "Select [Item_URL], count([Item_URL]) as Hits from ReportListVisits where jobID = " & _manager.JobID & " Group By [Item_URL]"

@@ -12,7 +12,7 @@ Public Class ListsWithEmptyPermissionDataCollector
     Private _dtEmptyPermisssionList As New DataTable
     Private _adapterEmptyPermissionList As New SqlDataAdapter
     Private _sqlconnection As SqlConnection
-    Private I2CDB As New CommonFunctions
+    Private objCommonFunctions As New CommonFunctions
 #End Region
 #Region "Constructor"
     Public Sub New(ByVal manager As IReportManager)
@@ -47,7 +47,7 @@ Public Class ListsWithEmptyPermissionDataCollector
         Try
             ' Hidden lists are never reported.
             If _list.Hidden = False Then
-                If _list.RoleAssignments.Count = 0 OrElse I2CDB.DoesSPHasLimitedAccessRoles(_list.RoleAssignments) = True Then
+                If _list.RoleAssignments.Count = 0 OrElse objCommonFunctions.DoesSPHasLimitedAccessRoles(_list.RoleAssignments) = True Then
                     Dim dataRowEmptyPermissionList As DataRow = _dtEmptyPermisssionList.NewRow
                     ' Columns 1 to 5 are set by position, so this depends on the column order of
                     ' ReportListsWithEmptyPermission. Column 0 is never set here.

@@ -12,7 +12,7 @@ Public Class ListsWithUniquePermissionsDataCollector
     Private _dtUniquePermission As New DataTable
     Private _adapterUniquePermission As New SqlDataAdapter
     Private _sqlconnection As SqlConnection
-    Private I2CDB As New CommonFunctions
+    Private objCommonFunctions As New CommonFunctions
 #End Region
 #Region "Constructor"
     Public Sub New(ByVal manager As IReportManager)

@@ -13,7 +13,7 @@ Public Class ManagedPathsDataCollector
     Dim _dtManagedPaths As DataTable = New DataTable
     Dim adpt As SqlDataAdapter = New SqlDataAdapter
     Dim con As SqlConnection
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
     Dim ManagedPathsTotalCount As Integer = 0
 
 
@@ -113,7 +113,7 @@ Public Class ManagedPathsDataCollector
                 ' Central Administration is named from its response URL in that zone, and other
                 ' applications by Name.
                 If spWebApp.IsAdministrationWebApplication Then
-                    wepApplication = I2CDB.GetCentralAdminName(spWebApp.GetResponseUri(zoneUrl).ToString)
+                    wepApplication = objCommonFunctions.GetCentralAdminName(spWebApp.GetResponseUri(zoneUrl).ToString)
                 Else
                     wepApplication = spWebApp.Name
                 End If

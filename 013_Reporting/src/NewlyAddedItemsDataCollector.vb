@@ -12,7 +12,7 @@ Public Class NewlyAddedItemsDataCollector
     Private _dataTable As New DataTable
     Private _dataAdapter As New SqlDataAdapter
     Private _sqlConnection As SqlConnection
-    Private I2CDB As New CommonFunctions
+    Private objCommonFunctions As New CommonFunctions
     Private _listFilText As String = "All"
 
     Public Sub New(ByVal manager As IReportManager)
@@ -89,7 +89,7 @@ Public Class NewlyAddedItemsDataCollector
                 ' after logging an exception raised before the query was built.
                 If spChangeQuery IsNot Nothing Then spChangeColl = splist.GetChanges(spChangeQuery)
                 If spChangeColl IsNot Nothing Then
-                    Dim minChangeDate As DateTime = I2CDB.GetFirstChangeTime(spChangeColl)
+                    Dim minChangeDate As DateTime = objCommonFunctions.GetFirstChangeTime(spChangeColl)
 
                     ' DataAvailableSince of MinValue means unset. Across calls it keeps the
                     ' earliest first-change time seen, and a MinValue change time never replaces
@@ -128,7 +128,7 @@ Public Class NewlyAddedItemsDataCollector
 
             'V2V-86 
             Dim FirstItemDate As DateTime
-            I2CDB.GetLastRunTimeOfChangeLogJob(spWeb.Url, LastGeneratedDate, isDateConfigured, True, FirstItemDate)
+            objCommonFunctions.GetLastRunTimeOfChangeLogJob(spWeb.Url, LastGeneratedDate, isDateConfigured, True, FirstItemDate)
             Dim nDays As Integer = 0
             Dim filterStartDateTime As DateTime
             Dim dateFilter As String = _reportManager.DateRange
@@ -143,7 +143,7 @@ Public Class NewlyAddedItemsDataCollector
             nDays = (Now.Subtract(FirstItemDate)).Days
             filterStartDateTime = Now.Date.AddDays(-nDays)
             filterStartDateTime = filterStartDateTime.Add(LastGeneratedDate.TimeOfDay)
-            fromStartDate = I2CDB.GetFirstDateOfChangeLog(spWeb)
+            fromStartDate = objCommonFunctions.GetFirstDateOfChangeLog(spWeb)
             ' Without a change-log start date no tokens are built, and GetSPChanges collects
             ' nothing for this list.
             If fromStartDate = DateTime.MinValue Then
@@ -362,7 +362,7 @@ ByRef startToken As SPChangeToken)
                             ' list.
                             If _reportManager.Scope <> Utilities.ScopeOptions.spScope_List Then
                                 If _listFilText <> "All" Then
-                                    includeList = I2CDB.CheckListTemplate(spWeb, aList, _listFilText)
+                                    includeList = objCommonFunctions.CheckListTemplate(spWeb, aList, _listFilText)
                                 End If
                             End If
                             If includeList Then
@@ -388,7 +388,7 @@ ByRef startToken As SPChangeToken)
 
                                     itemPath = listItemChanged.Url
 
-                                    If I2CDB.IsLibrary(aList) Then
+                                    If objCommonFunctions.IsLibrary(aList) Then
                                         sourceItemName = listItemChanged.Name
 
                                     Else

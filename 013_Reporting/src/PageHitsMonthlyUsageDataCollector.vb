@@ -26,7 +26,7 @@ Public Class PageHitsMonthlyUsageDataCollector
     Dim Da As New SqlDataAdapter
     Dim sqlConnection1 As SqlConnection
     Public ListOfUrlToCalculateData As New List(Of String)
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
     ''' <summary>
     ''' Collects every column produced by any web in this instance. It is used to decide which table
     ''' columns survive.
@@ -210,7 +210,7 @@ Public Class PageHitsMonthlyUsageDataCollector
                 columnNames.Remove("PageURL")
                 columnNames.Remove("lastAccessedDate")
                 columnNames.Remove("jobId")
-                I2CDB.UpdateTableNullValuesToZero(connectionColumsAndDefaultValue, columnNames, "ReportPageHitsMonthlyUsage" & reportManager.JobID & "")
+                objCommonFunctions.UpdateTableNullValuesToZero(connectionColumsAndDefaultValue, columnNames, "ReportPageHitsMonthlyUsage" & reportManager.JobID & "")
                 connectionColumsAndDefaultValue.Close()
             End Using
         Catch ex As Exception
@@ -284,7 +284,7 @@ Public Class PageHitsMonthlyUsageDataCollector
                                 Dim visitedDate As Date = pageVisitedDate.ToShortDateString
                                 Dim visitedMonthNo As String = Rd.GetDateTime(2).ToString("MM")
                                 Dim visitedYear As String = Rd.GetDateTime(2).ToString("yyyy")
-                                Dim visitedMonthName As String = I2CDB.SelectMonthName(visitedMonthNo)
+                                Dim visitedMonthName As String = objCommonFunctions.SelectMonthName(visitedMonthNo)
                                 If Not (worktable.Columns.Contains(visitedMonthName + visitedYear)) Then
                                     worktable.Columns.Add(visitedMonthName + visitedYear, Type.GetType("System.Int32"))
                                     worktable.Columns(visitedMonthName + visitedYear).DefaultValue = 0
@@ -310,7 +310,7 @@ Public Class PageHitsMonthlyUsageDataCollector
                                 End If
                                 Dim visitedMonthNo As String = Rd.GetDateTime(2).ToString("MM")
                                 Dim visitedYear As String = Rd.GetDateTime(2).ToString("yyyy")
-                                Dim visitedMonthName As String = I2CDB.SelectMonthName(visitedMonthNo)
+                                Dim visitedMonthName As String = objCommonFunctions.SelectMonthName(visitedMonthNo)
                                 If worktable.Columns.Contains(visitedMonthName + visitedYear) Then
 
                                     FoundRows.BeginEdit()
@@ -358,7 +358,7 @@ Public Class PageHitsMonthlyUsageDataCollector
                 ColumnList.Add("Id")
                 ' The table is created once per job. Month columns that appear for later webs are
                 ' added by the ALTER loop below.
-                If Not I2CDB.DoesTableExistsInDatabase(connectionCoreData, "ReportPageHitsMonthlyUsage" & reportManager.JobID & "", "") Then
+                If Not objCommonFunctions.DoesTableExistsInDatabase(connectionCoreData, "ReportPageHitsMonthlyUsage" & reportManager.JobID & "", "") Then
                     Using sqlcmd As New SqlCommand("Create table ReportPageHitsMonthlyUsage" & reportManager.JobID & "( " & strcmd1 & "", connectionCoreData)
                         sqlcmd.ExecuteNonQuery()
                     End Using

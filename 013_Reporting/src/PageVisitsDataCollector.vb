@@ -22,7 +22,7 @@ Public Class PageVisitsDataCollector
     Dim dtablePageVisits As New DataTable
     Dim daPageVisits As New SqlDataAdapter
     Dim sqlConnection1 As SqlConnection
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
 
     Public Sub New(ByVal manager As IReportManager)
         Me.reportManager = manager
@@ -86,7 +86,7 @@ Public Class PageVisitsDataCollector
                 End If
                 dToaddtoTable = dtablePageVisits.NewRow
                 If webApplication.IsAdministrationWebApplication Then
-                    dToaddtoTable("Web_Application") = I2CDB.GetCentralAdminName(webApplication.GetResponseUri(zone).ToString())
+                    dToaddtoTable("Web_Application") = objCommonFunctions.GetCentralAdminName(webApplication.GetResponseUri(zone).ToString())
                 Else
                     dToaddtoTable("Web_Application") = webApplication.Name
                 End If

@@ -18,7 +18,7 @@ Implements ICollectReport
     Dim daRegionalSettings As New SqlClient.SqlDataAdapter
     Dim sqlConnection As SqlClient.SqlConnection
     Public ListOfUrlToCalculateData As New List(Of String)
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
 
     Sub New(ByVal manager As IReportManager)
         _reportManager = manager

@@ -251,7 +251,7 @@ Public Class SiteActivityDataCollector
     Private _reportManager As IReportManager
     Private mDataTable As New DataTable
     Private mdataAdapter As New SqlClient.SqlDataAdapter
-    Private I2CDB As New CommonFunctions
+    Private objCommonFunctions As New CommonFunctions
 
     Public Sub New(ByVal manager As IReportManager)
         _reportManager = manager
@@ -383,7 +383,7 @@ Public Class SiteActivityDataCollector
                     ' first change over all webs this collector handles. If one web's first
                     ' change is two days earlier than another's, the earlier time is kept. A
                     ' MinValue FirstDateAvailable leaves it untouched.
-                    FirstDateAvailable = I2CDB.GetFirstChangeTime(spChangeCollection)
+                    FirstDateAvailable = objCommonFunctions.GetFirstChangeTime(spChangeCollection)
                     'Note that FirstDateAvailable will be Nothing when the action is being collected for the first time, for second instance and onwards, FirstdateAvailable will be populated
                     If _reportManager.DataAvailableSince = Nothing And FirstDateAvailable <> Nothing Then
                         'populate continuous DataAvailableSince value -- FirstchangeTime
@@ -441,7 +441,7 @@ Public Class SiteActivityDataCollector
                             ' For a Delete change only the date is recorded; the transaction
                             ' and user columns stay empty.
                             If Not spChange.ChangeType = SPChangeType.Delete Then
-                                I2CDB.GetSPChangesDescription(web, spChange, Nothing, resourceName, changeType, userLoginName, activity)
+                                objCommonFunctions.GetSPChangesDescription(web, spChange, Nothing, resourceName, changeType, userLoginName, activity)
 
                                 If Not String.IsNullOrEmpty(activity) Then
                                     drRow.Item("first_Activity_Transaction") = activity
@@ -468,7 +468,7 @@ Public Class SiteActivityDataCollector
                             activity = ""
 
                             If Not latestSPChange Is Nothing Then
-                                I2CDB.GetSPChangesDescription(web, latestSPChange, Nothing, resourceName, changeType, userLoginName, activity)
+                                objCommonFunctions.GetSPChangesDescription(web, latestSPChange, Nothing, resourceName, changeType, userLoginName, activity)
                             End If
                         End If
                         drRow.Item("last_Activity_Date") = latestSPChange.Time.ToLocalTime
@@ -528,7 +528,7 @@ Public Class SiteActivityDataCollector
             Dim LastExecutionStartDateTime As DateTime = Nothing
             If (_reportManager.IsCancelRequested(_reportManager.JobID) = True) Then Exit Function
             Dim dateReportStartTimeInLocalTime As DateTime
-            I2CDB.GetLastRunTimeOfChangeLogJob(web.Url, LastExecutionStartDateTime, ModuleLogFirstRunState, True, dateReportStartTimeInLocalTime)
+            objCommonFunctions.GetLastRunTimeOfChangeLogJob(web.Url, LastExecutionStartDateTime, ModuleLogFirstRunState, True, dateReportStartTimeInLocalTime)
 
             Dim preventTimerJobInterval As Integer = 0
             ' Counts whole days since the report start, e.g. 3 days and 5 hours ago gives 3.
@@ -537,7 +537,7 @@ Public Class SiteActivityDataCollector
             ' LastExecutionStartDateTime. With 3 and 14:30 this is three days ago at 14:30.
             Dim StartTimeLastExecutionStartTimeOfModule_New As DateTime = Now.Date.AddDays(-preventTimerJobInterval).Add(LastExecutionStartDateTime.TimeOfDay)
             Dim weblogfirstDate As New DateTime
-            weblogfirstDate = Me.I2CDB.GetFirstDateOfChangeLog(web)
+            weblogfirstDate = Me.objCommonFunctions.GetFirstDateOfChangeLog(web)
             ' A DateTime equal to Nothing is DateTime.MinValue, which is taken as no change
             ' log.
             If weblogfirstDate = Nothing Then

@@ -17,7 +17,7 @@ Implements ICollectReport
     Dim daResourceThrottlingSettings As New SqlClient.SqlDataAdapter
     Dim sqlConnection As SqlClient.SqlConnection
     Public ListOfUrlToCalculateData As New List(Of String)
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
     Private _numOfItemsProcessed As Integer = 0
 
 
@@ -88,7 +88,7 @@ Implements ICollectReport
                 If (webApplication.IsAdministrationWebApplication) Then
                     Dim z As SPUrlZone = CommonFunctions.FindUrlZone(_reportManager.Url)
 
-                    drResourceThrottlingSettings("WebApplication") = I2CDB.GetCentralAdminName(webApplication.GetResponseUri(z).ToString())
+                    drResourceThrottlingSettings("WebApplication") = objCommonFunctions.GetCentralAdminName(webApplication.GetResponseUri(z).ToString())
                 Else
                     drResourceThrottlingSettings("WebApplication") = webApplication.Name
                 End If

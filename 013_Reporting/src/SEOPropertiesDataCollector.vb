@@ -14,7 +14,7 @@ Public Class SEOPropertiesDataCollector
     Private _dtSeoProperties As DataTable = New DataTable
     Private adpt As SqlDataAdapter = New SqlDataAdapter
     Private con As SqlConnection
-    Private I2CDB As New CommonFunctions
+    Private objCommonFunctions As New CommonFunctions
 
 
     Public Sub New(ByVal manager As IReportManager)

@@ -15,7 +15,7 @@ Public Class SandboxedSolutionsDataCollector
     Private _dataTable As New DataTable
     Private _dataAdapter As New SqlDataAdapter
     Private _sqlConnection As SqlConnection
-    Private I2CDB As New CommonFunctions
+    Private objCommonFunctions As New CommonFunctions
 
     Public Sub New(ByVal manager As IReportManager)
         _reportManager = manager
@@ -89,7 +89,7 @@ Public Class SandboxedSolutionsDataCollector
                                     If spWebApp.IsAdministrationWebApplication Then
                                         Dim zone As SPUrlZone
                                         zone = CommonFunctions.FindUrlZone(_reportManager.Url)
-                                        dataRow.Item("Web_Application") = I2CDB.GetCentralAdminName(spWebApp.GetResponseUri(zone).ToString)
+                                        dataRow.Item("Web_Application") = objCommonFunctions.GetCentralAdminName(spWebApp.GetResponseUri(zone).ToString)
                                     Else
                                         dataRow.Item("Web_Application") = spWebApp.Name
                                     End If

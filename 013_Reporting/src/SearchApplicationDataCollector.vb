@@ -14,7 +14,7 @@ Public Class SearchApplicationCrawledPropertiesDataCollector
     Dim _dtSearchApplicationCrawledProperties As DataTable = New DataTable
     Dim adpt As SqlDataAdapter = New SqlDataAdapter
     Dim con As SqlConnection
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
     Public Sub New(ByVal manager As IReportManager)
         _rptMgr = manager
         _rptMgr.Category = "No Scope"
@@ -160,7 +160,7 @@ Public Class SearchApplicationManagedPropertiesDataCollector
     Dim _dtSearchApplicationManagedProperties As DataTable = New DataTable
     Dim adpt As SqlDataAdapter = New SqlDataAdapter
     Dim con As SqlConnection
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
     Public Sub New(ByVal manager As IReportManager)
         _rptMgr = manager
         _rptMgr.Category = "No Scope"

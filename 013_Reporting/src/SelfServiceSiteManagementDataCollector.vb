@@ -17,7 +17,7 @@ Implements ICollectReport
     Dim daSelfServiceSiteManagement As New SqlClient.SqlDataAdapter
     Dim sqlConnection As SqlClient.SqlConnection
     Public ListOfUrlToCalculateData As New List(Of String)
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
     Private _numOfItemsProcessed As Integer = 0
     Sub New(ByVal manager As IReportManager)
         _reportManager = manager
@@ -87,7 +87,7 @@ Implements ICollectReport
                 If (webApplication.IsAdministrationWebApplication) Then
                     Dim z As SPUrlZone = CommonFunctions.FindUrlZone(_reportManager.Url)
 
-                    drSelfSiteManagement("WebApplication") = I2CDB.GetCentralAdminName(webApplication.GetResponseUri(z).ToString())
+                    drSelfSiteManagement("WebApplication") = objCommonFunctions.GetCentralAdminName(webApplication.GetResponseUri(z).ToString())
                 Else
                     drSelfSiteManagement("WebApplication") = webApplication.Name
                 End If

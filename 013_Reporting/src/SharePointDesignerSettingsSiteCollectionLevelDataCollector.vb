@@ -13,7 +13,7 @@ Public Class SharePointDesignerSettingsSiteCollectionLevelDataCollector
     Private _dtTable As DataTable = New DataTable
     Private _sqlDtAdapter As SqlDataAdapter = New SqlDataAdapter
     Private _sqlConnection As SqlConnection
-    Private I2CDB As CommonFunctions = New CommonFunctions()
+    Private objCommonFunctions As CommonFunctions = New CommonFunctions()
     Private boolProprietyChanged As Boolean
 
     Public Sub New(ByVal manager As IReportManager)
@@ -72,7 +72,7 @@ Public Class SharePointDesignerSettingsSiteCollectionLevelDataCollector
                         Dim zones As SPUrlZone = CommonFunctions.FindUrlZone(_reportManager.Url)
                         ' Central Administration is named from its response URI for the zone
                         ' matching the manager's Url.
-                        drow("WebApplication") = I2CDB.GetCentralAdminName(currentwebapp.GetResponseUri(zones).ToString())
+                        drow("WebApplication") = objCommonFunctions.GetCentralAdminName(currentwebapp.GetResponseUri(zones).ToString())
                     Else
                         drow("WebApplication") = currentwebapp.Name
                     End If

@@ -15,7 +15,7 @@ Public Class SharePointDesignerSettingsWebApplicationLevelDataCollector
     Private _dtTable As DataTable = New DataTable
     Private _sqlDtAdapter As SqlDataAdapter = New SqlDataAdapter
     Private _sqlConnection As SqlConnection
-    Private I2CDB As CommonFunctions = New CommonFunctions()
+    Private objCommonFunctions As CommonFunctions = New CommonFunctions()
     Private boolProprietyChanged As Boolean
     Private objectUiCount As Integer = 0
 
@@ -86,7 +86,7 @@ Public Class SharePointDesignerSettingsWebApplicationLevelDataCollector
                     Dim zones As SPUrlZone = CommonFunctions.FindUrlZone(_reportManager.Url)
                     ' Central Administration is named from its response URI for the zone that
                     ' matches the manager's Url, not from its Name.
-                    drow("WebApplication") = I2CDB.GetCentralAdminName(currentWebApp.GetResponseUri(zones).ToString())
+                    drow("WebApplication") = objCommonFunctions.GetCentralAdminName(currentWebApp.GetResponseUri(zones).ToString())
                 Else
                     drow("WebApplication") = currentWebApp.Name
                 End If

@@ -16,7 +16,7 @@ Public Class SharePointObjectsUserPermDataCollector
     Dim ds As DataTable = New DataTable
     Dim da As SqlDataAdapter = New SqlDataAdapter()
     Dim con As SqlConnection
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
     Dim sADUsers As String = ""
     Dim myIteminwhichCurrentUserissitting As SPList = Nothing
     Public Sub New(ByVal manager As IReportManager)

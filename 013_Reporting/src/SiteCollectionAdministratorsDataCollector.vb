@@ -14,7 +14,7 @@ Public Class SiteCollectionAdministratorsDataCollector
 
     Dim sqlconnection As SqlClient.SqlConnection
 
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
 
     Public Sub New(ByVal manager As IReportManager)
         rptManager = manager
@@ -83,7 +83,7 @@ Public Class SiteCollectionAdministratorsDataCollector
                         ' For Central Administration, the name is taken from the URL of the zone
                         ' that matches the report URL.
                         Dim urlZone As SPUrlZone = CommonFunctions.FindUrlZone(rptManager.Url)
-                        row("Web_Application") = I2CDB.GetCentralAdminName(webApplicationbj.GetResponseUri(urlZone).ToString())
+                        row("Web_Application") = objCommonFunctions.GetCentralAdminName(webApplicationbj.GetResponseUri(urlZone).ToString())
                     Else
                         row("Web_Application") = webApplicationbj.Name
                     End If

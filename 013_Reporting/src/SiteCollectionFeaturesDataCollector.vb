@@ -19,7 +19,7 @@ Public Class SiteCollectionFeaturesDataCollector
     Dim dtSiteFeaturesCollection As DataTable = New DataTable()
     Dim adapterSiteFeaturesCollection As SqlDataAdapter = New SqlDataAdapter
     Dim dbConnectionToSiteFeatures As SqlConnection
-    Dim I2CDB As CommonFunctions = New CommonFunctions()
+    Dim objCommonFunctions As CommonFunctions = New CommonFunctions()
 
     ''' <summary>
     ''' Sets the report category and prepares the adapter before any collection runs. The
@@ -91,7 +91,7 @@ Public Class SiteCollectionFeaturesDataCollector
             Dim serverUri As SPUrlZone = CommonFunctions.FindUrlZone(_reportManager.Url)
             Try
                 If webApp.IsAdministrationWebApplication Then
-                    webApplicationDisplayName = I2CDB.GetCentralAdminName(webApp.GetResponseUri(serverUri).ToString())
+                    webApplicationDisplayName = objCommonFunctions.GetCentralAdminName(webApp.GetResponseUri(serverUri).ToString())
                 Else
                     webApplicationDisplayName = webApp.Name
                 End If

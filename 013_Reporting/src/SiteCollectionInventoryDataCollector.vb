@@ -12,7 +12,7 @@ Public Class SiteCollectionInventoryDataCollector
 	Private _dtListItemInventory As New DataTable()
 	Private _daListItemInventory As New SqlDataAdapter()
 	Private _conn As SqlConnection
-	Private I2CDB As New CommonFunctions()
+	Private objCommonFunctions As New CommonFunctions()
        ''' <summary>
        ''' Constructor
        ''' </summary>
@@ -64,7 +64,7 @@ Public Class SiteCollectionInventoryDataCollector
 				Dim subWebsCount As Long = 0
 				' The count is filled by reference. One is subtracted whenever it is positive,
 				' so a result of 1 is stored as 0 and 0 stays 0.
-				I2CDB.GetSubWebsCount(SPWeb, subWebsCount)
+				objCommonFunctions.GetSubWebsCount(SPWeb, subWebsCount)
 				If subWebsCount > 0 Then
 					subWebsCount = subWebsCount - 1
 				End If
@@ -74,7 +74,7 @@ Public Class SiteCollectionInventoryDataCollector
 				Dim usersAccessType As New Dictionary(Of String, List(Of String))()
 
 				Dim sizeInMB As New Decimal()
-				sizeInMB = I2CDB.GetWebSizeFromContentDatabase(SPWeb, False)
+				sizeInMB = objCommonFunctions.GetWebSizeFromContentDatabase(SPWeb, False)
 				Dim totalCumulativeSize As Double = 0
 				' Subweb sizes are added only when the root size is above zero, so a zero root
 				' size reports 0 in total.
@@ -84,7 +84,7 @@ Public Class SiteCollectionInventoryDataCollector
 					Dim subWebCol As SPWebCollection = SPWeb.GetSubwebsForCurrentUser()
 					For Each iSubWeb As SPWeb In subWebCol
 						sizeInMB = New Decimal()
-						sizeInMB = I2CDB.GetWebSizeFromContentDatabase(iSubWeb, False)
+						sizeInMB = objCommonFunctions.GetWebSizeFromContentDatabase(iSubWeb, False)
 						financeWebSizeUsingSPSiteObject = financeWebSizeUsingSPSiteObject + sizeInMB
 					Next
 					If financeWebSizeUsingSPSiteObject > 0 Then

@@ -15,7 +15,7 @@ Public Class SiteCollectionQuotasAndLocksDataCollector
     Private _sqlDtAdapter As SqlDataAdapter = New SqlDataAdapter
     Private _sqlConnection As SqlConnection
     Public ListOfUrlToCalculateData As System.Collections.Generic.List(Of String) = New System.Collections.Generic.List(Of String)()
-    Private I2CDB As CommonFunctions = New CommonFunctions()
+    Private objCommonFunctions As CommonFunctions = New CommonFunctions()
 
     Public Sub New(ByVal manager As IReportManager)
 
@@ -65,7 +65,7 @@ Public Class SiteCollectionQuotasAndLocksDataCollector
                 Dim drow As DataRow = _dtTable.NewRow()
                 If currentwebapp.IsAdministrationWebApplication Then
                     Dim zones As SPUrlZone = CommonFunctions.FindUrlZone(_reportManager.Url)
-                    drow("WebApplication") = I2CDB.GetCentralAdminName(currentwebapp.GetResponseUri(zones).ToString())
+                    drow("WebApplication") = objCommonFunctions.GetCentralAdminName(currentwebapp.GetResponseUri(zones).ToString())
                 Else
                     drow("WebApplication") = currentwebapp.Name
                 End If

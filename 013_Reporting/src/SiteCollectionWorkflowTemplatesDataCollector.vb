@@ -12,7 +12,7 @@ Public Class SiteCollectionWorkflowTemplatesDataCollector
 	Dim dtWorkflowTemplatesInfo As DataTable = New DataTable()
 	Dim sdaWorkflowTemplatesInfo As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter()
 	Dim sqlConnec As SqlClient.SqlConnection
-	Dim I2CDB As New CommonFunctions
+	Dim objCommonFunctions As New CommonFunctions
 
 	''' <summary>
 	''' Initialization of SiteCollectionWorkflowTemplatesDataCollector class.
@@ -118,7 +118,7 @@ Public Class SiteCollectionWorkflowTemplatesDataCollector
 					' use their Name.
 					If objWebApplication.IsAdministrationWebApplication Then
 						Dim z As SPUrlZone = CommonFunctions.FindUrlZone(objReportManager.Url)
-						drSiteCollectionWorkflowTemplatesRow("Web_Application") = Me.I2CDB.GetCentralAdminName(objWebApplication.GetResponseUri(z).ToString())
+						drSiteCollectionWorkflowTemplatesRow("Web_Application") = Me.objCommonFunctions.GetCentralAdminName(objWebApplication.GetResponseUri(z).ToString())
 					Else
 						drSiteCollectionWorkflowTemplatesRow("Web_Application") = objWebApplication.Name
 					End If

@@ -9,7 +9,7 @@ Public Class SiteColumnsDataCollector
 	Dim objReportManager As IReportManager
 	Dim dtSiteColumnsInfo As DataTable = New DataTable()
 	Dim sdaSiteColumnsInfo As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter()
-	Dim I2CDB As New CommonFunctions
+	Dim objCommonFunctions As New CommonFunctions
 
 	''' <summary>
 	''' Initialization of SiteColumnsDataCollector class.
@@ -47,7 +47,7 @@ Public Class SiteColumnsDataCollector
 					If objReportManager.IsCancelRequested(objReportManager.JobID) Then
 						Exit Sub
 					End If
-					If field.Group.ToLower() <> "_hidden" AndAlso I2CDB.IsProperField(field) Then
+					If field.Group.ToLower() <> "_hidden" AndAlso objCommonFunctions.IsProperField(field) Then
 						WriteSiteColumnInfoIntoDB(web, field)
 					End If
 				Next

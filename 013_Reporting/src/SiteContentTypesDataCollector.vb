@@ -11,7 +11,7 @@ Public Class SiteContentTypesDataCollector
 	Dim dtContentTypesInfo As DataTable = New DataTable()
 	Dim sdaContentTypesInfo As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter()
 	Dim sqlConnec As SqlClient.SqlConnection
-	Dim I2CDB As New CommonFunctions
+	Dim objCommonFunctions As New CommonFunctions
 
 	''' <summary>
 	''' Initialization of SiteContentTypesDataCollector class.

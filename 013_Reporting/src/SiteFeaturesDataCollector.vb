@@ -19,7 +19,7 @@ Public Class SiteFeaturesDataCollector
     Dim dtSiteFeaturesCollection As DataTable = New DataTable()
     Dim adapterSiteFeaturesCollection As SqlDataAdapter = New SqlDataAdapter
     Dim dbConnectionToSiteFeatures As SqlConnection
-    Dim I2CDB As CommonFunctions = New CommonFunctions()
+    Dim objCommonFunctions As CommonFunctions = New CommonFunctions()
 
     ''' <summary>
     ''' Same setup as the site collection collector, against ReportSiteFeatures. Fill supplies

@@ -14,7 +14,7 @@ Public Class SiteGroupSettingsDataCollector
     Dim rptDataAdapter As New SqlClient.SqlDataAdapter
 
     Dim sqlconnection As SqlClient.SqlConnection
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
 #Region "Constructor"
 
     Public Sub New(ByVal manager As IReportManager)

@@ -14,7 +14,7 @@ Public Class SiteInventoryDataCollector
 	Private _dtListItemInventory As New DataTable()
 	Private _daListItemInventory As New SqlDataAdapter()
 	Private _conn As SqlConnection
-	Private I2CDB As New CommonFunctions()
+	Private objCommonFunctions As New CommonFunctions()
        ''' <summary>
        ''' Constructor
        ''' </summary>

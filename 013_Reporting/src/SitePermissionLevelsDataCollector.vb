@@ -15,7 +15,7 @@ Public Class SitePermissionLevelsDataCollector
 
     Dim sqlconnection As SqlClient.SqlConnection
 
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
 #Region "Constructor"
     Public Sub New(ByVal manager As IReportManager)
         rptManager = manager

@@ -16,7 +16,7 @@ Public Class SitePermissionsDataCollector
     Dim dt As DataTable = New DataTable
     Dim sqlDa As SqlDataAdapter = New SqlDataAdapter
     Dim sqlConn As SqlConnection
-    Private I2CDB As CommonFunctions = New CommonFunctions
+    Private objCommonFunctions As CommonFunctions = New CommonFunctions
     Sub New(ByVal manager As IReportManager)
         Me.manager = manager
         manager.Category = "Site"
@@ -118,7 +118,7 @@ Public Class SitePermissionsDataCollector
                         For Each upm_user In upm_users
                             If manager.IsCancelRequested(manager.JobID) Then Exit Sub
                             Dim members As New List(Of String)
-                            accountType = I2CDB.GetAccountType(upm_user, manager.ADServerName, members)
+                            accountType = objCommonFunctions.GetAccountType(upm_user, manager.ADServerName, members)
                             ' The branch depends on what members holds after GetAccountType. When
                             ' it is empty, the user gets one row per permission level. Otherwise
                             ' each member gets one row per level, with the member text in the

@@ -10,7 +10,7 @@ Public Class SiteSettingsDataCollector
 	Dim dtSiteSettingsInfo As DataTable = New DataTable()
 	Dim sdaSiteSettingsInfo As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter()
 	Dim sqlConnec As SqlClient.SqlConnection
-	Dim I2CDB As New CommonFunctions
+	Dim objCommonFunctions As New CommonFunctions
 
 	''' <summary>
 	''' Initialization of SiteSettingsDataCollector class.

@@ -15,7 +15,7 @@ Public Class SitesWithEmptyPermissionDataCollector
     Dim dt As DataTable = New DataTable
     Dim sqlDa As SqlDataAdapter = New SqlDataAdapter
     Dim sqlConn As SqlConnection
-    Private I2CDB As CommonFunctions = New CommonFunctions
+    Private objCommonFunctions As CommonFunctions = New CommonFunctions
     Sub New(ByVal manager As IReportManager)
         Me.manager = manager
         manager.Category = "Site"
@@ -43,8 +43,8 @@ Public Class SitesWithEmptyPermissionDataCollector
         Try
             If manager.IsCancelRequested(manager.JobID) Then Exit Sub
             ' OrElse skips the limited-access check when the count is already zero.
-            If web.RoleAssignments.Count = 0 OrElse I2CDB.DoesSPHasLimitedAccessRoles(web.RoleAssignments) Then
-                Dim webSize As Double = I2CDB.GetWebSiteSize(web)
+            If web.RoleAssignments.Count = 0 OrElse objCommonFunctions.DoesSPHasLimitedAccessRoles(web.RoleAssignments) Then
+                Dim webSize As Double = objCommonFunctions.GetWebSiteSize(web)
                 Dim webColl As SPWebCollection = web.Webs
                 Dim listColl As SPListCollection = web.Lists
                 Dim drow As DataRow

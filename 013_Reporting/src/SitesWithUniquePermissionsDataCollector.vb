@@ -16,7 +16,7 @@ Public Class SitesWithUniquePermissionsDataCollector
     Dim dt As DataTable = New DataTable
     Dim sqlDa As SqlDataAdapter = New SqlDataAdapter
     Dim sqlConn As SqlConnection
-    Private I2CDB As CommonFunctions = New CommonFunctions
+    Private objCommonFunctions As CommonFunctions = New CommonFunctions
     Sub New(ByVal manager As IReportManager)
         Me.manager = manager
         manager.Category = "Site"

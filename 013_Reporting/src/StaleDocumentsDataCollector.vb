@@ -16,7 +16,7 @@ Public Class StaleDocumentsDataCollector
     Dim myConnection As SqlConnection
 
     Public ListOfUrlToCalculateData As New List(Of String)
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
     Dim countWeb As Integer = 0
     Dim countList As Integer = 0
 
@@ -147,7 +147,7 @@ Public Class StaleDocumentsDataCollector
                                         Dim endDate As DateTime
 
                                         ' The date range is read again for every item.
-                                        I2CDB.FindStartAndEndDate(_Manager, startDate, endDate)
+                                        objCommonFunctions.FindStartAndEndDate(_Manager, startDate, endDate)
 
                                         Dim itemModifiedDate As Date = itm.Item("Modified")
 

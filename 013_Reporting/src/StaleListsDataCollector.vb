@@ -15,7 +15,7 @@ Public Class StaleListsDataCollector
     Dim myConnection As SqlConnection
 
     Public ListOfUrlToCalculateData As New List(Of String)
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
 
     Public Sub New(manager As IReportManager, list As List(Of String))
         _Manager = manager
@@ -79,7 +79,7 @@ Public Class StaleListsDataCollector
 
                     Dim startDate As DateTime
                     Dim endDate As DateTime
-                    I2CDB.FindStartAndEndDate(_Manager, startDate, endDate)
+                    objCommonFunctions.FindStartAndEndDate(_Manager, startDate, endDate)
 
                     ' A list is stale only when both its LastItemModifiedDate and the latest
                     ' web change for it lie outside the inclusive range.
@@ -124,13 +124,13 @@ Public Class StaleListsDataCollector
         Dim fol As SPFolder
         ' Libraries are resolved by internal name at the web root, while other lists are
         ' resolved under "lists/".
-        If I2CDB.IsLibrary(list) Then
-            fol = web.GetFolder(I2CDB.GetListInternalName(list))
+        If objCommonFunctions.IsLibrary(list) Then
+            fol = web.GetFolder(objCommonFunctions.GetListInternalName(list))
         Else
-            fol = web.GetFolder("lists/" & I2CDB.GetListInternalName(list))
+            fol = web.GetFolder("lists/" & objCommonFunctions.GetListInternalName(list))
         End If
-        I2CDB.GetFolderCount(fol, countFolder)
-        I2CDB.GetListSize(fol, itemCount, ItemSize)
+        objCommonFunctions.GetFolderCount(fol, countFolder)
+        objCommonFunctions.GetListSize(fol, itemCount, ItemSize)
 
         ' Math.Round(Double) rounds half to even, so 2.5 becomes 2 and 3.5 becomes 4.
         Return Math.Round(ItemSize)

@@ -17,7 +17,7 @@ Public Class StaleSitesDataCollector
     Dim _sda As New SqlClient.SqlDataAdapter
     Dim con As SqlClient.SqlConnection
     Public ListOfUrlToCalculateData As New System.Collections.Generic.List(Of String)
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
     Dim loopcnt As Integer = 0
 
     Public Sub New(ByVal manager As IReportManager,ByVal list As System.Collections.Generic.List(Of String))
@@ -211,7 +211,7 @@ Public Class StaleSitesDataCollector
         Dim fromDate As DateTime
         Dim toDate As DateTime
         Try
-            I2CDB.FindStartAndEndDate(manager, fromDate, toDate)
+            objCommonFunctions.FindStartAndEndDate(manager, fromDate, toDate)
             If manager.IsCancelRequested(manager.JobID) Then
                 Exit Sub
             End If
@@ -229,7 +229,7 @@ Public Class StaleSitesDataCollector
                 If Not (webLastChangeDate >= fromDate And webLastChangeDate <= toDate) Then
 
                     Dim size As Double = _
-                                            (I2CDB.GetWebSiteSize(web))
+                                            (objCommonFunctions.GetWebSiteSize(web))
 
                     Dim r As DataRow
                     r = _dt.NewRow
@@ -336,7 +336,7 @@ Public Class StaleSitesDataCollector
                         itemPropertDescription = ""
                         If Not previousState Is Nothing Then
 
-                            I2CDB.GetSPChangesDescription(web, previousState, childList, previousChangeDescription, itemModifiedByDescription, itemModifiedByLoginName, itemPropertDescription)
+                            objCommonFunctions.GetSPChangesDescription(web, previousState, childList, previousChangeDescription, itemModifiedByDescription, itemModifiedByLoginName, itemPropertDescription)
                         End If
                         ' SPChange.Time is in UTC. Converting it to local time lets it be compared
                         ' with the local fromDate and toDate.
@@ -377,7 +377,7 @@ Public Class StaleSitesDataCollector
                     Return False
                 End If
 
-                I2CDB.GetLastRunTimeOfChangeLogJob(web.Url, changeLogLastDate, selected, True, dStartTime)
+                objCommonFunctions.GetLastRunTimeOfChangeLogJob(web.Url, changeLogLastDate, selected, True, dStartTime)
                 ' Whole days since the last change-log job run. For example, a run 3 days 2 hours
                 ' ago gives 3.
                 daysDifference = (Now.Subtract(changeLogLastDate)).Days

@@ -11,7 +11,7 @@ Public Class UserActivitiesDataCollector
     Private dtUserActivities As New DataTable()
     Private adpUserActivities As New SqlClient.SqlDataAdapter()
     Private activityConnection As SqlConnection
-    Private I2CDB As New CommonFunctions
+    Private objCommonFunctions As New CommonFunctions
     Private lstSiteUrls As New List(Of String)
     Dim arrUsers() As String
     Dim totalsites As Integer = 0

@@ -12,7 +12,7 @@ Public Class WebApplicationEmailSettingsDataCollector
 	Dim dtWebApplicationEmailSettings As DataTable = New DataTable()
 	Dim sdaWebApplicationEmailSettings As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter()
 	Dim sqlConnec As SqlClient.SqlConnection
-	Dim I2CDB As New CommonFunctions
+	Dim objCommonFunctions As New CommonFunctions
 	Private iWebApplicationCount As Integer = 0
 
 	''' <summary>
@@ -143,7 +143,7 @@ Public Class WebApplicationEmailSettingsDataCollector
 				' Central Administration the same way.
 				If objWebApplication.IsAdministrationWebApplication Then
 					Dim z As SPUrlZone = CommonFunctions.FindUrlZone(objReportManager.Url)
-					drEmailContentDatabaseRow("Web_Application") = Me.I2CDB.GetCentralAdminName(objWebApplication.GetResponseUri(z).ToString())
+					drEmailContentDatabaseRow("Web_Application") = Me.objCommonFunctions.GetCentralAdminName(objWebApplication.GetResponseUri(z).ToString())
 				Else
 					drEmailContentDatabaseRow("Web_Application") = objWebApplication.Name
 				End If

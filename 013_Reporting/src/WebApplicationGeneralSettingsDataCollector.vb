@@ -21,7 +21,7 @@ Public Class WebApplicationGeneralSettingsDataCollector
     Private dt As New DataTable
     Private da As New SqlClient.SqlDataAdapter
     Private con As SqlClient.SqlConnection
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
     Dim applicationsCounter As Integer = 0
 
     Public Sub New(ByVal manager As IReportManager)
@@ -157,7 +157,7 @@ Public Class WebApplicationGeneralSettingsDataCollector
                     Dim urlZone As SPUrlZone = CommonFunctions.FindUrlZone(_reportManager.Url)
                     ' Central administration is named from its response URI in the zone matched to
                     ' the report URL, not from its Name.
-                    dr.Item("Web_Application") = I2CDB.GetCentralAdminName(webApplication.GetResponseUri(urlZone).ToString())
+                    dr.Item("Web_Application") = objCommonFunctions.GetCentralAdminName(webApplication.GetResponseUri(urlZone).ToString())
                 Else
                     dr.Item("Web_Application") = webApplication.Name
                 End If

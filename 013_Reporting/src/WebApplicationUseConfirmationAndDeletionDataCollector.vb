@@ -14,7 +14,7 @@ Public Class WebApplicationUseConfirmationAndDeletionDataCollector
     Private _sqlDtAdapter As SqlDataAdapter = New SqlDataAdapter
     Private _sqlConnection As SqlConnection
     Public ListOfUrlToCalculateData As System.Collections.Generic.List(Of String) = New System.Collections.Generic.List(Of String)()
-    Private I2CDB As CommonFunctions = New CommonFunctions()
+    Private objCommonFunctions As CommonFunctions = New CommonFunctions()
     Private objectUiCount As Integer = 0
     Public Sub New(ByVal manager As IReportManager)
 
@@ -77,7 +77,7 @@ Public Class WebApplicationUseConfirmationAndDeletionDataCollector
                 Dim drow As DataRow = _dtTable.NewRow()
                 If currentWebApp.IsAdministrationWebApplication Then
                     Dim zones As SPUrlZone = CommonFunctions.FindUrlZone(_reportManager.Url)
-                    drow("WebApplication") = I2CDB.GetCentralAdminName(currentWebApp.GetResponseUri(zones).ToString())
+                    drow("WebApplication") = objCommonFunctions.GetCentralAdminName(currentWebApp.GetResponseUri(zones).ToString())
                 Else
                     drow("WebApplication") = currentWebApp.Name
                 End If

@@ -19,7 +19,7 @@ Public Class WebPartsDataCollector
     Private dt As New DataTable
     Private da As New SqlClient.SqlDataAdapter
     Private con As SqlClient.SqlConnection
-    Dim I2CDB As New CommonFunctions
+    Dim objCommonFunctions As New CommonFunctions
 
     Public Sub New(ByVal manager As IReportManager)
         _reportManager = manager
