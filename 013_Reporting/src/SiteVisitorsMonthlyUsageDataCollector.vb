@@ -272,14 +272,14 @@ Public Class SiteVisitorsMonthlyUsageDataCollector
 
                                                 Exit Sub
                                             End If
-                                            Dim zComeu As String = String.Empty
-                                            Dim zLibeu As String = String.Empty
+                                            Dim AbsoluteUrl As String = String.Empty
+                                            Dim WebRelativeUrl As String = String.Empty
                                             Try
-                                                zComeu = reader.GetString(0)
+                                                AbsoluteUrl = reader.GetString(0)
                                                 ' AbsolutePath turns the stored absolute URL into a
                                                 ' server-relative path, the same form as the PageURL
                                                 ' values.
-                                                zLibeu = New Uri(zComeu).AbsolutePath
+                                                WebRelativeUrl = New Uri(AbsoluteUrl).AbsolutePath
 
                                                 ' The insert has no column list, so values go in by
                                                 ' position: jobId, webURL, webTitle, UserName,
@@ -289,18 +289,18 @@ Public Class SiteVisitorsMonthlyUsageDataCollector
                                                 ' therefore sit in the same order as in the staging
                                                 ' table.
                                                 Using cmd1 As New SqlCommand((((("insert into ReportSiteVisitorsMonthlyUsage" + _manager.JobID & " select ") + _manager.JobID & ",[webURL],[webTitle],[UserName], MAX([lastAccessedDate]) as [lastAccessedDate],SUM([totalHits]) as [totalHits],") + strsuml & " FROM [SiteVisitorsMonthlyUsage]   where [PageURL] like @PageUrl group by [webURL],[webTitle],[userName]  ")), conn)
-                                                    cmd1.Parameters.AddWithValue("@PageUrl", zLibeu & "%")
+                                                    cmd1.Parameters.AddWithValue("@PageUrl", WebRelativeUrl & "%")
                                                     cmd1.ExecuteNonQuery()
                                                 End Using
                                                 ' Removes the staging rows just summarised, so a
                                                 ' later, shorter prefix cannot sum them a second
                                                 ' time.
                                                 Using cmd2 As New SqlCommand("Delete from SiteVisitorsMonthlyUsage where [PageURL] like @PageUrl ", conn)
-                                                    cmd2.Parameters.AddWithValue("@PageUrl", zLibeu & "%")
+                                                    cmd2.Parameters.AddWithValue("@PageUrl", WebRelativeUrl & "%")
                                                     cmd2.ExecuteNonQuery()
                                                 End Using
                                             Catch ex As Exception
-                                                ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteVisitorsMonthlyUsageDataCollector", "WriteMonthlySiteHitsSummaryInfoIntoDB", New String() {"Processing usage page hits for every web", zLibeu, ex.Message})
+                                                ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteVisitorsMonthlyUsageDataCollector", "WriteMonthlySiteHitsSummaryInfoIntoDB", New String() {"Processing usage page hits for every web", WebRelativeUrl, ex.Message})
                                                 _manager._reportLogWriter.WriteToLog((_manager.JobID.ToString()), _manager.Url, New String() {"", ex.Message})
                                             End Try
                                         End While
@@ -328,15 +328,15 @@ Public Class SiteVisitorsMonthlyUsageDataCollector
 
                                     Exit Sub
                                 End If
-                                Dim zLibeu As String = String.Empty
-                                zLibeu = New Uri(UrlToProcess).AbsolutePath
+                                Dim WebRelativeUrl As String = String.Empty
+                                WebRelativeUrl = New Uri(UrlToProcess).AbsolutePath
 
                                 Using cmd1 As New SqlCommand((((("insert into ReportSiteVisitorsMonthlyUsage" + _manager.JobID & " select ") + _manager.JobID & ",[webURL],[webTitle],[UserName], MAX([lastAccessedDate]) as [lastAccessedDate],SUM([totalHits]) as [totalHits],") + strsuml & " FROM [SiteVisitorsMonthlyUsage]   where [PageURL] like @PageUrl group by [webURL],[webTitle],[userName]  ")), conn)
-                                    cmd1.Parameters.AddWithValue("@PageUrl", zLibeu & "%")
+                                    cmd1.Parameters.AddWithValue("@PageUrl", WebRelativeUrl & "%")
                                     cmd1.ExecuteNonQuery()
                                 End Using
                                 Using cmd2 As New SqlCommand("Delete from SiteVisitorsMonthlyUsage where [PageURL] like @PageUrl ", conn)
-                                    cmd2.Parameters.AddWithValue("@PageUrl", zLibeu & "%")
+                                    cmd2.Parameters.AddWithValue("@PageUrl", WebRelativeUrl & "%")
                                     cmd2.ExecuteNonQuery()
                                 End Using
 
