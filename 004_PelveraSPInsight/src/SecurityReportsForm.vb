@@ -58,7 +58,7 @@ Public Class SecurityReportsForm
         ' Matches the collapsed size used by btExpander_Click.
         Me.Size = New System.Drawing.Size(560, 177)
         ' Collection is started from Load, despite the handler's name.
-        AddHandler Load, AddressOf Form1_Shown
+        AddHandler Load, AddressOf SecurityReportsForm_Load
     End Sub
     Dim m_taskRunner As ITaskRunner
     ''' <summary>
@@ -75,7 +75,7 @@ Public Class SecurityReportsForm
     Dim dataPopulated As Boolean = False
     ' Set the file system watcher to monitor this buffer table
     Dim dbWatcher As New FileSystemWatcher()
-    Private Async Sub Form1_Shown(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Async Sub SecurityReportsForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Await StartCollection()
     End Sub
     ''' <summary>
