@@ -121,7 +121,7 @@ Public Class ListActivityDataCollector
                 ' Only a non-empty change set fills the activity columns. An empty one still
                 ' leaves a row for the list, which the insert refuses.
                 If changes IsNot Nothing And changes.Count > 0 Then
-                    'VD-391 Change to token at overall job level, to report what activity is available.
+                    ' Change to token at overall job level, to report what activity is available.
                     Dim firstChangeDate As DateTime = ObjCommonFunctions.GetFirstChangeTime(changes)
                     ' DataAvailableSince keeps the earliest first-change time across all lists in
                     ' the job. A MinValue from GetFirstChangeTime means no time was found, and it

@@ -122,11 +122,9 @@ Public Class NewlyAddedItemsDataCollector
 
             Dim isDateConfigured As Boolean = False
 
-            ' Date filter is getting implemented based on issue reported. 
             Dim numberOfDays = _reportManager.Days
             Dim LastGeneratedDate As DateTime
 
-            'V2V-86 
             Dim FirstItemDate As DateTime
             objCommonFunctions.GetLastRunTimeOfChangeLogJob(spWeb.Url, LastGeneratedDate, isDateConfigured, True, FirstItemDate)
             Dim nDays As Integer = 0
@@ -223,7 +221,6 @@ Public Class NewlyAddedItemsDataCollector
                         ElseIf dateFilter = "Last N Days" Then
 
 
-                            ' Date filter is getting implemented based on issue reported. 
                             If numberOfDays > nDays Then
                                 startDate = filterStartDateTime
                             Else
@@ -440,7 +437,6 @@ ByRef startToken As SPChangeToken)
                                         datarow.Item("Size") = 0
                                     End If
 
-                                    ' V2V-86
                                     If Not String.IsNullOrEmpty(createdBy) Then
 
                                         userLogin = createdBy

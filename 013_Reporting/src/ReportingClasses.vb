@@ -265,9 +265,7 @@ Public Class SiteActivityDataCollector
         ' Fill supplies the columns, and afterwards DataAvailableSince is reset so the
         ' earliest change is gathered afresh for this collector's webs.
         mdataAdapter.Fill(mDataTable)
-        'Fix for 505 code added on 22 Dec 2016
         _reportManager.DataAvailableSince = Nothing
-        'End Fix for 505 code added on 22 Dec 2016
     End Sub
 
     ''' <summary>
@@ -299,11 +297,9 @@ Public Class SiteActivityDataCollector
 
         Try
             'Start - getting the login names for the users corresponding to their display names from the internal columns.
-            ' Bug fix added  - Changed the key value of the hashtable to Display name from Login name on 20 Oct 09
             Dim usersLoginNames As New Hashtable 'Hashtable to hold the users display name and login names mapping
             Dim arrUsersName As New Hashtable 'Hashtable to hold the users name and login name mapping
             For Each user As SPUser In web.SiteUsers
-                ' Bug fix added  - Changed the key value of the hashtable to Display name from Login name on 20 Oct 09
                 If (_reportManager.IsCancelRequested(_reportManager.JobID) = True) Then Exit Sub
                 ' When two users share a display name, only the first one seen is kept. A
                 ' change by the second user then maps to the first user's login name.
@@ -316,11 +312,9 @@ Public Class SiteActivityDataCollector
             Next
             If (_reportManager.IsCancelRequested(_reportManager.JobID) = True) Then Exit Sub
             GetFirstAndLastActivity_WAP(web, usersLoginNames, arrUsersName)
-            'Start Fix for bug 61
-            'Set Hash tables to Nothing on 19-Oct-09
+            'Set Hash tables to Nothing
             usersLoginNames = Nothing
             arrUsersName = Nothing
-            'End Fix for bug 61
         Catch ex As Exception
             Dim loggingService As IErrorLogWriter = ErrorLog.ActiveErrorLogWriter
             loggingService.WriteToLog("SiteActivityDataCollector", "GetSiteActivities()", web.Url, ex.Message)
@@ -376,7 +370,6 @@ Public Class SiteActivityDataCollector
 
                 spChangeCollection = web.GetChanges(spChangeQuery)
                 If Not spChangeCollection Is Nothing Then
-                    ' Fix for 505 code added on 22 Dec 2016
                     Dim FirstDateAvailable As DateTime
                     ' A DateTime compared with Nothing is compared with DateTime.MinValue, so
                     ' Nothing below means not yet set. DataAvailableSince keeps the earliest
@@ -392,7 +385,6 @@ Public Class SiteActivityDataCollector
                         'populate DataAvailableSince value when collection is not continuous
                         If FirstDateAvailable < _reportManager.DataAvailableSince Then _reportManager.DataAvailableSince = FirstDateAvailable
                     End If
-                    'Fix for 505 code ended on 22 Dec 2016
                     If spChangeCollection.Count > 0 Then
                         ' count holds the first batch's size, which is used below to pick the
                         ' last entry.
@@ -684,7 +676,6 @@ Public Class SiteActivityDataCollector
             spChangeQuery.ChangeTokenStart = StartToken
             spChangeQuery.ChangeTokenEnd = EndToken
 
-            'End Fix for Bug 510:Issue - Start and end time
         Catch ex As Exception
             Dim loggingService As IErrorLogWriter = ErrorLog.ActiveErrorLogWriter
             loggingService.WriteToLog("SiteActivityDataCollector", "GetStartAndEndTokens()", web.Url, ex.Message)
