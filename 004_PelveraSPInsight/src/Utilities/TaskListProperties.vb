@@ -183,7 +183,7 @@ Namespace  Utilities
           Dim sharePointObject As SharepointObject = CType(taskSettings.SourceSite.Scope, SharepointObject)
           ' CType of a Date uses Visual Basic string conversion, so LastRunTime follows the
           ' current culture's format.
-          taskListProperties = New TaskListProperties(taskSettings.TaskName, description, sharePointObject.ToString(), source, CType(taskSettings.CreatedOn, String), CType(taskSettings.LastModified, String), category, CType(lastRunTime, String), CType(remarks, String))
+          taskListProperties = New TaskListProperties(taskSettings.TaskName, description, sharePointObject.ToString(), source, taskSettings.CreatedOn, taskSettings.LastModified, category, CType(lastRunTime, String), remarks)
           Return taskListProperties
         End If
 
@@ -243,7 +243,7 @@ Namespace  Utilities
           ' Scope comes from the first SiteDetails entry only. An empty list makes First() throw,
           ' and the function then returns Nothing.
           Dim sharePointObject As SharepointObject = CType(taskLiveSettings.SiteDetails.First().SourceSite.Scope, SharepointObject)
-          taskListProperties = New TaskListProperties(taskLiveSettings.TaskName, description, sharePointObject.ToString(), source, CType(taskLiveSettings.CreatedOn, String), CType(taskLiveSettings.LastModified, String), category, CType(lastRunTime, String), CType(remarks, String))
+          taskListProperties = New TaskListProperties(taskLiveSettings.TaskName, description, sharePointObject.ToString(), source, taskLiveSettings.CreatedOn, taskLiveSettings.LastModified, category, CType(lastRunTime, String), remarks)
           Return taskListProperties
         End If
 
