@@ -244,12 +244,9 @@ Public Class ListInventoryDataCollector
 
         Try
 
-            'Cast the templateID to Int32
-
-            Dim Parm As Int32 = CInt(bt)
             'Use Basetemplate id to retrieve Listtemplate's Name
 
-            Select Case Parm
+            Select Case bt
                 ' Enum members and literal IDs are matched in one Select Case. A value must appear
                 ' only once, or the first matching case wins.
                 Case SPListTemplateType.InvalidType
