@@ -139,8 +139,8 @@ Namespace  Utilities
           Try
             ' Late-bound COM object created from its ProgID. Member calls on it are resolved at
             ' run time, which needs Option Strict Off.
-            scheduleMgr = CreateObject("DockitSPMgrScheduleMgr.JobScheduler")
-            scheduleMgr.ScheduleHandle = "DockitSPMgrScheduleMgrLIB_1286"
+            scheduleMgr = CreateObject(Core.TaskManagerBase.JobSchedulerProgID)
+            scheduleMgr.ScheduleHandle = Core.TaskManagerBase.JobSchedulerHandle
             ' The schedule lookup runs only for tasks known to the scheduler. Any failure here is
             ' swallowed, so the history-based properties below still load.
             If scheduleMgr IsNot Nothing And ScheduleTaskSettings.IsTaskExists(taskName, True) Then
@@ -206,8 +206,8 @@ Namespace  Utilities
           Dim objectValue As Object
           ' Schedule information retrieving is handling throughextended function 'GetLastRunStatusDescription', to avoid this error in 64 bit OS. To do this,user should execute SPInsight Mgr as administrator first time.Next time onwards user may run with same user. 
           Try
-            scheduleMgr = CreateObject("DockitSPMgrScheduleMgr.JobScheduler")
-            scheduleMgr.ScheduleHandle = "DockitSPMgrScheduleMgrLIB_1286"
+            scheduleMgr = CreateObject(Core.TaskManagerBase.JobSchedulerProgID)
+            scheduleMgr.ScheduleHandle = Core.TaskManagerBase.JobSchedulerHandle
             If scheduleMgr IsNot Nothing And ScheduleTaskSettings.IsTaskExists(taskName, True) Then
               objectValue = scheduleMgr.EditTask(taskName)
               If objectValue IsNot Nothing Then
