@@ -241,18 +241,18 @@ Public Class AuditSettingsChangesDataCollector
                 ' Takes the last key below the input, in map enumeration order, and hands any
                 ' remainder that is not a key to ValidateNumber. Example: 23 takes 16, and
                 ' ValidateNumber(7) then adds 4 and 3.
-                Dim _AuditMaskNumberList_1 As New List(Of Integer)
+                Dim keysBelow As New List(Of Integer)
                 For Each Key_Value_Pair As KeyValuePair(Of Integer, String) In _mapAuditMaskNumberAndEquivalentSettings
                     If inputNumber > Key_Value_Pair.Key Then
-                        _AuditMaskNumberList_1.Add(Key_Value_Pair.Key)
+                        keysBelow.Add(Key_Value_Pair.Key)
                     End If
                 Next
                 ' Inputs below every key, such as 1 or 2, return "".
-                If _AuditMaskNumberList_1.Count = 0 Then
+                If keysBelow.Count = 0 Then
                     Return result
                 End If
-                _AuditMaskNumberList.Add(_AuditMaskNumberList_1.ElementAt(_AuditMaskNumberList_1.Count - 1))
-                Dim res As Integer = inputNumber - _AuditMaskNumberList_1.ElementAt(_AuditMaskNumberList_1.Count - 1)
+                _AuditMaskNumberList.Add(keysBelow.ElementAt(keysBelow.Count - 1))
+                Dim res As Integer = inputNumber - keysBelow.ElementAt(keysBelow.Count - 1)
                 If IsValidNumberEntry(res) Then
                     _AuditMaskNumberList.Add(res)
                 Else
@@ -287,20 +287,20 @@ Public Class AuditSettingsChangesDataCollector
     Private Function ValidateNumber(ByVal resNumber As Integer, ByVal _mapAuditMaskNumberAndEquivalentSettings As Dictionary(Of Integer, String), ByRef _AuditMaskNumberList As List(Of Integer)) As List(Of Integer)
         Try
             If _manager.IsCancelRequested(_manager.JobID) Then Return _AuditMaskNumberList
-            Dim _AuditMaskNumberList_1 As New List(Of Integer)
+            Dim keysBelow As New List(Of Integer)
             For Each Key_Value_Pair As KeyValuePair(Of Integer, String) In _mapAuditMaskNumberAndEquivalentSettings
                 If resNumber > Key_Value_Pair.Key Then
-                    _AuditMaskNumberList_1.Add(Key_Value_Pair.Key)
+                    keysBelow.Add(Key_Value_Pair.Key)
                 End If
             Next
-            For __i As Integer = 1 To _AuditMaskNumberList_1.Count
-                If Not _AuditMaskNumberList.Contains(_AuditMaskNumberList_1.ElementAt(_AuditMaskNumberList_1.Count - __i)) Then
-                    _AuditMaskNumberList.Add(_AuditMaskNumberList_1.ElementAt(_AuditMaskNumberList_1.Count - __i))
+            For __i As Integer = 1 To keysBelow.Count
+                If Not _AuditMaskNumberList.Contains(keysBelow.ElementAt(keysBelow.Count - __i)) Then
+                    _AuditMaskNumberList.Add(keysBelow.ElementAt(keysBelow.Count - __i))
                     Exit For
                 End If
             Next
-            _AuditMaskNumberList_1.Sort()
-            Dim res As Integer = resNumber - _AuditMaskNumberList_1.ElementAt(_AuditMaskNumberList_1.Count - 1)
+            keysBelow.Sort()
+            Dim res As Integer = resNumber - keysBelow.ElementAt(keysBelow.Count - 1)
             If IsValidNumberEntry(res) Then
                 _AuditMaskNumberList.Add(res)
             Else
