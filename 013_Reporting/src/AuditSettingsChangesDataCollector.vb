@@ -258,11 +258,10 @@ Public Class AuditSettingsChangesDataCollector
                 Else
                     ValidateNumber(res, _mapAuditMaskNumberAndEquivalentSettings, _AuditMaskNumberList)
                 End If
-                Dim _AuditMaskNumberList_2 As List(Of Integer) = _AuditMaskNumberList
                 ' Labels come out in map enumeration order, not in the order the parts were found.
                 For Each Key_Value_Pair As KeyValuePair(Of Integer, String) In _mapAuditMaskNumberAndEquivalentSettings
                     If _manager.IsCancelRequested(_manager.JobID) Then Return result
-                    For Each i As Integer In _AuditMaskNumberList_2
+                    For Each i As Integer In _AuditMaskNumberList
                         If i = Key_Value_Pair.Key Then
                             result = String.Format("{0}""{1}"", ", result, Key_Value_Pair.Value)
                         End If
