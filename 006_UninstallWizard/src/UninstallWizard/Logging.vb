@@ -1,5 +1,5 @@
 ' Diagnostics2.LogProvider and LogManager: the wizard's error log (Pelvera.Office.Application.Logging.ErrorLog)
-' under the names the wizard and its views call it by; defined nowhere in the first commit.
+' under the names the wizard and its views call it by.
 Imports Pelvera.Office.Application.Logging
 
 Namespace Diagnostics2
