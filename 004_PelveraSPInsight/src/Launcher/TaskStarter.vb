@@ -113,7 +113,7 @@ Module TaskStarter
         LogWriter.LogHeaders = logHeaders
 
         Try
-            Dim failedTaskRunCheck As Boolean = False
+            Dim canRunTask As Boolean = False
 
             ' Setup the log file as per the session ID 
             If SetTaskHistoryLogPath(TaskHistoryPath & "\logs") Then
@@ -147,7 +147,7 @@ Module TaskStarter
 
                 ' If same task is already running then, set the Task Runner process credentials to the current user
                 If Pelvera.Windows.Application.Schedule.ScheduleTaskSettings.IsTaskExists(TaskName, True) AndAlso Pelvera.Windows.Application.Schedule.ScheduleTaskSettings.IsTaskRunning(TaskName) Then
-                    failedTaskRunCheck = True
+                    canRunTask = True
                     TaskAlreadyRunning = True
 
                     UserAccount = System.Environment.UserDomainName.ToString() & "\" & System.Environment.UserName.ToString()
@@ -161,7 +161,7 @@ Module TaskStarter
                     If Not PromptEnabled Then
 
                         ' No prompt: credentials come from the arguments or the profile
-                        failedTaskRunCheck = True
+                        canRunTask = True
 
                         Dim domainName As String
                         Dim username As String
@@ -175,7 +175,7 @@ Module TaskStarter
                                 ' Failure to log in 
                                 ' Log it and exit. 
                                 ErrorLog.ActiveErrorLogWriter.WriteToLog("StartUp", "Main", "Unable to proceed")
-                                failedTaskRunCheck = False
+                                canRunTask = False
                             End If
 
                         Else
@@ -190,7 +190,7 @@ Module TaskStarter
                                     ' Failure to log in 
                                     ' Log it and exit. 
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("StartUp", "Main", "Unable to proceed")
-                                    failedTaskRunCheck = False
+                                    canRunTask = False
                                 End If
                             ElseIf ProfileName <> String.Empty Then
                                 ' Get the collection profile from the profile manager
@@ -210,7 +210,7 @@ Module TaskStarter
                             LoginDialog = New Pelvera.SharePoint.Remoting.UI.Utilities.WebSsoLoginDialog(SiteUrl)
                             LoginDialog.RunOperationName = "&Export"
                             If LoginDialog.ShowDialog() = DialogResult.OK Then
-                                failedTaskRunCheck = True
+                                canRunTask = True
                                 UpdateTaskHistory("Terminated abnormally", False)
                             Else
                                 'rollback
@@ -221,7 +221,7 @@ Module TaskStarter
                     End If
 
                     ' Do the task 
-                    If failedTaskRunCheck Then
+                    If canRunTask Then
 
                         ' To insert one record per site
                         Try
