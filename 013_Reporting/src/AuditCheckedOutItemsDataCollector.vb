@@ -16,7 +16,7 @@ Public Class AuditCheckedOutItemsDataCollector
     Implements ICollectReport
 
 #Region "Members"
-    Private bl As IReportManager
+    Private _manager As IReportManager
     Private dtAuditCheckedOutItems As DataTable = New DataTable
     Private dataAdapter As SqlDataAdapter = New SqlDataAdapter
     Private sqlConnection As SqlConnection
@@ -26,15 +26,15 @@ Public Class AuditCheckedOutItemsDataCollector
 #Region "Constructors"
 
     Public Sub New(ByVal manager As IReportManager)
-        bl = manager
-        bl.Category = "List"
-        sqlConnection = New SqlConnection(bl.ConnectionString)
+        _manager = manager
+        _manager.Category = "List"
+        sqlConnection = New SqlConnection(_manager.ConnectionString)
         objCommonFunctions = New CommonFunctions(manager)
         dtAuditCheckedOutItems = New DataTable
         ' The adapter's SELECT gives the table's columns so SqlCommandBuilder can generate the
         ' INSERT. Every column name set on a row below must exist in
         ' ReportAuditCheckedOutItems.
-        dataAdapter = New SqlDataAdapter("Select * from ReportAuditCheckedOutItems", bl.ConnectionString)
+        dataAdapter = New SqlDataAdapter("Select * from ReportAuditCheckedOutItems", _manager.ConnectionString)
         Dim _sqlCommandBuilder As SqlCommandBuilder = New SqlCommandBuilder(dataAdapter)
         dataAdapter.InsertCommand = _sqlCommandBuilder.GetInsertCommand()
         ' Fill supplies the schema used by NewRow. Rows loaded here are Unchanged, so Update
@@ -51,13 +51,13 @@ Public Class AuditCheckedOutItemsDataCollector
     ''' </summary>
     Public Sub CollectReportData(ByVal web As Microsoft.SharePoint.SPWeb, Optional ByVal list As SPList = Nothing, Optional ByVal listItem As SPListItem = Nothing, Optional ByVal webApplication As Microsoft.SharePoint.Administration.SPWebApplication = Nothing) Implements ICollectReport.CollectReportData
         Try
-            If bl.IsCancelRequested(bl.JobID) Then
+            If _manager.IsCancelRequested(_manager.JobID) Then
                 Exit Sub
             End If
             Dim auditEvent As SPAuditEventType = SPAuditEventType.CheckOut
             EnumerateAuditData(web, list, auditEvent)
         Catch ex As Exception
-            bl._reportLogWriter.WriteToLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
             ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditCheckedOutItemsDataCollector", "CollectReportData()", web.Url, ex.Message)
         End Try
 
@@ -72,9 +72,9 @@ Public Class AuditCheckedOutItemsDataCollector
         Dim endDate As DateTime
         Dim query As SPAuditQuery = Nothing
         Try
-            If bl.IsCancelRequested(bl.JobID) Then Return query
+            If _manager.IsCancelRequested(_manager.JobID) Then Return query
             ' Step 1: Find the start and end dates
-            objCommonFunctions.FindStartAndEndDate(bl, startDate, endDate)
+            objCommonFunctions.FindStartAndEndDate(_manager, startDate, endDate)
 
             ' Step 2: Create an AuditQuery object
             query = New SPAuditQuery(web.Site)
@@ -87,7 +87,7 @@ Public Class AuditCheckedOutItemsDataCollector
                 query.SetRangeEnd(endDate)
             End If
         Catch ex As Exception
-            bl._reportLogWriter.WriteToLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
             ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditCheckedOutItemsDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
         End Try
         Return query
@@ -100,7 +100,7 @@ Public Class AuditCheckedOutItemsDataCollector
     Public Overrides Function ProcessAuditItem(ByVal web As SPWeb, ByVal list As SPList, ByVal auditEntry As SPAuditEntry) As Boolean
 
         Try
-            If bl.IsCancelRequested(bl.JobID) Then Return False
+            If _manager.IsCancelRequested(_manager.JobID) Then Return False
             ' Adds a leading "/" so the entry is in the same form as ServerRelativeUrl. For
             ' example, "Docs/a.docx" becomes "/Docs/a.docx", which matches the prefix
             ' "/Docs/".
@@ -122,7 +122,7 @@ Public Class AuditCheckedOutItemsDataCollector
                 rowCheckOutItems("Occurred") = web.RegionalSettings.TimeZone.UTCToLocalTime(auditEntry.Occurred)
                 rowCheckOutItems("Performed_By") = CommonFunctions.GetUserByID(users, auditEntry.UserId)
                 rowCheckOutItems("Item_URL") = String.Concat(web.Url, "/", auditEntry.DocLocation)
-                rowCheckOutItems("JobID") = bl.JobID
+                rowCheckOutItems("JobID") = _manager.JobID
                 Select Case auditEntry.ItemType
                     Case SPAuditItemType.Document
                         rowCheckOutItems("Item_Type") = "Document"
@@ -233,7 +233,7 @@ Public Class AuditCheckedOutItemsDataCollector
             End If
             Return True
         Catch ex As Exception
-            bl._reportLogWriter.WriteToLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
             ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditCheckedOutItemsDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
         End Try
         Return False

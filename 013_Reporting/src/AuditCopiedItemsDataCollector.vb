@@ -16,7 +16,7 @@ Public Class AuditCopiedItemsDataCollector
     Implements ICollectReport
 
 #Region "Members"
-    Private bl As IReportManager
+    Private _manager As IReportManager
     Private dtAuditCopiedItems As DataTable = New DataTable
     Private dataAdapter As SqlDataAdapter = New SqlDataAdapter
     Private sqlConnection As SqlConnection
@@ -26,14 +26,14 @@ Public Class AuditCopiedItemsDataCollector
 #Region "Constructors"
 
     Public Sub New(ByVal manager As IReportManager)
-        bl = manager
-        bl.Category = "List"
-        sqlConnection = New SqlConnection(bl.ConnectionString)
+        _manager = manager
+        _manager.Category = "List"
+        sqlConnection = New SqlConnection(_manager.ConnectionString)
         objCommonFunctions = New CommonFunctions(manager)
         dtAuditCopiedItems = New DataTable
         ' The SELECT supplies the column schema for the generated INSERT. Row column names
         ' below must match ReportAuditCopiedItems.
-        dataAdapter = New SqlDataAdapter("Select * from ReportAuditCopiedItems", bl.ConnectionString)
+        dataAdapter = New SqlDataAdapter("Select * from ReportAuditCopiedItems", _manager.ConnectionString)
         Dim _sqlCommandBuilder As SqlCommandBuilder = New SqlCommandBuilder(dataAdapter)
         dataAdapter.InsertCommand = _sqlCommandBuilder.GetInsertCommand()
         dataAdapter.Fill(dtAuditCopiedItems)
@@ -48,13 +48,13 @@ Public Class AuditCopiedItemsDataCollector
     ''' </summary>
     Public Sub CollectReportData(ByVal web As Microsoft.SharePoint.SPWeb, Optional ByVal list As SPList = Nothing, Optional ByVal listItem As SPListItem = Nothing, Optional ByVal webApplication As Microsoft.SharePoint.Administration.SPWebApplication = Nothing) Implements ICollectReport.CollectReportData
         Try
-            If bl.IsCancelRequested(bl.JobID) Then
+            If _manager.IsCancelRequested(_manager.JobID) Then
                 Exit Sub
             End If
             Dim auditEvent As SPAuditEventType = SPAuditEventType.Copy
             EnumerateAuditData(web, list, auditEvent)
         Catch ex As Exception
-            bl._reportLogWriter.WriteToLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
             ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditCopiedItemsDataCollector", "CollectReportData()", web.Url, ex.Message)
         End Try
 
@@ -65,9 +65,9 @@ Public Class AuditCopiedItemsDataCollector
         Dim endDate As DateTime
         Dim query As SPAuditQuery = Nothing
         Try
-            If bl.IsCancelRequested(bl.JobID) Then Return query
+            If _manager.IsCancelRequested(_manager.JobID) Then Return query
             ' Step 1: Find the start and end dates
-            objCommonFunctions.FindStartAndEndDate(bl, startDate, endDate)
+            objCommonFunctions.FindStartAndEndDate(_manager, startDate, endDate)
 
             ' Step 2: Create an AuditQuery object
             query = New SPAuditQuery(web.Site)
@@ -80,7 +80,7 @@ Public Class AuditCopiedItemsDataCollector
                 query.SetRangeEnd(endDate)
             End If
         Catch ex As Exception
-            bl._reportLogWriter.WriteToLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
             ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditCopiedItemsDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
         End Try
         Return query
@@ -93,7 +93,7 @@ Public Class AuditCopiedItemsDataCollector
     Public Overrides Function ProcessAuditItem(ByVal web As SPWeb, ByVal list As SPList, ByVal auditEntry As SPAuditEntry) As Boolean
 
         Try
-            If bl.IsCancelRequested(bl.JobID) Then Return False
+            If _manager.IsCancelRequested(_manager.JobID) Then Return False
             Dim docLocation As String = String.Concat("/", auditEntry.DocLocation)
             Dim CopyDate As DateTime = web.RegionalSettings.TimeZone.UTCToLocalTime(auditEntry.Occurred)
             Dim users As Microsoft.SharePoint.SPUserCollection = web.SiteUsers
@@ -112,7 +112,7 @@ Public Class AuditCopiedItemsDataCollector
                 xml.LoadXml(String.Concat("<xml>", auditEntry.EventData, "</xml>"))
                 rowCopyItems("Occurred") = web.RegionalSettings.TimeZone.UTCToLocalTime(auditEntry.Occurred)
                 rowCopyItems("Performed_By") = CommonFunctions.GetUserByID(users, auditEntry.UserId)
-                rowCopyItems("JobID") = bl.JobID
+                rowCopyItems("JobID") = _manager.JobID
                 rowCopyItems("Source_URL") = String.Concat(web.Url, "/", auditEntry.DocLocation)
                 ' If the source item cannot be found, Source_Item_Name stays unset.
                 Dim item As SPListItem = web.GetListItem(auditEntry.DocLocation)
@@ -153,7 +153,7 @@ Public Class AuditCopiedItemsDataCollector
             End If
             Return True
         Catch ex As Exception
-            bl._reportLogWriter.WriteToLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
             ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditCopiedItemsDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
         End Try
         Return False

@@ -17,7 +17,7 @@ Public Class AuditCustomEventsDataCollector
     Implements ICollectReport
 
 #Region "Members"
-    Private bl As IReportManager
+    Private _manager As IReportManager
     Private dtAuditCustomEvents As DataTable = New DataTable
     Private dataAdapter As SqlDataAdapter = New SqlDataAdapter
     Private sqlConnection As SqlConnection
@@ -27,13 +27,13 @@ Public Class AuditCustomEventsDataCollector
 #Region "Constructors"
 
     Public Sub New(ByVal manager As IReportManager)
-        bl = manager
-        bl.Category = "List"
-        sqlConnection = New SqlConnection(bl.ConnectionString)
+        _manager = manager
+        _manager.Category = "List"
+        sqlConnection = New SqlConnection(_manager.ConnectionString)
         dtAuditCustomEvents = New DataTable
         ' The SELECT supplies the column schema for the generated INSERT. Column names set
         ' below must exist in ReportAuditCustomEvents.
-        dataAdapter = New SqlDataAdapter("Select * from ReportAuditCustomEvents", bl.ConnectionString)
+        dataAdapter = New SqlDataAdapter("Select * from ReportAuditCustomEvents", _manager.ConnectionString)
         Dim _sqlCommandBuilder As SqlCommandBuilder = New SqlCommandBuilder(dataAdapter)
         dataAdapter.InsertCommand = _sqlCommandBuilder.GetInsertCommand()
         dataAdapter.Fill(dtAuditCustomEvents)
@@ -48,13 +48,13 @@ Public Class AuditCustomEventsDataCollector
     ''' </summary>
     Public Sub CollectReportData(ByVal web As Microsoft.SharePoint.SPWeb, Optional ByVal list As SPList = Nothing, Optional ByVal listItem As SPListItem = Nothing, Optional ByVal webApplication As Microsoft.SharePoint.Administration.SPWebApplication = Nothing) Implements ICollectReport.CollectReportData
         Try
-            If bl.IsCancelRequested(bl.JobID) Then
+            If _manager.IsCancelRequested(_manager.JobID) Then
                 Exit Sub
             End If
             Dim auditEvent As SPAuditEventType = SPAuditEventType.Custom
             EnumerateAuditData(web, list, auditEvent)
         Catch ex As Exception
-            bl._reportLogWriter.WriteToLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
             ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditCustomEventsDataCollector", "CollectReportData()", web.Url, ex.Message)
         End Try
 
@@ -69,9 +69,9 @@ Public Class AuditCustomEventsDataCollector
         Dim endDate As DateTime
         Dim query As SPAuditQuery = Nothing
         Try
-            If bl.IsCancelRequested(bl.JobID) Then Return query
+            If _manager.IsCancelRequested(_manager.JobID) Then Return query
             ' Step 1: Find the start and end dates
-            objCommonFunctions.FindStartAndEndDate(bl, startDate, endDate)
+            objCommonFunctions.FindStartAndEndDate(_manager, startDate, endDate)
 
             ' Step 2: Create an AuditQuery object
             query = New SPAuditQuery(web.Site)
@@ -84,7 +84,7 @@ Public Class AuditCustomEventsDataCollector
                 query.SetRangeEnd(endDate)
             End If
         Catch ex As Exception
-            bl._reportLogWriter.WriteToLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
             ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditCustomEventsDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
         End Try
         Return query
@@ -96,7 +96,7 @@ Public Class AuditCustomEventsDataCollector
     ''' </summary>
     Public Overrides Function ProcessAuditItem(ByVal web As SPWeb, ByVal list As SPList, ByVal auditEntry As SPAuditEntry) As Boolean
         Try
-            If bl.IsCancelRequested(bl.JobID) Then Return False
+            If _manager.IsCancelRequested(_manager.JobID) Then Return False
             Dim docLocation As String = String.Concat("/", auditEntry.DocLocation)
             Dim OccuredDate As DateTime = web.RegionalSettings.TimeZone.UTCToLocalTime(auditEntry.Occurred)
             Dim users As Microsoft.SharePoint.SPUserCollection = web.SiteUsers
@@ -106,7 +106,7 @@ Public Class AuditCustomEventsDataCollector
 
             Dim EventRow As DataRow = dtAuditCustomEvents.NewRow
             EventRow("Item_URL") = String.Concat(web.Url, "/", auditEntry.DocLocation)
-            EventRow("JobID") = bl.JobID
+            EventRow("JobID") = _manager.JobID
 
             Dim itemID As Guid = auditEntry.ItemId
             ' Name resolution has its own Try, so a lookup that throws only sets Item_Name to
@@ -162,7 +162,7 @@ Public Class AuditCustomEventsDataCollector
 
             Return True
         Catch ex As Exception
-            bl._reportLogWriter.WriteToLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
             ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditCustomEventsDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
         End Try
         Return False

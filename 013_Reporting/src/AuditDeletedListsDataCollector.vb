@@ -15,7 +15,7 @@ Public Class AuditDeletedListsDataCollector
     Implements ICollectReport
 
 #Region "Members"
-    Dim bl As IReportManager
+    Dim _manager As IReportManager
     Dim dtDeletedList As DataTable = New DataTable
     Dim dataAdapter As SqlDataAdapter = New SqlDataAdapter
     Dim sqlConnection As SqlConnection
@@ -25,13 +25,13 @@ Public Class AuditDeletedListsDataCollector
 #Region "Constructors"
 
     Public Sub New(ByVal manager As IReportManager)
-        bl = manager
-        bl.Category = "Site"
-        sqlConnection = New SqlConnection(bl.ConnectionString)
+        _manager = manager
+        _manager.Category = "Site"
+        sqlConnection = New SqlConnection(_manager.ConnectionString)
         dtDeletedList = New DataTable
         ' The SELECT supplies the column schema for the generated INSERT. Column names set
         ' below must exist in ReportAuditDeletedLists.
-        dataAdapter = New SqlDataAdapter("Select * from ReportAuditDeletedLists", bl.ConnectionString)
+        dataAdapter = New SqlDataAdapter("Select * from ReportAuditDeletedLists", _manager.ConnectionString)
         Dim _sqlCommandBuilder As SqlCommandBuilder = New SqlCommandBuilder(dataAdapter)
         dataAdapter.InsertCommand = _sqlCommandBuilder.GetInsertCommand()
         dataAdapter.Fill(dtDeletedList)
@@ -46,13 +46,13 @@ Public Class AuditDeletedListsDataCollector
     ''' </summary>
     Public Sub CollectReportData(ByVal web As Microsoft.SharePoint.SPWeb, Optional ByVal list As SPList = Nothing, Optional ByVal listItem As SPListItem = Nothing, Optional ByVal webApplication As Microsoft.SharePoint.Administration.SPWebApplication = Nothing) Implements ICollectReport.CollectReportData
         Try
-            If bl.IsCancelRequested(bl.JobID) Then
+            If _manager.IsCancelRequested(_manager.JobID) Then
                 Exit Sub
             End If
             Dim auditEvent As SPAuditEventType = SPAuditEventType.Delete
             EnumerateAuditData(web, list, auditEvent)
         Catch ex As Exception
-            bl._reportLogWriter.WriteToLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
             ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditDeletedListsDataCollector", "CollectReportData()", web.Url, ex.Message)
         End Try
 
@@ -67,9 +67,9 @@ Public Class AuditDeletedListsDataCollector
         Dim endDate As DateTime
         Dim query As SPAuditQuery = Nothing
         Try
-            If bl.IsCancelRequested(bl.JobID) Then Return query
+            If _manager.IsCancelRequested(_manager.JobID) Then Return query
             ' Step 1: Find the start and end dates
-            objCommonFunctions.FindStartAndEndDate(bl, startDate, endDate)
+            objCommonFunctions.FindStartAndEndDate(_manager, startDate, endDate)
             ' Step 2: Create an AuditQuery object
             query = New SPAuditQuery(web.Site)
 
@@ -81,7 +81,7 @@ Public Class AuditDeletedListsDataCollector
                 query.SetRangeEnd(endDate)
             End If
         Catch ex As Exception
-            bl._reportLogWriter.WriteToLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
             ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditDeletedListsDataCollector", "GetReportAuditQuery()", web.Url, ex.Message)
         End Try
         Return query
@@ -93,7 +93,7 @@ Public Class AuditDeletedListsDataCollector
     ''' </summary>
     Public Overrides Function ProcessAuditItem(ByVal web As SPWeb, ByVal list As SPList, ByVal auditEntry As SPAuditEntry) As Boolean
         Try
-            If bl.IsCancelRequested(bl.JobID) Then Return False
+            If _manager.IsCancelRequested(_manager.JobID) Then Return False
             Dim OccuredDate As DateTime = web.RegionalSettings.TimeZone.UTCToLocalTime(auditEntry.Occurred)
             Dim users As Microsoft.SharePoint.SPUserCollection = web.SiteUsers
             If auditEntry.ItemType = SPAuditItemType.List Then
@@ -106,7 +106,7 @@ Public Class AuditDeletedListsDataCollector
                 ' DocLocation is stored as given, without the web URL prefix the other
                 ' collectors add.
                 rowDeletedList("Deleted_List") = auditEntry.DocLocation
-                rowDeletedList("JobID") = bl.JobID
+                rowDeletedList("JobID") = _manager.JobID
                 rowDeletedList("Occurred") = web.RegionalSettings.TimeZone.UTCToLocalTime(auditEntry.Occurred)
 
                 data = CommonFunctions.GetUserByID(users, auditEntry.UserId)
@@ -127,7 +127,7 @@ Public Class AuditDeletedListsDataCollector
 
             Return True
         Catch ex As Exception
-            bl._reportLogWriter.WriteToLog(bl.JobID.ToString(), bl.Url, "", ex.Message)
+            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
             ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditDeletedListsDataCollector", "ProcessAuditItem()", web.Url, ex.Message)
         End Try
         Return False
