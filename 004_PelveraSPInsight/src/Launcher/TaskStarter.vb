@@ -247,19 +247,19 @@ Module TaskStarter
                                 runningTasksDetailsClass.userName = taskSettings.SourceSite.DomainUserName
 
                                 If TaskType = "T111" Then
-                                    runningTasksDetailsClass.reportType = 4
+                                    runningTasksDetailsClass.reportType = Pelvera.SPInsight.Core.Models.ReportType.MigrationPlanningReport
                                 ElseIf TaskType = "T110" Then
-                                    runningTasksDetailsClass.reportType = 6
+                                    runningTasksDetailsClass.reportType = Pelvera.SPInsight.Core.Models.ReportType.ConfigurationReport
                                 ElseIf TaskType = "T109" Then
-                                    runningTasksDetailsClass.reportType = 5
+                                    runningTasksDetailsClass.reportType = Pelvera.SPInsight.Core.Models.ReportType.PolicyReport
                                 ElseIf TaskType = "T108" Then
-                                    runningTasksDetailsClass.reportType = 2
+                                    runningTasksDetailsClass.reportType = Pelvera.SPInsight.Core.Models.ReportType.UsageReport
                                 ElseIf TaskType = "T107" Then
-                                    runningTasksDetailsClass.reportType = 3
+                                    runningTasksDetailsClass.reportType = Pelvera.SPInsight.Core.Models.ReportType.SecurityReport
                                 ElseIf TaskType = "T106" Then
-                                    runningTasksDetailsClass.reportType = 1
+                                    runningTasksDetailsClass.reportType = Pelvera.SPInsight.Core.Models.ReportType.AuditReport
                                 Else
-                                    runningTasksDetailsClass.reportType = 0
+                                    runningTasksDetailsClass.reportType = Pelvera.SPInsight.Core.Models.ReportType.Inventory
                                 End If
 
                                 runningTasksDetailsObj.TasksDetailsList.Add(runningTasksDetailsClass)
