@@ -187,7 +187,7 @@ Public Class PolicyReportsForm
             ' The per-site share is worked out once, from the first event's total. Later changes
             ' to TotalSiteCount are not picked up.
             If PercentageCompleted = False Then
-                percentagePerSite = CDbl(100 / e.TotalSiteCount)
+                percentagePerSite = 100 / e.TotalSiteCount
                 PercentageCompleted = True
             End If
 
