@@ -467,7 +467,7 @@ Public Class UsageReportsForm
             ' 25 * 75 = 360 s, shown as "About 6 minutes". At value 0 the division is not finite,
             ' CInt throws, and the Catch leaves the result empty.
             Dim remainingSec As Integer = CInt((elapsedTime.TotalSeconds / OverallProgress.Value) * (OverallProgress.Maximum - OverallProgress.Value))
-            Dim newTimeSpan As TimeSpan = TimeSpan.FromSeconds(CDbl(remainingSec))
+            Dim newTimeSpan As TimeSpan = TimeSpan.FromSeconds(remainingSec)
 
             ' This is the fallback text when the hour, minute and second parts are all zero.
             Dim sTimeRemaining As String = String.Format("{0:D2}:{1:D2}:{2:D2}:{3:D2}", newTimeSpan.Hours, newTimeSpan.Minutes, newTimeSpan.Seconds, newTimeSpan.Milliseconds)
