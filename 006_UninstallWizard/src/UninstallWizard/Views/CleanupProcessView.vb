@@ -166,7 +166,7 @@ Friend Class CleanupProcessView
                         ' is disposed before its file is deleted, and both happen before the
                         ' recursive folder delete.
                         If System.IO.File.Exists(LogManager.GetLogger().GetLoggerFilePath()) Then
-                            CType(LogManager.GetLogger(), IDisposable).Dispose()
+                            LogManager.GetLogger().Dispose()
                             System.IO.File.Delete(LogManager.GetLogger().GetLoggerFilePath())
                         End If
 
