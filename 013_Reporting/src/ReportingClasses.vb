@@ -418,7 +418,7 @@ Public Class SiteActivityDataCollector
                                     ' batch.
                                     spChangeCollection = web.GetChanges(spChangeQuery)
                                     'Making the NumberOfChanges equal to number of rows in this data table. 
-                                    count = CInt(spChangeCollection.Count)
+                                    count = spChangeCollection.Count
                                     spChangeQuery.ChangeTokenStart = spChangeCollection.LastChangeToken
 
                                 End If
