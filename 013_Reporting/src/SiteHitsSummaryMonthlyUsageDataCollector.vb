@@ -153,7 +153,7 @@ Public Class SiteHitsSummaryMonthlyUsageDataCollector
                                     Exit Sub
                                 End If
                                 Using myWeb = New SPSite(url).OpenWeb()
-                                    _reportmanager.ProcessUpdater(myWeb.Title, "", "", CInt(ListOfUrlToCalculateData.Count), totalCountOfWebs, 0, 0, _reportmanager.JobID)
+                                    _reportmanager.ProcessUpdater(myWeb.Title, "", "", ListOfUrlToCalculateData.Count, totalCountOfWebs, 0, 0, _reportmanager.JobID)
                                     WriteIntoDB(myWeb)
                                 End Using
 
