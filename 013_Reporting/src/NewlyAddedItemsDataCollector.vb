@@ -366,7 +366,7 @@ ByRef startToken As SPChangeToken)
                                 Dim listItemChanged As SPListItem = Nothing
 
                                 Try
-                                    listItemChanged = aList.GetItemById(CInt(changeItem.Id))
+                                    listItemChanged = aList.GetItemById(changeItem.Id)
                                 Catch
                                 End Try
 
@@ -378,7 +378,7 @@ ByRef startToken As SPChangeToken)
                                     Dim sourceItemLink As String = ""
                                     Dim sourceItemName As String = ""
 
-                                    datarow.Item("Created_Date") = CType(changeItem, SPChange).Time.ToLocalTime
+                                    datarow.Item("Created_Date") = changeItem.Time.ToLocalTime
 
                                     datarow.Item("JobID") = _reportManager.JobID
 
@@ -451,7 +451,7 @@ ByRef startToken As SPChangeToken)
                                         datarow.Item("Created_By_UserName") = userLogin
 
 
-                                        datarow.Item("Created_Date") = CType(changeItem, SPChange).Time.ToLocalTime
+                                        datarow.Item("Created_Date") = changeItem.Time.ToLocalTime
 
                                     End If
 
