@@ -493,9 +493,9 @@ Public Class SiteVisitorsMonthlyUsageDataCollector
                                 Dim vlastaccessdate As Date = CDate(vlastaccessdate2.ToShortDateString)
                                 ' Keeps the later of the stored and incoming dates, so records may
                                 ' arrive in any order.
-                                If drRow("lastAccessedDate").date > (CDate(vlastaccessdate.Date)) Then
+                                If drRow("lastAccessedDate").date > (vlastaccessdate.Date) Then
                                     vlastaccessdate = CDate(drRow("lastAccessedDate"))
-                                ElseIf drRow("lastAccessedDate").date <= (CDate(vlastaccessdate.Date)) Then
+                                ElseIf drRow("lastAccessedDate").date <= (vlastaccessdate.Date) Then
                                     vlastaccessdate = vlastaccessdate
                                 End If
                                 vlastaccessdate2 = readers.GetDateTime(2)
