@@ -223,9 +223,9 @@ Public Class EffectivePermissionsOfListsDataCollector
                 userType = ""
                 ' A SharePoint group of the web matches when its Name or LoginName equals the
                 ' login, ignoring case.
-                crntWebUsrsInGroup = (From gp As SPGroup In objWeb.Groups() Let gps As SPGroup = CType(gp, SPGroup) _
-                    Where (String.Equals(gps.Name, userlogin, StringComparison.InvariantCultureIgnoreCase) Or String.Equals(gps.LoginName, userlogin, StringComparison.InvariantCultureIgnoreCase))
-                    Select CType(gp, SPGroup))
+                crntWebUsrsInGroup = (From gp As SPGroup In objWeb.Groups() _
+                    Where (String.Equals(gp.Name, userlogin, StringComparison.InvariantCultureIgnoreCase) Or String.Equals(gp.LoginName, userlogin, StringComparison.InvariantCultureIgnoreCase))
+                    Select gp)
                 Dim noUniPerm As Boolean
 
                 noUniPerm = True
