@@ -23,7 +23,7 @@ namespace Pelvera.SPInsight
             RefreshVisibility = new RefreshActionForDashBoard();
             LoginUserName = new LoginUser();
             InitializeComponent();
-            taskHost.Content = wqATiZ;
+            taskHost.Content = windowRootGrid;
             // MainWindow's Window_Loaded, wired first, checks the stored SQL settings
             // (CheckSqlSettings sets _isConfigurationCompleted); the start page comes after it.
             Loaded += (sender, e) => ShowStartPage();

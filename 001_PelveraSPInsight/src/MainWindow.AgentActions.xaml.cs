@@ -25,7 +25,7 @@ namespace Pelvera.SPInsight
             new Action(delegate () {
                 // If several tabs carry the ConnectAgent tag, the last one wins. If none does,
                 // theTabItem stays null and agentConnect is set to null.
-                foreach (System.Windows.Controls.TabItem tabItem in gne.Items)
+                foreach (System.Windows.Controls.TabItem tabItem in taskTabs.Items)
                 {
                     if (tabItem.Tag != null)
                     {
@@ -98,10 +98,10 @@ namespace Pelvera.SPInsight
             {
                 System.Windows.Controls.TabItem agentTabItem = null;
                 bool isAgentConnectTabAvailable = false;
-                // Reading gne.Items must happen on the UI thread, hence the dispatcher call.
+                // Reading taskTabs.Items must happen on the UI thread, hence the dispatcher call.
                 await this.Dispatcher.BeginInvoke(
                 new Action(delegate () {
-                    foreach (System.Windows.Controls.TabItem tabItem in gne.Items)
+                    foreach (System.Windows.Controls.TabItem tabItem in taskTabs.Items)
                     {
                         if (tabItem.Tag != null)
                         {
@@ -187,7 +187,7 @@ namespace Pelvera.SPInsight
 
                 await this.Dispatcher.BeginInvoke(
                 new Action(delegate () {
-                    foreach (System.Windows.Controls.TabItem tabItem in gne.Items)
+                    foreach (System.Windows.Controls.TabItem tabItem in taskTabs.Items)
                     {
                         if (tabItem.Tag != null)
                         {
@@ -237,7 +237,7 @@ namespace Pelvera.SPInsight
         }
 
         /// <summary>
-        /// ItemsCount must not exceed the number of entries in the snapshot list (gnj), or the
+        /// ItemsCount must not exceed the number of entries in the snapshot list (snapshotList), or the
         /// lookup by index throws. Zero or a negative count skips deletion and reload but still
         /// clears the tab selection.
         /// </summary>
@@ -256,7 +256,7 @@ namespace Pelvera.SPInsight
                             {
                                 // The delegate captures i. Because the await finishes only after
                                 // the delegate has run, it reads the current iteration's index.
-                                activityTag = this.ExtractActivityTag(gnj.Items[i]);
+                                activityTag = this.ExtractActivityTag(snapshotList.Items[i]);
                             }
                             ));
 
@@ -279,7 +279,7 @@ namespace Pelvera.SPInsight
             await this.Dispatcher.BeginInvoke(
             new Action(delegate () {
                 // An index of -1 leaves the tab control with no selected tab.
-                gne.SelectedIndex = -1;
+                taskTabs.SelectedIndex = -1;
             }));
         }
     }

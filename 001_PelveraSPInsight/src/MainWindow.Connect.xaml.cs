@@ -30,45 +30,45 @@ namespace Pelvera.SPInsight
             switch (connectionId)
             {
                 case 1:
-                    this.gWpl2Z = ((MainWindow)(target));
-                    this.gWpl2Z.Loaded += new System.Windows.RoutedEventHandler(this.Window_Loaded);
-                    this.gWpl2Z.Closed += new System.EventHandler(this.MainWindowControl_Closed);
+                    this.MainWindowControl = ((MainWindow)(target));
+                    this.MainWindowControl.Loaded += new System.Windows.RoutedEventHandler(this.Window_Loaded);
+                    this.MainWindowControl.Closed += new System.EventHandler(this.MainWindowControl_Closed);
                     return;
                 case 2:
-                    this.wqATiZ = ((System.Windows.Controls.Grid)(target));
+                    this.windowRootGrid = ((System.Windows.Controls.Grid)(target));
                     return;
                 case 3:
-                    this.gll = ((System.Windows.Controls.Grid)(target));
+                    this.startScreen = ((System.Windows.Controls.Grid)(target));
                     return;
                 case 4:
-                    this.J0dxS = ((System.Windows.Controls.Button)(target));
+                    this.btnBackstageBack = ((System.Windows.Controls.Button)(target));
 
 #line 203 "..\..\MainWindow.xaml"
-                    this.J0dxS.Click += new System.Windows.RoutedEventHandler(this.btnActAbout_Checked);
+                    this.btnBackstageBack.Click += new System.Windows.RoutedEventHandler(this.btnActAbout_Checked);
 
 #line default
 #line hidden
                     return;
                 case 5:
-                    this.rHJVz = ((System.Windows.Controls.ListBox)(target));
+                    this.lstActions = ((System.Windows.Controls.ListBox)(target));
 
 #line 211 "..\..\MainWindow.xaml"
-                    this.rHJVz.SelectionChanged += new System.Windows.Controls.SelectionChangedEventHandler(this.lstActions_SelectionChanged);
+                    this.lstActions.SelectionChanged += new System.Windows.Controls.SelectionChangedEventHandler(this.lstActions_SelectionChanged);
 
 #line default
 #line hidden
                     return;
                 case 6:
-                    this.glm = ((System.Windows.Controls.ListBoxItem)(target));
+                    this.accountItem = ((System.Windows.Controls.ListBoxItem)(target));
                     return;
                 case 7:
-                    this.w63GrZ = ((System.Windows.Controls.ListBoxItem)(target));
+                    this.helpItem = ((System.Windows.Controls.ListBoxItem)(target));
                     return;
                 case 8:
-                    this.gln = ((System.Windows.Controls.ListBoxItem)(target));
+                    this.exitItem = ((System.Windows.Controls.ListBoxItem)(target));
                     return;
                 case 9:
-                    this.glo = ((System.Windows.Controls.Grid)(target));
+                    this.accountPanel = ((System.Windows.Controls.Grid)(target));
                     return;
                 case 10:
                     this.glp = ((System.Windows.Controls.DockPanel)(target));
@@ -110,31 +110,31 @@ namespace Pelvera.SPInsight
                     this.glu = ((System.Windows.Controls.StackPanel)(target));
                     return;
                 case 21:
-                    this.glv = ((System.Windows.Controls.Grid)(target));
+                    this.helpPanel = ((System.Windows.Controls.Grid)(target));
                     return;
                 case 22:
-                    this.j1n1TZ = ((System.Windows.Controls.Button)(target));
+                    this.btnBackstageHelp = ((System.Windows.Controls.Button)(target));
 
 #line 270 "..\..\MainWindow.xaml"
-                    this.j1n1TZ.Click += new System.Windows.RoutedEventHandler(this.BtnHelp_Click);
+                    this.btnBackstageHelp.Click += new System.Windows.RoutedEventHandler(this.BtnHelp_Click);
 
 #line default
 #line hidden
                     return;
                 case 23:
-                    this.ecL0NZ = ((System.Windows.Controls.Button)(target));
+                    this.btnBackstageUserManual = ((System.Windows.Controls.Button)(target));
 
 #line 274 "..\..\MainWindow.xaml"
-                    this.ecL0NZ.Click += new System.Windows.RoutedEventHandler(this.btnUserManual_Click);
+                    this.btnBackstageUserManual.Click += new System.Windows.RoutedEventHandler(this.btnUserManual_Click);
 
 #line default
 #line hidden
                     return;
                 case 24:
-                    this.glw = ((System.Windows.Controls.Button)(target));
+                    this.btnBackstageContactUs = ((System.Windows.Controls.Button)(target));
 
 #line 278 "..\..\MainWindow.xaml"
-                    this.glw.Click += new System.Windows.RoutedEventHandler(this.btnContactUs_Click);
+                    this.btnBackstageContactUs.Click += new System.Windows.RoutedEventHandler(this.btnContactUs_Click);
 
 #line default
 #line hidden
@@ -161,7 +161,7 @@ namespace Pelvera.SPInsight
                     this.glz = ((System.Windows.Controls.TextBlock)(target));
                     return;
                 case 30:
-                    this.gma = ((System.Windows.Controls.TextBlock)(target));
+                    this.programFilesPathText = ((System.Windows.Controls.TextBlock)(target));
                     return;
                 case 31:
                     this.gmb = ((System.Windows.Controls.Button)(target));
@@ -173,7 +173,7 @@ namespace Pelvera.SPInsight
 #line hidden
                     return;
                 case 32:
-                    this.gmc = ((System.Windows.Controls.TextBlock)(target));
+                    this.userDataPathText = ((System.Windows.Controls.TextBlock)(target));
                     return;
                 case 33:
                     this.gmd = ((System.Windows.Controls.Button)(target));
@@ -185,7 +185,7 @@ namespace Pelvera.SPInsight
 #line hidden
                     return;
                 case 34:
-                    this.gme = ((System.Windows.Controls.TextBlock)(target));
+                    this.copyrightText = ((System.Windows.Controls.TextBlock)(target));
                     return;
                 case 35:
                     this.gmf = ((System.Windows.Controls.StackPanel)(target));
@@ -197,127 +197,127 @@ namespace Pelvera.SPInsight
                     this.gmh = ((System.Windows.Controls.TextBlock)(target));
                     return;
                 case 38:
-                    this.gmi = ((System.Windows.Controls.Button)(target));
+                    this.CsvFileLocationBrowse = ((System.Windows.Controls.Button)(target));
 
 #line 315 "..\..\MainWindow.xaml"
-                    this.gmi.Click += new System.Windows.RoutedEventHandler(this.CsvFileLocationBrowse_Click);
+                    this.CsvFileLocationBrowse.Click += new System.Windows.RoutedEventHandler(this.CsvFileLocationBrowse_Click);
 
 #line default
 #line hidden
                     return;
                 case 39:
-                    this.gmj = ((System.Windows.Controls.Grid)(target));
+                    this.mainWindowGrid = ((System.Windows.Controls.Grid)(target));
                     return;
                 case 40:
-                    this.gmk = ((Microsoft.Windows.Controls.Ribbon.Ribbon)(target));
+                    this.mainRibbon = ((Microsoft.Windows.Controls.Ribbon.Ribbon)(target));
                     return;
                 case 42:
-                    this.ipyIvZ = ((Microsoft.Windows.Controls.Ribbon.RibbonTab)(target));
+                    this.homeRibbonTab = ((Microsoft.Windows.Controls.Ribbon.RibbonTab)(target));
                     return;
                 case 43:
-                    this.gml = ((Microsoft.Windows.Controls.Ribbon.RibbonGroup)(target));
+                    this.settingsGroup = ((Microsoft.Windows.Controls.Ribbon.RibbonGroup)(target));
                     return;
                 case 44:
-                    this.gmm = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+                    this.btnConnectAgent = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 335 "..\..\MainWindow.xaml"
-                    this.gmm.Click += new System.Windows.RoutedEventHandler(this.Action_ConnectAgent);
+                    this.btnConnectAgent.Click += new System.Windows.RoutedEventHandler(this.Action_ConnectAgent);
 
 #line default
 #line hidden
                     return;
                 case 45:
-                    this.Srx4o = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+                    this.btnSqlSettings = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 339 "..\..\MainWindow.xaml"
-                    this.Srx4o.Click += new System.Windows.RoutedEventHandler(this.Action_SqlSetting);
+                    this.btnSqlSettings.Click += new System.Windows.RoutedEventHandler(this.Action_SqlSetting);
 
 #line default
 #line hidden
                     return;
                 case 46:
-                    this.gmn = ((Microsoft.Windows.Controls.Ribbon.RibbonGroup)(target));
+                    this.tasksGroup = ((Microsoft.Windows.Controls.Ribbon.RibbonGroup)(target));
                     return;
                 case 47:
-                    this.gmo = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+                    this.btnNewTask = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 344 "..\..\MainWindow.xaml"
-                    this.gmo.Click += new System.Windows.RoutedEventHandler(this.NewTask_Click);
+                    this.btnNewTask.Click += new System.Windows.RoutedEventHandler(this.NewTask_Click);
 
 #line default
 #line hidden
                     return;
                 case 48:
-                    this.gmp = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+                    this.btnEditTask = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 348 "..\..\MainWindow.xaml"
-                    this.gmp.Click += new System.Windows.RoutedEventHandler(this.GwmbtnEditTask_Click);
+                    this.btnEditTask.Click += new System.Windows.RoutedEventHandler(this.GwmbtnEditTask_Click);
 
 #line default
 #line hidden
                     return;
                 case 49:
-                    this.gmq = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+                    this.btnDeleteTask = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 352 "..\..\MainWindow.xaml"
-                    this.gmq.Click += new System.Windows.RoutedEventHandler(this.btnDeleteTask_Click);
+                    this.btnDeleteTask.Click += new System.Windows.RoutedEventHandler(this.btnDeleteTask_Click);
 
 #line default
 #line hidden
                     return;
                 case 50:
-                    this.vCv01Z = ((Microsoft.Windows.Controls.Ribbon.RibbonGroup)(target));
+                    this.agentsGroup = ((Microsoft.Windows.Controls.Ribbon.RibbonGroup)(target));
                     return;
                 case 51:
-                    this.gmr = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+                    this.btnRibbonPingAgent = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 357 "..\..\MainWindow.xaml"
-                    this.gmr.Click += new System.Windows.RoutedEventHandler(this.pingAgent_Click);
+                    this.btnRibbonPingAgent.Click += new System.Windows.RoutedEventHandler(this.pingAgent_Click);
 
 #line default
 #line hidden
                     return;
                 case 52:
-                    this.bSwE5 = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+                    this.btnUnregisterAgent = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 361 "..\..\MainWindow.xaml"
-                    this.bSwE5.Click += new System.Windows.RoutedEventHandler(this.unregisterAgent_Click);
+                    this.btnUnregisterAgent.Click += new System.Windows.RoutedEventHandler(this.unregisterAgent_Click);
 
 #line default
 #line hidden
                     return;
                 case 53:
-                    this.ayan2 = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+                    this.btnReprovisionAgent = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 365 "..\..\MainWindow.xaml"
-                    this.ayan2.Click += new System.Windows.RoutedEventHandler(this.reprovisionAgent_Click);
+                    this.btnReprovisionAgent.Click += new System.Windows.RoutedEventHandler(this.reprovisionAgent_Click);
 
 #line default
 #line hidden
                     return;
                 case 54:
-                    this.mvl3I = ((Microsoft.Windows.Controls.Ribbon.RibbonGroup)(target));
+                    this.snapshotsGroup = ((Microsoft.Windows.Controls.Ribbon.RibbonGroup)(target));
                     return;
                 case 55:
-                    this.gms = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+                    this.btnViewSnapshot = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 370 "..\..\MainWindow.xaml"
-                    this.gms.Click += new System.Windows.RoutedEventHandler(this.LaunchViewSnapShot);
+                    this.btnViewSnapshot.Click += new System.Windows.RoutedEventHandler(this.LaunchViewSnapShot);
 
 #line default
 #line hidden
                     return;
                 case 56:
-                    this.gmt = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+                    this.btnViewTask = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 374 "..\..\MainWindow.xaml"
-                    this.gmt.Click += new System.Windows.RoutedEventHandler(this.ViewSnapshotTaskNode_Click);
+                    this.btnViewTask.Click += new System.Windows.RoutedEventHandler(this.ViewSnapshotTaskNode_Click);
 
 #line default
 #line hidden
                     return;
                 case 57:
-                    this.R9Hrh = ((Microsoft.Windows.Controls.Ribbon.RibbonGroup)(target));
+                    this.runGroup = ((Microsoft.Windows.Controls.Ribbon.RibbonGroup)(target));
                     return;
                 case 58:
                     this.gmu = ((System.Windows.Controls.CheckBox)(target));
@@ -356,10 +356,10 @@ namespace Pelvera.SPInsight
 #line hidden
                     return;
                 case 62:
-                    this.kWYXaZ = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+                    this.btnRunNow = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 385 "..\..\MainWindow.xaml"
-                    this.kWYXaZ.Click += new System.Windows.RoutedEventHandler(this.RunTask_Click);
+                    this.btnRunNow.Click += new System.Windows.RoutedEventHandler(this.RunTask_Click);
 
 #line default
 #line hidden
@@ -389,31 +389,31 @@ namespace Pelvera.SPInsight
 #line hidden
                     return;
                 case 66:
-                    this.gmx = ((Microsoft.Windows.Controls.Ribbon.RibbonGroup)(target));
+                    this.helpGroup = ((Microsoft.Windows.Controls.Ribbon.RibbonGroup)(target));
                     return;
                 case 67:
-                    this.CZlzp = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+                    this.btnRibbonHelp = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 402 "..\..\MainWindow.xaml"
-                    this.CZlzp.Click += new System.Windows.RoutedEventHandler(this.BtnHelp_Click);
+                    this.btnRibbonHelp.Click += new System.Windows.RoutedEventHandler(this.BtnHelp_Click);
 
 #line default
 #line hidden
                     return;
                 case 68:
-                    this.gmy = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+                    this.btnRibbonUserManual = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 406 "..\..\MainWindow.xaml"
-                    this.gmy.Click += new System.Windows.RoutedEventHandler(this.btnUserManual_Click);
+                    this.btnRibbonUserManual.Click += new System.Windows.RoutedEventHandler(this.btnUserManual_Click);
 
 #line default
 #line hidden
                     return;
                 case 69:
-                    this.gmz = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+                    this.btnRibbonContactUs = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 410 "..\..\MainWindow.xaml"
-                    this.gmz.Click += new System.Windows.RoutedEventHandler(this.btnContactUs_Click);
+                    this.btnRibbonContactUs.Click += new System.Windows.RoutedEventHandler(this.btnContactUs_Click);
 
 #line default
 #line hidden
@@ -437,34 +437,34 @@ namespace Pelvera.SPInsight
 #line hidden
                     return;
                 case 72:
-                    this.hEpCSZ = ((Microsoft.Windows.Controls.Ribbon.RibbonGroup)(target));
+                    this.exitGroup = ((Microsoft.Windows.Controls.Ribbon.RibbonGroup)(target));
                     return;
                 case 73:
-                    this.pTFyE = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
+                    this.btnRibbonClose = ((Microsoft.Windows.Controls.Ribbon.RibbonButton)(target));
 
 #line 423 "..\..\MainWindow.xaml"
-                    this.pTFyE.Click += new System.Windows.RoutedEventHandler(this.tsbtnClose_Click);
+                    this.btnRibbonClose.Click += new System.Windows.RoutedEventHandler(this.tsbtnClose_Click);
 
 #line default
 #line hidden
                     return;
                 case 74:
-                    this.gnc = ((System.Windows.Controls.Grid)(target));
+                    this.taskPaneGrid = ((System.Windows.Controls.Grid)(target));
                     return;
                 case 75:
-                    this.gnd = ((System.Windows.Controls.Border)(target));
+                    this.taskTabsBorder = ((System.Windows.Controls.Border)(target));
                     return;
                 case 76:
-                    this.gne = ((System.Windows.Controls.TabControl)(target));
+                    this.taskTabs = ((System.Windows.Controls.TabControl)(target));
 
 #line 437 "..\..\MainWindow.xaml"
-                    this.gne.SelectionChanged += new System.Windows.Controls.SelectionChangedEventHandler(this.tabctrl_SelectionChanged);
+                    this.taskTabs.SelectionChanged += new System.Windows.Controls.SelectionChangedEventHandler(this.tabctrl_SelectionChanged);
 
 #line default
 #line hidden
                     return;
                 case 77:
-                    this.gnf = ((System.Windows.Controls.TabItem)(target));
+                    this.tasksTab = ((System.Windows.Controls.TabItem)(target));
                     return;
                 case 78:
 
@@ -474,7 +474,7 @@ namespace Pelvera.SPInsight
 #line hidden
                     return;
                 case 79:
-                    this.gng = ((System.Windows.Controls.ListView)(target));
+                    this.savedTaskList = ((System.Windows.Controls.ListView)(target));
 
 #line 449 "..\..\MainWindow.xaml"
 
@@ -482,19 +482,19 @@ namespace Pelvera.SPInsight
 #line hidden
 
 #line 450 "..\..\MainWindow.xaml"
-                    this.gng.MouseDoubleClick += new System.Windows.Input.MouseButtonEventHandler(this.GwmbtnEditTask_Click);
+                    this.savedTaskList.MouseDoubleClick += new System.Windows.Input.MouseButtonEventHandler(this.GwmbtnEditTask_Click);
 
 #line default
 #line hidden
                     return;
                 case 80:
-                    this.gnh = ((System.Windows.Controls.GridView)(target));
+                    this.taskGridView = ((System.Windows.Controls.GridView)(target));
                     return;
                 case 81:
-                    this.py3S7 = ((Pelvera.SPInsight.UserControls.Loading)(target));
+                    this.taskListLoading = ((Pelvera.SPInsight.UserControls.Loading)(target));
                     return;
                 case 82:
-                    this.gni = ((System.Windows.Controls.TabItem)(target));
+                    this.snapshotsTab = ((System.Windows.Controls.TabItem)(target));
                     return;
                 case 83:
 
@@ -504,7 +504,7 @@ namespace Pelvera.SPInsight
 #line hidden
                     return;
                 case 84:
-                    this.gnj = ((System.Windows.Controls.ListView)(target));
+                    this.snapshotList = ((System.Windows.Controls.ListView)(target));
 
 #line 470 "..\..\MainWindow.xaml"
 
@@ -512,37 +512,37 @@ namespace Pelvera.SPInsight
 #line hidden
 
 #line 471 "..\..\MainWindow.xaml"
-                    this.gnj.MouseDoubleClick += new System.Windows.Input.MouseButtonEventHandler(this.LaunchViewSnapShot);
+                    this.snapshotList.MouseDoubleClick += new System.Windows.Input.MouseButtonEventHandler(this.LaunchViewSnapShot);
 
 #line default
 #line hidden
                     return;
                 case 85:
-                    this.gnk = ((System.Windows.Controls.GridView)(target));
+                    this.snapshotGridView = ((System.Windows.Controls.GridView)(target));
                     return;
                 case 86:
                     this.gnl = ((System.Windows.Controls.ListView)(target));
                     return;
                 case 87:
-                    this.gnm = ((Pelvera.SPInsight.UserControls.Loading)(target));
+                    this.snapshotListLoading = ((Pelvera.SPInsight.UserControls.Loading)(target));
                     return;
                 case 88:
-                    this.gnn = ((System.Windows.Controls.GridSplitter)(target));
+                    this.logSplitter = ((System.Windows.Controls.GridSplitter)(target));
                     return;
                 case 89:
-                    this.gno = ((System.Windows.Controls.Border)(target));
+                    this.logPaneBorder = ((System.Windows.Controls.Border)(target));
                     return;
                 case 90:
-                    this.YD3st = ((System.Windows.Controls.Grid)(target));
+                    this.logPaneGrid = ((System.Windows.Controls.Grid)(target));
                     return;
                 case 91:
-                    this.Xsh7q = ((System.Windows.Controls.Border)(target));
+                    this.logHeaderBorder = ((System.Windows.Controls.Border)(target));
                     return;
                 case 92:
-                    this.gnp = ((System.Windows.Controls.Grid)(target));
+                    this.logHeaderGrid = ((System.Windows.Controls.Grid)(target));
                     return;
                 case 93:
-                    this.gnq = ((System.Windows.Controls.TextBlock)(target));
+                    this.logHeaderText = ((System.Windows.Controls.TextBlock)(target));
                     return;
                 case 94:
                     this.gnr = ((System.Windows.Controls.Button)(target));
@@ -561,7 +561,7 @@ namespace Pelvera.SPInsight
 #line hidden
                     return;
                 case 96:
-                    this.TzQ18Z = ((System.Windows.Controls.ListView)(target));
+                    this.taskLogList = ((System.Windows.Controls.ListView)(target));
 
 #line 523 "..\..\MainWindow.xaml"
 
@@ -574,10 +574,10 @@ namespace Pelvera.SPInsight
 #line hidden
                     return;
                 case 97:
-                    this.gnt = ((System.Windows.Controls.GridView)(target));
+                    this.taskLogGridView = ((System.Windows.Controls.GridView)(target));
                     return;
                 case 99:
-                    this.qevxY = ((System.Windows.Controls.DockPanel)(target));
+                    this.bottomBar = ((System.Windows.Controls.DockPanel)(target));
                     return;
                 case 100:
                     this.gnu = ((System.Windows.Controls.Primitives.ToggleButton)(target));
@@ -634,19 +634,19 @@ namespace Pelvera.SPInsight
                     this.R62x9 = ((System.Windows.Controls.Primitives.ToggleButton)(target));
                     return;
                 case 104:
-                    this.gnx = ((System.Windows.Controls.DockPanel)(target));
+                    this.importProgressPanel = ((System.Windows.Controls.DockPanel)(target));
                     return;
                 case 105:
-                    this.gny = ((System.Windows.Controls.DockPanel)(target));
+                    this.jobProgressPanel = ((System.Windows.Controls.DockPanel)(target));
                     return;
                 case 106:
-                    this.gnz = ((System.Windows.Controls.TextBlock)(target));
+                    this.jobProgressText = ((System.Windows.Controls.TextBlock)(target));
                     return;
                 case 107:
-                    this.goa = ((System.Windows.Controls.ProgressBar)(target));
+                    this.jobProgressBar = ((System.Windows.Controls.ProgressBar)(target));
                     return;
                 case 108:
-                    this.irqRrZ = ((System.Windows.Controls.Primitives.ResizeGrip)(target));
+                    this.resizeGrip = ((System.Windows.Controls.Primitives.ResizeGrip)(target));
                     return;
                 case 109:
                     this.gob = ((System.Windows.Controls.DockPanel)(target));
@@ -720,8 +720,8 @@ namespace Pelvera.SPInsight
         /// </summary>
         private void StartSearchDisplay()
         {
-            this.gng.Visibility = System.Windows.Visibility.Hidden;
-            this.py3S7.Visibility = System.Windows.Visibility.Visible;
+            this.savedTaskList.Visibility = System.Windows.Visibility.Hidden;
+            this.taskListLoading.Visibility = System.Windows.Visibility.Visible;
         }
 
         /// <summary>
@@ -729,16 +729,16 @@ namespace Pelvera.SPInsight
         /// </summary>
         private void StopSearchDisplay()
         {
-            this.gng.Visibility = System.Windows.Visibility.Visible;
-            this.py3S7.Visibility = System.Windows.Visibility.Hidden;
+            this.savedTaskList.Visibility = System.Windows.Visibility.Visible;
+            this.taskListLoading.Visibility = System.Windows.Visibility.Hidden;
         }
         #endregion
 
         #region Search Execution
         private void StartExecutionDisplay()
         {
-            this.gnj.Visibility = System.Windows.Visibility.Hidden;
-            this.gnm.Visibility = System.Windows.Visibility.Visible;
+            this.snapshotList.Visibility = System.Windows.Visibility.Hidden;
+            this.snapshotListLoading.Visibility = System.Windows.Visibility.Visible;
         }
 
         /// <summary>
@@ -746,11 +746,11 @@ namespace Pelvera.SPInsight
         /// </summary>
         private void StopExecutionDisplay()
         {
-            this.gnj.Visibility = System.Windows.Visibility.Visible;
-            this.gnm.Visibility = System.Windows.Visibility.Hidden;
-            if (this.gnj.Items.Count > 0)
+            this.snapshotList.Visibility = System.Windows.Visibility.Visible;
+            this.snapshotListLoading.Visibility = System.Windows.Visibility.Hidden;
+            if (this.snapshotList.Items.Count > 0)
             {
-                this.gnj.SelectedItem = this.gnj.Items[0];
+                this.snapshotList.SelectedItem = this.snapshotList.Items[0];
             }
         }
         #endregion
@@ -759,17 +759,17 @@ namespace Pelvera.SPInsight
 
         private void openProgressDisplay()
         {
-            gng.Visibility = System.Windows.Visibility.Hidden;
-            gnx.Visibility = System.Windows.Visibility.Visible;
+            savedTaskList.Visibility = System.Windows.Visibility.Hidden;
+            importProgressPanel.Visibility = System.Windows.Visibility.Visible;
             Loading loading = new Loading();
-            gnx.Children.Clear();
-            gnx.Children.Insert(0, loading);
+            importProgressPanel.Children.Clear();
+            importProgressPanel.Children.Insert(0, loading);
         }
 
         private void closeProgressDisplay()
         {
-            gng.Visibility = System.Windows.Visibility.Visible;
-            gnx.Visibility = System.Windows.Visibility.Hidden;
+            savedTaskList.Visibility = System.Windows.Visibility.Visible;
+            importProgressPanel.Visibility = System.Windows.Visibility.Hidden;
         }
 
         #endregion

@@ -43,7 +43,7 @@ namespace Pelvera.SPInsight
             try
             {
                 TabItem snapshot = null;
-                foreach (TabItem item in gne.Items)
+                foreach (TabItem item in taskTabs.Items)
                 {
                     if (item.Tag != null && (ActionType)item.Tag == ActionType.SnapshotTaskRunner)
                     {
@@ -98,7 +98,7 @@ namespace Pelvera.SPInsight
 
 
 
-                    gne.Items.Add(SnapshotTaskRunner);
+                    taskTabs.Items.Add(SnapshotTaskRunner);
 
                 }
             }
@@ -121,9 +121,9 @@ namespace Pelvera.SPInsight
             try
             {
 
-                if (gng.SelectedItem != null)
+                if (savedTaskList.SelectedItem != null)
                 {
-                    TaskViewModel objTask = gng.SelectedItem as TaskViewModel;
+                    TaskViewModel objTask = savedTaskList.SelectedItem as TaskViewModel;
                         string TaskName = objTask.TaskName;
 
                         string Tag = objTask.Tag;
@@ -149,7 +149,7 @@ namespace Pelvera.SPInsight
         {
             try
             {
-                TaskViewModel objTask = gng.SelectedItem as TaskViewModel;
+                TaskViewModel objTask = savedTaskList.SelectedItem as TaskViewModel;
                 if (objTask != null)
                 {
                     // Stores the selected task name in _taskName before EditTask runs.
@@ -180,7 +180,7 @@ namespace Pelvera.SPInsight
                 // Removal goes ahead only on Yes. It is skipped when nothing is selected.
                 if (CloseAction("Are you sure that you want to remove task?") == MessageBoxResult.Yes)
                 {
-                    if (gng.SelectedItems.Count > 0)
+                    if (savedTaskList.SelectedItems.Count > 0)
                     {
                         // The delete runs on a thread-pool thread and this handler does not wait
                         // for it. Exceptions thrown inside DeleteSelectedTask surface on that task
@@ -238,7 +238,7 @@ namespace Pelvera.SPInsight
 
             Boolean check = false;
             TabItem oldtb = null;
-            foreach (TabItem temp in gne.Items)
+            foreach (TabItem temp in taskTabs.Items)
             {
                 if (temp.Name == ucWorkspace.Name)
                 {
@@ -255,14 +255,14 @@ namespace Pelvera.SPInsight
             if (check)
             {
 
-                gne.Items.Remove(oldtb);
-                gne.Items.Add(ucWorkspace);
+                taskTabs.Items.Remove(oldtb);
+                taskTabs.Items.Add(ucWorkspace);
 
             }
             else
             {
 
-                gne.Items.Add(ucWorkspace);
+                taskTabs.Items.Add(ucWorkspace);
             }
 
         }
@@ -273,15 +273,15 @@ namespace Pelvera.SPInsight
         /// </summary>
         private void btnFLAbout_Checked(object sender, RoutedEventArgs e)
         {
-            YD3st.Visibility = Visibility.Collapsed;
-            Xsh7q.Visibility = Visibility.Collapsed;
-            gnp.Visibility = Visibility.Collapsed;
-            gnn.Visibility = Visibility.Collapsed;
-            if (gnc.ColumnDefinitions.Count > 2)
+            logPaneGrid.Visibility = Visibility.Collapsed;
+            logHeaderBorder.Visibility = Visibility.Collapsed;
+            logHeaderGrid.Visibility = Visibility.Collapsed;
+            logSplitter.Visibility = Visibility.Collapsed;
+            if (taskPaneGrid.ColumnDefinitions.Count > 2)
             {
-                gnc.ColumnDefinitions[0].Width = new GridLength(100, GridUnitType.Star);
-                gnc.ColumnDefinitions[2].Width = new GridLength(0, GridUnitType.Star);
-                gnc.ColumnDefinitions[2].MinWidth = 0;
+                taskPaneGrid.ColumnDefinitions[0].Width = new GridLength(100, GridUnitType.Star);
+                taskPaneGrid.ColumnDefinitions[2].Width = new GridLength(0, GridUnitType.Star);
+                taskPaneGrid.ColumnDefinitions[2].MinWidth = 0;
             }
         }
 
@@ -292,13 +292,13 @@ namespace Pelvera.SPInsight
         /// </summary>
         private void BuyNow_Checked(object sender, RoutedEventArgs e)
         {
-            YD3st.Visibility = Visibility.Visible;
-            gnc.ColumnDefinitions[0].Width = new GridLength(78.5, GridUnitType.Star);
-            gnc.ColumnDefinitions[2].Width = new GridLength(21.5, GridUnitType.Star);
-            gnc.ColumnDefinitions[2].MinWidth = 140;
-            gnp.Visibility = Visibility.Visible;
-            Xsh7q.Visibility = Visibility.Visible;
-            gnn.Visibility = Visibility.Visible;
+            logPaneGrid.Visibility = Visibility.Visible;
+            taskPaneGrid.ColumnDefinitions[0].Width = new GridLength(78.5, GridUnitType.Star);
+            taskPaneGrid.ColumnDefinitions[2].Width = new GridLength(21.5, GridUnitType.Star);
+            taskPaneGrid.ColumnDefinitions[2].MinWidth = 140;
+            logHeaderGrid.Visibility = Visibility.Visible;
+            logHeaderBorder.Visibility = Visibility.Visible;
+            logSplitter.Visibility = Visibility.Visible;
         }
 
 
@@ -309,8 +309,8 @@ namespace Pelvera.SPInsight
 
         private void btnActAbout_Checked(object sender, RoutedEventArgs e)
         {
-            gll.Visibility = Visibility.Collapsed;
-            gmj.Visibility = Visibility.Visible;
+            startScreen.Visibility = Visibility.Collapsed;
+            mainWindowGrid.Visibility = Visibility.Visible;
         }
 
         private void lstActions_SelectionChanged(object sender, SelectionChangedEventArgs e)
@@ -322,13 +322,13 @@ namespace Pelvera.SPInsight
             switch (((ListBoxItem)lstbx.SelectedItem).Name)
             {
                 case "Account":
-                    glo.Visibility = Visibility.Visible;
-                    glv.Visibility = Visibility.Collapsed;
+                    accountPanel.Visibility = Visibility.Visible;
+                    helpPanel.Visibility = Visibility.Collapsed;
                     break;
 
                 case "Help":
-                    glv.Visibility = Visibility.Visible;
-                    glo.Visibility = Visibility.Collapsed;
+                    helpPanel.Visibility = Visibility.Visible;
+                    accountPanel.Visibility = Visibility.Collapsed;
                     glx.Visibility = Visibility.Collapsed;
                     break;
 
@@ -341,9 +341,9 @@ namespace Pelvera.SPInsight
         {
             try
             {
-                gma.Text = TaskManagerBase.ProgramFilesPath;
-                gmc.Text = TaskManagerBase.CommonUserDataPath;
-                gme.Text = Product.CopyRight;
+                programFilesPathText.Text = TaskManagerBase.ProgramFilesPath;
+                userDataPathText.Text = TaskManagerBase.CommonUserDataPath;
+                copyrightText.Text = Product.CopyRight;
                 ShowLicenseInformation();
             }
             catch (Exception ex)

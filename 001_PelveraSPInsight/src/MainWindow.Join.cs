@@ -63,144 +63,144 @@ namespace Pelvera.SPInsight
         }
 
         /// <summary>
-        /// Puts the connected elements in their places: the root grid (wqATiZ) holds the start
-        /// screen (gll: back button, the Account/Help/Exit list and their panels) and the main
-        /// grid (gmj: the ribbon, the task tabs beside the running-task log pane, the progress
+        /// Puts the connected elements in their places: the root grid (windowRootGrid) holds the start
+        /// screen (startScreen: back button, the Account/Help/Exit list and their panels) and the main
+        /// grid (mainWindowGrid: the ribbon, the task tabs beside the running-task log pane, the progress
         /// bar and the bottom bar). Home shows the root grid in its window.
         /// </summary>
         private void LayOutElements()
         {
-            glm.Name = "Account";
-            glm.Content = "Account";
-            w63GrZ.Name = "Help";
-            w63GrZ.Content = "Help";
-            gln.Name = "Exit";
-            gln.Content = "Exit";
-            J0dxS.Content = "Back";
-            rHJVz.Items.Add(glm);
-            rHJVz.Items.Add(w63GrZ);
-            rHJVz.Items.Add(gln);
+            accountItem.Name = "Account";
+            accountItem.Content = "Account";
+            helpItem.Name = "Help";
+            helpItem.Content = "Help";
+            exitItem.Name = "Exit";
+            exitItem.Content = "Exit";
+            btnBackstageBack.Content = "Back";
+            lstActions.Items.Add(accountItem);
+            lstActions.Items.Add(helpItem);
+            lstActions.Items.Add(exitItem);
             StackPanel startMenu = new StackPanel { Width = 160 };
-            startMenu.Children.Add(J0dxS);
-            startMenu.Children.Add(rHJVz);
+            startMenu.Children.Add(btnBackstageBack);
+            startMenu.Children.Add(lstActions);
             AddChildren(glq.Children, glr, hkrRBZ);
             glt.Content = "Licensing";
             gls.Children.Add(glt);
             AddChildren(Ua1if.Children, ZBanwZ, wSjHWZ, k50wjZ, glq, gls, glu);
             glp.Children.Add(Ua1if);
-            glo.Children.Add(glp);
-            j1n1TZ.Content = "Help";
-            ecL0NZ.Content = "User Manual";
-            glw.Content = "Contact Us";
+            accountPanel.Children.Add(glp);
+            btnBackstageHelp.Content = "Help";
+            btnBackstageUserManual.Content = "User Manual";
+            btnBackstageContactUs.Content = "Contact Us";
             v8cedZ.Content = "Buy Now";
             StackPanel helpButtons = new StackPanel();
-            AddChildren(helpButtons.Children, j1n1TZ, ecL0NZ, glw, v8cedZ);
-            glv.Children.Add(helpButtons);
-            AddChildren(gmf.Children, gmg, gmh, gmi);
+            AddChildren(helpButtons.Children, btnBackstageHelp, btnBackstageUserManual, btnBackstageContactUs, v8cedZ);
+            helpPanel.Children.Add(helpButtons);
+            AddChildren(gmf.Children, gmg, gmh, CsvFileLocationBrowse);
             StackPanel generalSettings = new StackPanel();
-            AddChildren(generalSettings.Children, Pqbo2Z, gly, glz, gma, gmb, gmc, gmd, gme, gmf);
+            AddChildren(generalSettings.Children, Pqbo2Z, gly, glz, programFilesPathText, gmb, userDataPathText, gmd, copyrightText, gmf);
             glx.Children.Add(generalSettings);
-            glv.Visibility = Visibility.Collapsed;
+            helpPanel.Visibility = Visibility.Collapsed;
             glx.Visibility = Visibility.Collapsed;
             DockPanel startPanels = new DockPanel();
             DockPanel.SetDock(startMenu, Dock.Left);
-            AddChildren(startPanels.Children, startMenu, glo, glv, glx);
-            gll.Children.Add(startPanels);
-            gll.Visibility = Visibility.Collapsed;
+            AddChildren(startPanels.Children, startMenu, accountPanel, helpPanel, glx);
+            startScreen.Children.Add(startPanels);
+            startScreen.Visibility = Visibility.Collapsed;
 
             // The ribbon: one tab of groups, each button labelled by the job of its handler.
-            SetRibbonButton(gmm, "Connect Agent");
-            SetRibbonButton(Srx4o, "SQL Settings");
-            SetRibbonButton(gmo, "New Task");
-            SetRibbonButton(gmp, "Edit Task");
-            SetRibbonButton(gmq, "Delete Task");
-            SetRibbonButton(gmr, "Ping Agent");
-            SetRibbonButton(bSwE5, "Unregister Agent");
-            SetRibbonButton(ayan2, "Reprovision Agent");
-            SetRibbonButton(gms, "View Snapshot");
-            SetRibbonButton(gmt, "View Task");
-            SetRibbonButton(kWYXaZ, "Run Now");
-            SetRibbonButton(CZlzp, "Help");
-            SetRibbonButton(gmy, "User Manual");
-            SetRibbonButton(gmz, "Contact Us");
+            SetRibbonButton(btnConnectAgent, "Connect Agent");
+            SetRibbonButton(btnSqlSettings, "SQL Settings");
+            SetRibbonButton(btnNewTask, "New Task");
+            SetRibbonButton(btnEditTask, "Edit Task");
+            SetRibbonButton(btnDeleteTask, "Delete Task");
+            SetRibbonButton(btnRibbonPingAgent, "Ping Agent");
+            SetRibbonButton(btnUnregisterAgent, "Unregister Agent");
+            SetRibbonButton(btnReprovisionAgent, "Reprovision Agent");
+            SetRibbonButton(btnViewSnapshot, "View Snapshot");
+            SetRibbonButton(btnViewTask, "View Task");
+            SetRibbonButton(btnRunNow, "Run Now");
+            SetRibbonButton(btnRibbonHelp, "Help");
+            SetRibbonButton(btnRibbonUserManual, "User Manual");
+            SetRibbonButton(btnRibbonContactUs, "Contact Us");
             SetRibbonButton(gna, "Buy Now");
             SetRibbonButton(gnb, "Licensing");
-            SetRibbonButton(pTFyE, "Close");
-            AddRibbonGroup(gml, "Settings", gmm, Srx4o);
-            AddRibbonGroup(gmn, "Tasks", gmo, gmp, gmq);
-            AddRibbonGroup(vCv01Z, "Agents", gmr, bSwE5, ayan2);
-            AddRibbonGroup(mvl3I, "Snapshots", gms, gmt);
-            AddRibbonGroup(R9Hrh, "Run", gmu, KbRou, mOgDO, gmv, kWYXaZ, xveFQ, gmw, XiTT);
-            AddRibbonGroup(gmx, "Help", CZlzp, gmy, gmz, gna, gnb);
-            AddRibbonGroup(hEpCSZ, "Exit", pTFyE);
-            ipyIvZ.Header = "Home";
-            gmk.Items.Add(ipyIvZ);
+            SetRibbonButton(btnRibbonClose, "Close");
+            AddRibbonGroup(settingsGroup, "Settings", btnConnectAgent, btnSqlSettings);
+            AddRibbonGroup(tasksGroup, "Tasks", btnNewTask, btnEditTask, btnDeleteTask);
+            AddRibbonGroup(agentsGroup, "Agents", btnRibbonPingAgent, btnUnregisterAgent, btnReprovisionAgent);
+            AddRibbonGroup(snapshotsGroup, "Snapshots", btnViewSnapshot, btnViewTask);
+            AddRibbonGroup(runGroup, "Run", gmu, KbRou, mOgDO, gmv, btnRunNow, xveFQ, gmw, XiTT);
+            AddRibbonGroup(helpGroup, "Help", btnRibbonHelp, btnRibbonUserManual, btnRibbonContactUs, gna, gnb);
+            AddRibbonGroup(exitGroup, "Exit", btnRibbonClose);
+            homeRibbonTab.Header = "Home";
+            mainRibbon.Items.Add(homeRibbonTab);
 
             // The task tabs: the saved tasks and the snapshots taken; New Task and Edit Task add
             // their wizards as further tabs.
-            AddColumns(gnh, "Task", "TaskName", "Description", "TaskDescription", "Object", "SharePointObject", "Last Run", "LastRunTime", "Result", "LastRunResult");
-            AddColumns(gnk, "Task", "TaskName", "URL", "URL", "Started", "StartTime", "Ended", "EndTime", "Status", "Status");
-            gng.View = gnh;
-            gnj.View = gnk;
-            py3S7.Visibility = Visibility.Hidden;
-            gnm.Visibility = Visibility.Hidden;
+            AddColumns(taskGridView, "Task", "TaskName", "Description", "TaskDescription", "Object", "SharePointObject", "Last Run", "LastRunTime", "Result", "LastRunResult");
+            AddColumns(snapshotGridView, "Task", "TaskName", "URL", "URL", "Started", "StartTime", "Ended", "EndTime", "Status", "Status");
+            savedTaskList.View = taskGridView;
+            snapshotList.View = snapshotGridView;
+            taskListLoading.Visibility = Visibility.Hidden;
+            snapshotListLoading.Visibility = Visibility.Hidden;
             gnl.Visibility = Visibility.Collapsed;
             Grid taskListGrid = new Grid();
-            AddChildren(taskListGrid.Children, gng, py3S7);
+            AddChildren(taskListGrid.Children, savedTaskList, taskListLoading);
             Grid snapshotGrid = new Grid();
-            AddChildren(snapshotGrid.Children, gnj, gnl, gnm);
-            gnf.Header = "Tasks";
-            gnf.Content = taskListGrid;
-            gni.Header = "Snapshots";
-            gni.Content = snapshotGrid;
-            gne.Items.Add(gnf);
-            gne.Items.Add(gni);
+            AddChildren(snapshotGrid.Children, snapshotList, gnl, snapshotListLoading);
+            tasksTab.Header = "Tasks";
+            tasksTab.Content = taskListGrid;
+            snapshotsTab.Header = "Snapshots";
+            snapshotsTab.Content = snapshotGrid;
+            taskTabs.Items.Add(tasksTab);
+            taskTabs.Items.Add(snapshotsTab);
             // The wizards (TakeSnapShot, LiveCompare) are pages, which may stand only in a window
             // or a frame: a tab shows its content in a frame.
             FrameworkElementFactory tabFrame = new FrameworkElementFactory(typeof(Frame));
             tabFrame.SetValue(Frame.NavigationUIVisibilityProperty, System.Windows.Navigation.NavigationUIVisibility.Hidden);
             tabFrame.SetBinding(ContentControl.ContentProperty, new System.Windows.Data.Binding("Content") { RelativeSource = System.Windows.Data.RelativeSource.TemplatedParent });
-            gne.ContentTemplate = new DataTemplate { VisualTree = tabFrame };
-            gnd.Child = gne;
+            taskTabs.ContentTemplate = new DataTemplate { VisualTree = tabFrame };
+            taskTabsBorder.Child = taskTabs;
 
             // The running-task log pane, right of the splitter.
-            gnq.Text = "Running tasks";
-            AddChildren(gnp.Children, gnq, gnr, gns);
-            Xsh7q.Child = gnp;
-            TzQ18Z.View = gnt;
-            Grid.SetRow(TzQ18Z, 1);
-            YD3st.RowDefinitions.Add(new RowDefinition { Height = GridLength.Auto });
-            YD3st.RowDefinitions.Add(new RowDefinition());
-            AddChildren(YD3st.Children, Xsh7q, TzQ18Z);
-            gno.Child = YD3st;
-            gnn.Width = 5;
-            gnn.HorizontalAlignment = HorizontalAlignment.Stretch;
-            gnc.ColumnDefinitions.Add(new ColumnDefinition());
-            gnc.ColumnDefinitions.Add(new ColumnDefinition { Width = GridLength.Auto });
-            gnc.ColumnDefinitions.Add(new ColumnDefinition());
-            Grid.SetColumn(gnn, 1);
-            Grid.SetColumn(gno, 2);
-            AddChildren(gnc.Children, gnd, gnn, gno);
+            logHeaderText.Text = "Running tasks";
+            AddChildren(logHeaderGrid.Children, logHeaderText, gnr, gns);
+            logHeaderBorder.Child = logHeaderGrid;
+            taskLogList.View = taskLogGridView;
+            Grid.SetRow(taskLogList, 1);
+            logPaneGrid.RowDefinitions.Add(new RowDefinition { Height = GridLength.Auto });
+            logPaneGrid.RowDefinitions.Add(new RowDefinition());
+            AddChildren(logPaneGrid.Children, logHeaderBorder, taskLogList);
+            logPaneBorder.Child = logPaneGrid;
+            logSplitter.Width = 5;
+            logSplitter.HorizontalAlignment = HorizontalAlignment.Stretch;
+            taskPaneGrid.ColumnDefinitions.Add(new ColumnDefinition());
+            taskPaneGrid.ColumnDefinitions.Add(new ColumnDefinition { Width = GridLength.Auto });
+            taskPaneGrid.ColumnDefinitions.Add(new ColumnDefinition());
+            Grid.SetColumn(logSplitter, 1);
+            Grid.SetColumn(logPaneBorder, 2);
+            AddChildren(taskPaneGrid.Children, taskTabsBorder, logSplitter, logPaneBorder);
 
             // The progress bar of a running job and the bottom bar (the log pane's toggle and
             // the side panels of the ribbon's views).
-            AddChildren(gny.Children, gnz, goa, irqRrZ);
-            gny.Visibility = Visibility.Collapsed;
-            goa.Visibility = Visibility.Collapsed;
-            goa.Width = 200;
+            AddChildren(jobProgressPanel.Children, jobProgressText, jobProgressBar, resizeGrip);
+            jobProgressPanel.Visibility = Visibility.Collapsed;
+            jobProgressBar.Visibility = Visibility.Collapsed;
+            jobProgressBar.Width = 200;
             gnu.Content = "Task Log";
-            AddChildren(qevxY.Children, gnu, gnv, gnw, R62x9, gob, goc, god, goe, gof, gog, goh, KoKYUZ, goi, WSM71, goj, gok);
-            gnx.Visibility = Visibility.Hidden;
+            AddChildren(bottomBar.Children, gnu, gnv, gnw, R62x9, gob, goc, god, goe, gof, gog, goh, KoKYUZ, goi, WSM71, goj, gok);
+            importProgressPanel.Visibility = Visibility.Hidden;
             for (int row = 0; row < 4; row++)
             {
-                gmj.RowDefinitions.Add(new RowDefinition { Height = row == 1 ? new GridLength(1, GridUnitType.Star) : GridLength.Auto });
+                mainWindowGrid.RowDefinitions.Add(new RowDefinition { Height = row == 1 ? new GridLength(1, GridUnitType.Star) : GridLength.Auto });
             }
-            Grid.SetRow(gnc, 1);
-            Grid.SetRow(gnx, 1);
-            Grid.SetRow(gny, 2);
-            Grid.SetRow(qevxY, 3);
-            AddChildren(gmj.Children, gmk, gnc, gnx, gny, qevxY);
-            AddChildren(wqATiZ.Children, gll, gmj);
+            Grid.SetRow(taskPaneGrid, 1);
+            Grid.SetRow(importProgressPanel, 1);
+            Grid.SetRow(jobProgressPanel, 2);
+            Grid.SetRow(bottomBar, 3);
+            AddChildren(mainWindowGrid.Children, mainRibbon, taskPaneGrid, importProgressPanel, jobProgressPanel, bottomBar);
+            AddChildren(windowRootGrid.Children, startScreen, mainWindowGrid);
         }
 
         private static void AddChildren(UIElementCollection children, params UIElement[] elements)
@@ -219,7 +219,7 @@ namespace Pelvera.SPInsight
         private void AddRibbonGroup(RibbonGroup group, string header, params object[] items)
         {
             group.Header = header;
-            ipyIvZ.Items.Add(group);
+            homeRibbonTab.Items.Add(group);
             foreach (object item in items)
             {
                 group.Items.Add(item);
@@ -237,8 +237,8 @@ namespace Pelvera.SPInsight
         /// <summary>The ribbon's application button: opens the backstage (account, help, licence).</summary>
         private void ShowBackstage_Click(object sender, RoutedEventArgs e)
         {
-            gmj.Visibility = Visibility.Collapsed;
-            gll.Visibility = Visibility.Visible;
+            mainWindowGrid.Visibility = Visibility.Collapsed;
+            startScreen.Visibility = Visibility.Visible;
             LoadLicenseInformation();
         }
 
@@ -251,7 +251,7 @@ namespace Pelvera.SPInsight
 
         private void RunTask_Click(object sender, RoutedEventArgs e)
         {
-            TaskViewModel objTask = gng.SelectedItem as TaskViewModel;
+            TaskViewModel objTask = savedTaskList.SelectedItem as TaskViewModel;
             if (objTask != null)
             {
                 RunNowTask(objTask.TaskName, objTask.Tag, objTask.TaskDescription);

@@ -15,9 +15,9 @@ namespace Pelvera.SPInsight
     /// <summary>
     /// The main window's elements (MainWindow.Elements.cs, by connection id) under the other
     /// names its pieces and the hub use, and the task list helpers they call. The window is laid
-    /// out as: the start screen (gll) and the main grid (gmj) with the ribbon (gmk); in the main
-    /// grid, gnc splits the task tabs (gnd/gne) from the running-task log pane (gno: YD3st with
-    /// the log list TzQ18Z) by the splitter gnn; the nine side panels of the ribbon's views
+    /// out as: the start screen (startScreen) and the main grid (mainWindowGrid) with the ribbon (mainRibbon); in the main
+    /// grid, taskPaneGrid splits the task tabs (taskTabsBorder/taskTabs) from the running-task log pane (logPaneBorder: logPaneGrid with
+    /// the log list taskLogList) by the splitter logSplitter; the nine side panels of the ribbon's views
     /// (gob ... goj) follow.
     /// </summary>
     public partial class MainWindow
@@ -25,117 +25,117 @@ namespace Pelvera.SPInsight
         /// <summary>The task tabs (runners, results, settings).</summary>
         internal TabControl tabMaintain
         {
-            get { return gne; }
+            get { return taskTabs; }
         }
 
         internal TabControl TabList
         {
-            get { return gne; }
+            get { return taskTabs; }
         }
 
         internal TabControl m_TabControl
         {
-            get { return gne; }
+            get { return taskTabs; }
         }
 
         internal TabControl tabControlActionPanels
         {
-            get { return gne; }
+            get { return taskTabs; }
         }
 
         /// <summary>The snapshot list.</summary>
         internal System.Windows.Controls.ListView UITabs
         {
-            get { return gnj; }
+            get { return snapshotList; }
         }
 
         /// <summary>The running-task log list (its DataContext is the list of TaskStatusMonitor).</summary>
         internal System.Windows.Controls.ListView TaskListControl
         {
-            get { return TzQ18Z; }
+            get { return taskLogList; }
         }
 
         internal System.Windows.Controls.ListView TaskLog
         {
-            get { return TzQ18Z; }
+            get { return taskLogList; }
         }
 
         /// <summary>The saved task list.</summary>
         internal System.Windows.Controls.ListView memberList
         {
-            get { return gng; }
+            get { return savedTaskList; }
         }
 
         internal Microsoft.Windows.Controls.Ribbon.Ribbon tsRibbon
         {
-            get { return gmk; }
+            get { return mainRibbon; }
         }
 
         /// <summary>The start screen and the main grid.</summary>
         internal Grid HomeScreen
         {
-            get { return gll; }
+            get { return startScreen; }
         }
 
         internal Grid StartPanel
         {
-            get { return gll; }
+            get { return startScreen; }
         }
 
         internal Grid MainGrid
         {
-            get { return gmj; }
+            get { return mainWindowGrid; }
         }
 
         internal Grid ResultHost
         {
-            get { return gmj; }
+            get { return mainWindowGrid; }
         }
 
         /// <summary>The grid of the task tabs and the log pane, and its parts.</summary>
         internal Grid snapShotAnalyzerGrid
         {
-            get { return gnc; }
+            get { return taskPaneGrid; }
         }
 
         internal Border snapShotAnalyzer
         {
-            get { return gnd; }
+            get { return taskTabsBorder; }
         }
 
         internal GridSplitter PropertiesSplitter_Copy
         {
-            get { return gnn; }
+            get { return logSplitter; }
         }
 
         internal Border rightPane
         {
-            get { return gno; }
+            get { return logPaneBorder; }
         }
 
         internal Border TasksPanel
         {
-            get { return gno; }
+            get { return logPaneBorder; }
         }
 
         internal Grid snapShotTaskRunnerLogView
         {
-            get { return YD3st; }
+            get { return logPaneGrid; }
         }
 
         internal Grid MyProfile_Copy
         {
-            get { return YD3st; }
+            get { return logPaneGrid; }
         }
 
         internal Border snapShotTaskRunnerLogBorder
         {
-            get { return Xsh7q; }
+            get { return logHeaderBorder; }
         }
 
         internal Border LogoPanel
         {
-            get { return Xsh7q; }
+            get { return logHeaderBorder; }
         }
 
         /// <summary>The side panels of the ribbon's views, in the order of the window.</summary>
@@ -193,24 +193,24 @@ namespace Pelvera.SPInsight
         /// <summary>The number of saved tasks in the task list.</summary>
         internal int activeTaskCount
         {
-            get { return gng.Items.Count; }
+            get { return savedTaskList.Items.Count; }
         }
 
         private void btnSelectAll_Click(object sender, RoutedEventArgs e)
         {
-            gng.SelectAll();
+            savedTaskList.SelectAll();
         }
 
         private void btnUnselectAll_Click(object sender, RoutedEventArgs e)
         {
-            gng.UnselectAll();
+            savedTaskList.UnselectAll();
         }
 
         /// <summary>Deletes the tasks selected in the task list, then reloads the list.</summary>
         private async Task DeleteSelectedTask()
         {
             List<TaskViewModel> selected = null;
-            await Dispatcher.BeginInvoke(new Action(() => selected = gng.SelectedItems.OfType<TaskViewModel>().ToList()));
+            await Dispatcher.BeginInvoke(new Action(() => selected = savedTaskList.SelectedItems.OfType<TaskViewModel>().ToList()));
             TaskManagerBase taskManager = new TaskManagerBase();
             foreach (TaskViewModel task in selected)
             {

@@ -47,18 +47,18 @@ namespace Pelvera.SPInsight
                 // moment.
                 StartServer();
                 TaskRunnerLoad();
-                this.Xsh7q.Visibility = Visibility.Collapsed;
-                this.gnp.Visibility = Visibility.Collapsed;
-                this.gnn.Visibility = Visibility.Collapsed;
-                this.vCv01Z.Visibility = Visibility.Collapsed;
+                this.logHeaderBorder.Visibility = Visibility.Collapsed;
+                this.logHeaderGrid.Visibility = Visibility.Collapsed;
+                this.logSplitter.Visibility = Visibility.Collapsed;
+                this.agentsGroup.Visibility = Visibility.Collapsed;
                 // Checks the count first so the indexer below cannot go out of range when the grid
                 // has fewer than three columns. With star sizing the column widths split 97.8 to
                 // 2.2, which gives column 0 about 97.8% of the available width.
-                if (gnc.ColumnDefinitions.Count > 2)
+                if (taskPaneGrid.ColumnDefinitions.Count > 2)
                 {
-                    this.gnc.ColumnDefinitions[0].Width = new GridLength(97.8, GridUnitType.Star);
-                    this.gnc.ColumnDefinitions[2].Width = new GridLength(2.2, GridUnitType.Star);
-                    this.gnc.ColumnDefinitions[2].MinWidth = 0;
+                    this.taskPaneGrid.ColumnDefinitions[0].Width = new GridLength(97.8, GridUnitType.Star);
+                    this.taskPaneGrid.ColumnDefinitions[2].Width = new GridLength(2.2, GridUnitType.Star);
+                    this.taskPaneGrid.ColumnDefinitions[2].MinWidth = 0;
                 }
                 _snaphotRunner = new UserControls.SnapShotTaskRunner();
                 CreateActivityLog();
@@ -71,7 +71,7 @@ namespace Pelvera.SPInsight
                 CheckSqlSettings();
                 // This selection runs after CheckSqlSettings and may move focus away from the SQL
                 // settings tab that was just selected.
-                ipyIvZ.IsSelected = true;
+                homeRibbonTab.IsSelected = true;
                 LoadTaskList();
                 LoadAllSnapshot();
                 InitializeHeartBeat();
@@ -144,7 +144,7 @@ namespace Pelvera.SPInsight
                 _titlePanel.Children.Add(_textblock);
                 _titlePanel.Children.Add(_closeButton);
 
-                this.gne.Items.Add(new TabItem { Content = _configurationSettings, Header = _titlePanel, Visibility = Visibility.Visible, IsSelected = true, Name = "SqlSettings" });
+                this.taskTabs.Items.Add(new TabItem { Content = _configurationSettings, Header = _titlePanel, Visibility = Visibility.Visible, IsSelected = true, Name = "SqlSettings" });
             }
         }
 
@@ -334,7 +334,7 @@ namespace Pelvera.SPInsight
             // The tab is matched by Tag, so only one agents tab ever exists. An existing tab is
             // removed and a new one is added at the end, which drops any state the old control
             // had.
-            foreach (TabItem item in gne.Items)
+            foreach (TabItem item in taskTabs.Items)
             {
                 if (Equals(item.Tag, _provision.Tag))
                 {
@@ -344,11 +344,11 @@ namespace Pelvera.SPInsight
             }
             if (IsExist)
             {
-                gne.Items.Remove(uc);
-                gne.Items.Add(_provision);
+                taskTabs.Items.Remove(uc);
+                taskTabs.Items.Add(_provision);
             }
             else
-                gne.Items.Add(_provision);
+                taskTabs.Items.Add(_provision);
         }
 
         private void Action_SqlSetting(object a, RoutedEventArgs e)
@@ -382,13 +382,13 @@ namespace Pelvera.SPInsight
                 // Selecting more than one snapshot always opens a comparison. A single snapshot of
                 // type "T101" is reverted instead, and any other type opens its result view.
                 // Exceptions are swallowed without being logged.
-                if (gnj.SelectedItems.Count > 1)
+                if (snapshotList.SelectedItems.Count > 1)
                 {
                     ViewCompare();
                 }
                 else
                 {
-                    SnapShotViewModel _snapshot = gnj.SelectedItem as SnapShotViewModel;
+                    SnapShotViewModel _snapshot = snapshotList.SelectedItem as SnapShotViewModel;
                     if (_snapshot != null)
                     {
                         if (_snapshot.TaskType == "T101")
@@ -416,12 +416,12 @@ namespace Pelvera.SPInsight
                 TaskSettings _taskSettings = null;
                 string _sharePointObject = "";
                 List<InventorySettings> _inventoryList = new List<InventorySettings>();
-                if (gnj.SelectedItems.Count > 1)
+                if (snapshotList.SelectedItems.Count > 1)
                 {
-                    var _selectedItems = gnj.SelectedItems;
+                    var _selectedItems = snapshotList.SelectedItems;
                     // The SharePoint object type of the whole comparison comes from the first
                     // selected item only.
-                    _snapshot = gnj.SelectedItems[0] as SnapShotViewModel;
+                    _snapshot = snapshotList.SelectedItems[0] as SnapShotViewModel;
                     _sharePointObject = _snapshot.SharePointObject;
                     foreach (SnapShotViewModel item in _selectedItems)
                     {
@@ -448,7 +448,7 @@ namespace Pelvera.SPInsight
                 }
                 else
                 {
-                    _snapshot = gnj.SelectedItem as SnapShotViewModel;
+                    _snapshot = snapshotList.SelectedItem as SnapShotViewModel;
                     if (_snapshot != null)
                     {
                         _sharePointObject = _snapshot.SharePointObject;
@@ -507,7 +507,7 @@ namespace Pelvera.SPInsight
                         _siteListNode.Expand = true;
                         _siteListNode.Children = new ObservableCollection<TreeViewItemData>();
                         treeViewNode = new List<TreeViewItemData>();
-                        if (gnj.SelectedItems.Count > 1)
+                        if (snapshotList.SelectedItems.Count > 1)
                         {
                             AddListTreeViewItems(ref _siteListNode, _taskSettings);
                         }
@@ -526,7 +526,7 @@ namespace Pelvera.SPInsight
                         _siteNode.TreeViewItemType = SPTreeNodeType.ParentSite;
                         _siteNode.Expand = true;
                         treeViewNode = new List<TreeViewItemData>();
-                        if (gnj.SelectedItems.Count > 1)
+                        if (snapshotList.SelectedItems.Count > 1)
                         {
                             AddSiteTreeViewItems(ref treeViewNode, _taskSettings);
                         }
@@ -548,7 +548,7 @@ namespace Pelvera.SPInsight
                     _textblock.VerticalAlignment = VerticalAlignment.Bottom;
                     CloseButton _closeButton = new CloseButton(this);
                     _closeButton.HorizontalAlignment = HorizontalAlignment.Right;
-                    if (gnj.SelectedItems.Count > 1)
+                    if (snapshotList.SelectedItems.Count > 1)
                     {
                         _textblock.Text = "Compare Snapshots   ";
                     }
@@ -573,7 +573,7 @@ namespace Pelvera.SPInsight
                         TabItem uc = null;
                         // Tabs are matched by the name "Compare", so a new comparison or result
                         // view replaces the previous one instead of opening beside it.
-                        foreach (TabItem item in gne.Items)
+                        foreach (TabItem item in taskTabs.Items)
                         {
                             if (item.Name == _item.Name)
                             {
@@ -583,21 +583,21 @@ namespace Pelvera.SPInsight
                         }
                         if (IsExist)
                         {
-                            gne.Items.Remove(uc);
-                            gne.Items.Add(_item);
+                            taskTabs.Items.Remove(uc);
+                            taskTabs.Items.Add(_item);
                         }
                         else
-                            gne.Items.Add(_item);
+                            taskTabs.Items.Add(_item);
                     }
-                    this.mvl3I.Header = "Filters";
-                    this.kWYXaZ.Visibility = Visibility.Collapsed;
+                    this.snapshotsGroup.Header = "Filters";
+                    this.btnRunNow.Visibility = Visibility.Collapsed;
                     this.gmw.Visibility = Visibility.Collapsed;
                     this.xveFQ.Visibility = Visibility.Collapsed;
                     this.XiTT.Visibility = Visibility.Collapsed;
-                    this.gms.Visibility = Visibility.Collapsed;
-                    this.gny.Visibility = Visibility.Visible;
-                    this.goa.Visibility = Visibility.Visible;
-                    this.gmt.Visibility = Visibility.Collapsed;
+                    this.btnViewSnapshot.Visibility = Visibility.Collapsed;
+                    this.jobProgressPanel.Visibility = Visibility.Visible;
+                    this.jobProgressBar.Visibility = Visibility.Visible;
+                    this.btnViewTask.Visibility = Visibility.Collapsed;
 
                 }
             }
@@ -623,7 +623,7 @@ namespace Pelvera.SPInsight
                 // that does not return until the dispatcher shuts down.
                 Dispatcher.CurrentDispatcher.BeginInvoke((Action)(() =>
                 {
-                    this.gne.Items.Add(new TabItem { Content = treeGridView, Header = closeTab, Visibility = Visibility.Visible, IsSelected = true, Name = "Compare" });
+                    this.taskTabs.Items.Add(new TabItem { Content = treeGridView, Header = closeTab, Visibility = Visibility.Visible, IsSelected = true, Name = "Compare" });
                     Dispatcher.Run();
                 }));
             }

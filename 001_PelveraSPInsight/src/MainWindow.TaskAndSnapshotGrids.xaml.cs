@@ -163,9 +163,9 @@ namespace Pelvera.SPInsight
                                                       // Assigning an empty list first makes the grid drop
                                                       // its previous items and view before the new list is
                                                       // bound.
-                                                      gng.ItemsSource = blankmodel;
+                                                      savedTaskList.ItemsSource = blankmodel;
 
-                                                      gng.ItemsSource = taskList;
+                                                      savedTaskList.ItemsSource = taskList;
 
                                                       // For a List<T>, the default view is a
                                                       // ListCollectionView, so the cast to CollectionView
@@ -174,7 +174,7 @@ namespace Pelvera.SPInsight
                                                       // every row falls into one unnamed group.
                                                       var viewItems =
                                                           CollectionViewSource.GetDefaultView(
-                                                              gng.ItemsSource) as CollectionView;
+                                                              savedTaskList.ItemsSource) as CollectionView;
 
                                                       PropertyGroupDescription groupDescription =
                                                           new PropertyGroupDescription("SharePointObject");
@@ -324,13 +324,13 @@ namespace Pelvera.SPInsight
 
                 await Application.Current.Dispatcher.BeginInvoke(new Action(() =>
                                                         {
-                                                            gnj.ItemsSource = blankmodel;
+                                                            snapshotList.ItemsSource = blankmodel;
 
-                                                            gnj.ItemsSource = snapShotList;
+                                                            snapshotList.ItemsSource = snapShotList;
 
                                                             var viewItems =
                                                                 CollectionViewSource.GetDefaultView(
-                                                                    gnj.ItemsSource) as
+                                                                    snapshotList.ItemsSource) as
                                                                 CollectionView;
 
                                                             PropertyGroupDescription groupDescription =

@@ -71,7 +71,7 @@ namespace Pelvera.SPInsight
                 await Dispatcher.BeginInvoke(new Action(() =>
                 {
                     // If several tabs carry the ConnectAgent tag, the last one wins.
-                    foreach (TabItem tabItem in gne.Items)
+                    foreach (TabItem tabItem in taskTabs.Items)
                     {
                         if (tabItem.Tag != null && (ActionType)tabItem.Tag == ActionType.ConnectAgent)
                         {
