@@ -1,7 +1,7 @@
 namespace Pelvera.SPInsight.Core
 {
     /// <summary>
-    /// The named source a result page's search box (ViewResult.doj) holds as its ItemsSource.
+    /// The named source a result page's search box (ViewResult.reportSearchBox) holds as its ItemsSource.
     /// </summary>
     public class DataSource
     {

@@ -93,9 +93,9 @@ namespace Pelvera.SPInsight.Core
 		{
 			var factory = new FrameworkElementFactory(typeof(HighlightTextBlock));
 			factory.SetBinding(TextBlock.TextProperty, new Binding(templateBindingName));
-			// The binding path is whatever doj.Text holds when the template is created. It is not
+			// The binding path is whatever reportSearchBox.Text holds when the template is created. It is not
 			// updated later.
-			factory.SetBinding(HighlightTextBlock.HighlightTextProperty, new Binding(view.doj.Text));
+			factory.SetBinding(HighlightTextBlock.HighlightTextProperty, new Binding(view.reportSearchBox.Text));
 			factory.SetValue(HighlightTextBlock.HighlightBackgroundProperty, Brushes.LightGray);
 			var template = new DataTemplate();
 			template.VisualTree = factory;
@@ -180,8 +180,8 @@ namespace Pelvera.SPInsight.Core
 					// This must run after the dispatcher block above, because it passes the SelectColumns
 					// text that the block has just extended.
 					var report = new BindWorkSite<ReportContentDatabasesView>(nyeizZ, taskPath, view, view.rpType, view.SelectColumns.ToString(), "JobId", "DESC", Settings.Current.UserSettings.MaxRecordResultView, evalType);
-					// The cast throws if doj.ItemsSource is not a DataSource.
-					view.doj.Text = ((DataSource)view.doj.ItemsSource).Name;
+					// The cast throws if reportSearchBox.ItemsSource is not a DataSource.
+					view.reportSearchBox.Text = ((DataSource)view.reportSearchBox.ItemsSource).Name;
 					await report.Connect();
 
 					var reportTypes2 = new ObservableCollection<ReportContentDatabasesView>(report.MData);
@@ -282,7 +282,7 @@ namespace Pelvera.SPInsight.Core
 					headerText.Add("URL:", info.ReportInfo.reportURL);
 					try
 					{
-						int totalRecords = this.view.XZxcL;
+						int totalRecords = this.view.shownRecordCount;
 						// Worked example: Product not trial, this.evalType Trial, RecordCount 500,
 						// 800 rows gives 500. With RecordCount 0, MinRecordCount 100 and 150 rows
 						// it gives 100, and with 40 rows it gives 40.
@@ -298,7 +298,7 @@ namespace Pelvera.SPInsight.Core
 							}
 							else
 							{
-								headerText.Add("Number of Records:", this.view.XZxcL.ToString());
+								headerText.Add("Number of Records:", this.view.shownRecordCount.ToString());
 							}
 						}
 						else if (Product.EvalType == EvalTypeEnum.Trial || (this.evalType == EvalTypeEnum.Trial))
@@ -309,12 +309,12 @@ namespace Pelvera.SPInsight.Core
 							}
 							else
 							{
-								headerText.Add("Number of Records:", this.view.XZxcL.ToString());
+								headerText.Add("Number of Records:", this.view.shownRecordCount.ToString());
 							}
 						}
 						else
 						{
-							headerText.Add("Number of Records:", this.view.XZxcL.ToString());
+							headerText.Add("Number of Records:", this.view.shownRecordCount.ToString());
 						}
 					}
 					catch (Exception)

@@ -19,7 +19,7 @@ namespace Pelvera.SPInsight.Core
             {
                 /// <summary>
                 /// The most rows a result view loads: one page of the result, the 500 rows the
-                /// result page shows (ViewResult.B9E6l, LoadGridData's page size).
+                /// result page shows (ViewResult.rowsPerPage, LoadGridData's page size).
                 /// </summary>
                 public int MaxRecordResultView { get; set; } = 500;
             }

@@ -34,7 +34,7 @@ namespace Pelvera.SPInsight.Dialogs
             {
                 // Tells the result view the filter window was closed, as the filter page's OK and
                 // Cancel do, so its filter button opens the window again.
-                _viewResult.dnm = true;
+                _viewResult.canOpenFilter = true;
             }
             catch (Exception ex)
             {

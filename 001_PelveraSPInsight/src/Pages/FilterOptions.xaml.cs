@@ -97,7 +97,7 @@ namespace Pelvera.SPInsight.Pages
         {
             // Cancel also sets DialogResult to true, so the caller cannot tell cancel from OK by
             // DialogResult alone; FilterDialogClosed is set on both paths.
-            _viewResult.dnm = true;
+            _viewResult.canOpenFilter = true;
             filterWindow.DialogResult = true;
             filterWindow.Close();
         }
@@ -170,11 +170,11 @@ namespace Pelvera.SPInsight.Pages
                         // GetQueryForFilter produces for them.
                         if (_viewResult.ReportName == "Disabled Users in AD" || _viewResult.ReportName == "Deleted Users in AD" || _viewResult.ReportName == "Limited Access Permissions" || _viewResult.ReportName == "Content Type Utilization" || _viewResult.ReportName == "Taxonomy Terms Utilization")
                         {
-                            sqlCommand = new SqlCommand("Select count(*) from " + _viewResult.tableName + " u " + query + " and jobId = " + _viewResult.dna + "", sqlConnection);
+                            sqlCommand = new SqlCommand("Select count(*) from " + _viewResult.tableName + " u " + query + " and jobId = " + _viewResult.resultJobId + "", sqlConnection);
                         }
                         else
                         {
-                            sqlCommand = new SqlCommand("Select count(*) from " + _viewResult.tableName + " " + query + " and jobId = " + _viewResult.dna + "", sqlConnection);
+                            sqlCommand = new SqlCommand("Select count(*) from " + _viewResult.tableName + " " + query + " and jobId = " + _viewResult.resultJobId + "", sqlConnection);
                         }
                         sqlConnection.Open();
                         // The count comes from the same WHERE clause as the insert, so it equals
@@ -233,11 +233,11 @@ namespace Pelvera.SPInsight.Pages
                             // query already ends with a space, so "and jobId" follows it without a
                             // separator. The same ColumnNames list names both the insert and the
                             // select columns, so the order and count match.
-                            query = "insert into FilterTempTable(" + _viewResult.ColumnNames + ") Select " + _viewResult.ColumnNames + " from " + _viewResult.tableName + " u " + query + "and jobId = " + _viewResult.dna + "";
+                            query = "insert into FilterTempTable(" + _viewResult.ColumnNames + ") Select " + _viewResult.ColumnNames + " from " + _viewResult.tableName + " u " + query + "and jobId = " + _viewResult.resultJobId + "";
                         }
                         else
                         {
-                            query = "insert into FilterTempTable(" + _viewResult.ColumnNames + ") Select " + _viewResult.ColumnNames + " from " + _viewResult.tableName + " " + query + "and jobId = " + _viewResult.dna + "";
+                            query = "insert into FilterTempTable(" + _viewResult.ColumnNames + ") Select " + _viewResult.ColumnNames + " from " + _viewResult.tableName + " " + query + "and jobId = " + _viewResult.resultJobId + "";
                         }
 
                         // This command reuses the connection opened for the count query; it is
@@ -267,7 +267,7 @@ namespace Pelvera.SPInsight.Pages
                 }
                 // The window closes after both modes once the steps above have completed; a
                 // failed filter leaves it open.
-                _viewResult.dnm = true;
+                _viewResult.canOpenFilter = true;
                 filterWindow.DialogResult = true;
                 filterWindow.Close();
             }
@@ -2783,7 +2783,7 @@ namespace Pelvera.SPInsight.Pages
                 await _viewResult.LoadGridData(_viewResult.tableName);
                 _viewResult.resultViewGrid.Visibility = Visibility.Visible;
                 _viewResult.FilterQuery = "";
-                _viewResult.dnm = true;
+                _viewResult.canOpenFilter = true;
                 _viewResult.IsFilterApplied = false;
                 // The window closes before the button is hidden; the button belongs to this page,
                 // which is no longer shown.

@@ -218,21 +218,21 @@ namespace Pelvera.SPInsight.Pages
                     // This resets the view's state for a new report before any panels are shown:
                     // the counter is set to zero, the two values are copied from this page, and
                     // the state is set to NewReport.
-                    vs.zWkEeZ.dna = 0;
-                    vs.zWkEeZ.dmx = selectedReportName;
-                    vs.zWkEeZ.dnd = reportType;
-                    vs.zWkEeZ.dnb = ReportState.NewReport;
+                    vs.zWkEeZ.resultJobId = 0;
+                    vs.zWkEeZ.currentReportName = selectedReportName;
+                    vs.zWkEeZ.currentReportType = reportType;
+                    vs.zWkEeZ.currentReportState = ReportState.NewReport;
                     // Only the progress element and its "Validating" text stay visible. The other
                     // panels are collapsed, so no results from an earlier report show while the
                     // new one is checked.
-                    vs.zWkEeZ.doo.Visibility = Visibility.Collapsed;
+                    vs.zWkEeZ.reportListView.Visibility = Visibility.Collapsed;
                     vs.zWkEeZ.dpd.Visibility = Visibility.Visible;
                     vs.zWkEeZ.doh.Visibility = Visibility.Collapsed; 
                     vs.zWkEeZ.dob.Visibility = Visibility.Collapsed;
                     vs.zWkEeZ.pEJ2aZ.Visibility = Visibility.Collapsed;
-                    vs.zWkEeZ.dpf.Text = "Validating the report details...";
+                    vs.zWkEeZ.reportProgressText.Text = "Validating the report details...";
                     vs.zWkEeZ.dos.Visibility = Visibility.Collapsed; 
-                    vs.zWkEeZ.dpe.Visibility = Visibility.Collapsed;
+                    vs.zWkEeZ.btnCancelReport.Visibility = Visibility.Collapsed;
                     vs.zWkEeZ.dpb.Visibility = Visibility.Collapsed;
 
 

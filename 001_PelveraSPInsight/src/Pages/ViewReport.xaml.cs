@@ -228,7 +228,7 @@ namespace Pelvera.SPInsight.Pages
                     TaskSettings snapshotSettings = GetSnapShotSettings(job.TaskName, job.JobType, job.uniqueId.ToString());
                     jobUniqueId = job.uniqueId;
                     // The result page needs the job's unique id to load that run's output.
-                    viewResult.dna = jobUniqueId;
+                    viewResult.resultJobId = jobUniqueId;
                     // Only a lookup by name, outside the schedule flow, adopts the job's task
                     // name; an explicit job id or schedule settings keep the caller's task name.
                     if (jobId == 0 && !isScheduleSettingsNeedToApply)
@@ -270,7 +270,7 @@ namespace Pelvera.SPInsight.Pages
                         viewResult.reportViewState = ReportState.LastRunReport;
                     }
                     menuListBox.SelectedIndex = 1;
-                    viewResult.FDwxxZ.Focus();
+                    viewResult.btnResetColumnWidths.Focus();
                 }
                 else if (jobUniqueId != 0 && job.Status == TaskStatus.Started)
                 {
@@ -376,8 +376,8 @@ namespace Pelvera.SPInsight.Pages
                     viewReportPage.menuPanel.Visibility = Visibility.Collapsed;
                 }
 
-                viewResult.aJ4B8.Visibility = System.Windows.Visibility.Collapsed;
-                viewResult.dog.Visibility = Visibility.Visible;
+                viewResult.btnFullScreen.Visibility = System.Windows.Visibility.Collapsed;
+                viewResult.btnNormalView.Visibility = Visibility.Visible;
 
             }
             else
@@ -390,8 +390,8 @@ namespace Pelvera.SPInsight.Pages
                 }
 
                 home.bkv.ccn.Visibility = Visibility.Visible;
-                viewResult.aJ4B8.Visibility = System.Windows.Visibility.Visible;
-                viewResult.dog.Visibility = Visibility.Collapsed;
+                viewResult.btnFullScreen.Visibility = System.Windows.Visibility.Visible;
+                viewResult.btnNormalView.Visibility = Visibility.Collapsed;
             }
 
         }

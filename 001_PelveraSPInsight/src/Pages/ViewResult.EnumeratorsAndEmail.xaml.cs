@@ -44,11 +44,11 @@ namespace Pelvera.SPInsight.Pages
 
                 // Which detail table is read depends on the exact report title string; a title
                 // that matches no branch falls through to the cleanup at the bottom.
-                if (this.dmx == "Deleted Users in AD")
+                if (this.currentReportName == "Deleted Users in AD")
                 {
                     // SelectedItem is null while the selection is being cleared, so nothing
                     // happens in that case.
-                    System.Data.DataRowView rowView = this.doo.SelectedItem as System.Data.DataRowView;
+                    System.Data.DataRowView rowView = this.reportListView.SelectedItem as System.Data.DataRowView;
                     if (rowView != null)
                     {
                         #region Deleted Users in AD Enumerator
@@ -61,7 +61,7 @@ namespace Pelvera.SPInsight.Pages
                             var retSite = from m in _SPObj.ReportDeletedSiteDetails.AsEnumerable()
                                           where
                                                 (
-                                                    m.jobId == dna
+                                                    m.jobId == resultJobId
                                                 )
                                           select new ReportDeletedSiteDetailsView(m);
 
@@ -136,9 +136,9 @@ namespace Pelvera.SPInsight.Pages
                         SiteInventory.Visibility = Visibility.Visible;
                     }
                 }
-                else if (this.dmx == "Limited Access Permissions")
+                else if (this.currentReportName == "Limited Access Permissions")
                 {
-                    System.Data.DataRowView rowView = this.doo.SelectedItem as System.Data.DataRowView;
+                    System.Data.DataRowView rowView = this.reportListView.SelectedItem as System.Data.DataRowView;
                     if (rowView != null)
                     {
                         #region Limited Access Permissions Enumerator
@@ -150,7 +150,7 @@ namespace Pelvera.SPInsight.Pages
                             var retSite = from m in _SPObj.ReportLimitedSiteDetails.AsEnumerable()
                                           where
                                                 (
-                                                    m.jobId == dna && m.Login_Name == rowView.Row.ItemArray[1].ToString()
+                                                    m.jobId == resultJobId && m.Login_Name == rowView.Row.ItemArray[1].ToString()
                                                 )
                                           select new ReportLimitedSiteDetailsView(m);
 
@@ -199,9 +199,9 @@ namespace Pelvera.SPInsight.Pages
                         #endregion
                     }
                 }
-                else if (this.dmx == "Content Type Utilization")
+                else if (this.currentReportName == "Content Type Utilization")
                 {
-                    System.Data.DataRowView rowView = this.doo.SelectedItem as System.Data.DataRowView;
+                    System.Data.DataRowView rowView = this.reportListView.SelectedItem as System.Data.DataRowView;
                     if (rowView != null)
                     {
                         #region Content Type Utilizations Enumerator
@@ -212,7 +212,7 @@ namespace Pelvera.SPInsight.Pages
                             var retSite = from m in _SPObj.ReportSiteContentDetails.AsEnumerable()
                                           where
                                                 (
-                                                    m.jobId == dna && m.Content_Type_ID == rowView.Row.ItemArray[2].ToString()
+                                                    m.jobId == resultJobId && m.Content_Type_ID == rowView.Row.ItemArray[2].ToString()
                                                 )
                                           select new ReportSiteContentDetailsView(m);
 
@@ -261,9 +261,9 @@ namespace Pelvera.SPInsight.Pages
                     }
 
                 }
-                else if (this.dmx == "Taxonomy Terms Utilization")
+                else if (this.currentReportName == "Taxonomy Terms Utilization")
                 {
-                    System.Data.DataRowView rowView = this.doo.SelectedItem as System.Data.DataRowView;
+                    System.Data.DataRowView rowView = this.reportListView.SelectedItem as System.Data.DataRowView;
                     if (rowView != null)
                     {
                         #region Taxonomy Terms Utilizations Enumerator
@@ -274,7 +274,7 @@ namespace Pelvera.SPInsight.Pages
                             var retSite = from m in _SPObj.ReportTaxonomyTermsDetails.AsEnumerable()
                                           where
                                                 (
-                                                    m.jobId == dna && m.Term_ID == rowView.Row.ItemArray[3].ToString()
+                                                    m.jobId == resultJobId && m.Term_ID == rowView.Row.ItemArray[3].ToString()
                                                 )
                                           select new ReportTaxonomyTermsDetailsView(m);
 
@@ -324,9 +324,9 @@ namespace Pelvera.SPInsight.Pages
                         #endregion
                     }
                 }
-                else if (this.dmx == "Disabled Users in AD")
+                else if (this.currentReportName == "Disabled Users in AD")
                 {
-                    System.Data.DataRowView rowView = this.doo.SelectedItem as System.Data.DataRowView;
+                    System.Data.DataRowView rowView = this.reportListView.SelectedItem as System.Data.DataRowView;
                     if (rowView != null)
                     {
                         #region Disabled Users in AD Enumerator
@@ -337,7 +337,7 @@ namespace Pelvera.SPInsight.Pages
                             var retSite = from m in _SPObj.ReportDisabledSiteDetails.AsEnumerable()
                                           where
                                                 (
-                                                    m.jobId == dna && m.Login_Name == rowView.Row.ItemArray[1].ToString()
+                                                    m.jobId == resultJobId && m.Login_Name == rowView.Row.ItemArray[1].ToString()
                                                 )
                                           select new ReportDisabledSiteDetailsView(m);
 
@@ -472,7 +472,7 @@ namespace Pelvera.SPInsight.Pages
                 {
                     // The mail window gets the report title, the job id and this page so it can
                     // build the report to send.
-                    SendMail snWnd = new SendMail(dmx, dna, this);
+                    SendMail snWnd = new SendMail(currentReportName, resultJobId, this);
                     Home parentwindow = Application.Current.MainWindow as Home;
                     snWnd.Owner = parentwindow;
                     snWnd.Activate();

@@ -115,7 +115,7 @@ namespace Pelvera.SPInsight.Pages
                     // Rows are matched on the current job and on the login name, which is taken
                     // from the second column (index 1) of the selected row.
                     lstReportDeletedSiteDetails = lstDeletedSitesReports.Where
-                        (m => m.jobId == this.dna && m.Login_Name == selectedItem.Row.ItemArray[1].ToString()).ToList();
+                        (m => m.jobId == this.resultJobId && m.Login_Name == selectedItem.Row.ItemArray[1].ToString()).ToList();
 
                     await Dispatcher.BeginInvoke(new Action(() =>
                     {

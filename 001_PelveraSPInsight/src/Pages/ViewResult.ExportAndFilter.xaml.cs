@@ -26,13 +26,13 @@ namespace Pelvera.SPInsight.Pages
                 // type exports the whole report.
                 if (rpType == ReportType.Inventory)
                 {
-                    // The tree is reached by walking the visual layout: the first child of k6CukZ
+                    // The tree is reached by walking the visual layout: the first child of inventoryViewHost
                     // must be an InventoryViewForm, and the first child of its ModeContainer must
                     // be an InventoryViewerTreeView. If any step is missing or has another type,
                     // nothing is exported and no dialog opens.
-                    if (k6CukZ.Children.Count > 0)
+                    if (inventoryViewHost.Children.Count > 0)
                     {
-                        InventoryViewForm treeViewForm = k6CukZ.Children[0] as InventoryViewForm;
+                        InventoryViewForm treeViewForm = inventoryViewHost.Children[0] as InventoryViewForm;
 
                         if (treeViewForm != null)
                         {
@@ -54,7 +54,7 @@ namespace Pelvera.SPInsight.Pages
                                     }
 
                                     Export interactv_ExportWindow = new Export(rootItem.NodeType, rootItem.JobId, ExportType.TreeNode, rootItem.IsContainer, rootItem.UniqueId, parentNodeId);                                
-                                    interactv_ExportWindow.Owner = dmz;
+                                    interactv_ExportWindow.Owner = ownerHome;
                                     interactv_ExportWindow.Activate();
                                     interactv_ExportWindow.ShowDialog();
                                 }
@@ -64,12 +64,12 @@ namespace Pelvera.SPInsight.Pages
                 }
                 else
                 {
-                    Export export = new Export(ExportType.Report, dmx, dna, this);
+                    Export export = new Export(ExportType.Report, currentReportName, resultJobId, this);
 
-                    // Report name precedence: a non-empty objModelReportProperties.TaskName, then dmx when
+                    // Report name precedence: a non-empty objModelReportProperties.TaskName, then currentReportName when
                     // objModelReportProperties exists but has an empty task name, then the run selected in
                     // the history list,
-                    // then dmy, and finally dmx.
+                    // then reportTaskName, and finally currentReportName.
                     if (objModelReportProperties != null)
                     {
                         if (objModelReportProperties.TaskName != "")
@@ -78,23 +78,23 @@ namespace Pelvera.SPInsight.Pages
                         }
                         else
                         {
-                            export.ReportName = dmx;
+                            export.ReportName = currentReportName;
                         }
                     }
                     else if (FromMyDashboard != null && FromMyDashboard.historyBox.SelectedItem != null)
                     {
                         export.ReportName = ((ListBoxHistoryModel)FromMyDashboard.historyBox.SelectedItem).TaskName;
                     }
-                    else if (dmy != "")
+                    else if (reportTaskName != "")
                     {
-                        export.ReportName = dmy;
+                        export.ReportName = reportTaskName;
                     }
                     else
                     {
-                        export.ReportName = dmx;
+                        export.ReportName = currentReportName;
                     }
 
-                    export.Owner = dmz;
+                    export.Owner = ownerHome;
                     export.Activate();
                     export.ShowDialog();
                 }
@@ -116,26 +116,26 @@ namespace Pelvera.SPInsight.Pages
         {
             try
             {
-                // dnm is cleared before the dialog opens, so this dialog opens only while the flag
+                // canOpenFilter is cleared before the dialog opens, so this dialog opens only while the flag
                 // is still true. Further clicks do nothing until other code sets it to true again.
-                if (dnm == true)
+                if (canOpenFilter == true)
                 {
-                    // When isBackClick is true, the existing dno is reused, which keeps the filter
+                    // When isBackClick is true, the existing filterDialog is reused, which keeps the filter
                     // window from the earlier open.
                     if (!isBackClick)
                     {
-                        this.dno = new FilterWindow(this);
+                        this.filterDialog = new FilterWindow(this);
                     }
 
-                    this.dnm = false;
+                    this.canOpenFilter = false;
 
                     // The filter dialog is owned by the main window, cast to Home. If the main
                     // window is not a Home, Owner is set to null.
                     Home Current = Application.Current.MainWindow as Home;
 
-                    this.dno.Owner = Current;
-                    this.dno.Activate();
-                    this.dno.ShowDialog();
+                    this.filterDialog.Owner = Current;
+                    this.filterDialog.Activate();
+                    this.filterDialog.ShowDialog();
                 }
             }
             catch (Exception ex)
@@ -186,9 +186,9 @@ namespace Pelvera.SPInsight.Pages
                 // On focus, the clear button is shown only when the text has two or more
                 // characters. The selection handler shows it from one character, so a single
                 // character shows it only after the selection changes.
-                if (doj.Text.Length > 1)
+                if (reportSearchBox.Text.Length > 1)
                 {
-                    dol.Visibility = Visibility.Visible;
+                    btnClearSearch.Visibility = Visibility.Visible;
                 }
             }
             catch (Exception ex)
@@ -207,13 +207,13 @@ namespace Pelvera.SPInsight.Pages
             {
                 // Keeps the clear button in step with the text: shown for any text, collapsed when
                 // the box is empty.
-                if (doj.Text.Length >= 1)
+                if (reportSearchBox.Text.Length >= 1)
                 {
-                    dol.Visibility = Visibility.Visible;
+                    btnClearSearch.Visibility = Visibility.Visible;
                 }
                 else
                 {
-                    dol.Visibility = Visibility.Collapsed;
+                    btnClearSearch.Visibility = Visibility.Collapsed;
                 }
             }
             catch (Exception ex)
@@ -239,8 +239,8 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         private void DisposeView()
         {
-            doj.Text = "";
-            dol.Visibility = Visibility.Collapsed;
+            reportSearchBox.Text = "";
+            btnClearSearch.Visibility = Visibility.Collapsed;
         }
 
         private void TheField_FocusableChanged(object sender, DependencyPropertyChangedEventArgs e)
@@ -248,9 +248,9 @@ namespace Pelvera.SPInsight.Pages
             try
             {
                 // A search box that can no longer take focus hides its clear button.
-                if (!doj.Focusable)
+                if (!reportSearchBox.Focusable)
                 {
-                    dol.Visibility = Visibility.Collapsed;
+                    btnClearSearch.Visibility = Visibility.Collapsed;
                 }
             }
             catch (Exception ex)

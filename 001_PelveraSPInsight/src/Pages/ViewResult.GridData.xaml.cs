@@ -36,16 +36,16 @@ namespace Pelvera.SPInsight.Pages
 				{
 					this.currentPage = 1;
 				}));
-				string connectionString = this.dns.GetConnectionString();
+				string connectionString = this.resultConnectionString.GetConnectionString();
 				SqlConnection connect = new SqlConnection(connectionString);
 				SqlCommand cmd = new SqlCommand();
 				await Application.Current.Dispatcher.BeginInvoke(new Action(() =>
 				{
 					ClearResultTable();
-					this.doo.ItemsSource = null;
+					this.reportListView.ItemsSource = null;
 					// Page size is fixed at 500 rows; the page limit box must agree with it or the ID
 					// window below drifts from the displayed page.
-					this.B9E6l = 500;
+					this.rowsPerPage = 500;
 					this.SetPageLimitText();
 				}));
 				connect.Open();
@@ -56,11 +56,11 @@ namespace Pelvera.SPInsight.Pages
 					cmd.Parameters.AddWithValue("@jobId", this.jobId);
 					// If the job has no rows, min(ID) returns DBNull and the cast throws; the
 					// catch logs it and firstID keeps its previous value.
-					this.dnu = (int)cmd.ExecuteScalar();
+					this.firstRowId = (int)cmd.ExecuteScalar();
 					cmdText = "Select Count(ID) from " + tableName + " where jobId = @jobId";
 					cmd = new SqlCommand(cmdText, connect);
 					cmd.Parameters.AddWithValue("@jobId", this.jobId);
-					this.dnt = (int)cmd.ExecuteScalar();
+					this.totalRows = (int)cmd.ExecuteScalar();
 					await Application.Current.Dispatcher.BeginInvoke(new Action(() =>
 					{
 						this.ShowRecordCount();
@@ -108,10 +108,10 @@ namespace Pelvera.SPInsight.Pages
 						}
 					}
 				}
-				cmd.Parameters.AddWithValue("@firstId", this.dnu);
+				cmd.Parameters.AddWithValue("@firstId", this.firstRowId);
 				// Paging is by ID range, so with firstID 1001 and 500 rows the window is 1001 to
 				// 1500; gaps in IDs make a page hold fewer rows.
-				cmd.Parameters.AddWithValue("@lastId", (double)this.dnu + (double)this.B9E6l - 1.0);
+				cmd.Parameters.AddWithValue("@lastId", (double)this.firstRowId + (double)this.rowsPerPage - 1.0);
 				cmd.Parameters.AddWithValue("@jobId", this.jobId);
 				SqlDataAdapter sda = new SqlDataAdapter(cmd);
 				try
@@ -122,7 +122,7 @@ namespace Pelvera.SPInsight.Pages
 						sda.Fill(dtResult);
 						connect.Close();
 						// A partly filled last page counts: 1234 rows at 500 per page gives 3.
-						this.dnw = Math.Ceiling((double)this.dnt / this.B9E6l);
+						this.totalPages = Math.Ceiling((double)this.totalRows / this.rowsPerPage);
 						if (dtResult.Rows.Count > 0)
 						{
 							await Application.Current.Dispatcher.BeginInvoke(new Action(() =>
@@ -135,7 +135,7 @@ namespace Pelvera.SPInsight.Pages
 						{
 							await Application.Current.Dispatcher.BeginInvoke(new Action(() =>
 							{
-								this.doo.ItemsSource = null;
+								this.reportListView.ItemsSource = null;
 							}));
 							dtResult.Dispose();
 						}
@@ -170,7 +170,7 @@ namespace Pelvera.SPInsight.Pages
 		/// </summary>
 		private void LoadPointerPopUp()
 		{
-			GridView gridView = this.doo.View as GridView;
+			GridView gridView = this.reportListView.View as GridView;
 			gridView.Columns.Clear();
 			foreach (System.Data.DataColumn column in dtResult.Columns)
 			{
@@ -181,11 +181,11 @@ namespace Pelvera.SPInsight.Pages
 				gridViewColumn.DisplayMemberBinding = new System.Windows.Data.Binding("[" + column.ColumnName + "]");
 				gridView.Columns.Add(gridViewColumn);
 			}
-			this.dnn = 1;
+			this.firstShownRow = 1;
 			this.BindResult();
-			pageCount = this.dnw;
+			pageCount = this.totalPages;
 			this.UpdatePageCount();
-			this.doo.Visibility = Visibility.Visible;
+			this.reportListView.Visibility = Visibility.Visible;
 		}
 		private async Task SetScrollViewer()
 		{

@@ -43,7 +43,7 @@ namespace Pelvera.SPInsight.Pages
             try
             {
                 this.IsIndicatorBusy = false;
-                this.dmz = (Application.Current.MainWindow as Home);
+                this.ownerHome = (Application.Current.MainWindow as Home);
                 if (this.ReportItem != null)
                 {
                     this.ReportName = this.ReportItem.Name;
@@ -51,11 +51,11 @@ namespace Pelvera.SPInsight.Pages
                     // Only LastRunReport with a nonzero task id goes through this branch. Every
                     // other combination goes through the else branch below, where a nonzero task
                     // id forces the LastRunReport state.
-                    if (this.rpType == ReportType.LastRunReport && this.dna != 0)
+                    if (this.rpType == ReportType.LastRunReport && this.resultJobId != 0)
                     {
                         if (this.reportViewState == ReportState.HistoryOfReport)
                         {
-                            await this.ViewSnapshot(this.ReportItem.Name, "T101", Convert.ToInt32(this.dna));
+                            await this.ViewSnapshot(this.ReportItem.Name, "T101", Convert.ToInt32(this.resultJobId));
                         }
                         else if (this.reportViewState == ReportState.StatusReport)
                         {
@@ -92,12 +92,12 @@ namespace Pelvera.SPInsight.Pages
                                 {
                                     // With no running tasks, or with no details object, the saved
                                     // snapshot for this task id is shown instead.
-                                    await this.ViewSnapshot(this.ReportItem.Name, "T101", Convert.ToInt32(this.dna));
+                                    await this.ViewSnapshot(this.ReportItem.Name, "T101", Convert.ToInt32(this.resultJobId));
                                 }
                             }
                             else
                             {
-                                await this.ViewSnapshot(this.ReportItem.Name, "T101", Convert.ToInt32(this.dna));
+                                await this.ViewSnapshot(this.ReportItem.Name, "T101", Convert.ToInt32(this.resultJobId));
                             }
                         }
                         else if (this.reportViewState == ReportState.NewReport)
@@ -133,7 +133,7 @@ namespace Pelvera.SPInsight.Pages
                     {
                         // A nonzero task id overrides whatever state was set before, so the
                         // last-run view takes precedence over history or new-report.
-                        if (this.dna != 0)
+                        if (this.resultJobId != 0)
                             this.reportViewState = ReportState.LastRunReport;
 
                         if (this.reportViewState == ReportState.LastRunReport)
@@ -186,7 +186,7 @@ namespace Pelvera.SPInsight.Pages
                     }
                 }
                 // A new filter window is created on every load and is bound to this page.
-                this.dno = new FilterWindow(this);
+                this.filterDialog = new FilterWindow(this);
 
             }
             catch (Exception ex)
@@ -198,20 +198,20 @@ namespace Pelvera.SPInsight.Pages
         }
 
         /// <summary>
-        /// Shows the last run of the report (the job in dna), with its status.
+        /// Shows the last run of the report (the job in resultJobId), with its status.
         /// </summary>
         private Task LastRunTask()
         {
-            ReportLastRunResults(this.dmx, this.ReportItem.TaskName, true);
+            ReportLastRunResults(this.currentReportName, this.ReportItem.TaskName, true);
             return Task.CompletedTask;
         }
 
         /// <summary>
-        /// Shows an earlier run of the report (the job in dna).
+        /// Shows an earlier run of the report (the job in resultJobId).
         /// </summary>
         private Task HistoryOfReportTask()
         {
-            ReportLastRunResults(this.dmx, this.ReportItem.TaskName, false);
+            ReportLastRunResults(this.currentReportName, this.ReportItem.TaskName, false);
             return Task.CompletedTask;
         }
 

@@ -61,8 +61,8 @@ namespace Pelvera.SPInsight.Pages
         {
             try
             {
-                GridView gView = doo.View as GridView;
-                double w = doo.ActualWidth;
+                GridView gView = reportListView.View as GridView;
+                double w = reportListView.ActualWidth;
                 if (w > 0)
                 {
                     for (int i = 0; i < gView.Columns.Count; i++)
@@ -109,10 +109,10 @@ namespace Pelvera.SPInsight.Pages
         /// Ctrl+V stores the current text and raises the flag that the TextChanged handler checks,
         /// so a paste that is not a whole number can be undone.
         /// </summary>
-        private void txtPageLimit_PreviewKeyDown(object sender, KeyEventArgs e)  {  try {      if (Key.V == e.Key && Keyboard.Modifiers == ModifierKeys.Control)       {         dnr = x7IeeZ.Text;         dnq = true;      }   }   catch (Exception ex)   {     Pelvera.Windows.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "txtPageLimit_PreviewKeyDown", ex.Message);  }
+        private void txtPageLimit_PreviewKeyDown(object sender, KeyEventArgs e)  {  try {      if (Key.V == e.Key && Keyboard.Modifiers == ModifierKeys.Control)       {         pageTextBeforePaste = txtPageLimit.Text;         pastePending = true;      }   }   catch (Exception ex)   {     Pelvera.Windows.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "txtPageLimit_PreviewKeyDown", ex.Message);  }
         }
         private void txtCurrentPage_PreviewKeyDown(object sender, KeyEventArgs e) {   
-            try              {      if (Key.V == e.Key && Keyboard.Modifiers == ModifierKeys.Control)       {         dnr = BPDujZ.Text;         dnq = true;      }   }   catch (Exception ex)   {     Pelvera.Windows.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "txtCurrentPage_PreviewKeyDown", ex.Message);  }
+            try              {      if (Key.V == e.Key && Keyboard.Modifiers == ModifierKeys.Control)       {         pageTextBeforePaste = txtCurrentPage.Text;         pastePending = true;      }   }   catch (Exception ex)   {     Pelvera.Windows.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "txtCurrentPage_PreviewKeyDown", ex.Message);  }
         }
         private void FullScreen_KeyDown(object sender, KeyEventArgs e)   {  
             try
@@ -129,15 +129,15 @@ namespace Pelvera.SPInsight.Pages
                         // A zero-width first column together with the collapsed side pane gives
                         // the result list the whole window.
                         home.bkv.ccl.ColumnDefinitions[0].Width = new GridLength(0);
-                        aJ4B8.Visibility = Visibility.Collapsed;
-                        dog.Visibility = Visibility.Visible;
+                        btnFullScreen.Visibility = Visibility.Collapsed;
+                        btnNormalView.Visibility = Visibility.Visible;
                     }
                     else
                     {
                         home.bkv.ccl.ColumnDefinitions[0].Width = new GridLength(30, GridUnitType.Auto);
                         home.bkv.ccn.Visibility = Visibility.Visible;
-                        aJ4B8.Visibility = Visibility.Visible;
-                        dog.Visibility = Visibility.Collapsed;
+                        btnFullScreen.Visibility = Visibility.Visible;
+                        btnNormalView.Visibility = Visibility.Collapsed;
                     }
                 }
             }
@@ -196,8 +196,8 @@ namespace Pelvera.SPInsight.Pages
                 home.bkv.ccl.ColumnDefinitions[0].Width = new GridLength(30, GridUnitType.Auto);
                 home.bkv.ccf.Visibility = Visibility.Visible;
                 home.bkv.ccn.Visibility = Visibility.Visible;
-                aJ4B8.Visibility = Visibility.Visible;
-                dog.Visibility = Visibility.Collapsed;
+                btnFullScreen.Visibility = Visibility.Visible;
+                btnNormalView.Visibility = Visibility.Collapsed;
                 // When the options page already exists it is reused, and its password-changed
                 // flag, its check boxes and the controls that depend on them are reset before it
                 // is shown.
@@ -295,19 +295,19 @@ namespace Pelvera.SPInsight.Pages
                 // The flag is raised only before a paste through Ctrl+V or the right-click menu.
                 // Typed characters are already filtered in PreviewTextInput, so they are not
                 // checked here.
-                if (dnq)
+                if (pastePending)
                 {
                     // A value that int.TryParse rejects, such as empty text, letters or a number
                     // past int.MaxValue, puts back the text stored before the paste.
-                    if (!IsInt(x7IeeZ.Text))
+                    if (!IsInt(txtPageLimit.Text))
                     {
-                        x7IeeZ.Text = dnr;
+                        txtPageLimit.Text = pageTextBeforePaste;
                         e.Handled = true;
                     }
                     // The flag is cleared whatever the outcome, so the next change is not taken
                     // for a paste. The assignment above raises TextChanged again, but by then the
                     // flag is still set and the restored text parses.
-                    dnq = false;
+                    pastePending = false;
                 }
             }
             catch (Exception ex)
@@ -321,14 +321,14 @@ namespace Pelvera.SPInsight.Pages
             {
                 // This follows the same paste guard as the page-limit box, but for the
                 // current-page box, restoring its text when the pasted value is not an integer.
-                if (dnq)
+                if (pastePending)
                 {
-                    if (!IsInt(BPDujZ.Text))
+                    if (!IsInt(txtCurrentPage.Text))
                     {
-                        BPDujZ.Text = dnr;
+                        txtCurrentPage.Text = pageTextBeforePaste;
                         e.Handled = true;
                     }
-                    dnq = false;
+                    pastePending = false;
                 }
             }
             catch (Exception ex)
@@ -347,8 +347,8 @@ namespace Pelvera.SPInsight.Pages
             // saved before any paste can change it.
             try
             {
-                dnr = x7IeeZ.Text;
-                dnq = true;
+                pageTextBeforePaste = txtPageLimit.Text;
+                pastePending = true;
             }
             catch (Exception ex)
             {
@@ -360,8 +360,8 @@ namespace Pelvera.SPInsight.Pages
         {
             try
             {
-                dnr = BPDujZ.Text;
-                dnq = true;
+                pageTextBeforePaste = txtCurrentPage.Text;
+                pastePending = true;
             }
             catch (Exception ex)
             {
@@ -393,7 +393,7 @@ namespace Pelvera.SPInsight.Pages
                 // the report is ready.
                 pane.IsMarquee = true;
                 pane.ProgressValue = 0;
-                pane.ReportName = dmx;
+                pane.ReportName = currentReportName;
                 pane.ReportType = rpType;
                 pane.ReportStatus = "Report is getting ready...";
                 pane.Category = objModelReportProperties.Category;
@@ -417,17 +417,17 @@ namespace Pelvera.SPInsight.Pages
             {
                 //Hiding Controls
 
-                doo.Visibility = Visibility.Collapsed;
-                doq.Visibility = Visibility.Collapsed;
+                reportListView.Visibility = Visibility.Collapsed;
+                lblRowsPerPage.Visibility = Visibility.Collapsed;
                 dpd.Visibility = Visibility.Visible;
                 doh.Visibility = Visibility.Collapsed;
                 dob.Visibility = Visibility.Collapsed;
                 // The paging state starts again from zero before a new result is shown.
-                dna = 0;
+                resultJobId = 0;
                 pEJ2aZ.Visibility = Visibility.Collapsed;
 
                 //---------------
-                dpf.Text = "Report is getting ready...";
+                reportProgressText.Text = "Report is getting ready...";
                 dpb.Visibility = Visibility.Collapsed;
                 dos.Visibility = Visibility.Collapsed;
                 doz.Visibility = Visibility.Collapsed;
@@ -458,7 +458,7 @@ namespace Pelvera.SPInsight.Pages
         
         private void HideSearchButton()
         {
-            dol.Visibility = Visibility.Collapsed;
+            btnClearSearch.Visibility = Visibility.Collapsed;
         }
         /// <summary>
         /// removes all rows from dtResult which means data table object assiciated with current view.
@@ -476,7 +476,7 @@ namespace Pelvera.SPInsight.Pages
         private void SetPageLimitText()
         {
             // The page limit box always shows the limit that is actually in use.
-            x7IeeZ.Text = Convert.ToString(B9E6l);
+            txtPageLimit.Text = Convert.ToString(rowsPerPage);
         }
       
       
@@ -484,8 +484,8 @@ namespace Pelvera.SPInsight.Pages
         {
             Home home = Application.Current.MainWindow as Home;
             home.bly.Visibility = Visibility.Collapsed;
-            WWeCtZ.Content = dnt;
-            XZxcL = dnt;
+            lblRecordCount.Content = totalRows;
+            shownRecordCount = totalRows;
         }
 
         /// <summary>
@@ -495,18 +495,18 @@ namespace Pelvera.SPInsight.Pages
         {
             // Setting the source to null first makes the list rebind even when it is handed the
             // same DefaultView instance again.
-            doo.ItemsSource = null;
-            doo.ItemsSource = dtResult.DefaultView;
+            reportListView.ItemsSource = null;
+            reportListView.ItemsSource = dtResult.DefaultView;
             // When the total fits within one page limit, the range ends at the total instead.
-            if (dnt <= B9E6l)
+            if (totalRows <= rowsPerPage)
             {
-                doy.Content = Convert.ToString(dnn) + " - " + Convert.ToString(dnt);
+                lblRowRange.Content = Convert.ToString(firstShownRow) + " - " + Convert.ToString(totalRows);
             }
             else
             {
                 // When there are more records than the page limit, the range shown ends at start
                 // plus limit minus one. With a start of 51 and a limit of 50 it reads "51 - 100".
-                doy.Content = Convert.ToString(dnn) + " - " + Convert.ToString(Convert.ToInt32(dnn + Convert.ToInt32(B9E6l) - 1));
+                lblRowRange.Content = Convert.ToString(firstShownRow) + " - " + Convert.ToString(Convert.ToInt32(firstShownRow + Convert.ToInt32(rowsPerPage) - 1));
             }
         }
         /// <summary>
@@ -517,7 +517,7 @@ namespace Pelvera.SPInsight.Pages
             try
             {
                 ReportAnalyzer analyzer = new ReportAnalyzer();
-                dor.Text = analyzer.GetContextualMessageForNoRecords(dmx);
+                noRecordsText.Text = analyzer.GetContextualMessageForNoRecords(currentReportName);
             }
             catch (Exception ex)
             {
@@ -529,12 +529,12 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         private void UpdatePageCount()
         {
-            BPDujZ.Text = Convert.ToString(currentPage);
+            txtCurrentPage.Text = Convert.ToString(currentPage);
             // pageCount is shared by every instance of this page because it is static, and it is
             // rounded up here so that a part-filled last page still counts. For example, 2.3
             // becomes 3.
             pageCount = Math.Ceiling(pageCount);
-            dox.Content = pageCount;
+            lblPageCount.Content = pageCount;
         }
         #endregion
 
@@ -548,7 +548,7 @@ namespace Pelvera.SPInsight.Pages
 
         private async void HideStatusGrid()
         {
-            dpg.Visibility = Visibility.Collapsed;
+            reportRunningGrid.Visibility = Visibility.Collapsed;
         }
 
         private static bool IsDefaultReportType(RunningTasksDetails.RunningTasksDetailsClass task)
@@ -562,41 +562,41 @@ namespace Pelvera.SPInsight.Pages
         private void AttachEventHandlers()
         {
             Loaded += Page_Loaded;
-            hriOd.Click += CategoryButton_Click;
-            PPaMLZ.Click += ModifyReport_Click;
-            IEZ7xZ.Click += regenerateButton_Click;
-            pTAB1.Click += customFilter_Click;
-            doc.Click += exportButton_Click;
-            dod.Click += emailButton_Click;
-            aJ4B8.Click += FullScreenButton_Click;
-            dog.Click += FullScreenButton_Click;
-            doj.FocusableChanged += TheField_FocusableChanged;
-            doj.KeyDown += TheField_KeyDown;
-            doj.SelectionChanged += TheField_SelectionChanged;
-            dol.Click += closeButton_Click;
-            dom.Click += publishButton_Click;
-            FDwxxZ.Click += btnResetColWidthInRepoRuntime_Click;
-            doo.SelectionChanged += InventoryListView_SelectionChanged;
-            dot.Click += btnFirstPageClick;
-            dou.Click += btnLastPageClick;
-            ohzfCZ.Click += btnPreviousPageClick;
-            dov.Click += btNextPageClick;
-            x7IeeZ.PreviewTextInput += txtPageLimit_PreviewTextInput;
-            x7IeeZ.KeyDown += txtPageLimit_KeyDown;
-            x7IeeZ.PreviewKeyDown += txtPageLimit_PreviewKeyDown;
-            x7IeeZ.TextChanged += txtPageLimit_TextChanged;
-            x7IeeZ.PreviewMouseRightButtonDown += txtPageLimit_PreviewMouseRightButtonDown;
-            BPDujZ.PreviewTextInput += txtCurrentPage_PreviewTextInput;
-            BPDujZ.KeyDown += txtCurrentPage_KeyDown;
-            BPDujZ.PreviewKeyDown += txtCurrentPage_PreviewKeyDown;
-            BPDujZ.TextChanged += txtCurrentPage_TextChanged;
-            BPDujZ.PreviewMouseRightButtonDown += txtCurrentPage_PreviewMouseRightButtonDown;
+            btnReportCategories.Click += CategoryButton_Click;
+            btnModifyReport.Click += ModifyReport_Click;
+            btnRegenerateReport.Click += regenerateButton_Click;
+            btnFilter.Click += customFilter_Click;
+            btnExportReport.Click += exportButton_Click;
+            btnEmail.Click += emailButton_Click;
+            btnFullScreen.Click += FullScreenButton_Click;
+            btnNormalView.Click += FullScreenButton_Click;
+            reportSearchBox.FocusableChanged += TheField_FocusableChanged;
+            reportSearchBox.KeyDown += TheField_KeyDown;
+            reportSearchBox.SelectionChanged += TheField_SelectionChanged;
+            btnClearSearch.Click += closeButton_Click;
+            btnPublish.Click += publishButton_Click;
+            btnResetColumnWidths.Click += btnResetColWidthInRepoRuntime_Click;
+            reportListView.SelectionChanged += InventoryListView_SelectionChanged;
+            btnFirstPage.Click += btnFirstPageClick;
+            btnLastPage.Click += btnLastPageClick;
+            btnPreviousPage.Click += btnPreviousPageClick;
+            btnNextPage.Click += btNextPageClick;
+            txtPageLimit.PreviewTextInput += txtPageLimit_PreviewTextInput;
+            txtPageLimit.KeyDown += txtPageLimit_KeyDown;
+            txtPageLimit.PreviewKeyDown += txtPageLimit_PreviewKeyDown;
+            txtPageLimit.TextChanged += txtPageLimit_TextChanged;
+            txtPageLimit.PreviewMouseRightButtonDown += txtPageLimit_PreviewMouseRightButtonDown;
+            txtCurrentPage.PreviewTextInput += txtCurrentPage_PreviewTextInput;
+            txtCurrentPage.KeyDown += txtCurrentPage_KeyDown;
+            txtCurrentPage.PreviewKeyDown += txtCurrentPage_PreviewKeyDown;
+            txtCurrentPage.TextChanged += txtCurrentPage_TextChanged;
+            txtCurrentPage.PreviewMouseRightButtonDown += txtCurrentPage_PreviewMouseRightButtonDown;
             dpb.SizeChanged += AnalyzeView_SizeChanged;
-            dpe.Click += btCancel_Click;
-            dpe.KeyDown += btCancel_KeyDown;
-            dpn.Click += (closeSender, closeArgs) => HideStatusGrid();
-            dpn.KeyDown += RV_KeyDown;
-            HeRKW.MouseDown += OldReportsLink_MouseDown;
+            btnCancelReport.Click += btCancel_Click;
+            btnCancelReport.KeyDown += btCancel_KeyDown;
+            btnCloseStatus.Click += (closeSender, closeArgs) => HideStatusGrid();
+            btnCloseStatus.KeyDown += RV_KeyDown;
+            oldReportsLink.MouseDown += OldReportsLink_MouseDown;
         }
     }
 }

@@ -35,7 +35,7 @@ namespace Pelvera.SPInsight.Pages
                 {
                     using (SharePointContext context = new SharePointContext(str))
                     {
-                        CancelJobId = (from m in context.Jobs where (m.JobName == dmx) 
+                        CancelJobId = (from m in context.Jobs where (m.JobName == currentReportName) 
                                                                     && (m.URL == objModelReportProperties.Url)
                                                               orderby m.uniqueId descending
                                                                        select m.uniqueId).FirstOrDefault();
@@ -156,8 +156,8 @@ namespace Pelvera.SPInsight.Pages
                 coltreemenu.Width = new GridLength(100, GridUnitType.Auto);
                 homeWindow.bkv.ccl.ColumnDefinitions[0].Width = new GridLength(30, GridUnitType.Auto);
                 homeWindow.bkv.ccf.Visibility = System.Windows.Visibility.Visible;
-                aJ4B8.Visibility = System.Windows.Visibility.Visible;
-                dog.Visibility = System.Windows.Visibility.Hidden;
+                btnFullScreen.Visibility = System.Windows.Visibility.Visible;
+                btnNormalView.Visibility = System.Windows.Visibility.Hidden;
                 if (viewDesign.reportOptions != null)
                 {
                     viewDesign.taskSettings.ScheduleSettings.HasPasswordChanged = false;
@@ -195,8 +195,8 @@ namespace Pelvera.SPInsight.Pages
         {
             try
             {
-                Publish publishLocal = new Publish(dmx, dna, this);
-                publishLocal.Owner = dmz;
+                Publish publishLocal = new Publish(currentReportName, resultJobId, this);
+                publishLocal.Owner = ownerHome;
                 publishLocal.Activate();
                 publishLocal.ShowDialog();
             }
@@ -216,7 +216,7 @@ namespace Pelvera.SPInsight.Pages
             try
             {
                 CustomPage(1);
-                doo.Items.Refresh();
+                reportListView.Items.Refresh();
                 System.Threading.Tasks.Task.Run(async () =>
                 {
                 });
@@ -230,7 +230,7 @@ namespace Pelvera.SPInsight.Pages
         private void ShowNoReportFound()
         {
             var routedEvent = Keyboard.KeyDownEvent; // Event to send
-            doj.RaiseEvent(new KeyEventArgs(Keyboard.PrimaryDevice, PresentationSource.FromVisual(doj), 0, Key.Enter) { RoutedEvent = routedEvent });
+            reportSearchBox.RaiseEvent(new KeyEventArgs(Keyboard.PrimaryDevice, PresentationSource.FromVisual(reportSearchBox), 0, Key.Enter) { RoutedEvent = routedEvent });
         }
 
         /// <summary>
@@ -243,7 +243,7 @@ namespace Pelvera.SPInsight.Pages
             try
             {
                 CustomPage(4);
-                doo.Items.Refresh();
+                reportListView.Items.Refresh();
                 System.Threading.Tasks.Task.Run(async () =>
                 {
                 });
@@ -264,7 +264,7 @@ namespace Pelvera.SPInsight.Pages
             try
             {
                 CustomPage(3);
-                doo.Items.Refresh();
+                reportListView.Items.Refresh();
                 System.Threading.Tasks.Task.Run(async () =>
                 {
                 });
@@ -285,7 +285,7 @@ namespace Pelvera.SPInsight.Pages
             try
             {
                 CustomPage(2);
-                doo.Items.Refresh();
+                reportListView.Items.Refresh();
                 System.Threading.Tasks.Task.Run(async () =>
                 {
                 });
@@ -302,7 +302,7 @@ namespace Pelvera.SPInsight.Pages
         /// <param name="pageLoad"></param>
         private void CustomPage(int pageLoad)
         {
-            Int32 limit = (int)B9E6l;
+            Int32 limit = (int)rowsPerPage;
             int startRow = 0;
             int endrow = 0;
             switch (pageLoad)
@@ -316,12 +316,12 @@ namespace Pelvera.SPInsight.Pages
 
                         //// set start and end row
                         startRow = currentPage * limit;
-                        startRow = dnu + startRow;
+                        startRow = firstRowId + startRow;
                         endrow = (startRow + limit) - 1;
 
-                        string sqlConnectionString = dns.GetConnectionString();
+                        string sqlConnectionString = resultConnectionString.GetConnectionString();
                         //if current start row is lesser than the totals count
-                        if (startRow <= dnu + dnt - 1)
+                        if (startRow <= firstRowId + totalRows - 1)
                         {
                             //// copy the ressult to the data table
                             DataTable dtbl = new DataTable();
@@ -329,31 +329,31 @@ namespace Pelvera.SPInsight.Pages
                             SqlCommand cmd = new SqlCommand("select * from " + selectedTable + " where id between @startRow and @endRow and jobId = @jobId ", conn);
                             cmd.Parameters.AddWithValue("@startRow", startRow);
                             cmd.Parameters.AddWithValue("@endRow", endrow);
-                            cmd.Parameters.AddWithValue("@jobId", dna);
+                            cmd.Parameters.AddWithValue("@jobId", resultJobId);
                             SqlDataAdapter adapter = new SqlDataAdapter(cmd);
                             adapter.Fill(dtbl);
                             currentPage = currentPage + 1;
 
                             //// bind the data to the grid
-                            doo.ItemsSource = dtbl.DefaultView;
+                            reportListView.ItemsSource = dtbl.DefaultView;
                             //// Dispose the data table
                             dtbl.Dispose();
                             //// increment the counter
-                            dnn += Convert.ToInt32(B9E6l);
+                            firstShownRow += Convert.ToInt32(rowsPerPage);
 
                             //// if total count <= limit set the current & total. dont calculate the limit.
-                            if (dnt <= B9E6l)
+                            if (totalRows <= rowsPerPage)
                             {
-                                doy.Content = dnn + " - " + dnt;
+                                lblRowRange.Content = firstShownRow + " - " + totalRows;
                             }
                             //// if current page is equal to the total page , take limit from the total count
-                            else if (currentPage == Convert.ToInt32(dnw))
+                            else if (currentPage == Convert.ToInt32(totalPages))
                             {
-                                doy.Content = dnn + " - " + dnt;
+                                lblRowRange.Content = firstShownRow + " - " + totalRows;
                             }
                             else
                             {
-                                doy.Content = dnn + " - " + Convert.ToInt32(dnn + (Convert.ToInt32(B9E6l) - 1));
+                                lblRowRange.Content = firstShownRow + " - " + Convert.ToInt32(firstShownRow + (Convert.ToInt32(rowsPerPage) - 1));
                             }
                         }
                     }
@@ -374,36 +374,36 @@ namespace Pelvera.SPInsight.Pages
                             int endRowNumber = 0;
                             endRowNumber = currentPage * limit;
                             endRowNumber = endRowNumber - limit;
-                            startRowNumber = endRowNumber - limit + dnu;
+                            startRowNumber = endRowNumber - limit + firstRowId;
                             endRowNumber = startRowNumber + limit - 1;
 
                             DataTable dtbl = new DataTable();
-                            string sqlConnectionString = dns.GetConnectionString();
+                            string sqlConnectionString = resultConnectionString.GetConnectionString();
 
                             SqlConnection conn = new SqlConnection(sqlConnectionString);
                             SqlCommand cmd = new SqlCommand("select * from " + selectedTable + " where id between @startRow and @endRow and jobId = @jobId ", conn);
                             cmd.Parameters.AddWithValue("@startRow", startRowNumber);
                             cmd.Parameters.AddWithValue("@endRow", endRowNumber);
-                            cmd.Parameters.AddWithValue("@jobId", dna);
+                            cmd.Parameters.AddWithValue("@jobId", resultJobId);
                             SqlDataAdapter adapter = new SqlDataAdapter(cmd);
                             adapter.Fill(dtbl);
                             currentPage = currentPage - 1;
 
                             //// bind the data to the grid
-                            doo.ItemsSource = dtbl.DefaultView;
+                            reportListView.ItemsSource = dtbl.DefaultView;
                             //// Dispose the data table
                             dtbl.Dispose();
                             //// decrement the counter
-                            dnn -= Convert.ToInt32(B9E6l);
+                            firstShownRow -= Convert.ToInt32(rowsPerPage);
 
                             //// if total count <= limit set the current & total. dont calculate the limit.
-                            if (dnt <= B9E6l)
+                            if (totalRows <= rowsPerPage)
                             {
-                                doy.Content = dnn + " - " + dnt;
+                                lblRowRange.Content = firstShownRow + " - " + totalRows;
                             }
                             else
                             {
-                                doy.Content = dnn + " - " + Convert.ToInt32(dnn + (Convert.ToInt32(B9E6l) - 1));
+                                lblRowRange.Content = firstShownRow + " - " + Convert.ToInt32(firstShownRow + (Convert.ToInt32(rowsPerPage) - 1));
                             }
                         }
                     }
@@ -419,41 +419,41 @@ namespace Pelvera.SPInsight.Pages
                     {
                         int fstStartRow = 0;
                         int fstEndrow = 0;
-                        fstStartRow = dnu;
+                        fstStartRow = firstRowId;
                         fstEndrow = fstStartRow + limit - 1;
 
                         DataTable resultFirstTable = new DataTable();
-                        string sqlConnectionString = dns.GetConnectionString();
+                        string sqlConnectionString = resultConnectionString.GetConnectionString();
 
                         SqlConnection conn = new SqlConnection(sqlConnectionString);
                         SqlCommand cmd = new SqlCommand("select * from " + selectedTable + " where id between @startRow and @endRow and jobId = @jobId ", conn);
                         cmd.Parameters.AddWithValue("@startRow", fstStartRow);
                         cmd.Parameters.AddWithValue("@endRow", fstEndrow);
-                        cmd.Parameters.AddWithValue("@jobId", dna);
+                        cmd.Parameters.AddWithValue("@jobId", resultJobId);
                         SqlDataAdapter adapter = new SqlDataAdapter(cmd);
                         adapter.Fill(resultFirstTable);
                         currentPage = 1;
 
                         //// bind the data to the grid
-                        doo.ItemsSource = resultFirstTable.DefaultView;
+                        reportListView.ItemsSource = resultFirstTable.DefaultView;
                         //// Dispose the data table
                         resultFirstTable.Dispose();
                         //// reset the counter
-                        dnn = 1;
+                        firstShownRow = 1;
 
                         //// if total count <= limit set the current & total. dont calculate the limit.
-                        if (dnt <= B9E6l)
+                        if (totalRows <= rowsPerPage)
                         {
-                            doy.Content = dnn + " - " + dnt;
+                            lblRowRange.Content = firstShownRow + " - " + totalRows;
                         }
                         //// if current page is equal to the total page , take limit from the total count
-                        else if (currentPage == Convert.ToInt32(dnw))
+                        else if (currentPage == Convert.ToInt32(totalPages))
                         {
-                            doy.Content = dnn + " - " + dnt;
+                            lblRowRange.Content = firstShownRow + " - " + totalRows;
                         }
                         else
                         {
-                            doy.Content = dnn + " - " + Convert.ToInt32(dnn + (Convert.ToInt32(B9E6l) - 1));
+                            lblRowRange.Content = firstShownRow + " - " + Convert.ToInt32(firstShownRow + (Convert.ToInt32(rowsPerPage) - 1));
                         }
                     }
                     catch (Exception ex)
@@ -466,50 +466,50 @@ namespace Pelvera.SPInsight.Pages
                 case 4:
                     try
                     {
-                        int remainderRows = (int)((dnw - 1) * B9E6l);
+                        int remainderRows = (int)((totalPages - 1) * rowsPerPage);
                         int lstStartRow = 0;
                         int lstEndrow = 0;
 
                         //// set start and end row
-                        lstStartRow = dnu + remainderRows;
+                        lstStartRow = firstRowId + remainderRows;
                         lstEndrow = lstStartRow + limit - 1;
 
                         //// copy the ressult to the data table
                         DataTable resultLastTable = new DataTable();
-                        string sqlConnectionString = dns.GetConnectionString();
+                        string sqlConnectionString = resultConnectionString.GetConnectionString();
                         SqlConnection conn = new SqlConnection(sqlConnectionString);
                         SqlCommand cmd = new SqlCommand("select * from " + selectedTable + " where id between @startRow and @endRow and jobId = @jobId ", conn);
                         cmd.Parameters.AddWithValue("@startRow", lstStartRow);
                         cmd.Parameters.AddWithValue("@endRow", lstEndrow);
-                        cmd.Parameters.AddWithValue("@jobId", dna);
+                        cmd.Parameters.AddWithValue("@jobId", resultJobId);
                         SqlDataAdapter adapter = new SqlDataAdapter(cmd);
                         adapter.Fill(resultLastTable);
-                        currentPage = (int)dnw;
+                        currentPage = (int)totalPages;
 
                         //// bind the data to the grid
-                        doo.ItemsSource = resultLastTable.DefaultView;
+                        reportListView.ItemsSource = resultLastTable.DefaultView;
                         //// Dispose the data table
                         resultLastTable.Dispose();
                         //// set the counter
-                        if (dnt > B9E6l)
+                        if (totalRows > rowsPerPage)
                         {
-                            dnn = dnt - Convert.ToInt32(B9E6l);
+                            firstShownRow = totalRows - Convert.ToInt32(rowsPerPage);
                         }
 
                         //// if total count <= limit set the current & total. dont calculate the limit.
-                        if (dnt <= B9E6l)
+                        if (totalRows <= rowsPerPage)
                         {
-                            doy.Content = dnn + " - " + dnt;
+                            lblRowRange.Content = firstShownRow + " - " + totalRows;
                         }
                         //// if current page is equal to the total page , take limit from the total count
-                        else if (currentPage == Convert.ToInt32(dnw))
+                        else if (currentPage == Convert.ToInt32(totalPages))
                         {
-                            dnn = ((currentPage - 1) * Convert.ToInt32(B9E6l)) + 1;
-                            doy.Content = dnn + " - " + dnt;
+                            firstShownRow = ((currentPage - 1) * Convert.ToInt32(rowsPerPage)) + 1;
+                            lblRowRange.Content = firstShownRow + " - " + totalRows;
                         }
                         else
                         {
-                            doy.Content = dnn + " - " + Convert.ToInt32(dnn + (Convert.ToInt32(B9E6l) - 1));
+                            lblRowRange.Content = firstShownRow + " - " + Convert.ToInt32(firstShownRow + (Convert.ToInt32(rowsPerPage) - 1));
                         }
                     }
                     catch (Exception ex)
@@ -519,8 +519,8 @@ namespace Pelvera.SPInsight.Pages
                     break;
             }
 
-            BPDujZ.Text = currentPage.ToString();
-            dox.Content = dnw;
+            txtCurrentPage.Text = currentPage.ToString();
+            lblPageCount.Content = totalPages;
         }
 
         /// <summary>
@@ -532,41 +532,41 @@ namespace Pelvera.SPInsight.Pages
         {
             try
             {
-                dnn = 1;
+                firstShownRow = 1;
 
                 if (e.Key == Key.Enter)
                 {
                     int customPage = 0;
                     try
                     {
-                        customPage = Convert.ToInt32(BPDujZ.Text);
+                        customPage = Convert.ToInt32(txtCurrentPage.Text);
                     }
                     catch (Exception ex)
                     {
                         ErrorLog.ActiveErrorLogWriter.WriteToLog("ViewResult", "txtCurrentPage_KeyDown", ex.Message);
                     }
 
-                    if (customPage > 0 && customPage <= dnw)
+                    if (customPage > 0 && customPage <= totalPages)
                     {
                         int customStartRow = 0;
                         int customendrow = 0;
 
                         customStartRow = customPage - 1;
-                        customStartRow = (Int32)(customStartRow * B9E6l);
+                        customStartRow = (Int32)(customStartRow * rowsPerPage);
 
                         //// set start and end row
-                        customStartRow = dnu + customStartRow;
-                        customendrow = (Int32)(customStartRow + B9E6l - 1);
+                        customStartRow = firstRowId + customStartRow;
+                        customendrow = (Int32)(customStartRow + rowsPerPage - 1);
 
                         // get the result 
                         DataTable currentPageTable = new DataTable();
-                        string sqlConnectionString = dns.GetConnectionString();
+                        string sqlConnectionString = resultConnectionString.GetConnectionString();
 
                         SqlConnection conn = new SqlConnection(sqlConnectionString);
                         SqlCommand cmd = new SqlCommand("select * from " + selectedTable + " where id between @startRow and @endRow and jobId = @jobId ", conn);
                         cmd.Parameters.AddWithValue("@startRow", customStartRow);
                         cmd.Parameters.AddWithValue("@endRow", customendrow);
-                        cmd.Parameters.AddWithValue("@jobId", dna);
+                        cmd.Parameters.AddWithValue("@jobId", resultJobId);
                         SqlDataAdapter adapter = new SqlDataAdapter(cmd);
                         adapter.Fill(currentPageTable);
 
@@ -574,32 +574,32 @@ namespace Pelvera.SPInsight.Pages
                         currentPage = customPage;
 
                         //// bind the data to the grid
-                        doo.ItemsSource = currentPageTable.DefaultView;
+                        reportListView.ItemsSource = currentPageTable.DefaultView;
 
                         //// Dispose the data table
                         currentPageTable.Dispose();
 
                         //// if total count <= limit set the current & total. dont calculate the limit.
-                        if (dnt <= B9E6l)
+                        if (totalRows <= rowsPerPage)
                         {
-                            doy.Content = dnn + " - " + dnt;
+                            lblRowRange.Content = firstShownRow + " - " + totalRows;
                             return;
                         }
 
                         //// if current page is equal to the total page , take limit from the total count
-                        if (currentPage == Convert.ToInt32(dnw))
+                        if (currentPage == Convert.ToInt32(totalPages))
                         {
-                            dnn = ((currentPage - 1) * Convert.ToInt32(B9E6l)) + 1;
-                            doy.Content = dnn + " - " + dnt;
+                            firstShownRow = ((currentPage - 1) * Convert.ToInt32(rowsPerPage)) + 1;
+                            lblRowRange.Content = firstShownRow + " - " + totalRows;
                             return;
                         }
 
-                        dnn = ((currentPage - 1) * Convert.ToInt32(B9E6l)) + 1;
-                        doy.Content = dnn + " - " + System.Convert.ToInt32(dnn + (System.Convert.ToInt32(B9E6l) - 1));
+                        firstShownRow = ((currentPage - 1) * Convert.ToInt32(rowsPerPage)) + 1;
+                        lblRowRange.Content = firstShownRow + " - " + System.Convert.ToInt32(firstShownRow + (System.Convert.ToInt32(rowsPerPage) - 1));
                     }
-                    else if (customPage > dnw)
+                    else if (customPage > totalPages)
                     {
-                        MessageBox.Show("Maximum allowed value is " + dnw);
+                        MessageBox.Show("Maximum allowed value is " + totalPages);
                     }
                 }
             }
@@ -623,7 +623,7 @@ namespace Pelvera.SPInsight.Pages
                     int pg = 0;
                     try
                     {
-                        pg = Convert.ToInt32(x7IeeZ.Text);
+                        pg = Convert.ToInt32(txtPageLimit.Text);
                     }
                     catch (Exception ex)
                     {
@@ -638,7 +638,7 @@ namespace Pelvera.SPInsight.Pages
 
                     if (pg > 0)
                     {
-                        B9E6l = pg;
+                        rowsPerPage = pg;
                         LoadGridData(selectedTable);
                     }
                 }

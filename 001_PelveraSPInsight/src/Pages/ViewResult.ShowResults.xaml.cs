@@ -73,7 +73,7 @@ namespace Pelvera.SPInsight.Pages
                         resultViewGrid.Visibility = System.Windows.Visibility.Collapsed;
                     }));
 
-                    dmx = reportName;
+                    currentReportName = reportName;
 
                     // This Action wraps an async lambda, so it runs as async void. Errors after
                     // its first await are caught only by the inner try, not by the outer one.
@@ -92,9 +92,9 @@ namespace Pelvera.SPInsight.Pages
                             #endregion 
                                 #region IsTaskNotificationNeedsRefresh&&LoadReportDetails
 
-                                // This reads dna and dmx, so Page_Loaded or
+                                // This reads resultJobId and currentReportName, so Page_Loaded or
                                 // ShowResults must set them before this method is called.
-                                reportResultDetails = new ReportResultDetails(dmx, dna, jobsComboBox, tasksComboBox, this);
+                                reportResultDetails = new ReportResultDetails(currentReportName, resultJobId, jobsComboBox, tasksComboBox, this);
                                 reportResultDetails.resultType = Core.ResultType.View;
                                 reportResultDetails.taskPath = TaskName;
                                 await reportResultDetails.LoadReportDetails();
@@ -141,7 +141,7 @@ namespace Pelvera.SPInsight.Pages
                                 if (jobsComboBox.Items.Count <= 1)
                                     jobsLabel.Visibility = System.Windows.Visibility.Collapsed;
 
-                                if (reportNames.Contains(dmx))
+                                if (reportNames.Contains(currentReportName))
                                 {
                                     // Keeps the grid at three rows: the original row, a 5px
                                     // separator, then the star-sized last-run row. With one row
@@ -186,9 +186,9 @@ namespace Pelvera.SPInsight.Pages
 
                                     resultLabel.Visibility = System.Windows.Visibility.Visible;
                                     resultViewGrid.Visibility = System.Windows.Visibility.Collapsed;
-                                    // The reports kept in a table per job have their rows in doo
+                                    // The reports kept in a table per job have their rows in reportListView
                                     // (LoadGridData), so their grid shows as the filter shows it.
-                                    if (dmx.Trim().EndsWith("Monthly Usage") || dmx.Trim() == "List Item Metadata")
+                                    if (currentReportName.Trim().EndsWith("Monthly Usage") || currentReportName.Trim() == "List Item Metadata")
                                         resultViewGrid.Visibility = System.Windows.Visibility.Visible;
                                     ViewTabHeading.Visibility = System.Windows.Visibility.Collapsed;
                                     prerequisteView.Visibility = System.Windows.Visibility.Collapsed;
@@ -251,8 +251,8 @@ namespace Pelvera.SPInsight.Pages
                     {
                         // ReportLastRunResults reads these fields, so they must be set before it
                         // is called.
-                        this.dna = Convert.ToInt32(selectedItem.JobId);
-                        this.dmy = selectedItem.TaskName;
+                        this.resultJobId = Convert.ToInt32(selectedItem.JobId);
+                        this.reportTaskName = selectedItem.TaskName;
 
                         layoutGrid.Visibility = System.Windows.Visibility.Collapsed;
                         ReportLastRunResults(selectedItem.ReportName, selectedItem.TaskName, false);
@@ -271,7 +271,7 @@ namespace Pelvera.SPInsight.Pages
                         else
                         {
                             layoutGrid.Visibility = System.Windows.Visibility.Collapsed;
-                            ReportLastRunResults(this.dmy, this.listBoxDetails.TaskName, false);
+                            ReportLastRunResults(this.reportTaskName, this.listBoxDetails.TaskName, false);
                         }
                     }
                 }

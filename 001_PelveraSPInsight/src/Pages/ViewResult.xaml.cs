@@ -34,8 +34,8 @@ namespace Pelvera.SPInsight.Pages
 
         private ITaskRunner taskRunner;
         private TaskRunnerStatusUpdateEventSource TaskRunnerEventSource;
-        internal Home dmz;
-        internal int dna;
+        internal Home ownerHome;
+        internal int resultJobId;
         private ViewReport viewDesign;
         internal Core.Models.ReportProperties objModelReportProperties;
         internal ReportState reportViewState;
@@ -47,14 +47,14 @@ namespace Pelvera.SPInsight.Pages
         internal InventoryViewForm _inventoryViewPage;
         internal ListBoxHistoryModel listBoxDetails;
         internal int tempFlag;
-        private FilterWindow dno;
+        private FilterWindow filterDialog;
         internal bool isSnapshot;
         internal ManageScheduleJobs manageScheduleJobs;
         internal bool lastrunflag;
         private int jobIdFlag;
         private int resultCount;
-        // The report's title; the task's name is dmy, kept apart from it.
-        internal string dmx = "";
+        // The report's title; the task's name is reportTaskName, kept apart from it.
+        internal string currentReportName = "";
         internal string taskType = "";
         internal CommonFunctions commonFunctions = new CommonFunctions();
         private string searchText = "";
@@ -63,11 +63,11 @@ namespace Pelvera.SPInsight.Pages
         internal string lastJobId = "";
         internal string sourceName = "";
         internal string sourceType = "";
-        internal string reportTitle { get { return dmx; } set { dmx = value; } }
+        internal string reportTitle { get { return currentReportName; } set { currentReportName = value; } }
         internal bool isFirstLoad = true;
         private int pageNumber = 1;
         private string filterText = "";
-        private DBConnectionString dns = new DBConnectionString();
+        private DBConnectionString resultConnectionString = new DBConnectionString();
         internal string resultFilePath = "";
         private int currentPage = 1;
         private double zoomLevel = 100d;
@@ -75,37 +75,37 @@ namespace Pelvera.SPInsight.Pages
         // Paging of the result table: the first row id of the job, the number of rows, the number
         // of the first row shown, the number of pages and the rows per page. selectedTable is the
         // table shown (a report table or FilterTempTable), tableName the report table behind it.
-        internal int dnu;
-        internal int dnt;
-        internal int dnn = 1;
-        internal double dnw;
-        internal int B9E6l = 500;
-        internal int XZxcL;
+        internal int firstRowId;
+        internal int totalRows;
+        internal int firstShownRow = 1;
+        internal double totalPages;
+        internal int rowsPerPage = 500;
+        internal int shownRecordCount;
         internal string tableName = "";
         internal string selectedTable = "";
         // The text of a page box before a paste, and whether that paste is still to be checked.
-        private string dnr = "";
-        private bool dnq;
+        private string pageTextBeforePaste = "";
+        private bool pastePending;
         // The filter: whether its window may open (cleared while it is open), whether the window
         // and its page are reused, and what the filter page hands back.
-        internal bool dnm = true;
+        internal bool canOpenFilter = true;
         internal bool isBackClick;
         internal string ColumnNames = "";
         internal string SelectColumns = "";
         internal string FilterQuery = "";
         internal bool IsFilterApplied;
         internal int FilteredRecordCount;
-        internal string dmy = "";
+        internal string reportTaskName = "";
         internal bool IsIndicatorBusy;
 
         // The names the report options page and the filter use for the report name, the state
         // and the report type of this page.
-        internal string ReportName { get { return dmx; } set { dmx = value; } }
+        internal string ReportName { get { return currentReportName; } set { currentReportName = value; } }
         internal Core.Models.ReportProperties ReportItem { get { return objModelReportProperties; } }
         internal Core.Models.TaskSettings reportGenerator { get { return objTaskSettings; } }
-        internal ReportState dnb { get { return reportViewState; } set { reportViewState = value; } }
-        internal ReportType dnd { get { return rpType; } set { rpType = value; } }
-        internal GridView ReportGridView { get { return doo.View as GridView; } }
+        internal ReportState currentReportState { get { return reportViewState; } set { reportViewState = value; } }
+        internal ReportType currentReportType { get { return rpType; } set { rpType = value; } }
+        internal GridView ReportGridView { get { return reportListView.View as GridView; } }
 
         // The names the export, mail and publish windows use for the report's properties, the
         // task name kept beside them, the SQL of the filtered view, the grid holding an
@@ -114,15 +114,15 @@ namespace Pelvera.SPInsight.Pages
         internal Core.Models.ReportProperties rp { get { return objModelReportProperties; } }
         internal Core.Models.ReportProperties virtualReportModel { get { return objModelReportProperties; } }
         internal Core.Models.ReportProperties liveCompareSettings { get { return objModelReportProperties; } }
-        internal string reviewTaskName { get { return dmy; } }
-        internal string TaskName { get { return dmy; } }
-        internal string _TaskName { get { return dmy; } }
-        internal string filterName { get { return dmy; } }
+        internal string reviewTaskName { get { return reportTaskName; } }
+        internal string TaskName { get { return reportTaskName; } }
+        internal string _TaskName { get { return reportTaskName; } }
+        internal string filterName { get { return reportTaskName; } }
         internal string QueryToExportData { get { return FilterQuery; } }
         internal string reportQuery { get { return FilterQuery; } }
-        internal Grid resultContainer { get { return k6CukZ; } }
-        internal Grid pageMain { get { return k6CukZ; } }
-        internal int pageNumberRange { get { return XZxcL; } }
+        internal Grid resultContainer { get { return inventoryViewHost; } }
+        internal Grid pageMain { get { return inventoryViewHost; } }
+        internal int pageNumberRange { get { return shownRecordCount; } }
         internal ReportType ReportCategory { get { return rpType; } }
         internal ReportType reportType { get { return rpType; } set { rpType = value; } }
         internal string VmrlSelection { get { return FilterQuery; } }
@@ -165,32 +165,32 @@ namespace Pelvera.SPInsight.Pages
         internal Grid layoutRoot { get { return mainGrid; } }
         internal Grid resultGrid { get { return mainGrid; } }
         internal Grid gridRoot { get { return dob; } }
-        internal string reportid { get { return dmx; } set { dmx = value; } }
+        internal string reportid { get { return currentReportName; } set { currentReportName = value; } }
 
         // The names the hub uses for the job, the task settings, the running panel, the progress
         // text and the command buttons it hides while the report runs.
-        internal int jobId { get { return dna; } set { dna = value; } }
+        internal int jobId { get { return resultJobId; } set { resultJobId = value; } }
         internal Core.Models.TaskSettings ReportInfoModel { get { return objTaskSettings; } }
-        internal Grid CancelReportGrid { get { return dpg; } }
-        internal Button CancelButton { get { return dpe; } }
-        internal TextBlock ReportResultTextBlock { get { return dpf; } }
-        internal Button FilterNavigatorButton { get { return pTAB1; } }
-        internal Button ReloadButton { get { return IEZ7xZ; } }
+        internal Grid CancelReportGrid { get { return reportRunningGrid; } }
+        internal Button CancelButton { get { return btnCancelReport; } }
+        internal TextBlock ReportResultTextBlock { get { return reportProgressText; } }
+        internal Button FilterNavigatorButton { get { return btnFilter; } }
+        internal Button ReloadButton { get { return btnRegenerateReport; } }
 
         // The names the web application scope dialog uses when it resets this page for a new
         // report (the same reset the report options page makes under its own names).
-        internal int loadReportFlag { get { return dna; } set { dna = value; } }
-        internal string Report { get { return dmx; } set { dmx = value; } }
+        internal int loadReportFlag { get { return resultJobId; } set { resultJobId = value; } }
+        internal string Report { get { return currentReportName; } set { currentReportName = value; } }
         internal ReportType Actions { get { return rpType; } set { rpType = value; } }
         internal ReportState reportState { get { return reportViewState; } set { reportViewState = value; } }
-        internal UIElement resultPanel { get { return doo; } }
+        internal UIElement resultPanel { get { return reportListView; } }
         internal UIElement progressPanel { get { return dpd; } }
         internal UIElement exportButton { get { return doh; } }
         internal UIElement saveButton { get { return dob; } }
         internal UIElement filterPanel { get { return pEJ2aZ; } }
-        internal TextBlock progressTextBlock { get { return dpf; } }
+        internal TextBlock progressTextBlock { get { return reportProgressText; } }
         internal UIElement noDataTextBlock { get { return dos; } }
-        internal UIElement errorPanel { get { return dpe; } }
+        internal UIElement errorPanel { get { return btnCancelReport; } }
 
         #endregion Fields
 
@@ -267,7 +267,7 @@ namespace Pelvera.SPInsight.Pages
             this.viewDesign = viewReport;
             this.rpType = reportType;
             this.objTaskSettings = taskSettings;
-            this.dna = jobID;
+            this.resultJobId = jobID;
             this.taskRunner = new TaskRunnerCore();
             this.TaskRunnerEventSource = this.taskRunner.TaskRunnerEventSource;
             rowRunning.Visibility = System.Windows.Visibility.Collapsed;
@@ -284,7 +284,7 @@ namespace Pelvera.SPInsight.Pages
             AttachEventHandlers();
             this.FromMyDashboard = historyDetails;
             this.listBoxDetails = model;
-            this.dmy = this.listBoxDetails.TaskName;
+            this.reportTaskName = this.listBoxDetails.TaskName;
             if (this.listBoxDetails.TaskType == "T111")
                 this.rpType = ReportType.CollectUserProperty;
             else if (this.listBoxDetails.TaskType == "T110")
@@ -297,7 +297,7 @@ namespace Pelvera.SPInsight.Pages
                 this.rpType = ReportType.CollectPeopleAndGroups;
             else if (this.listBoxDetails.TaskType == "T106")
                 this.rpType = ReportType.CollectStructure;
-            this.dna = Convert.ToInt32(this.listBoxDetails.JobID);
+            this.resultJobId = Convert.ToInt32(this.listBoxDetails.JobID);
         }
 
         /// <summary>
@@ -352,7 +352,7 @@ namespace Pelvera.SPInsight.Pages
                 // Matches on both task name and unique id, so at most one job's start time is
                 // read. If no row matches, FirstOrDefault yields null and jobstarted.Value throws,
                 // which is caught below and leaves the label unchanged.
-                var jobstarted = context.Jobs.Where(m => m.JobName == this.dmy && m.uniqueId == this.dna).OrderByDescending(m => m.uniqueId).Select(m => m.JobStarted).FirstOrDefault();
+                var jobstarted = context.Jobs.Where(m => m.JobName == this.reportTaskName && m.uniqueId == this.resultJobId).OrderByDescending(m => m.uniqueId).Select(m => m.JobStarted).FirstOrDefault();
                 // Compares against local DateTime.Now, so JobStarted has to be stored in local
                 // time for the elapsed value to be right.
                 TimeSpan topDiff = DateTime.Now.Subtract(jobstarted.Value);
