@@ -10,10 +10,10 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         private void PtdCancelExport()
         {
-            // The Show helpers share one pattern. They expand Seb0UZ so the message is visible,
+            // The Show helpers share one pattern. They expand deliveryExpander so the message is visible,
             // hide progressPanel while keeping its layout space, and re-enable btnGenerate so the user can
             // correct the input and retry.
-            this.Seb0UZ.IsExpanded = true;
+            this.deliveryExpander.IsExpanded = true;
             this.czh.Text = "Export Location is blank or invalid";
             this.ErrorMsgForStorageReportPath.Visibility = System.Windows.Visibility.Visible;
             this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
@@ -25,7 +25,7 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         private void ShowExportLocationInvalidError()
         {
-            this.Seb0UZ.IsExpanded = true;
+            this.deliveryExpander.IsExpanded = true;
             this.czh.Text = "Export Location is invalid.";
             this.ErrorMsgForStorageReportPath.Visibility = System.Windows.Visibility.Visible;
             this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
@@ -47,7 +47,7 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         private void ShowFileNameBlankError()
         {
-            this.Seb0UZ.IsExpanded = true;
+            this.deliveryExpander.IsExpanded = true;
             this.czk.Text = "File Name is blank or invalid";
             this.czj.Visibility = System.Windows.Visibility.Visible;
             this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
@@ -59,7 +59,7 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         private void ShowFileNameInvalidError()
         {
-            this.Seb0UZ.IsExpanded = true;
+            this.deliveryExpander.IsExpanded = true;
             this.czk.Text = "File Name is blank or invalid";
             this.czj.Visibility = System.Windows.Visibility.Visible;
             this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
@@ -79,7 +79,7 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         private void ShowFileNameError()
         {
-            this.Seb0UZ.IsExpanded = true;
+            this.deliveryExpander.IsExpanded = true;
             this.czk.Text = "File Name is blank or invalid";
             this.czj.Visibility = System.Windows.Visibility.Visible; ;
             this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
@@ -91,7 +91,7 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         private void ShowEmailAddressError()
         {
-            this.Seb0UZ.IsExpanded = true;
+            this.deliveryExpander.IsExpanded = true;
             this.czp.Text = "To address must be a valid e-mail address";
             this.czn.Visibility = System.Windows.Visibility.Visible;
             this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
@@ -111,7 +111,7 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         private void ShowEmailAddressBlankError()
         {
-            this.Seb0UZ.IsExpanded = true;
+            this.deliveryExpander.IsExpanded = true;
             this.czp.Text = "To address must be a valid e-mail address";
             this.czn.Visibility = System.Windows.Visibility.Visible;
             this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
@@ -123,7 +123,7 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         private void ShowEmailAddressInvalidError()
         {
-            this.Seb0UZ.IsExpanded = true;
+            this.deliveryExpander.IsExpanded = true;
             this.czp.Text = "To address must be a valid e-mail address";
             this.czn.Visibility = System.Windows.Visibility.Visible;
             this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
@@ -135,7 +135,7 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         private void ShowLibraryLocationError()
         {
-            this.Seb0UZ.IsExpanded = true;
+            this.deliveryExpander.IsExpanded = true;
             this.czu.Text = "Library Location is blank or invalid";
             this.QmWGl.Visibility = System.Windows.Visibility.Visible;
             this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
@@ -157,7 +157,7 @@ namespace Pelvera.SPInsight.Pages
         {
             // Unlike the other Show helpers, this one collapses progressPanel instead of hiding it and
             // leaves btnGenerate unchanged. It also makes czu itself visible before setting its text.
-            this.Seb0UZ.IsExpanded = true;
+            this.deliveryExpander.IsExpanded = true;
             this.progressPanel.Visibility = System.Windows.Visibility.Collapsed;
             this.QmWGl.Visibility = System.Windows.Visibility.Visible;
             this.czu.Visibility = System.Windows.Visibility.Visible;
@@ -169,7 +169,7 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         private void ShowPublishFileNameBlankError()
         {
-            this.Seb0UZ.IsExpanded = true;
+            this.deliveryExpander.IsExpanded = true;
             this.czw.Text = "File Name is blank or invalid";
             this.sBnnV.Visibility = System.Windows.Visibility.Visible;
             this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
@@ -181,7 +181,7 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         private void ShowPublishFileNameInvalidError()
         {
-            this.Seb0UZ.IsExpanded = true;
+            this.deliveryExpander.IsExpanded = true;
             this.czw.Text = "File Name is blank or invalid";
             this.sBnnV.Visibility = System.Windows.Visibility.Visible;
             this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
@@ -201,7 +201,7 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         private void ShowPublishFileNameError()
         {
-            this.Seb0UZ.IsExpanded = true;
+            this.deliveryExpander.IsExpanded = true;
             this.czw.Text = "File Name is blank or invalid";
             this.sBnnV.Visibility = System.Windows.Visibility.Visible;
             this.progressPanel.Visibility = System.Windows.Visibility.Hidden;

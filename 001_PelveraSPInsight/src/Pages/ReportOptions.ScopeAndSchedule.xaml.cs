@@ -303,40 +303,40 @@ namespace Pelvera.SPInsight.Pages
             {
                 // Each branch sets every panel explicitly, so the result depends only on the
                 // selected item. An item that matches none leaves the panels unchanged.
-                if (cmbScheduleFrequency.SelectedItem == h5K5x)
+                if (cmbScheduleFrequency.SelectedItem == cmbItemDaily)
                 {
-                    Fjn23Z.Visibility = Visibility.Visible;
-                    cyn.Visibility = Visibility.Hidden;
-                    cyi.Visibility = Visibility.Hidden;
+                    dailySchedulePanel.Visibility = Visibility.Visible;
+                    weeklySchedulePanel.Visibility = Visibility.Hidden;
+                    monthlySchedulePanel.Visibility = Visibility.Hidden;
                     cyf.Visibility = cye.Visibility = Visibility.Visible;
                 }
-                if (cmbScheduleFrequency.SelectedItem == X828x)
+                if (cmbScheduleFrequency.SelectedItem == cmbItemWeekly)
                 {
-                    Fjn23Z.Visibility = Visibility.Hidden;
-                    cyn.Visibility = Visibility.Visible;
-                    cyi.Visibility = Visibility.Hidden;
+                    dailySchedulePanel.Visibility = Visibility.Hidden;
+                    weeklySchedulePanel.Visibility = Visibility.Visible;
+                    monthlySchedulePanel.Visibility = Visibility.Hidden;
                     cyf.Visibility = cye.Visibility = Visibility.Visible;
                 }
-                if (cmbScheduleFrequency.SelectedItem == gz8MH)
+                if (cmbScheduleFrequency.SelectedItem == cmbItemMonthly)
                 {
-                    cyi.Visibility = Visibility.Visible;
-                    cyn.Visibility = Visibility.Hidden;
-                    Fjn23Z.Visibility = Visibility.Hidden;
+                    monthlySchedulePanel.Visibility = Visibility.Visible;
+                    weeklySchedulePanel.Visibility = Visibility.Hidden;
+                    dailySchedulePanel.Visibility = Visibility.Hidden;
                     cyf.Visibility = cye.Visibility = Visibility.Visible;
                 }
                 // Only this item hides cyf and cye as well; every other mode keeps them visible.
-                if (cmbScheduleFrequency.SelectedItem == cyc)
+                if (cmbScheduleFrequency.SelectedItem == cmbItemAtStartup)
                 {
-                    cyi.Visibility = Visibility.Hidden;
-                    cyn.Visibility = Visibility.Hidden;
-                    Fjn23Z.Visibility = Visibility.Hidden;
+                    monthlySchedulePanel.Visibility = Visibility.Hidden;
+                    weeklySchedulePanel.Visibility = Visibility.Hidden;
+                    dailySchedulePanel.Visibility = Visibility.Hidden;
                     cyf.Visibility = cye.Visibility = Visibility.Hidden;
                 }
-                if (cmbScheduleFrequency.SelectedItem == cyb)
+                if (cmbScheduleFrequency.SelectedItem == cmbItemOnce)
                 {
-                    cyi.Visibility = Visibility.Hidden;
-                    cyn.Visibility = Visibility.Hidden;
-                    Fjn23Z.Visibility = Visibility.Hidden;
+                    monthlySchedulePanel.Visibility = Visibility.Hidden;
+                    weeklySchedulePanel.Visibility = Visibility.Hidden;
+                    dailySchedulePanel.Visibility = Visibility.Hidden;
                     cyf.Visibility = cye.Visibility = Visibility.Visible;
                 }
             }

@@ -89,42 +89,42 @@ namespace Pelvera.SPInsight.Pages
                     switch (task.ScheduleSettings.ScheduleRunType)
                     {
                         case ScheduleTaskRunType.Daily:
-                            cyg.NumValue = task.ScheduleSettings.DaysInterval;
+                            numDaysInterval.NumValue = task.ScheduleSettings.DaysInterval;
                             cmbScheduleFrequency.SelectedIndex = 0;
                             break;
                         case ScheduleTaskRunType.Weekly:
                             cmbScheduleFrequency.SelectedIndex = 1;
-                            cyo.NumValue = task.ScheduleSettings.WeeksInterval;
+                            numWeeksInterval.NumValue = task.ScheduleSettings.WeeksInterval;
                             string weekin = task.ScheduleSettings.SelectedWeekDays;
                             // Weekdays are stored in upper case and joined with " | ".
                             // Upper-casing before Contains makes the match ignore case.
                             if (weekin.ToUpper().Contains("SUNDAY"))
                             {
-                                XhPAfZ.IsChecked = true;
+                                chkSunday.IsChecked = true;
                             }
                             if (weekin.ToUpper().Contains("MONDAY"))
                             {
-                                cyp.IsChecked = true;
+                                chkMonday.IsChecked = true;
                             }
                             if (weekin.ToUpper().Contains("TUESDAY"))
                             {
-                                cyq.IsChecked = true;
+                                chkTuesday.IsChecked = true;
                             }
                             if (weekin.ToUpper().Contains("WEDNESDAY"))
                             {
-                                ocq7RZ.IsChecked = true;
+                                chkWednesday.IsChecked = true;
                             }
                             if (weekin.ToUpper().Contains("THURSDAY"))
                             {
-                                cyr.IsChecked = true;
+                                chkThursday.IsChecked = true;
                             }
                             if (weekin.ToUpper().Contains("FRIDAY"))
                             {
-                                cys.IsChecked = true;
+                                chkFriday.IsChecked = true;
                             }
                             if (weekin.ToUpper().Contains("SATURDAY"))
                             {
-                                w3PgR.IsChecked = true;
+                                chkSaturday.IsChecked = true;
                             }
                             break;
                         case ScheduleTaskRunType.Monthly:
@@ -139,7 +139,7 @@ namespace Pelvera.SPInsight.Pages
                             // each monthly run type.
                             cyj.IsChecked = true;
                             cyl.IsChecked = false;
-                            cyk.NumValue = task.ScheduleSettings.DayOfMonth;
+                            numDayOfMonth.NumValue = task.ScheduleSettings.DayOfMonth;
                             break;
                         case ScheduleTaskRunType.MonthlyDOW:
                             cmbScheduleFrequency.SelectedIndex = 2;
@@ -219,10 +219,10 @@ namespace Pelvera.SPInsight.Pages
                                 taskSettings.ScheduleSettings.ScheduleRunType =
                                 ScheduleTaskRunType.Daily;
 
-                                Grid grd = cyg.Content as Grid;
+                                Grid grd = numDaysInterval.Content as Grid;
                                 TextBox txtBox = grd.Children[0] as TextBox;
 
-                                // Reads the inner TextBox of cyg. Convert.ToInt32 throws on
+                                // Reads the inner TextBox of numDaysInterval. Convert.ToInt32 throws on
                                 // non-numeric text, and that exception ends in the catch below.
                                 taskSettings.ScheduleSettings.DaysInterval
                                     = Convert.ToInt32(txtBox.Text);
@@ -232,41 +232,41 @@ namespace Pelvera.SPInsight.Pages
                             {
                                 taskSettings.ScheduleSettings.ScheduleRunType =
                                 ScheduleTaskRunType.Weekly;
-                                Grid grd = cyg.Content as Grid;
+                                Grid grd = numDaysInterval.Content as Grid;
                                 TextBox txtBox = grd.Children[0] as TextBox;
 
                                 taskSettings.ScheduleSettings.WeeksInterval =
-                                    Convert.ToInt32(cyo.NumValue);
+                                    Convert.ToInt32(numWeeksInterval.NumValue);
 
                                 // Builds an upper-case " | "-joined list such as "MONDAY |
                                 // FRIDAY", which is the format LoadScheduleSettings searches with
                                 // Contains.
                                 string selectedWeekDays = string.Empty;
-                                if ((bool)XhPAfZ.IsChecked)
+                                if ((bool)chkSunday.IsChecked)
                                 {
                                     selectedWeekDays += string.Empty == selectedWeekDays ? "Sunday" : "";
                                 }
-                                if ((bool)cyp.IsChecked)
+                                if ((bool)chkMonday.IsChecked)
                                 {
                                     selectedWeekDays += (string.Empty == selectedWeekDays ? "" : " | ") + "Monday";
                                 }
-                                if ((bool)cyq.IsChecked)
+                                if ((bool)chkTuesday.IsChecked)
                                 {
                                     selectedWeekDays += (string.Empty == selectedWeekDays ? "" : " | ") + "Tuesday";
                                 }
-                                if ((bool)ocq7RZ.IsChecked)
+                                if ((bool)chkWednesday.IsChecked)
                                 {
                                     selectedWeekDays += (string.Empty == selectedWeekDays ? "" : " | ") + "Wednesday";
                                 }
-                                if ((bool)cyr.IsChecked)
+                                if ((bool)chkThursday.IsChecked)
                                 {
                                     selectedWeekDays += (string.Empty == selectedWeekDays ? "" : " | ") + "Thursday";
                                 }
-                                if ((bool)cys.IsChecked)
+                                if ((bool)chkFriday.IsChecked)
                                 {
                                     selectedWeekDays += (string.Empty == selectedWeekDays ? "" : " | ") + "Friday";
                                 }
-                                if ((bool)w3PgR.IsChecked)
+                                if ((bool)chkSaturday.IsChecked)
                                 {
                                     selectedWeekDays += (string.Empty == selectedWeekDays ? "" : " | ") + "Saturday";
                                 }
@@ -280,11 +280,11 @@ namespace Pelvera.SPInsight.Pages
                                     taskSettings.ScheduleSettings.ScheduleRunType =
                                     ScheduleTaskRunType.Monthly;
 
-                                    Grid grd = cyg.Content as Grid;
+                                    Grid grd = numDaysInterval.Content as Grid;
                                     TextBox txtBox = grd.Children[0] as TextBox;
 
                                     taskSettings.ScheduleSettings.DayOfMonth =
-                                        Convert.ToInt32(cyk.NumValue);
+                                        Convert.ToInt32(numDayOfMonth.NumValue);
 
                                     string selectedMonths = "";
                                     int count = 0;

@@ -79,7 +79,7 @@ namespace Pelvera.SPInsight.UserControls
                         {
                             esm.IsExpanded = false;
                             expftmm0.IsExpanded = false;
-                            HsS4w.IsExpanded = true;
+                            favouritesExpander.IsExpanded = true;
                             wSNjXZ.Visibility = Visibility.Visible;
                         }
                         else
@@ -333,7 +333,7 @@ namespace Pelvera.SPInsight.UserControls
         void ShowFavouriteSitesPanel()
         {
             esm.IsExpanded = false;
-            HsS4w.IsExpanded = true;
+            favouritesExpander.IsExpanded = true;
             wSNjXZ.Visibility = Visibility.Visible;
         }
 

@@ -119,8 +119,8 @@ namespace Pelvera.SPInsight.UserControls
 
         internal Expander sqlServerDetailsExpander { get { return esm; } }
 
-        /// <summary>The expander of the favourites (HsS4w) and its site collections panel (wSNjXZ).</summary>
-        internal Expander Favourites { get { return HsS4w; } }
+        /// <summary>The expander of the favourites (favouritesExpander) and its site collections panel (wSNjXZ).</summary>
+        internal Expander Favourites { get { return favouritesExpander; } }
 
         internal StackPanel favouritesStackPanel { get { return wSNjXZ; } }
 
