@@ -18,12 +18,6 @@ namespace Pelvera.SPInsight
     /// </summary>
     public partial class Home
     {
-        /// <summary>The context page, under its generated field name.</summary>
-        internal contextPage bkv
-        {
-            get { return contextPage; }
-        }
-
         internal contextPage objHome1
         {
             get { return contextPage; }

@@ -68,8 +68,8 @@ namespace Pelvera.SPInsight.Dialogs
                 ChangeSiteCollectionModel siteCollectionModel = SiteCollectionListView.SelectedItem as ChangeSiteCollectionModel;
                 // The new ConnectAgent gets the selected URL and keeps the current domain user, so
                 // only the site collection changes.
-                ConnectAgent conectAgentInstance = new ConnectAgent(null, siteCollectionModel.URL, ownerPage.cby.SourceSite.DomainUserName);
-                conectAgentInstance.DomainUserName.Text = ownerPage.cby.SourceSite.DomainUserName;
+                ConnectAgent conectAgentInstance = new ConnectAgent(null, siteCollectionModel.URL, ownerPage.currentTask.SourceSite.DomainUserName);
+                conectAgentInstance.DomainUserName.Text = ownerPage.currentTask.SourceSite.DomainUserName;
                 conectAgentInstance.URL.Text = siteCollectionModel.URL;
                 Guid webApplicationID = Guid.Empty;
                 DBConnectionString connectionAccess = new DBConnectionString();
@@ -81,7 +81,7 @@ namespace Pelvera.SPInsight.Dialogs
                   // not the selected one, because every listed site collection belongs to that
                   // same web application. FirstOrDefault leaves Guid.Empty when no stored row has
                   // that URL.
-                  webApplicationID  = sqlExpressContext.ProvisionSiteCollections.Where(m => m.Url == ownerPage.cby.SourceSite.URL).Select(m => m.WebApplication.UniqueId).FirstOrDefault();
+                  webApplicationID  = sqlExpressContext.ProvisionSiteCollections.Where(m => m.Url == ownerPage.currentTask.SourceSite.URL).Select(m => m.WebApplication.UniqueId).FirstOrDefault();
                 }
                 conectAgentInstance.WebApplicationUniqueID = webApplicationID;
                 
@@ -90,7 +90,7 @@ namespace Pelvera.SPInsight.Dialogs
                 if (mwnd.HomeViewModel.AgentCollection.Count > 0)
                 {
                     var selectedAgent = from m in mwnd.HomeViewModel.AgentCollection
-                                        where m.AgentName == ownerPage.cby.SourceAgent.AgentName && m.Port == ownerPage.cby.SourceAgent.AgentPortNumber
+                                        where m.AgentName == ownerPage.currentTask.SourceAgent.AgentName && m.Port == ownerPage.currentTask.SourceAgent.AgentPortNumber
                                         select m;
                     // FirstOrDefault leaves Agent null when no agent in the collection matches
                     // both the name and the port of the current source agent.
@@ -103,7 +103,7 @@ namespace Pelvera.SPInsight.Dialogs
                     conectAgentInstance.Password.Password = "Stored Credential";
                     conectAgentInstance.Password.Tag = "STORED_PROFILE_PASSWORD";
                 }
-                else if (string.Equals(ownerPage.cby.SourceSite.DomainUserName, conectAgentInstance.DomainUserName.Text, StringComparison.InvariantCultureIgnoreCase)) 
+                else if (string.Equals(ownerPage.currentTask.SourceSite.DomainUserName, conectAgentInstance.DomainUserName.Text, StringComparison.InvariantCultureIgnoreCase)) 
                 { 
                     conectAgentInstance.Password.Password = "Stored Credential";
                     conectAgentInstance.Password.Tag = "STORED_PROFILE_PASSWORD";
@@ -157,7 +157,7 @@ namespace Pelvera.SPInsight.Dialogs
                         using (SharePointContext sqlExpressContext = new SharePointContext(connString))
                         {
                             var siteCollections = from m in sqlExpressContext.ProvisionSiteCollections
-                                                  where m.WebApplication.UniqueId == ownerPage.cby.SourceSite.WebApplicationUniqueId
+                                                  where m.WebApplication.UniqueId == ownerPage.currentTask.SourceSite.WebApplicationUniqueId
                                                   select m;
                             // The stored WebApplicationUniqueId on the source site may match no
                             // row. In that case the web application is resolved through the source
@@ -165,7 +165,7 @@ namespace Pelvera.SPInsight.Dialogs
                             // siblings.
                             if (siteCollections.Count() == 0)
                             {
-                                Guid WebApplicationUniqueId = sqlExpressContext.ProvisionSiteCollections.Where(m => m.Url == ownerPage.cby.SourceSite.URL).Select(m => m.WebApplication.UniqueId).FirstOrDefault();
+                                Guid WebApplicationUniqueId = sqlExpressContext.ProvisionSiteCollections.Where(m => m.Url == ownerPage.currentTask.SourceSite.URL).Select(m => m.WebApplication.UniqueId).FirstOrDefault();
                                 siteCollections = from m in sqlExpressContext.ProvisionSiteCollections
                                                   where m.WebApplication.UniqueId == WebApplicationUniqueId
                                                   select m;
@@ -211,22 +211,22 @@ namespace Pelvera.SPInsight.Dialogs
                 ContentPresenter item = button.TemplatedParent as ContentPresenter;
                 ChangeSiteCollectionModel siteCollectionModel = item.Content as ChangeSiteCollectionModel;
                 Home mwnd = Application.Current.MainWindow as Home;
-                ConnectAgent conectAgentInstance = new ConnectAgent(null, siteCollectionModel.URL, ownerPage.cby.SourceSite.DomainUserName);
-                conectAgentInstance.DomainUserName.Text = ownerPage.cby.SourceSite.DomainUserName;
+                ConnectAgent conectAgentInstance = new ConnectAgent(null, siteCollectionModel.URL, ownerPage.currentTask.SourceSite.DomainUserName);
+                conectAgentInstance.DomainUserName.Text = ownerPage.currentTask.SourceSite.DomainUserName;
                 conectAgentInstance.URL.Text = siteCollectionModel.URL;
                 Guid webApplicationID = Guid.Empty;
                 DBConnectionString connectionAccess = new DBConnectionString();
                 string connString = connectionAccess.GetConnectionString();
                 using (SharePointContext sqlExpressContext = new SharePointContext(connString))
                 {
-                    webApplicationID = sqlExpressContext.ProvisionSiteCollections.Where(m => m.Url == ownerPage.cby.SourceSite.URL).Select(m => m.WebApplication.UniqueId).FirstOrDefault();
+                    webApplicationID = sqlExpressContext.ProvisionSiteCollections.Where(m => m.Url == ownerPage.currentTask.SourceSite.URL).Select(m => m.WebApplication.UniqueId).FirstOrDefault();
                 }
                 conectAgentInstance.WebApplicationUniqueID = webApplicationID;
 
                 if (mwnd.HomeViewModel.AgentCollection.Count > 0)
                 {
                     var selectedAgent = from m in mwnd.HomeViewModel.AgentCollection
-                                        where m.AgentName == ownerPage.cby.SourceAgent.AgentName && m.Port == ownerPage.cby.SourceAgent.AgentPortNumber
+                                        where m.AgentName == ownerPage.currentTask.SourceAgent.AgentName && m.Port == ownerPage.currentTask.SourceAgent.AgentPortNumber
                                         select m;
                     conectAgentInstance.Agent = selectedAgent.FirstOrDefault();
                 }
@@ -235,7 +235,7 @@ namespace Pelvera.SPInsight.Dialogs
                     conectAgentInstance.Password.Password = "Stored Credential";
                     conectAgentInstance.Password.Tag = "STORED_PROFILE_PASSWORD";
                 }
-                else if (string.Equals(ownerPage.cby.SourceSite.DomainUserName, conectAgentInstance.DomainUserName.Text, StringComparison.InvariantCultureIgnoreCase))
+                else if (string.Equals(ownerPage.currentTask.SourceSite.DomainUserName, conectAgentInstance.DomainUserName.Text, StringComparison.InvariantCultureIgnoreCase))
                 {
                     conectAgentInstance.Password.Password = "Stored Credential";
                     conectAgentInstance.Password.Tag = "STORED_PROFILE_PASSWORD";

@@ -212,9 +212,9 @@ namespace Pelvera.SPInsight.Pages
         {
             if (!cancellationTokenSource.IsCancellationRequested)
             {
-                if (window.bkv.ccm.Content is ViewReport)
+                if (window.contextPage.contextFrame.Content is ViewReport)
                 {
-                    ViewReport vs = window.bkv.ccm.Content as ViewReport;
+                    ViewReport vs = window.contextPage.contextFrame.Content as ViewReport;
                     // This resets the view's state for a new report before any panels are shown:
                     // the counter is set to zero, the two values are copied from this page, and
                     // the state is set to NewReport.
@@ -249,7 +249,7 @@ namespace Pelvera.SPInsight.Pages
         {
             if (!cancellationTokenSource.IsCancellationRequested)
             {
-                ViewReport itemSelected = window.bkv.ccm.Content as ViewReport;
+                ViewReport itemSelected = window.contextPage.contextFrame.Content as ViewReport;
                 if ((itemSelected != null) && (itemSelected.dmd != null))
                 {
                     // The panel is collapsed before navigating, so the returning page does not

@@ -187,7 +187,7 @@ namespace Pelvera.SPInsight.Pages
 
                 // Runs whether or not the SQL check passed; any failure above is only logged, so
                 // the page stays open.
-                home.bkv.ccr();
+                home.contextPage.ccr();
 
             }
             catch (Exception ex)
@@ -366,10 +366,10 @@ namespace Pelvera.SPInsight.Pages
             Home home = Application.Current.MainWindow as Home;
             // GridLength equality compares both value and unit type, so only an Auto column counts
             // as expanded.
-            if (home.bkv.ccl.ColumnDefinitions[0].Width == new GridLength(30, GridUnitType.Auto))
+            if (home.contextPage.contextGrid.ColumnDefinitions[0].Width == new GridLength(30, GridUnitType.Auto))
             {
-                home.bkv.ccn.Visibility = Visibility.Collapsed;
-                home.bkv.ccl.ColumnDefinitions[0].Width = new GridLength(0);
+                home.contextPage.ccn.Visibility = Visibility.Collapsed;
+                home.contextPage.contextGrid.ColumnDefinitions[0].Width = new GridLength(0);
 
                 if (viewReportPage != null)
                 {
@@ -382,14 +382,14 @@ namespace Pelvera.SPInsight.Pages
             }
             else
             {
-                home.bkv.ccl.ColumnDefinitions[0].Width = new GridLength(30, GridUnitType.Auto);
+                home.contextPage.contextGrid.ColumnDefinitions[0].Width = new GridLength(30, GridUnitType.Auto);
 
                 if (viewReportPage != null)
                 {
                     viewReportPage.menuPanel.Visibility = Visibility.Visible;
                 }
 
-                home.bkv.ccn.Visibility = Visibility.Visible;
+                home.contextPage.ccn.Visibility = Visibility.Visible;
                 viewResult.btnFullScreen.Visibility = System.Windows.Visibility.Visible;
                 viewResult.btnNormalView.Visibility = Visibility.Collapsed;
             }
@@ -405,48 +405,48 @@ namespace Pelvera.SPInsight.Pages
             {
                 homeWindow = Application.Current.MainWindow as Home;
 
-                // Each report type selects item 2 in mg6h5Z, its own index in cqt and its own page
+                // Each report type selects item 2 in contextListBox, its own index in cqt and its own page
                 // in cqu; types without a case just go back one page.
                 switch (reportType)
                 {
                     case ReportType.Usage:
-                        homeWindow.bkv.mg6h5Z.SelectedIndex = 2;
-                        homeWindow.bkv.cbx.reportList.SelectedIndex = 3;
-                        homeWindow.bkv.ccm.NavigationService.Navigate(homeWindow.bkv.cbx);
-                        homeWindow.bkv.cbx.contextFrame.Navigate(homeWindow.bkv.cbx.permissionReports);
+                        homeWindow.contextPage.contextListBox.SelectedIndex = 2;
+                        homeWindow.contextPage.newReport.reportList.SelectedIndex = 3;
+                        homeWindow.contextPage.contextFrame.NavigationService.Navigate(homeWindow.contextPage.newReport);
+                        homeWindow.contextPage.newReport.contextFrame.Navigate(homeWindow.contextPage.newReport.permissionReports);
                         break;
                     case ReportType.Configuration:
-                        homeWindow.bkv.mg6h5Z.SelectedIndex = 2;
-                        homeWindow.bkv.cbx.reportList.SelectedIndex = 4;
-                        homeWindow.bkv.ccm.NavigationService.Navigate(homeWindow.bkv.cbx);
-                        homeWindow.bkv.cbx.contextFrame.Navigate(homeWindow.bkv.cbx.configurationReports);
+                        homeWindow.contextPage.contextListBox.SelectedIndex = 2;
+                        homeWindow.contextPage.newReport.reportList.SelectedIndex = 4;
+                        homeWindow.contextPage.contextFrame.NavigationService.Navigate(homeWindow.contextPage.newReport);
+                        homeWindow.contextPage.newReport.contextFrame.Navigate(homeWindow.contextPage.newReport.configurationReports);
                         break;
                     case ReportType.Compliance:
-                        homeWindow.bkv.mg6h5Z.SelectedIndex = 2;
-                        homeWindow.bkv.cbx.reportList.SelectedIndex = 0;
-                        homeWindow.bkv.ccm.NavigationService.Navigate(homeWindow.bkv.cbx);
-                        homeWindow.bkv.cbx.contextFrame.Navigate(homeWindow.bkv.cbx.auditReports);
+                        homeWindow.contextPage.contextListBox.SelectedIndex = 2;
+                        homeWindow.contextPage.newReport.reportList.SelectedIndex = 0;
+                        homeWindow.contextPage.contextFrame.NavigationService.Navigate(homeWindow.contextPage.newReport);
+                        homeWindow.contextPage.newReport.contextFrame.Navigate(homeWindow.contextPage.newReport.auditReports);
                         break;
                     case ReportType.Security:
-                        homeWindow.bkv.mg6h5Z.SelectedIndex = 2;
-                        homeWindow.bkv.cbx.reportList.SelectedIndex = 1;
-                        homeWindow.bkv.ccm.NavigationService.Navigate(homeWindow.bkv.cbx);
-                        homeWindow.bkv.cbx.contextFrame.Navigate(homeWindow.bkv.cbx.securityReports);
+                        homeWindow.contextPage.contextListBox.SelectedIndex = 2;
+                        homeWindow.contextPage.newReport.reportList.SelectedIndex = 1;
+                        homeWindow.contextPage.contextFrame.NavigationService.Navigate(homeWindow.contextPage.newReport);
+                        homeWindow.contextPage.newReport.contextFrame.Navigate(homeWindow.contextPage.newReport.securityReports);
                         break;
                     case ReportType.Inventory:
-                        homeWindow.bkv.mg6h5Z.SelectedIndex = 2;
-                        homeWindow.bkv.cbx.reportList.SelectedIndex = 5;
-                        homeWindow.bkv.ccm.NavigationService.Navigate(homeWindow.bkv.cbx);
-                        homeWindow.bkv.cbx.contextFrame.Navigate(homeWindow.bkv.cbx.inventoryReports);
+                        homeWindow.contextPage.contextListBox.SelectedIndex = 2;
+                        homeWindow.contextPage.newReport.reportList.SelectedIndex = 5;
+                        homeWindow.contextPage.contextFrame.NavigationService.Navigate(homeWindow.contextPage.newReport);
+                        homeWindow.contextPage.newReport.contextFrame.Navigate(homeWindow.contextPage.newReport.inventoryReports);
                         break;
                     case ReportType.Policy:
-                        homeWindow.bkv.mg6h5Z.SelectedIndex = 2;
-                        homeWindow.bkv.cbx.reportList.SelectedIndex = 2;
-                        homeWindow.bkv.ccm.NavigationService.Navigate(homeWindow.bkv.cbx);
-                        homeWindow.bkv.cbx.contextFrame.Navigate(homeWindow.bkv.cbx.policyReports);
+                        homeWindow.contextPage.contextListBox.SelectedIndex = 2;
+                        homeWindow.contextPage.newReport.reportList.SelectedIndex = 2;
+                        homeWindow.contextPage.contextFrame.NavigationService.Navigate(homeWindow.contextPage.newReport);
+                        homeWindow.contextPage.newReport.contextFrame.Navigate(homeWindow.contextPage.newReport.policyReports);
                         break;
                     default:
-                        homeWindow.bkv.ccm.NavigationService.GoBack();
+                        homeWindow.contextPage.contextFrame.NavigationService.GoBack();
                         break;
                 }
 

@@ -40,14 +40,14 @@ namespace Pelvera.SPInsight.Pages
         private void OldReportsLink_MouseDown(object sender, MouseButtonEventArgs e)
         {
             Home v = Application.Current.MainWindow as Home;
-            if (v.bkv != null)
+            if (v.contextPage != null)
             {
                 // This moves to the old-reports view. Nothing happens when the object holding
                 // those views is not set.
-                v.bkv.mg6h5Z.SelectedIndex = 2;
-                v.bkv.cbx.reportList.SelectedIndex = 0;
-                v.bkv.ccm.NavigationService.Navigate(v.bkv.cbx);
-                v.bkv.cbx.contextFrame.Navigate(v.bkv.cbx.auditReports);
+                v.contextPage.contextListBox.SelectedIndex = 2;
+                v.contextPage.newReport.reportList.SelectedIndex = 0;
+                v.contextPage.contextFrame.NavigationService.Navigate(v.contextPage.newReport);
+                v.contextPage.newReport.contextFrame.Navigate(v.contextPage.newReport.auditReports);
             }
         }
         private void ContentView_SizeChanged(object sender,SizeChangedEventArgs e)
@@ -123,19 +123,19 @@ namespace Pelvera.SPInsight.Pages
                     // The Auto width of 30 acts as the marker for the normal layout. Any other
                     // width of the first column is taken as full screen, so F11 goes back to the
                     // normal layout.
-                    if (home.bkv.ccl.ColumnDefinitions[0].Width == new GridLength(30, GridUnitType.Auto))
+                    if (home.contextPage.contextGrid.ColumnDefinitions[0].Width == new GridLength(30, GridUnitType.Auto))
                     {
-                        home.bkv.ccn.Visibility = Visibility.Collapsed;
+                        home.contextPage.ccn.Visibility = Visibility.Collapsed;
                         // A zero-width first column together with the collapsed side pane gives
                         // the result list the whole window.
-                        home.bkv.ccl.ColumnDefinitions[0].Width = new GridLength(0);
+                        home.contextPage.contextGrid.ColumnDefinitions[0].Width = new GridLength(0);
                         btnFullScreen.Visibility = Visibility.Collapsed;
                         btnNormalView.Visibility = Visibility.Visible;
                     }
                     else
                     {
-                        home.bkv.ccl.ColumnDefinitions[0].Width = new GridLength(30, GridUnitType.Auto);
-                        home.bkv.ccn.Visibility = Visibility.Visible;
+                        home.contextPage.contextGrid.ColumnDefinitions[0].Width = new GridLength(30, GridUnitType.Auto);
+                        home.contextPage.ccn.Visibility = Visibility.Visible;
                         btnFullScreen.Visibility = Visibility.Visible;
                         btnNormalView.Visibility = Visibility.Collapsed;
                     }
@@ -164,13 +164,13 @@ namespace Pelvera.SPInsight.Pages
                 if (textBlock.Text == "History")
                 {
                     Home home = Application.Current.MainWindow as Home;
-                    home.bkv.historypage.HistoryFrame.Navigate(home.bkv.historypage._HistoryDetails);
+                    home.contextPage.historypage.HistoryFrame.Navigate(home.contextPage.historypage._HistoryDetails);
                 }
                 else if (textBlock.Text == "Scheduled Reports")
                 {
 
                     Home home = Application.Current.MainWindow as Home;
-                    home.bkv.ccm.Navigate(home.bkv.jobsettings);
+                    home.contextPage.contextFrame.Navigate(home.contextPage.jobsettings);
                 }
             }
             catch (Exception ex)
@@ -193,9 +193,9 @@ namespace Pelvera.SPInsight.Pages
                 Home home = Application.Current.MainWindow as Home;
                 // Leaving full screen happens first, so the options are shown with the side pane
                 // and the normal buttons.
-                home.bkv.ccl.ColumnDefinitions[0].Width = new GridLength(30, GridUnitType.Auto);
-                home.bkv.ccf.Visibility = Visibility.Visible;
-                home.bkv.ccn.Visibility = Visibility.Visible;
+                home.contextPage.contextGrid.ColumnDefinitions[0].Width = new GridLength(30, GridUnitType.Auto);
+                home.contextPage.ccf.Visibility = Visibility.Visible;
+                home.contextPage.ccn.Visibility = Visibility.Visible;
                 btnFullScreen.Visibility = Visibility.Visible;
                 btnNormalView.Visibility = Visibility.Collapsed;
                 // When the options page already exists it is reused, and its password-changed

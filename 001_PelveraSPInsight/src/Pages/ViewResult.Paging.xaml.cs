@@ -154,8 +154,8 @@ namespace Pelvera.SPInsight.Pages
 
                 ColumnDefinition coltreemenu = new ColumnDefinition();
                 coltreemenu.Width = new GridLength(100, GridUnitType.Auto);
-                homeWindow.bkv.ccl.ColumnDefinitions[0].Width = new GridLength(30, GridUnitType.Auto);
-                homeWindow.bkv.ccf.Visibility = System.Windows.Visibility.Visible;
+                homeWindow.contextPage.contextGrid.ColumnDefinitions[0].Width = new GridLength(30, GridUnitType.Auto);
+                homeWindow.contextPage.ccf.Visibility = System.Windows.Visibility.Visible;
                 btnFullScreen.Visibility = System.Windows.Visibility.Visible;
                 btnNormalView.Visibility = System.Windows.Visibility.Hidden;
                 if (viewDesign.reportOptions != null)

@@ -540,8 +540,8 @@ namespace Pelvera.SPInsight.Pages
             {
 
             Home home = System.Windows.Application.Current.MainWindow as Home;
-            home.bkv.ccn.Visibility = Visibility.Collapsed;
-            home.bkv.ccl.ColumnDefinitions[0].Width = new GridLength(0);
+            home.contextPage.ccn.Visibility = Visibility.Collapsed;
+            home.contextPage.contextGrid.ColumnDefinitions[0].Width = new GridLength(0);
             // Only the visibility change is guarded. The row height line below runs whether or not
             // viewDesign is set.
             if (this.viewDesign != null)
@@ -578,12 +578,12 @@ namespace Pelvera.SPInsight.Pages
             ColumnDefinition colMaincol = new ColumnDefinition();
 
             colMaincol.Width = new GridLength(100, GridUnitType.Auto);
-                home.bkv.ccl.ColumnDefinitions[0].Width = new GridLength(30, GridUnitType.Auto);
+                home.contextPage.contextGrid.ColumnDefinitions[0].Width = new GridLength(30, GridUnitType.Auto);
                 RowDefinition MaincolRow = new RowDefinition();
             MaincolRow.Height = new GridLength(30);
             if (this.viewDesign != null)
                 this.viewDesign.ZoomIn.Visibility = Visibility.Visible;
-            home.bkv.ccn.Visibility = Visibility.Visible;
+            home.contextPage.ccn.Visibility = Visibility.Visible;
                 if (this.FromMyDashboard != null || this.manageScheduleJobs!=null)
                 {
                     mainGrid.RowDefinitions[0].Height = new GridLength(30, GridUnitType.Auto);

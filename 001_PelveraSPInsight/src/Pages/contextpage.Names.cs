@@ -14,11 +14,6 @@ namespace Pelvera.SPInsight.Pages
     public partial class contextPage
     {
         /// <summary>The page frame, under the names the pages and dialogs navigate it by.</summary>
-        internal Frame ccm
-        {
-            get { return contextFrame; }
-        }
-
         internal Frame frame
         {
             get { return contextFrame; }
@@ -65,22 +60,12 @@ namespace Pelvera.SPInsight.Pages
         }
 
         /// <summary>The report page (its category pages and tabs).</summary>
-        internal NewReport cbx
-        {
-            get { return newReport; }
-        }
-
         internal NewReport tasks
         {
             get { return newReport; }
         }
 
         /// <summary>The dashboard of the connected site.</summary>
-        internal ContextDashBoard cbu
-        {
-            get { return cDashborad; }
-        }
-
         internal ContextDashBoard dashboard
         {
             get { return cDashborad; }
@@ -94,12 +79,6 @@ namespace Pelvera.SPInsight.Pages
         internal ContextDashBoard classics_HomePage
         {
             get { return cDashborad; }
-        }
-
-        /// <summary>The grid whose first column holds the side menu.</summary>
-        internal Grid ccl
-        {
-            get { return contextGrid; }
         }
 
         internal Grid mainGrid
@@ -172,11 +151,6 @@ namespace Pelvera.SPInsight.Pages
         }
 
         /// <summary>The side menu list (index 2 opens the reports).</summary>
-        internal ListBox mg6h5Z
-        {
-            get { return contextListBox; }
-        }
-
         internal ListBox dataCollection
         {
             get { return contextListBox; }
@@ -224,11 +198,6 @@ namespace Pelvera.SPInsight.Pages
         }
 
         /// <summary>The task settings of the connection (source site and agent).</summary>
-        internal TaskSettings cby
-        {
-            get { return currentTask; }
-        }
-
         internal TaskSettings sourceConnection
         {
             get { return currentTask; }

@@ -297,10 +297,10 @@ namespace Pelvera.SPInsight.Pages {
                     // The view below is created fresh each time, and the field keeps only the
                     // latest one.
                     ReportProperties reportProperties = new ReportProperties(reportName, connectAgent._url, connectAgent.TPy0I, connectAgent.cag);
-                    homeWindow.bkv.cci.Text = reportName;
-                    homeWindow.bkv.cch.Visibility = Visibility.Collapsed;
+                    homeWindow.contextPage.cci.Text = reportName;
+                    homeWindow.contextPage.cch.Visibility = Visibility.Collapsed;
                     viewReport = new ViewReport(reportProperties, currentTaskSettings, reportType);
-                    homeWindow.bkv.ccm.Navigate(viewReport);
+                    homeWindow.contextPage.contextFrame.Navigate(viewReport);
             
             } catch (Exception ex) {
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("reportSearchoption", "Navigating", ex.Message);

@@ -264,7 +264,7 @@ namespace Pelvera.SPInsight.UserControls
                     // The list is read on the UI thread because SelectedItem and Visibility belong
                     // to controls owned by the dispatcher; the await waits until the lambda has
                     // run.
-                    provisionAgent = Dz0vc.SelectedItem as AgentViewModel;
+                    provisionAgent = agentsList.SelectedItem as AgentViewModel;
                     BSYAgents.Visibility = Visibility.Hidden;
                 }));
                 // With nothing selected, a message is shown and no rows are touched.

@@ -173,37 +173,37 @@ namespace Pelvera.SPInsight.UserControls
         {
             Home home = Application.Current.MainWindow as Home;
 
-            if (home.bkv != null)
+            if (home.contextPage != null)
             {
-                home.bkv.cbu.webCountTick.Visibility = Visibility.Collapsed;
-                home.bkv.cbu.webCountloading.Visibility = Visibility.Visible;
-                home.bkv.cbu.webMainGrid.Visibility = Visibility.Collapsed;
-                home.bkv.cbu.webCountTextBlock.Text = "";
+                home.contextPage.cDashborad.webCountTick.Visibility = Visibility.Collapsed;
+                home.contextPage.cDashborad.webCountloading.Visibility = Visibility.Visible;
+                home.contextPage.cDashborad.webMainGrid.Visibility = Visibility.Collapsed;
+                home.contextPage.cDashborad.webCountTextBlock.Text = "";
 
-                home.bkv.cbu.listCounttick.Visibility = Visibility.Collapsed;
-                home.bkv.cbu.listCountloading.Visibility = Visibility.Visible;
-                home.bkv.cbu.listMainGrid.Visibility = Visibility.Collapsed;
-                home.bkv.cbu.listCountTextBlock.Text = "";
+                home.contextPage.cDashborad.listCounttick.Visibility = Visibility.Collapsed;
+                home.contextPage.cDashborad.listCountloading.Visibility = Visibility.Visible;
+                home.contextPage.cDashborad.listMainGrid.Visibility = Visibility.Collapsed;
+                home.contextPage.cDashborad.listCountTextBlock.Text = "";
 
-                home.bkv.cbu.userCountTick.Visibility = Visibility.Collapsed;
-                home.bkv.cbu.userCountloading.Visibility = Visibility.Visible;
-                home.bkv.cbu.userMaingrid.Visibility = Visibility.Collapsed;
-                home.bkv.cbu.userCountTextBlock.Text = "";
+                home.contextPage.cDashborad.userCountTick.Visibility = Visibility.Collapsed;
+                home.contextPage.cDashborad.userCountloading.Visibility = Visibility.Visible;
+                home.contextPage.cDashborad.userMaingrid.Visibility = Visibility.Collapsed;
+                home.contextPage.cDashborad.userCountTextBlock.Text = "";
 
-                home.bkv.cbu.groupCountTick.Visibility = Visibility.Collapsed;
-                home.bkv.cbu.groupCountloading.Visibility = Visibility.Visible;
-                home.bkv.cbu.groupMainGrid.Visibility = Visibility.Collapsed;
-                home.bkv.cbu.groupCountTextBlock.Text = "";
+                home.contextPage.cDashborad.groupCountTick.Visibility = Visibility.Collapsed;
+                home.contextPage.cDashborad.groupCountloading.Visibility = Visibility.Visible;
+                home.contextPage.cDashborad.groupMainGrid.Visibility = Visibility.Collapsed;
+                home.contextPage.cDashborad.groupCountTextBlock.Text = "";
 
-                home.bkv.cbu.ColumnChartPanelForPageHits.Visibility = Visibility.Visible;
-                home.bkv.cbu.ColumnChartForPageHits.Visibility = Visibility.Collapsed;
-                home.bkv.cbu.PieChartPanelForWebApplication.Visibility = Visibility.Visible;
-                home.bkv.cbu.pieChartForWebApplication.Visibility = Visibility.Collapsed;
-                home.bkv.cbu.PieChartPanelForQuota.Visibility = Visibility.Visible;
-                home.bkv.cbu.pieChartForQuota.Visibility = Visibility.Collapsed;
-                home.bkv.cbu.txtErrorMessageForQuota.Visibility = Visibility.Collapsed;
-                home.bkv.cbu.BarChartPanelForTopVisits.Visibility = Visibility.Visible;
-                home.bkv.cbu.barChartForTopVisits.Visibility = Visibility.Collapsed;
+                home.contextPage.cDashborad.ColumnChartPanelForPageHits.Visibility = Visibility.Visible;
+                home.contextPage.cDashborad.ColumnChartForPageHits.Visibility = Visibility.Collapsed;
+                home.contextPage.cDashborad.PieChartPanelForWebApplication.Visibility = Visibility.Visible;
+                home.contextPage.cDashborad.pieChartForWebApplication.Visibility = Visibility.Collapsed;
+                home.contextPage.cDashborad.PieChartPanelForQuota.Visibility = Visibility.Visible;
+                home.contextPage.cDashborad.pieChartForQuota.Visibility = Visibility.Collapsed;
+                home.contextPage.cDashborad.txtErrorMessageForQuota.Visibility = Visibility.Collapsed;
+                home.contextPage.cDashborad.BarChartPanelForTopVisits.Visibility = Visibility.Visible;
+                home.contextPage.cDashborad.barChartForTopVisits.Visibility = Visibility.Collapsed;
 
                 // jobId stays 0 when no Dashboard job exists for the URL, because FirstOrDefault
                 // returns the default for long or int; the message is still sent with 0.
@@ -217,17 +217,17 @@ namespace Pelvera.SPInsight.UserControls
                     // Taking the highest uniqueId picks the most recent Dashboard job for this
                     // URL.
                     jobId = context.Jobs
-                        .Where(m => m.JobName == "Dashboard" && m.URL == home.bkv.ing9y.cae.Url)
+                        .Where(m => m.JobName == "Dashboard" && m.URL == home.contextPage.ing9y.cae.Url)
                         .OrderByDescending(m => m.uniqueId)
                         .Select(m => m.uniqueId)
                         .FirstOrDefault();
                 }
 
-                ReportProperties reportProperties = new ReportProperties("Charts", home.bkv.ing9y.cae.Url, Convert.ToInt64(home.bkv.ing9y.TPy0I), "");
+                ReportProperties reportProperties = new ReportProperties("Charts", home.contextPage.ing9y.cae.Url, Convert.ToInt64(home.contextPage.ing9y.TPy0I), "");
                 CommonFunctions commonFunctions = new CommonFunctions();
 
                 reportProperties.Name = "Chart";
-                reportProperties.Url = home.bkv.ing9y.cae.Url;
+                reportProperties.Url = home.contextPage.ing9y.cae.Url;
                 reportProperties.Scope = 0;
                 reportProperties.DateRange = "Last N Days";
                 // The report covers the last day; for example, a run at 10:00 asks for 10:00
@@ -235,7 +235,7 @@ namespace Pelvera.SPInsight.UserControls
                 reportProperties.Days = 1;
                 reportProperties.StartDate = DateTime.Now.AddDays(-1);
                 reportProperties.EndDate = DateTime.Now;
-                reportProperties.UserId = Convert.ToInt64(home.bkv.ing9y.TPy0I);
+                reportProperties.UserId = Convert.ToInt64(home.contextPage.ing9y.TPy0I);
                 reportProperties.Category = "WebInstance";
 
                 commonFunctions.SendMessage(reportProperties, jobId);

@@ -83,8 +83,6 @@ namespace Pelvera.SPInsight.UserControls
 
         internal ListBox lstAgents { get { return agentsList; } }
 
-        internal ListBox Dz0vc { get { return agentsList; } }
-
         /// <summary>The expander of the agent list.</summary>
         internal Expander expftmm0 { get { return agentListStackPanel; } }
 

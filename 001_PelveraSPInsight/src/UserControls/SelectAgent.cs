@@ -828,7 +828,7 @@ namespace Pelvera.SPInsight.UserControls
                     AgentViewModel agentViewModel = contentPresenter.Content as AgentViewModel;
                     if (agentViewModel != null)
                     {
-                        Dz0vc.SelectedItem = agentViewModel;
+                        agentsList.SelectedItem = agentViewModel;
                         LoadWebapplicationPage(agentViewModel);
                     }
                 }
@@ -845,7 +845,7 @@ namespace Pelvera.SPInsight.UserControls
             {
                 if ((e.Key == Key.Return))
                 {
-                    AgentViewModel agentViewModel = Dz0vc.SelectedItem as AgentViewModel;
+                    AgentViewModel agentViewModel = agentsList.SelectedItem as AgentViewModel;
                     // A null selection is passed straight to LoadWebapplicationPage. Any
                     // resulting exception is logged by the catch.
                     LoadWebapplicationPage(agentViewModel);
