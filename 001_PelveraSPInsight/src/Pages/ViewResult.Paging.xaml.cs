@@ -302,7 +302,7 @@ namespace Pelvera.SPInsight.Pages
         /// <param name="pageLoad"></param>
         private void CustomPage(int pageLoad)
         {
-            Int32 limit = (int)rowsPerPage;
+            Int32 limit = rowsPerPage;
             int startRow = 0;
             int endrow = 0;
             switch (pageLoad)
@@ -552,11 +552,11 @@ namespace Pelvera.SPInsight.Pages
                         int customendrow = 0;
 
                         customStartRow = customPage - 1;
-                        customStartRow = (Int32)(customStartRow * rowsPerPage);
+                        customStartRow = customStartRow * rowsPerPage;
 
                         //// set start and end row
                         customStartRow = firstRowId + customStartRow;
-                        customendrow = (Int32)(customStartRow + rowsPerPage - 1);
+                        customendrow = customStartRow + rowsPerPage - 1;
 
                         // get the result 
                         DataTable currentPageTable = new DataTable();
