@@ -29,9 +29,9 @@ namespace Pelvera.SPInsight.Compare
                 {
                     // Clears existing rows first so a repeated call rebuilds the grid instead of
                     // appending to it.
-                    fya._treeGridView.Nodes.Clear();
+                    ownerTracker._treeGridView.Nodes.Clear();
                     var comparer = new CompareListColumnComparer();
-                    using (var context = new SharePointContext(fya.DBConnectionString.GetConnectionString()))
+                    using (var context = new SharePointContext(ownerTracker.DBConnectionString.GetConnectionString()))
                     {
                         // A source column counts as source-only when no target column points back
                         // to it.
@@ -56,7 +56,7 @@ namespace Pelvera.SPInsight.Compare
                         // Each enabled change type adds its rows to one shared result list. The
                         // order of the four blocks sets the order rows are found in later, and so
                         // which row fills a cell first.
-                        if (fya._treelistView._trackChangesType.Contains(ShowTrackChangesType.Source))
+                        if (ownerTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.Source))
                         {
                             foreach (var k in sourceOnlyColumns)
                             {
@@ -73,7 +73,7 @@ namespace Pelvera.SPInsight.Compare
                                 result.Add(hz);
                             }
                         }
-                        if (fya._treelistView._trackChangesType.Contains(ShowTrackChangesType.Different))
+                        if (ownerTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.Different))
                         {
                             foreach (var k in differentColumns)
                             {
@@ -117,7 +117,7 @@ namespace Pelvera.SPInsight.Compare
                                 }
                             }
                         }
-                        if (fya._treelistView._trackChangesType.Contains(ShowTrackChangesType.Same))
+                        if (ownerTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.Same))
                         {
                             foreach (var m in sameColumns)
                             {
@@ -156,7 +156,7 @@ namespace Pelvera.SPInsight.Compare
                                 }
                             }
                         }
-                        if (fya._treelistView._trackChangesType.Contains(ShowTrackChangesType.Target))
+                        if (ownerTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.Target))
                         {
                             foreach (var n in targetOnlyColumns)
                             {
@@ -182,18 +182,18 @@ namespace Pelvera.SPInsight.Compare
                         foreach (var listContentTypemodel in result)
                         {
                             List<ListProperty> matches;
-                            if (fya._agentType == AgentType.DifferentAgent)
-                                matches = fya.compareDataModelList.Where(lst => lst.Title == listContentTypemodel.ListName && lst.ParentWebUrl == listContentTypemodel.ParentWebUrl).Select(lst => new ListProperty() { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
+                            if (ownerTracker._agentType == AgentType.DifferentAgent)
+                                matches = ownerTracker.compareDataModelList.Where(lst => lst.Title == listContentTypemodel.ListName && lst.ParentWebUrl == listContentTypemodel.ParentWebUrl).Select(lst => new ListProperty() { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
                             else
-                                matches = fya.compareDataModelList.Where(lst => lst.ID == listContentTypemodel.ListId).Select(lst => new ListProperty() { Id = lst.ID }).ToList();
+                                matches = ownerTracker.compareDataModelList.Where(lst => lst.ID == listContentTypemodel.ListId).Select(lst => new ListProperty() { Id = lst.ID }).ToList();
                             foreach (var lstproperty in matches)
                             {
                                 bool count = false;
-                                if (fya._agentType == AgentType.DifferentAgent)
+                                if (ownerTracker._agentType == AgentType.DifferentAgent)
                                 {
                                     // With scope 3, lists sharing a title in different webs fall
                                     // into one key and so one tree row.
-                                    if (fya._settings[0].Scope == 3)
+                                    if (ownerTracker._settings[0].Scope == 3)
                                         count = listProperties.Where(m1 => m1.Title == lstproperty.Title).Count() > 0;
                                     else
                                         count = listProperties.Where(m1 => m1.Url == lstproperty.Url && m1.Title == lstproperty.Title).Count() > 0;
@@ -214,34 +214,34 @@ namespace Pelvera.SPInsight.Compare
                             // Collects every stored list that matches the key, one per job, so
                             // they can share a row with one cell per job.
                             var lists = new List<SPList>();
-                            if (fya._agentType == AgentType.DifferentAgent)
+                            if (ownerTracker._agentType == AgentType.DifferentAgent)
                             {
-                                if (fya._settings[0].Scope == 3)
-                                    lists = fya.compareDataModelList.Where(m => m.Title == listproperty.Title).AsEnumerable().ToList();
+                                if (ownerTracker._settings[0].Scope == 3)
+                                    lists = ownerTracker.compareDataModelList.Where(m => m.Title == listproperty.Title).AsEnumerable().ToList();
                                 else
-                                    lists = fya.compareDataModelList.Where(m => m.ParentWebUrl == listproperty.Url && m.Title == listproperty.Title).AsEnumerable().ToList();
+                                    lists = ownerTracker.compareDataModelList.Where(m => m.ParentWebUrl == listproperty.Url && m.Title == listproperty.Title).AsEnumerable().ToList();
                             }
                             else
                             {
-                                lists = fya.compareDataModelList.Where(m => m.ID == listproperty.Id).AsEnumerable().ToList();
+                                lists = ownerTracker.compareDataModelList.Where(m => m.ID == listproperty.Id).AsEnumerable().ToList();
                             }
 
                             TreeGridNode listNode = null;
                             // Nodes are added through the WPF dispatcher when off the UI thread.
                             // The await waits for the queued add, so listNode is set before it is
                             // used below.
-                            if (fya._treeGridView.InvokeRequired)
-                                await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() => { listNode = fya._treeGridView.Nodes.Add(""); }));
+                            if (ownerTracker._treeGridView.InvokeRequired)
+                                await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() => { listNode = ownerTracker._treeGridView.Nodes.Add(""); }));
                             else
-                                listNode = fya._treeGridView.Nodes.Add("");
+                                listNode = ownerTracker._treeGridView.Nodes.Add("");
 
                             foreach (var list in lists)
                             {
                                 // i is the cell index and follows the position of a job in
-                                // fya.nodeInfoList. It starts again at 0 for each list, so each list walks
+                                // ownerTracker.nodeInfoList. It starts again at 0 for each list, so each list walks
                                 // every job column.
                                 var i = 0;
-                                foreach (var job in fya.nodeInfoList)
+                                foreach (var job in ownerTracker.nodeInfoList)
                                 {
                                     if (list.JobId == job.JobId)
                                     {
@@ -249,7 +249,7 @@ namespace Pelvera.SPInsight.Compare
                                         // Both scopes give the same text for a root-level web. The
                                         // scope-3 text omits the parent web URL; the other scope
                                         // puts it before the root folder.
-                                        if (fya._settings[0].Scope == 3)
+                                        if (ownerTracker._settings[0].Scope == 3)
                                         {
                                             if (list.ParentWebUrl == "/")
                                                 listpath = string.Format("{0}[{1}]", list.RootFolder, list.Title);
@@ -267,11 +267,11 @@ namespace Pelvera.SPInsight.Compare
                                         // The image key is the file name of ImageUrl with any
                                         // query string removed. For example,
                                         // "/_layouts/images/itgen.png?rev=1" becomes "itgen.png".
-                                        listNode.Image = fya._imageList.Images[System.IO.Path.GetFileName(list.ImageUrl).Split('?').First()];
+                                        listNode.Image = ownerTracker._imageList.Images[System.IO.Path.GetFileName(list.ImageUrl).Split('?').First()];
                                         // FirstOrDefault can return null when no list matches, and
                                         // modelnew.Url would then throw. That exception is caught
                                         // by the outer handler.
-                                        var modelnew = fya.compareDataModelList.Where(m => m.SiteUrl == list.SiteUrl && m.RootFolder == list.RootFolder).Select(m => new { Url = m.SiteUrl + "/" + m.RootFolder }).FirstOrDefault();
+                                        var modelnew = ownerTracker.compareDataModelList.Where(m => m.SiteUrl == list.SiteUrl && m.RootFolder == list.RootFolder).Select(m => new { Url = m.SiteUrl + "/" + m.RootFolder }).FirstOrDefault();
                                         var cell = listNode.Cells[i];
                                         cell.Value = (object)listpath;
                                         cell.ToolTipText = modelnew.Url;
@@ -280,10 +280,10 @@ namespace Pelvera.SPInsight.Compare
                                             List<string> listcolumns = new List<string>();
                                             foreach (var listcolumn in result)
                                             {
-                                                if (fya._agentType == AgentType.DifferentAgent)
+                                                if (ownerTracker._agentType == AgentType.DifferentAgent)
                                                 {
 
-                                                    if (fya._settings[0].Scope == 3)
+                                                    if (ownerTracker._settings[0].Scope == 3)
                                                     {
                                                         if (listcolumn.ListName == list.Title)
                                                             listcolumns.Add(listcolumn.ListColumnName);
@@ -319,9 +319,9 @@ namespace Pelvera.SPInsight.Compare
                                                     // job has a match.
                                                     var k = 0;
                                                     List<CompareListColumnViewModel> listcmpmodel = new List<CompareListColumnViewModel>();
-                                                    if (fya._agentType == AgentType.DifferentAgent)
+                                                    if (ownerTracker._agentType == AgentType.DifferentAgent)
                                                     {
-                                                        if (fya._settings[0].Scope == 3)
+                                                        if (ownerTracker._settings[0].Scope == 3)
                                                             listcmpmodel = result.Where(m => m.ListName == list.Title && m.ListColumnName == listColumn).ToList();
                                                         else
                                                             listcmpmodel = result.Where(m => m.ParentWebUrl == list.ParentWebUrl && m.ListName == list.Title && m.ListColumnName == listColumn).ToList();
@@ -335,7 +335,7 @@ namespace Pelvera.SPInsight.Compare
                                                     if (listcmpmodel.Count > 0)
                                                     {
                                                         TreeGridNode listColumnrow = null;
-                                                        if (fya._treeGridView.InvokeRequired)
+                                                        if (ownerTracker._treeGridView.InvokeRequired)
                                                         {
                                                             await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() => { listColumnrow = listNode.Nodes.Add(""); }));
                                                         }
@@ -343,7 +343,7 @@ namespace Pelvera.SPInsight.Compare
                                                         {
                                                             listColumnrow = listNode.Nodes.Add("");
                                                         }
-                                                        foreach (var node in fya.nodeInfoList)
+                                                        foreach (var node in ownerTracker.nodeInfoList)
                                                         {
                                                             foreach (var cmpmodel in listcmpmodel)
                                                             {
@@ -361,7 +361,7 @@ namespace Pelvera.SPInsight.Compare
                                                                     lstcmpmodel.Add(abc);
                                                                     var listcolumnname = cmpmodel.ListColumnName;
                                                                     DataGridViewCell xyz = listColumnrow.Cells[k];
-                                                                    listColumnrow.Image = fya._imageList.Images["Field"];
+                                                                    listColumnrow.Image = ownerTracker._imageList.Images["Field"];
                                                                     xyz.Value = listcolumnname;
                                                                     // One cell flagged Different colours the whole row
                                                                     // red; the colour is never reset to normal.
@@ -380,7 +380,7 @@ namespace Pelvera.SPInsight.Compare
                                                             k++;
                                                         }
                                                         // Sorting by JobId makes the order of the details on
-                                                        // the row independent of the job order in fya.nodeInfoList.
+                                                        // the row independent of the job order in ownerTracker.nodeInfoList.
                                                         lstcmpmodel = lstcmpmodel.OrderBy(m => m.JobId).ToList();
                                                         // The comparison details for this column are kept in
                                                         // the row Tag.

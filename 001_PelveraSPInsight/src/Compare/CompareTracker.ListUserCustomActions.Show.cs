@@ -22,7 +22,7 @@ namespace Pelvera.SPInsight.Compare
         {
             /// <summary>
             /// Fills the tree grid with one top-level row per list and one child row per list whose
-            /// actions changed; each job in gax.nodeInfoList gets its own column. It is async void, so
+            /// actions changed; each job in ownerTracker.nodeInfoList gets its own column. It is async void, so
             /// callers cannot await it, and any exception is caught and logged here instead of
             /// reaching the caller.
             /// </summary>
@@ -32,12 +32,12 @@ namespace Pelvera.SPInsight.Compare
                 {
                     // The grid is cleared first so that rows from an earlier call never mix with
                     // the rows rebuilt below.
-                    gax._treeGridView.Nodes.Clear();
+                    ownerTracker._treeGridView.Nodes.Clear();
                     var comparer = new Pelvera.SPInsight.Core.Compare.ViewModels.CompareUserCustomActionComparer();
                     // The context is disposed in the finally block, so every query against it,
                     // including the deferred ones enumerated later in this method, has to finish
                     // before that block runs.
-                    var context = new Pelvera.SPInsight.Core.Models.DataModels.SharePointContext(gax.DBConnectionString.GetConnectionString());
+                    var context = new Pelvera.SPInsight.Core.Models.DataModels.SharePointContext(ownerTracker.DBConnectionString.GetConnectionString());
 
                     try
                     {
@@ -76,7 +76,7 @@ namespace Pelvera.SPInsight.Compare
                         // Each branch runs only if its change type is selected in
                         // _trackChangesType. If none is selected, changes stays empty and only
                         // nothing is shown for the lists.
-                        if (gax._treelistView._trackChangesType.Contains(ShowTrackChangesType.New))
+                        if (ownerTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.New))
                         {
                             // New entries copy no Flag or Difference, so their rows are never
                             // coloured red and their details carry no differences.
@@ -100,7 +100,7 @@ namespace Pelvera.SPInsight.Compare
                         // Each target row adds up to two entries: the source action it points to,
                         // added once under the comparer so several targets sharing a source do not
                         // repeat it, and then the target row itself, which is always added.
-                        if (gax._treelistView._trackChangesType.Contains(ShowTrackChangesType.Modified))
+                        if (ownerTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.Modified))
                         {
                             foreach (var tActions in source_actions)
                             {
@@ -141,7 +141,7 @@ namespace Pelvera.SPInsight.Compare
                         // This has the same shape as the Modified branch, but it runs over rows
                         // flagged "Same". The comparer check also stops a source entry already
                         // added by the Modified branch from being added a second time.
-                        if (gax._treelistView._trackChangesType.Contains(ShowTrackChangesType.Renamed))
+                        if (ownerTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.Renamed))
                         {
                             foreach (var tActions in target_actions)
                             {
@@ -183,7 +183,7 @@ namespace Pelvera.SPInsight.Compare
 
                         // Deleted entries come straight from the target row, so they carry the
                         // target's Flag and Difference.
-                        if (gax._treelistView._trackChangesType.Contains(ShowTrackChangesType.Deleted))
+                        if (ownerTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.Deleted))
                         {
                             foreach (var tActions in target_actions_difference)
                             {
@@ -214,13 +214,13 @@ namespace Pelvera.SPInsight.Compare
                         {
 
                             List<ListProperty> list1;
-                            if (gax._agentType == AgentType.DifferentAgent)
+                            if (ownerTracker._agentType == AgentType.DifferentAgent)
                             {
-                                list1 = gax.compareDataModelList.Where(lst => lst.Title == listFormmodel.ListName).Select(lst => new ListProperty { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
+                                list1 = ownerTracker.compareDataModelList.Where(lst => lst.Title == listFormmodel.ListName).Select(lst => new ListProperty { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
                             }
                             else
                             {
-                                list1 = gax.compareDataModelList.Where(lst => lst.Title == listFormmodel.ListName).Select(lst => new ListProperty { Id = lst.ID }).ToList();
+                                list1 = ownerTracker.compareDataModelList.Where(lst => lst.Title == listFormmodel.ListName).Select(lst => new ListProperty { Id = lst.ID }).ToList();
                             }
 
 
@@ -230,9 +230,9 @@ namespace Pelvera.SPInsight.Compare
                                 // The duplicate test must match the key that list1 actually
                                 // filled. In the non-DifferentAgent branch only Id is set, so
                                 // comparing Title there compares null with null.
-                                if (gax._agentType == AgentType.DifferentAgent)
+                                if (ownerTracker._agentType == AgentType.DifferentAgent)
                                 {
-                                    if (gax._settings[0].Scope == 3)
+                                    if (ownerTracker._settings[0].Scope == 3)
                                     {
                                         found = listProperties.Where(lst => lst.Title == lstproperty.Title && lst.Url == lstproperty.Url).Count() > 0;
                                     }
@@ -260,48 +260,48 @@ namespace Pelvera.SPInsight.Compare
                             var lists = new List<Pelvera.SPInsight.Core.Models.DataModels.List>();
                             // Every list with the same key is collected, usually one per job, so a
                             // single top-level row spans all job columns.
-                            if (gax._agentType == AgentType.DifferentAgent)
+                            if (ownerTracker._agentType == AgentType.DifferentAgent)
                             {
-                                if (gax._settings[0].Scope == 3)
+                                if (ownerTracker._settings[0].Scope == 3)
                                 {
-                                    lists = gax.compareDataModelList.Where(m => m.Title == listproperty.Title && m.ParentWebUrl == listproperty.Url).AsEnumerable().ToList();
+                                    lists = ownerTracker.compareDataModelList.Where(m => m.Title == listproperty.Title && m.ParentWebUrl == listproperty.Url).AsEnumerable().ToList();
                                 }
                                 else
                                 {
-                                    lists = gax.compareDataModelList.Where(m => m.Title == listproperty.Title).AsEnumerable().ToList();
+                                    lists = ownerTracker.compareDataModelList.Where(m => m.Title == listproperty.Title).AsEnumerable().ToList();
                                 }
                             }
                             else
                             {
-                                lists = gax.compareDataModelList.Where(m => m.ID == listproperty.Id).AsEnumerable().ToList();
+                                lists = ownerTracker.compareDataModelList.Where(m => m.ID == listproperty.Id).AsEnumerable().ToList();
                             }
                             TreeGridNode listRow = null;
                             // Row creation is marshalled to the WPF dispatcher when the grid is
                             // accessed off its UI thread. Awaiting BeginInvoke's operation makes
                             // sure listRow is set before it is used.
-                            if (gax._treeGridView.InvokeRequired)
+                            if (ownerTracker._treeGridView.InvokeRequired)
                             {
                                 await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() =>
                                 {
-                                    listRow = gax._treeGridView.Nodes.Add("");
+                                    listRow = ownerTracker._treeGridView.Nodes.Add("");
                                 }));
                             }
                             else
                             {
-                                listRow = gax._treeGridView.Nodes.Add("");
+                                listRow = ownerTracker._treeGridView.Nodes.Add("");
                             }
                             foreach (Pelvera.SPInsight.Core.Models.DataModels.List list in lists)
                             {
                                 int listColumn = 0;
-                                // Columns follow the order of gax.nodeInfoList: listColumn advances once
+                                // Columns follow the order of ownerTracker.nodeInfoList: listColumn advances once
                                 // per job, whether or not this list belongs to that job, so cell N
                                 // always belongs to the Nth job.
-                                foreach (var jobNode in gax.nodeInfoList)
+                                foreach (var jobNode in ownerTracker.nodeInfoList)
                                 {
                                     if (list.JobId == jobNode.JobId)
                                     {
                                         string listtitle = "";
-                                        if (gax._settings[0].Scope == 3)
+                                        if (ownerTracker._settings[0].Scope == 3)
                                         {
                                             // A list whose ParentWebUrl is "/" shows as
                                             // "RootFolder[Title]" with no space. For example,
@@ -333,13 +333,13 @@ namespace Pelvera.SPInsight.Compare
                                         // query string removed. For example,
                                         // "/_layouts/images/itdl.png?rev=1" gives the key
                                         // "itdl.png".
-                                        listRow.Image = gax._imageList.Images[Path.GetFileName(list.ImageUrl).Split('?').First()];
+                                        listRow.Image = ownerTracker._imageList.Images[Path.GetFileName(list.ImageUrl).Split('?').First()];
 
                                         // listurll is null when no list's SiteUrl + "/" +
                                         // RootFolder equals this list's RootFolder. The tooltip
                                         // assignment below then throws, and the exception ends up
                                         // in the outer catch.
-                                        var listurll = gax.compareDataModelList.Where(m => m.SiteUrl + "/" + m.RootFolder == list.RootFolder).Select(m => new
+                                        var listurll = ownerTracker.compareDataModelList.Where(m => m.SiteUrl + "/" + m.RootFolder == list.RootFolder).Select(m => new
                                         {
                                             Url = m.SiteUrl + "/" + m.RootFolder
                                         }).FirstOrDefault();
@@ -358,9 +358,9 @@ namespace Pelvera.SPInsight.Compare
                                                 // The names collected here decide how many times the
                                                 // loop below runs. In the non-DifferentAgent case
                                                 // the key is UserCustomActionId instead of the name.
-                                                if (gax._agentType == AgentType.DifferentAgent)
+                                                if (ownerTracker._agentType == AgentType.DifferentAgent)
                                                 {
-                                                    if (gax._settings[0].Scope == 3)
+                                                    if (ownerTracker._settings[0].Scope == 3)
                                                     {
                                                         if (scchange.ListName == list.Title)
                                                             listUserCustomActionviewModel.Add(scchange.UserCustomActionName);
@@ -391,9 +391,9 @@ namespace Pelvera.SPInsight.Compare
                                                     var std = 0;
                                                     var jobdetails = new List<Pelvera.SPInsight.Core.Models.ComparisonDetails>();
                                                     var actions = new List<Pelvera.SPInsight.Core.Compare.ViewModels.CompareUserCustomActionViewModel>();
-                                                    if (gax._agentType == AgentType.DifferentAgent)
+                                                    if (ownerTracker._agentType == AgentType.DifferentAgent)
                                                     {
-                                                        if (gax._settings[0].Scope == 3)
+                                                        if (ownerTracker._settings[0].Scope == 3)
                                                         {
                                                             actions = changes.Where(m => m.ListName == list.Title && m.ParentWebUrl == list.ParentWebUrl).ToList();
                                                         }
@@ -416,7 +416,7 @@ namespace Pelvera.SPInsight.Compare
                                                     {
 
                                                         TreeGridNode listRow1 = null;
-                                                        if (gax._treeGridView.InvokeRequired)
+                                                        if (ownerTracker._treeGridView.InvokeRequired)
                                                         {
                                                             await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() =>
                                                             {
@@ -429,10 +429,10 @@ namespace Pelvera.SPInsight.Compare
                                                         }
 
                                                         // Within one child row, column std is the job's
-                                                        // position in gax.nodeInfoList. If several actions share a
+                                                        // position in ownerTracker.nodeInfoList. If several actions share a
                                                         // job, the last one overwrites the cell, while each
                                                         // of them still adds its own details entry.
-                                                        foreach (var fo0 in gax.nodeInfoList)
+                                                        foreach (var fo0 in ownerTracker.nodeInfoList)
                                                         {
                                                             foreach (var actionChanges in actions)
                                                             {
@@ -457,7 +457,7 @@ namespace Pelvera.SPInsight.Compare
                                                                     var value = actionChanges.UserCustomActionName;
                                                                     DataGridViewCell cell1 = listRow1.Cells[std];
 
-                                                                    listRow1.Image = gax._imageList.Images["CustomAction"];
+                                                                    listRow1.Image = ownerTracker._imageList.Images["CustomAction"];
                                                                     cell1.Value = value;
 
                                                                     // A single "Different" action turns the whole child

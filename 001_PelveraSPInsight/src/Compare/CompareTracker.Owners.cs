@@ -89,11 +89,11 @@ namespace Pelvera.SPInsight.Compare
 
         internal partial class ListColumnTracker
         {
-            private CompareTracker fya;
+            private CompareTracker ownerTracker;
 
             public ListColumnTracker(CompareTracker trackerBase)
             {
-                fya = trackerBase;
+                ownerTracker = trackerBase;
             }
         }
 
@@ -149,11 +149,11 @@ namespace Pelvera.SPInsight.Compare
 
         internal partial class MwUfeZ
         {
-            private CompareTracker frr;
+            private CompareTracker ownerTracker;
 
             public MwUfeZ(CompareTracker trackerBase)
             {
-                frr = trackerBase;
+                ownerTracker = trackerBase;
             }
         }
 
@@ -219,11 +219,11 @@ namespace Pelvera.SPInsight.Compare
 
         internal partial class ae
         {
-            private CompareTracker ftu;
+            private CompareTracker ownerTracker;
 
             public ae(CompareTracker trackerBase)
             {
-                ftu = trackerBase;
+                ownerTracker = trackerBase;
             }
         }
 
@@ -239,31 +239,31 @@ namespace Pelvera.SPInsight.Compare
 
         internal partial class ai
         {
-            private CompareTracker fxb;
+            private CompareTracker ownerTracker;
 
             public ai(CompareTracker trackerBase)
             {
-                fxb = trackerBase;
+                ownerTracker = trackerBase;
             }
         }
 
         internal partial class al
         {
-            private CompareTracker gax;
+            private CompareTracker ownerTracker;
 
             public al(CompareTracker trackerBase)
             {
-                gax = trackerBase;
+                ownerTracker = trackerBase;
             }
         }
 
         internal partial class gDv09
         {
-            private CompareTracker fqx;
+            private CompareTracker ownerTracker;
 
             public gDv09(CompareTracker trackerBase)
             {
-                fqx = trackerBase;
+                ownerTracker = trackerBase;
             }
         }
 

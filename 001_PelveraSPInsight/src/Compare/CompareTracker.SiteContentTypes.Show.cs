@@ -32,9 +32,9 @@ namespace Pelvera.SPInsight.Compare {
                 try {
                     // Clears the grid first so that running the method again replaces the tree
                     // instead of adding to it.
-                    this.fqx._treeGridView.Nodes.Clear();
+                    this.ownerTracker._treeGridView.Nodes.Clear();
                     var additionalComparer = new CompareSiteContentTypeComparer();
-                    using (var context = new SharePointContext(this.fqx.DBConnectionString.GetConnectionString())) {
+                    using (var context = new SharePointContext(this.ownerTracker.DBConnectionString.GetConnectionString())) {
                         List<CompareTargetSiteContentType> _ContentysUniquetypeIDsOfDestination = new List<CompareTargetSiteContentType>();
                         List<CompareTargetSiteContentType> _confictorchangedcontentypeslist = new List<CompareTargetSiteContentType>();
                         // Source content types that have no matching target rows, so they appear
@@ -54,7 +54,7 @@ namespace Pelvera.SPInsight.Compare {
                         List<CompareSiteContentTypeViewModel> _Resultitems = new List<CompareSiteContentTypeViewModel>();
                         // The track-change kinds are checked independently, so several can be
                         // selected at once and their rows end up in the same list.
-                        if (this.fqx._treelistView._trackChangesType.Contains(ShowTrackChangesType.ShowAll)) {
+                        if (this.ownerTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.ShowAll)) {
                             foreach (var a in _ContentysUniquetypeIDsOfSource) {
                                 CompareSiteContentTypeViewModel r = new CompareSiteContentTypeViewModel();
                                 r.Url = a.Url;
@@ -68,7 +68,7 @@ namespace Pelvera.SPInsight.Compare {
                                 _Resultitems.Add(r);
                             }
                         }
-                        if (this.fqx._treelistView._trackChangesType.Contains(ShowTrackChangesType.NotInSource)) {
+                        if (this.ownerTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.NotInSource)) {
                             foreach (var i in _ContentysUniquetypeIDsOfDestination) {
                                 if (i != null) {
                                     if (i.SourceSiteContentType != null) {
@@ -105,7 +105,7 @@ namespace Pelvera.SPInsight.Compare {
                                 }
                             }
                         }
-                        if (this.fqx._treelistView._trackChangesType.Contains(ShowTrackChangesType.ShowConflict)) {
+                        if (this.ownerTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.ShowConflict)) {
                             foreach (var s in _confictorchangedcontentypeslist) {
                                 if (s != null) {
                                     if (s.SourceSiteContentType != null) {
@@ -139,7 +139,7 @@ namespace Pelvera.SPInsight.Compare {
 
                         // Only target rows from the import are added here. No source row is
                         // created for them.
-                        if (this.fqx._treelistView._trackChangesType.Contains(ShowTrackChangesType.ShowUnchanged))
+                        if (this.ownerTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.ShowUnchanged))
                         {
                             foreach (var t in _ContentypesUniquetypeIDsInImport)
                             {
@@ -163,7 +163,7 @@ namespace Pelvera.SPInsight.Compare {
                             // content types by name. Otherwise SiteId and SiteContentTypeId are
                             // the keys. The same choice is used again at lines 152, 171 and 180
                             // and must stay in step with this one.
-                            if (this.fqx._agentType == AgentType.DifferentAgent)
+                            if (this.ownerTracker._agentType == AgentType.DifferentAgent)
                                 __Destinationitems.Add(_item.ServerRelativeUrl);
                             else
                                 __Destinationitems.Add(_item.SiteId);
@@ -177,17 +177,17 @@ namespace Pelvera.SPInsight.Compare {
 
                             // All webs sharing the site key are collected, usually one per job.
                             // Each one fills its own job's column on the same site node.
-                            if (this.fqx._agentType == AgentType.DifferentAgent)
-                                _webitems = this.fqx.compareDataModelWebs.Where(w => w.ServerRelativeUrl == site).AsEnumerable().ToList();
+                            if (this.ownerTracker._agentType == AgentType.DifferentAgent)
+                                _webitems = this.ownerTracker.compareDataModelWebs.Where(w => w.ServerRelativeUrl == site).AsEnumerable().ToList();
                             else
-                                _webitems = this.fqx.compareDataModelWebs.Where(w => w.SiteCollectionID == site).AsEnumerable().ToList();
+                                _webitems = this.ownerTracker.compareDataModelWebs.Where(w => w.SiteCollectionID == site).AsEnumerable().ToList();
                             // When the grid is called from another thread, the node is added on
                             // the UI dispatcher. Awaiting the dispatcher call makes sure siteNode
                             // is set before the loop below reads it.
-                            if (this.fqx._treeGridView.InvokeRequired)
-                                await System.Windows.Application.Current.Dispatcher.BeginInvoke((System.Action)(() => { siteNode = this.fqx._treeGridView.Nodes.Add(""); }));
+                            if (this.ownerTracker._treeGridView.InvokeRequired)
+                                await System.Windows.Application.Current.Dispatcher.BeginInvoke((System.Action)(() => { siteNode = this.ownerTracker._treeGridView.Nodes.Add(""); }));
                             else
-                                siteNode = this.fqx._treeGridView.Nodes.Add("");
+                                siteNode = this.ownerTracker._treeGridView.Nodes.Add("");
                             foreach (var web in _webitems) {
                                 // The column index restarts for every web, because column
                                 // positions follow the order of the job list, not the order of the
@@ -196,12 +196,12 @@ namespace Pelvera.SPInsight.Compare {
                                 // Each entry in the job list is one column. The index advances for
                                 // every entry, even when the job does not match, so column i
                                 // always belongs to the i-th job.
-                                foreach (SPTreeNodeInformation __SourceNodeInformation in this.fqx.nodeInfoList) {
+                                foreach (SPTreeNodeInformation __SourceNodeInformation in this.ownerTracker.nodeInfoList) {
                                     if (web.JobId == (int)__SourceNodeInformation.JobId) {
                                         string text = web.Url;
                                         // Only the web whose job matches this column writes its
                                         // URL into the site row.
-                                        siteNode.Image = this.fqx._imageList.Images["site"];
+                                        siteNode.Image = this.ownerTracker._imageList.Images["site"];
                                         var cell = siteNode.Cells[i];
                                         cell.Value = text;
                                         // The content type set below is built from the rows of
@@ -209,9 +209,9 @@ namespace Pelvera.SPInsight.Compare {
                                         // content types.
                                         if (web.WebContentTypes != null) {
                                             List<string> __contentypeyitems = new List<string>();
-                                            List<CompareSiteContentTypeViewModel> _siteResultitems = _Resultitems.Where(s => (this.fqx._agentType == AgentType.DifferentAgent ? s.ServerRelativeUrl : s.SiteId) == site).ToList();
+                                            List<CompareSiteContentTypeViewModel> _siteResultitems = _Resultitems.Where(s => (this.ownerTracker._agentType == AgentType.DifferentAgent ? s.ServerRelativeUrl : s.SiteId) == site).ToList();
                                             foreach (CompareSiteContentTypeViewModel _cititem in _siteResultitems) {
-                                                if (this.fqx._agentType == AgentType.DifferentAgent)
+                                                if (this.ownerTracker._agentType == AgentType.DifferentAgent)
                                                     __contentypeyitems.Add(_cititem.SiteContentTypeName);
                                                 else
                                                     __contentypeyitems.Add(_cititem.SiteContentTypeId);
@@ -220,7 +220,7 @@ namespace Pelvera.SPInsight.Compare {
                                             foreach (var siteContentType in _allitems) {
                                                 TreeGridNode siteContentTyperow = null;
                                                 List<CompareSiteContentTypeViewModel> _siteContentTypeitems = new List<CompareSiteContentTypeViewModel>();
-                                                if (this.fqx._agentType == AgentType.DifferentAgent)
+                                                if (this.ownerTracker._agentType == AgentType.DifferentAgent)
                                                     _siteContentTypeitems = _siteResultitems.Where(s => s.SiteContentTypeName == siteContentType).ToList();
                                                 else
                                                     _siteContentTypeitems = _siteResultitems.Where(s => s.SiteContentTypeId == siteContentType).ToList();
@@ -230,7 +230,7 @@ namespace Pelvera.SPInsight.Compare {
                                                 // job loop still fills every job's column for that
                                                 // single row.
                                                 if (_siteContentTypeitems.Count > 0 && web == _webitems[0]) {
-                                                    if (this.fqx._treeGridView.InvokeRequired)
+                                                    if (this.ownerTracker._treeGridView.InvokeRequired)
                                                         await System.Windows.Application.Current.Dispatcher.BeginInvoke((System.Action)(() => { siteContentTyperow = siteNode.Nodes.Add(""); }));
                                                     else
                                                         siteContentTyperow = siteNode.Nodes.Add("");
@@ -241,7 +241,7 @@ namespace Pelvera.SPInsight.Compare {
                                                     // the same way as the site row, so content type
                                                     // columns line up with the site columns.
                                                     int row = 0;
-                                                    foreach (var sitecontenttyperow in this.fqx.nodeInfoList) {
+                                                    foreach (var sitecontenttyperow in this.ownerTracker.nodeInfoList) {
                                                         foreach (CompareSiteContentTypeViewModel _resultItem in _siteContentTypeitems) {
                                                             // A job that has no row for this content type leaves
                                                             // its column empty.
@@ -258,7 +258,7 @@ namespace Pelvera.SPInsight.Compare {
                                                                 comparisonDetails.Add(componmnets);
                                                                 var contentTypeName = _resultItem.SiteContentTypeName;
                                                                 var cell1 = siteContentTyperow.Cells[row];
-                                                                siteContentTyperow.Image = this.fqx._imageList.Images["ContentType"];
+                                                                siteContentTyperow.Image = this.ownerTracker._imageList.Images["ContentType"];
                                                                 cell1.Value = contentTypeName;
                                                                 // One job flagged "Different" is enough to turn the
                                                                 // whole content type row red, across all columns.

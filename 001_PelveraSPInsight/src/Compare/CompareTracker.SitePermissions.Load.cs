@@ -22,7 +22,7 @@ namespace Pelvera.SPInsight.Compare
             private async void LoadSitePermissions()
             {
 
-                using (SharePointContext context = new SharePointContext(ftu.DBConnectionString.GetConnectionString()))
+                using (SharePointContext context = new SharePointContext(ownerTracker.DBConnectionString.GetConnectionString()))
                 {
                     try
                     {
@@ -33,17 +33,17 @@ namespace Pelvera.SPInsight.Compare
                         context.TargetSitePermissions.RemoveRange(context.TargetSitePermissions);
                         // The primary job is the source. If no entry in fjo is primary, this
                         // yields 0, and only webs with JobId 0 count as source webs.
-                        int primaryJobID = ftu.nodeInfoList.Where(m => m.IsPrimary == true).Select(m => m.JobId).FirstOrDefault();
+                        int primaryJobID = ownerTracker.nodeInfoList.Where(m => m.IsPrimary == true).Select(m => m.JobId).FirstOrDefault();
                         var webs = new List<Web>();
                         List<string> webIDs = new List<string>();
-                        if (ftu.compareDataModelWebs != null)
+                        if (ownerTracker.compareDataModelWebs != null)
                         {
                             // Sites are matched across jobs by ServerRelativeUrl when the jobs
                             // come from different agents, and by ID otherwise. The same key choice
                             // is repeated at every lookup below and must stay consistent.
-                            if (ftu._agentType == AgentType.DifferentAgent) { webIDs.AddRange(ftu.compareDataModelWebs.Select(item => item.ServerRelativeUrl).ToList()); }
-                            else { webIDs.AddRange(ftu.compareDataModelWebs.Select(item => item.ID).ToList()); }
-                            webs.AddRange(ftu.compareDataModelWebs.Where(item => item.JobId == primaryJobID));
+                            if (ownerTracker._agentType == AgentType.DifferentAgent) { webIDs.AddRange(ownerTracker.compareDataModelWebs.Select(item => item.ServerRelativeUrl).ToList()); }
+                            else { webIDs.AddRange(ownerTracker.compareDataModelWebs.Select(item => item.ID).ToList()); }
+                            webs.AddRange(ownerTracker.compareDataModelWebs.Where(item => item.JobId == primaryJobID));
                         }
                         // Deduplicates the keys so each site is processed once even though every
                         // job contributes a web with the same key. For example, three jobs sharing
@@ -54,7 +54,7 @@ namespace Pelvera.SPInsight.Compare
                         {
                             var Webs = new List<Web>();
                             Int32 primaryWebIndex = 0;
-                            if (ftu._agentType == AgentType.DifferentAgent)
+                            if (ownerTracker._agentType == AgentType.DifferentAgent)
                             {
                                 // This is -1 when the source job has no web for this key. In that
                                 // case no source row is written, and no differences are computed
@@ -65,13 +65,13 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 primaryWebIndex = webs.FindIndex(m => m.ID == identifier);
                             }
-                            if (ftu._agentType == AgentType.DifferentAgent)
+                            if (ownerTracker._agentType == AgentType.DifferentAgent)
                             {
-                                Webs.AddRange(ftu.compareDataModelWebs.Where(item => item.ServerRelativeUrl == identifier).ToList());
+                                Webs.AddRange(ownerTracker.compareDataModelWebs.Where(item => item.ServerRelativeUrl == identifier).ToList());
                             }
                             else
                             {
-                                Webs.AddRange(ftu.compareDataModelWebs.Where(item => item.ID == identifier).ToList());
+                                Webs.AddRange(ownerTracker.compareDataModelWebs.Where(item => item.ID == identifier).ToList());
                             }
                             // Webs holds one web per job for this site. Only the pass where webID
                             // is Webs[0] writes rows, as enforced at line 95; the other passes
@@ -79,7 +79,7 @@ namespace Pelvera.SPInsight.Compare
                             foreach (var webs1 in Webs)
                             {
                                 var webID = webs1;
-                                foreach (var statistics in ftu.nodeInfoList)
+                                foreach (var statistics in ownerTracker.nodeInfoList)
                                 {
                                     if (webID.JobId != statistics.JobId)
                                     {
@@ -104,13 +104,13 @@ namespace Pelvera.SPInsight.Compare
                                             Web uniprimaryWeb;
                                             if (typeTemp == "Inherited")
                                             {
-                                                uniprimaryWeb = ftu.compareDataModelWebs.Where(item => item.uniqueId.ToString() == tempUniqueASncestorId && item.JobId == tempJobId).FirstOrDefault();
+                                                uniprimaryWeb = ownerTracker.compareDataModelWebs.Where(item => item.uniqueId.ToString() == tempUniqueASncestorId && item.JobId == tempJobId).FirstOrDefault();
                                             }
                                             else
                                             {
                                                 uniprimaryWeb = web;
                                             }
-                                            if (ftu._agentType == AgentType.DifferentAgent) { sitePermissionUniqueIDs.AddRange(uniprimaryWeb.SitePermissions.Select(item => item.Name).ToList()); }
+                                            if (ownerTracker._agentType == AgentType.DifferentAgent) { sitePermissionUniqueIDs.AddRange(uniprimaryWeb.SitePermissions.Select(item => item.Name).ToList()); }
                                             else { sitePermissionUniqueIDs.AddRange(uniprimaryWeb.SitePermissions.Select(item => item.Id.ToString()).ToList()); }
                                         }
                                     }
@@ -142,7 +142,7 @@ namespace Pelvera.SPInsight.Compare
                                             Web primaryWeb;
                                             if (typeTemp1 == "Inherited")
                                             {
-                                                primaryWeb = ftu.compareDataModelWebs.Where(item => item.uniqueId.ToString() == tempUniqueASncestorId1 && item.JobId == jobId).FirstOrDefault();
+                                                primaryWeb = ownerTracker.compareDataModelWebs.Where(item => item.uniqueId.ToString() == tempUniqueASncestorId1 && item.JobId == jobId).FirstOrDefault();
                                             }
                                             else
                                             {
@@ -152,7 +152,7 @@ namespace Pelvera.SPInsight.Compare
                                             // that matches primaryWeb. This assumes each JobId
                                             // appears once in fjo; a duplicate would write
                                             // duplicate rows.
-                                            foreach (var dataStatistics in ftu.nodeInfoList)
+                                            foreach (var dataStatistics in ownerTracker.nodeInfoList)
                                             {
                                                 if (dataStatistics.JobId != primaryWeb.JobId)
                                                 {
@@ -170,14 +170,14 @@ namespace Pelvera.SPInsight.Compare
                                                     Web so;
                                                     if (type == "Inherited")
                                                     {
-                                                        so = ftu.compareDataModelWebs.Where(item => item.uniqueId.ToString() == uniqueAncetorweb && item.JobId == primaryjobId).FirstOrDefault();
+                                                        so = ownerTracker.compareDataModelWebs.Where(item => item.uniqueId.ToString() == uniqueAncetorweb && item.JobId == primaryjobId).FirstOrDefault();
                                                     }
                                                     else
                                                     {
                                                         so = webs[primaryWebIndex];
                                                     }
                                                     Int32 permisionintegerIndex = 0;
-                                                    if (ftu._agentType == AgentType.DifferentAgent)
+                                                    if (ownerTracker._agentType == AgentType.DifferentAgent)
                                                     {
                                                         sssw = so.SitePermissions?.Where(m => m.Name == identifer).FirstOrDefault();
                                                     }
@@ -185,7 +185,7 @@ namespace Pelvera.SPInsight.Compare
                                                     {
                                                         sssw = so.SitePermissions?.Where(m => m.Id.ToString() == identifer).FirstOrDefault();
                                                     }
-                                                    if (ftu._agentType == AgentType.DifferentAgent)
+                                                    if (ownerTracker._agentType == AgentType.DifferentAgent)
                                                     {
                                                         permisionintegerIndex = so.SitePermissions?.FindIndex(m => m.Name == identifer) ?? -1;
                                                     }
@@ -221,7 +221,7 @@ namespace Pelvera.SPInsight.Compare
                                                 {
                                                     continue;
                                                 }
-                                                if (ftu._agentType == AgentType.DifferentAgent)
+                                                if (ownerTracker._agentType == AgentType.DifferentAgent)
                                                 {
                                                     targetPermission = primaryWeb.SitePermissions?.Where(m => m.Name == identifer).FirstOrDefault();
                                                 }
@@ -312,7 +312,7 @@ namespace Pelvera.SPInsight.Compare
                         // error. It runs synchronously and outside the try, so an exception here
                         // escapes the method.
                         context.SaveChanges();
-                        ftu.dictionarynodes.Add(SPTreeNodeType.SitePermission, "Site Permissions");
+                        ownerTracker.dictionarynodes.Add(SPTreeNodeType.SitePermission, "Site Permissions");
                     }
                 }
             }

@@ -35,11 +35,11 @@ namespace Pelvera.SPInsight.Compare
                 {
                     // The grid is cleared first so that reloading does not stack a new comparison
                     // under the old one.
-                    this.frr._treeGridView.Nodes.Clear();
+                    this.ownerTracker._treeGridView.Nodes.Clear();
                     IEqualityComparer<CompareUserViewModel> equalityComparer = new CompareSiteUserComparer();
                     // The context is disposed at the end of this block. Every query on it,
                     // including addedUsers and removedUsers, must be enumerated inside the block.
-                    using (SharePointContext context = new SharePointContext(this.frr.DBConnectionString.GetConnectionString()))
+                    using (SharePointContext context = new SharePointContext(this.ownerTracker.DBConnectionString.GetConnectionString()))
                     {
                         List<CompareTargetUser> differentUsers = new List<CompareTargetUser>();
                         List<CompareTargetUser> sameUsers = new List<CompareTargetUser>();
@@ -61,7 +61,7 @@ namespace Pelvera.SPInsight.Compare
                         // Each category is added only when it is selected in _trackChangesType.
                         // Removing a type from the selection drops those users from the grid
                         // entirely.
-                        if (this.frr._treelistView._trackChangesType.Contains(ShowTrackChangesType.ADDED))
+                        if (this.ownerTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.ADDED))
                         {
                             foreach (CompareSourceUser sourceUser in addedUsers)
                             {
@@ -78,7 +78,7 @@ namespace Pelvera.SPInsight.Compare
                             }
                         }
 
-                        if (this.frr._treelistView._trackChangesType.Contains(ShowTrackChangesType.UPDATED))
+                        if (this.ownerTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.UPDATED))
                         {
                             foreach (CompareTargetUser targetUser in differentUsers)
                             {
@@ -124,7 +124,7 @@ namespace Pelvera.SPInsight.Compare
                             }
                         }
 
-                        if (this.frr._treelistView._trackChangesType.Contains(ShowTrackChangesType.SAME))
+                        if (this.ownerTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.SAME))
                         {
                             foreach (CompareTargetUser targetUser in sameUsers)
                             {
@@ -165,7 +165,7 @@ namespace Pelvera.SPInsight.Compare
                             }
                         }
 
-                        if (this.frr._treelistView._trackChangesType.Contains(ShowTrackChangesType.REMOVED))
+                        if (this.ownerTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.REMOVED))
                         {
                             foreach (CompareTargetUser targetUser in removedUsers)
                             {
@@ -190,7 +190,7 @@ namespace Pelvera.SPInsight.Compare
                         List<string> strs = new List<string>();
                         foreach (CompareUserViewModel user in list)
                         {
-                            if (this.frr._agentType == AgentType.DifferentAgent)
+                            if (this.ownerTracker._agentType == AgentType.DifferentAgent)
                             {
                                 strs.Add(user.ServerRelativeUrl);
                             }
@@ -207,26 +207,26 @@ namespace Pelvera.SPInsight.Compare
                             List<Web> webs = new List<Web>();
                             // The key chosen here must match the one used to build the site list
                             // above.
-                            if (this.frr._agentType == AgentType.DifferentAgent)
+                            if (this.ownerTracker._agentType == AgentType.DifferentAgent)
                             {
-                                webs = this.frr.compareDataModelWebs.Where(source => source.ServerRelativeUrl.Equals(site)).AsEnumerable().ToList();
+                                webs = this.ownerTracker.compareDataModelWebs.Where(source => source.ServerRelativeUrl.Equals(site)).AsEnumerable().ToList();
                             }
                             else
                             {
-                                webs = this.frr.compareDataModelWebs.Where(source => source.SiteCollectionID.Equals(site)).AsEnumerable().ToList();
+                                webs = this.ownerTracker.compareDataModelWebs.Where(source => source.SiteCollectionID.Equals(site)).AsEnumerable().ToList();
                             }
 
                             TreeGridNode siteNode = null;
-                            if (this.frr._treeGridView.InvokeRequired)
+                            if (this.ownerTracker._treeGridView.InvokeRequired)
                             {
                                 // Off the UI thread, the node is created through the WPF
                                 // dispatcher. The await makes siteNode assigned before the loop
                                 // below uses it.
-                                await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() => { siteNode = this.frr._treeGridView.Nodes.Add(""); }), new object[0]);
+                                await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(() => { siteNode = this.ownerTracker._treeGridView.Nodes.Add(""); }), new object[0]);
                             }
                             else
                             {
-                                siteNode = this.frr._treeGridView.Nodes.Add("");
+                                siteNode = this.ownerTracker._treeGridView.Nodes.Add("");
                             }
 
                             foreach (Web web in webs)
@@ -235,12 +235,12 @@ namespace Pelvera.SPInsight.Compare
                                 // The site row uses the same rule: one column per entry of fjo,
                                 // with num counting every job. A web fills only the column whose
                                 // JobId matches its own.
-                                foreach (SPTreeNodeInformation spTreeNodeInformation in this.frr.nodeInfoList)
+                                foreach (SPTreeNodeInformation spTreeNodeInformation in this.ownerTracker.nodeInfoList)
                                 {
                                     if (web.JobId == spTreeNodeInformation.JobId)
                                     {
                                         string url = web.Url;
-                                        siteNode.Image = this.frr._imageList.Images["site"];
+                                        siteNode.Image = this.ownerTracker._imageList.Images["site"];
                                         DataGridViewCell siteCell = siteNode.Cells[num];
                                         siteCell.Value = url;
                                         // User rows are added only when the web has
@@ -255,7 +255,7 @@ namespace Pelvera.SPInsight.Compare
                                             List<string> userKeys = new List<string>();
                                             foreach (CompareUserViewModel user in list)
                                             {
-                                                if (this.frr._agentType == AgentType.DifferentAgent)
+                                                if (this.ownerTracker._agentType == AgentType.DifferentAgent)
                                                 {
                                                     userKeys.Add(user.UserName);
                                                 }
@@ -282,7 +282,7 @@ namespace Pelvera.SPInsight.Compare
                                                 // With DifferentAgent, entries are matched by
                                                 // UserName, so users with the same name from
                                                 // different jobs share a row.
-                                                if (this.frr._agentType == AgentType.DifferentAgent)
+                                                if (this.ownerTracker._agentType == AgentType.DifferentAgent)
                                                 {
                                                     compareUserViewModels = list.Where(source => source.UserName.Equals(siteUser)).ToList();
                                                 }
@@ -298,7 +298,7 @@ namespace Pelvera.SPInsight.Compare
                                                 }
 
                                                 TreeGridNode siteUserRow = null;
-                                                if (this.frr._treeGridView.InvokeRequired)
+                                                if (this.ownerTracker._treeGridView.InvokeRequired)
                                                 {
                                                     // The same rule applies here: the awaited dispatcher
                                                     // call must finish before siteUserRow is used.
@@ -314,7 +314,7 @@ namespace Pelvera.SPInsight.Compare
                                                 // that job has the user, so a job without this user
                                                 // leaves its column empty instead of shifting later
                                                 // jobs left.
-                                                foreach (SPTreeNodeInformation jobNode in this.frr.nodeInfoList)
+                                                foreach (SPTreeNodeInformation jobNode in this.ownerTracker.nodeInfoList)
                                                 {
                                                     foreach (CompareUserViewModel compareUserViewModel in compareUserViewModels)
                                                     {
@@ -337,7 +337,7 @@ namespace Pelvera.SPInsight.Compare
                                                         comparisonDetails.Add(comparisonDetail);
                                                         string str1 = compareUserViewModel.UserName;
                                                         DataGridViewCell dataGridViewCell = siteUserRow.Cells[num1];
-                                                        siteUserRow.Image = this.frr._imageList.Images["USERS.GIF"];
+                                                        siteUserRow.Image = this.ownerTracker._imageList.Images["USERS.GIF"];
                                                         dataGridViewCell.Value = str1;
                                                         if (compareUserViewModel.Flag == "Different")
                                                         {

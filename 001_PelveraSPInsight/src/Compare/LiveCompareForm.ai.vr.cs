@@ -30,16 +30,16 @@ namespace Pelvera.SPInsight.Compare
             {
                 try
                 {
-                    if (this.fxb._treeGridView.InvokeRequired)
+                    if (this.ownerTracker._treeGridView.InvokeRequired)
                     {
-                        this.fxb._treeGridView.BeginInvoke(new Action(this.ShowListContentTypeData));
+                        this.ownerTracker._treeGridView.BeginInvoke(new Action(this.ShowListContentTypeData));
                         return;
                     }
                     // Clears the grid first so that calling this again replaces the rows instead
                     // of adding a second copy of them.
-                    this.fxb._treeGridView.Nodes.Clear();
+                    this.ownerTracker._treeGridView.Nodes.Clear();
                     CompareListContentTypeComparer comparer = new CompareListContentTypeComparer();
-                    using (SharePointContext context = new SharePointContext(this.fxb.DBConnectionString.GetConnectionString()))
+                    using (SharePointContext context = new SharePointContext(this.ownerTracker.DBConnectionString.GetConnectionString()))
                     {
                         List<CompareTargetListContentType> differentContentTypes = new List<CompareTargetListContentType>();
                         List<CompareTargetListContentType> sameContentTypes = new List<CompareTargetListContentType>();
@@ -69,7 +69,7 @@ namespace Pelvera.SPInsight.Compare
                         // Each block below adds rows only when its change kind is selected in
                         // _trackChangesType. If no kind is selected, the list stays empty and the
                         // grid ends up with no rows.
-                        if (this.fxb._treelistView._trackChangesType.Contains(ShowTrackChangesType.SourceOnly))
+                        if (this.ownerTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.SourceOnly))
                         {
                             foreach (CompareSourceListContentType sourceContentType in sourceOnlyContentTypes)
                             {
@@ -86,7 +86,7 @@ namespace Pelvera.SPInsight.Compare
                                 listContentTypes.Add(viewModel);
                             }
                         }
-                        if (this.fxb._treelistView._trackChangesType.Contains(ShowTrackChangesType.Different))
+                        if (this.ownerTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.Different))
                         {
                             foreach (CompareTargetListContentType targetContentType in differentContentTypes)
                             {
@@ -128,7 +128,7 @@ namespace Pelvera.SPInsight.Compare
                                 }
                             }
                         }
-                        if (this.fxb._treelistView._trackChangesType.Contains(ShowTrackChangesType.Same))
+                        if (this.ownerTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.Same))
                         {
                             foreach (CompareTargetListContentType targetContentType in sameContentTypes)
                             {
@@ -167,7 +167,7 @@ namespace Pelvera.SPInsight.Compare
                                 }
                             }
                         }
-                        if (this.fxb._treelistView._trackChangesType.Contains(ShowTrackChangesType.TargetOnly))
+                        if (this.ownerTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.TargetOnly))
                         {
                             foreach (CompareTargetListContentType targetContentType in targetOnlyContentTypes)
                             {
@@ -192,22 +192,22 @@ namespace Pelvera.SPInsight.Compare
                             List<ListProperty> matchedLists = null;
                             // With DifferentAgent, lists are matched by title plus parent web URL.
                             // Otherwise they are matched by list ID, and only Id is filled in.
-                            if (this.fxb._agentType == AgentType.DifferentAgent)
+                            if (this.ownerTracker._agentType == AgentType.DifferentAgent)
                             {
-                                matchedLists = this.fxb.compareDataModelList.Where(lst => lst.Title == listContentTypemodel.ListName && lst.ParentWebUrl == listContentTypemodel.ParentWebUrl).Select(lst => new ListProperty { Title = lst.Title, Url = lst.ParentWebUrl }).ToList<ListProperty>();
+                                matchedLists = this.ownerTracker.compareDataModelList.Where(lst => lst.Title == listContentTypemodel.ListName && lst.ParentWebUrl == listContentTypemodel.ParentWebUrl).Select(lst => new ListProperty { Title = lst.Title, Url = lst.ParentWebUrl }).ToList<ListProperty>();
                             }
                             else
                             {
-                                matchedLists = this.fxb.compareDataModelList.Where(lst => lst.ID == listContentTypemodel.ListId).Select(lst => new ListProperty { Id = lst.ID }).ToList<ListProperty>();
+                                matchedLists = this.ownerTracker.compareDataModelList.Where(lst => lst.ID == listContentTypemodel.ListId).Select(lst => new ListProperty { Id = lst.ID }).ToList<ListProperty>();
                             }
                             foreach (ListProperty lstproperty in matchedLists)
                             {
                                 // Skips a key that has already been collected, so each list key
                                 // appears once in listProperties.
                                 bool exists = false;
-                                if (this.fxb._agentType == AgentType.DifferentAgent)
+                                if (this.ownerTracker._agentType == AgentType.DifferentAgent)
                                 {
-                                    if (this.fxb._settings[0].Scope == 3)
+                                    if (this.ownerTracker._settings[0].Scope == 3)
                                     {
                                         exists = listProperties.Where(p => p.Title == lstproperty.Title && p.Url == lstproperty.Url).Count<ListProperty>() > 0;
                                     }
@@ -232,35 +232,35 @@ namespace Pelvera.SPInsight.Compare
                             // Collects every list that shares this key, one per compared job. All
                             // of them share the single parent row created below.
                             List<List> lists = new List<List>();
-                            if (this.fxb._agentType == AgentType.DifferentAgent)
+                            if (this.ownerTracker._agentType == AgentType.DifferentAgent)
                             {
-                                if (this.fxb._settings[0].Scope == 3)
+                                if (this.ownerTracker._settings[0].Scope == 3)
                                 {
-                                    lists = this.fxb.compareDataModelList.Where(l => l.Title == listproperty.Title && l.ParentWebUrl == listproperty.Url).AsEnumerable<List>().ToList<List>();
+                                    lists = this.ownerTracker.compareDataModelList.Where(l => l.Title == listproperty.Title && l.ParentWebUrl == listproperty.Url).AsEnumerable<List>().ToList<List>();
                                 }
                                 else
                                 {
-                                    lists = this.fxb.compareDataModelList.Where(l => l.ParentWebUrl == listproperty.Url && l.Title == listproperty.Title).AsEnumerable<List>().ToList<List>();
+                                    lists = this.ownerTracker.compareDataModelList.Where(l => l.ParentWebUrl == listproperty.Url && l.Title == listproperty.Title).AsEnumerable<List>().ToList<List>();
                                 }
                             }
                             else
                             {
-                                lists = this.fxb.compareDataModelList.Where(l => l.ID == listproperty.Id).AsEnumerable<List>().ToList<List>();
+                                lists = this.ownerTracker.compareDataModelList.Where(l => l.ID == listproperty.Id).AsEnumerable<List>().ToList<List>();
                             }
                             TreeGridNode listNode = null;
                             // When called off the UI thread, the node is added through the WPF
                             // dispatcher. Awaiting the operation makes sure listNode has been
                             // assigned before the code below reads it.
-                            if (this.fxb._treeGridView.InvokeRequired)
+                            if (this.ownerTracker._treeGridView.InvokeRequired)
                             {
                                 await System.Windows.Application.Current.Dispatcher.BeginInvoke((Action)(() =>
                                 {
-                                    listNode = this.fxb._treeGridView.Nodes.Add("");
+                                    listNode = this.ownerTracker._treeGridView.Nodes.Add("");
                                 }), new object[0]);
                             }
                             else
                             {
-                                listNode = this.fxb._treeGridView.Nodes.Add("");
+                                listNode = this.ownerTracker._treeGridView.Nodes.Add("");
                             }
                             foreach (List list in lists)
                             {
@@ -268,7 +268,7 @@ namespace Pelvera.SPInsight.Compare
                                 // job, so a list only fills the column of the job it belongs to,
                                 // and the other columns stay empty.
                                 int columnIndex = 0;
-                                foreach (SPTreeNodeInformation nodeInformation in this.fxb.nodeInfoList)
+                                foreach (SPTreeNodeInformation nodeInformation in this.ownerTracker.nodeInfoList)
                                 {
                                     if (list.JobId == nodeInformation.JobId)
                                     {
@@ -278,7 +278,7 @@ namespace Pelvera.SPInsight.Compare
                                         // gives "Docs[Documents]". Under scope 3, other webs give
                                         // "Docs [Documents]". Under other scopes, the parent web
                                         // URL comes first, as in "/sub/Docs [Documents]".
-                                        if (this.fxb._settings[0].Scope == 3)
+                                        if (this.ownerTracker._settings[0].Scope == 3)
                                         {
                                             if (list.ParentWebUrl == "/")
                                             {
@@ -300,8 +300,8 @@ namespace Pelvera.SPInsight.Compare
                                         // The image key is the file name with any query string
                                         // removed. For example, "/_layouts/images/itdl.png?rev=23"
                                         // becomes "itdl.png".
-                                        listNode.Image = this.fxb._imageList.Images[Path.GetFileName(list.ImageUrl).Split('?').First<string>()];
-                                        var listUrl = this.fxb.compareDataModelList.Where(m => m.ID == list.ID).Select(m => new { Url = string.Concat(m.SiteUrl, "/", m.RootFolder) }).FirstOrDefault();
+                                        listNode.Image = this.ownerTracker._imageList.Images[Path.GetFileName(list.ImageUrl).Split('?').First<string>()];
+                                        var listUrl = this.ownerTracker.compareDataModelList.Where(m => m.ID == list.ID).Select(m => new { Url = string.Concat(m.SiteUrl, "/", m.RootFolder) }).FirstOrDefault();
                                         DataGridViewCell listCell = listNode.Cells[columnIndex];
                                         listCell.Value = listTitle;
                                         listCell.ToolTipText = listUrl.Url;
@@ -313,9 +313,9 @@ namespace Pelvera.SPInsight.Compare
                                                 // Content types are keyed by name for DifferentAgent
                                                 // and by content type ID otherwise. This matches the
                                                 // way lists are matched above.
-                                                if (this.fxb._agentType == AgentType.DifferentAgent)
+                                                if (this.ownerTracker._agentType == AgentType.DifferentAgent)
                                                 {
-                                                    if (this.fxb._settings[0].Scope == 3)
+                                                    if (this.ownerTracker._settings[0].Scope == 3)
                                                     {
                                                         if (listContentTypeItem.ListName == list.Title && listContentTypeItem.ParentWebUrl == list.ParentWebUrl)
                                                         {
@@ -348,9 +348,9 @@ namespace Pelvera.SPInsight.Compare
                                                 }
                                                 int jobIndex = 0;
                                                 List<CompareListContentTypeViewModel> matchedContentTypes = new List<CompareListContentTypeViewModel>();
-                                                if (this.fxb._agentType == AgentType.DifferentAgent)
+                                                if (this.ownerTracker._agentType == AgentType.DifferentAgent)
                                                 {
-                                                    if (this.fxb._settings[0].Scope == 3)
+                                                    if (this.ownerTracker._settings[0].Scope == 3)
                                                     {
                                                         matchedContentTypes = listContentTypes.Where(c => c.ListContentTypeName == listContentType && c.ListName == list.Title && c.ParentWebUrl == list.ParentWebUrl).ToList<CompareListContentTypeViewModel>();
                                                     }
@@ -372,7 +372,7 @@ namespace Pelvera.SPInsight.Compare
                                                 // Uses the same dispatcher pattern as the list node.
                                                 // listContentTyperow must be set before its cells
                                                 // are touched.
-                                                if (this.fxb._treeGridView.InvokeRequired)
+                                                if (this.ownerTracker._treeGridView.InvokeRequired)
                                                 {
                                                     await System.Windows.Application.Current.Dispatcher.BeginInvoke((Action)(() =>
                                                     {
@@ -386,7 +386,7 @@ namespace Pelvera.SPInsight.Compare
                                                 // jobIndex moves one column per job whether or not
                                                 // that job has this content type. This keeps the
                                                 // cells lined up with the list columns.
-                                                foreach (SPTreeNodeInformation jobNode in this.fxb.nodeInfoList)
+                                                foreach (SPTreeNodeInformation jobNode in this.ownerTracker.nodeInfoList)
                                                 {
                                                     foreach (CompareListContentTypeViewModel contentTypeModel in matchedContentTypes)
                                                     {
@@ -407,7 +407,7 @@ namespace Pelvera.SPInsight.Compare
                                                             comparisonDetails.Add(details);
                                                             string contentTypeName = contentTypeModel.ListContentTypeName;
                                                             DataGridViewCell contentTypeCell = listContentTyperow.Cells[jobIndex];
-                                                            listContentTyperow.Image = this.fxb._imageList.Images["ContentType"];
+                                                            listContentTyperow.Image = this.ownerTracker._imageList.Images["ContentType"];
                                                             contentTypeCell.Value = contentTypeName;
                                                             // Red is set on the row's default style, so a single
                                                             // "Different" entry for any job colors the whole
