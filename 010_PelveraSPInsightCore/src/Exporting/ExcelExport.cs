@@ -345,13 +345,13 @@ namespace Pelvera.SPInsight.Core.Exporting
                         new BottomBorder(new DocumentFormat.OpenXml.Spreadsheet.Color() { Auto = true }) { Style = BorderStyleValues.Thin },
                         new DiagonalBorder())),
                 new CellFormats(
-                    new CellFormat() { FontId = (UInt32Value)0U, FillId = (UInt32Value)0U, BorderId = (UInt32Value)0U },
-                    new CellFormat() { FontId = (UInt32Value)1U, FillId = (UInt32Value)0U, BorderId = (UInt32Value)0U, ApplyFont = true },
-                    new CellFormat() { FontId = (UInt32Value)2U, FillId = (UInt32Value)0U, BorderId = (UInt32Value)0U, ApplyFont = true },
-                    new CellFormat() { FontId = (UInt32Value)3U, FillId = (UInt32Value)0U, BorderId = (UInt32Value)0U, ApplyFont = true },
-                    new CellFormat() { FontId = (UInt32Value)0U, FillId = (UInt32Value)2U, BorderId = (UInt32Value)0U, ApplyFill = true },
-                    new CellFormat(new Alignment() { Horizontal = HorizontalAlignmentValues.Center, Vertical = VerticalAlignmentValues.Center }) { FontId = (UInt32Value)0U, FillId = (UInt32Value)0U, BorderId = (UInt32Value)0U, ApplyAlignment = true },
-                    new CellFormat() { FontId = (UInt32Value)0U, FillId = (UInt32Value)0U, BorderId = (UInt32Value)1U, ApplyBorder = true }));
+                    new CellFormat() { FontId = 0U, FillId = 0U, BorderId = 0U },
+                    new CellFormat() { FontId = 1U, FillId = 0U, BorderId = 0U, ApplyFont = true },
+                    new CellFormat() { FontId = 2U, FillId = 0U, BorderId = 0U, ApplyFont = true },
+                    new CellFormat() { FontId = 3U, FillId = 0U, BorderId = 0U, ApplyFont = true },
+                    new CellFormat() { FontId = 0U, FillId = 2U, BorderId = 0U, ApplyFill = true },
+                    new CellFormat(new Alignment() { Horizontal = HorizontalAlignmentValues.Center, Vertical = VerticalAlignmentValues.Center }) { FontId = 0U, FillId = 0U, BorderId = 0U, ApplyAlignment = true },
+                    new CellFormat() { FontId = 0U, FillId = 0U, BorderId = 1U, ApplyBorder = true }));
         }
 
         /// <summary>
@@ -365,16 +365,16 @@ namespace Pelvera.SPInsight.Core.Exporting
             stylesheet1.AddNamespaceDeclaration("mc", "http://schemas.openxmlformats.org/markup-compatibility/2006");
             stylesheet1.AddNamespaceDeclaration("x14ac", "http://schemas.microsoft.com/office/spreadsheetml/2009/9/ac");
 
-            Fonts fonts1 = new Fonts() { Count = (UInt32Value)1U, KnownFonts = true };
+            Fonts fonts1 = new Fonts() { Count = 1U, KnownFonts = true };
 
             Font font1 = new Font();
             FontSize fontSize1 = new FontSize() { Val = 11D };
-            DocumentFormat.OpenXml.Spreadsheet.Color color1 = new DocumentFormat.OpenXml.Spreadsheet.Color() { Theme = (UInt32Value)1U };
+            DocumentFormat.OpenXml.Spreadsheet.Color color1 = new DocumentFormat.OpenXml.Spreadsheet.Color() { Theme = 1U };
             FontName fontName1 = new FontName() { Val = "Calibri" };
             FontFamilyNumbering fontFamilyNumbering1 = new FontFamilyNumbering() { Val = 2 };
             FontScheme fontScheme1 = new FontScheme() { Val = FontSchemeValues.Minor };
 
-            Font font2 = new Font(new Bold(), new DocumentFormat.OpenXml.Spreadsheet.Color() { Theme = (UInt32Value)1U }, new FontName() { Val = "Calibri" }, new FontFamilyNumbering() { Val = 2 });
+            Font font2 = new Font(new Bold(), new DocumentFormat.OpenXml.Spreadsheet.Color() { Theme = 1U }, new FontName() { Val = "Calibri" }, new FontFamilyNumbering() { Val = 2 });
 
             Font font3 = new Font(new Bold(), new Underline(), new DocumentFormat.OpenXml.Spreadsheet.Color() { Rgb = "00008B" }, new FontName() { Val = "Calibri" }, new FontFamilyNumbering() { Val = 2 });
 
@@ -403,7 +403,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
             // Fills 0 and 1 must be None and Gray125, because spreadsheet readers reserve those
             // two positions. Custom fills therefore start at FillId 2.
-            Fills fills1 = new Fills() { Count = (UInt32Value)5U };
+            Fills fills1 = new Fills() { Count = 5U };
 
             // FillId = 0
             Fill fill1 = new Fill();
@@ -605,7 +605,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 foregroundColor1 = new ForegroundColor() { Rgb = "00B0E0E6" };
             }
 
-            BackgroundColor backgroundColor1 = new BackgroundColor() { Indexed = (UInt32Value)64U };
+            BackgroundColor backgroundColor1 = new BackgroundColor() { Indexed = 64U };
             patternFill3.Append(foregroundColor1);
             patternFill3.Append(backgroundColor1);
             fill3.Append(patternFill3);
@@ -808,7 +808,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             Fill fill5 = new Fill();
             PatternFill patternFill5 = new PatternFill() { PatternType = PatternValues.Solid };
             ForegroundColor foregroundColor3 = new ForegroundColor() { Rgb = "FFFFFF00" };
-            BackgroundColor backgroundColor3 = new BackgroundColor() { Indexed = (UInt32Value)64U };
+            BackgroundColor backgroundColor3 = new BackgroundColor() { Indexed = 64U };
 
             patternFill5.Append(foregroundColor3);
             patternFill5.Append(backgroundColor3);
@@ -822,7 +822,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             fills1.Append(fill5);
 
             // borderd cells
-            Borders borders1 = new Borders() { Count = (UInt32Value)1U };
+            Borders borders1 = new Borders() { Count = 1U };
 
             // BorderId = 0
             Border border1 = new Border();
@@ -889,31 +889,31 @@ namespace Pelvera.SPInsight.Core.Exporting
             borders1.Append(border5);
             borders1.Append(border6);
 
-            CellStyleFormats cellStyleFormats1 = new CellStyleFormats() { Count = (UInt32Value)1U };
-            CellFormat cellFormat1 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)0U, FillId = (UInt32Value)0U, BorderId = (UInt32Value)0U };
+            CellStyleFormats cellStyleFormats1 = new CellStyleFormats() { Count = 1U };
+            CellFormat cellFormat1 = new CellFormat() { NumberFormatId = 0U, FontId = 0U, FillId = 0U, BorderId = 0U };
 
             cellStyleFormats1.Append(cellFormat1);
 
-            CellFormats cellFormats1 = new CellFormats() { Count = (UInt32Value)4U };
-            CellFormat cellFormat2 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)0U, FillId = (UInt32Value)0U, BorderId = (UInt32Value)0U, FormatId = (UInt32Value)0U };
+            CellFormats cellFormats1 = new CellFormats() { Count = 4U };
+            CellFormat cellFormat2 = new CellFormat() { NumberFormatId = 0U, FontId = 0U, FillId = 0U, BorderId = 0U, FormatId = 0U };
 
             // Cell format 1 is the header style: font 1 (bold), fill 2 (the header colour) and
             // border 1.
-            CellFormat cellFormat3 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)1U, FillId = (UInt32Value)2U, BorderId = (UInt32Value)1U, FormatId = (UInt32Value)0U, ApplyFill = true, ApplyBorder = true };
+            CellFormat cellFormat3 = new CellFormat() { NumberFormatId = 0U, FontId = 1U, FillId = 2U, BorderId = 1U, FormatId = 0U, ApplyFill = true, ApplyBorder = true };
             // Cell format 2 is the row style and uses fill 3, the row colour.
-            CellFormat cellFormat4 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)0U, FillId = (UInt32Value)3U, BorderId = (UInt32Value)0U, FormatId = (UInt32Value)0U, ApplyFill = true };
-            CellFormat cellFormat5 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)2U, BorderId = (UInt32Value)0U, FormatId = (UInt32Value)0U, ApplyFill = true };
-            CellFormat cellFormat6 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)3U, BorderId = (UInt32Value)0U, FormatId = (UInt32Value)0U, ApplyFill = true };
-            CellFormat cellFormat7 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)4U, BorderId = (UInt32Value)0U, FormatId = (UInt32Value)0U, ApplyFill = true };
-            CellFormat cellFormat8 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)6U, BorderId = (UInt32Value)0U, FormatId = (UInt32Value)0U, ApplyFill = true };
-            CellFormat cellFormat9 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)2U, BorderId = (UInt32Value)5U, FormatId = (UInt32Value)0U, ApplyFill = true };
+            CellFormat cellFormat4 = new CellFormat() { NumberFormatId = 0U, FontId = 0U, FillId = 3U, BorderId = 0U, FormatId = 0U, ApplyFill = true };
+            CellFormat cellFormat5 = new CellFormat() { NumberFormatId = 0U, FontId = 2U, BorderId = 0U, FormatId = 0U, ApplyFill = true };
+            CellFormat cellFormat6 = new CellFormat() { NumberFormatId = 0U, FontId = 3U, BorderId = 0U, FormatId = 0U, ApplyFill = true };
+            CellFormat cellFormat7 = new CellFormat() { NumberFormatId = 0U, FontId = 4U, BorderId = 0U, FormatId = 0U, ApplyFill = true };
+            CellFormat cellFormat8 = new CellFormat() { NumberFormatId = 0U, FontId = 6U, BorderId = 0U, FormatId = 0U, ApplyFill = true };
+            CellFormat cellFormat9 = new CellFormat() { NumberFormatId = 0U, FontId = 2U, BorderId = 5U, FormatId = 0U, ApplyFill = true };
 
-            CellFormat cellFormat10 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)0U, FillId = (UInt32Value)3U, BorderId = (UInt32Value)2U, FormatId = (UInt32Value)0U, ApplyFill = true };
-            CellFormat cellFormat11 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)7U, FillId = (UInt32Value)0U, BorderId = (UInt32Value)0U, FormatId = (UInt32Value)0U, ApplyFill = true };
-            CellFormat cellFormat12 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)0U, BorderId = (UInt32Value)5U, FormatId = (UInt32Value)0U, ApplyFill = true };
-            CellFormat cellFormat13 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)0U, FillId = (UInt32Value)3U, BorderId = (UInt32Value)4U, FormatId = (UInt32Value)0U, ApplyFill = true };
-            CellFormat cellFormat14 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)2U, FillId = (UInt32Value)0U, BorderId = (UInt32Value)3U, FormatId = (UInt32Value)0U, ApplyFill = true };
-            CellFormat cellFormat15 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)8U, FillId = (UInt32Value)0U, BorderId = (UInt32Value)0U, FormatId = (UInt32Value)0U, ApplyFont = true };
+            CellFormat cellFormat10 = new CellFormat() { NumberFormatId = 0U, FontId = 0U, FillId = 3U, BorderId = 2U, FormatId = 0U, ApplyFill = true };
+            CellFormat cellFormat11 = new CellFormat() { NumberFormatId = 0U, FontId = 7U, FillId = 0U, BorderId = 0U, FormatId = 0U, ApplyFill = true };
+            CellFormat cellFormat12 = new CellFormat() { NumberFormatId = 0U, FontId = 0U, BorderId = 5U, FormatId = 0U, ApplyFill = true };
+            CellFormat cellFormat13 = new CellFormat() { NumberFormatId = 0U, FontId = 0U, FillId = 3U, BorderId = 4U, FormatId = 0U, ApplyFill = true };
+            CellFormat cellFormat14 = new CellFormat() { NumberFormatId = 0U, FontId = 2U, FillId = 0U, BorderId = 3U, FormatId = 0U, ApplyFill = true };
+            CellFormat cellFormat15 = new CellFormat() { NumberFormatId = 0U, FontId = 8U, FillId = 0U, BorderId = 0U, FormatId = 0U, ApplyFont = true };
 
             cellFormats1.Append(cellFormat2);
             cellFormats1.Append(cellFormat3);
@@ -930,12 +930,12 @@ namespace Pelvera.SPInsight.Core.Exporting
             cellFormats1.Append(cellFormat14);
             cellFormats1.Append(cellFormat15);
 
-            CellStyles cellStyles1 = new CellStyles() { Count = (UInt32Value)1U };
-            CellStyle cellStyle1 = new CellStyle() { Name = "Normal", FormatId = (UInt32Value)0U, BuiltinId = (UInt32Value)0U };
+            CellStyles cellStyles1 = new CellStyles() { Count = 1U };
+            CellStyle cellStyle1 = new CellStyle() { Name = "Normal", FormatId = 0U, BuiltinId = 0U };
 
             cellStyles1.Append(cellStyle1);
-            DifferentialFormats differentialFormats1 = new DifferentialFormats() { Count = (UInt32Value)0U };
-            TableStyles tableStyles1 = new TableStyles() { Count = (UInt32Value)0U, DefaultTableStyle = "TableStyleMedium2", DefaultPivotStyle = "PivotStyleMedium9" };
+            DifferentialFormats differentialFormats1 = new DifferentialFormats() { Count = 0U };
+            TableStyles tableStyles1 = new TableStyles() { Count = 0U, DefaultTableStyle = "TableStyleMedium2", DefaultPivotStyle = "PivotStyleMedium9" };
 
             StylesheetExtensionList stylesheetExtensionList1 = new StylesheetExtensionList();
 
