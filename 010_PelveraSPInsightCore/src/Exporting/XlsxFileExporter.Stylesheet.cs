@@ -25,14 +25,14 @@ namespace Pelvera.SPInsight.Core.Exporting
             stylesheet1.AddNamespaceDeclaration("mc", "http://schemas.openxmlformats.org/markup-compatibility/2006");
             stylesheet1.AddNamespaceDeclaration("x14ac", "http://schemas.microsoft.com/office/spreadsheetml/2009/9/ac");
 
-            Fonts fonts1 = new Fonts() { Count = (UInt32Value)1U, KnownFonts = true };
+            Fonts fonts1 = new Fonts() { Count = 1U, KnownFonts = true };
 
             // font1 becomes FontId 0, the default font that every cell format without its own
             // FontId falls back to. Its children follow the schema order: size, colour, name,
             // family, scheme.
             var font1 = new Font();
             var size = new FontSize() { Val = 11D };
-            var color1 = new Color() { Theme = (UInt32Value)1U };
+            var color1 = new Color() { Theme = 1U };
             var fontName1 = new FontName() { Val = "Calibri" };
             var fontFamilyNumbering1 = new FontFamilyNumbering() { Val = 2 };
             var fontScheme1 = new FontScheme() { Val = FontSchemeValues.Minor };
@@ -47,7 +47,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             // size is left to the reader.
             var font2 = new Font(
                                 new Bold(),
-                                new Color() { Theme = (UInt32Value)1U },
+                                new Color() { Theme = 1U },
                                 new FontName() { Val = "Calibri" },
                                 new FontFamilyNumbering() { Val = 2 }
                                 );
@@ -108,7 +108,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             fonts1.Append(font8);
             fonts1.Append(font9);
 
-            Fills fills1 = new Fills() { Count = (UInt32Value)5U };
+            Fills fills1 = new Fills() { Count = 5U };
             var fill1 = new Fill(new PatternFill() { PatternType = PatternValues.None });
             // This is the required reserved second fill. Removing it would shift the header and
             // row fills down by one, and every FillId would then be wrong.
@@ -243,7 +243,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 foregroundColor1 = new ForegroundColor() { Rgb = "00B0E0E6" };
             // Indexed colour 64 is the system foreground entry of the legacy palette. For a solid
             // fill it is not drawn, but it keeps the element pair complete.
-            var backgroundColor1 = new BackgroundColor() { Indexed = (UInt32Value)64U };
+            var backgroundColor1 = new BackgroundColor() { Indexed = 64U };
             // Inside patternFill, fgColor must come before bgColor. For a solid pattern, the
             // foreground colour is the one that fills the cell.
             patternFill1.Append(foregroundColor1);
@@ -387,7 +387,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             // This is a fixed highlight with alpha FF, unlike the user colours, which use 00. It
             // does not depend on headerColor or rowColor and is reached as FillId 4.
             var foregroundColor4 = new ForegroundColor() { Rgb = "FFFFFF00" };
-            var backgroundColor4 = new BackgroundColor() { Indexed = (UInt32Value)64U };
+            var backgroundColor4 = new BackgroundColor() { Indexed = 64U };
             patternFill4.Append(foregroundColor4);
             patternFill4.Append(backgroundColor4);
             fill5.Append(patternFill4);
@@ -401,7 +401,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             fills1.Append(fill4);
             fills1.Append(fill5);
 
-            Borders borders1 = new Borders() { Count = (UInt32Value)1U };
+            Borders borders1 = new Borders() { Count = 1U };
             // This border is appended second, so despite its name it is BorderId 1. The header
             // format uses it.
             var border1 = new Border(
@@ -448,31 +448,31 @@ namespace Pelvera.SPInsight.Core.Exporting
 
             // This is the single base style record that every cell format points to with FormatId
             // 0, and that the "Normal" cell style uses.
-            CellStyleFormats cellStyleFormats1 = new CellStyleFormats() { Count = (UInt32Value)1U };
-            var cellFormat1 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)0U, FillId = (UInt32Value)0U, BorderId = (UInt32Value)0U };
+            CellStyleFormats cellStyleFormats1 = new CellStyleFormats() { Count = 1U };
+            var cellFormat1 = new CellFormat() { NumberFormatId = 0U, FontId = 0U, FillId = 0U, BorderId = 0U };
             cellStyleFormats1.Append(cellFormat1);
 
             // Cell formats are referenced by a cell's StyleIndex as a zero-based position in the
             // append order below. Index 0 must stay the plain default, because cells without a
             // style index use it.
-            CellFormats cellFormats1 = new CellFormats() { Count = (UInt32Value)4U };
-            var cellFormat2 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)0U, FillId = (UInt32Value)0U, BorderId = (UInt32Value)0U, FormatId = (UInt32Value)0U };
+            CellFormats cellFormats1 = new CellFormats() { Count = 4U };
+            var cellFormat2 = new CellFormat() { NumberFormatId = 0U, FontId = 0U, FillId = 0U, BorderId = 0U, FormatId = 0U };
             // This is the header format: bold font 1, header fill 2 and all-side border 1.
             // ApplyFill and ApplyBorder make readers honour the fill and border instead of the
             // base style.
-            var cellFormat4 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)1U, FillId = (UInt32Value)2U, BorderId = (UInt32Value)1U, FormatId = (UInt32Value)0U, ApplyFill = true, ApplyBorder = true };
+            var cellFormat4 = new CellFormat() { NumberFormatId = 0U, FontId = 1U, FillId = 2U, BorderId = 1U, FormatId = 0U, ApplyFill = true, ApplyBorder = true };
             // This is the alternating-row format with fill 3. It uses the default font and the
             // default thin border 0.
-            var cellFormat5 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)0U, FillId = (UInt32Value)3U, BorderId = (UInt32Value)0U, FormatId = (UInt32Value)0U, ApplyFill = true };
-            var cellFormat6 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)2U, BorderId = (UInt32Value)0U, FormatId = (UInt32Value)0U, ApplyFill = true };
-            var cellFormat7 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)3U, BorderId = (UInt32Value)0U, FormatId = (UInt32Value)0U, ApplyFill = true };
-            var cellFormat8 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)4U, BorderId = (UInt32Value)0U, FormatId = (UInt32Value)0U, ApplyFill = true };
-            var cellFormat9 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)6U, BorderId = (UInt32Value)0U, FormatId = (UInt32Value)0U, ApplyFill = true };
-            var cellFormat10 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)0U, BorderId = (UInt32Value)3U, FormatId = (UInt32Value)0U, ApplyFill = true };
+            var cellFormat5 = new CellFormat() { NumberFormatId = 0U, FontId = 0U, FillId = 3U, BorderId = 0U, FormatId = 0U, ApplyFill = true };
+            var cellFormat6 = new CellFormat() { NumberFormatId = 0U, FontId = 2U, BorderId = 0U, FormatId = 0U, ApplyFill = true };
+            var cellFormat7 = new CellFormat() { NumberFormatId = 0U, FontId = 3U, BorderId = 0U, FormatId = 0U, ApplyFill = true };
+            var cellFormat8 = new CellFormat() { NumberFormatId = 0U, FontId = 4U, BorderId = 0U, FormatId = 0U, ApplyFill = true };
+            var cellFormat9 = new CellFormat() { NumberFormatId = 0U, FontId = 6U, BorderId = 0U, FormatId = 0U, ApplyFill = true };
+            var cellFormat10 = new CellFormat() { NumberFormatId = 0U, FontId = 0U, BorderId = 3U, FormatId = 0U, ApplyFill = true };
             // This combines the alternating-row fill with the border that has no top edge. Striped
             // rows that use it keep a single line between them.
-            var cellFormat11 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)0U, FillId = (UInt32Value)3U, BorderId = (UInt32Value)2U, FormatId = (UInt32Value)0U, ApplyFill = true };
-            var cellFormat12 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)7U, FillId = (UInt32Value)0U, BorderId = (UInt32Value)0U, FormatId = (UInt32Value)0U, ApplyFill = true };
+            var cellFormat11 = new CellFormat() { NumberFormatId = 0U, FontId = 0U, FillId = 3U, BorderId = 2U, FormatId = 0U, ApplyFill = true };
+            var cellFormat12 = new CellFormat() { NumberFormatId = 0U, FontId = 7U, FillId = 0U, BorderId = 0U, FormatId = 0U, ApplyFill = true };
             // The cell format indices used as StyleIndex are: 0 default, 1 header (bold, header
             // fill, all borders), 2 alternating-row fill, 3 bold underlined dark-blue font, 4 bold
             // orange-red font, 5 bold size 16, 6 size 15, 7 right and bottom border only, 8 row
@@ -489,16 +489,16 @@ namespace Pelvera.SPInsight.Core.Exporting
             cellFormats1.Append(cellFormat11);
             cellFormats1.Append(cellFormat12);
 
-            CellStyles cellStyles1 = new CellStyles() { Count = (UInt32Value)1U };
+            CellStyles cellStyles1 = new CellStyles() { Count = 1U };
             // BuiltinId 0 marks this as the built-in Normal style. It points at cellStyleFormats
             // index 0.
-            var cellStyle1 = new CellStyle() { Name = "Normal", FormatId = (UInt32Value)0U, BuiltinId = (UInt32Value)0U };
+            var cellStyle1 = new CellStyle() { Name = "Normal", FormatId = 0U, BuiltinId = 0U };
 
             cellStyles1.Append(cellStyle1);
             // These are empty lists. Their Count of 0 matches their content, and no conditional
             // formats or custom table styles are defined.
-            DifferentialFormats differentialFormats1 = new DifferentialFormats() { Count = (UInt32Value)0U };
-            TableStyles tableStyles1 = new TableStyles() { Count = (UInt32Value)0U, DefaultTableStyle = "TableStyleMedium2", DefaultPivotStyle = "PivotStyleMedium9" };
+            DifferentialFormats differentialFormats1 = new DifferentialFormats() { Count = 0U };
+            TableStyles tableStyles1 = new TableStyles() { Count = 0U, DefaultTableStyle = "TableStyleMedium2", DefaultPivotStyle = "PivotStyleMedium9" };
 
             StylesheetExtensionList stylesheetExtensionList1 = new StylesheetExtensionList();
 

@@ -1513,7 +1513,7 @@ namespace Pelvera.SPInsight.Core.Exporting
         {
             AutoFilter autoFilter1 = new AutoFilter() { Reference = Reference };
 
-            FilterColumn filterColumn1 = new FilterColumn() { ColumnId = (UInt32Value)0U };
+            FilterColumn filterColumn1 = new FilterColumn() { ColumnId = 0U };
 
             Filters filters1 = new Filters();
             Filter filter1 = new Filter() { Val = "1" };
