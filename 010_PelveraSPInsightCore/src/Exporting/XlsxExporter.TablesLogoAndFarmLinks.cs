@@ -324,7 +324,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             Spreadsheet.Picture picture1 = new Spreadsheet.Picture();
 
             Spreadsheet.NonVisualPictureProperties nonVisualPictureProperties1 = new Spreadsheet.NonVisualPictureProperties();
-            Spreadsheet.NonVisualDrawingProperties nonVisualDrawingProperties1 = new Spreadsheet.NonVisualDrawingProperties() { Id = (UInt32Value)2U, Name = "Pelvera_logo" };
+            Spreadsheet.NonVisualDrawingProperties nonVisualDrawingProperties1 = new Spreadsheet.NonVisualDrawingProperties() { Id = 2U, Name = "Pelvera_logo" };
             Spreadsheet.NonVisualPictureDrawingProperties nonVisualPictureDrawingProperties1 = new Spreadsheet.NonVisualPictureDrawingProperties();
             // Locks the aspect ratio so resizing in Excel keeps the logo's proportions.
             Drawing.PictureLocks pictureLocks1 = new Drawing.PictureLocks() { NoChangeAspect = true };
