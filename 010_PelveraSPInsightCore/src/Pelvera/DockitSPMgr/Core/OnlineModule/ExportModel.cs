@@ -562,7 +562,7 @@ namespace Pelvera.DockitSPMgr.Core.OnlineModule
             DocumentFormat.OpenXml.Drawing.Spreadsheet.NonVisualPictureProperties nonVisualPictureProperties = new DocumentFormat.OpenXml.Drawing.Spreadsheet.NonVisualPictureProperties();
             // Drawing object id 2 must be unique within this drawing part. Here it is the only
             // object in the part.
-            DocumentFormat.OpenXml.Drawing.Spreadsheet.NonVisualDrawingProperties nonVisualDrawingProperties = new DocumentFormat.OpenXml.Drawing.Spreadsheet.NonVisualDrawingProperties() { Id = (UInt32Value)2U, Name = "Pelvera_logo" };
+            DocumentFormat.OpenXml.Drawing.Spreadsheet.NonVisualDrawingProperties nonVisualDrawingProperties = new DocumentFormat.OpenXml.Drawing.Spreadsheet.NonVisualDrawingProperties() { Id = 2U, Name = "Pelvera_logo" };
             DocumentFormat.OpenXml.Drawing.Spreadsheet.NonVisualPictureDrawingProperties nonVisualPictureDrawingProperties = new DocumentFormat.OpenXml.Drawing.Spreadsheet.NonVisualPictureDrawingProperties();
             // NoChangeAspect keeps the width and height ratio fixed when the picture is resized in
             // Excel.
@@ -679,18 +679,18 @@ namespace Pelvera.DockitSPMgr.Core.OnlineModule
             stylesheet.AddNamespaceDeclaration("mc", "http://schemas.openxmlformats.org/markup-compatibility/2006");
             stylesheet.AddNamespaceDeclaration("x14ac", "http://schemas.microsoft.com/office/spreadsheetml/2009/9/ac");
 
-            Fonts fonts1 = new Fonts() { Count = (UInt32Value)1U, KnownFonts = true };
+            Fonts fonts1 = new Fonts() { Count = 1U, KnownFonts = true };
 
             Font font1 = new Font();
             FontSize fontSize1 = new FontSize() { Val = 11D };
-            Color color1 = new Color() { Theme = (UInt32Value)1U };
+            Color color1 = new Color() { Theme = 1U };
             FontName fontName1 = new FontName() { Val = "Calibri" };
             FontFamilyNumbering fontFamilyNumbering1 = new FontFamilyNumbering() { Val = 2 };
             FontScheme fontScheme1 = new FontScheme() { Val = FontSchemeValues.Minor };
 
             // Fonts are indexed by their position in fonts1, not by the variable name. font6 is
             // index 4, font7 is 5, font8 is 6 and font9 is 7.
-            Font font2 = new Font(new OpenXmlElement[] { new Bold(), new Color() { Theme = (UInt32Value)1U }, new FontName()
+            Font font2 = new Font(new OpenXmlElement[] { new Bold(), new Color() { Theme = 1U }, new FontName()
             { Val = "Calibri" }, new FontFamilyNumbering() { Val = 2 }
         });
 
@@ -735,7 +735,7 @@ namespace Pelvera.DockitSPMgr.Core.OnlineModule
             fonts1.Append(font9);
 
             ///Set of fills.
-            Fills fills1 = new Fills() { Count = (UInt32Value)5U };
+            Fills fills1 = new Fills() { Count = 5U };
 
 
 
@@ -997,7 +997,7 @@ namespace Pelvera.DockitSPMgr.Core.OnlineModule
 
             // Indexed 64 is the system foreground colour. For a solid fill, only the foreground
             // colour is shown.
-            BackgroundColor backgroundColor2 = new BackgroundColor() { Indexed = (UInt32Value)64U };
+            BackgroundColor backgroundColor2 = new BackgroundColor() { Indexed = 64U };
 
             patternFill3.Append(foregroundColor4);
             patternFill3.Append(backgroundColor2);
@@ -1261,7 +1261,7 @@ namespace Pelvera.DockitSPMgr.Core.OnlineModule
             PatternFill patternFill5 = new PatternFill() { PatternType = PatternValues.Solid };
             // Fill index 4. None of the CellFormats below refer to it.
             ForegroundColor foregroundColor6 = new ForegroundColor() { Rgb = "FFFFFF00" };
-            BackgroundColor backgroundColor4 = new BackgroundColor() { Indexed = (UInt32Value)64U };
+            BackgroundColor backgroundColor4 = new BackgroundColor() { Indexed = 64U };
 
             patternFill5.Append(foregroundColor6);
             patternFill5.Append(backgroundColor4);
@@ -1274,7 +1274,7 @@ namespace Pelvera.DockitSPMgr.Core.OnlineModule
             fills1.Append(fill4);
             fills1.Append(fill5);
 
-            Borders borders1 = new Borders() { Count = (UInt32Value)1U };
+            Borders borders1 = new Borders() { Count = 1U };
 
             Border border1 = new Border(new OpenXmlElement[] { new LeftBorder() { Style = BorderStyleValues.Thin }
         ,new RightBorder() { Style = BorderStyleValues.Thin }
@@ -1309,25 +1309,25 @@ namespace Pelvera.DockitSPMgr.Core.OnlineModule
             borders1.Append(border4);
             borders1.Append(border5);
 
-            CellStyleFormats cellStyleFormats1 = new CellStyleFormats() { Count = (UInt32Value)1U };
+            CellStyleFormats cellStyleFormats1 = new CellStyleFormats() { Count = 1U };
             // The single master cell style format, index 0, is the one every CellFormat points to
             // through FormatId.
-            CellFormat cellFormat1 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)0U, FillId = (UInt32Value)0U, BorderId = (UInt32Value)0U };
+            CellFormat cellFormat1 = new CellFormat() { NumberFormatId = 0U, FontId = 0U, FillId = 0U, BorderId = 0U };
 
             cellStyleFormats1.Append(cellFormat1);
 
-            CellFormats cellFormats1 = new CellFormats() { Count = (UInt32Value)4U };
-            CellFormat cellFormat2 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)0U, FillId = (UInt32Value)0U, BorderId = (UInt32Value)0U, FormatId = (UInt32Value)0U };
+            CellFormats cellFormats1 = new CellFormats() { Count = 4U };
+            CellFormat cellFormat2 = new CellFormat() { NumberFormatId = 0U, FontId = 0U, FillId = 0U, BorderId = 0U, FormatId = 0U };
             // Index 1 is used for table header cells.
-            CellFormat cellFormat3 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)1U, FillId = (UInt32Value)2U, BorderId = (UInt32Value)1U, FormatId = (UInt32Value)0U, ApplyFill = true, ApplyBorder = true };
+            CellFormat cellFormat3 = new CellFormat() { NumberFormatId = 0U, FontId = 1U, FillId = 2U, BorderId = 1U, FormatId = 0U, ApplyFill = true, ApplyBorder = true };
             // Index 3 in this list is style 2, used for label cells and column A of tables.
-            CellFormat cellFormat4 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)0U, FillId = (UInt32Value)3U, BorderId = (UInt32Value)3U, FormatId = (UInt32Value)0U, ApplyFill = true, ApplyBorder = true };
+            CellFormat cellFormat4 = new CellFormat() { NumberFormatId = 0U, FontId = 0U, FillId = 3U, BorderId = 3U, FormatId = 0U, ApplyFill = true, ApplyBorder = true };
             // Style 3 has no FillId, so it shows no fill even though ApplyFill is set. It is used
             // for info values and column B of tables.
-            CellFormat cellFormat5 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)0U, BorderId = (UInt32Value)2U, FormatId = (UInt32Value)0U, ApplyFill = true, ApplyBorder = true };
+            CellFormat cellFormat5 = new CellFormat() { NumberFormatId = 0U, FontId = 0U, BorderId = 2U, FormatId = 0U, ApplyFill = true, ApplyBorder = true };
 
             // Style 4 is the 16 pt bold font. WriteInfoDeatils uses it for the "Info" title.
-            CellFormat cellFormat6 = new CellFormat() { NumberFormatId = (UInt32Value)0U, FontId = (UInt32Value)4U, BorderId = (UInt32Value)0U, FormatId = (UInt32Value)0U, ApplyFill = true };
+            CellFormat cellFormat6 = new CellFormat() { NumberFormatId = 0U, FontId = 4U, BorderId = 0U, FormatId = 0U, ApplyFill = true };
 
             cellFormats1.Append(cellFormat2);
             cellFormats1.Append(cellFormat3);
@@ -1335,15 +1335,15 @@ namespace Pelvera.DockitSPMgr.Core.OnlineModule
             cellFormats1.Append(cellFormat5);
             cellFormats1.Append(cellFormat6);
 
-            CellStyles cellStyles1 = new CellStyles() { Count = (UInt32Value)1U };
+            CellStyles cellStyles1 = new CellStyles() { Count = 1U };
             // Every workbook needs the built-in "Normal" style, which points at cell style format
             // 0.
-            CellStyle cellStyle1 = new CellStyle() { Name = "Normal", FormatId = (UInt32Value)0U, BuiltinId = (UInt32Value)0U };
+            CellStyle cellStyle1 = new CellStyle() { Name = "Normal", FormatId = 0U, BuiltinId = 0U };
 
             cellStyles1.Append(cellStyle1);
-            DifferentialFormats differentialFormats1 = new DifferentialFormats() { Count = (UInt32Value)0U };
+            DifferentialFormats differentialFormats1 = new DifferentialFormats() { Count = 0U };
 
-            TableStyles tableStyles1 = new TableStyles() { Count = (UInt32Value)0U, DefaultTableStyle = "TableStyleMedium2", DefaultPivotStyle = "PivotStyleMedium9" };
+            TableStyles tableStyles1 = new TableStyles() { Count = 0U, DefaultTableStyle = "TableStyleMedium2", DefaultPivotStyle = "PivotStyleMedium9" };
 
             StylesheetExtensionList stylesheetExtensionList1 = new StylesheetExtensionList();
 
