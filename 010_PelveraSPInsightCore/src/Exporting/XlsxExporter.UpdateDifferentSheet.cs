@@ -76,7 +76,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         writer.WriteStartElement(new SheetData());
 
                         if (progress != null) progress("...Done\n");
-                        writer.WriteStartElement(new Row { RowIndex = (uint)1 });
+                        writer.WriteStartElement(new Row { RowIndex = 1 });
                         cellValue = worksheetName;
                         ConstructCell(ExcelColumnFromNumber(0) + 1, cellValue, ref writer, 5); //Styling https://msdn.microsoft.com/en-us/library/office/ff536043.aspx
 

@@ -676,7 +676,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     string cellValue = "";
 
                     /*********************Summary********************/
-                    writer.WriteStartElement(new Row() { RowIndex = (UInt32)3 });
+                    writer.WriteStartElement(new Row() { RowIndex = 3 });
 
                     // Evaluation licences get a title noting the 500-record export limit. The
                     // limit itself is enforced by the Product record counts below.
