@@ -1005,7 +1005,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     string selectedTreeNodeType = Convert.ToString((SPTreeNodeType)selectedtreeNode);
                     //Writing the header for Sheet.
 
-                    var headerRow = new Row() { RowIndex = (UInt32)3 };
+                    var headerRow = new Row() { RowIndex = 3 };
                     tableNameFromTree = "Info";
                     Cell headerCell = new Cell()
                     {
@@ -1134,7 +1134,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         }
 
                         //Write Headers
-                        var row1Data = new Row() { RowIndex = (UInt32)15 };
+                        var row1Data = new Row() { RowIndex = 15 };
 
 
                         // Row 15 holds the table heading in A and "Hierarchical Structure" in D.
