@@ -388,7 +388,7 @@ namespace DataCollection
 				{
 					// Processed over total, as a percent: 30 of 120 gives 25.0. A total of 0 gives
 					// NaN or infinity, not an exception.
-					this.manager.progressPercent = (double)this.manager.processedCount / (double)this.TotalCount * (double)100;
+					this.manager.progressPercent = (double)this.manager.processedCount / (double)this.TotalCount * 100;
 					using (Progress.SiteProgress progressVar = new Progress.SiteProgress())
 					{
 						progressVar.SiteStatus = string.Concat("Collecting ", web.Url);
@@ -426,7 +426,7 @@ namespace DataCollection
 				}
 				// Sent once per collection, so a final "completed" update goes out at every level
 				// of the recursion.
-				this.manager.progressPercent = (double)this.manager.processedCount / (double)this.TotalCount * (double)100;
+				this.manager.progressPercent = (double)this.manager.processedCount / (double)this.TotalCount * 100;
 				using (Progress.SiteProgress progressVar1 = new Progress.SiteProgress())
 				{
 					progressVar1.SiteStatus = "Collecting web details completed ";
@@ -461,7 +461,7 @@ namespace DataCollection
 			{
 				foreach (Microsoft.SharePoint.SPList list in listCollection)
 				{
-					this.manager.progressPercent = (double)this.manager.processedCount / (double)this.TotalCount * (double)100;
+					this.manager.progressPercent = (double)this.manager.processedCount / (double)this.TotalCount * 100;
 					using (Progress.SiteProgress progressVar = new Progress.SiteProgress())
 					{
 						progressVar.SiteStatus = string.Concat("Collecting ", list.Title, " from ", Url);
@@ -491,7 +491,7 @@ namespace DataCollection
 					this.manager.processedCount++;
 					this.manager.listsProcessed++;
 				}
-				this.manager.progressPercent = (double)this.manager.processedCount / (double)this.TotalCount * (double)100;
+				this.manager.progressPercent = (double)this.manager.processedCount / (double)this.TotalCount * 100;
 				using (Progress.SiteProgress progressVar1 = new Progress.SiteProgress())
 				{
 					progressVar1.SiteStatus = "Collecting  Lists Completed ";
