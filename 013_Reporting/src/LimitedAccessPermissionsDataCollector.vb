@@ -306,7 +306,7 @@ Public Class LimitedAccessPermissionsDataCollector
                 ' Ordering by ID with a row limit of 20 gives fixed pages for
                 ' ListItemCollectionPosition to step through.
                 oQuery.Query = "<OrderBy><FieldRef Name=""ID""/></OrderBy>"
-                oQuery.RowLimit = CUInt(20)
+                oQuery.RowLimit = 20
 
                 Do
                     Try
