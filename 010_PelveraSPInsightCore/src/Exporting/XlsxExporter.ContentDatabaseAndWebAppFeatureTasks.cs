@@ -45,7 +45,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         // constructor cannot be translated to SQL. The result stays lazy, so
                         // Count() and the sheet writer each run the query again.
                         var contentDbs =
-                            exporter.ot.ContentDatabases.AsNoTracking().Where(s => s.WebApplication.JobId == exporter.jobId && s.WebApplication.uniqueId == exporter.uniqueId)
+                            exporter.dbContext.ContentDatabases.AsNoTracking().Where(s => s.WebApplication.JobId == exporter.jobId && s.WebApplication.uniqueId == exporter.uniqueId)
                             .AsEnumerable().Select(contentdb => new ContentDBViewModel(contentdb));
                         // Dictionary.Add throws on a duplicate key, so this branch may run only
                         // once per dictionary instance.
@@ -85,7 +85,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         // This branch matches on the database's own uniqueId, not on the web
                         // application's.
                         var contentDbs =
-                            exporter.ot.ContentDatabases.AsNoTracking().Where(s => s.WebApplication.JobId == exporter.jobId && s.uniqueId == exporter.uniqueId)
+                            exporter.dbContext.ContentDatabases.AsNoTracking().Where(s => s.WebApplication.JobId == exporter.jobId && s.uniqueId == exporter.uniqueId)
                             .AsEnumerable().Select(contentdb => new ContentDBViewModel(contentdb));
                         // ToList runs the query once, and the transposed table is built from that
                         // single snapshot.
@@ -129,7 +129,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         // The projection runs in memory. The sequence is lazy, so Count() and the
                         // sheet writer each run the query again.
                         var WebAppFeatures =
-                            exporter.ot.WebApplicationFeatures.AsNoTracking().Where(s => s.WebApplication.JobId == exporter.jobId && s.WebApplication.uniqueId == exporter.uniqueId)
+                            exporter.dbContext.WebApplicationFeatures.AsNoTracking().Where(s => s.WebApplication.JobId == exporter.jobId && s.WebApplication.uniqueId == exporter.uniqueId)
                             .AsEnumerable().Select(webAppfeature => new FeatureViewModel(webAppfeature));
                         // These entries go into the caller's dictionary, so a second call with the
                         // same dictionary throws on the duplicate "Statistics" key.
@@ -160,7 +160,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     else
                     {
                         var WebAppFeatures =
-                            exporter.ot.WebApplicationFeatures.AsNoTracking().Where(s => s.WebApplication.JobId == exporter.jobId && s.WebApplication.uniqueId == exporter.uniqueId)
+                            exporter.dbContext.WebApplicationFeatures.AsNoTracking().Where(s => s.WebApplication.JobId == exporter.jobId && s.WebApplication.uniqueId == exporter.uniqueId)
                             .AsEnumerable().Select(webAppfeature => new FeatureViewModel(webAppfeature));
                         // ToList runs the query once before the rows are transposed.
                         DataTable view = exporter.GenerateTransposedTable(WebAppFeatures.ToList());

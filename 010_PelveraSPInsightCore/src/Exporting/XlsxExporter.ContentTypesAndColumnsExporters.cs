@@ -40,7 +40,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             {
                // This is a deferred query, so files.Count() below and the sheet write each
                // enumerate it and hit the database separately.
-               IEnumerable<ContentTypeViewModel> files = exporter.ot.ListContentTypes.AsNoTracking()
+               IEnumerable<ContentTypeViewModel> files = exporter.dbContext.ListContentTypes.AsNoTracking()
                .Where(s => s.List.JobId == exporter.jobId && s.List.uniqueId == exporter.parentUniqueId)
                .AsEnumerable()
                .Select(file => new ContentTypeViewModel(file));
@@ -70,7 +70,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             {
                // Single item: filter by the item's own uniqueId inside its parent list and job.
                // Normally one row, which is transposed so the properties run down the page.
-               IEnumerable<ContentTypeViewModel> ListContentTypes = exporter.ot.ListContentTypes.AsNoTracking()
+               IEnumerable<ContentTypeViewModel> ListContentTypes = exporter.dbContext.ListContentTypes.AsNoTracking()
                .Where(s => s.List.JobId == exporter.jobId && s.List.uniqueId == exporter.parentUniqueId && s.uniqueId == exporter.uniqueId)
                 .AsEnumerable()
                .Select(listcontenttype => new ContentTypeViewModel(listcontenttype));
@@ -141,7 +141,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                // every list flagged IsRoot == 1 in this job rather than from one parent list.
                if(exporter.parentUniqueId == null)
                {
-                  List<FieldViewModel> listColumns = exporter.ot.ListColumns.AsNoTracking()
+                  List<FieldViewModel> listColumns = exporter.dbContext.ListColumns.AsNoTracking()
                   .Where(s => s.List.JobId == exporter.jobId && s.List.IsRoot == 1)
                   .AsEnumerable()
                   .Select(listColumn => new FieldViewModel(listColumn)).ToList();
@@ -168,10 +168,10 @@ namespace Pelvera.SPInsight.Core.Exporting
                   // Sealed value and whose source column (found by matching FieldId within the
                   // same list and job, then SourceID) is sealed and hidden. Columns with a null
                   // Field.Sealed are always kept.
-                  List<FieldViewModel> listColumns = exporter.ot.ListColumns.AsNoTracking()
+                  List<FieldViewModel> listColumns = exporter.dbContext.ListColumns.AsNoTracking()
                   .Where(s => s.List.JobId == exporter.jobId && s.List.uniqueId == exporter.parentUniqueId &&
-                  (s.Field.Sealed == null || !(from pred in exporter.ot.ListColumns.AsNoTracking()
-                                               where pred.uniqueId == exporter.ot.ListColumns.AsNoTracking().Where(l => l.List.uniqueId == exporter.parentUniqueId && l.List.JobId == exporter.jobId && l.FieldId == s.FieldId).FirstOrDefault().SourceID
+                  (s.Field.Sealed == null || !(from pred in exporter.dbContext.ListColumns.AsNoTracking()
+                                               where pred.uniqueId == exporter.dbContext.ListColumns.AsNoTracking().Where(l => l.List.uniqueId == exporter.parentUniqueId && l.List.JobId == exporter.jobId && l.FieldId == s.FieldId).FirstOrDefault().SourceID
                                                && pred.Sealed != null && pred.Hidden == 1
                                                select pred).Any()))
                   .AsEnumerable()
@@ -189,7 +189,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             }
             else
             {
-               IEnumerable<FieldViewModel> ListColumns = exporter.ot.ListColumns.AsNoTracking()
+               IEnumerable<FieldViewModel> ListColumns = exporter.dbContext.ListColumns.AsNoTracking()
                .Where(s => s.List.JobId == exporter.jobId && s.List.uniqueId == exporter.parentUniqueId && s.uniqueId == exporter.uniqueId)
                .AsEnumerable()
                 .Select(listColumn => new FieldViewModel(listColumn));

@@ -23,7 +23,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     {
                         // The query stays deferred, so Count() below and the detail sheet each run
                         // it against the database again.
-                        var linqQuery = exporter.ot.WebApplicationFeatures.AsNoTracking()
+                        var linqQuery = exporter.dbContext.WebApplicationFeatures.AsNoTracking()
                         .Where(s => s.WebApplication.JobId == exporter.jobId && s.WebApplication.uniqueId == exporter.uniqueId)
                         .AsEnumerable()
                         .Select(siteFeature => new FeatureViewModel(siteFeature));
@@ -47,7 +47,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     }
                     else
                     {
-                        var linqQuery = exporter.ot.WebApplicationFeatures.AsNoTracking()
+                        var linqQuery = exporter.dbContext.WebApplicationFeatures.AsNoTracking()
                         .Where(s => s.WebApplication.JobId == exporter.jobId && s.uniqueId == exporter.uniqueId)
                         .AsEnumerable()
                         .Select(siteFeature => new FeatureViewModel(siteFeature));

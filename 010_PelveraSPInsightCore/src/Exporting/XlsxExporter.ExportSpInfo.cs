@@ -33,13 +33,13 @@ namespace Pelvera.SPInsight.Core.Exporting
                 int rowPosition = 2;
 
                 //get lists per container
-                var ParentWebId = ((SPInsightOT)ot).Webs.AsNoTracking().Where(a => a.uniqueId == parentUniqueId).Select(m => m.ID).FirstOrDefault();
+                var ParentWebId = ((SPInsightOT)dbContext).Webs.AsNoTracking().Where(a => a.uniqueId == parentUniqueId).Select(m => m.ID).FirstOrDefault();
 
                 // AsEnumerable keeps this a deferred query. Every Count() and ToList() on
                 // listDetails runs it against the database again. The list rows for this job and
                 // web must not change while the export runs, or the loop bound and the indexed
                 // items can disagree.
-                var listDetails = ((SPInsightOT)ot).Lists.AsNoTracking().Where(s => s.JobId == jobId && s.ParentWebID == ParentWebId).AsEnumerable();
+                var listDetails = ((SPInsightOT)dbContext).Lists.AsNoTracking().Where(s => s.JobId == jobId && s.ParentWebID == ParentWebId).AsEnumerable();
 
                 // These seven collections gather rows across all lists in the web. The counts
                 // taken from them become the summary statistics.
@@ -63,7 +63,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                     // Each related query matches both the job and the list ID. That keeps rows for
                     // the same list ID in other jobs out of this export.
-                    listContentType.AddRange(((SPInsightOT)ot).ListContentTypes.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable().Select(
+                    listContentType.AddRange(((SPInsightOT)dbContext).ListContentTypes.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable().Select(
                               m => new ContentTypeViewModel
                               {
                                   ContentTypeId = m.ContentTypeId,
@@ -78,7 +78,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                   List = m.List
                               }));
 
-                    listColumn.AddRange(((SPInsightOT)ot).ListColumns.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable().Select(
+                    listColumn.AddRange(((SPInsightOT)dbContext).ListColumns.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable().Select(
                        m => new FieldViewModel
                        {
                            AllowMultipleValues = m.AllowMultipleValues,
@@ -106,7 +106,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                            List = m.List
                        }));
 
-                    listEventReceivers.AddRange(((SPInsightOT)ot).EventReceivers.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable().Select(
+                    listEventReceivers.AddRange(((SPInsightOT)dbContext).EventReceivers.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable().Select(
                        m => new EventReceiverViewModel
                        {
                            Assembly = m.Assembly,
@@ -122,7 +122,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                            List = m.List
                        }));
 
-                    listViews.AddRange(((SPInsightOT)ot).ListViews.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable().Select(
+                    listViews.AddRange(((SPInsightOT)dbContext).ListViews.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable().Select(
                        m => new ListViewViewModel
                        {
                            Aggregations = m.Aggregations,
@@ -155,7 +155,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                     // ListName is read through the List navigation during projection. Every
                     // workflow association row is expected to have its List loaded.
-                    workflowAssociation.AddRange(((SPInsightOT)ot).WorkflowAssociations.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable().Select(
+                    workflowAssociation.AddRange(((SPInsightOT)dbContext).WorkflowAssociations.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable().Select(
                        m => new WorkflowAssociationViewModel
                        {
                            BaseTemplate = m.BaseTemplate,
@@ -177,7 +177,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                            List = m.List
                        }));
 
-                    userCustomAction.AddRange(((SPInsightOT)ot).UserCustomActions.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable().Select(
+                    userCustomAction.AddRange(((SPInsightOT)dbContext).UserCustomActions.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable().Select(
                        m => new UserCustomActionViewModel
                        {
                            ControlAssembly = m.ControlAssembly,
@@ -203,7 +203,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                     // In the container branch, forms are kept as data entities and only projected
                     // to view models when their sheet is written.
-                    listForms.AddRange(((SPInsightOT)ot).ListForms.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable());
+                    listForms.AddRange(((SPInsightOT)dbContext).ListForms.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable());
                 }
 
                 // Dictionary.Add throws on a duplicate key. This method can therefore fill
@@ -367,7 +367,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                 // In this branch the list is found by its own uniqueId within the job. Normally
                 // that gives at most one list, so the loop below runs zero or one time.
-                var listDetails = ((SPInsightOT)ot).Lists.AsNoTracking().Where(s => s.JobId == jobId && s.uniqueId == uniqueId).AsEnumerable();
+                var listDetails = ((SPInsightOT)dbContext).Lists.AsNoTracking().Where(s => s.JobId == jobId && s.uniqueId == uniqueId).AsEnumerable();
 
                 List<ContentTypeViewModel> listContentType = new List<ContentTypeViewModel>();
                 List<FieldViewModel> listColumn = new List<FieldViewModel>();
@@ -385,7 +385,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 {
                     listId = listDetails.ToList()[iter].ID;
 
-                    listContentType.AddRange(((SPInsightOT)ot).ListContentTypes.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable().Select(
+                    listContentType.AddRange(((SPInsightOT)dbContext).ListContentTypes.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable().Select(
                               m => new ContentTypeViewModel
                               {
                                   ContentTypeId = m.ContentTypeId,
@@ -400,7 +400,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                   List = m.List
                               }));
 
-                    listColumn.AddRange(((SPInsightOT)ot).ListColumns.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable().Select(
+                    listColumn.AddRange(((SPInsightOT)dbContext).ListColumns.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable().Select(
                        m => new FieldViewModel
                        {
                            AllowMultipleValues = m.AllowMultipleValues,
@@ -428,7 +428,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                            List = m.List
                        }));
 
-                    listEventReceivers.AddRange(((SPInsightOT)ot).EventReceivers.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable().Select(
+                    listEventReceivers.AddRange(((SPInsightOT)dbContext).EventReceivers.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable().Select(
                        m => new EventReceiverViewModel
                        {
                            Assembly = m.Assembly,
@@ -444,7 +444,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                            List = m.List
                        }));
 
-                    listViews.AddRange(((SPInsightOT)ot).ListViews.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable().Select(
+                    listViews.AddRange(((SPInsightOT)dbContext).ListViews.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable().Select(
                        m => new ListViewViewModel
                        {
                            Aggregations = m.Aggregations,
@@ -475,7 +475,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                            List = m.List
                        }));
 
-                    workflowAssociation.AddRange(((SPInsightOT)ot).WorkflowAssociations.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable().Select(
+                    workflowAssociation.AddRange(((SPInsightOT)dbContext).WorkflowAssociations.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable().Select(
                        m => new WorkflowAssociationViewModel
                        {
                            BaseTemplate = m.BaseTemplate,
@@ -497,7 +497,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                            List = m.List,
                        }));
 
-                    userCustomAction.AddRange(((SPInsightOT)ot).UserCustomActions.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable().Select(
+                    userCustomAction.AddRange(((SPInsightOT)dbContext).UserCustomActions.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable().Select(
                        m => new UserCustomActionViewModel
                        {
                            ControlAssembly = m.ControlAssembly,
@@ -521,7 +521,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                            List = m.List
                        }));
 
-                    listForms.AddRange(((SPInsightOT)ot).ListForms.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable().Select(
+                    listForms.AddRange(((SPInsightOT)dbContext).ListForms.AsNoTracking().Where(m => m.List.JobId == jobId && m.List.ID == listId).AsEnumerable().Select(
                        m => new Models.ViewModels.ListFormViewModel
                        {
                            ItemType = m.ItemType,

@@ -35,7 +35,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     // AsEnumerable makes the view-model projection run in memory. The sequence
                     // stays deferred, so Count() and each later enumeration run the database query
                     // again.
-                    var farmsolutionsnodbquery = exporter.ot.FarmSolutions.AsNoTracking().Where(f => (f.Farm.JobId == exporter.jobId)).AsEnumerable();
+                    var farmsolutionsnodbquery = exporter.dbContext.FarmSolutions.AsNoTracking().Where(f => (f.Farm.JobId == exporter.jobId)).AsEnumerable();
                     var farmsolutions = farmsolutionsnodbquery.Select((farmsolution) => new SolutionViewModel(farmsolution));
                     // Dictionary.Add throws on a duplicate key, so this runs only once per
                     // exporter's statistics dictionary.
@@ -53,7 +53,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 }
                 else
                 {
-                    var farmsolutionsnodbquery = exporter.ot.FarmSolutions.AsNoTracking().Where(f => (f.Farm.JobId == exporter.jobId) && (f.uniqueId == exporter.uniqueId)).AsEnumerable();
+                    var farmsolutionsnodbquery = exporter.dbContext.FarmSolutions.AsNoTracking().Where(f => (f.Farm.JobId == exporter.jobId) && (f.uniqueId == exporter.uniqueId)).AsEnumerable();
                     var farmsolutions = farmsolutionsnodbquery.Select((farmsolution) => new SolutionViewModel(farmsolution));
                     exporter.statisticsdictionary.Add("Statistics", 0);
                     exporter.statisticsdictionary.Add(exporter.sptreeNodedictionary.Where(m => m.Key == SPTreeNodeType.FarmSolution).FirstOrDefault().Value, farmsolutions.Count());

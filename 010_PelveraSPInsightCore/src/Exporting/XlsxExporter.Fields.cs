@@ -51,7 +51,6 @@ namespace Pelvera.SPInsight.Core.Exporting
         internal SharePointContext dockitDBContext { get { return dbContext; } }
         internal SharePointContext _SPInsightDB { get { return dbContext; } }
         internal SharePointContext reportContext { get { return dbContext; } }
-        internal SharePointContext ot { get { return dbContext; } }
 
         #region Cell writers
 

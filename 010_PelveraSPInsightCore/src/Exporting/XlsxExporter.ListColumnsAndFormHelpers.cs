@@ -19,7 +19,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 {
                     // Container branch: every column of the parent list in this job is exported,
                     // not one column.
-                    System.Collections.Generic.IEnumerable<Pelvera.SPInsight.Core.Models.ViewModels.FieldViewModel> fields = this.exporter.ot.ListColumns.AsNoTracking()
+                    System.Collections.Generic.IEnumerable<Pelvera.SPInsight.Core.Models.ViewModels.FieldViewModel> fields = this.exporter.dbContext.ListColumns.AsNoTracking()
                         .Where(s => s.List.JobId == this.exporter.jobId && s.List.uniqueId == this.exporter.parentUniqueId)
                         .AsEnumerable()
                         .Select<Pelvera.SPInsight.Core.Models.DataModels.ListColumn, Pelvera.SPInsight.Core.Models.ViewModels.FieldViewModel>(XlsxExporter.ay.bvq);
@@ -49,7 +49,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                 // Query stays untracked and is materialised with AsEnumerable before Select, so
                 // the mapping runs in memory rather than being translated to SQL.
-                System.Collections.Generic.IEnumerable<Pelvera.SPInsight.Core.Models.ViewModels.FieldViewModel> columns = this.exporter.ot.ListColumns.AsNoTracking()
+                System.Collections.Generic.IEnumerable<Pelvera.SPInsight.Core.Models.ViewModels.FieldViewModel> columns = this.exporter.dbContext.ListColumns.AsNoTracking()
                     .Where(s => s.List.JobId == this.exporter.jobId && s.List.uniqueId == this.exporter.parentUniqueId && s.uniqueId == this.exporter.uniqueId)
                     .AsEnumerable()
                     .Select<Pelvera.SPInsight.Core.Models.DataModels.ListColumn, Pelvera.SPInsight.Core.Models.ViewModels.FieldViewModel>(XlsxExporter.ay.bvu);

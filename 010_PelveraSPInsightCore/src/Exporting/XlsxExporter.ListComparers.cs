@@ -145,7 +145,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         // Loaded without change tracking and filtered by the exporter's job id and
                         // parent unique id. The projection runs after AsEnumerable, on the client,
                         // because GetSparseDataValue cannot be translated to SQL.
-                        IEnumerable<WorkflowAssociationViewModel> wful = (from s in this.exporter.ot.WorkflowAssociations.AsNoTracking()
+                        IEnumerable<WorkflowAssociationViewModel> wful = (from s in this.exporter.dbContext.WorkflowAssociations.AsNoTracking()
                                                                           where s.List.JobId == this.exporter.jobId && s.List.uniqueId == this.exporter.parentUniqueId
                                                                           select s).AsEnumerable().Select((Models.DataModels.WorkflowAssociation @t) => new WorkflowAssociationViewModel
                                                                           {
@@ -188,7 +188,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     }
                     else
                     {
-                        IEnumerable<WorkflowAssociationViewModel> wful = (from s in this.exporter.ot.WorkflowAssociations.AsNoTracking()
+                        IEnumerable<WorkflowAssociationViewModel> wful = (from s in this.exporter.dbContext.WorkflowAssociations.AsNoTracking()
                                                                           where s.List.JobId == this.exporter.jobId && s.List.uniqueId == this.exporter.parentUniqueId
                                                                           select s).AsEnumerable().Select((Models.DataModels.WorkflowAssociation @t) => new WorkflowAssociationViewModel
                                                                           {

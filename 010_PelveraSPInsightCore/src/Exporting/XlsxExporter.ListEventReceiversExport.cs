@@ -34,7 +34,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             {
                 // Container branch: takes every receiver of the parent list for this job.
                 // AsNoTracking keeps these read-only rows out of the change tracker.
-                var itemquery = ot.EventReceivers.AsNoTracking().Where(s => s.List.JobId == jobId && s.List.uniqueId == (int?)parentUniqueId);
+                var itemquery = dbContext.EventReceivers.AsNoTracking().Where(s => s.List.JobId == jobId && s.List.uniqueId == (int?)parentUniqueId);
                 var itemlistdata = itemquery.AsEnumerable();
                 var eventrecieverviewmembers = itemlistdata.Select(eventreciever => new EventReceiverViewModel(eventreciever));
                 // Dictionary.Add throws on a duplicate key, so the caller must pass a dictionary
@@ -59,7 +59,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             {
                 // Single-list branch: the extra uniqueId filter narrows the export to one receiver
                 // of the parent list.
-                var itemquery = ot.EventReceivers.AsNoTracking().Where(s => s.List.JobId == jobId && s.List.uniqueId == (int?)parentUniqueId && s.uniqueId == (int?)uniqueId);
+                var itemquery = dbContext.EventReceivers.AsNoTracking().Where(s => s.List.JobId == jobId && s.List.uniqueId == (int?)parentUniqueId && s.uniqueId == (int?)uniqueId);
                 var itemlistdata = itemquery.AsEnumerable();
                 var eventrecieverviewmodels = itemlistdata.Select(s => new EventReceiverViewModel(s));
                 // ToList materializes the rows once, so the transposed table is built from a
@@ -87,7 +87,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
             if (IsContainer)
             {
-                var itemquery = ot.ListForms.AsNoTracking().Where(s => s.List.JobId == jobId && s.List.uniqueId == (int?)parentUniqueId && s.uniqueId == (int?)uniqueId);
+                var itemquery = dbContext.ListForms.AsNoTracking().Where(s => s.List.JobId == jobId && s.List.uniqueId == (int?)parentUniqueId && s.uniqueId == (int?)uniqueId);
                 List<List> frmListData = new List<List>();
                 var cntCnt = itemquery.Count();
                 // Rows are fetched in pages of 100. For example, 250 rows take three queries, at
@@ -111,7 +111,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     sheetData.Append(CreateRow(new List<string>() { "FormName", "EventReceivers" }, statusText => indicator.Message(statusText)));
                     // Re-queries all forms of this list for the job, not only the one matched
                     // above.
-                    var formItemQuery = ot.ListForms.AsNoTracking().Where(s => s.List.JobId == jobId && s.List.uniqueId == finalfrm.uniqueId);
+                    var formItemQuery = dbContext.ListForms.AsNoTracking().Where(s => s.List.JobId == jobId && s.List.uniqueId == finalfrm.uniqueId);
                     List<ListForm> itemListData = new List<ListForm>();
                     var formItemcntCnt = formItemQuery.Count();
                     for (int i = 0; i < formItemcntCnt; i = i + 100)
@@ -137,7 +137,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             {
                 // Non-container export writes every matching form into one sheet named "List
                 // Form".
-                var formquery = ot.ListForms.AsNoTracking().Where(s => s.List.JobId == jobId && s.uniqueId == (int?)uniqueId);
+                var formquery = dbContext.ListForms.AsNoTracking().Where(s => s.List.JobId == jobId && s.uniqueId == (int?)uniqueId);
                 SheetData sheetData = new SheetData();
                 sheetData.Append(CreateRow(new List<string>() { "FormName", "EventReceivers" }, statusText => indicator.Message(statusText)));
                 List<ListForm> fieldList = new List<ListForm>();

@@ -42,7 +42,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     // AsNoTracking keeps the entities out of the change tracker because they are
                     // only read. AsEnumerable moves the projection to memory, since the view model
                     // mapping cannot be turned into SQL.
-                    IEnumerable<ContentTypeViewModel> contentTypes = exporter.ot.SiteContentTypes.AsNoTracking()
+                    IEnumerable<ContentTypeViewModel> contentTypes = exporter.dbContext.SiteContentTypes.AsNoTracking()
                         .Where(s => s.Web.JobId == exporter.jobId && s.Web.uniqueId == exporter.parentUniqueId)
                         .AsEnumerable()
                         .Select(brs);
@@ -78,7 +78,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                 // The extra uniqueId filter narrows the result to the single selected content
                 // type, so the transposed table normally holds one item.
-                IEnumerable<ContentTypeViewModel> siteContentTypes = exporter.ot.SiteContentTypes.AsNoTracking()
+                IEnumerable<ContentTypeViewModel> siteContentTypes = exporter.dbContext.SiteContentTypes.AsNoTracking()
                     .Where(s => s.Web.JobId == exporter.jobId && s.Web.uniqueId == exporter.parentUniqueId && s.uniqueId == exporter.uniqueId)
                     .AsEnumerable()
                     .Select(brw);

@@ -41,7 +41,7 @@ namespace Pelvera.SPInsight.Core.Exporting
         public async Task<int> ExportListForms(int sheetId, CancellationToken cts)
         {
             // The data is read-only for the export, so change tracking is turned off.
-            var Source_compareListForms = await this.ot.SourceListForms.AsNoTracking().ToListAsync();
+            var Source_compareListForms = await this.dbContext.SourceListForms.AsNoTracking().ToListAsync();
             var TotalCompareListForms = new List<CompareListFormViewModel>();
             foreach (var Source_compareListForm in Source_compareListForms)
             {
@@ -87,7 +87,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
             // These are target forms that no source form points to. They are added after all
             // source-linked rows, so they only ever appear as target-only entries.
-            var Target_compareListForms_NOT_Exists = await this.ot.TargetListForms.AsNoTracking().Where(m => m.SourceListForm == null).ToListAsync();
+            var Target_compareListForms_NOT_Exists = await this.dbContext.TargetListForms.AsNoTracking().Where(m => m.SourceListForm == null).ToListAsync();
             foreach (var Target_compareListForm in Target_compareListForms_NOT_Exists.ToList())
             {
                 var CompareListFormModelTarget = new CompareListFormViewModel();
@@ -246,7 +246,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                             // This queries the database once per form pair. A form whose unique id
                             // has no stored detail is skipped without writing anything.
-                            var LisFormDetails = await this.ot.ListForms.AsNoTracking().Where(m => listFormUniqueId.Contains(m.uniqueId)).ToListAsync();
+                            var LisFormDetails = await this.dbContext.ListForms.AsNoTracking().Where(m => listFormUniqueId.Contains(m.uniqueId)).ToListAsync();
                             if (LisFormDetails.Count > 0)
                             {
                                 var rows = new List<ListForm>();

@@ -33,7 +33,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
         // Source entries are read first; each one is followed in vm by its own target entries, so
         // a source row comes before the targets it was matched to.
-        sp = await ot.SourceListPermissions.AsNoTracking().ToListAsync();
+        sp = await dbContext.SourceListPermissions.AsNoTracking().ToListAsync();
 
         List<CompareListPermissionViewModel> vm = new List<CompareListPermissionViewModel>();
         foreach (var item in sp)
@@ -77,7 +77,7 @@ namespace Pelvera.SPInsight.Core.Exporting
         List<CompareTargetListPermission> nosp = new List<CompareTargetListPermission>();
         // Target entries with no matching source are appended last, so entries that exist only on
         // the target still reach the report.
-        nosp = await ot.TargetListPermissions.AsNoTracking().Where(m => m.SourceListPermission == null).ToListAsync();
+        nosp = await dbContext.TargetListPermissions.AsNoTracking().Where(m => m.SourceListPermission == null).ToListAsync();
         foreach (var itemt in nosp.ToList())
         {
             CompareListPermissionViewModel t = new CompareListPermissionViewModel();
@@ -201,7 +201,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     // Full rights rows are looked up by unique id, because the compare entries
                     // carry only names and ids.
                     var listPermissionModels =
-                        await (from m in ot.ListPermissions.AsNoTracking() where listPermissionsUniqueId.Contains(m.uniqueId) select m).ToListAsync();
+                        await (from m in dbContext.ListPermissions.AsNoTracking() where listPermissionsUniqueId.Contains(m.uniqueId) select m).ToListAsync();
                     // A group whose unique ids match no stored rights row gets no details block.
                     if (listPermissionModels.ToList().Count != 0)
                     {

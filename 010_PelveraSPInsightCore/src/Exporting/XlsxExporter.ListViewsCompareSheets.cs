@@ -25,7 +25,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             List<CompareSourceListView> sourceListViews = new List<CompareSourceListView>();
             List<CompareListViewViewModel> listViewViewModel = new List<CompareListViewViewModel>();
             // Read-only query, so change tracking is turned off.
-            sourceListViews = await ot.SourceListViews.AsNoTracking().ToListAsync();
+            sourceListViews = await dbContext.SourceListViews.AsNoTracking().ToListAsync();
             foreach (var item in sourceListViews)
             {
                 var listView = new CompareListViewViewModel();
@@ -74,7 +74,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     // Target views with no source counterpart are not reachable through
                     // SourceListViews. They are added here so views present only on the target
                     // still appear in the report.
-                    targetListViewUnMatched = await ot.TargetListViews
+                    targetListViewUnMatched = await dbContext.TargetListViews
                         .AsNoTracking().Where(m=>m.SourceListView == null)
                         .ToListAsync();
                
@@ -217,7 +217,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                             // Details are looked up by the unique ids of every row sharing this
                             // view URL, so both the source and target definitions are fetched in
                             // one query.
-                            var lvData = await ot.ListViews.AsNoTracking().Where(m => listViewsUniqueId.Contains(m.uniqueId)).ToListAsync();
+                            var lvData = await dbContext.ListViews.AsNoTracking().Where(m => listViewsUniqueId.Contains(m.uniqueId)).ToListAsync();
                             if (lvData.Count > 0)
                             {
                                 List<ListView> lvData1 = new List<ListView>();

@@ -30,7 +30,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     if (this.IsContainer)
 
                     {
-                        var eventReceivers = from c in this.ot.EventReceivers.AsNoTracking() where c.List.JobId == this.jobId && c.List.uniqueId == this.parentUniqueId select c;
+                        var eventReceivers = from c in this.dbContext.EventReceivers.AsNoTracking() where c.List.JobId == this.jobId && c.List.uniqueId == this.parentUniqueId select c;
                         // The query is deferred: Count here and the sheet write below each
                         // enumerate it again, so the database is read twice and new view models
                         // are built each time.
@@ -59,7 +59,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     }
                     else
                     {
-                        var eventReceivers = from c in this.ot.EventReceivers.AsNoTracking() where c.List.JobId == this.jobId && c.List.uniqueId == this.parentUniqueId select c;
+                        var eventReceivers = from c in this.dbContext.EventReceivers.AsNoTracking() where c.List.JobId == this.jobId && c.List.uniqueId == this.parentUniqueId select c;
                         var items = eventReceivers.AsEnumerable().Select(eventreceiver => new EventReceiverViewModel(eventreceiver));
 
                         // The list is materialised once so the transposed table is built from a
@@ -140,7 +140,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                 {
                     // The cast lets the comparison match the nullable unique id column.
-                    var listView = from c in this.ot.ListViews.AsNoTracking() where c.List.JobId == this.jobId && c.List.uniqueId == (int?)this.parentUniqueId select c;
+                    var listView = from c in this.dbContext.ListViews.AsNoTracking() where c.List.JobId == this.jobId && c.List.uniqueId == (int?)this.parentUniqueId select c;
                     var listViewViewModel = listView.AsEnumerable().Select(listview => new ListViewViewModel(listview));
 
                     this.statisticsdictionary.Add("Statistics", 0);
@@ -159,7 +159,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 }
                 else
                 {
-                    var listView = from c in this.ot.ListViews.AsNoTracking() where c.List.JobId == this.jobId && c.List.uniqueId == (int?)this.parentUniqueId select c;
+                    var listView = from c in this.dbContext.ListViews.AsNoTracking() where c.List.JobId == this.jobId && c.List.uniqueId == (int?)this.parentUniqueId select c;
                     var listViewViewModel = listView.AsEnumerable().Select(listview => new ListViewViewModel(listview));
 
                     var dataTable = this.GenerateTransposedTable<ListViewViewModel>(listViewViewModel.ToList(), null);

@@ -39,7 +39,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
             List<CompareSourceWorkflowAssociation> sourceWorkflowAssociations = new List<CompareSourceWorkflowAssociation>();
             // Loaded without change tracking because the rows are only read to build the export.
-            sourceWorkflowAssociations = await this.ot.SourceListWorkflowAssociations.AsNoTracking().ToListAsync();
+            sourceWorkflowAssociations = await this.dbContext.SourceListWorkflowAssociations.AsNoTracking().ToListAsync();
 
 
             // Holds source rows, each followed by its targets, then the targets with no source.
@@ -94,7 +94,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             List<CompareTargetWorkflowAssociation> orphanTargets = new List<CompareTargetWorkflowAssociation>();
             // Targets with no source association exist only on the target site. They are added
             // after every source so each still gets its own group.
-            orphanTargets = await this.ot.TargetListWorkflowAssociations.AsNoTracking().Where(m => m.SourceWorkflowAssociation == null).ToListAsync();
+            orphanTargets = await this.dbContext.TargetListWorkflowAssociations.AsNoTracking().Where(m => m.SourceWorkflowAssociation == null).ToListAsync();
             foreach (CompareTargetWorkflowAssociation target in orphanTargets.ToList())
             {
                 CompareWorkflowAssociationViewModel viewModel = new CompareWorkflowAssociationViewModel();
@@ -268,7 +268,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                             // This query runs once per workflow group, so the number of database
                             // round trips grows with the number of groups.
-                            List<WorkflowAssociation> listOfWorkflow1 = await this.ot.WorkflowAssociations.AsNoTracking().Where(m => listWorkflowsUniqueId.Contains(m.uniqueId)).ToListAsync();
+                            List<WorkflowAssociation> listOfWorkflow1 = await this.dbContext.WorkflowAssociations.AsNoTracking().Where(m => listWorkflowsUniqueId.Contains(m.uniqueId)).ToListAsync();
 
                             if (listOfWorkflow1.Count > 0)
                             {

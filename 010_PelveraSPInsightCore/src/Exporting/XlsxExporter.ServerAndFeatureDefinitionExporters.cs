@@ -62,7 +62,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 // sheet; otherwise only the item matching uniqueId is exported.
                 if (exporter.IsContainer)
                 {
-                    IEnumerable<FeatureDefinitionViewModel> featureDefinitions = exporter.ot.FeatureDefinitions.AsNoTracking()
+                    IEnumerable<FeatureDefinitionViewModel> featureDefinitions = exporter.dbContext.FeatureDefinitions.AsNoTracking()
                         .Where(m => m.Farm.JobId == exporter.jobId)
                         .AsEnumerable()
                         .Select(featuredefintion => new FeatureDefinitionViewModel(featuredefintion));
@@ -106,7 +106,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     return;
                 }
 
-                IEnumerable<FeatureDefinitionViewModel> featureDefinitionList = exporter.ot.FeatureDefinitions.AsNoTracking()
+                IEnumerable<FeatureDefinitionViewModel> featureDefinitionList = exporter.dbContext.FeatureDefinitions.AsNoTracking()
                     .Where(m => m.Farm.JobId == exporter.jobId && m.uniqueId == exporter.uniqueId)
                     .AsEnumerable()
                     .Select(featuredefintion => new FeatureDefinitionViewModel(featuredefintion));

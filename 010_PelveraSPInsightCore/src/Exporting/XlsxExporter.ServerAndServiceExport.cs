@@ -32,7 +32,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 // AsEnumerable comes before Select because the view-model constructor cannot be
                 // translated to SQL, so the projection runs in memory. The query is deferred:
                 // Count() and the sheet writer each run it again against the database.
-                IEnumerable<ServerViewModel> listofservers = ot.Servers
+                IEnumerable<ServerViewModel> listofservers = dbContext.Servers
                     .AsNoTracking()
                     .Where(m => m.Farm.JobId == this.jobId).AsEnumerable().Select(server => new ServerViewModel(server));
                 // Add throws if the key already exists, so each exporter instance can handle only
@@ -64,7 +64,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             }
 
             // The filter uses both jobId and uniqueId, so this normally yields zero or one server.
-            IEnumerable<ServerViewModel> listofserver = ot.Servers
+            IEnumerable<ServerViewModel> listofserver = dbContext.Servers
                 .AsNoTracking()
                 .Where(m => m.Farm.JobId == this.jobId && m.uniqueId == this.uniqueId)
                 .AsEnumerable()
@@ -98,7 +98,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
             if (IsContainer)
             {
-                var listofserver = ot.Services.AsNoTracking().Where(m => m.Farm.JobId == this.jobId).AsEnumerable().Select(server => new ServiceViewModel(server));
+                var listofserver = dbContext.Services.AsNoTracking().Where(m => m.Farm.JobId == this.jobId).AsEnumerable().Select(server => new ServiceViewModel(server));
                 this.statisticsdictionary.Add("Statistics", 0);
                 this.statisticsdictionary.Add(sptreeNodedictionary.Where(m => m.Key == SPTreeNodeType.Service).FirstOrDefault().Value, listofserver.Count());
                 CreateExcelDocument<ServiceViewModel>("Summary", null, statisticsdictionary, summarydictionary, indicator != null ? (Action<string>)((statusText) =>
@@ -124,7 +124,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             {
                 // The filter uses both jobId and uniqueId, so only the selected service is
                 // exported.
-                var listofservices = ot.Services.AsNoTracking()
+                var listofservices = dbContext.Services.AsNoTracking()
                     .Where(m => m.Farm.JobId == this.jobId && m.uniqueId == this.uniqueId)
                     .AsEnumerable()
                     .Select(service => new ServiceViewModel(service));

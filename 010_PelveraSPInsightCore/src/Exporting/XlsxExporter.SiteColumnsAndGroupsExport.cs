@@ -48,7 +48,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     // AsEnumerable loads every site column into memory, and the job and parent
                     // filters run on the client. The query is deferred, so the Count below and the
                     // sheet writer each run it again.
-                    IEnumerable<FieldViewModel> viewmodels = from s in ot.SiteColumns.AsNoTracking().AsEnumerable()
+                    IEnumerable<FieldViewModel> viewmodels = from s in dbContext.SiteColumns.AsNoTracking().AsEnumerable()
                                                              where s.Web.JobId == jobId &&
                                                              s.Web.uniqueId == parentUniqueId
                                                              select new FieldViewModel(s);
@@ -80,7 +80,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 }
                 else
                 {
-                    IEnumerable<FieldViewModel> viewmodels = from s in ot.SiteColumns.AsNoTracking().AsEnumerable()
+                    IEnumerable<FieldViewModel> viewmodels = from s in dbContext.SiteColumns.AsNoTracking().AsEnumerable()
                                                              where s.Web.JobId == jobId &&
                                                              s.Web.uniqueId == parentUniqueId
                                                              && s.uniqueId == uniqueId
@@ -158,7 +158,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 {
                     // As with site columns, AsEnumerable filters in memory, and the deferred query
                     // runs again for Count and for the sheet.
-                    IEnumerable<GroupViewModel> viewmodels = from @group in this.ot.Groups.AsNoTracking().AsEnumerable()
+                    IEnumerable<GroupViewModel> viewmodels = from @group in this.dbContext.Groups.AsNoTracking().AsEnumerable()
                                                              where @group.Web.JobId == jobId &&
                                                              @group.Web.uniqueId == parentUniqueId
                                                              select new GroupViewModel(@group);
@@ -185,7 +185,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 }
                 else
                 {
-                    IEnumerable<GroupViewModel> viewmodels = from @group in this.ot.Groups.AsNoTracking().AsEnumerable()
+                    IEnumerable<GroupViewModel> viewmodels = from @group in this.dbContext.Groups.AsNoTracking().AsEnumerable()
                                                              where @group.Web.JobId == jobId &&
                                                              @group.Web.uniqueId == parentUniqueId
                                                              && @group.uniqueId == uniqueId

@@ -32,7 +32,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             if (IsContainer)
             {
 
-                var sitecolumns = from s in ot.SiteFeatures.AsNoTracking() where s.Web.JobId == jobId && s.Web.uniqueId == parentUniqueId select s;
+                var sitecolumns = from s in dbContext.SiteFeatures.AsNoTracking() where s.Web.JobId == jobId && s.Web.uniqueId == parentUniqueId select s;
                 // The Select is deferred, so the database query runs once for Count() below and
                 // again when the sheet is written. Both runs must see the same rows for the count
                 // to match the sheet.
@@ -61,7 +61,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             }
             else
             {
-                var sitecolumns = from s in ot.SiteFeatures.AsNoTracking() where s.Web.JobId == jobId && s.Web.uniqueId == parentUniqueId && s.uniqueId == uniqueId select s;
+                var sitecolumns = from s in dbContext.SiteFeatures.AsNoTracking() where s.Web.JobId == jobId && s.Web.uniqueId == parentUniqueId && s.uniqueId == uniqueId select s;
 
                 var siteFeatureviewlist = sitecolumns.AsEnumerable().Select(sitefeature => new FeatureViewModel(sitefeature));
 
@@ -129,7 +129,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 if (IsContainer)
                 {
 
-                    var sitecolumns = from s in ot.SiteColumns.AsNoTracking() where s.Web.JobId == jobId && s.Web.uniqueId == parentUniqueId select s;
+                    var sitecolumns = from s in dbContext.SiteColumns.AsNoTracking() where s.Web.JobId == jobId && s.Web.uniqueId == parentUniqueId select s;
                     var siteColumnviewlist = sitecolumns.AsEnumerable().Select(sitecolumn => new FieldViewModel(sitecolumn));
                     // The "Statistics" entry has a null count, unlike the feature export, which
                     // stores 0.
@@ -152,7 +152,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 else
                 {
 
-                    var sitecolumns = from s in ot.SiteColumns.AsNoTracking() where s.Web.JobId == jobId && s.Web.uniqueId == parentUniqueId && s.uniqueId == uniqueId select s;
+                    var sitecolumns = from s in dbContext.SiteColumns.AsNoTracking() where s.Web.JobId == jobId && s.Web.uniqueId == parentUniqueId && s.uniqueId == uniqueId select s;
 
                     var siteColumnviewlist = sitecolumns.AsEnumerable().Select(sitecolumn => new FieldViewModel(sitecolumn));
 

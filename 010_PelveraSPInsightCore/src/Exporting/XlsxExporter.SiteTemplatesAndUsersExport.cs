@@ -39,7 +39,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 {
                     // Container mode gathers templates from every site in the parent collection by
                     // matching parentUniqueId. The other path matches only this.uniqueId.
-                    var siteTemplateUsage = ot.WebTemplates.AsNoTracking().Where(s => s.SiteCollection.JobId == this.jobId && s.SiteCollection.uniqueId == this.parentUniqueId).AsEnumerable().Select(sitetemplate => new WebtemplateViewModel(sitetemplate));
+                    var siteTemplateUsage = dbContext.WebTemplates.AsNoTracking().Where(s => s.SiteCollection.JobId == this.jobId && s.SiteCollection.uniqueId == this.parentUniqueId).AsEnumerable().Select(sitetemplate => new WebtemplateViewModel(sitetemplate));
                     // Dictionary.Add throws if the key already exists, so a second call on the
                     // same exporter fails here. The argument passed to this method is not the
                     // dictionary being filled.
@@ -65,7 +65,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     return;
                 }
 
-                var siteTemplates = ot.WebTemplates.AsNoTracking().Where(s => s.SiteCollection.JobId == this.jobId && s.uniqueId == this.uniqueId).AsEnumerable().Select(sitetemplate => new WebtemplateViewModel(sitetemplate));
+                var siteTemplates = dbContext.WebTemplates.AsNoTracking().Where(s => s.SiteCollection.JobId == this.jobId && s.uniqueId == this.uniqueId).AsEnumerable().Select(sitetemplate => new WebtemplateViewModel(sitetemplate));
                 // ToList materializes the query once, so the transposed table and its reader both
                 // work from a single snapshot.
                 var transposeSiteTemplates = GenerateTransposedTable(siteTemplates.ToList());

@@ -18,7 +18,7 @@ namespace Pelvera.SPInsight.Core.Exporting
         public async Task<int> AddCompareSpSheetData(int sheetId, CancellationToken cts)
         {
             // AsNoTracking loads read-only copies, since the export never saves changes back.
-            List<CompareSourceSite> compareDataSourceSites = await this.ot.SourceSites.AsNoTracking().ToListAsync();
+            List<CompareSourceSite> compareDataSourceSites = await this.dbContext.SourceSites.AsNoTracking().ToListAsync();
             List<CompareSiteViewModel> compareDataSourceSitesvM = new List<CompareSiteViewModel>();
             foreach (var compareDataSourceSite in compareDataSourceSites)
             {
@@ -56,7 +56,7 @@ namespace Pelvera.SPInsight.Core.Exporting
             List<CompareTargetSite> compareDataTargetSites = new List<CompareTargetSite>();
             // Only targets with no SourceSite are loaded here. Targets linked to a source were
             // already added in the loop above, so they are not listed twice.
-            compareDataTargetSites = await this.ot.TargetSites.AsNoTracking().Where(m => m.SourceSite == null).ToListAsync();
+            compareDataTargetSites = await this.dbContext.TargetSites.AsNoTracking().Where(m => m.SourceSite == null).ToListAsync();
             foreach(var compareDataTargetSite in compareDataTargetSites)
             {
                 CompareSiteViewModel compareSiteViewModel1 = new CompareSiteViewModel();
@@ -186,7 +186,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     // The web rows for this address are matched through contentTypeUniqueId
                     // against Web.uniqueId.
                     var resultContentTypeUniqueId = compareDataSourceSitesvM.Where(m => m.ServerRelativeUrl == ServerRelativeUrl).Select(m => m.contentTypeUniqueId).Distinct().ToList();
-                    data = await this.ot.Webs.Where(m => resultContentTypeUniqueId.Contains(m.uniqueId)).ToListAsync();
+                    data = await this.dbContext.Webs.Where(m => resultContentTypeUniqueId.Contains(m.uniqueId)).ToListAsync();
                     // When no web matches, the address gets no rows on "Site Details" but still
                     // keeps its row on "Sites".
                     if (data.Count > 0)

@@ -49,7 +49,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 if (exporter.IsContainer)
                 {
                     //Export Statistics
-                    var listUserCustomActions = exporter.ot.UserCustomActions.AsNoTracking().Where(s => s.List.JobId == exporter.jobId && s.List.uniqueId == exporter.parentUniqueId).AsEnumerable().Select( s=> new UserCustomActionViewModel(s));
+                    var listUserCustomActions = exporter.dbContext.UserCustomActions.AsNoTracking().Where(s => s.List.JobId == exporter.jobId && s.List.uniqueId == exporter.parentUniqueId).AsEnumerable().Select( s=> new UserCustomActionViewModel(s));
 
                     exporter.statisticsdictionary.Add("Statistics",0);
                     // Dictionary.Add throws on a duplicate key, so this runs only once per
@@ -79,7 +79,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                 // Non-container path: materialise the rows and transpose them into one comparison
                 // table, with a null execution count.
-                var userCustomActions = exporter.ot.UserCustomActions.AsNoTracking().Where(s => s.List.JobId == exporter.jobId && s.List.uniqueId == exporter.parentUniqueId).AsEnumerable().Select(s => new UserCustomActionViewModel(s));
+                var userCustomActions = exporter.dbContext.UserCustomActions.AsNoTracking().Where(s => s.List.JobId == exporter.jobId && s.List.uniqueId == exporter.parentUniqueId).AsEnumerable().Select(s => new UserCustomActionViewModel(s));
                 var userCustomActionsTable = exporter.GenerateTransposedTable(userCustomActions.ToList(), null);
                 var dataReader = userCustomActionsTable.CreateDataReader();
 

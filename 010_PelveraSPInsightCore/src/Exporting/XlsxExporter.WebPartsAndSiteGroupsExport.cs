@@ -36,7 +36,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     // The query is deferred and runs in memory after AsEnumerable. Count() below
                     // runs it once, and the sheet writer enumerates it again, so the database is
                     // read twice.
-                    webpartslist = (from s in ot.WebParts.AsNoTracking() where s.Group.Web.JobId == jobId && s.Group.Web.uniqueId == parentUniqueId select s).AsEnumerable().Select<WebPart, WebPartsViewModel>(webpart => new WebPartsViewModel(webpart));
+                    webpartslist = (from s in dbContext.WebParts.AsNoTracking() where s.Group.Web.JobId == jobId && s.Group.Web.uniqueId == parentUniqueId select s).AsEnumerable().Select<WebPart, WebPartsViewModel>(webpart => new WebPartsViewModel(webpart));
 
                     // Dictionary.Add throws on a duplicate key. A dictionary that already holds
                     // "Statistics" or the web part label makes the export fail into the catch
@@ -65,7 +65,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 {
                     // A single item is matched by the group's own uniqueId within the parent web,
                     // so this normally yields at most one row.
-                    webpartslist = (from s in ot.WebParts.AsNoTracking() where s.Group.Web.JobId == jobId && s.Group.Web.uniqueId == parentUniqueId && s.Group.uniqueId == uniqueId select s).AsEnumerable().Select<WebPart, WebPartsViewModel>(webpart => new WebPartsViewModel(webpart));
+                    webpartslist = (from s in dbContext.WebParts.AsNoTracking() where s.Group.Web.JobId == jobId && s.Group.Web.uniqueId == parentUniqueId && s.Group.uniqueId == uniqueId select s).AsEnumerable().Select<WebPart, WebPartsViewModel>(webpart => new WebPartsViewModel(webpart));
                     // ToList runs the query once, so the transposed table is built from one
                     // materialized snapshot.
                     DataTable webpartstable = GenerateTransposedTable(webpartslist.ToList());
@@ -135,7 +135,7 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                 if (IsContainer)
                 {
-                    groupslist = (from s in ot.Groups.AsNoTracking() where s.Web.JobId == jobId && s.Web.uniqueId == parentUniqueId select s).AsEnumerable().Select<Group, GroupViewModel>(group => new GroupViewModel(group));
+                    groupslist = (from s in dbContext.Groups.AsNoTracking() where s.Web.JobId == jobId && s.Web.uniqueId == parentUniqueId select s).AsEnumerable().Select<Group, GroupViewModel>(group => new GroupViewModel(group));
 
                     // The "Statistics" entry with 0 comes first and heads the statistics block,
                     // ahead of the group count.
@@ -161,7 +161,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 {
                     // In single-item mode, the group is matched by its own uniqueId inside the
                     // parent web.
-                    groupslist = (from s in ot.Groups.AsNoTracking() where s.Web.JobId == jobId && s.Web.uniqueId == parentUniqueId && s.uniqueId == uniqueId select s).AsEnumerable().Select<Group, GroupViewModel>(group => new GroupViewModel(group));
+                    groupslist = (from s in dbContext.Groups.AsNoTracking() where s.Web.JobId == jobId && s.Web.uniqueId == parentUniqueId && s.uniqueId == uniqueId select s).AsEnumerable().Select<Group, GroupViewModel>(group => new GroupViewModel(group));
 
                     DataTable listcolumngrouptable = GenerateTransposedTable(groupslist.ToList());
                     DataTableReader dataReader = listcolumngrouptable.CreateDataReader();

@@ -42,7 +42,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 if (exporter.IsContainer)
                 {
                     // Deferred query, enumerated once by Count() and again by the sheet export.
-                    var listWorkflowAssociations = exporter.ot.WorkflowAssociations.AsNoTracking().Where(s => s.List.JobId == exporter.jobId && s.List.uniqueId == exporter.parentUniqueId).AsEnumerable().Select(workflowassociation => new
+                    var listWorkflowAssociations = exporter.dbContext.WorkflowAssociations.AsNoTracking().Where(s => s.List.JobId == exporter.jobId && s.List.uniqueId == exporter.parentUniqueId).AsEnumerable().Select(workflowassociation => new
                         WorkflowAssociationViewModel(workflowassociation));
 
                     exporter.statisticsdictionary.Add("Statistics", 0);
@@ -77,7 +77,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                     return;
                 }
 
-                var workflowAssociations = exporter.ot.WorkflowAssociations.AsNoTracking().Where(s => s.List.JobId == exporter.jobId && s.List.uniqueId == exporter.parentUniqueId)
+                var workflowAssociations = exporter.dbContext.WorkflowAssociations.AsNoTracking().Where(s => s.List.JobId == exporter.jobId && s.List.uniqueId == exporter.parentUniqueId)
                     .AsEnumerable()
                     .Select(workflowassociation => new WorkflowAssociationViewModel(workflowassociation));
                 // With no execution count the comparison table is transposed from all rows.
@@ -113,7 +113,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                             exporter.indicator.Message("Adding to summary...");
 
                         var listWorkflowAssociations =
-                            exporter.ot.WorkflowAssociations.AsNoTracking().Where(s => s.List.JobId == exporter.jobId && s.List.uniqueId == exporter.parentUniqueId)
+                            exporter.dbContext.WorkflowAssociations.AsNoTracking().Where(s => s.List.JobId == exporter.jobId && s.List.uniqueId == exporter.parentUniqueId)
                             .AsEnumerable()
                             .Select(workflowassociation => new WorkflowAssociationViewModel(workflowassociation));
 
