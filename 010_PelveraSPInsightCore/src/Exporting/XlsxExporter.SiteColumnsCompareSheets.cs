@@ -142,7 +142,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                             rowsData = tempRowsData;
                                         }
                                     }
-                                    //Added flag here for #22293
+                                    //Added flag here
                                     if (rowsDataForFlag.Count > 1)
                                     {
                                         if (rowsDataForFlag[1] != null)
