@@ -164,7 +164,6 @@ namespace AgentCore
         internal Guid SPWebURL { get { return webId; } }
         internal Guid ListName { get { return currentListId; } }
         internal Guid SPListID { get { return currentListId; } }
-        internal bool jsonE365 { get { return isSource; } }
         internal bool IsDiscovery { get { return isSource; } }
         internal string type;
         internal string ADGroupServer { get { return directoryServerName; } }

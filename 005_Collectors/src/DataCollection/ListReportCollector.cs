@@ -255,10 +255,10 @@ namespace DataCollection {
 
                     // Progress is sent only when the run type is "List", once for each role
                     // assignment compared. Both branches build the same SiteJob and pass the
-                    // jsonE365 flag through.
+                    // IsSource flag through.
                     if (listDataCollectorConstructor.type == "List") {
-                        if (listDataCollectorConstructor.jsonE365) {
-                            iQueAndWork = new SiteJob(listDataCollectorConstructor.jsonE365, listDataCollectorConstructor.SPSiteURL,
+                        if (listDataCollectorConstructor.IsSource) {
+                            iQueAndWork = new SiteJob(listDataCollectorConstructor.IsSource, listDataCollectorConstructor.SPSiteURL,
                                         "Collecting group " + webcount + " of " + groupcount + " List Permissions",
                                         (UInt64)groupcount,
                                         (UInt64)webcount,
@@ -267,7 +267,7 @@ namespace DataCollection {
                             SendProcessStatus(iQueAndWork);
                         }
                         else {
-                            iQueAndWork = new SiteJob(listDataCollectorConstructor.jsonE365, listDataCollectorConstructor.SPSiteURL,
+                            iQueAndWork = new SiteJob(listDataCollectorConstructor.IsSource, listDataCollectorConstructor.SPSiteURL,
                                         "Collecting group " + webcount + " of " + groupcount + " List Permissions",
                                         (UInt64)groupcount,
                                         (UInt64)webcount,
@@ -329,8 +329,8 @@ namespace DataCollection {
                 foreach (SPRoleAssignment roleAssignment in roleAsgnCollection) {
 
                     if (listDataCollectorConstructor.type == "List") {
-                        if (listDataCollectorConstructor.jsonE365) {
-                            iQueAndWork = new SiteJob(listDataCollectorConstructor.jsonE365, listDataCollectorConstructor.SPSiteURL,
+                        if (listDataCollectorConstructor.IsSource) {
+                            iQueAndWork = new SiteJob(listDataCollectorConstructor.IsSource, listDataCollectorConstructor.SPSiteURL,
                                         "Collecting user " + webcount + " of " + groupcount + " List Permissions",
                                         (UInt64)groupcount,
                                         (UInt64)webcount,
@@ -339,7 +339,7 @@ namespace DataCollection {
                             SendProcessStatus(iQueAndWork);
                         }
                         else {
-                            iQueAndWork = new SiteJob(listDataCollectorConstructor.jsonE365, listDataCollectorConstructor.SPSiteURL,
+                            iQueAndWork = new SiteJob(listDataCollectorConstructor.IsSource, listDataCollectorConstructor.SPSiteURL,
                                         "Collecting user " + webcount + " of " + groupcount + " List Permissions",
                                         (UInt64)groupcount,
                                         (UInt64)webcount,
@@ -429,8 +429,8 @@ namespace DataCollection {
                 foreach (SPRoleDefinition roleBinding in roleBindingCollection) {
                     itemcount3 = iRecCount - permission;
                     if (listDataCollectorConstructor.type == "List") {
-                        if (listDataCollectorConstructor.jsonE365) {
-                            iQueAndWork = new SiteJob(listDataCollectorConstructor.jsonE365, listDataCollectorConstructor.SPSiteURL,
+                        if (listDataCollectorConstructor.IsSource) {
+                            iQueAndWork = new SiteJob(listDataCollectorConstructor.IsSource, listDataCollectorConstructor.SPSiteURL,
                                                 "Collecting" + permission + "of " + iRecCount + "permission levels",
                                                 (UInt64)iRecCount,
                                                 (UInt64)permission,
@@ -439,7 +439,7 @@ namespace DataCollection {
                             SendProcessStatus(iQueAndWork);
                         }
                         else {
-                            iQueAndWork = new SiteJob(listDataCollectorConstructor.jsonE365, listDataCollectorConstructor.SPSiteURL,
+                            iQueAndWork = new SiteJob(listDataCollectorConstructor.IsSource, listDataCollectorConstructor.SPSiteURL,
                                                 "Collecting" + permission + "of " + iRecCount + "permission levels",
                                                 (UInt64)iRecCount,
                                                 (UInt64)permission,
@@ -1111,8 +1111,8 @@ namespace DataCollection {
                 foreach (SPView view in views) {
                     viewitemcount1 = views.Count - viewitemcounter;
                     if (listDataCollectorConstructor.type == "List") {
-                        if (listDataCollectorConstructor.jsonE365) {
-                            iQueAndWork = new SiteJob(listDataCollectorConstructor.jsonE365,
+                        if (listDataCollectorConstructor.IsSource) {
+                            iQueAndWork = new SiteJob(listDataCollectorConstructor.IsSource,
                                                 listDataCollectorConstructor.SPSiteURL,
                                                 "Collecting " + viewitemcounter + " of " + views.Count + "Views",
                                                 (UInt64)views.Count,
@@ -1122,7 +1122,7 @@ namespace DataCollection {
                             SendProcessStatus(iQueAndWork);
                         }
                         else {
-                            iQueAndWork = new SiteJob(listDataCollectorConstructor.jsonE365, listDataCollectorConstructor.SPSiteURL,
+                            iQueAndWork = new SiteJob(listDataCollectorConstructor.IsSource, listDataCollectorConstructor.SPSiteURL,
                                                 "Collecting " + viewitemcounter + " of " + views.Count + "Views",
                                                 (UInt64)views.Count,
                                                 (UInt64)viewitemcounter,
@@ -1201,8 +1201,8 @@ namespace DataCollection {
                 foreach (SPWorkflowAssociation wfobj in workflows) {
                     workflowitemcount1 = workflows.Count - workflowitemcounter;
                     if (listDataCollectorConstructor.type == "List") {
-                        if (listDataCollectorConstructor.jsonE365) {
-                            iQueAndWork = new SiteJob(listDataCollectorConstructor.jsonE365,
+                        if (listDataCollectorConstructor.IsSource) {
+                            iQueAndWork = new SiteJob(listDataCollectorConstructor.IsSource,
                                                 listDataCollectorConstructor.SPSiteURL,
                                                 "Collecting" + workflowitemcounter + "of " + workflows.Count + " Workflow Associations",
                                                 (UInt64)workflows.Count,
@@ -1212,7 +1212,7 @@ namespace DataCollection {
                             SendProcessStatus(iQueAndWork);
                         }
                         else {
-                            iQueAndWork = new SiteJob(listDataCollectorConstructor.jsonE365,
+                            iQueAndWork = new SiteJob(listDataCollectorConstructor.IsSource,
                                                 listDataCollectorConstructor.SPSiteURL,
                                                 "Collecting" + workflowitemcounter + "of " + workflows.Count + " Workflow Associations",
                                                 (UInt64)workflows.Count,
@@ -1298,8 +1298,8 @@ namespace DataCollection {
                     useritemcount1 = userCustomActions.Count - useritemcounter;
 
                     if (listDataCollectorConstructor.type == "List") {
-                        if (listDataCollectorConstructor.jsonE365) {
-                            iQueAndWork = new SiteJob(listDataCollectorConstructor.jsonE365,
+                        if (listDataCollectorConstructor.IsSource) {
+                            iQueAndWork = new SiteJob(listDataCollectorConstructor.IsSource,
                                                 listDataCollectorConstructor.SPSiteURL,
                                                 "Collecting" + useritemcounter + "of " + userCustomActions.Count + "User CustomActions",
                                                 (UInt64)userCustomActions.Count,
@@ -1309,7 +1309,7 @@ namespace DataCollection {
                             SendProcessStatus(iQueAndWork);
                         }
                         else {
-                            iQueAndWork = new SiteJob(listDataCollectorConstructor.jsonE365,
+                            iQueAndWork = new SiteJob(listDataCollectorConstructor.IsSource,
                                                 listDataCollectorConstructor.SPSiteURL,
                                                 "Collecting" + useritemcounter + "of " + userCustomActions.Count + "User CustomActions",
                                                 (UInt64)userCustomActions.Count,
@@ -1368,8 +1368,8 @@ namespace DataCollection {
                     itemcount1 = eventReceivers.Count - eventcounter;
 
                     if (listDataCollectorConstructor.type == "List") {
-                        if (listDataCollectorConstructor.jsonE365) {
-                            iQueAndWork = new SiteJob(listDataCollectorConstructor.jsonE365,
+                        if (listDataCollectorConstructor.IsSource) {
+                            iQueAndWork = new SiteJob(listDataCollectorConstructor.IsSource,
                                                 listDataCollectorConstructor.SPSiteURL,
                                                 "Collecting " + eventcounter + " of " + eventReceivers.Count + " Event Receivers",
                                                 (UInt64)eventReceivers.Count,
@@ -1379,7 +1379,7 @@ namespace DataCollection {
                             SendProcessStatus(iQueAndWork);
                         }
                         else {
-                            iQueAndWork = new SiteJob(listDataCollectorConstructor.jsonE365,
+                            iQueAndWork = new SiteJob(listDataCollectorConstructor.IsSource,
                                                 listDataCollectorConstructor.SPSiteURL,
                                                 "Collecting" + eventcounter + "of " + eventReceivers.Count + " Event Receivers",
                                                 (UInt64)eventReceivers.Count,
@@ -1451,8 +1451,8 @@ namespace DataCollection {
                     contentItemCount1 = sPListContentType.Count - contentItemCount;
 
                     if (listDataCollectorConstructor.type == "List") {
-                        if (listDataCollectorConstructor.jsonE365) {
-                            iQueAndWork = new SiteJob(listDataCollectorConstructor.jsonE365,
+                        if (listDataCollectorConstructor.IsSource) {
+                            iQueAndWork = new SiteJob(listDataCollectorConstructor.IsSource,
                                                 listDataCollectorConstructor.SPSiteURL,
                                                 "Collecting " + contentItemCount + " of " + sPListContentType.Count + " Content Types",
                                                 (UInt64)sPListContentType.Count,
@@ -1462,7 +1462,7 @@ namespace DataCollection {
                             SendProcessStatus(iQueAndWork);
                         }
                         else {
-                            iQueAndWork = new SiteJob(listDataCollectorConstructor.jsonE365,
+                            iQueAndWork = new SiteJob(listDataCollectorConstructor.IsSource,
                                                 listDataCollectorConstructor.SPSiteURL,
                                                 "Collecting " + contentItemCount + " of " + sPListContentType.Count + " Content Types",
                                                 (UInt64)sPListContentType.Count,
