@@ -199,8 +199,6 @@ namespace AgentCore
         internal ulong ListsProcessed { get { return listsProcessed; } set { listsProcessed = value; } }
         internal ulong ListItemsScannedCount { get { return listItemsProcessed; } set { listItemsProcessed = value; } }
         internal ulong ListItemsProcessed { get { return listItemsProcessed; } set { listItemsProcessed = value; } }
-        internal ErrorLogHost.LogWriter xopStream { get { return sourceWriter; } }
-        internal ErrorLogHost.LogWriter xomStream { get { return targetWriter; } }
         internal ErrorLogHost.LogWriter ManualJobLog { get { return sourceWriter; } }
         internal ErrorLogHost.LogWriter ScheduledJobLog { get { return targetWriter; } }
 

@@ -198,17 +198,17 @@ namespace DataCollection
                 try
                 {
                     // Results are passed on only for SiteCollection and SnapShot-Web scans.
-                    // IsDateMiner picks xopStream, otherwise xomStream is used.
+                    // IsDateMiner picks SourceWriter, otherwise TargetWriter is used.
                     if (ScopeParamters.MgrScanType == "SiteCollection" || ScopeParamters.MgrScanType == "SnapShot-Web")
                     {
                         if (ScopeParamters.IsDateMiner == true)
                         {
-                            if (ScopeParamters.xopStream != null)
+                            if (ScopeParamters.SourceWriter != null)
                             {
                                 // The stream is saved to a file and disposed, then the file is
                                 // reopened and handed to the activity log callback.
-                                var file = ScopeParamters.xopStream.ToFile();
-                                ScopeParamters.xopStream.Dispose();
+                                var file = ScopeParamters.SourceWriter.ToFile();
+                                ScopeParamters.SourceWriter.Dispose();
                                 FileStream fs = new FileStream(file, FileMode.Open);
                                 // With no callback attached, the file is written but not passed
                                 // on.
@@ -220,10 +220,10 @@ namespace DataCollection
                         }
                         else
                         {
-                            if (ScopeParamters.xomStream != null)
+                            if (ScopeParamters.TargetWriter != null)
                             {
-                                var file = ScopeParamters.xomStream.ToFile();
-                                ScopeParamters.xomStream.Dispose();
+                                var file = ScopeParamters.TargetWriter.ToFile();
+                                ScopeParamters.TargetWriter.Dispose();
                                 FileStream fs = new FileStream(file, FileMode.Open);
                                 if (BroadcastCallback != null)
                                 {
