@@ -212,7 +212,7 @@ namespace Pelvera.SPInsight.Compare
             {
             }
         }
-        internal partial class v
+        internal partial class SiteTracker
         {
             public void Dispose()
             {

@@ -7,7 +7,7 @@ namespace Pelvera.SPInsight.Compare
     public partial class CompareTracker : IDisposable
     {
         /// <summary>
-        /// The two jobs a site load pairs (v.LoadSites): the primary job and the first job compared
+        /// The two jobs a site load pairs (SiteTracker.LoadSites): the primary job and the first job compared
         /// with it, from the compare's job nodes. 0 where there is no such job.
         /// </summary>
         internal JobPair fjn

@@ -267,11 +267,11 @@ namespace Pelvera.SPInsight.Compare
             }
         }
 
-        internal partial class v
+        internal partial class SiteTracker
         {
             private CompareTracker _compareTracker;
 
-            public v(CompareTracker trackerBase)
+            public SiteTracker(CompareTracker trackerBase)
             {
                 _compareTracker = trackerBase;
             }

@@ -11,7 +11,7 @@ namespace Pelvera.SPInsight.Compare
 {
     public partial class CompareTracker : IDisposable
     {
-        internal partial class v : ITracker, IDisposable
+        internal partial class SiteTracker : ITracker, IDisposable
         {
         }
     }

@@ -17,7 +17,7 @@ namespace Pelvera.SPInsight.Compare
 {
     public partial class CompareTracker : IDisposable
     {
-        internal partial class v : ITracker, IDisposable
+        internal partial class SiteTracker : ITracker, IDisposable
         {
             /// <summary>
             /// Rebuilds the comparison tables from the inventory held in fjl; the Sites argument is

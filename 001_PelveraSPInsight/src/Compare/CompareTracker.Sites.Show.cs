@@ -16,7 +16,7 @@ namespace Pelvera.SPInsight.Compare
 {
     public partial class CompareTracker : IDisposable
     {
-        internal partial class v : Core.Compare.ITracker, IDisposable
+        internal partial class SiteTracker : Core.Compare.ITracker, IDisposable
         {
             public void TrackChanges()
             {
