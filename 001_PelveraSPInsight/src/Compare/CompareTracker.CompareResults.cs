@@ -15,7 +15,7 @@ namespace Pelvera.SPInsight.Compare
 
         internal class CompareResultManager
         {
-            /// <summary>One entry per site collection row of the result tree (z.TrackChanges).</summary>
+            /// <summary>One entry per site collection row of the result tree (SiteCollectionCompareTracker.TrackChanges).</summary>
             public List<CompareSiteCollectionViewModel> SiteCollectionNodeList = new List<CompareSiteCollectionViewModel>();
         }
 

@@ -13,7 +13,7 @@ namespace Pelvera.SPInsight.Compare
 {
     public partial class CompareTracker : IDisposable
     {
-        internal partial class z : ITracker
+        internal partial class SiteCollectionCompareTracker : ITracker
         {
             /// <summary>
             /// Empty body, so the task returned by this Load completes at once without loading

@@ -79,7 +79,7 @@ namespace Pelvera.SPInsight.Compare
                         }
                         break;
                     case SPTreeNodeType.Site_Collections:
-                        using (z siteCollections = new z(this))
+                        using (SiteCollectionCompareTracker siteCollections = new SiteCollectionCompareTracker(this))
                         {
                             if (IsPropertyChanged)
                             {
@@ -89,7 +89,7 @@ namespace Pelvera.SPInsight.Compare
                         }
                         break;
                     case SPTreeNodeType.Site_Collection:
-                        using (z siteCollection = new z(this))
+                        using (SiteCollectionCompareTracker siteCollection = new SiteCollectionCompareTracker(this))
                         {
                             if (IsPropertyChanged)
                             {

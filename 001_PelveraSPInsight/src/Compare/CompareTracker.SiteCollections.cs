@@ -18,11 +18,11 @@ namespace Pelvera.SPInsight.Compare
 {
     public partial class CompareTracker : IDisposable
     {
-        internal partial class z : ITracker, IDisposable
+        internal partial class SiteCollectionCompareTracker : ITracker, IDisposable
         {
             private CompareTracker trackerBase;
 
-            public z(CompareTracker trackerBase)
+            public SiteCollectionCompareTracker(CompareTracker trackerBase)
             {
                 this.trackerBase = trackerBase;
             }

@@ -16,7 +16,7 @@ namespace Pelvera.SPInsight.Compare
 {
     public partial class CompareTracker : IDisposable
     {
-        internal partial class z : ITracker
+        internal partial class SiteCollectionCompareTracker : ITracker
         {
             /// <summary>
             /// Empty body, so calling this records no changes and the returned task completes at
