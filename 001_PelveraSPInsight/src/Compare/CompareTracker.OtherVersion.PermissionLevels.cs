@@ -19,7 +19,7 @@ namespace Pelvera.SPInsight.Compare
     public partial class CompareTracker : IDisposable
     {
         #region "Internal Class – Start"
-        internal partial class ah : ITracker, IDisposable
+        internal partial class PermissionLevelTracker : ITracker, IDisposable
         {
             /// <summary>
             /// Builds a source tree node for every web of the selected site collection, with its

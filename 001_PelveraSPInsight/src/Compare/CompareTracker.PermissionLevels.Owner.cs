@@ -10,11 +10,11 @@ namespace Pelvera.SPInsight.Compare
         /// (CompareTracker.PermissionLevels.Show.cs) builds
         /// without it.
         /// </summary>
-        internal partial class ah : ITracker, IDisposable
+        internal partial class PermissionLevelTracker : ITracker, IDisposable
         {
             private CompareTracker trackerBase;
 
-            public ah(CompareTracker trackerBase)
+            public PermissionLevelTracker(CompareTracker trackerBase)
             {
                 this.trackerBase = trackerBase;
             }

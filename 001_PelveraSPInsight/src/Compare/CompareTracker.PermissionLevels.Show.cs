@@ -21,8 +21,8 @@ namespace Pelvera.SPInsight.Compare
 {
     public partial class CompareTracker : IDisposable
     {
-        #region Class ah
-        internal partial class ah : ITracker, IDisposable
+        #region Class PermissionLevelTracker
+        internal partial class PermissionLevelTracker : ITracker, IDisposable
         {
             /// <summary>
             /// Builds the permission-level tree: one top-level node per site and, under it, one row
@@ -381,6 +381,6 @@ namespace Pelvera.SPInsight.Compare
                 }
             }
         }
-        #endregion Class ah
+        #endregion Class PermissionLevelTracker
     }
 }
