@@ -17,7 +17,7 @@ namespace Pelvera.SPInsight.Compare
     {
         #region Private methods
 
-        internal partial class aa : ITracker, IDisposable
+        internal partial class SiteFeatureTracker : ITracker, IDisposable
         {
             async public Task Load(Web parentWeb)
             {

@@ -12,7 +12,7 @@ namespace Pelvera.SPInsight.Compare
 {
     public partial class CompareTracker : IDisposable
     {
-        internal partial class aa : ITracker
+        internal partial class SiteFeatureTracker : ITracker
         {
             /// <summary>
             /// Empty body, so Load's final await ends at once without tracking any changes.

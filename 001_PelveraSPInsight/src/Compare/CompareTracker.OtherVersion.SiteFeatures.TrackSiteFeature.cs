@@ -28,7 +28,7 @@ namespace Pelvera.SPInsight.Compare
 {
     public partial class CompareTracker : IDisposable
     {
-        internal partial class aa : ITracker, IDisposable
+        internal partial class SiteFeatureTracker : ITracker, IDisposable
         {
             /// <summary>
             /// Runs the site-feature comparison for one category. Source features of the primary

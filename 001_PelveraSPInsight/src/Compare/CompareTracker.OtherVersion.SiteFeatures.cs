@@ -14,14 +14,14 @@ namespace Pelvera.SPInsight.Compare
 {
     public partial class CompareTracker : IDisposable
     {
-        internal partial class aa : ITracker
+        internal partial class SiteFeatureTracker : ITracker
         {
             /// <summary>
             /// Outer tracker that supplies the context, the feature-name lookup, the web-node
             /// loader and the final TrackChanges step.
             /// </summary>
             private CompareTracker tracker;
-            public aa(CompareTracker trackerBase)
+            public SiteFeatureTracker(CompareTracker trackerBase)
             {
                 tracker = trackerBase;
             }
