@@ -176,7 +176,7 @@ namespace Pelvera.SPInsight.Compare
             {
             }
         }
-        internal partial class ae
+        internal partial class SitePermissionLoader
         {
             public void Dispose()
             {

@@ -217,11 +217,11 @@ namespace Pelvera.SPInsight.Compare
             }
         }
 
-        internal partial class ae
+        internal partial class SitePermissionLoader
         {
             private CompareTracker ownerTracker;
 
-            public ae(CompareTracker trackerBase)
+            public SitePermissionLoader(CompareTracker trackerBase)
             {
                 ownerTracker = trackerBase;
             }

@@ -12,7 +12,7 @@ namespace Pelvera.SPInsight.Compare
 {
     public partial class CompareTracker : IDisposable
     {
-        internal partial class ae : ITracker, IDisposable
+        internal partial class SitePermissionLoader : ITracker, IDisposable
         {
             /// <summary>
             /// Rebuilds the source and target site-permission tables from the webs in fjl. Because
