@@ -182,7 +182,7 @@ namespace Pelvera.SPInsight.Compare
             {
             }
         }
-        internal partial class af
+        internal partial class SiteWebPartLoader
         {
             public void Dispose()
             {

@@ -227,11 +227,11 @@ namespace Pelvera.SPInsight.Compare
             }
         }
 
-        internal partial class af
+        internal partial class SiteWebPartLoader
         {
             private CompareTracker fun;
 
-            public af(CompareTracker trackerBase)
+            public SiteWebPartLoader(CompareTracker trackerBase)
             {
                 fun = trackerBase;
             }

@@ -14,7 +14,7 @@ namespace Pelvera.SPInsight.Compare
     public partial class CompareTracker : IDisposable
     {
 
-        internal partial class af : ITracker, IDisposable
+        internal partial class SiteWebPartLoader : ITracker, IDisposable
         {
 
             private async Task Load(Core.Models.DataModels.Web web)
