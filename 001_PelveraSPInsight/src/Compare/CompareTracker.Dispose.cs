@@ -188,7 +188,7 @@ namespace Pelvera.SPInsight.Compare
             {
             }
         }
-        internal partial class ai
+        internal partial class ListContentTypeResultTracker
         {
             public void Dispose()
             {

@@ -17,7 +17,7 @@ namespace Pelvera.SPInsight.Compare
 {
     public partial class CompareTracker : IDisposable
     {
-        internal partial class ai : ITracker, IDisposable
+        internal partial class ListContentTypeResultTracker : ITracker, IDisposable
         {
             /// <summary>
             /// Rebuilds the content-type grid from the saved comparison results. It keeps only the

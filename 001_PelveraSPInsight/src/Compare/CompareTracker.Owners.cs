@@ -237,11 +237,11 @@ namespace Pelvera.SPInsight.Compare
             }
         }
 
-        internal partial class ai
+        internal partial class ListContentTypeResultTracker
         {
             private CompareTracker ownerTracker;
 
-            public ai(CompareTracker trackerBase)
+            public ListContentTypeResultTracker(CompareTracker trackerBase)
             {
                 ownerTracker = trackerBase;
             }
