@@ -194,7 +194,7 @@ namespace Pelvera.SPInsight.Compare
             {
             }
         }
-        internal partial class al
+        internal partial class UserCustomActionResultTracker
         {
             public void Dispose()
             {

@@ -18,7 +18,7 @@ namespace Pelvera.SPInsight.Compare
 {
    public partial class CompareTracker : IDisposable
     {
-        internal partial class al : ITracker, IDisposable
+        internal partial class UserCustomActionResultTracker : ITracker, IDisposable
         {
             /// <summary>
             /// Fills the tree grid with one top-level row per list and one child row per list whose

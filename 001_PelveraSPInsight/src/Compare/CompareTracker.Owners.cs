@@ -247,11 +247,11 @@ namespace Pelvera.SPInsight.Compare
             }
         }
 
-        internal partial class al
+        internal partial class UserCustomActionResultTracker
         {
             private CompareTracker ownerTracker;
 
-            public al(CompareTracker trackerBase)
+            public UserCustomActionResultTracker(CompareTracker trackerBase)
             {
                 ownerTracker = trackerBase;
             }
