@@ -200,7 +200,7 @@ namespace Pelvera.SPInsight.Compare
             {
             }
         }
-        internal partial class an
+        internal partial class ListWorkflowLoader
         {
             public void Dispose()
             {

@@ -25,7 +25,7 @@ namespace Pelvera.SPInsight.Compare
     {
         #region TrackerClass
 
-        internal partial class an : ITracker, IDisposable
+        internal partial class ListWorkflowLoader : ITracker, IDisposable
         {
             #region Methods
 
