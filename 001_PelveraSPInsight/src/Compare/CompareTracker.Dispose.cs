@@ -206,7 +206,7 @@ namespace Pelvera.SPInsight.Compare
             {
             }
         }
-        internal partial class gDv09
+        internal partial class SiteContentTypeResultTracker
         {
             public void Dispose()
             {

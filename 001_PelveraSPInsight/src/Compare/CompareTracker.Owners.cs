@@ -257,11 +257,11 @@ namespace Pelvera.SPInsight.Compare
             }
         }
 
-        internal partial class gDv09
+        internal partial class SiteContentTypeResultTracker
         {
             private CompareTracker ownerTracker;
 
-            public gDv09(CompareTracker trackerBase)
+            public SiteContentTypeResultTracker(CompareTracker trackerBase)
             {
                 ownerTracker = trackerBase;
             }

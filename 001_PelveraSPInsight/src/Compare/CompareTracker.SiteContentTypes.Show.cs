@@ -22,7 +22,7 @@ using System.Data.Entity;
 
 namespace Pelvera.SPInsight.Compare {
     public partial class CompareTracker : IDisposable {
-        internal partial class gDv09 : ITracker, IDisposable {
+        internal partial class SiteContentTypeResultTracker : ITracker, IDisposable {
             /// <summary>
             /// Rebuilds the whole tree from the comparison tables. Each selected track-change kind
             /// adds its own rows to one result list. Rows are then grouped into one node per site
