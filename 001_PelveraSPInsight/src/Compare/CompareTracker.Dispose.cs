@@ -128,7 +128,7 @@ namespace Pelvera.SPInsight.Compare
             {
             }
         }
-        internal partial class MwUfeZ
+        internal partial class SiteUserResultTracker
         {
             public void Dispose()
             {

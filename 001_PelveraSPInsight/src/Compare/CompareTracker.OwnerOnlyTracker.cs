@@ -14,7 +14,7 @@ namespace Pelvera.SPInsight.Compare
 {
     public partial class CompareTracker : IDisposable
     {
-        internal partial class MwUfeZ : ITracker, IDisposable
+        internal partial class SiteUserResultTracker : ITracker, IDisposable
         {
         }
 

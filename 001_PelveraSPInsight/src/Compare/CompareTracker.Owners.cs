@@ -147,11 +147,11 @@ namespace Pelvera.SPInsight.Compare
             }
         }
 
-        internal partial class MwUfeZ
+        internal partial class SiteUserResultTracker
         {
             private CompareTracker ownerTracker;
 
-            public MwUfeZ(CompareTracker trackerBase)
+            public SiteUserResultTracker(CompareTracker trackerBase)
             {
                 ownerTracker = trackerBase;
             }

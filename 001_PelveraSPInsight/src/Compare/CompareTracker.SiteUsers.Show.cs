@@ -23,7 +23,7 @@ namespace Pelvera.SPInsight.Compare
 {
     public partial class CompareTracker : IDisposable
     {
-        internal partial class MwUfeZ : ITracker, IDisposable
+        internal partial class SiteUserResultTracker : ITracker, IDisposable
         {
             /// <summary>
             /// Exceptions are caught and ignored. A failure partway through leaves the grid holding
