@@ -35,7 +35,7 @@ namespace Pelvera.SPInsight.Compare
                     // view rather than appending a second copy of every site.
                     tracker._treeGridView.Nodes.Clear();
 
-                    CompareSiteColumnComparer ss = new CompareSiteColumnComparer();
+                    CompareSiteColumnComparer comparer = new CompareSiteColumnComparer();
 
                     using (var context = new SharePointContext(tracker.DBConnectionString.GetConnectionString()))
                     {
@@ -45,12 +45,12 @@ namespace Pelvera.SPInsight.Compare
                         // Source columns that no target refers to are the columns shown as New.
                         // The query is only run when it is enumerated further down, so it has to
                         // stay inside the context's using block.
-                        var x = context.SourceSiteColumns.Where(source => source.TargetedSiteColumns.Count == 0).Distinct();
+                        var sourceOnlyColumns = context.SourceSiteColumns.Where(source => source.TargetedSiteColumns.Count == 0).Distinct();
 
                         // Target columns whose source uniqueId is not among the source columns are
                         // the rows shown as Deleted. Like the New query, this runs lazily and
                         // depends on the context still being open.
-                        var w = context.TargetSiteColumns.Where(targetSiteColumn => !context.SourceSiteColumns.Select(sourceSiteColumn => sourceSiteColumn.uniqueId).Contains(targetSiteColumn.SourceSiteColumn.uniqueId)).Distinct();
+                        var targetOnlyColumns = context.TargetSiteColumns.Where(targetSiteColumn => !context.SourceSiteColumns.Select(sourceSiteColumn => sourceSiteColumn.uniqueId).Contains(targetSiteColumn.SourceSiteColumn.uniqueId)).Distinct();
 
                         // Only targets flagged "Different" that still have a source become
                         // Modified rows. AsEnumerable moves the rest of the pipeline to the
@@ -82,18 +82,18 @@ namespace Pelvera.SPInsight.Compare
                         // active, the list stays empty and no site nodes are built.
                         if (tracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.New))
                         {
-                            foreach (var siteColumn in x)
+                            foreach (var siteColumn in sourceOnlyColumns)
                             {
-                                CompareSiteColumnViewModel sss = new CompareSiteColumnViewModel();
-                                sss.Url = siteColumn.Url;
-                                sss.ServerRelativeUrl = siteColumn.ServerRelativeUrl;
-                                sss.SiteUniqueId = siteColumn.SiteUniqueId;
-                                sss.SiteId = siteColumn.SiteId;
-                                sss.SiteColumnId = siteColumn.SiteColumnId;
-                                sss.SiteColumnName = siteColumn.SiteColumnName; ;
-                                sss.SiteColumnUniqueId = siteColumn.SiteColumnUniqueId;
-                                sss.JobId = siteColumn.jobId; ;
-                                siteColumnInformation.Add(sss);
+                                CompareSiteColumnViewModel newColumn = new CompareSiteColumnViewModel();
+                                newColumn.Url = siteColumn.Url;
+                                newColumn.ServerRelativeUrl = siteColumn.ServerRelativeUrl;
+                                newColumn.SiteUniqueId = siteColumn.SiteUniqueId;
+                                newColumn.SiteId = siteColumn.SiteId;
+                                newColumn.SiteColumnId = siteColumn.SiteColumnId;
+                                newColumn.SiteColumnName = siteColumn.SiteColumnName; ;
+                                newColumn.SiteColumnUniqueId = siteColumn.SiteColumnUniqueId;
+                                newColumn.JobId = siteColumn.jobId; ;
+                                siteColumnInformation.Add(newColumn);
                             }
                         }
 
@@ -105,40 +105,40 @@ namespace Pelvera.SPInsight.Compare
                                 {
                                     if (modifiedSite.SourceSiteColumn != null)
                                     {
-                                        CompareSiteColumnViewModel aa = new CompareSiteColumnViewModel();
-                                        aa.Url = modifiedSite.SourceSiteColumn.Url;
-                                        aa.ServerRelativeUrl = modifiedSite.SourceSiteColumn.ServerRelativeUrl;
-                                        aa.SiteUniqueId = modifiedSite.SourceSiteColumn.SiteUniqueId;
-                                        aa.SiteId = modifiedSite.SourceSiteColumn.SiteId;
-                                        aa.SiteColumnId = modifiedSite.SourceSiteColumn.SiteColumnId;
-                                        aa.SiteColumnName = modifiedSite.SourceSiteColumn.SiteColumnName; ;
-                                        aa.SiteColumnUniqueId = modifiedSite.SourceSiteColumn.SiteColumnUniqueId;
-                                        aa.JobId = modifiedSite.SourceSiteColumn.jobId; ;
+                                        CompareSiteColumnViewModel sourceColumn = new CompareSiteColumnViewModel();
+                                        sourceColumn.Url = modifiedSite.SourceSiteColumn.Url;
+                                        sourceColumn.ServerRelativeUrl = modifiedSite.SourceSiteColumn.ServerRelativeUrl;
+                                        sourceColumn.SiteUniqueId = modifiedSite.SourceSiteColumn.SiteUniqueId;
+                                        sourceColumn.SiteId = modifiedSite.SourceSiteColumn.SiteId;
+                                        sourceColumn.SiteColumnId = modifiedSite.SourceSiteColumn.SiteColumnId;
+                                        sourceColumn.SiteColumnName = modifiedSite.SourceSiteColumn.SiteColumnName; ;
+                                        sourceColumn.SiteColumnUniqueId = modifiedSite.SourceSiteColumn.SiteColumnUniqueId;
+                                        sourceColumn.JobId = modifiedSite.SourceSiteColumn.jobId; ;
                                         // Several targets can share one source column. The
                                         // comparer keeps that source row from being added once per
                                         // target. Only source rows go through this check, and
                                         // every target row below is always appended.
-                                        if (!siteColumnInformation.Contains(aa, ss))
+                                        if (!siteColumnInformation.Contains(sourceColumn, comparer))
                                         {
-                                            siteColumnInformation.Add(aa);
+                                            siteColumnInformation.Add(sourceColumn);
                                         }
                                     }
 
                                     // The target row is added even when its source was already
                                     // present. This way each job's version of the column gets its
                                     // own entry, and its own cell later on.
-                                    CompareSiteColumnViewModel bws = new CompareSiteColumnViewModel();
-                                    bws.Url = modifiedSite.Url;
-                                    bws.ServerRelativeUrl = modifiedSite.ServerRelativeUrl;
-                                    bws.SiteUniqueId = modifiedSite.SiteUniqueId;
-                                    bws.SiteId = modifiedSite.SiteId;
-                                    bws.SiteColumnId = modifiedSite.SiteColumnId;
-                                    bws.SiteColumnName = modifiedSite.SiteColumnName; ;
-                                    bws.SiteColumnUniqueId = modifiedSite.SiteColumnUniqueId;
-                                    bws.JobId = modifiedSite.jobId; ;
-                                    bws.Flag = modifiedSite.Flag;
-                                    bws.Difference = modifiedSite.Difference;
-                                    siteColumnInformation.Add(bws);
+                                    CompareSiteColumnViewModel targetColumn = new CompareSiteColumnViewModel();
+                                    targetColumn.Url = modifiedSite.Url;
+                                    targetColumn.ServerRelativeUrl = modifiedSite.ServerRelativeUrl;
+                                    targetColumn.SiteUniqueId = modifiedSite.SiteUniqueId;
+                                    targetColumn.SiteId = modifiedSite.SiteId;
+                                    targetColumn.SiteColumnId = modifiedSite.SiteColumnId;
+                                    targetColumn.SiteColumnName = modifiedSite.SiteColumnName; ;
+                                    targetColumn.SiteColumnUniqueId = modifiedSite.SiteColumnUniqueId;
+                                    targetColumn.JobId = modifiedSite.jobId; ;
+                                    targetColumn.Flag = modifiedSite.Flag;
+                                    targetColumn.Difference = modifiedSite.Difference;
+                                    siteColumnInformation.Add(targetColumn);
                                 }
                             }
                         }
@@ -151,36 +151,36 @@ namespace Pelvera.SPInsight.Compare
                                 {
                                     if (sites.SourceSiteColumn != null)
                                     {
-                                        CompareSiteColumnViewModel aa = new CompareSiteColumnViewModel();
-                                        aa.Url = sites.SourceSiteColumn.Url;
-                                        aa.ServerRelativeUrl = sites.SourceSiteColumn.ServerRelativeUrl;
-                                        aa.SiteUniqueId = sites.SourceSiteColumn.SiteUniqueId;
-                                        aa.SiteId = sites.SourceSiteColumn.SiteId;
-                                        aa.SiteColumnId = sites.SourceSiteColumn.SiteColumnId;
-                                        aa.SiteColumnName = sites.SourceSiteColumn.SiteColumnName; ;
-                                        aa.SiteColumnUniqueId = sites.SourceSiteColumn.SiteColumnUniqueId;
-                                        aa.JobId = sites.SourceSiteColumn.jobId; ;
+                                        CompareSiteColumnViewModel sourceColumn = new CompareSiteColumnViewModel();
+                                        sourceColumn.Url = sites.SourceSiteColumn.Url;
+                                        sourceColumn.ServerRelativeUrl = sites.SourceSiteColumn.ServerRelativeUrl;
+                                        sourceColumn.SiteUniqueId = sites.SourceSiteColumn.SiteUniqueId;
+                                        sourceColumn.SiteId = sites.SourceSiteColumn.SiteId;
+                                        sourceColumn.SiteColumnId = sites.SourceSiteColumn.SiteColumnId;
+                                        sourceColumn.SiteColumnName = sites.SourceSiteColumn.SiteColumnName; ;
+                                        sourceColumn.SiteColumnUniqueId = sites.SourceSiteColumn.SiteColumnUniqueId;
+                                        sourceColumn.JobId = sites.SourceSiteColumn.jobId; ;
 
                                         // This applies the same duplicate guard as in the Modified
                                         // block, so a source column that is shared by several
                                         // unchanged targets appears once.
-                                        if (!siteColumnInformation.Contains(aa, ss))
+                                        if (!siteColumnInformation.Contains(sourceColumn, comparer))
                                         {
-                                            siteColumnInformation.Add(aa);
+                                            siteColumnInformation.Add(sourceColumn);
                                         }
                                     }
-                                    CompareSiteColumnViewModel bws = new CompareSiteColumnViewModel();
-                                    bws.Url = sites.Url;
-                                    bws.ServerRelativeUrl = sites.ServerRelativeUrl;
-                                    bws.SiteUniqueId = sites.SiteUniqueId;
-                                    bws.SiteId = sites.SiteId;
-                                    bws.SiteColumnId = sites.SiteColumnId;
-                                    bws.SiteColumnName = sites.SiteColumnName; ;
-                                    bws.SiteColumnUniqueId = sites.SiteColumnUniqueId;
-                                    bws.JobId = sites.jobId; ;
-                                    bws.Flag = sites.Flag;
-                                    bws.Difference = sites.Difference;
-                                    siteColumnInformation.Add(bws);
+                                    CompareSiteColumnViewModel targetColumn = new CompareSiteColumnViewModel();
+                                    targetColumn.Url = sites.Url;
+                                    targetColumn.ServerRelativeUrl = sites.ServerRelativeUrl;
+                                    targetColumn.SiteUniqueId = sites.SiteUniqueId;
+                                    targetColumn.SiteId = sites.SiteId;
+                                    targetColumn.SiteColumnId = sites.SiteColumnId;
+                                    targetColumn.SiteColumnName = sites.SiteColumnName; ;
+                                    targetColumn.SiteColumnUniqueId = sites.SiteColumnUniqueId;
+                                    targetColumn.JobId = sites.jobId; ;
+                                    targetColumn.Flag = sites.Flag;
+                                    targetColumn.Difference = sites.Difference;
+                                    siteColumnInformation.Add(targetColumn);
                                 }
                             }
                         }
@@ -189,20 +189,20 @@ namespace Pelvera.SPInsight.Compare
                         // the grid these columns appear only in the target jobs' cells.
                         if (tracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.Deleted))
                         {
-                            foreach (var deleted in w)
+                            foreach (var deleted in targetOnlyColumns)
                             {
-                                CompareSiteColumnViewModel aa = new CompareSiteColumnViewModel();
-                                aa.Url = deleted.Url;
-                                aa.ServerRelativeUrl = deleted.ServerRelativeUrl;
-                                aa.SiteUniqueId = deleted.SiteUniqueId;
-                                aa.SiteId = deleted.SiteId;
-                                aa.SiteColumnId = deleted.SiteColumnId;
-                                aa.SiteColumnName = deleted.SiteColumnName; ;
-                                aa.SiteColumnUniqueId = deleted.SiteColumnUniqueId;
-                                aa.JobId = deleted.jobId; ;
-                                aa.Flag = deleted.Flag;
-                                aa.Difference = deleted.Difference;
-                                siteColumnInformation.Add(aa);
+                                CompareSiteColumnViewModel deletedColumn = new CompareSiteColumnViewModel();
+                                deletedColumn.Url = deleted.Url;
+                                deletedColumn.ServerRelativeUrl = deleted.ServerRelativeUrl;
+                                deletedColumn.SiteUniqueId = deleted.SiteUniqueId;
+                                deletedColumn.SiteId = deleted.SiteId;
+                                deletedColumn.SiteColumnId = deleted.SiteColumnId;
+                                deletedColumn.SiteColumnName = deleted.SiteColumnName; ;
+                                deletedColumn.SiteColumnUniqueId = deleted.SiteColumnUniqueId;
+                                deletedColumn.JobId = deleted.jobId; ;
+                                deletedColumn.Flag = deleted.Flag;
+                                deletedColumn.Difference = deleted.Difference;
+                                siteColumnInformation.Add(deletedColumn);
                             }
                         }
 
