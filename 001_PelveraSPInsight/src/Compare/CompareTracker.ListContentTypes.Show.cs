@@ -22,7 +22,7 @@ namespace Pelvera.SPInsight.Compare
             /// <summary>
             /// Rebuilds the content-type grid from the saved comparison results. It keeps only the
             /// change kinds in _trackChangesType and adds one parent row per list and one child row
-            /// per content type, with one column per entry of fjo. The method is async void, so
+            /// per content type, with one column per entry of nodeInfoList. The method is async void, so
             /// nothing can await it. Any failure is caught and logged below so it cannot escape to
             /// the caller's context.
             /// </summary>
@@ -264,7 +264,7 @@ namespace Pelvera.SPInsight.Compare
                             }
                             foreach (List list in lists)
                             {
-                                // Columns follow the order of fjo. columnIndex advances for every
+                                // Columns follow the order of nodeInfoList. columnIndex advances for every
                                 // job, so a list only fills the column of the job it belongs to,
                                 // and the other columns stay empty.
                                 int columnIndex = 0;
@@ -433,7 +433,7 @@ namespace Pelvera.SPInsight.Compare
                                                 }
                                                 // Orders the details by JobId so the row's Tag lists
                                                 // the jobs in a stable order, whatever the order of
-                                                // fjo.
+                                                // nodeInfoList.
                                                 comparisonDetails = comparisonDetails.OrderBy(m => m.JobId).ToList<ComparisonDetails>();
                                                 listContentTyperow.Tag = comparisonDetails;
                                             }
@@ -450,7 +450,7 @@ namespace Pelvera.SPInsight.Compare
                                     {
                                         listGridCell.ImageVisible = false;
                                     }
-                                    // Advances once per job in fjo, so column positions are the
+                                    // Advances once per job in nodeInfoList, so column positions are the
                                     // same for every list in the group.
                                     columnIndex++;
                                 }

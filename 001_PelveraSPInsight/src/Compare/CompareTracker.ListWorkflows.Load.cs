@@ -37,7 +37,7 @@ namespace Pelvera.SPInsight.Compare
             /// <param name="context"></param>
             public async Task Load(TrackerProcessingContext context)
             {
-                // Builds the entity context on the connection string taken from fjk. It is
+                // Builds the entity context on the connection string taken from context.Connection. It is
                 // disposed in the outermost finally block, whether the load succeeds or fails.
                 SharePointContext sharePointContext = new SharePointContext(context.Connection.DBConnectionString.GetConnectionString());
 
@@ -70,7 +70,7 @@ namespace Pelvera.SPInsight.Compare
                         List<ListProperty> properties;
 
 
-                        // If fo4tZ is null, nothing is collected. testProp is then empty and the
+                        // If compareDataModelList is null, nothing is collected. testProp is then empty and the
                         // method only clears the old rows and registers the node type.
                         if (context.Connection.compareDataModelList != null)
                         {

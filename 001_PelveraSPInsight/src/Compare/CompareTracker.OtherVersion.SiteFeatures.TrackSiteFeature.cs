@@ -80,7 +80,7 @@ namespace Pelvera.SPInsight.Compare
                             int j = 0;
                             if (tracker._agentType == AgentType.DifferentAgent)
                             {
-                                // j indexes sourceWebs, which is filtered, and not fjl. FindIndex
+                                // j indexes sourceWebs, which is filtered, and not compareDataModelWebs. FindIndex
                                 // returns the first match, which may belong to any job and not
                                 // only the primary one. -1 means no web with features exists for
                                 // this key.
@@ -339,7 +339,7 @@ namespace Pelvera.SPInsight.Compare
                         // always cleared.
                         context.SaveChanges();
                         // Registers the category once per run. Whether running this method twice
-                        // causes a duplicate-key failure depends on fjp's Add.
+                        // causes a duplicate-key failure depends on dictionarynodes's Add.
                         tracker.dictionarynodes.Add(SPTreeNodeType.SiteFeatures, "Site features");
                     }
                 }

@@ -15,9 +15,9 @@ namespace Pelvera.SPInsight.Compare
         internal partial class SitePermissionLoader : ITracker, IDisposable
         {
             /// <summary>
-            /// Rebuilds the source and target site-permission tables from the webs in fjl. Because
+            /// Rebuilds the source and target site-permission tables from the webs in compareDataModelWebs. Because
             /// it is async void, callers cannot await it or catch its exceptions; failures are only
-            /// logged, and fjp gets the entry whether or not the load succeeded.
+            /// logged, and dictionarynodes gets the entry whether or not the load succeeded.
             /// </summary>
             private async void LoadSitePermissions()
             {
@@ -31,7 +31,7 @@ namespace Pelvera.SPInsight.Compare
                         // the first SaveChangesAsync, or by the SaveChanges in finally.
                         context.SourceSitePermissions.RemoveRange(context.SourceSitePermissions);
                         context.TargetSitePermissions.RemoveRange(context.TargetSitePermissions);
-                        // The primary job is the source. If no entry in fjo is primary, this
+                        // The primary job is the source. If no entry in nodeInfoList is primary, this
                         // yields 0, and only webs with JobId 0 count as source webs.
                         int primaryJobID = ownerTracker.nodeInfoList.Where(m => m.IsPrimary == true).Select(m => m.JobId).FirstOrDefault();
                         var webs = new List<Web>();
@@ -148,9 +148,9 @@ namespace Pelvera.SPInsight.Compare
                                             {
                                                 primaryWeb = targetWeb;
                                             }
-                                            // The inner loop over fjo only selects the job entry
+                                            // The inner loop over nodeInfoList only selects the job entry
                                             // that matches primaryWeb. This assumes each JobId
-                                            // appears once in fjo; a duplicate would write
+                                            // appears once in nodeInfoList; a duplicate would write
                                             // duplicate rows.
                                             foreach (var dataStatistics in ownerTracker.nodeInfoList)
                                             {

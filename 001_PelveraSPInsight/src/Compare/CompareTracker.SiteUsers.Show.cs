@@ -184,7 +184,7 @@ namespace Pelvera.SPInsight.Compare
                             }
                         }
 
-                        // Sites are keyed by ServerRelativeUrl when gMqFL is DifferentAgent, and
+                        // Sites are keyed by ServerRelativeUrl when _agentType is DifferentAgent, and
                         // by SiteId otherwise. The web lookup below must use the same key, or a
                         // site gets a row with no web in it.
                         List<string> strs = new List<string>();
@@ -232,7 +232,7 @@ namespace Pelvera.SPInsight.Compare
                             foreach (Web web in webs)
                             {
                                 int num = 0;
-                                // The site row uses the same rule: one column per entry of fjo,
+                                // The site row uses the same rule: one column per entry of nodeInfoList,
                                 // with num counting every job. A web fills only the column whose
                                 // JobId matches its own.
                                 foreach (SPTreeNodeInformation spTreeNodeInformation in this.ownerTracker.nodeInfoList)
@@ -310,7 +310,7 @@ namespace Pelvera.SPInsight.Compare
                                                 }
 
                                                 // The user row has one column per job, in the order
-                                                // of fjo. num1 moves on once per job whether or not
+                                                // of nodeInfoList. num1 moves on once per job whether or not
                                                 // that job has the user, so a job without this user
                                                 // leaves its column empty instead of shifting later
                                                 // jobs left.
@@ -365,7 +365,7 @@ namespace Pelvera.SPInsight.Compare
                                                 }
                                                 // The details are sorted by JobId before being
                                                 // stored in Tag, so readers of Tag see them in job
-                                                // order, not fjo order.
+                                                // order, not nodeInfoList order.
                                                 comparisonDetails = comparisonDetails.OrderBy(m => m.JobId).ToList();
                                                 siteUserRow.Tag = comparisonDetails;
                                             }

@@ -20,8 +20,8 @@ namespace Pelvera.SPInsight.Compare
         internal partial class SiteTracker : ITracker, IDisposable
         {
             /// <summary>
-            /// Rebuilds the comparison tables from the inventory held in fjl; the Sites argument is
-            /// not read. Source sites come from the primary job (the fjo entry with IsPrimary) and
+            /// Rebuilds the comparison tables from the inventory held in compareDataModelWebs; the Sites argument is
+            /// not read. Source sites come from the primary job (the nodeInfoList entry with IsPrimary) and
             /// target sites from every other job.
             /// </summary>
             public async Task Load(List<Web> Sites)
@@ -35,7 +35,7 @@ namespace Pelvera.SPInsight.Compare
                         // finally.
                         context.SourceSites.RemoveRange(context.SourceSites);
                         context.TargetSites.RemoveRange(context.TargetSites);
-                        // If no job is marked primary this is 0, so every web in fjl counts as a
+                        // If no job is marked primary this is 0, so every web in compareDataModelWebs counts as a
                         // comparison candidate.
                         int primaryJobID = (from m in this._compareTracker.nodeInfoList
                                             where m.IsPrimary == true
@@ -58,7 +58,7 @@ namespace Pelvera.SPInsight.Compare
                                 distinct.AddRange((_compareTracker.compareDataModelWebs.Select(item => item.ID)).ToList());
                             }
                             // Only non-primary webs go into comparisionWeb, so index below points
-                            // into this reduced list, not into fjl.
+                            // into this reduced list, not into compareDataModelWebs.
                             comparisionWeb.AddRange(_compareTracker.compareDataModelWebs.Where(m => m.JobId != primaryJobID));
 
                         }
@@ -86,7 +86,7 @@ namespace Pelvera.SPInsight.Compare
                                 siteComparisionWeb.AddRange(_compareTracker.compareDataModelWebs.Where(x => x.ID == id).ToList());
                             foreach (var _web in siteComparisionWeb)
                             {
-                                // j counts fjo entries but is not read in this method.
+                                // j counts nodeInfoList entries but is not read in this method.
                                 int j = 0;
                                 Web sourceweb = new Web();
                                 foreach (var dbSite in _compareTracker.nodeInfoList)
@@ -241,7 +241,7 @@ namespace Pelvera.SPInsight.Compare
                         SiteCompareProperty compareProperty = new SiteCompareProperty(_compareTracker.DBConnectionString, _compareTracker._settings[0]);
                         AgentType agentType = _compareTracker._agentType;
                         // comparisions is indexed by j further down, so its order is assumed to
-                        // line up with the fjo entries.
+                        // line up with the nodeInfoList entries.
                         List<ComparisonDetails> comparisions = compareProperty.Compare(viewEntityCollectionClone, agentType);
 
                         // Same filter as above, taken as distinct ServerRelativeUrl values. In the
@@ -294,8 +294,8 @@ namespace Pelvera.SPInsight.Compare
                                     }
                                     if (_web.JobId == dbSite.JobId)
                                     {
-                                        // j is the position of dbSite in fjo, which assumes
-                                        // comparisions has at least as many entries as fjo; fewer
+                                        // j is the position of dbSite in nodeInfoList, which assumes
+                                        // comparisions has at least as many entries as nodeInfoList; fewer
                                         // throws and ends up in the catch.
                                         ComparisonDetails comparison = comparisions[j];
                                         CompareTargetSite target = new CompareTargetSite();
