@@ -10,7 +10,7 @@ namespace Pelvera.SPInsight.Compare
         /// The two jobs a site load pairs (SiteTracker.LoadSites): the primary job and the first job compared
         /// with it, from the compare's job nodes. 0 where there is no such job.
         /// </summary>
-        internal JobPair fjn
+        internal JobPair jobPair
         {
             get
             {
@@ -26,11 +26,11 @@ namespace Pelvera.SPInsight.Compare
         /// The base site of a compare scoped to a server relative URL: the primary job's web with
         /// the shortest server relative URL, or null before the webs are loaded.
         /// </summary>
-        internal Web fjm
+        internal Web baseWeb
         {
             get
             {
-                int primaryJobID = fjn.primaryJobID;
+                int primaryJobID = jobPair.primaryJobID;
                 return compareDataModelWebs.Where(m => m.JobId == primaryJobID && m.ServerRelativeUrl != null).OrderBy(m => m.ServerRelativeUrl.Length).FirstOrDefault();
             }
         }

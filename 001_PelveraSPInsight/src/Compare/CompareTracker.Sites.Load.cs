@@ -218,11 +218,11 @@ namespace Pelvera.SPInsight.Compare
                         // targetSites is the filtered query minus every row in TargetSites under
                         // CompareSiteComparer, so it can only hold items that comparer treats as
                         // different from all stored rows.
-                        List<CompareTargetSite> targetSites = context.TargetSites.Include(x => x.SourceSite).Where(x => x.SourceSite.jobId == _compareTracker.fjn.jobId).ToList().Except(dbTargetSites, sourceTargetComparer).Cast<CompareTargetSite>().ToList();
+                        List<CompareTargetSite> targetSites = context.TargetSites.Include(x => x.SourceSite).Where(x => x.SourceSite.jobId == _compareTracker.jobPair.jobId).ToList().Except(dbTargetSites, sourceTargetComparer).Cast<CompareTargetSite>().ToList();
 
                         // Keeps the sites whose ServerRelativeUrl is not already stored as a Url
                         // of a primary source.
-                        List<CompareSiteViewModel> viewEntityCollectionClone = sitesViewModel.Where(m => !(from c in context.SourceSites where c.jobId == _compareTracker.fjn.primaryJobID select c.Url).Contains(m.ServerRelativeUrl)).ToList();
+                        List<CompareSiteViewModel> viewEntityCollectionClone = sitesViewModel.Where(m => !(from c in context.SourceSites where c.jobId == _compareTracker.jobPair.primaryJobID select c.Url).Contains(m.ServerRelativeUrl)).ToList();
                         // Also adds sites with no target of the same ServerRelativeUrl; a site
                         // meeting both tests appears twice.
                         viewEntityCollectionClone.AddRange(sitesViewModel.Where(t => targetSites.Where(item => item.ServerRelativeUrl.Equals(t.ServerRelativeUrl)).Count() == 0));
@@ -230,7 +230,7 @@ namespace Pelvera.SPInsight.Compare
                         if (_compareTracker._settings[0].Scope == (int)SPTreeNodeType.ServerRelativeUrl)
                         {
                             // The base site's child sites are added to the list that is compared.
-                            var baseSite = context.TargetSites.FirstOrDefault(m => m.ServerRelativeUrl == _compareTracker.fjm.ServerRelativeUrl && m.jobId == _compareTracker.fjn.jobId);
+                            var baseSite = context.TargetSites.FirstOrDefault(m => m.ServerRelativeUrl == _compareTracker.baseWeb.ServerRelativeUrl && m.jobId == _compareTracker.jobPair.jobId);
 
                             if (baseSite != null)
                             {
@@ -247,7 +247,7 @@ namespace Pelvera.SPInsight.Compare
                         // Same filter as above, taken as distinct ServerRelativeUrl values. In the
                         // same-agent case these values are matched against Id, so a key finds a
                         // site only where Id equals that value.
-                        var hash = new HashSet<string>((from m in sitesViewModel where !(from c in context.SourceSites where c.jobId == _compareTracker.fjn.primaryJobID select c.Url).Contains(m.ServerRelativeUrl) select m.ServerRelativeUrl));
+                        var hash = new HashSet<string>((from m in sitesViewModel where !(from c in context.SourceSites where c.jobId == _compareTracker.jobPair.primaryJobID select c.Url).Contains(m.ServerRelativeUrl) select m.ServerRelativeUrl));
                         foreach (var site in hash)
                         {
                             CompareSourceSite source = new CompareSourceSite();
