@@ -108,32 +108,32 @@ namespace Pelvera.SPInsight.Compare
                                 {
                                     if (tActions.SourceUserCustomAction != null)
                                     {
-                                        var lt = new Pelvera.SPInsight.Core.Compare.ViewModels.CompareUserCustomActionViewModel();
-                                        lt.ListId = tActions.SourceUserCustomAction.ListId;
-                                        lt.ListName = tActions.SourceUserCustomAction.ListName;
-                                        lt.ListUniqueId = tActions.SourceUserCustomAction.ListUniqueId;
-                                        lt.UserCustomActionId = tActions.SourceUserCustomAction.UserCustomActionId;
-                                        lt.UserCustomActionName = tActions.SourceUserCustomAction.UserCustomActionName;
-                                        lt.UserCustomActionUniqueId = tActions.SourceUserCustomAction.UserCustomActionUniqueId;
-                                        lt.ParentWebUrl = tActions.SourceUserCustomAction.ParentWebUrl;
-                                        lt.ImageUrl = tActions.SourceUserCustomAction.ImageUrl;
-                                        lt.JobId = tActions.SourceUserCustomAction.jobId;
-                                        if ((changes.Contains(lt, comparer) == false))
-                                            changes.Add(lt);
+                                        var sourceAction = new Pelvera.SPInsight.Core.Compare.ViewModels.CompareUserCustomActionViewModel();
+                                        sourceAction.ListId = tActions.SourceUserCustomAction.ListId;
+                                        sourceAction.ListName = tActions.SourceUserCustomAction.ListName;
+                                        sourceAction.ListUniqueId = tActions.SourceUserCustomAction.ListUniqueId;
+                                        sourceAction.UserCustomActionId = tActions.SourceUserCustomAction.UserCustomActionId;
+                                        sourceAction.UserCustomActionName = tActions.SourceUserCustomAction.UserCustomActionName;
+                                        sourceAction.UserCustomActionUniqueId = tActions.SourceUserCustomAction.UserCustomActionUniqueId;
+                                        sourceAction.ParentWebUrl = tActions.SourceUserCustomAction.ParentWebUrl;
+                                        sourceAction.ImageUrl = tActions.SourceUserCustomAction.ImageUrl;
+                                        sourceAction.JobId = tActions.SourceUserCustomAction.jobId;
+                                        if ((changes.Contains(sourceAction, comparer) == false))
+                                            changes.Add(sourceAction);
                                     }
-                                    var vh = new Pelvera.SPInsight.Core.Compare.ViewModels.CompareUserCustomActionViewModel();
-                                    vh.ListId = tActions.ListId;
-                                    vh.ListName = tActions.ListName;
-                                    vh.ListUniqueId = tActions.ListUniqueId;
-                                    vh.UserCustomActionId = tActions.UserCustomActionId;
-                                    vh.UserCustomActionName = tActions.UserCustomActionName;
-                                    vh.UserCustomActionUniqueId = tActions.UserCustomActionUniqueId;
-                                    vh.JobId = tActions.jobId;
-                                    vh.Flag = tActions.Flag;
-                                    vh.Difference = tActions.Difference;
-                                    vh.ParentWebUrl = tActions.ParentWebUrl;
-                                    vh.ImageUrl = tActions.ImageUrl;
-                                    changes.Add(vh);
+                                    var targetAction = new Pelvera.SPInsight.Core.Compare.ViewModels.CompareUserCustomActionViewModel();
+                                    targetAction.ListId = tActions.ListId;
+                                    targetAction.ListName = tActions.ListName;
+                                    targetAction.ListUniqueId = tActions.ListUniqueId;
+                                    targetAction.UserCustomActionId = tActions.UserCustomActionId;
+                                    targetAction.UserCustomActionName = tActions.UserCustomActionName;
+                                    targetAction.UserCustomActionUniqueId = tActions.UserCustomActionUniqueId;
+                                    targetAction.JobId = tActions.jobId;
+                                    targetAction.Flag = tActions.Flag;
+                                    targetAction.Difference = tActions.Difference;
+                                    targetAction.ParentWebUrl = tActions.ParentWebUrl;
+                                    targetAction.ImageUrl = tActions.ImageUrl;
+                                    changes.Add(targetAction);
                                 }
                             }
                         }
@@ -149,32 +149,32 @@ namespace Pelvera.SPInsight.Compare
                                 {
                                     if (tActions.SourceUserCustomAction != null)
                                     {
-                                        var lt = new Pelvera.SPInsight.Core.Compare.ViewModels.CompareUserCustomActionViewModel();
-                                        lt.ListId = tActions.SourceUserCustomAction.ListId;
-                                        lt.ListName = tActions.SourceUserCustomAction.ListName;
-                                        lt.ListUniqueId = tActions.SourceUserCustomAction.ListUniqueId;
-                                        lt.UserCustomActionId = tActions.SourceUserCustomAction.UserCustomActionId;
-                                        lt.UserCustomActionName = tActions.SourceUserCustomAction.UserCustomActionName;
-                                        lt.UserCustomActionUniqueId = tActions.SourceUserCustomAction.UserCustomActionUniqueId;
-                                        lt.ParentWebUrl = tActions.SourceUserCustomAction.ParentWebUrl;
-                                        lt.ImageUrl = tActions.SourceUserCustomAction.ImageUrl;
-                                        lt.JobId = tActions.SourceUserCustomAction.jobId;
-                                        if ((changes.Contains(lt, comparer) == false))
-                                            changes.Add(lt);
+                                        var sourceAction = new Pelvera.SPInsight.Core.Compare.ViewModels.CompareUserCustomActionViewModel();
+                                        sourceAction.ListId = tActions.SourceUserCustomAction.ListId;
+                                        sourceAction.ListName = tActions.SourceUserCustomAction.ListName;
+                                        sourceAction.ListUniqueId = tActions.SourceUserCustomAction.ListUniqueId;
+                                        sourceAction.UserCustomActionId = tActions.SourceUserCustomAction.UserCustomActionId;
+                                        sourceAction.UserCustomActionName = tActions.SourceUserCustomAction.UserCustomActionName;
+                                        sourceAction.UserCustomActionUniqueId = tActions.SourceUserCustomAction.UserCustomActionUniqueId;
+                                        sourceAction.ParentWebUrl = tActions.SourceUserCustomAction.ParentWebUrl;
+                                        sourceAction.ImageUrl = tActions.SourceUserCustomAction.ImageUrl;
+                                        sourceAction.JobId = tActions.SourceUserCustomAction.jobId;
+                                        if ((changes.Contains(sourceAction, comparer) == false))
+                                            changes.Add(sourceAction);
                                     }
-                                    var vh = new Pelvera.SPInsight.Core.Compare.ViewModels.CompareUserCustomActionViewModel();
-                                    vh.ListId = tActions.ListId;
-                                    vh.ListName = tActions.ListName;
-                                    vh.ListUniqueId = tActions.ListUniqueId;
-                                    vh.UserCustomActionId = tActions.UserCustomActionId;
-                                    vh.UserCustomActionName = tActions.UserCustomActionName;
-                                    vh.UserCustomActionUniqueId = tActions.UserCustomActionUniqueId;
-                                    vh.JobId = tActions.jobId;
-                                    vh.Flag = tActions.Flag;
-                                    vh.Difference = tActions.Difference;
-                                    vh.ParentWebUrl = tActions.ParentWebUrl;
-                                    vh.ImageUrl = tActions.ImageUrl;
-                                    changes.Add(vh);
+                                    var targetAction = new Pelvera.SPInsight.Core.Compare.ViewModels.CompareUserCustomActionViewModel();
+                                    targetAction.ListId = tActions.ListId;
+                                    targetAction.ListName = tActions.ListName;
+                                    targetAction.ListUniqueId = tActions.ListUniqueId;
+                                    targetAction.UserCustomActionId = tActions.UserCustomActionId;
+                                    targetAction.UserCustomActionName = tActions.UserCustomActionName;
+                                    targetAction.UserCustomActionUniqueId = tActions.UserCustomActionUniqueId;
+                                    targetAction.JobId = tActions.jobId;
+                                    targetAction.Flag = tActions.Flag;
+                                    targetAction.Difference = tActions.Difference;
+                                    targetAction.ParentWebUrl = tActions.ParentWebUrl;
+                                    targetAction.ImageUrl = tActions.ImageUrl;
+                                    changes.Add(targetAction);
                                 }
 
 
@@ -188,19 +188,19 @@ namespace Pelvera.SPInsight.Compare
                             foreach (var tActions in target_actions_difference)
                             {
 
-                                var vh = new Pelvera.SPInsight.Core.Compare.ViewModels.CompareUserCustomActionViewModel();
-                                vh.ListId = tActions.ListId;
-                                vh.ListName = tActions.ListName;
-                                vh.ListUniqueId = tActions.ListUniqueId;
-                                vh.UserCustomActionId = tActions.UserCustomActionId;
-                                vh.UserCustomActionName = tActions.UserCustomActionName;
-                                vh.UserCustomActionUniqueId = tActions.UserCustomActionUniqueId;
-                                vh.JobId = tActions.jobId;
-                                vh.Flag = tActions.Flag;
-                                vh.Difference = tActions.Difference;
-                                vh.ParentWebUrl = tActions.ParentWebUrl;
-                                vh.ImageUrl = tActions.ImageUrl;
-                                changes.Add(vh);
+                                var deletedAction = new Pelvera.SPInsight.Core.Compare.ViewModels.CompareUserCustomActionViewModel();
+                                deletedAction.ListId = tActions.ListId;
+                                deletedAction.ListName = tActions.ListName;
+                                deletedAction.ListUniqueId = tActions.ListUniqueId;
+                                deletedAction.UserCustomActionId = tActions.UserCustomActionId;
+                                deletedAction.UserCustomActionName = tActions.UserCustomActionName;
+                                deletedAction.UserCustomActionUniqueId = tActions.UserCustomActionUniqueId;
+                                deletedAction.JobId = tActions.jobId;
+                                deletedAction.Flag = tActions.Flag;
+                                deletedAction.Difference = tActions.Difference;
+                                deletedAction.ParentWebUrl = tActions.ParentWebUrl;
+                                deletedAction.ImageUrl = tActions.ImageUrl;
+                                changes.Add(deletedAction);
 
                             }
                         }
@@ -432,16 +432,16 @@ namespace Pelvera.SPInsight.Compare
                                                         // position in ownerTracker.nodeInfoList. If several actions share a
                                                         // job, the last one overwrites the cell, while each
                                                         // of them still adds its own details entry.
-                                                        foreach (var fo0 in ownerTracker.nodeInfoList)
+                                                        foreach (var columnJob in ownerTracker.nodeInfoList)
                                                         {
                                                             foreach (var actionChanges in actions)
                                                             {
-                                                                if (actionChanges.JobId == fo0.JobId)
+                                                                if (actionChanges.JobId == columnJob.JobId)
                                                                 {
-                                                                    var dg = new ComparisonDetails();
-                                                                    dg.Type = SPTreeNodeType.CustomAction;
-                                                                    dg.UniqueId = actionChanges.UserCustomActionUniqueId;
-                                                                    dg.JobId = actionChanges.JobId;
+                                                                    var details = new ComparisonDetails();
+                                                                    details.Type = SPTreeNodeType.CustomAction;
+                                                                    details.UniqueId = actionChanges.UserCustomActionUniqueId;
+                                                                    details.JobId = actionChanges.JobId;
 
 
                                                                     if (actionChanges.Difference != null)
@@ -449,10 +449,10 @@ namespace Pelvera.SPInsight.Compare
                                                                         // Difference is a comma-separated list of changed
                                                                         // property names; a null Difference leaves
                                                                         // differences unset.
-                                                                        dg.differences = actionChanges.Difference.Split(',').ToList();
+                                                                        details.differences = actionChanges.Difference.Split(',').ToList();
                                                                     }
 
-                                                                    jobdetails.Add(dg);
+                                                                    jobdetails.Add(details);
 
                                                                     var value = actionChanges.UserCustomActionName;
                                                                     DataGridViewCell cell1 = listRow1.Cells[std];
