@@ -185,8 +185,8 @@ namespace Pelvera.SPInsight.Compare
 
                                     foreach (var name in testname)
                                     {
-                                        SPInsight.Core.Compare.DataModels.CompareSourceWorkflowAssociation cwa = new SPInsight.Core.Compare.DataModels.CompareSourceWorkflowAssociation();
-                                        Core.Models.DataModels.WorkflowAssociation wa = new Core.Models.DataModels.WorkflowAssociation();
+                                        SPInsight.Core.Compare.DataModels.CompareSourceWorkflowAssociation sourceAssociation = new SPInsight.Core.Compare.DataModels.CompareSourceWorkflowAssociation();
+                                        Core.Models.DataModels.WorkflowAssociation sourceWorkflow = new Core.Models.DataModels.WorkflowAssociation();
                                         // Only the first list of the group drives the comparison.
                                         // Skipping the others prevents the same source and target
                                         // rows being written once per snapshot.
@@ -208,9 +208,9 @@ namespace Pelvera.SPInsight.Compare
                                                     int index1 = 0;
 
                                                     if (!(context.Connection._agentType == AgentType.DifferentAgent))
-                                                        wa = listItems[index].ListWorkflowAssociations?.Where(item1 => item1.Id == name).FirstOrDefault();
+                                                        sourceWorkflow = listItems[index].ListWorkflowAssociations?.Where(item1 => item1.Id == name).FirstOrDefault();
                                                     else
-                                                        wa = listItems[index].ListWorkflowAssociations?.Where(item1 => item1.Name == name).FirstOrDefault();
+                                                        sourceWorkflow = listItems[index].ListWorkflowAssociations?.Where(item1 => item1.Name == name).FirstOrDefault();
 
                                                     if (!(context.Connection._agentType == AgentType.DifferentAgent))
                                                         index1 = listItems[index].ListWorkflowAssociations?.FindIndex(item1 => item1.Id == name) ?? -1;
@@ -235,18 +235,18 @@ namespace Pelvera.SPInsight.Compare
                                                             webTitle = string.Format("{0}/{1} [{2}]", list.ParentWebUrl, list.RootFolder, list.Title);
                                                         }
 
-                                                        cwa.jobId = list.JobId;
-                                                        cwa.ListId = list.ID;
-                                                        cwa.ListName = list.Title;
-                                                        cwa.ListUrl = webTitle;
-                                                        cwa.ListUniqueId = list.uniqueId;
-                                                        cwa.WorkflowAssociationId = wa.Id;
-                                                        cwa.WorkflowAssociationUniqueId = wa.uniqueId;
-                                                        cwa.WorkflowAssociationName = wa.Name;
-                                                        cwa.ParentWebUrl = list.ParentWebUrl;
-                                                        cwa.ImageUrl = list.ImageUrl;
-                                                        sharePointContext.SourceListWorkflowAssociations.Add(cwa);
-                                                        // This save gives cwa its generated key before any
+                                                        sourceAssociation.jobId = list.JobId;
+                                                        sourceAssociation.ListId = list.ID;
+                                                        sourceAssociation.ListName = list.Title;
+                                                        sourceAssociation.ListUrl = webTitle;
+                                                        sourceAssociation.ListUniqueId = list.uniqueId;
+                                                        sourceAssociation.WorkflowAssociationId = sourceWorkflow.Id;
+                                                        sourceAssociation.WorkflowAssociationUniqueId = sourceWorkflow.uniqueId;
+                                                        sourceAssociation.WorkflowAssociationName = sourceWorkflow.Name;
+                                                        sourceAssociation.ParentWebUrl = list.ParentWebUrl;
+                                                        sourceAssociation.ImageUrl = list.ImageUrl;
+                                                        sharePointContext.SourceListWorkflowAssociations.Add(sourceAssociation);
+                                                        // This save gives sourceAssociation its generated key before any
                                                         // target row refers to it. It also commits the
                                                         // removals queued above.
                                                         await sharePointContext.SaveChangesAsync();
@@ -258,25 +258,25 @@ namespace Pelvera.SPInsight.Compare
                                                 // snapshot.
                                                 List<string> difference = new List<string>();
 
-                                                Core.Compare.DataModels.CompareTargetWorkflowAssociation ctw = new Core.Compare.DataModels.CompareTargetWorkflowAssociation();
-                                                Core.Models.DataModels.WorkflowAssociation wa1 = new Core.Models.DataModels.WorkflowAssociation();
+                                                Core.Compare.DataModels.CompareTargetWorkflowAssociation targetAssociation = new Core.Compare.DataModels.CompareTargetWorkflowAssociation();
+                                                Core.Models.DataModels.WorkflowAssociation targetWorkflow = new Core.Models.DataModels.WorkflowAssociation();
 
                                                 if (!node1.IsPrimary)
                                                 {
                                                     if (!(context.Connection._agentType == AgentType.DifferentAgent))
-                                                        wa1 = list.ListWorkflowAssociations?.Where(item1 => item1.Id == name).FirstOrDefault();
+                                                        targetWorkflow = list.ListWorkflowAssociations?.Where(item1 => item1.Id == name).FirstOrDefault();
                                                     else
-                                                        wa1 = list.ListWorkflowAssociations?.Where(item1 => item1.Name == name).FirstOrDefault();
+                                                        targetWorkflow = list.ListWorkflowAssociations?.Where(item1 => item1.Name == name).FirstOrDefault();
 
-                                                    // wa is carried over from the primary branch of an
+                                                    // sourceWorkflow is carried over from the primary branch of an
                                                     // earlier pass, as the primary list is visited
-                                                    // before the non-primary ones. When wa is null,
+                                                    // before the non-primary ones. When sourceWorkflow is null,
                                                     // difference stays empty and the target is flagged
                                                     // "Same".
-                                                    if (index != -1 && wa != null)
+                                                    if (index != -1 && sourceWorkflow != null)
                                                     {
-                                                        var source = new Pelvera.SPInsight.Core.Models.ViewModels.WorkflowAssociationViewModel(wa);
-                                                        var target = new Pelvera.SPInsight.Core.Models.ViewModels.WorkflowAssociationViewModel(wa1);
+                                                        var source = new Pelvera.SPInsight.Core.Models.ViewModels.WorkflowAssociationViewModel(sourceWorkflow);
+                                                        var target = new Pelvera.SPInsight.Core.Models.ViewModels.WorkflowAssociationViewModel(targetWorkflow);
                                                         difference = Pelvera.SPInsight.Core.Models.ViewModels.WorkflowAssociationViewModelExtension.GetDifference(source, target);
                                                     }
 
@@ -284,7 +284,7 @@ namespace Pelvera.SPInsight.Compare
                                                     // A snapshot that lacks this association gets no
                                                     // target row at all. Absence is shown by the missing
                                                     // row, not by a flag.
-                                                    if (wa1 != null)
+                                                    if (targetWorkflow != null)
                                                     {
                                                         string webTitle = "";
 
@@ -297,24 +297,24 @@ namespace Pelvera.SPInsight.Compare
                                                             webTitle = string.Format("{0}/{1} [{2}]", list.ParentWebUrl, list.RootFolder, list.Title);
                                                         }
 
-                                                        ctw.jobId = list.JobId;
-                                                        ctw.ListId = list.ID;
-                                                        ctw.ListName = list.Title;
-                                                        ctw.ListUrl = webTitle;
-                                                        ctw.ListUniqueId = list.uniqueId;
-                                                        ctw.WorkflowAssociationId = wa1.Id;
-                                                        ctw.WorkflowAssociationUniqueId = wa1.uniqueId;
-                                                        ctw.WorkflowAssociationName = wa1.Name;
-                                                        ctw.ParentWebUrl = list.ParentWebUrl;
-                                                        ctw.ImageUrl = list.ImageUrl;
+                                                        targetAssociation.jobId = list.JobId;
+                                                        targetAssociation.ListId = list.ID;
+                                                        targetAssociation.ListName = list.Title;
+                                                        targetAssociation.ListUrl = webTitle;
+                                                        targetAssociation.ListUniqueId = list.uniqueId;
+                                                        targetAssociation.WorkflowAssociationId = targetWorkflow.Id;
+                                                        targetAssociation.WorkflowAssociationUniqueId = targetWorkflow.uniqueId;
+                                                        targetAssociation.WorkflowAssociationName = targetWorkflow.Name;
+                                                        targetAssociation.ParentWebUrl = list.ParentWebUrl;
+                                                        targetAssociation.ImageUrl = list.ImageUrl;
 
-                                                        if (wa != null)
+                                                        if (sourceWorkflow != null)
                                                         {
-                                                            // A source link is set only when wa has a non-zero
+                                                            // A source link is set only when sourceWorkflow has a non-zero
                                                             // uniqueId.
-                                                            if (wa.uniqueId != 0)
+                                                            if (sourceWorkflow.uniqueId != 0)
                                                             {
-                                                                ctw.SourceWorkflowAssociation = cwa;
+                                                                targetAssociation.SourceWorkflowAssociation = sourceAssociation;
                                                             }
                                                         }
                                                         // This joins the differing property names with
@@ -333,18 +333,18 @@ namespace Pelvera.SPInsight.Compare
                                                         if (pretext != "")
                                                         {
                                                             string result = pretext.Substring(0, pretext.Length - 1);
-                                                            ctw.Difference = result;
+                                                            targetAssociation.Difference = result;
                                                         }
 
                                                         if (difference != null)
                                                         {
                                                             if (difference.Count > 0)
                                                             {
-                                                                ctw.Flag = "Different";
+                                                                targetAssociation.Flag = "Different";
                                                             }
                                                             else
                                                             {
-                                                                ctw.Flag = "Same";
+                                                                targetAssociation.Flag = "Same";
                                                             }
 
                                                         }
@@ -352,7 +352,7 @@ namespace Pelvera.SPInsight.Compare
 
                                                         // Each target is saved on its own, so rows already
                                                         // written are kept if a later pass throws.
-                                                        sharePointContext.TargetListWorkflowAssociations.Add(ctw);
+                                                        sharePointContext.TargetListWorkflowAssociations.Add(targetAssociation);
                                                         await sharePointContext.SaveChangesAsync();
                                                     }
                                                     else
