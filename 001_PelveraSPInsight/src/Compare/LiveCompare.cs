@@ -138,20 +138,6 @@ namespace Pelvera.SPInsight
             stepBar.Visibility = System.Windows.Visibility.Collapsed;
         }
 
-        // The names the task settings page and the notification band use for the members above.
-        internal LiveCompareSettings ejk { get { return liveSettings; } }
-        internal LiveCompareSettingsSite HWhqY { get { return sourceSite; } }
-        internal LiveCompareSettingsSite ejo { get { return targetSite; } }
-        internal LiveCompareExplorer ejj { get { return explorer; } set { explorer = value; } }
-        internal Frame ekc { get { return settingsNavigation; } }
-        internal Button ejw { get { return nextButton; } }
-        internal TextBlock AbDta { get { return stepHeader; } }
-        internal DockPanel eke { get { return stepBar; } }
-        internal LiveCompareExplorer cmprSetti { get { return explorer; } }
-        internal CompareHistoryPage cmpr { get { return liveCompareManager; } }
-        internal Frame CmpNavigation { get { return PageFrame; } }
-        internal CompareViewResult cvReslt { get { return viewResult; } set { viewResult = value; } }
-
         /// <summary>
         /// The task runner that shows the running compare's progress: the one in RunnerPanel, or a
         /// new one put there on first use.

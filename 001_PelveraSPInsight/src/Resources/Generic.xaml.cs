@@ -265,13 +265,13 @@ namespace Pelvera.SPInsight.Resources
                             // Tab 1 of the live compare view is the result tab. The result view is
                             // rebuilt for this report and these job ids each time.
                             Home.homeMain.liveCompare.LCtab.SelectedIndex = 1;
-                            Home.homeMain.liveCompare.cvReslt = new CompareViewResult(Home.homeMain.liveCompare, statusPane.ReportName, "T301", LiveCompareJobIds);
+                            Home.homeMain.liveCompare.viewResult = new CompareViewResult(Home.homeMain.liveCompare, statusPane.ReportName, "T301", LiveCompareJobIds);
                             // The result is only pushed and navigated to when the compare page
-                            // already exists. Otherwise only cvReslt is replaced.
-                            if (Home.homeMain.liveCompare.cmpr != null)
+                            // already exists. Otherwise only viewResult is replaced.
+                            if (Home.homeMain.liveCompare.liveCompareManager != null)
                             {
-                                Home.homeMain.liveCompare.cmpr.CompareViewResult(statusPane.ReportName, LiveCompareJobIds, "T301");
-                                Home.homeMain.liveCompare.CmpNavigation.Navigate(Home.homeMain.liveCompare.cvReslt);
+                                Home.homeMain.liveCompare.liveCompareManager.CompareViewResult(statusPane.ReportName, LiveCompareJobIds, "T301");
+                                Home.homeMain.liveCompare.PageFrame.Navigate(Home.homeMain.liveCompare.viewResult);
                             }
                         }
                     }
@@ -1199,11 +1199,11 @@ namespace Pelvera.SPInsight.Resources
                 // page being null navigates the frame to nothing.
                 if (Home.homeMain.liveCompare != null)
                 {
-                    Home.homeMain.liveCompare.CmpNavigation.Navigate(Home.homeMain.liveCompare.cmpr);
+                    Home.homeMain.liveCompare.PageFrame.Navigate(Home.homeMain.liveCompare.liveCompareManager);
                 }
                 if (Home.homeMain.liveCompare != null)
                 {
-                    Home.homeMain.liveCompare.settingsNavigation.Navigate(Home.homeMain.liveCompare.cmprSetti);
+                    Home.homeMain.liveCompare.settingsNavigation.Navigate(Home.homeMain.liveCompare.explorer);
                 }
             }
         }

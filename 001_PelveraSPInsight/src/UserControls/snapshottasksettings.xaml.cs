@@ -60,7 +60,7 @@ namespace Pelvera.SPInsight.UserControls
             InitializeComponent();
             objSendMail = new Pages.SendMail(this);
             this.liveCompare = liveCompare;
-            liveCompareSettings = liveCompare.ejk;
+            liveCompareSettings = liveCompare.liveSettings;
             LoadScheduleSettings();
             editMode = isEditMode;
             // In edit mode the name and description come from the saved live-compare settings.
@@ -969,8 +969,8 @@ namespace Pelvera.SPInsight.UserControls
                     txtDescription.Text = "";
                     txtTaskName.Text = "";
                     // The two URLs become the choices for the publish-site combo.
-                    source.Add(liveCompare.HWhqY.SourceSite.URL);
-                    source.Add(liveCompare.ejo.SourceSite.URL);
+                    source.Add(liveCompare.sourceSite.SourceSite.URL);
+                    source.Add(liveCompare.targetSite.SourceSite.URL);
                     TBUrl.ItemsSource = source;
                 }
             }
@@ -989,11 +989,11 @@ namespace Pelvera.SPInsight.UserControls
                     // Going back always builds a fresh explorer in non-edit mode and shows the
                     // three elements again.
                     editMode = false;
-                    liveCompare.ejj = new Pages.LiveCompareExplorer(liveCompare.ejk, liveCompare.HWhqY, liveCompare.ejo, editMode);
-                    liveCompare.ekc.NavigationService.Navigate(liveCompare.ejj);
-                    liveCompare.ejw.Visibility = Visibility.Visible;
-                    liveCompare.AbDta.Visibility = Visibility.Visible;
-                    liveCompare.eke.Visibility = Visibility.Visible;
+                    liveCompare.explorer = new Pages.LiveCompareExplorer(liveCompare.liveSettings, liveCompare.sourceSite, liveCompare.targetSite, editMode);
+                    liveCompare.settingsNavigation.NavigationService.Navigate(liveCompare.explorer);
+                    liveCompare.nextButton.Visibility = Visibility.Visible;
+                    liveCompare.stepHeader.Visibility = Visibility.Visible;
+                    liveCompare.stepBar.Visibility = Visibility.Visible;
                 }
             }
             catch (Exception ex)
