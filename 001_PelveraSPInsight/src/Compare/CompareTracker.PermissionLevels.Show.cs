@@ -62,16 +62,16 @@ namespace Pelvera.SPInsight.Compare
                         {
                             foreach (CompareSourcePermissionLevel sourceLevel in sitePermissionLevel)
                             {
-                                ComparePermissionLevelViewModel cs = new ComparePermissionLevelViewModel();
-                                cs.Url = sourceLevel.Url;
-                                cs.ServerRelativeUrl = sourceLevel.ServerRelativeUrl;
-                                cs.SiteUniqueId = sourceLevel.SiteUniqueId;
-                                cs.SiteId = sourceLevel.SiteId;
-                                cs.PermissionLevelId = sourceLevel.PermissionLevelId;
-                                cs.PermissionLevelName = sourceLevel.PermissionLevelName;
-                                cs.PermissionLevelUniqueId = sourceLevel.PermissionLevelUniqueId;
-                                cs.JobId = sourceLevel.jobId;
-                                permissionLevels.Add(cs);
+                                ComparePermissionLevelViewModel levelRow = new ComparePermissionLevelViewModel();
+                                levelRow.Url = sourceLevel.Url;
+                                levelRow.ServerRelativeUrl = sourceLevel.ServerRelativeUrl;
+                                levelRow.SiteUniqueId = sourceLevel.SiteUniqueId;
+                                levelRow.SiteId = sourceLevel.SiteId;
+                                levelRow.PermissionLevelId = sourceLevel.PermissionLevelId;
+                                levelRow.PermissionLevelName = sourceLevel.PermissionLevelName;
+                                levelRow.PermissionLevelUniqueId = sourceLevel.PermissionLevelUniqueId;
+                                levelRow.JobId = sourceLevel.jobId;
+                                permissionLevels.Add(levelRow);
                             }
                         }
                         if (trackerBase._treelistView._trackChangesType.Contains(ShowTrackChangesType.Different))
@@ -158,18 +158,18 @@ namespace Pelvera.SPInsight.Compare
                         {
                             foreach (CompareTargetPermissionLevel targetLevel in siteTarPermissionLevel)
                             {
-                                ComparePermissionLevelViewModel cs = new ComparePermissionLevelViewModel();
-                                cs.Url = targetLevel.Url;
-                                cs.ServerRelativeUrl = targetLevel.ServerRelativeUrl;
-                                cs.SiteUniqueId = targetLevel.SiteUniqueId;
-                                cs.SiteId = targetLevel.SiteId;
-                                cs.PermissionLevelId = targetLevel.PermissionLevelId;
-                                cs.PermissionLevelName = targetLevel.PermissionLevelName;
-                                cs.PermissionLevelUniqueId = targetLevel.PermissionLevelUniqueId;
-                                cs.JobId = targetLevel.jobId;
-                                cs.Flag = targetLevel.Flag;
-                                cs.Difference = targetLevel.Difference;
-                                permissionLevels.Add(cs);
+                                ComparePermissionLevelViewModel levelRow = new ComparePermissionLevelViewModel();
+                                levelRow.Url = targetLevel.Url;
+                                levelRow.ServerRelativeUrl = targetLevel.ServerRelativeUrl;
+                                levelRow.SiteUniqueId = targetLevel.SiteUniqueId;
+                                levelRow.SiteId = targetLevel.SiteId;
+                                levelRow.PermissionLevelId = targetLevel.PermissionLevelId;
+                                levelRow.PermissionLevelName = targetLevel.PermissionLevelName;
+                                levelRow.PermissionLevelUniqueId = targetLevel.PermissionLevelUniqueId;
+                                levelRow.JobId = targetLevel.jobId;
+                                levelRow.Flag = targetLevel.Flag;
+                                levelRow.Difference = targetLevel.Difference;
+                                permissionLevels.Add(levelRow);
                             }
                         }
                         // Sites are keyed by ServerRelativeUrl across different agents and by
@@ -240,15 +240,15 @@ namespace Pelvera.SPInsight.Compare
                                             // site's rows. Rows for other sites are filtered out
                                             // below by the site match.
                                             List<string> para = new List<string>();
-                                            foreach (ComparePermissionLevelViewModel oop in permissionLevels)
+                                            foreach (ComparePermissionLevelViewModel permissionLevel in permissionLevels)
                                             {
                                                 if (trackerBase._agentType == AgentType.DifferentAgent)
                                                 {
-                                                    para.Add(oop.PermissionLevelName);
+                                                    para.Add(permissionLevel.PermissionLevelName);
                                                 }
                                                 else
                                                 {
-                                                    para.Add(oop.PermissionLevelId);
+                                                    para.Add(permissionLevel.PermissionLevelId);
                                                 }
                                             }
                                             // Distinct level keys give one child row per
@@ -299,37 +299,37 @@ namespace Pelvera.SPInsight.Compare
                                                     {
                                                         sitePermissionLevelrow = siteNode.Nodes.Add("");
                                                     }
-                                                    List<SPTreeNodeInformation> ons = trackerBase.nodeInfoList;
-                                                    foreach (SPTreeNodeInformation onn in ons)
+                                                    List<SPTreeNodeInformation> jobNodes = trackerBase.nodeInfoList;
+                                                    foreach (SPTreeNodeInformation jobNode in jobNodes)
                                                     {
                                                         var sitePermissionLevelDetails = samSitePermissionLevel;
-                                                        foreach (ComparePermissionLevelViewModel spd in sitePermissionLevelDetails)
+                                                        foreach (ComparePermissionLevelViewModel levelDetails in sitePermissionLevelDetails)
                                                         {
                                                             // Each job's entry goes in the column for its
                                                             // trackerBase.nodeInfoList position, matching the site columns. A job
                                                             // with no entry leaves its cell empty.
-                                                            if (spd.JobId == onn.JobId)
+                                                            if (levelDetails.JobId == jobNode.JobId)
                                                             {
                                                                 ComparisonDetails comparisonDetails = new ComparisonDetails();
                                                                 comparisonDetails.Type = SPTreeNodeType.PermissionLevel;
-                                                                comparisonDetails.UniqueId = spd.PermissionLevelUniqueId;
-                                                                comparisonDetails.JobId = spd.JobId;
-                                                                if (spd.Difference != null)
+                                                                comparisonDetails.UniqueId = levelDetails.PermissionLevelUniqueId;
+                                                                comparisonDetails.JobId = levelDetails.JobId;
+                                                                if (levelDetails.Difference != null)
                                                                 {
                                                                     // Difference is a comma-separated list. For example,
                                                                     // "A,B" becomes ["A","B"]. When it is null,
                                                                     // differences stays at its default.
-                                                                    comparisonDetails.differences = spd.Difference.Split(new char[] { ',' }).ToList();
+                                                                    comparisonDetails.differences = levelDetails.Difference.Split(new char[] { ',' }).ToList();
                                                                 }
                                                                 details.Add(comparisonDetails);
-                                                                string levelName = spd.PermissionLevelName;
+                                                                string levelName = levelDetails.PermissionLevelName;
                                                                 TreeGridCell cells = sitePermissionLevelrow.Cells[column] as TreeGridCell;
                                                                 cells.Value = levelName;
                                                                 cells.ImageVisible = true;
                                                                 // One "Different" entry is enough to colour the
                                                                 // whole row red, because the style is set per row,
                                                                 // not per cell.
-                                                                if (spd.Flag == "Different")
+                                                                if (levelDetails.Flag == "Different")
                                                                     sitePermissionLevelrow.DefaultCellStyle.ForeColor = Color.Red;
                                                             }
                                                         }
