@@ -90,18 +90,18 @@ namespace Pelvera.SPInsight.Compare {
                                     }
                                     // The target row carries Flag and Difference. The source row
                                     // above leaves them unset, so it never turns the row red.
-                                    CompareSiteContentTypeViewModel rr = new CompareSiteContentTypeViewModel();
-                                    rr.Url = i.Url;
-                                    rr.ServerRelativeUrl = i.ServerRelativeUrl;
-                                    rr.SiteUniqueId = i.SiteUniqueId;
-                                    rr.SiteId = i.SiteId;
-                                    rr.SiteContentTypeId = i.SiteContentTypeId;
-                                    rr.SiteContentTypeName = i.SiteContentTypeName;
-                                    rr.SiteContentTypeUniqueId = i.SiteContentTypeUniqueId;
-                                    rr.JobId = i.jobId;
-                                    rr.Flag = i.Flag;
-                                    rr.Difference = i.Difference;
-                                    _Resultitems.Add(rr);
+                                    CompareSiteContentTypeViewModel targetRow = new CompareSiteContentTypeViewModel();
+                                    targetRow.Url = i.Url;
+                                    targetRow.ServerRelativeUrl = i.ServerRelativeUrl;
+                                    targetRow.SiteUniqueId = i.SiteUniqueId;
+                                    targetRow.SiteId = i.SiteId;
+                                    targetRow.SiteContentTypeId = i.SiteContentTypeId;
+                                    targetRow.SiteContentTypeName = i.SiteContentTypeName;
+                                    targetRow.SiteContentTypeUniqueId = i.SiteContentTypeUniqueId;
+                                    targetRow.JobId = i.jobId;
+                                    targetRow.Flag = i.Flag;
+                                    targetRow.Difference = i.Difference;
+                                    _Resultitems.Add(targetRow);
                                 }
                             }
                         }
@@ -121,18 +121,18 @@ namespace Pelvera.SPInsight.Compare {
                                         if (!_Resultitems.Contains(r, additionalComparer))
                                             _Resultitems.Add(r);
                                     }
-                                    CompareSiteContentTypeViewModel rr = new CompareSiteContentTypeViewModel();
-                                    rr.Url = s.Url;
-                                    rr.ServerRelativeUrl = s.ServerRelativeUrl;
-                                    rr.SiteUniqueId = s.SiteUniqueId;
-                                    rr.SiteId = s.SiteId;
-                                    rr.SiteContentTypeId = s.SiteContentTypeId;
-                                    rr.SiteContentTypeName = s.SiteContentTypeName;
-                                    rr.SiteContentTypeUniqueId = s.SiteContentTypeUniqueId;
-                                    rr.JobId = s.jobId;
-                                    rr.Flag = s.Flag;
-                                    rr.Difference = s.Difference;
-                                    _Resultitems.Add(rr);
+                                    CompareSiteContentTypeViewModel targetRow = new CompareSiteContentTypeViewModel();
+                                    targetRow.Url = s.Url;
+                                    targetRow.ServerRelativeUrl = s.ServerRelativeUrl;
+                                    targetRow.SiteUniqueId = s.SiteUniqueId;
+                                    targetRow.SiteId = s.SiteId;
+                                    targetRow.SiteContentTypeId = s.SiteContentTypeId;
+                                    targetRow.SiteContentTypeName = s.SiteContentTypeName;
+                                    targetRow.SiteContentTypeUniqueId = s.SiteContentTypeUniqueId;
+                                    targetRow.JobId = s.jobId;
+                                    targetRow.Flag = s.Flag;
+                                    targetRow.Difference = s.Difference;
+                                    _Resultitems.Add(targetRow);
                                 }
                             }
                         }
