@@ -60,17 +60,17 @@ namespace Pelvera.SPInsight.Compare
                         {
                             foreach (var k in sourceOnlyColumns)
                             {
-                                var hz = new CompareListColumnViewModel();
-                                hz.ListId = k.ListId;
-                                hz.ListName = k.ListName;
-                                hz.ListUniqueId = k.ListUniqueId;
-                                hz.ListColumnId = k.ListColumnId;
-                                hz.ListColumnName = k.ListColumnName;
-                                hz.ListColumnUniqueId = k.ListColumnUniqueId;
-                                hz.ParentWebUrl = k.ParentWebUrl;
-                                hz.ImageUrl = k.ImageUrl;
-                                hz.JobId = k.jobId;
-                                result.Add(hz);
+                                var sourceColumn = new CompareListColumnViewModel();
+                                sourceColumn.ListId = k.ListId;
+                                sourceColumn.ListName = k.ListName;
+                                sourceColumn.ListUniqueId = k.ListUniqueId;
+                                sourceColumn.ListColumnId = k.ListColumnId;
+                                sourceColumn.ListColumnName = k.ListColumnName;
+                                sourceColumn.ListColumnUniqueId = k.ListColumnUniqueId;
+                                sourceColumn.ParentWebUrl = k.ParentWebUrl;
+                                sourceColumn.ImageUrl = k.ImageUrl;
+                                sourceColumn.JobId = k.jobId;
+                                result.Add(sourceColumn);
                             }
                         }
                         if (ownerTracker._treelistView._trackChangesType.Contains(ShowTrackChangesType.Different))
