@@ -38,12 +38,12 @@ namespace Pelvera.SPInsight.Compare
                         // If no node is marked primary, FirstOrDefault yields 0 and the
                         // primary-site lookup runs with job id 0.
                         int jobid = trackerBase.nodeInfoList.Where(m => m.IsPrimary == true).Select(m => m.JobId).FirstOrDefault();
-                        List<string> pw = new List<string>();
+                        List<string> webKeys = new List<string>();
                         List<Web> pwModel = new List<Web>();
-                        pwModel = trackerBase.GetPrimarySite(jobid, ref pw);
+                        pwModel = trackerBase.GetPrimarySite(jobid, ref webKeys);
                         // The HashSet drops duplicate site keys so each site gets exactly one
                         // parent row.
-                        HashSet<string> purl = new HashSet<string>(pw);
+                        HashSet<string> purl = new HashSet<string>(webKeys);
                         foreach (string Url in purl)
                         {
                             TreeGridNode row = null;
@@ -172,8 +172,8 @@ namespace Pelvera.SPInsight.Compare
                                                                 else                                                                 
                                                                 index = addedSitePage.FindIndex(m => m.Id == Name);                                                                                                                         
 
-                                                                ComparisonDetails cp = new ComparisonDetails();
-                                                                cp.Type = SPTreeNodeType.SitePage;
+                                                                ComparisonDetails details = new ComparisonDetails();
+                                                                details.Type = SPTreeNodeType.SitePage;
                                                                 // FindIndex returns -1 when this job has no copy of
                                                                 // the page; that branch leaves the cell empty and
                                                                 // records no differences.
@@ -181,8 +181,8 @@ namespace Pelvera.SPInsight.Compare
                                                                 {
                                                                     SitePage model1 = addedSitePage[index];
                                                                     SitePagesViewModel rootMmodel1 = new SitePagesViewModel(model1);
-                                                                    cp.UniqueId = model1.uniqueId;
-                                                                    cp.JobId = origineWeb.JobId;
+                                                                    details.UniqueId = model1.uniqueId;
+                                                                    details.JobId = origineWeb.JobId;
                                                                     
 
                                                                     string url1 = model1.SitePageTitle;
@@ -212,7 +212,7 @@ namespace Pelvera.SPInsight.Compare
                                                                             // GetDifference receives the primary copy first and
                                                                             // this job's copy second; any non-empty result turns
                                                                             // the row red below.
-                                                                            cp.differences = SitePagesViewModelExtension.GetDifference(olderWeb, rootMmodel1);
+                                                                            details.differences = SitePagesViewModelExtension.GetDifference(olderWeb, rootMmodel1);
                                                                             
 
                                                                         }
@@ -224,29 +224,29 @@ namespace Pelvera.SPInsight.Compare
                                                                             // primary job.
                                                                             sitePagerow.Cells[c].Value = "";
                                                                             sitePagerow.DefaultCellStyle.ForeColor = Color.DarkGreen;                                                                            
-                                                                            cp.differences = new List<string>();
+                                                                            details.differences = new List<string>();
                                                                         }
                                                                     }
                                                                     else
                                                                     {                                                                       
                                                                          sitePagerow.Cells[c].Value = model1.SitePageTitle;                                                                      
-                                                                        cp.differences = new List<string>();
+                                                                        details.differences = new List<string>();
                                                                     }
                                                                     DataGridViewCell row12 = sitePagerow.Cells[c];
                                                                     // This overwrites the values set above, so a found
                                                                     // page always shows its title in its column.
                                                                     row12.Value = url1;                                                                     
-                                                                    comparison.Add(cp);
+                                                                    comparison.Add(details);
                                                                 }
                                                                 else
                                                                 {                                                                    
                                                                      sitePagerow.Cells[c].Value = "";                                                                                                                                         
-                                                                    cp.differences = new List<string>();
+                                                                    details.differences = new List<string>();
                                                                 }
                                                                 // Colour applies to the whole row, so one differing
                                                                 // job is enough to mark the page red, and red
                                                                 // replaces an earlier dark green.
-                                                                if (cp.differences.Count > 0)
+                                                                if (details.differences.Count > 0)
                                                                 {
                                                                     sitePagerow.DefaultCellStyle.ForeColor = Color.Red;
                                                                 }
