@@ -128,7 +128,7 @@ namespace Pelvera.SPInsight.Compare
                                         if (site == site2[0])
                                         {
                                             #region Primary Web
-                                            var csr = new CompareSourceSiteContentType();
+                                            var sourceContentType = new CompareSourceSiteContentType();
                                             SiteContentType digginInInheritance = new SiteContentType();
                                             #region Child Web
                                             foreach (Web child in site2.OrderBy(w => w.JobId != primaryJobID))
@@ -173,16 +173,16 @@ namespace Pelvera.SPInsight.Compare
                                                         }
                                                         if (!getId.Equals(-1))
                                                         {
-                                                            csr.Url = digginInInheritance.Web.Url;
-                                                            csr.SiteId = digginInInheritance.Web.ID;
-                                                            csr.ServerRelativeUrl = digginInInheritance.Web.ServerRelativeUrl;
-                                                            csr.SiteUniqueId = digginInInheritance.Web.uniqueId;
-                                                            csr.jobId = digginInInheritance.Web.JobId;
-                                                            csr.SiteContentTypeId = digginInInheritance.Id;
-                                                            csr.SiteContentTypeUniqueId = digginInInheritance.uniqueId;
-                                                            csr.SiteContentTypeName = digginInInheritance.Name;
+                                                            sourceContentType.Url = digginInInheritance.Web.Url;
+                                                            sourceContentType.SiteId = digginInInheritance.Web.ID;
+                                                            sourceContentType.ServerRelativeUrl = digginInInheritance.Web.ServerRelativeUrl;
+                                                            sourceContentType.SiteUniqueId = digginInInheritance.Web.uniqueId;
+                                                            sourceContentType.jobId = digginInInheritance.Web.JobId;
+                                                            sourceContentType.SiteContentTypeId = digginInInheritance.Id;
+                                                            sourceContentType.SiteContentTypeUniqueId = digginInInheritance.uniqueId;
+                                                            sourceContentType.SiteContentTypeName = digginInInheritance.Name;
 
-                                                            context.SourceSiteContentTypes.Add(csr);
+                                                            context.SourceSiteContentTypes.Add(sourceContentType);
                                                             // Each record is saved at once, so the source row
                                                             // gets its stored values before the target rows that
                                                             // reference it are built.
@@ -254,9 +254,9 @@ namespace Pelvera.SPInsight.Compare
                                                         // source row exists for this name, so the target
                                                         // keeps no link when the primary site lacks the
                                                         // content type.
-                                                        if (csr.uniqueId != 0)
+                                                        if (sourceContentType.uniqueId != 0)
                                                         {
-                                                            cstsr.SourceSiteContentType = csr;
+                                                            cstsr.SourceSiteContentType = sourceContentType;
                                                         }
                                                         string diff = "";
                                                         if (Comparison.differences != null)
