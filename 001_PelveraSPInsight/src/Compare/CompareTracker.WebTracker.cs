@@ -44,8 +44,8 @@ namespace Pelvera.SPInsight.Compare
                 webs.Add(new Web());
                 // The primary job ID is the JobId of the first job marked IsPrimary, or 0 when
                 // none is marked.
-                var cwr = tracker.nodeInfoList.Where(m => m.IsPrimary);
-                var primaryJobID = cwr.Select(m => m.JobId).FirstOrDefault();
+                var primaryJobs = tracker.nodeInfoList.Where(m => m.IsPrimary);
+                var primaryJobID = primaryJobs.Select(m => m.JobId).FirstOrDefault();
                 List<Web> jsonWebResult = new List<Web>();
                 //find the primary webs
                 for(int i = 0; i < tracker.nodeInfoList.Count(); i++)
@@ -71,8 +71,8 @@ namespace Pelvera.SPInsight.Compare
                     int count = webIds.ToList().FindAll(item => item == id).Count();
                     Pelvera.SPInsight.Core.Models.ComparisonDetails jJob = null, rootJob = null;
                     Pelvera.SPInsight.Core.SPTreeNodeInformation sRootJob = null, sJJob = null;
-                    var jjs = tracker._compareDetails.Where(w => w.JobId == primaryJobID).ToList();
-                    rootJob = jjs.FirstOrDefault();
+                    var primaryDetails = tracker._compareDetails.Where(w => w.JobId == primaryJobID).ToList();
+                    rootJob = primaryDetails.FirstOrDefault();
                     var srootjobs = tracker.nodeInfoList.Where(w => w.IsPrimary).ToList();
                     // This assumes at least one job is marked primary, since index 0 is read
                     // directly.
@@ -190,18 +190,18 @@ namespace Pelvera.SPInsight.Compare
                         item.SourceSiteContentType.AddRange(toAdd);
                         foreach (var web in job.Webs.Select(w => w.Data))
                         {
-                            CompareTargetSiteContentType cTSct;
+                            CompareTargetSiteContentType targetContentType;
                             // Each target web gets one content type bucket, keyed as
                             // "Name-ServerRelativeUrl". A web named "HR" at "/sites/hr" uses the
                             // key "HR-/sites/hr".
                             if (!item.TargetSiteContentType.Any(i => i.Key == $"{web.Name}-{web.ServerRelativeUrl}"))
                             {
-                                cTSct = new CompareTargetSiteContentType();
-                                cTSct.Key = $"{web.Name}-{web.ServerRelativeUrl}";
-                                item.TargetSiteContentType.Add(cTSct);
+                                targetContentType = new CompareTargetSiteContentType();
+                                targetContentType.Key = $"{web.Name}-{web.ServerRelativeUrl}";
+                                item.TargetSiteContentType.Add(targetContentType);
                             }
-                            cTSct = item.TargetSiteContentType.Where(i => i.Key == $"{web.Name}-{web.ServerRelativeUrl}").FirstOrDefault();
-                            if (cTSct != null)
+                            targetContentType = item.TargetSiteContentType.Where(i => i.Key == $"{web.Name}-{web.ServerRelativeUrl}").FirstOrDefault();
+                            if (targetContentType != null)
                             {
                                 var targetWeb = job.Webs.Where(i => i.Data.ServerRelativeUrl == web.ServerRelativeUrl).FirstOrDefault();
                                 if(targetWeb != null)
@@ -213,11 +213,11 @@ namespace Pelvera.SPInsight.Compare
                                         {
                                             // Target content types are merged by Name in the same
                                             // way as the source ones.
-                                            if (!cTSct.Data.Any(i => i.SiteContentTypeName == content.SiteContentTypeName))
+                                            if (!targetContentType.Data.Any(i => i.SiteContentTypeName == content.SiteContentTypeName))
                                                 toAdd.Add(content);
                                         }
                                     }
-                                    cTSct.Data.AddRange(toAdd);
+                                    targetContentType.Data.AddRange(toAdd);
                                 }
                             }
                         }
