@@ -175,7 +175,7 @@ namespace Pelvera.SPInsight.Compare
                         foreach (var site in NewsiteCollectionViewModels)
                         {
                             
-                            ComparisonDetails com;
+                            ComparisonDetails details;
                             TreeGridNode siteCollectionNode = null;
                             List<ComparisonDetails> _compareItem = new List<ComparisonDetails>();
                             List<CompareSiteCollectionViewModel> newmodels = new List<CompareSiteCollectionViewModel>();
@@ -206,18 +206,18 @@ namespace Pelvera.SPInsight.Compare
                                 {
                                     if (model.JobId == jobmodel.JobId)
                                     {
-                                        com = new ComparisonDetails();
-                                        com.Type = SPTreeNodeType.SiteCollection;
-                                        com.UniqueId = model.SiteCollectionUniqueId;
-                                        com.JobId = model.JobId;
+                                        details = new ComparisonDetails();
+                                        details.Type = SPTreeNodeType.SiteCollection;
+                                        details.UniqueId = model.SiteCollectionUniqueId;
+                                        details.JobId = model.JobId;
                                         if (model.Difference != null)
                                         {
                                             // Difference is stored as one comma-separated string,
                                             // so "Title,Owner" becomes two entries; a null
                                             // Difference leaves differences at its default.
-                                            com.differences = model.Difference.Split(new char[1] { ',' }).ToList();
+                                            details.differences = model.Difference.Split(new char[1] { ',' }).ToList();
                                         }
-                                        _compareItem.Add(com);
+                                        _compareItem.Add(details);
                                         string _url = model.Url;
                                         siteCollectionNode.Image = _compareTracker._imageList.Images["Sitecollection"];
                                         DataGridViewCell _cell1 = siteCollectionNode.Cells[column];
