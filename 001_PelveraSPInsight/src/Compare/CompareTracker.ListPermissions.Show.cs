@@ -268,14 +268,14 @@ namespace Pelvera.SPInsight.Compare
                                         if (this._form._settings[0].Scope == SiteCollectionScope)
                                         {
                                             if (list.ParentWebUrl == "/")
-                                                listDisplayName = string.Format("{0}[{1}]", (object) list.RootFolder, (object) list.Title);
+                                                listDisplayName = string.Format("{0}[{1}]", list.RootFolder, list.Title);
                                             else
-                                                listDisplayName = string.Format("{0} [{1}]", (object) list.RootFolder, (object) list.Title);
+                                                listDisplayName = string.Format("{0} [{1}]", list.RootFolder, list.Title);
                                         }
                                         else if (list.ParentWebUrl == "/")
-                                            listDisplayName = string.Format("{0}[{1}]", (object) list.RootFolder, (object) list.Title);
+                                            listDisplayName = string.Format("{0}[{1}]", list.RootFolder, list.Title);
                                         else
-                                            listDisplayName = string.Format("{0}/{1} [{2}]", (object) list.ParentWebUrl, (object) list.RootFolder, (object) list.Title);
+                                            listDisplayName = string.Format("{0}/{1} [{2}]", list.ParentWebUrl, list.RootFolder, list.Title);
                                         TreeGridNode treeGridNode = listNode;
                                         ImageList.ImageCollection images = this._form._imageList.Images;
                                         // The image key is the file name of ImageUrl with any
@@ -287,7 +287,7 @@ namespace Pelvera.SPInsight.Compare
                                         // the first list on the same web.
                                         var siteInfo = list1.Where<List>(m => m.ParentWebID == list.ParentWebID).Select<List, UrlInfo<string>>(m => new UrlInfo<string>(m.SiteUrl + "/" + m.RootFolder)).FirstOrDefault<UrlInfo<string>>();
                                         DataGridViewCell listFullName = listNode.Cells[columnIndex];
-                                        listFullName.Value = (object) listDisplayName;
+                                        listFullName.Value = listDisplayName;
                                         listFullName.ToolTipText = siteInfo.Url;
                                         if (list.ListViews != null)
                                         {
@@ -375,7 +375,7 @@ namespace Pelvera.SPInsight.Compare
                                                                     string str = listPermissionModel.ListPermissionName;
                                                                     DataGridViewCell cell = listPermissionrow.Cells[permissionColumnIndex];
                                                                     listPermissionrow.Image = this._form._imageList.Images["groups"];
-                                                                    cell.Value = (object) str;
+                                                                    cell.Value = str;
                                                                     // A single job flagged Different colours the whole
                                                                     // row red.
                                                                     if (listPermissionModel.Flag == "Different")
@@ -397,7 +397,7 @@ namespace Pelvera.SPInsight.Compare
                                                         // The details attached to the row are ordered by job
                                                         // ID, whatever order the jobs were visited in.
                                                         comparisonDetailsList = comparisonDetailsList.OrderBy<ComparisonDetails, int>(m => m.JobId).ToList<ComparisonDetails>();
-                                                        listPermissionrow.Tag = (object) comparisonDetailsList;
+                                                        listPermissionrow.Tag = comparisonDetailsList;
                                                     }
                                                 }
                                             }
