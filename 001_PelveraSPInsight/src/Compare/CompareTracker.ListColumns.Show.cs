@@ -273,7 +273,7 @@ namespace Pelvera.SPInsight.Compare
                                         // by the outer handler.
                                         var modelnew = ownerTracker.compareDataModelList.Where(m => m.SiteUrl == list.SiteUrl && m.RootFolder == list.RootFolder).Select(m => new { Url = m.SiteUrl + "/" + m.RootFolder }).FirstOrDefault();
                                         var cell = listNode.Cells[i];
-                                        cell.Value = (object)listpath;
+                                        cell.Value = listpath;
                                         cell.ToolTipText = modelnew.Url;
                                         if (list.ListFields != null)
                                         {
