@@ -197,7 +197,7 @@ namespace Pelvera.SPInsight.Compare {
                                 // every entry, even when the job does not match, so column i
                                 // always belongs to the i-th job.
                                 foreach (SPTreeNodeInformation __SourceNodeInformation in this.ownerTracker.nodeInfoList) {
-                                    if (web.JobId == (int)__SourceNodeInformation.JobId) {
+                                    if (web.JobId == __SourceNodeInformation.JobId) {
                                         string text = web.Url;
                                         // Only the web whose job matches this column writes its
                                         // URL into the site row.
@@ -245,7 +245,7 @@ namespace Pelvera.SPInsight.Compare {
                                                         foreach (CompareSiteContentTypeViewModel _resultItem in _siteContentTypeitems) {
                                                             // A job that has no row for this content type leaves
                                                             // its column empty.
-                                                            if (_resultItem.JobId == (int)sitecontenttyperow.JobId) {
+                                                            if (_resultItem.JobId == sitecontenttyperow.JobId) {
                                                                 Pelvera.SPInsight.Core.Models.ComparisonDetails componmnets = new Pelvera.SPInsight.Core.Models.ComparisonDetails();
                                                                 componmnets.Type = SPTreeNodeType.ContentType;
                                                                 componmnets.UniqueId = _resultItem.SiteContentTypeUniqueId;
