@@ -367,7 +367,7 @@ namespace Pelvera.SPInsight.Compare
                                                                         comparisonDetails.Url = url;
                                                                         comparisonDetails.Name = listPermissionModel.ListPermissionName;
                                                                     }
-                                                                    comparisonDetails.UniqueId = new int?(listPermissionModel.ListPermissionUniqueId);
+                                                                    comparisonDetails.UniqueId = listPermissionModel.ListPermissionUniqueId;
                                                                     comparisonDetails.JobId = listPermissionModel.JobId;
                                                                     if (listPermissionModel.Difference != null)
                                                                         comparisonDetails.differences = listPermissionModel.Difference.Split(',').ToList<string>();

@@ -305,7 +305,7 @@ namespace Pelvera.SPInsight.Compare
                                                 ComparisonDetails comparisonDetails = new ComparisonDetails
                                                 {
                                                     Type = Pelvera.SPInsight.Core.SPTreeNodeType.List,
-                                                    UniqueId = new int?(compareList5.UniqueId),
+                                                    UniqueId = compareList5.UniqueId,
                                                     JobId = compareList5.JobId
                                                 };
                                                 if (compareList5.Difference != null)

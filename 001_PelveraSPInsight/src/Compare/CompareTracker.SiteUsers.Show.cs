@@ -324,7 +324,7 @@ namespace Pelvera.SPInsight.Compare
                                                         }
                                                         ComparisonDetails comparisonDetail = new ComparisonDetails();
                                                         comparisonDetail.Type = SPTreeNodeType.USERITEMDETAIL;
-                                                        comparisonDetail.UniqueId = new int?(compareUserViewModel.UserUniqueId);
+                                                        comparisonDetail.UniqueId = compareUserViewModel.UserUniqueId;
                                                         comparisonDetail.JobId = compareUserViewModel.JobId;
                                                         if (compareUserViewModel.Difference != null)
                                                         {

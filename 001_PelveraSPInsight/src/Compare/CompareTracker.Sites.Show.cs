@@ -226,7 +226,7 @@ namespace Pelvera.SPInsight.Compare
                                         comparisonDetails.Type = SPTreeNodeType.SiteLink;
                                         // The unique id is wrapped in a nullable because
                                         // ComparisonDetails.UniqueId takes int?.
-                                        comparisonDetails.UniqueId = new int?(compareSiteViewModel4.SiteUniqueId);
+                                        comparisonDetails.UniqueId = compareSiteViewModel4.SiteUniqueId;
                                         comparisonDetails.JobId = compareSiteViewModel4.JobId;
                                         if (compareSiteViewModel4.Difference != null)
                                         {
