@@ -173,8 +173,7 @@ namespace Pelvera.SPInsight.Compare
 
                                             if (differenceString != "")
                                             {
-                                                string finalString = differenceString.Substring(0, differenceString.Length - 1);
-                                                targetSC.Difference = finalString;
+                                                targetSC.Difference = differenceString.Substring(0, differenceString.Length - 1);
                                             }
 
                                             // When differences is null (no reference record), Flag
