@@ -1,8 +1,7 @@
 namespace Pelvera.SPInsight.Core.Models
 {
     /// <summary>
-    /// Messages the result page shows (the first commit names this resource class but holds no
-    /// resource file for it).
+    /// Messages the result page shows.
     /// </summary>
     internal static class SPInsightMessageResource
     {

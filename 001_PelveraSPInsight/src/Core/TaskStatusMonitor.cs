@@ -1,8 +1,8 @@
 namespace Pelvera.SPInsight.Core
 {
     /// <summary>
-    /// One running task in the shell's task list (defined nowhere in the first commit; written
-    /// from MyHub, which updates it from the job runner's progress messages): the task, its
+    /// One running task in the shell's task list (MyHub updates it from the job runner's
+    /// progress messages): the task, its
     /// status text and progress, and the display state of its markers. Status and Completed hold
     /// a Visibility name ("Visible"/"Collapsed") for the in-progress and completed markers.
     /// </summary>

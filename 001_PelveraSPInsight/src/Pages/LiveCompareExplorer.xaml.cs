@@ -15,8 +15,7 @@ using Pelvera.Windows.Application.Logging;
 namespace Pelvera.SPInsight.Pages
 {
     /// <summary>
-    /// The content step of the live compare (its class and XAML are missing from the first
-    /// commit; written from what its callers use: the snapshot task settings page builds it with
+    /// The content step of the live compare (the snapshot task settings page builds it with
     /// the compare settings and the two sites, the inventory handler adds tree nodes to it, and
     /// RegisterAgent reloads its agents). It shows the source and the target site as trees; the
     /// node picked in each becomes that site's compared URL and scope.

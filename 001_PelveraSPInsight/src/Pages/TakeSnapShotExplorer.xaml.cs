@@ -13,8 +13,7 @@ using Pelvera.Windows.Application.Logging;
 namespace Pelvera.SPInsight.Pages
 {
     /// <summary>
-    /// The content step of the snapshot wizard (its class and XAML are missing from the first
-    /// commit; written from what TakeSnapShot and InventoryHandler use). It connects to the site
+    /// The content step of the snapshot wizard, used by TakeSnapShot and InventoryHandler. It connects to the site
     /// chosen on the site step, shows its webs and lists as a tree (the inventory handler adds the
     /// nodes) and, for the node picked, the snapshot components (SnapShotSettings). TakeSnapShot
     /// reads the picked node (its header's tooltip is the URL, its Tag the NodeDetails) and the

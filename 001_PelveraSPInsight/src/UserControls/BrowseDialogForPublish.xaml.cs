@@ -15,8 +15,7 @@ using Pelvera.Windows.Application.Logging;
 namespace Pelvera.SPInsight.UserControls
 {
     /// <summary>
-    /// The program's own browse dialog (its class and XAML are missing from the first commit;
-    /// written from what its callers use). It shows the site at a SharePoint URL with its
+    /// The program's own browse dialog. It shows the site at a SharePoint URL with its
     /// sub-sites and lists as a tree, and hands the URL picked back to the page or window that
     /// opened it. The constructors for each opener are in BrowseDialogForPublish.[Opener].cs.
     /// </summary>

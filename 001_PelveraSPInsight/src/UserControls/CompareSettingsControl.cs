@@ -1,5 +1,5 @@
-// The show options of the compare tree (defined nowhere in the first commit): which kinds of
-// difference TreeListView.ShowData passes on to the tracker. Written from its callers.
+// The show options of the compare tree: which kinds of
+// difference TreeListView.ShowData passes on to the tracker.
 using System.Windows.Controls;
 
 namespace Pelvera.SPInsight.UserControls

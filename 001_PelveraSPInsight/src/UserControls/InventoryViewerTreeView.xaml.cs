@@ -12,8 +12,7 @@ using Pelvera.Windows.Application.Logging;
 namespace Pelvera.SPInsight.UserControls
 {
     /// <summary>
-    /// The inventory tree of a snapshot (its class and XAML are missing from the first commit;
-    /// written from what InventoryViewForm, the result and export pages use). InventoryViewForm
+    /// The inventory tree of a snapshot, used by InventoryViewForm, the result and export pages. InventoryViewForm
     /// gives it the root nodes (a web or the lists of the snapshot) read from the database; it adds
     /// each web's sub-webs and lists under them, and shows the picked node's properties in the
     /// form's list view. The export pages read the picked node (a TreeViewItemData).

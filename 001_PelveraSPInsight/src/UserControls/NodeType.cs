@@ -1,5 +1,5 @@
-// The kind of a SharePoint node in the snapshot explorer's tree (defined nowhere in the first
-// commit; written from TakeSnapShot, which reads it back from the node's NodeDetails.Type). A web
+// The kind of a SharePoint node in the snapshot explorer's tree (TakeSnapShot reads it back
+// from the node's NodeDetails.Type). A web
 // has the number the inventory handler gives sub-webs ("1"); a list node holds its list template
 // number (ListType) instead.
 namespace Pelvera.SPInsight.UserControls

@@ -10,8 +10,7 @@ using Pelvera.Windows.Application.Logging;
 namespace Pelvera.SPInsight.UserControls
 {
     /// <summary>
-    /// The site step of the snapshot wizard (its class and XAML are missing from the first
-    /// commit; written from what TakeSnapShot uses): the site collections registered for the farm
+    /// The site step of the snapshot wizard, used by TakeSnapShot: the site collections registered for the farm
     /// of the agent picked in the agent step, as SiteModel items in lstSites. It reloads when
     /// another agent is picked.
     /// </summary>

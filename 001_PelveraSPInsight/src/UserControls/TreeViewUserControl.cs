@@ -1,7 +1,6 @@
-// The tree panel of the compare view (defined nowhere in the first commit): the WPF tree of
+// The tree panel of the compare view: the WPF tree of
 // compared nodes that TreeListView, the compare pages and the shell put at the head of the
-// compare view's tree area, and whose selected TreeViewItemData the pages read. Written from
-// its callers.
+// compare view's tree area, and whose selected TreeViewItemData the pages read.
 using System.Windows;
 using System.Windows.Controls;
 

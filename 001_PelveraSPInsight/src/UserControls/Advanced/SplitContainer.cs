@@ -1,6 +1,6 @@
-// The WPF split panel of the compare view (defined nowhere in the first commit): its children sit
+// The WPF split panel of the compare view: its children sit
 // side by side in equal columns, with a splitter between each pair that the user can drag.
-// Written from TreeListView's calls.
+// TreeListView uses it.
 using System.Windows;
 using System.Windows.Controls;
 

@@ -1,8 +1,8 @@
-// The program's own WinForms tree grid (defined nowhere in the first commit): a DataGridView whose
+// The program's own WinForms tree grid: a DataGridView whose
 // rows are the nodes of a tree. A node's children are rows shown under it while it is expanded;
 // each cell indents its text by the node's level, the first column draws the expand glyph, and a
-// cell shows its node's image where ImageVisible is set. Written from the compare trackers' and
-// TreeListView's calls.
+// cell shows its node's image where ImageVisible is set. The compare trackers and TreeListView
+// use it.
 using System;
 using System.Collections;
 using System.Collections.Generic;
