@@ -14,7 +14,7 @@ namespace Pelvera.SPInsight.Pages
             // hide progressPanel while keeping its layout space, and re-enable btnGenerate so the user can
             // correct the input and retry.
             this.deliveryExpander.IsExpanded = true;
-            this.czh.Text = "Export Location is blank or invalid";
+            this.storageReportPathErrorText.Text = "Export Location is blank or invalid";
             this.ErrorMsgForStorageReportPath.Visibility = System.Windows.Visibility.Visible;
             this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
             this.btnGenerate.IsEnabled = true;
@@ -26,7 +26,7 @@ namespace Pelvera.SPInsight.Pages
         private void ShowExportLocationInvalidError()
         {
             this.deliveryExpander.IsExpanded = true;
-            this.czh.Text = "Export Location is invalid.";
+            this.storageReportPathErrorText.Text = "Export Location is invalid.";
             this.ErrorMsgForStorageReportPath.Visibility = System.Windows.Visibility.Visible;
             this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
             this.btnGenerate.IsEnabled = true;
@@ -48,8 +48,8 @@ namespace Pelvera.SPInsight.Pages
         private void ShowFileNameBlankError()
         {
             this.deliveryExpander.IsExpanded = true;
-            this.czk.Text = "File Name is blank or invalid";
-            this.czj.Visibility = System.Windows.Visibility.Visible;
+            this.fileNameErrorText.Text = "File Name is blank or invalid";
+            this.fileNameErrorPanel.Visibility = System.Windows.Visibility.Visible;
             this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
             this.btnGenerate.IsEnabled = true;
         }
@@ -60,8 +60,8 @@ namespace Pelvera.SPInsight.Pages
         private void ShowFileNameInvalidError()
         {
             this.deliveryExpander.IsExpanded = true;
-            this.czk.Text = "File Name is blank or invalid";
-            this.czj.Visibility = System.Windows.Visibility.Visible;
+            this.fileNameErrorText.Text = "File Name is blank or invalid";
+            this.fileNameErrorPanel.Visibility = System.Windows.Visibility.Visible;
             this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
             this.btnGenerate.IsEnabled = true;
         }
@@ -71,7 +71,7 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         private void HideFileNameError()
         {
-            this.czj.Visibility = System.Windows.Visibility.Collapsed;
+            this.fileNameErrorPanel.Visibility = System.Windows.Visibility.Collapsed;
         }
 
         /// <summary>
@@ -80,8 +80,8 @@ namespace Pelvera.SPInsight.Pages
         private void ShowFileNameError()
         {
             this.deliveryExpander.IsExpanded = true;
-            this.czk.Text = "File Name is blank or invalid";
-            this.czj.Visibility = System.Windows.Visibility.Visible; ;
+            this.fileNameErrorText.Text = "File Name is blank or invalid";
+            this.fileNameErrorPanel.Visibility = System.Windows.Visibility.Visible; ;
             this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
             this.btnGenerate.IsEnabled = true;
         }
@@ -92,8 +92,8 @@ namespace Pelvera.SPInsight.Pages
         private void ShowEmailAddressError()
         {
             this.deliveryExpander.IsExpanded = true;
-            this.czp.Text = "To address must be a valid e-mail address";
-            this.czn.Visibility = System.Windows.Visibility.Visible;
+            this.emailErrorText.Text = "To address must be a valid e-mail address";
+            this.emailErrorPanel.Visibility = System.Windows.Visibility.Visible;
             this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
             this.btnGenerate.IsEnabled = true;
         }
@@ -103,7 +103,7 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         private void HideEmailAddressError()
         {
-            this.czn.Visibility = System.Windows.Visibility.Collapsed;
+            this.emailErrorPanel.Visibility = System.Windows.Visibility.Collapsed;
         }
 
         /// <summary>
@@ -112,8 +112,8 @@ namespace Pelvera.SPInsight.Pages
         private void ShowEmailAddressBlankError()
         {
             this.deliveryExpander.IsExpanded = true;
-            this.czp.Text = "To address must be a valid e-mail address";
-            this.czn.Visibility = System.Windows.Visibility.Visible;
+            this.emailErrorText.Text = "To address must be a valid e-mail address";
+            this.emailErrorPanel.Visibility = System.Windows.Visibility.Visible;
             this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
             this.btnGenerate.IsEnabled = true;
         }
@@ -124,8 +124,8 @@ namespace Pelvera.SPInsight.Pages
         private void ShowEmailAddressInvalidError()
         {
             this.deliveryExpander.IsExpanded = true;
-            this.czp.Text = "To address must be a valid e-mail address";
-            this.czn.Visibility = System.Windows.Visibility.Visible;
+            this.emailErrorText.Text = "To address must be a valid e-mail address";
+            this.emailErrorPanel.Visibility = System.Windows.Visibility.Visible;
             this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
             this.btnGenerate.IsEnabled = true;
         }
@@ -136,8 +136,8 @@ namespace Pelvera.SPInsight.Pages
         private void ShowLibraryLocationError()
         {
             this.deliveryExpander.IsExpanded = true;
-            this.czu.Text = "Library Location is blank or invalid";
-            this.QmWGl.Visibility = System.Windows.Visibility.Visible;
+            this.libraryLocationErrorText.Text = "Library Location is blank or invalid";
+            this.libraryLocationErrorPanel.Visibility = System.Windows.Visibility.Visible;
             this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
             this.btnGenerate.IsEnabled = true;
         }
@@ -147,7 +147,7 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         private void HideLibraryLocationError()
         {
-            this.QmWGl.Visibility = System.Windows.Visibility.Collapsed;
+            this.libraryLocationErrorPanel.Visibility = System.Windows.Visibility.Collapsed;
         }
 
         /// <summary>
@@ -156,12 +156,12 @@ namespace Pelvera.SPInsight.Pages
         private void ShowPublishPathInvalidError()
         {
             // Unlike the other Show helpers, this one collapses progressPanel instead of hiding it and
-            // leaves btnGenerate unchanged. It also makes czu itself visible before setting its text.
+            // leaves btnGenerate unchanged. It also makes libraryLocationErrorText itself visible before setting its text.
             this.deliveryExpander.IsExpanded = true;
             this.progressPanel.Visibility = System.Windows.Visibility.Collapsed;
-            this.QmWGl.Visibility = System.Windows.Visibility.Visible;
-            this.czu.Visibility = System.Windows.Visibility.Visible;
-            this.czu.Text = "Publish Path is Invalid.";
+            this.libraryLocationErrorPanel.Visibility = System.Windows.Visibility.Visible;
+            this.libraryLocationErrorText.Visibility = System.Windows.Visibility.Visible;
+            this.libraryLocationErrorText.Text = "Publish Path is Invalid.";
         }
 
         /// <summary>
@@ -170,8 +170,8 @@ namespace Pelvera.SPInsight.Pages
         private void ShowPublishFileNameBlankError()
         {
             this.deliveryExpander.IsExpanded = true;
-            this.czw.Text = "File Name is blank or invalid";
-            this.sBnnV.Visibility = System.Windows.Visibility.Visible;
+            this.publishFileNameErrorText.Text = "File Name is blank or invalid";
+            this.publishFileNameErrorPanel.Visibility = System.Windows.Visibility.Visible;
             this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
             this.btnGenerate.IsEnabled = true;
         }
@@ -182,8 +182,8 @@ namespace Pelvera.SPInsight.Pages
         private void ShowPublishFileNameInvalidError()
         {
             this.deliveryExpander.IsExpanded = true;
-            this.czw.Text = "File Name is blank or invalid";
-            this.sBnnV.Visibility = System.Windows.Visibility.Visible;
+            this.publishFileNameErrorText.Text = "File Name is blank or invalid";
+            this.publishFileNameErrorPanel.Visibility = System.Windows.Visibility.Visible;
             this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
             this.btnGenerate.IsEnabled = true;
         }
@@ -193,7 +193,7 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         private void HidePublishFileNameError()
         {
-            this.sBnnV.Visibility = System.Windows.Visibility.Collapsed;
+            this.publishFileNameErrorPanel.Visibility = System.Windows.Visibility.Collapsed;
         }
 
         /// <summary>
@@ -202,8 +202,8 @@ namespace Pelvera.SPInsight.Pages
         private void ShowPublishFileNameError()
         {
             this.deliveryExpander.IsExpanded = true;
-            this.czw.Text = "File Name is blank or invalid";
-            this.sBnnV.Visibility = System.Windows.Visibility.Visible;
+            this.publishFileNameErrorText.Text = "File Name is blank or invalid";
+            this.publishFileNameErrorPanel.Visibility = System.Windows.Visibility.Visible;
             this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
             this.btnGenerate.IsEnabled = true;
         }
@@ -213,8 +213,8 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         private void ShowProgressLoader()
         {
-            // Only Xc0oqZ is shown here. Hiding it is left to other code.
-            this.Xc0oqZ.Visibility = System.Windows.Visibility.Visible;
+            // Only listTemplatesLoading is shown here. Hiding it is left to other code.
+            this.listTemplatesLoading.Visibility = System.Windows.Visibility.Visible;
         }
 
         /// <summary>
@@ -389,8 +389,8 @@ namespace Pelvera.SPInsight.Pages
                             this.SelectedUsersList.Items.Count == 0
                         )
                         {
-                            this.cxt.Text = "Select atleast one user.";
-                            this.rVaDv.Visibility = System.Windows.Visibility.Visible;
+                            this.usersErrorText.Text = "Select atleast one user.";
+                            this.usersErrorPanel.Visibility = System.Windows.Visibility.Visible;
                             this.progressPanel.Visibility = System.Windows.Visibility.Hidden;
                             this.btnGenerate.IsEnabled = true;
                             result = false;

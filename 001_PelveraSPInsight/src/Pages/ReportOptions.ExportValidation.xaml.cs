@@ -53,7 +53,7 @@ namespace Pelvera.SPInsight.Pages
                     exportCheck = checkBoxCreateExcel.IsChecked == true;
                     exportPath = txtBoxSaveAsExcel.Text;
                     exportFileName = txtBoxHtmlExcelCSVName.Text;
-                    publishFileName = kxpPDZ.Text;
+                    publishFileName = txtPublishFileName.Text;
                     emailCheck = chkMail.IsChecked == true;
                     toAddress = txtToAddress.Text;
                     // The Tag can hold a resolved address when the text box shows something else,

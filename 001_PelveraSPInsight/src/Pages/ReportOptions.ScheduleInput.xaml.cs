@@ -35,7 +35,7 @@ namespace Pelvera.SPInsight.Pages
                 Title = "Schedule Settings :";
                 Content = "Dockit SharePoint Manager has an offline report generation option which allows the user to schedule multiple reports to be run at same time. For this you need to provide schedule time and the password.";
                 // The toggle button is passed as the control the help dialog is tied to.
-                DockitSPMgr.HelpDialog(Title, Content, (Control) hsyIm);
+                DockitSPMgr.HelpDialog(Title, Content, (Control) btnScheduleHelp);
 
             }
             catch (Exception ex)
@@ -56,7 +56,7 @@ namespace Pelvera.SPInsight.Pages
                 string Content;
                 Title = "Delivery Settings :";
                 Content = "Select any delivery option - export reports to a file, publish to a SharePoint library and/or e-mail to users.";
-                DockitSPMgr.HelpDialog(Title, Content, (Control) cza);
+                DockitSPMgr.HelpDialog(Title, Content, (Control) btnDeliveryHelp);
             }
             catch (Exception ex)
             {
@@ -86,7 +86,7 @@ namespace Pelvera.SPInsight.Pages
             {
                 // Any key pressed in the day box hides the status panel tied to it, so an old
                 // message does not stay up while the user edits.
-                cxg.Visibility = Visibility.Collapsed;
+                dateRangeErrorPanel.Visibility = Visibility.Collapsed;
                 // This saves the day box text before a Ctrl+V paste is applied, so
                 // NdaysBox_TextChanged can restore it if the paste is not a valid number. Only
                 // Control on its own counts. Ctrl+Shift+V does not match the equality test, so it
@@ -141,22 +141,22 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         private void TxtAttatchmentFatlocation_PreviewKeyDown(object sender, System.Windows.Input.KeyEventArgs e)
         {
-            QmWGl.Visibility = Visibility.Collapsed;
+            libraryLocationErrorPanel.Visibility = Visibility.Collapsed;
         }
 
         private void PortAttgFatName_PreviewKeyDown(object sender, System.Windows.Input.KeyEventArgs e)
         {
-            sBnnV.Visibility = Visibility.Collapsed;
+            publishFileNameErrorPanel.Visibility = Visibility.Collapsed;
         }
 
         private void txtReportsFatlocation_PreviewKeyDown(object sender, System.Windows.Input.KeyEventArgs e)
         {
-            czn.Visibility = Visibility.Collapsed;
+            emailErrorPanel.Visibility = Visibility.Collapsed;
         }
 
         private void PortNumber_PreviewKeyDown(object sender, System.Windows.Input.KeyEventArgs e)
         {
-            czj.Visibility = Visibility.Collapsed;
+            fileNameErrorPanel.Visibility = Visibility.Collapsed;
         }
 
         private void ExporttxtBoxFormat_PreviewKeyDown(object sender, System.Windows.Input.KeyEventArgs e)

@@ -77,7 +77,7 @@ namespace Pelvera.SPInsight.Pages
                 // back to its first item, which raises its selection-changed handler.
                 if (!hasDateRange)
                 {
-                    cwx.Visibility = Visibility.Collapsed;
+                    tblkDateRange.Visibility = Visibility.Collapsed;
                     cmbDateOptionsExpdr.Visibility = Visibility.Collapsed;
                 }
                 else
@@ -141,37 +141,37 @@ namespace Pelvera.SPInsight.Pages
             {
                 // Both panels are hidden first, so any selection that matches neither branch
                 // leaves them both hidden.
-                cxc.Visibility = Visibility.Collapsed;
-                PQsYz.Visibility = Visibility.Collapsed;
+                lastNDaysPanel.Visibility = Visibility.Collapsed;
+                customDatePanel.Visibility = Visibility.Collapsed;
                 if (cmbDateOptionsExpdr.SelectedItem != null)
                 {
-                    // The N-duration box is shown either for the cxa item or for any of the three
-                    // "Last N" texts. The custom date panel is handled the same way through cxb or
+                    // The N-duration box is shown either for the cmbItemLastNDays item or for any of the three
+                    // "Last N" texts. The custom date panel is handled the same way through cmbItemCustomDate or
                     // "Custom Date".
-                    if (cmbDateOptionsExpdr.SelectedItem.Equals(cxa) || cmbDateOptionsExpdr.SelectedItem.ToString() == "Last N Days" || cmbDateOptionsExpdr.SelectedItem.ToString() == "Last N Weeks" || cmbDateOptionsExpdr.SelectedItem.ToString() == "Last N Months")
+                    if (cmbDateOptionsExpdr.SelectedItem.Equals(cmbItemLastNDays) || cmbDateOptionsExpdr.SelectedItem.ToString() == "Last N Days" || cmbDateOptionsExpdr.SelectedItem.ToString() == "Last N Weeks" || cmbDateOptionsExpdr.SelectedItem.ToString() == "Last N Months")
                     {
-                        cxc.Visibility = Visibility.Visible;
+                        lastNDaysPanel.Visibility = Visibility.Visible;
                     }
-                    else if (cmbDateOptionsExpdr.SelectedItem.Equals(cxb) || cmbDateOptionsExpdr.SelectedItem.ToString() == "Custom Date")
+                    else if (cmbDateOptionsExpdr.SelectedItem.Equals(cmbItemCustomDate) || cmbDateOptionsExpdr.SelectedItem.ToString() == "Custom Date")
                     {
 
                         // The custom range defaults to the last 30 days, ending today. Choosing
                         // this option again resets any dates entered before.
                         DatePickerStartDateExpdr.SelectedDate = DateTime.Now.Date.AddDays(-(30));
                         DatePickerEndDateExpdr.SelectedDate = DateTime.Now.Date;
-                        PQsYz.Visibility = Visibility.Visible;
+                        customDatePanel.Visibility = Visibility.Visible;
                     }
                     if (cmbDateOptionsExpdr.SelectedItem.ToString() == "Last N Months")
                     {
-                        cxe.Content = "Months";
+                        lblDurationUnit.Content = "Months";
                     }
                     else if (cmbDateOptionsExpdr.SelectedItem.ToString() == "Last N Weeks")
                     {
-                        cxe.Content = "Weeks";
+                        lblDurationUnit.Content = "Weeks";
                     }
                     else if (cmbDateOptionsExpdr.SelectedItem.ToString() == "Last N Days")
                     {
-                        cxe.Content = "Days";
+                        lblDurationUnit.Content = "Days";
                     }
                 }
             }
@@ -227,7 +227,7 @@ namespace Pelvera.SPInsight.Pages
                 {
                     // Checking the box fills the run-as account with the current Windows domain
                     // and user name, which replaces anything typed before.
-                    cxz.Text = Environment.UserDomainName + "\\" + Environment.UserName;
+                    txtScheduleUserName.Text = Environment.UserDomainName + "\\" + Environment.UserName;
                     expanderSchedule.IsExpanded = true;
                     gridScheduleSettings.IsEnabled = true;
                     // Each dependent control follows its own check box, so turning scheduling back
@@ -276,11 +276,11 @@ namespace Pelvera.SPInsight.Pages
         }
         private void DisableNotificationDate(object sender, RoutedEventArgs e)
         {
-            cyu.IsEnabled = false;
+            dpNotificationDate.IsEnabled = false;
         }
         private void EnableNotificationDate(object sender, RoutedEventArgs e)
         {
-            cyu.IsEnabled = true;
+            dpNotificationDate.IsEnabled = true;
         }
         #endregion Button Events
 
@@ -308,36 +308,36 @@ namespace Pelvera.SPInsight.Pages
                     dailySchedulePanel.Visibility = Visibility.Visible;
                     weeklySchedulePanel.Visibility = Visibility.Hidden;
                     monthlySchedulePanel.Visibility = Visibility.Hidden;
-                    cyf.Visibility = cye.Visibility = Visibility.Visible;
+                    cyf.Visibility = lblStart.Visibility = Visibility.Visible;
                 }
                 if (cmbScheduleFrequency.SelectedItem == cmbItemWeekly)
                 {
                     dailySchedulePanel.Visibility = Visibility.Hidden;
                     weeklySchedulePanel.Visibility = Visibility.Visible;
                     monthlySchedulePanel.Visibility = Visibility.Hidden;
-                    cyf.Visibility = cye.Visibility = Visibility.Visible;
+                    cyf.Visibility = lblStart.Visibility = Visibility.Visible;
                 }
                 if (cmbScheduleFrequency.SelectedItem == cmbItemMonthly)
                 {
                     monthlySchedulePanel.Visibility = Visibility.Visible;
                     weeklySchedulePanel.Visibility = Visibility.Hidden;
                     dailySchedulePanel.Visibility = Visibility.Hidden;
-                    cyf.Visibility = cye.Visibility = Visibility.Visible;
+                    cyf.Visibility = lblStart.Visibility = Visibility.Visible;
                 }
-                // Only this item hides cyf and cye as well; every other mode keeps them visible.
+                // Only this item hides cyf and lblStart as well; every other mode keeps them visible.
                 if (cmbScheduleFrequency.SelectedItem == cmbItemAtStartup)
                 {
                     monthlySchedulePanel.Visibility = Visibility.Hidden;
                     weeklySchedulePanel.Visibility = Visibility.Hidden;
                     dailySchedulePanel.Visibility = Visibility.Hidden;
-                    cyf.Visibility = cye.Visibility = Visibility.Hidden;
+                    cyf.Visibility = lblStart.Visibility = Visibility.Hidden;
                 }
                 if (cmbScheduleFrequency.SelectedItem == cmbItemOnce)
                 {
                     monthlySchedulePanel.Visibility = Visibility.Hidden;
                     weeklySchedulePanel.Visibility = Visibility.Hidden;
                     dailySchedulePanel.Visibility = Visibility.Hidden;
-                    cyf.Visibility = cye.Visibility = Visibility.Visible;
+                    cyf.Visibility = lblStart.Visibility = Visibility.Visible;
                 }
             }
             catch (Exception ex)
@@ -370,14 +370,14 @@ namespace Pelvera.SPInsight.Pages
             {
                 // Earlier validation messages are hidden first, so only the message from this
                 // attempt is shown.
-                cxg.Visibility = Visibility.Collapsed;
-                XlQiX.Visibility = Visibility.Collapsed;
-                rVaDv.Visibility = Visibility.Collapsed;
+                dateRangeErrorPanel.Visibility = Visibility.Collapsed;
+                passwordErrorPanel.Visibility = Visibility.Collapsed;
+                usersErrorPanel.Visibility = Visibility.Collapsed;
                 ErrorMsgForStorageReportPath.Visibility = Visibility.Collapsed;
-                czj.Visibility = Visibility.Collapsed;
-                czn.Visibility = Visibility.Collapsed;
-                sBnnV.Visibility = Visibility.Collapsed;
-                QmWGl.Visibility = Visibility.Collapsed;
+                fileNameErrorPanel.Visibility = Visibility.Collapsed;
+                emailErrorPanel.Visibility = Visibility.Collapsed;
+                publishFileNameErrorPanel.Visibility = Visibility.Collapsed;
+                libraryLocationErrorPanel.Visibility = Visibility.Collapsed;
                 urlErrorPanel.Visibility = Visibility.Collapsed;
                 btnGenerate.IsEnabled = true;
                 progressPanel.Visibility = System.Windows.Visibility.Visible;
@@ -423,8 +423,8 @@ namespace Pelvera.SPInsight.Pages
                     setPasswordDialog.ShowDialog();
                     if (!taskSettings.ScheduleSettings.HasPasswordChanged)
                     {
-                        cyd.Text = "Password is blank or incorrect";
-                        XlQiX.Visibility = Visibility.Visible;
+                        passwordErrorText.Text = "Password is blank or incorrect";
+                        passwordErrorPanel.Visibility = Visibility.Visible;
                         progressPanel.Visibility = System.Windows.Visibility.Hidden;
                         btnGenerate.IsEnabled = true;
                         return;
@@ -591,8 +591,8 @@ namespace Pelvera.SPInsight.Pages
                 {
                     if (DatePickerStartDateExpdr.Text == "" || DatePickerEndDateExpdr.Text == "")
                     {
-                        U9TV5.Text = "Please enter a valid date range.";
-                        cxg.Visibility = Visibility.Visible;
+                        dateRangeErrorText.Text = "Please enter a valid date range.";
+                        dateRangeErrorPanel.Visibility = Visibility.Visible;
                         progressPanel.Visibility = System.Windows.Visibility.Hidden;
                         btnGenerate.IsEnabled = true;
                         return false;
@@ -624,16 +624,16 @@ namespace Pelvera.SPInsight.Pages
                         }
                         catch (Exception)
                         {
-                            U9TV5.Text = "Enter a valid duration in days.";
-                            cxg.Visibility = Visibility.Visible;
+                            dateRangeErrorText.Text = "Enter a valid duration in days.";
+                            dateRangeErrorPanel.Visibility = Visibility.Visible;
                             progressPanel.Visibility = System.Windows.Visibility.Hidden;
                             btnGenerate.IsEnabled = true;
                             return false;
                         }
                         if (days > noofdays)
                         {
-                            U9TV5.Text = "the data is available for " + noofdays.ToString() + " day(s) only.";
-                            cxg.Visibility = Visibility.Visible;
+                            dateRangeErrorText.Text = "the data is available for " + noofdays.ToString() + " day(s) only.";
+                            dateRangeErrorPanel.Visibility = Visibility.Visible;
                             progressPanel.Visibility = System.Windows.Visibility.Hidden;
                             btnGenerate.IsEnabled = true;
                             return false;
@@ -648,8 +648,8 @@ namespace Pelvera.SPInsight.Pages
                         }
                         catch (Exception)
                         {
-                            U9TV5.Text = "Enter a valid duration in weeks.";
-                            cxg.Visibility = Visibility.Visible;
+                            dateRangeErrorText.Text = "Enter a valid duration in weeks.";
+                            dateRangeErrorPanel.Visibility = Visibility.Visible;
                             progressPanel.Visibility = System.Windows.Visibility.Hidden;
                             btnGenerate.IsEnabled = true;
                             return false;
@@ -659,8 +659,8 @@ namespace Pelvera.SPInsight.Pages
                         // positive week count.
                         if (weeks > (noofdays / 7))
                         {
-                            U9TV5.Text = " the data is available for " + (noofdays / 7).ToString() + " week(s) only.";
-                            cxg.Visibility = Visibility.Visible;
+                            dateRangeErrorText.Text = " the data is available for " + (noofdays / 7).ToString() + " week(s) only.";
+                            dateRangeErrorPanel.Visibility = Visibility.Visible;
                             progressPanel.Visibility = System.Windows.Visibility.Hidden;
                             btnGenerate.IsEnabled = true;
                             return false;
@@ -675,8 +675,8 @@ namespace Pelvera.SPInsight.Pages
                         }
                         catch (Exception)
                         {
-                            U9TV5.Text = "Enter a valid duration in Months";
-                            cxg.Visibility = Visibility.Visible;
+                            dateRangeErrorText.Text = "Enter a valid duration in Months";
+                            dateRangeErrorPanel.Visibility = Visibility.Visible;
                             progressPanel.Visibility = System.Windows.Visibility.Hidden;
                             btnGenerate.IsEnabled = true;
                             return false;
@@ -686,8 +686,8 @@ namespace Pelvera.SPInsight.Pages
                         // count.
                         if (months > (noofdays / 30))
                         {
-                            U9TV5.Text = " the data is available for " + (noofdays / 30).ToString() + " month(s) only.";
-                            cxg.Visibility = Visibility.Visible;
+                            dateRangeErrorText.Text = " the data is available for " + (noofdays / 30).ToString() + " month(s) only.";
+                            dateRangeErrorPanel.Visibility = Visibility.Visible;
                             progressPanel.Visibility = System.Windows.Visibility.Hidden;
                             btnGenerate.IsEnabled = true;
                             return false;

@@ -329,7 +329,7 @@ namespace Pelvera.SPInsight.Pages
                     // Setting SelectedIndex to 0 on an empty list leaves nothing selected and does
                     // not throw.
                     cmbListSelection.SelectedIndex = 0;
-                    Xc0oqZ.Visibility = Visibility.Collapsed;
+                    listTemplatesLoading.Visibility = Visibility.Collapsed;
                 }));
             }
             catch (Exception ex)

@@ -34,8 +34,8 @@ namespace Pelvera.SPInsight.Pages
         {
             try
             {
-                cyu.SelectedDateFormat = DatePickerFormat.Short;
-                DwktD.SelectedDateFormat = DatePickerFormat.Short;
+                dpNotificationDate.SelectedDateFormat = DatePickerFormat.Short;
+                dpStartDate.SelectedDateFormat = DatePickerFormat.Short;
                 if (task != null) task.Read();
                 // Each key is the same as its value. The save path builds the month string from
                 // item.Key. "Select All" is an ordinary entry here, so its key is also written out
@@ -54,7 +54,7 @@ namespace Pelvera.SPInsight.Pages
                 lstMonths.Add("October", "October");
                 lstMonths.Add("November", "November");
                 lstMonths.Add("December", "December");
-                DhbTyZ.ItemsSource = lstMonths;
+                cmbMonths.ItemsSource = lstMonths;
                 // The order of this list is significant, because the selected index is cast to
                 // ScheduleTaskWeekDays when saving and the enum value is cast back to an index
                 // when loading. Reordering it would shift every saved weekday by one or more
@@ -67,7 +67,7 @@ namespace Pelvera.SPInsight.Pages
                 lstWeekDays.Add("Friday");
                 lstWeekDays.Add("Saturday");
                 lstWeekDays.Add("Sunday");
-                cG4BVZ.ItemsSource = lstWeekDays;
+                cmbWeekDay.ItemsSource = lstWeekDays;
                 // The selected index is cast to and from ScheduleTaskWeekPart, so this order must
                 // match the enum order.
                 List<string> lstRunType = new List<string>();
@@ -76,12 +76,12 @@ namespace Pelvera.SPInsight.Pages
                 lstRunType.Add("Third");
                 lstRunType.Add("Fourth");
                 lstRunType.Add("Last");
-                cym.ItemsSource = lstRunType;
+                cmbWeekPart.ItemsSource = lstRunType;
                 if (task != null)
                 {
-                    cxz.Text = task.ScheduleSettings.UserName;
+                    txtScheduleUserName.Text = task.ScheduleSettings.UserName;
                     string password = task.ScheduleSettings.UserName;
-                    this.DwktD.SelectedDate = Convert.ToDateTime(task.ScheduleSettings.StartDate);
+                    this.dpStartDate.SelectedDate = Convert.ToDateTime(task.ScheduleSettings.StartDate);
                     // The cmbScheduleFrequency index follows a fixed order: 0 Daily, 1 Weekly, 2 Monthly (both
                     // variants), 3 Once, 4 At System startup. SaveScheduleSettings switches on
                     // both the text and the index of cmbScheduleFrequency, so the combo items must keep this order
@@ -133,23 +133,23 @@ namespace Pelvera.SPInsight.Pages
                             // A stored value such as "JANUARY | MARCH" is turned into
                             // "january,march" for the picker text.
                             result = result.Replace(" | ", ",").ToLower();
-                            DhbTyZ.Text = result.ToLower();
-                            // cyj and cyl choose between the day-of-month form and the
+                            cmbMonths.Text = result.ToLower();
+                            // rdoDayOfMonth and rdoWeekdayOfMonth choose between the day-of-month form and the
                             // week-part/weekday form of a monthly schedule. Exactly one is set for
                             // each monthly run type.
-                            cyj.IsChecked = true;
-                            cyl.IsChecked = false;
+                            rdoDayOfMonth.IsChecked = true;
+                            rdoWeekdayOfMonth.IsChecked = false;
                             numDayOfMonth.NumValue = task.ScheduleSettings.DayOfMonth;
                             break;
                         case ScheduleTaskRunType.MonthlyDOW:
                             cmbScheduleFrequency.SelectedIndex = 2;
                             string mdow = task.ScheduleSettings.SelectedMonths;
                             mdow = mdow.Replace(" | ", ",").ToLower();
-                            DhbTyZ.Text = mdow.ToLower();
-                            cyj.IsChecked = false;
-                            cyl.IsChecked = true;
-                            cym.SelectedIndex =(int) task.ScheduleSettings.WeekPart;
-                            cG4BVZ.SelectedIndex = (int)task.ScheduleSettings.WeekDays;
+                            cmbMonths.Text = mdow.ToLower();
+                            rdoDayOfMonth.IsChecked = false;
+                            rdoWeekdayOfMonth.IsChecked = true;
+                            cmbWeekPart.SelectedIndex =(int) task.ScheduleSettings.WeekPart;
+                            cmbWeekDay.SelectedIndex = (int)task.ScheduleSettings.WeekDays;
                             break;
                         case ScheduleTaskRunType.Once:
                             cmbScheduleFrequency.SelectedIndex = 3;
@@ -161,11 +161,11 @@ namespace Pelvera.SPInsight.Pages
                     // This is set after the switch so the calendar opens on the start date
                     // whatever the run type. Convert.ToDateTime returns DateTime.MinValue for a
                     // null string.
-                    this.DwktD.DisplayDate = Convert.ToDateTime(task.ScheduleSettings.StartDate);
+                    this.dpStartDate.DisplayDate = Convert.ToDateTime(task.ScheduleSettings.StartDate);
                     string starttime = task.ScheduleSettings.StartTime;
                     // StartTime is saved as "HH:mm", so the converted value carries today's date
                     // with the stored time.
-                    this.z0zW2Z.Value = Convert.ToDateTime(starttime);
+                    this.startTimePicker.Value = Convert.ToDateTime(starttime);
                 }
             }
             catch (Exception ex)
@@ -206,9 +206,9 @@ namespace Pelvera.SPInsight.Pages
                     Windows.Application.Schedule.ScheduleTaskSettings.ScheduleTaskRunnerAbsolutePath = System.Windows.Forms.Application.StartupPath + "\\DockitSPMgrJob.exe";
                     taskSettings.ScheduleSettings.EnableSchedule = true;
                     // An empty user name box keeps the user name that was stored before.
-                    if (cxz.Text != null && cxz.Text != "")
+                    if (txtScheduleUserName.Text != null && txtScheduleUserName.Text != "")
                     {
-                        taskSettings.ScheduleSettings.UserName = cxz.Text;
+                        taskSettings.ScheduleSettings.UserName = txtScheduleUserName.Text;
                     }
                     // The cases compare against the display text of cmbScheduleFrequency. Renaming an item in the
                     // combo without changing it here would skip setting the run type.
@@ -275,7 +275,7 @@ namespace Pelvera.SPInsight.Pages
                             break;
                         case "Monthly":
                             {
-                                if ((bool)cyj.IsChecked)
+                                if ((bool)rdoDayOfMonth.IsChecked)
                                 {
                                     taskSettings.ScheduleSettings.ScheduleRunType =
                                     ScheduleTaskRunType.Monthly;
@@ -288,11 +288,11 @@ namespace Pelvera.SPInsight.Pages
 
                                     string selectedMonths = "";
                                     int count = 0;
-                                    int outOf = DhbTyZ.SelectedItems.Count;
+                                    int outOf = cmbMonths.SelectedItems.Count;
                                     // Joins the selected keys with " | ", adding no separator
                                     // after the last. For example, January and March give "JANUARY
                                     // | MARCH". With no selection the result is an empty string.
-                                    foreach (KeyValuePair<string, object> item in DhbTyZ.SelectedItems)
+                                    foreach (KeyValuePair<string, object> item in cmbMonths.SelectedItems)
                                     {
                                         count++;
                                         if (outOf == count)
@@ -311,11 +311,11 @@ namespace Pelvera.SPInsight.Pages
                                 else
                                 {
                                     string selectedMonths = "";
-                                    if (DhbTyZ.SelectedItems != null)
+                                    if (cmbMonths.SelectedItems != null)
                                     {
                                         int count = 0;
-                                        int outOf = DhbTyZ.SelectedItems.Count;
-                                        foreach (KeyValuePair<string, object> item in DhbTyZ.SelectedItems)
+                                        int outOf = cmbMonths.SelectedItems.Count;
+                                        foreach (KeyValuePair<string, object> item in cmbMonths.SelectedItems)
                                         {
                                             count++;
                                             if (outOf == count)
@@ -334,10 +334,10 @@ namespace Pelvera.SPInsight.Pages
                                     // The combo indexes are cast directly to the enums. An index
                                     // of -1, meaning nothing is selected, becomes an enum value of
                                     // -1.
-                                    taskSettings.ScheduleSettings.WeekPart = (ScheduleTaskWeekPart)cym.SelectedIndex;
+                                    taskSettings.ScheduleSettings.WeekPart = (ScheduleTaskWeekPart)cmbWeekPart.SelectedIndex;
 
 
-                                    taskSettings.ScheduleSettings.WeekDays = (ScheduleTaskWeekDays)(cG4BVZ.SelectedIndex);
+                                    taskSettings.ScheduleSettings.WeekDays = (ScheduleTaskWeekDays)(cmbWeekDay.SelectedIndex);
                                 }
                             }
                             break;
@@ -345,7 +345,7 @@ namespace Pelvera.SPInsight.Pages
                             taskSettings.ScheduleSettings.ScheduleRunType =
                                 ScheduleTaskRunType.Once;
                             taskSettings.ScheduleSettings.StartDate =
-                                this.DwktD.SelectedDate.Value.ToString();
+                                this.dpStartDate.SelectedDate.Value.ToString();
                             break;
                         case "At System startup":
                             taskSettings.ScheduleSettings.ScheduleRunType =
@@ -362,18 +362,18 @@ namespace Pelvera.SPInsight.Pages
                         case 1:
                         case 2:
                             taskSettings.ScheduleSettings.StartDate =
-                                this.DwktD.SelectedDate.Value.ToString();
+                                this.dpStartDate.SelectedDate.Value.ToString();
 
 
                             taskSettings.ScheduleSettings.StartTime =
-                                this.z0zW2Z.Value.Value.ToString("HH:mm");
+                                this.startTimePicker.Value.Value.ToString("HH:mm");
 
 
-                            taskSettings.ScheduleInfo.ScheduleStartTime = this.z0zW2Z.Value.Value.ToString("HH:mm");
+                            taskSettings.ScheduleInfo.ScheduleStartTime = this.startTimePicker.Value.Value.ToString("HH:mm");
                             break;
                         case 3:
                             taskSettings.ScheduleSettings.StartTime =
-                            this.z0zW2Z.Value.Value.ToString("HH:mm");
+                            this.startTimePicker.Value.Value.ToString("HH:mm");
                             break;
 
 
@@ -406,7 +406,7 @@ namespace Pelvera.SPInsight.Pages
                 {
                     taskSettings.SourceSite.URL = _currentScopeURL;
                     // In Credentials mode the manager is created with null credentials and ADFS,
-                    // and sign-in happens through cwn navigating to the site so that its cookies
+                    // and sign-in happens through signInBrowser navigating to the site so that its cookies
                     // can be obtained.
                     if (taskSettings.SourceSite.AuthenticationMode == SharePoint.Remoting.RequestManagement.SPAuthenticationMode.Credentials)
                     {                      
@@ -447,7 +447,7 @@ namespace Pelvera.SPInsight.Pages
             // new Uri throws for a relative or malformed address. Connect catches that exception
             // and shows it.
             Uri webUrl = new Uri(siteUrl);
-            cwn.Navigate(webUrl);
+            signInBrowser.Navigate(webUrl);
         }
 
         /// <summary>

@@ -839,8 +839,8 @@ namespace Pelvera.SPInsight.Pages
                         string errorMessage = "";
                         if (!SaveScheduleSettings(ref errorMessage))
                         {
-                            cyd.Text = errorMessage;
-                            XlQiX.Visibility = Visibility.Visible;
+                            passwordErrorText.Text = errorMessage;
+                            passwordErrorPanel.Visibility = Visibility.Visible;
                             progressPanel.Visibility = Visibility.Hidden;
                             btnGenerate.IsEnabled = true;
                             return;
