@@ -12,7 +12,7 @@ namespace Pelvera.SPInsight.Pages
     {
         internal ListBox tbReports { get { return reportList; } }
         internal Frame FrmReports { get { return contextFrame; } }
-        internal FrameworkElement grdReportOptions { get { return cqv; } }
+        internal FrameworkElement grdReportOptions { get { return searchResultsContent; } }
         internal ConnectAgent SelectedWeb { get { return mainpage; } }
         internal TaskSettings SPDocLibItem { get { return _quickLaunch; } }
         internal AuditReports objAuditReports { get { return auditReports; } set { auditReports = value; } }

@@ -30,7 +30,7 @@ namespace Pelvera.SPInsight.Pages
         // members: the category list, the frame, the connection, the task, the category pages.
         internal ListBox newNavigation { get { return reportList; } }
         internal Frame newReportFrame { get { return contextFrame; } }
-        internal FrameworkElement reportHeader { get { return NR4FoZ; } }
+        internal FrameworkElement reportHeader { get { return searchControl; } }
         internal ConnectAgent reportPanel { get { return mainpage; } }
         internal TaskSettings reportContext { get { return _quickLaunch; } }
         internal AuditReports auditReportPage { get { return auditReports; } set { auditReports = value; } }
@@ -43,7 +43,7 @@ namespace Pelvera.SPInsight.Pages
         // ... the names the notification center gives them.
         internal ListBox tabC { get { return reportList; } }
         internal Frame auditScreen { get { return contextFrame; } }
-        internal FrameworkElement grdInventory { get { return NR4FoZ; } }
+        internal FrameworkElement grdInventory { get { return searchControl; } }
         internal ConnectAgent versioningHelper { get { return mainpage; } }
         internal TaskSettings context { get { return _quickLaunch; } }
         internal AuditReports formsFrame { get { return auditReports; } set { auditReports = value; } }
@@ -78,7 +78,7 @@ namespace Pelvera.SPInsight.Pages
             _quickLaunch = taskSettings;
             // The search control wires its handlers to this page's search box and panels.
             searchOption = new reportSearchoption(mainpage, _quickLaunch, this);
-            cqv.Content = searchOption;
+            searchResultsContent.Content = searchOption;
         }
 
         private void reportList_SelectionChanged(object sender, SelectionChangedEventArgs e)

@@ -406,7 +406,7 @@ namespace Pelvera.SPInsight.Pages
                 homeWindow = Application.Current.MainWindow as Home;
 
                 // Each report type selects item 2 in contextListBox, its own index in cqt and its own page
-                // in cqu; types without a case just go back one page.
+                // in reportCategoryGrid; types without a case just go back one page.
                 switch (reportType)
                 {
                     case ReportType.Usage:

@@ -60,16 +60,16 @@ namespace Pelvera.SPInsight.Pages {
             InitializeComponent();
             reportDictionary = new ReportDictionary();
             newReportPage = newReport;
-            searchControl = newReport.NR4FoZ;
+            searchControl = newReport.searchControl;
             // The handlers are attached to controls owned by the NewReport page. Building a second
             // instance against the same page adds a second set of handlers, so every search and
             // close runs twice.
-            searchControl.dux.Click += new System.Windows.RoutedEventHandler(closeButton_Click);
-            searchControl.duw.KeyDown += new System.Windows.Input.KeyEventHandler(TheField_KeyDown);
-            searchControl.duy.Click += new System.Windows.RoutedEventHandler(SearchButton_Click);
-            searchControl.duw.FocusableChanged += new System.Windows.DependencyPropertyChangedEventHandler(TheField_FocusChanged);
-            searchControl.duw.SelectionChanged += new System.Windows.RoutedEventHandler(TheField_SelectionChanged);
-            searchControl.duw.TextChanged += new System.Windows.Controls.TextChangedEventHandler(TheField_TextChanged);
+            searchControl.clearButton.Click += new System.Windows.RoutedEventHandler(closeButton_Click);
+            searchControl.searchTextBox.KeyDown += new System.Windows.Input.KeyEventHandler(TheField_KeyDown);
+            searchControl.searchButton.Click += new System.Windows.RoutedEventHandler(SearchButton_Click);
+            searchControl.searchTextBox.FocusableChanged += new System.Windows.DependencyPropertyChangedEventHandler(TheField_FocusChanged);
+            searchControl.searchTextBox.SelectionChanged += new System.Windows.RoutedEventHandler(TheField_SelectionChanged);
+            searchControl.searchTextBox.TextChanged += new System.Windows.Controls.TextChangedEventHandler(TheField_TextChanged);
             connectAgent = agent;
             currentTaskSettings = taskSettings;
             // This is null if the main window is not a Home. The breadcrumb and navigation steps
@@ -85,12 +85,12 @@ namespace Pelvera.SPInsight.Pages {
 
                 // Empty text leaves the result list cleared, so removing all the text also empties
                 // the results.
-                if (!string.IsNullOrEmpty(searchControl.duw.Text)) {
+                if (!string.IsNullOrEmpty(searchControl.searchTextBox.Text)) {
                     foreach (KeyValuePair<string, List<string>> item1 in reportDictionary._reportandColumns) {
                         // A title matches on a case-insensitive substring. A column matches only
                         // when the whole lowered search text is equal to an entry in the list, so
                         // "Title" finds a column stored as "title" but "tit" does not.
-                        if (item1.Key.ToLowerInvariant().Contains(searchControl.duw.Text.ToLowerInvariant()) || item1.Value.Contains(searchControl.duw.Text.ToLowerInvariant())) {
+                        if (item1.Key.ToLowerInvariant().Contains(searchControl.searchTextBox.Text.ToLowerInvariant()) || item1.Value.Contains(searchControl.searchTextBox.Text.ToLowerInvariant())) {
                             searchedOption.Items.Add(item1.Key);
                         }
                     }
@@ -113,8 +113,8 @@ namespace Pelvera.SPInsight.Pages {
             try {
                 // Only a change to not focusable hides the close button. Becoming focusable again
                 // does not show it; the selection handler does that once there is text.
-                if (searchControl.duw.Focusable == false) {
-                    searchControl.dux.Visibility = Visibility.Collapsed;
+                if (searchControl.searchTextBox.Focusable == false) {
+                    searchControl.clearButton.Visibility = Visibility.Collapsed;
                 }
             } catch (Exception ex) {
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("reportSearchoption", "TheField_FocusChanged", ex.Message);
@@ -131,13 +131,13 @@ namespace Pelvera.SPInsight.Pages {
                     // then hide the close button, then swap the result list back to the category
                     // view.
                     Task.Run(async () => {
-                        await searchControl.duw.Dispatcher.BeginInvoke(new Action(ClearSearchFieldOnEscape));
+                        await searchControl.searchTextBox.Dispatcher.BeginInvoke(new Action(ClearSearchFieldOnEscape));
                         // Runs on a worker thread, not the UI thread: the list and the search box
                         // are read with no dispatcher hop, so a failure lands in the FindReport
                         // catch and is only logged. The clear awaited just before has already
                         // finished, so the box is empty here.
                         FindReport();
-                        await searchControl.dux.Dispatcher.BeginInvoke(new Action(HideCloseButtonOnEscape));
+                        await searchControl.clearButton.Dispatcher.BeginInvoke(new Action(HideCloseButtonOnEscape));
                         await Dispatcher.BeginInvoke(new Action(ShowReportListOnEscape));
                     });
                 }
@@ -149,14 +149,14 @@ namespace Pelvera.SPInsight.Pages {
             try {
                 // One character or more shows the close button and the results panel and hides the
                 // category panel. Empty text reverses all three.
-                if ((searchControl.duw.Text.Length) >= 1) {
-                    searchControl.dux.Visibility = Visibility.Visible;
-                    newReportPage.cqv.Visibility = Visibility.Visible;
-                    newReportPage.cqu.Visibility = Visibility.Collapsed;
+                if ((searchControl.searchTextBox.Text.Length) >= 1) {
+                    searchControl.clearButton.Visibility = Visibility.Visible;
+                    newReportPage.searchResultsContent.Visibility = Visibility.Visible;
+                    newReportPage.reportCategoryGrid.Visibility = Visibility.Collapsed;
                 } else {
-                    searchControl.dux.Visibility = Visibility.Collapsed;
-                    newReportPage.cqv.Visibility = Visibility.Collapsed;
-                    newReportPage.cqu.Visibility = Visibility.Visible;
+                    searchControl.clearButton.Visibility = Visibility.Collapsed;
+                    newReportPage.searchResultsContent.Visibility = Visibility.Collapsed;
+                    newReportPage.reportCategoryGrid.Visibility = Visibility.Visible;
                 }
             } catch (Exception ex) {
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("reportSearchoption", "TheField_SelectionChanged", ex.Message);
@@ -236,10 +236,10 @@ namespace Pelvera.SPInsight.Pages {
         private void searchClose_Click(object a, RoutedEventArgs e) {
             try {
                 if (newReportPage != null) {
-                    newReportPage.cqu.Visibility = Visibility.Visible;
-                    newReportPage.cqv.Visibility = Visibility.Collapsed;
+                    newReportPage.reportCategoryGrid.Visibility = Visibility.Visible;
+                    newReportPage.searchResultsContent.Visibility = Visibility.Collapsed;
                     // Clearing the text raises TextChanged, so the result list is emptied as well.
-                    searchControl.duw.Clear();
+                    searchControl.searchTextBox.Clear();
                 }
             } catch (Exception ex) {
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("reportSearchoption", "searchClose_Click", ex.Message);
@@ -308,28 +308,28 @@ namespace Pelvera.SPInsight.Pages {
             }
         }
         private void ClearSearchText() {
-            searchControl.duw.Clear();
+            searchControl.searchTextBox.Clear();
         }
 
         private void HideCloseButton() {
-            searchControl.dux.Visibility = Visibility.Collapsed;
+            searchControl.clearButton.Visibility = Visibility.Collapsed;
         }
         private void ShowReportCategories() {
-            newReportPage.cqu.Visibility = Visibility.Visible;
-            newReportPage.cqv.Visibility = Visibility.Collapsed;
+            newReportPage.reportCategoryGrid.Visibility = Visibility.Visible;
+            newReportPage.searchResultsContent.Visibility = Visibility.Collapsed;
         }
 
         private void ClearSearchFieldOnEscape() {
-            searchControl.duw.Clear();
+            searchControl.searchTextBox.Clear();
         }
 
         private void HideCloseButtonOnEscape() {
-            searchControl.dux.Visibility = Visibility.Collapsed;
+            searchControl.clearButton.Visibility = Visibility.Collapsed;
         }
 
         private void ShowReportListOnEscape() {
-            newReportPage.cqv.Visibility = Visibility.Collapsed;
-            newReportPage.cqu.Visibility = Visibility.Visible;
+            newReportPage.searchResultsContent.Visibility = Visibility.Collapsed;
+            newReportPage.reportCategoryGrid.Visibility = Visibility.Visible;
         }
 
         private void closeButton_Click(object a, RoutedEventArgs e) {
@@ -338,9 +338,9 @@ namespace Pelvera.SPInsight.Pages {
                 // categories, each awaited in turn. Because the work runs inside Task.Run, the
                 // catch around it never sees errors raised by these steps.
                 Task.Run(async () => {
-                    await searchControl.duw.Dispatcher.BeginInvoke(new Action(ClearSearchText));
+                    await searchControl.searchTextBox.Dispatcher.BeginInvoke(new Action(ClearSearchText));
 
-                    await searchControl.dux.Dispatcher.BeginInvoke(new Action(HideCloseButton));
+                    await searchControl.clearButton.Dispatcher.BeginInvoke(new Action(HideCloseButton));
                     await Dispatcher.BeginInvoke(new Action(ShowReportCategories));
                 });
             } catch (Exception ex) {

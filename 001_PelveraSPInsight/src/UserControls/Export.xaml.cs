@@ -39,7 +39,7 @@ namespace Pelvera.SPInsight.UserControls
     {
         
         private string ExcelSyncName;
-        internal string ecf = "";
+        internal string exportReportName = "";
         public List<InventorySettings> _settings = new List<InventorySettings>();
         public List<SPTreeNodeInformation> _informations = new List<SPTreeNodeInformation>();
         static string commonAppDataFlder = string.Empty;
@@ -55,7 +55,7 @@ namespace Pelvera.SPInsight.UserControls
        
         
        internal string ecg = "";
-        internal string taskName { get { return ecf; } set { ecf = value; } }
+        internal string taskName { get { return exportReportName; } set { exportReportName = value; } }
         internal string ReportName { get { return ecg; } set { ecg = value; } }
 
         private delegate void FileNameHandler(string value);
@@ -104,7 +104,7 @@ namespace Pelvera.SPInsight.UserControls
         public Export(ExportType _exportform, string reportName, int jobid, ViewResult viewResult)
         {
             InitializeComponent();
-            ecf = reportName;
+            exportReportName = reportName;
             _jobId = jobid;
             _exportType = _exportform;
             viewType = viewResult;          
@@ -199,10 +199,10 @@ namespace Pelvera.SPInsight.UserControls
                 // Timestamp typed without brackets is replaced as well.
                 file1name = file1name.Replace("<", "");
                 file1name = file1name.Replace(">", "");
-                // For example, "<ReportName>-<Timestamp>" with ecf "Sales" becomes "Sales-"
+                // For example, "<ReportName>-<Timestamp>" with exportReportName "Sales" becomes "Sales-"
                 // followed by the local time in yyyyMMdd-HHmmss form, such as
                 // "Sales-20240101-093000".
-                file1name = file1name.Replace("ReportName", ecf);
+                file1name = file1name.Replace("ReportName", exportReportName);
                file1name = file1name.Replace("Timestamp", DateTime.Now.ToString("yyyyMMdd-HHmmss"));
                 // The name is checked again because input made only of brackets, such as "<>",
                 // passes the regex and then becomes empty here.
@@ -323,7 +323,7 @@ namespace Pelvera.SPInsight.UserControls
                             // when no live compare settings are found.
                             EvalTypeEnum Entity1licensetype = EvalTypeEnum.NonEnterprise;
                             EvalTypeEnum Entity2licensetype = EvalTypeEnum.NonEnterprise;
-                            LiveCompareSettings lcSetting = LiveCompareSettings.CreateInstance(ecf, "T301");
+                            LiveCompareSettings lcSetting = LiveCompareSettings.CreateInstance(exportReportName, "T301");
                             if (lcSetting != null)
                             {
                                 // Live compare settings are expected to hold at least two site
@@ -384,7 +384,7 @@ namespace Pelvera.SPInsight.UserControls
                             if (viewType.QueryToExportData == "")
                             {
 
-                                ReportResultDetails reportResultDetails = new ReportResultDetails(ecf, _jobId, ExcelSyncName, viewType);
+                                ReportResultDetails reportResultDetails = new ReportResultDetails(exportReportName, _jobId, ExcelSyncName, viewType);
                                 reportResultDetails.typeOfResult = ResultType.Export;
                                 reportResultDetails.agentLicenseType = Agentlicensetype;
                                 // The task name is taken from the first source that has one: the
@@ -404,7 +404,7 @@ namespace Pelvera.SPInsight.UserControls
                                 }
                                 else
                                 {
-                                    reportResultDetails.taskName = ecf;
+                                    reportResultDetails.taskName = exportReportName;
                                 }
                                 await reportResultDetails.LoadReportDetails();
                             }
@@ -433,7 +433,7 @@ namespace Pelvera.SPInsight.UserControls
                                 exporter.excelFileName = ExcelSyncName;
                                 exporter.LicenseType = Product.EvalType;
                                 exporter.AgentLicenseType = Agentlicensetype;
-                                ReportResultDetails reportResultDetails = new ReportResultDetails(ecf, _jobId, ExcelSyncName, viewType);
+                                ReportResultDetails reportResultDetails = new ReportResultDetails(exportReportName, _jobId, ExcelSyncName, viewType);
                                 reportResultDetails.typeOfResult = ResultType.Export;
                                 reportResultDetails.agentLicenseType = Agentlicensetype;
                                 // This fallback chain has no reviewTaskName step, unlike the
@@ -448,9 +448,9 @@ namespace Pelvera.SPInsight.UserControls
                                 }                           
                                 else
                                 {
-                                    reportResultDetails.taskName = ecf;
+                                    reportResultDetails.taskName = exportReportName;
                                 }
-                                exporter.CreateWorksheetWithSql(ecf, rd1, reportResultDetails.GetReportExportHeaders());
+                                exporter.CreateWorksheetWithSql(exportReportName, rd1, reportResultDetails.GetReportExportHeaders());
                                 rd1.Close();
                                 con1.Close();
                             }
@@ -511,7 +511,7 @@ namespace Pelvera.SPInsight.UserControls
 
             // Only report exports, which have a report name, get the placeholder file name
             // template filled in.
-            if(ecf !="")
+            if(exportReportName !="")
             {
                TxtFileName.Text = "<ReportName>-<Timestamp>";
             }
@@ -534,7 +534,7 @@ namespace Pelvera.SPInsight.UserControls
 
             Dictionary<string, string> ObjInfo = new Dictionary<string, string>();
 
-            TaskSettings taskSettings = TaskSetting(ecf);
+            TaskSettings taskSettings = TaskSetting(exportReportName);
             try
             {
                 if (taskSettings != null)
@@ -551,7 +551,7 @@ namespace Pelvera.SPInsight.UserControls
                     ObjInfo.Add("Report Name", taskSettings.ReportInfo.reportName);
                     // The Active Directory based reports get a scope label that depends on which
                     // AD search scope the settings contain.
-                    if(ecf == "Deleted Users in AD" || ecf == "Disabled Users in AD" || ecf == "User Visits" || ecf == "Effective Permissions of Users" || ecf == "Inaccessible Objects")
+                    if(exportReportName == "Deleted Users in AD" || exportReportName == "Disabled Users in AD" || exportReportName == "User Visits" || exportReportName == "Effective Permissions of Users" || exportReportName == "Inaccessible Objects")
                     {
                         string scp = "";
                         if(taskSettings.ReportInfo.reportADScope.Contains("ADSiteSearchScope")) { scp = "All Site Objects,"; } 
@@ -581,7 +581,7 @@ namespace Pelvera.SPInsight.UserControls
                         else
                         { ObjInfo.Add("Date range", taskSettings.ReportInfo.ReportdateRange); }
                     }
-                    if (ecf == "User Visits" || ecf == "Effective Permissions of Users" || ecf == "Inaccessible Objects")
+                    if (exportReportName == "User Visits" || exportReportName == "Effective Permissions of Users" || exportReportName == "Inaccessible Objects")
                     {
                         ObjInfo.Add("Accounts", taskSettings.ReportInfo.reportADUserNames);
                     }
