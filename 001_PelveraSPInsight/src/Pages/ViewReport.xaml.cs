@@ -405,8 +405,8 @@ namespace Pelvera.SPInsight.Pages
             {
                 homeWindow = Application.Current.MainWindow as Home;
 
-                // Each report type selects item 2 in contextListBox, its own index in cqt and its own page
-                // in reportCategoryGrid; types without a case just go back one page.
+                // Each report type selects item 2 in contextListBox, its own index in reportList and its own page
+                // in contextFrame; types without a case just go back one page.
                 switch (reportType)
                 {
                     case ReportType.Usage:
