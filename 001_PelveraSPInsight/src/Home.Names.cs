@@ -156,17 +156,6 @@ namespace Pelvera.SPInsight
             get { return contextPage; }
         }
 
-        /// <summary>The loading overlays of the report views.</summary>
-        internal Border blv
-        {
-            get { return ProcessStatusPopup; }
-        }
-
-        internal Border bly
-        {
-            get { return ProcessStatusPopup; }
-        }
-
         /// <summary>
         /// True when the saved SQL settings can open the database: Windows authentication, or a
         /// user whose password is stored in the profile manager.

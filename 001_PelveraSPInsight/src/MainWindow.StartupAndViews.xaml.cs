@@ -538,7 +538,7 @@ namespace Pelvera.SPInsight
                         treeViewList = new List<TreeViewItemData>();
                         treeViewList.Add(_siteNode);
                     }
-                    treeView.fgs.ItemsSource = treeViewList;
+                    treeView.treeView.ItemsSource = treeViewList;
                     treeGridView.treeViewGrid.Children.Insert(0, treeView);
 
                     DockPanel _titlePanel = new DockPanel();

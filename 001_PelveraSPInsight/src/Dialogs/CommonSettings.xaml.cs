@@ -44,11 +44,6 @@ namespace Pelvera.SPInsight.Dialogs
         /// </summary>
         internal ADSettingsView adSettings;
         /// <summary>
-        /// The IIS settings page, refreshed by the connected agent's handler when the agent
-        /// reports the IIS settings it detected.
-        /// </summary>
-        internal IISSettingsView bgv { get { return iisSettings; } }
-        /// <summary>
         /// Instance of the Agent
         /// </summary>
         internal AgentViewModel agent;

@@ -67,7 +67,6 @@ namespace Pelvera.SPInsight.Pages
         internal SPWeb agentSettingsData { get { return web; } }
         internal SPWeb HttpRequestManager { get { return web; } }
         internal SPWeb sourceWeb { get { return web; } }
-        internal SPWeb cae { get { return web; } }
 
         /// <summary>
         /// Whether the user is in the farm's "Farm Administrators" group (set by
@@ -85,13 +84,11 @@ namespace Pelvera.SPInsight.Pages
         internal string domainUserName { get { return UserName1; } }
         internal string credentialUserName { get { return UserName1; } }
         internal string clearTestAgent { get { return UserName1; } }
-        internal string cag { get { return UserName1; } }
         internal string is14Rel { get { return UserName1; } }
         internal string _connection { get { return UserName1; } }
 
         /// <summary>That user's SharePoint user id.</summary>
         internal long _Usr { get { return userID; } }
-        internal long TPy0I { get { return userID; } }
         internal long userInCacheActivated { get { return userID; } }
         internal long _tenantManager { get { return userID; } }
         internal long AgentPort { get { return userID; } }

@@ -218,22 +218,22 @@ namespace Pelvera.SPInsight.Pages
                     // This resets the view's state for a new report before any panels are shown:
                     // the counter is set to zero, the two values are copied from this page, and
                     // the state is set to NewReport.
-                    vs.zWkEeZ.resultJobId = 0;
-                    vs.zWkEeZ.currentReportName = selectedReportName;
-                    vs.zWkEeZ.currentReportType = reportType;
-                    vs.zWkEeZ.currentReportState = ReportState.NewReport;
+                    vs.viewResult.resultJobId = 0;
+                    vs.viewResult.currentReportName = selectedReportName;
+                    vs.viewResult.currentReportType = reportType;
+                    vs.viewResult.currentReportState = ReportState.NewReport;
                     // Only the progress element and its "Validating" text stay visible. The other
                     // panels are collapsed, so no results from an earlier report show while the
                     // new one is checked.
-                    vs.zWkEeZ.reportListView.Visibility = Visibility.Collapsed;
-                    vs.zWkEeZ.dpd.Visibility = Visibility.Visible;
-                    vs.zWkEeZ.doh.Visibility = Visibility.Collapsed; 
-                    vs.zWkEeZ.dob.Visibility = Visibility.Collapsed;
-                    vs.zWkEeZ.pEJ2aZ.Visibility = Visibility.Collapsed;
-                    vs.zWkEeZ.reportProgressText.Text = "Validating the report details...";
-                    vs.zWkEeZ.dos.Visibility = Visibility.Collapsed; 
-                    vs.zWkEeZ.btnCancelReport.Visibility = Visibility.Collapsed;
-                    vs.zWkEeZ.dpb.Visibility = Visibility.Collapsed;
+                    vs.viewResult.reportListView.Visibility = Visibility.Collapsed;
+                    vs.viewResult.dpd.Visibility = Visibility.Visible;
+                    vs.viewResult.doh.Visibility = Visibility.Collapsed; 
+                    vs.viewResult.dob.Visibility = Visibility.Collapsed;
+                    vs.viewResult.pEJ2aZ.Visibility = Visibility.Collapsed;
+                    vs.viewResult.reportProgressText.Text = "Validating the report details...";
+                    vs.viewResult.dos.Visibility = Visibility.Collapsed; 
+                    vs.viewResult.btnCancelReport.Visibility = Visibility.Collapsed;
+                    vs.viewResult.dpb.Visibility = Visibility.Collapsed;
 
 
                 }
@@ -250,12 +250,12 @@ namespace Pelvera.SPInsight.Pages
             if (!cancellationTokenSource.IsCancellationRequested)
             {
                 ViewReport itemSelected = window.contextPage.contextFrame.Content as ViewReport;
-                if ((itemSelected != null) && (itemSelected.dmd != null))
+                if ((itemSelected != null) && (itemSelected.reportOptions != null))
                 {
                     // The panel is collapsed before navigating, so the returning page does not
                     // briefly show a stale status.
-                    itemSelected.dmd.progressPanel.Visibility = System.Windows.Visibility.Collapsed;
-                    itemSelected.dmr.Navigate(itemSelected.dmd);
+                    itemSelected.reportOptions.progressPanel.Visibility = System.Windows.Visibility.Collapsed;
+                    itemSelected.contentFrame.Navigate(itemSelected.reportOptions);
                 }
             }
         }

@@ -688,15 +688,7 @@ namespace Pelvera.SPInsight.Pages
 
         // The names the result pages (ViewReport, ViewResult) give the page's controls and lists.
         internal bool cwd;
-        internal AutoCompleteTextBox cwi { get { return txtBrowseCurrentSiteCollectionURL; } }
-        internal CheckBox l8t9d { get { return btnApplySchedules; } }
         internal CheckBox chkReportOptions { get { return btnApplySchedules; } }
-        internal CheckBox czc { get { return checkBoxCreateExcel; } }
-        internal CheckBox czl { get { return chkMail; } }
-        internal CheckBox vTWeK { get { return checkBoxToSharePoint; } }
-        internal Grid czd { get { return groupBoxFileShare; } }
-        internal Grid czm { get { return sendEmail; } }
-        internal Grid czr { get { return groupBoxSharePointSite; } }
         internal string[] WebInstanceReports { get { return usageReportWithOptionalMail; } }
         // The web application scope dialog hands the report and its type on to the result page.
         internal string Report { get { return selectedReportName; } }

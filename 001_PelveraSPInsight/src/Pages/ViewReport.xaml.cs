@@ -24,15 +24,12 @@ namespace Pelvera.SPInsight.Pages
         internal bool isPublish;
 
         // The names the report options page uses for the result page, the options page and the frame.
-        internal ViewResult zWkEeZ { get { return viewResult; } }
         internal ViewResult reportResult { get { return viewResult; } }
         internal ViewResult reportPage { get { return viewResult; } }
         internal Frame reportFrame { get { return contentFrame; } }
         internal ListBox reportTabControl { get { return menuListBox; } }
         internal NavigationType Bindtype { get { return navigationType; } set { navigationType = value; } }
         internal Frame innerFrame { get { return contentFrame; } }
-        internal ReportOptions dmd { get { return reportOptions; } set { reportOptions = value; } }
-        internal Frame dmr { get { return contentFrame; } }
 
         #endregion
 
@@ -141,7 +138,7 @@ namespace Pelvera.SPInsight.Pages
             {
                 contentFrame.Navigate(reportOptions);
                 // Clears the Tag left from an earlier visit each time the options page is shown.
-                reportOptions.cwi.Tag = null;
+                reportOptions.txtBrowseCurrentSiteCollectionURL.Tag = null;
 
             }
             else if (menuListBox.SelectedIndex == 1)
@@ -302,7 +299,7 @@ namespace Pelvera.SPInsight.Pages
         private void viewreport_Unloaded(object sender, System.Windows.Navigation.NavigatingCancelEventArgs e)
         {
             Home home = Application.Current.MainWindow as Home;
-            home.blv.Visibility = Visibility.Collapsed;
+            home.ProcessStatusPopup.Visibility = Visibility.Collapsed;
            
         }
         /// <summary>
@@ -368,7 +365,7 @@ namespace Pelvera.SPInsight.Pages
             // as expanded.
             if (home.contextPage.contextGrid.ColumnDefinitions[0].Width == new GridLength(30, GridUnitType.Auto))
             {
-                home.contextPage.ccn.Visibility = Visibility.Collapsed;
+                home.contextPage.menuBorder.Visibility = Visibility.Collapsed;
                 home.contextPage.contextGrid.ColumnDefinitions[0].Width = new GridLength(0);
 
                 if (viewReportPage != null)
@@ -389,7 +386,7 @@ namespace Pelvera.SPInsight.Pages
                     viewReportPage.menuPanel.Visibility = Visibility.Visible;
                 }
 
-                home.contextPage.ccn.Visibility = Visibility.Visible;
+                home.contextPage.menuBorder.Visibility = Visibility.Visible;
                 viewResult.btnFullScreen.Visibility = System.Windows.Visibility.Visible;
                 viewResult.btnNormalView.Visibility = Visibility.Collapsed;
             }

@@ -125,7 +125,7 @@ namespace Pelvera.SPInsight.Pages
                     // normal layout.
                     if (home.contextPage.contextGrid.ColumnDefinitions[0].Width == new GridLength(30, GridUnitType.Auto))
                     {
-                        home.contextPage.ccn.Visibility = Visibility.Collapsed;
+                        home.contextPage.menuBorder.Visibility = Visibility.Collapsed;
                         // A zero-width first column together with the collapsed side pane gives
                         // the result list the whole window.
                         home.contextPage.contextGrid.ColumnDefinitions[0].Width = new GridLength(0);
@@ -135,7 +135,7 @@ namespace Pelvera.SPInsight.Pages
                     else
                     {
                         home.contextPage.contextGrid.ColumnDefinitions[0].Width = new GridLength(30, GridUnitType.Auto);
-                        home.contextPage.ccn.Visibility = Visibility.Visible;
+                        home.contextPage.menuBorder.Visibility = Visibility.Visible;
                         btnFullScreen.Visibility = Visibility.Visible;
                         btnNormalView.Visibility = Visibility.Collapsed;
                     }
@@ -194,8 +194,8 @@ namespace Pelvera.SPInsight.Pages
                 // Leaving full screen happens first, so the options are shown with the side pane
                 // and the normal buttons.
                 home.contextPage.contextGrid.ColumnDefinitions[0].Width = new GridLength(30, GridUnitType.Auto);
-                home.contextPage.ccf.Visibility = Visibility.Visible;
-                home.contextPage.ccn.Visibility = Visibility.Visible;
+                home.contextPage.statusPanel.Visibility = Visibility.Visible;
+                home.contextPage.menuBorder.Visibility = Visibility.Visible;
                 btnFullScreen.Visibility = Visibility.Visible;
                 btnNormalView.Visibility = Visibility.Collapsed;
                 // When the options page already exists it is reused, and its password-changed
@@ -209,15 +209,15 @@ namespace Pelvera.SPInsight.Pages
                     viewDesign.contentFrame.Navigate(viewDesign.reportOptions);
                     // The box is unchecked on the line above, so the branch after it always runs
                     // and turns off the three related check boxes and the dependent controls.
-                    viewDesign.reportOptions.l8t9d.IsChecked = false;
-                    if (viewDesign.reportOptions.l8t9d.IsChecked == false)
+                    viewDesign.reportOptions.btnApplySchedules.IsChecked = false;
+                    if (viewDesign.reportOptions.btnApplySchedules.IsChecked == false)
                     {
-                        viewDesign.reportOptions.czc.IsChecked = false;
-                        viewDesign.reportOptions.czl.IsChecked = false;
-                        viewDesign.reportOptions.vTWeK.IsChecked = false;
-                        viewDesign.reportOptions.czd.IsEnabled = false;
-                        viewDesign.reportOptions.czm.IsEnabled = false;
-                        viewDesign.reportOptions.czr.IsEnabled = false;
+                        viewDesign.reportOptions.checkBoxCreateExcel.IsChecked = false;
+                        viewDesign.reportOptions.chkMail.IsChecked = false;
+                        viewDesign.reportOptions.checkBoxToSharePoint.IsChecked = false;
+                        viewDesign.reportOptions.groupBoxFileShare.IsEnabled = false;
+                        viewDesign.reportOptions.sendEmail.IsEnabled = false;
+                        viewDesign.reportOptions.groupBoxSharePointSite.IsEnabled = false;
                     }
                 }
                 else
@@ -483,7 +483,7 @@ namespace Pelvera.SPInsight.Pages
         private void ShowRecordCount()
         {
             Home home = Application.Current.MainWindow as Home;
-            home.bly.Visibility = Visibility.Collapsed;
+            home.ProcessStatusPopup.Visibility = Visibility.Collapsed;
             lblRecordCount.Content = totalRows;
             shownRecordCount = totalRows;
         }

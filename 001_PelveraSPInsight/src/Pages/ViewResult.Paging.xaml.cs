@@ -155,7 +155,7 @@ namespace Pelvera.SPInsight.Pages
                 ColumnDefinition coltreemenu = new ColumnDefinition();
                 coltreemenu.Width = new GridLength(100, GridUnitType.Auto);
                 homeWindow.contextPage.contextGrid.ColumnDefinitions[0].Width = new GridLength(30, GridUnitType.Auto);
-                homeWindow.contextPage.ccf.Visibility = System.Windows.Visibility.Visible;
+                homeWindow.contextPage.statusPanel.Visibility = System.Windows.Visibility.Visible;
                 btnFullScreen.Visibility = System.Windows.Visibility.Visible;
                 btnNormalView.Visibility = System.Windows.Visibility.Hidden;
                 if (viewDesign.reportOptions != null)
@@ -164,16 +164,16 @@ namespace Pelvera.SPInsight.Pages
                     viewDesign.isPublish = false;
                     viewDesign.reportOptions.cwd = false;
                     viewDesign.contentFrame.Navigate(viewDesign.reportOptions);
-                    viewDesign.reportOptions.l8t9d.IsChecked = false;
+                    viewDesign.reportOptions.btnApplySchedules.IsChecked = false;
 
-                    if (!viewDesign.reportOptions.l8t9d.IsChecked == true)
+                    if (!viewDesign.reportOptions.btnApplySchedules.IsChecked == true)
                     {
-                        viewDesign.reportOptions.czc.IsChecked = false;
-                        viewDesign.reportOptions.czl.IsChecked = false;
-                        viewDesign.reportOptions.vTWeK.IsChecked = false;
-                        viewDesign.reportOptions.czd.IsEnabled = false;
-                        viewDesign.reportOptions.czm.IsEnabled = false;
-                        viewDesign.reportOptions.czr.IsEnabled = false;
+                        viewDesign.reportOptions.checkBoxCreateExcel.IsChecked = false;
+                        viewDesign.reportOptions.chkMail.IsChecked = false;
+                        viewDesign.reportOptions.checkBoxToSharePoint.IsChecked = false;
+                        viewDesign.reportOptions.groupBoxFileShare.IsEnabled = false;
+                        viewDesign.reportOptions.sendEmail.IsEnabled = false;
+                        viewDesign.reportOptions.groupBoxSharePointSite.IsEnabled = false;
                     }
 
                 }

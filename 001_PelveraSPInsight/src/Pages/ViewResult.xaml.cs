@@ -540,7 +540,7 @@ namespace Pelvera.SPInsight.Pages
             {
 
             Home home = System.Windows.Application.Current.MainWindow as Home;
-            home.contextPage.ccn.Visibility = Visibility.Collapsed;
+            home.contextPage.menuBorder.Visibility = Visibility.Collapsed;
             home.contextPage.contextGrid.ColumnDefinitions[0].Width = new GridLength(0);
             // Only the visibility change is guarded. The row height line below runs whether or not
             // viewDesign is set.
@@ -583,7 +583,7 @@ namespace Pelvera.SPInsight.Pages
             MaincolRow.Height = new GridLength(30);
             if (this.viewDesign != null)
                 this.viewDesign.ZoomIn.Visibility = Visibility.Visible;
-            home.contextPage.ccn.Visibility = Visibility.Visible;
+            home.contextPage.menuBorder.Visibility = Visibility.Visible;
                 if (this.FromMyDashboard != null || this.manageScheduleJobs!=null)
                 {
                     mainGrid.RowDefinitions[0].Height = new GridLength(30, GridUnitType.Auto);

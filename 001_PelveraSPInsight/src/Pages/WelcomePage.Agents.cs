@@ -54,13 +54,7 @@ namespace Pelvera.SPInsight.Pages
         /// </summary>
         internal WelcomePage agentStatusControl { get { return this; } }
 
-        internal WelcomePage dsj { get { return this; } }
-
         internal UIElement agentDetailsPanel { get { return MessagePanel; } }
-
-        internal UIElement eyk { get { return agentDetailsPanel; } }
-
-        internal UIElement eyi { get { return reprovisioningPanel; } }
 
         /// <summary>The connect page's frame, hidden when the agent commands are shown again.</summary>
         internal UIElement grdHomePage { get { return dataNavigationPageFrame; } }

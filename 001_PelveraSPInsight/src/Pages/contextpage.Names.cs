@@ -87,11 +87,6 @@ namespace Pelvera.SPInsight.Pages
         }
 
         /// <summary>The side menu border.</summary>
-        internal Border ccn
-        {
-            get { return menuBorder; }
-        }
-
         internal Border HomeSideragrid
         {
             get { return menuBorder; }
@@ -102,29 +97,13 @@ namespace Pelvera.SPInsight.Pages
             get { return menuBorder; }
         }
 
-        /// <summary>The status panel under the side menu.</summary>
-        internal StackPanel ccf
-        {
-            get { return statusPanel; }
-        }
-
         /// <summary>The site and user panel of the header, hidden while a report is shown.</summary>
-        internal StackPanel cch
-        {
-            get { return siteInfoPanel; }
-        }
-
         internal StackPanel viewReportInfo
         {
             get { return siteInfoPanel; }
         }
 
         /// <summary>The name of the report shown.</summary>
-        internal TextBlock cci
-        {
-            get { return reportNameTextBlock; }
-        }
-
         internal TextBlock txtTitle
         {
             get { return reportNameTextBlock; }
@@ -182,11 +161,6 @@ namespace Pelvera.SPInsight.Pages
         }
 
         /// <summary>The connect page of the site.</summary>
-        internal ConnectAgent ing9y
-        {
-            get { return mainpage; }
-        }
-
         internal ConnectAgent connectAgent
         {
             get { return mainpage; }

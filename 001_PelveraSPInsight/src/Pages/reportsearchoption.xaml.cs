@@ -296,9 +296,9 @@ namespace Pelvera.SPInsight.Pages {
                     // The report gets the URL and two other settings from the connection agent.
                     // The view below is created fresh each time, and the field keeps only the
                     // latest one.
-                    ReportProperties reportProperties = new ReportProperties(reportName, connectAgent._url, connectAgent.TPy0I, connectAgent.cag);
-                    homeWindow.contextPage.cci.Text = reportName;
-                    homeWindow.contextPage.cch.Visibility = Visibility.Collapsed;
+                    ReportProperties reportProperties = new ReportProperties(reportName, connectAgent._url, connectAgent.userID, connectAgent.UserName1);
+                    homeWindow.contextPage.reportNameTextBlock.Text = reportName;
+                    homeWindow.contextPage.siteInfoPanel.Visibility = Visibility.Collapsed;
                     viewReport = new ViewReport(reportProperties, currentTaskSettings, reportType);
                     homeWindow.contextPage.contextFrame.Navigate(viewReport);
             

@@ -78,7 +78,7 @@ namespace Pelvera.SPInsight.UserControls
                         if (cInfo.Count > 0)
                         {
                             esm.IsExpanded = false;
-                            expftmm0.IsExpanded = false;
+                            agentListStackPanel.IsExpanded = false;
                             favouritesExpander.IsExpanded = true;
                             wSNjXZ.Visibility = Visibility.Visible;
                         }
@@ -134,16 +134,16 @@ namespace Pelvera.SPInsight.UserControls
 
         /// <summary>
         /// After an IIS settings change the favourite sites panel is reset and agents are reloaded
-        /// with both flags false. Nothing happens until settingsDailogue and its bgv exist.
+        /// with both flags false. Nothing happens until settingsDailogue and its iisSettings exist.
         /// </summary>
         async void _eventSource_IISSettingsLoad(object sender, IISSettingsEventArgs e)
         {
             try
             {
                 if (settingsDailogue != null)
-                    if (settingsDailogue.bgv != null)
+                    if (settingsDailogue.iisSettings != null)
                     {
-                        settingsDailogue.bgv.showNoFavouriteSitesPanel();
+                        settingsDailogue.iisSettings.showNoFavouriteSitesPanel();
 
                         await LoadAgentDetails();
 
@@ -217,17 +217,17 @@ namespace Pelvera.SPInsight.UserControls
                     // Taking the highest uniqueId picks the most recent Dashboard job for this
                     // URL.
                     jobId = context.Jobs
-                        .Where(m => m.JobName == "Dashboard" && m.URL == home.contextPage.ing9y.cae.Url)
+                        .Where(m => m.JobName == "Dashboard" && m.URL == home.contextPage.mainpage.web.Url)
                         .OrderByDescending(m => m.uniqueId)
                         .Select(m => m.uniqueId)
                         .FirstOrDefault();
                 }
 
-                ReportProperties reportProperties = new ReportProperties("Charts", home.contextPage.ing9y.cae.Url, Convert.ToInt64(home.contextPage.ing9y.TPy0I), "");
+                ReportProperties reportProperties = new ReportProperties("Charts", home.contextPage.mainpage.web.Url, Convert.ToInt64(home.contextPage.mainpage.userID), "");
                 CommonFunctions commonFunctions = new CommonFunctions();
 
                 reportProperties.Name = "Chart";
-                reportProperties.Url = home.contextPage.ing9y.cae.Url;
+                reportProperties.Url = home.contextPage.mainpage.web.Url;
                 reportProperties.Scope = 0;
                 reportProperties.DateRange = "Last N Days";
                 // The report covers the last day; for example, a run at 10:00 asks for 10:00
@@ -235,7 +235,7 @@ namespace Pelvera.SPInsight.UserControls
                 reportProperties.Days = 1;
                 reportProperties.StartDate = DateTime.Now.AddDays(-1);
                 reportProperties.EndDate = DateTime.Now;
-                reportProperties.UserId = Convert.ToInt64(home.contextPage.ing9y.TPy0I);
+                reportProperties.UserId = Convert.ToInt64(home.contextPage.mainpage.userID);
                 reportProperties.Category = "WebInstance";
 
                 commonFunctions.SendMessage(reportProperties, jobId);
@@ -244,8 +244,8 @@ namespace Pelvera.SPInsight.UserControls
 
         void showReprovisionPanel()
         {
-            _welcomepage.dsj.eyk.Visibility = Visibility.Collapsed;
-            _welcomepage.dsj.eyi.Visibility = Visibility.Visible;
+            _welcomepage.agentDetailsPanel.Visibility = Visibility.Collapsed;
+            _welcomepage.reprovisioningPanel.Visibility = Visibility.Visible;
         }
 
         void ShowViewMoreButton()

@@ -83,9 +83,6 @@ namespace Pelvera.SPInsight.UserControls
 
         internal ListBox lstAgents { get { return agentsList; } }
 
-        /// <summary>The expander of the agent list.</summary>
-        internal Expander expftmm0 { get { return agentListStackPanel; } }
-
         /// <summary>The agent chosen in the agent list.</summary>
         internal AgentViewModel connectedAgent { get { return agentsList.SelectedItem as AgentViewModel; } }
 

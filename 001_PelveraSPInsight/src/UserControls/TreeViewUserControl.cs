@@ -15,7 +15,6 @@ namespace Pelvera.SPInsight.UserControls
         public TreeView treeViewItems { get { return treeView; } }
         public TreeView treeview { get { return treeView; } }
         public TreeView TreeTask { get { return treeView; } }
-        public TreeView fgs { get { return treeView; } }
 
         /// <summary>The compare view that shows this tree.</summary>
         internal FrameworkElement Owner { get; private set; }
