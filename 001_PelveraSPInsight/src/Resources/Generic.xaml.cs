@@ -398,7 +398,7 @@ namespace Pelvera.SPInsight.Resources
                             // and checked straight away with the stored-profile password marker.
                             if (ctxInfo != null)
                             {
-                                Home.homeMain.connectPage.connectedAgents.mg6h5Z.SelectedItem = ctxInfo;
+                                Home.homeMain.connectPage.connectedAgents.favouriteSiteCollectionList.SelectedItem = ctxInfo;
                                 Home.homeMain.connectPage.connectAgent = new ConnectAgent(Home.homeMain.connectPage, ApplicationMode.NotificationMode, ctxInfo);
                             }
                             else

@@ -239,7 +239,7 @@ namespace Pelvera.SPInsight.UserControls
 
                     await Dispatcher.BeginInvoke(new Action(() =>
                         {
-                            esn.Text = "SharePoint Servers - (" + RegisteredServerCount + " - Registered Servers, " + evalServerCount + " - Evaluation Servers)";
+                            tblkSharePointServers.Text = "SharePoint Servers - (" + RegisteredServerCount + " - Registered Servers, " + evalServerCount + " - Evaluation Servers)";
                         }));
                 }
             }

@@ -95,11 +95,11 @@ namespace Pelvera.SPInsight.UserControls
                     {
                         if (_webApplicationModel.Count > 0)
                         {
-                            pgbZm.Visibility = Visibility.Visible;
+                            webApplicationFavouritesPanel.Visibility = Visibility.Visible;
                         }
                         else
                         {
-                            pgbZm.Visibility = Visibility.Collapsed;
+                            webApplicationFavouritesPanel.Visibility = Visibility.Collapsed;
                         }
                     }
 
@@ -107,7 +107,7 @@ namespace Pelvera.SPInsight.UserControls
                 else
                 {
                     this.wSNjXZ.Visibility = System.Windows.Visibility.Collapsed;
-                    this.pgbZm.Visibility = System.Windows.Visibility.Collapsed;
+                    this.webApplicationFavouritesPanel.Visibility = System.Windows.Visibility.Collapsed;
                 }
                 
                 // SQL Server details load whether or not configuration is completed, while agent
@@ -255,16 +255,16 @@ namespace Pelvera.SPInsight.UserControls
 
         void ViewFavouriteWebApplications()
         {
-            // The count label and the hiding of eta follow _webApplicationModel.Count, so an empty list shows 0 and
-            // hides eta.
+            // The count label and the hiding of webApplicationCountGrid follow _webApplicationModel.Count, so an empty list shows 0 and
+            // hides webApplicationCountGrid.
             WebTotalRecords = _webApplicationModel.Count;
 
             if (WebTotalRecords == 0)
             {
-                eta.Visibility = Visibility.Collapsed;
+                webApplicationCountGrid.Visibility = Visibility.Collapsed;
             }
 
-            etb.Content = WebTotalRecords;
+            lblWebApplicationCount.Content = WebTotalRecords;
             // Clearing Source before reassigning forces the view to rebuild even when the same
             // collection instance is passed again.
             Webappprovider.Source = null;
@@ -280,11 +280,11 @@ namespace Pelvera.SPInsight.UserControls
 
             if (WebPageIndex > 0)
             {
-                etc.Visibility = Visibility.Visible;
+                btnPreviousWebApplicationPage.Visibility = Visibility.Visible;
             }
             else
             {
-                etc.Visibility = Visibility.Collapsed;
+                btnPreviousWebApplicationPage.Visibility = Visibility.Collapsed;
             }
         }
 
@@ -294,10 +294,10 @@ namespace Pelvera.SPInsight.UserControls
 
             if (TotalRecords == 0)
             {
-                eti.Visibility = Visibility.Collapsed;
+                siteCollectionCountGrid.Visibility = Visibility.Collapsed;
             }
 
-            etj.Content = TotalRecords;
+            lblSiteCollectionCount.Content = TotalRecords;
             agrListView.Source = null;
             agrListView.Source = cInfo;
 
@@ -307,7 +307,7 @@ namespace Pelvera.SPInsight.UserControls
             // event.
             agrListView.Filter += new FilterEventHandler(View_Filter);
 
-            mg6h5Z.DataContext = agrListView;
+            favouriteSiteCollectionList.DataContext = agrListView;
 
             if (PageIndex > 0)
             {
@@ -345,22 +345,22 @@ namespace Pelvera.SPInsight.UserControls
 
         void ShowFavouriteWebApplications()
         {
-            pgbZm.Visibility = Visibility.Visible;
+            webApplicationFavouritesPanel.Visibility = Visibility.Visible;
         }
 
         void HideFavouriteWebApplications()
         {
-            pgbZm.Visibility = Visibility.Collapsed;
+            webApplicationFavouritesPanel.Visibility = Visibility.Collapsed;
         }
 
         void ShowWebApplicationPanel()
         {
-            pgbZm.Visibility = Visibility.Visible;
+            webApplicationFavouritesPanel.Visibility = Visibility.Visible;
         }
 
         void HideWebApplicationPanel()
         {
-            pgbZm.Visibility = Visibility.Collapsed;
+            webApplicationFavouritesPanel.Visibility = Visibility.Collapsed;
         }
 
         #endregion

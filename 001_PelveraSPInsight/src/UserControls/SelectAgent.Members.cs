@@ -95,8 +95,8 @@ namespace Pelvera.SPInsight.UserControls
         /// <summary>The agent chosen in the agent list, as the connect page reads it.</summary>
         internal ListBox cbAgent { get { return agentsList; } }
 
-        /// <summary>The list of the favourite site collections (mg6h5Z), whose items are ContextInfo.</summary>
-        internal ListBox dataCollection { get { return mg6h5Z; } }
+        /// <summary>The list of the favourite site collections (favouriteSiteCollectionList), whose items are ContextInfo.</summary>
+        internal ListBox dataCollection { get { return favouriteSiteCollectionList; } }
 
         /// <summary>The SQL servers the page lists (_sqlserverSettings), as the settings view names them.</summary>
         internal ObservableCollection<SQLSettingsViewModel> SqlSettingsCollection
@@ -124,8 +124,8 @@ namespace Pelvera.SPInsight.UserControls
 
         internal List<ContextInfo> CredentialsCollections { get { return cInfo; } }
 
-        /// <summary>The list of the favourite site collections (mg6h5Z), whose items are ContextInfo.</summary>
-        internal ListBox cmbSiteCollectionUrl { get { return mg6h5Z; } }
+        /// <summary>The list of the favourite site collections (favouriteSiteCollectionList), whose items are ContextInfo.</summary>
+        internal ListBox cmbSiteCollectionUrl { get { return favouriteSiteCollectionList; } }
 
         /// <summary>The SQL server chosen on the page; cleared when the app database is removed.</summary>
         internal SQLSettingsViewModel sqlContext;
@@ -184,11 +184,11 @@ namespace Pelvera.SPInsight.UserControls
         internal List<WebApplicationModel> allWebApplications { get { return _webApplicationModel; } }
 
         /// <summary>The list of the favourite site collections.</summary>
-        internal ListBox siteCollectionList { get { return mg6h5Z; } }
+        internal ListBox siteCollectionList { get { return favouriteSiteCollectionList; } }
 
-        internal ListBox siteCollectionGridList { get { return mg6h5Z; } }
+        internal ListBox siteCollectionGridList { get { return favouriteSiteCollectionList; } }
 
-        internal ListBox ListOfSitecollections { get { return mg6h5Z; } }
+        internal ListBox ListOfSitecollections { get { return favouriteSiteCollectionList; } }
 
         /// <summary>The list of the favourite web applications.</summary>
         internal ListBox favoritesGrid { get { return etd; } }

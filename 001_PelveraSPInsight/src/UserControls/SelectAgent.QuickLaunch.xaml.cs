@@ -111,7 +111,7 @@ namespace Pelvera.SPInsight.UserControls
         {
             try
             {
-                // WebPageIndex is the zero-based page index and etg shows it one-based, e.g. index 0 shows
+                // WebPageIndex is the zero-based page index and lblWebApplicationPageNumber shows it one-based, e.g. index 0 shows
                 // page 1 of Webpages.
                 if (WebPageIndex > 0)
                 {
@@ -119,19 +119,19 @@ namespace Pelvera.SPInsight.UserControls
                     // Refreshing the view makes the collection view apply the new page index to
                     // its items.
                     Webappprovider.View.Refresh();
-                    etg.Content = WebPageIndex + 1;
-                    eth.Content = Webpages;
-                    // Back on the first page there is no earlier page, so the previous button etc
+                    lblWebApplicationPageNumber.Content = WebPageIndex + 1;
+                    lblWebApplicationPageCount.Content = Webpages;
+                    // Back on the first page there is no earlier page, so the previous button btnPreviousWebApplicationPage
                     // is hidden.
                     if (WebPageIndex < 1)
                     {
-                        etc.Visibility = System.Windows.Visibility.Collapsed;
+                        btnPreviousWebApplicationPage.Visibility = System.Windows.Visibility.Collapsed;
                     }
                    
                 }
                 else
                 {
-                    etc.Visibility = System.Windows.Visibility.Collapsed;
+                    btnPreviousWebApplicationPage.Visibility = System.Windows.Visibility.Collapsed;
                 }
             }
             catch (Exception exception)
@@ -214,15 +214,15 @@ namespace Pelvera.SPInsight.UserControls
             {
                 WebPageIndex++;
                 Webappprovider.View.Refresh();
-                etg.Content = WebPageIndex + 1;
-                eth.Content = Webpages;
+                lblWebApplicationPageNumber.Content = WebPageIndex + 1;
+                lblWebApplicationPageCount.Content = Webpages;
 
             }
             // After any Next click the previous button is shown again, even when the index did not
             // move.
-            if (etc.IsVisible == false)
+            if (btnPreviousWebApplicationPage.IsVisible == false)
             {
-                etc.Visibility = System.Windows.Visibility.Visible;
+                btnPreviousWebApplicationPage.Visibility = System.Windows.Visibility.Visible;
             }
         }
     }

@@ -47,23 +47,23 @@ namespace Pelvera.SPInsight.UserControls
                 Webpages++;
             }
             // WebPageIndex counts pages from zero, so one is added to show page numbers starting at 1.
-            etg.Content = WebPageIndex + 1;
-            eth.Content = Webpages;
+            lblWebApplicationPageNumber.Content = WebPageIndex + 1;
+            lblWebApplicationPageCount.Content = Webpages;
 
             // The paging controls appear only when there are more records than fit on one page. A
-            // count exactly equal to the page size shows no controls. etc stays collapsed in both
+            // count exactly equal to the page size shows no controls. btnPreviousWebApplicationPage stays collapsed in both
             // branches.
             if (WebTotalRecords > FavouriteWebRecordPerPage)
             {
-                ete.Visibility = Visibility.Visible;
-                etc.Visibility = Visibility.Collapsed;
-                etf.Visibility = Visibility.Visible;
+                btnNextWebApplicationPage.Visibility = Visibility.Visible;
+                btnPreviousWebApplicationPage.Visibility = Visibility.Collapsed;
+                webApplicationPagingPanel.Visibility = Visibility.Visible;
             }
             else
             {
-                ete.Visibility = Visibility.Collapsed;
-                etc.Visibility = Visibility.Collapsed;
-                etf.Visibility = Visibility.Collapsed;
+                btnNextWebApplicationPage.Visibility = Visibility.Collapsed;
+                btnPreviousWebApplicationPage.Visibility = Visibility.Collapsed;
+                webApplicationPagingPanel.Visibility = Visibility.Collapsed;
             }
         }
 
@@ -144,7 +144,7 @@ namespace Pelvera.SPInsight.UserControls
             if ((e.Key == Key.Return))
             {
                 // If nothing is selected, win is null and ConnectAgent receives null.
-                ContextInfo win = mg6h5Z.SelectedItem as ContextInfo;
+                ContextInfo win = favouriteSiteCollectionList.SelectedItem as ContextInfo;
                 _welcomepage.farmProperty = new ConnectAgent(_welcomepage, ApplicationMode.NormalMode, win);
             }
         }
@@ -710,7 +710,7 @@ namespace Pelvera.SPInsight.UserControls
                 System.Windows.Application.Current.Dispatcher.Invoke(() =>
                 {
                     agentViewCollection.Remove(provisionAgent);
-                    mg6h5Z.UpdateLayout();
+                    favouriteSiteCollectionList.UpdateLayout();
                 });
             });
         }
@@ -814,7 +814,7 @@ namespace Pelvera.SPInsight.UserControls
         /// 
         private void MainGrid_MouseLeave(object sender, RoutedEventArgs e)
         {
-            est.Visibility = Visibility.Collapsed;
+            agentListPopupGrid.Visibility = Visibility.Collapsed;
         }
 
         private void naviagteGoButton_Click(object sender, RoutedEventArgs e)

@@ -342,7 +342,7 @@ namespace Pelvera.SPInsight.UserControls
                     grd_NoSQLServer1.Visibility = Visibility.Collapsed;
                     grd_NoSQLServer.Visibility = Visibility.Visible;
                     sqlServerExpander.IsExpanded = true;
-                    pgrSq.Visibility = System.Windows.Visibility.Collapsed;
+                    sqlServersProgressBar.Visibility = System.Windows.Visibility.Collapsed;
                     addsqlserverbutton.Visibility = Visibility.Visible;
                     // The SQL settings dialog opens modally, owned by the main window, only when
                     // the caller asks for it. Otherwise the page just shows the prompt panel.
