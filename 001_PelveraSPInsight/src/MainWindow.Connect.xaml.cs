@@ -86,13 +86,13 @@ namespace Pelvera.SPInsight
                     this.k50wjZ = ((System.Windows.Controls.StackPanel)(target));
                     return;
                 case 15:
-                    this.glq = ((System.Windows.Controls.StackPanel)(target));
+                    this.accountUserPanel = ((System.Windows.Controls.StackPanel)(target));
                     return;
                 case 16:
-                    this.glr = ((System.Windows.Controls.TextBlock)(target));
+                    this.accountFullNameText = ((System.Windows.Controls.TextBlock)(target));
                     return;
                 case 17:
-                    this.hkrRBZ = ((System.Windows.Controls.TextBlock)(target));
+                    this.accountUserNameText = ((System.Windows.Controls.TextBlock)(target));
                     return;
                 case 18:
                     this.gls = ((System.Windows.Controls.StackPanel)(target));
@@ -338,10 +338,10 @@ namespace Pelvera.SPInsight
 #line hidden
                     return;
                 case 60:
-                    this.mOgDO = ((System.Windows.Controls.CheckBox)(target));
+                    this.chkViewNodes = ((System.Windows.Controls.CheckBox)(target));
 
 #line 381 "..\..\MainWindow.xaml"
-                    this.mOgDO.Click += new System.Windows.RoutedEventHandler(this.CboxViewNodes_Checked);
+                    this.chkViewNodes.Click += new System.Windows.RoutedEventHandler(this.CboxViewNodes_Checked);
 
 #line default
 #line hidden

@@ -20,9 +20,9 @@ namespace Pelvera.SPInsight
         internal System.Windows.Controls.TextBlock ZBanwZ;
         internal System.Windows.Controls.StackPanel wSjHWZ;
         internal System.Windows.Controls.StackPanel k50wjZ;
-        internal System.Windows.Controls.StackPanel glq;
-        internal System.Windows.Controls.TextBlock glr;
-        internal System.Windows.Controls.TextBlock hkrRBZ;
+        internal System.Windows.Controls.StackPanel accountUserPanel;
+        internal System.Windows.Controls.TextBlock accountFullNameText;
+        internal System.Windows.Controls.TextBlock accountUserNameText;
         internal System.Windows.Controls.StackPanel gls;
         internal System.Windows.Controls.Button glt;
         internal System.Windows.Controls.StackPanel glu;
@@ -64,7 +64,7 @@ namespace Pelvera.SPInsight
         internal Microsoft.Windows.Controls.Ribbon.RibbonGroup runGroup;
         internal System.Windows.Controls.CheckBox gmu;
         internal System.Windows.Controls.CheckBox KbRou;
-        internal System.Windows.Controls.CheckBox mOgDO;
+        internal System.Windows.Controls.CheckBox chkViewNodes;
         internal System.Windows.Controls.CheckBox gmv;
         internal Microsoft.Windows.Controls.Ribbon.RibbonButton btnRunNow;
         internal Microsoft.Windows.Controls.Ribbon.RibbonButton xveFQ;

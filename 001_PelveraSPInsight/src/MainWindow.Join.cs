@@ -83,10 +83,10 @@ namespace Pelvera.SPInsight
             StackPanel startMenu = new StackPanel { Width = 160 };
             startMenu.Children.Add(btnBackstageBack);
             startMenu.Children.Add(lstActions);
-            AddChildren(glq.Children, glr, hkrRBZ);
+            AddChildren(accountUserPanel.Children, accountFullNameText, accountUserNameText);
             glt.Content = "Licensing";
             gls.Children.Add(glt);
-            AddChildren(Ua1if.Children, ZBanwZ, wSjHWZ, k50wjZ, glq, gls, glu);
+            AddChildren(Ua1if.Children, ZBanwZ, wSjHWZ, k50wjZ, accountUserPanel, gls, glu);
             glp.Children.Add(Ua1if);
             accountPanel.Children.Add(glp);
             btnBackstageHelp.Content = "Help";
@@ -130,7 +130,7 @@ namespace Pelvera.SPInsight
             AddRibbonGroup(tasksGroup, "Tasks", btnNewTask, btnEditTask, btnDeleteTask);
             AddRibbonGroup(agentsGroup, "Agents", btnRibbonPingAgent, btnUnregisterAgent, btnReprovisionAgent);
             AddRibbonGroup(snapshotsGroup, "Snapshots", btnViewSnapshot, btnViewTask);
-            AddRibbonGroup(runGroup, "Run", gmu, KbRou, mOgDO, gmv, btnRunNow, xveFQ, gmw, XiTT);
+            AddRibbonGroup(runGroup, "Run", gmu, KbRou, chkViewNodes, gmv, btnRunNow, xveFQ, gmw, XiTT);
             AddRibbonGroup(helpGroup, "Help", btnRibbonHelp, btnRibbonUserManual, btnRibbonContactUs, gna, gnb);
             AddRibbonGroup(exitGroup, "Exit", btnRibbonClose);
             homeRibbonTab.Header = "Home";

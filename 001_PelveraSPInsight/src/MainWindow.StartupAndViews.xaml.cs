@@ -78,9 +78,9 @@ namespace Pelvera.SPInsight
                 CheckLicenseAsync();
                 string domainName = System.Environment.UserName;
                 string Domain = System.Environment.UserDomainName;
-                hkrRBZ.Text = Domain + "\\" + domainName;
+                accountUserNameText.Text = Domain + "\\" + domainName;
                 string txt = GetUserFullName(Domain, domainName);
-                glr.Text = txt;
+                accountFullNameText.Text = txt;
             }
             catch (Exception l)
             {
