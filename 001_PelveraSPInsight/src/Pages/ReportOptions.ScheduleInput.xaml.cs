@@ -35,7 +35,7 @@ namespace Pelvera.SPInsight.Pages
                 Title = "Schedule Settings :";
                 Content = "Dockit SharePoint Manager has an offline report generation option which allows the user to schedule multiple reports to be run at same time. For this you need to provide schedule time and the password.";
                 // The toggle button is passed as the control the help dialog is tied to.
-                DockitSPMgr.HelpDialog(Title, Content, (Control) btnScheduleHelp);
+                DockitSPMgr.HelpDialog(Title, Content, btnScheduleHelp);
 
             }
             catch (Exception ex)
@@ -56,7 +56,7 @@ namespace Pelvera.SPInsight.Pages
                 string Content;
                 Title = "Delivery Settings :";
                 Content = "Select any delivery option - export reports to a file, publish to a SharePoint library and/or e-mail to users.";
-                DockitSPMgr.HelpDialog(Title, Content, (Control) btnDeliveryHelp);
+                DockitSPMgr.HelpDialog(Title, Content, btnDeliveryHelp);
             }
             catch (Exception ex)
             {
