@@ -8,7 +8,7 @@ using agent::BririVan.Models;
 using SPInsightConsole;
 using Xunit;
 
-namespace SPInsight.Tests.Part007
+namespace SPInsight.Tests.AgentConsoleProgram
 {
     /// <summary>The agent console's settings file. WinForms under Mono needs a display (xvfb-run).</summary>
     public class AgentConsoleTests

@@ -12,7 +12,7 @@ using Microsoft.SharePoint;
 using Microsoft.SharePoint.Administration;
 using Xunit;
 
-namespace SPInsight.Tests.Part005
+namespace SPInsight.Tests.AgentService
 {
     /// <summary>
     /// The agent's jobs, each through the request manager as the broadcast service calls it, on a

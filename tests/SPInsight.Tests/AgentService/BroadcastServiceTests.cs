@@ -9,7 +9,7 @@ using Pelvera.SPInsight.Core.Communication;
 using Microsoft.SharePoint.Administration;
 using Xunit;
 
-namespace SPInsight.Tests.Part005
+namespace SPInsight.Tests.AgentService
 {
     /// <summary>
     /// The agent's WCF endpoint, opened as the service opens it, answering a client on a loopback port.

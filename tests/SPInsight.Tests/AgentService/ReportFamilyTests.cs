@@ -11,7 +11,7 @@ using Microsoft.SharePoint.Administration;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Xunit;
 
-namespace SPInsight.Tests.Part005
+namespace SPInsight.Tests.AgentService
 {
     /// <summary>
     /// The report families: the agent decrypts the connection string of the request and hands the

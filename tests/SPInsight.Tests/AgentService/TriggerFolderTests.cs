@@ -9,7 +9,7 @@ using agent::BririVan.Models;
 using Microsoft.SharePoint.Administration;
 using Xunit;
 
-namespace SPInsight.Tests.Part005
+namespace SPInsight.Tests.AgentService
 {
     /// <summary>
     /// The service's folder watcher: a request dropped into the trigger folder is answered by an

@@ -4,7 +4,7 @@ using System.Linq;
 using System.Xml.XPath;
 using Xunit;
 
-namespace SPInsight.Tests.Part010
+namespace SPInsight.Tests.CoreLibrary
 {
     public class CallbackImportTests
     {

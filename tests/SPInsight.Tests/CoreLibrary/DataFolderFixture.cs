@@ -3,7 +3,7 @@ using System.IO;
 using Pelvera.SPInsight.Core;
 using Xunit;
 
-namespace SPInsight.Tests.Part010
+namespace SPInsight.Tests.CoreLibrary
 {
     /// <summary>
     /// Points the product's data folder (CommonUserDataPath, kept in SPInsightConfiguration.xml)

@@ -3,7 +3,7 @@ using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Models.ViewModels;
 using Xunit;
 
-namespace SPInsight.Tests.Part010
+namespace SPInsight.Tests.CoreLibrary
 {
     // The site-group compare: the properties in which two captures of a group differ.
     public class GroupDifferenceTests

@@ -1,7 +1,7 @@
 using Pelvera.SPInsight.Common;
 using Xunit;
 
-namespace SPInsight.Tests.Part010
+namespace SPInsight.Tests.CoreLibrary
 {
     [Collection("Part010 data folder")]
     public class LicenceTests

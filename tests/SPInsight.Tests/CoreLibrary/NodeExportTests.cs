@@ -10,7 +10,7 @@ using Pelvera.SPInsight.Core.Exporting;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Xunit;
 
-namespace SPInsight.Tests.Part010
+namespace SPInsight.Tests.CoreLibrary
 {
     /// <summary>Needs the SQL Server stand-in (stubs/SqlServer) on 127.0.0.1,14330, as .ci/run starts it.</summary>
     [Collection("Part010 data folder")]

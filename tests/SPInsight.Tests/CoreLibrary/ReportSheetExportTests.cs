@@ -8,7 +8,7 @@ using DocumentFormat.OpenXml.Spreadsheet;
 using Pelvera.SPInsight.Core.Exporting;
 using Xunit;
 
-namespace SPInsight.Tests.Part010
+namespace SPInsight.Tests.CoreLibrary
 {
     /// <summary>Needs the SQL Server stand-in (stubs/SqlServer) on 127.0.0.1,14330, as .ci/run starts it.</summary>
     public class ReportSheetExportTests

@@ -9,7 +9,7 @@ using DocumentFormat.OpenXml.Spreadsheet;
 using Pelvera.SPInsight.Core.Exporting;
 using Xunit;
 
-namespace SPInsight.Tests.Part010
+namespace SPInsight.Tests.CoreLibrary
 {
     public class XlsxExportTests
     {

@@ -4,7 +4,7 @@ using System.IO;
 using Logging;
 using Xunit;
 
-namespace SPInsight.Tests.Part012
+namespace SPInsight.Tests.LoggingLibrary
 {
     public class LogManagerTests
     {

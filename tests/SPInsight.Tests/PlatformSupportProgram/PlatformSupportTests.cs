@@ -5,7 +5,7 @@ using System.Runtime.InteropServices;
 using Xunit;
 using PlatformSupport = SPInsightPlatformSupport.SPInsightPlatformSupport;
 
-namespace SPInsight.Tests.Part009
+namespace SPInsight.Tests.PlatformSupportProgram
 {
     /// <summary>
     /// The launcher starts the installer of the chosen or detected version from beside its exe. It runs

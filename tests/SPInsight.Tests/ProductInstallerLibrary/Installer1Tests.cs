@@ -3,7 +3,7 @@ using System.Configuration.Install;
 using ProductInstaller;
 using Xunit;
 
-namespace SPInsight.Tests.Part003
+namespace SPInsight.Tests.ProductInstallerLibrary
 {
     public class Installer1Tests
     {

@@ -2,7 +2,7 @@ Imports Microsoft.SharePoint
 Imports Microsoft.SharePoint.Administration
 Imports Reporting
 
-Namespace Part013
+Namespace ReportingLibrary
     ''' <summary>
     ''' One collector of each report family, asked for as the desktop asks the agent: the request
     ''' goes to the agent's own request manager, which runs the collector on a small farm; the

@@ -4,7 +4,7 @@ Imports Microsoft.SharePoint
 Imports Microsoft.SharePoint.Administration
 Imports Reporting
 
-Namespace Part013
+Namespace ReportingLibrary
     ''' <summary>
     ''' ReportScopeExecutor's walk over each category and scope, on a farm with two web
     ''' applications: which webs, lists and web applications it hands to the collector.

@@ -4,7 +4,7 @@ Imports System.Diagnostics
 Imports System.Linq
 Imports System.Net.Sockets
 
-Namespace Part013
+Namespace ReportingLibrary
     ''' <summary>
     ''' The report database the collectors write to, created through 010's EF context on the SQL
     ''' Server stand-in on 127.0.0.1 (port from SQLSTANDIN_PORT, else 14330). When nothing listens there, the stand-in built beside

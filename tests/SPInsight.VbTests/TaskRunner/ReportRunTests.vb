@@ -4,7 +4,7 @@ Imports Pelvera.SPInsight.Core
 Imports Pelvera.SPInsight.Core.Models
 Imports Pelvera.SPInsight.Core.Models.DataModels
 
-Namespace Part004
+Namespace TaskRunner
 
     ''' <summary>
     ''' An audit report task (T106) saved as the desktop app saves it and run as Main runs it once the

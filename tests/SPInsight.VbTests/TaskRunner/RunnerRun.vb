@@ -6,7 +6,7 @@ Imports Pelvera.SPInsight.Core
 Imports Pelvera.SPInsight.Core.Models
 Imports Pelvera.SPInsight.Core.Models.DataModels
 
-Namespace Part004
+Namespace TaskRunner
 
     ''' <summary>
     ''' One run of the task runner for a test: the product's settings on the SQL Server stand-in with

@@ -5,7 +5,7 @@ Imports Pelvera.SPInsight.Core
 Imports Pelvera.SPInsight.Core.Models
 Imports Pelvera.SPInsight.Core.Models.DataModels
 
-Namespace Part004
+Namespace TaskRunner
 
     ''' <summary>The runner's tests share its static state and the SharePoint stand-in's farm: they run alone.</summary>
     <CollectionDefinition("Part004 task starter", DisableParallelization:=True)>

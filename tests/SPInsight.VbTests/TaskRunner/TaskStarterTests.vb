@@ -2,7 +2,7 @@ Imports Launcher
 Imports Pelvera.SPInsight.Core
 Imports Pelvera.SPInsight.Core.Models
 
-Namespace Part004
+Namespace TaskRunner
 
     ''' <summary>
     ''' The task runner started as the desktop app starts it (DockitSPMgrJob.exe "&lt;task&gt;" /noprompt),

@@ -4,7 +4,7 @@ Imports System.Windows.Forms
 Imports Pelvera.Office.Application.UI
 Imports Pelvera.SPInsight.Core.Models.DataModels
 
-Namespace Part006
+Namespace UninstallWizardProgram
 
     ''' <summary>
     ''' The uninstall wizard's steps, run on its own classes. WinForms under Mono needs a display
