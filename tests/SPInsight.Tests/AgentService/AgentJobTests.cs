@@ -18,7 +18,7 @@ namespace SPInsight.Tests.AgentService
     /// The agent's jobs, each through the request manager as the broadcast service calls it, on a
     /// small farm loaded into the SharePoint stand-in.
     /// </summary>
-    [Collection("Part005 farm")]
+    [Collection("Agent service farm")]
     public class AgentJobTests
     {
         internal const string FarmXml = @"<Farm Name='TestFarm' BuildVersion='16.0.4351.1000'>
@@ -284,8 +284,8 @@ namespace SPInsight.Tests.AgentService
         }
     }
 
-    [CollectionDefinition("Part005 farm", DisableParallelization = true)]
-    public class Part005FarmCollection
+    [CollectionDefinition("Agent service farm", DisableParallelization = true)]
+    public class AgentServiceFarmCollection
     {
     }
 }

@@ -14,7 +14,7 @@ namespace SPInsight.Tests.AgentService
     /// <summary>
     /// The agent's WCF endpoint, opened as the service opens it, answering a client on a loopback port.
     /// </summary>
-    [Collection("Part005 farm")]
+    [Collection("Agent service farm")]
     public class BroadcastServiceTests
     {
         [Fact]

@@ -18,7 +18,7 @@ namespace SPInsight.Tests.AgentService
     /// report to 013's collector, which stores its rows in the report database (the SQL Server
     /// stand-in on 127.0.0.1, port SQLSTANDIN_PORT or 14330, started here when nothing listens).
     /// </summary>
-    [Collection("Part005 farm")]
+    [Collection("Agent service farm")]
     public class ReportFamilyTests : IClassFixture<ReportFamilyTests.ReportDatabase>
     {
         private readonly string connectionString;

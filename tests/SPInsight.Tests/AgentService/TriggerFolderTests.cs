@@ -15,7 +15,7 @@ namespace SPInsight.Tests.AgentService
     /// The service's folder watcher: a request dropped into the trigger folder is answered by an
     /// XML file in the export folder, and the request is moved to the completed folder.
     /// </summary>
-    [Collection("Part005 farm")]
+    [Collection("Agent service farm")]
     public class TriggerFolderTests
     {
         // The agent sets up one request manager, and with it its folder watcher, for its whole run.

@@ -40,7 +40,7 @@ namespace SPInsight.Tests.CoreLibrary
         }
     }
 
-    [CollectionDefinition("Part010 data folder")]
+    [CollectionDefinition("Core library data folder")]
     public class DataFolderCollection : ICollectionFixture<DataFolderFixture>
     {
     }

@@ -3,7 +3,7 @@ using Xunit;
 
 namespace SPInsight.Tests.CoreLibrary
 {
-    [Collection("Part010 data folder")]
+    [Collection("Core library data folder")]
     public class LicenceTests
     {
         [Fact]

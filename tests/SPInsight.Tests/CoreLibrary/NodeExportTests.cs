@@ -13,7 +13,7 @@ using Xunit;
 namespace SPInsight.Tests.CoreLibrary
 {
     /// <summary>Needs the SQL Server stand-in (stubs/SqlServer) on 127.0.0.1,14330, as .ci/run starts it.</summary>
-    [Collection("Part010 data folder")]
+    [Collection("Core library data folder")]
     public class NodeExportTests
     {
         [Fact]

@@ -6,7 +6,7 @@ using Xunit;
 
 namespace SPInsight.Tests.CoreLibrary
 {
-    [Collection("Part010 data folder")]
+    [Collection("Core library data folder")]
     public class SettingsTests
     {
         private readonly DataFolderFixture folder;

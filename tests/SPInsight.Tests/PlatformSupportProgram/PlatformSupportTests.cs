@@ -12,7 +12,7 @@ namespace SPInsight.Tests.PlatformSupportProgram
     /// from "/" as the README starts it (MONO_IOMAP=all, from the run settings), where the folder it
     /// cuts from its CodeBase is found. WinForms under Mono needs a display (xvfb-run).
     /// </summary>
-    [Collection("Part009 working folder")]
+    [Collection("Platform support working folder")]
     public class PlatformSupportTests : IDisposable
     {
         private static readonly string[] Versions = { "2007", "2010", "2013", "2016" };
@@ -89,7 +89,7 @@ namespace SPInsight.Tests.PlatformSupportProgram
         }
     }
 
-    [CollectionDefinition("Part009 working folder", DisableParallelization = true)]
+    [CollectionDefinition("Platform support working folder", DisableParallelization = true)]
     public class WorkingFolderCollection
     {
     }

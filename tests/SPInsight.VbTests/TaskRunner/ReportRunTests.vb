@@ -13,7 +13,7 @@ Namespace TaskRunner
     ''' stand-in), the agent stores the report's rows and its completion ends the Jobs row. Needs a
     ''' display (xvfb-run) and the SQL Server stand-in on 127.0.0.1,14330.
     ''' </summary>
-    <Collection("Part004 task starter")>
+    <Collection("Task starter")>
     Public Class ReportRunTests
 
         Private Const FarmXml As String =

@@ -8,7 +8,7 @@ Imports Pelvera.SPInsight.Core.Models.DataModels
 Namespace TaskRunner
 
     ''' <summary>The runner's tests share its static state and the SharePoint stand-in's farm: they run alone.</summary>
-    <CollectionDefinition("Part004 task starter", DisableParallelization:=True)>
+    <CollectionDefinition("Task starter", DisableParallelization:=True)>
     Public Class TaskStarterCollection
     End Class
 
@@ -18,7 +18,7 @@ Namespace TaskRunner
     ''' port, on a farm in the SharePoint stand-in), and the agent's answers imported by the
     ''' client's callback. Needs a display (xvfb-run) and the SQL Server stand-in on 127.0.0.1,14330.
     ''' </summary>
-    <Collection("Part004 task starter")>
+    <Collection("Task starter")>
     Public Class SnapshotRunTests
 
         Private Const FarmXml As String =

@@ -9,7 +9,7 @@ Namespace TaskRunner
     ''' in its own process: Main reads its options, finds the saved task and logs to the run's
     ''' history folder. The licence stand-in refuses, so a run stops at the licence check.
     ''' </summary>
-    <Collection("Part004 task starter")>
+    <Collection("Task starter")>
     Public Class TaskStarterTests
         Implements IDisposable
 
