@@ -1,4 +1,4 @@
-// Stands in for members of the maker's Pelvera.SharePoint.Remoting library that part 010
+// Stands in for members of the maker's Pelvera.SharePoint.Remoting library that the core library
 // (Pelvera.DockitSPMgr.Core) calls and the stand-in's own files do not hold.
 using System;
 

@@ -1,5 +1,5 @@
 // Stand-in for the maker's remoting library (Pelvera.SharePoint.Remoting.dll): the rest of the
-// four-part version a site reports (for example 15.0.4569.1000), which 001's report options
+// four-part version a site reports (for example 15.0.4569.1000), which the desktop app's report options
 // store as the source's full server version.
 namespace Pelvera.SharePoint.Remoting
 {

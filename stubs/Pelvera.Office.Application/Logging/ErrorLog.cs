@@ -1,6 +1,6 @@
 // Stands in for the maker's Pelvera.Office.Application.Logging (the error log of the Office-side programs).
 // It is the same error log as Pelvera.Windows.Application.Logging under other names: its writer
-// is that writer, and the entries go to 012's Logging.FileLogWriter.
+// is that writer, and the entries go to the Logging library's FileLogWriter.
 using System.Collections.Generic;
 using Pelvera.Windows.Application.Logging;
 

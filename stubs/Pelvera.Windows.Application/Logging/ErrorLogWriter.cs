@@ -1,5 +1,5 @@
 // Stands in for the maker's error log writer behind Pelvera.Windows.Application.Logging.IErrorLogWriter.
-// The writing itself is handed to 012's Logging.FileLogWriter: writers on the same folder and
+// The writing itself is handed to the Logging library's FileLogWriter: writers on the same folder and
 // product share one FileLogWriter (and so one file).
 using System;
 using System.Collections;

@@ -1,6 +1,6 @@
 // Stands in for the maker's logging library (Pelvera.Windows.Application.Logging): the error log
-// writer's call form with named task, application-path and message arguments, as 001's usage
-// report page calls it.
+// writer's call form with named task, application-path and message arguments, as the desktop app's
+// usage report page calls it.
 namespace Pelvera.Windows.Application.Logging
 {
     public static partial class ErrorLogWriterExtensions

@@ -2,7 +2,7 @@
 namespace Pelvera.Windows.Application.Logging
 {
     /// <summary>
-    /// Kind of log file a writer is created for. Every kind is written as text by 012's FileLogWriter.
+    /// Kind of log file a writer is created for. Every kind is written as text by the Logging library's FileLogWriter.
     /// </summary>
     public enum LogFileType
     {

@@ -1,4 +1,4 @@
-// Stands in for Pelvera.Windows.Application.Text.WordUtils (the maker's text library): what 010's exporter calls.
+// Stands in for Pelvera.Windows.Application.Text.WordUtils (the maker's text library): what the core library's exporter calls.
 namespace Pelvera.Windows.Application.Text
 {
     using System.Text.RegularExpressions;

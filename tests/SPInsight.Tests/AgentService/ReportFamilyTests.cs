@@ -15,7 +15,7 @@ namespace SPInsight.Tests.AgentService
 {
     /// <summary>
     /// The report families: the agent decrypts the connection string of the request and hands the
-    /// report to 013's collector, which stores its rows in the report database (the SQL Server
+    /// report to the Reporting library's collector, which stores its rows in the report database (the SQL Server
     /// stand-in on 127.0.0.1, port SQLSTANDIN_PORT or 14330, started here when nothing listens).
     /// </summary>
     [Collection("Agent service farm")]
@@ -24,7 +24,7 @@ namespace SPInsight.Tests.AgentService
         private readonly string connectionString;
         private readonly string farm;
 
-        /// <summary>The report database, created once for the class as the desktop creates it: through 010's EF context.</summary>
+        /// <summary>The report database, created once for the class as the desktop creates it: through the core library's EF context.</summary>
         public sealed class ReportDatabase : IDisposable
         {
             private readonly Process server;
@@ -76,7 +76,7 @@ namespace SPInsight.Tests.AgentService
         [Fact]
         public void PolicyReport_stores_the_blocked_file_types_of_each_web_application()
         {
-            // The desktop side (010) encrypts the connection string twice, with a fixed suffix between.
+            // The desktop side (the core library) encrypts the connection string twice, with a fixed suffix between.
             string conString = ClientKey(connectionString);
 
             AgentJobTests.Run("<AgentMessage><Job Name='Get-PolicyReports' /><ReportName>Blocked File Types</ReportName><JobId>21</JobId>" +
@@ -284,7 +284,7 @@ namespace SPInsight.Tests.AgentService
             // An item deleted after its changes of June: the item reports pass over it.
             new Microsoft.SharePoint.SPSite("http://intranet/hr").OpenWeb().Lists["Policies"].RootFolder.Files["draft.docx"].Delete();
             string policies = "http://intranet/hr/Policies", june = "<DateRange>Custom Date</DateRange><StartDate>2026-06-01</StartDate><EndDate>2026-06-30</EndDate>";
-            // The desktop makes the web list before a usage run (010's TaskRunnerCore); the agent's web instance job fills it.
+            // The desktop makes the web list before a usage run (the core library's TaskRunnerCore); the agent's web instance job fills it.
             Execute(connectionString, "Create table ReportListOfURL ([id] int identity(1,1) , [URL] varchar(2500), [AbsoluteUrl] varchar(2500))");
             RunReport("Get-WebInstanceID", "Stale Sites", 1, "http://intranet");
             RunReport("Get-UsageReports", "Site Activity", 2, "http://intranet", june);

@@ -8,7 +8,7 @@ namespace SPInsight.Tests.CoreLibrary
 {
     public class CallbackImportTests
     {
-        // The Data element the agent's farm collector sends (005 FarmDataCollector), shortened.
+        // The Data element the agent's farm collector sends (FarmDataCollector), shortened.
         private const string FarmMessage =
             "<Data><Scope>Farm</Scope><Farm><JobId>42</JobId><Id>6f1d2b6e-3c1a-4c9e-9a53-0c7f2a9c1d11</Id>" +
             "<Name>SharePoint_Config</Name><CanRenameOnRestore>False</CanRenameOnRestore><CanUpgrade>True</CanUpgrade>" +

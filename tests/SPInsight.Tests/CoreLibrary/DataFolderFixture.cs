@@ -7,7 +7,7 @@ namespace SPInsight.Tests.CoreLibrary
 {
     /// <summary>
     /// Points the product's data folder (CommonUserDataPath, kept in SPInsightConfiguration.xml)
-    /// at a fresh temporary folder for the tests of part 010, and puts the saved file back after.
+    /// at a fresh temporary folder for the tests of the core library, and puts the saved file back after.
     /// </summary>
     public sealed class DataFolderFixture : IDisposable
     {

@@ -6,7 +6,7 @@ Namespace ReportingLibrary
     ''' <summary>
     ''' One collector of each report family, asked for as the desktop asks the agent: the request
     ''' goes to the agent's own request manager, which runs the collector on a small farm; the
-    ''' tests check the rows it stored for the job. (The families that 005's ReportFamilyTests
+    ''' tests check the rows it stored for the job. (The families that the agent's ReportFamilyTests
     ''' already run are not repeated here.)
     ''' </summary>
     <Collection("SharePoint farm")>
@@ -244,7 +244,7 @@ Namespace ReportingLibrary
 
         <Fact>
         Public Sub PageHitsStagesTheJobsUsageRowsAndStoresThePagesOfTheWeb()
-            ' The runner (010's TaskRunnerCore) makes this table with this statement before it asks for usage.
+            ' The runner (the core library's TaskRunnerCore) makes this table with this statement before it asks for usage.
             _db.Execute("Create table ReportListOfURL ([id] int identity(1,1) , [URL] varchar(2500), [AbsoluteUrl] varchar(2500))")
             _db.Execute("INSERT INTO ReportListOfURL ([URL], [AbsoluteUrl]) VALUES ('/team', 'http://portal/team')")
             _db.Execute("INSERT INTO ReportUsageHitsTables ([URL], [UserName], [TotalHits], [RecentDate], [RecentDayHits], [Last31DayHits], [GetMethodCount], [jobId]) VALUES ('/team/SitePages/Home.aspx', 'CORP\ann', 5, '2026-12-01', 2, 5, 5, 42)")
@@ -276,7 +276,7 @@ Namespace ReportingLibrary
         End Function
 
         Friend Function NewManager(job As String, reportName As String, scope As Integer, url As String, Optional connectionString As String = "", Optional more As String = "") As IReportManager
-            ' The desktop (010) encrypts the connection string twice, with a fixed suffix between.
+            ' The desktop (the core library) encrypts the connection string twice, with a fixed suffix between.
             Dim conString As String = Pelvera.SPInsight.Core.Models.Utility.Encrypt(Pelvera.SPInsight.Core.Models.Utility.Encrypt(connectionString) & "SPINSIGHT")
             Dim request As String = "<AgentMessage><Job Name='" & job & "' /><ReportName>" & reportName & "</ReportName><JobId>42</JobId><ReportScope>" & scope &
                 "</ReportScope><Url>" & url & "</Url><ListTemplates>All</ListTemplates><User>1</User><ConString>" & conString & "</ConString>" & more & "</AgentMessage>"

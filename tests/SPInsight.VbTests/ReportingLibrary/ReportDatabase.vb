@@ -6,7 +6,7 @@ Imports System.Net.Sockets
 
 Namespace ReportingLibrary
     ''' <summary>
-    ''' The report database the collectors write to, created through 010's EF context on the SQL
+    ''' The report database the collectors write to, created through the core library's EF context on the SQL
     ''' Server stand-in on 127.0.0.1 (port from SQLSTANDIN_PORT, else 14330). When nothing listens there, the stand-in built beside
     ''' the solution is started for the tests and stopped after them. Nothing is started until a
     ''' test asks for the database.
@@ -35,7 +35,7 @@ Namespace ReportingLibrary
                 StartStandIn(port)
             End If
             _connectionString = master.Replace("Initial Catalog=master", "Initial Catalog=" & database)
-            ' Created as the desktop creates it: 010's EF context, migrated to its model on first use.
+            ' Created as the desktop creates it: the core library's EF context, migrated to its model on first use.
             AgentRequest.OnOwnThread(
                 Sub()
                     Using context As New Pelvera.SPInsight.Core.Models.DataModels.SharePointContext(_connectionString)

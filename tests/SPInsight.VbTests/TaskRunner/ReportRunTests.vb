@@ -9,7 +9,7 @@ Namespace TaskRunner
     ''' <summary>
     ''' An audit report task (T106) saved as the desktop app saves it and run as Main runs it once the
     ''' licence check has passed: its window's worker sends the report to the agent that the database
-    ''' names for the site (005's BroadcastService on a loopback port, on a farm in the SharePoint
+    ''' names for the site (the agent's BroadcastService on a loopback port, on a farm in the SharePoint
     ''' stand-in), the agent stores the report's rows and its completion ends the Jobs row. Needs a
     ''' display (xvfb-run) and the SQL Server stand-in on 127.0.0.1,14330.
     ''' </summary>

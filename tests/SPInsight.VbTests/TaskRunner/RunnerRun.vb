@@ -10,7 +10,7 @@ Namespace TaskRunner
 
     ''' <summary>
     ''' One run of the task runner for a test: the product's settings on the SQL Server stand-in with
-    ''' a database of its own, the farm in the SharePoint stand-in and 005's BroadcastService on a
+    ''' a database of its own, the farm in the SharePoint stand-in and the agent's BroadcastService on a
     ''' free loopback port; Dispose stops the agent, restores the settings and drops the task's folders.
     ''' </summary>
     Public Class RunnerRun

@@ -14,7 +14,7 @@ Namespace TaskRunner
 
     ''' <summary>
     ''' A snapshot task (T101) run as Main runs it once the licence check has passed: the Jobs row,
-    ''' the window's worker sending the request to the agent (005's BroadcastService on a loopback
+    ''' the window's worker sending the request to the agent (its BroadcastService on a loopback
     ''' port, on a farm in the SharePoint stand-in), and the agent's answers imported by the
     ''' client's callback. Needs a display (xvfb-run) and the SQL Server stand-in on 127.0.0.1,14330.
     ''' </summary>
