@@ -58,7 +58,7 @@ Public Class ConfigurationReportsForm
     End Sub
 
     Protected Overrides Sub OnShown(ByVal e As System.EventArgs)
-
+        MyBase.OnShown(e)
     End Sub
 
     Private Function OnResponseReceived(ByVal message As String) As Object
@@ -186,9 +186,9 @@ Public Class ConfigurationReportsForm
 
                 ' Deserialize the Report object
                 Dim _Reportsettings As TaskSettings = XmlSerializationManager(Of Models.TaskSettings).Deserialize(_ConfigSettingsPath)
-                ' Prepare the report object.
-                _reportDetails = New ReportProperties(_Reportsettings.ReportInfo.reportName, _Reportsettings.ReportInfo.reportURL, _Reportsettings.ReportInfo.reportuserId, _Reportsettings.ReportInfo.reportUserName)
                 If _Reportsettings IsNot Nothing Then
+                    ' Prepare the report object.
+                    _reportDetails = New ReportProperties(_Reportsettings.ReportInfo.reportName, _Reportsettings.ReportInfo.reportURL, _Reportsettings.ReportInfo.reportuserId, _Reportsettings.ReportInfo.reportUserName)
                     _reportDetails.Url = _Reportsettings.ReportInfo.reportURL
                     _reportDetails.Category = _Reportsettings.ReportInfo.reportCategory
                     _reportDetails.DateRange = _Reportsettings.ReportInfo.ReportdateRange
@@ -230,8 +230,8 @@ Public Class ConfigurationReportsForm
     End Sub
 
     ''' <summary>
-    ''' This always returns True. An exception is only logged, and Collect then goes on to read the
-    ''' settings.
+    ''' This returns True only when preparation succeeds. An exception is logged and False is
+    ''' returned, so Collect skips reading the settings.
     ''' </summary>
     Private Function OnBeginCollect() As Boolean
         Dim returnStatus As Boolean = False
@@ -253,13 +253,14 @@ Public Class ConfigurationReportsForm
             ' End Task becomes available only after the output folder and activity persistence
             ' exist.
             cmdEndTask.Enabled = True
+            returnStatus = True
 
         Catch xx As Exception
             returnStatus = False
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ConfigurationReportsForm", "OnBeginCollect", xx.Message)
         End Try
 
-        Return True
+        Return returnStatus
     End Function
 
     Private Sub BtnCounselEndInvocation(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdEndTask.Click
@@ -295,8 +296,11 @@ Public Class ConfigurationReportsForm
 
             ' Remaining time is elapsed time per progress unit multiplied by the units left. For
             ' example, 30 s elapsed at value 25 of 100 gives 30 / 25 * 75 = 90 s, shown as "About
-            ' 1 minute and 30 seconds". At value 0, the division yields Infinity or NaN, CInt
-            ' throws OverflowException, and the label keeps its previous text.
+            ' 1 minute and 30 seconds". At value 0, no estimate is computed and the label keeps
+            ' its previous text.
+            If OverallProgress.Value = 0 Then
+                Return result
+            End If
             Dim estimate As Integer = CInt((time.TotalSeconds / OverallProgress.Value) * (OverallProgress.Maximum - OverallProgress.Value))
             Dim estimatedTimespan As TimeSpan = TimeSpan.FromSeconds(estimate)
 
@@ -304,10 +308,10 @@ Public Class ConfigurationReportsForm
             ' zero.
             result = String.Format("{0:D2}:{1:D2}:{2:D2}:{3:D2}", estimatedTimespan.Hours, estimatedTimespan.Minutes, estimatedTimespan.Seconds, estimatedTimespan.Milliseconds)
 
-            ' Only the hours component is used, so minutes are dropped and days are ignored. For
+            ' Only whole hours are used, so minutes are dropped. For
             ' example, 1 h 45 m shows "About 1 hour".
-            If estimatedTimespan.Hours > 0 Then
-                result = String.Format("About {0}", CalculateHours(estimatedTimespan.Hours))
+            If estimatedTimespan.TotalHours >= 1 Then
+                result = String.Format("About {0}", CalculateHours(CInt(Math.Floor(estimatedTimespan.TotalHours))))
             ElseIf estimatedTimespan.Minutes > 0 And estimatedTimespan.Seconds > 0 Then
                 result = String.Format("About {0} and {1}", CalculateMinutes(estimatedTimespan.Minutes), CalculateSeconds(estimatedTimespan.Seconds))
             ElseIf estimatedTimespan.Minutes > 0 Then
