@@ -37,7 +37,9 @@ Public Class SettingsCopierConfirmationDialog
         InitializeComponent()
 
         ' Takes the 16x16 image from the system question icon.
-        Me.QueryTypePictureBox.Image = New Icon(SystemIcons.Question, 16, 16).ToBitmap()
+        Using questionIcon As New Icon(SystemIcons.Question, 16, 16)
+            Me.QueryTypePictureBox.Image = questionIcon.ToBitmap()
+        End Using
     End Sub
 End Class
 End Namespace
