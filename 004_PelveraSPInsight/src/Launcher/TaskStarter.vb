@@ -217,6 +217,9 @@ Module TaskStarter
                                 RollbackTaskHistory()
                             End If
 
+                        Else
+                            canRunTask = True
+                            Credentials = CredentialCache.DefaultCredentials
                         End If
                     End If
 
@@ -291,7 +294,7 @@ Module TaskStarter
                                 End If
                             End If
                         Catch ex As Exception
-
+                            LogWriter.WriteToLog("Startup", "Main", ex.Message)
                         End Try
 
                         'Update the job table job unique ids and its status to running
@@ -312,7 +315,7 @@ Module TaskStarter
                             End Using
 
                         Catch ex As Exception
-
+                            LogWriter.WriteToLog("Startup", "Main", ex.Message)
                         End Try
 
                         If TaskType = "T101" Then
@@ -471,7 +474,7 @@ Module TaskStarter
 
         Dim taskNameRetrieved As Boolean = False
 
-        If Environment.GetCommandLineArgs().Length >= 2 Or Environment.GetCommandLineArgs().Length <= 9 Then
+        If Environment.GetCommandLineArgs().Length >= 2 AndAlso Environment.GetCommandLineArgs().Length <= 9 Then
 
             Dim numberOfArguments As Integer = Environment.GetCommandLineArgs().Length
 
@@ -542,6 +545,7 @@ Module TaskStarter
 
         Else
             ' Parameters that are not canonical 
+            SetupLogWriter()
             If Environment.UserInteractive Then
                 MessageBox.Show("Argument Error, hence " & Product.ShortName & " cannot proceed", Product.ApplicationName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             End If
@@ -723,7 +727,7 @@ RETURN_STATEMENT:
                 End If
             End If
         Catch ex As Exception
-
+            LogWriter.WriteToLog("Startup", "RetrieveTaskType", ex.Message)
         End Try
     End Sub
 
