@@ -152,8 +152,11 @@ Public Class LiveCompareTaskRunnerForm
             TimeLabel.Text = String.Format("{0:00}.{1:00}:{2:00}:{3:00}", ts.Days, ts.Hours, ts.Minutes, ts.Seconds)
 
             ' Projects the remaining time from the rate so far. For example, 120 s elapsed at 40
-            ' of 100 gives 120 / 40 * 60 = 180 s. At a value of 0 the division gives Infinity or
-            ' NaN, the Integer conversion throws, and the Catch leaves the result empty.
+            ' of 100 gives 120 / 40 * 60 = 180 s. At a value of 0 no estimate is made and the
+            ' result stays empty.
+            If OverAllProgressBar.Value = 0 Then
+                Return elapsedTime
+            End If
             Dim percentage As Integer = (ts.TotalSeconds / OverAllProgressBar.Value) * (OverAllProgressBar.Maximum - OverAllProgressBar.Value)
 
             Dim newTs As TimeSpan = TimeSpan.FromSeconds(percentage)
@@ -163,8 +166,8 @@ Public Class LiveCompareTaskRunnerForm
 
             ' Checks run from largest unit down and the first match exits. 3700 s shows "About 1
             ' hour" and drops the minutes; 185 s shows "About 3 minutes and 5 seconds".
-            If (newTs.Hours > 0) Then
-                elapsedTime = String.Format("About {0}", CalculateHours(newTs.Hours))
+            If (newTs.Days > 0 Or newTs.Hours > 0) Then
+                elapsedTime = String.Format("About {0}", CalculateHours(newTs.Days * 24 + newTs.Hours))
                 Exit Try
             End If
 
@@ -260,16 +263,18 @@ Public Class LiveCompareTaskRunnerForm
 
             ' The button is disabled in the designer until setup reaches this line.
             cmdEndTask.Enabled = True
+            retVal = True
         Catch ex As Exception
             retVal = False
             ErrorLog.ActiveErrorLogWriter.WriteToLog("MainForm", "OnBeginCollect", ex.Message)
         End Try
         cmdEndTask.Focus()
-        ' Returns True even when setup throws, so RunTask still runs; the failure is only logged.
-        Return True
+        ' Returns False when setup throws, so RunTask does not run; the failure is logged.
+        Return retVal
     End Function
 
     Protected Overrides Sub OnShown(e As System.EventArgs)
+        MyBase.OnShown(e)
     End Sub
 
     Private Sub TaskStart()
@@ -320,7 +325,7 @@ Public Class LiveCompareTaskRunnerForm
             ' Connection string
             Dim ConnectionString As DBConnectionString = New DBConnectionString()
 
-            Dim db As SharePointContext = New SharePointContext(ConnectionString.GetConnectionString())
+            Using db As SharePointContext = New SharePointContext(ConnectionString.GetConnectionString())
 
             If e.IsSource Then
                 If e.SiteText IsNot Nothing Then
@@ -338,10 +343,9 @@ Public Class LiveCompareTaskRunnerForm
                             db.SaveChanges()
                         End If
                     End If
-                    ' IIf returns Object, so when not canceled and SiteStatus is Nothing, ToString
-                    ' throws. The Catch then skips the rest of this update, including the overall
-                    ' bar.
-                    Site1StatusLabel.Text = IIf(m_bCanceled, "Task canceled by the user. Finishing process... Please wait...", e.SiteStatus).ToString()
+                    ' If returns a String, so when not canceled and SiteStatus is Nothing, the
+                    ' label is left empty.
+                    Site1StatusLabel.Text = If(m_bCanceled, "Task canceled by the user. Finishing process... Please wait...", e.SiteStatus)
                     Site1Value.Text = IIf(m_bCanceled, "Task canceled by the user. Finishing process... Please wait...", e.SiteText).ToString()
                     Site1ItemsToProcessLabel.Text = e.WebsToProcess.ToString & " Webs, " & e.ListsToProcess.ToString & " Lists, " & e.ListItemsToProcess.ToString & " List Items "
                     Site1ItemsProcessedLabel.Text = e.WebsProcessed.ToString & " Webs, " & e.ListsProcessed.ToString & " Lists, " & e.ListItemsProcessed.ToString & " List Items "
@@ -375,7 +379,7 @@ Public Class LiveCompareTaskRunnerForm
                         End If
                     End If
 
-                    Site2StatusLabel.Text = IIf(m_bCanceled, "Task canceled by the user. Finishing process... Please wait...", e.SiteStatus).ToString()
+                    Site2StatusLabel.Text = If(m_bCanceled, "Task canceled by the user. Finishing process... Please wait...", e.SiteStatus)
                     Site2Value.Text = IIf(m_bCanceled, "Task canceled by the user. Finishing process... Please wait...", e.SiteText).ToString()
                     Site2ItemsToProcessLabel.Text = e.WebsToProcess.ToString & " Webs, " & e.ListsToProcess.ToString & " Lists, " & e.ListItemsToProcess.ToString & " List Items "
                     Site2ItemsProcessedLabel.Text = e.WebsProcessed.ToString & " Webs, " & e.ListsProcessed.ToString & " Lists, " & e.ListItemsProcessed.ToString & " List Items "
@@ -389,6 +393,7 @@ Public Class LiveCompareTaskRunnerForm
                     Site2ProgressBar.Value = System.Convert.ToInt32(e.SiteProgress)
                 End If
             End If
+            End Using
 
             Dim TotalPercent As Integer = Site1ProgressBar.Value + Site2ProgressBar.Value
             ' "/" divides as Double and Convert.ToInt32 rounds half to even. So 45 + 50 gives
