@@ -69,6 +69,7 @@ Public Class MainForm
         Return Nothing
     End Function
     Protected Overrides Sub OnShown(ByVal e As System.EventArgs)
+        MyBase.OnShown(e)
     End Sub
     Private Sub TaskStart()
         Try
@@ -161,7 +162,7 @@ Public Class MainForm
 
             End If
         Catch ex As Exception
-
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("MainForm", "TaskHistoryUpdate", ex.Message)
         End Try
     End Sub
     Private Sub eventSource_TaskRunnerStatusUpdate(ByVal sender As Object, ByVal e As Pelvera.SPInsight.Core.TaskRunnerStatusUpdateEventArgs) Handles eventSource.TaskRunnerStatusUpdate
@@ -273,11 +274,12 @@ Public Class MainForm
             'Create Task Activity Persistance
             m_TaskRunner.CreateTaskActivityPersistance(TaskStarter.TaskHistoryPath)
             cmdEndTask.Enabled = True
+            OnBeginCollect = True
         Catch ex As Exception
             OnBeginCollect = False
             ErrorLog.ActiveErrorLogWriter.WriteToLog("MainForm", "OnBeginCollect", ex.Message)
         End Try
-        Return True
+        Return OnBeginCollect
     End Function
 
     Private Sub TaskStartThreadProcess()
@@ -338,8 +340,10 @@ Public Class MainForm
             Dim averageProgressTime As TimeSpan
             ' Remaining seconds are elapsed seconds per overall point times the points left. For
             ' example, 120 s at 20 of 100 gives 120 / 20 * 80 = 480 s, shown as "About 8 minutes".
-            ' At 0 progress the result is not a finite number, the conversion throws, and the
-            ' catch returns an empty string.
+            ' At 0 progress no estimate is made and an empty string is returned.
+            If OverallProgress.Value = 0 Then
+                Return strRemainingTime
+            End If
             Dim Seconds As Integer = CType(elapsedTime.TotalSeconds / OverallProgress.Value * (OverallProgress.Maximum - OverallProgress.Value), Integer)
             averageProgressTime = TimeSpan.FromSeconds(Seconds)
 
@@ -349,10 +353,10 @@ Public Class MainForm
                                           averageProgressTime.Seconds,
                                           averageProgressTime.Milliseconds)
 
-            ' Hours is the hour component (0–23) and whole days are not part of it. When hours,
+            ' Whole hours are counted from TotalHours, so whole days are included. When hours,
             ' minutes and seconds are all zero, the D2 string above is returned as it is.
-            If (averageProgressTime.Hours > 0) Then
-                strRemainingTime = $"About {CalculateHours(averageProgressTime.Hours)}"
+            If (averageProgressTime.TotalHours >= 1) Then
+                strRemainingTime = $"About {CalculateHours(CInt(Math.Truncate(averageProgressTime.TotalHours)))}"
             ElseIf (averageProgressTime.Minutes > 0 And averageProgressTime.Seconds > 0) Then
                 'get the average time for minute and second
                 strRemainingTime = $"About {CalculateMinutes(averageProgressTime.Minutes)} and {CalculateSeconds(averageProgressTime.Seconds)}"
