@@ -263,7 +263,7 @@ Public Class PolicyReportsForm
 #Region "Form Load"
 
     Protected Overrides Sub OnShown(ByVal e As System.EventArgs)
-
+        MyBase.OnShown(e)
     End Sub
 
 #End Region
@@ -304,10 +304,9 @@ Public Class PolicyReportsForm
 
                 Dim settingsFile As Models.TaskSettings = XmlSerializationManager(Of Models.TaskSettings).Deserialize(settings)
 
-                reportProperties = New Models.ReportProperties(settingsFile.ReportInfo.reportName, settingsFile.ReportInfo.reportURL, settingsFile.ReportInfo.reportuserId, settingsFile.ReportInfo.reportUserName)
-
                 If settingsFile IsNot Nothing Then
 
+                    reportProperties = New Models.ReportProperties(settingsFile.ReportInfo.reportName, settingsFile.ReportInfo.reportURL, settingsFile.ReportInfo.reportuserId, settingsFile.ReportInfo.reportUserName)
                     reportProperties.Url = settingsFile.ReportInfo.reportURL
                     reportProperties.Category = settingsFile.ReportInfo.reportCategory
                     reportProperties.DateRange = settingsFile.ReportInfo.ReportdateRange
@@ -389,11 +388,12 @@ Public Class PolicyReportsForm
 
             ' End Task stays disabled from the designer until setup reaches this point.
             cmdEndTask.Enabled = True
+            bResult = True
         Catch ex As Exception
             bResult = False
             ErrorLog.ActiveErrorLogWriter.WriteToLog("MainForm", "OnBeginCollect", ex.Message)
         End Try
-        Return True
+        Return bResult
     End Function
 
 #End Region
@@ -446,10 +446,10 @@ Public Class PolicyReportsForm
             ' This is the fallback text, used only when hours, minutes and seconds are all zero.
             TimeRemainingString = String.Format("{0:D2}:{1:D2}:{2:D2}:{3:D2}", timeLeft.Hours, timeLeft.Minutes, timeLeft.Seconds, timeLeft.Milliseconds)
 
-            ' Only the Hours component is read, so whole days are dropped. 26 hours shows as
-            ' "About 2 hours", and 1:45:00 shows as "About 1 hour".
-            If timeLeft.Hours > 0 Then
-                TimeRemainingString = String.Format("About {0}", CalculateHours(timeLeft.Hours))
+            ' Whole days are counted as hours. 26 hours shows as "About 26 hours", and 1:45:00
+            ' shows as "About 1 hour".
+            If timeLeft.Days > 0 OrElse timeLeft.Hours > 0 Then
+                TimeRemainingString = String.Format("About {0}", CalculateHours(timeLeft.Days * 24 + timeLeft.Hours))
             ElseIf timeLeft.Minutes > 0 And timeLeft.Seconds > 0 Then
                 TimeRemainingString = String.Format("About {0} and {1}", CalculateMinutes(timeLeft.Minutes), CalculateSeconds(timeLeft.Seconds))
             ElseIf timeLeft.Minutes > 0 Then
