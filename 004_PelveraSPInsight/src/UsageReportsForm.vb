@@ -149,9 +149,8 @@ Public Class UsageReportsForm
             progress.reportName = TaskStarter.OriginalTaskName
             progress.taskType = TaskStarter.TaskType
             Try
-                ' This reuses the per-site step from the site updates. It stays 0 until the first
-                ' site update arrives.
-                progress.percentage = secondsToDivide * e.totalFileCount
+                ' Share of the log files processed so far.
+                progress.percentage = 100.0 * e.count / e.totalFileCount
                 progress.percentageInString = Convert.ToInt32(progress.percentage).ToString() & "%"
             Catch ex As Exception
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("MainForm", "TaskRunnerStatusUpdate", "percentage", ex.Message)
@@ -196,7 +195,7 @@ Public Class UsageReportsForm
             End If
 
         Catch ex As Exception
-
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("UsageReportsForm", "TaskHistoryUpdate", ex.Message)
         End Try
 
     End Sub
@@ -299,6 +298,7 @@ Public Class UsageReportsForm
 
 
     Protected Overrides Sub OnShown(ByVal e As System.EventArgs)
+        MyBase.OnShown(e)
     End Sub
 
     Private Sub Start()
@@ -333,15 +333,15 @@ Public Class UsageReportsForm
                 ' the error and the Finally still closes the history.
                 File.Copy(taskOptions.TaskSettingsFile, taskSettingsFileName)
                 Dim loadtaskOptions As TaskSettings = XmlSerializationManager(Of TaskSettings).Deserialize(taskSettingsFileName)
-                reportSettings = New ReportProperties(loadtaskOptions.ReportInfo.reportName, _
-                                                      loadtaskOptions.ReportInfo.reportURL, _
-                                                      loadtaskOptions.ReportInfo.reportuserId, _
-                                                      loadtaskOptions.ReportInfo.reportUserName)
 
 
                 If (loadtaskOptions IsNot Nothing) Then
 
 
+                    reportSettings = New ReportProperties(loadtaskOptions.ReportInfo.reportName, _
+                                                          loadtaskOptions.ReportInfo.reportURL, _
+                                                          loadtaskOptions.ReportInfo.reportuserId, _
+                                                          loadtaskOptions.ReportInfo.reportUserName)
                     reportSettings.Url = loadtaskOptions.ReportInfo.reportURL
                     reportSettings.Category = loadtaskOptions.ReportInfo.reportCategory
                     reportSettings.DateRange = loadtaskOptions.ReportInfo.ReportdateRange
@@ -410,13 +410,14 @@ Public Class UsageReportsForm
             taskRunner.CreateTaskActivityPersistance(TaskStarter.TaskHistoryPath)
 
             Me.cmdEndTask.Enabled = True
+            bReturn = True
 
         Catch ex As Exception
             bReturn = False
             ErrorLog.ActiveErrorLogWriter.WriteToLog("MainForm", "OnBeginCollect", ex.Message)
         End Try
 
-        Return True
+        Return bReturn
 
 
     End Function
