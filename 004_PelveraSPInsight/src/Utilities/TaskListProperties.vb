@@ -111,8 +111,7 @@ Namespace  Utilities
 
     ''' <summary>
     ''' Tries TaskSettings first, then LiveCompareSettings, then falls back to a name-only
-    ''' placeholder. If anything throws, the outer Catch swallows it and the function returns
-    ''' Nothing.
+    ''' placeholder. If anything throws, the outer Catch passes the exception on to the caller.
     ''' </summary>
     Public Shared Function LoadTaskProperties(ByVal taskName As String, ByVal taskType As String) As TaskListProperties
 
@@ -241,7 +240,7 @@ Namespace  Utilities
           Dim lastRunTime As Date = taskHistory.ReadLastRunTime(taskLiveSettings.TaskName, taskLiveSettings.TaskType)
           Dim remarks As String = taskHistory.ReadRemarks(taskLiveSettings.TaskName, taskLiveSettings.TaskType)
           ' Scope comes from the first SiteDetails entry only. An empty list makes First() throw,
-          ' and the function then returns Nothing.
+          ' and the exception reaches the caller.
           Dim sharePointObject As SharepointObject = CType(taskLiveSettings.SiteDetails.First().SourceSite.Scope, SharepointObject)
           taskListProperties = New TaskListProperties(taskLiveSettings.TaskName, description, sharePointObject.ToString(), source, taskLiveSettings.CreatedOn, taskLiveSettings.LastModified, category, CType(lastRunTime, String), remarks)
           Return taskListProperties
@@ -253,6 +252,7 @@ Namespace  Utilities
         Return taskListProperties
 
       Catch ex As Exception
+        Throw
 
       Finally
 
