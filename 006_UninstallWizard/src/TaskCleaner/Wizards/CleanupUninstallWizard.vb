@@ -12,7 +12,7 @@ Namespace TaskCleaner.Wizards
         Private settings As New CleanupSettings()
         ''' <summary>
         ''' Set to False while cleanup runs, and FormClosing cancels every close while it is False.
-        ''' Only Finish sets it back to True.
+        ''' Finish sets it back to True, as does a failure to start cleanup.
         ''' </summary>
         Private canClose As Boolean = True
 
@@ -72,6 +72,7 @@ Namespace TaskCleaner.Wizards
                 DirectCast(Navigator, Navigation.CleanupNavigator).DoCleanup()
             Catch ex As Exception
                 ' Exceptions from DoCleanup are logged there and do not reach this handler.
+                canClose = True
                 Diagnostics2.LogProvider.GetInstance().Write("CleanupUninstallWizard", "FinishButton_Click", New String() {ex.Message})
                 MessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try
@@ -156,11 +157,10 @@ Namespace TaskCleaner.Wizards
         ''' <remarks></remarks>
         Public Sub Finish() Implements UninstallWizard.Contracts.IFinishable.Finish
             Try
+                ' Must come before Close, or FormClosing would cancel it.
+                canClose = True
                 ' Closes only when the navigator accepts the "finish" step.
                 If Navigator.Navigate("finish") Then
-
-                    ' Must come before Close, or FormClosing would cancel it.
-                    canClose = True
                     ' Invoke runs the setter on the form's thread and waits, so UninstallRequested
                     ' is set before the dialog closes.
                     Me.Invoke(New SetUninstallInvokeCallBack(AddressOf SetUninstallInvoke), settings.UninstallProduct)
