@@ -320,6 +320,10 @@ Friend Class CleanupProcessView
         RaiseEvent ProcessStatusUpdate(Me, New ProcessStatusUpdateEventArgs(statusText, percentageCompleted))
     End Sub
     Private Sub clsProcessStatusUpdate(ByVal sender As Object, ByVal e As ProcessStatusUpdateEventArgs) Handles updatableObject.ProcessStatusUpdate
+        If Me.InvokeRequired Then
+            Me.Invoke(New MethodInvoker(Sub() clsProcessStatusUpdate(sender, e)))
+            Return
+        End If
         CleanupProcessLabel.Text = e.StatusText
         CleanupProcessLabel.Refresh()
         ' The bar's Value must stay between its Minimum and Maximum, 0 to 100 by default, or the
