@@ -39,7 +39,7 @@ Partial Friend Class MyApplication
     Private Sub OnDockitSPMgrServiceCleanerShutdown(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shutdown
         If (Me._uninstallRequested) Then
             ' The service is stopped before Windows Installer starts; StopService returns only
-            ' after it reports Stopped or fails.
+            ' after it reports Stopped, cannot be stopped or fails.
             StopService()
 
             Try
@@ -54,6 +54,7 @@ Partial Friend Class MyApplication
                     processDockit = Process.Start("MsiExec.exe", "/uninstall {B5F108BC-7055-429E-911F-E0326F21F2A5} /qr")
 
                 Catch e1 As Exception
+                    Throw
                 End Try
             Catch ex As Exception
                 MessageBox.Show("Dockit SharePoint Manager Service Uninstall Wizard is unable to invoke Windows Installer program to remove Dockit SharePoint Manager Service application" & ControlChars.CrLf & ControlChars.CrLf & _
@@ -88,14 +89,14 @@ Partial Friend Class MyApplication
 
                 If svcController.CanStop Then
                     svcController.Stop()
+
+                    ' wait until the server service has stopped
+
+                    svcController.WaitForStatus(ServiceControllerStatus.Stopped)
                 End If
-
-                ' wait until the server service has stopped
-
-                svcController.WaitForStatus(ServiceControllerStatus.Stopped)
             End If
         Catch ex As Exception
-            MessageBox.Show("Stop Service :", ex.Message)
+            MessageBox.Show(ex.Message, "Stop Service :")
         End Try
     End Sub
 
