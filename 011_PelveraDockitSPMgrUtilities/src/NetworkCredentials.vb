@@ -89,6 +89,8 @@ Public Class NetworkCredentials
     End Function
     <DllImport("netapi32.dll", ExactSpelling:=True, CharSet:=CharSet.Unicode, SetLastError:=True)> Public Shared Function NetApiBufferFree(ByRef buffer As IntPtr) As Long
     End Function
+    <DllImport("netapi32.dll", EntryPoint:="NetApiBufferFree", ExactSpelling:=True, SetLastError:=True)> Private Shared Function NetApiBufferFreeValue(ByVal buffer As IntPtr) As Integer
+    End Function
     <DllImport("mpr.dll", CharSet:=CharSet.Auto, SetLastError:=True)> Private Shared Function WNetAddConnection3(ByVal hwndOwner As IntPtr, <MarshalAs(UnmanagedType.Struct)> ByRef lpNetResource As NETRESOURCE, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpPassword As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpUserName As String, ByVal dwFlags As Integer) As Integer
     End Function
 
@@ -165,6 +167,8 @@ Public Class NetworkCredentials
                     DomainName = domainNamestruct.wki100_langroup
                     ' DCName receives the computer name that the queried machine reports.
                     DCName = domainNamestruct.wki100_computername
+                    NetApiBufferFreeValue(lPtr)
+                    lPtr = IntPtr.Zero
                     returnValue = True
                 End If
             End If
