@@ -105,14 +105,19 @@ Public Class AuditCheckedInItemsDataCollector
                 itemTable = objCommonFunctions.getItemName(web, list)
                 dr("Occurred") = web.RegionalSettings.TimeZone.UTCToLocalTime(auditEntry.Occurred)
                 dr("Performed_By") = CommonFunctions.GetUserByID(usercol, auditEntry.UserId)
-                dr("Item_URL") = web.Url + "/" + auditEntry.DocLocation
+                dr("Item_URL") = web.Site.MakeFullUrl(sLocation)
                 dr("JobID") = _Manager.JobID
                 Select Case auditEntry.ItemType
                     Case SPAuditItemType.Document
                         dr("Item_Type") = "Document"
                         ' The item's UniqueId is compared to the audit GUID. A missing or
                         ' different item gives "NA", which triggers the GUID lookup below.
-                        Dim file As SPListItem = list.GetItemByUniqueId(itemGuid)
+                        Dim file As SPListItem = Nothing
+                        Try
+                            file = list.GetItemByUniqueId(itemGuid)
+                        Catch notFound As ArgumentException
+                            file = Nothing
+                        End Try
                         If Not file Is Nothing Then
                             If itemGuid.ToString = file.UniqueId.ToString Then
                                 dr("Item_Name") = file.Name
@@ -158,7 +163,12 @@ Public Class AuditCheckedInItemsDataCollector
                     Case SPAuditItemType.ListItem
 
                         dr("Item_Type") = "ListItem"
-                        Dim listitem As SPListItem = list.GetItemByUniqueId(itemGuid)
+                        Dim listitem As SPListItem = Nothing
+                        Try
+                            listitem = list.GetItemByUniqueId(itemGuid)
+                        Catch notFound As ArgumentException
+                            listitem = Nothing
+                        End Try
                         If Not listitem Is Nothing Then
                             If itemGuid.ToString = listitem.UniqueId.ToString Then
                                 dr("Item_Name") = listitem.Name
@@ -177,14 +187,20 @@ Public Class AuditCheckedInItemsDataCollector
                         ' root web.
                         dr("Item_Name") = "siteCollection"
                         Dim SiteGuid As Guid = auditEntry.SiteId
-                        Dim SPWebapp As SPWeb = New SPSite(SiteGuid).OpenWeb
-                        dr("Item_Name") = SPWebapp.Title
+                        Using entrySite As New SPSite(SiteGuid)
+                            Using SPWebapp As SPWeb = entrySite.OpenWeb
+                                dr("Item_Name") = SPWebapp.Title
+                            End Using
+                        End Using
                     Case SPAuditItemType.Web
                         dr("Item_Type") = "Web"
                         dr("Item_Name") = "WebSite"
                         Dim SiteGuid As Guid = auditEntry.SiteId
-                        Dim SPWebapp As SPWeb = New SPSite(SiteGuid).OpenWeb
-                        dr("Item_Name") = SPWebapp.Title
+                        Using entrySite As New SPSite(SiteGuid)
+                            Using SPWebapp As SPWeb = entrySite.OpenWeb
+                                dr("Item_Name") = SPWebapp.Title
+                            End Using
+                        End Using
                 End Select
                 ' Items not found in the list are looked up by GUID in the item-name table. If
                 ' that also fails, "NA" is stored.
@@ -201,8 +217,11 @@ Public Class AuditCheckedInItemsDataCollector
                 If Not dr Is Nothing Then dt.Rows.Add(dr)
                 If Not dt Is Nothing Then
 
-                    sqlDa.Update(dt)
-                    dt.Rows.Clear()
+                    Try
+                        sqlDa.Update(dt)
+                    Finally
+                        dt.Rows.Clear()
+                    End Try
                 End If
             End If
 
