@@ -121,12 +121,17 @@ Public Class AuditCheckedOutItemsDataCollector
                 dt1 = objCommonFunctions.getItemName(web, list)
                 rowCheckOutItems("Occurred") = web.RegionalSettings.TimeZone.UTCToLocalTime(auditEntry.Occurred)
                 rowCheckOutItems("Performed_By") = CommonFunctions.GetUserByID(users, auditEntry.UserId)
-                rowCheckOutItems("Item_URL") = String.Concat(web.Url, "/", auditEntry.DocLocation)
+                rowCheckOutItems("Item_URL") = web.Site.MakeFullUrl(docLocation)
                 rowCheckOutItems("JobID") = _manager.JobID
                 Select Case auditEntry.ItemType
                     Case SPAuditItemType.Document
                         rowCheckOutItems("Item_Type") = "Document"
-                        Dim item As SPListItem = list.GetItemByUniqueId(itemID)
+                        Dim item As SPListItem = Nothing
+                        Try
+                            item = list.GetItemByUniqueId(itemID)
+                        Catch ex As ArgumentException
+                            ' Not found in the list; recorded as "NA" below.
+                        End Try
                         If Not item Is Nothing Then
                             ' If the fetched item's UniqueId differs, it is treated as not
                             ' found and recorded as "NA".
@@ -176,7 +181,12 @@ Public Class AuditCheckedOutItemsDataCollector
                         End If
                     Case SPAuditItemType.ListItem
                         rowCheckOutItems("Item_Type") = "ListItem"
-                        Dim listItem As SPListItem = list.GetItemByUniqueId(itemID)
+                        Dim listItem As SPListItem = Nothing
+                        Try
+                            listItem = list.GetItemByUniqueId(itemID)
+                        Catch ex As ArgumentException
+                            ' Not found in the list; recorded as "NA" below.
+                        End Try
                         If Not listItem Is Nothing Then
                             If itemID.ToString() = listItem.UniqueId.ToString() Then
                                 rowCheckOutItems("Item_Name") = listItem.Name
@@ -195,18 +205,22 @@ Public Class AuditCheckedOutItemsDataCollector
                         ' opening throws, the outer catch logs it and the entry is not saved.
                         rowCheckOutItems("Item_Name") = "siteCollection"
                         Dim siteID As Guid = auditEntry.SiteId
-                        Dim spsite As SPSite = New SPSite(siteID)
-                        Dim site As SPWeb = spsite.OpenWeb()
-                        rowCheckOutItems("Item_Name") = site.Title
+                        Using spsite As SPSite = New SPSite(siteID)
+                            Using site As SPWeb = spsite.OpenWeb()
+                                rowCheckOutItems("Item_Name") = site.Title
+                            End Using
+                        End Using
                     Case SPAuditItemType.Web
                         rowCheckOutItems("Item_Type") = "Web"
                         rowCheckOutItems("Item_Name") = "WebSite"
                         ' Built from SiteId and OpenWeb() exactly as in the Site case, so Web
                         ' entries record the same title as Site entries.
                         Dim webid As Guid = auditEntry.SiteId
-                        Dim spweb As SPSite = New SPSite(webid)
-                        Dim site As SPWeb = spweb.OpenWeb()
-                        rowCheckOutItems("Item_Name") = site.Title
+                        Using spweb As SPSite = New SPSite(webid)
+                            Using site As SPWeb = spweb.OpenWeb()
+                                rowCheckOutItems("Item_Name") = site.Title
+                            End Using
+                        End Using
                 End Select
                 ' Only the Document, Folder and ListItem cases set "NA". Those entries get a
                 ' second lookup in dt1 by the entry's GUID.
@@ -227,8 +241,11 @@ Public Class AuditCheckedOutItemsDataCollector
                 If Not dtAuditCheckedOutItems Is Nothing Then
                     ' Each entry is written by its own Update. Clearing afterwards leaves the
                     ' table empty for the next entry.
-                    dataAdapter.Update(dtAuditCheckedOutItems)
-                    dtAuditCheckedOutItems.Rows.Clear()
+                    Try
+                        dataAdapter.Update(dtAuditCheckedOutItems)
+                    Finally
+                        dtAuditCheckedOutItems.Rows.Clear()
+                    End Try
                 End If
             End If
             Return True
