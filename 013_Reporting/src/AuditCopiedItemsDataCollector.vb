@@ -113,7 +113,7 @@ Public Class AuditCopiedItemsDataCollector
                 rowCopyItems("Occurred") = web.RegionalSettings.TimeZone.UTCToLocalTime(auditEntry.Occurred)
                 rowCopyItems("Performed_By") = CommonFunctions.GetUserByID(users, auditEntry.UserId)
                 rowCopyItems("JobID") = _manager.JobID
-                rowCopyItems("Source_URL") = String.Concat(web.Url, "/", auditEntry.DocLocation)
+                rowCopyItems("Source_URL") = String.Concat(New Uri(web.Url).GetLeftPart(UriPartial.Authority), docLocation)
                 ' If the source item cannot be found, Source_Item_Name stays unset.
                 Dim item As SPListItem = web.GetListItem(auditEntry.DocLocation)
                 If Not item Is Nothing AndAlso Not item.Name Is Nothing Then
@@ -147,8 +147,11 @@ Public Class AuditCopiedItemsDataCollector
                 If Not dtAuditCopiedItems Is Nothing Then
                     ' Each entry is written by its own Update, then cleared, so the table
                     ' holds only the current row.
-                    dataAdapter.Update(dtAuditCopiedItems)
-                    dtAuditCopiedItems.Rows.Clear()
+                    Try
+                        dataAdapter.Update(dtAuditCopiedItems)
+                    Finally
+                        dtAuditCopiedItems.Rows.Clear()
+                    End Try
                 End If
             End If
             Return True
