@@ -81,8 +81,11 @@ Public Class AuditDeletedSitesDataCollector
                 objAuditDeletedSites.Rows.Add(drow)
                 ' Each entry is saved at once and the table emptied afterwards, so the table never
                 ' holds more than one pending row.
-                objAuditDeletedSitesDA.Update(objAuditDeletedSites)
-                objAuditDeletedSites.Rows.Clear()
+                Try
+                    objAuditDeletedSitesDA.Update(objAuditDeletedSites)
+                Finally
+                    objAuditDeletedSites.Rows.Clear()
+                End Try
             End If
             Return True
         Catch ex As Exception
