@@ -120,8 +120,11 @@ Public Class AuditGroupMemberChangesDataCollector
                 objAuditGroupMemberChanges.Rows.Add(drow)
                 ' Each change is saved at once and the table emptied afterwards, so the table
                 ' never holds more than one pending row.
-                objAuditGroupMemberChangesDA.Update(objAuditGroupMemberChanges)
-                objAuditGroupMemberChanges.Rows.Clear()
+                Try
+                    objAuditGroupMemberChangesDA.Update(objAuditGroupMemberChanges)
+                Finally
+                    objAuditGroupMemberChanges.Rows.Clear()
+                End Try
             End If
             Return True
         Catch ex As Exception
