@@ -107,9 +107,9 @@ Public Class AuditItemActionsDataCollector
         End If
         drow("Occurred") = web.RegionalSettings.TimeZone.UTCToLocalTime(auditEntry.Occurred)
         drow("Performed_By") = CommonFunctions.GetUserByID(userCol, auditEntry.UserId)
-        ' DocLocation has no leading slash (a "/" is prepended to it elsewhere for comparison), so
-        ' one is inserted here.
-        drow("Item_URL") = String.Concat(web.Url, "/", auditEntry.DocLocation)
+        ' DocLocation is server-relative without its leading slash, so it is joined to the host
+        ' of the site collection, not to the web's URL.
+        drow("Item_URL") = web.Site.MakeFullUrl(strSiteRelativeUrl)
         Dim itemName As String = ""
         Dim strOccurred As DateTime = web.RegionalSettings.TimeZone.UTCToLocalTime(auditEntry.Occurred)
 
@@ -191,6 +191,8 @@ Public Class AuditItemActionsDataCollector
                 Dim site As New Microsoft.SharePoint.SPSite(strGUID)
                 Dim spweb = site.OpenWeb()
                 drow("Item_Name") = spweb.Title
+                spweb.Dispose()
+                site.Dispose()
             Case Microsoft.SharePoint.SPAuditItemType.Web
                 drow("Item_Type") = "Web"
                 drow("Item_Name") = "WebSite"
@@ -198,6 +200,8 @@ Public Class AuditItemActionsDataCollector
                 Dim site As New Microsoft.SharePoint.SPSite(strGUID)
                 Dim spweb = site.OpenWeb()
                 drow("Item_Name") = spweb.Title
+                spweb.Dispose()
+                site.Dispose()
         End Select
         ' An "NA" name gets a second chance by GUID in itemNameDT and stays "NA" if none is found.
         If itemName = "NA" Then
@@ -210,9 +214,8 @@ Public Class AuditItemActionsDataCollector
         End If
         Err.Clear()
         If drow IsNot Nothing Then
-            ' This table is not cleared here. After Update the saved rows become Unchanged, so
-            ' each Update sends only the new row, but the table keeps every row for the life of
-            ' the instance.
+            ' The table is cleared after each Update, whether or not it succeeded, so each
+            ' Update sends only the new row.
             objAuditItemActions.Rows.Add(drow)
         End If
         If drow IsNot Nothing Then
@@ -220,6 +223,7 @@ Public Class AuditItemActionsDataCollector
         End If
         If objAuditItemActions IsNot Nothing Then
             objAuditItemActionsDA.Update(objAuditItemActions)
+            objAuditItemActions.Rows.Clear()
         End If
         Return True
     End Function
