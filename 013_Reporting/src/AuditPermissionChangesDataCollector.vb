@@ -115,17 +115,13 @@ Public Class AuditPermissionChangesDataCollector : Inherits AuditReportsExecutor
                 Dim newrow As DataRow = AuditPermissionChangesTable.NewRow
                 Dim objLocation As String = entry.DocLocation
                 newrow("JobID") = ReportManager.JobID
-                ' An empty DocLocation means the change was on the web itself. Otherwise
-                ' exactly one slash joins the parts: "/sites/x" and "Lists/Docs" give
-                ' "/sites/x/Lists/Docs", as does "/sites/x/".
+                ' An empty DocLocation means the change was on the web itself. Otherwise it
+                ' is server-relative, such as "sites/x/Lists/Docs", and is made a full URL on
+                ' the site collection's host.
                 If objLocation = "" Then
                     newrow("Audit_URL") = web.Url
                 Else
-                    If Not web.Url.EndsWith("/") Then
-                        newrow("Audit_URL") = web.Url & "/" & entry.DocLocation
-                    Else
-                        newrow("Audit_URL") = web.Url & entry.DocLocation
-                    End If
+                    newrow("Audit_URL") = web.Site.MakeFullUrl("/" & entry.DocLocation)
 
                 End If
                 ' Audit times are UTC; they are stored in the web's regional time zone.
@@ -225,9 +221,9 @@ Public Class AuditPermissionChangesDataCollector : Inherits AuditReportsExecutor
 
                             newrow("Changes_in_Permission") = roleName1
                             'Here we are adding and removing the current new permission
-                            If newrow("Event") = "Add Permission" Then
+                            If newrow("Event").ToString() = "Add Permission" Then
                                 listOfRoles.Add(role)
-                            ElseIf newrow("Event") = "Remove Permission" Then
+                            ElseIf newrow("Event").ToString() = "Remove Permission" Then
                                 ' Remove takes out only the first occurrence of the role id.
                                 listOfRoles.Remove(role)
                             End If
@@ -253,8 +249,11 @@ Public Class AuditPermissionChangesDataCollector : Inherits AuditReportsExecutor
                 ' on a later entry. Clearing afterwards keeps the table from growing and drops
                 ' the rows loaded by Fill, which are Unchanged and never resent.
                 AuditPermissionChangesTable.Rows.Add(newrow)
-                AuditPermissionChangesAdapter.Update(AuditPermissionChangesTable)
-                AuditPermissionChangesTable.Rows.Clear()
+                Try
+                    AuditPermissionChangesAdapter.Update(AuditPermissionChangesTable)
+                Finally
+                    AuditPermissionChangesTable.Rows.Clear()
+                End Try
             End If
             Return True
         Catch ex As Exception
@@ -358,26 +357,6 @@ Public Class AuditPermissionChangesDataCollector : Inherits AuditReportsExecutor
             ReportManager = manager
         End Sub
 
-        ''' <summary>
-        ''' True only when the id resolves in webItem.Users to a user that is not a domain
-        ''' group. Group ids, domain groups and failed lookups give False, and a failed lookup
-        ''' is also logged.
-        ''' </summary>
-        Private ReadOnly Property IsUserPrincipal() As Boolean
-            Get
-                Dim result As Boolean = True
-                Try
-
-                    Dim objUser As SPUser = webItem.Users.GetByID(categoryId)
-                    result = Not (objUser Is Nothing) AndAlso Not objUser.IsDomainGroup
-                Catch ex As Exception
-                    result = False
-                    ReportManager._reportLogWriter.WriteToLog(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, ex.Message})
-                    ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditPermissionChangesDataCollector", "IsUserPrincipal", New String() {webItem.Url, categoryId, ex.Message})
-                End Try
-                Return result
-            End Get
-        End Property
         Public Function CreateAuditQuery(occurred As DateTime) As SPAuditQuery
             Dim AuditQuery As SPAuditQuery = Nothing
             Try
@@ -390,9 +369,6 @@ Public Class AuditPermissionChangesDataCollector : Inherits AuditReportsExecutor
                     ' are left out as well. No range start is set, so the replay covers the
                     ' whole audit log up to that point.
                     AuditQuery.SetRangeEnd(occurred.AddSeconds(-1))
-                    If Me.IsUserPrincipal Then
-                        AuditQuery.RestrictToUser(Me.categoryId)
-                    End If
                 End If
             Catch ex As Exception
                 ReportManager._reportLogWriter.WriteToLog(ReportManager.JobID.ToString(), ReportManager.Url, New String() {String.Empty, ex.Message})
