@@ -92,7 +92,7 @@ Public Class AuditProfileChangedDataCollector
             Dim doc As XmlDocument = New XmlDocument()
             Dim dr As DataRow = _dt.NewRow()
             doc.LoadXml("<xml>" + auditEntry.EventData + "</xml>")
-            dr("List_URL") = web.Url + list.RootFolder.Url
+            dr("List_URL") = web.Url + "/" + list.RootFolder.Url
             dr("List_Name") = list.Title
             dr("JobID") = _reportManager.JobID
             dr("Performed_On") = web.RegionalSettings.TimeZone.UTCToLocalTime(auditEntry.Occurred)
@@ -110,8 +110,11 @@ Public Class AuditProfileChangedDataCollector
             If _dt IsNot Nothing Then
                 ' Each entry is inserted at once. Clearing afterwards also drops the rows loaded
                 ' by Fill, and it sends no deletes.
-                _da.Update(_dt)
-                _dt.Rows.Clear()
+                Try
+                    _da.Update(_dt)
+                Finally
+                    _dt.Rows.Clear()
+                End Try
             End If
             Return True
         Catch ex As Exception
