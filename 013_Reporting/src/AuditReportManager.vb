@@ -110,7 +110,9 @@ Public Class AuditLogTrimmingDataCollector
                     newRow("Date_Last_Deleted") = web.RegionalSettings.TimeZone.UTCToLocalTime(DateTime.Parse(lastDeletedOn))
 
                 Catch ex As Exception
-                    newRow("Date_Last-Deleted") = ""
+                    ' The date column takes no empty value, so a missing or unreadable end date
+                    ' is stored as the smallest date SQL Server holds.
+                    newRow("Date_Last_Deleted") = SqlTypes.SqlDateTime.MinValue.Value
                 End Try
             End If
             ' Each entry is written as it arrives: Update sends one INSERT for the new row, and
@@ -120,8 +122,11 @@ Public Class AuditLogTrimmingDataCollector
             If newRow IsNot Nothing Then
                 newRow = Nothing
             End If
-            _dataAdapter.Update(_table)
-            _table.Rows.Clear()
+            Try
+                _dataAdapter.Update(_table)
+            Finally
+                _table.Rows.Clear()
+            End Try
             Return True
         Catch ex As Exception
             manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.URL, "", ex.Message)
@@ -220,8 +225,11 @@ Public Class AuditPageVisitsDataCollector
             _table.Rows.Add(newRow)
 
             ' One INSERT per visit; Clear keeps the table at one row at most.
-            _dataAdapter.Update(_table)
-            _table.Rows.Clear()
+            Try
+                _dataAdapter.Update(_table)
+            Finally
+                _table.Rows.Clear()
+            End Try
             Return True
         Catch ex As Exception
             manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.URL, "", ex.Message)
