@@ -119,7 +119,7 @@ Public Class AuditRestoredItemsDataCollector
                 rRows("Occurred") = web.RegionalSettings.TimeZone.UTCToLocalTime(auditEntry.Occurred)
                 'IRM coversion of date from UTC to localtime
                 rRows("Performed_By") = CommonFunctions.GetUserByID(siteUserCollection, auditEntry.UserId)
-                rRows("Item_URL") = web.Url & "/" & auditEntry.DocLocation
+                rRows("Item_URL") = web.Site.MakeFullUrl(docLoc)
                 rRows("JobID") = _reportManager.JobID
                 Dim itemGUID As Guid = auditEntry.ItemId
 
@@ -128,7 +128,7 @@ Public Class AuditRestoredItemsDataCollector
                 Select Case auditEntry.ItemType
                     Case SPAuditItemType.Document
                         rRows("Item_Type") = "Document"
-                        Dim documentItem As SPListItem = list.GetItemByUniqueId(itemGUID)
+                        Dim documentItem As SPListItem = FindItemByUniqueId(list, itemGUID)
                         If documentItem IsNot Nothing Then
                             If itemGUID.ToString() = documentItem.UniqueId.ToString() Then
                                 rRows("Item_Name") = documentItem.Name
@@ -178,7 +178,7 @@ Public Class AuditRestoredItemsDataCollector
                     Case SPAuditItemType.ListItem
                         rRows("Item_Type") = "ListItem"
 
-                        Dim ListItemObject As SPListItem = list.GetItemByUniqueId(itemGUID)
+                        Dim ListItemObject As SPListItem = FindItemByUniqueId(list, itemGUID)
                         If ListItemObject IsNot Nothing Then
                             If itemGUID.ToString() = ListItemObject.UniqueId.ToString() Then
                                 rRows("Item_Name") = ListItemObject.Name
@@ -199,17 +199,23 @@ Public Class AuditRestoredItemsDataCollector
                         rRows("Item_Name") = "siteCollection"
 
                         Dim itemid As Guid = auditEntry.SiteId
-                        Dim siteWeb As SPWeb = New SPSite(itemid).OpenWeb()
-                        rRows("Item_Name") = siteWeb.Title
+                        Using siteColl As SPSite = New SPSite(itemid)
+                            Using siteWeb As SPWeb = siteColl.OpenWeb()
+                                rRows("Item_Name") = siteWeb.Title
+                            End Using
+                        End Using
 
                     Case SPAuditItemType.Web
                         rRows("Item_Type") = "Web"
                         rRows("Item_Name") = "WebSite"
-                        ' The title comes from the web opened by SiteId, not from
-                        ' auditEntry.ItemId.
+                        ' The title comes from the web given by auditEntry.ItemId, opened
+                        ' within the site collection given by SiteId.
                         Dim itemid As Guid = auditEntry.SiteId
-                        Dim siteWeb As SPWeb = New SPSite(itemid).OpenWeb()
-                        rRows("Item_Name") = siteWeb.Title
+                        Using siteColl As SPSite = New SPSite(itemid)
+                            Using siteWeb As SPWeb = siteColl.OpenWeb(auditEntry.ItemId)
+                                rRows("Item_Name") = siteWeb.Title
+                            End Using
+                        End Using
 
                 End Select
 
@@ -229,8 +235,11 @@ Public Class AuditRestoredItemsDataCollector
                 If resultDataTable IsNot Nothing Then
                     ' One insert round trip per entry. Clearing afterwards keeps the table empty,
                     ' so the next Update inserts only the next row.
-                    DataAdapt.Update(resultDataTable)
-                    resultDataTable.Rows.Clear()
+                    Try
+                        DataAdapt.Update(resultDataTable)
+                    Finally
+                        resultDataTable.Rows.Clear()
+                    End Try
                 End If
             End If
             Return True
@@ -239,5 +248,13 @@ Public Class AuditRestoredItemsDataCollector
             ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditRestoredItemsDataCollector", "ProcessAuditItem()", New String() {web.Url, ex.Message})
         End Try
         Return False
+    End Function
+
+    Private Shared Function FindItemByUniqueId(ByVal list As SPList, ByVal id As Guid) As SPListItem
+        Try
+            Return list.GetItemByUniqueId(id)
+        Catch ex As ArgumentException
+            Return Nothing
+        End Try
     End Function
 End Class
