@@ -91,7 +91,7 @@ Public Class AuditVisitedItemsDataCollector
                 Dim companyName As String = ""
                 drAudit("Occurred") = web.RegionalSettings.TimeZone.UTCToLocalTime(auditEntry.Occurred)
                 drAudit("Performed_By") = CommonFunctions.GetUserByID(siteUsers, auditEntry.UserId)
-                drAudit("Item_URL") = web.Url & "/" & auditEntry.DocLocation
+                drAudit("Item_URL") = web.Site.MakeFullUrl(DocLoc)
                 drAudit("JobID") = _manager.JobID
                 ' UserId -1 and System Account skip the directory lookup, so the four directory
                 ' columns are written as "".
@@ -110,7 +110,7 @@ Public Class AuditVisitedItemsDataCollector
                 Select Case itemType
                     Case SPAuditItemType.Document
                         drAudit("Item_Type") = "Document"
-                        Dim l As SPListItem = list.GetItemByUniqueId(itemGUID)
+                        Dim l As SPListItem = FindItemByUniqueId(list, itemGUID)
                         If Not l Is Nothing Then
                             ' A mismatch is marked "NA" so the GUID lookup after the Select can
                             ' try the name table.
@@ -156,7 +156,7 @@ Public Class AuditVisitedItemsDataCollector
                         End If
                     Case SPAuditItemType.ListItem
                         drAudit("Item_Type") = "ListItem"
-                        Dim l As SPListItem = list.GetItemByUniqueId(itemGUID)
+                        Dim l As SPListItem = FindItemByUniqueId(list, itemGUID)
                         If Not l Is Nothing Then
                             If itemGUID.ToString = l.UniqueId.ToString Then
                                 drAudit("Item_Name") = l.Name
@@ -169,22 +169,26 @@ Public Class AuditVisitedItemsDataCollector
                             drAudit("Item_Name") = "NA"
                             itemName = "NA"
                         End If
-                    ' Site and Web entries both take their name from the web opened from the
-                    ' entry's SiteId.
+                    ' Site entries take their name from the root web of the entry's SiteId, Web
+                    ' entries from the web given by the entry's ItemId.
                     Case SPAuditItemType.Site
                         drAudit("Item_Type") = "Site"
                         drAudit("Item_Name") = "siteCollection"
                         Dim SiteId As Guid = auditEntry.SiteId
-                        Dim StieCol As New SPSite(SiteId)
-                        Dim WebSite As SPWeb = StieCol.OpenWeb()
-                        drAudit("Item_Name") = WebSite.Title
+                        Using StieCol As New SPSite(SiteId)
+                            Using WebSite As SPWeb = StieCol.OpenWeb()
+                                drAudit("Item_Name") = WebSite.Title
+                            End Using
+                        End Using
                     Case SPAuditItemType.Web
                         drAudit("Item_Type") = "Web"
                         drAudit("Item_Name") = "WebSite"
                         Dim SiteId As Guid = auditEntry.SiteId
-                        Dim StieCol As New SPSite(SiteId)
-                        Dim WebSite As SPWeb = StieCol.OpenWeb()
-                        drAudit("Item_Name") = WebSite.Title
+                        Using StieCol As New SPSite(SiteId)
+                            Using WebSite As SPWeb = StieCol.OpenWeb(auditEntry.ItemId)
+                                drAudit("Item_Name") = WebSite.Title
+                            End Using
+                        End Using
                 End Select
                 ' "NA" marks items not resolved from the list. If the name table has no row for
                 ' this GUID, Item_Name stays "NA".
@@ -200,8 +204,11 @@ Public Class AuditVisitedItemsDataCollector
                     _dtAudit.Rows.Add(drAudit)
                 End If
                 If Not _dtAudit Is Nothing Then
-                    _adpt.Update(_dtAudit)
-                    _dtAudit.Rows.Clear()
+                    Try
+                        _adpt.Update(_dtAudit)
+                    Finally
+                        _dtAudit.Rows.Clear()
+                    End Try
                 End If
             End If
             Return True
@@ -239,4 +246,12 @@ Public Class AuditVisitedItemsDataCollector
             ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditVisitedItemsDataCollector", "GetADUserDetails()", siteUserObj.Name, ex.Message)
         End Try
     End Sub
+
+    Private Shared Function FindItemByUniqueId(ByVal list As SPList, ByVal id As Guid) As SPListItem
+        Try
+            Return list.GetItemByUniqueId(id)
+        Catch ex As ArgumentException
+            Return Nothing
+        End Try
+    End Function
 End Class
