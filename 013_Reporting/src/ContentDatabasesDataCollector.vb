@@ -147,10 +147,13 @@ Public Class ContentDatabasesDataCollector
                     row3("JobID") = _CommonFunctions.JobID
                     _dtContentDatabasesTable.Rows.Add(row3)
                     row3 = Nothing
-                    ' Inserted per database, so Clear then drops only the already saved local
-                    ' row.
-                    _sqlAdcontentDatabasesTable.Update(_dtContentDatabasesTable)
-                    _dtContentDatabasesTable.Rows.Clear()
+                    ' Inserted per database, so Clear then drops only the one local row,
+                    ' whether it was saved or not.
+                    Try
+                        _sqlAdcontentDatabasesTable.Update(_dtContentDatabasesTable)
+                    Finally
+                        _dtContentDatabasesTable.Rows.Clear()
+                    End Try
                 Next
                 contentDatabaseCollection = Nothing
             End If
