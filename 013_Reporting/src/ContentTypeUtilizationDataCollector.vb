@@ -104,8 +104,11 @@ Public Class ContentTypeUtilizationDataCollector
                                 row(5) = o.Url
                                 row("JobID") = _commonFunctions.JobID
                                 _dtContentTypeTable.Rows.Add(row)
-                                _sqlAdcontentTypeTable.Update(_dtContentTypeTable)
-                                _dtContentTypeTable.Rows.Clear()
+                                Try
+                                    _sqlAdcontentTypeTable.Update(_dtContentTypeTable)
+                                Finally
+                                    _dtContentTypeTable.Rows.Clear()
+                                End Try
                             End If
 
                         End If
@@ -177,6 +180,7 @@ Public Class ContentTypeUtilizationDataCollector
                         If oList.ContentTypes(contentType.Name) IsNot Nothing Then
                             Dim listCount As Integer = oList.ItemCount
                             Dim itemsCount As Integer = GetListItemContentTypeCount(oList, contentType)
+                            If _commonFunctions.IsCancelRequested(_commonFunctions.JobID) = True Then Return
                             Dim row As DataRow = _dtContentlist.NewRow()
                             ' These positional columns follow the column order of
                             ' ReportSiteContentDetails.
@@ -196,8 +200,11 @@ Public Class ContentTypeUtilizationDataCollector
                             row(6) = contentType.Id
                             row("JobID") = _commonFunctions.JobID
                             _dtContentlist.Rows.Add(row)
-                            _sqlAdContentList.Update(_dtContentlist)
-                            _dtContentlist.Rows.Clear()
+                            Try
+                                _sqlAdContentList.Update(_dtContentlist)
+                            Finally
+                                _dtContentlist.Rows.Clear()
+                            End Try
                         End If
 
                     End If
@@ -272,13 +279,14 @@ Public Class ContentTypeUtilizationDataCollector
 
 
     ''' <summary>
-    ''' True only when GetItems did not throw. Any exception, throttling or not, returns False
-    ''' and sends the caller down the paging path.
+    ''' True only when the query, which reading Count runs, did not throw. Any exception,
+    ''' throttling or not, returns False and sends the caller down the paging path.
     ''' </summary>
     Private Function CheckListHasleastThreshold(ByVal list As SPList, ByVal query As SPQuery) As Boolean
         Dim result As Boolean = False
         Try
             Dim listitems As SPListItemCollection = list.GetItems(query)
+            Dim itemCount As Integer = listitems.Count
             result = True
         Catch ex As Exception
             If ex.Message.Contains("SPQueryThrottledException") Then
