@@ -151,8 +151,9 @@ Public Class EffectivePermissionsOfSitesDataCollector
                         ' group is written again here.
                         Dim distinctItemList As New List(Of String)
                         Try
-                            ' The group's own login is seeded into the list, so the group is
-                            ' written along with whatever the traversal leaves in the list.
+                            ' The group's own login is seeded into the list. The group itself was
+                            ' already written from the user info list, so only the other entries
+                            ' the traversal leaves in the list are written below.
                             If Not distinctItemList.Contains(user) Then
                                 distinctItemList.Add(user)
                             End If
@@ -164,7 +165,8 @@ Public Class EffectivePermissionsOfSitesDataCollector
                         Dim dsUsers As DataTable = Nothing
                         Try
                             ' The traversal runs only when the naming context check passes.
-                            ' Otherwise just the group's own login in the list is written.
+                            ' Otherwise the list holds just the group's own login, and nothing is
+                            ' written below.
                             If _CommonFunctions.IsDirectoryServiceNamingContextValid(sDomainName, sFilterOption, sFilterData, "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser") = True Then
                                 _CommonFunctions.GetADGroupMembersTraversal(sDomainName, sFilterOption, sFilterData, user, "", distinctItemList, False, dsUsers, False)
                             End If
@@ -175,6 +177,9 @@ Public Class EffectivePermissionsOfSitesDataCollector
                         For Each siteUser As String In distinctItemList
                             If _reportManager.IsCancelRequested(_reportManager.JobID) Then
                                 Exit Sub
+                            End If
+                            If String.Equals(siteUser, user, StringComparison.InvariantCultureIgnoreCase) Then
+                                Continue For
                             End If
                             Try
                                 CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser(ownerWeb, siteUser)
@@ -393,8 +398,11 @@ Public Class EffectivePermissionsOfSitesDataCollector
                                         ' Each row is inserted immediately and the table is then
                                         ' emptied. This way Update sends only the new row, and
                                         ' rows already saved survive a later cancel or failure.
-                                        _sqlAdapter.Update(_dt)
-                                        _dt.Rows.Clear()
+                                        Try
+                                            _sqlAdapter.Update(_dt)
+                                        Finally
+                                            _dt.Rows.Clear()
+                                        End Try
                                     Catch ex As Exception
                                         ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "Insert definitionCount>0", ex.Message)
                                         _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
@@ -422,8 +430,11 @@ Public Class EffectivePermissionsOfSitesDataCollector
                                     If rowb IsNot Nothing Then
                                         rowb = Nothing
                                     End If
-                                    _sqlAdapter.Update(_dt)
-                                    _dt.Rows.Clear()
+                                    Try
+                                        _sqlAdapter.Update(_dt)
+                                    Finally
+                                        _dt.Rows.Clear()
+                                    End Try
                                 Catch ex As Exception
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "Insert definitionCount=0", ex.Message)
                                     _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
@@ -470,8 +481,11 @@ Public Class EffectivePermissionsOfSitesDataCollector
             If row IsNot Nothing Then
                 row = Nothing
             End If
-            _sqlAdapter.Update(_dt)
-            _dt.Rows.Clear()
+            Try
+                _sqlAdapter.Update(_dt)
+            Finally
+                _dt.Rows.Clear()
+            End Try
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "AddSiteEffectivePermissionsToDatatable()", ownerWeb.Url, ex.Message)
             _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
