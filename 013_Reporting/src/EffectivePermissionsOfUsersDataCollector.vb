@@ -221,11 +221,15 @@ Public Class EffectivePermissionsOfUsersDataCollector
             ' child's state. Cancellation inside a child returns only from that child; the check
             ' at the top of this loop then stops the parent as well.
             For Each subWeb As SPWeb In web.Webs
-                If _manager.IsCancelRequested(_manager.JobID) Then
-                    Exit Sub
-                End If
-                _manager.ProcessUpdater(subWeb.Title, "", "", _manager.TotalSiteCount, currentSiteCount, _manager.TotalListCount, currentListCount, _manager.JobID)
-                CollectReportData(subWeb)
+                Try
+                    If _manager.IsCancelRequested(_manager.JobID) Then
+                        Exit Sub
+                    End If
+                    _manager.ProcessUpdater(subWeb.Title, "", "", _manager.TotalSiteCount, currentSiteCount, _manager.TotalListCount, currentListCount, _manager.JobID)
+                    CollectReportData(subWeb)
+                Finally
+                    subWeb.Dispose()
+                End Try
             Next
 
         Catch ex As Exception
@@ -295,8 +299,11 @@ Public Class EffectivePermissionsOfUsersDataCollector
                 Dim webApplication As SPWebApplication = SPWebApplication.Lookup(New Uri(_manager.Url))
                 For Each site As SPSite In webApplication.Sites
                     Try
-                        Dim subWeb As SPWeb = New SPSite(site.RootWeb.Url).OpenWeb
-                        GetSubWebCount(subWeb)
+                        Using countSite As New SPSite(site.RootWeb.Url)
+                            Using subWeb As SPWeb = countSite.OpenWeb
+                                GetSubWebCount(subWeb)
+                            End Using
+                        End Using
                     Catch ex As Exception
                         ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "EnumerationForSiteReports()", "Site", ex.Message)
                         _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
@@ -513,11 +520,12 @@ Public Class EffectivePermissionsOfUsersDataCollector
                                         ' Rows.Clear removes rows without marking them Deleted, so
                                         ' the next Update sends no DELETE. The table therefore
                                         ' holds at most the one row being written. If Update
-                                        ' throws, Clear is skipped, the row stays Added, and it is
-                                        ' sent again with the next row's Update.
+                                        ' throws, the handler clears the row, so the next row's
+                                        ' Update does not send it again.
                                         dt_EffectivePermissionsOfUsers.Rows.Clear()
 
                                     Catch ex As Exception
+                                        dt_EffectivePermissionsOfUsers.Rows.Clear()
                                         ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "Insert definitionCount>0", ex.Message)
                                         _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                                     End Try
@@ -550,6 +558,7 @@ Public Class EffectivePermissionsOfUsersDataCollector
                                     da_EffectivePermissionsOfUsers.Update(dt_EffectivePermissionsOfUsers)
                                     dt_EffectivePermissionsOfUsers.Rows.Clear()
                                 Catch ex As Exception
+                                    dt_EffectivePermissionsOfUsers.Rows.Clear()
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "Insert definitionCount=0", ex.Message)
                                     _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                                 End Try
@@ -600,6 +609,7 @@ Public Class EffectivePermissionsOfUsersDataCollector
             da_EffectivePermissionsOfUsers.Update(dt_EffectivePermissionsOfUsers)
             dt_EffectivePermissionsOfUsers.Rows.Clear()
         Catch ex As Exception
+            dt_EffectivePermissionsOfUsers.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "AddSiteEffectivePermissionsToDatatable()", web.Url, ex.Message)
             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
         End Try
@@ -756,8 +766,8 @@ Public Class EffectivePermissionsOfUsersDataCollector
                                     Dim rowEffectivePermissions As DataRow = Nothing
                                     rowEffectivePermissions = dt_EffectivePermissionsOfUsers.NewRow
 
-                                    rowEffectivePermissions.Item("ListURL") = web.Url & "/" & list.RootFolder.Url
-                                    rowEffectivePermissions.Item("ListTitle") = list.Title
+                                    rowEffectivePermissions.Item("URL") = web.Url & "/" & list.RootFolder.Url
+                                    rowEffectivePermissions.Item("Title") = list.Title
                                     rowEffectivePermissions.Item("UserOrGroup") = userOrGroup
                                     rowEffectivePermissions.Item("JobID") = _manager.JobID
                                     rowEffectivePermissions.Item("ObjectType") = "List"
@@ -790,6 +800,7 @@ Public Class EffectivePermissionsOfUsersDataCollector
                 End If
             End If
         Catch ex As Exception
+            dt_EffectivePermissionsOfUsers.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteListEffectivePermissionsInfoIntoDB()", ex.Message, web.Url)
             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
         End Try
@@ -822,7 +833,7 @@ Public Class EffectivePermissionsOfUsersDataCollector
                 rowEffectivePermissions.Item("ItemType") = _listItem.ContentType.Name
             End If
 
-            rowEffectivePermissions.Item("ObjectType") = "List"
+            rowEffectivePermissions.Item("ObjectType") = If(IsItemPermission, "List Item", "List")
             rowEffectivePermissions.Item("JobID") = _manager.JobID
             rowEffectivePermissions.Item("AccountType") = accountType
             rowEffectivePermissions.Item("Permissionlevels") = permissionLevel
@@ -832,6 +843,7 @@ Public Class EffectivePermissionsOfUsersDataCollector
             da_EffectivePermissionsOfUsers.Update(dt_EffectivePermissionsOfUsers)
             dt_EffectivePermissionsOfUsers.Rows.Clear()
         Catch ex As Exception
+            dt_EffectivePermissionsOfUsers.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "AddListPermissionsToDatatable()", ex.Message, web.Url)
             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
         End Try
@@ -1034,6 +1046,7 @@ Public Class EffectivePermissionsOfUsersDataCollector
             GetListFolderCollection(list.RootFolder.SubFolders, query, userOrGroup, list, web)
 
         Catch ex As Exception
+            dt_EffectivePermissionsOfUsers.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "WriteItemEffectivePermissionsInfoIntoDB()", CStr(Err.Number) & vbTab & ex.Message & vbTab & userOrGroup & vbTab & web.Url)
             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
         End Try
@@ -1103,10 +1116,14 @@ Public Class EffectivePermissionsOfUsersDataCollector
                     If bIsGroup Then
                         Try
 
-                            ' If this throws, the exception is dropped and userPermissionInfo is
-                            ' not reassigned for this item.
+                            userPermissionInfo = Nothing
+                            definitionCount = 0
+                            ' If this throws, the exception is logged and no rows are written
+                            ' for this item.
                             userPermissionInfo = listItem.GetUserEffectivePermissionInfo(userOrGroup)
                         Catch ex As Exception
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "GetListFolderCollection()", "Not valid user", ex.Message, userOrGroup)
+                            _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
                         End Try
 
                         Try
@@ -1228,6 +1245,7 @@ Public Class EffectivePermissionsOfUsersDataCollector
                 End If
 
             Catch ex As Exception
+                dt_EffectivePermissionsOfUsers.Rows.Clear()
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfUsersDataCollector", "GetListFolderCollection()", ex.Message)
                 _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
             End Try
