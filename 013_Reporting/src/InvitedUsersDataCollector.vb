@@ -130,6 +130,7 @@ Public Class InvitedUsersDataCollector
                                         End If
                                     Next
                                     ra = Nothing
+                                    Exit For
                                 Next
                                 AccountDomainName = Nothing
                             End If
@@ -178,7 +179,7 @@ Public Class InvitedUsersDataCollector
             ' The site collection feature is checked only from the root web. Every other web's
             ' row records "No" in that column whatever the collection has.
             If _WebDetails.IsRootWeb Then
-                Using _Site As SPSite = _WebDetails.Site
+                Dim _Site As SPSite = _WebDetails.Site
                     ' An empty feature collection counts as "No", the same as the feature
                     ' being absent.
                     If _Site.Features.Count > 0 Then
@@ -190,7 +191,6 @@ Public Class InvitedUsersDataCollector
                     Else
                         dr("enterprise_Site_Collection_Features") = "No"
                     End If
-                End Using
             Else
                 dr("enterprise_Site_Collection_Features") = "No"
             End If
@@ -220,6 +220,7 @@ Public Class InvitedUsersDataCollector
 
             objInvitedUsersDatatable.Rows.Clear()
         Catch ex As Exception
+            objInvitedUsersDatatable.Rows.Clear()
             ' A failure on one row is logged here, and the caller goes on with the next
             ' permission level.
             ErrorLog.ActiveErrorLogWriter.WriteToLog("InvitedUsersDataCollector", "AddSiteInvitedUsersFeatureStatusToDatatable()", _WebDetails.Url, ex.Message)
