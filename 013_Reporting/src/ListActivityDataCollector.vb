@@ -140,29 +140,32 @@ Public Class ListActivityDataCollector
                     If changes.Count = 1 Then
                         lastChange = firstChange
                     Else
-                        ' Each pass moves ChangeTokenStart to the previous page's LastChangeToken.
-                        ' The loop stops when a page is within FetchLimit or comes back empty. An
-                        ' empty page leaves lastChange at the last change of the previous page.
+                        ' Each pass moves ChangeTokenStart to the previous page's LastChangeToken;
+                        ' ChangeTokenEnd keeps the range's end. The loop stops when a page holds
+                        ' fewer than FetchLimit changes or comes back empty. An empty page leaves
+                        ' lastChange at the last change of the previous page.
                         changeQuery = New SPChangeQuery(True, True) 'By passing this true,true we get all change types and object types
-                        changeQuery.ChangeTokenStart = endChangeToken
+                        changeQuery.ChangeTokenStart = changes.LastChangeToken
+                        changeQuery.ChangeTokenEnd = endChangeToken
+                        lastChange = changes(changes.Count - 1)
                         'GetList SPChanges with in this TokenStart
                         Do
 
                             'Check Whether Change Collection Items are less than Change Limit
-                            If changes.Count <= changeQuery.FetchLimit Then
+                            If changes.Count < changeQuery.FetchLimit Then
                                 'LastChange
-                                lastChange = changes(changesCount - 1)
+                                lastChange = changes(changes.Count - 1)
                                 Exit Do
                             End If
                             'Else get next changeset
                             changes = list.GetChanges(changeQuery)
-                            changesCount = changes.Count
+                            changesCount += changes.Count
                             changeQuery.ChangeTokenStart = changes.LastChangeToken
                             'LastChange
-                            If changesCount > 0 Then
-                                lastChange = changes(changesCount - 1)
+                            If changes.Count > 0 Then
+                                lastChange = changes(changes.Count - 1)
                             End If
-                        Loop Until changesCount <= 0
+                        Loop Until changes.Count <= 0
                     End If
                     ' A failure here is logged and the partially filled row is still inserted at
                     ' the end of the method.
