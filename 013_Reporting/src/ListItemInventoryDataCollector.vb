@@ -81,7 +81,7 @@ Public Class ListItemInventoryDataCollector
 								' "1.5".
 								fileSize = CStr(CDbl((CDbl(Format(CDbl(SPListItem.File.TotalLength / 1048576), "#.000")))))
 							End If
-							If SPListItem("File_x0020_Type").ToString() <> "" Then
+							If SPListItem("File_x0020_Type") IsNot Nothing AndAlso SPListItem("File_x0020_Type").ToString() <> "" Then
 								fileType = SPListItem("File_x0020_Type").ToString()
 							End If
 						Else
@@ -110,8 +110,8 @@ Public Class ListItemInventoryDataCollector
 							Try
 
 								For Each roleDef As SPRoleDefinition In roleAsignment.RoleDefinitionBindings
-									' An error on one row is caught here, and the loop goes on
-									' to the next permission level.
+									' An error on one row is logged here and its row dropped, and
+									' the loop goes on to the next permission level.
 									Try
 										Dim dataRow As DataRow = Nothing
 										dataRow = _dtListItemInventory.NewRow()
@@ -156,19 +156,24 @@ Public Class ListItemInventoryDataCollector
 										_dtListItemInventory.Rows.Clear()
 
 									Catch ex As Exception
-
+										_dtListItemInventory.Rows.Clear()
+										ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemInventoryDataCollector", "WriteListItemInventoryInfoIntoDB()", DocURL, ex.Message)
+										_reportMgr._reportLogWriter.WriteToLog(_reportMgr.JobID.ToString(), _reportMgr.Url, "", ex.Message)
 									End Try
 
 
 								Next
 							Catch ex As Exception
-
+								ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemInventoryDataCollector", "WriteListItemInventoryInfoIntoDB()", DocURL, ex.Message)
+								_reportMgr._reportLogWriter.WriteToLog(_reportMgr.JobID.ToString(), _reportMgr.Url, "", ex.Message)
 							End Try
 
 						Next
 						usersAccessType.Clear()
 						rolesLIst.Clear()
 					Catch ex As Exception
+						ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemInventoryDataCollector", "WriteListItemInventoryInfoIntoDB()", SPWeb.Url, ex.Message)
+						_reportMgr._reportLogWriter.WriteToLog(_reportMgr.JobID.ToString(), _reportMgr.Url, "", ex.Message)
 					End Try
 				Next
 
