@@ -108,8 +108,11 @@ Public Class ListItemSecurityDataCollector
                     row = Nothing
                     ' Each assignment is inserted as soon as it is built, and the table is cleared
                     ' afterwards. Rows written before a cancel or exception stay in the database.
-                    Me._sqlAdapter.Update(Me._dt)
-                    Me._dt.Rows.Clear()
+                    Try
+                        Me._sqlAdapter.Update(Me._dt)
+                    Finally
+                        Me._dt.Rows.Clear()
+                    End Try
                 Next
                 ras = Nothing
             Next listItem
