@@ -79,7 +79,7 @@ Public Class ListItemSummaryDataCollector
 
                     Next
                     If (attachmentName IsNot "") Then
-                        dr("attachments") = attachmentName.Count
+                        dr("attachments") = item.Attachments.Count
                     End If
 
                 End If
@@ -107,6 +107,7 @@ Public Class ListItemSummaryDataCollector
             Next
             items = Nothing
         Catch ex As Exception
+            dt.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemSummaryDataCollector", "CollectReportData()", web.Url, ex.Message)
             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
         End Try
