@@ -130,6 +130,7 @@ Public Class ListPermissionsDataCollector
                                 dataRowListRoleAssignments("Groups_Or_Users") = RoleAssignments.Member.LoginName
                                 dataRowListRoleAssignments("JobID") = _manager.JobID
                                 Dim userAccount As String = RoleAssignments.Member.Name
+                                isADUser = False
                                 Dim username As String = "", fullName As String = "", designation As String = "", company As String = ""
                                 If isADUser = False Then
                                     Dim spUsers As SPUserCollection = _list.ParentWeb.Users
@@ -188,10 +189,13 @@ Public Class ListPermissionsDataCollector
                             permissionLevels = ""
 
                         Catch ex1 As Exception
+                            _dtListRoleAssignments.Rows.Clear()
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListPermissionsDataCollector", "WriteListRoleAssignmentsReportInfoIntoDB()", New String() {web.Url, ex1.Message})
                         End Try
                     Next
                     rolebinface = Nothing
                 Catch ex1 As Exception
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ListPermissionsDataCollector", "WriteListRoleAssignmentsReportInfoIntoDB()", New String() {web.Url, ex1.Message})
                 End Try
             Next
             roleAssignment = Nothing
