@@ -20,6 +20,7 @@ Public Class ListTemplatesDataCollector
         _reportManager.Category = "Site"
         _connection = New SqlClient.SqlConnection(_reportManager.ConnectionString)
         _connection.Open()
+        _connection.Close()
         dtSiteListTemplateReportInfo = New DataTable()
         dataAdapter = New SqlClient.SqlDataAdapter("Select * from ReportListTemplates", _reportManager.ConnectionString)
         Dim cb As New SqlClient.SqlCommandBuilder(dataAdapter)
@@ -81,6 +82,7 @@ Public Class ListTemplatesDataCollector
             Next
             spListTemplateCollection = Nothing
         Catch ex As Exception
+            dtSiteListTemplateReportInfo.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListTemplatesDataCollector", "WriteListTemplatesInfoIntoDB()", ex.Message)
             _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, ex.Message})
         End Try
