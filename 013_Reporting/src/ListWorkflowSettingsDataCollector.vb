@@ -75,8 +75,11 @@ Public Class ListWorkflowSettingsDataCollector
                 ' Each row is inserted as soon as it is built, then the table is cleared. A
                 ' failure on a later association therefore leaves the earlier rows in the
                 ' database.
-                _listWorkflowSettingDA.Update(_listWorkflowSettingDT)
-                _listWorkflowSettingDT.Rows.Clear()
+                Try
+                    _listWorkflowSettingDA.Update(_listWorkflowSettingDT)
+                Finally
+                    _listWorkflowSettingDT.Rows.Clear()
+                End Try
             Next
             associations = Nothing
         Catch ex As Exception
