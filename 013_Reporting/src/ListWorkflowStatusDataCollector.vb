@@ -248,17 +248,25 @@ Public Class ListWorkflowStatusDataCollector
 
                                     ' Inserted per row and cleared, so rows written before a
                                     ' later failure stay in the table.
-                                    _listWorkflowStatusDA.Update(_listWorkflowStatusDT)
-                                    _listWorkflowStatusDT.Rows.Clear()
+                                    Try
+                                        _listWorkflowStatusDA.Update(_listWorkflowStatusDT)
+                                    Finally
+                                        _listWorkflowStatusDT.Rows.Clear()
+                                    End Try
                                 Next
                                 wrkflowTaskCollection = Nothing
                             Else
                                 Dim dr As DataRow = _listWorkflowStatusDT.NewRow
                                 dr("base_Template") = baseTemplate
-                                ' Library rows take the URL from the item's file. Other lists
-                                ' take it from the item URL.
+                                ' Library rows take the URL from the item's file, or from the
+                                ' item URL when there is no file. Other lists take it from the
+                                ' item URL.
                                 If objCommon.IsLibrary(list) = True Then
-                                    dr("item_URL") = web.Url & "/" & listItem.File.Url
+                                    If listItem.File IsNot Nothing Then
+                                        dr("item_URL") = web.Url & "/" & listItem.File.Url
+                                    Else
+                                        dr("item_URL") = web.Url & "/" & listItem.Url
+                                    End If
                                     dr("item_Name") = listItem.Name
                                 Else
                                     dr("item_URL") = web.Url & "/" & listItem.Url
@@ -278,8 +286,11 @@ Public Class ListWorkflowStatusDataCollector
                                 _listWorkflowStatusDT.Rows.Add(dr)
                                 If dr IsNot Nothing Then dr = Nothing
 
-                                _listWorkflowStatusDA.Update(_listWorkflowStatusDT)
-                                _listWorkflowStatusDT.Rows.Clear()
+                                Try
+                                    _listWorkflowStatusDA.Update(_listWorkflowStatusDT)
+                                Finally
+                                    _listWorkflowStatusDT.Rows.Clear()
+                                End Try
                             End If
                         End If
                     Next
@@ -294,7 +305,8 @@ Public Class ListWorkflowStatusDataCollector
 
     ''' <summary>
     ''' Returns True when this workflow on this item belongs to the given status pass. The
-    ''' Completed pass uses IsCompleted. The other passes read the item's status column whose
+    ''' Completed pass uses IsCompleted and skips cancelled or terminated workflows. The other
+    ''' passes read the item's status column whose
     ''' title matches the association name, ignoring case. An exception makes the result False,
     ''' so only this workflow is skipped.
     ''' </summary>
@@ -304,7 +316,7 @@ Public Class ListWorkflowStatusDataCollector
             Dim canWrite As Boolean = False
             If _manager.IsCancelRequested(_manager.JobID) Then Return canWrite
             If inputWorkflowStatus.ToString = SPWorkflowStatus.Completed.ToString Then
-                If workflow.IsCompleted Then
+                If workflow.IsCompleted AndAlso (workflow.InternalState And (SPWorkflowState.Cancelled Or SPWorkflowState.Faulting Or SPWorkflowState.Terminated)) = SPWorkflowState.None Then
                     canWrite = True
                 Else
                     canWrite = False
@@ -321,18 +333,12 @@ Public Class ListWorkflowStatusDataCollector
                             canWrite = True
                             Exit For
                         ElseIf inputWorkflowStatus = SPWorkflowStatus.FailedOnStartRetrying Then
-                            If workflowStatus = SPWorkflowStatus.FailedOnStart Then
-                                canWrite = True
-                                Exit For
-                            ElseIf workflowStatus = SPWorkflowStatus.FailedOnStartRetrying Then
+                            If workflowStatus = SPWorkflowStatus.FailedOnStartRetrying Then
                                 canWrite = True
                                 Exit For
                             End If
                         ElseIf inputWorkflowStatus = SPWorkflowStatus.ErrorOccurredRetrying Then
-                            If workflowStatus = SPWorkflowStatus.ErrorOccurred Then
-                                canWrite = True
-                                Exit For
-                            ElseIf workflowStatus = SPWorkflowStatus.ErrorOccurredRetrying Then
+                            If workflowStatus = SPWorkflowStatus.ErrorOccurredRetrying Then
                                 canWrite = True
                                 Exit For
                             End If
