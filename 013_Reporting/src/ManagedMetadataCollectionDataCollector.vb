@@ -23,6 +23,7 @@ Public Class ManagedMetadataCollectionDataCollector
     Private _sqlConnection As System.Data.SqlClient.SqlConnection
     Public Shared columCollectionCount As Integer = 0
     Private ColId As Integer = 0
+    Private _writtenStoreIds As New HashSet(Of Guid)()
     Sub New(ByVal manager As IReportManager)
         _manager = manager
         _manager.Category = "Web Application"
@@ -110,16 +111,17 @@ Public Class ManagedMetadataCollectionDataCollector
                 spsiteColl = webApp.Sites
                 If Not spsiteColl Is Nothing Then
                     ' Every site collection is walked, and each builds its own TaxonomySession. A
-                    ' term store reachable from several site collections is therefore written once
-                    ' per site collection.
+                    ' term store reachable from several site collections is written only for the
+                    ' first of them.
                     For Each objSite In spsiteColl
                         If _manager.IsCancelRequested(_manager.JobID) = True Then
                             Exit Sub
                         End If
                         objWeb = objSite.OpenWeb
                         WriteTaxonomy(webApp, objSite)
-                        ' Each SPSite from the enumeration is disposed once its taxonomy has been
-                        ' written.
+                        ' Each SPSite from the enumeration, and the web opened from it, is disposed
+                        ' once its taxonomy has been written.
+                        objWeb.Dispose()
                         objSite.Dispose()
                     Next
                     spsiteColl = Nothing
@@ -163,6 +165,9 @@ Public Class ManagedMetadataCollectionDataCollector
                 For Each store As TermStore In SPTermStoreCl
                     If _manager.IsCancelRequested(_manager.JobID) = True Then
                         Exit Sub
+                    End If
+                    If Not _writtenStoreIds.Add(store.Id) Then
+                        Continue For
                     End If
                     Dim groups As GroupCollection = store.Groups
                     If groups.Count = 0 Then
@@ -285,6 +290,7 @@ Public Class ManagedMetadataCollectionDataCollector
             End If
             _columID.Sort()
         Catch ex As Exception
+            _dt.RejectChanges()
             Dim zone = CommonFunctions.FindUrlZone(_rootDirectoryUrl)
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ManagedMetadataCollectionDataCollector", "WriteManagedMetadataInformationIntoDB()", webApp.GetResponseUri(zone).ToString, ex.Message)
             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, {"", ex.Message})
@@ -328,6 +334,7 @@ Public Class ManagedMetadataCollectionDataCollector
                 End If
             Next
         Catch ex As Exception
+            _dt.RejectChanges()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ManagedMetadataCollectionDataCollector", "getTermNameCollection()", terms.Count.ToString, ex.Message)
             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, {"", ex.Message})
         End Try
@@ -365,11 +372,14 @@ Public Class ManagedMetadataCollectionDataCollector
                             If _manager.IsCancelRequested(_manager.JobID) = True Then
                                 ' On cancel, the string built so far is returned, holding only the
                                 ' fixed columns.
+                                site.Dispose()
                                 Return str
                             End If
                             Dim objWeb As SPWeb = site.OpenWeb
                             WriteTaxonomyToDB(objWebApp, site)
                             _columID.Sort()
+                            objWeb.Dispose()
+                            site.Dispose()
                         Next
 
                         Dim columnCount As Integer = 0
@@ -613,7 +623,11 @@ Public Class ManagedMetadataCollectionDataCollector
             Else
                 ' OpenWeb on an SPSite built from the URL gives the web at that URL. Its Url
                 ' replaces the input before the comparison.
-                url = New SPSite(url).OpenWeb.Url
+                Using site As New SPSite(url)
+                    Using web As SPWeb = site.OpenWeb
+                        url = web.Url
+                    End Using
+                End Using
 
                 urls = url
                 ' GetResponseUri ends with "/", so the slash is appended to match. The comparison
