@@ -31,6 +31,7 @@ Public Class ManagedPathsDataCollector
         ' Update, never modified or deleted.
         adpt.InsertCommand = cmdb.GetInsertCommand()
         adpt.Fill(_dtManagedPaths)
+        con.Close()
     End Sub
 
     '''<summary>
@@ -137,8 +138,11 @@ Public Class ManagedPathsDataCollector
                     End If
                     ' Each row is inserted and then cleared, so the table holds at most one
                     ' pending row. A cancel or exception partway keeps rows already written.
-                    adpt.Update(_dtManagedPaths)
-                    _dtManagedPaths.Rows.Clear()
+                    Try
+                        adpt.Update(_dtManagedPaths)
+                    Finally
+                        _dtManagedPaths.Rows.Clear()
+                    End Try
                 Next
             End If
         Catch ex As Exception
