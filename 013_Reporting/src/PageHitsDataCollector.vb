@@ -101,7 +101,7 @@ Public Class PageHitsDataCollector
                                         ' and the loop moves on to the next.
                                         strURL = reader1.GetString(2)
 
-                                        Using oWeb As SPWeb = New SPSite(strURL).OpenWeb
+                                        Using oSite As New SPSite(strURL), oWeb As SPWeb = oSite.OpenWeb
 
                                             _reportManager.ProcessUpdater(oWeb.Title, "", "", _reportManager.TotalSiteCount, count, 0, 0, _reportManager.JobID)
                                             WritePageHitsInfoIntoDb(oWeb)
@@ -133,7 +133,7 @@ Public Class PageHitsDataCollector
                             Return
                         End If
                         Try
-                            Using oWeb As SPWeb = New SPSite(weburl).OpenWeb
+                            Using oSite As New SPSite(weburl), oWeb As SPWeb = oSite.OpenWeb
                                 _reportManager.ProcessUpdater(oWeb.Title, "", "", ListOfUrlToCalculateData.Count, count, 0, 0, _reportManager.JobID)
                                 WritePageHitsInfoIntoDb(oWeb)
                             End Using
@@ -175,11 +175,12 @@ Public Class PageHitsDataCollector
                 connection.Open()
                 ' The reader below keeps "connection" busy, so the per-URL queries run on this
                 ' second connection. Fill opens and closes it around each query.
-                cn = New SqlConnection(_reportManager.ConnectionString)
+                Dim queryConnection As New SqlConnection(_reportManager.ConnectionString)
                 If currentWeb IsNot Nothing Then
                     If CommonFunctions.IsValidURL(currentWeb.Url) Then
                         Dim _siteUsageTable As DataTable
                         _siteUsageTable = New DataTable("SiteUsage")
+                        Dim flushedRows As Boolean = False
                         Try
                             Dim currentSiteRelativeUrl As String = currentWeb.ServerRelativeUrl
                             Dim command As String = "Select DISTINCT URL from ReportUsagePageHitsTable" & _reportManager.JobID & " where url like @siteUrl "
@@ -209,7 +210,7 @@ Public Class PageHitsDataCollector
                                             Dim cmdText As String = " select a.URL,a.TotalHits,a.recentdate,b.RecentDayHits,b.Last31DayHits from(select URL,sum(TotalHits) as TotalHits, MAX(RecentDate) as RecentDate from ReportUsagePageHitsTable" & _reportManager.JobID & "   where url = '" & currentFileUrl & "' group by URL)a left outer join(select a.url,SUM(a.[RecentDayHits]) as RecentDayHits,sum(a.[Last31DayHits])as Last31DayHits from " & _
 " ReportUsagePageHitsTable" & _reportManager.JobID & " a , (select MAX(RecentDate) as RecentDate from ReportUsagePageHitsTable" & _reportManager.JobID & " where url = '" & currentFileUrl & "' ) b where a.url = '" & currentFileUrl & "'  and a.RecentDate=b.RecentDate group by a.url)b on a.URL=b.url"
 
-                                            Dim dCmd1 As New SqlCommand(cmdText, cn)
+                                            Dim dCmd1 As New SqlCommand(cmdText, queryConnection)
                                             Using dCmd1
                                                 dataAdapter = New SqlDataAdapter(dCmd1)
                                                 Dim cd As New SqlCommandBuilder(dataAdapter)
@@ -220,6 +221,7 @@ Public Class PageHitsDataCollector
                                             ' and cleared every 100 URLs to keep it small.
                                             If _siteUsageTable.Rows.Count() >= 100 Then
                                                 WritePageHitsDetailsIntoDbFromWorkTable(currentWeb, _siteUsageTable)
+                                                flushedRows = True
                                                 _siteUsageTable.Rows.Clear()
                                             End If
                                         End While
@@ -246,9 +248,11 @@ Public Class PageHitsDataCollector
                             Return
                         End If
 
-                        ' This writes the remainder. An empty work table still yields one
-                        ' placeholder row for the web.
-                        WritePageHitsDetailsIntoDbFromWorkTable(currentWeb, _siteUsageTable)
+                        ' This writes the remainder. An empty work table yields one
+                        ' placeholder row only when no rows were written for the web.
+                        If _siteUsageTable.Rows.Count() > 0 OrElse Not flushedRows Then
+                            WritePageHitsDetailsIntoDbFromWorkTable(currentWeb, _siteUsageTable)
+                        End If
                         _siteUsageTable.Rows.Clear()
                     End If
                 End If
@@ -301,8 +305,11 @@ Public Class PageHitsDataCollector
                         End If
                         ' Each row is inserted straight away. After Update the row is Unchanged,
                         ' so clearing the table does not turn it into a delete.
-                        _sqlDataAdapter.Update(_reportDataTable)
-                        _reportDataTable.Rows.Clear()
+                        Try
+                            _sqlDataAdapter.Update(_reportDataTable)
+                        Finally
+                            _reportDataTable.Rows.Clear()
+                        End Try
                     Next
 
                 Else
@@ -318,8 +325,11 @@ Public Class PageHitsDataCollector
                     If dataRow1 IsNot Nothing Then
                         dataRow1 = Nothing
                     End If
-                    _sqlDataAdapter.Update(_reportDataTable)
-                    _reportDataTable.Rows.Clear()
+                    Try
+                        _sqlDataAdapter.Update(_reportDataTable)
+                    Finally
+                        _reportDataTable.Rows.Clear()
+                    End Try
                 End If
 
                 If filteredRows IsNot Nothing Then
