@@ -95,7 +95,7 @@ Public Class PageHitsMonthlyUsageDataCollector
                                         ' next URL.
                                         Try
                                             WebUrl = Dr2.GetString(2)
-                                            Using spWeb As SPWeb = New SPSite(WebUrl).OpenWeb()
+                                            Using site As New SPSite(WebUrl), spWeb As SPWeb = site.OpenWeb()
                                                 reportManager.ProcessUpdater(spWeb.Title, "", "", reportManager.TotalSiteCount, totalSiteProcessed, 0, 0, reportManager.JobID)
                                                 WriteMonthlyPageHitsInfoIntoDBUsingIISLog(spWeb)
                                             End Using
@@ -125,7 +125,7 @@ Public Class PageHitsMonthlyUsageDataCollector
                                 If reportManager.IsCancelRequested(reportManager.JobID) = True Then
                                     Exit Sub
                                 End If
-                                Using spWeb As SPWeb = New SPSite(WebUrl).OpenWeb()
+                                Using site As New SPSite(WebUrl), spWeb As SPWeb = site.OpenWeb()
                                     reportManager.ProcessUpdater(spWeb.Title, "", "", ListOfUrlToCalculateData.Count, totalSiteProcessed, 0, 0, reportManager.JobID)
                                     WriteMonthlyPageHitsInfoIntoDBUsingIISLog(spWeb)
                                 End Using
