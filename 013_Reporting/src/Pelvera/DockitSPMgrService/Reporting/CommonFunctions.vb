@@ -14,7 +14,7 @@ Friend Class CommonFunctions
 
     ''' <summary>
     ''' Sets the shared workflowStatusValue that all query builders read; a status not listed here
-    ''' leaves the value from the previous call in place.
+    ''' uses its own enum value.
     ''' </summary>
     Private Shared Sub GetWorkFlowStatus(ByVal status As Microsoft.SharePoint.Workflow.SPWorkflowStatus)
         Try
@@ -34,6 +34,8 @@ Friend Class CommonFunctions
                 workflowStatusValue = 6
             ElseIf status = SPWorkflowStatus.ErrorOccurredRetrying Then
                 workflowStatusValue = 7
+            Else
+                workflowStatusValue = CInt(status)
             End If
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetWorkFlowStatus()", ex.Message)
