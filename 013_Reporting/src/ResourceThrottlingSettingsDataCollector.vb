@@ -120,8 +120,11 @@ Implements ICollectReport
                 End If
                 ' Only the added row is pending, so this sends one INSERT. Rows.Clear then removes
                 ' it without marking it Deleted, so the next Update sends no DELETE.
-                daResourceThrottlingSettings.Update(dtResourceThrottlingSettings)
-                dtResourceThrottlingSettings.Rows.Clear()
+                Try
+                    daResourceThrottlingSettings.Update(dtResourceThrottlingSettings)
+                Finally
+                    dtResourceThrottlingSettings.Rows.Clear()
+                End Try
             End If
 
         Catch ex As Exception
