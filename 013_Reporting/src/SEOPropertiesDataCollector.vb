@@ -24,6 +24,7 @@ Public Class SEOPropertiesDataCollector
         _rptMgr.Category = "Site"
         con = New SqlConnection(_rptMgr.ConnectionString)
         con.Open()
+        con.Close()
         _dtSeoProperties = New DataTable
         adpt = New SqlDataAdapter("Select * from ReportSEOProperties", _rptMgr.ConnectionString)
         Dim cmdb As SqlCommandBuilder = New SqlCommandBuilder(adpt)
@@ -59,8 +60,11 @@ Public Class SEOPropertiesDataCollector
                             dr("ExcludeFromSearchEngines") = Convert.ToString(page.ListItem("RobotsNoIndex"))
                             dr("JobID") = _rptMgr.JobID
                             _dtSeoProperties.Rows.Add(dr)
-                            adpt.Update(_dtSeoProperties)
-                            _dtSeoProperties.Rows.Clear()
+                            Try
+                                adpt.Update(_dtSeoProperties)
+                            Finally
+                                _dtSeoProperties.Rows.Clear()
+                            End Try
                         Next
                     End If
                 Catch ex As Exception
