@@ -27,6 +27,7 @@ Public Class SearchApplicationCrawledPropertiesDataCollector
         Dim cmdb As SqlCommandBuilder = New SqlCommandBuilder(adpt)
         adpt.InsertCommand = cmdb.GetInsertCommand()
         adpt.Fill(_dtSearchApplicationCrawledProperties)
+        con.Close()
     End Sub
 
     Public Sub CollectReportData(ByVal web As SPWeb, Optional ByVal List As SPList = Nothing, Optional ByVal listItem As SPListItem = Nothing, Optional ByVal webApplication As SPWebApplication = Nothing) Implements ICollectReport.CollectReportData
@@ -101,6 +102,7 @@ Public Class SearchApplicationCrawledPropertiesDataCollector
                         Catch ex As Exception
                             ' The category and property names are logged so the skipped row can be
                             ' identified.
+                            _dtSearchApplicationCrawledProperties.Rows.Clear()
                             ErrorLog.ActiveErrorLogWriter.WriteToLog("SearchApplicationCrawledProperties", "WriteSearchCrawledPropertiesIntoTable()", cate.Name, crawledProperty.Name, ex.Message)
                             _rptMgr._reportLogWriter.WriteToLog(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
                         End Try
@@ -171,6 +173,7 @@ Public Class SearchApplicationManagedPropertiesDataCollector
         Dim cmdb As SqlCommandBuilder = New SqlCommandBuilder(adpt)
         adpt.InsertCommand = cmdb.GetInsertCommand()
         adpt.Fill(_dtSearchApplicationManagedProperties)
+        con.Close()
     End Sub
 
     Public Sub CollectReportData(ByVal web As SPWeb, Optional ByVal List As SPList = Nothing, Optional ByVal listItem As SPListItem = Nothing, Optional ByVal webApplication As SPWebApplication = Nothing) Implements ICollectReport.CollectReportData
@@ -253,6 +256,7 @@ Public Class SearchApplicationManagedPropertiesDataCollector
                 Catch ex As Exception
                     ' A failing property is logged with its ID and skipped. The loop continues
                     ' with the next one.
+                    _dtSearchApplicationManagedProperties.Rows.Clear()
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("SearchApplicationManagedProperties", "WriteSearchManagedPropertiesIntoTable()", managedProperty.ID, ex.Message)
                     _rptMgr._reportLogWriter.WriteToLog(_rptMgr.JobID.ToString(), _rptMgr.Url, "", ex.Message)
                 End Try
