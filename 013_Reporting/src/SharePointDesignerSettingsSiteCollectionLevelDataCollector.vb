@@ -41,7 +41,10 @@ Public Class SharePointDesignerSettingsSiteCollectionLevelDataCollector
             Dim currentSiteColls As SPSiteCollection = webApplication.Sites
 
             For Each siteColl As Object In currentSiteColls
-                If _reportManager.IsCancelRequested(_reportManager.JobID) Then Return
+                If _reportManager.IsCancelRequested(_reportManager.JobID) Then
+                    siteColl.Dispose()
+                    Return
+                End If
 
                 ' web is reassigned here, so the catch below logs the URL of the last site
                 ' collection opened.
@@ -50,6 +53,7 @@ Public Class SharePointDesignerSettingsSiteCollectionLevelDataCollector
                 ' row.
                 boolProprietyChanged = True
                 WriteSiteCollectionSPDSettingsInfoIntoDB(webApplication, siteColl, boolProprietyChanged)
+                siteColl.Dispose()
             Next
 
         Catch ex As Exception
@@ -87,8 +91,11 @@ Public Class SharePointDesignerSettingsSiteCollectionLevelDataCollector
 
                     ' The single new row is inserted immediately, and the table is emptied so
                     ' the next call starts with no pending rows.
-                    _sqlDtAdapter.Update(_dtTable)
-                    _dtTable.Rows.Clear()
+                    Try
+                        _sqlDtAdapter.Update(_dtTable)
+                    Finally
+                        _dtTable.Rows.Clear()
+                    End Try
 
                 End If
             End If
