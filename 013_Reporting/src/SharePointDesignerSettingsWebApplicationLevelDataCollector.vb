@@ -103,8 +103,11 @@ Public Class SharePointDesignerSettingsWebApplicationLevelDataCollector
 
                 ' The row is inserted immediately. The table is then emptied so each Update
                 ' call sends exactly one row.
-                _sqlDtAdapter.Update(_dtTable)
-                _dtTable.Rows.Clear()
+                Try
+                    _sqlDtAdapter.Update(_dtTable)
+                Finally
+                    _dtTable.Rows.Clear()
+                End Try
 
 
             End If
