@@ -101,13 +101,17 @@ Public Class SharePointObjectsUserPermDataCollector
                 End If
                 ' recursively intiate the calling of the method
                 For Each subSite As SPWeb In web.Webs
-                    ' Exit Sub ends only this level of the recursion. Each parent checks again
-                    ' before its next subsite, so a cancel stops the whole walk.
-                    If Me.manager.IsCancelRequested(Me.manager.JobID) Then
-                        Exit Sub
-                    End If
-                    Me.manager.ProcessUpdater(subSite.Title, "", "", Me.manager.TotalSiteCount, TotalSiteCount, Me.manager.TotalListCount, TotalListCount, Me.manager.JobID)
-                    CollectReportData(subSite)
+                    Try
+                        ' Exit Sub ends only this level of the recursion. Each parent checks again
+                        ' before its next subsite, so a cancel stops the whole walk.
+                        If Me.manager.IsCancelRequested(Me.manager.JobID) Then
+                            Exit Sub
+                        End If
+                        Me.manager.ProcessUpdater(subSite.Title, "", "", Me.manager.TotalSiteCount, TotalSiteCount, Me.manager.TotalListCount, TotalListCount, Me.manager.JobID)
+                        CollectReportData(subSite)
+                    Finally
+                        subSite.Dispose()
+                    End Try
                 Next
             End If
         Catch ex As Exception
@@ -124,7 +128,11 @@ Public Class SharePointObjectsUserPermDataCollector
         Try
             Me.manager.TotalSiteCount = Me.manager.TotalSiteCount + 1
             For Each subSite As SPWeb In web.Webs
-                GetTotalCountOfTheObjects(subSite)
+                Try
+                    GetTotalCountOfTheObjects(subSite)
+                Finally
+                    subSite.Dispose()
+                End Try
             Next
         Catch ex As Exception
         End Try
@@ -168,6 +176,7 @@ Public Class SharePointObjectsUserPermDataCollector
                         ds.Rows.Clear()
                     End If
                 Catch ex As Exception
+                    ds.Rows.Clear()
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePointObjectsUserPermDataCollector", "WriteSharePointSiteUserPermissionsInfoIntoDB()", New String() {"ADSiteSearchScope", ex.Message})
                     Me.manager._reportLogWriter.WriteToLog(Me.manager.JobID.ToString(), Me.manager.Url, New String() {"", ex.Message})
                 End Try
@@ -260,6 +269,7 @@ Public Class SharePointObjectsUserPermDataCollector
                                                 ds.Rows.Clear()
                                             End If
                                         Catch ex As Exception
+                                            ds.Rows.Clear()
                                             ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePointObjectsUserPermDataCollector", "WriteSharePointSiteUserPermissionsInfoIntoDB()", New String() {"ADListItemSearchScope", ex.Message})
                                             Me.manager._reportLogWriter.WriteToLog(Me.manager.JobID.ToString(), Me.manager.Url, New String() {"", ex.Message})
                                         End Try
@@ -267,6 +277,7 @@ Public Class SharePointObjectsUserPermDataCollector
                                 End If
                             End If
                         Catch ex As Exception
+                            ds.Rows.Clear()
                             ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePointObjectsUserPermDataCollector", "WriteSharePointSiteUserPermissionsInfoIntoDB()", New String() {"childList", ex.Message})
                             Me.manager._reportLogWriter.WriteToLog(Me.manager.JobID.ToString(), Me.manager.Url, New String() {"", ex.Message})
                         End Try
