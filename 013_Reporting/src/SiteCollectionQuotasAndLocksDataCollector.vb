@@ -43,7 +43,10 @@ Public Class SiteCollectionQuotasAndLocksDataCollector
             Dim compSiteCol As SPSiteCollection = webApplication.Sites
 
             For Each siteCol As Object In compSiteCol
-                If _reportManager.IsCancelRequested(_reportManager.JobID) Then Return
+                If _reportManager.IsCancelRequested(_reportManager.JobID) Then
+                    If siteCol IsNot Nothing Then siteCol.Dispose()
+                    Return
+                End If
                 If siteCol IsNot Nothing Then
                     WriteWebApplicationSiteCollectionQuotasAndLocksInfoIntoDB(webApplication, siteCol)
                     ' Each SPSite from the collection is disposed after its row is handled.
@@ -106,6 +109,7 @@ Public Class SiteCollectionQuotasAndLocksDataCollector
 
             End If
         Catch ex As Exception
+            _dtTable.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionQuotasAndLocksDataCollector", "WriteWebApplicationSiteCollectionQuotasAndLocksInfoIntoDB()", ex.Message)
             _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
