@@ -26,6 +26,7 @@ Public Class SiteContentTypesDataCollector
 
 		sqlConnec = New SqlClient.SqlConnection(objReportManager.ConnectionString())
 		sqlConnec.Open()
+		sqlConnec.Close()
 
 		dtContentTypesInfo = New DataTable()
 		sdaContentTypesInfo = New SqlClient.SqlDataAdapter("Select * from ReportSiteContentTypes", objReportManager.ConnectionString())
@@ -141,6 +142,7 @@ Public Class SiteContentTypesDataCollector
 		Catch ex As System.Exception
 			' An exception ends this web. Its remaining content types are not written, and the
 			' error goes to both the log and the job's report log.
+			dtContentTypesInfo.Rows.Clear()
 			ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteContentTypesDataCollector", "WriteSiteContentTypesInfoIntoDB()", objCurrentWeb.Url, ex.Message)
 			objReportManager._reportLogWriter.WriteToLog(objReportManager.JobID.ToString(), objReportManager.Url, System.String.Empty, ex.Message)
 		End Try
