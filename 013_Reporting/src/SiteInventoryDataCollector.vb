@@ -109,6 +109,7 @@ Public Class SiteInventoryDataCollector
                            Catch ex As Exception
                                ' A failing row is logged, and the loop goes on with the next
                                ' permission level.
+                               _dtListItemInventory.Rows.Clear()
                                ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteInventoryDataCollector", "WriteSiteInventoryIntoDB()- Adding site details to Database", ex.Message & vbTab & web)
                                _reportMgr._reportLogWriter.WriteToLog(_reportMgr.JobID.ToString(), _reportMgr.Url, "", ex.Message)
 
