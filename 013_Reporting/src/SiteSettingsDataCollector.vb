@@ -25,6 +25,7 @@ Public Class SiteSettingsDataCollector
 
 		sqlConnec = New SqlClient.SqlConnection(objReportManager.ConnectionString())
 		sqlConnec.Open()
+		sqlConnec.Close()
 
 		dtSiteSettingsInfo = New DataTable()
 		sdaSiteSettingsInfo = New SqlClient.SqlDataAdapter("Select * from ReportSiteSettings", objReportManager.ConnectionString())
@@ -142,6 +143,7 @@ Public Class SiteSettingsDataCollector
 
 			End If
 		Catch ex As System.Exception
+			dtSiteSettingsInfo.Rows.Clear()
 			ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteSettingsDataCollector", "WriteSiteSettingsInfoIntoDB()", ex.Message)
 			objReportManager._reportLogWriter.WriteToLog(objReportManager.JobID.ToString(), objReportManager.Url, System.String.Empty, ex.Message)
 		End Try
