@@ -55,9 +55,9 @@ Public Class StaleDocumentsDataCollector
                         If _Manager.IsCancelRequested(_Manager.JobID) Then Exit Sub
                         Try
                             countWeb = countWeb + 1
-                            ' The web opened for each URL is disposed when its Using block
-                            ' ends.
-                            Using sw = New SPSite(url).OpenWeb
+                            ' The site and web opened for each URL are disposed when their
+                            ' Using block ends.
+                            Using site As New SPSite(url), sw As SPWeb = site.OpenWeb
                                 countList = 0
                                 Dim lst As SPListCollection = sw.Lists
                                 For Each l As SPList In lst
@@ -188,6 +188,7 @@ Public Class StaleDocumentsDataCollector
                                         End If
                                     End If
                                 Catch ex As Exception
+                                    dt.Rows.Clear()
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("StaleDocumentsDataCollector", "WriteStaleDocumentsInfoIntoDB()", New String() {ex.Message})
                                     _Manager._reportLogWriter.WriteToLog(_Manager.JobID.ToString, _Manager.Url, New String() {"", ex.Message})
                                 End Try
@@ -196,6 +197,7 @@ Public Class StaleDocumentsDataCollector
                             ' loop.
                             q.ListItemCollectionPosition = listCollection.ListItemCollectionPosition
                         Catch ex As Exception
+                            q.ListItemCollectionPosition = Nothing
                             ErrorLog.ActiveErrorLogWriter.WriteToLog("StaleDocumentsDataCollector", "WriteStaleDocumentsInfoIntoDB()", New String() {ex.Message})
                             _Manager._reportLogWriter.WriteToLog(_Manager.JobID.ToString, _Manager.Url, New String() {"", ex.Message})
                         End Try
