@@ -35,10 +35,11 @@ Public Class TaxonomyTermsUtilizationDataCollector
         ' Fill gives the table its column schema, which NewRow needs. It also loads any rows
         ' already stored for this job.
         _taxTermsDateAdapter.Fill(_taxTermsDataTable)
-        Dim _site As New SPSite(_reportManager.Url)
-        ' All terms are written once here, before any web is scanned. Then the details table is
-        ' prepared for the per-list bulk copies.
-        GetTaxTermDetails(_site)
+        Using _site As New SPSite(_reportManager.Url)
+            ' All terms are written once here, before any web is scanned. Then the details table is
+            ' prepared for the per-list bulk copies.
+            GetTaxTermDetails(_site)
+        End Using
         CreateTaxDetailsTable()
     End Sub
 
@@ -136,8 +137,11 @@ Public Class TaxonomyTermsUtilizationDataCollector
                 _taxTermsDataTable.Rows.Add(dtRow)
                 ' Each term is inserted as soon as it is read, one INSERT per row. Clearing
                 ' afterwards keeps the table from growing and drops the rows loaded by Fill.
-                _taxTermsDateAdapter.Update(_taxTermsDataTable)
-                _taxTermsDataTable.Rows.Clear()
+                Try
+                    _taxTermsDateAdapter.Update(_taxTermsDataTable)
+                Finally
+                    _taxTermsDataTable.Rows.Clear()
+                End Try
                 If t.TermsCount > 0 Then
                     ' Child terms are written depth-first, right after their parent. Exit Sub on
                     ' cancellation leaves only the current level, and each parent level then exits
