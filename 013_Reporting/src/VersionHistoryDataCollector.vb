@@ -195,7 +195,7 @@ Public Class VersionHistoryDataCollector
                                                         ' and the name-based step parses the result of the
                                                         ' type step.
                                                         ColumnWiseValue = TypeRelatedValuesFormatting(listField.InternalName, ColumnWiseValue, listField.Type, listField)
-                                                        ColumnWiseValue = ColumnBasedValueFormatting(listField.InternalName, ColumnWiseValue)
+                                                        ColumnWiseValue = ColumnBasedValueFormatting(listField.InternalName, ColumnWiseValue, listItem)
                                                     End If
                                                     dRow("changed_Value") = ColumnWiseValue
                                                 Else
@@ -228,6 +228,7 @@ Public Class VersionHistoryDataCollector
                                         If _reportManager.IsCancelRequested(_reportManager.JobID) Then
                                             Return
                                         End If
+                                        itmVersion = Nothing
                                         If Not (listVersionCollection Is Nothing) Then
                                             For Each currentVersionOfitem1 As SPListItemVersion In listVersionCollection
 
@@ -294,7 +295,7 @@ Public Class VersionHistoryDataCollector
 
                                                             Else
                                                                 ColumnWiseValue = TypeRelatedValuesFormatting(listField.InternalName, ColumnWiseValue, listField.Type, listField)
-                                                                ColumnWiseValue = ColumnBasedValueFormatting(listField.InternalName, ColumnWiseValue)
+                                                                ColumnWiseValue = ColumnBasedValueFormatting(listField.InternalName, ColumnWiseValue, listItem)
 
                                                             End If
                                                             dRow("changed_Value") = ColumnWiseValue
@@ -464,10 +465,9 @@ Public Class VersionHistoryDataCollector
                                                         Dim ColumnWiseValue As String = ColumnValue.ToString()
 
                                                         If fieldinfoItem.InternalName = "RelatedItems" AndAlso fieldinfoItem.Type = SPFieldType.Invalid Then
-                                                            ' The related-item count is read from the current
-                                                            ' version, so every version row of this item shows
-                                                            ' the current count.
-                                                            ColumnWiseValue = itmVersion(fieldinfoItem.InternalName)
+                                                            ' The related-item count is read from the version
+                                                            ' of this row.
+                                                            ColumnWiseValue = versionOfItem(fieldinfoItem.InternalName)
                                                             If ColumnWiseValue.Contains("[") AndAlso ColumnWiseValue.Contains("]") Then
 
                                                                 ColumnWiseValue = ColumnWiseValue.TrimStart("[")
@@ -484,7 +484,7 @@ Public Class VersionHistoryDataCollector
                                                             ColumnWiseValue = IIf(iresult <= 1, iresult.ToString & " related item", iresult.ToString & " related items")
 
                                                         Else
-                                                            ColumnWiseValue = TypeRelatedValuesFormatting(fieldinfoItem.InternalName, ColumnWiseValue, fieldinfoItem.Type, fieldinfoItem)
+                                                            ColumnWiseValue = TypeRelatedValuesFormatting(fieldinfoItem.InternalName, ColumnWiseValue, fieldinfoItem.Type, fieldinfoItem, listItem)
                                                             ColumnWiseValue = ColumnBasedValueFormatting(fieldinfoItem.InternalName, ColumnWiseValue)
                                                         End If
 
@@ -514,10 +514,12 @@ Public Class VersionHistoryDataCollector
             End If
         Catch ex As Exception
             ' The error is logged to both logs. Files, items or subfolders not yet reached in
-            ' this call are skipped.
+            ' this call are skipped. A row whose insert failed is dropped, so that later
+            ' inserts do not send it again.
             ErrorLog.ActiveErrorLogWriter.WriteToLog("VersionHistoryDataCollector", "WriteListVersionHistoryReportInfoIntoDB()", _
                                New String() {web.Url, ex.Message})
             _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
+            dtVersionHistory.Rows.Clear()
         End Try
     End Sub
 
@@ -602,14 +604,14 @@ Public Class VersionHistoryDataCollector
                             ColumnValue = ColumnValue.Substring(ColumnValue.IndexOf("#") + 1)
                         End If
                         ' DateTime.Parse reads the text after the next "#" using the current
-                        ' culture. The result has no kind, so ToLocalTime treats it as UTC and
-                        ' converts it to the server's zone, not the web's regional zone. It is
-                        ' then written in invariant format. A parse failure is logged below
-                        ' and leaves the value as cut so far.
+                        ' culture. The result is treated as UTC and converted to the web's
+                        ' regional zone, not the server's zone. It is then written in
+                        ' invariant format. A parse failure is logged below and leaves the
+                        ' value as cut so far.
                         If ColumnValue.Contains("datetime") Then
                             ColumnValue = ColumnValue.Substring(ColumnValue.IndexOf("#") + 1)
                             Dim iDate As DateTime = DateTime.Parse(ColumnValue)
-                            iDate = iDate.ToLocalTime()
+                            iDate = field.ParentList.ParentWeb.RegionalSettings.TimeZone.UTCToLocalTime(iDate)
                             ColumnValue = iDate.ToString(System.Globalization.CultureInfo.InvariantCulture)
                         ElseIf ColumnValue.Contains(";#") Then
                             ' The remaining cases run after the cuts above. Each one trims
@@ -807,12 +809,12 @@ Public Class VersionHistoryDataCollector
 
                 Case SPFieldType.Calculated
                     ' A calculated value keeps the text after its first "#". For example,
-                    ' "x;#5" becomes "5". Date results follow the same parse and ToLocalTime
-                    ' rule as the lookup case.
+                    ' "x;#5" becomes "5". Date results follow the same parse and regional
+                    ' time zone rule as the lookup case.
                     If ColumnValue.Contains("datetime") Then
                         ColumnValue = ColumnValue.Substring(ColumnValue.IndexOf("#") + 1)
                         Dim iDate As DateTime = DateTime.Parse(ColumnValue)
-                        iDate = iDate.ToLocalTime()
+                        iDate = field.ParentList.ParentWeb.RegionalSettings.TimeZone.UTCToLocalTime(iDate)
                         ColumnValue = iDate.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     ElseIf ColumnValue.Contains("#") Then
                         ColumnValue = ColumnValue.Substring(ColumnValue.IndexOf("#") + 1)
