@@ -28,6 +28,7 @@ Public Class WebApplicationEmailSettingsDataCollector
 
 		sqlConnec = New SqlClient.SqlConnection(objReportManager.ConnectionString())
 		sqlConnec.Open()
+		sqlConnec.Close()
 
 		dtWebApplicationEmailSettings = New DataTable()
 		sdaWebApplicationEmailSettings = New SqlClient.SqlDataAdapter("Select * from ReportWebApplicationEmailSettings", objReportManager.ConnectionString())
@@ -162,10 +163,13 @@ Public Class WebApplicationEmailSettingsDataCollector
 				drEmailContentDatabaseRow("JobID") = objReportManager.JobID
 
 				dtWebApplicationEmailSettings.Rows.Add(drEmailContentDatabaseRow)
-				' Inserts the single row at once and clears the table, so the table never
-				' accumulates rows between web applications.
-				sdaWebApplicationEmailSettings.Update(dtWebApplicationEmailSettings)
-				dtWebApplicationEmailSettings.Rows.Clear()
+				' Inserts the single row at once and clears the table, also when the insert fails, so
+				' the table never accumulates rows between web applications.
+				Try
+					sdaWebApplicationEmailSettings.Update(dtWebApplicationEmailSettings)
+				Finally
+					dtWebApplicationEmailSettings.Rows.Clear()
+				End Try
 
 				drEmailContentDatabaseRow = Nothing
 
