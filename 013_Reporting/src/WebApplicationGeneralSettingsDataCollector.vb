@@ -37,6 +37,7 @@ Public Class WebApplicationGeneralSettingsDataCollector
         Dim cb_War As New SqlClient.SqlCommandBuilder(da)
         da.InsertCommand = cb_War.GetInsertCommand
         da.Fill(dt)
+        con.Dispose()
     End Sub
 
     Public Sub CollectReportData(ByVal web As Microsoft.SharePoint.SPWeb, Optional ByVal list As Microsoft.SharePoint.SPList = Nothing, Optional ByVal listItem As Microsoft.SharePoint.SPListItem = Nothing, Optional ByVal webApplication As Microsoft.SharePoint.Administration.SPWebApplication = Nothing) Implements ICollectReport.CollectReportData
@@ -129,10 +130,16 @@ Public Class WebApplicationGeneralSettingsDataCollector
 
         Try
             xmlDataDocument.Load(sharepointInstallPath & "\CONFIG\timezone.xml")
-            ' The index picks a child of TimeZones by position, so DefaultTimeZone 3 yields the
-            ' Name of the fourth entry. A missing file or an out-of-range index is logged and
-            ' gives an empty string.
-            timeZone = DirectCast(xmlDataDocument.DocumentElement, System.Xml.XmlElement).GetElementsByTagName("TimeZones")(0).ChildNodes(index).Attributes("Name").Value
+            ' The index is matched against the ID attribute of each child of TimeZones. A missing
+            ' file is logged and gives an empty string, and an unmatched index gives an empty
+            ' string.
+            timeZone = String.Empty
+            For Each node As XmlNode In DirectCast(xmlDataDocument.DocumentElement, System.Xml.XmlElement).GetElementsByTagName("TimeZones")(0).ChildNodes
+                If node.Attributes IsNot Nothing AndAlso node.Attributes("ID") IsNot Nothing AndAlso node.Attributes("ID").Value = index.ToString() Then
+                    timeZone = node.Attributes("Name").Value
+                    Exit For
+                End If
+            Next
             Return timeZone
 
         Catch ex As Exception
@@ -207,11 +214,13 @@ Public Class WebApplicationGeneralSettingsDataCollector
                 dr = Nothing
 
                 ' Each row is saved as soon as it is built, so rows already written remain if a
-                ' later application fails or the job is cancelled. Clearing afterwards keeps the
-                ' table from growing across the loop.
-                da.Update(dt)
-
-                dt.Rows.Clear()
+                ' later application fails or the job is cancelled. Clearing afterwards, also when the
+                ' insert fails, keeps the table from growing across the loop.
+                Try
+                    da.Update(dt)
+                Finally
+                    dt.Rows.Clear()
+                End Try
 
             End If
         Catch ex As Exception
