@@ -95,8 +95,11 @@ Public Class WebApplicationUseConfirmationAndDeletionDataCollector
                 ' Each row is inserted as soon as it is built. Clearing afterwards means the
                 ' next Update holds only the next new row, and it also drops the rows loaded
                 ' by Fill.
-                _sqlDtAdapter.Update(_dtTable)
-                _dtTable.Rows.Clear()
+                Try
+                    _sqlDtAdapter.Update(_dtTable)
+                Finally
+                    _dtTable.Rows.Clear()
+                End Try
 
 
             End If
