@@ -31,6 +31,7 @@ Public Class WebPartsDataCollector
         Dim cb_War As New SqlClient.SqlCommandBuilder(da)
         da.InsertCommand = cb_War.GetInsertCommand
         da.Fill(dt)
+        con.Close()
 
     End Sub
 
@@ -80,46 +81,50 @@ Public Class WebPartsDataCollector
                 Dim webPartGalleryItemCol As SPListItemCollection
                 ' The gallery belongs to the site collection, so every web in one collection
                 ' reports the same files. Each set is labelled with that web's URL and title.
-                Dim site As SPSite = New SPSite(web.Url.ToString())
-                webPartGalleryItemCol = site.GetCatalog(SPListTemplateType.WebPartCatalog).Items
-                For Each listItem As SPListItem In webPartGalleryItemCol
+                Using site As SPSite = New SPSite(web.Url.ToString())
+                    webPartGalleryItemCol = site.GetCatalog(SPListTemplateType.WebPartCatalog).Items
+                    For Each listItem As SPListItem In webPartGalleryItemCol
 
-                    If _reportManager.IsCancelRequested(_reportManager.JobID) Then
-                        Return
-                    End If
+                        If _reportManager.IsCancelRequested(_reportManager.JobID) Then
+                            Return
+                        End If
 
-                    ' EndsWith here is case-sensitive, so a name ending in ".WEBPART" is
-                    ' skipped.
-                    If listItem.File.Name.EndsWith(".dwp") Or listItem.File.Name.EndsWith(".webpart") Then
+                        ' EndsWith here is case-sensitive, so a name ending in ".WEBPART" is
+                        ' skipped.
+                        If listItem.File.Name.EndsWith(".dwp") Or listItem.File.Name.EndsWith(".webpart") Then
 
-                        Dim dr As DataRow = dt.NewRow
-                        dr.Item("Web_Url") = web.Url
-                        dr.Item("Web_Title") = web.Title
-                        dr.Item("Parent_Folder") = listItem.File.ParentFolder.ToString()
-                        dr.Item("Web_Part_Title") = GetLocalizedString(listItem.File.Title, lcid)
-                        dr.Item("Web_Part_Name") = listItem.File.Name
-                        ' User values take the form "7;#Site Admin", and the text after the
-                        ' first "#" is kept, giving "Site Admin". With no "#", InStr returns 0
-                        ' and the whole value is kept.
-                        dr.Item("Author") = Mid(listItem.Item("Created By").ToString(), InStr(listItem.Item("Created By").ToString(), "#") + 1)
-                        ' File times are UTC and are converted to the web's regional time
-                        ' zone.
-                        dr.Item("Created_Date") = web.RegionalSettings.TimeZone.UTCToLocalTime(listItem.File.TimeCreated)
-                        dr.Item("Last_Modified_By") = Mid(listItem.Item("Modified By").ToString(), InStr(listItem.Item("Modified By").ToString(), "#") + 1)
-                        dr.Item("Last_Modified_Date") = web.RegionalSettings.TimeZone.UTCToLocalTime(listItem.File.TimeLastModified)
-                        ' Bytes are shown in kilobytes to two places, so 1536 bytes gives 1.5.
-                        dr.Item("Size") = CDbl(Format(Math.Round(((listItem.File.Length) / 1024), 2), "#.00"))
-                        dr.Item("JobID") = _reportManager.JobID
-                        dt.Rows.Add(dr)
-                        dr = Nothing
+                            Dim dr As DataRow = dt.NewRow
+                            dr.Item("Web_Url") = web.Url
+                            dr.Item("Web_Title") = web.Title
+                            dr.Item("Parent_Folder") = listItem.File.ParentFolder.ToString()
+                            dr.Item("Web_Part_Title") = GetLocalizedString(listItem.File.Title, lcid)
+                            dr.Item("Web_Part_Name") = listItem.File.Name
+                            ' User values take the form "7;#Site Admin", and the text after the
+                            ' first "#" is kept, giving "Site Admin". With no "#", InStr returns 0
+                            ' and the whole value is kept.
+                            dr.Item("Author") = Mid(listItem.Item("Created By").ToString(), InStr(listItem.Item("Created By").ToString(), "#") + 1)
+                            ' File times are UTC and are converted to the web's regional time
+                            ' zone.
+                            dr.Item("Created_Date") = web.RegionalSettings.TimeZone.UTCToLocalTime(listItem.File.TimeCreated)
+                            dr.Item("Last_Modified_By") = Mid(listItem.Item("Modified By").ToString(), InStr(listItem.Item("Modified By").ToString(), "#") + 1)
+                            dr.Item("Last_Modified_Date") = web.RegionalSettings.TimeZone.UTCToLocalTime(listItem.File.TimeLastModified)
+                            ' Bytes are shown in kilobytes to two places, so 1536 bytes gives 1.5.
+                            dr.Item("Size") = CDbl(Format(Math.Round(((listItem.File.Length) / 1024), 2), "#.00"))
+                            dr.Item("JobID") = _reportManager.JobID
+                            dt.Rows.Add(dr)
+                            dr = Nothing
 
-                        ' Each row is inserted immediately, so a cancellation partway through
-                        ' the gallery keeps the rows already written.
-                        da.Update(dt)
-                        dt.Rows.Clear()
+                            ' Each row is inserted immediately, so a cancellation partway through
+                            ' the gallery keeps the rows already written.
+                            Try
+                                da.Update(dt)
+                            Finally
+                                dt.Rows.Clear()
+                            End Try
 
-                    End If
-                Next
+                        End If
+                    Next
+                End Using
             End If
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("WebPartsDataCollector", "WriteSiteWebPartsInfoIntoDB()", New String() {ex.Message})
