@@ -130,6 +130,12 @@ namespace Microsoft.SharePoint
             }
         }
 
+        /// <summary>The full URL of a server-relative URL, on this site collection's host.</summary>
+        public string MakeFullUrl(string strUrl)
+        {
+            return Combine(new Uri(Url), strUrl);
+        }
+
         internal static string Combine(Uri root, string serverRelativeUrl)
         {
             string baseUrl = root == null ? "http://localhost" : root.GetLeftPart(UriPartial.Authority);
