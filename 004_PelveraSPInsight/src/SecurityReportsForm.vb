@@ -237,10 +237,10 @@ Public Class SecurityReportsForm
     End Sub
 
     ''' <summary>
-    ''' Overriding without calling MyBase.OnShown means the Shown event is never raised. The work is
-    ''' therefore started from Load instead.
+    ''' The work is started from Load, not from Shown.
     ''' </summary>
     Protected Overrides Sub OnShown(ByVal e As EventArgs)
+        MyBase.OnShown(e)
     End Sub
     ''' <summary>
     ''' collect details
@@ -283,8 +283,9 @@ Public Class SecurityReportsForm
                 ' the report is not run, and Finally still records the task history.
                 File.Copy(taskSettingsObject.TaskSettingsFile, taskSettingsObjectFilePath)
                 Dim loadedSettings As TaskSettings = XmlSerializationManager(Of TaskSettings).Deserialize(taskSettingsObjectFilePath)
-                Dim reportProperties As New ReportProperties(loadedSettings.ReportInfo.reportName, loadedSettings.ReportInfo.reportURL, loadedSettings.ReportInfo.reportuserId, loadedSettings.ReportInfo.reportUserName)
+                Dim reportProperties As ReportProperties = Nothing
                 If loadedSettings IsNot Nothing Then
+                    reportProperties = New ReportProperties(loadedSettings.ReportInfo.reportName, loadedSettings.ReportInfo.reportURL, loadedSettings.ReportInfo.reportuserId, loadedSettings.ReportInfo.reportUserName)
                     reportProperties.Url = loadedSettings.ReportInfo.reportURL
                     reportProperties.Category = loadedSettings.ReportInfo.reportCategory
                     reportProperties.DateRange = loadedSettings.ReportInfo.reportHasDateRange
@@ -366,11 +367,12 @@ Public Class SecurityReportsForm
             End If
             m_taskRunner.CreateTaskActivityPersistance(TaskStarter.TaskHistoryPath)
             cmdEndTask.Enabled = True
+            returnedValue = True
         Catch ex As Exception
             returnedValue = False
             ErrorLog.ActiveErrorLogWriter.WriteToLog("Security Reports", "OnBeginCollect", ex.Message)
         End Try
-        Return True
+        Return returnedValue
     End Function
 
     'End of code to set up collection task.
