@@ -263,11 +263,11 @@ Public Class ConfigurationReportsForm
         Return returnStatus
     End Function
 
-    Private Sub BtnCounselEndInvocation(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdEndTask.Click
+    Private Sub cmdEndTask_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdEndTask.Click
         Close()
     End Sub
 
-    Private Sub btnCollapse_Invocation(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btExpander.Click
+    Private Sub btExpander_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btExpander.Click
         If _expanded Then
             btExpander.Text = "Show &details"
 
