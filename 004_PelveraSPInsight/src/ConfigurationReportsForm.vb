@@ -18,7 +18,7 @@ Public Class ConfigurationReportsForm
     Private _indicateElapsedTime As New Stopwatch
     Private _expanded As Boolean = False
     Private strCurrentVersionText As String
-    Private ds As IHubProxy    ' For SignalR
+    Private hubProxy As IHubProxy    ' For SignalR
     Private Const ServerURI = "http://localhost:8080/signalr"   ' For SignalR
     Private conn As HubConnection    ' For SignalR
     Private methodArray As String() = {"Content Databases", "Managed Metadata Collection", "Page Visits", "Site Collection Summary", "Web Application Summary", "Authentication Providers", "Site Collection Administrators", "Sandboxed Solutions", "Site Collection Features", "Blocked File Types", "SharePoint Designer Settings - Site Collection Level", "Site Collection Quotas and Locks", "Alternate Access Mappings", "Site Collection Workflow Templates", "Farm Features", "Web Application Features", "Web Application User Permissions", "Web Part Pages Security", "Resource Throttling Settings", "Self Service Site Management", "SharePoint Designer Settings - Web Application Level", "Web Application Use Confirmation and Deletion", "Alternate Access Mappings - External Resource", "Data Retrieval Settings", "Managed Paths", "Web Application E-Mail Settings", "Web Application General Settings", "Search Application Managed Properties", "Search Application Crawled Properties"}
@@ -107,7 +107,7 @@ Public Class ConfigurationReportsForm
     ''' </summary>
     Private Sub eventSource_ScheduleStatus(ByVal sender As Object, e As Pelvera.SPInsight.Core.ScheduleStatusEventArgs) Handles eventSource.ScheduleStatus
         Try
-            ds.Invoke("ScheduleNotificationStatusUpdate")
+            hubProxy.Invoke("ScheduleNotificationStatusUpdate")
         Catch ex As Exception
         End Try
     End Sub
@@ -387,9 +387,9 @@ Public Class ConfigurationReportsForm
     Private Async Sub ConfigurationReportsForm_Load(sender As Object, e As EventArgs)
         Try
             conn = New HubConnection(ServerURI, False)
-            ds = conn.CreateHubProxy("MyHub")
+            hubProxy = conn.CreateHubProxy("MyHub")
             Await conn.Start()
-            ds.[On](Of String)("handleReponse", Sub(message) OnResponseReceived(message))
+            hubProxy.[On](Of String)("handleReponse", Sub(message) OnResponseReceived(message))
             TaskStart()
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ConfigurationReportsForm", "Load", ex.Message)
