@@ -26,14 +26,14 @@ Public Class ConfigurationReportsForm
     Private dTotalTransferredBytes As Double
     Private completionFlag As Boolean = False
     Private watcher As New FileSystemWatcher()
-    Private sampleTaskRunner As ITaskRunner
+    Private taskRunner As ITaskRunner
     Private HasCancelInitiated As Boolean = False
     Private WithEvents eventSource As TaskRunnerStatusUpdateEventSource
     ''' <summary>
     ''' The thread is created with the form and runs Collect. A Thread can be started only once, so
     ''' TaskStart must not run twice on the same form.
     ''' </summary>
-    Private GetTask As New Thread(AddressOf Collect)
+    Private taskRunnerThread As New Thread(AddressOf Collect)
     Private exitInvoker As New ExitHandler(AddressOf ForceEndTask)
     Private setEnabledInvoker As New SetEnabledHandler(AddressOf SetEndTaskEnabled)
 #End Region
@@ -46,10 +46,10 @@ Public Class ConfigurationReportsForm
 
         InitializeComponent()
         ' All Launcher.TaskStarter values must be populated before this form is constructed.
-        sampleTaskRunner = New ProcessManagement.TaskRunnerCore(Launcher.TaskStarter.TaskName, Launcher.TaskStarter.TaskType, Launcher.TaskStarter.UserAccount, Launcher.TaskStarter.Credentials, Launcher.TaskStarter.AuthenticationMode, False, Launcher.TaskStarter.ReportPrefixed, Launcher.TaskStarter.SpareText)
+        taskRunner = New ProcessManagement.TaskRunnerCore(Launcher.TaskStarter.TaskName, Launcher.TaskStarter.TaskType, Launcher.TaskStarter.UserAccount, Launcher.TaskStarter.Credentials, Launcher.TaskStarter.AuthenticationMode, False, Launcher.TaskStarter.ReportPrefixed, Launcher.TaskStarter.SpareText)
         ' Assigning a WithEvents field moves every Handles clause below to the new source. Setting
         ' TaskRunnerEventSource does the same.
-        eventSource = sampleTaskRunner.TaskRunnerEventSource
+        eventSource = taskRunner.TaskRunnerEventSource
         ' The window starts collapsed. It uses the same 560x177 size that the details toggle
         ' restores.
         Me.Size = New Drawing.Size(560, 177)
@@ -153,12 +153,12 @@ Public Class ConfigurationReportsForm
 
     Private Sub TaskStart()
         Try
-            GetTask.Name = "SPInsightTaskRunnerProcess"
-            GetTask.Priority = ThreadPriority.AboveNormal
+            taskRunnerThread.Name = "SPInsightTaskRunnerProcess"
+            taskRunnerThread.Priority = ThreadPriority.AboveNormal
             ' Apartment state can only be set before Start. TrySetApartmentState returns False
             ' instead of throwing once the thread is running.
-            GetTask.TrySetApartmentState(ApartmentState.STA)
-            GetTask.Start()
+            taskRunnerThread.TrySetApartmentState(ApartmentState.STA)
+            taskRunnerThread.Start()
 
             ' The stopwatch starts after the worker thread. Until then, each timer tick reports
             ' zero elapsed time.
@@ -208,7 +208,7 @@ Public Class ConfigurationReportsForm
                 End If
                 ' Only the first job id is sent. An empty JobIds array throws here, and the
                 ' exception is logged by the Catch below.
-                sampleTaskRunner.SendMessage(_reportDetails, Launcher.TaskStarter.JobIds(0))
+                taskRunner.SendMessage(_reportDetails, Launcher.TaskStarter.JobIds(0))
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("ConfigurationReportsForm", "Collect", status.ToString())
             End If
         Catch ex As Exception
@@ -249,7 +249,7 @@ Public Class ConfigurationReportsForm
                 Directory.CreateDirectory(Launcher.TaskStarter.TaskHistoryPath)
             End If
 
-            sampleTaskRunner.CreateTaskActivityPersistance(Launcher.TaskStarter.TaskHistoryPath)
+            taskRunner.CreateTaskActivityPersistance(Launcher.TaskStarter.TaskHistoryPath)
             ' End Task becomes available only after the output folder and activity persistence
             ' exist.
             cmdEndTask.Enabled = True
