@@ -37,9 +37,9 @@ Public Class UsageReportsForm
                                     "Data Retrieval Settings", "Managed Paths", "Web Application E-Mail Settings",
                                     "Web Application General Settings"}
     Dim currentIndex As Integer = 0
-    Dim secondsToDivide As Double
+    Dim percentagePerSite As Double
     ''' <summary>
-    ''' Set by the first status update so the per-site step in secondsToDivide is computed only
+    ''' Set by the first status update so the per-site step in percentagePerSite is computed only
     ''' once.
     ''' </summary>
     Dim onceJobComes As Boolean = False
@@ -217,7 +217,7 @@ Public Class UsageReportsForm
             customNumberFormat.NumberDecimalDigits = 0
             If (onceJobComes = False) Then
                 ' Percent per site. With 40 sites the step is 2.5, so site 12 reports 30%.
-                secondsToDivide = 100 / e.TotalSiteCount
+                percentagePerSite = 100 / e.TotalSiteCount
                 onceJobComes = True
             End If
 
@@ -238,7 +238,7 @@ Public Class UsageReportsForm
             progress.taskType = TaskStarter.TaskType
             Try
 
-                progress.percentage = secondsToDivide * e.CurrentSiteCount
+                progress.percentage = percentagePerSite * e.CurrentSiteCount
                 ' Convert.ToInt32 rounds half to even, so 2.5 becomes "2%" and 37.5 becomes "38%".
                 progress.percentageInString = Convert.ToInt32(progress.percentage).ToString() & "%"
             Catch ex As Exception
