@@ -176,21 +176,21 @@ Public Class UsageReportsForm
         End If
     End Sub
 
-    Private Sub taskRunner_TaskRunnerStatusUpdate(ByVal sender As Object, ByVal sessionId As String, ByVal remarks As String) Handles eventSource.TaskHistoryUpdate
+    Private Sub taskRunner_TaskHistoryUpdate(ByVal sender As Object, ByVal status As String, ByVal remarks As String) Handles eventSource.TaskHistoryUpdate
         Try
-            ' History is written for every sessionId, including the two marker values checked
+            ' History is written for every status, including the two marker values checked
             ' below.
-            TaskStarter.UpdateTaskHistory(sessionId, False)
+            TaskStarter.UpdateTaskHistory(status, False)
             ' In VB, "" also equals Nothing, so either case becomes "" before it is sent to the
             ' hub.
             If (remarks = Nothing) Then
                 remarks = ""
             End If
-            ' sessionId doubles as a marker here: "Completed" ends the job on the hub and
+            ' status doubles as a marker here: "Completed" ends the job on the hub and
             ' "StatusUpdate" forwards the remarks as date-range status.
-            If (sessionId = "Completed") Then
+            If (status = "Completed") Then
                 _proxy.Invoke("ProgressStatusExit", TaskStarter.OriginalTaskName, TaskStarter.TaskName, TaskStarter.TaskType, TaskStarter.JobIds(0), remarks)
-            ElseIf (sessionId = "StatusUpdate") Then
+            ElseIf (status = "StatusUpdate") Then
                 _proxy.Invoke("ReportDateRangeStatus", remarks)
             End If
 
