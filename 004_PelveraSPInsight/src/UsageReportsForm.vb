@@ -125,7 +125,7 @@ Public Class UsageReportsForm
         End If
     End Sub
 
-    Private Sub UsageSnapshotsGenerateReportForm_ReportStarted(ByVal sender As Object, ByVal e As ReportStartEventArgs) Handles eventSource.ReportStartEventUpdate
+    Private Sub taskRunner_ReportStarted(ByVal sender As Object, ByVal e As ReportStartEventArgs) Handles eventSource.ReportStartEventUpdate
 
         Try
             ' A new CultureInfo created with useUserOverride False has a writable NumberFormat.
