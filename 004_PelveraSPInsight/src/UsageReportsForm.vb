@@ -459,7 +459,7 @@ Public Class UsageReportsForm
 
     Private Function TimeElapsed(ByVal elapsedTime As TimeSpan) As String
 
-        Dim bReturn As String = String.Empty
+        Dim result As String = String.Empty
 
         Try
             Dim sTimeElapsed As String = String.Format("{0:00}.{1:00}:{2:00}:{3:00}", elapsedTime.Days, elapsedTime.Hours, elapsedTime.Minutes, elapsedTime.Seconds)
@@ -472,37 +472,37 @@ Public Class UsageReportsForm
 
             ' This is the fallback text when the hour, minute and second parts are all zero.
             Dim sTimeRemaining As String = String.Format("{0:D2}:{1:D2}:{2:D2}:{3:D2}", newTimeSpan.Hours, newTimeSpan.Minutes, newTimeSpan.Seconds, newTimeSpan.Milliseconds)
-            bReturn = sTimeRemaining
+            result = sTimeRemaining
 
             If newTimeSpan.Hours > 0 Then
-                bReturn = String.Format("About {0}", CalculateHours(newTimeSpan.Hours))
+                result = String.Format("About {0}", CalculateHours(newTimeSpan.Hours))
             ElseIf newTimeSpan.Minutes > 0 And newTimeSpan.Seconds > 0 Then
-                bReturn = String.Format("About {0} and {1}", CalculateMinutes(newTimeSpan.Minutes), CalculateSeconds(newTimeSpan.Seconds))
+                result = String.Format("About {0} and {1}", CalculateMinutes(newTimeSpan.Minutes), CalculateSeconds(newTimeSpan.Seconds))
             ElseIf newTimeSpan.Minutes > 0 Then
-                bReturn = String.Format("About {0} ", CalculateMinutes(newTimeSpan.Minutes))
+                result = String.Format("About {0} ", CalculateMinutes(newTimeSpan.Minutes))
             ElseIf newTimeSpan.Seconds > 0 Then
-                bReturn = String.Format("About {0} ", CalculateSeconds(newTimeSpan.Seconds))
+                result = String.Format("About {0} ", CalculateSeconds(newTimeSpan.Seconds))
             End If
 
-            estimatedTime.Text = bReturn.ToString()
+            estimatedTime.Text = result.ToString()
 
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("MainForm", "TimeElapsed", ex.Message)
         End Try
 
-        Return bReturn
+        Return result
 
     End Function
 
     Private Function CalculateSeconds(ByVal seconds As Integer) As String
 
-        Dim bReturn As String = String.Empty
+        Dim result As String = String.Empty
 
         Try
 
             If seconds > 0 Then
 
-                bReturn = String.Format("{0} seconds", seconds)
+                result = String.Format("{0} seconds", seconds)
 
             End If
 
@@ -510,14 +510,14 @@ Public Class UsageReportsForm
             ErrorLog.ActiveErrorLogWriter.WriteToLog("MainForm", "CalculateSeconds", ex.Message)
         End Try
 
-        Return bReturn
+        Return result
 
     End Function
 
 
     Private Function CalculateHours(ByVal hours As Integer) As String
 
-        Dim bReturn As String = String.Empty
+        Dim result As String = String.Empty
 
         Try
 
@@ -526,11 +526,11 @@ Public Class UsageReportsForm
                 ' Inside hours > 0, this is true only for exactly 1, which selects the singular.
                 If hours <= 1 Then
 
-                    bReturn = String.Format("{0} hour", hours)
+                    result = String.Format("{0} hour", hours)
 
                 Else
 
-                    bReturn = String.Format("{0} hours", hours)
+                    result = String.Format("{0} hours", hours)
 
                 End If
 
@@ -540,13 +540,13 @@ Public Class UsageReportsForm
             ErrorLog.ActiveErrorLogWriter.WriteToLog("MainForm", "CalculateHours", ex.Message)
         End Try
 
-        Return bReturn
+        Return result
 
     End Function
 
     Private Function CalculateMinutes(ByVal minutes As Integer) As String
 
-        Dim bReturn As String = String.Empty
+        Dim result As String = String.Empty
 
         Try
 
@@ -555,11 +555,11 @@ Public Class UsageReportsForm
                 ' Inside minutes > 0, this is true only for exactly 1, which selects the singular.
                 If minutes <= 1 Then
 
-                    bReturn = String.Format("{0} minute", minutes)
+                    result = String.Format("{0} minute", minutes)
 
                 Else
 
-                    bReturn = String.Format("{0} minutes", minutes)
+                    result = String.Format("{0} minutes", minutes)
 
                 End If
 
@@ -569,7 +569,7 @@ Public Class UsageReportsForm
             ErrorLog.ActiveErrorLogWriter.WriteToLog("MainForm", "CalculateMinutes", ex.Message)
         End Try
 
-        Return bReturn
+        Return result
 
     End Function
 
