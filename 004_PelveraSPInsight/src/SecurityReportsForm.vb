@@ -71,7 +71,7 @@ Public Class SecurityReportsForm
                                        "Alternate Access Mappings - External Resource", "Data Retrieval Settings", "Managed Paths", "Web Application E-Mail Settings", "Web Application General Settings"}
     Dim filesAvailable As Integer = 0
     Delegate Sub ProgressStyleHandler(ByVal style As ProgressBarStyle)
-    Dim percentagecount As Double
+    Dim percentagePerSite As Double
     Dim dataPopulated As Boolean = False
     ' Set the file system watcher to monitor this buffer table
     Dim dbWatcher As New FileSystemWatcher()
@@ -172,7 +172,7 @@ Public Class SecurityReportsForm
                 ' The per-site share is fixed on the first update. For example, 8 sites give 12.5
                 ' per site, so site 3 is 37.5, shown as "38%". A total of 0 gives infinity, so the
                 ' conversion below throws and is logged, but the update is still sent to the hub.
-                percentagecount = 100 / e.TotalSiteCount
+                percentagePerSite = 100 / e.TotalSiteCount
                 dataPopulated = True
             End If
             If isCanceled Then
@@ -191,7 +191,7 @@ Public Class SecurityReportsForm
             progressStatusUpdate.reportName = TaskStarter.OriginalTaskName
             progressStatusUpdate.taskType = TaskStarter.TaskType
             Try
-                progressStatusUpdate.percentage = percentagecount * e.CurrentSiteCount
+                progressStatusUpdate.percentage = percentagePerSite * e.CurrentSiteCount
                 ' Convert.ToInt32 rounds halves to the nearest even number, so 37.5 gives 38 and
                 ' 12.5 gives 12.
                 progressStatusUpdate.percentageInString = Convert.ToInt32(progressStatusUpdate.percentage).ToString() + "%"
