@@ -157,9 +157,9 @@ Public Class LiveCompareTaskRunnerForm
             If OverAllProgressBar.Value = 0 Then
                 Return elapsedTime
             End If
-            Dim percentage As Integer = (ts.TotalSeconds / OverAllProgressBar.Value) * (OverAllProgressBar.Maximum - OverAllProgressBar.Value)
+            Dim remainingSeconds As Integer = (ts.TotalSeconds / OverAllProgressBar.Value) * (OverAllProgressBar.Maximum - OverAllProgressBar.Value)
 
-            Dim newTs As TimeSpan = TimeSpan.FromSeconds(percentage)
+            Dim newTs As TimeSpan = TimeSpan.FromSeconds(remainingSeconds)
 
             ' Fallback when every check below fails. Days are not part of this string.
             elapsedTime = String.Format("{0:D2}:{1:D2}:{2:D2}:{3:D2}", newTs.Hours, newTs.Minutes, newTs.Seconds, newTs.Milliseconds)
