@@ -46,7 +46,7 @@ Public Class ConfigurationReportsForm
 
         InitializeComponent()
         ' All Launcher.TaskStarter values must be populated before this form is constructed.
-        taskRunner = New ProcessManagement.TaskRunnerCore(Launcher.TaskStarter.TaskName, Launcher.TaskStarter.TaskType, Launcher.TaskStarter.UserAccount, Launcher.TaskStarter.Credentials, Launcher.TaskStarter.AuthenticationMode, False, Launcher.TaskStarter.ReportPrefixed, Launcher.TaskStarter.SpareText)
+        taskRunner = New ProcessManagement.TaskRunnerCore(Launcher.TaskStarter.TaskName, Launcher.TaskStarter.TaskType, Launcher.TaskStarter.UserAccount, Launcher.TaskStarter.Credentials, Launcher.TaskStarter.AuthenticationMode, False, Launcher.TaskStarter.ReportPrefixed, Launcher.TaskStarter.ReimportTaskSettingsPath)
         ' Assigning a WithEvents field moves every Handles clause below to the new source. Setting
         ' TaskRunnerEventSource does the same.
         eventSource = taskRunner.TaskRunnerEventSource

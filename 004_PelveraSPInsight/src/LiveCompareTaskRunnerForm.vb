@@ -52,7 +52,7 @@ Public Class LiveCompareTaskRunnerForm
                                                                 Launcher.TaskStarter.Credentials, _
                                                                 Launcher.TaskStarter.AuthenticationMode, _
                                                                 False, Launcher.TaskStarter.ReportPrefixed, _
-                                                                Launcher.TaskStarter.SpareText)
+                                                                Launcher.TaskStarter.ReimportTaskSettingsPath)
         ' Assigning the WithEvents field attaches every Handles eventSource.* handler below. The
         ' setter further down re-attaches them to another source.
         eventSource = taskRunner.TaskRunnerEventSource

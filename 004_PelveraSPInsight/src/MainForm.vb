@@ -48,7 +48,7 @@ Public Class MainForm
                                                             TaskStarter.Credentials, _
                                                             TaskStarter.AuthenticationMode, False, _
                                                             TaskStarter.ReportPrefixed, _
-                                                            TaskStarter.SpareText)
+                                                            TaskStarter.ReimportTaskSettingsPath)
         'Assign TaskRunnerCore event source to Form level event source
         Me.eventSource = m_TaskRunner.TaskRunnerEventSource
         Me.Size = New Drawing.Size(560, 177)

@@ -80,7 +80,7 @@ Public Class PolicyReportsForm
         InitializeComponent()
         ' TaskStarter must be filled in before this form is constructed, because the runner reads
         ' its values here.
-        taskRunner = New TaskRunnerCore(TaskStarter.TaskName, TaskStarter.TaskType, TaskStarter.UserAccount, TaskStarter.Credentials, TaskStarter.AuthenticationMode, False, TaskStarter.ReportPrefixed, TaskStarter.SpareText)
+        taskRunner = New TaskRunnerCore(TaskStarter.TaskName, TaskStarter.TaskType, TaskStarter.UserAccount, TaskStarter.Credentials, TaskStarter.AuthenticationMode, False, TaskStarter.ReportPrefixed, TaskStarter.ReimportTaskSettingsPath)
         ' The Handles handlers below are wired only once eventSource is assigned.
         eventSource = taskRunner.TaskRunnerEventSource
 

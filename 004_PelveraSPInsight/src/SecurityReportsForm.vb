@@ -52,7 +52,7 @@ Public Class SecurityReportsForm
         InitializeComponent()
 
         'Create a task runner engine
-        m_taskRunner = New TaskRunnerCore(TaskStarter.TaskName, TaskStarter.TaskType, TaskStarter.UserAccount, TaskStarter.Credentials, TaskStarter.AuthenticationMode, False, TaskStarter.ReportPrefixed, TaskStarter.SpareText)
+        m_taskRunner = New TaskRunnerCore(TaskStarter.TaskName, TaskStarter.TaskType, TaskStarter.UserAccount, TaskStarter.Credentials, TaskStarter.AuthenticationMode, False, TaskStarter.ReportPrefixed, TaskStarter.ReimportTaskSettingsPath)
         'Associate the TaskRunnerEventSource with the task runner
         eventSource = m_taskRunner.TaskRunnerEventSource
         ' Matches the collapsed size used by btExpander_Click.

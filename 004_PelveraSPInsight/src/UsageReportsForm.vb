@@ -75,7 +75,7 @@ Public Class UsageReportsForm
                                                                TaskStarter.UserAccount, _
                                                                TaskStarter.Credentials, TaskStarter.AuthenticationMode, _
                                                                False, TaskStarter.ReportPrefixed, _
-                                                               TaskStarter.SpareText)
+                                                               TaskStarter.ReimportTaskSettingsPath)
 
 
         ' Assigning the WithEvents field attaches every Handles eventSource.* handler below to the

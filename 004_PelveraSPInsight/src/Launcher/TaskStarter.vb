@@ -52,7 +52,7 @@ Module TaskStarter
     Friend JobIds As New List(Of Integer)
 
     Friend ReportPrefixed As Boolean = False
-    Friend SpareText As String = ""
+    Friend ReimportTaskSettingsPath As String = ""
 
 #Region " Main "
     <STAThread()>
