@@ -54,7 +54,7 @@ Public Class PolicyReportsForm
     Private totalReportsCount As Integer = 0
 
     Private percentagePerSite As Double
-    Private PercentageCompleted As Boolean = False
+    Private percentagePerSiteSet As Boolean = False
 
     Private configurationChangesFileSystemWatcher As New FileSystemWatcher
 
@@ -186,9 +186,9 @@ Public Class PolicyReportsForm
 
             ' The per-site share is worked out once, from the first event's total. Later changes
             ' to TotalSiteCount are not picked up.
-            If PercentageCompleted = False Then
+            If percentagePerSiteSet = False Then
                 percentagePerSite = 100 / e.TotalSiteCount
-                PercentageCompleted = True
+                percentagePerSiteSet = True
             End If
 
             If cancelTriggered Then

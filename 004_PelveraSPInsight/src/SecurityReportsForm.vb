@@ -72,7 +72,7 @@ Public Class SecurityReportsForm
     Dim filesAvailable As Integer = 0
     Delegate Sub ProgressStyleHandler(ByVal style As ProgressBarStyle)
     Dim percentagePerSite As Double
-    Dim dataPopulated As Boolean = False
+    Dim percentagePerSiteSet As Boolean = False
     ' Set the file system watcher to monitor this buffer table
     Dim dbWatcher As New FileSystemWatcher()
     Private Async Sub SecurityReportsForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs)
@@ -168,12 +168,12 @@ Public Class SecurityReportsForm
             'Update the status text.
             Dim nfi As NumberFormatInfo = New CultureInfo(CultureInfo.CurrentCulture.Name, False).NumberFormat
             nfi.NumberDecimalDigits = 0
-            If Not dataPopulated Then
+            If Not percentagePerSiteSet Then
                 ' The per-site share is fixed on the first update. For example, 8 sites give 12.5
                 ' per site, so site 3 is 37.5, shown as "38%". A total of 0 gives infinity, so the
                 ' conversion below throws and is logged, but the update is still sent to the hub.
                 percentagePerSite = 100 / e.TotalSiteCount
-                dataPopulated = True
+                percentagePerSiteSet = True
             End If
             If isCanceled Then
                 lblActionName.Text = "Task canceled by the user. Finishing process... Please wait..."

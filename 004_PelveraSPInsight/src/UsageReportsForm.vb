@@ -42,7 +42,7 @@ Public Class UsageReportsForm
     ''' Set by the first status update so the per-site step in percentagePerSite is computed only
     ''' once.
     ''' </summary>
-    Dim onceJobComes As Boolean = False
+    Dim percentagePerSiteSet As Boolean = False
     Private fileWatcher As New FileSystemWatcher
     Private taskRunner As ITaskRunner
     Dim isCanceled As Boolean = False
@@ -215,10 +215,10 @@ Public Class UsageReportsForm
             'Set culture.
             Dim customNumberFormat As NumberFormatInfo = customCulture.NumberFormat
             customNumberFormat.NumberDecimalDigits = 0
-            If (onceJobComes = False) Then
+            If (percentagePerSiteSet = False) Then
                 ' Percent per site. With 40 sites the step is 2.5, so site 12 reports 30%.
                 percentagePerSite = 100 / e.TotalSiteCount
-                onceJobComes = True
+                percentagePerSiteSet = True
             End If
 
             If (isCanceled) Then
