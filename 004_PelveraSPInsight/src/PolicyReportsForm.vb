@@ -134,8 +134,8 @@ Public Class PolicyReportsForm
         End If
     End Sub
 
-    Private Sub eventSource_TaskRunnerExit(ByVal sender As Object, ByVal dimiss As Boolean) Handles eventSource.TaskRunnerExit
-        If (dimiss = True) Then
+    Private Sub eventSource_TaskRunnerExit(ByVal sender As Object, ByVal canExit As Boolean) Handles eventSource.TaskRunnerExit
+        If (canExit = True) Then
             ' Application.Exit closes every form and ends the message loop, not just this window.
             Application.Exit()
         End If
