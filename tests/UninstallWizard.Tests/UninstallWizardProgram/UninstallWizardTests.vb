@@ -114,14 +114,14 @@ Namespace UninstallWizardProgram
 
                 Assert.True(Global.My.MyProject.Application._uninstallRequested)
 
-                ' Shutdown with the flag set stops the agent service first; Mono has no service
-                ' control, and the wizard shows that failure.
+                ' Shutdown with the flag set stops the agent service first, then starts Windows
+                ' Installer; Mono has neither, and the wizard shows both failures.
                 Dim onShutdown As MethodInfo = GetType(Microsoft.VisualBasic.ApplicationServices.WindowsFormsApplicationBase).GetMethod("OnShutdown", BindingFlags.Instance Or BindingFlags.NonPublic)
                 captions = WithMessageBoxesClosed(Sub() onShutdown.Invoke(Global.My.MyProject.Application, Nothing))
             Finally
                 wizard.Dispose()
             End Try
-            Assert.Single(captions)
+            Assert.Equal(New String() {"Stop Service :", "Dockit SharePoint Manager Service Uninstall Wizard"}, captions.ToArray())
         End Sub
 
         <Fact>
