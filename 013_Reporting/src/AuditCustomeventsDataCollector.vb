@@ -105,7 +105,7 @@ Public Class AuditCustomEventsDataCollector
 
 
             Dim EventRow As DataRow = dtAuditCustomEvents.NewRow
-            EventRow("Item_URL") = String.Concat(web.Url, "/", auditEntry.DocLocation)
+            EventRow("Item_URL") = web.Site.MakeFullUrl(docLocation)
             EventRow("JobID") = _manager.JobID
 
             Dim itemID As Guid = auditEntry.ItemId
@@ -156,8 +156,11 @@ Public Class AuditCustomEventsDataCollector
             If Not dtAuditCustomEvents Is Nothing Then
                 ' Each entry is written by its own Update, then cleared, so the table holds
                 ' only the current row.
-                dataAdapter.Update(dtAuditCustomEvents)
-                dtAuditCustomEvents.Rows.Clear()
+                Try
+                    dataAdapter.Update(dtAuditCustomEvents)
+                Finally
+                    dtAuditCustomEvents.Rows.Clear()
+                End Try
             End If
 
             Return True
