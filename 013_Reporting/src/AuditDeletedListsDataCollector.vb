@@ -120,8 +120,11 @@ Public Class AuditDeletedListsDataCollector
 
                 ' Each deleted list is written by its own Update. Clearing afterwards keeps
                 ' the table holding only the current row.
-                dataAdapter.Update(dtDeletedList)
-                dtDeletedList.Rows.Clear()
+                Try
+                    dataAdapter.Update(dtDeletedList)
+                Finally
+                    dtDeletedList.Rows.Clear()
+                End Try
 
             End If
 
