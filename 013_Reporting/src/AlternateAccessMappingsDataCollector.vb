@@ -100,10 +100,11 @@ Public Class AlternateAccessMappingsDataCollector
                                 dtReportAlternateAccessMappingsInfo.Rows.Add(dr)
                                 If dr IsNot Nothing Then dr = Nothing
                                 dataAdapter.Update(dtReportAlternateAccessMappingsInfo)
-                                dtReportAlternateAccessMappingsInfo.Rows.Clear()
                             Catch ex As Exception
                                 ErrorLog.ActiveErrorLogWriter.WriteToLog("AlternateAccessMappingsDataCollector", "WriteAlternateAccessMappingsIntoDB()", "Insert", ex.Message)
                                 _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, ex.Message})
+                            Finally
+                                dtReportAlternateAccessMappingsInfo.Rows.Clear()
                             End Try
                         End If
                     Next
