@@ -114,10 +114,11 @@ Public Class AlternateAccessMappingsExternalResourceDataCollector
                                             dtReportAlternateAccessMappingsExternalResourceInfo.Rows.Add(dr)
                                             If dr IsNot Nothing Then dr = Nothing
                                             dataAdapter.Update(dtReportAlternateAccessMappingsExternalResourceInfo)
-                                            dtReportAlternateAccessMappingsExternalResourceInfo.Rows.Clear()
                                         Catch ex As Exception
                                             ErrorLog.ActiveErrorLogWriter.WriteToLog("AlternateAccessMappingsExternalResourceDataCollector", "WriteAlternateAccessMappingsExternalResourceInformationIntoDB()", "Insert", ex.Message)
                                             _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, ex.Message})
+                                        Finally
+                                            dtReportAlternateAccessMappingsExternalResourceInfo.Rows.Clear()
                                         End Try
                                     End If
                                 End If
