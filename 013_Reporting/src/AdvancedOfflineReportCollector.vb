@@ -210,14 +210,14 @@ Public Class WebApplicationFeaturesDataCollector
                                             ' Each row is sent with its own Update and then
                                             ' cleared, so rows reach the database one at a time
                                             ' and stay there even if the job is cancelled later.
-                                            ' If Update throws, Clear is skipped and the unsent
-                                            ' row stays in the table, so the next Update sends
-                                            ' it again along with the new row.
+                                            ' If Update throws, the unsent row is cleared too,
+                                            ' so the next Update sends only the new row.
                                             _SiteFeatures1DataAdptr.Update(_SiteFeatures1Tble)
-                                            _SiteFeatures1Tble.Rows.Clear()
                                         Catch ex As Exception
                                             _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
                                             ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationFeaturesDataCollector", "WriteFeaturesInfoIntoDB()- add feature details into DB (dependency)", ex.Message)
+                                        Finally
+                                            _SiteFeatures1Tble.Rows.Clear()
                                         End Try
 
                                     Next
@@ -239,10 +239,11 @@ Public Class WebApplicationFeaturesDataCollector
 
                                     _SiteFeatures1Tble.Rows.Add(newRow)
                                     _SiteFeatures1DataAdptr.Update(_SiteFeatures1Tble)
-                                    _SiteFeatures1Tble.Rows.Clear()
                                 Catch ex As Exception
                                     _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationFeaturesDataCollector", "WriteFeaturesInfoIntoDB()- add feature details into DB ", ex.Message)
+                                Finally
+                                    _SiteFeatures1Tble.Rows.Clear()
                                 End Try
                             End If
                         Catch ex As Exception
@@ -383,8 +384,11 @@ Public Class WebApplicationUserPermissionsDataCollector
                 ' permissions separated by commas, not a number.
                 newRow("User_Permissions") = webApp.RightsMask.ToString
                 _WebAppUserPrmsnTble.Rows.Add(newRow)
-                _WebAppUserPrmsnDtaAdptr.Update(_WebAppUserPrmsnTble)
-                _WebAppUserPrmsnTble.Rows.Clear()
+                Try
+                    _WebAppUserPrmsnDtaAdptr.Update(_WebAppUserPrmsnTble)
+                Finally
+                    _WebAppUserPrmsnTble.Rows.Clear()
+                End Try
             End If
         Catch ex As Exception
             _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
@@ -500,8 +504,11 @@ Public Class WebPartPagesSecurityDataCollector
                     newRow = Nothing
                 End If
 
-                _WebPartPgSecurityDtaAdptr.Update(_WebPartPgSecurityTble)
-                _WebPartPgSecurityTble.Rows.Clear()
+                Try
+                    _WebPartPgSecurityDtaAdptr.Update(_WebPartPgSecurityTble)
+                Finally
+                    _WebPartPgSecurityTble.Rows.Clear()
+                End Try
             End If
         Catch ex As Exception
             _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
