@@ -243,6 +243,21 @@ Namespace ReportingLibrary
         End Sub
 
         <Fact>
+        Public Sub CheckedInItemsStoresTheUrlOfEachDocumentOfTheSiteCollectionAlsoWhenDeletedSince()
+            ' Two check-ins in the library of the /sites/hr site collection, as SharePoint logs them:
+            ' of a document still there and of one deleted since.
+            Using site As New SPSite("http://portal/sites/hr")
+                Dim request As SPFile = site.RootWeb.Lists("Forms").RootFolder.Files.Add("request.docx", New Byte(9) {})
+                site.Audit.AddEntry(New SPAuditEntry With {.Event = SPAuditEventType.CheckIn, .ItemType = SPAuditItemType.Document, .ItemId = request.UniqueId, .DocLocation = "sites/hr/Forms/request.docx"})
+                site.Audit.AddEntry(New SPAuditEntry With {.Event = SPAuditEventType.CheckIn, .ItemType = SPAuditItemType.Document, .ItemId = Guid.NewGuid(), .DocLocation = "sites/hr/Forms/leave.docx"})
+            End Using
+
+            Run("Get-AuditReports", "Audit Checked-In Items", 1, "http://portal/sites/hr/Forms", "<DateRange>Today</DateRange>")
+
+            Assert.Equal({"http://portal/sites/hr/Forms/request.docx|request.docx", "http://portal/sites/hr/Forms/leave.docx|NA"}, _db.Rows("ReportAuditCheckedInItems", "42", "Item_URL", "Item_Name"))
+        End Sub
+
+        <Fact>
         Public Sub PageHitsStagesTheJobsUsageRowsAndStoresThePagesOfTheWeb()
             ' The runner (the core library's TaskRunnerCore) makes this table with this statement before it asks for usage.
             _db.Execute("Create table ReportListOfURL ([id] int identity(1,1) , [URL] varchar(2500), [AbsoluteUrl] varchar(2500))")
