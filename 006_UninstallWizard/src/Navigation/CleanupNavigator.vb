@@ -5,7 +5,7 @@ Namespace Navigation
         Inherits Pelvera.Office.Application.UI.NavigatorBase
 
         Private settings As TaskCleaner.CleanupSettings
-        Private cleanupOption As Global.UninstallWizard.Views.CleanupProcessView
+        Private cleanupProcessView As Global.UninstallWizard.Views.CleanupProcessView
         Private wizardClose As UninstallWizard.Contracts.IFinishable
 
         Public Sub New(ByVal containerPanel As System.Windows.Forms.Panel, ByVal settings As TaskCleaner.CleanupSettings, ByVal wizardClose As UninstallWizard.Contracts.IFinishable)
@@ -35,8 +35,8 @@ Namespace Navigation
                 Case "CleanupProcess"
                     ' A reference to the process view is kept so DoCleanup can start it. It stays
                     ' Nothing until this view is created.
-                    Me.cleanupOption = New Global.UninstallWizard.Views.CleanupProcessView(viewName, Me.settings, Me.wizardClose)
-                    formView = Me.cleanupOption
+                    Me.cleanupProcessView = New Global.UninstallWizard.Views.CleanupProcessView(viewName, Me.settings, Me.wizardClose)
+                    formView = Me.cleanupProcessView
             End Select
             Return formView
         End Function
@@ -45,7 +45,7 @@ Namespace Navigation
 
             Try
                 ' Do Cleanup.
-                Me.cleanupOption.Start()
+                Me.cleanupProcessView.Start()
 
             Catch ex As Exception
                 ' Errors are logged and swallowed here, so callers never see a cleanup failure.
