@@ -9,12 +9,12 @@ Namespace UninstallWizard.Views
 Friend Class CleanupProcessView
     Implements IWizardViewTransition, IProcessStatusUpdatable
     Dim cliSetting As TaskCleaner.CleanupSettings
-    Private _cancel As UninstallWizard.Contracts.IFinishable
-    Friend Sub New(ByVal name As String, ByVal cliSetting As TaskCleaner.CleanupSettings, ByVal cancel As UninstallWizard.Contracts.IFinishable)
+    Private _wizard As UninstallWizard.Contracts.IFinishable
+    Friend Sub New(ByVal name As String, ByVal cliSetting As TaskCleaner.CleanupSettings, ByVal wizard As UninstallWizard.Contracts.IFinishable)
         MyBase.New(name)
 
         Me.cliSetting = cliSetting
-        Me._cancel = cancel
+        Me._wizard = wizard
         ' This call is required by the Windows Form Designer.
         InitializeComponent()
 
@@ -102,7 +102,7 @@ Friend Class CleanupProcessView
 
         Finally
             bCanFinish = True
-            Me._cancel.Finish()
+            Me._wizard.Finish()
         End Try
 
     End Sub
