@@ -7,11 +7,11 @@ Namespace UninstallWizard.Views
 ''' </summary>
 Friend Class CleanupOptionsView
     Implements IWizardViewTransition
-    Dim cliSetting As TaskCleaner.CleanupSettings
-    Friend Sub New(ByVal name As String, ByVal cliSetting As TaskCleaner.CleanupSettings)
+    Dim cleanupSettings As TaskCleaner.CleanupSettings
+    Friend Sub New(ByVal name As String, ByVal cleanupSettings As TaskCleaner.CleanupSettings)
         MyBase.New(name)
 
-        Me.cliSetting = cliSetting
+        Me.cleanupSettings = cleanupSettings
         ' This call is required by the Windows Form Designer.
         InitializeComponent()
 
@@ -67,8 +67,8 @@ Friend Class CleanupOptionsView
         Try
             ' The process page reads these two flags later, so they must be copied here before it
             ' starts.
-            cliSetting.CleanupWorkerFiles = Me.CleanupWorkerFilesOption.Checked
-            cliSetting.UninstallProduct = Me.UninstallProductOption.Checked
+            cleanupSettings.CleanupWorkerFiles = Me.CleanupWorkerFilesOption.Checked
+            cleanupSettings.UninstallProduct = Me.UninstallProductOption.Checked
         Catch ex As Exception
             LogManager.GetLogger().Log("CleanupOptionsView", "Save", ex.Message)
         Finally

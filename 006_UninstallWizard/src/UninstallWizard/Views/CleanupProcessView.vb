@@ -8,12 +8,12 @@ Namespace UninstallWizard.Views
 ''' </summary>
 Friend Class CleanupProcessView
     Implements IWizardViewTransition, IProcessStatusUpdatable
-    Dim cliSetting As TaskCleaner.CleanupSettings
+    Dim cleanupSettings As TaskCleaner.CleanupSettings
     Private _wizard As UninstallWizard.Contracts.IFinishable
-    Friend Sub New(ByVal name As String, ByVal cliSetting As TaskCleaner.CleanupSettings, ByVal wizard As UninstallWizard.Contracts.IFinishable)
+    Friend Sub New(ByVal name As String, ByVal cleanupSettings As TaskCleaner.CleanupSettings, ByVal wizard As UninstallWizard.Contracts.IFinishable)
         MyBase.New(name)
 
-        Me.cliSetting = cliSetting
+        Me.cleanupSettings = cleanupSettings
         Me._wizard = wizard
         ' This call is required by the Windows Form Designer.
         InitializeComponent()
@@ -116,7 +116,7 @@ Friend Class CleanupProcessView
         Dim cleanupSuccess As Boolean = True
         Dim tasksInfo As String = String.Empty
 #End Region
-        If cliSetting.CleanupWorkerFiles = True Then
+        If cleanupSettings.CleanupWorkerFiles = True Then
             Try
                 OnProcessStatusUpdate("Cleaning up scheduled tasks...")
                 'Clean up all  scheduled tasks if possible
@@ -152,7 +152,7 @@ Friend Class CleanupProcessView
 
 #Region "Delete the Task files existing if all the tasks are not completed"
             ' Nothing below runs unless file cleanup was chosen.
-            If cliSetting.CleanupWorkerFiles = True Then
+            If cleanupSettings.CleanupWorkerFiles = True Then
                 My.Application.CreateDatabaseInstance()
                 TaskFolderPath = ""
                 TaskTemplatesPath = ""
@@ -180,7 +180,7 @@ Friend Class CleanupProcessView
 
                     ' The database is reset only when the product stays installed. When it is
                     ' uninstalled the database is not touched here.
-                    If cliSetting.UninstallProduct = False Then
+                    If cleanupSettings.UninstallProduct = False Then
                         My.Application.InitializeDatabase()
                     End If
 #End Region

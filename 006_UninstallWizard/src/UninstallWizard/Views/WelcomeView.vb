@@ -8,12 +8,12 @@ Namespace UninstallWizard.Views
 Friend Class WelcomeView
     Implements IWizardViewTransition
 
-    Dim cliSettings As TaskCleaner.CleanupSettings
+    Dim cleanupSettings As TaskCleaner.CleanupSettings
 
-    Friend Sub New(ByVal name As String, ByVal cliSetting As TaskCleaner.CleanupSettings)
+    Friend Sub New(ByVal name As String, ByVal cleanupSettings As TaskCleaner.CleanupSettings)
         MyBase.New(name)
 
-        Me.cliSettings = cliSetting
+        Me.cleanupSettings = cleanupSettings
         ' This call is required by the Windows Form Designer.
         InitializeComponent()
         ' Add any initialization after the InitializeComponent() call.
