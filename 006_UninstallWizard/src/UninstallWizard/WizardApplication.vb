@@ -47,11 +47,9 @@ Partial Friend Class MyApplication
                 Me._errorLogWriter = Nothing
 
                 Try
-                    Dim processDockit As Process
-
                     ' The /qr switch runs the uninstall with reduced UI; Process.Start does not
                     ' wait for MsiExec to finish.
-                    processDockit = Process.Start("MsiExec.exe", "/uninstall {B5F108BC-7055-429E-911F-E0326F21F2A5} /qr")
+                    Process.Start("MsiExec.exe", "/uninstall {B5F108BC-7055-429E-911F-E0326F21F2A5} /qr")
 
                 Catch e1 As Exception
                     Throw
