@@ -112,8 +112,6 @@ Partial Friend Class MyApplication
     End Sub
 
     Private Sub OnInitializeMainForm(ByVal sender As Object, ByVal e As Microsoft.VisualBasic.ApplicationServices.StartupEventArgs) Handles Me.Startup
-        Dim CommonAppDataPath As String
-
         ' Relative paths used later resolve against the desktop.
         Environment.CurrentDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Desktop)
 
@@ -122,8 +120,6 @@ Partial Friend Class MyApplication
         Control.CheckForIllegalCrossThreadCalls = False
         System.Windows.Forms.Application.EnableVisualStyles()
         Me.OnDockitSPMgrServiceCleanerGetVersionInfo()
-
-        CommonAppDataPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Contoso\Dockit SharePoint Manager Service")
 
         Me._commonAppDataPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Contoso\Dockit SharePoint Manager Service")
 
