@@ -26,7 +26,7 @@ Partial Friend Class MyApplication
     End Sub
 
     ''' <summary>
-    ''' Removes the job information kept in the database (table Job, as 010's SharePointContext builds it),
+    ''' Removes the job information kept in the database (table Job, as the core library's SharePointContext builds it),
     ''' for a service that stays installed, and closes the instance.
     ''' </summary>
     Friend Sub InitializeDatabase()
