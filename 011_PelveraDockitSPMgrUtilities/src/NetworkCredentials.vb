@@ -158,8 +158,6 @@ Public Class NetworkCredentials
                 sts = NetWkstaGetInfo(serverName, 100, lPtr)
             End If
             If sts <> 0 Then
-                Dim w As New System.ComponentModel.Win32Exception(sts)
-                w = Nothing
                 returnValue = False
             Else
                 If sts = 0 Then
