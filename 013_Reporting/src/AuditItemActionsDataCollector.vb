@@ -111,19 +111,19 @@ Public Class AuditItemActionsDataCollector
         ' of the site collection, not to the web's URL.
         drow("Item_URL") = web.Site.MakeFullUrl(strSiteRelativeUrl)
         Dim itemName As String = ""
-        Dim strOccurred As DateTime = web.RegionalSettings.TimeZone.UTCToLocalTime(auditEntry.Occurred)
+        Dim occurred As DateTime = web.RegionalSettings.TimeZone.UTCToLocalTime(auditEntry.Occurred)
 
-        Dim strItemID As Guid = auditEntry.ItemId
+        Dim itemId As Guid = auditEntry.ItemId
         Select Case auditEntry.ItemType
 
             Case Microsoft.SharePoint.SPAuditItemType.Document
                 drow("Item_Type") = "Document"
-                Dim item As Microsoft.SharePoint.SPListItem = list.GetItemByUniqueId(strItemID)
+                Dim item As Microsoft.SharePoint.SPListItem = list.GetItemByUniqueId(itemId)
                 If item IsNot Nothing Then
                     ' A name is taken only when the returned item's UniqueId equals the audited
                     ' ID. A mismatch or a missing item gives "NA", which triggers the GUID lookup
                     ' below.
-                    If strItemID.ToString = item.UniqueId.ToString Then
+                    If itemId.ToString = item.UniqueId.ToString Then
                         drow("Item_Name") = item.Name
                         itemName = item.Name
                     Else
@@ -138,9 +138,9 @@ Public Class AuditItemActionsDataCollector
                 drow("Item_Type") = "Folder"
                 ' This follows the same rule as documents: the folder name is kept only on a
                 ' matching UniqueId, otherwise "NA".
-                Dim folder As Microsoft.SharePoint.SPFolder = web.GetFolder(strItemID)
+                Dim folder As Microsoft.SharePoint.SPFolder = web.GetFolder(itemId)
                 If folder IsNot Nothing Then
-                    If folder.UniqueId.ToString = strItemID.ToString Then
+                    If folder.UniqueId.ToString = itemId.ToString Then
                         drow("Item_Name") = folder.Name
                         itemName = folder.Name
                     Else
@@ -157,7 +157,7 @@ Public Class AuditItemActionsDataCollector
                 ' List entries are matched to the lookup by local occurrence time as text. The
                 ' lookup must therefore store Occurred with the same time-zone conversion and
                 ' ToString format. The first match wins, and with no match the list title is used.
-                Dim drA As DataRow() = itemNameDT.Select("Occurred='" & strOccurred.ToString & "'")
+                Dim drA As DataRow() = itemNameDT.Select("Occurred='" & occurred.ToString & "'")
                 If ((drA IsNot Nothing) And (drA.Length > 0)) Then
                     Dim dataItem As DataRow = drA(0)
                     drow("Item_Name") = dataItem("ItemName")
@@ -169,9 +169,9 @@ Public Class AuditItemActionsDataCollector
                 End If
             Case Microsoft.SharePoint.SPAuditItemType.ListItem
                 drow("Item_Type") = "ListItem"
-                Dim item As Microsoft.SharePoint.SPListItem = list.GetItemByUniqueId(strItemID)
+                Dim item As Microsoft.SharePoint.SPListItem = list.GetItemByUniqueId(itemId)
                 If item IsNot Nothing Then
-                    If strItemID.ToString = item.UniqueId.ToString Then
+                    If itemId.ToString = item.UniqueId.ToString Then
                         drow("Item_Name") = item.Name
                         itemName = item.Name
                     Else
@@ -185,10 +185,10 @@ Public Class AuditItemActionsDataCollector
             Case Microsoft.SharePoint.SPAuditItemType.Site
                 drow("Item_Type") = "Site"
                 drow("Item_Name") = "siteCollection"
-                Dim strGUID As Guid = auditEntry.SiteId
+                Dim siteId As Guid = auditEntry.SiteId
                 ' Site and Web entries both open the web returned by OpenWeb on the site
                 ' collection found by SiteId. If that fails, the placeholder name stays.
-                Dim site As New Microsoft.SharePoint.SPSite(strGUID)
+                Dim site As New Microsoft.SharePoint.SPSite(siteId)
                 Dim spweb = site.OpenWeb()
                 drow("Item_Name") = spweb.Title
                 spweb.Dispose()
@@ -196,8 +196,8 @@ Public Class AuditItemActionsDataCollector
             Case Microsoft.SharePoint.SPAuditItemType.Web
                 drow("Item_Type") = "Web"
                 drow("Item_Name") = "WebSite"
-                Dim strGUID As Guid = auditEntry.SiteId
-                Dim site As New Microsoft.SharePoint.SPSite(strGUID)
+                Dim siteId As Guid = auditEntry.SiteId
+                Dim site As New Microsoft.SharePoint.SPSite(siteId)
                 Dim spweb = site.OpenWeb()
                 drow("Item_Name") = spweb.Title
                 spweb.Dispose()
@@ -292,8 +292,8 @@ Public Class AuditItemActionsDataCollector
                 ' prefix test match whole path segments. For example, root "/sites/a/Docs/" does
                 ' not match "/sites/a/Docs2/x".
                 If ("/" + auditEntry.DocLocation).StartsWith(list.RootFolder.ServerRelativeUrl & "/", StringComparison.InvariantCultureIgnoreCase) Then
-                    Dim strOccurred As DateTime = web.RegionalSettings.TimeZone.UTCToLocalTime(auditEntry.Occurred)
-                    Dim strItemID As Guid = auditEntry.ItemId
+                    Dim occurred As DateTime = web.RegionalSettings.TimeZone.UTCToLocalTime(auditEntry.Occurred)
+                    Dim itemId As Guid = auditEntry.ItemId
                     Select Case auditEntry.ItemType
                         Case Microsoft.SharePoint.SPAuditItemType.Document
                             Dim xmlEventActivity As Xml.XmlDocument = New Xml.XmlDocument()
@@ -302,7 +302,7 @@ Public Class AuditItemActionsDataCollector
                             xmlEventActivity.LoadXml(("<xml>" + auditEntry.EventData + "</xml>"))
                             Dim fileName As String = xmlEventActivity.InnerText
                             Dim drV As DataRow = documentDt.NewRow()
-                            drV("Occurred") = strOccurred.ToString
+                            drV("Occurred") = occurred.ToString
                             drV("ItemName") = fileName
                             drV("URL") = auditEntry.DocLocation.ToString()
                             drV("GUID") = auditEntry.ItemId
@@ -319,7 +319,7 @@ Public Class AuditItemActionsDataCollector
                                 ' Only Document entries already visited are in documentDt. A List
                                 ' entry therefore finds its document only if that document comes
                                 ' earlier in the collection.
-                                Dim drA As DataRow() = documentDt.Select("Occurred='" & strOccurred.ToString & "'")
+                                Dim drA As DataRow() = documentDt.Select("Occurred='" & occurred.ToString & "'")
                                 If ((drA IsNot Nothing) And (drA.Length > 0)) Then
                                     Dim drNV As DataRow = dta.NewRow()
                                     Dim dataItem As DataRow
