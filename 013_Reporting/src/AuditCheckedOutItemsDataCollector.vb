@@ -215,9 +215,9 @@ Public Class AuditCheckedOutItemsDataCollector
                         rowCheckOutItems("Item_Name") = "WebSite"
                         ' Built from SiteId and OpenWeb() exactly as in the Site case, so Web
                         ' entries record the same title as Site entries.
-                        Dim webid As Guid = auditEntry.SiteId
-                        Using spweb As SPSite = New SPSite(webid)
-                            Using site As SPWeb = spweb.OpenWeb()
+                        Dim siteID As Guid = auditEntry.SiteId
+                        Using spsite As SPSite = New SPSite(siteID)
+                            Using site As SPWeb = spsite.OpenWeb()
                                 rowCheckOutItems("Item_Name") = site.Title
                             End Using
                         End Using
