@@ -188,8 +188,8 @@ Public Class AuditCheckedInItemsDataCollector
                         dr("Item_Name") = "siteCollection"
                         Dim SiteGuid As Guid = auditEntry.SiteId
                         Using entrySite As New SPSite(SiteGuid)
-                            Using SPWebapp As SPWeb = entrySite.OpenWeb
-                                dr("Item_Name") = SPWebapp.Title
+                            Using rootWeb As SPWeb = entrySite.OpenWeb
+                                dr("Item_Name") = rootWeb.Title
                             End Using
                         End Using
                     Case SPAuditItemType.Web
@@ -197,8 +197,8 @@ Public Class AuditCheckedInItemsDataCollector
                         dr("Item_Name") = "WebSite"
                         Dim SiteGuid As Guid = auditEntry.SiteId
                         Using entrySite As New SPSite(SiteGuid)
-                            Using SPWebapp As SPWeb = entrySite.OpenWeb
-                                dr("Item_Name") = SPWebapp.Title
+                            Using rootWeb As SPWeb = entrySite.OpenWeb
+                                dr("Item_Name") = rootWeb.Title
                             End Using
                         End Using
                 End Select
