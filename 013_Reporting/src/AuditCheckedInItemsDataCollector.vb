@@ -92,7 +92,7 @@ Public Class AuditCheckedInItemsDataCollector
 
             ' Occurred is UTC. It is converted to the web's time zone so that stored times and the
             ' item-name lookup by time use local time.
-            Dim checkedOutDate As DateTime = web.RegionalSettings.TimeZone.UTCToLocalTime(auditEntry.Occurred)
+            Dim checkedInDate As DateTime = web.RegionalSettings.TimeZone.UTCToLocalTime(auditEntry.Occurred)
             Dim usercol As SPUserCollection = web.SiteUsers
 
             ' A list is required here. Entries outside its root folder add no row but still return
@@ -149,7 +149,7 @@ Public Class AuditCheckedInItemsDataCollector
                         dr("Item_Type") = "List"
                         ' The row is matched on the local time's default string form. Without a
                         ' match, the list title is used.
-                        Dim rowList As DataRow() = itemTable.Select("Occurred='" + checkedOutDate.ToString + "'")
+                        Dim rowList As DataRow() = itemTable.Select("Occurred='" + checkedInDate.ToString + "'")
                         If Not rowList Is Nothing And rowList.Length > 0 Then
                             Dim itemRow As DataRow = rowList(0)
                             dr("Item_Name") = itemRow("ItemName")
