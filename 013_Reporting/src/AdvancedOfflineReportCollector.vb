@@ -13,7 +13,7 @@ Public Class WebApplicationFeaturesDataCollector
     Dim _reportManager As IReportManager
     Dim _SiteFeatures1Tble As New DataTable
     Dim _SiteFeatures1DataAdptr As New SqlDataAdapter
-    Dim _SiteFeatures1Grid As SqlConnection
+    Dim _SiteFeatures1Connection As SqlConnection
     Dim objCommonFunctions As CommonFunctions = New CommonFunctions
     Dim ItemProcessed As Integer = 0
 
@@ -23,7 +23,7 @@ Public Class WebApplicationFeaturesDataCollector
         ' uses that manager.
         _reportManager.Category = "No Scope"
 
-        _SiteFeatures1Grid = New SqlConnection(_reportManager.ConnectionString)
+        _SiteFeatures1Connection = New SqlConnection(_reportManager.ConnectionString)
 
 
         _SiteFeatures1Tble = New DataTable
@@ -282,7 +282,7 @@ Public Class WebApplicationUserPermissionsDataCollector
     Dim _reportManager As IReportManager
     Dim _WebAppUserPrmsnTble As New DataTable
     Dim _WebAppUserPrmsnDtaAdptr As New SqlDataAdapter
-    Dim _WebAppUserPrmsnGrid As SqlConnection
+    Dim _WebAppUserPrmsnConnection As SqlConnection
     Dim objCommonFunctions As CommonFunctions = New CommonFunctions
     Dim ItemProcessed As Integer = 0
 
@@ -290,7 +290,7 @@ Public Class WebApplicationUserPermissionsDataCollector
         _reportManager = manager
 
         _reportManager.Category = "No Scope"
-        _WebAppUserPrmsnGrid = New SqlConnection(_reportManager.ConnectionString)
+        _WebAppUserPrmsnConnection = New SqlConnection(_reportManager.ConnectionString)
 
 
         _WebAppUserPrmsnTble = New DataTable
@@ -410,14 +410,14 @@ Public Class WebPartPagesSecurityDataCollector
     Dim _reportManager As IReportManager
     Dim _WebPartPgSecurityTble As New DataTable
     Dim _WebPartPgSecurityDtaAdptr As New SqlDataAdapter
-    Dim _WebPartPgSecurityGrid As SqlConnection
+    Dim _WebPartPgSecurityConnection As SqlConnection
     Dim objCommonFunctions As CommonFunctions = New CommonFunctions
     Dim ItemProcessed As Integer = 0
 
     Public Sub New(ByVal manager As IReportManager)
         _reportManager = manager
         _reportManager.Category = "No Scope"
-        _WebPartPgSecurityGrid = New SqlConnection(_reportManager.ConnectionString)
+        _WebPartPgSecurityConnection = New SqlConnection(_reportManager.ConnectionString)
 
 
         _WebPartPgSecurityTble = New DataTable
