@@ -93,21 +93,21 @@ Public Class AuditGroupMemberChangesDataCollector
                     If auditEntry.Event = Microsoft.SharePoint.SPAuditEventType.SecGroupMemberAdd Then
                         userName = xmlEventActivity.ChildNodes(0).Item("username").InnerText
                     ElseIf auditEntry.Event = Microsoft.SharePoint.SPAuditEventType.SecGroupMemberDel Then
-                        Dim orignalValue As Xml.XmlElement = xmlEventActivity.ChildNodes(0).Item("user")
-                        Dim orignalValueText As String = orignalValue.InnerText
-                        Dim OriginaluserName As String = CommonFunctions.GetUserByID(userCol, orignalValueText)
-                        orignalValue.InnerText = orignalValueText
-                        userName = OriginaluserName
+                        Dim userElement As Xml.XmlElement = xmlEventActivity.ChildNodes(0).Item("user")
+                        Dim userId As String = userElement.InnerText
+                        Dim memberName As String = CommonFunctions.GetUserByID(userCol, userId)
+                        userElement.InnerText = userId
+                        userName = memberName
                     End If
 
                     drow("UserName") = userName
                     ' Item returns Nothing when the element is absent. The InnerText call then
                     ' throws, the error is logged and the entry returns False with no row written.
-                    Dim originalValue1 As Xml.XmlElement = xmlEventActivity.ChildNodes(0).Item("groupid")
-                    Dim originalValueText1 As String = originalValue1.InnerText
-                    Dim OriginalgName As String = CommonFunctions.GetGroupByID(groupCol, originalValueText1)
-                    originalValue1.InnerText = originalValueText1
-                    strGroupName = OriginalgName
+                    Dim groupIdElement As Xml.XmlElement = xmlEventActivity.ChildNodes(0).Item("groupid")
+                    Dim groupId As String = groupIdElement.InnerText
+                    Dim groupName As String = CommonFunctions.GetGroupByID(groupCol, groupId)
+                    groupIdElement.InnerText = groupId
+                    strGroupName = groupName
                     drow("Group_Name") = strGroupName
                 End If
                 Err.Clear()
