@@ -140,15 +140,13 @@ Public Class AuditPermissionLevelChangesDataCollector
                 If web.Url.EndsWith("/") Then
                     web.Url.TrimEnd("/"c)
                 End If
-                ' Audit_Location is the web URL when DocLocation is empty. Otherwise the two are
-                ' joined with exactly one slash, e.g. "sites/a" and "Lists/X" give
-                ' "sites/a/Lists/X".
+                ' Audit_Location is the web URL when DocLocation is empty. Otherwise the
+                ' server-relative DocLocation, e.g. "sites/a/sub", is made a full URL on the site
+                ' collection's host.
                 If auditEntry.DocLocation = "" Then
                     dr("Audit_Location") = web.Url
-                ElseIf Not web.Url.EndsWith("/") Then
-                    dr("Audit_Location") = web.Url + "/" + auditEntry.DocLocation
                 Else
-                    dr("Audit_Location") = web.Url + auditEntry.DocLocation
+                    dr("Audit_Location") = web.Site.MakeFullUrl("/" + auditEntry.DocLocation)
                 End If
                 Err.Clear()
                 ' Audit times are UTC; the report stores them in the web's regional time zone.
@@ -218,8 +216,11 @@ Public Class AuditPermissionLevelChangesDataCollector
                 ' marking them Deleted, so no delete is sent to the database, and _dt holds a
                 ' single row per Update.
                 _dt.Rows.Add(dr)
-                _da.Update(_dt)
-                _dt.Rows.Clear()
+                Try
+                    _da.Update(_dt)
+                Finally
+                    _dt.Rows.Clear()
+                End Try
             End If
             Return True
         Catch ex As Exception
