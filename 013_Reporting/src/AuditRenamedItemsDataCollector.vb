@@ -103,8 +103,11 @@ Public Class AuditRenamedItemsDataCollector
                 End If
                 ' Clearing after Update keeps _dt to one row per insert and sends no deletes.
                 If _dt IsNot Nothing Then
-                    _da.Update(_dt)
-                    _dt.Rows.Clear()
+                    Try
+                        _da.Update(_dt)
+                    Finally
+                        _dt.Rows.Clear()
+                    End Try
                 End If
             End If
             Return True
