@@ -133,8 +133,11 @@ Public Class AuditSearchDataCollector
                 resultDataTable.Rows.Add(rRow)
                 ' One insert per search entry. Clearing afterwards leaves only the next new row
                 ' for the following Update.
-                DataAdapt.Update(resultDataTable)
-                resultDataTable.Rows.Clear()
+                Try
+                    DataAdapt.Update(resultDataTable)
+                Finally
+                    resultDataTable.Rows.Clear()
+                End Try
                 str = Nothing
                 query = ""
                 scope = ""
