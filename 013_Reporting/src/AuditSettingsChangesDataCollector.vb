@@ -141,8 +141,11 @@ Public Class AuditSettingsChangesDataCollector
             _dtAudit.Rows.Add(drAudit)
             ' Each entry is inserted at once. Clearing afterwards keeps only the current row in
             ' memory.
-            _adpt.Update(_dtAudit)
-            _dtAudit.Rows.Clear()
+            Try
+                _adpt.Update(_dtAudit)
+            Finally
+                _dtAudit.Rows.Clear()
+            End Try
             Return True
         Catch ex As Exception
             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
