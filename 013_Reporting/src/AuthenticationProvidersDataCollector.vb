@@ -203,11 +203,14 @@ Public Class AuthenticationProvidersDataCollector
                             End If
                             ' Each zone's row is inserted on its own, so a failed insert loses
                             ' only that zone.
-                            _Adapter.Update(_Data)
-                            ' After Update the added row is Unchanged and is not sent again.
-                            ' Clearing stops _Data from growing across zones and web
-                            ' applications.
-                            _Data.Rows.Clear()
+                            Try
+                                _Adapter.Update(_Data)
+                            Finally
+                                ' After Update the added row is Unchanged and is not sent again.
+                                ' Clearing stops _Data from growing across zones and web
+                                ' applications.
+                                _Data.Rows.Clear()
+                            End Try
                         Catch ex As Exception
                             ' An insert failure is logged and the loop moves on to the next
                             ' zone.
