@@ -136,8 +136,11 @@ Public Class BlockedFileTypesDataCollector
                        ' emptied, so at most one pending row is held. A failing insert leaves the
                        ' loop through the Catch, which skips the remaining extensions while the
                        ' earlier ones stay stored.
-                       _daBlockedFileTypes.Update(_dtBlockedFiles)
-                       _dtBlockedFiles.Rows.Clear()
+                       Try
+                           _daBlockedFileTypes.Update(_dtBlockedFiles)
+                       Finally
+                           _dtBlockedFiles.Rows.Clear()
+                       End Try
                        If Not row Is Nothing Then
                            row = Nothing
                        End If
