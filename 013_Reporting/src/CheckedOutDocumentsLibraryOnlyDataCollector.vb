@@ -65,8 +65,11 @@ Public Class CheckedOutDocumentsLibraryOnlyDataCollector
                     ' Each row is written as soon as it is found, and the table is cleared
                     ' afterwards, so memory never grows with the number of files. Clear only drops
                     ' the in-memory rows and deletes nothing from the database.
-                    adp.Update(_datatable)
-                    _datatable.Rows.Clear()
+                    Try
+                        adp.Update(_datatable)
+                    Finally
+                        _datatable.Rows.Clear()
+                    End Try
                 End If
 
             Next
