@@ -127,8 +127,11 @@ Public Class DataRetrievalSettings
                 If dr IsNot Nothing Then dr = Nothing
                 ' Unlike the alternate URL collectors, there is no per-column fallback. Any
                 ' property that throws skips the whole row.
-                dataAdapter.Update(dtReportDataRetrievalServicesInfo)
-                dtReportDataRetrievalServicesInfo.Rows.Clear()
+                Try
+                    dataAdapter.Update(dtReportDataRetrievalServicesInfo)
+                Finally
+                    dtReportDataRetrievalServicesInfo.Rows.Clear()
+                End Try
             End If
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("DataRetrievalSettings", "WriteWebApplicationDataRetrievalSettingsInfoIntoDB()", ex.Message)
