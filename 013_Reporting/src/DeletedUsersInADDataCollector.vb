@@ -160,8 +160,11 @@ Public Class DeletedUsersInADDataCollector
                                                     ' then cleared, so the table holds at most one
                                                     ' pending row. Findings written before a cancel or a
                                                     ' later error stay in the database.
-                                                    _dataAdapterD.Update(dataTable)
-                                                    dataTable.Rows.Clear()
+                                                    Try
+                                                        _dataAdapterD.Update(dataTable)
+                                                    Finally
+                                                        dataTable.Rows.Clear()
+                                                    End Try
                                                 End If
                                             ElseIf TypeOf principal Is SPGroup Then
                                                 'Check if name matches to a user
@@ -191,8 +194,11 @@ Public Class DeletedUsersInADDataCollector
                                                             permissionLevels = permissionLevels.Remove(permissionLevels.Length - 2)
                                                             row(5) = permissionLevels
                                                             dataTable.Rows.Add(row)
-                                                            _dataAdapterD.Update(dataTable)
-                                                            dataTable.Rows.Clear()
+                                                            Try
+                                                                _dataAdapterD.Update(dataTable)
+                                                            Finally
+                                                                dataTable.Rows.Clear()
+                                                            End Try
                                                         End If
                                                     Catch ex As Exception
                                                         ErrorLog.ActiveErrorLogWriter.WriteToLog("DeletedUsersInADDataCollector", "WriteWebUniquePermissionDetailsForDeletedIntoDB()", "User groups", ex.Message)
@@ -239,8 +245,11 @@ Public Class DeletedUsersInADDataCollector
                                                 row(6) = listUserName
                                                 row("JobID") = _reportIManager.JobID
                                                 dataTable.Rows.Add(row)
-                                                _dataAdapterD.Update(dataTable)
-                                                dataTable.Rows.Clear()
+                                                Try
+                                                    _dataAdapterD.Update(dataTable)
+                                                Finally
+                                                    dataTable.Rows.Clear()
+                                                End Try
                                             End If
                                         Catch ex As Exception
                                             ErrorLog.ActiveErrorLogWriter.WriteToLog("DeletedUsersInADDataCollector", "WriteWebUniquePermissionDetailsForDeletedIntoDB()", "listItem", listItem2.Name, ex.Message)
@@ -347,8 +356,11 @@ Public Class DeletedUsersInADDataCollector
                                     permissionLevels = permissionLevels.Remove(permissionLevels.Length - 2)
                                     row(5) = permissionLevels
                                     dataTable.Rows.Add(row)
-                                    _dataAdapterD.Update(dataTable)
-                                    dataTable.Rows.Clear()
+                                    Try
+                                        _dataAdapterD.Update(dataTable)
+                                    Finally
+                                        dataTable.Rows.Clear()
+                                    End Try
 
                                 End If
                             ElseIf TypeOf principal Is SPGroup Then
@@ -375,8 +387,11 @@ Public Class DeletedUsersInADDataCollector
                                             permissionLevels = permissionLevels.Remove(permissionLevels.Length - 2)
                                             row(5) = permissionLevels
                                             dataTable.Rows.Add(row)
-                                            _dataAdapterD.Update(dataTable)
-                                            dataTable.Rows.Clear()
+                                            Try
+                                                _dataAdapterD.Update(dataTable)
+                                            Finally
+                                                dataTable.Rows.Clear()
+                                            End Try
 
                                         End If
                                     Catch ex As Exception
@@ -436,8 +451,11 @@ Public Class DeletedUsersInADDataCollector
                                                     row(5) = permissionLevels
 
                                                     dataTable.Rows.Add(row)
-                                                    _dataAdapterD.Update(dataTable)
-                                                    dataTable.Rows.Clear()
+                                                    Try
+                                                        _dataAdapterD.Update(dataTable)
+                                                    Finally
+                                                        dataTable.Rows.Clear()
+                                                    End Try
                                                 End If
                                             ElseIf TypeOf principal Is SPGroup Then
 
@@ -463,8 +481,11 @@ Public Class DeletedUsersInADDataCollector
                                                             permissionLevels = permissionLevels.Remove(permissionLevels.Length - 2)
                                                             row(5) = permissionLevels
                                                             dataTable.Rows.Add(row)
-                                                            _dataAdapterD.Update(dataTable)
-                                                            dataTable.Rows.Clear()
+                                                            Try
+                                                                _dataAdapterD.Update(dataTable)
+                                                            Finally
+                                                                dataTable.Rows.Clear()
+                                                            End Try
                                                         End If
                                                     Catch ex As Exception
                                                         ErrorLog.ActiveErrorLogWriter.WriteToLog("DeletedUsersInADDataCollector", "WriteADDeletedUserListDetails()", "userGroup", userGroup.Name, ex.Message)
