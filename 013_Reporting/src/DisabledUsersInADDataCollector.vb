@@ -126,8 +126,11 @@ Public Class DisabledUsersInADDataCollector
                                             ' stored even if the job is later cancelled or
                                             ' fails. Clearing afterwards keeps dtTable to at
                                             ' most one row.
-                                            sdaDisabledUser.Update(dtTable)
-                                            dtTable.Rows.Clear()
+                                            Try
+                                                sdaDisabledUser.Update(dtTable)
+                                            Finally
+                                                dtTable.Rows.Clear()
+                                            End Try
                                         End If
                                     Catch ex As Exception
                                         ErrorLog.ActiveErrorLogWriter.WriteToLog("DisabledUsersInADDataCollector", "WriteWebUniquePermissionDetailsForDisabledIntoDB()", New String() {"listItem", web.Url, ex.Message})
@@ -219,8 +222,11 @@ Public Class DisabledUsersInADDataCollector
                                 permissiontest = permissiontest.Remove(permissiontest.Length - 2)
                                 row(5) = permissiontest
                                 dtTable.Rows.Add(row)
-                                sdaDisabledUser.Update(dtTable)
-                                dtTable.Rows.Clear()
+                                Try
+                                    sdaDisabledUser.Update(dtTable)
+                                Finally
+                                    dtTable.Rows.Clear()
+                                End Try
                             Catch ex As Exception
                                 ErrorLog.ActiveErrorLogWriter.WriteToLog("DisabledUsersInADDataCollector", "WriteADUserListDetails()", New String() {"roleMember", ex.Message})
                                 manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
@@ -279,8 +285,11 @@ Public Class DisabledUsersInADDataCollector
                                                 listpermissiontest = listpermissiontest.Remove(listpermissiontest.Length - 2)
                                                 listrow(5) = listpermissiontest
                                                 dtTable.Rows.Add(listrow)
-                                                sdaDisabledUser.Update(dtTable)
-                                                dtTable.Rows.Clear()
+                                                Try
+                                                    sdaDisabledUser.Update(dtTable)
+                                                Finally
+                                                    dtTable.Rows.Clear()
+                                                End Try
                                             Catch ex As Exception
                                                 ErrorLog.ActiveErrorLogWriter.WriteToLog("DisabledUsersInADDataCollector", "WriteADUserListDetails()", New String() {"listitemRoleassign", ex.Message})
                                                 manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
@@ -344,8 +353,11 @@ Public Class DisabledUsersInADDataCollector
                         permissiontest = permissiontest.Remove(permissiontest.Length - 2)
                         row(5) = permissiontest
                         dtTable.Rows.Add(row)
-                        sdaDisabledUser.Update(dtTable)
-                        dtTable.Rows.Clear()
+                        Try
+                            sdaDisabledUser.Update(dtTable)
+                        Finally
+                            dtTable.Rows.Clear()
+                        End Try
                     Catch ex As Exception
                         ErrorLog.ActiveErrorLogWriter.WriteToLog("DisabledUsersInADDataCollector", "WriteADWebDetailsIntoDB()", New String() {"roleassign", ex.Message})
                         manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, New String() {"", ex.Message})
