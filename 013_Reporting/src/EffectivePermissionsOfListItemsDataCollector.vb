@@ -96,8 +96,8 @@ Public Class EffectivePermissionsOfListItemsDataCollector
         End Try
     End Sub
     ''' <summary>
-    ''' Reports every entry of the user information list by its Name value. It then writes each
-    ''' domain group from SiteUsers again, together with its directory members. Does nothing when
+    ''' Reports every entry of the user information list by its Name value. It then writes the
+    ''' directory members of each domain group from SiteUsers. Does nothing when
     ''' oSpSGList is Nothing.
     ''' </summary>
     Private Sub WitemEffectivePermissionsInfoIntoDB(ListObject As SPList, Web As SPWeb, oSpSGList As SPList)
@@ -133,14 +133,15 @@ Public Class EffectivePermissionsOfListItemsDataCollector
                     Dim password As String = ""
                     If Not adSERVERName = "" Then
                         Dim Xmldoc As New XmlDocument
-                        ' The list starts with the group's own login, so the group is written
-                        ' again along with whatever the traversal leaves in the list.
+                        ' The list starts with the group's own login. The group itself was
+                        ' already written from the user information list, so only the other
+                        ' entries the traversal leaves in the list are written below.
                         Dim Usernames As New List(Of String)
                         If Not Usernames.Contains(User) Then
                             Usernames.Add(User)
                         End If
-                        ' When the naming context check fails, only the group login itself is
-                        ' written.
+                        ' When the naming context check fails, the list holds only the group
+                        ' login, and nothing is written.
                         If objCommonFunctions.IsDirectoryServiceNamingContextValid(adSERVERName, username, password, "CallWriteListEffectivePermissionsInfoIntoDBForSpecifieduser") = True Then
                             objCommonFunctions.GetADGroupMembersTraversal(adSERVERName, username, password, User, "", Usernames, False, Nothing, False)
 
@@ -148,6 +149,9 @@ Public Class EffectivePermissionsOfListItemsDataCollector
                         For Each Str As String In Usernames
                             If _reportMgr.IsCancelRequested(_reportMgr.JobID) Then
                                 Return
+                            End If
+                            If String.Equals(Str, User, StringComparison.InvariantCultureIgnoreCase) Then
+                                Continue For
                             End If
                             WriteItemEffectivePermissionsInfoIntoDB(Web, ListObject, Str)
                         Next
@@ -358,8 +362,11 @@ Public Class EffectivePermissionsOfListItemsDataCollector
                                         If Not parentrow Is Nothing Then
                                             parentrow = Nothing
                                         End If
-                                        SQLAdploy.Update(dtListEffectivePermissions)
-                                        dtListEffectivePermissions.Rows.Clear()
+                                        Try
+                                            SQLAdploy.Update(dtListEffectivePermissions)
+                                        Finally
+                                            dtListEffectivePermissions.Rows.Clear()
+                                        End Try
                                     Next
                                 Else
 
@@ -389,8 +396,11 @@ Public Class EffectivePermissionsOfListItemsDataCollector
                                     If Not parentrowLabel Is Nothing Then
                                         parentrowLabel = Nothing
                                     End If
-                                    SQLAdploy.Update(dtListEffectivePermissions)
-                                    dtListEffectivePermissions.Rows.Clear()
+                                    Try
+                                        SQLAdploy.Update(dtListEffectivePermissions)
+                                    Finally
+                                        dtListEffectivePermissions.Rows.Clear()
+                                    End Try
                                 End If
                             Next
 
@@ -547,8 +557,11 @@ Public Class EffectivePermissionsOfListItemsDataCollector
                                         If Not parentrow Is Nothing Then
                                             parentrow = Nothing
                                         End If
-                                        SQLAdploy.Update(dtListEffectivePermissions)
-                                        dtListEffectivePermissions.Rows.Clear()
+                                        Try
+                                            SQLAdploy.Update(dtListEffectivePermissions)
+                                        Finally
+                                            dtListEffectivePermissions.Rows.Clear()
+                                        End Try
                                     Next
                                 Else
 
@@ -568,8 +581,11 @@ Public Class EffectivePermissionsOfListItemsDataCollector
                                     If Not parentrowLabel Is Nothing Then
                                         parentrowLabel = Nothing
                                     End If
-                                    SQLAdploy.Update(dtListEffectivePermissions)
-                                    dtListEffectivePermissions.Rows.Clear()
+                                    Try
+                                        SQLAdploy.Update(dtListEffectivePermissions)
+                                    Finally
+                                        dtListEffectivePermissions.Rows.Clear()
+                                    End Try
                                 End If
                             Next
 
@@ -617,8 +633,11 @@ Public Class EffectivePermissionsOfListItemsDataCollector
             If Not parentrow Is Nothing Then
                 parentrow = Nothing
             End If
-            SQLAdploy.Update(dtListEffectivePermissions)
-            dtListEffectivePermissions.Rows.Clear()
+            Try
+                SQLAdploy.Update(dtListEffectivePermissions)
+            Finally
+                dtListEffectivePermissions.Rows.Clear()
+            End Try
         Catch ex As Exception
             ' A failure loses only this row; the caller carries on.
             ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfListItemsDataCollector", "AddListPermissionsToDatatable()", Err.Number & vbTab & Err.Description & vbTab & web.Url)
