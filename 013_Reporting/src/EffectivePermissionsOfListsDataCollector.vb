@@ -160,14 +160,13 @@ Public Class EffectivePermissionsOfListsDataCollector
                     con = _reportManager.ADServerName
                     user = ""
                     pass = ""
-                    ' With no AD server configured, domain groups are skipped entirely, not
-                    ' even written under their own login. Empty user and password values are
-                    ' passed to the directory calls.
+                    ' With no AD server configured, domain groups are not expanded. Empty
+                    ' user and password values are passed to the directory calls.
                     If con <> "" Then
                         Dim ADDoc As New Xml.XmlDocument
                         ' The list is rebuilt for each domain group and starts with the
-                        ' group's own login. The group itself is therefore reported even when
-                        ' the directory check fails.
+                        ' group's own login. The group itself was already reported from the
+                        ' user information list, so it is passed over below.
                         Dim list As New List(Of String)
                         If _reportManager.IsCancelRequested(_reportManager.JobID) Then Return
 
@@ -182,6 +181,9 @@ Public Class EffectivePermissionsOfListsDataCollector
                         For Each perm As String In list
 
                             If _reportManager.IsCancelRequested(_reportManager.JobID) Then Return
+                            If String.Equals(perm, prm, StringComparison.InvariantCultureIgnoreCase) Then
+                                Continue For
+                            End If
                             WriteListPermissionsInfoIntoDB(objWeb, objList, perm, "")
 
                         Next
@@ -397,8 +399,11 @@ Public Class EffectivePermissionsOfListsDataCollector
                                         ' written before a cancel or an exception therefore
                                         ' stay in the report table. Clearing afterwards keeps
                                         ' dt from growing over a long job.
-                                        da.Update(dt)
-                                        dt.Rows.Clear()
+                                        Try
+                                            da.Update(dt)
+                                        Finally
+                                            dt.Rows.Clear()
+                                        End Try
                                     Next
 
                                 Else
@@ -425,8 +430,11 @@ Public Class EffectivePermissionsOfListsDataCollector
 
                                     End If
 
-                                    da.Update(dt)
-                                    dt.Rows.Clear()
+                                    Try
+                                        da.Update(dt)
+                                    Finally
+                                        dt.Rows.Clear()
+                                    End Try
 
                                 End If
                             Next
@@ -500,8 +508,11 @@ Public Class EffectivePermissionsOfListsDataCollector
                 rowList = Nothing
             End If
 
-            da.Update(dt)
-            dt.Rows.Clear()
+            Try
+                da.Update(dt)
+            Finally
+                dt.Rows.Clear()
+            End Try
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfListsDataCollector", "AddListPermissionsToDatatable()", New String() {Err.Number & vbTab & Err.Description & vbTab & objWeb.Url})
             _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
