@@ -12,6 +12,7 @@ Namespace ReportingLibrary
     <Collection("SharePoint farm")>
     Public Class CollectorFamilyTests
         Private ReadOnly _db As ReportDatabase
+        Private Const June As String = "<DateRange>Custom Date</DateRange><StartDate>2026-06-01</StartDate><EndDate>2026-06-30</EndDate>"
 
         Public Sub New(db As ReportDatabase)
             _db = db
@@ -255,6 +256,23 @@ Namespace ReportingLibrary
             Run("Get-AuditReports", "Audit Checked-In Items", 1, "http://portal/sites/hr/Forms", "<DateRange>Today</DateRange>")
 
             Assert.Equal({"http://portal/sites/hr/Forms/request.docx|request.docx", "http://portal/sites/hr/Forms/leave.docx|NA"}, _db.Rows("ReportAuditCheckedInItems", "42", "Item_URL", "Item_Name"))
+        End Sub
+
+        <Fact>
+        Public Sub AuditVisitedAndRestoredItemsStoreTheUrlOfAFileOfASiteCollectionBelowTheRoot()
+            ' A view and a restore of a file of /sites/hr, logged as SharePoint logs them: by server-relative location.
+            Using site As New SPSite("http://portal/sites/hr")
+                Dim file As SPFile = site.RootWeb.Lists("Forms").RootFolder.Files.Add("request.docx", New Byte(9) {})
+                For Each kind As SPAuditEventType In {SPAuditEventType.View, SPAuditEventType.Undelete}
+                    site.Audit.AddEntry(New SPAuditEntry With {.Event = kind, .ItemType = SPAuditItemType.Document, .ItemId = file.UniqueId, .DocLocation = "sites/hr/Forms/request.docx", .UserId = site.RootWeb.EnsureUser("CORP\ann").ID, .Occurred = New Date(2026, 6, 2, 9, 0, 0, DateTimeKind.Utc)})
+                Next
+            End Using
+
+            Run("Get-AuditReports", "Audit Visited Items", 1, "http://portal/sites/hr/Forms", June)
+            Run("Get-AuditReports", "Audit Restored Items", 1, "http://portal/sites/hr/Forms", June)
+
+            Assert.Equal({"http://portal/sites/hr/Forms/request.docx|request.docx"}, _db.Rows("ReportAuditVisitedItems", "42", "Item_URL", "Item_Name"))
+            Assert.Equal({"http://portal/sites/hr/Forms/request.docx|request.docx"}, _db.Rows("ReportAuditRestoredItems", "42", "Item_URL", "Item_Name"))
         End Sub
 
         <Fact>
