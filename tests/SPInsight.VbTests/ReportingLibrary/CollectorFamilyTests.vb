@@ -276,6 +276,25 @@ Namespace ReportingLibrary
         End Sub
 
         <Fact>
+        Public Sub AuditPermissionChangesStoresThePermissionsThatTheAdministratorGaveBefore()
+            ' Ann, a user of the /sites/hr site, is given Read and then Contribute on its Forms library by the administrator.
+            Using site As New SPSite("http://portal/sites/hr")
+                Dim web As SPWeb = site.RootWeb
+                Dim ann As New SPRoleAssignment(web.EnsureUser("CORP\ann"))
+                ann.RoleDefinitionBindings.Add(web.RoleDefinitions("Read"))
+                web.RoleAssignments.Add(ann)
+                For Each grant As String In {"Read", "Contribute"}
+                    site.Audit.AddEntry(New SPAuditEntry With {.Event = SPAuditEventType.SecRoleBindUpdate, .ItemType = SPAuditItemType.List, .ItemId = web.Lists("Forms").ID, .DocLocation = "sites/hr/Forms", .UserId = web.EnsureUser("CORP\admin").ID,
+                        .Occurred = New Date(2026, 6, If(grant = "Read", 2, 3), 9, 0, 0, DateTimeKind.Utc), .EventData = "<roleid>" & web.RoleDefinitions(grant).Id & "</roleid><principalid>" & ann.Member.ID & "</principalid><operation>ensure added</operation>"})
+                Next
+            End Using
+
+            Run("Get-AuditReports", "Audit Permission Changes", 1, "http://portal/sites/hr", June)
+
+            Assert.Equal({"http://portal/sites/hr/Forms||Read", "http://portal/sites/hr/Forms|Read|Contribute"}, _db.Rows("ReportAuditPermissionChanges", "42", "Audit_URL", "Old_Permission", "Changes_in_Permission"))
+        End Sub
+
+        <Fact>
         Public Sub PageHitsStagesTheJobsUsageRowsAndStoresThePagesOfTheWeb()
             ' The runner (the core library's TaskRunnerCore) makes this table with this statement before it asks for usage.
             _db.Execute("Create table ReportListOfURL ([id] int identity(1,1) , [URL] varchar(2500), [AbsoluteUrl] varchar(2500))")
