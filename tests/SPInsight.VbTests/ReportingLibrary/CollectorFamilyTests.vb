@@ -93,6 +93,19 @@ Namespace ReportingLibrary
         End Sub
 
         <Fact>
+        Public Sub EffectivePermissionsOfSitesStoresADomainGroupOfTheSiteUsersOnce()
+            ' A domain group of readers, a site user and so in the user information list; a directory server is named.
+            SPFarm.Local = FarmLoader.Load(Xml.Linq.XDocument.Parse("<Farm><WebApplication Name='Portal' Url='http://portal'><Site Url='/' Title='Home' Owner='CORP\admin'><Permission Login='CORP\readers' Role='Read' /></Site></WebApplication></Farm>"))
+            Using site As New SPSite("http://portal")
+                site.RootWeb.EnsureUser("CORP\readers").IsDomainGroup = True
+            End Using
+
+            Run("Get-SecurityReports", "Effective Permissions of Sites", 1, "http://portal", "<ReportADUsers>All users/groups in the site collection</ReportADUsers><ADServerName>localhost</ADServerName>")
+
+            Assert.Equal({"CORP\readers|Read"}, _db.Rows("ReportEffectivePermissionsOfSites", "42", "User_Or_Group", "Permission_Levels").Where(Function(r) r.StartsWith("CORP\readers|")))
+        End Sub
+
+        <Fact>
         Public Sub SearchPropertiesStoreEachPropertyOfTheSearchApplication()
             Dim app As New Microsoft.Office.Server.Search.Administration.SearchServiceApplication("Search Service Application")
             Microsoft.Office.Server.Search.Administration.SearchService.Service.SearchApplications.Add(app)
