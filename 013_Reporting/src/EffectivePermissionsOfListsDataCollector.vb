@@ -17,7 +17,7 @@ Public Class EffectivePermissionsOfListsDataCollector
     Private conn As SqlClient.SqlConnection
     Dim objCommonFunctions As New CommonFunctions
     Private cSiteUsers As SPList = Nothing
-    Private debugValue As String = ""
+    Private adUsers As String = ""
 
 #End Region
 
@@ -56,7 +56,7 @@ Public Class EffectivePermissionsOfListsDataCollector
     ''' <param name="webApplication">The web application.</param>
     Public Sub CollectReportData(ByVal web As SPWeb, Optional ByVal list As SPList = Nothing, Optional ByVal listItem As SPListItem = Nothing, Optional ByVal webApplication As Microsoft.SharePoint.Administration.SPWebApplication = Nothing) Implements ICollectReport.CollectReportData
         Try
-            debugValue = _reportManager.ADUsers
+            adUsers = _reportManager.ADUsers
             ' Cancellation is checked before and inside every loop. Rows already written stay
             ' in the table.
             If _reportManager.IsCancelRequested(_reportManager.JobID) Then Return
@@ -65,7 +65,7 @@ Public Class EffectivePermissionsOfListsDataCollector
             ' With this exact text, ignoring case, every entry in the root web's user
             ' information list is reported, along with every member of its domain groups. Any
             ' other value is taken as one login, or several separated by semicolons.
-            If String.Equals("All users/groups in the site collection", debugValue, StringComparison.InvariantCultureIgnoreCase) Then
+            If String.Equals("All users/groups in the site collection", adUsers, StringComparison.InvariantCultureIgnoreCase) Then
 
                 collWeb = New SPSite(_reportManager.Url).AllWebs
 
@@ -94,16 +94,16 @@ Public Class EffectivePermissionsOfListsDataCollector
                 Next
 
                 Dim arr() As String
-                If debugValue.Contains(";") Then
+                If adUsers.Contains(";") Then
                     ' Split keeps empty entries, so "a;;b" or a trailing semicolon produces an
                     ' empty login. That login skips the effective-permission lookup.
-                    arr = Split(debugValue, ";")
+                    arr = Split(adUsers, ";")
                     For i As Integer = 0 To UBound(arr)
                         WriteListPermissionsInfoIntoDB(web, list, arr(i))
 
                     Next
                 Else
-                    WriteListPermissionsInfoIntoDB(web, list, Me.debugValue)
+                    WriteListPermissionsInfoIntoDB(web, list, Me.adUsers)
 
                 End If
 
@@ -132,15 +132,15 @@ Public Class EffectivePermissionsOfListsDataCollector
             If Not lstUsers Is Nothing Then
                 Dim objListItemCollection As SPListItemCollection
                 objListItemCollection = lstUsers.Items
-                Dim squeezeUser As Guid
+                Dim nameFieldId As Guid
                 ' The "Name" field of the user information list holds the login that is
                 ' reported. The item's display name is passed along with it.
-                squeezeUser = lstUsers.Fields.GetFieldByInternalName("Name").Id
+                nameFieldId = lstUsers.Fields.GetFieldByInternalName("Name").Id
                 For Each objListItemUsers As SPListItem In objListItemCollection
                     If _reportManager.IsCancelRequested(_reportManager.JobID) Then Return
                     ' A user item with no Name value throws here. The outer Catch then ends
                     ' the remaining users and all domain groups for this list.
-                    WriteListPermissionsInfoIntoDB(objWeb, objList, objListItemUsers(squeezeUser).ToString(), objListItemUsers.DisplayName)
+                    WriteListPermissionsInfoIntoDB(objWeb, objList, objListItemUsers(nameFieldId).ToString(), objListItemUsers.DisplayName)
                 Next
 
                 objListItemCollection = Nothing
@@ -216,7 +216,7 @@ Public Class EffectivePermissionsOfListsDataCollector
         Dim perfrmLevel As String
         Dim crntWebUsrsInGroup As IEnumerable(Of SPGroup)
         Dim oRoles As SPRoleAssignmentCollection
-        Dim exeptEx As Boolean
+        Dim lookupSucceeded As Boolean
         Dim perCount As Integer
 
         Try
@@ -267,7 +267,7 @@ Public Class EffectivePermissionsOfListsDataCollector
                     End If
                 Next
                 crntWebUsrsInGroup = Nothing
-                exeptEx = False
+                lookupSucceeded = False
                 ' The effective-permission lookup runs only when no SharePoint group matching
                 ' the login had a role assignment on the list. A login that names such a group
                 ' is therefore reported only through the group rows written above.
@@ -282,17 +282,17 @@ Public Class EffectivePermissionsOfListsDataCollector
                         If Not oPerm Is Nothing Then
                             perCount = oPerm.RoleAssignments.Count
                         End If
-                        ' exeptEx records whether the lookup finished without throwing. On a
-                        ' failure it is logged and the login gets no effective-permission
+                        ' lookupSucceeded records whether the lookup finished without throwing.
+                        ' On a failure it is logged and the login gets no effective-permission
                         ' rows.
-                        exeptEx = True
+                        lookupSucceeded = True
                     Catch ex As Exception
-                        exeptEx = False
+                        lookupSucceeded = False
                         ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteEffectivePermissionsInfoIntoDB()", New String() {Err.Number & vbTab & Err.Description & vbTab & objWeb.Url})
                         _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
                     End Try
 
-                    If exeptEx Then
+                    If lookupSucceeded Then
                         ' Nothing is written when the lookup threw, when the login was empty,
                         ' or when it returned no role assignments.
                         If perCount <> 0 Then
@@ -328,17 +328,17 @@ Public Class EffectivePermissionsOfListsDataCollector
 
 
                                 Dim fieldColl As SPFieldCollection
-                                Dim squeezeField As Guid
+                                Dim nameFieldId As Guid
                                 ' cSiteUsers must already hold the root web's user information
                                 ' list. If it is unset, this line throws and the outer Catch
                                 ' ends all remaining rows for this login.
                                 fieldColl = cSiteUsers.Fields
-                                squeezeField = fieldColl.GetFieldByInternalName("Name").Id
+                                nameFieldId = fieldColl.GetFieldByInternalName("Name").Id
                                 Dim objListItemColl As SPListItemCollection
                                 objListItemColl = cSiteUsers.Items
-                                Dim fieldObject As Guid = fieldColl.GetFieldByInternalName("Title").Id
+                                Dim titleFieldId As Guid = fieldColl.GetFieldByInternalName("Title").Id
                                 Dim effectivepermission As IEnumerable(Of SPListItem) = (From lstitm As Object In objListItemColl Let lstitmcs As SPListItem = CType(lstitm, SPListItem) _
-                                                                            Where String.Equals(lstitmcs(fieldObject).ToString(), roleAssignment.Member.Name, StringComparison.InvariantCultureIgnoreCase)
+                                                                            Where String.Equals(lstitmcs(titleFieldId).ToString(), roleAssignment.Member.Name, StringComparison.InvariantCultureIgnoreCase)
                                                                             Select lstitmcs)
                                 Dim fieldvalue As String = ""
                                 For Each currentUser As SPListItem In effectivepermission
@@ -347,7 +347,7 @@ Public Class EffectivePermissionsOfListsDataCollector
                                     ' Only the first item with a matching Title is used, so
                                     ' two users sharing a display name resolve to whichever
                                     ' the list returns first.
-                                    fieldvalue = currentUser(squeezeField).ToString
+                                    fieldvalue = currentUser(nameFieldId).ToString
                                     Exit For
                                 Next
 
