@@ -303,7 +303,6 @@ Public Class EffectivePermissionsOfListsDataCollector
                                 Dim roleAssignment As SPRoleAssignment = oPerm.RoleAssignments.Item(i)
                                 oPermission = roleAssignment.RoleDefinitionBindings
                                 Dim permLevelCount As Integer = oPermission.Count
-                                Dim testuserLogin As String = String.Empty
                                 Try
 
                                     ' userType keeps its value from one assignment to the next
