@@ -18,7 +18,7 @@ Public Class EffectivePermissionsOfListItemsDataCollector
 
     Private _reportMgr As IReportManager
     Private dtListEffectivePermissions As New DataTable()
-    Private SQLAdploy As New SqlDataAdapter
+    Private sqlAdapter As New SqlDataAdapter
     Private _sqlconn As SqlClient.SqlConnection
     Private objCommonFunctions As New CommonFunctions
     Public Sub New(ByVal manager As IReportManager)
@@ -27,16 +27,16 @@ Public Class EffectivePermissionsOfListItemsDataCollector
 
         _sqlconn = New SqlClient.SqlConnection(_reportMgr.ConnectionString)
         dtListEffectivePermissions = New Global.System.Data.DataTable
-        SQLAdploy = New SqlDataAdapter("Select * from ReportEffectivePermissionsOfListItems", _reportMgr.ConnectionString)
+        sqlAdapter = New SqlDataAdapter("Select * from ReportEffectivePermissionsOfListItems", _reportMgr.ConnectionString)
         Dim commd As SqlCommandBuilder
-        commd = New SqlCommandBuilder(SQLAdploy)
+        commd = New SqlCommandBuilder(sqlAdapter)
         ' Only an insert command is set up, which matches use: every row reaches Update in the
         ' Added state.
-        SQLAdploy.InsertCommand = commd.GetInsertCommand()
+        sqlAdapter.InsertCommand = commd.GetInsertCommand()
         ' Fill supplies the column schema that the row builders index by name. Assigning a column
         ' the table does not have throws, and the surrounding catch drops that row or the rest of
         ' the method.
-        SQLAdploy.Fill(dtListEffectivePermissions)
+        sqlAdapter.Fill(dtListEffectivePermissions)
     End Sub
     Dim oSPSg As SPList = Nothing
     Dim strItemUserAccountName As String = ""
@@ -305,13 +305,13 @@ Public Class EffectivePermissionsOfListItemsDataCollector
                                 ' assignment, matching Title against the assignment member's name.
                                 ' The first match's Name value becomes Groupname; with no match
                                 ' Groupname stays "".
-                                Dim WebCollection As SPListItemCollection = oSPSg.Items
-                                Dim FieldIdTestcaseName As Guid = oSPH.GetFieldByInternalName("Title").Id
-                                Dim WebCollectionimplanation = (From o As SPListItem In WebCollection
-                                                                Where String.Equals(o(FieldIdTestcaseName).ToString(), sAssign.Member.Name, StringComparison.InvariantCultureIgnoreCase)
-                                                                Select o)
+                                Dim userInfoItems As SPListItemCollection = oSPSg.Items
+                                Dim titleFieldId As Guid = oSPH.GetFieldByInternalName("Title").Id
+                                Dim matchingItems = (From o As SPListItem In userInfoItems
+                                                     Where String.Equals(o(titleFieldId).ToString(), sAssign.Member.Name, StringComparison.InvariantCultureIgnoreCase)
+                                                     Select o)
                                 Dim Groupname As String = ""
-                                For Each oItem As SPListItem In WebCollectionimplanation
+                                For Each oItem As SPListItem In matchingItems
                                     If _reportMgr.IsCancelRequested(_reportMgr.JobID) Then
                                         Return
                                     End If
@@ -363,7 +363,7 @@ Public Class EffectivePermissionsOfListItemsDataCollector
                                             parentrow = Nothing
                                         End If
                                         Try
-                                            SQLAdploy.Update(dtListEffectivePermissions)
+                                            sqlAdapter.Update(dtListEffectivePermissions)
                                         Finally
                                             dtListEffectivePermissions.Rows.Clear()
                                         End Try
@@ -397,7 +397,7 @@ Public Class EffectivePermissionsOfListItemsDataCollector
                                         parentrowLabel = Nothing
                                     End If
                                     Try
-                                        SQLAdploy.Update(dtListEffectivePermissions)
+                                        sqlAdapter.Update(dtListEffectivePermissions)
                                     Finally
                                         dtListEffectivePermissions.Rows.Clear()
                                     End Try
@@ -523,13 +523,13 @@ Public Class EffectivePermissionsOfListItemsDataCollector
 
                                 Dim oSPH As SPFieldCollection = oSPSg.Fields
                                 Dim nFieldId As Guid = oSPH.GetFieldByInternalName("Name").Id
-                                Dim WebCollection As SPListItemCollection = oSPSg.Items
-                                Dim FieldIdTestcaseName As Guid = oSPH.GetFieldByInternalName("Title").Id
-                                Dim WebCollectionimplanation = (From o As SPListItem In WebCollection
-                                                                Where String.Equals(o(FieldIdTestcaseName).ToString(), sAssign.Member.Name, StringComparison.InvariantCultureIgnoreCase)
-                                                                Select o)
+                                Dim userInfoItems As SPListItemCollection = oSPSg.Items
+                                Dim titleFieldId As Guid = oSPH.GetFieldByInternalName("Title").Id
+                                Dim matchingItems = (From o As SPListItem In userInfoItems
+                                                     Where String.Equals(o(titleFieldId).ToString(), sAssign.Member.Name, StringComparison.InvariantCultureIgnoreCase)
+                                                     Select o)
                                 Dim Groupname As String = ""
-                                For Each oItem As SPListItem In WebCollectionimplanation
+                                For Each oItem As SPListItem In matchingItems
                                     'Get the SPgroup name from the AD Usergroup for the current ADgroup
                                     Groupname = oItem(nFieldId).ToString()
                                     Exit For
@@ -558,7 +558,7 @@ Public Class EffectivePermissionsOfListItemsDataCollector
                                             parentrow = Nothing
                                         End If
                                         Try
-                                            SQLAdploy.Update(dtListEffectivePermissions)
+                                            sqlAdapter.Update(dtListEffectivePermissions)
                                         Finally
                                             dtListEffectivePermissions.Rows.Clear()
                                         End Try
@@ -582,7 +582,7 @@ Public Class EffectivePermissionsOfListItemsDataCollector
                                         parentrowLabel = Nothing
                                     End If
                                     Try
-                                        SQLAdploy.Update(dtListEffectivePermissions)
+                                        sqlAdapter.Update(dtListEffectivePermissions)
                                     Finally
                                         dtListEffectivePermissions.Rows.Clear()
                                     End Try
@@ -634,7 +634,7 @@ Public Class EffectivePermissionsOfListItemsDataCollector
                 parentrow = Nothing
             End If
             Try
-                SQLAdploy.Update(dtListEffectivePermissions)
+                sqlAdapter.Update(dtListEffectivePermissions)
             Finally
                 dtListEffectivePermissions.Rows.Clear()
             End Try
