@@ -207,7 +207,7 @@ Public Class EffectivePermissionsOfSitesDataCollector
     ''' writes one row per binding and stops. Otherwise writes rows from the account's effective
     ''' permission info. An empty loginName writes nothing.
     ''' </summary>
-    Private Sub CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser(ByVal ownerWeb As SPWeb, ByVal loginName As String, Optional ByVal diaplayName As String = "")
+    Private Sub CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser(ByVal ownerWeb As SPWeb, ByVal loginName As String, Optional ByVal displayName As String = "")
         Try
             Dim spPermissionInfo As SPPermissionInfo = Nothing
             Dim AccountType As String = ""
@@ -239,13 +239,13 @@ Public Class EffectivePermissionsOfSitesDataCollector
                         End If
                         Dim roleAssignmentCollection As SPRoleAssignmentCollection = ownerWeb.RoleAssignments
                         If roleAssignmentCollection Is Nothing = False Then
-                            Dim rollAssignment As SPRoleAssignment = roleAssignmentCollection.GetAssignmentByPrincipal(chkGroup)
+                            Dim roleAssignment As SPRoleAssignment = roleAssignmentCollection.GetAssignmentByPrincipal(chkGroup)
                             Try
                                 ' A row is written only when the assignment's member text equals
                                 ' the group name. An exception from looking up or comparing the
                                 ' assignment is logged, and the next matching group is tried.
-                                If chkGroup.Name.ToString() = rollAssignment.Member.ToString() Then
-                                    roleDefinitionBindingCollection = rollAssignment.RoleDefinitionBindings
+                                If chkGroup.Name.ToString() = roleAssignment.Member.ToString() Then
+                                    roleDefinitionBindingCollection = roleAssignment.RoleDefinitionBindings
                                     For Each spRoleDefinition In roleDefinitionBindingCollection
                                         Try
                                             If _reportManager.IsCancelRequested(_reportManager.JobID) Then
@@ -255,7 +255,7 @@ Public Class EffectivePermissionsOfSitesDataCollector
                                             permissionLevel = spRoleDefinition.Name.ToString
                                             bGroupNotHasRoleOnWeb = False
                                             'Directly tagged User/Group
-                                            AddSiteEffectivePermissionsToDatatable(ownerWeb, spRoleDefinition.Description, "SharePoint Group", permissionLevel, chkGroup, rollAssignment.Member.ToString(), False, "")
+                                            AddSiteEffectivePermissionsToDatatable(ownerWeb, spRoleDefinition.Description, "SharePoint Group", permissionLevel, chkGroup, roleAssignment.Member.ToString(), False, "")
                                         Catch ex As Exception
                                             ErrorLog.ActiveErrorLogWriter.WriteToLog("EffectivePermissionsOfSitesDataCollector", "WriteSiteEffectivePermissionsInfoIntoDB()", "enum roleDefinitionBindingCollection", ex.Message)
                                             _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
