@@ -61,26 +61,26 @@ Public Class DisabledUsersInADDataCollector
         Dim web As SPWeb
         Try
             web = oWeb
-            Dim userss As SPUserCollection = web.AllUsers
+            Dim allUsers As SPUserCollection = web.AllUsers
             For Each listUserName As String In listUserNames
                 Try
                     ' Cancellation is checked at every loop level so a long scan stops
                     ' quickly. Rows already inserted stay in the database.
                     If manager.IsCancelRequested(manager.JobID) Then Exit Sub
                     Dim user As SPUser = Nothing
-                    For Each autser As SPUser In userss
+                    For Each siteUser As SPUser In allUsers
                         If manager.IsCancelRequested(manager.JobID) Then Exit Sub
-                        If autser.LoginName.Contains("|") Then
+                        If siteUser.LoginName.Contains("|") Then
                             ' For a login such as "prefix|domain\name", index 1 is the text
                             ' between the first and second "|". Only that part is compared
                             ' with the stored login names. There is no Exit For, so if several
                             ' accounts match, the last one wins.
-                            If String.Equals(autser.LoginName.Split(Char.Parse("|"))(1), listUserName, StringComparison.InvariantCultureIgnoreCase) Then
-                                user = autser
+                            If String.Equals(siteUser.LoginName.Split(Char.Parse("|"))(1), listUserName, StringComparison.InvariantCultureIgnoreCase) Then
+                                user = siteUser
                             End If
                         Else
-                            If String.Equals(autser.LoginName, listUserName, StringComparison.InvariantCultureIgnoreCase) Then
-                                user = autser
+                            If String.Equals(siteUser.LoginName, listUserName, StringComparison.InvariantCultureIgnoreCase) Then
+                                user = siteUser
                             End If
                         End If
 
