@@ -175,8 +175,8 @@ Public Class AuditVisitedItemsDataCollector
                         drAudit("Item_Type") = "Site"
                         drAudit("Item_Name") = "siteCollection"
                         Dim SiteId As Guid = auditEntry.SiteId
-                        Using StieCol As New SPSite(SiteId)
-                            Using WebSite As SPWeb = StieCol.OpenWeb()
+                        Using SiteCol As New SPSite(SiteId)
+                            Using WebSite As SPWeb = SiteCol.OpenWeb()
                                 drAudit("Item_Name") = WebSite.Title
                             End Using
                         End Using
@@ -184,8 +184,8 @@ Public Class AuditVisitedItemsDataCollector
                         drAudit("Item_Type") = "Web"
                         drAudit("Item_Name") = "WebSite"
                         Dim SiteId As Guid = auditEntry.SiteId
-                        Using StieCol As New SPSite(SiteId)
-                            Using WebSite As SPWeb = StieCol.OpenWeb(auditEntry.ItemId)
+                        Using SiteCol As New SPSite(SiteId)
+                            Using WebSite As SPWeb = SiteCol.OpenWeb(auditEntry.ItemId)
                                 drAudit("Item_Name") = WebSite.Title
                             End Using
                         End Using
