@@ -45,6 +45,21 @@ Namespace ReportingLibrary
         End Sub
 
         <Fact>
+        Public Sub ListItemSummaryStoresTheNumberOfAttachmentsOfAnItem()
+            Using site As New SPSite("http://portal/team")
+                Dim item As SPListItem = site.OpenWeb().Lists("Issues").Items.Add()
+                item("Title") = "Printer jam"
+                item.Attachments.Add("photo.jpg", New Byte(9) {})
+                item.Attachments.Add("log.txt", New Byte(9) {})
+                item.Update()
+            End Using
+
+            Run("Get-UsageReports", "List Item Summary", 1, "http://portal/team/Lists/Issues")
+
+            Assert.Equal({"Printer jam|2"}, _db.Rows("ReportListItemSummary", "42", "Item_Name", "Attachments"))
+        End Sub
+
+        <Fact>
         Public Sub ListReportsStoreTheUrlsOfTheListsItemsAndFoldersOfSubwebsAndSiteCollections()
             ' A library, a folder and a file of the /sites/hr site collection, readable by Ann.
             Using site As New SPSite("http://portal/sites/hr")
