@@ -121,6 +121,18 @@ Namespace ReportingLibrary
         End Sub
 
         <Fact>
+        Public Sub EffectivePermissionsOfUsersStoresTheListsOfAUserWhoseAssignmentBindsNoLevel()
+            ' Ann's assignment on the sub-web binds no permission level; its list inherits it.
+            Using site As New SPSite("http://portal/team/sub")
+                site.OpenWeb().RoleAssignments.Add(site.OpenWeb().EnsureUser("CORP\ann"))
+            End Using
+
+            Run("Get-SecurityReports", "Effective Permissions of Users", 1, "http://portal/team/sub", "<ReportADScope>ADListSearchScope</ReportADScope><ReportADUsers>CORP\ann</ReportADUsers>")
+
+            Assert.Equal({"http://portal/team/sub/Lists/Notes|Notes|CORP\ann|List|"}, _db.Rows("ReportEffectivePermissionsOfUsers", "42", "URL", "Title", "UserOrGroup", "ObjectType", "PermissionLevels"))
+        End Sub
+
+        <Fact>
         Public Sub SearchPropertiesStoreEachPropertyOfTheSearchApplication()
             Dim app As New Microsoft.Office.Server.Search.Administration.SearchServiceApplication("Search Service Application")
             Microsoft.Office.Server.Search.Administration.SearchService.Service.SearchApplications.Add(app)
