@@ -158,13 +158,14 @@ Public Class FarmFeaturesDataCollector
                                             End If
                                             ' Each row is written as soon as it is built. Clearing
                                             ' the table afterwards means the next Update sends
-                                            ' only the new Added row. If Update throws, the clear
-                                            ' is skipped, so the row stays pending and is sent
-                                            ' again with the next row.
+                                            ' only the new Added row. If Update throws, the
+                                            ' handler clears the row, so it is not sent again with
+                                            ' the next row.
                                             _daFarmFeatures.Update(_tableFarmFeatures)
                                             _tableFarmFeatures.Rows.Clear()
 
                                         Catch exFarmUpdation As Exception
+                                            _tableFarmFeatures.Rows.Clear()
                                             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", exFarmUpdation.Message)
                                             ErrorLog.ActiveErrorLogWriter.WriteToLog("FarmFeaturesDataCollector", "WriteFarmFeaturesInformationIntoDB", "Table Upadation", exFarmUpdation.Message)
                                         End Try
@@ -217,6 +218,7 @@ Public Class FarmFeaturesDataCollector
                                 _daFarmFeatures.Update(_tableFarmFeatures)
                                 _tableFarmFeatures.Rows.Clear()
                             Catch exFarmUpdation As Exception
+                                _tableFarmFeatures.Rows.Clear()
                                 _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", exFarmUpdation.Message)
                                 ErrorLog.ActiveErrorLogWriter.WriteToLog("FarmFeaturesDataCollector", "WriteFarmFeaturesInformationIntoDB", "Table Updation", exFarmUpdation.Message)
                             End Try
