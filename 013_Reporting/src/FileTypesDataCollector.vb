@@ -65,6 +65,7 @@ Public Class FileTypesDataCollector
                 _dtFileTypes.Rows.Clear()
             Next
         Catch ex As Exception
+            _dtFileTypes.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("FileTypesDataCollector", "CollectReportData()", ex.Message)
             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
         End Try
