@@ -329,6 +329,7 @@ Public Class InactiveUsersDataCollector
                 Return
             End If
         Catch ex As Exception
+            ds.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("InactiveUsersDataCollector", "WriteInactiveUserDetails()", web.Url, ex.Message)
             _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
         End Try
