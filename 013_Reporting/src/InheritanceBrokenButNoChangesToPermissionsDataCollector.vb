@@ -111,6 +111,7 @@ Public Class InheritanceBrokenButNoChangesToPermissionsDataCollector
                 isSharedWith = False
             End If
         Catch ex As Exception
+            WSDT.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("InheritanceBrokenButNoChangesToPermissionsDataCollector", "WriteParentPermissionSiteInfoIntoDB()", New String() {o.Url, ex.Message})
             _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, New String() {"", ex.Message})
         End Try
@@ -196,6 +197,7 @@ Public Class InheritanceBrokenButNoChangesToPermissionsDataCollector
                 isSameAsParentPermission = False
             End If
         Catch ex As Exception
+            WSDT.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("InheritanceBrokenButNoChangesToPermissionsDataCollector", " WriteParentPermissionListItemsInfoIntoDB()", New String() {ex.Message})
             _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, New String() {"", ex.Message})
         End Try
@@ -293,6 +295,7 @@ finished:
                             WSDT.Rows.Clear()
                         End If
                     Catch ex As Exception
+                        WSDT.Rows.Clear()
                         ErrorLog.ActiveErrorLogWriter.WriteToLog("InheritanceBrokenButNoChangesToPermissionsDataCollector", "WriteParentPermissionListInfoIntoDB()", New String() {"Commiting list items data into DB", o.Url, webUrl, ex.Message})
                         _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, New String() {"", ex.Message})
                     Finally
