@@ -237,6 +237,7 @@ Public Class LastDeletedItemsDataCollector
             End If
             web = Nothing
         Catch ex As Exception
+            dtData.Rows.Clear()
             reportManager._reportLogWriter.WriteToLog(reportManager.JobID.ToString(), reportManager.Url, "", ex.Message)
             ErrorLog.ActiveErrorLogWriter.WriteToLog("LastDeletedItemsDataCollector", "GetSPDeletedItems()", web.Url, ex.Message)
         End Try
