@@ -426,6 +426,7 @@ Public Class LastModifiedItemsDataCollector
                 changeHT = Nothing
             End If
         Catch ex As Exception
+            dtLastModified.Rows.Clear()
             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, {"", ex.Message})
             ErrorLog.ActiveErrorLogWriter.WriteToLog("LastModifiedItemsDataCollector", "GetSPChangeItems()", {web.Url, ex.Message})
         End Try
