@@ -142,6 +142,7 @@ Public Class LimitedAccessPermissionsDataCollector
                         Next
                     End If
                 Catch ex As Exception
+                    dtlimited.Rows.Clear()
                     ' A failure skips only this assignment. The remaining assignments are still
                     ' processed.
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("LimitedAccessPermissionsDataCollector", "WriteLimitedSiteUsersIntoDB()", "roleassignments", ex.Message)
@@ -293,6 +294,7 @@ Public Class LimitedAccessPermissionsDataCollector
                                 End If
                             End If
                         Catch ex As Exception
+                            dtlimitedSiteDetails.Rows.Clear()
                             ErrorLog.ActiveErrorLogWriter.WriteToLog("LimitedAccessPermissionsDataCollector", "WriteLimitedAccessDetails()", ex.Message)
                             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
                         End Try
@@ -358,6 +360,7 @@ Public Class LimitedAccessPermissionsDataCollector
                                                 End If
                                             End If
                                         Catch ex As Exception
+                                            dtlimitedSiteDetails.Rows.Clear()
                                             ErrorLog.ActiveErrorLogWriter.WriteToLog("LimitedAccessPermissionsDataCollector", "WriteLimitedAccessDetails()", ex.Message)
                                             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
                                         End Try
