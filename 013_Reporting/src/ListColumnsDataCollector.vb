@@ -71,6 +71,7 @@ Public Class ListColumnsDataCollector
             Next
             fieldCollection = Nothing
         Catch ex As Exception
+            _dt.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListColumnsDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, New String() {"", ex.Message})
         End Try
