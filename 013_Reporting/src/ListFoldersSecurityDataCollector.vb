@@ -131,6 +131,7 @@ Public Class ListFoldersSecurityDataCollector
                 WriteListFoldersSecurityReportInfoIntoDB(oWeb, oList, oSubFolder)
             Next oSubFolder
         Catch ex As Exception
+            dtFoldersBreakRoleInheritance.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListFoldersSecurityDataCollector", "WriteListFoldersSecurityReportInfoIntoDB()", oWeb.Url, ex.Message)
             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
         End Try
