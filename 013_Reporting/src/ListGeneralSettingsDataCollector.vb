@@ -86,6 +86,7 @@ Public Class ListGeneralSettingsDataCollector
             dataAdapter.Update(dtReportListGeneralSettings)
             dtReportListGeneralSettings.Rows.Clear()
         Catch ex As Exception
+            dtReportListGeneralSettings.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListGeneralSettingsDataCollector", "WriteListGeneralSettingsReportInfoIntoDB()", ex.Message)
             _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, {String.Empty, ex.Message})
         End Try
