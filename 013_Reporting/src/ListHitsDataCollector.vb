@@ -316,6 +316,7 @@ Public Class ListHitsDataCollector
             End If
             web.Dispose()
         Catch ex As Exception
+            _finalTable.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListHitsDataCollector", "WriteListHitsInfoIntoDBBasedOnIISLog()", web.Url, ex.Message)
             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
         End Try
