@@ -146,8 +146,8 @@ Public Class ListInventoryDataCollector
             If (_reportManager.IsCancelRequested(_reportManager.JobID)) Then Return
             ' Use for loop to add the current web's each list's permission to list_table 
             For Each roleAssignment As SPRoleAssignment In lstPostDeploymentScripts
-                ' An error while enumerating one assignment's bindings moves on to the next
-                ' assignment without logging.
+                ' An error while enumerating one assignment's bindings is logged, and the loop
+                ' moves on to the next assignment.
                 Try
                     For Each roleDefinition As SPRoleDefinition In roleAssignment.RoleDefinitionBindings
                         'Insert all informations into report table
@@ -209,6 +209,7 @@ Public Class ListInventoryDataCollector
                             'Clears data table rows
                             data.Rows.Clear()
                         Catch ex As Exception
+                            data.Rows.Clear()
                             'Logging Exception - Writing Exception Details into the ULS and Event Viewer, if a system fails to make connection to database
                             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListInventoryDataCollector", "WriteListInventoryInfoIntoDB()- Adding to Database", New String(1) {(ex.Message).ToString(), listDefaultView})
                             ' Each failed row is logged to both the XRCGen log and the job's
@@ -217,6 +218,8 @@ Public Class ListInventoryDataCollector
                         End Try
                     Next roleDefinition
                 Catch ex As Exception
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ListInventoryDataCollector", "WriteListInventoryInfoIntoDB()", New String(0) {ex.Message})
+                    _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String(1) {"", ex.Message})
                 End Try
             Next roleAssignment
             'Clearing list values
