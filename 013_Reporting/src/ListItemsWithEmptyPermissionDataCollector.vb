@@ -102,6 +102,7 @@ Public Class ListItemsWithEmptyPermissionDataCollector
                                 Me._dt.Rows.Clear()
                             End If
                         Catch ex As Exception
+                            Me._dt.Rows.Clear()
                             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemsWithEmptyPermissionDataCollector", "WriteEmptyPermissionListItemInfoIntoDB()", "Commiting list items data into DB", _
                                        web.Url, listName, ex.Message)
                             Me._manager._reportLogWriter.WriteToLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
