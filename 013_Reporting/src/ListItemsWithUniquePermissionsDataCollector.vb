@@ -153,6 +153,7 @@ Public Class ListItemsWithUniquePermissionsDataCollector
                                 Me._dt.Rows.Clear()
                             End If
                         Catch ex As Exception
+                            Me._dt.Rows.Clear()
                             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListItemsWithUniquePermissionsDataCollector", "WriteUniquePermissionListItemInfoIntoDB()", "Commiting list items data into DB", _
                                        web.Url, listName, ex.Message)
                             Me._manager._reportLogWriter.WriteToLog(Me._manager.JobID.ToString, Me._manager.Url, "", ex.Message)
