@@ -81,6 +81,7 @@ Public Class ListSummaryDataCollector
                 dr = Nothing
             End If
         Catch ex As Exception
+            dt.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListSummaryDataCollector", "CollectReportData()", web.Url, list.RootFolder.Url, ex.Message)
             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
         End Try
