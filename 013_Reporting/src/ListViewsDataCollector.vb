@@ -68,6 +68,7 @@ Public Class ListViewsDataCollector
             Next
             views = Nothing
         Catch ex As Exception
+            dt.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListViewsDataCollector", "CollectReportData()", web.Url, list.RootFolder.Url, ex.Message)
             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
         End Try
