@@ -239,6 +239,7 @@ Public Class ListVisitsDataCollector
                 listVisitsTable.Rows.Clear()
             Next
         Catch ex As Exception
+            listVisitsTable.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListVisitsDataCollector", "WriteListVisitsInfoIntoDB()", iisData.Rows.Count, ex.Message)
             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString, _manager.Url, "", ex.Message)
         End Try
