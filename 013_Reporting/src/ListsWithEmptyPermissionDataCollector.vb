@@ -65,6 +65,7 @@ Public Class ListsWithEmptyPermissionDataCollector
                 End If
             End If
         Catch ex As Exception
+            _dtEmptyPermisssionList.Rows.Clear()
             ' A failure on one list is logged here, and the loop over web.Lists continues with the
             ' next list.
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListsWithEmptyPermissionDataCollector", "WriteEmptyPermissionListInfoIntoDB()", New String() {_list.RootFolder.ServerRelativeUrl, ex.Message})
