@@ -84,6 +84,7 @@ Public Class ListsWithUniquePermissionsDataCollector
                                     _dtUniquePermission.Rows.Clear()
                                 End If
                             Catch ex As Exception
+                                _dtUniquePermission.Rows.Clear()
                                 ' A failure on one assignment is logged, and the loop continues
                                 ' with the next assignment.
                                 ErrorLog.ActiveErrorLogWriter.WriteToLog("ListsWithUniquePermissionsDataCollector", "WriteListUniquePermissionBasedonScope()", New String() {ex.Message})
@@ -106,6 +107,7 @@ Public Class ListsWithUniquePermissionsDataCollector
                 End If
             End If
         Catch ex As Exception
+            _dtUniquePermission.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListsWithUniquePermissionsDataCollector", "WriteListUniquePermissionBasedonScope()", New String() {web.Url, _list.RootFolder.ServerRelativeUrl, ex.Message})
             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
         End Try
