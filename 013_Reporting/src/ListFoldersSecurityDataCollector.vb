@@ -87,7 +87,7 @@ Public Class ListFoldersSecurityDataCollector
                         dtFoldersBreakRoleInheritanceSet = dtFoldersBreakRoleInheritance.NewRow()
                         ' A template value not defined in SPListTemplateType is written as its
                         ' number.
-                        dtFoldersBreakRoleInheritanceSet("Base_Template") = (CType(oList.BaseTemplate, SPListTemplateType)).ToString()
+                        dtFoldersBreakRoleInheritanceSet("Base_Template") = oList.BaseTemplate.ToString()
                         dtFoldersBreakRoleInheritanceSet("Folder_Name") = oFolder.Name
                         dtFoldersBreakRoleInheritanceSet("JobID") = _manager.JobID
                         folderName = New Uri(siteUrl).GetLeftPart(UriPartial.Authority) & oFolder.ServerRelativeUrl

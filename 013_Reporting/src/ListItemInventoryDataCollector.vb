@@ -79,7 +79,7 @@ Public Class ListItemInventoryDataCollector
 								' three decimals before being turned back into a number. For
 								' example, 1572864 bytes gives "1.500", which is stored as
 								' "1.5".
-								fileSize = CStr(CDbl((CDbl(Format(CDbl(SPListItem.File.TotalLength / 1048576), "#.000")))))
+								fileSize = CStr(CDbl(Format(SPListItem.File.TotalLength / 1048576, "#.000")))
 							End If
 							If SPListItem("File_x0020_Type") IsNot Nothing AndAlso SPListItem("File_x0020_Type").ToString() <> "" Then
 								fileType = SPListItem("File_x0020_Type").ToString()

@@ -176,7 +176,7 @@ Public Class ListItemMetadataDataCollector
             ' case-sensitively and indexes list.Views by it.
             For Each Views As SPView In _spList.Views
                 If String.Equals(Views.Title, _content, StringComparison.InvariantCultureIgnoreCase) Then
-                    fields = CType(Views.ViewFields(), SPViewFieldCollection)
+                    fields = Views.ViewFields()
                     _content = Views.Title
                 End If
             Next
@@ -1563,7 +1563,7 @@ Public Class ListItemMetadataDataCollector
                                                                     End If
                                                                 Next
 
-                                                                Dim ct As SPContentTypeCollection = CType(version.File.DocumentLibrary, SPList).ContentTypes
+                                                                Dim ct As SPContentTypeCollection = version.File.DocumentLibrary.ContentTypes
 
                                                                 For Each content As SPContentType In ct
                                                                     If content.Id.ToString() = contenttodid Then
@@ -1844,7 +1844,7 @@ Public Class ListItemMetadataDataCollector
                                                             End If
                                                         Next
 
-                                                        Dim ct As SPContentTypeCollection = CType(version.File.DocumentLibrary, SPList).ContentTypes
+                                                        Dim ct As SPContentTypeCollection = version.File.DocumentLibrary.ContentTypes
 
                                                         For Each content As SPContentType In ct
                                                             If content.Id.ToString() = contenttodid Then
@@ -2172,7 +2172,7 @@ Public Class ListItemMetadataDataCollector
             Dim Listviews As SPViewCollection = list.Views
             For Each Views As SPView In Listviews
                 If String.Equals(Views.Title, view, StringComparison.InvariantCultureIgnoreCase) Then
-                    Fields = CType(Views.ViewFields(), SPViewFieldCollection)
+                    Fields = Views.ViewFields()
                 End If
             Next
             Dim maxLength As Integer = 0
