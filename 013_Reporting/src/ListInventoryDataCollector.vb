@@ -139,13 +139,13 @@ Public Class ListInventoryDataCollector
             Dim groupname As String = String.Empty
             ' For a list that inherits permissions these are still reported per assignment, and
             ' PermissionType records "Inherited".
-            Dim lstPostDeploymentScripts As SPRoleAssignmentCollection = list.RoleAssignments
+            Dim roleAssignments As SPRoleAssignmentCollection = list.RoleAssignments
 
             ' The cancel check is repeated after the file-type scan, which walks every item twice,
             ' and before any row is sent.
             If (_reportManager.IsCancelRequested(_reportManager.JobID)) Then Return
             ' Use for loop to add the current web's each list's permission to list_table 
-            For Each roleAssignment As SPRoleAssignment In lstPostDeploymentScripts
+            For Each roleAssignment As SPRoleAssignment In roleAssignments
                 ' An error while enumerating one assignment's bindings is logged, and the loop
                 ' moves on to the next assignment.
                 Try
