@@ -51,13 +51,13 @@ Public Class ListsWithUniquePermissionsDataCollector
                         For Each _permission As SPRoleAssignment In _roleAssignment
                             If _manager.IsCancelRequested(_manager.JobID) = True Then Exit Sub
                             Try
-                                Dim _max As String = String.Empty
+                                Dim loginName As String = String.Empty
                                 ' For a login name containing "|", only the second segment is
                                 ' kept. For example, "a|b|c" gives "b".
                                 If _permission.Member.LoginName.Contains("|") Then
-                                    _max = Split(_permission.Member.LoginName, "|")(1)
+                                    loginName = Split(_permission.Member.LoginName, "|")(1)
                                 Else
-                                    _max = _permission.Member.LoginName
+                                    loginName = _permission.Member.LoginName
                                 End If
                                 Dim rolebinface As SPRoleDefinitionBindingCollection = _permission.RoleDefinitionBindings
                                 Dim permissionLevels As String = ""
@@ -75,7 +75,7 @@ Public Class ListsWithUniquePermissionsDataCollector
                                     ' column order of ReportListsWithUniquePermissions.
                                     dataRowUniquePermission(1) = web.Url & "/" & _list.RootFolder.Url
                                     dataRowUniquePermission(2) = _list.Title
-                                    dataRowUniquePermission(3) = _max
+                                    dataRowUniquePermission(3) = loginName
                                     dataRowUniquePermission(4) = _permission.Member.Name
                                     dataRowUniquePermission(5) = permissionLevels
                                     dataRowUniquePermission("JobID") = _manager.JobID
