@@ -59,14 +59,14 @@ Public Class ListPermissionsDataCollector
             Dim _listBaseTemplate As SPListTemplateType = _list.BaseTemplate
             listBaseTemplate = _listBaseTemplate.ToString
             listname = _list.Title
-            Dim roleAssignment As SPRoleAssignmentCollection = _list.RoleAssignments
-            For Each RoleAssignments As SPRoleAssignment In roleAssignment
+            Dim roleAssignments As SPRoleAssignmentCollection = _list.RoleAssignments
+            For Each roleAssignment As SPRoleAssignment In roleAssignments
                 Try
                     ' Cancellation is checked at every loop level, so a cancelled job stops before
                     ' the next row is written.
                     If _manager.IsCancelRequested(_manager.JobID) = True Then Exit Sub
                     Dim permissionLevels As String = ""
-                    Dim rolebinface As SPRoleDefinitionBindingCollection = RoleAssignments.RoleDefinitionBindings
+                    Dim rolebinface As SPRoleDefinitionBindingCollection = roleAssignment.RoleDefinitionBindings
                     For Each roleDefiniface As SPRoleDefinition In rolebinface
                         ' A failure here skips only this binding's rows. The Try around the role
                         ' assignment does the same for a whole assignment.
@@ -76,8 +76,8 @@ Public Class ListPermissionsDataCollector
                             ' Only members that are SharePoint groups are looked up by name in the
                             ' list's parent web, so that their users can be listed. A group with
                             ' no users produces no rows.
-                            If TypeOf RoleAssignments.Member Is SPGroup Then
-                                adGroup = _list.ParentWeb.Groups(RoleAssignments.Member.Name)
+                            If TypeOf roleAssignment.Member Is SPGroup Then
+                                adGroup = _list.ParentWeb.Groups(roleAssignment.Member.Name)
                             End If
                             If adGroup IsNot Nothing Then
                                 Dim spGrpUsers As SPUserCollection = adGroup.Users
@@ -91,8 +91,8 @@ Public Class ListPermissionsDataCollector
                                         dataRowListRoleAssignments("List_URL") = listUrl & "/" & _list.RootFolder.Url
                                         dataRowListRoleAssignments("Base_Template") = listBaseTemplate
                                         dataRowListRoleAssignments("List_Name") = listname
-                                        dataRowListRoleAssignments("Groups_Or_Users") = RoleAssignments.Member.LoginName
-                                        dataRowListRoleAssignments("Display_Name") = RoleAssignments.Member.Name
+                                        dataRowListRoleAssignments("Groups_Or_Users") = roleAssignment.Member.LoginName
+                                        dataRowListRoleAssignments("Display_Name") = roleAssignment.Member.Name
                                         dataRowListRoleAssignments("Group_Owner") = adGroup.Owner
                                         dataRowListRoleAssignments("Description") = adGroup.Description
                                         dataRowListRoleAssignments("Group_Members") = spGrpUser.Name
@@ -127,9 +127,9 @@ Public Class ListPermissionsDataCollector
                                 dataRowListRoleAssignments("List_URL") = listUrl & "/" & _list.RootFolder.Url
                                 dataRowListRoleAssignments("Base_Template") = listBaseTemplate
                                 dataRowListRoleAssignments("List_Name") = listname
-                                dataRowListRoleAssignments("Groups_Or_Users") = RoleAssignments.Member.LoginName
+                                dataRowListRoleAssignments("Groups_Or_Users") = roleAssignment.Member.LoginName
                                 dataRowListRoleAssignments("JobID") = _manager.JobID
-                                Dim userAccount As String = RoleAssignments.Member.Name
+                                Dim userAccount As String = roleAssignment.Member.Name
                                 isADUser = False
                                 Dim username As String = "", fullName As String = "", designation As String = "", company As String = ""
                                 If isADUser = False Then
@@ -139,7 +139,7 @@ Public Class ListPermissionsDataCollector
                                     ' columns stay empty.
                                     For Each spUser As SPUser In spUsers
                                         If _manager.IsCancelRequested(_manager.JobID) = True Then Exit Sub
-                                        If spUser.Name.ToString.ToLower = RoleAssignments.Member.Name.ToString.ToLower Then
+                                        If spUser.Name.ToString.ToLower = roleAssignment.Member.Name.ToString.ToLower Then
                                             If spUser.IsDomainGroup = True Then
                                                 dataRowListRoleAssignments("Account_Type") = "AD group"
                                             Else
@@ -147,7 +147,7 @@ Public Class ListPermissionsDataCollector
                                             End If
                                             ' System Account is never passed to the directory
                                             ' lookup, so its Display_Name is its SharePoint name.
-                                            If RoleAssignments.Member.Name.ToString <> "System Account" Then
+                                            If roleAssignment.Member.Name.ToString <> "System Account" Then
                                                 objCommonFunctions.GetADUserDetails(spUser, _manager.ADServerName, username, fullName, designation, company, isADUser)
 
                                             End If
@@ -198,7 +198,7 @@ Public Class ListPermissionsDataCollector
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListPermissionsDataCollector", "WriteListRoleAssignmentsReportInfoIntoDB()", New String() {web.Url, ex1.Message})
                 End Try
             Next
-            roleAssignment = Nothing
+            roleAssignments = Nothing
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListPermissionsDataCollector", "WriteListRoleAssignmentsReportInfoIntoDB()", New String() {web.Url, ex.Message})
             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, New String() {"", ex.Message})
