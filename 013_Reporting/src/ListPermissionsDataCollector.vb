@@ -72,15 +72,15 @@ Public Class ListPermissionsDataCollector
                         ' assignment does the same for a whole assignment.
                         Try
                             If _manager.IsCancelRequested(_manager.JobID) = True Then Exit Sub
-                            Dim adGroup As SPGroup = Nothing
+                            Dim sharePointGroup As SPGroup = Nothing
                             ' Only members that are SharePoint groups are looked up by name in the
                             ' list's parent web, so that their users can be listed. A group with
                             ' no users produces no rows.
                             If TypeOf roleAssignment.Member Is SPGroup Then
-                                adGroup = _list.ParentWeb.Groups(roleAssignment.Member.Name)
+                                sharePointGroup = _list.ParentWeb.Groups(roleAssignment.Member.Name)
                             End If
-                            If adGroup IsNot Nothing Then
-                                Dim spGrpUsers As SPUserCollection = adGroup.Users
+                            If sharePointGroup IsNot Nothing Then
+                                Dim spGrpUsers As SPUserCollection = sharePointGroup.Users
                                 For Each spGrpUser As SPUser In spGrpUsers
                                     If _manager.IsCancelRequested(_manager.JobID) = True Then Exit Sub
                                     If spGrpUser IsNot Nothing Then
@@ -93,8 +93,8 @@ Public Class ListPermissionsDataCollector
                                         dataRowListRoleAssignments("List_Name") = listname
                                         dataRowListRoleAssignments("Groups_Or_Users") = roleAssignment.Member.LoginName
                                         dataRowListRoleAssignments("Display_Name") = roleAssignment.Member.Name
-                                        dataRowListRoleAssignments("Group_Owner") = adGroup.Owner
-                                        dataRowListRoleAssignments("Description") = adGroup.Description
+                                        dataRowListRoleAssignments("Group_Owner") = sharePointGroup.Owner
+                                        dataRowListRoleAssignments("Description") = sharePointGroup.Description
                                         dataRowListRoleAssignments("Group_Members") = spGrpUser.Name
                                         dataRowListRoleAssignments("Account_Type") = "SharePoint group"
                                         dataRowListRoleAssignments("JobID") = _manager.JobID
@@ -119,7 +119,7 @@ Public Class ListPermissionsDataCollector
                                     End If
                                 Next
                                 spGrpUsers = Nothing
-                                adGroup = Nothing
+                                sharePointGroup = Nothing
                             Else
                                 ' This branch covers members that are not SharePoint groups:
                                 ' single users and domain groups.
