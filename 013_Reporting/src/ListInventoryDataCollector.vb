@@ -120,8 +120,6 @@ Public Class ListInventoryDataCollector
             ' SourceID attribute, or reading its Value throws and the outer catch ends this list.
             count += nonhiddenFieldLists.Count
 
-            'Get the web's url
-            Dim listTitle As String = CurrentWeb.Url
             'Get the view's url
             listDefaultView = list.DefaultViewUrl
 
