@@ -142,8 +142,11 @@ Public Class ContentAlertsDataCollector
                     row4 = Nothing
                     ' Each alert is inserted at once. After Update the row is Unchanged, so
                     ' Clear only empties the local table and keeps it to one pending row.
-                    _sqlAdcontentAlertsTable.Update(_dtContentAlertsTable)
-                    _dtContentAlertsTable.Rows.Clear()
+                    Try
+                        _sqlAdcontentAlertsTable.Update(_dtContentAlertsTable)
+                    Finally
+                        _dtContentAlertsTable.Rows.Clear()
+                    End Try
                 Next
                 alerts = Nothing
             End If
