@@ -459,8 +459,11 @@ ByRef startToken As SPChangeToken)
                                     ' InsertCommand. Clearing afterwards means the next Update
                                     ' sends only the next new row.
                                     _dataTable.Rows.Add(datarow)
-                                    _dataAdapter.Update(_dataTable)
-                                    _dataTable.Rows.Clear()
+                                    Try
+                                        _dataAdapter.Update(_dataTable)
+                                    Finally
+                                        _dataTable.Rows.Clear()
+                                    End Try
                                     userLogin = ""
                                     createdBy = ""
                                     sourceItemName = ""
