@@ -105,8 +105,11 @@ Public Class PageVisitsDataCollector
                 ' Each entry is inserted on its own and the table is cleared, so at most one
                 ' pending row is held. A failed insert ends the loop, and rows already inserted
                 ' stay.
-                daPageVisits.Update(dtablePageVisits)
-                dtablePageVisits.Rows.Clear()
+                Try
+                    daPageVisits.Update(dtablePageVisits)
+                Finally
+                    dtablePageVisits.Rows.Clear()
+                End Try
             Next
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("PageVisitsDataCollector", "WritePageVisitsInfoIntoDB()", dTable.Rows.Count, ex.Message)
