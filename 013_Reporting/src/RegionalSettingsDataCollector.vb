@@ -92,11 +92,14 @@ Implements ICollectReport
                         dtRegionalSettings.Rows.Add(drRegionalSettings)
                         ' Only the newly added row is pending, so Update sends a single INSERT.
                         ' Rows loaded by Fill are unchanged and are not sent again.
-                        daRegionalSettings.Update(dtRegionalSettings)
                         ' Rows.Clear removes rows outright instead of marking them Deleted, so no
                         ' later Update turns them into DELETEs. It also keeps the table to one row
                         ' per call.
-                        dtRegionalSettings.Rows.Clear()
+                        Try
+                            daRegionalSettings.Update(dtRegionalSettings)
+                        Finally
+                            dtRegionalSettings.Rows.Clear()
+                        End Try
 
                         If (drRegionalSettings IsNot Nothing) Then
                             drRegionalSettings = Nothing
