@@ -89,8 +89,11 @@ Public Class PublishingPagesAndLayoutsDataCollector
                             ' Each page is inserted at once, so pages written before a cancel
                             ' or error stay in the table. Clear then drops the now Unchanged
                             ' rows, including those loaded by Fill.
-                            mdataAdapter.Update(mDataTable)
-                            mDataTable.Rows.Clear()
+                            Try
+                                mdataAdapter.Update(mDataTable)
+                            Finally
+                                mDataTable.Rows.Clear()
+                            End Try
 
                         Next
                     End If
@@ -229,8 +232,11 @@ Public Class RecycleBinSummaryDataCollector
                             dr = Nothing
                         End If
                         '=====Insert Operation Started======
-                        mdataAdapter.Update(mDataTable)
-                        mDataTable.Rows.Clear()
+                        Try
+                            mdataAdapter.Update(mDataTable)
+                        Finally
+                            mDataTable.Rows.Clear()
+                        End Try
                     End If
                 Next
             End If
