@@ -145,6 +145,7 @@ Public Class SandboxedSolutionsDataCollector
 
 
                                 Catch ex As Exception
+                                    _dataTable.Rows.Clear()
                                     _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, ReportingConstants.NewLine, ex.Message)
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("SandboxedSolutionsDataCollector", "WriteSandBoxedSolutionsInformationIntoDB", "Table Updation", ex.Message)
                                 End Try
