@@ -89,7 +89,8 @@ Public Class CommonFunctions
             Dim web As SPWeb
             ' An address that resolves to no site throws here. The handler below logs it, and the
             ' function returns False.
-            web = New SPSite(Trim(url)).OpenWeb
+            Dim site As New SPSite(Trim(url))
+            web = site.OpenWeb
             ' The alternate access mappings are read now so that an address other than the web's
             ' own URL can still be accepted further down.
             Dim urlColl As SPAlternateUrlCollection = SPWebApplication.Lookup(New Uri(url)).AlternateUrls
@@ -123,6 +124,7 @@ Public Class CommonFunctions
                 web.Dispose()
                 web = Nothing
             End If
+            site.Dispose()
             If Not returnVal Then
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "IsValidURL()", "Unable to connect to '" & Trim(url) & "'. Invalid URL.")
             End If
@@ -1626,7 +1628,7 @@ Public Class CommonFunctions
                                     ' creation time.
                                     If lastRunTime = Nothing Then
                                         isJobNeverRunYet = True
-                                        Using oSPWebCollection As SPWeb = (New SPSite(webUrl)).OpenWeb()
+                                        Using oSPWebCollection As SPWeb = oSPSiteCollection.OpenWeb()
                                             If oSPWebCollection IsNot Nothing Then
                                                 startTimeBasedOnlastRunTime = oSPWebCollection.Created
                                             End If
@@ -1650,7 +1652,7 @@ Public Class CommonFunctions
                                                 ' With expiration disabled no entries are removed,
                                                 ' so the whole history back to the web's creation is
                                                 ' available.
-                                                Using oSPWebCollection As SPWeb = (New SPSite(webUrl)).OpenWeb()
+                                                Using oSPWebCollection As SPWeb = oSPSiteCollection.OpenWeb()
                                                     If oSPWebCollection IsNot Nothing Then
                                                         startTimeBasedOnlastRunTime = oSPWebCollection.Created
                                                     End If
@@ -2709,7 +2711,8 @@ Public Class CommonFunctions
             If URL = "" Then
                 Return False
             End If
-            web = New SPSite(URL).OpenWeb
+            Dim site As New SPSite(URL)
+            web = site.OpenWeb
             ' This is the same template and configuration test as IsValidURL, without the scheme
             ' and alternate access mapping checks.
             If (web.WebTemplate = "") OrElse (web.Configuration = -1) Then
@@ -2718,6 +2721,7 @@ Public Class CommonFunctions
                     web.Dispose()
                     web = Nothing
                 End If
+                site.Dispose()
                 Return False
             End If
             If Not web Is Nothing Then
@@ -2725,6 +2729,7 @@ Public Class CommonFunctions
                 web.Dispose()
                 web = Nothing
             End If
+            site.Dispose()
             Return True
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "IsValidWeb()", URL, ex.Message)
@@ -2901,7 +2906,8 @@ Public Class CommonFunctions
         Try
             If url <> "" Then
                 Err.Clear()
-                web = New SPSite(url).OpenWeb
+                Dim site As New SPSite(url)
+                web = site.OpenWeb
                 If Err.Number <> 0 Then
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetCentralAdminName()", Err.Number & vbTab & Err.Description & vbTab & url)
                     Return ""
@@ -2917,6 +2923,7 @@ Public Class CommonFunctions
                     web.Dispose()
                     web = Nothing
                 End If
+                site.Dispose()
             End If
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetCentralAdminName()", url, ex.Message)
