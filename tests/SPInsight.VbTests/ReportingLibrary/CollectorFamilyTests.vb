@@ -346,6 +346,26 @@ Namespace ReportingLibrary
 
             Assert.Equal({"http://portal/team|/team/SitePages/Home.aspx|2|5"}, _db.Rows("ReportPageHits", "42", "Web_URL", "File_URL", "Recent_Day_Hits", "Total_Hits"))
         End Sub
+
+        <Fact>
+        Public Sub ListWorkflowStatusStoresTheWorkflowsOfTheFoldersAndFilesOfALibrary()
+            ' A folder and a file of a library, each with a running workflow of the library's association; neither has tasks.
+            SPFarm.Local = FarmLoader.Load(Xml.Linq.XDocument.Parse(
+                "<Farm><WebApplication Name='Portal' Url='http://portal'><Site Url='/' Title='Home' Owner='CORP\admin'>" &
+                "<List Title='Policies' Template='DocumentLibrary'><Folder Name='Drafts' /><File Name='leave.docx' />" &
+                "<WorkflowAssociation Name='Approval'><Workflow Item='leave.docx' Status='InProgress' /></WorkflowAssociation></List>" &
+                "</Site></WebApplication></Farm>"))
+            Using site As New SPSite("http://portal")
+                Dim policies As SPList = site.RootWeb.Lists("Policies")
+                Dim drafts As SPListItem = policies.Folders(0)
+                drafts.Workflows.Add(New Workflow.SPWorkflow(drafts, policies.WorkflowAssociations(0)) With {.AuthorUser = site.Owner})
+                drafts("Approval") = CInt(Workflow.SPWorkflowStatus.InProgress)
+            End Using
+
+            Run("Get-UsageReports", "List Workflow Status", 1, "http://portal/Policies")
+
+            Assert.Equal({"http://portal/Policies/Drafts|Drafts|In Progress", "http://portal/Policies/leave.docx|leave.docx|In Progress"}, _db.Rows("ReportListWorkflowStatus", "42", "Item_URL", "Item_Name", "Workflow_Status"))
+        End Sub
     End Class
 
     ''' <summary>
