@@ -366,6 +366,16 @@ Namespace ReportingLibrary
 
             Assert.Equal({"http://portal/Policies/Drafts|Drafts|In Progress", "http://portal/Policies/leave.docx|leave.docx|In Progress"}, _db.Rows("ReportListWorkflowStatus", "42", "Item_URL", "Item_Name", "Workflow_Status"))
         End Sub
+
+        <Fact>
+        Public Sub ManagedMetadataStoresEachTermOnceForAWebApplicationOfSeveralSiteCollections()
+            Microsoft.SharePoint.Taxonomy.TermStoreCollection.AddToFarm("Managed Metadata Service").CreateGroup("Company").CreateTermSet("Departments").CreateTerm("Finance", 1033)
+
+            ' Portal holds two site collections, each reaching the farm's term store.
+            Run("Get-UsageReports", "Managed Metadata Collection", 1, "http://portal")
+
+            Assert.Equal({"Portal|Company|Departments|Finance"}, _db.Rows("ReportManagedMetadataCollection", "42", "Web_Application", "Group", "Term_Set", "Term_Level1"))
+        End Sub
     End Class
 
     ''' <summary>
