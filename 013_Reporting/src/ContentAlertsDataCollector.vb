@@ -15,7 +15,7 @@ Public Class ContentAlertsDataCollector
 
 #Region "Private class varibles"
 
-    Private _CommonFunctions As IReportManager
+    Private _reportManager As IReportManager
     Private _dtContentAlertsTable As DataTable
     Private _sqlAdcontentAlertsTable As SqlDataAdapter
 #End Region
@@ -28,11 +28,11 @@ Public Class ContentAlertsDataCollector
     ''' <param name="manager"></param>
     Public Sub New(ByVal manager As IReportManager)
         Try
-            _CommonFunctions = manager
-            _CommonFunctions.Category = "Site"
-            Dim myConn As New SqlConnection(_CommonFunctions.ConnectionString)
+            _reportManager = manager
+            _reportManager.Category = "Site"
+            Dim myConn As New SqlConnection(_reportManager.ConnectionString)
             _dtContentAlertsTable = New DataTable
-            _sqlAdcontentAlertsTable = New SqlDataAdapter("Select * from ReportContentAlerts", _CommonFunctions.ConnectionString)
+            _sqlAdcontentAlertsTable = New SqlDataAdapter("Select * from ReportContentAlerts", _reportManager.ConnectionString)
             ' Rows are only ever added, so only the INSERT command is derived from the select.
             Dim cb4 As New SqlCommandBuilder(_sqlAdcontentAlertsTable)
             _sqlAdcontentAlertsTable.InsertCommand = cb4.GetInsertCommand()
@@ -40,7 +40,7 @@ Public Class ContentAlertsDataCollector
             _sqlAdcontentAlertsTable.Fill(_dtContentAlertsTable)
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ContentAlertsDataCollector", "New()", New String() {ex.Message})
-            _CommonFunctions._reportLogWriter.WriteToLog(_CommonFunctions.JobID.ToString(), _CommonFunctions.Url, New String() {"", ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 #End Region
@@ -55,7 +55,7 @@ Public Class ContentAlertsDataCollector
     ''' <param name="webApp"></param>
     Public Sub CollectReportData(ByVal web As SPWeb, Optional ByVal list As SPList = Nothing, Optional ByVal listItem As SPListItem = Nothing, Optional ByVal webApp As SPWebApplication = Nothing) Implements [ICollectReport].CollectReportData
         Try
-            If _CommonFunctions.IsCancelRequested(_CommonFunctions.JobID) = True Then
+            If _reportManager.IsCancelRequested(_reportManager.JobID) = True Then
                 Return
             Else
                 Dim listUrl As String = ""
@@ -65,7 +65,7 @@ Public Class ContentAlertsDataCollector
                 For Each alert As SPAlert In alerts
                     ' Checked per alert, so a cancel stops between rows. Rows already written
                     ' stay in the table.
-                    If _CommonFunctions.IsCancelRequested(_CommonFunctions.JobID) = True Then
+                    If _reportManager.IsCancelRequested(_reportManager.JobID) = True Then
                         Return
                     End If
                     ' One row per alert. Any exception in this loop goes to the outer Catch,
@@ -84,7 +84,7 @@ Public Class ContentAlertsDataCollector
                     ElseIf alert.AlertFrequency = SPAlertFrequency.Daily Then
                         row4("alert_Time") = alert.AlertTime.ToShortTimeString()
                     End If
-                    row4("JobID") = _CommonFunctions.JobID
+                    row4("JobID") = _reportManager.JobID
                     ' listUrl carries the owner here, not a list URL. An alert without a user
                     ' writes an empty owner.
                     If Not IsNothing(alert.User) Then
@@ -152,7 +152,7 @@ Public Class ContentAlertsDataCollector
             End If
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ContentAlertsDataCollector", "CollectReportData()", New String() {web.Url, ex.Message})
-            _CommonFunctions._reportLogWriter.WriteToLog(_CommonFunctions.JobID.ToString(), _CommonFunctions.Url, New String() {"", ex.Message})
+            _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
         End Try
     End Sub
 #End Region
