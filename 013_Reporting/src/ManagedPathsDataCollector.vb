@@ -99,14 +99,14 @@ Public Class ManagedPathsDataCollector
     ''' To write Web application Managed Paths In to DB
     ''' </summary>
     Private Sub WriteWebApplicationManagedPathIntoDB(ByVal spWebApp As SPWebApplication)
-        Dim wepApplication As String
+        Dim webApplicationName As String
         Dim zoneUrl As SPUrlZone
         Try
             If _rptMgr.IsCancelRequested(_rptMgr.JobID) = True Then
                 Return
             End If
             If Not spWebApp Is Nothing Then
-                wepApplication = ""
+                webApplicationName = ""
                 zoneUrl = SPUrlZone.Default
                 ' The zone comes from the report URL and replaces the Default value assigned
                 ' above.
@@ -114,9 +114,9 @@ Public Class ManagedPathsDataCollector
                 ' Central Administration is named from its response URL in that zone, and other
                 ' applications by Name.
                 If spWebApp.IsAdministrationWebApplication Then
-                    wepApplication = objCommonFunctions.GetCentralAdminName(spWebApp.GetResponseUri(zoneUrl).ToString)
+                    webApplicationName = objCommonFunctions.GetCentralAdminName(spWebApp.GetResponseUri(zoneUrl).ToString)
                 Else
-                    wepApplication = spWebApp.Name
+                    webApplicationName = spWebApp.Name
                 End If
                 Dim prefixCollection As SPPrefixCollection = spWebApp.Prefixes
                 For Each prefixInternal As SPPrefix In prefixCollection
@@ -124,7 +124,7 @@ Public Class ManagedPathsDataCollector
                         Return
                     End If
                     Dim dr As DataRow = _dtManagedPaths.NewRow()
-                    dr("Web_Application") = wepApplication
+                    dr("Web_Application") = webApplicationName
                     ' Every row repeats the collection's total, so 3 paths give three rows, each
                     ' holding "3".
                     dr("Number_of_Managed_Paths") = prefixCollection.Count.ToString
