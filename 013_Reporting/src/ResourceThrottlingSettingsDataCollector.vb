@@ -86,9 +86,9 @@ Implements ICollectReport
                 ' For Central Administration, the name comes from its URL in the zone of the
                 ' report URL rather than from Name.
                 If (webApplication.IsAdministrationWebApplication) Then
-                    Dim z As SPUrlZone = CommonFunctions.FindUrlZone(_reportManager.Url)
+                    Dim zone As SPUrlZone = CommonFunctions.FindUrlZone(_reportManager.Url)
 
-                    drResourceThrottlingSettings("WebApplication") = objCommonFunctions.GetCentralAdminName(webApplication.GetResponseUri(z).ToString())
+                    drResourceThrottlingSettings("WebApplication") = objCommonFunctions.GetCentralAdminName(webApplication.GetResponseUri(zone).ToString())
                 Else
                     drResourceThrottlingSettings("WebApplication") = webApplication.Name
                 End If
