@@ -67,12 +67,12 @@ Public Class PageHitsDataCollector
                     ' The usage table name ends in the job ID, so each job reads its own table. An
                     ' empty table skips scope 3 entirely.
                     Dim sqlr As String = "select count([URL]) from ReportUsagePageHitsTable" & _reportManager.JobID
-                    Dim cd As Integer
+                    Dim usageRowCount As Integer
                     Using cmd As New SqlCommand(sqlr, cn)
-                        cd = CInt(cmd.ExecuteScalar())
+                        usageRowCount = CInt(cmd.ExecuteScalar())
                     End Using
 
-                    If cd > 0 Then
+                    If usageRowCount > 0 Then
 
                         ' This counts the same distinct rows that the reader below walks, so the
                         ' progress total matches the number of webs visited.
