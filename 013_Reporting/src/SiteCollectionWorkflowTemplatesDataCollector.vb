@@ -27,6 +27,7 @@ Public Class SiteCollectionWorkflowTemplatesDataCollector
 
 		sqlConnec = New SqlClient.SqlConnection(objReportManager.ConnectionString())
 		sqlConnec.Open()
+		sqlConnec.Close()
 
 		dtWorkflowTemplatesInfo = New DataTable()
 		sdaWorkflowTemplatesInfo = New SqlClient.SqlDataAdapter("Select * from ReportSiteCollectionWorkflowTemplates", objReportManager.ConnectionString())
@@ -65,6 +66,7 @@ Public Class SiteCollectionWorkflowTemplatesDataCollector
 
 			For Each siteCollection In objWebApplicationSiteCollections
 				If objReportManager.IsCancelRequested(objReportManager.JobID) Then
+					siteCollection.Dispose()
 					Exit Sub
 				End If
 				' Write site collection workflow templates info into DB for each site collection.
@@ -72,6 +74,7 @@ Public Class SiteCollectionWorkflowTemplatesDataCollector
 					' Each call has its own Try, so a failure in one site collection is logged
 					' and the loop moves on to the next.
 					WriteWebApplicationSiteCollectionWorkflowTemplatesInfoIntoDB(webApplication, siteCollection)
+					siteCollection.Dispose()
 				End If
 			Next
 
@@ -148,6 +151,7 @@ Public Class SiteCollectionWorkflowTemplatesDataCollector
 
 		Catch ex As System.Exception
 			' An error stops only the remaining templates of this site collection.
+			dtWorkflowTemplatesInfo.Rows.Clear()
 			ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionWorkflowTemplatesDataCollector", "WriteWebApplicationSiteCollectionWorkflowTemplatesInfoIntoDB()", ex.Message)
 			objReportManager._reportLogWriter.WriteToLog(objReportManager.JobID.ToString(), objReportManager.Url, System.String.Empty, ex.Message)
 		End Try
