@@ -21,6 +21,7 @@ Public Class SitesWithEmptyPermissionDataCollector
         manager.Category = "Site"
         sqlConn = New SqlConnection(Me.manager.ConnectionString)
         sqlConn.Open()
+        sqlConn.Close()
         dt = New DataTable
         sqlDa = New SqlDataAdapter("Select * from " & "ReportSitesWithEmptyPermission", Me.manager.ConnectionString)
         Dim cmdBuilder As SqlCommandBuilder = New SqlCommandBuilder(sqlDa)
@@ -67,6 +68,7 @@ Public Class SitesWithEmptyPermissionDataCollector
                 dt.Rows.Clear()
             End If
         Catch ex As Exception
+            dt.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SitesWithEmptyPermissionDataCollector", "WriteEmptySitePermissionBasedonScope()", {ex.Message})
             manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
         End Try
