@@ -95,7 +95,7 @@ Public Class SiteHitsSummaryDataCollector
                                     Try
                                         ' Index 2 is AbsoluteUrl in the select list.
                                         siteCollection = sitercollSQLDataReader.GetString(2)
-                                        Using rootweb As SPWeb = New SPSite(siteCollection).OpenWeb()
+                                        Using site As New SPSite(siteCollection), rootweb As SPWeb = site.OpenWeb()
                                             _reportManager.ProcessUpdater(rootweb.Title, "", "", _reportManager.TotalSiteCount, Me.TotalItemCount, 0, 0, _reportManager.JobID)
                                             WriteSiteHitsSummaryInfoIntoDBBasedOnIISLog(rootweb)
                                         End Using
@@ -124,7 +124,7 @@ Public Class SiteHitsSummaryDataCollector
                             If _reportManager.IsCancelRequested(_reportManager.JobID) Then
                                 Exit Sub
                             End If
-                            Using rootweb As SPWeb = New SPSite(siteCollectionlink).OpenWeb()
+                            Using site As New SPSite(siteCollectionlink), rootweb As SPWeb = site.OpenWeb()
                                 _reportManager.ProcessUpdater(rootweb.Title, "", "", ListOfUrlToCalculateData.Count, Me.TotalItemCount, 0, 0, _reportManager.JobID)
                                 WriteSiteHitsSummaryInfoIntoDBBasedOnIISLog(rootweb)
                             End Using
@@ -256,6 +256,7 @@ Public Class SiteHitsSummaryDataCollector
             End If
             rootWeb.Dispose()
         Catch ex As Exception
+            SHSDT.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteHitsSummaryDataCollector", "WriteSiteHitsSummaryInfoIntoDBBasedOnIISLog()", New String() {ex.Message, rootWeb.Url})
             _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", ex.Message})
         End Try
