@@ -117,7 +117,7 @@ Public Class SiteHitsSummaryMonthlyUsageDataCollector
                                                 ' AbsoluteUrl is the third column of the select
                                                 ' above.
                                                 AbsoluteUrl = readerforcheck.GetString(2)
-                                                Using myWeb = New SPSite(AbsoluteUrl).OpenWeb()
+                                                Using site As New SPSite(AbsoluteUrl), myWeb = site.OpenWeb()
 
                                                     ' Progress is reported as the total number of webs
                                                     ' and the position of this web within that total.
@@ -152,7 +152,7 @@ Public Class SiteHitsSummaryMonthlyUsageDataCollector
                                 If (_reportmanager.IsCancelRequested(_reportmanager.JobID)) Then
                                     Exit Sub
                                 End If
-                                Using myWeb = New SPSite(url).OpenWeb()
+                                Using site As New SPSite(url), myWeb = site.OpenWeb()
                                     _reportmanager.ProcessUpdater(myWeb.Title, "", "", ListOfUrlToCalculateData.Count, totalCountOfWebs, 0, 0, _reportmanager.JobID)
                                     WriteIntoDB(myWeb)
                                 End Using
