@@ -94,7 +94,7 @@ Public Class SiteVisitorsDataCollector
                                                 ' Column 2 is AbsoluteUrl, the only form SPSite
                                                 ' accepts here.
                                                 SiteURl = urlList.GetString(2)
-                                                Using _web As SPWeb = New SPSite(SiteURl).OpenWeb()
+                                                Using _site As New SPSite(SiteURl), _web As SPWeb = _site.OpenWeb()
                                                     Me._ReportManager.ProcessUpdater(_web.Title, "", "", Me._ReportManager.TotalSiteCount, intWebsCount, 0, 0, Me._ReportManager.JobID)
                                                     LogUsageHitsGoupdBySite(_web)
                                                 End Using
@@ -129,7 +129,7 @@ Public Class SiteVisitorsDataCollector
                                     Exit Sub
                                 Else
 
-                                    Using _web As SPWeb = New SPSite(strUrl).OpenWeb()
+                                    Using _site As New SPSite(strUrl), _web As SPWeb = _site.OpenWeb()
                                         Me._ReportManager.ProcessUpdater(_web.Title, "", "", ListOfUrlToCalculateData.Count, intWebsCount, 0, 0, Me._ReportManager.JobID)
                                         LogUsageHitsGoupdBySite(_web)
                                     End Using
@@ -262,6 +262,7 @@ Public Class SiteVisitorsDataCollector
                                     _da.Update(_dt)
                                     _dt.Rows.Clear()
                                 Catch ex As Exception
+                                    _dt.Rows.Clear()
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteVisitorsDataCollector", "WriteSiteVisitorsInfoIntoDBBasedOnIISLog()", ex.Message & vbTab & site.Url)
                                     Me._ReportManager._reportLogWriter.WriteToLog(Me._ReportManager.JobID.ToString(), Me._ReportManager.Url, String.Empty, ex.Message)
                                 End Try
@@ -302,6 +303,7 @@ Public Class SiteVisitorsDataCollector
                 dt3 = Nothing
             End If
         Catch ex As Exception
+            _dt.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteVisitorsDataCollector", "WriteSiteVisitorsDetailsIntoDBFromWorkTable()", ex.Message)
             Me._ReportManager._reportLogWriter.WriteToLog(Me._ReportManager.JobID.ToString(), Me._ReportManager.Url, String.Empty, ex.Message)
         End Try
