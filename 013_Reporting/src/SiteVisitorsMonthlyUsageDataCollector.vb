@@ -93,7 +93,7 @@ Public Class SiteVisitorsMonthlyUsageDataCollector
                                             Try
 
                                                 UrlToProcess = reader.GetString(2)
-                                                Using web1 As SPWeb = New SPSite(UrlToProcess).OpenWeb()
+                                                Using site As New SPSite(UrlToProcess), web1 As SPWeb = site.OpenWeb()
                                                     ' Progress is reported as the position in the
                                                     ' distinct URL list out of TotalSiteCount.
                                                     _manager.ProcessUpdater(web1.Title, "", "", _manager.TotalSiteCount, _currentIteration, 0, 0, _manager.JobID)
@@ -127,7 +127,7 @@ Public Class SiteVisitorsMonthlyUsageDataCollector
                                 If _manager.IsCancelRequested(_manager.JobID) Then
                                     Exit Sub
                                 End If
-                                Using web1 As SPWeb = New SPSite(UrlToProcess).OpenWeb()
+                                Using site As New SPSite(UrlToProcess), web1 As SPWeb = site.OpenWeb()
                                     _manager.ProcessUpdater(web1.Title, "", "", ListOfUrlToCalculateData.Count, _currentIteration, 0, 0, _manager.JobID)
                                     WriteMonthlySiteVisitorsInfoIntoDBUsingIISLog(web1)
 
