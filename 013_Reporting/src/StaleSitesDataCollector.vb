@@ -181,8 +181,9 @@ Public Class StaleSitesDataCollector
                         Using _reader As SqlDataReader = cmd.ExecuteReader
                             While _reader.Read
                                 Try
-                                    Dim _web As Microsoft.SharePoint.SPWeb = New Microsoft.SharePoint.SPSite(_reader.GetString(0)).OpenWeb
-                                    WriteStaleSitesBasedonIISLog(_web)
+                                    Using _site As New Microsoft.SharePoint.SPSite(_reader.GetString(0)), _web As Microsoft.SharePoint.SPWeb = _site.OpenWeb
+                                        WriteStaleSitesBasedonIISLog(_web)
+                                    End Using
                                 Catch ex As Exception
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("StaleSitesDataCollector", "GetUnModifiedSites()", ex.Message)
                                     manager._reportLogWriter.WriteToLog(manager.JobID.ToString, manager.Url, "", ex.Message)
@@ -254,6 +255,7 @@ Public Class StaleSitesDataCollector
             End If
 
         Catch ex As Exception
+            _dt.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("StaleSitesDataCollector", "WriteStaleSitesBasedonIISLog()", ex.Message)
             manager._reportLogWriter.WriteToLog(manager.JobID.ToString, manager.Url, "", ex.Message)
         End Try
