@@ -57,6 +57,7 @@ Public Class SiteCollectionFeaturesDataCollector
                     ' Each site is disposed after its features are written.
                     For Each siteCollectionEntity As Object In siteCollectionEntityEnum
                         If _reportManager.IsCancelRequested(_reportManager.JobID) Then
+                            siteCollectionEntity.Dispose()
                             Return
                         End If
                         GetWebApplicationSiteCollectionFeaturesInformation(webApplication, siteCollectionEntity)
@@ -191,6 +192,7 @@ Public Class SiteCollectionFeaturesDataCollector
                                             adapterSiteFeaturesCollection.Update(dtSiteFeaturesCollection)
                                             dtSiteFeaturesCollection.Rows.Clear()
                                         Catch ex As Exception
+                                            dtSiteFeaturesCollection.Rows.Clear()
                                             _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                                             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionFeaturesDataCollector", "WriteFeaturesInfoIntoDB()- add feature details into DB (dependency)", ex.Message)
                                         End Try
@@ -213,6 +215,7 @@ Public Class SiteCollectionFeaturesDataCollector
                                     adapterSiteFeaturesCollection.Update(dtSiteFeaturesCollection)
                                     dtSiteFeaturesCollection.Rows.Clear()
                                 Catch ex As Exception
+                                    dtSiteFeaturesCollection.Rows.Clear()
                                     _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionFeaturesDataCollector", "WriteFeaturesInfoIntoDB()- add feature details into DB ", ex.Message)
                                 End Try
