@@ -260,6 +260,7 @@ Public Class SiteUsageSummaryDataCollector
                                     out_KB_Double = Convert.ToDouble(fractional_Part)
                                 End If
                                 Dim webSize = spsite.Usage
+                                spsite.Dispose()
                                 tableRow("Storage") = out_KB_Double
                                 out_KB = New Decimal()
                                 tableRow("Total_Page_Views") = pageHitCount
@@ -343,6 +344,7 @@ Public Class SiteUsageSummaryDataCollector
                         out_KB_Double = Convert.ToDouble(fractional_Part)
                     End If
                     Dim webSize = spsite.Usage
+                    spsite.Dispose()
                     tableRow("Storage") = out_KB_Double
                     out_KB = New Decimal()
                     tableRow("Total_Page_Views") = pageHitCount
@@ -367,6 +369,7 @@ Public Class SiteUsageSummaryDataCollector
             oSPWeb.Dispose()
             GC.Collect()
         Catch ex As Exception
+            objSiteUsageSummaryData.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteUsageSummaryDataCollector", "WriteSiteUsageInfoIntoDBBasedOnIISLog()", {ex.Message & vbTab & oSPWeb.Url})
             _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, {"", ex.Message})
         End Try
@@ -381,7 +384,10 @@ Public Class SiteUsageSummaryDataCollector
         Try
             count = count + 1
             For Each SubWeb As SPWeb In web.Webs
-                If _reportManager.IsCancelRequested(_reportManager.JobID) Then Exit Sub
+                If _reportManager.IsCancelRequested(_reportManager.JobID) Then
+                    SubWeb.Dispose()
+                    Exit Sub
+                End If
                 GetSubWebsCount(SubWeb, count)
                 If SubWeb IsNot Nothing Then
                     SubWeb.Close()
