@@ -41,6 +41,7 @@ Public Class SiteCollectionAdministratorsDataCollector
                 ' Checked before each site collection. Rows already written for earlier site
                 ' collections stay in the database.
                 If rptManager.IsCancelRequested(rptManager.JobID) Then
+                    site.Dispose()
                     Exit Sub
                 End If
                 ' The Catch logs web.Url, so it reports the root web of the last site collection
@@ -110,6 +111,7 @@ Public Class SiteCollectionAdministratorsDataCollector
                 Next
             End If
         Catch ex As Exception
+            rptDataTable.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionAdministratorsDataCollector", "WriteWebApplicationSiteCollectionAdministratorsInfoIntoDB()", ex.Message)
             rptManager._reportLogWriter.WriteToLog(rptManager.JobID.ToString, rptManager.Url(), "", ex.Message)
         End Try
