@@ -59,9 +59,11 @@ Public Class SiteCollectionSummaryDataCollector
             For Each site In sitecolls
                 'Stop the execution, if the user cancels the job 
                 If _reportManager.IsCancelRequested(_reportManager.JobID) Then
+                    site.Dispose()
                     Exit Sub
                 End If
                 WriteWebApplicationSiteCollectionSummaryInfoIntoDB(webApplication, site)
+                site.Dispose()
             Next
             sitecolls = Nothing
             webApplication = Nothing
@@ -143,6 +145,7 @@ Public Class SiteCollectionSummaryDataCollector
         Catch expErr As Exception
             ' Failures are logged per site collection; the caller's loop continues with the next
             ' one.
+            SCSDT.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionSummaryDataCollector", "WriteWebApplicationSiteCollectionSummaryInfoIntoDB()", New String() {site.Url, expErr.Message})
             _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, New String() {"", expErr.Message})
         End Try
