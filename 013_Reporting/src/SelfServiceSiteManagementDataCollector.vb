@@ -107,6 +107,7 @@ Implements ICollectReport
             End If
 
         Catch ex As Exception
+            dtSelfServiceSiteManagement.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SelfServiceSiteManagementDataCollector", "WriteWebApplicationSelfServiceSiteManagementInfoIntoDB()", ex.Message)
             _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, "", ex.Message)
         End Try
