@@ -86,6 +86,7 @@ Public Class SiteCollectionInventoryDataCollector
 						sizeInMB = New Decimal()
 						sizeInMB = objCommonFunctions.GetWebSizeFromContentDatabase(iSubWeb, False)
 						financeWebSizeUsingSPSiteObject = financeWebSizeUsingSPSiteObject + sizeInMB
+						iSubWeb.Dispose()
 					Next
 					If financeWebSizeUsingSPSiteObject > 0 Then
 						' Rounded to two decimals. For example, 10.456 + 2.1 = 12.556 is
@@ -181,6 +182,7 @@ Public Class SiteCollectionInventoryDataCollector
 				Next
 			End If
 		Catch ex As Exception
+			_dtListItemInventory.Rows.Clear()
 			ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteCollectionInventoryDataCollector", "WriteSiteCollectionInventoryIntoDB()", SPWeb.Url, ex.Message)
 			_reportMgr._reportLogWriter.WriteToLog(_reportMgr.JobID.ToString(), _reportMgr.Url, "", ex.Message)
 		End Try
