@@ -94,6 +94,7 @@ Public Class SiteColumnsDataCollector
 			sdaSiteColumnsInfo.Update(dtSiteColumnsInfo)
 			dtSiteColumnsInfo.Rows.Clear()
 		Catch ex As System.Exception
+			dtSiteColumnsInfo.Rows.Clear()
 			ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteColumnsDataCollector", "WriteSiteColumnInfoIntoDB()", ex.Message)
 			objReportManager._reportLogWriter.WriteToLog(objReportManager.JobID.ToString(), objReportManager.Url, System.String.Empty, ex.Message)
 		End Try
