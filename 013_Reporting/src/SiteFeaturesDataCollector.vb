@@ -123,6 +123,7 @@ Public Class SiteFeaturesDataCollector
                                             adapterSiteFeaturesCollection.Update(dtSiteFeaturesCollection)
                                             dtSiteFeaturesCollection.Rows.Clear()
                                         Catch ex As Exception
+                                            dtSiteFeaturesCollection.Rows.Clear()
                                             _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                                             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteFeaturesDataCollector", "WriteSiteFeatureInfoIntoDB()- add feature details into DB (dependency)", ex.Message)
                                         End Try
@@ -148,6 +149,7 @@ Public Class SiteFeaturesDataCollector
                                     adapterSiteFeaturesCollection.Update(dtSiteFeaturesCollection)
                                     dtSiteFeaturesCollection.Rows.Clear()
                                 Catch ex As Exception
+                                    dtSiteFeaturesCollection.Rows.Clear()
                                     _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString(), _reportManager.Url, "", ex.Message)
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteFeaturesDataCollector", "WriteSiteFeatureInfoIntoDB()- add feature details into DB", ex.Message)
                                 End Try
