@@ -117,6 +117,7 @@ Public Class SiteGroupSettingsDataCollector
                 siteGroups = Nothing
             End If
         Catch ex As Exception
+            rptDataTable.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteGroupSettingsDataCollector", "WriteSiteGroupsandUsersInfoIntoDB()", web.Url.ToString, ex.Message)
             rptManager._reportLogWriter.WriteToLog(rptManager.JobID.ToString, rptManager.Url(), "", ex.Message)
         End Try
