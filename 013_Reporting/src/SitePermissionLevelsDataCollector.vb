@@ -90,6 +90,7 @@ Public Class SitePermissionLevelsDataCollector
                 siteRoleDefinitions = Nothing
             End If
         Catch ex As Exception
+            rptDataTable.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SitePermissionLevelsDataCollector", "WriteSitePermissionLevelsInfoIntoDB()", web.Url.ToString, ex.Message)
             rptManager._reportLogWriter.WriteToLog(rptManager.JobID.ToString, rptManager.Url(), "", ex.Message)
         End Try
