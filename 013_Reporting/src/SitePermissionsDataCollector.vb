@@ -250,8 +250,11 @@ Public Class SitePermissionsDataCollector
             dt.Rows.Add(rowSitePermissions)
             If Not rowSitePermissions Is Nothing Then rowSitePermissions = Nothing
             ' Update followed by Clear keeps at most one row in dt at a time.
-            sqlDa.Update(dt)
-            dt.Rows.Clear()
+            Try
+                sqlDa.Update(dt)
+            Finally
+                dt.Rows.Clear()
+            End Try
             '======Break Logic====
             If dt.Rows.Count >= 1000 Then
                 isBatchSizeExceeded = True
