@@ -70,6 +70,7 @@ Public Class SiteSecurityDataCollector
                 End If
             End If
         Catch ex As Exception
+            dt.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteSecurityDataCollector", "WriteSiteSecurityInfoIntoDB()", {web.Url, ex.Message})
             manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
         End Try
