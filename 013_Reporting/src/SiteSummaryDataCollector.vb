@@ -107,6 +107,7 @@ Public Class SiteSummaryDataCollector
         Catch ex As Exception
             ' Failures are logged to both the job log and the service log and are not rethrown, so
             ' the caller moves on to its next web.
+            objSiteSummaryData.Rows.Clear()
             _reportManager._reportLogWriter.WriteToLog("SiteSummaryDataCollector", "CollectReportData()", {web.Url, ex.Message})
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteSummaryDataCollector", "CollectReportData()", {web.Url, ex.Message})
         End Try
