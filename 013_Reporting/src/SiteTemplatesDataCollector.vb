@@ -63,6 +63,7 @@ Public Class SiteTemplatesDataCollector
 				Next
 			End If
 		Catch ex As System.Exception
+			dtSiteTemplatesInfo.Rows.Clear()
 			ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteTemplatesDataCollector", "CollectReportData()", ex.Message)
 			objReportManager._reportLogWriter.WriteToLog(objReportManager.JobID.ToString(), objReportManager.Url, System.String.Empty, ex.Message)
 		End Try
