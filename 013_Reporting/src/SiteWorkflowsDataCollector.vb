@@ -102,6 +102,7 @@ Public Class SiteWorkflowsDataCollector
 			sdaSiteWorkflowsInfo.Update(dtSiteWorkflowsInfo)
 			dtSiteWorkflowsInfo.Rows.Clear()
 		Catch ex As System.Exception
+			dtSiteWorkflowsInfo.Rows.Clear()
 			ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteWorkflowsDataCollector", "WriteSiteWorkflowInfoIntoDB()", ex.Message)
 			objReportManager._reportLogWriter.WriteToLog(objReportManager.JobID.ToString(), objReportManager.Url, System.String.Empty, ex.Message)
 		End Try
