@@ -88,6 +88,7 @@ Public Class SitesWithUniquePermissionsDataCollector
                                 dt.Rows.Clear()
                             End If
                         Catch ex As Exception
+                            dt.Rows.Clear()
                             ErrorLog.ActiveErrorLogWriter.WriteToLog("SitesWithUniquePermissionsDataCollector", "WriteSiteUniquePermissionBasedonScope()", {"Error retrieving group collection", ex.Message})
                             manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
                         End Try
@@ -108,6 +109,7 @@ Public Class SitesWithUniquePermissionsDataCollector
                 End If
             End If
         Catch ex As Exception
+            dt.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SitesWithUniquePermissionsDataCollector", "WriteSiteUniquePermissionBasedonScope()", {web.Url, ex.Message})
             manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
         End Try
