@@ -112,6 +112,7 @@ Public Class StaleListsDataCollector
                 cn32.Close()
             End Using
         Catch ex As Exception
+            dt.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("StaleListsDataCollector", "WriteUnmodifiedListDetailsIntoDB()", New String() {"Retrieving List Details based on Content Modified Failed", ex.Message, web.Url})
             _Manager._reportLogWriter.WriteToLog(_Manager.JobID.ToString, _Manager.Url, New String() {"", ex.Message})
         End Try
