@@ -337,18 +337,18 @@ Public Class SiteHitsSummaryMonthlyUsageDataCollector
                                             ' month sums in the order built above. Adding or
                                             ' reordering a column there shifts every value that
                                             ' follows it.
-                                            Using compartition1SiteUsagepagehits As SqlCommand = New SqlCommand("insert into ReportSiteHitsSummaryMonthlyUsage" & _reportmanager.JobID & " select " & _reportmanager.JobID & ",[WebURL],[WebTitle],SUM([TotalHits]) as [totalHits]" & commandAccurate & " from SiteHitsSummaryMonthlyUsage where [pageURL] like @webRelativeUrl + '%'  group by [webURL],[webTitle]", conn)
-                                                compartition1SiteUsagepagehits.Parameters.AddWithValue("@webRelativeUrl", WebRelativeUrl)
+                                            Using insertWebHits As SqlCommand = New SqlCommand("insert into ReportSiteHitsSummaryMonthlyUsage" & _reportmanager.JobID & " select " & _reportmanager.JobID & ",[WebURL],[WebTitle],SUM([TotalHits]) as [totalHits]" & commandAccurate & " from SiteHitsSummaryMonthlyUsage where [pageURL] like @webRelativeUrl + '%'  group by [webURL],[webTitle]", conn)
+                                                insertWebHits.Parameters.AddWithValue("@webRelativeUrl", WebRelativeUrl)
 
-                                                compartition1SiteUsagepagehits.ExecuteNonQuery()
+                                                insertWebHits.ExecuteNonQuery()
                                             End Using
                                             ' Rows copied into the job table are removed here,
                                             ' so a later URL whose path is a prefix of this one
                                             ' cannot sum the same page rows a second time.
-                                            Using compartitionDeletSiteUsagepagehits As SqlCommand = New SqlCommand("Delete from SiteHitsSummaryMonthlyUsage where [PageURL] like @webRelativeUrl + '%' ", conn)
-                                                compartitionDeletSiteUsagepagehits.Parameters.AddWithValue("@webRelativeUrl", WebRelativeUrl)
+                                            Using deleteWebPageHits As SqlCommand = New SqlCommand("Delete from SiteHitsSummaryMonthlyUsage where [PageURL] like @webRelativeUrl + '%' ", conn)
+                                                deleteWebPageHits.Parameters.AddWithValue("@webRelativeUrl", WebRelativeUrl)
 
-                                                compartitionDeletSiteUsagepagehits.ExecuteNonQuery()
+                                                deleteWebPageHits.ExecuteNonQuery()
                                             End Using
                                         Catch ex As Exception
                                             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteHitsSummaryMonthlyUsageDataCollector", "WriteMonthlySiteHitsSummaryInfoIntoDB", New String() {"Processing usage page hits for every web", WebRelativeUrl, ex.Message})
@@ -384,15 +384,15 @@ Public Class SiteHitsSummaryMonthlyUsageDataCollector
                                 _WebRelativeUrl = New Uri(url).AbsolutePath
 
 
-                                Using partition2ischive As SqlCommand = New SqlCommand("insert into ReportSiteHitsSummaryMonthlyUsage" & _reportmanager.JobID & " select " & _reportmanager.JobID & ",[WebURL],[WebTitle],SUM([TotalHits]) as [totalHits]" & commandAccurate & " from SiteHitsSummaryMonthlyUsage where [pageURL] like @webRelativeUrl + '%'  group by [webURL],[webTitle]", conn)
-                                    partition2ischive.Parameters.AddWithValue("@webRelativeUrl", _WebRelativeUrl)
+                                Using insertWebHits As SqlCommand = New SqlCommand("insert into ReportSiteHitsSummaryMonthlyUsage" & _reportmanager.JobID & " select " & _reportmanager.JobID & ",[WebURL],[WebTitle],SUM([TotalHits]) as [totalHits]" & commandAccurate & " from SiteHitsSummaryMonthlyUsage where [pageURL] like @webRelativeUrl + '%'  group by [webURL],[webTitle]", conn)
+                                    insertWebHits.Parameters.AddWithValue("@webRelativeUrl", _WebRelativeUrl)
 
-                                    partition2ischive.ExecuteNonQuery()
+                                    insertWebHits.ExecuteNonQuery()
                                 End Using
-                                Using partition2ischiveDeletSiteUsagepagehits As SqlCommand = New SqlCommand("Delete from SiteHitsSummaryMonthlyUsage where [PageURL] like @webRelativeUrl + '%' ", conn)
-                                    partition2ischiveDeletSiteUsagepagehits.Parameters.AddWithValue("@webRelativeUrl", _WebRelativeUrl)
+                                Using deleteWebPageHits As SqlCommand = New SqlCommand("Delete from SiteHitsSummaryMonthlyUsage where [PageURL] like @webRelativeUrl + '%' ", conn)
+                                    deleteWebPageHits.Parameters.AddWithValue("@webRelativeUrl", _WebRelativeUrl)
 
-                                    partition2ischiveDeletSiteUsagepagehits.ExecuteNonQuery()
+                                    deleteWebPageHits.ExecuteNonQuery()
                                 End Using
                             Catch ex As Exception
                                 ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteHitsSummaryMonthlyUsageDataCollector", "WriteMonthlySiteHitsSummaryInfoIntoDB", New String() {"Scope 2 loop", ex.Message})
@@ -414,15 +414,15 @@ Public Class SiteHitsSummaryMonthlyUsageDataCollector
                     ' prefix.
                     Dim WebRelativeUrl As String = w.ServerRelativeUrl
 
-                    Using compartition1SiteUsagepagehits As SqlCommand = New SqlCommand("insert into ReportSiteHitsSummaryMonthlyUsage" & _reportmanager.JobID & " select " & _reportmanager.JobID & ",[webURL],[webTitle],SUM([totalHits]) as [totalHits]" & commandAccurate & " from SiteHitsSummaryMonthlyUsage where [PageURL] like @webRelativeUrl + '%'  group by [webURL],[webTitle]", conn)
-                        compartition1SiteUsagepagehits.Parameters.AddWithValue("@webRelativeUrl", WebRelativeUrl)
+                    Using insertWebHits As SqlCommand = New SqlCommand("insert into ReportSiteHitsSummaryMonthlyUsage" & _reportmanager.JobID & " select " & _reportmanager.JobID & ",[webURL],[webTitle],SUM([totalHits]) as [totalHits]" & commandAccurate & " from SiteHitsSummaryMonthlyUsage where [PageURL] like @webRelativeUrl + '%'  group by [webURL],[webTitle]", conn)
+                        insertWebHits.Parameters.AddWithValue("@webRelativeUrl", WebRelativeUrl)
 
-                        compartition1SiteUsagepagehits.ExecuteNonQuery()
+                        insertWebHits.ExecuteNonQuery()
                     End Using
-                    Using compartitionDeletSiteUsagepagehits As SqlCommand = New SqlCommand("Delete from SiteHitsSummaryMonthlyUsage where [PageURL] like @webRelativeUrl + '%' ", conn)
-                        compartitionDeletSiteUsagepagehits.Parameters.AddWithValue("@webRelativeUrl", WebRelativeUrl)
+                    Using deleteWebPageHits As SqlCommand = New SqlCommand("Delete from SiteHitsSummaryMonthlyUsage where [PageURL] like @webRelativeUrl + '%' ", conn)
+                        deleteWebPageHits.Parameters.AddWithValue("@webRelativeUrl", WebRelativeUrl)
 
-                        compartitionDeletSiteUsagepagehits.ExecuteNonQuery()
+                        deleteWebPageHits.ExecuteNonQuery()
                     End Using
                 End If
 
