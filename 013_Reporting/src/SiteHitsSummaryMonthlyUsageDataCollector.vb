@@ -35,8 +35,8 @@ Public Class SiteHitsSummaryMonthlyUsageDataCollector
         conn = New SqlConnection(_reportmanager.ConnectionString)
         conn.Open()
         ' The column order here fixes the order of values in the positional inserts later on.
-        Dim drop As New SqlCommand("create table ReportSiteHitsSummaryMonthlyUsage" & _reportmanager.JobID & "(Id int identity(1,1), jobId int,webURL varchar(max),webTitle varchar(max),totalHits int)", conn)
-        drop.ExecuteNonQuery()
+        Dim createTable As New SqlCommand("create table ReportSiteHitsSummaryMonthlyUsage" & _reportmanager.JobID & "(Id int identity(1,1), jobId int,webURL varchar(max),webTitle varchar(max),totalHits int)", conn)
+        createTable.ExecuteNonQuery()
         conn.Close()
         ListOfUrlToCalculateData = list
     End Sub
