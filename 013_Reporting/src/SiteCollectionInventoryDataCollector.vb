@@ -79,21 +79,21 @@ Public Class SiteCollectionInventoryDataCollector
 				' Subweb sizes are added only when the root size is above zero, so a zero root
 				' size reports 0 in total.
 				If sizeInMB > 0 Then
-					Dim financeWebSizeUsingSPSiteObject As Decimal = sizeInMB
+					Dim cumulativeSizeInMB As Decimal = sizeInMB
 					' Only subwebs returned for the current user are added to the total.
 					Dim subWebCol As SPWebCollection = SPWeb.GetSubwebsForCurrentUser()
 					For Each iSubWeb As SPWeb In subWebCol
 						sizeInMB = New Decimal()
 						sizeInMB = objCommonFunctions.GetWebSizeFromContentDatabase(iSubWeb, False)
-						financeWebSizeUsingSPSiteObject = financeWebSizeUsingSPSiteObject + sizeInMB
+						cumulativeSizeInMB = cumulativeSizeInMB + sizeInMB
 						iSubWeb.Dispose()
 					Next
-					If financeWebSizeUsingSPSiteObject > 0 Then
+					If cumulativeSizeInMB > 0 Then
 						' Rounded to two decimals. For example, 10.456 + 2.1 = 12.556 is
 						' stored as 12.56.
-						financeWebSizeUsingSPSiteObject = Math.Round(financeWebSizeUsingSPSiteObject, 2)
+						cumulativeSizeInMB = Math.Round(cumulativeSizeInMB, 2)
 					End If
-					totalCumulativeSize = Convert.ToDouble(financeWebSizeUsingSPSiteObject)
+					totalCumulativeSize = Convert.ToDouble(cumulativeSizeInMB)
 				End If
 
 				For Each SPGroup As SPGroup In SPWeb.SiteGroups
