@@ -81,9 +81,9 @@ Public Class SharePointDesignerSettingsSiteCollectionLevelDataCollector
                         drow("WebApplication") = currentwebapp.Name
                     End If
                     drow("SiteCollectionURL") = scol.Url
-                    drow("AllowSiteOwnersandDesignerstouseSharePointDesignerinthisSiteCollection") = IIf(scol.AllowDesigner.ToString(), "Yes", "No")
-                    drow("AllowSiteOwnersandDesignerstoDetachPagesfromtheSiteDefinition") = IIf(scol.AllowRevertFromTemplate.ToString(), "Yes", "No")
-                    drow("AllowSiteOwnersandDesignerstoCustomizeMasterPagesandLayoutPages") = IIf(scol.AllowMasterPageEditing.ToString(), "Yes", "No")
+                    drow("AllowSiteOwnersandDesignerstouseSharePointDesignerinthisSiteCollection") = IIf(scol.AllowDesigner, "Yes", "No")
+                    drow("AllowSiteOwnersandDesignerstoDetachPagesfromtheSiteDefinition") = IIf(scol.AllowRevertFromTemplate, "Yes", "No")
+                    drow("AllowSiteOwnersandDesignerstoCustomizeMasterPagesandLayoutPages") = IIf(scol.AllowMasterPageEditing, "Yes", "No")
                     drow("AllowSiteOwnersandDesignerstoSeetheHiddenURLstructureoftheirWebSite") = IIf(scol.ShowURLStructure, "Yes", "No")
                     drow("JobId") = _reportManager.JobID
                     _dtTable.Rows.Add(drow)

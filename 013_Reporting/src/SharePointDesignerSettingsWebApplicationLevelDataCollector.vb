@@ -91,9 +91,9 @@ Public Class SharePointDesignerSettingsWebApplicationLevelDataCollector
                     drow("WebApplication") = currentWebApp.Name
                 End If
 
-                drow("AllowSharePointDesignertobeusedinthisWebApplication") = IIf(currentWebApp.AllowDesigner.ToString(), "Yes", "No")
-                drow("AllowSiteCollectionAdministratorstoDetachPagesfromtheSiteTemplate") = IIf(currentWebApp.AllowRevertFromTemplate.ToString(), "Yes", "No")
-                drow("AllowSiteCollectionAdministratorstoCustomizeMasterPagesandLayoutPages") = IIf(currentWebApp.AllowMasterPageEditing.ToString(), "Yes", "No")
+                drow("AllowSharePointDesignertobeusedinthisWebApplication") = IIf(currentWebApp.AllowDesigner, "Yes", "No")
+                drow("AllowSiteCollectionAdministratorstoDetachPagesfromtheSiteTemplate") = IIf(currentWebApp.AllowRevertFromTemplate, "Yes", "No")
+                drow("AllowSiteCollectionAdministratorstoCustomizeMasterPagesandLayoutPages") = IIf(currentWebApp.AllowMasterPageEditing, "Yes", "No")
                 drow("AllowSiteCollectionAdministratorstoseetheURLStructureoftheirWebSite") = IIf(currentWebApp.ShowURLStructure, "Yes", "No")
 
 
