@@ -231,15 +231,15 @@ Public Class SiteVisitorsDataCollector
     ''' <summary>
     ''' This function will write the Site visitors  tables from workitem tables.
     ''' </summary>
-    Private Sub WriteSiteHitsDetailsIntoDBFromWorkTable(ByVal site As SPWeb, ByVal dt3 As DataTable)
+    Private Sub WriteSiteHitsDetailsIntoDBFromWorkTable(ByVal site As SPWeb, ByVal userHits As DataTable)
         Try
-            Dim dr23 As DataRowCollection = Nothing
-            If dt3 IsNot Nothing Then
-                If dt3.Rows.Count > 0 Then
-                    dr23 = dt3.Rows
-                    If dr23.Count > 0 Then
-                        For Each r23 As DataRow In dr23
-                            If r23 IsNot Nothing Then
+            Dim userHitRows As DataRowCollection = Nothing
+            If userHits IsNot Nothing Then
+                If userHits.Rows.Count > 0 Then
+                    userHitRows = userHits.Rows
+                    If userHitRows.Count > 0 Then
+                        For Each userHitRow As DataRow In userHitRows
+                            If userHitRow IsNot Nothing Then
 
                                 Try
                                     Dim Dr1 As DataRow = _dt.NewRow()
@@ -248,10 +248,10 @@ Public Class SiteVisitorsDataCollector
                                     Dr1.Item("JobID") = Me._ReportManager.JobID
                                     ' Positions 0 to 3 follow the select order: user, total hits,
                                     ' most recent day, hits on that day.
-                                    Dr1.Item(3) = r23(0).ToString
-                                    Dr1.Item(4) = r23(1).ToString
-                                    Dr1.Item(5) = r23(2).ToString
-                                    Dr1.Item(6) = r23(3).ToString
+                                    Dr1.Item(3) = userHitRow(0).ToString
+                                    Dr1.Item(4) = userHitRow(1).ToString
+                                    Dr1.Item(5) = userHitRow(2).ToString
+                                    Dr1.Item(6) = userHitRow(3).ToString
                                     _dt.Rows.Add(Dr1)
                                     If Dr1 IsNot Nothing Then
                                         Dr1 = Nothing
@@ -295,12 +295,12 @@ Public Class SiteVisitorsDataCollector
             End If
 
 
-            If dr23 IsNot Nothing Then
-                dr23 = Nothing
+            If userHitRows IsNot Nothing Then
+                userHitRows = Nothing
             End If
 
-            If dt3 IsNot Nothing Then
-                dt3 = Nothing
+            If userHits IsNot Nothing Then
+                userHits = Nothing
             End If
         Catch ex As Exception
             _dt.Rows.Clear()
