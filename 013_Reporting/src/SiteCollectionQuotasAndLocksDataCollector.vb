@@ -74,12 +74,12 @@ Public Class SiteCollectionQuotasAndLocksDataCollector
                 End If
                 drow("SiteURL") = scol.Url
                 drow("OwnerLoginName") = scol.Owner.LoginName
-                Dim tColl As SPQuotaTemplateCollection = Microsoft.SharePoint.Administration.SPWebService.ContentService.QuotaTemplates
+                Dim quotaTemplates As SPQuotaTemplateCollection = Microsoft.SharePoint.Administration.SPWebService.ContentService.QuotaTemplates
                 ' Kept when the site's QuotaID matches no farm quota template.
                 Dim quotaTemplateName As String = "Individual Quota"
-                For Each tColl1 As SPQuotaTemplate In tColl
-                    If scol.Quota.QuotaID = tColl1.QuotaID Then
-                        quotaTemplateName = tColl1.Name
+                For Each quotaTemplate As SPQuotaTemplate In quotaTemplates
+                    If scol.Quota.QuotaID = quotaTemplate.QuotaID Then
+                        quotaTemplateName = quotaTemplate.Name
                         Exit For
                     End If
                 Next
