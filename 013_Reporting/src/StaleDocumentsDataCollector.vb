@@ -104,8 +104,8 @@ Public Class StaleDocumentsDataCollector
                 q.RowLimit = 20
 
 
-                Using cn64 As New SqlClient.SqlConnection(_Manager.ConnectionString)
-                    cn64.Open()
+                Using connection As New SqlClient.SqlConnection(_Manager.ConnectionString)
+                    connection.Open()
                     Do
                         Try
                             Dim listCollection As SPListItemCollection = biblio.GetItems(q)
@@ -124,20 +124,20 @@ Public Class StaleDocumentsDataCollector
                                     ' match.
                                     Dim newItemUrl As String = "/" & itm.Url & ""
                                     'CHECKING WHETHER RECORD EXISTS WITH THE INCOMING JOBID AND LISTURL
-                                    Using cmd64 As New SqlCommand("Select count([URL]) from ReportUsageStaleDocumentsTable" & _Manager.JobID & " where URL like @url", cn64)
+                                    Using countCommand As New SqlCommand("Select count([URL]) from ReportUsageStaleDocumentsTable" & _Manager.JobID & " where URL like @url", connection)
                                         ' The trailing % makes this a prefix match. Rows for
                                         ' any URL starting with the item URL are counted.
-                                        cmd64.Parameters.AddWithValue("@url", newItemUrl & "%")
-                                        countDOCS = cmd64.ExecuteScalar
+                                        countCommand.Parameters.AddWithValue("@url", newItemUrl & "%")
+                                        countDOCS = countCommand.ExecuteScalar
                                     End Using
 
                                     'If record found then delete that data
                                     If countDOCS > 0 Then
                                         ' When the item URL is already present, its rows are
                                         ' deleted and the item is not reported as stale.
-                                        Using cmd63 As New SqlCommand("Delete from ReportUsageStaleDocumentsTable" & _Manager.JobID & " where URL like @url", cn64)
-                                            cmd63.Parameters.AddWithValue("@url", newItemUrl & "%")
-                                            cmd63.ExecuteNonQuery()
+                                        Using deleteCommand As New SqlCommand("Delete from ReportUsageStaleDocumentsTable" & _Manager.JobID & " where URL like @url", connection)
+                                            deleteCommand.Parameters.AddWithValue("@url", newItemUrl & "%")
+                                            deleteCommand.ExecuteNonQuery()
                                         End Using
                                     Else
 
@@ -202,7 +202,7 @@ Public Class StaleDocumentsDataCollector
                             _Manager._reportLogWriter.WriteToLog(_Manager.JobID.ToString, _Manager.Url, New String() {"", ex.Message})
                         End Try
                     Loop While Not q.ListItemCollectionPosition Is Nothing
-                    cn64.Close()
+                    connection.Close()
                 End Using
             End If
         Catch ex As Exception

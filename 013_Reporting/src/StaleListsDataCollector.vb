@@ -55,24 +55,24 @@ Public Class StaleListsDataCollector
         Try
             ' This instance is used here only for GetWebChanges.
             Dim staleLib As New StaleSitesDataCollector(_Manager, ListOfUrlToCalculateData)
-            Using cn32 As New SqlClient.SqlConnection(_Manager.ConnectionString)
-                cn32.Open()
+            Using connection As New SqlClient.SqlConnection(_Manager.ConnectionString)
+                connection.Open()
                 Dim countList As Integer = 0
                 Dim newWebUrl As String = web.ServerRelativeUrl
                 Dim newItemUrl As String = list.RootFolder.ServerRelativeUrl
                 ' This is a prefix match on the list root folder URL against this job's own
                 ' hits table.
-                Using cmd32 As New SqlCommand("Select count([URL]) from ReportUsageStaleListHitsTable" & _Manager.JobID & " where URL like @url", cn32)
-                    cmd32.Parameters.AddWithValue("@url", newItemUrl & "%")
-                    countList = cmd32.ExecuteScalar
+                Using countCommand As New SqlCommand("Select count([URL]) from ReportUsageStaleListHitsTable" & _Manager.JobID & " where URL like @url", connection)
+                    countCommand.Parameters.AddWithValue("@url", newItemUrl & "%")
+                    countList = countCommand.ExecuteScalar
                 End Using
                 If _Manager.IsCancelRequested(_Manager.JobID) Then Exit Sub
                 ' If the list already has rows in the hits table, those rows are deleted and
                 ' the list is not reported.
                 If countList > 0 Then
-                    Using cmd63 As New SqlCommand("Delete from ReportUsageStaleListHitsTable" & _Manager.JobID & " where URL like @url", cn32)
-                        cmd63.Parameters.AddWithValue("@url", newItemUrl & "%")
-                        cmd63.ExecuteNonQuery()
+                    Using deleteCommand As New SqlCommand("Delete from ReportUsageStaleListHitsTable" & _Manager.JobID & " where URL like @url", connection)
+                        deleteCommand.Parameters.AddWithValue("@url", newItemUrl & "%")
+                        deleteCommand.ExecuteNonQuery()
                     End Using
                 Else
                     Dim changeEventType As ReportScopeExecutor.ChangeEventType = ReportScopeExecutor.ChangeEventType.Modified
@@ -109,7 +109,7 @@ Public Class StaleListsDataCollector
                         End If
                     End If
                 End If
-                cn32.Close()
+                connection.Close()
             End Using
         Catch ex As Exception
             dt.Rows.Clear()
