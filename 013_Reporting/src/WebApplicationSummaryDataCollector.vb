@@ -177,13 +177,17 @@ Public Class WebApplicationSummaryDataCollector
                 objWebAppInfoDataTable.Rows.Add(objWebAppInfoDatarow)
                 ' Only the row just added is in the Added state, so exactly one INSERT is issued
                 ' per web application.
-                objWebAppInfoSQLDataAdapter.Update(objWebAppInfoDataTable)
-                If Not objWebAppInfoDatarow Is Nothing Then
-                    objWebAppInfoDatarow = Nothing
-                End If
-                ' Removing the rows, rather than deleting them, leaves the database untouched. It
-                ' keeps the table empty so the next call inserts only its own row.
-                objWebAppInfoDataTable.Rows.Clear()
+                Try
+                    objWebAppInfoSQLDataAdapter.Update(objWebAppInfoDataTable)
+                    If Not objWebAppInfoDatarow Is Nothing Then
+                        objWebAppInfoDatarow = Nothing
+                    End If
+                Finally
+                    ' Removing the rows, rather than deleting them, leaves the database
+                    ' untouched. It keeps the table empty, also when the insert fails, so the
+                    ' next call inserts only its own row.
+                    objWebAppInfoDataTable.Rows.Clear()
+                End Try
             End If
         Catch ex As Exception
             ' Errors are logged per web application and swallowed, so one failing application does
