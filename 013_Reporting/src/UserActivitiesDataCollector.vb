@@ -109,12 +109,14 @@ Public Class UserActivitiesDataCollector
                 ' level in turn, and each level opens its own SPWeb.
                 If reportmanager.ADScope.Contains("ADSiteSearchScope") Then
                     'if the scope contains site 
-                    siteWeb = New SPSite(rsite).OpenWeb()
-                    If reportmanager.IsCancelRequested(reportmanager.JobID) Then
-                        Return
-                    End If
-                    reportmanager.ProcessUpdater(siteWeb.Title, "", "", reportmanager.TotalSiteCount, totalsites, reportmanager.TotalListCount, totallists, reportmanager.JobID)
-                    GetUserActivitiesForSite(siteWeb)
+                    Using site As New SPSite(rsite)
+                        siteWeb = site.OpenWeb()
+                        If reportmanager.IsCancelRequested(reportmanager.JobID) Then
+                            Return
+                        End If
+                        reportmanager.ProcessUpdater(siteWeb.Title, "", "", reportmanager.TotalSiteCount, totalsites, reportmanager.TotalListCount, totallists, reportmanager.JobID)
+                        GetUserActivitiesForSite(siteWeb)
+                    End Using
                 End If
                 ' Returning on cancel leaves the remaining sites unprocessed. Rows already written
                 ' stay in the database because each row is saved as soon as it is read.
@@ -123,19 +125,21 @@ Public Class UserActivitiesDataCollector
                 End If
                 If reportmanager.ADScope.Contains("ADListSearchScope") Then
                     'if the search scope contains list
-                    Dim lspWeb As SPWeb = New SPSite(rsite).OpenWeb()
-                    ' The list counter restarts for each site, so progress shows the position
-                    ' within this site's Lists.Count.
-                    totallists = 0
-                    For Each list As SPList In lspWeb.Lists
-                        totallists = totallists + 1
-                        If reportmanager.IsCancelRequested(reportmanager.JobID) Then
-                            Return
-                        End If
-                        reportmanager.ProcessUpdater(lspWeb.Title, list.Title, "", reportmanager.TotalSiteCount, totalsites, lspWeb.Lists.Count, totallists, reportmanager.JobID)
-                        GetUserActivitiesForList(lspWeb, list)
+                    Using site As New SPSite(rsite)
+                        Dim lspWeb As SPWeb = site.OpenWeb()
+                        ' The list counter restarts for each site, so progress shows the position
+                        ' within this site's Lists.Count.
+                        totallists = 0
+                        For Each list As SPList In lspWeb.Lists
+                            totallists = totallists + 1
+                            If reportmanager.IsCancelRequested(reportmanager.JobID) Then
+                                Return
+                            End If
+                            reportmanager.ProcessUpdater(lspWeb.Title, list.Title, "", reportmanager.TotalSiteCount, totalsites, lspWeb.Lists.Count, totallists, reportmanager.JobID)
+                            GetUserActivitiesForList(lspWeb, list)
 
-                    Next
+                        Next
+                    End Using
                 End If
                 If reportmanager.IsCancelRequested(reportmanager.JobID) Then
                     Return
@@ -145,24 +149,26 @@ Public Class UserActivitiesDataCollector
                     ' progress counts lists within the current site.
                     totallists = 0
                     'if the search scope contains itmes...
-                    Dim lspWeb As SPWeb = New SPSite(rsite).OpenWeb()
-                    If reportmanager.IsCancelRequested(reportmanager.JobID) Then
-                        Return
-                    End If
-                    For Each itemList As SPList In lspWeb.Lists
-                        totallists = totallists + 1
+                    Using site As New SPSite(rsite)
+                        Dim lspWeb As SPWeb = site.OpenWeb()
                         If reportmanager.IsCancelRequested(reportmanager.JobID) Then
                             Return
                         End If
-                        For Each splItem As SPListItem In itemList.Items
+                        For Each itemList As SPList In lspWeb.Lists
+                            totallists = totallists + 1
                             If reportmanager.IsCancelRequested(reportmanager.JobID) Then
                                 Return
                             End If
-                            reportmanager.ProcessUpdater(lspWeb.Title, itemList.Title, splItem.Name, reportmanager.TotalSiteCount, totalsites, lspWeb.Lists.Count, totallists, reportmanager.JobID)
-                            GetUserActivitiesForListItems(lspWeb, itemList, splItem)
+                            For Each splItem As SPListItem In itemList.Items
+                                If reportmanager.IsCancelRequested(reportmanager.JobID) Then
+                                    Return
+                                End If
+                                reportmanager.ProcessUpdater(lspWeb.Title, itemList.Title, splItem.Name, reportmanager.TotalSiteCount, totalsites, lspWeb.Lists.Count, totallists, reportmanager.JobID)
+                                GetUserActivitiesForListItems(lspWeb, itemList, splItem)
 
+                            Next
                         Next
-                    Next
+                    End Using
                 End If
 
             Next
@@ -216,8 +222,11 @@ Public Class UserActivitiesDataCollector
                                     ' Each row is saved at once and the table is emptied, so
                                     ' memory stays flat. A later failure or cancel does not lose
                                     ' earlier rows.
-                                    adpUserActivities.Update(dtUserActivities)
-                                    dtUserActivities.Rows.Clear()
+                                    Try
+                                        adpUserActivities.Update(dtUserActivities)
+                                    Finally
+                                        dtUserActivities.Rows.Clear()
+                                    End Try
                                 Catch ex As Exception
                                     reportmanager._reportLogWriter.WriteToLog(reportmanager.JobID.ToString(), reportmanager.Url, "", ex.Message)
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("UserActivitiesDataCollector", "GetUserActivitiesForSite()", "Reader", ex.Message)
@@ -275,8 +284,11 @@ Public Class UserActivitiesDataCollector
                                     splrow(5) = reader.GetDateTime(0) 'Read
                                     splrow(6) = "List" 'Read
                                     dtUserActivities.Rows.Add(splrow)
-                                    adpUserActivities.Update(dtUserActivities)
-                                    dtUserActivities.Rows.Clear()
+                                    Try
+                                        adpUserActivities.Update(dtUserActivities)
+                                    Finally
+                                        dtUserActivities.Rows.Clear()
+                                    End Try
                                 Catch ex As Exception
                                     reportmanager._reportLogWriter.WriteToLog(reportmanager.JobID.ToString(), reportmanager.Url, "", ex.Message)
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("UserActivitiesDataCollector", "GetUserActivitiesForList()", "Reader", ex.Message)
@@ -344,8 +356,11 @@ Public Class UserActivitiesDataCollector
                                     ' thing that marks which scope a row came from.
                                     spItemrow(6) = "List Item" 'Read
                                     dtUserActivities.Rows.Add(spItemrow)
-                                    adpUserActivities.Update(dtUserActivities)
-                                    dtUserActivities.Rows.Clear()
+                                    Try
+                                        adpUserActivities.Update(dtUserActivities)
+                                    Finally
+                                        dtUserActivities.Rows.Clear()
+                                    End Try
                                 Catch ex As Exception
                                     reportmanager._reportLogWriter.WriteToLog(reportmanager.JobID.ToString(), reportmanager.Url, "", ex.Message)
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("UserActivitiesDataCollector", "GetUserActivitiesForListItems()", "Reader", ex.Message)
