@@ -162,8 +162,11 @@ Public Class WebPagesDataCollector
                                                             ' loaded by Fill are Unchanged, so Update inserts
                                                             ' only the added row, and Clear empties the table so
                                                             ' the next Update sees just one new row.
-                                                            _adapter.Update(_reportTable)
-                                                            _reportTable.Rows.Clear()
+                                                            Try
+                                                                _adapter.Update(_reportTable)
+                                                            Finally
+                                                                _reportTable.Rows.Clear()
+                                                            End Try
                                                         Catch ex As Exception
                                                             ErrorLog.ActiveErrorLogWriter.WriteToLog("WebPagesDataCollector", "CollectReportData()-webpage doesnot exist- webpart ", ex.Message, web.Url)
                                                             _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
@@ -189,8 +192,11 @@ Public Class WebPagesDataCollector
                                                     If withoutWbpt IsNot Nothing Then
                                                         withoutWbpt = Nothing
                                                     End If
-                                                    _adapter.Update(_reportTable)
-                                                    _reportTable.Rows.Clear()
+                                                    Try
+                                                        _adapter.Update(_reportTable)
+                                                    Finally
+                                                        _reportTable.Rows.Clear()
+                                                    End Try
                                                 End If
                                             End If
                                         Catch ex As Exception
