@@ -310,9 +310,11 @@ Public Class WebPartsUtilizationDataCollector
                                                         ' Update inserts this single Added row. Clear then
                                                         ' empties _dt, including the rows loaded by Fill, so
                                                         ' memory does not grow with the page count.
-                                                        _dtapdapt.Update(_dt)
-
-                                                        _dt.Rows.Clear() ' The Rows.Clear() also removes the row values in the DataTable. There is no need to call for a DataTable.Clear().
+                                                        Try
+                                                            _dtapdapt.Update(_dt)
+                                                        Finally
+                                                            _dt.Rows.Clear() ' The Rows.Clear() also removes the row values in the DataTable. There is no need to call for a DataTable.Clear().
+                                                        End Try
                                                     Catch ex As Exception
                                                         ' A failing web part is logged, and the loop moves
                                                         ' on to the next one on the page.
@@ -338,8 +340,11 @@ Public Class WebPartsUtilizationDataCollector
                                                 If Not newRow Is Nothing Then
                                                     newRow = Nothing
                                                 End If
-                                                _dtapdapt.Update(_dt)
-                                                _dt.Rows.Clear()
+                                                Try
+                                                    _dtapdapt.Update(_dt)
+                                                Finally
+                                                    _dt.Rows.Clear()
+                                                End Try
                                             End If
                                         End If
                                     Catch ex As Exception
@@ -490,40 +495,42 @@ Public Class WebPartsUtilizationDataCollector
                 If Not web Is Nothing AndAlso CommonFunctions.IsValidURL(web.Url) Then
                     ' The gallery belongs to the site collection, so every web in it reports the
                     ' same web parts under its own URL.
-                    Dim items As SPListItemCollection = New SPSite(web.Url.ToString).GetCatalog(SPListTemplateType.WebPartCatalog).Items
-                    ' Never assigned, so titles are localized with LCID 0.
-                    Dim row As Integer
+                    Using site As New SPSite(web.Url.ToString)
+                        Dim items As SPListItemCollection = site.GetCatalog(SPListTemplateType.WebPartCatalog).Items
+                        ' Never assigned, so titles are localized with LCID 0.
+                        Dim row As Integer
 
-                    For Each item As SPListItem In items
-                        If Me._impManager.IsCancelRequested(Me._impManager.JobID) Then
-                            Exit Sub
-                        Else
-                            ' The test is case-sensitive: a file ending in ".WebPart" is not
-                            ' reported.
-                            If item.File.Name.EndsWith(".dwp") Or item.File.Name.EndsWith(".webpart") Then
-                                Dim newRow As DataRow = _dt.NewRow
-                                newRow("WebUrl") = web.Url
-                                newRow("WebTitle") = web.Title
-                                newRow("ParentFolder") = item.File.ParentFolder.ToString()
-                                newRow("WebPartTitle") = GetLocalizedString(item.File.Title, row)
-                                newRow("WebPartName") = item.File.Name
-                                ' User values look like "5;#Site Owner". The text after the first
-                                ' "#" gives "Site Owner". Without a "#", the whole value is kept.
-                                newRow("Author") = Mid(item("Created By").ToString, InStr(item("Created By").ToString(), "#") + 1)
-                                newRow("CreatedDate") = web.RegionalSettings.TimeZone.UTCToLocalTime(item.File.TimeCreated)
-                                newRow("LastModifiedBy") = Mid(item("Modified By").ToString(), InStr(item("Modified By").ToString(), "#") + 1)
-                                newRow("LastModifiedDate") = web.RegionalSettings.TimeZone.UTCToLocalTime(item.File.TimeLastModified)
-                                newRow("Size") = CDbl(Format(Math.Round(item.File.Length / 1024, 2), "#.00"))
-                                newRow("JobID") = Me._impManager.JobID
-                                _dt.Rows.Add(newRow)
-                                If Not newRow Is Nothing Then
-                                    newRow = Nothing
+                        For Each item As SPListItem In items
+                            If Me._impManager.IsCancelRequested(Me._impManager.JobID) Then
+                                Exit Sub
+                            Else
+                                ' The test is case-sensitive: a file ending in ".WebPart" is not
+                                ' reported.
+                                If item.File.Name.EndsWith(".dwp") Or item.File.Name.EndsWith(".webpart") Then
+                                    Dim newRow As DataRow = _dt.NewRow
+                                    newRow("WebUrl") = web.Url
+                                    newRow("WebTitle") = web.Title
+                                    newRow("ParentFolder") = item.File.ParentFolder.ToString()
+                                    newRow("WebPartTitle") = GetLocalizedString(item.File.Title, row)
+                                    newRow("WebPartName") = item.File.Name
+                                    ' User values look like "5;#Site Owner". The text after the first
+                                    ' "#" gives "Site Owner". Without a "#", the whole value is kept.
+                                    newRow("Author") = Mid(item("Created By").ToString, InStr(item("Created By").ToString(), "#") + 1)
+                                    newRow("CreatedDate") = web.RegionalSettings.TimeZone.UTCToLocalTime(item.File.TimeCreated)
+                                    newRow("LastModifiedBy") = Mid(item("Modified By").ToString(), InStr(item("Modified By").ToString(), "#") + 1)
+                                    newRow("LastModifiedDate") = web.RegionalSettings.TimeZone.UTCToLocalTime(item.File.TimeLastModified)
+                                    newRow("Size") = CDbl(Format(Math.Round(item.File.Length / 1024, 2), "#.00"))
+                                    newRow("JobID") = Me._impManager.JobID
+                                    _dt.Rows.Add(newRow)
+                                    If Not newRow Is Nothing Then
+                                        newRow = Nothing
+                                    End If
+                                    _dtapdapt.Update(_dt)
+                                    _dt.Rows.Clear()
                                 End If
-                                _dtapdapt.Update(_dt)
-                                _dt.Rows.Clear()
                             End If
-                        End If
-                    Next
+                        Next
+                    End Using
                 End If
             End If
         Catch ex As Exception
