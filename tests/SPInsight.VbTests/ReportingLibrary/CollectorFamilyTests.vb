@@ -197,6 +197,27 @@ Namespace ReportingLibrary
         End Sub
 
         <Fact>
+        Public Sub GeneralSettingsNameTheDefaultTimeZoneByItsId()
+            ' The hive's CONFIG/timezone.xml, whose zones are not in the order of their IDs.
+            Dim hive As String = Path.Combine(Path.GetTempPath(), "hive_" & Guid.NewGuid().ToString("N"))
+            Directory.CreateDirectory(Path.Combine(hive, "CONFIG"))
+            File.WriteAllText(Path.Combine(hive, "CONFIG", "timezone.xml"), "<RegionalSettings><TimeZones><TimeZone ID='13' Name='(GMT-08:00) Pacific Time' />" &
+                "<TimeZone ID='2' Name='(GMT) Greenwich Mean Time' /><TimeZone ID='14' Name='(GMT-09:00) Alaska' /></TimeZones></RegionalSettings>")
+            SPFarm.Local = FarmLoader.Load(Xml.Linq.XDocument.Parse("<Farm><WebApplication Name='Portal' Url='http://portal' DefaultTimeZone='2'><Site Url='/' Title='Home' Owner='CORP\admin' /></WebApplication></Farm>"))
+            Environment.SetEnvironmentVariable("SPSTUB_HIVE", hive)
+            Using db As New ReportDatabase()
+                Try
+                    AgentRequest.ProcessRequest(AgentRequest.NewManager("Get-ConfigurationReports", "Web Application General Settings", 1, "http://portal", db.ConnectionString))
+
+                    Assert.Equal({"Portal|(GMT) Greenwich Mean Time"}, db.Rows("ReportWebApplicationGeneralSettings", "42", "Web_Application", "Default_Time_Zone"))
+                Finally
+                    Environment.SetEnvironmentVariable("SPSTUB_HIVE", Nothing)
+                    Directory.Delete(hive, True)
+                End Try
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub UsageReportsFollowTheIISLogThatTheDesktopStoresForTheJob()
             ' The desktop's settings (its database, the IIS log folder) and a W3C log of two users,
             ' two pages and two months, and a page of "Shared Documents" in December.
