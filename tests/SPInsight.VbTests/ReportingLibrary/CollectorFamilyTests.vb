@@ -397,6 +397,22 @@ Namespace ReportingLibrary
 
             Assert.Equal({"Portal|Company|Departments|Finance"}, _db.Rows("ReportManagedMetadataCollection", "42", "Web_Application", "Group", "Term_Set", "Term_Level1"))
         End Sub
+
+        <Fact>
+        Public Sub VersionHistoryStoresTheAttachmentsOfTheItem()
+            Using site As New SPSite("http://portal/team")
+                Dim issues As SPList = site.OpenWeb().Lists("Issues")
+                issues.Fields("Attachments").ShowInVersionHistory = True
+                Dim item As SPListItem = issues.Items.Add()
+                item("Title") = "Printer jam"
+                item.Attachments.Add("jam.png", New Byte(9) {})
+                item.Update()
+            End Using
+
+            Run("Get-UsageReports", "Version History", 1, "http://portal/team/Lists/Issues")
+
+            Assert.Equal({"Attachments|Yes - jam.png"}, _db.Rows("ReportVersionHistory", "42", "Changed_Field", "Changed_Value"))
+        End Sub
     End Class
 
     ''' <summary>
