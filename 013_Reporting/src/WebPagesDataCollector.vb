@@ -45,8 +45,8 @@ Public Class WebPagesDataCollector
                     Dim dst As DataSet = New DataSet()
                     Dim dsWebPart As New DataSet()
                     Dim dtPages As New DataTable()
-                    Dim webpartName As String = ""
-                    Dim webpage As String = ""
+                    Dim pageUrl As String = ""
+                    Dim pageTitle As String = ""
 
 
                     'Populate the pages of this web from the content databases of its web application
@@ -78,25 +78,25 @@ Public Class WebPagesDataCollector
 
                                         Dim dirname As String = row("DirName")
                                         Dim leafname As String = row("LeafName")
-                                        webpage = String.Empty
+                                        pageTitle = String.Empty
 
                                         If String.IsNullOrEmpty(dirname) Then
                                             ' Builds the server-relative page URL. DirName
                                             ' "sites/hr/Pages" with "Home.aspx" gives
                                             ' "/sites/hr/Pages/Home.aspx", and an empty DirName
                                             ' gives "/Home.aspx".
-                                            webpartName = String.Format("/{0}", leafname)
+                                            pageUrl = String.Format("/{0}", leafname)
                                         Else
-                                            webpartName = String.Format("/{0}/{1}", dirname, leafname)
+                                            pageUrl = String.Format("/{0}/{1}", dirname, leafname)
                                         End If
 
                                         ' Page title is the leaf name cut at its last ".aspx", so
                                         ' "Home.aspx" gives "Home". A leaf name without ".aspx"
                                         ' makes Substring throw, and the table-level handler then
                                         ' skips the remaining pages of that table.
-                                        webpage = leafname.Substring(0, leafname.LastIndexOf(".aspx"))
+                                        pageTitle = leafname.Substring(0, leafname.LastIndexOf(".aspx"))
 
-                                        Dim limitedWebPartManager As Microsoft.SharePoint.WebPartPages.SPLimitedWebPartManager = web.GetLimitedWebPartManager(webpartName, System.Web.UI.WebControls.WebParts.PersonalizationScope.Shared)
+                                        Dim limitedWebPartManager As Microsoft.SharePoint.WebPartPages.SPLimitedWebPartManager = web.GetLimitedWebPartManager(pageUrl, System.Web.UI.WebControls.WebParts.PersonalizationScope.Shared)
                                         Dim limitedWebPartCollection As Microsoft.SharePoint.WebPartPages.SPLimitedWebPartCollection = limitedWebPartManager.WebParts
 
                                         Try
@@ -113,8 +113,8 @@ Public Class WebPagesDataCollector
                                                             Dim webPageRow As DataRow = _reportTable.NewRow()
                                                             webPageRow("Web_Url") = web.Url
                                                             webPageRow("Web_Title") = web.Title
-                                                            webPageRow("Web_Page_Title") = webpage
-                                                            webPageRow("Web_Page_Url") = webpartName
+                                                            webPageRow("Web_Page_Title") = pageTitle
+                                                            webPageRow("Web_Page_Url") = pageUrl
                                                             webPageRow("JobID") = _manager.JobID
                                                             webPageRow("Author") = row("SetupPathUser")
                                                             ' Dates are converted from UTC into the time zone
@@ -179,8 +179,8 @@ Public Class WebPagesDataCollector
                                                     Dim withoutWbpt As DataRow = _reportTable.NewRow
                                                     withoutWbpt("Web_Url") = web.Url
                                                     withoutWbpt("Web_Title") = web.Title
-                                                    withoutWbpt("Web_Page_Title") = webpage
-                                                    withoutWbpt("Web_Page_Url") = webpartName
+                                                    withoutWbpt("Web_Page_Title") = pageTitle
+                                                    withoutWbpt("Web_Page_Url") = pageUrl
                                                     withoutWbpt("Author") = row("SetupPathUser")
                                                     withoutWbpt("Created_On") = web.RegionalSettings.TimeZone.UTCToLocalTime(CType(row("TimeCreated"), DateTime))
                                                     withoutWbpt("Last_Modified") = web.RegionalSettings.TimeZone.UTCToLocalTime(CType(row("TimeLastModified"), DateTime))
@@ -206,7 +206,7 @@ Public Class WebPagesDataCollector
                                     Next
 
                                 Catch ex As Exception
-                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("WebPagesDataCollector", "CollectReportData()- webpage doesnot exist  - ", ex.Message, tableName, webpartName, web.Url)
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("WebPagesDataCollector", "CollectReportData()- webpage doesnot exist  - ", ex.Message, tableName, pageUrl, web.Url)
                                     _manager._reportLogWriter.WriteToLog(_manager.JobID.ToString(), _manager.Url, "", ex.Message)
                                 End Try
 
