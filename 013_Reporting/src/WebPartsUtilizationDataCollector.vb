@@ -51,9 +51,9 @@ Public Class WebPartsUtilizationDataCollector
                 Exit Sub
             Else
                 If CommonFunctions.IsValidURL(web.Url) Then
-                    Dim dataTable1 As New DataTable
-                    Dim dataTable2 As New DataTable
-                    Dim dataTable3 As New DataTable
+                    Dim utilizationTable As New DataTable
+                    Dim webPartsTable As New DataTable
+                    Dim pagesTable As New DataTable
                     ' Order matters: the join below reads ReportWebPages and ReportWebParts back
                     ' from the database, so both must be written first.
                     _dtapdapt = New SqlDataAdapter("SELECT * FROM ReportWebPages", _sqlConn)
@@ -102,59 +102,59 @@ Public Class WebPartsUtilizationDataCollector
                     Dim sqlbCmdBldr As New SqlCommandBuilder(sqlDtAdp)
 
                     sqlDtAdp.InsertCommand = sqlbCmdBldr.GetInsertCommand()
-                    sqlDtAdp.Fill(dataTable1)
+                    sqlDtAdp.Fill(utilizationTable)
 
-                    If Not dataTable1 Is Nothing Then
+                    If Not utilizationTable Is Nothing Then
                         ' Reads every ReportWebParts row, not only those of this job or web, and
                         ' matches each one to pages by title.
-                        dataTable2 = CommonFunctions.OpenQuery("SELECT * FROM ReportWebParts", _sqlConn, "", False)
-                        If Not dataTable2 Is Nothing AndAlso dataTable2.Rows.Count > 0 Then
-                            Dim webPartRows As DataRowCollection = dataTable2.Rows
+                        webPartsTable = CommonFunctions.OpenQuery("SELECT * FROM ReportWebParts", _sqlConn, "", False)
+                        If Not webPartsTable Is Nothing AndAlso webPartsTable.Rows.Count > 0 Then
+                            Dim webPartRows As DataRowCollection = webPartsTable.Rows
                             For Each row As DataRow In webPartRows
                                 ' A web part found on N pages yields N utilization rows. One found
                                 ' on no page yields a single row with the page columns left empty.
-                                dataTable3 = GetWebPageTitleURLFromWebParts(row("WebPartTitle"))
-                                If dataTable3.Rows.Count >= 1 Then
-                                    Dim webPageRows As DataRowCollection = dataTable3.Rows
-                                    For Each row2 As DataRow In webPageRows
-                                        Dim newRow As DataRow = dataTable1.NewRow()
+                                pagesTable = GetWebPageTitleURLFromWebParts(row("WebPartTitle"))
+                                If pagesTable.Rows.Count >= 1 Then
+                                    Dim webPageRows As DataRowCollection = pagesTable.Rows
+                                    For Each pageRow As DataRow In webPageRows
+                                        Dim newRow As DataRow = utilizationTable.NewRow()
                                         newRow("Web_Url") = row("WebUrl")
                                         newRow("Web_Title") = row("WebTitle")
                                         newRow("Web_Part_Title") = row("WebPartTitle")
                                         newRow("Web_Part_Name") = row("WebPartName")
                                         newRow("Size") = row("Size")
-                                        newRow("Web_Page_Title") = row2("Web_Page_Title")
-                                        newRow("Web_Page_Url") = row2("Web_Page_URL")
+                                        newRow("Web_Page_Title") = pageRow("Web_Page_Title")
+                                        newRow("Web_Page_Url") = pageRow("Web_Page_URL")
                                         newRow("JobID") = Me._impManager.JobID
-                                        dataTable1.Rows.Add(newRow)
+                                        utilizationTable.Rows.Add(newRow)
                                         If Not newRow Is Nothing Then
                                             newRow = Nothing
                                         End If
                                         ' Each call inserts only the row just added, because
                                         ' earlier rows became Unchanged after the previous Update.
-                                        ' dataTable1 still keeps every row in memory.
-                                        sqlDtAdp.Update(dataTable1)
+                                        ' utilizationTable still keeps every row in memory.
+                                        sqlDtAdp.Update(utilizationTable)
                                     Next
                                     If Not webPageRows Is Nothing Then
                                         webPageRows = Nothing
                                     End If
                                 Else
-                                    Dim newRow As DataRow = dataTable1.NewRow()
+                                    Dim newRow As DataRow = utilizationTable.NewRow()
                                     newRow("Web_Url") = row("WebUrl")
                                     newRow("Web_Title") = row("WebTitle")
                                     newRow("Web_Part_Title") = row("WebPartTitle")
                                     newRow("Web_Part_Name") = row("WebPartName")
                                     newRow("Size") = row("Size")
                                     newRow("JobID") = Me._impManager.JobID
-                                    dataTable1.Rows.Add(newRow)
+                                    utilizationTable.Rows.Add(newRow)
                                     If Not newRow Is Nothing Then
                                         newRow = Nothing
                                     End If
-                                    sqlDtAdp.Update(dataTable1)
+                                    sqlDtAdp.Update(utilizationTable)
                                 End If
 
-                                If Not dataTable3 Is Nothing Then
-                                    dataTable3 = Nothing
+                                If Not pagesTable Is Nothing Then
+                                    pagesTable = Nothing
                                 End If
                             Next
                             If Not webPartRows Is Nothing Then
@@ -163,16 +163,16 @@ Public Class WebPartsUtilizationDataCollector
                         End If
                     End If
 
-                    If Not dataTable1 Is Nothing Then
-                        dataTable1 = Nothing
+                    If Not utilizationTable Is Nothing Then
+                        utilizationTable = Nothing
                     End If
 
-                    If Not dataTable2 Is Nothing Then
-                        dataTable2 = Nothing
+                    If Not webPartsTable Is Nothing Then
+                        webPartsTable = Nothing
                     End If
 
-                    If Not dataTable3 Is Nothing Then
-                        dataTable3 = Nothing
+                    If Not pagesTable Is Nothing Then
+                        pagesTable = Nothing
                     End If
                 End If
             End If
