@@ -498,7 +498,7 @@ Public Class WebPartsUtilizationDataCollector
                     Using site As New SPSite(web.Url.ToString)
                         Dim items As SPListItemCollection = site.GetCatalog(SPListTemplateType.WebPartCatalog).Items
                         ' Never assigned, so titles are localized with LCID 0.
-                        Dim row As Integer
+                        Dim lcid As Integer
 
                         For Each item As SPListItem In items
                             If Me._impManager.IsCancelRequested(Me._impManager.JobID) Then
@@ -511,7 +511,7 @@ Public Class WebPartsUtilizationDataCollector
                                     newRow("WebUrl") = web.Url
                                     newRow("WebTitle") = web.Title
                                     newRow("ParentFolder") = item.File.ParentFolder.ToString()
-                                    newRow("WebPartTitle") = GetLocalizedString(item.File.Title, row)
+                                    newRow("WebPartTitle") = GetLocalizedString(item.File.Title, lcid)
                                     newRow("WebPartName") = item.File.Name
                                     ' User values look like "5;#Site Owner". The text after the first
                                     ' "#" gives "Site Owner". Without a "#", the whole value is kept.
