@@ -12,13 +12,13 @@ Imports Microsoft.SharePoint.Administration
 ''' <summary>
 ''' Collects usage for one SPWeb in three steps: pages into ReportWebPages, gallery web parts into
 ''' ReportWebParts, then both joined into ReportWebPartsUtilization. Both writers add rows through
-''' _dt and _dtapdapt, so these must be bound to the writer's table before each call.
+''' _dt and _adapter, so these must be bound to the writer's table before each call.
 ''' </summary>
 Public Class WebPartsUtilizationDataCollector
     Implements ICollectReport
     Private _impManager As IReportManager
     Dim _dt As New DataTable
-    Dim _dtapdapt As New SqlDataAdapter
+    Dim _adapter As New SqlDataAdapter
 
     Dim _sqlConn As SqlConnection
 
@@ -32,10 +32,10 @@ Public Class WebPartsUtilizationDataCollector
         _dt = New DataTable
         ' The command builder derives the INSERT from this SELECT, so the table's columns decide
         ' which fields get written. Fill also gives _dt the schema that NewRow relies on.
-        _dtapdapt = New SqlDataAdapter("Select * from ReportWebPartsUtilization", Me._impManager.ConnectionString)
-        Dim sqlb As New SqlCommandBuilder(_dtapdapt)
-        _dtapdapt.InsertCommand = sqlb.GetInsertCommand()
-        _dtapdapt.Fill(_dt)
+        _adapter = New SqlDataAdapter("Select * from ReportWebPartsUtilization", Me._impManager.ConnectionString)
+        Dim sqlb As New SqlCommandBuilder(_adapter)
+        _adapter.InsertCommand = sqlb.GetInsertCommand()
+        _adapter.Fill(_dt)
 
 
     End Sub
@@ -56,14 +56,14 @@ Public Class WebPartsUtilizationDataCollector
                     Dim pagesTable As New DataTable
                     ' Order matters: the join below reads ReportWebPages and ReportWebParts back
                     ' from the database, so both must be written first.
-                    _dtapdapt = New SqlDataAdapter("SELECT * FROM ReportWebPages", _sqlConn)
-                    Dim sqlb As New SqlCommandBuilder(_dtapdapt)
+                    _adapter = New SqlDataAdapter("SELECT * FROM ReportWebPages", _sqlConn)
+                    Dim sqlb As New SqlCommandBuilder(_adapter)
 
-                    _dtapdapt.InsertCommand = sqlb.GetInsertCommand()
+                    _adapter.InsertCommand = sqlb.GetInsertCommand()
                     _dt = New DataTable
                     ' Fill loads the table schema and its existing rows. Those rows stay
                     ' Unchanged, so Update inserts only the rows added later.
-                    _dtapdapt.Fill(_dt)
+                    _adapter.Fill(_dt)
                     If Not _dt Is Nothing Then
                         'Site report webpages
                         WriteSiteWebPagesInfoIntoDB(web)
@@ -73,18 +73,18 @@ Public Class WebPartsUtilizationDataCollector
                         _dt = Nothing
                     End If
                     sqlb = Nothing
-                    If Not _dtapdapt Is Nothing Then
-                        _dtapdapt = Nothing
+                    If Not _adapter Is Nothing Then
+                        _adapter = Nothing
                     End If
 
-                    ' WriteSiteWebPartsInfoIntoDB writes through _dt and _dtapdapt, so both must
+                    ' WriteSiteWebPartsInfoIntoDB writes through _dt and _adapter, so both must
                     ' now point at ReportWebParts.
-                    _dtapdapt = New SqlDataAdapter("SELECT * FROM ReportWebParts", _sqlConn)
-                    sqlb = New SqlCommandBuilder(_dtapdapt)
+                    _adapter = New SqlDataAdapter("SELECT * FROM ReportWebParts", _sqlConn)
+                    sqlb = New SqlCommandBuilder(_adapter)
 
-                    _dtapdapt.InsertCommand = sqlb.GetInsertCommand()
+                    _adapter.InsertCommand = sqlb.GetInsertCommand()
                     _dt = New DataTable
-                    _dtapdapt.Fill(_dt)
+                    _adapter.Fill(_dt)
                     If Not _dt Is Nothing Then
                         WriteSiteWebPartsInfoIntoDB(web)
                     End If
@@ -92,8 +92,8 @@ Public Class WebPartsUtilizationDataCollector
                         _dt = Nothing
                     End If
                     sqlb = Nothing
-                    If Not _dtapdapt Is Nothing Then
-                        _dtapdapt = Nothing
+                    If Not _adapter Is Nothing Then
+                        _adapter = Nothing
                     End If
 
 
@@ -188,7 +188,7 @@ Public Class WebPartsUtilizationDataCollector
 
     ''' <summary>
     ''' Writes one ReportWebPages row per web part on each .aspx page of the web, and one row with
-    ''' an empty Web_Part_Title for a page with none. _dt and _dtapdapt must already be bound to
+    ''' an empty Web_Part_Title for a page with none. _dt and _adapter must already be bound to
     ''' ReportWebPages.
     ''' </summary>
     Private Sub WriteSiteWebPagesInfoIntoDB(ByVal web As SPWeb)
@@ -311,7 +311,7 @@ Public Class WebPartsUtilizationDataCollector
                                                         ' empties _dt, including the rows loaded by Fill, so
                                                         ' memory does not grow with the page count.
                                                         Try
-                                                            _dtapdapt.Update(_dt)
+                                                            _adapter.Update(_dt)
                                                         Finally
                                                             _dt.Rows.Clear() ' The Rows.Clear() also removes the row values in the DataTable. There is no need to call for a DataTable.Clear().
                                                         End Try
@@ -341,7 +341,7 @@ Public Class WebPartsUtilizationDataCollector
                                                     newRow = Nothing
                                                 End If
                                                 Try
-                                                    _dtapdapt.Update(_dt)
+                                                    _adapter.Update(_dt)
                                                 Finally
                                                     _dt.Rows.Clear()
                                                 End Try
@@ -482,7 +482,7 @@ Public Class WebPartsUtilizationDataCollector
 
     ''' <summary>
     ''' Writes one ReportWebParts row per .dwp or .webpart file in the web part gallery. _dt and
-    ''' _dtapdapt must already be bound to ReportWebParts.
+    ''' _adapter must already be bound to ReportWebParts.
     ''' </summary>
     Private Sub WriteSiteWebPartsInfoIntoDB(ByVal web As SPWeb)
 
@@ -525,7 +525,7 @@ Public Class WebPartsUtilizationDataCollector
                                     If Not newRow Is Nothing Then
                                         newRow = Nothing
                                     End If
-                                    _dtapdapt.Update(_dt)
+                                    _adapter.Update(_dt)
                                     _dt.Rows.Clear()
                                 End If
                             End If
