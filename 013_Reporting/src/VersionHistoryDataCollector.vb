@@ -223,17 +223,17 @@ Public Class VersionHistoryDataCollector
                                     ' Each earlier file version is matched to a list item
                                     ' version by comparing the version label text, for example
                                     ' "2.0". The field values come from the matched version.
-                                    For Each currentVersionOfitem As SPFileVersion In version
+                                    For Each versionOfFile As SPFileVersion In version
 
                                         If _reportManager.IsCancelRequested(_reportManager.JobID) Then
                                             Return
                                         End If
                                         itmVersion = Nothing
                                         If Not (listVersionCollection Is Nothing) Then
-                                            For Each currentVersionOfitem1 As SPListItemVersion In listVersionCollection
+                                            For Each versionOfItem As SPListItemVersion In listVersionCollection
 
-                                                If currentVersionOfitem1.VersionLabel.ToString = currentVersionOfitem.VersionLabel.ToString Then
-                                                    itmVersion = currentVersionOfitem1
+                                                If versionOfItem.VersionLabel.ToString = versionOfFile.VersionLabel.ToString Then
+                                                    itmVersion = versionOfItem
                                                     Exit For
                                                 End If
                                             Next
@@ -253,18 +253,18 @@ Public Class VersionHistoryDataCollector
                                                         ' the stored property.
                                                         dRow("latest_Version") = Mid(file.Properties("vti_sourcecontrolversion"), 2)
                                                         dRow("number_Of_Versions") = file.Versions.Count + 1
-                                                        dRow("version_Id") = Mid(currentVersionOfitem.Properties("vti_sourcecontrolversion"), 2)
+                                                        dRow("version_Id") = Mid(versionOfFile.Properties("vti_sourcecontrolversion"), 2)
                                                         dRow("created_By") = file.Author.LoginName
                                                         dRow("created_Date") = web.RegionalSettings.TimeZone.UTCToLocalTime(file.TimeCreated)
                                                         ' For an older version, the modifier and the time
                                                         ' are taken from that version's creator and creation
                                                         ' time.
-                                                        dRow("modified_By") = currentVersionOfitem.CreatedBy.LoginName
-                                                        dRow("modified_Date") = web.RegionalSettings.TimeZone.UTCToLocalTime(currentVersionOfitem.Created)
+                                                        dRow("modified_By") = versionOfFile.CreatedBy.LoginName
+                                                        dRow("modified_Date") = web.RegionalSettings.TimeZone.UTCToLocalTime(versionOfFile.Created)
                                                         dRow("JobID") = _reportManager.JobID
                                                         ' CDbl reads the formatted text back under the same
                                                         ' culture that wrote it.
-                                                        dRow("size") = CDbl(Format((currentVersionOfitem.Size / (1024 * 1024)), "#.000"))
+                                                        dRow("size") = CDbl(Format((versionOfFile.Size / (1024 * 1024)), "#.000"))
                                                         Dim ColumnName As String = listField.Title
                                                         Dim ColumnValue As Object = Nothing
                                                         If Not (ColumnName Is Nothing) Then
