@@ -28,8 +28,6 @@ Public Class VersionHistoryDataCollector
         ' change.
         _reportManager.Category = "List"
 
-        Dim conDockIT As New SqlConnection(_reportManager.ConnectionString)
-
         dtVersionHistory = New DataTable
         daVersionHistory = New SqlDataAdapter("Select * from ReportVersionHistory", _reportManager.ConnectionString)
         ' The builder derives the INSERT from the single-table SELECT. Only inserts are ever

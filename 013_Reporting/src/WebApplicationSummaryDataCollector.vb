@@ -24,7 +24,6 @@ Public Class WebApplicationSummaryDataCollector
         reportManager = manager
         reportManager.Category = "No Scope"
         strUrl = reportManager.Url
-        Dim objSQLConnection As New SqlConnection(reportManager.ConnectionString)
         objWebAppInfoDataTable = New DataTable
         ' The adapter reads the whole table. Filling it supplies the column schema that NewRow
         ' needs. The command builder derives its INSERT from that same SELECT.

@@ -20,7 +20,6 @@ Public Class WebPagesDataCollector
         _manager = manager
         _manager.Category = "Site"
 
-        Dim _sqlConnection As New SqlConnection(_manager.ConnectionString)
         _reportTable = New DataTable
         ' Fill gives _reportTable the ReportWebPages column schema that NewRow relies on, and the
         ' command builder derives the insert command that Update uses from the same Select.
