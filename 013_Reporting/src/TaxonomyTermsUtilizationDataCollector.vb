@@ -10,7 +10,7 @@ Public Class TaxonomyTermsUtilizationDataCollector
     Implements ICollectReport
     Private _reportManager As IReportManager
     Private _taxTermsDataTable As New DataTable()
-    Private _taxTermsDateAdapter As New SqlClient.SqlDataAdapter()
+    Private _taxTermsDataAdapter As New SqlClient.SqlDataAdapter()
     Private _taxDataTableAdapter As New SqlClient.SqlDataAdapter
     Private _taxDetailsDataTable As New DataTable()
 
@@ -27,14 +27,14 @@ Public Class TaxonomyTermsUtilizationDataCollector
         _taxTermsDataTable = New DataTable()
         Dim selectCommand As New SqlCommand("Select * from ReportTaxonomyTermsUtilization where [jobId]=@jobId", _conn)
         selectCommand.Parameters.AddWithValue("@jobId", _reportManager.JobID)
-        _taxTermsDateAdapter = New SqlDataAdapter(selectCommand)
-        Dim cb As New SqlClient.SqlCommandBuilder(_taxTermsDateAdapter)
+        _taxTermsDataAdapter = New SqlDataAdapter(selectCommand)
+        Dim cb As New SqlClient.SqlCommandBuilder(_taxTermsDataAdapter)
         ' The insert command is generated from the SELECT * columns. Only inserts are sent, so no
         ' key columns are needed.
-        _taxTermsDateAdapter.InsertCommand = cb.GetInsertCommand()
+        _taxTermsDataAdapter.InsertCommand = cb.GetInsertCommand()
         ' Fill gives the table its column schema, which NewRow needs. It also loads any rows
         ' already stored for this job.
-        _taxTermsDateAdapter.Fill(_taxTermsDataTable)
+        _taxTermsDataAdapter.Fill(_taxTermsDataTable)
         Using _site As New SPSite(_reportManager.Url)
             ' All terms are written once here, before any web is scanned. Then the details table is
             ' prepared for the per-list bulk copies.
@@ -138,7 +138,7 @@ Public Class TaxonomyTermsUtilizationDataCollector
                 ' Each term is inserted as soon as it is read, one INSERT per row. Clearing
                 ' afterwards keeps the table from growing and drops the rows loaded by Fill.
                 Try
-                    _taxTermsDateAdapter.Update(_taxTermsDataTable)
+                    _taxTermsDataAdapter.Update(_taxTermsDataTable)
                 Finally
                     _taxTermsDataTable.Rows.Clear()
                 End Try
