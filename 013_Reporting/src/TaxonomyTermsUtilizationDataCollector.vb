@@ -84,8 +84,8 @@ Public Class TaxonomyTermsUtilizationDataCollector
                                     Exit Sub
                                 End If
                                 Try
-                                    Dim termss As Taxonomy.TermCollection = termset.Terms
-                                    WriteTaxTermDetailsIntoDB(termset, termss, group, tstore)
+                                    Dim terms As Taxonomy.TermCollection = termset.Terms
+                                    WriteTaxTermDetailsIntoDB(termset, terms, group, tstore)
                                 Catch ex As Exception
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("TaxonomyTermsUtilizationDataCollector", "GetTaxTermDetails()", {"error retrieving termset", ex.Message})
                                     _reportManager._reportLogWriter.WriteToLog(_reportManager.JobID.ToString, _reportManager.Url, {"", ex.Message})
@@ -112,8 +112,8 @@ Public Class TaxonomyTermsUtilizationDataCollector
     ''' Writes every term in the collection, with its path and its set, group and store names, to
     ''' ReportTaxonomyTermsUtilization.
     ''' </summary>
-    Private Sub WriteTaxTermDetailsIntoDB(ByVal termset As Microsoft.SharePoint.Taxonomy.TermSet, ByVal termss As Taxonomy.TermCollection, ByVal group As Taxonomy.Group, ByVal tStores As Taxonomy.TermStore)
-        For Each t As Taxonomy.Term In termss
+    Private Sub WriteTaxTermDetailsIntoDB(ByVal termset As Microsoft.SharePoint.Taxonomy.TermSet, ByVal terms As Taxonomy.TermCollection, ByVal group As Taxonomy.Group, ByVal termStore As Taxonomy.TermStore)
+        For Each t As Taxonomy.Term In terms
             If _reportManager.IsCancelRequested(_reportManager.JobID) Then    'Check if cancellation is request by User
                 Exit Sub
             End If
@@ -132,7 +132,7 @@ Public Class TaxonomyTermsUtilizationDataCollector
                 dtRow(3) = t.Id
                 dtRow(4) = termset.Name
                 dtRow(5) = group.Name
-                dtRow(6) = tStores.Name
+                dtRow(6) = termStore.Name
                 dtRow("JobID") = _reportManager.JobID
                 _taxTermsDataTable.Rows.Add(dtRow)
                 ' Each term is inserted as soon as it is read, one INSERT per row. Clearing
@@ -146,7 +146,7 @@ Public Class TaxonomyTermsUtilizationDataCollector
                     ' Child terms are written depth-first, right after their parent. Exit Sub on
                     ' cancellation leaves only the current level, and each parent level then exits
                     ' at its own next check.
-                    WriteTaxTermDetailsIntoDB(termset, t.Terms, group, tStores)
+                    WriteTaxTermDetailsIntoDB(termset, t.Terms, group, termStore)
                 End If
 
             Catch ex As Exception
