@@ -34,8 +34,8 @@ Public Class WebApplicationGeneralSettingsDataCollector
         ' the insert from this select. Filled rows are unchanged, so Update only inserts rows
         ' added afterwards.
         da = New SqlClient.SqlDataAdapter("Select * from ReportWebApplicationGeneralSettings", _reportManager.ConnectionString)
-        Dim cb_War As New SqlClient.SqlCommandBuilder(da)
-        da.InsertCommand = cb_War.GetInsertCommand
+        Dim commandBuilder As New SqlClient.SqlCommandBuilder(da)
+        da.InsertCommand = commandBuilder.GetInsertCommand
         da.Fill(dt)
         con.Dispose()
     End Sub

@@ -28,8 +28,8 @@ Public Class WebPartsDataCollector
         con.Open()
         dt = New DataTable()
         da = New SqlClient.SqlDataAdapter("Select * from ReportConfigWebParts", _reportManager.ConnectionString)
-        Dim cb_War As New SqlClient.SqlCommandBuilder(da)
-        da.InsertCommand = cb_War.GetInsertCommand
+        Dim commandBuilder As New SqlClient.SqlCommandBuilder(da)
+        da.InsertCommand = commandBuilder.GetInsertCommand
         da.Fill(dt)
         con.Close()
 
