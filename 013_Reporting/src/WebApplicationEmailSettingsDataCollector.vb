@@ -143,8 +143,8 @@ Public Class WebApplicationEmailSettingsDataCollector
 				' Same naming rule as the workflow templates collector, so both tables label
 				' Central Administration the same way.
 				If objWebApplication.IsAdministrationWebApplication Then
-					Dim z As SPUrlZone = CommonFunctions.FindUrlZone(objReportManager.Url)
-					drEmailContentDatabaseRow("Web_Application") = Me.objCommonFunctions.GetCentralAdminName(objWebApplication.GetResponseUri(z).ToString())
+					Dim urlZone As SPUrlZone = CommonFunctions.FindUrlZone(objReportManager.Url)
+					drEmailContentDatabaseRow("Web_Application") = Me.objCommonFunctions.GetCentralAdminName(objWebApplication.GetResponseUri(urlZone).ToString())
 				Else
 					drEmailContentDatabaseRow("Web_Application") = objWebApplication.Name
 				End If

@@ -84,9 +84,9 @@ Public Class WebApplicationSummaryDataCollector
                 Dim objWebAppInfoDatarow As DataRow = objWebAppInfoDataTable.NewRow
                 ' This zone comes from the report URL. It is used only to resolve the central
                 ' administration display name.
-                Dim responseuri As SPUrlZone = CommonFunctions.FindUrlZone(strUrl)
+                Dim urlZone As SPUrlZone = CommonFunctions.FindUrlZone(strUrl)
                 If objWebApp.IsAdministrationWebApplication Then
-                    objWebAppInfoDatarow("Web_Application") = oCommonFunctions.GetCentralAdminName(objWebApp.GetResponseUri(responseuri).ToString)
+                    objWebAppInfoDatarow("Web_Application") = oCommonFunctions.GetCentralAdminName(objWebApp.GetResponseUri(urlZone).ToString)
                 Else
                     objWebAppInfoDatarow("Web_Application") = objWebApp.Name
                 End If

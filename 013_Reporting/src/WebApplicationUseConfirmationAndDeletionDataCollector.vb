@@ -76,8 +76,8 @@ Public Class WebApplicationUseConfirmationAndDeletionDataCollector
 
                 Dim drow As DataRow = _dtTable.NewRow()
                 If currentWebApp.IsAdministrationWebApplication Then
-                    Dim zones As SPUrlZone = CommonFunctions.FindUrlZone(_reportManager.Url)
-                    drow("WebApplication") = objCommonFunctions.GetCentralAdminName(currentWebApp.GetResponseUri(zones).ToString())
+                    Dim urlZone As SPUrlZone = CommonFunctions.FindUrlZone(_reportManager.Url)
+                    drow("WebApplication") = objCommonFunctions.GetCentralAdminName(currentWebApp.GetResponseUri(urlZone).ToString())
                 Else
                     drow("WebApplication") = currentWebApp.Name
                 End If
