@@ -138,31 +138,31 @@ Public Class WebApplicationEmailSettingsDataCollector
 				Exit Sub
 			End If
 			If objWebApplication IsNot Nothing Then
-				Dim drEmailContentDatabaseRow As DataRow = dtWebApplicationEmailSettings.NewRow()
+				Dim drEmailSettingsRow As DataRow = dtWebApplicationEmailSettings.NewRow()
 
 				' Same naming rule as the workflow templates collector, so both tables label
 				' Central Administration the same way.
 				If objWebApplication.IsAdministrationWebApplication Then
 					Dim urlZone As SPUrlZone = CommonFunctions.FindUrlZone(objReportManager.Url)
-					drEmailContentDatabaseRow("Web_Application") = Me.objCommonFunctions.GetCentralAdminName(objWebApplication.GetResponseUri(urlZone).ToString())
+					drEmailSettingsRow("Web_Application") = Me.objCommonFunctions.GetCentralAdminName(objWebApplication.GetResponseUri(urlZone).ToString())
 				Else
-					drEmailContentDatabaseRow("Web_Application") = objWebApplication.Name
+					drEmailSettingsRow("Web_Application") = objWebApplication.Name
 				End If
 
 
-				drEmailContentDatabaseRow("From_Address") = objWebApplication.OutboundMailSenderAddress
-				drEmailContentDatabaseRow("Reply_To_Address") = objWebApplication.OutboundMailReplyToAddress
+				drEmailSettingsRow("From_Address") = objWebApplication.OutboundMailSenderAddress
+				drEmailSettingsRow("Reply_To_Address") = objWebApplication.OutboundMailReplyToAddress
 
-				Dim webapplicationserviceinstances As SPOutboundMailServiceInstance = objWebApplication.OutboundMailServiceInstance
+				Dim outboundMailService As SPOutboundMailServiceInstance = objWebApplication.OutboundMailServiceInstance
 				' When no outbound mail service instance is set, Outbound_SMTP_Server stays
 				' NULL.
-				If webapplicationserviceinstances IsNot Nothing Then
-					drEmailContentDatabaseRow("Outbound_SMTP_Server") = webapplicationserviceinstances.Server.Name
+				If outboundMailService IsNot Nothing Then
+					drEmailSettingsRow("Outbound_SMTP_Server") = outboundMailService.Server.Name
 				End If
 
-				drEmailContentDatabaseRow("JobID") = objReportManager.JobID
+				drEmailSettingsRow("JobID") = objReportManager.JobID
 
-				dtWebApplicationEmailSettings.Rows.Add(drEmailContentDatabaseRow)
+				dtWebApplicationEmailSettings.Rows.Add(drEmailSettingsRow)
 				' Inserts the single row at once and clears the table, also when the insert fails, so
 				' the table never accumulates rows between web applications.
 				Try
@@ -171,7 +171,7 @@ Public Class WebApplicationEmailSettingsDataCollector
 					dtWebApplicationEmailSettings.Rows.Clear()
 				End Try
 
-				drEmailContentDatabaseRow = Nothing
+				drEmailSettingsRow = Nothing
 
 			End If
 
