@@ -183,15 +183,12 @@ Public Class TaxonomyTermsUtilizationDataCollector
     Private Sub WriteTaxTermIDIntoDB(ByVal web As Microsoft.SharePoint.SPWeb)
         Try
             Dim _lists As SPListCollection = web.Lists
-            Dim listcount As Integer = _lists.Count
-            Dim listCounter As Integer = 0
             For Each _list As SPList In _lists
                 If _reportManager.IsCancelRequested(_reportManager.JobID) Then   'Check if cancellation is request by User
                     Exit Sub
                 End If
                 Try
                     Dim _listRelativeUrl As String = _list.RootFolder.ServerRelativeUrl
-                    listCounter = listCounter + 1
 
                     WriteTaxTermListDetailsInfoIntoDB(web, _list)
 
@@ -231,8 +228,6 @@ Public Class TaxonomyTermsUtilizationDataCollector
                     ' type comparison.
                     If _field IsNot Nothing AndAlso _field.TypeAsString = "TaxonomyFieldType" Or _field.TypeAsString = "TaxonomyFieldTypeMulti" Then
                         Dim guid As Guid = _field.Id
-                        Dim listItemCount As Integer = list.ItemCount
-                        Dim counter As Integer = 0
                         Dim listRelativeUrl As String = list.RootFolder.ServerRelativeUrl
                         Do
                             Try
@@ -245,8 +240,6 @@ Public Class TaxonomyTermsUtilizationDataCollector
                                         Exit Sub
                                     End If
                                     Try
-                                        counter = counter + 1
-
                                         ' An item whose field renders as empty text adds no rows.
                                         ' The raw value is what gets split below.
                                         Dim fieldStr As String = _field.GetFieldValueAsText(_listItemT(guid))
