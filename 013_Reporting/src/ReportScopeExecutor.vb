@@ -178,8 +178,11 @@ Public Class ReportScopeExecutor
                     ' logged and left out of the total.
                     For Each tsite As SPSite In site.Sites
                         Try
-                            Dim web As SPWeb = New SPSite(tsite.RootWeb.Url).OpenWeb
-                            GetSubWebCount(web)
+                            Using countSite As New SPSite(tsite.RootWeb.Url)
+                                Using web As SPWeb = countSite.OpenWeb
+                                    GetSubWebCount(web)
+                                End Using
+                            End Using
                         Catch ex As Exception
                             ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "EnumerationForSiteReports()", "Site", ex.Message)
                         End Try
@@ -200,8 +203,11 @@ Public Class ReportScopeExecutor
                     Dim site As SPWebApplication = SPWebApplication.Lookup(New System.Uri(reportManager.Url))
                     For Each tsite As SPSite In site.Sites
                         Try
-                            Dim web As SPWeb = New SPSite(tsite.RootWeb.Url).OpenWeb
-                            GetSubWebCount(web)
+                            Using countSite As New SPSite(tsite.RootWeb.Url)
+                                Using web As SPWeb = countSite.OpenWeb
+                                    GetSubWebCount(web)
+                                End Using
+                            End Using
                         Catch ex As Exception
                             ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "EnumerationForSiteReports()", "Site", ex.Message)
                         End Try
@@ -219,8 +225,11 @@ Public Class ReportScopeExecutor
                         Dim site As SPWebApplication = SPWebApplication.Lookup(New System.Uri(reportManager.Url))
                         For Each tsite As SPSite In site.Sites
                             Try
-                                Dim web As SPWeb = New SPSite(tsite.RootWeb.Url).OpenWeb
-                                GetSubWebCount(web)
+                                Using countSite As New SPSite(tsite.RootWeb.Url)
+                                    Using web As SPWeb = countSite.OpenWeb
+                                        GetSubWebCount(web)
+                                    End Using
+                                End Using
                             Catch ex As Exception
                                 ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportScopeExecutor", "EnumerationForSiteReports()", "web app", ex.Message)
                             End Try
