@@ -14,7 +14,10 @@ namespace Pelvera.SPInsight.Core.Common
         public SettingsCopierConfirmationDialog()
         {
             InitializeComponent();
-            this.QueryTypePictureBox.Image = new Icon(SystemIcons.Question, 16, 16).ToBitmap();
+            using (Icon questionIcon = new Icon(SystemIcons.Question, 16, 16))
+            {
+                this.QueryTypePictureBox.Image = questionIcon.ToBitmap();
+            }
         }
 
         private void CopyButton_Click(object sender, EventArgs e)
