@@ -307,7 +307,7 @@ namespace Microsoft.SharePoint
         {
             if (owner is SPWeb) return ((SPWeb)owner).ServerRelativeUrl.TrimStart('/');
             if (owner is SPList) return ((SPList)owner).RootFolder.ServerRelativeUrl.TrimStart('/');
-            if (owner is SPListItem) return ((SPListItem)owner).Url;
+            if (owner is SPListItem) return SPSite.NormalizePath(((SPListItem)owner).ParentList.ParentWeb.ServerRelativeUrl + "/" + ((SPListItem)owner).Url).TrimStart('/');
             return site.ServerRelativeUrl.TrimStart('/');
         }
 
