@@ -1062,13 +1062,13 @@ Public Class ListItemMetadataDataCollector
                         metadataCollection = metadataCollection.Substring(metadataCollection.IndexOf("#") + 1)
                     End If
 
-                    ' A value still marked "datetime" is read after its '#', converted with
-                    ' ToLocalTime and written in invariant culture. The other branches strip a
+                    ' A value still marked "datetime" is read after its '#', converted to the web's
+                    ' regional time zone and written in invariant culture. The other branches strip a
                     ' remaining "id;#" or ",#" part.
                     If metadataCollection.Contains("datetime") Then
                         metadataCollection = metadataCollection.Substring(metadataCollection.IndexOf("#") + 1)
                         Dim datetimeValue As DateTime = DateTime.Parse(metadataCollection)
-                        datetimeValue = datetimeValue.ToLocalTime()
+                        datetimeValue = field.ParentList.ParentWeb.RegionalSettings.TimeZone.UTCToLocalTime(datetimeValue)
                         metadataCollection = datetimeValue.ToString(CultureInfo.InvariantCulture)
                     ElseIf metadataCollection.Contains(";#") Then
                         metadataCollection = metadataCollection.Substring(metadataCollection.IndexOf("#") + 1)
@@ -1252,12 +1252,12 @@ Public Class ListItemMetadataDataCollector
                 End Try
             Case Microsoft.SharePoint.SPFieldType.Calculated
                 ' Calculated values carry a type prefix, which is dropped: "float;#3.5" gives
-                ' "3.5". Date results are converted with ToLocalTime and written in invariant
+                ' "3.5". Date results are converted to the web's time zone and written in invariant
                 ' culture.
                 If metadataCollection.Contains("datetime") Then
                     metadataCollection = metadataCollection.Substring(metadataCollection.IndexOf("#") + 1)
                     Dim newdt As DateTime = DateTime.Parse(metadataCollection)
-                    newdt = newdt.ToLocalTime()
+                    newdt = field.ParentList.ParentWeb.RegionalSettings.TimeZone.UTCToLocalTime(newdt)
                     metadataCollection = newdt.ToString(CultureInfo.InvariantCulture)
                 ElseIf metadataCollection.Contains("#") Then
                     metadataCollection = metadataCollection.Substring(metadataCollection.IndexOf("#") + 1)
