@@ -112,12 +112,7 @@ Public Class AuditCheckedInItemsDataCollector
                         dr("Item_Type") = "Document"
                         ' The item's UniqueId is compared to the audit GUID. A missing or
                         ' different item gives "NA", which triggers the GUID lookup below.
-                        Dim file As SPListItem = Nothing
-                        Try
-                            file = list.GetItemByUniqueId(itemGuid)
-                        Catch notFound As ArgumentException
-                            file = Nothing
-                        End Try
+                        Dim file As SPListItem = FindItemByUniqueId(list, itemGuid)
                         If Not file Is Nothing Then
                             If itemGuid.ToString = file.UniqueId.ToString Then
                                 dr("Item_Name") = file.Name
@@ -163,12 +158,7 @@ Public Class AuditCheckedInItemsDataCollector
                     Case SPAuditItemType.ListItem
 
                         dr("Item_Type") = "ListItem"
-                        Dim listitem As SPListItem = Nothing
-                        Try
-                            listitem = list.GetItemByUniqueId(itemGuid)
-                        Catch notFound As ArgumentException
-                            listitem = Nothing
-                        End Try
+                        Dim listitem As SPListItem = FindItemByUniqueId(list, itemGuid)
                         If Not listitem Is Nothing Then
                             If itemGuid.ToString = listitem.UniqueId.ToString Then
                                 dr("Item_Name") = listitem.Name

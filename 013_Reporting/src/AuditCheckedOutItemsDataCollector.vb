@@ -126,12 +126,7 @@ Public Class AuditCheckedOutItemsDataCollector
                 Select Case auditEntry.ItemType
                     Case SPAuditItemType.Document
                         rowCheckOutItems("Item_Type") = "Document"
-                        Dim item As SPListItem = Nothing
-                        Try
-                            item = list.GetItemByUniqueId(itemID)
-                        Catch ex As ArgumentException
-                            ' Not found in the list; recorded as "NA" below.
-                        End Try
+                        Dim item As SPListItem = FindItemByUniqueId(list, itemID)
                         If Not item Is Nothing Then
                             ' If the fetched item's UniqueId differs, it is treated as not
                             ' found and recorded as "NA".
@@ -181,12 +176,7 @@ Public Class AuditCheckedOutItemsDataCollector
                         End If
                     Case SPAuditItemType.ListItem
                         rowCheckOutItems("Item_Type") = "ListItem"
-                        Dim listItem As SPListItem = Nothing
-                        Try
-                            listItem = list.GetItemByUniqueId(itemID)
-                        Catch ex As ArgumentException
-                            ' Not found in the list; recorded as "NA" below.
-                        End Try
+                        Dim listItem As SPListItem = FindItemByUniqueId(list, itemID)
                         If Not listItem Is Nothing Then
                             If itemID.ToString() = listItem.UniqueId.ToString() Then
                                 rowCheckOutItems("Item_Name") = listItem.Name

@@ -10,6 +10,15 @@ Public MustInherit Class AuditReportsExecutor
 
     Public MustOverride Function ProcessAuditItem(web As SPWeb, list As SPList, item As SPAuditEntry) As Boolean
 
+    ''' <summary>The list's item with this unique ID, or Nothing when the list holds none (deleted since).</summary>
+    Protected Shared Function FindItemByUniqueId(ByVal list As SPList, ByVal id As Guid) As SPListItem
+        Try
+            Return list.GetItemByUniqueId(id)
+        Catch ex As ArgumentException
+            Return Nothing
+        End Try
+    End Function
+
     Friend Sub EnumerateAuditData(web As SPWeb, list As SPList, auditEvent As SPAuditEventType)
         Dim auditQuery As SPAuditQuery
         Dim audit As SPAudit

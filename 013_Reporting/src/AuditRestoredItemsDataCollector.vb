@@ -249,12 +249,4 @@ Public Class AuditRestoredItemsDataCollector
         End Try
         Return False
     End Function
-
-    Private Shared Function FindItemByUniqueId(ByVal list As SPList, ByVal id As Guid) As SPListItem
-        Try
-            Return list.GetItemByUniqueId(id)
-        Catch ex As ArgumentException
-            Return Nothing
-        End Try
-    End Function
 End Class

@@ -246,12 +246,4 @@ Public Class AuditVisitedItemsDataCollector
             ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditVisitedItemsDataCollector", "GetADUserDetails()", siteUserObj.Name, ex.Message)
         End Try
     End Sub
-
-    Private Shared Function FindItemByUniqueId(ByVal list As SPList, ByVal id As Guid) As SPListItem
-        Try
-            Return list.GetItemByUniqueId(id)
-        Catch ex As ArgumentException
-            Return Nothing
-        End Try
-    End Function
 End Class
