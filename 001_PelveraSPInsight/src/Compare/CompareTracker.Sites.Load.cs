@@ -35,8 +35,8 @@ namespace Pelvera.SPInsight.Compare
                         // finally.
                         context.SourceSites.RemoveRange(context.SourceSites);
                         context.TargetSites.RemoveRange(context.TargetSites);
-                        // If no job is marked primary this is 0, so every web in compareDataModelWebs counts as a
-                        // comparison candidate.
+                        // If no job is marked primary this is 0, so only webs whose JobId is 0 can
+                        // be a source.
                         int primaryJobID = (from m in this._compareTracker.nodeInfoList
                                             where m.IsPrimary == true
                                             select m.JobId).FirstOrDefault();
@@ -57,9 +57,9 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 distinct.AddRange((_compareTracker.compareDataModelWebs.Select(item => item.ID)).ToList());
                             }
-                            // Only non-primary webs go into comparisionWeb, so index below points
+                            // Only primary webs go into comparisionWeb, so index below points
                             // into this reduced list, not into compareDataModelWebs.
-                            comparisionWeb.AddRange(_compareTracker.compareDataModelWebs.Where(m => m.JobId != primaryJobID));
+                            comparisionWeb.AddRange(_compareTracker.compareDataModelWebs.Where(m => m.JobId == primaryJobID));
 
                         }
 
@@ -74,25 +74,26 @@ namespace Pelvera.SPInsight.Compare
                             List<Web> siteComparisionWeb = new List<Web>();
                             int index = 0;
                             // The key gathered above for different agents is ServerRelativeUrl,
-                            // but the lookups here match on Url, so a key only finds webs whose
-                            // Url equals that value.
+                            // and the lookups here match on it too.
                             if (_compareTracker._agentType == AgentType.DifferentAgent)
-                                index = comparisionWeb.FindIndex(x => x.Url == id);
+                                index = comparisionWeb.FindIndex(x => x.ServerRelativeUrl == id);
                             else
                                 index = comparisionWeb.FindIndex(x => x.ID == id);
                             if (_compareTracker._agentType == AgentType.DifferentAgent)
-                                siteComparisionWeb.AddRange(_compareTracker.compareDataModelWebs.Where(x => x.Url == id).ToList());
+                                siteComparisionWeb.AddRange(_compareTracker.compareDataModelWebs.Where(x => x.ServerRelativeUrl == id).ToList());
                             else
                                 siteComparisionWeb.AddRange(_compareTracker.compareDataModelWebs.Where(x => x.ID == id).ToList());
-                            foreach (var _web in siteComparisionWeb)
+                            // The primary web is visited first, so its source row is saved before
+                            // any target links to it.
+                            foreach (var _web in siteComparisionWeb.OrderBy(w => w.JobId != primaryJobID))
                             {
                                 // j counts nodeInfoList entries but is not read in this method.
                                 int j = 0;
                                 Web sourceweb = new Web();
                                 foreach (var dbSite in _compareTracker.nodeInfoList)
                                 {
-                                    // index is -1 when no web has the key; then no source is
-                                    // recorded and no differences are computed for the pair.
+                                    // index is -1 when no primary web has the key; then no source
+                                    // is recorded and no differences are computed for the pair.
                                     if (!index.Equals(-1))
                                     {
                                         sourceweb = comparisionWeb[index];
