@@ -60,7 +60,7 @@ namespace Pelvera.SPInsight.Compare
                                 columns.AddRange(tracker.compareDataModelWebs.Select(item => item.ID).ToList());
                             // webs holds only the primary run's webs in the same-agent case, and
                             // every web in the different-agent case. It is the list that
-                            // ifWebIndex points into.
+                            // ifWebIndex points into, always at a primary run's web.
                             webs.AddRange(tracker.compareDataModelWebs.Where(m =>
                             {
                                 if (tracker._agentType == AgentType.DifferentAgent)
@@ -78,12 +78,12 @@ namespace Pelvera.SPInsight.Compare
                         {
 
                             List<Web> websToCompare = new List<Web>();
-                            // -1 means the key has no web in webs. In that case no source row is
-                            // written and no differences are computed, but target rows can still
-                            // be stored.
+                            // -1 means the key has no primary web in webs. In that case no source
+                            // row is written and no differences are computed, but target rows can
+                            // still be stored.
                             int ifWebIndex = 0;
                             if (tracker._agentType == AgentType.DifferentAgent)
-                                ifWebIndex = (webs).FindIndex(m => m.ServerRelativeUrl == id);
+                                ifWebIndex = (webs).FindIndex(m => m.ServerRelativeUrl == id && m.JobId == primaryJobID);
                             else
                                 ifWebIndex = (webs).FindIndex(m => m.ID == id);
                             // All webs sharing the key, from every run, in tracker.compareDataModelWebs order.
@@ -132,7 +132,7 @@ namespace Pelvera.SPInsight.Compare
                                                 if (webToCompare.JobId == spTreeNodeInformation1.JobId)
                                                 {
                                                     // The source row is taken from webs[ifWebIndex], the
-                                                    // first match in webs, not from webToCompare.
+                                                    // primary run's web in webs, not from webToCompare.
                                                     if (spTreeNodeInformation1.IsPrimary && !ifWebIndex.Equals(-1))
                                                     {
                                                         int noOfGroup = 0;
