@@ -213,7 +213,7 @@ namespace Pelvera.SPInsight.Compare
                             }
                             else
                             {
-                                webs = this.ownerTracker.compareDataModelWebs.Where(source => source.SiteCollectionID.Equals(site)).AsEnumerable().ToList();
+                                webs = this.ownerTracker.compareDataModelWebs.Where(source => source.ID.Equals(site)).AsEnumerable().ToList();
                             }
 
                             TreeGridNode siteNode = null;
@@ -281,14 +281,15 @@ namespace Pelvera.SPInsight.Compare
                                                 List<CompareUserViewModel> compareUserViewModels = new List<CompareUserViewModel>();
                                                 // With DifferentAgent, entries are matched by
                                                 // UserName, so users with the same name from
-                                                // different jobs share a row.
+                                                // different jobs share a row. Only this site's
+                                                // entries are matched, by the same site key.
                                                 if (this.ownerTracker._agentType == AgentType.DifferentAgent)
                                                 {
-                                                    compareUserViewModels = list.Where(source => source.UserName.Equals(siteUser)).ToList();
+                                                    compareUserViewModels = list.Where(source => source.UserName.Equals(siteUser) && source.ServerRelativeUrl == site).ToList();
                                                 }
                                                 else
                                                 {
-                                                    compareUserViewModels = list.Where(source => source.UserId.Equals(siteUser)).ToList();
+                                                    compareUserViewModels = list.Where(source => source.UserId.Equals(siteUser) && source.SiteId == site).ToList();
                                                 }
                                                 // Keys with no entries are skipped before a row is
                                                 // created, so no blank user rows are added.
