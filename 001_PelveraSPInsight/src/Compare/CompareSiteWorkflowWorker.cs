@@ -251,8 +251,8 @@ namespace Pelvera.SPInsight.Compare
                                     if (webDetail.WebFeatures != null)
                                     {
                                         // The names come from every gathered workflow, not only
-                                        // those of this site. Each name then yields one child row
-                                        // under the current site.
+                                        // those of this site. A name yields a child row under the
+                                        // current site only when this site has a workflow of that name.
                                         var workflowNames = new List<string>();
                                         foreach (var agentDetail in agentDetails)
                                         {
@@ -275,10 +275,11 @@ namespace Pelvera.SPInsight.Compare
 
                                             var i = 0;
                                             var matchingOtherSiteWorkflows = new List<CompareSiteWorkflowViewModel>();
-                                            // Matching is by exact name and compares across all
-                                            // jobs. One child row therefore gathers the same-named
-                                            // workflow from each job, one entry per column.
-                                            matchingOtherSiteWorkflows = agentDetails.Where(m => m.SiteWorkflowName.Equals(siteWorkflow)).ToList();
+                                            // Matching is by exact name within this site and
+                                            // compares across all jobs. One child row therefore
+                                            // gathers the same-named workflow of this site from
+                                            // each job, one entry per column.
+                                            matchingOtherSiteWorkflows = agentDetails.Where(m => m.SiteWorkflowName.Equals(siteWorkflow) && (compareTracker._agentType == AgentType.DifferentAgent ? m.ServerRelativeUrl == site : m.SiteId == site)).ToList();
                                             if (matchingOtherSiteWorkflows.Count > 0)
                                             {
                                                 TreeGridNode siteWorkflowrow = null;
