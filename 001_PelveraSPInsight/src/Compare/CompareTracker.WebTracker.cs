@@ -314,11 +314,6 @@ namespace Pelvera.SPInsight.Compare
                                     {
                                         if (file.Data.Exists == true)
                                         {
-                                            // This relation is taken out of SourceSPListFiles
-                                            // before it is trimmed. It stays out until a later
-                                            // pass recreates it, empty, under the same ParentUrl
-                                            // key.
-                                            item.SourceSPListFiles.Remove(ListItemRelation);
                                             var toDeleteSourceList = ListItemRelation.Data.Where(i => !file.Data.Data.Any(j => i.UniqueId == j.UniqueId)).ToList();
                                             var toDeleteTargetList = file.Data.Data.Where(i => !ListItemRelation.Data.Any(j => i.UniqueId == j.UniqueId)).ToList();
                                             foreach (var todelete in toDeleteSourceList)
