@@ -73,8 +73,8 @@ namespace Pelvera.SPInsight.Compare
                 // rebuild below.
                 Task<List<FeatureDefinition>> GetFeatures = Task.Run(() => GetSiteTreeNodeData(_settings[1].PrimaryJobId,compareData.Items[0].ID, compareData.Items[1].ID,0,string.Empty));
                 // GetType compares the exact runtime type, so only items whose type is exactly
-                // FeatureDefinition are kept. Items of derived types are removed as well.
-                compareData.Items = compareData.Items.Except(compareData.Items.Where(p => p.GetType() != typeof(FeatureDefinition))).ToList();
+                // FeatureDefinition are removed. Items of derived types are kept.
+                compareData.Items = compareData.Items.Except(compareData.Items.Where(p => p.GetType() == typeof(FeatureDefinition))).ToList();
                 foreach (SPTreeNodeItem item in compareData.Items)
                 {
                     // Clearing first means a repeated load replaces the children instead of adding
