@@ -164,11 +164,10 @@ namespace Pelvera.SPInsight.Compare
 
                                                                 int index = 0;
                                                                 // Under DifferentAgent the page is looked up by
-                                                                // ServerRelativeUrl while the row keys were built
-                                                                // from SitePageTitle, so a match needs both values
-                                                                // to be equal; otherwise both sides use the page Id.
+                                                                // SitePageTitle, the value the row keys were built
+                                                                // from; otherwise both sides use the page Id.
                                                                 if (trackerBase._agentType == AgentType.DifferentAgent)
-                                                                    index = addedSitePage.FindIndex(m => m.ServerRelativeUrl == Name);
+                                                                    index = addedSitePage.FindIndex(m => m.SitePageTitle == Name);
                                                                 else                                                                 
                                                                 index = addedSitePage.FindIndex(m => m.Id == Name);                                                                                                                         
 
