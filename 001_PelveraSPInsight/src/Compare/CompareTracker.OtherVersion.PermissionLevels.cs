@@ -313,6 +313,7 @@ namespace Pelvera.SPInsight.Compare
                         }
                         else
                         {
+                            w.CompareTargetWeb.TargetPermissionLevels.Add(permissionLevelInTarget.Clone<CompareTargetPermissionLevel>());
                             w.CompareTargetWeb.TargetPermissionLevels.Where(item => item.Name == permissionLevelInTarget.Name || item.Id.ToString() == permissionLevelInTarget.Name).FirstOrDefault().CompareType = Pelvera.SPInsight.Core.CompareType.Added;
 
                             CompareSourcePermissionLevel tempCompareSourcePermissionLevel =
