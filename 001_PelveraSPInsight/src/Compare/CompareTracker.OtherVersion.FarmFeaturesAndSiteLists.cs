@@ -456,6 +456,7 @@ namespace Pelvera.SPInsight.Compare
                                                                         matchChangelist.differences = new List<string>();
                                                                     }
                                                                 }
+                                                                comparisonlist.Add(matchChangelist);
                                                             }
                                                             else
                                                             {
@@ -467,8 +468,9 @@ namespace Pelvera.SPInsight.Compare
                                                             {
                                                                 nodeSite.DefaultCellStyle.ForeColor = Color.Red;
                                                             }
-                                                            // No entries are ever added to comparisonlist in
-                                                            // this method, so the Tag is always an empty list.
+                                                            // The Tag is replaced by the same list object each
+                                                            // pass; it ends up holding a match for every job
+                                                            // that had the list.
                                                             nodeSite.Tag = comparisonlist;
 
                                                         }
