@@ -405,19 +405,18 @@ namespace Pelvera.SPInsight.Compare
                                                 }
                                                 int _listEvntColIndex = 0;
                                                 var lstFiltered = new List<CompareEventRecieverViewModel>();
-                                                // With scope 3 and different agents, the filter is
-                                                // by receiver name only. A receiver with the same
-                                                // name on another list could then fall into this
-                                                // row.
+                                                // With different agents, the filter is by receiver
+                                                // name within this list's title, and outside scope 3
+                                                // within its parent web as well.
                                                 if (this.compareTracker._agentType == AgentType.DifferentAgent)
                                                 {
                                                     if (this.compareTracker._settings[0].Scope == 3)
                                                     {
-                                                        lstFiltered = listEventRecieversmodel.Where(m => m.ListEventRecieverName == listColumn).ToList();
+                                                        lstFiltered = listEventRecieversmodel.Where(m => m.ListEventRecieverName == listColumn && m.ListName == _list.Title).ToList();
                                                     }
                                                     else
                                                     {
-                                                        lstFiltered = listEventRecieversmodel.Where(m => m.ListEventRecieverName == listColumn && m.ParentWebUrl == _list.ParentWebUrl).ToList();
+                                                        lstFiltered = listEventRecieversmodel.Where(m => m.ListEventRecieverName == listColumn && m.ParentWebUrl == _list.ParentWebUrl && m.ListName == _list.Title).ToList();
                                                     }
                                                 }
                                                 else
