@@ -363,20 +363,20 @@ namespace Pelvera.SPInsight.Compare
                                                     List<CompareListFormViewModel> listitems = new List<CompareListFormViewModel>();
 
                                                     // The forms for the row are chosen with the same
-                                                    // title, URL or ID rule that grouped the list above.
-                                                    // This keeps the children in line with their parent
-                                                    // node.
+                                                    // title, URL or ID rule that grouped the list above,
+                                                    // and the form key of this row. This keeps the
+                                                    // children in line with their parent node.
                                                     if (_liveCompareForm._agentType == AgentType.DifferentAgent)
                                                     {
                                                         if (_liveCompareForm._settings[0].Scope == 3)
-                                                            listitems = comparelistformmodel.Where(m => m.ListName == list.Title).ToList();
+                                                            listitems = comparelistformmodel.Where(m => m.ListName == list.Title && m.ListFormUrl == uniqueid).ToList();
                                                         else
                                                             listitems = comparelistformmodel.Where(m => m.ListName == list.Title &&
-                                                            m.ParentWebUrl == list.ParentWebUrl).ToList();
+                                                            m.ParentWebUrl == list.ParentWebUrl && m.ListFormUrl == uniqueid).ToList();
                                                     }
                                                     else
                                                     {
-                                                        listitems = comparelistformmodel.Where(m => m.ListId == list.ID).ToList();
+                                                        listitems = comparelistformmodel.Where(m => m.ListId == list.ID && m.ListFormId == uniqueid).ToList();
                                                     }
 
                                                     if (listitems.Count > 0)
