@@ -21,8 +21,8 @@ namespace Pelvera.SPInsight.Compare
         internal partial class UserCustomActionResultTracker : ITracker, IDisposable
         {
             /// <summary>
-            /// Fills the tree grid with one top-level row per list and one child row per list whose
-            /// actions changed; each job in ownerTracker.nodeInfoList gets its own column. It is async void, so
+            /// Fills the tree grid with one top-level row per list and one child row per action of
+            /// that list; each job in ownerTracker.nodeInfoList gets its own column. It is async void, so
             /// callers cannot await it, and any exception is caught and logged here instead of
             /// reaching the caller.
             /// </summary>
@@ -220,30 +220,30 @@ namespace Pelvera.SPInsight.Compare
                             }
                             else
                             {
-                                list1 = ownerTracker.compareDataModelList.Where(lst => lst.Title == listFormmodel.ListName).Select(lst => new ListProperty { Id = lst.ID }).ToList();
+                                list1 = ownerTracker.compareDataModelList.Where(lst => lst.ID == listFormmodel.ListId).Select(lst => new ListProperty { Id = lst.ID }).ToList();
                             }
 
 
                             foreach (var lstproperty in list1)
                             {
                                 bool found = false;
-                                // The duplicate test must match the key that list1 actually
-                                // filled. In the non-DifferentAgent branch only Id is set, so
-                                // comparing Title there compares null with null.
+                                // The duplicate test matches the key that list1 actually
+                                // filled: Title under scope 3, Title and Url otherwise, and Id
+                                // when the agent is the same.
                                 if (ownerTracker._agentType == AgentType.DifferentAgent)
                                 {
                                     if (ownerTracker._settings[0].Scope == 3)
                                     {
-                                        found = listProperties.Where(lst => lst.Title == lstproperty.Title && lst.Url == lstproperty.Url).Count() > 0;
+                                        found = listProperties.Where(lst => lst.Title == lstproperty.Title).Count() > 0;
                                     }
                                     else
                                     {
-                                        found = listProperties.Where(lst => lst.Id == lstproperty.Id).Count() > 0;
+                                        found = listProperties.Where(lst => lst.Title == lstproperty.Title && lst.Url == lstproperty.Url).Count() > 0;
                                     }
                                 }
                                 else
                                 {
-                                    found = listProperties.Where(lst => lst.Title == lstproperty.Title).Count() > 0;
+                                    found = listProperties.Where(lst => lst.Id == lstproperty.Id).Count() > 0;
                                 }
 
                                 if ((found == false)) { listProperties.Add(lstproperty); }
@@ -264,11 +264,11 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 if (ownerTracker._settings[0].Scope == 3)
                                 {
-                                    lists = ownerTracker.compareDataModelList.Where(m => m.Title == listproperty.Title && m.ParentWebUrl == listproperty.Url).AsEnumerable().ToList();
+                                    lists = ownerTracker.compareDataModelList.Where(m => m.Title == listproperty.Title).AsEnumerable().ToList();
                                 }
                                 else
                                 {
-                                    lists = ownerTracker.compareDataModelList.Where(m => m.Title == listproperty.Title).AsEnumerable().ToList();
+                                    lists = ownerTracker.compareDataModelList.Where(m => m.Title == listproperty.Title && m.ParentWebUrl == listproperty.Url).AsEnumerable().ToList();
                                 }
                             }
                             else
@@ -335,11 +335,9 @@ namespace Pelvera.SPInsight.Compare
                                         // "itdl.png".
                                         listRow.Image = ownerTracker._imageList.Images[Path.GetFileName(list.ImageUrl).Split('?').First()];
 
-                                        // listurll is null when no list's SiteUrl + "/" +
-                                        // RootFolder equals this list's RootFolder. The tooltip
-                                        // assignment below then throws, and the exception ends up
-                                        // in the outer catch.
-                                        var listurll = ownerTracker.compareDataModelList.Where(m => m.SiteUrl + "/" + m.RootFolder == list.RootFolder).Select(m => new
+                                        // The tooltip is this list's SiteUrl joined to its
+                                        // RootFolder with "/".
+                                        var listurll = ownerTracker.compareDataModelList.Where(m => m == list).Select(m => new
                                         {
                                             Url = m.SiteUrl + "/" + m.RootFolder
                                         }).FirstOrDefault();
@@ -395,20 +393,16 @@ namespace Pelvera.SPInsight.Compare
                                                     {
                                                         if (ownerTracker._settings[0].Scope == 3)
                                                         {
-                                                            actions = changes.Where(m => m.ListName == list.Title && m.ParentWebUrl == list.ParentWebUrl).ToList();
+                                                            actions = changes.Where(m => m.ListName == list.Title && m.UserCustomActionName == listUserCustomAction).ToList();
                                                         }
                                                         else
                                                         {
-                                                            actions = changes.Where(m => m.ListName == list.Title).ToList();
+                                                            actions = changes.Where(m => m.ListName == list.Title && m.ParentWebUrl == list.ParentWebUrl && m.UserCustomActionName == listUserCustomAction).ToList();
                                                         }
                                                     }
                                                     else
                                                     {
-                                                        // The actions chosen here are every change matched
-                                                        // to this list, not only the one named by
-                                                        // listUserCustomAction. So each name in chart1 adds
-                                                        // another child row holding the same set of actions.
-                                                        actions = changes.Where(m => m.ListId == list.ID).ToList();
+                                                        actions = changes.Where(m => m.ListId == list.ID && m.UserCustomActionId == listUserCustomAction).ToList();
                                                     }
 
 
