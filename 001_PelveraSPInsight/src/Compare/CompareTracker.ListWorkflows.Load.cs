@@ -83,8 +83,8 @@ namespace Pelvera.SPInsight.Compare
                                 properties = context.Connection.compareDataModelList.Select(lst => new ListProperty { Id = lst.ID }).ToList();
 
                             // This removes duplicate keys before matching. With scope 3 under
-                            // DifferentAgent, both URL and title must match. In every other case
-                            // only the title is compared.
+                            // DifferentAgent, both URL and title must match, otherwise under
+                            // DifferentAgent only the title; for the same agent the list ID.
                             foreach (ListProperty lstproperty in properties)
                             {
 
@@ -98,7 +98,7 @@ namespace Pelvera.SPInsight.Compare
                                         Count = (listprop.Where(m => m.Title == lstproperty.Title).Count() > 0) ? true : false;
                                 }
                                 else
-                                    Count = (listprop.Where(m => m.Title == lstproperty.Title).Count() > 0) ? true : false;
+                                    Count = (listprop.Where(m => m.Id == lstproperty.Id).Count() > 0) ? true : false;
 
                                 if (Count == false)
                                     listprop.Add(lstproperty);
@@ -133,7 +133,7 @@ namespace Pelvera.SPInsight.Compare
                                     index = listItems.FindIndex(m => m.Title == value.Title);
                             }
                             else
-                                index = listItems.FindIndex(m => m.Title == value.Title);
+                                index = listItems.FindIndex(m => m.ID == value.Id);
 
                             if (context.Connection._agentType == AgentType.DifferentAgent)
                             {
@@ -143,7 +143,7 @@ namespace Pelvera.SPInsight.Compare
                                     retListItems.AddRange(context.Connection.compareDataModelList.Where(m => m.Title == value.Title).ToList());
                             }
                             else
-                                retListItems.AddRange(context.Connection.compareDataModelList.Where(m => m.Title == value.Title).ToList());
+                                retListItems.AddRange(context.Connection.compareDataModelList.Where(m => m.ID == value.Id).ToList());
 
 
 
