@@ -61,12 +61,12 @@ namespace Pelvera.SPInsight.Compare
                                 if (_form._agentType == AgentType.DifferentAgent)
                                 {
                                     // Scope 3 treats lists with the same title as duplicates
-                                    // across webs; other scopes de-duplicate by parent web URL
-                                    // only.
+                                    // across webs; other scopes de-duplicate by title and parent
+                                    // web URL.
                                     if (_form._settings[0].Scope == 3)
                                         exists = srcListPermissionList.Where(x => x.Title == lstproperty.Title).Count() > 0;
                                     else
-                                        exists = srcListPermissionList.Where(x => x.Url == lstproperty.Url).Count() > 0;
+                                        exists = srcListPermissionList.Where(x => x.Title == lstproperty.Title && x.Url == lstproperty.Url).Count() > 0;
                                 }
                                 else
                                 {
@@ -289,27 +289,22 @@ namespace Pelvera.SPInsight.Compare
                                                         indexOfTargetListPermission = 0;
                                                         if (_form._agentType == AgentType.DifferentAgent)
                                                         {
-                                                            // Different agents match site-collection entries
-                                                            // with uniqueId 0; same agent matches those with a
-                                                            // null Id.
-                                                            listPermission = compareSourceList.ListPermissions.Where(p => p.Name == unqItem && p.uniqueId == 0 && p.Type == "SiteCollection").FirstOrDefault();
+                                                            // Different agents match the entry by name; same
+                                                            // agent by Id, the keys gathered above.
+                                                            listPermission = compareSourceList.ListPermissions.Where(p => p.Name == unqItem).FirstOrDefault();
                                                         }
                                                         else
                                                         {
-                                                            listPermission = compareSourceList.ListPermissions.Where(p => p.Name == unqItem && p.Type == "SiteCollection" && p.Id == null).FirstOrDefault();
+                                                            listPermission = compareSourceList.ListPermissions.Where(p => p.Id == unqItem).FirstOrDefault();
                                                         }
 
                                                         if (_form._agentType == AgentType.DifferentAgent)
                                                         {
-                                                            // The index filter is wider than the lookup above
-                                                            // for different agents, letting List-type entries
-                                                            // with an Id pass, so listPermission may be null
-                                                            // here.
-                                                            indexOfTargetListPermission = compareSourceList.ListPermissions.FindIndex(m => m.Name == unqItem && m.uniqueId == 0 && (m.Type == "SiteCollection" || (m.Type == "List" && m.Id != null)));
+                                                            indexOfTargetListPermission = compareSourceList.ListPermissions.FindIndex(m => m.Name == unqItem);
                                                         }
                                                         else
                                                         {
-                                                            indexOfTargetListPermission = compareSourceList.ListPermissions.FindIndex(m => m.Name == unqItem && m.Type == "SiteCollection" && m.Id == null);
+                                                            indexOfTargetListPermission = compareSourceList.ListPermissions.FindIndex(m => m.Id == unqItem);
                                                         }
 
                                                         if (!indexOfTargetListPermission.Equals(-1))
@@ -354,11 +349,11 @@ namespace Pelvera.SPInsight.Compare
                                                     {
                                                         if (_form._agentType == AgentType.DifferentAgent)
                                                         {
-                                                            targetListPermission = compareSourceList.ListPermissions.Where(p => p.Name == unqItem && p.uniqueId == 0 && p.Type == "SiteCollection").FirstOrDefault();
+                                                            targetListPermission = compareSourceList.ListPermissions.Where(p => p.Name == unqItem).FirstOrDefault();
                                                         }
                                                         else
                                                         {
-                                                            targetListPermission = compareSourceList.ListPermissions.Where(p => p.Name == unqItem && p.Type == "SiteCollection" && p.Id == null).FirstOrDefault();
+                                                            targetListPermission = compareSourceList.ListPermissions.Where(p => p.Id == unqItem).FirstOrDefault();
                                                         }
 
                                                         // The difference is computed only when the primary
