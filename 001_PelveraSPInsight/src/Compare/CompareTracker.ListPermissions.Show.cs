@@ -189,16 +189,16 @@ namespace Pelvera.SPInsight.Compare
                         {
                             List<ListProperty> lmdList;
                             // With different agents, the IDs do not line up between sides, so
-                            // lists are matched by title and web URL. Otherwise the list's WebID
+                            // lists are matched by title and web URL. Otherwise the list's ID
                             // is matched against the model's ListId.
                             if (this._form._agentType == AgentType.DifferentAgent)
-                                lmdList = this._form.compareDataModelList.Where<List>(lst => lst.SiteUrl != current.ParentWebUrl).Select<List, ListProperty>(lst => new ListProperty()
+                                lmdList = this._form.compareDataModelList.Where<List>(lst => lst.Title == current.ListName && lst.ParentWebUrl == current.ParentWebUrl).Select<List, ListProperty>(lst => new ListProperty()
                                 {
                                     Title = lst.Title,
                                     Url = lst.ParentWebUrl
                                 }).ToList<ListProperty>();
                             else
-                                lmdList = this._form.compareDataModelList.Where<List>(lst => lst.ParentWebID == current.ListId).Select<List, ListProperty>(lst => new ListProperty()
+                                lmdList = this._form.compareDataModelList.Where<List>(lst => lst.ID == current.ListId).Select<List, ListProperty>(lst => new ListProperty()
                                 {
                                     Id = lst.ID
                                 }).ToList<ListProperty>();
