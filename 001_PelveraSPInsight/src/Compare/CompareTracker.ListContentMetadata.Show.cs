@@ -354,16 +354,16 @@ namespace Pelvera.SPInsight.Compare
                                                     {
                                                         if (trackerForm._settings[0].Scope == 3)
                                                         {
-                                                            listContentMetadataDetails = compareDetails.Where(m => m.ListName == list.Title).ToList();
+                                                            listContentMetadataDetails = compareDetails.Where(m => m.ListContentMetadataName == listUserCustomAction && m.ListName == list.Title).ToList();
                                                         }
                                                         else
                                                         {
-                                                            listContentMetadataDetails = compareDetails.Where(m => m.ParentWebUrl == list.ParentWebUrl && m.ListName == list.Title).ToList();
+                                                            listContentMetadataDetails = compareDetails.Where(m => m.ListContentMetadataName == listUserCustomAction && m.ParentWebUrl == list.ParentWebUrl && m.ListName == list.Title).ToList();
                                                         }
                                                     }
                                                     else
                                                     {
-                                                        listContentMetadataDetails = compareDetails.Where(m => m.ListId == list.ID).ToList();
+                                                        listContentMetadataDetails = compareDetails.Where(m => m.ListContentMetadataId == listUserCustomAction && m.ListId == list.ID).ToList();
                                                     }
                                                     if (listContentMetadataDetails.Count > 0)
                                                     {
