@@ -17,8 +17,8 @@ Public Class ReportScopeExecutor
     ''' </summary>
     Dim switchWeb As SPWeb = Nothing
     ''' <summary>
-    ''' Reassigned during subweb walks. After enumeration it holds the user object resolved in the
-    ''' last subweb visited, not the one from the constructor.
+    ''' Reassigned during the walks, for each web reopened under the user's token. After enumeration
+    ''' it holds the user object resolved in the last web reopened, not the one from the constructor.
     ''' </summary>
     Dim spUser As SPUser
     Dim reportManager As IReportManager
@@ -440,15 +440,15 @@ Public Class ReportScopeExecutor
                         Exit Sub
                     End If
                     Dim webApp As SPWebApplication = SPWebApplication.Lookup(New System.Uri(reportManager.Url))
-                    ' Each site collection's root web is opened by URL under the service identity.
-                    ' Only subwebs below it are reopened with the user's token, by
-                    ' CollectReportDataForSubs.
+                    ' Each site collection's root web is reopened with the user's token, the user
+                    ' resolved in that site collection, as CollectReportDataForSubs does for subwebs.
                     For Each site As SPSite In webApp.Sites
                         Try
                             If reportManager.IsCancelRequested(reportManager.JobID) Then
                                 Exit Sub
                             End If
-                            Dim switchWeb As SPWeb = New SPSite(site.RootWeb.Url).OpenWeb
+                            spUser = site.RootWeb.AllUsers.GetByID(Convert.ToInt32(reportManager.UserID))
+                            Dim switchWeb As SPWeb = New SPSite(site.RootWeb.Url, spUser.UserToken).OpenWeb
                             SiteCurrentCount += 1
                             reportManager.ProcessUpdater(switchWeb.Title, "", "", reportManager.TotalSiteCount, SiteCurrentCount, reportManager.TotalListCount, ListCurrentCount, reportManager.JobID)
                             report.CollectReportData(switchWeb, Nothing, Nothing, Nothing)
@@ -781,7 +781,8 @@ Public Class ReportScopeExecutor
                                 End If
                                 ' This local shadows the class field, so within this loop
                                 ' switchWeb means the current site collection's root web.
-                                Dim switchWeb As SPWeb = New SPSite(site.RootWeb.Url).OpenWeb
+                                spUser = site.RootWeb.AllUsers.GetByID(Convert.ToInt32(reportManager.UserID))
+                                Dim switchWeb As SPWeb = New SPSite(site.RootWeb.Url, spUser.UserToken).OpenWeb
                                 ListCurrentCount = 0
                                 SiteCurrentCount += 1
                                 reportManager.TotalListCount = switchWeb.Lists.Count
@@ -804,7 +805,8 @@ Public Class ReportScopeExecutor
                                 If reportManager.IsCancelRequested(reportManager.JobID) Then
                                     Exit Sub
                                 End If
-                                Dim switchWeb As SPWeb = New SPSite(site.RootWeb.Url).OpenWeb
+                                spUser = site.RootWeb.AllUsers.GetByID(Convert.ToInt32(reportManager.UserID))
+                                Dim switchWeb As SPWeb = New SPSite(site.RootWeb.Url, spUser.UserToken).OpenWeb
                                 Dim spTemplateListID As String = ""
                                 For Each template As SPListTemplate In switchWeb.ListTemplates
                                     If template.Name = reportManager.ListTemplates Then
@@ -1031,15 +1033,16 @@ Public Class ReportScopeExecutor
                             If reportManager.IsCancelRequested(reportManager.JobID) Then
                                 Exit Sub
                             End If
-                            Dim spWebCla As SPWeb = New SPSite(cntWebApp.Sites.Item(i).RootWeb.Url).OpenWeb
+                            spUser = cntWebApp.Sites.Item(i).RootWeb.AllUsers.GetByID(Convert.ToInt32(reportManager.UserID))
+                            Dim spWebCla As SPWeb = New SPSite(cntWebApp.Sites.Item(i).RootWeb.Url, spUser.UserToken).OpenWeb
                             report.CollectReportData(spWebCla, Nothing, Nothing, Nothing)
                         Catch ex As Exception
 
                         End Try
                     Next
                 ElseIf reportManager.Scope = 1 Then
-                    ' Only scope 1 reopens the web under the job user's token. The scope 2 loops
-                    ' collect under the service identity.
+                    ' The web is reopened under the job user's token, as the scope 2 loops do for
+                    ' each root web.
                     Dim web As SPWeb = New SPSite(reportManager.Url).OpenWeb
                     spUser = web.AllUsers.GetByID(Convert.ToInt32(reportManager.UserID))
                     web = New SPSite(reportManager.Url, spUser.UserToken).OpenWeb
@@ -1051,7 +1054,8 @@ Public Class ReportScopeExecutor
                             If reportManager.IsCancelRequested(reportManager.JobID) Then
                                 Exit Sub
                             End If
-                            Dim web As SPWeb = New SPSite(site.RootWeb.Url).OpenWeb
+                            spUser = site.RootWeb.AllUsers.GetByID(Convert.ToInt32(reportManager.UserID))
+                            Dim web As SPWeb = New SPSite(site.RootWeb.Url, spUser.UserToken).OpenWeb
                             report.CollectReportData(web, Nothing, Nothing, Nothing)
                         Catch ex As Exception
 
