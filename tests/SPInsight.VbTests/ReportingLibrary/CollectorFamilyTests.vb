@@ -434,11 +434,11 @@ Namespace ReportingLibrary
             Return agent
         End Function
 
-        Friend Function NewManager(job As String, reportName As String, scope As Integer, url As String, Optional connectionString As String = "", Optional more As String = "") As IReportManager
+        Friend Function NewManager(job As String, reportName As String, scope As Integer, url As String, Optional connectionString As String = "", Optional more As String = "", Optional user As Integer = 1) As IReportManager
             ' The desktop (the core library) encrypts the connection string twice, with a fixed suffix between.
             Dim conString As String = Pelvera.SPInsight.Core.Models.Utility.Encrypt(Pelvera.SPInsight.Core.Models.Utility.Encrypt(connectionString) & "SPINSIGHT")
             Dim request As String = "<AgentMessage><Job Name='" & job & "' /><ReportName>" & reportName & "</ReportName><JobId>42</JobId><ReportScope>" & scope &
-                "</ReportScope><Url>" & url & "</Url><ListTemplates>All</ListTemplates><User>1</User><ConString>" & conString & "</ConString>" & more & "</AgentMessage>"
+                "</ReportScope><Url>" & url & "</Url><ListTemplates>All</ListTemplates><User>" & user & "</User><ConString>" & conString & "</ConString>" & more & "</AgentMessage>"
             Dim arguments As Object() = {New MemoryStream(Text.Encoding.UTF8.GetBytes(request)), New SilentClient()}
             Return CType(Activator.CreateInstance(ManagerType, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic, Nothing, arguments, Nothing), IReportManager)
         End Function

@@ -87,5 +87,28 @@ Namespace ReportingLibrary
 
             Assert.Equal(expected, String.Join(";", collector.Visits))
         End Sub
+
+        <Fact>
+        Public Sub WebApplicationWalksLeaveOutTheSiteCollectionsWhereTheJobUserIsNoUser()
+            SPFarm.Local = TwoWebApplicationFarm()
+            ' Ann is a user of the portal's root site collection and no user of the HR site collection.
+            Dim ann As Integer
+            Using site As New SPSite("http://portal")
+                ann = site.RootWeb.EnsureUser("CORP\ann").ID
+            End Using
+            ' A site, a list and a no-scope report over the whole web application, each asked for by Ann.
+            For Each walk As Tuple(Of String, Integer, String) In {Tuple.Create("Site", 3, "Walk"), Tuple.Create("List", 4, "Walk"), Tuple.Create("No Scope", 2, "Inaccessible Objects")}
+                Dim manager As IReportManager = AgentRequest.NewManager("Get-ConfigurationReports", walk.Item3, walk.Item2, "http://portal", user:=ann)
+                AgentRequest.ParseRequest(manager)
+                manager.Category = walk.Item1
+                Dim collector As New RecordingCollector()
+
+                Dim executor As New ReportScopeExecutor(manager)
+                executor.Execute(collector)
+
+                Assert.Equal("http://portal", collector.Visits.First().Split("|"c)(0))
+                Assert.DoesNotContain(collector.Visits, Function(visit) visit.StartsWith("http://portal/sites/hr"))
+            Next
+        End Sub
     End Class
 End Namespace
