@@ -171,20 +171,18 @@ namespace Pelvera.SPInsight.Compare
 
                                                         if (tracker._agentType == AgentType.DifferentAgent)
                                                         {
-                                                            // When siteFeature1 is null, reading its DisplayName
-                                                            // or Id throws, and the catch ends the whole
-                                                            // comparison. This happens when the feature exists
-                                                            // only on a target.
+                                                            // A feature that exists only on a target gives -1
+                                                            // here, and no source row is written for it.
                                                             i = sourceWebs[j].WebFeatures.FindIndex
                                                             (
-                                                               (item) => item.DisplayName == siteFeature1.DisplayName
+                                                               (item) => item.DisplayName == siteFeature
                                                             );
                                                         }
                                                         else
                                                         {
                                                             i = sourceWebs[j].WebFeatures.FindIndex
                                                             (
-                                                               (item) => item.Id == siteFeature1.Id
+                                                               (item) => item.Id.ToString() == siteFeature
                                                             );
                                                         }
 
@@ -221,21 +219,19 @@ namespace Pelvera.SPInsight.Compare
 
                                                         if (tracker._agentType == AgentType.DifferentAgent)
                                                         {
-                                                            // The result is discarded, so these calls only
-                                                            // matter for the exception they throw when entity is
-                                                            // null, which is a feature missing on this target.
-                                                            // That exception aborts the rest of the run through
-                                                            // the catch.
+                                                            // The result is discarded. A feature missing on this
+                                                            // target leaves entity null, and no target row is
+                                                            // written for it below.
                                                             targetWeb.WebFeatures?.FindIndex
                                                             (
-                                                               (item) => item.DisplayName == entity.DisplayName
+                                                               (item) => item.DisplayName == siteFeature
                                                             );
                                                         }
                                                         else
                                                         {
                                                             targetWeb.WebFeatures?.FindIndex
                                                             (
-                                                               (item) => item.Id == entity.Id
+                                                               (item) => item.Id.ToString() == siteFeature
                                                             );
                                                         }
 
@@ -248,8 +244,8 @@ namespace Pelvera.SPInsight.Compare
                                                             if (siteFeature1 != null)
                                                             {
                                                                 var sourceViewModel = new FeatureViewModel(siteFeature1);
-                                                                // entity may be null at this point when the lookup
-                                                                // above did not throw first.
+                                                                // entity is null here when the feature is missing on
+                                                                // this target.
                                                                 var targetViewModel = new FeatureViewModel(entity);
                                                                 source.differences = sourceViewModel.GetDifference(targetViewModel);
 
