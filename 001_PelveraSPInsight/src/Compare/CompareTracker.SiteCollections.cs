@@ -241,9 +241,9 @@ namespace Pelvera.SPInsight.Compare
                 IEnumerable<CompareTargetSiteCollection> same = CompareSourceSiteList.Intersect(CompareTargetSiteList);
                 List<CompareSiteCollectionViewModel> compareSourceNode = new List<CompareSiteCollectionViewModel>();
                 List<string> refSites = new List<string>();
-                // Sites are always grouped by server-relative URL here. The filter inside the
-                // loop, however, uses SiteCollectionId for reports other than DifferentAgent.
-                refSites.AddRange(this.trackerBase.SiteCollectionCollection.Select(item => item.ServerRelativeURL).ToList());
+                // Sites are grouped by server-relative URL for DifferentAgent reports and by
+                // SiteCollectionId for the others, the same key as the filter inside the loop.
+                refSites.AddRange(this.trackerBase.SiteCollectionCollection.Select(item => this.trackerBase._agentType == AgentType.DifferentAgent ? item.ServerRelativeURL : item.Id.ToString()).ToList());
                 var uniqueSites = new HashSet<string>(refSites);
 
                 foreach (var site in uniqueSites)
@@ -287,9 +287,12 @@ namespace Pelvera.SPInsight.Compare
 
                     // Only the first view model per site becomes the node's tag and list entry.
                     // One tree node is added per unique site.
-                    this.trackerBase.compResultMgr.SiteCollectionNodeList.Add(compareSourceNode[0]);
+                    if (compareSourceNode.Count > 0)
+                    {
+                        this.trackerBase.compResultMgr.SiteCollectionNodeList.Add(compareSourceNode[0]);
 
-                    SiteCollectionNode.Tag = compareSourceNode[0];
+                        SiteCollectionNode.Tag = compareSourceNode[0];
+                    }
                 }
             }
         }
