@@ -133,7 +133,7 @@ namespace Pelvera.SPInsight.Core
 				
 				await view.Dispatcher.Invoke(new Func<Task<string>>(async () => { return await GetSchemaVersion(); }));
 				versionEnum = default(ReportingSchemaVersionEnum);
-				await view.Dispatcher.Invoke(new Func<Task<string>>(async () => { return await GetSchemaVersion(); }));
+				versionEnum = (ReportingSchemaVersionEnum)Enum.Parse(typeof(ReportingSchemaVersionEnum), await view.Dispatcher.Invoke(new Func<Task<string>>(async () => { return await GetSchemaVersion(); })));
 				if (versionEnum == ReportingSchemaVersionEnum.V2007)
 				{
 					LoadReport<ReportContentDatabasesView2007>();
