@@ -103,8 +103,10 @@ namespace Pelvera.SPInsight.Dialogs
                     conectAgentInstance.Password.Password = "Stored Credential";
                     conectAgentInstance.Password.Tag = "STORED_PROFILE_PASSWORD";
                 }
-                else if (string.Equals(ownerPage.currentTask.SourceSite.DomainUserName, conectAgentInstance.DomainUserName.Text, StringComparison.InvariantCultureIgnoreCase)) 
+                else if (string.Equals(Environment.UserDomainName + "\\" + Environment.UserName, conectAgentInstance.DomainUserName.Text, StringComparison.InvariantCultureIgnoreCase)) 
                 { 
+                    // The signed-in Windows user connects with the process credentials, so no
+                    // password is asked for.
                     conectAgentInstance.Password.Password = "Stored Credential";
                     conectAgentInstance.Password.Tag = "STORED_PROFILE_PASSWORD";
                 }
@@ -235,7 +237,7 @@ namespace Pelvera.SPInsight.Dialogs
                     conectAgentInstance.Password.Password = "Stored Credential";
                     conectAgentInstance.Password.Tag = "STORED_PROFILE_PASSWORD";
                 }
-                else if (string.Equals(ownerPage.currentTask.SourceSite.DomainUserName, conectAgentInstance.DomainUserName.Text, StringComparison.InvariantCultureIgnoreCase))
+                else if (string.Equals(Environment.UserDomainName + "\\" + Environment.UserName, conectAgentInstance.DomainUserName.Text, StringComparison.InvariantCultureIgnoreCase))
                 {
                     conectAgentInstance.Password.Password = "Stored Credential";
                     conectAgentInstance.Password.Tag = "STORED_PROFILE_PASSWORD";
