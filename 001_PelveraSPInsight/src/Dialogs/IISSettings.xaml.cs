@@ -28,8 +28,8 @@ namespace Pelvera.SPInsight.Dialogs
         internal ConnectAgent connectAgent;
         internal SelectAgent selectAgent;
         /// <summary>
-        /// Only the constructor taking taskSettings sets it. OkButton_Click and AutoDetect_Click
-        /// both read taskSettings.SourceAgent.
+        /// Only the constructor taking taskSettings sets it. Without it OkButton_Click saves the
+        /// entry with no agent name, and AutoDetect_Click sends nothing.
         /// </summary>
         public IISSettingsDialog()
         {
@@ -109,8 +109,9 @@ namespace Pelvera.SPInsight.Dialogs
                         iisSettingObj.FrontEndServer = frontEndServerName;
                         iisSettingObj.IISPath = iisLogPath;
                         // The entry is tied to the source agent of the task settings, so the same
-                        // server may be listed under more than one agent.
-                        iisSettingObj.AgentName = taskSettings.SourceAgent.AgentName;
+                        // server may be listed under more than one agent; without task settings it
+                        // has no agent name.
+                        iisSettingObj.AgentName = taskSettings?.SourceAgent.AgentName;
                         (iisSettings.IISLogList).Add(iisSettingObj);
                         // Close runs only after Save returns. If Save throws, the catch logs the
                         // error and the dialog stays open.
