@@ -4,6 +4,7 @@ using Microsoft.Win32;
 using System;
 using System.Collections.Generic;
 using System.Data.SqlClient;
+using System.Linq;
 using System.Drawing;
 using System.Threading;
 using System.Threading.Tasks;
@@ -39,7 +40,8 @@ namespace Pelvera.SPInsight
             var selectedList = new List<Information>();
 
             // The list is detached from its source before tasks are deleted, so it never shows
-            // removed entries.
+            // removed entries; the selected tasks are taken from it first.
+            await Dispatcher.BeginInvoke(new Action(() => selectedList = memberList.SelectedItems.OfType<Information>().ToList()));
             await Dispatcher.BeginInvoke(new Action(() => memberList.ItemsSource = null));
 
             foreach (var group in selectedList)
