@@ -261,7 +261,7 @@ namespace Pelvera.SPInsight.Pages
 
             try
             {
-                Home _home = (Home)System.Windows.Application.Current.MainWindow;
+                Home _home = null;
 
                 System.Net.NetworkCredential credentials = null;
                 System.Net.NetworkCredential spcredentials = null;
@@ -273,6 +273,7 @@ namespace Pelvera.SPInsight.Pages
 
                 await this.Dispatcher.BeginInvoke(new Action(() =>
                 {
+                    _home = (Home)System.Windows.Application.Current.MainWindow;
                     tempUrl = AuditLogPath.Text.Trim();
                     if (AuditLogPath.Tag != null)
                     {
@@ -373,11 +374,14 @@ namespace Pelvera.SPInsight.Pages
                 // rejected here even though the earlier checks passed.
                 if (tempUrl == spWeb.Url)
                 {
-                    ReportMessageBox reportBox = new ReportMessageBox();
-                    reportBox.message.Text = "Please ensure that the given URL is SharePoint document library.";
-                    reportBox.Owner = _home;
-                    reportBox.Activate();
-                    reportBox.ShowDialog();
+                    await this.Dispatcher.BeginInvoke(new Action(() =>
+                    {
+                        ReportMessageBox reportBox = new ReportMessageBox();
+                        reportBox.message.Text = "Please ensure that the given URL is SharePoint document library.";
+                        reportBox.Owner = _home;
+                        reportBox.Activate();
+                        reportBox.ShowDialog();
+                    }));
                     result = true;
                     return false;
                 }
@@ -409,22 +413,28 @@ namespace Pelvera.SPInsight.Pages
                             }
                             else
                             {
-                                ReportMessageBox reportBox = new ReportMessageBox();
-                                reportBox.message.Text = "Please ensure that the given URL is SharePoint document library.";
-                                reportBox.Owner = _home;
-                                reportBox.Activate();
-                                reportBox.ShowDialog();
+                                await this.Dispatcher.BeginInvoke(new Action(() =>
+                                {
+                                    ReportMessageBox reportBox = new ReportMessageBox();
+                                    reportBox.message.Text = "Please ensure that the given URL is SharePoint document library.";
+                                    reportBox.Owner = _home;
+                                    reportBox.Activate();
+                                    reportBox.ShowDialog();
+                                }));
                                 result = false;
                             }
 
                             break;
                         default:
                             {
-                                ReportMessageBox reportBox = new ReportMessageBox();
-                                reportBox.message.Text = "Please ensure that the given URL is SharePoint document library.";
-                                reportBox.Owner = _home;
-                                reportBox.Activate();
-                                reportBox.ShowDialog();
+                                await this.Dispatcher.BeginInvoke(new Action(() =>
+                                {
+                                    ReportMessageBox reportBox = new ReportMessageBox();
+                                    reportBox.message.Text = "Please ensure that the given URL is SharePoint document library.";
+                                    reportBox.Owner = _home;
+                                    reportBox.Activate();
+                                    reportBox.ShowDialog();
+                                }));
                                 result = false;
                             }
                             break;
@@ -766,9 +776,8 @@ namespace Pelvera.SPInsight.Pages
                 }
 
                 bool result = false;
-                // IsValidUrl runs on a pool thread, so every read of a control inside it goes
-                // through the Dispatcher; the message boxes it opens directly from that thread are
-                // not marshalled.
+                // IsValidUrl runs on a pool thread, so every read of a control and every message
+                // box inside it goes through the Dispatcher.
                 await System.Threading.Tasks.Task.Run(async () =>
                 {
                     // Save proceeds only when this returns true; any exception thrown inside
