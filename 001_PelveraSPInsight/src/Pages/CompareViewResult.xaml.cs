@@ -403,23 +403,23 @@ namespace Pelvera.SPInsight.Pages
                             this.differentCheckBox.IsChecked = true;
                         }
                         break;
-                    // Identical values means only the "Different" box is ticked, and differences
+                    // Identical values means only the "Equal" box is ticked, and differences
                     // means every box except it; the box states are set before the redraw reads
                     // them.
                     case "Show identical values":
                         {
                             this.sourceOnlyCheckBox.IsChecked = false;
                             this.notInSrcCheckBox.IsChecked = false;
-                            this.equalCheckBox.IsChecked = false;
-                            this.differentCheckBox.IsChecked = true;
+                            this.equalCheckBox.IsChecked = true;
+                            this.differentCheckBox.IsChecked = false;
                         }
                         break;
                     case "Show differences":
                         {
                             this.sourceOnlyCheckBox.IsChecked = true;
                             this.notInSrcCheckBox.IsChecked = true;
-                            this.equalCheckBox.IsChecked = true;
-                            this.differentCheckBox.IsChecked = false;
+                            this.equalCheckBox.IsChecked = false;
+                            this.differentCheckBox.IsChecked = true;
                         }
                         break;
                 }
