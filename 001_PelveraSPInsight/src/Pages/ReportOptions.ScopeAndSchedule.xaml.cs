@@ -494,10 +494,10 @@ namespace Pelvera.SPInsight.Pages
                     credential = (NetworkCredential)ProfileManagerBase.GetNetworkCredential(taskSettings.SourceSite.DomainUserName);
                     requestManager = new HttpRequestManager(credential, RequestParityProvider.GetRequestParity(), taskSettings.SourceSite.Provider);
                     string connectMessage = "";
-                    // The publish URL is connected twice: once here to read its top site URL, and
-                    // again below through currentSPWeb. The two top site URLs must match for the URL to
+                    // The connected site is read here for its top site URL, and the publish URL
+                    // below through currentSPWeb. The two top site URLs must match for the URL to
                     // pass.
-                    SPWeb publishWeb = requestManager.Connect(reqURL, ref connectMessage, null);
+                    SPWeb publishWeb = requestManager.Connect(reportProperties.Url, ref connectMessage, null);
                     string topSiteUrl = publishWeb.TopSiteUrl;
                     // currentSPWeb is reconnected only when it is null or points at a different URL, so a
                     // repeat check of the same URL reuses the earlier connection.
