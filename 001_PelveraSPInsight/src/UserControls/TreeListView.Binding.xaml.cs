@@ -279,7 +279,7 @@ namespace Pelvera.SPInsight.UserControls
                     // has to match a display name and not necessarily the property name. Two
                     // properties with the same display name make Add throw, which leaves the table
                     // empty.
-                    dataTable.Columns.Add(property.DisplayName, property.PropertyType);
+                    dataTable.Columns.Add(property.DisplayName, Nullable.GetUnderlyingType(property.PropertyType) ?? property.PropertyType);
                 }
                 // One buffer is reused for every row. This works because Rows.Add copies the
                 // values into the row.
