@@ -369,6 +369,7 @@ namespace Collectors
                     bool allowanonomous=false;
                     bool enableclientintergration = false;
                     bool allowbasicauthentication = false;
+                    bool remoteapispermission = false;
                     bool sslsetting = false;
                     int portnumber = 0;
                     string zone = "";
@@ -409,6 +410,7 @@ namespace Collectors
                     {
                         zone = "Default";
                         allowanonomous = webapplication.IisSettings[SPUrlZone.Default].AllowAnonymous;
+                        remoteapispermission = webapplication.IisSettings[SPUrlZone.Default].ClientObjectModelRequiresUseRemoteAPIsPermission;
                         if (webapplication.IisSettings[SPUrlZone.Default].DisableKerberos)
                         {
                             authmethod = "NTLM";
@@ -431,6 +433,7 @@ namespace Collectors
                     {
                         zone = "Custom";
                         allowanonomous = webapplication.IisSettings[SPUrlZone.Custom].AllowAnonymous;
+                        remoteapispermission = webapplication.IisSettings[SPUrlZone.Custom].ClientObjectModelRequiresUseRemoteAPIsPermission;
                         if (webapplication.IisSettings[SPUrlZone.Custom].DisableKerberos)
                         {
                             authmethod = "NTLM";
@@ -451,6 +454,7 @@ namespace Collectors
                     {
                         zone = "Extranet";
                         allowanonomous = webapplication.IisSettings[SPUrlZone.Extranet].AllowAnonymous;
+                        remoteapispermission = webapplication.IisSettings[SPUrlZone.Extranet].ClientObjectModelRequiresUseRemoteAPIsPermission;
                         if (webapplication.IisSettings[SPUrlZone.Extranet].DisableKerberos)
                         {
                             authmethod = "NTLM";
@@ -471,6 +475,7 @@ namespace Collectors
                     {
                         zone = "Internet";
                         allowanonomous = webapplication.IisSettings[SPUrlZone.Internet].AllowAnonymous;
+                        remoteapispermission = webapplication.IisSettings[SPUrlZone.Internet].ClientObjectModelRequiresUseRemoteAPIsPermission;
                         if (webapplication.IisSettings[SPUrlZone.Internet].DisableKerberos)
                         {
                             authmethod = "NTLM";
@@ -491,6 +496,7 @@ namespace Collectors
                     {
                         zone = "Intranet";
                         allowanonomous = webapplication.IisSettings[SPUrlZone.Intranet].AllowAnonymous;
+                        remoteapispermission = webapplication.IisSettings[SPUrlZone.Intranet].ClientObjectModelRequiresUseRemoteAPIsPermission;
                         if (webapplication.IisSettings[SPUrlZone.Intranet].DisableKerberos)
                         {
                             authmethod = "NTLM";
@@ -574,7 +580,7 @@ namespace Collectors
                     XmlWriterHelper.WriteElement<bool>(writer, "AllowAccessToWebPartCatalog",webapplication.AllowAccessToWebPartCatalog);
                     XmlWriterHelper.WriteElement<bool>(writer, "AllowContributorsToEditScriptableWebParts", webapplication.AllowContributorsToEditScriptableParts);
 
-                    XmlWriterHelper.WriteElement<bool>(writer, "AllowClientObjectModelRequiresUserRemoteAPIsPermission", webapplication.AllowDesigner);
+                    XmlWriterHelper.WriteElement<bool>(writer, "AllowClientObjectModelRequiresUserRemoteAPIsPermission", remoteapispermission);
                     XmlWriterHelper.WriteElement<bool>(writer, "EnableClientIntegration", enableclientintergration);
                     XmlWriterHelper.WriteElement<bool>(writer, "AllowUseBasicAuthentication", allowbasicauthentication);
                     // Same CR LF plus comma separator as above. Throws if BlockedFileExtensions is
