@@ -228,8 +228,8 @@ namespace DataCollection
             {
                 try
                 {
-                    // This points the shared field at the site passed in. The finally block below
-                    // disposes that same object.
+                    // This points the shared field at the site passed in. OnCollect reads the
+                    // same object afterwards and disposes it.
                     currentSite = sPSite;
                     XmlWriterExtensions.WriteElement<string>(MessageWriter, "JobId", jobData.sJobKey);
                     XmlWriterExtensions.WriteElement<string>(MessageWriter, "Id", sPSite.ID.ToString());
@@ -348,12 +348,6 @@ namespace DataCollection
                 catch (Exception ex)
                 {
                     ErrorLogHost.ErrorLogger.Logger().TraceException("SiteCollectionDataCollector", "Collecting General information", new string[] { ex.Message });
-                }
-                finally
-                {
-                    // The site is disposed here whether or not the writes succeed, because this
-                    // finally block runs on both paths.
-                    sPSite.Dispose();
                 }
             }
             return ret;
