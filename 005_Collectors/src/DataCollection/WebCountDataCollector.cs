@@ -65,12 +65,12 @@ namespace DataCollection
                         SendProcessStatus(_ProcessStatus);
                     }
                 }
+                success = true;
             }
             catch (Exception)
             {
             }
-            // This always returns false, whether or not status was sent or an exception was
-            // swallowed.
+            // This returns false only when an exception was swallowed.
             return success;
         }
     }
