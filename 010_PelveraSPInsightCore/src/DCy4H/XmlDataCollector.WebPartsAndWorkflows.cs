@@ -27,20 +27,18 @@ namespace DCy4H
                     // the same site value, even though it is read again on each pass.
                     part1.SiteUrl = navigator.GetValue("//SiteUrl");
                     part1.WebPartName = navigator2.Value;
-                    // Concatenating an XPathNavigator inserts its Value, so the name read at line
-                    // 28 becomes a single-quoted XPath literal. A name that contains an apostrophe
-                    // closes the literal early, the expression fails to compile, and the catch
-                    // below ends the whole loop. Records added before that point are still
-                    // returned.
-                    part1.WebPartType = navigator.GetValue("//ListWebPart[WebPartName='" + navigator2 + "']/WebPartType");
+                    // The name goes into each predicate below as an XPath string literal, so a
+                    // name that contains an apostrophe is matched like any other.
+                    var nameLiteral = XPathLiteral(navigator2.Value);
+                    part1.WebPartType = navigator.GetValue("//ListWebPart[WebPartName=" + nameLiteral + "]/WebPartType");
                     // Convert.ToInt32 throws on text that is not an integer, such as "12a", or on
                     // a value outside the Int32 range. That exception ends the loop, so every
                     // record after the failing one is lost, not just this field.
                     part1.JobId = Convert.ToInt32(navigator.GetValue("//JID"));
-                    part1.Author = navigator.GetValue("//ListWebPart[WebPartName='" + navigator2 + "']/Author");
-                    part1.CharSetName = navigator.GetValue("//ListWebPart[WebPartName='" + navigator2 + "']/CharSetName");
-                    part1.TimeCreated = navigator.GetValue("//ListWebPart[WebPartName='" + navigator2 + "']/TimeCreated");
-                    part1.TimeLastModified = navigator.GetValue("//ListWebPart[WebPartName='" + navigator2 + "']/TimeLastModified");
+                    part1.Author = navigator.GetValue("//ListWebPart[WebPartName=" + nameLiteral + "]/Author");
+                    part1.CharSetName = navigator.GetValue("//ListWebPart[WebPartName=" + nameLiteral + "]/CharSetName");
+                    part1.TimeCreated = navigator.GetValue("//ListWebPart[WebPartName=" + nameLiteral + "]/TimeCreated");
+                    part1.TimeLastModified = navigator.GetValue("//ListWebPart[WebPartName=" + nameLiteral + "]/TimeLastModified");
                     list.Add(part1);
                 }
             }
@@ -60,9 +58,9 @@ namespace DCy4H
             List<WebPart> list = new List<WebPart>();
             try
             {
-                // Web parts are keyed by name, just as list web parts are at line 23. The
-                // apostrophe rule and the duplicate-name rule described there apply to every
-                // predicate below.
+                // Web parts are keyed by name, just as list web parts are in GetListWebPart: the
+                // name goes into every predicate below as an XPath string literal, and web parts
+                // with the same name get the same looked-up fields.
                 XPathNodeIterator iterator = navigator.Select("//WebPart/WebPartName");
                 foreach (XPathNavigator navigator2 in iterator)
                 {
@@ -74,40 +72,41 @@ namespace DCy4H
                     // As at line 30, a JID that does not convert to an integer throws
                     // FormatException and ends the loop for all remaining web parts.
                     part1.JobId = Convert.ToInt32(navigator.GetValue("//JID"));
-                    part1.WebPartTitle = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/WebPartTitle");
-                    part1.WebPartType = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/WebPartType");
-                    part1.Author = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/Author");
-                    part1.CharSetName = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/CharSetName");
-                    part1.CheckedOutByUser = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/CheckedOutByUser");
-                    part1.CheckedOutDate = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/CheckedOutDate");
-                    part1.CheckInComment = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/CheckInComment");
-                    part1.CheckOutType = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/CheckOutType");
-                    part1.CustomizedPageStatus = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/CustomizedPageStatus");
-                    part1.DocumentLibrary = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/DocumentLibrary");
-                    part1.EffectiveAuditMask = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/EffectiveAuditMask");
-                    part1.EffectiveRawPermissions = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/EffectiveRawPermissions");
-                    part1.Generator = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/Generator");
-                    part1.IconUrl = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/IconUrl");
-                    part1.InDocumentLibrary = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/InDocumentLibrary");
-                    part1.Length = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/Length");
-                    part1.Level = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/Level");
-                    part1.LockedByUser = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/LockedByUser");
-                    part1.LockedDate = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/LockedDate");
-                    part1.LockExpires = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/LockExpires");
-                    part1.LockType = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/LockType");
-                    part1.MajorVersion = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/MajorVersion");
-                    part1.MinorVersion = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/MinorVersion");
-                    part1.ModifiedBy = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/ModifiedBy");
-                    part1.ParentFolder = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/ParentFolder");
-                    part1.RequiresCheckout = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/RequiresCheckout");
-                    part1.ServerRelativeUrl = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/ServerRelativeUrl");
-                    part1.TimeCreated = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/TimeCreated");
-                    part1.TimeLastModified = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/TimeLastModified");
+                    var nameLiteral = XPathLiteral(navigator2.Value);
+                    part1.WebPartTitle = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/WebPartTitle");
+                    part1.WebPartType = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/WebPartType");
+                    part1.Author = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/Author");
+                    part1.CharSetName = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/CharSetName");
+                    part1.CheckedOutByUser = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/CheckedOutByUser");
+                    part1.CheckedOutDate = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/CheckedOutDate");
+                    part1.CheckInComment = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/CheckInComment");
+                    part1.CheckOutType = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/CheckOutType");
+                    part1.CustomizedPageStatus = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/CustomizedPageStatus");
+                    part1.DocumentLibrary = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/DocumentLibrary");
+                    part1.EffectiveAuditMask = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/EffectiveAuditMask");
+                    part1.EffectiveRawPermissions = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/EffectiveRawPermissions");
+                    part1.Generator = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/Generator");
+                    part1.IconUrl = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/IconUrl");
+                    part1.InDocumentLibrary = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/InDocumentLibrary");
+                    part1.Length = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/Length");
+                    part1.Level = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/Level");
+                    part1.LockedByUser = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/LockedByUser");
+                    part1.LockedDate = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/LockedDate");
+                    part1.LockExpires = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/LockExpires");
+                    part1.LockType = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/LockType");
+                    part1.MajorVersion = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/MajorVersion");
+                    part1.MinorVersion = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/MinorVersion");
+                    part1.ModifiedBy = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/ModifiedBy");
+                    part1.ParentFolder = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/ParentFolder");
+                    part1.RequiresCheckout = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/RequiresCheckout");
+                    part1.ServerRelativeUrl = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/ServerRelativeUrl");
+                    part1.TimeCreated = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/TimeCreated");
+                    part1.TimeLastModified = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/TimeLastModified");
                     // The Site property is filled from the element named Web, not from one named
                     // Site.
-                    part1.Site = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/Web");
-                    part1.Author = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/Author");
-                    part1.SizeinKB = navigator.GetValue("//WebPart[WebPartName='" + navigator2 + "']/SizeinKB");
+                    part1.Site = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/Web");
+                    part1.Author = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/Author");
+                    part1.SizeinKB = navigator.GetValue("//WebPart[WebPartName=" + nameLiteral + "]/SizeinKB");
                     list.Add(part1);
                 }
             }
@@ -142,14 +141,15 @@ namespace DCy4H
                     // A JID conversion failure here is caught at line 147, not at line 140, and it
                     // stops all remaining workflows.
                     workflow1.JobId = Convert.ToInt32(navigator.GetValue("//JID"));
-                    workflow1.Description = navigator.GetValue("//Workflow[WorkflowName='" + navigator2 + "']/Description");
-                    workflow1.Initiator = navigator.GetValue("//Workflow[WorkflowName='" + navigator2 + "']/Initiator");
-                    workflow1.StartedOn = navigator.GetValue("//Workflow[WorkflowName='" + navigator2 + "']/StartedOn");
-                    workflow1.LastRun = navigator.GetValue("//Workflow[WorkflowName='" + navigator2 + "']/LastRun");
-                    workflow1.HistoryList = navigator.GetValue("//Workflow[WorkflowName='" + navigator2 + "']/HistoryList");
-                    workflow1.LockedState = navigator.GetValue("//Workflow[WorkflowName='" + navigator2 + "']/LockedState");
-                    workflow1.TaskList = navigator.GetValue("//Workflow[WorkflowName='" + navigator2 + "']/TaskList");
-                    workflow1.WorkflowStatus = navigator.GetValue("//Workflow[WorkflowName='" + navigator2 + "']/WorkflowStatus");
+                    var nameLiteral = XPathLiteral(navigator2.Value);
+                    workflow1.Description = navigator.GetValue("//Workflow[WorkflowName=" + nameLiteral + "]/Description");
+                    workflow1.Initiator = navigator.GetValue("//Workflow[WorkflowName=" + nameLiteral + "]/Initiator");
+                    workflow1.StartedOn = navigator.GetValue("//Workflow[WorkflowName=" + nameLiteral + "]/StartedOn");
+                    workflow1.LastRun = navigator.GetValue("//Workflow[WorkflowName=" + nameLiteral + "]/LastRun");
+                    workflow1.HistoryList = navigator.GetValue("//Workflow[WorkflowName=" + nameLiteral + "]/HistoryList");
+                    workflow1.LockedState = navigator.GetValue("//Workflow[WorkflowName=" + nameLiteral + "]/LockedState");
+                    workflow1.TaskList = navigator.GetValue("//Workflow[WorkflowName=" + nameLiteral + "]/TaskList");
+                    workflow1.WorkflowStatus = navigator.GetValue("//Workflow[WorkflowName=" + nameLiteral + "]/WorkflowStatus");
                     List<WorkflowTask> list2 = new List<WorkflowTask>();
                     // Task errors are caught here, separately from the workflow errors at line
                     // 147. A bad task title therefore costs only the rest of that workflow's tasks
@@ -159,7 +159,7 @@ namespace DCy4H
                         // The path starts with "//", so it searches from the document root and not
                         // from navigator2's position. The workflow is picked out only by the name
                         // predicate, so tasks of every workflow sharing that name are included.
-                        XPathNodeIterator iterator2 = navigator2.Select("//Workflow[WorkflowName='" + navigator2 + "']/WorkFlowTasks/TaskTitle");
+                        XPathNodeIterator iterator2 = navigator2.Select("//Workflow[WorkflowName=" + nameLiteral + "]/WorkFlowTasks/TaskTitle");
                         foreach (XPathNavigator navigator3 in iterator2)
                         {
                             WorkflowTask task1 = new WorkflowTask();
