@@ -494,8 +494,6 @@ namespace Pelvera.SPInsight.Core.Communication
                                         // node, so memory is held for one web's XML at a time.
                                         using (TempProcessCandidate = new ProcessCandidate())
                                         {
-                                            webList = new List<DataModels.Web>();
-
                                             // CandidateId is set before each web so that the
                                             // run-log lines below are tagged with this job.
                                             Pelvera.Common.Logging.BaseLog.CandidateId = Convert.ToString(jobId);
