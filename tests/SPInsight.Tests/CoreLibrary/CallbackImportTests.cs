@@ -46,5 +46,36 @@ namespace SPInsight.Tests.CoreLibrary
 
             Assert.Equal(new[] { "OwnerName", "Status" }, web.WebFields.Select(f => f.InternalName).ToArray());
         }
+
+        [Fact]
+        public void ListMessageKeepsTheWebPartsAfterOneWhoseNameHoldsAnApostrophe()
+        {
+            const string listMessage =
+                "<Data><Scope>List</Scope><JID>7</JID><SiteUrl>http://sharepoint.local/sites/demo</SiteUrl><List><Title>Tasks</Title>" +
+                "<ListWebPart><WebPartName>Manager's Tasks</WebPartName><WebPartType>Out of box</WebPartType></ListWebPart>" +
+                "<ListWebPart><WebPartName>Tasks</WebPartName><WebPartType>Custom</WebPartType></ListWebPart></List></Data>";
+            DCy4H.XmlDataCollector collector = new DCy4H.XmlDataCollector();
+
+            Pelvera.SPInsight.Core.Models.DataModels.List list = collector.AddListtoDataBase(new XPathDocument(new StringReader(listMessage)));
+
+            Assert.Equal(new[] { "Out of box", "Custom" }, list.ListWebParts.Select(p => p.WebPartType).ToArray());
+        }
+
+        [Fact]
+        public void WebMessageKeepsThePagesAndWorkflowsAfterOneWhoseNameHoldsAnApostrophe()
+        {
+            const string webMessage =
+                "<Data><Scope>Web</Scope><JID>7</JID><Web><JobId>7</JobId><Site>6f1d2b6e-3c1a-4c9e-9a53-0c7f2a9c1d11</Site>" +
+                "<WebParts><WebPart><WebPartName>Manager's Page.aspx</WebPartName><WebPartTitle>Manager's Page</WebPartTitle></WebPart>" +
+                "<WebPart><WebPartName>Home.aspx</WebPartName><WebPartTitle>Home</WebPartTitle></WebPart></WebParts>" +
+                "<Workflows><Workflow><WorkflowName>Manager's Approval</WorkflowName><WorkflowStatus>Running</WorkflowStatus></Workflow>" +
+                "<Workflow><WorkflowName>Review</WorkflowName><WorkflowStatus>Completed</WorkflowStatus></Workflow></Workflows></Web></Data>";
+            DCy4H.XmlDataCollector collector = new DCy4H.XmlDataCollector();
+
+            Pelvera.SPInsight.Core.Models.DataModels.Web web = collector.AddWebtoDataBase(new XPathDocument(new StringReader(webMessage)));
+
+            Assert.Equal(new[] { "Manager's Page", "Home" }, web.SiteWebParts.Select(p => p.WebPartTitle).ToArray());
+            Assert.Equal(new[] { "Running", "Completed" }, web.Workflows.Select(w => w.WorkflowStatus).ToArray());
+        }
     }
 }
