@@ -46,10 +46,9 @@ namespace Pelvera.SPInsight.Core.Exporting
                         WorkflowAssociationViewModel(workflowassociation));
 
                     exporter.statisticsdictionary.Add("Statistics", 0);
-                    // This key is looked up with SPTreeNodeType.UserCustomAction, so the workflow
-                    // count is stored under the custom action label. It shares that key's
-                    // duplicate and null rules from Add.
-                    exporter.statisticsdictionary.Add(exporter.sptreeNodedictionary.Where(m => m.Key == SPTreeNodeType.UserCustomAction).FirstOrDefault().Value,
+                    // The workflow count is stored under the workflow association label; Add
+                    // throws on a duplicate or null label.
+                    exporter.statisticsdictionary.Add(exporter.sptreeNodedictionary.Where(m => m.Key == SPTreeNodeType.WorkflowAssociation).FirstOrDefault().Value,
                         listWorkflowAssociations.Count());
 
                     exporter.CreateExcelDocument<WorkflowAssociationViewModel>("Summary", null, statisticsdictionary, summarydictionary,
