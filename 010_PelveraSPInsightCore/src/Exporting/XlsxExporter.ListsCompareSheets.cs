@@ -92,7 +92,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                         // This holds one or two values: true, false or both. It is never empty
                         // here, because the URL came from Results itself.
                         List<bool> IsSourceCheck = Results.Where(m => m.ParentWebUrl == item.Url).Select(m => m.IsSource).Distinct().ToList();
-                        List<string> modified = Results.ToList().Where(m => m.ParentWebUrl == item.Url).AsEnumerable().Select(m => m.ModifiedDate).ToList();
+                        List<string> modified = Results.ToList().Where(m => m.ParentWebUrl == item.Url).AsEnumerable().Select(m => m.Difference).ToList();
                         List<CompareListViewModel> values = Results.Where(m => m.ParentWebUrl == item.Url).ToList();
                         if (values.Count > 0)
                         {
@@ -109,7 +109,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     values = valuesCheck;
                                 }
                             }
-                            // With more than one entry, the ModifiedDate of the second entry
+                            // With more than one entry, the Difference of the second entry
                             // decides the condition. A null value gives "Same". With only one
                             // entry the condition is "Details".
                             if (modified.Count > 1)
@@ -183,8 +183,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                         // Unlike the earlier reads, this query is tracked. Its rows are only
                         // projected into view models below.
                         List<List> Details = await context.Lists.Where(m => contentTypeUniqueId.Contains(m.uniqueId)).ToListAsync();
-                        // A site whose UniqueIds match no List row gets no detail block, even
-                        // though it has a summary block.
+                        // A site whose UniqueIds match no List row still gets a blank detail
+                        // block, so the blocks stay in step with the summary blocks that
+                        // CompareHyperlinks links by position.
+                        if (Details.Count == 0)
+                            Details.Add(new List());
                         if (Details.Count > 0)
                         {
                             List<List> valuesCheck = new List<List>();
