@@ -83,7 +83,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                 {
                     List<string> result1 = new List<string>();
                     List<bool> sourceOrSame = compareDataSourceSitesvM.Where(m => m.ServerRelativeUrl == compareSiteFeature.ServerRelativeUrl).Select(x => x.IsSource).Distinct().ToList();
-                    List<string> details = compareDataSourceSitesvM.ToList().Where(m => m.ServerRelativeUrl == compareSiteFeature.ServerRelativeUrl).AsEnumerable().Select(m => m.Flag).ToList();
+                    List<string> details = compareDataSourceSitesvM.ToList().Where(m => m.ServerRelativeUrl == compareSiteFeature.ServerRelativeUrl).AsEnumerable().Select(m => m.Difference).ToList();
                     // All source and target rows for this address are gathered into one group.
                     List<CompareSiteViewModel> removeSource = compareDataSourceSitesvM.Where(m => m.ServerRelativeUrl == compareSiteFeature.ServerRelativeUrl).ToList();
                     if (removeSource.Count > 0)
@@ -99,17 +99,17 @@ namespace Pelvera.SPInsight.Core.Exporting
                             removeSource = listNew;
                         }
                         // With one row there is nothing to compare against, so the address is
-                        // marked "Details". With two or more rows, the second row's Flag decides
-                        // the marker, which is why the placeholder row above must be inserted
-                        // first.
+                        // marked "Details". With two or more rows, the second row's Difference
+                        // decides the marker, which is why the placeholder row above must be
+                        // inserted first.
                         if (details.Count > 1)
                         {
-                            // A null Flag on the second row counts as no recorded change and gives
-                            // "Same".
+                            // A null Difference on the second row counts as no recorded change and
+                            // gives "Same".
                             if (details[1] != null)
                             {
-                                // Flag holds a comma-separated list of changes, and the marker is
-                                // chosen from how many entries the split produces.
+                                // Difference holds a comma-separated list of changes, and the
+                                // marker is chosen from how many entries the split produces.
                                 int diff = details[1].Split(',').ToArray().Count();
                                 if(diff > 0)
                                 {
@@ -183,12 +183,15 @@ namespace Pelvera.SPInsight.Core.Exporting
                 {
                     List<bool> sourceOrSame = compareDataSourceSitesvM.Where(m => m.ServerRelativeUrl == compareSiteFeature.ServerRelativeUrl).Select(x => x.IsSource).Distinct().ToList();
                     string ServerRelativeUrl = compareSiteFeature.ServerRelativeUrl;
-                    // The web rows for this address are matched through contentTypeUniqueId
-                    // against Web.uniqueId.
-                    var resultContentTypeUniqueId = compareDataSourceSitesvM.Where(m => m.ServerRelativeUrl == ServerRelativeUrl).Select(m => m.contentTypeUniqueId).Distinct().ToList();
+                    // The web rows for this address are matched through SiteUniqueId against
+                    // Web.uniqueId.
+                    var resultContentTypeUniqueId = compareDataSourceSitesvM.Where(m => m.ServerRelativeUrl == ServerRelativeUrl).Select(m => m.SiteUniqueId).Distinct().ToList();
                     data = await this.dbContext.Webs.Where(m => resultContentTypeUniqueId.Contains(m.uniqueId)).ToListAsync();
-                    // When no web matches, the address gets no rows on "Site Details" but still
-                    // keeps its row on "Sites".
+                    // When no web matches, the address still gets a blank block on "Site
+                    // Details", so the blocks stay in step with the rows on "Sites" that
+                    // CompareHyperlinks links by position.
+                    if (data.Count == 0)
+                        data.Add(new Web());
                     if (data.Count > 0)
                     {
                         var listNew = new List<Web>();
