@@ -108,11 +108,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 // gives each site a group of its own rows.
                                 var itemListForFlag = result.Where(m => m.SiteColumnName == colName && m.ServerRelativeUrl == serverrelative).Select(m => m.IsSource).Distinct().ToList();
 
-                                var rowsDataForFlag = result.ToList().Where(m => m.SiteColumnName == colName && m.ServerRelativeUrl == serverrelative).Select(m => m.Url).AsEnumerable().ToList();
+                                var rowsDataForFlag = result.ToList().Where(m => m.SiteColumnName == colName && m.ServerRelativeUrl == serverrelative).Select(m => m.Difference).AsEnumerable().ToList();
 
                                 var rowsData = result.ToList().Where(m => m.SiteColumnName == colName && m.ServerRelativeUrl == serverrelative).AsEnumerable().ToList().Select(m => new SiteColumnCompareRow
                                 {
-                                    Title = m.Title,
+                                    Title = m.SiteColumnName,
                                     FieldCount = m.ContentType,
                                     TargetedField = m.TargetedField,
                                     Type = m.Type,
@@ -147,11 +147,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                                     {
                                         if (rowsDataForFlag[1] != null)
                                         {
-                                            // The flag rests only on the Url of the second row
-                                            // matching this column name. Split always returns at
-                                            // least one element, so this count is never zero once
-                                            // that Url is non-null and the "Same" branch below is
-                                            // reached only when the Url is null.
+                                            // The flag rests only on the Difference of the second
+                                            // row matching this column name. Split always returns
+                                            // at least one element, so this count is never zero
+                                            // once that Difference is non-null and the "Same"
+                                            // branch below is reached only when it is null.
                                             var countDif = rowsDataForFlag[1].Split(',').ToArray();
                                             var tes = countDif.Count();
                                             if (tes > 0)
@@ -214,13 +214,17 @@ namespace Pelvera.SPInsight.Core.Exporting
                             {
                                 var itemList = result.Where(m => m.SiteColumnName == colName && m.ServerRelativeUrl == serverrelative).Select(m => m.IsSource).Distinct().ToList();
 
-                                var contentTypeUniqueId = result.Where(m => m.SiteColumnName == colName && m.ServerRelativeUrl == serverrelative).Select(m => m.ContentType).Distinct().ToList();
+                                var contentTypeUniqueId = result.Where(m => m.SiteColumnName == colName && m.ServerRelativeUrl == serverrelative).Select(m => m.SiteColumnUniqueId).Distinct().ToList();
                                 
-                                // Site columns are looked up by matching the distinct ContentType
-                                // values of this group against uniqueId, one query per column
-                                // name.
+                                // Site columns are looked up by matching the distinct
+                                // SiteColumnUniqueId values of this group against uniqueId, one
+                                // query per column name.
                                 List<SiteColumn> siteColumns = await dbContext.SiteColumns.AsNoTracking().Where(m => contentTypeUniqueId.Contains(m.uniqueId)).ToListAsync();
-
+                                // A column with no stored SiteColumn row still gets a blank block,
+                                // so the blocks stay in step with the summary groups that
+                                // CompareHyperlinks links by position.
+                                if (siteColumns.Count == 0)
+                                    siteColumns.Add(new SiteColumn());
 
                                 if (siteColumns.Count > 0)
                                 {
