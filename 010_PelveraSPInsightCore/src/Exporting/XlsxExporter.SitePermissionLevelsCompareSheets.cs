@@ -204,9 +204,13 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 List<int> sitePermissionLevelsUniqueId = permissionLevels.Where(w => w.ServerRelativeUrl == reportUrl && w.PermissionLevelName == siteTemplateName).Select(m => m.PermissionLevelUniqueId).Distinct().ToList();
 
                                 // Fetches the stored role definitions for every unique id under
-                                // this URL and name, one query per level. Levels whose ids have no
-                                // stored definition produce no detail block.
+                                // this URL and name, one query per level. A level whose ids have no
+                                // stored definition gets a blank detail block, so the blocks stay
+                                // in step with the summary rows that CompareHyperlinks links by
+                                // position.
                                 var WebPermissions = await sharePointContext.WebPermissionLevels.AsNoTracking().Where(m => sitePermissionLevelsUniqueId.Contains(m.uniqueId)).ToListAsync();
+                                if (WebPermissions.Count == 0)
+                                    WebPermissions.Add(new WebPermissionLevel());
                                 if (WebPermissions.Count > 0)
                                 {
                                     List<WebPermissionLevel> informationPermission = new List<WebPermissionLevel>();
