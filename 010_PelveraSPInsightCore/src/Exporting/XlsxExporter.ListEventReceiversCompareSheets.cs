@@ -217,6 +217,11 @@ namespace Pelvera.SPInsight.Core.Exporting
                             // This runs one database query per column group. The summary sheet is
                             // built entirely from set1 in memory.
                             var sourceitems = await dbContext.EventReceivers.AsNoTracking().Where(m => eventRecieverIds.Contains(m.uniqueId)).ToListAsync();
+                            // A group with no stored receiver still gets a blank block, so the
+                            // blocks stay in step with the summary groups that CompareHyperlinks
+                            // links by position.
+                            if (sourceitems.Count == 0)
+                                sourceitems.Add(new EventReceiver());
 
                             //Create the sheet with target details                           
                             if (sourceitems.Count > 0)
@@ -234,12 +239,12 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 }
                                 if (!detailsSheetStarted)
                                 {
-                                    UpdateCompareDifferentSheet("List Event Receiver Details", sheetId, sourceitems.Select(s => new EventReceiverViewModel()), SheetType.Sublist, indicator != null ? (k) => indicator("List Event Receiver Details", k) : (System.Action<string>)null, cts, null, false, null);
+                                    UpdateCompareDifferentSheet("List Event Receiver Details", sheetId, sourceitems.Select(s => new EventReceiverViewModel(s)), SheetType.Sublist, indicator != null ? (k) => indicator("List Event Receiver Details", k) : (System.Action<string>)null, cts, null, false, null);
                                     detailsSheetStarted = true;
                                 }
                                 else
                                 {
-                                    UpdateCompareSameSheet("List Event Receiver Details", sheetId, sourceitems.Select(s => new EventReceiverViewModel()), 3, indicator != null ? (k) => indicator("List Event Receiver Details", k) : (System.Action<string>)null, cts, null, false, null);
+                                    UpdateCompareSameSheet("List Event Receiver Details", sheetId, sourceitems.Select(s => new EventReceiverViewModel(s)), 3, indicator != null ? (k) => indicator("List Event Receiver Details", k) : (System.Action<string>)null, cts, null, false, null);
                                 }
                             }
 
