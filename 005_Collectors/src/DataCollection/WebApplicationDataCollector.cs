@@ -561,6 +561,7 @@ namespace DataCollection
                 {
                     currentWebApplication = webApplication;
                     bool allowAnonomous = false;
+                    bool remoteApisPermission = false;
                     bool useSecuritySocketLayer = false;
                     bool useClientIntegration = false;
                     bool useBasicAuth = false;
@@ -603,6 +604,7 @@ namespace DataCollection
                     {
                         zone = "Default";
                         allowAnonomous = webApplication.IisSettings[SPUrlZone.Default].AllowAnonymous;
+                        remoteApisPermission = webApplication.IisSettings[SPUrlZone.Default].ClientObjectModelRequiresUseRemoteAPIsPermission;
 
                         if (webApplication.IisSettings[SPUrlZone.Default].DisableKerberos)
                         {
@@ -631,6 +633,7 @@ namespace DataCollection
                     {
                         zone = "Custom";
                         allowAnonomous = webApplication.IisSettings[SPUrlZone.Custom].AllowAnonymous;
+                        remoteApisPermission = webApplication.IisSettings[SPUrlZone.Custom].ClientObjectModelRequiresUseRemoteAPIsPermission;
 
                         if (webApplication.IisSettings[SPUrlZone.Custom].DisableKerberos)
                         {
@@ -656,6 +659,7 @@ namespace DataCollection
                     {
                         zone = "Extranet";
                         allowAnonomous = webApplication.IisSettings[SPUrlZone.Extranet].AllowAnonymous;
+                        remoteApisPermission = webApplication.IisSettings[SPUrlZone.Extranet].ClientObjectModelRequiresUseRemoteAPIsPermission;
 
                         if (webApplication.IisSettings[SPUrlZone.Extranet].DisableKerberos)
                         {
@@ -680,6 +684,7 @@ namespace DataCollection
                     {
                         zone = "Internet";
                         allowAnonomous = webApplication.IisSettings[SPUrlZone.Internet].AllowAnonymous;
+                        remoteApisPermission = webApplication.IisSettings[SPUrlZone.Internet].ClientObjectModelRequiresUseRemoteAPIsPermission;
 
                         if (webApplication.IisSettings[SPUrlZone.Internet].DisableKerberos)
                         {
@@ -705,6 +710,7 @@ namespace DataCollection
                     {
                         zone = "Intranet";
                         allowAnonomous = webApplication.IisSettings[SPUrlZone.Intranet].AllowAnonymous;
+                        remoteApisPermission = webApplication.IisSettings[SPUrlZone.Intranet].ClientObjectModelRequiresUseRemoteAPIsPermission;
 
                         if (webApplication.IisSettings[SPUrlZone.Intranet].DisableKerberos)
                         {
@@ -798,7 +804,7 @@ namespace DataCollection
                     XmlWriterExtensions.WriteElement(MessageWriter, "AllowWebPartsToCommunicate", webApplication.AllowPartToPartCommunication);
                     XmlWriterExtensions.WriteElement(MessageWriter, "AllowAccessToWebPartCatalog", webApplication.AllowAccessToWebPartCatalog);
                     XmlWriterExtensions.WriteElement(MessageWriter, "AllowContributorsToEditScriptableWebParts", webApplication.AllowContributorsToEditScriptableParts);
-                    XmlWriterExtensions.WriteElement(MessageWriter, "AllowClientObjectModelRequiresUserRemoteAPIsPermission", webApplication.AllowDesigner);
+                    XmlWriterExtensions.WriteElement(MessageWriter, "AllowClientObjectModelRequiresUserRemoteAPIsPermission", remoteApisPermission);
                     XmlWriterExtensions.WriteElement(MessageWriter, "EnableClientIntegration", useClientIntegration);
                     XmlWriterExtensions.WriteElement(MessageWriter, "AllowUseBasicAuthentication", useBasicAuth);
                     XmlWriterExtensions.WriteElement(MessageWriter, "BlockedFileTypes", string.Join("\r\n,",
