@@ -101,6 +101,18 @@ namespace SPInsight.Tests.AgentService
         }
 
         [Fact]
+        public void GetWebApplication_reports_the_zone_remote_API_setting_not_the_designer_flag()
+        {
+            SPWebApplication app = SPWebApplication.Lookup(new Uri("http://intranet"));
+            app.IisSettings[SPUrlZone.Default].ClientObjectModelRequiresUseRemoteAPIsPermission = false;
+
+            XElement data = DataOf(Run("<AgentMessage><Job Name='Get-WebApplication' SiteURL='http://intranet' /><JobId>9</JobId><User>1</User>" +
+                "<Scope>WebApplication</Scope><Settings>Full</Settings><JobType>FullInventory</JobType></AgentMessage>"), "WebApplication");
+
+            Assert.Equal("False", (string)data.Descendants("AllowClientObjectModelRequiresUserRemoteAPIsPermission").Single());
+        }
+
+        [Fact]
         public void GetProvision_checks_the_licence_and_a_refused_licence_stops_the_agent()
         {
             List<XElement> provision = Run("<AgentMessage><Job Name='Get-Provision' /><JobId>1</JobId><ServerName>AGENT1</ServerName><Port>8733</Port></AgentMessage>");
