@@ -312,11 +312,10 @@ namespace DCy4H
                 siteCollection.PortalName = navigator.GetValue(nodepath + "PortalName");
                 siteCollection.ReadLocked = navigator.GetValue(nodepath + "ReadLocked");
                 siteCollection.ReadOnly = Convert.ToBoolean(navigator.GetValue(nodepath + "ReadOnly"));
-                // Both this line and the line that sets ResourceQuotaWarningNotificationSent read
-                // the same element. Any change to the element name has to be made in both places.
+                // The element name keeps the agent's spelling; a change has to be made on both sides.
                 siteCollection.ResouecQuotaExceededNotificationSent = navigator.GetValue(nodepath + "ResouecQuotaExceededNotificationSent");
                 siteCollection.ResourceQuotaExceeded = Convert.ToBoolean(navigator.GetValue(nodepath + "ResourceQuotaExceeded"));
-                siteCollection.ResourceQuotaWarningNotificationSent = navigator.GetValue(nodepath + "ResouecQuotaExceededNotificationSent");
+                siteCollection.ResourceQuotaWarningNotificationSent = navigator.GetValue(nodepath + "ResourceQuotaWarningNotificationSent");
                 siteCollection.SchemaVersion = navigator.GetValue(nodepath + "SchemaVersion");
                 siteCollection.ServerRelativeURL = navigator.GetValue(nodepath + "ServerRelativeURL");
                 siteCollection.ShareByEmailEnabled = navigator.GetValue(nodepath + "ShareByEmailEnabled");
