@@ -201,19 +201,19 @@ namespace Pelvera.SPInsight.Core.Models.ViewModels
             }
             if (webApplicationOrigin.InheritDataRetrievalSettings != webApplicationDestination.InheritDataRetrievalSettings)
             {
-                differentProperties.Add(" ");
+                differentProperties.Add("Inherit data retrieval settings");
             }
             if (webApplicationOrigin.IsAdministrationWebApplication != webApplicationDestination.IsAdministrationWebApplication)
             {
-                differentProperties.Add("Inherit data retrieval settings");
+                differentProperties.Add("Is Administration Web application");
             }
             if (webApplicationOrigin.LimitResponseSize != webApplicationDestination.LimitResponseSize)
             {
-                differentProperties.Add(" ");
+                differentProperties.Add("Limit response size");
             }
             if (webApplicationOrigin.ListViewLookupThreshold != webApplicationDestination.ListViewLookupThreshold)
             {
-                differentProperties.Add("Limit response size");
+                differentProperties.Add("List view lookup threshold");
             }
             // The regular threshold and the one for auditors and administrators are checked
             // separately, so changing only one of them yields a single label.
@@ -373,11 +373,11 @@ namespace Pelvera.SPInsight.Core.Models.ViewModels
             }
             if (webApplicationOrigin.ServiceEnabled != webApplicationDestination.ServiceEnabled)
             {
-                differentProperties.Add(" ");
+                differentProperties.Add("Service enabled");
             }
             if (webApplicationOrigin.ShowStartASiteMenuItem != webApplicationDestination.ShowStartASiteMenuItem)
             {
-                differentProperties.Add("Service enabled");
+                differentProperties.Add("Show start a site menu item");
             }
             if (webApplicationOrigin.SiteDataServersCount != webApplicationDestination.SiteDataServersCount)
             {
