@@ -130,7 +130,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                             // The distinct IsSource values are {true}, {false} or {true, false}.
                             // This tells source-only, target-only and paired forms apart.
                             var difference = TotalCompareListForms.Where(m => m.ListFormUrl == url && m.ListUrl == listFormUrl).Select(m => m.IsSource).Distinct().ToList();
-                            var jobId = TotalCompareListForms.ToList().Where(m => m.ListFormUrl == url && m.ListUrl == listFormUrl).AsEnumerable().Select(m => m.JobId).ToList();
+                            var jobId = TotalCompareListForms.ToList().Where(m => m.ListFormUrl == url && m.ListUrl == listFormUrl).AsEnumerable().Select(m => m.Difference).ToList();
                             // Rows keep the order of the combined list, which is source first and
                             // then its targets. The padding and status checks below depend on this
                             // order.
@@ -156,8 +156,8 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 {
 
                                     // Split always returns at least one element for a non-null
-                                    // string, so any non-null JobId on the second row gives
-                                    // "Different". Only a null JobId gives "Same" here.
+                                    // string, so any non-null Difference on the second row gives
+                                    // "Different". Only a null Difference gives "Same" here.
                                     if (jobId[1] != null)
                                     {
                                         int difference_out =
@@ -267,7 +267,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 {
                                     detailsSheetCreated = true;
                                     UpdateCompareDifferentSheet("List Form Details", sheetId,
-                                        LisFormDetails.Select(list_form => new ListFormViewModel()),
+                                        LisFormDetails.Select(list_form => new ListFormViewModel(list_form)),
                                         SheetType.Compare_Header_Formatting_Center, indicator == null ? (Action<string>)null : x =>
                                         {
                                             indicator.Report(new ProgressStatus() { Status = "Importing List Form Details: " + x });
@@ -276,7 +276,7 @@ namespace Pelvera.SPInsight.Core.Exporting
                                 else
                                 {
                                     UpdateCompareSameSheet("List Form Details", sheetId,
-                                        LisFormDetails.Select(list_form => new ListFormViewModel()),
+                                        LisFormDetails.Select(list_form => new ListFormViewModel(list_form)),
                                         3, indicator == null ? (Action<string>)null : x =>
                                         {
                                             indicator.Report(new ProgressStatus() { Status = "Importing List Form Details: " + x });
