@@ -163,8 +163,8 @@ namespace Pelvera.SPInsight.Core.Exporting
 
                 SharePointContext context = new SharePointContext(connectionString);
 
-                // FirstOrDefault returns null when no farm matches jobId; scope 0 then
-                // dereferences farm when counting its parts.
+                // FirstOrDefault returns null when no farm matches jobId; scope 0 then counts 0
+                // farm parts.
                 Farm farm = context.Farms.Where(m => m.JobId == jobId).FirstOrDefault();
 
                 List<WebApplication> webapps = context.WebApplications.Where(m => m.JobId == jobId).ToList();
@@ -268,10 +268,10 @@ namespace Pelvera.SPInsight.Core.Exporting
                             ReportList.Add("List Forms");
 
                         ReportCount.Add(0);
-                        ReportCount.Add(farm.FeatureDefinitions.Count());
-                        ReportCount.Add(farm.Servers.Count());
-                        ReportCount.Add(farm.Services.Count());
-                        ReportCount.Add(farm.FarmSolutions.Count());
+                        ReportCount.Add(farm?.FeatureDefinitions.Count() ?? 0);
+                        ReportCount.Add(farm?.Servers.Count() ?? 0);
+                        ReportCount.Add(farm?.Services.Count() ?? 0);
+                        ReportCount.Add(farm?.FarmSolutions.Count() ?? 0);
                         ReportCount.Add(webapps.Count());
                         ReportCount.Add(ContentDBCount);
                         ReportCount.Add(FeatureCount);
