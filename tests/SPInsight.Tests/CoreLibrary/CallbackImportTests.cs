@@ -77,5 +77,22 @@ namespace SPInsight.Tests.CoreLibrary
             Assert.Equal(new[] { "Manager's Page", "Home" }, web.SiteWebParts.Select(p => p.WebPartTitle).ToArray());
             Assert.Equal(new[] { "Running", "Completed" }, web.Workflows.Select(w => w.WorkflowStatus).ToArray());
         }
+
+        [Fact]
+        public void SiteCollectionMessageKeepsTheQuotaWarningNoticeApartFromTheExceededNotice()
+        {
+            const string siteMessage =
+                "<Data><Scope>SiteCollection</Scope><SiteCollection><JobId>7</JobId><AllowAnonomous>False</AllowAnonomous>" +
+                "<AverageResourceUsage>0</AverageResourceUsage><CanUpgrade>True</CanUpgrade><Id>6f1d2b6e-3c1a-4c9e-9a53-0c7f2a9c1d11</Id>" +
+                "<ReadOnly>False</ReadOnly><ResouecQuotaExceededNotificationSent>False</ResouecQuotaExceededNotificationSent>" +
+                "<ResourceQuotaExceeded>False</ResourceQuotaExceeded><ResourceQuotaWarningNotificationSent>True</ResourceQuotaWarningNotificationSent>" +
+                "</SiteCollection></Data>";
+            DCy4H.XmlDataCollector collector = new DCy4H.XmlDataCollector();
+
+            Pelvera.SPInsight.Core.Models.DataModels.SiteCollection site = collector.AddSiteCollectiontoDataBase(new XPathDocument(new StringReader(siteMessage)));
+
+            Assert.Equal("False", site.ResouecQuotaExceededNotificationSent);
+            Assert.Equal("True", site.ResourceQuotaWarningNotificationSent);
+        }
     }
 }
