@@ -5,7 +5,7 @@ using Xunit;
 
 namespace SPInsight.Tests.CoreLibrary
 {
-    // The site-group compare: the properties in which two captures of a group differ.
+    // The site-group and web-application compares: the properties in which two captures differ.
     public class GroupDifferenceTests
     {
         [Fact]
@@ -26,6 +26,15 @@ namespace SPInsight.Tests.CoreLibrary
             {
                 GroupViewModel.siteGroupSelectedProperties = null;
             }
+        }
+
+        [Fact]
+        public void AChangedInheritDataRetrievalSettingOfAWebApplicationIsNamed()
+        {
+            WebApplicationViewModel source = new WebApplicationViewModel(new WebApplication { InheritDataRetrievalSettings = "True" });
+            WebApplicationViewModel target = new WebApplicationViewModel(new WebApplication { InheritDataRetrievalSettings = "False" });
+
+            Assert.Equal(new List<string> { "Inherit data retrieval settings" }, source.GetDifference(target));
         }
     }
 }
