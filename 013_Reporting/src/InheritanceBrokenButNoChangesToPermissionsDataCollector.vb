@@ -73,11 +73,13 @@ Public Class InheritanceBrokenButNoChangesToPermissionsDataCollector
                         For Each role As SPRoleAssignment In roles
 
                             If _reportManager.IsCancelRequested(_reportManager.JobID) Then Exit Sub
+                            isSharedWith = False
                             For Each parentRole As SPRoleAssignment In parentroles
                                 If _reportManager.IsCancelRequested(_reportManager.JobID) Then Exit Sub
                                 ' Assignments are paired by member ID, so their order within the
                                 ' collections does not matter. A matching member with different
-                                ' bindings ends the check without writing a row.
+                                ' bindings, or a member the parent lacks, ends the check without
+                                ' writing a row.
                                 If role.Member.ID.Equals(parentRole.Member.ID) Then
                                     If HasParentPermissions(role, parentRole) Then
                                         isSharedWith = True
@@ -88,7 +90,7 @@ Public Class InheritanceBrokenButNoChangesToPermissionsDataCollector
                                     End If
                                 End If
                             Next
-
+                            If Not isSharedWith Then Exit Sub
                         Next
                     End If
 
@@ -162,6 +164,7 @@ Public Class InheritanceBrokenButNoChangesToPermissionsDataCollector
                 If roles.Count.Equals(parentroles.Count) Then
                     For Each role As SPRoleAssignment In roles
                         If _reportManager.IsCancelRequested(_reportManager.JobID) Then Exit Sub
+                        isSameAsParentPermission = False
                         For Each parentRole As SPRoleAssignment In parentroles
                             If _reportManager.IsCancelRequested(_reportManager.JobID) Then Exit Sub
                             If role.Member.ID.Equals(parentRole.Member.ID) Then
@@ -176,6 +179,7 @@ Public Class InheritanceBrokenButNoChangesToPermissionsDataCollector
                                 End If
                             End If
                         Next
+                        If Not isSameAsParentPermission Then GoTo DataReconSPLists
                     Next
                 End If
 
@@ -246,6 +250,7 @@ DataReconSPLists:
                                     For Each role As SPRoleAssignment In roles
 
                                         If _reportManager.IsCancelRequested(_reportManager.JobID) Then Exit Sub
+                                        isSameAsParentPerm = False
                                         For Each parentRole As SPRoleAssignment In parentroles
                                             If _reportManager.IsCancelRequested(_reportManager.JobID) Then Exit Sub
                                             If role.Member.ID.Equals(parentRole.Member.ID) Then
@@ -260,7 +265,7 @@ DataReconSPLists:
                                                 End If
                                             End If
                                         Next
-
+                                        If Not isSameAsParentPerm Then GoTo finished
                                     Next
                                 End If
 
