@@ -263,7 +263,7 @@ Public Class LastDeletedItemsDataCollector
             ' Joins the recycle bin to alldocs for this web only (@webid). The same text runs on
             ' every content database of the web application and the results are merged, so a
             ' database that does not hold the site simply adds no rows.
-            cmdText = "select d.id,rb.title,d.DirName,rb.deleteuserid,d.size,d.TimeCreated,rb.AuthorId,(select eventtime from eventcache where eventtime = (select max(eventtime) from eventcache where docid=d.id and eventtype=8194)),(select ModifiedBy from eventcache where eventtime = (select max(eventtime) from eventcache where docid=d.id and eventtype=8194)) from Recyclebin rb inner join alldocs d on rb.docid=d.id and d.webid=@webid"
+            cmdText = "select d.id,rb.title,d.DirName,rb.deleteuserid,d.size,d.TimeCreated,rb.AuthorId,(select eventtime from eventcache where docid=d.id and eventtype=8194 and eventtime = (select max(eventtime) from eventcache where docid=d.id and eventtype=8194)),(select ModifiedBy from eventcache where docid=d.id and eventtype=8194 and eventtime = (select max(eventtime) from eventcache where docid=d.id and eventtype=8194)) from Recyclebin rb inner join alldocs d on rb.docid=d.id and d.webid=@webid"
             If webApp.ContentDatabases.Count > 0 Then
                 Dim coldb As SPContentDatabase
                 For Each coldb In webApp.ContentDatabases
