@@ -305,6 +305,29 @@ Namespace ReportingLibrary
         End Sub
 
         <Fact>
+        Public Sub InheritanceBrokenButNoChangesLeavesOutTheWebAndListThatGiveAMemberTheParentLacks()
+            SPFarm.Local = FarmLoader.Load(Xml.Linq.XDocument.Parse(
+                "<Farm><WebApplication Name='Portal' Url='http://portal'><Site Url='/' Title='Home' Owner='CORP\admin'><Permission Login='CORP\ann' Role='Read' /><Permission Login='CORP\carl' Role='Read' />" &
+                "<Web Url='team' Title='Team'><List Title='Notes' Template='GenericList' /><List Title='Tasks' Template='Tasks' /></Web></Site></WebApplication></Farm>"))
+            ' Team and its Notes stop inheriting; Team then gives Bob in place of Carl, so each holds as many assignments as its parent, one of them for a member the parent lacks.
+            Using site As New SPSite("http://portal/team")
+                Dim team As SPWeb = site.OpenWeb()
+                team.BreakRoleInheritance(True)
+                team.Lists("Notes").BreakRoleInheritance(True)
+                team.RoleAssignments.RemoveById(team.EnsureUser("CORP\carl").ID)
+                Dim bob As New SPRoleAssignment(team.EnsureUser("CORP\bob"))
+                bob.RoleDefinitionBindings.Add(team.RoleDefinitions("Read"))
+                team.RoleAssignments.Add(bob)
+                ' Tasks stops inheriting now: it gives what Team gives.
+                team.Lists("Tasks").BreakRoleInheritance(True)
+            End Using
+
+            Run("Get-SecurityReports", "Inheritance Broken but no changes to Permission", 2, "http://portal/team")
+
+            Assert.Equal({"List|http://portal/team/Lists/Tasks|http://portal/team"}, _db.Rows("ReportSameAsParentPermissions", "42", "Type", "Url", "Parent_Url"))
+        End Sub
+
+        <Fact>
         Public Sub CheckedInItemsStoresTheUrlOfEachDocumentOfTheSiteCollectionAlsoWhenDeletedSince()
             ' Two check-ins in the library of the /sites/hr site collection, as SharePoint logs them:
             ' of a document still there and of one deleted since.
