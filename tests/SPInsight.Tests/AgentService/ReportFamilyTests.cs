@@ -317,6 +317,20 @@ namespace SPInsight.Tests.AgentService
         }
 
         [Fact]
+        public void Last_Deleted_Items_stores_the_last_modifier_of_each_item_when_two_items_were_updated_at_the_same_time()
+        {
+            // Two deleted items of the dated root web, each last updated by another user at the same time.
+            SPFarm.Local = FarmLoader.Load(XDocument.Parse(farm.Replace("Owner='CONTOSO\\spadmin'>", "Owner='CONTOSO\\spadmin' Created='2026-04-01T09:00:00'><List Title='Tasks' Template='GenericList'>" +
+                "<Item Title='Order chairs' Editor='CONTOSO\\john'><Change Kind='Update' Time='2026-05-20T09:00:00' /><Change Kind='Delete' Time='2026-06-16T09:00:00' By='CONTOSO\\jane' /></Item>" +
+                "<Item Title='Order desks' Editor='CONTOSO\\jane'><Change Kind='Update' Time='2026-05-20T09:00:00' /><Change Kind='Delete' Time='2026-06-16T10:00:00' By='CONTOSO\\jane' /></Item></List>")));
+
+            AgentJobTests.Run("<AgentMessage><Job Name='Get-AuditReports' /><ReportName>Last Deleted Items</ReportName><JobId>46</JobId><ReportScope>1</ReportScope><Url>http://intranet/Lists/Tasks</Url><User>1</User><ConString>" +
+                ClientKey(connectionString) + "</ConString><DateRange>Custom Date</DateRange><StartDate>2026-06-01</StartDate><EndDate>2026-06-30</EndDate></AgentMessage>");
+
+            Assert.Equal(new[] { "Order chairs|CONTOSO\\john", "Order desks|CONTOSO\\jane" }, Query("SELECT Item_Name + '|' + Last_Modified_By_UserName FROM ReportLastDeletedItems WHERE jobId = 46 ORDER BY Id"));
+        }
+
+        [Fact]
         public void A_report_on_a_site_that_does_not_exist_still_ends_with_Completed()
         {
             // The report's site cannot be opened, so each family's report fails; the client is still told the job ended.
