@@ -413,14 +413,8 @@ Public Class LastModifiedItemsDataCollector
                     startToken = changeCol.LastChangeToken
                     queryObj.ChangeTokenStart = startToken
                     changeCol = Nothing
-                    ' Scope 3 keeps reading the list. Other scopes read the web with the same
-                    ' list-scoped start token.
-                    Select Case _manager.Scope
-                        Case 3
-                            changeCol = list.GetChanges(queryObj)
-                        Case Else
-                            changeCol = web.GetChanges(queryObj)
-                    End Select
+                    ' The next page is read from the same list, since the tokens are list-scoped.
+                    changeCol = list.GetChanges(queryObj)
                 Loop
                 changeHT.Clear()
                 changeHT = Nothing
