@@ -314,7 +314,6 @@ Public Class ListHitsDataCollector
             If Not currentListHitTable Is Nothing Then
                 currentListHitTable = Nothing
             End If
-            web.Dispose()
         Catch ex As Exception
             _finalTable.Rows.Clear()
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListHitsDataCollector", "WriteListHitsInfoIntoDBBasedOnIISLog()", web.Url, ex.Message)
