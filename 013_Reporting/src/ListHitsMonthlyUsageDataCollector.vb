@@ -401,8 +401,7 @@ Public Class ListHitsMonthlyUsageDataCollector
     End Sub
     ''' <summary>
     ''' Writes one report row for a list: the total hits and one count per month found in the
-    ''' staging table. Does nothing for a null list. The web passed in is disposed on every exit
-    ''' path, including early exits and errors.
+    ''' staging table. Does nothing for a null list. The web passed in stays open for the caller.
     ''' </summary>
     Private Sub WriteListHitsMonthlyInfoIntoDBByCheckingListTemplate(ByVal currentweb As SPWeb, ByVal list As SPList)
         Try
@@ -607,8 +606,6 @@ Public Class ListHitsMonthlyUsageDataCollector
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListHitsMonthlyUsageDataCollector", "WriteListHitsMonthlyInfoIntoDBUsingIISLog()", {list.RootFolder.ServerRelativeUrl, ex.Message})
             manager._reportLogWriter.WriteToLog(manager.JobID.ToString(), manager.Url, {"", ex.Message})
-        Finally
-            currentweb.Dispose()
         End Try
     End Sub
 End Class
