@@ -45,6 +45,35 @@ Namespace ReportingLibrary
         End Sub
 
         <Fact>
+        Public Sub LastModifiedItemsReadsTheNextPageOfChangesFromTheSameList()
+            Dim since As String = "<DateRange>Custom Date</DateRange><StartDate>" & Date.Now.ToString("s") & "</StartDate><EndDate>" & Date.Today.ToString("s") & "</EndDate>"
+            ' A full page of 1000 updates to the list's issues (the second one deleted since), then an
+            ' update to the task of the first issue's ID in the web's other list.
+            Using site As New SPSite("http://portal/team")
+                Dim issues As SPList = site.OpenWeb().Lists("Issues")
+                Dim kept As SPListItem = issues.Items.Add()
+                kept("Title") = "Printer jam"
+                kept.Update()
+                Dim dropped As SPListItem = issues.Items.Add()
+                dropped("Title") = "Old request"
+                dropped.Update()
+                Dim task As SPListItem = site.OpenWeb().Lists("Tasks").Items.Add()
+                task("Title") = "Call vendor"
+                task.Update()
+                kept.Update()
+                For i As Integer = 1 To 999
+                    dropped.Update()
+                Next
+                dropped.Delete()
+                task.Update()
+            End Using
+
+            Run("Get-AuditReports", "Last Modified Items", 1, "http://portal/team/Lists/Issues", since)
+
+            Assert.Equal({"http://portal/team/Lists/Issues/1_.000"}, _db.Rows("ReportLastModifiedItems", "42", "Item_URL"))
+        End Sub
+
+        <Fact>
         Public Sub ListItemSummaryStoresTheNumberOfAttachmentsOfAnItem()
             Using site As New SPSite("http://portal/team")
                 Dim item As SPListItem = site.OpenWeb().Lists("Issues").Items.Add()
