@@ -1506,7 +1506,7 @@ Public Class ListItemMetadataDataCollector
                                         Dim fieldType As SPFieldType = listVersion.Fields.Item(metadataItemName).Type
                                         Dim field As SPField = listVersion.Fields.Item(metadataItemName)
                                         check = 0
-                                        Dim versions As SPFileVersionCollection = listVersion.ListItem.File.Versions()
+                                        Dim versions As SPFileVersionCollection = listVersion.ListItem.File?.Versions()
 
                                         ' Check-in comment and file size are read from the file
                                         ' version whose label equals this item version's label.
