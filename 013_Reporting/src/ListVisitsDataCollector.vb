@@ -120,12 +120,11 @@ Public Class ListVisitsDataCollector
                     ElseIf ilQuery.StartsWith("View=") Or ilQuery.StartsWith("FolderCTID=") Then
                         If ilQuery.Contains("RootFolder=") Then
                             GetListItemFields(ilQuery, ilListItemURL, ilTitle, ilItemID)
-                        Else
-                            Dim viewGUID As String = ""
-                            If ilQuery.Contains("&") Then
-                                viewGUID = ilQuery.Substring(0, ilQuery.IndexOf("&"))
-                            Else
-                                viewGUID = ilQuery
+                        ElseIf ilQuery.Contains("View=") Then
+                            ' The View parameter need not come first, as after FolderCTID.
+                            Dim viewGUID As String = ilQuery.Substring(ilQuery.IndexOf("View="))
+                            If viewGUID.Contains("&") Then
+                                viewGUID = viewGUID.Substring(0, viewGUID.IndexOf("&"))
                             End If
                             viewGUID = viewGUID.Substring(5)
                             viewGUID = viewGUID.Replace("%7b", "").Replace("%7d", "").Replace("%2d", "-")
