@@ -397,7 +397,7 @@ ByRef startToken As SPChangeToken)
 
                                     End If
 
-                                    sourceItemName = listItemChanged.Name
+                                    If sourceItemName = "" Then sourceItemName = listItemChanged.Name
 
 
                                     Dim sizeOfDoc As Double = 0.0
