@@ -465,6 +465,22 @@ Namespace ReportingLibrary
 
             Assert.Equal({"Attachments|Yes - jam.png"}, _db.Rows("ReportVersionHistory", "42", "Changed_Field", "Changed_Value"))
         End Sub
+
+        <Fact>
+        Public Sub ListVisitsStoresTheViewOfAQueryThatBeginsWithTheFolderContentType()
+            ' Two visits of the Issues list as IIS logs them: its view, whose query names the folder content type first, then an item.
+            Dim view As Guid
+            Using site As New SPSite("http://portal/team")
+                view = site.OpenWeb().Lists("Issues").Views(0).ID
+            End Using
+            _db.Execute("INSERT INTO ReportIISLogEntries ([date], [time], [uristem], [uriQuery], [username], [jobId]) VALUES ('2026-06-02', '09:00:00', '/team/Lists/Issues/AllItems.aspx', 'FolderCTID=0x012001&View=%7b" & view.ToString() & "%7d', 'CORP\ann', 42)")
+            _db.Execute("INSERT INTO ReportIISLogEntries ([date], [time], [uristem], [uriQuery], [username], [jobId]) VALUES ('2026-06-02', '09:05:00', '/team/Lists/Issues/DispForm.aspx', 'ID=1', 'CORP\ann', 42)")
+
+            Run("Get-UsageReports", "List Visits", 1, "http://portal/team/Lists/Issues")
+
+            Assert.Equal("http://portal/team/Lists/Issues/AllItems.aspx", _db.Rows("ReportListVisits", "42", "Item_URL").First())
+            Assert.Equal("/team/Lists/Issues/DispForm.aspx?ID=1", _db.Rows("ReportListVisits", "42", "Item_Visit_URL").Last())
+        End Sub
     End Class
 
     ''' <summary>
