@@ -481,6 +481,19 @@ Namespace ReportingLibrary
             Assert.Equal("http://portal/team/Lists/Issues/AllItems.aspx", _db.Rows("ReportListVisits", "42", "Item_URL").First())
             Assert.Equal("/team/Lists/Issues/DispForm.aspx?ID=1", _db.Rows("ReportListVisits", "42", "Item_Visit_URL").Last())
         End Sub
+
+        <Fact>
+        Public Sub NewlyAddedItemsNamesAnItemOfAListByItsTitle()
+            Using site As New SPSite("http://portal/team")
+                Dim item As SPListItem = site.OpenWeb().Lists("Issues").Items.Add()
+                item("Title") = "Printer jam"
+                item.Update()
+            End Using
+
+            Run("Get-AuditReports", "Newly Added Items", 1, "http://portal/team/Lists/Issues", "<DateRange>Today</DateRange>")
+
+            Assert.Equal({"Printer jam"}, _db.Rows("ReportNewlyAddedItems", "42", "Item_Name"))
+        End Sub
     End Class
 
     ''' <summary>
