@@ -494,6 +494,23 @@ Namespace ReportingLibrary
 
             Assert.Equal({"Printer jam"}, _db.Rows("ReportNewlyAddedItems", "42", "Item_Name"))
         End Sub
+
+        <Fact>
+        Public Sub ListItemMetadataStoresTheValuesOfEachEarlierVersionOfAListItem()
+            ' An item of a list, which has no file, saved twice under versioning.
+            Using site As New SPSite("http://portal/team")
+                Dim issues As SPList = site.OpenWeb().Lists("Issues")
+                issues.EnableVersioning = True
+                Dim item As SPListItem = issues.Items.Add()
+                item("Title") = "Printer jam"
+                item.Update()
+                item.Update()
+            End Using
+
+            Run("Get-UsageReports", "List Item Metadata", 1, "http://portal/team/Lists/Issues")
+
+            Assert.Equal({"Printer jam|2.0", "Printer jam|1.0"}, _db.Rows("ReportListItemMetadata42", "42", "Title", "Version"))
+        End Sub
     End Class
 
     ''' <summary>
