@@ -173,14 +173,12 @@ Public Class SitePermissionsDataCollector
                         sReportDataRow("JobID") = manager.JobID
                         dt.Rows.Add(sReportDataRow)
                         If Not sReportDataRow Is Nothing Then sReportDataRow = Nothing
-                        ' The row is sent only while sqlConn is open. Otherwise it stays in dt as
-                        ' an added row and goes out with the next Update on this adapter.
-                        If Not sqlConn Is Nothing Then
-                            If sqlConn.State = ConnectionState.Open Then
-                                sqlDa.Update(dt)
-                                dt.Rows.Clear()
-                            End If
-                        End If
+                        ' The row is sent at once, as AddSitePermissionsToDatatable sends its rows.
+                        Try
+                            sqlDa.Update(dt)
+                        Finally
+                            dt.Rows.Clear()
+                        End Try
                         If dt.Rows.Count >= 1000 Then
                             isBatchSizeExceeded = True
                             ErrorLog.ActiveErrorLogWriter.WriteToLog("SitePermissionsDataCollector", "WriteSitePermissionsInfoIntoDB()", {"SQL Connection Lost"})
