@@ -89,11 +89,10 @@ Public Class WebPagesDataCollector
                                             pageUrl = String.Format("/{0}/{1}", dirname, leafname)
                                         End If
 
-                                        ' Page title is the leaf name cut at its last ".aspx", so
-                                        ' "Home.aspx" gives "Home". A leaf name without ".aspx"
-                                        ' makes Substring throw, and the table-level handler then
-                                        ' skips the remaining pages of that table.
-                                        pageTitle = leafname.Substring(0, leafname.LastIndexOf(".aspx"))
+                                        ' Page title is the leaf name cut at its last ".aspx" in any
+                                        ' case, as the query matches the extension, so "Home.aspx"
+                                        ' and "Home.ASPX" give "Home".
+                                        pageTitle = leafname.Substring(0, leafname.LastIndexOf(".aspx", StringComparison.OrdinalIgnoreCase))
 
                                         Dim limitedWebPartManager As Microsoft.SharePoint.WebPartPages.SPLimitedWebPartManager = web.GetLimitedWebPartManager(pageUrl, System.Web.UI.WebControls.WebParts.PersonalizationScope.Shared)
                                         Dim limitedWebPartCollection As Microsoft.SharePoint.WebPartPages.SPLimitedWebPartCollection = limitedWebPartManager.WebParts
