@@ -105,15 +105,15 @@ Public Class WebPartsUtilizationDataCollector
                     sqlDtAdp.Fill(utilizationTable)
 
                     If Not utilizationTable Is Nothing Then
-                        ' Reads every ReportWebParts row, not only those of this job or web, and
-                        ' matches each one to pages by title.
-                        webPartsTable = CommonFunctions.OpenQuery("SELECT * FROM ReportWebParts", _sqlConn, "", False)
+                        ' Reads the ReportWebParts rows of this job and web, and matches each one
+                        ' to the pages of this job and web by title.
+                        webPartsTable = OpenQueryOfWeb("SELECT * FROM ReportWebParts WHERE [jobId] = @jobId AND [WebUrl] = @webUrl", web.Url)
                         If Not webPartsTable Is Nothing AndAlso webPartsTable.Rows.Count > 0 Then
                             Dim webPartRows As DataRowCollection = webPartsTable.Rows
                             For Each row As DataRow In webPartRows
                                 ' A web part found on N pages yields N utilization rows. One found
                                 ' on no page yields a single row with the page columns left empty.
-                                pagesTable = GetWebPageTitleURLFromWebParts(row("WebPartTitle"))
+                                pagesTable = GetWebPageTitleURLFromWebParts(row("WebPartTitle"), web.Url)
                                 If pagesTable.Rows.Count >= 1 Then
                                     Dim webPageRows As DataRowCollection = pagesTable.Rows
                                     For Each pageRow As DataRow In webPageRows
@@ -236,9 +236,9 @@ Public Class WebPartsUtilizationDataCollector
                                     End If
 
 
-                                    ' "Home.aspx" gives "Home". LastIndexOf is case-sensitive, so
-                                    ' for "Home.ASPX" it returns -1 and Substring throws.
-                                    webpageTitle = LeafName.Substring(0, LeafName.LastIndexOf(".aspx"))
+                                    ' "Home.aspx" and "Home.ASPX" give "Home", as the query
+                                    ' matches the extension in any case.
+                                    webpageTitle = LeafName.Substring(0, LeafName.LastIndexOf(".aspx", StringComparison.OrdinalIgnoreCase))
                                     ' Shared scope reads the web parts as stored for all users,
                                     ' not a personal view.
                                     Dim spLimitedWebPartMngr As SPLimitedWebPartManager = web.GetLimitedWebPartManager(NewServerRelativeURL, PersonalizationScope.Shared)
@@ -541,10 +541,10 @@ Public Class WebPartsUtilizationDataCollector
     End Sub
 
     ''' <summary>
-    ''' Returns the pages whose stored Web_Part_Title equals the given title exactly. Returns
-    ''' Nothing when cancellation is requested.
+    ''' Returns the pages of this job on the given web whose stored Web_Part_Title equals the given
+    ''' title exactly. Returns Nothing when cancellation is requested.
     ''' </summary>
-    Private Function GetWebPageTitleURLFromWebParts(ByVal webPartTitle As String) As DataTable
+    Private Function GetWebPageTitleURLFromWebParts(ByVal webPartTitle As String, ByVal webUrl As String) As DataTable
         If Me._impManager.IsCancelRequested(Me._impManager.JobID) Then
             Return Nothing
         Else
@@ -552,11 +552,25 @@ Public Class WebPartsUtilizationDataCollector
                 ' Doubling quotes keeps the title inside the SQL literal: "Team's" becomes
                 ' 'Team''s'.
                 webPartTitle = webPartTitle.Replace("'", "''")
-                Return CommonFunctions.OpenQuery("SELECT [Web_Page_Title] , [Web_Page_URL] FROM ReportWebPages WHERE [Web_Part_Title]= '" & webPartTitle & "'", _sqlConn, "", False)
+                Return OpenQueryOfWeb("SELECT [Web_Page_Title] , [Web_Page_URL] FROM ReportWebPages WHERE [Web_Part_Title]= '" & webPartTitle & "' AND [jobId] = @jobId AND [Web_URL] = @webUrl", webUrl)
             Else
-                Return CommonFunctions.OpenQuery("SELECT [Web_Page_Title] , [Web_Page_URL] FROM ReportWebPages WHERE [Web_Part_Title]= '" & webPartTitle & "'", _sqlConn, "", False)
+                Return OpenQueryOfWeb("SELECT [Web_Page_Title] , [Web_Page_URL] FROM ReportWebPages WHERE [Web_Part_Title]= '" & webPartTitle & "' AND [jobId] = @jobId AND [Web_URL] = @webUrl", webUrl)
             End If
         End If
+    End Function
+
+    ''' <summary>
+    ''' Runs a query of the report tables on _sqlConn, with @jobId set to this job and @webUrl to the
+    ''' given web URL.
+    ''' </summary>
+    Private Function OpenQueryOfWeb(ByVal query As String, ByVal webUrl As String) As DataTable
+        Dim table As New DataTable
+        Using adapter As New SqlDataAdapter(query, _sqlConn)
+            adapter.SelectCommand.Parameters.AddWithValue("@jobId", Me._impManager.JobID)
+            adapter.SelectCommand.Parameters.AddWithValue("@webUrl", webUrl)
+            adapter.Fill(table)
+        End Using
+        Return table
     End Function
     ''' <summary>
     ''' Returns "" when cancelled or for empty input.
