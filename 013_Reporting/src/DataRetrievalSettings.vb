@@ -26,7 +26,6 @@ Public Class DataRetrievalSettings
         _reportManager = manager
         _reportManager.Category = "No Scope"
         _connection = New SqlConnection(_reportManager.ConnectionString)
-        _connection.Open()
         dtReportDataRetrievalServicesInfo = New DataTable()
         dataAdapter = New SqlDataAdapter("Select * from ReportDataRetrievalSettings", _reportManager.ConnectionString)
         Dim cb As New SqlCommandBuilder(dataAdapter)
