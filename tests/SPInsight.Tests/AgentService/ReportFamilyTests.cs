@@ -267,7 +267,7 @@ namespace SPInsight.Tests.AgentService
             RunReport("Get-UsageReports", "Web Pages", 1, "http://intranet");
             Assert.Equal(new[] { "/SitePages/Home.aspx|Welcome|2|3", "/SitePages/About.aspx||1|1" }, Rows("ReportWebPages", "Web_Page_Url", "Web_Part_Title", "Page_Size", "Total_Size"));
             RunReport("Get-UsageReports", "Web Parts Utilization", 1, "http://intranet");
-            // Its join reads every stored page row, the Web Pages job's too, so each match may stand twice.
+            // Its join reads the stored page rows of the job and web, the Web Pages report's too (the same job here), so each match may stand twice.
             Assert.Equal(new[] { "Welcome.webpart|Home|/SitePages/Home.aspx" }, Rows("ReportWebPartsUtilization", "Web_Part_Name", "Web_Page_Title", "Web_Page_Url").Distinct());
 
             // The times and changes, alerts, list workflows, versions and page layouts of a dated web.

@@ -189,6 +189,19 @@ Namespace ReportingLibrary
         End Sub
 
         <Fact>
+        Public Sub WebPartsUtilizationStoresTheGalleryWebPartsOnceForEachWeb()
+            Using site As New SPSite("http://portal")
+                Dim gallery As SPList = site.RootWeb.Lists.Add("Web Part Gallery", "", "_catalogs/wp", SPListTemplateType.WebPartCatalog)
+                gallery.RootFolder.Files.Add("ContentEditor.webpart", New Byte(2047) {})
+            End Using
+
+            ' The team web and its sub-web, both in the site collection of the gallery.
+            Run("Get-UsageReports", "Web Parts Utilization", 2, "http://portal/team")
+
+            Assert.Equal({"http://portal/team|ContentEditor.webpart", "http://portal/team/sub|ContentEditor.webpart"}, _db.Rows("ReportWebPartsUtilization", "42", "Web_URL", "Web_Part_Name"))
+        End Sub
+
+        <Fact>
         Public Sub SiteColumnsSiteTemplatesAndSeoPropertiesStoreWhatTheFarmDefinesOnTheWeb()
             SPFarm.Local = FarmLoader.Load(Xml.Linq.XDocument.Parse(
                 "<Farm><FeatureDefinition Id='f6924d36-2fa8-4f0b-b16d-06b7250180fa' Name='PublishingSite' Scope='Site' />" &
