@@ -202,6 +202,13 @@ Namespace ReportingLibrary
         End Sub
 
         <Fact>
+        Public Sub SitePermissionsStoresTheWebThatAnInheritingSiteTakesItsPermissionsFrom()
+            Run("Get-SecurityReports", "Site Permissions", 1, "http://portal/team")
+
+            Assert.Equal({"http://portal/team|False|http://portal"}, _db.Rows("ReportSitePermissions", "42", "Web_URL", "Unique", "Unique_Ancestor"))
+        End Sub
+
+        <Fact>
         Public Sub SiteColumnsSiteTemplatesAndSeoPropertiesStoreWhatTheFarmDefinesOnTheWeb()
             SPFarm.Local = FarmLoader.Load(Xml.Linq.XDocument.Parse(
                 "<Farm><FeatureDefinition Id='f6924d36-2fa8-4f0b-b16d-06b7250180fa' Name='PublishingSite' Scope='Site' />" &
