@@ -331,6 +331,16 @@ namespace SPInsight.Tests.AgentService
         }
 
         [Fact]
+        public void WebPages_stores_a_page_whose_extension_is_in_capitals()
+        {
+            SPFarm.Local = FarmLoader.Load(XDocument.Parse(farm.Replace("<File Name='About.aspx' Size='1024' />", "<File Name='About.ASPX' Size='1024' />")));
+
+            AgentJobTests.Run("<AgentMessage><Job Name='Get-UsageReports' /><ReportName>Web Pages</ReportName><JobId>47</JobId><ReportScope>1</ReportScope><Url>http://intranet</Url><User>1</User><ConString>" + ClientKey(connectionString) + "</ConString></AgentMessage>");
+
+            Assert.Contains("/SitePages/About.ASPX|About", Query("SELECT Web_Page_Url + '|' + Web_Page_Title FROM ReportWebPages WHERE jobId = 47"));
+        }
+
+        [Fact]
         public void A_report_on_a_site_that_does_not_exist_still_ends_with_Completed()
         {
             // The report's site cannot be opened, so each family's report fails; the client is still told the job ended.
