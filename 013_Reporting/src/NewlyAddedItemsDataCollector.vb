@@ -481,10 +481,8 @@ ByRef startToken As SPChangeToken)
                     startToken = spChangeColl.LastChangeToken
                     changeQuery.ChangeTokenStart = startToken
                     spChangeColl = Nothing
-                    If _reportManager.Scope = Utilities.ScopeOptions.spScope_List Then
-                        spChangeColl = spList.GetChanges(changeQuery)
-                    Else : spChangeColl = spWeb.GetChanges(changeQuery)
-                    End If
+                    ' The next page is read from the same list, since the tokens are list-scoped.
+                    spChangeColl = spList.GetChanges(changeQuery)
 
                 Loop
 
