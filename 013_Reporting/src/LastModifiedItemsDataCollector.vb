@@ -339,7 +339,7 @@ Public Class LastModifiedItemsDataCollector
                                             itemName = spReportItem.Name
                                         End If
                                     End If
-                                    itemName = spReportItem.Name
+                                    If itemName = "" Then itemName = spReportItem.Name
                                     If spReportItem.FileSystemObjectType = SPFileSystemObjectType.File Then
                                         ' Sizes are read only for file items in library-type
                                         ' templates.
