@@ -71,6 +71,7 @@ Namespace ReportingLibrary
             Run("Get-AuditReports", "Last Modified Items", 1, "http://portal/team/Lists/Issues", since)
 
             Assert.Equal({"http://portal/team/Lists/Issues/1_.000"}, _db.Rows("ReportLastModifiedItems", "42", "Item_URL"))
+            Assert.Equal({"Printer jam"}, _db.Rows("ReportLastModifiedItems", "42", "Item_Name"))
         End Sub
 
         <Fact>
@@ -513,6 +514,32 @@ Namespace ReportingLibrary
             Run("Get-AuditReports", "Newly Added Items", 1, "http://portal/team/Lists/Issues", "<DateRange>Today</DateRange>")
 
             Assert.Equal({"Printer jam"}, _db.Rows("ReportNewlyAddedItems", "42", "Item_Name"))
+        End Sub
+
+        <Fact>
+        Public Sub NewlyAddedItemsOfAWebReadsTheNextPageOfChangesFromTheSameList()
+            ' A full page of 1000 issues added (all but the first deleted since), then a task of the
+            ' first issue's ID added in the web's other list.
+            Using site As New SPSite("http://portal/team")
+                Dim issues As SPList = site.OpenWeb().Lists("Issues")
+                Dim kept As SPListItem = issues.Items.Add()
+                kept("Title") = "Printer jam"
+                kept.Update()
+                For i As Integer = 1 To 999
+                    Dim dropped As SPListItem = issues.Items.Add()
+                    dropped.Update()
+                    dropped.Delete()
+                Next
+                Dim task As SPListItem = site.OpenWeb().Lists("Tasks").Items.Add()
+                task("Title") = "Call vendor"
+                task.Update()
+            End Using
+
+            Using db As New ReportDatabase()
+                AgentRequest.ProcessRequest(AgentRequest.NewManager("Get-AuditReports", "Newly Added Items", 2, "http://portal/team", db.ConnectionString, "<DateRange>Today</DateRange>"))
+
+                Assert.Equal({"Call vendor", "Printer jam"}, db.Rows("ReportNewlyAddedItems", "42", "Item_Name"))
+            End Using
         End Sub
 
         <Fact>
