@@ -98,29 +98,31 @@ Public Class SiteCollectionSummaryDataCollector
                     sRow("web_Application") = webApplication.Name
                 End If
                 sRow("site_Url") = site.Url
-                sRow("created_Date") = site.OpenWeb().Created
-                sRow("last_Item_Modified_Date") = site.OpenWeb().LastItemModifiedDate
-                sRow("last_Content_Modified_Date") = site.LastContentModifiedDate
-                sRow("last_Security_Modified_Date") = site.LastSecurityModifiedDate
-                sRow("primary_Owner_Name") = site.Owner.LoginName
-                sRow("primary_Owner_Display_Name") = site.Owner.Name
-                sRow("primary_Owner_Email") = site.Owner.Email
-                ' Without a secondary contact the three secondary columns are left unset.
-                If Not (site.SecondaryContact Is Nothing) Then
-                    sRow("secondary_Owner_Name") = IIf(site.SecondaryContact.LoginName.ToString() <> "", site.SecondaryContact.LoginName.ToString(), "")
-                    sRow("secondary_Owner_Display_Name") = IIf(site.SecondaryContact.Name.ToString() <> "", site.SecondaryContact.Name.ToString(), "")
-                    sRow("secondary_Owner_Email") = IIf(site.SecondaryContact.Email.ToString() <> "", site.SecondaryContact.Email.ToString(), "")
-                End If
-                ' The count is reduced by one but never below zero: 4 becomes 3, 0 stays 0.
-                Dim iTotalSubWeb As Long
-                objCommonFunctions.GetSubWebsCount(site.OpenWeb(), iTotalSubWeb)
-                If (iTotalSubWeb > 0) Then
-                    iTotalSubWeb = iTotalSubWeb - 1
-                End If
-                sRow("number_Of_Sub_Webs") = iTotalSubWeb
-                sRow("number_Of_Users") = site.OpenWeb().Users.Count
-                sRow("number_Of_Groups") = site.OpenWeb().SiteGroups.Count
-                sRow("number_Of_Alerts") = site.OpenWeb().Alerts.Count
+                Using rootWeb As SPWeb = site.OpenWeb()
+                    sRow("created_Date") = rootWeb.Created
+                    sRow("last_Item_Modified_Date") = rootWeb.LastItemModifiedDate
+                    sRow("last_Content_Modified_Date") = site.LastContentModifiedDate
+                    sRow("last_Security_Modified_Date") = site.LastSecurityModifiedDate
+                    sRow("primary_Owner_Name") = site.Owner.LoginName
+                    sRow("primary_Owner_Display_Name") = site.Owner.Name
+                    sRow("primary_Owner_Email") = site.Owner.Email
+                    ' Without a secondary contact the three secondary columns are left unset.
+                    If Not (site.SecondaryContact Is Nothing) Then
+                        sRow("secondary_Owner_Name") = IIf(site.SecondaryContact.LoginName.ToString() <> "", site.SecondaryContact.LoginName.ToString(), "")
+                        sRow("secondary_Owner_Display_Name") = IIf(site.SecondaryContact.Name.ToString() <> "", site.SecondaryContact.Name.ToString(), "")
+                        sRow("secondary_Owner_Email") = IIf(site.SecondaryContact.Email.ToString() <> "", site.SecondaryContact.Email.ToString(), "")
+                    End If
+                    ' The count is reduced by one but never below zero: 4 becomes 3, 0 stays 0.
+                    Dim iTotalSubWeb As Long
+                    objCommonFunctions.GetSubWebsCount(rootWeb, iTotalSubWeb)
+                    If (iTotalSubWeb > 0) Then
+                        iTotalSubWeb = iTotalSubWeb - 1
+                    End If
+                    sRow("number_Of_Sub_Webs") = iTotalSubWeb
+                    sRow("number_Of_Users") = rootWeb.Users.Count
+                    sRow("number_Of_Groups") = rootWeb.SiteGroups.Count
+                    sRow("number_Of_Alerts") = rootWeb.Alerts.Count
+                End Using
                 sRow("JobID") = _reportManager.JobID
 
                 ' The retention period is written only when trimming is on. Column lookup on a
