@@ -107,46 +107,48 @@ Public Class SiteCollectionWorkflowTemplatesDataCollector
 			If objWebApplication IsNot Nothing Then
 				' Templates are read from the web returned by OpenWeb(). The counts below
 				' still cover the whole site collection.
-				Dim siteWorkflowTemplates As SPWorkflowTemplateCollection = objSiteCollection.OpenWeb().WorkflowTemplates
+				Using templateWeb As SPWeb = objSiteCollection.OpenWeb()
+					Dim siteWorkflowTemplates As SPWorkflowTemplateCollection = templateWeb.WorkflowTemplates
 
-				For Each siteWorkflowTemplate As SPWorkflowTemplate In siteWorkflowTemplates
-					If objReportManager.IsCancelRequested(objReportManager.JobID) Then
-						Exit Sub
-					End If
-					Dim drSiteCollectionWorkflowTemplatesRow As DataRow = dtWorkflowTemplatesInfo.NewRow()
+					For Each siteWorkflowTemplate As SPWorkflowTemplate In siteWorkflowTemplates
+						If objReportManager.IsCancelRequested(objReportManager.JobID) Then
+							Exit Sub
+						End If
+						Dim drSiteCollectionWorkflowTemplatesRow As DataRow = dtWorkflowTemplatesInfo.NewRow()
 
-					' Central Administration is named by GetCentralAdminName from its response
-					' URI in the zone matching the report URL. This is the same rule
-					' WebApplicationEmailSettingsDataCollector uses. Other web applications
-					' use their Name.
-					If objWebApplication.IsAdministrationWebApplication Then
-						Dim z As SPUrlZone = CommonFunctions.FindUrlZone(objReportManager.Url)
-						drSiteCollectionWorkflowTemplatesRow("Web_Application") = Me.objCommonFunctions.GetCentralAdminName(objWebApplication.GetResponseUri(z).ToString())
-					Else
-						drSiteCollectionWorkflowTemplatesRow("Web_Application") = objWebApplication.Name
-					End If
+						' Central Administration is named by GetCentralAdminName from its response
+						' URI in the zone matching the report URL. This is the same rule
+						' WebApplicationEmailSettingsDataCollector uses. Other web applications
+						' use their Name.
+						If objWebApplication.IsAdministrationWebApplication Then
+							Dim z As SPUrlZone = CommonFunctions.FindUrlZone(objReportManager.Url)
+							drSiteCollectionWorkflowTemplatesRow("Web_Application") = Me.objCommonFunctions.GetCentralAdminName(objWebApplication.GetResponseUri(z).ToString())
+						Else
+							drSiteCollectionWorkflowTemplatesRow("Web_Application") = objWebApplication.Name
+						End If
 
-					drSiteCollectionWorkflowTemplatesRow("Site_URL") = objSiteCollection.Url
-					drSiteCollectionWorkflowTemplatesRow("Workflow_Template_Name") = siteWorkflowTemplate.Name.ToString()
-					drSiteCollectionWorkflowTemplatesRow("Description") = siteWorkflowTemplate.Description.ToString()
-					' Both counts are taken per template across the site collection passed as
-					' the second argument.
-					drSiteCollectionWorkflowTemplatesRow("Associations") = objSiteCollection.WorkflowManager.CountWorkflowAssociations(siteWorkflowTemplate, objSiteCollection)
-					drSiteCollectionWorkflowTemplatesRow("In_Progress") = objSiteCollection.WorkflowManager.CountWorkflows(siteWorkflowTemplate, objSiteCollection)
-					drSiteCollectionWorkflowTemplatesRow("JobID") = objReportManager.JobID
+						drSiteCollectionWorkflowTemplatesRow("Site_URL") = objSiteCollection.Url
+						drSiteCollectionWorkflowTemplatesRow("Workflow_Template_Name") = siteWorkflowTemplate.Name.ToString()
+						drSiteCollectionWorkflowTemplatesRow("Description") = siteWorkflowTemplate.Description.ToString()
+						' Both counts are taken per template across the site collection passed as
+						' the second argument.
+						drSiteCollectionWorkflowTemplatesRow("Associations") = objSiteCollection.WorkflowManager.CountWorkflowAssociations(siteWorkflowTemplate, objSiteCollection)
+						drSiteCollectionWorkflowTemplatesRow("In_Progress") = objSiteCollection.WorkflowManager.CountWorkflows(siteWorkflowTemplate, objSiteCollection)
+						drSiteCollectionWorkflowTemplatesRow("JobID") = objReportManager.JobID
 
-					dtWorkflowTemplatesInfo.Rows.Add(drSiteCollectionWorkflowTemplatesRow)
-					If drSiteCollectionWorkflowTemplatesRow IsNot Nothing Then
-						drSiteCollectionWorkflowTemplatesRow = Nothing
-					End If
-					' Inserts each template row at once and clears the table. Rows written
-					' before a cancel or error are kept.
-					sdaWorkflowTemplatesInfo.Update(dtWorkflowTemplatesInfo)
-					dtWorkflowTemplatesInfo.Rows.Clear()
+						dtWorkflowTemplatesInfo.Rows.Add(drSiteCollectionWorkflowTemplatesRow)
+						If drSiteCollectionWorkflowTemplatesRow IsNot Nothing Then
+							drSiteCollectionWorkflowTemplatesRow = Nothing
+						End If
+						' Inserts each template row at once and clears the table. Rows written
+						' before a cancel or error are kept.
+						sdaWorkflowTemplatesInfo.Update(dtWorkflowTemplatesInfo)
+						dtWorkflowTemplatesInfo.Rows.Clear()
 
-				Next
+					Next
 
-				siteWorkflowTemplates = Nothing
+					siteWorkflowTemplates = Nothing
+				End Using
 			End If
 
 		Catch ex As System.Exception
