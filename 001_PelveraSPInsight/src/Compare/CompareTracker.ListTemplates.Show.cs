@@ -14,6 +14,7 @@ using Pelvera.SPInsight.Core.Compare.DataModels;
 using Pelvera.SPInsight.Core.Compare;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core;
+using Pelvera.Windows.Application.Logging;
 
 namespace Pelvera.SPInsight.Compare
 {
@@ -31,6 +32,11 @@ namespace Pelvera.SPInsight.Compare
             {
                 try
                 {
+                    if (parentFrm._treeGridView.InvokeRequired)
+                    {
+                        parentFrm._treeGridView.BeginInvoke(new Action(this.ListTempalateCompareInDatabase));
+                        return;
+                    }
                     // The grid is rebuilt from scratch on each call, so earlier results never mix
                     // with the current comparison.
                     parentFrm._treeGridView.Nodes.Clear();
@@ -211,9 +217,8 @@ namespace Pelvera.SPInsight.Compare
                             else
                                 sources = parentFrm.compareDataModelWebs.Where(x => x.ID.ToString().ToLower() == site.ToLower()).AsEnumerable().ToList();
                             TreeGridNode siteNode = null;
-                            // The grid may be reached from a non-UI thread. The Add is marshalled
-                            // to the dispatcher and awaited, so siteNode is set before the loops
-                            // below use it.
+                            // Off the grid's thread the Add is marshalled to the dispatcher and
+                            // awaited, so siteNode is set before the loops below use it.
                             if (parentFrm._treeGridView.InvokeRequired)
                             {
                                 await System.Windows.Application.Current.Dispatcher.BeginInvoke(new Action(delegate
@@ -374,8 +379,9 @@ namespace Pelvera.SPInsight.Compare
                         }
                     }
                 }
-                catch (Exception)
+                catch (Exception ex)
                 {
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ChangeTrackerForm", "ListTempalateCompareInDatabase()", ex);
                 }
             }
         }
