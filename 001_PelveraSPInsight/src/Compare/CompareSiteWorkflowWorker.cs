@@ -35,6 +35,11 @@ namespace Pelvera.SPInsight.Compare
             /// </summary>
             public async void CompareSiteWorkflow(CompareTracker objCompareTracker, ProgressChangedEventHandler progress)
             {
+                if (compareTracker._treeGridView.InvokeRequired)
+                {
+                    compareTracker._treeGridView.BeginInvoke(new Action(() => CompareSiteWorkflow(objCompareTracker, progress)));
+                    return;
+                }
                 // The grid is cleared before any query runs, so on an empty store or with no
                 // options selected the result is an empty grid, not stale rows.
                 compareTracker._treeGridView.Nodes.Clear();
