@@ -28,6 +28,11 @@ namespace Pelvera.SPInsight.Compare
             {
                 try
                 {
+                    if (this.tracker._treeGridView.InvokeRequired)
+                    {
+                        await (Task)this.tracker._treeGridView.Invoke(new Func<Task>(this.TrackChangesAsync));
+                        return;
+                    }
                     // Existing child nodes are cleared first so repeated runs do not stack
                     // duplicate list rows under the report node.
                     this.tracker._treeGridView.Nodes.Clear();
