@@ -29,6 +29,11 @@ namespace Pelvera.SPInsight.Compare
             {
                 try
                 {
+                    if (_liveCompareForm._treeGridView.InvokeRequired)
+                    {
+                        _liveCompareForm._treeGridView.BeginInvoke(new Action(() => ShowData(liveCompareForm, agentType)));
+                        return;
+                    }
                     // The grid is cleared first, so each call rebuilds the whole tree from the
                     // database rather than adding to the last result.
                     _liveCompareForm._treeGridView.Nodes.Clear();
