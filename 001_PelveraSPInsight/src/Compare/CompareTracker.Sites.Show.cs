@@ -11,6 +11,7 @@ using Pelvera.SPInsight.Core.Compare.ViewModels;
 using System.Threading.Tasks;
 using System.Windows;
 using Pelvera.SPInsight.UserControls.Advanced;
+using Pelvera.Windows.Application.Logging;
 
 namespace Pelvera.SPInsight.Compare
 {
@@ -26,13 +27,18 @@ namespace Pelvera.SPInsight.Compare
             /// <summary>
             /// Rebuilds the site grid from the compare tables: one row per distinct site key, one
             /// column per job, with the per-job differences kept in the row's Tag. Which categories
-            /// appear depends on the flags in _trackChangesType. Any exception leaves the grid as
-            /// far as it got.
+            /// appear depends on the flags in _trackChangesType. Any exception is logged and leaves
+            /// the grid as far as it got.
             /// </summary>
             private async Task LoadTrackedSitesAsync()
             {
                 try
                 {
+                    if (_compareTracker._treeGridView.InvokeRequired)
+                    {
+                        await (Task)_compareTracker._treeGridView.Invoke(new Func<Task>(LoadTrackedSitesAsync));
+                        return;
+                    }
                     _compareTracker._treeGridView.Nodes.Clear();
                     CompareSiteComparer siteComparer = new CompareSiteComparer();
                     using (SharePointContext context = new SharePointContext(_compareTracker.DBConnectionString.GetConnectionString()))
@@ -280,8 +286,9 @@ namespace Pelvera.SPInsight.Compare
                         }
                     }
                 }
-                catch (Exception)
+                catch (Exception ex)
                 {
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("TrackBase", "SiteTracker", new object[] { "TrackChanges()", ex });
                 }
             }
         }
