@@ -5,6 +5,7 @@ using Microsoft.SharePoint.Client;
 using Pelvera.SPInsight.Core;
 using Pelvera.SPInsight.UserControls;
 using Pelvera.SPInsight.UserControls.Advanced;
+using Pelvera.Windows.Application.Logging;
 using System.Threading.Tasks;
 
 namespace Pelvera.SPInsight.Compare
@@ -13,7 +14,7 @@ namespace Pelvera.SPInsight.Compare
     {
         /// <summary>
         /// Reconciles one node kind of the comparison view, then refreshes the tree grid. Any
-        /// exception, whether from loading, tracking or the grid calls, is caught and dropped, so
+        /// exception, whether from loading, tracking or the grid calls, is caught and logged, so
         /// callers never see a failure and the steps after the throwing one do not run.
         /// </summary>
         public async Task MergeData(SPTreeNodeType compareNode, bool IsPropertyChanged)
@@ -45,7 +46,7 @@ namespace Pelvera.SPInsight.Compare
                                 // against freshly loaded data.
                                 await wsps.Load();
                             }
-                            wsps.TrackChanges();
+                            await wsps.TrackChanges();
                         }
                         break;
                     case SPTreeNodeType.Farm:
@@ -55,7 +56,7 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 await farms.Load();
                             }
-                            farms.TrackChanges();
+                            await farms.TrackChanges();
                         }
                         break;
                     case SPTreeNodeType.Farm_Credentials:
@@ -65,7 +66,7 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 await passwordKeys.Load();
                             }
-                            passwordKeys.TrackChanges();
+                            await passwordKeys.TrackChanges();
                         }
                         break;
                     case SPTreeNodeType.WebApplication:
@@ -75,7 +76,7 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 await webApplications.Load();
                             }
-                            webApplications.TrackChanges();
+                            await webApplications.TrackChanges();
                         }
                         break;
                     case SPTreeNodeType.Site_Collections:
@@ -85,7 +86,7 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 await siteCollections.Load();
                             }
-                            siteCollections.TrackChanges();
+                            await siteCollections.TrackChanges();
                         }
                         break;
                     case SPTreeNodeType.Site_Collection:
@@ -95,7 +96,7 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 await siteCollection.Load();
                             }
-                            siteCollection.TrackChanges();
+                            await siteCollection.TrackChanges();
                         }
                         break;
                     case SPTreeNodeType.Content_Database:
@@ -105,7 +106,7 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 await contentDatabases.Load();
                             }
-                            contentDatabases.TrackChanges();
+                            await contentDatabases.TrackChanges();
                         }
                         break;
                     case SPTreeNodeType.Web:
@@ -115,7 +116,7 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 await webs.Load();
                             }
-                            webs.TrackChanges();
+                            await webs.TrackChanges();
                         }
                         break;
                     case SPTreeNodeType.Site_Contents:
@@ -125,7 +126,7 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 await siteContents.Load();
                             }
-                            siteContents.TrackChanges();
+                            await siteContents.TrackChanges();
                         }
                         break;
                     case SPTreeNodeType.Site_Administration:
@@ -135,7 +136,7 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 await siteAdministration.Load();
                             }
-                            siteAdministration.TrackChanges();
+                            await siteAdministration.TrackChanges();
                         }
                         break;
                     case SPTreeNodeType.Site_User_Information:
@@ -145,7 +146,7 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 await siteUserInformation.Load();
                             }
-                            siteUserInformation.TrackChanges();
+                            await siteUserInformation.TrackChanges();
                         }
                        break;
                     case SPTreeNodeType.Site_Captures:
@@ -155,7 +156,7 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 await siteCaptures.Load();
                             }
-                            siteCaptures.TrackChanges();
+                            await siteCaptures.TrackChanges();
                         }
                         break;
                     case SPTreeNodeType.Site_Feature:
@@ -165,7 +166,7 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 await siteFeature.Load();
                             }
-                            siteFeature.TrackChanges();
+                            await siteFeature.TrackChanges();
                         }
                         break;
                     case SPTreeNodeType.Site_Solution:
@@ -175,7 +176,7 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 await siteSolution.Load();
                             }
-                            siteSolution.TrackChanges();
+                            await siteSolution.TrackChanges();
                         }
                         break;
                     case SPTreeNodeType.Site_Application_Configuration:
@@ -185,7 +186,7 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 await siteApplication.Load();
                             }
-                            siteApplication.TrackChanges();
+                            await siteApplication.TrackChanges();
                         }
                         break;
                     case SPTreeNodeType.Site_Application_Property:
@@ -195,7 +196,7 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 await applicationProperty.Load();
                             }
-                            applicationProperty.TrackChanges();
+                            await applicationProperty.TrackChanges();
                         }
                         break;
                     case SPTreeNodeType.Site_Application_Solution:
@@ -205,7 +206,7 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 await applicationSolution.Load();
                             }
-                            applicationSolution.TrackChanges();
+                            await applicationSolution.TrackChanges();
                         }
                         break;
                     case (SPTreeNodeType.Site_Application_Feature):
@@ -215,7 +216,7 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 await applicationFeature.Load();
                             }
-                            applicationFeature.TrackChanges();
+                            await applicationFeature.TrackChanges();
                         }
                         break;
                     case SPTreeNodeType.Site_Application_Software:
@@ -225,7 +226,7 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 await applicationSoftware.Load();
                             }
-                            applicationSoftware.TrackChanges();
+                            await applicationSoftware.TrackChanges();
                         }
                         break;
                     case SPTreeNodeType.Site_Application_Patch:
@@ -235,7 +236,7 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 await applicationPatch.Load();
                             }
-                            applicationPatch.TrackChanges();
+                            await applicationPatch.TrackChanges();
                         }
                         break;
                     case SPTreeNodeType.Site_Application_WebPart:
@@ -245,7 +246,7 @@ namespace Pelvera.SPInsight.Compare
                             {
                                await applicationWebPart.Load();
                             }
-                            applicationWebPart.TrackChanges();
+                            await applicationWebPart.TrackChanges();
                         }
                         break;
                     case SPTreeNodeType.Site_Application_Setting:
@@ -255,7 +256,7 @@ namespace Pelvera.SPInsight.Compare
                            {
                                await applicationSetting.Load();
                            }
-                           applicationSetting.TrackChanges();
+                           await applicationSetting.TrackChanges();
                        }
                        break;
                     case SPTreeNodeType.Site_Application_ControlTemplate:
@@ -265,7 +266,7 @@ namespace Pelvera.SPInsight.Compare
                            {
                                await applicationControlTemplate.Load();
                            }
-                           applicationControlTemplate.TrackChanges();
+                           await applicationControlTemplate.TrackChanges();
                        }
                        break;
                     case SPTreeNodeType.Site_Application_PageLayouts:
@@ -275,7 +276,7 @@ namespace Pelvera.SPInsight.Compare
                            {
                                await applicationPageLayouts.Load();
                            }
-                           applicationPageLayouts.TrackChanges();
+                           await applicationPageLayouts.TrackChanges();
                        }
                        break;
                     case SPTreeNodeType.Site_Application_MasterPage:
@@ -285,7 +286,7 @@ namespace Pelvera.SPInsight.Compare
                            {
                                await applicationMasterPage.Load();
                            }
-                           applicationMasterPage.TrackChanges();
+                           await applicationMasterPage.TrackChanges();
                        }
                        break;
                     case SPTreeNodeType.Site_Application_Theme:
@@ -295,7 +296,7 @@ namespace Pelvera.SPInsight.Compare
                            {
                                await applicationTheme.Load();
                            }
-                           applicationTheme.TrackChanges();
+                           await applicationTheme.TrackChanges();
                        }
                        break;
                 }
@@ -374,8 +375,9 @@ namespace Pelvera.SPInsight.Compare
                 // The grid is shown only after every earlier step completed without throwing.
                 this._treeGridView.Visible = true;                                   
                 }
-            catch (Exception)
+            catch (Exception ex)
             {
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("TrackBase", "MergeData()", ex);
             }
         }
     }
