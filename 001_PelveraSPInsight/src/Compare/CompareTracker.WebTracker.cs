@@ -264,11 +264,11 @@ namespace Pelvera.SPInsight.Compare
 
                                     // The list is found by matching the result's ParentUrl. Its
                                     // list items are then narrowed to the one whose URL matches
-                                    // the result.
+                                    // the result; a job without that list has no such item.
                                     var list = job.Lists.Where(i => i.Data.ServerRelativeUrl == comparisonResult.ParentUrl).FirstOrDefault();
 
                                     //get list items from target and update datamodel
-                                    var listitem = job.ListItems.Where(i => i.Parent == list.ID && i.Data.ServerRelativeUrl == comparisonResult.Url).FirstOrDefault();
+                                    var listitem = job.ListItems.Where(i => list != null && i.Parent == list.ID && i.Data.ServerRelativeUrl == comparisonResult.Url).FirstOrDefault();
                                     if (listitem != null)
                                     {
                                         // Trimming happens only when the target side reports that
