@@ -262,6 +262,7 @@ namespace Pelvera.SPInsight.Compare
                                     comparisonDetails.SourceSporings = trackerBase.CompareSporings.Where(m => inbetweenData2.Any(itemx => itemx.Title == m.Title && itemx.ParentWebUrl == m.ParentWebUrl)).ToList();
                                     comparisonDetails.SourceSporingsAll = trackerBase.CompareSporingsAll.Where(m => trackerBase.SourceUrlbagdata.Any(url => url == m.ParentWebUrl)).ToList();
                                     comparisonDetails.Lists.Add(comparisonListDetails);
+                                    trackerBase._compareDetails.Add(comparisonDetails);
                                 }
                             }
                             else
@@ -293,6 +294,7 @@ namespace Pelvera.SPInsight.Compare
                                 // primary summary.
                                 comparisonDetails.SourceSporingsAll = trackerBase.CompareSporingsAll.Where(m => trackerBase.CompareSPSummary.Any(itemx => itemx.Title == m.Title && itemx.ParentWebUrl == m.ParentWebUrl)).ToList();
                                 comparisonDetails.Lists.Add(comparisonListDetails);
+                                trackerBase._compareDetails.Add(comparisonDetails);
                             }
                         }
                     }
@@ -302,8 +304,8 @@ namespace Pelvera.SPInsight.Compare
 
             public async Task TrackChanges()
             {
-                // Tracking changes rebuilds the whole comparison. No state is kept from an earlier
-                // load.
+                // Tracking changes rebuilds the whole comparison. Nothing from an earlier load is
+                // read.
                 await Load();
             }
         }
