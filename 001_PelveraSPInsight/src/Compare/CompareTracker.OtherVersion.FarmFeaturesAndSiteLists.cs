@@ -367,7 +367,7 @@ namespace Pelvera.SPInsight.Compare
                                             SiteViewModel PrimarySiteObj = null;
                                             List<ListViewModel> primarylisttree = new List<ListViewModel>();
                                             var comparisonlist = new List<Core.Models.ComparisonDetails>();
-                                            foreach (Web primarysite in webs)
+                                            foreach (Web primarysite in parenttreeList)
                                             {
                                                 int m = 0;
                                                 await Task.Delay(1);
@@ -382,9 +382,9 @@ namespace Pelvera.SPInsight.Compare
                                                             siteurlWithWebtitle = siteurlWithWebtitle + primarysite.Title;
 
                                                         }
-                                                        // This is a substring test, so a web whose URL
-                                                        // merely starts with or contains url, such as a
-                                                        // subsite, also writes into this row.
+                                                        // This is a substring test on each job's copy of
+                                                        // this web, so each copy writes into its job's
+                                                        // column of this row.
                                                         if (siteurlWithWebtitle.Contains(url))
                                                         {
                                                             var siteIndex = primarysite.Lists.FindIndex(item => item.Title == list);
