@@ -261,10 +261,10 @@ namespace Pelvera.SPInsight.Compare
 
 
 
-                                                        // _difference starts empty rather than null. A
-                                                        // target whose comparison is skipped therefore ends
-                                                        // up flagged Same with no Difference text.
-                                                        List<string> _difference = new List<string>();
+                                                        // _difference starts null. A target whose comparison
+                                                        // is skipped, as the primary lacks the list or the
+                                                        // column, is stored with no Flag and no Difference.
+                                                        List<string> _difference = null;
                                                         CompareTargetListColumn targetTListColumnItem = new CompareTargetListColumn();
                                                         Pelvera.SPInsight.Core.Models.DataModels.ListColumn targetTListColumn = new Pelvera.SPInsight.Core.Models.DataModels.ListColumn();
 
@@ -352,7 +352,8 @@ namespace Pelvera.SPInsight.Compare
                                                                 }
 
                                                                 // Flag is Different when at least one property name
-                                                                // was returned and Same for an empty list.
+                                                                // was returned, Same for an empty list, and unset
+                                                                // when no comparison ran.
                                                                 if (_difference != null)
                                                                 {
                                                                     if (_difference.Count > 0)
