@@ -64,16 +64,16 @@ namespace Pelvera.SPInsight.Compare
                             bool lstexists = false;
                             if (_agent._agentType == AgentType.DifferentAgent)
                             {
-                                // With Scope 3 the parent web URL is part of the key. Under any
-                                // other scope, lists with the same title on different webs count
-                                // as one list.
+                                // With Scope 3 lists with the same title on different webs count
+                                // as one list. Under any other scope the parent web URL is part of
+                                // the key.
                                 if (_agent._settings[0].Scope == 3)
                                 {
-                                    lstexists = lstproperties.Where(m => m.Title == lstproperty.Title && m.Url == lstproperty.Url).Count() > 0;
+                                    lstexists = lstproperties.Where(m => m.Title == lstproperty.Title).Count() > 0;
                                 }
                                 else
                                 {
-                                    lstexists = lstproperties.Where(m => m.Title == lstproperty.Title).Count() > 0;
+                                    lstexists = lstproperties.Where(m => m.Title == lstproperty.Title && m.Url == lstproperty.Url).Count() > 0;
                                 }
                             }
                             else
@@ -118,11 +118,11 @@ namespace Pelvera.SPInsight.Compare
                         {
                             if (_agent._settings[0].Scope == 3)
                             {
-                                listads.AddRange(_agent.compareDataModelList.Where(lst => lst.Title == value.Title && lst.ParentWebUrl == value.Url).ToList());
+                                listads.AddRange(_agent.compareDataModelList.Where(lst => lst.Title == value.Title).ToList());
                             }
                             else
                             {
-                                listads.AddRange(_agent.compareDataModelList.Where(lst => lst.Title == value.Title).ToList());
+                                listads.AddRange(_agent.compareDataModelList.Where(lst => lst.Title == value.Title && lst.ParentWebUrl == value.Url).ToList());
                             }
                         }
                         else
@@ -241,7 +241,7 @@ namespace Pelvera.SPInsight.Compare
                                                         await context.SaveChangesAsync();
                                                     }
                                                 }
-                                                List<string> profiledifferences = new List<string>();
+                                                List<string> profiledifferences = null;
                                                 CompareTargetListForm targetListForm = new CompareTargetListForm();
                                                 ListForm targetformitem = new ListForm();
                                                 // Target rows come only from non-primary nodes.
@@ -256,9 +256,9 @@ namespace Pelvera.SPInsight.Compare
                                                         targetformitem = m.ListForms?.Where(item => item.Name == Name && item.Url == "/" + ak.RelativeUrl + "/Forms/" + Name + ".aspx").FirstOrDefault();
                                                     }
                                                     // Properties are compared only when the reference
-                                                    // form exists. Otherwise profiledifferences stays an
-                                                    // empty list, and a stored target is flagged "Same"
-                                                    // with no Difference text.
+                                                    // form exists. Otherwise profiledifferences stays
+                                                    // null, and a stored target has no Flag and no
+                                                    // Difference text.
                                                     if (!listindex.Equals(-1) && sourceformitem != null)
                                                     {
                                                         ListFormViewModel sourceformviewmodel = new ListFormViewModel(sourceformitem);
