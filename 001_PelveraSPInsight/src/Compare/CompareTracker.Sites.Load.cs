@@ -245,10 +245,9 @@ namespace Pelvera.SPInsight.Compare
                         // line up with the nodeInfoList entries.
                         List<ComparisonDetails> comparisions = compareProperty.Compare(viewEntityCollectionClone, agentType);
 
-                        // Same filter as above, taken as distinct ServerRelativeUrl values. In the
-                        // same-agent case these values are matched against Id, so a key finds a
-                        // site only where Id equals that value.
-                        var hash = new HashSet<string>((from m in sitesViewModel where !(from c in context.SourceSites where c.jobId == _compareTracker.jobPair.primaryJobID select c.Url).Contains(m.ServerRelativeUrl) select m.ServerRelativeUrl));
+                        // Same filter as above, taken as distinct keys: ServerRelativeUrl for
+                        // different agents and Id otherwise, the values the lookups below match.
+                        var hash = new HashSet<string>((from m in sitesViewModel where !(from c in context.SourceSites where c.jobId == _compareTracker.jobPair.primaryJobID select c.Url).Contains(m.ServerRelativeUrl) select _compareTracker._agentType == AgentType.DifferentAgent ? m.ServerRelativeUrl : m.Id));
                         foreach (var site in hash)
                         {
                             CompareSourceSite source = new CompareSourceSite();
