@@ -216,7 +216,7 @@ namespace Pelvera.SPInsight.Compare
                             List<ListProperty> list1;
                             if (ownerTracker._agentType == AgentType.DifferentAgent)
                             {
-                                list1 = ownerTracker.compareDataModelList.Where(lst => lst.Title == listFormmodel.ListName).Select(lst => new ListProperty { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
+                                list1 = ownerTracker.compareDataModelList.Where(lst => lst.Title == listFormmodel.ListName && lst.ParentWebUrl == listFormmodel.ParentWebUrl).Select(lst => new ListProperty { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
                             }
                             else
                             {
