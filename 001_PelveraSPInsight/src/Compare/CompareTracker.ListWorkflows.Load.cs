@@ -83,8 +83,8 @@ namespace Pelvera.SPInsight.Compare
                                 properties = context.Connection.compareDataModelList.Select(lst => new ListProperty { Id = lst.ID }).ToList();
 
                             // This removes duplicate keys before matching. With scope 3 under
-                            // DifferentAgent, both URL and title must match, otherwise under
-                            // DifferentAgent only the title; for the same agent the list ID.
+                            // DifferentAgent only the title must match, otherwise under
+                            // DifferentAgent both URL and title; for the same agent the list ID.
                             foreach (ListProperty lstproperty in properties)
                             {
 
@@ -93,9 +93,9 @@ namespace Pelvera.SPInsight.Compare
                                 if (context.Connection._agentType == AgentType.DifferentAgent)
                                 {
                                     if (context.Connection._settings[0].Scope == 3)
-                                        Count = (listprop.Where(m => m.Url == lstproperty.Url && m.Title == lstproperty.Title).Count() > 0) ? true : false;
-                                    else
                                         Count = (listprop.Where(m => m.Title == lstproperty.Title).Count() > 0) ? true : false;
+                                    else
+                                        Count = (listprop.Where(m => m.Url == lstproperty.Url && m.Title == lstproperty.Title).Count() > 0) ? true : false;
                                 }
                                 else
                                     Count = (listprop.Where(m => m.Id == lstproperty.Id).Count() > 0) ? true : false;
@@ -128,9 +128,9 @@ namespace Pelvera.SPInsight.Compare
                             if (context.Connection._agentType == AgentType.DifferentAgent)
                             {
                                 if (context.Connection._settings[0].Scope == 3)
-                                    index = listItems.FindIndex(m => m.ParentWebUrl == value.Url && m.Title == value.Title);
-                                else
                                     index = listItems.FindIndex(m => m.Title == value.Title);
+                                else
+                                    index = listItems.FindIndex(m => m.ParentWebUrl == value.Url && m.Title == value.Title);
                             }
                             else
                                 index = listItems.FindIndex(m => m.ID == value.Id);
@@ -138,9 +138,9 @@ namespace Pelvera.SPInsight.Compare
                             if (context.Connection._agentType == AgentType.DifferentAgent)
                             {
                                 if (context.Connection._settings[0].Scope == 3)
-                                    retListItems.AddRange(context.Connection.compareDataModelList.Where(m => m.ParentWebUrl == value.Url && m.Title == value.Title).ToList());
-                                else
                                     retListItems.AddRange(context.Connection.compareDataModelList.Where(m => m.Title == value.Title).ToList());
+                                else
+                                    retListItems.AddRange(context.Connection.compareDataModelList.Where(m => m.ParentWebUrl == value.Url && m.Title == value.Title).ToList());
                             }
                             else
                                 retListItems.AddRange(context.Connection.compareDataModelList.Where(m => m.ID == value.Id).ToList());
