@@ -98,9 +98,9 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 if (_form._settings[0].Scope == 3)
                                 {
-                                    // Both scope branches match on title and parent web URL, so
-                                    // scope does not change the lookup here.
-                                    indexOfPrimaryListPermission = sourceLists.FindIndex(m => m.Title == value.Title && m.ParentWebUrl == value.Url);
+                                    // Scope 3 matches on title alone, the key the de-duplication
+                                    // above kept.
+                                    indexOfPrimaryListPermission = sourceLists.FindIndex(m => m.Title == value.Title);
                                 }
                                 else
                                 {
@@ -118,7 +118,7 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 if (_form._settings[0].Scope == 3)
                                 {
-                                    primaryListPermissions.AddRange(_form.compareDataModelList.Where(m => m.Title == value.Title && m.ParentWebUrl == value.Url).ToList());
+                                    primaryListPermissions.AddRange(_form.compareDataModelList.Where(m => m.Title == value.Title).ToList());
                                 }
                                 else
                                 {
