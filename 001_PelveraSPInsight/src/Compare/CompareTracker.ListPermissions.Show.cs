@@ -207,11 +207,12 @@ namespace Pelvera.SPInsight.Compare
                                 bool flag1 = false;
                                 if (this._form._agentType == AgentType.DifferentAgent)
                                 {
-                                    // At site collection scope only the URL is compared. At other
-                                    // scopes the title must also match, so that lists with the
-                                    // same name on different webs stay separate.
+                                    // At site collection scope only the title is compared, the key
+                                    // the lists are grouped by below. At other scopes the URL must
+                                    // also match, so that lists with the same name on different
+                                    // webs stay separate.
                                     if (this._form._settings[0].Scope == SiteCollectionScope)
-                                        flag1 = listProperties.Where<ListProperty>(x => x.Url == lstproperty.Url).Count() > 0;
+                                        flag1 = listProperties.Where<ListProperty>(x => x.Title == lstproperty.Title).Count() > 0;
                                     else
                                         flag1 = listProperties.Where<ListProperty>(x => x.Title == lstproperty.Title && x.Url == lstproperty.Url).Count() > 0;
                                 }
@@ -284,8 +285,8 @@ namespace Pelvera.SPInsight.Compare
                                         treeGridNode.Image = images[Path.GetFileName(list.ImageUrl).Split('?')[0]];
                                         List<List> list1 = this._form.compareDataModelList;
                                         // The tooltip URL is the site URL plus the root folder of
-                                        // the first list on the same web.
-                                        var siteInfo = list1.Where<List>(m => m.ParentWebID == list.ParentWebID).Select<List, UrlInfo<string>>(m => new UrlInfo<string>(m.SiteUrl + "/" + m.RootFolder)).FirstOrDefault<UrlInfo<string>>();
+                                        // this list.
+                                        var siteInfo = list1.Where<List>(m => m == list).Select<List, UrlInfo<string>>(m => new UrlInfo<string>(m.SiteUrl + "/" + m.RootFolder)).FirstOrDefault<UrlInfo<string>>();
                                         DataGridViewCell listFullName = listNode.Cells[columnIndex];
                                         listFullName.Value = listDisplayName;
                                         listFullName.ToolTipText = siteInfo.Url;
