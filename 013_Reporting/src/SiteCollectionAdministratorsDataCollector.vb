@@ -92,7 +92,9 @@ Public Class SiteCollectionAdministratorsDataCollector
                     If (isInitializeColumnInporpration) Then
                         ' Created_Date is set only together with the admin lookup; otherwise the
                         ' column is left unset.
-                        row("Created_Date") = site.OpenWeb().Created
+                        Using createdWeb As SPWeb = site.OpenWeb()
+                            row("Created_Date") = createdWeb.Created
+                        End Using
                     End If
 
                     row("Admin_Type") = adminType(i)
