@@ -27,6 +27,11 @@ namespace Pelvera.SPInsight.Compare
             {
                 try
                 {
+                    if (ownerTracker._treeGridView.InvokeRequired)
+                    {
+                        await (System.Threading.Tasks.Task)ownerTracker._treeGridView.Invoke(new Func<System.Threading.Tasks.Task>(this.TrackChanges));
+                        return;
+                    }
                     // Clears existing rows first so a repeated call rebuilds the grid instead of
                     // appending to it.
                     ownerTracker._treeGridView.Nodes.Clear();
