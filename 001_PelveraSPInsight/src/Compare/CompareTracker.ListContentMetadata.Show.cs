@@ -37,6 +37,11 @@ namespace Pelvera.SPInsight.Compare
             {
                 try
                 {
+                    if (trackerForm._treeGridView.InvokeRequired)
+                    {
+                        await (Task)trackerForm._treeGridView.Invoke(new Func<Task>(this.GetListSettings));
+                        return;
+                    }
                     // The grid is cleared before any query runs, so a failure further down leaves
                     // it empty or partly filled rather than mixed with an earlier result.
                     trackerForm._treeGridView.Nodes.Clear();
