@@ -30,6 +30,11 @@ namespace Pelvera.SPInsight.Compare
             {
                 try
                 {
+                    if (this.compareTracker._treeGridView.InvokeRequired)
+                    {
+                        this.compareTracker._treeGridView.BeginInvoke(new Action(() => ShowData(_agentType, _listEventRecieverData, _fieldData, _contenttypeData, _listData, _compareLstVM)));
+                        return;
+                    }
                     // Clearing first means that each call replaces the tree rather than adding to
                     // it. A filter change must therefore call this again in full.
                     this.compareTracker._treeGridView.Nodes.Clear();
@@ -214,7 +219,7 @@ namespace Pelvera.SPInsight.Compare
                             // list ID is used.
                             if (this.compareTracker._agentType == AgentType.DifferentAgent)
                             {
-                                _webListsUrl = this.compareTracker.compareDataModelList.Where(lst => lst.Title == _item.ListName).Select(lst => new ListProperty()
+                                _webListsUrl = this.compareTracker.compareDataModelList.Where(lst => lst.Title == _item.ListName && lst.ParentWebUrl == _item.ParentWebUrl).Select(lst => new ListProperty()
                                 {
                                     Title = lst.Title,
                                     Url = lst.ParentWebUrl
