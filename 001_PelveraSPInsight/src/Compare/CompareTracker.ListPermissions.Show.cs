@@ -39,6 +39,11 @@ namespace Pelvera.SPInsight.Compare
 
                 try
                 {
+                    if (this._form._treeGridView.InvokeRequired)
+                    {
+                        this._form._treeGridView.BeginInvoke(new Action(this.ShowData));
+                        return;
+                    }
                     // The grid is cleared first so that each call replaces the previous contents
                     // rather than appending to them.
                     this._form._treeGridView.Nodes.Clear();
