@@ -30,6 +30,11 @@ namespace Pelvera.SPInsight.Compare
             {
                 try
                 {
+                    if (ownerTracker._treeGridView.InvokeRequired)
+                    {
+                        ownerTracker._treeGridView.BeginInvoke(new Action(this.ShowUserCustomActions));
+                        return;
+                    }
                     // The grid is cleared first so that rows from an earlier call never mix with
                     // the rows rebuilt below.
                     ownerTracker._treeGridView.Nodes.Clear();
