@@ -27,6 +27,11 @@ namespace Pelvera.SPInsight.Compare
             {
                 try
                 {
+                    if (_form._treeGridView.InvokeRequired)
+                    {
+                        await (System.Threading.Tasks.Task)_form._treeGridView.Invoke(new Func<System.Threading.Tasks.Task>(this.ShowData));
+                        return;
+                    }
                     
                     #region ListViews
                     CompareListViewViewComparer comparer = new CompareListViewViewComparer();
