@@ -28,6 +28,11 @@ namespace Pelvera.SPInsight.Compare
             {
                 try
                 {
+                    if (compareForm._treeGridView.InvokeRequired)
+                    {
+                        await (Task)compareForm._treeGridView.Invoke(new Func<Task>(this.ShowData));
+                        return;
+                    }
                     // Clearing first means every call rebuilds the grid from the database instead
                     // of appending to earlier rows.
                     compareForm._treeGridView.Nodes.Clear();
