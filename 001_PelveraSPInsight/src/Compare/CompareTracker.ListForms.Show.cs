@@ -214,10 +214,11 @@ namespace Pelvera.SPInsight.Compare
                         {
                             List<ListProperty> listKeys;
                             // List IDs cannot be matched across different agents, so lists are
-                            // matched by title instead. Under the same agent the list ID is used.
+                            // matched by title and parent web URL instead. Under the same agent
+                            // the list ID is used.
                             if (_liveCompareForm._agentType == AgentType.DifferentAgent)
                             {
-                                listKeys = _liveCompareForm.compareDataModelList.Where(lst => lst.Title == listformmodel.ListName)
+                                listKeys = _liveCompareForm.compareDataModelList.Where(lst => lst.Title == listformmodel.ListName && lst.ParentWebUrl == listformmodel.ParentWebUrl)
                                     .Select(lst => new ListProperty() { Title = lst.Title, Url = lst.ParentWebUrl }).ToList();
                             }
                             else
