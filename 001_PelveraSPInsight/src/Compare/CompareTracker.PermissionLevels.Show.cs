@@ -34,6 +34,11 @@ namespace Pelvera.SPInsight.Compare
             {
                 try
                 {
+                    if (trackerBase._treeGridView.InvokeRequired)
+                    {
+                        trackerBase._treeGridView.BeginInvoke(new Action(this.TrackSitePermissionLevels));
+                        return;
+                    }
                     // The grid is cleared first so a rerun rebuilds from scratch instead of
                     // appending to the previous result.
                     trackerBase._treeGridView.Nodes.Clear();
