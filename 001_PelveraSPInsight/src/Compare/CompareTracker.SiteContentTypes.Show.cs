@@ -18,6 +18,7 @@ using Pelvera.SPInsight.UserControls.Advanced;
 using System.Windows.Forms;
 using System.Collections;
 using Pelvera.Windows.Application;
+using Pelvera.Windows.Application.Logging;
 using System.Data.Entity;
 
 namespace Pelvera.SPInsight.Compare {
@@ -30,6 +31,10 @@ namespace Pelvera.SPInsight.Compare {
             /// </summary>
             public async void fqC() {
                 try {
+                    if (this.ownerTracker._treeGridView.InvokeRequired) {
+                        this.ownerTracker._treeGridView.BeginInvoke(new Action(this.fqC));
+                        return;
+                    }
                     // Clears the grid first so that running the method again replaces the tree
                     // instead of adding to it.
                     this.ownerTracker._treeGridView.Nodes.Clear();
@@ -296,7 +301,8 @@ namespace Pelvera.SPInsight.Compare {
                         }
                     }
                 }
-                catch (Exception) {
+                catch (Exception ex) {
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ChangeTrackerForm", "fqC()", ex);
                 }
             }
         }
