@@ -32,6 +32,11 @@ namespace Pelvera.SPInsight.Compare
                 {
                 try
                 {
+                        if (trackerBase._treeGridView.InvokeRequired)
+                        {
+                            trackerBase._treeGridView.BeginInvoke(new Action(() => ShowData(model)));
+                            return;
+                        }
                         // Clearing first means each call rebuilds the grid from scratch instead of
                         // appending to earlier results.
                         trackerBase._treeGridView.Nodes.Clear();
