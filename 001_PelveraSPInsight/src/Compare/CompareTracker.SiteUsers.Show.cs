@@ -18,6 +18,7 @@ using Pelvera.SPInsight.UserControls.Advanced;
 using Pelvera.SPInsight.Core.Compare.DataModels;
 using Pelvera.SPInsight.Compare;
 using Pelvera.SPInsight.Core.Compare.ViewModels;
+using Pelvera.Windows.Application.Logging;
 
 namespace Pelvera.SPInsight.Compare
 {
@@ -26,13 +27,18 @@ namespace Pelvera.SPInsight.Compare
         internal partial class SiteUserResultTracker : ITracker, IDisposable
         {
             /// <summary>
-            /// Exceptions are caught and ignored. A failure partway through leaves the grid holding
+            /// Exceptions are caught and logged. A failure partway through leaves the grid holding
             /// whatever rows were added before it.
             /// </summary>
             private async void LoadSiteUsersComparison()
             {
                 try
                 {
+                    if (this.ownerTracker._treeGridView.InvokeRequired)
+                    {
+                        this.ownerTracker._treeGridView.BeginInvoke(new Action(this.LoadSiteUsersComparison));
+                        return;
+                    }
                     // The grid is cleared first so that reloading does not stack a new comparison
                     // under the old one.
                     this.ownerTracker._treeGridView.Nodes.Clear();
@@ -392,8 +398,9 @@ namespace Pelvera.SPInsight.Compare
                         }
                     }
                 }
-                catch (System.Exception)
+                catch (System.Exception ex)
                 {
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ChangeTrackerForm", "LoadSiteUsersComparison()", ex);
                 }
             }
         }
