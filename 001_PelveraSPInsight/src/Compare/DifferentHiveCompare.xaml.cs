@@ -10,6 +10,7 @@ namespace Pelvera.SPInsight.Compare
     using Pelvera.SPInsight.Core.Models;
     using Pelvera.SPInsight.Core.Models.DataModels;
     using Pelvera.SPInsight.UserControls.Advanced;
+    using Pelvera.Windows.Application.Logging;
 
     public partial class CompareTracker : IDisposable
     {
@@ -19,13 +20,18 @@ namespace Pelvera.SPInsight.Compare
             /// Rebuilds the different-hive tree grid from saved comparison rows. Rows are gathered
             /// per change type selected in the track-changes filter, then grouped by site and by
             /// group. Each site node gets one cell per compare pair, and each group row carries its
-            /// ComparisonDetails, ordered by JobId, in its Tag. Any exception is swallowed, so a
+            /// ComparisonDetails, ordered by JobId, in its Tag. Any exception is only logged, so a
             /// failure leaves the grid partly filled or empty, with no message.
             /// </summary>
             public async void LoadTrackerData()
             {
                 try
                 {
+                    if (owner._treeGridView.InvokeRequired)
+                    {
+                        owner._treeGridView.BeginInvoke(new Action(this.LoadTrackerData));
+                        return;
+                    }
                     owner._treeGridView.Nodes.Clear();
                     var comparer = new CompareSiteGroupComparer();
                     using (var context = new SharePointContext(owner.DBConnectionString.GetConnectionString()))
@@ -400,6 +406,7 @@ namespace Pelvera.SPInsight.Compare
                 }
                 catch (Exception ex)
                 {
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ChangeTrackerForm", "LoadTrackerData()", ex);
                 }
 
             }
