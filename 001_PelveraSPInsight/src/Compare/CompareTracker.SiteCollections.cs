@@ -217,6 +217,11 @@ namespace Pelvera.SPInsight.Compare
             }
             public async Task TrackChanges()
             {
+                if (this.trackerBase._treeGridView.InvokeRequired)
+                {
+                    await (Task)this.trackerBase._treeGridView.Invoke(new Func<Task>(this.TrackChanges));
+                    return;
+                }
 
                 CompareSiteCollectionComparer comparer = new CompareSiteCollectionComparer();
 
