@@ -552,6 +552,11 @@ namespace Pelvera.SPInsight.Compare
             }
             public async Task TrackChanges()
             {
+                if (compareTrackerInstance._treeGridView.InvokeRequired)
+                {
+                    await (Task)compareTrackerInstance._treeGridView.Invoke(new Func<Task>(TrackChanges));
+                    return;
+                }
                 // Removes any existing rows so that only the current farms are shown.
                 compareTrackerInstance._treeGridView.Nodes.Clear();
                 List<string> farmNames = compareTrackerInstance.compareDataModelFarm.Select(m => m.Name).ToList();
