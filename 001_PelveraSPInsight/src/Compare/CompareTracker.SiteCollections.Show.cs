@@ -22,6 +22,7 @@ using System.Windows;
 using Pelvera.SPInsight.Core.Common;
 using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
+using Pelvera.Windows.Application.Logging;
 
 namespace Pelvera.SPInsight.Compare
 {
@@ -265,7 +266,7 @@ namespace Pelvera.SPInsight.Compare
                 }
                 catch (Exception e)
                 {
-
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ChangeTrackerForm", "LoadSiteCollectionNodes()", e);
                 }
             }
         }
