@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
 using Pelvera.SPInsight.Core.Models;
+using Pelvera.Windows.Application.Logging;
 
 namespace Pelvera.SPInsight.Compare
 {
@@ -381,7 +382,7 @@ namespace Pelvera.SPInsight.Compare
                     {
                         // The root segment is the text up to the second '/', for example
                         // "/sites/x/y" gives "/sites". If there is no second slash, IndexOf
-                        // returns -1 and Substring throws; the catch-all below then swallows that.
+                        // returns -1 and Substring throws; the catch-all below then logs that.
                         var sourceRootFolderPrimary = src.URL.Substring(0, src.URL.IndexOf('/', 1));
                         var targetRootFolderPrimary = target.URL.Substring(0, target.URL.IndexOf('/', 1));
                         var targetNodes = tracker.TargetExchange.DataInfrastructure.TreeNodes.FindAll(m => m.TreeNodeIdentity == target.TVID && m.JobId == primaryJobID);
@@ -664,8 +665,9 @@ namespace Pelvera.SPInsight.Compare
                                 }
                             }
                         }
-                        catch (Exception)
+                        catch (Exception ex)
                         {
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("TrackBase", "TrackChanges()", ex);
                         }
                         finally
                         {
