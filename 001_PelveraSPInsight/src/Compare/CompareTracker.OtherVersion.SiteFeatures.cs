@@ -9,6 +9,7 @@ using Pelvera.SPInsight.Core.Models;
 using Pelvera.SPInsight.Core.Models.DataModels;
 using Pelvera.SPInsight.Core.Compare;
 using Pelvera.SPInsight.Core.Compare.DataModels;
+using Pelvera.Windows.Application.Logging;
 
 namespace Pelvera.SPInsight.Compare
 {
@@ -31,7 +32,7 @@ namespace Pelvera.SPInsight.Compare
             /// <summary>
             /// Walks each child web, collects feature display names from both sides, then loads the
             /// secondary trees for jobs 2 to 7 and starts change tracking. Any exception is
-            /// swallowed by the empty catch, so a failure anywhere stops the remaining steps
+            /// only logged by the catch, so a failure anywhere stops the remaining steps
             /// without any signal to the caller.
             /// </summary>
             public async System.Threading.Tasks.Task Load()
@@ -39,7 +40,7 @@ namespace Pelvera.SPInsight.Compare
                 try
                 {
                     // A direct cast, so a context that is not a SharePointContext throws here and
-                    // ends up in the empty catch.
+                    // ends up in the catch.
                     SharePointContext spContext = (SharePointContext)tracker.Context;
                     // Starts as an empty Web, so when no web in Webs matches the first child's
                     // JobId, that empty Web is what gets added to primaryWebsList. After that, a
@@ -308,9 +309,9 @@ namespace Pelvera.SPInsight.Compare
                     // exception jumps straight to the catch.
                     await tracker.TrackChanges();
                 }
-                catch (System.Exception)
+                catch (System.Exception ex)
                 {
-
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("TrackBase", "Load()", ex);
                 }
             }
         }
