@@ -241,7 +241,7 @@ namespace Pelvera.SPInsight.Compare
                                                             await context.SaveChangesAsync();
                                                         }
                                                     }
-                                                    List<string> difference = new List<string>();
+                                                    List<string> difference = null;
                                                     CompareTargetListEventReciever targetListEventReceiver = new CompareTargetListEventReciever();
                                                     EventReceiver targetEventReceiver = new EventReceiver();
                                                     // Primary nodes never produce target rows. They only
