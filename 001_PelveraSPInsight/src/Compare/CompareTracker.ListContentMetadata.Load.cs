@@ -68,13 +68,12 @@ namespace Pelvera.SPInsight.Compare
                                 var property = false;
                                 if (m_referenceFetcher._agentType == AgentType.DifferentAgent)
                                 {
-                                    // Scope 3 matches on each list's own parent web; any other
-                                    // scope compares against the configured source site URL, so
-                                    // only source-site lists count as already present.
+                                    // Scope 3 matches on the title alone; any other scope also
+                                    // matches on each list's own parent web.
                                     if (m_referenceFetcher._settings[0].Scope == 3)
-                                        property = arrProperty.Where(lst => lst.Url == lstproperty.Url && lst.Title == lstproperty.Title).Count() > 0;
+                                        property = arrProperty.Where(lst => lst.Title == lstproperty.Title).Count() > 0;
                                     else
-                                        property = arrProperty.Where(lst => lst.Url == m_referenceFetcher._settings[0].NodeText && lst.Title == lstproperty.Title).Count() > 0;
+                                        property = arrProperty.Where(lst => lst.Url == lstproperty.Url && lst.Title == lstproperty.Title).Count() > 0;
                                 }
                                 else
                                 {
@@ -107,9 +106,9 @@ namespace Pelvera.SPInsight.Compare
                             if (m_referenceFetcher._agentType == AgentType.DifferentAgent)
                             {
                                 if (m_referenceFetcher._settings[0].Scope == 3)
-                                    metaList = lstContentMetadataList.FindIndex(lst => lst.ParentWebUrl == value.Url && lst.Title == value.Title);
+                                    metaList = lstContentMetadataList.FindIndex(lst => lst.Title == value.Title);
                                 else
-                                    metaList = lstContentMetadataList.FindIndex(lst => lst.ParentWebUrl == m_referenceFetcher._settings[0].NodeText && lst.Title == value.Title);
+                                    metaList = lstContentMetadataList.FindIndex(lst => lst.ParentWebUrl == value.Url && lst.Title == value.Title);
                             }
                             else
                             {
@@ -121,9 +120,9 @@ namespace Pelvera.SPInsight.Compare
                             if (m_referenceFetcher._agentType == AgentType.DifferentAgent)
                             {
                                 if (m_referenceFetcher._settings[0].Scope == 3)
-                                    lstSource.AddRange(m_referenceFetcher.compareDataModelList.Where(lst => lst.ParentWebUrl == value.Url && lst.Title == value.Title).ToList());
+                                    lstSource.AddRange(m_referenceFetcher.compareDataModelList.Where(lst => lst.Title == value.Title).ToList());
                                 else
-                                    lstSource.AddRange(m_referenceFetcher.compareDataModelList.Where(lst => lst.ParentWebUrl == m_referenceFetcher._settings[0].NodeText && lst.Title == value.Title).ToList());
+                                    lstSource.AddRange(m_referenceFetcher.compareDataModelList.Where(lst => lst.ParentWebUrl == value.Url && lst.Title == value.Title).ToList());
                             }
                             else
                             {
@@ -240,7 +239,7 @@ namespace Pelvera.SPInsight.Compare
                                                     }
                                                 }
 
-                                                List<string> differences = new List<string>();
+                                                List<string> differences = null;
                                                 var TargetContentMetaData = new CompareTargetListContentMetadata();
                                                 ListContentMetaData targetListItem = new ListContentMetaData();
 
@@ -253,8 +252,7 @@ namespace Pelvera.SPInsight.Compare
 
                                                     // Differences are computed only when the primary
                                                     // side has both the list and the item. Otherwise the
-                                                    // list stays empty and the target row is flagged
-                                                    // "Same".
+                                                    // list stays null and the target row gets no Flag.
                                                     if (metaList != -1 && listListItem != null)
                                                     {
                                                         var sourceViewModel = new ListItemMetaDataViewModel(listListItem);
