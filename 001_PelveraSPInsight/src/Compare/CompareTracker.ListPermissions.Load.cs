@@ -338,7 +338,7 @@ namespace Pelvera.SPInsight.Compare
 
                                                     // Recreated for every scanned node, so a difference
                                                     // never carries over from one target to the next.
-                                                    List<string> listDifference = new List<string>();
+                                                    List<string> listDifference = null;
                                                     CompareTargetListPermission CompareTargetListPermission = new CompareTargetListPermission();
 
                                                     Models.DataModels.ListPermission targetListPermission = new Models.DataModels.ListPermission();
@@ -421,8 +421,9 @@ namespace Pelvera.SPInsight.Compare
                                                                 CompareTargetListPermission.Difference = difference;
                                                             }
 
-                                                            // Flag stays unset when GetDifference returns null,
-                                                            // so null is neither "Same" nor "Different".
+                                                            // Flag stays unset when no comparison ran or
+                                                            // GetDifference returns null, so null is neither
+                                                            // "Same" nor "Different".
                                                             if (listDifference != null)
                                                             {
                                                                 if (listDifference.Count > 0)
