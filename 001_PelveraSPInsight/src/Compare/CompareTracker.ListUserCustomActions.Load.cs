@@ -254,9 +254,9 @@ namespace Pelvera.SPInsight.Compare
                                                         }
                                                     }
                                                     // These are created before the primary check so that
-                                                    // each target job starts from an empty difference
-                                                    // list and a fresh entity.
-                                                    List<string> usercustomactiondifferenceproperties = new List<string>();
+                                                    // each target job starts from a null difference list
+                                                    // and a fresh entity.
+                                                    List<string> usercustomactiondifferenceproperties = null;
                                                     var Compareusercustomactiondifferences = new CompareTargetUserCustomAction();
                                                     var targetusercustomactionname = new UserCustomAction();
                                                     // The primary job produces only source rows and
