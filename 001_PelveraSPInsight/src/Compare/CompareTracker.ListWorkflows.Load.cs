@@ -256,7 +256,7 @@ namespace Pelvera.SPInsight.Compare
                                                 // These are recreated for every node, so a target
                                                 // never inherits the difference list from an earlier
                                                 // snapshot.
-                                                List<string> difference = new List<string>();
+                                                List<string> difference = null;
 
                                                 Core.Compare.DataModels.CompareTargetWorkflowAssociation targetAssociation = new Core.Compare.DataModels.CompareTargetWorkflowAssociation();
                                                 Core.Models.DataModels.WorkflowAssociation targetWorkflow = new Core.Models.DataModels.WorkflowAssociation();
@@ -271,8 +271,8 @@ namespace Pelvera.SPInsight.Compare
                                                     // sourceWorkflow is carried over from the primary branch of an
                                                     // earlier pass, as the primary list is visited
                                                     // before the non-primary ones. When sourceWorkflow is null,
-                                                    // difference stays empty and the target is flagged
-                                                    // "Same".
+                                                    // difference stays null and the target gets no
+                                                    // Flag.
                                                     if (index != -1 && sourceWorkflow != null)
                                                     {
                                                         var source = new Pelvera.SPInsight.Core.Models.ViewModels.WorkflowAssociationViewModel(sourceWorkflow);
