@@ -59,7 +59,7 @@ namespace Pelvera.SPInsight.Compare
                          {
 
                              // With DifferentAgent, lists from different jobs have unrelated ids,
-                             // so they are matched by parent web url (and title at list scope);
+                             // so they are matched by parent web url and title;
                              // otherwise the list id is shared across jobs and is used directly.
                              IEnumerable<ListProperty> srcparameters = compareTracker._agentType == AgentType.DifferentAgent ? compareTracker.compareDataModelList.Select(lst => new ListProperty { Title = lst.Title, Url = lst.ParentWebUrl }) : compareTracker.compareDataModelList.Select(lst => new ListProperty { Id = lst.ID });
                              foreach (var lstproperty in srcparameters)
@@ -68,14 +68,13 @@ namespace Pelvera.SPInsight.Compare
                                  if (compareTracker._agentType == AgentType.DifferentAgent)
                                  {
                                      // Only the first settings entry decides the scope; at list
-                                     // scope a list is matched by url and title, at any other
-                                     // scope by url alone, so all lists of one web fall into the
-                                     // same group.
+                                     // scope and at any other scope a list is matched by url and
+                                     // title, as ListContentTypes.Show groups them.
                                      if (compareTracker._settings[0].Scope == (int)ScopeType.List)
                                          foo = targetparameters.Where(lst => lst.Title == lstproperty.Title &&
                                                  lst.Url == lstproperty.Url).Count() > 0 ? true : false;
                                      else
-                                         foo = targetparameters.Where(lst => lst.Url == lstproperty.Url).Count() > 0 ? true : false; 
+                                         foo = targetparameters.Where(lst => lst.Url == lstproperty.Url && lst.Title == lstproperty.Title).Count() > 0 ? true : false; 
                                  }
                                  else
 	                                    foo = targetparameters.Where(lst => lst.Id == lstproperty.Id).Count() > 0 ? true : false; 
@@ -101,13 +100,13 @@ namespace Pelvera.SPInsight.Compare
                              // identity; source rows and difference details are then skipped, and
                              // target rows are stored with no Flag.
                              int primaryidentifier = compareTracker._agentType == AgentType.DifferentAgent ?
-                              compareTracker._settings[0].Scope == (int)ScopeType.List ? primaryJoblists.FindIndex(lst => lst.ParentWebUrl == value.Url && lst.Title == value.Title) : primaryJoblists.FindIndex(lst => lst.ParentWebUrl == value.Url) : primaryJoblists.FindIndex(lst => lst.ID == value.Id);
+                              compareTracker._settings[0].Scope == (int)ScopeType.List ? primaryJoblists.FindIndex(lst => lst.ParentWebUrl == value.Url && lst.Title == value.Title) : primaryJoblists.FindIndex(lst => lst.ParentWebUrl == value.Url && lst.Title == value.Title) : primaryJoblists.FindIndex(lst => lst.ID == value.Id);
                              List<Core.Models.DataModels.List> listdata = new List<Core.Models.DataModels.List>();
                              if (compareTracker._agentType == AgentType.DifferentAgent)
                                  if (compareTracker._settings[0].Scope == (int)ScopeType.List)
                                      listdata.AddRange(compareTracker.compareDataModelList.Where(lst => lst.ParentWebUrl == value.Url && lst.Title == value.Title).ToList());
                                  else
-                                     listdata.AddRange(compareTracker.compareDataModelList.Where(lst => lst.ParentWebUrl == value.Url).ToList());
+                                     listdata.AddRange(compareTracker.compareDataModelList.Where(lst => lst.ParentWebUrl == value.Url && lst.Title == value.Title).ToList());
                              else
                                  listdata.AddRange(compareTracker.compareDataModelList.Where(lst =>lst.ID == value.Id).ToList());
                              foreach (var additems in listdata)
