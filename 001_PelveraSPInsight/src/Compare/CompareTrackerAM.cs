@@ -219,7 +219,7 @@ namespace Pelvera.SPInsight.Compare
                                                     }
 
                                                     //Common data for both source and instance views
-                                                    List<string> differences = new List<string>();
+                                                    List<string> differences = null;
                                                     var targetListView = new CompareTargetListView();
                                                     var targetViewA = new Pelvera.SPInsight.Core.Models.DataModels.ListView();
                                                     // The primary node contributes only the source row.
