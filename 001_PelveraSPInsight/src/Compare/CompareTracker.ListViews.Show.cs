@@ -220,12 +220,12 @@ namespace Pelvera.SPInsight.Compare
                                 bool Exist = false;
                                 if (_form._agentType == AgentType.DifferentAgent)
                                 {
-                                    // In scope 3, lists are grouped by parent web URL alone, so
-                                    // every list under one URL shares one tree node. In other
-                                    // scopes the title must match too.
+                                    // In scope 3, lists are grouped by title alone, as the load
+                                    // matches them. In other scopes the parent web URL must match
+                                    // too.
                                     if (_form._settings[0].Scope == 3)
                                     {
-                                        Exist = methods.Where(m => m.Url == lstproperty.Url).Count() > 0;
+                                        Exist = methods.Where(m => m.Title == lstproperty.Title).Count() > 0;
                                     }
                                     else
                                     {
@@ -253,7 +253,7 @@ namespace Pelvera.SPInsight.Compare
                             {
                                 if (_form._settings[0].Scope == 3)
                                 {
-                                    treeList = _form.compareDataModelList.Where(m => m.ParentWebUrl == listproperty.Url).AsEnumerable().ToList();
+                                    treeList = _form.compareDataModelList.Where(m => m.Title == listproperty.Title).AsEnumerable().ToList();
                                 }
                                 else
                                 {
