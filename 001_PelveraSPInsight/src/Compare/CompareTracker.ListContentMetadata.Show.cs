@@ -232,8 +232,8 @@ namespace Pelvera.SPInsight.Compare
                                 // This deduplicates by the same key the grouping below uses. For a
                                 // different-agent compare with Scope 3 the key is the title alone,
                                 // so lists with the same title under different webs are merged
-                                // into one node. With any other scope the key is the URL.
-                                var resultcount = trackerForm._agentType == AgentType.DifferentAgent ? (trackerForm._settings[0].Scope == 3 ? (lists.Where(ls => ls.Title == lstproperty.Title).Count()) : (lists.Where(ls => ls.Url == lstproperty.Url).Count()))
+                                // into one node. With any other scope the key is the URL and title.
+                                var resultcount = trackerForm._agentType == AgentType.DifferentAgent ? (trackerForm._settings[0].Scope == 3 ? (lists.Where(ls => ls.Title == lstproperty.Title).Count()) : (lists.Where(ls => ls.Url == lstproperty.Url && ls.Title == lstproperty.Title).Count()))
                                                                                                      : (lists.Where(ls => ls.Id == lstproperty.Id).Count());
                                 // A count of zero means this identity is not yet in the
                                 // collection.
@@ -251,7 +251,7 @@ namespace Pelvera.SPInsight.Compare
                             // of them side by side, one column per job. The lookup key must match
                             // the key used when building the lists collection above.
                             listsdata = trackerForm._agentType == AgentType.DifferentAgent ? (trackerForm._settings[0].Scope == 3 ? (trackerForm.compareDataModelList.Where(ls => ls.Title == listproperty.Title).AsEnumerable()).ToList()
-                                : (trackerForm.compareDataModelList.Where(ls => ls.ParentWebUrl == listproperty.Url).AsEnumerable()).ToList()) :
+                                : (trackerForm.compareDataModelList.Where(ls => ls.ParentWebUrl == listproperty.Url && ls.Title == listproperty.Title).AsEnumerable()).ToList()) :
                                                                          (trackerForm.compareDataModelList.Where(ls => ls.ID == listproperty.Id).AsEnumerable()).ToList();
                             TreeGridNode ListNode = null;
                             // The node is added on the dispatcher thread when the grid is accessed
